@@ -1,0 +1,17 @@
+using NLog;
+using ElveNix.Checkers.Factory;
+using ElveNix.Core;
+using ElveNix.Identification;
+using ElveNix.IO;
+
+namespace ElveNix.Identification
+{
+    /// <summary>
+    /// Supplies the identifier that is used to type attachments.
+    /// </summary>
+    public interface IFileTypeIdentifierOrcherstrator
+    {
+        IFileTypeIdentifier GetTypeIdentifier();
+
+    }
+}

@@ -1,0 +1,4 @@
+Partial Public Class AddinModule
+    Inherits AddinExpress.MSO.ADXAddinModule
+
+End Class

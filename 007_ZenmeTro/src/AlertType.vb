@@ -1,0 +1,9 @@
+Public Enum AlertType
+
+    Compliance = 0
+
+    MaliciousMailbox
+
+    ApplicationLogs
+
+End Enum

@@ -1,0 +1,1 @@
+Imports Outlook = Microsoft.Office.Interop.Outlook

@@ -1,0 +1,13 @@
+namespace Zenbetra.Outlook.WPF.Enums
+{
+    /// <summary>
+    /// Members have implicit values 0 to 3; reordering them changes those values.
+    /// </summary>
+    public enum ButtonStyleEnum
+    {
+        EmptyRedButtonStyle,
+        FullRedButtonStyle,
+        FullBlueButtonStyle,
+        EmptyGreyButtonStyle
+    }
+}

@@ -1,0 +1,220 @@
+using System.Collections.Generic;
+using System.ComponentModel;
+
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Core.Cos
+{
+    /// <summary>
+    /// Dictionary that can be written as an indirect object with an object number.
+    /// </summary>
+    public class PdfCosDictionaryContainer : PdfCosDictionary, Pdf.Pcl.XmlFileService
+    {
+        private long optionsMap;
+        private long fontInitialized;
+        private long valuesHandle;
+        private long activeValues;
+
+        protected int setObjectNumberContextID;
+        protected int saveContextID;
+
+        public PdfCosDictionaryContainer()
+        {
+            this.valuesHandle = 0;
+            this.logID = PdfCosObjectType.Cos;
+        }
+
+
+        internal PdfCosDictionaryContainer(Dictionary<PdfCosName, PdfCosObject> logID)
+            : base(logID)
+        {
+            this.valuesHandle = 0;
+            this.logID = PdfCosObjectType.Cos;
+        }
+
+        /// <summary>
+        /// Converts dictionary to container.
+        /// </summary>
+        /// <param name="dictionary">Dictionary.</param>
+        public PdfCosDictionaryContainer(PdfCosDictionary dictionary)
+        {
+            this.valuesHandle = 0;
+            this.logID = PdfCosObjectType.Cos;
+
+            string[] dictionaryKeys = dictionary.Keys;
+            for (int i = 0; i < dictionaryKeys.Length; i++)
+            {
+                this[dictionaryKeys[i]] = dictionary[dictionaryKeys[i]];
+            }
+
+            // Copying entries marks the new container dirty, so the flag is cleared here and the
+            // copy starts clean.
+            this.TogglePath = false;
+        }
+
+        /// <summary>
+        /// Retrieves or sets object number in indirect object.
+        /// </summary>
+        /// <remarks>Do not access this property unless you know what you are doing.</remarks>
+        [EditorBrowsable(EditorBrowsableState.Never)]
+        public long Number
+        {
+            get
+            {
+                return this.optionsMap;
+            }
+
+            // The setter does nothing; numbers are only changed by the internal property or during
+            // number assignment.
+            set
+            {
+            }
+        }
+
+        internal long DisableConfig
+        {
+            get
+            {
+                return this.optionsMap;
+            }
+
+            set
+            {
+                this.optionsMap = value;
+            }
+        }
+
+        internal long ListImage
+        {
+            get
+            {
+                return this.fontInitialized;
+            }
+
+            set
+            {
+                this.fontInitialized = value;
+            }
+        }
+
+        internal long RemoveMenuItem
+        {
+            get
+            {
+                return this.valuesHandle;
+            }
+
+            set
+            {
+                this.valuesHandle = value;
+            }
+        }
+
+        public long OriginalObjectNumber
+        {
+            get
+            {
+                return this.activeValues;
+            }
+
+            internal set
+            {
+                this.activeValues = value;
+            }
+        }
+
+        /// <summary>
+        /// Clears the shared item map, which also empties any other object built over the same map.
+        /// </summary>
+        internal override void ReduceStore()
+        {
+            this.DisableDrive.Clear();
+        }
+
+        /// <summary>
+        /// Assigns a number at most once per context id. In incremental mode (CloseDialog) an
+        /// object that already has a number in RemoveMenuItem keeps it, so only new objects take
+        /// the next counter value. For example, RemoveMenuItem 12 with counter 40 gives 12 and
+        /// returns 40.
+        /// </summary>
+        internal virtual long EditSelection(Pdf.Pcl.LineConverter logID, long childWindow)
+        {
+            if (logID.ExitDrive != this.setObjectNumberContextID)
+            {
+                this.setObjectNumberContextID = logID.ExitDrive;
+
+                if (!logID.CloseDialog)
+                {
+                    this.optionsMap = childWindow;
+                    childWindow++;
+                }
+                else
+                {
+                    if (this.valuesHandle == 0)
+                    {
+                        this.optionsMap = childWindow;
+                        childWindow++;
+                    }
+                    else
+                    {
+                        this.optionsMap = this.valuesHandle;
+                    }
+                }
+            }
+
+            return childWindow;
+        }
+
+        /// <summary>
+        /// Assigns object number for indirect object. Do not call this method unless you know what you are doing.
+        /// </summary>
+        /// <param name="saveContext">Indirect object save context.</param>
+        /// <param name="objectNumber">Object number.</param>
+        /// <returns>Next available object number.</returns>
+        /// <remarks>Do not access this method unless you know what you are doing.</remarks>
+        [EditorBrowsableAttribute(EditorBrowsableState.Never)]
+        public long AssignObjectNumber(object saveContext, long objectNumber)
+        {
+            return this.EditSelection(saveContext as Pdf.Pcl.LineConverter, objectNumber);
+        }
+
+        internal override void DisposeActivator(Pdf.Pcl.LineConverter logID, long childWindow)
+        {
+            // In incremental mode, unchanged objects are skipped and keep their earlier copy in
+            // the file.
+            if ((!this.TogglePath) && logID.CloseDialog)
+            {
+                return;
+            }
+
+            if (logID.ExitDrive != this.saveContextID)
+            {
+                this.saveContextID = logID.ExitDrive;
+
+                // The xref offset is recorded before the header is written, so it points at "N 0
+                // obj".
+                logID.OrderContext[this.optionsMap] = logID.CleanWindow.Position;
+                TextFileStack.CleanWindow(logID.CleanWindow, this.optionsMap);
+
+                TextFileStack.BuildNode(logID.CleanWindow, "0 obj\n");
+
+                // The dictionary body is written under this container's own number.
+                base.DisposeActivator(logID, this.optionsMap);
+
+                TextFileStack.BuildNode(logID.CleanWindow, "\nendobj\r\n");
+            }
+        }
+
+        /// <summary>
+        /// Writes indirect object. Do not call this method unless you know what you are doing.
+        /// </summary>
+        /// <param name="saveContext">Indirect object save context.</param>
+        /// <param name="objectNumber">Object number.</param>
+        /// <remarks>Do not access this method unless you know what you are doing.</remarks>
+        [EditorBrowsableAttribute(EditorBrowsableState.Never)]
+        public void Write(object saveContext, long objectNumber)
+        {
+            this.DisposeActivator(saveContext as LineConverter, objectNumber);
+        }
+    }
+}

@@ -1,0 +1,260 @@
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Globalization;
+using System.IO;
+
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Core.Cos
+{
+    /// <summary>
+    /// Indirect dictionary with a byte stream. A true FindAddin flag makes reading continue from
+    /// the stored position instead of starting at 0.
+    /// </summary>
+    public class PdfCosStream : PdfCosDictionaryContainer
+    {
+        private bool activeQuery;
+        private bool handlerLength;
+        private long versionInstance;
+        private PdfStream firstLine;
+
+        public PdfCosStream()
+        {
+        }
+
+        internal PdfCosStream(Dictionary<PdfCosName, PdfCosObject> logID)
+            : base(logID)
+        {
+        }
+
+        internal bool RebuildTreeNode
+        {
+            get
+            {
+                return this.activeQuery;
+            }
+
+            set
+            {
+                this.activeQuery = value;
+            }
+        }
+
+        internal bool FindAddin
+        {
+            get
+            {
+                return this.handlerLength;
+            }
+
+            set
+            {
+                this.handlerLength = value;
+            }
+        }
+
+        internal long QuoteMemory
+        {
+            get
+            {
+                return this.versionInstance;
+            }
+
+            set
+            {
+                this.versionInstance = value;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets internal stream.
+        /// </summary>
+        [EditorBrowsable(EditorBrowsableState.Never)]
+        public PdfStream InternalStream
+        {
+            get
+            {
+                return this.firstLine;
+            }
+
+            set
+            {
+                this.firstLine = value;
+            }
+        }
+
+        public PdfStream DecodedStream
+        {
+            get
+            {
+                // Decoding works on a clone, so the stored stream is not disturbed unless position
+                // tracking copies the position back.
+                PdfStream stream = this.firstLine.Clone();
+                if (!this.handlerLength)
+                {
+                    stream.Position = 0;
+                }
+
+                PdfCosArray filters = this[PdfNames.Filter] as PdfCosArray;
+                PdfCosName name;
+
+                // A single /Filter name is made into a one-item array, so both PDF forms are
+                // handled the same way.
+                if (filters == null)
+                {
+                    filters = new PdfCosArray();
+                    name = this[PdfNames.Filter] as PdfCosName;
+                    if (name != null)
+                    {
+                        filters.Add(name);
+                    }
+                }
+
+                PdfCosArray decodeParms = this[PdfNames.DecodeParms] as PdfCosArray;
+                PdfCosDictionary decodeDictionary;
+                PdfCosArray decodeArray;
+                int i;
+
+                if (decodeParms == null)
+                {
+                    decodeDictionary = this[PdfNames.DecodeParms] as PdfCosDictionary;
+                    if (decodeDictionary != null)
+                    {
+                        decodeParms = new PdfCosArray();
+                        decodeParms.Add(decodeDictionary);
+                    }
+                }
+                else
+                {
+                    // Copies the parameters so that the padding added below does not change the
+                    // stored array.
+                    decodeArray = new PdfCosArray();
+                    for (i = 0; i < decodeParms.Length; i++)
+                    {
+                        decodeArray.Add(decodeParms[i]);
+                    }
+
+                    decodeParms = decodeArray;
+                }
+
+                if (decodeParms == null)
+                {
+                    decodeParms = new PdfCosArray();
+                }
+
+                int j;
+                // Pads with nulls, one per filter, so decodeParms[i] exists for every filter; the
+                // extra entries are left in place.
+                for (j = 0; j < filters.Length; j++)
+                {
+                    decodeParms.Add(PdfCosNull.JoinDirectory);
+                }
+
+                string filterValue;
+                for (i = 0; i < filters.Length; i++)
+                {
+                    // Assumes every filter entry is a name; any other type makes this line throw.
+                    filterValue = (filters[i] as PdfCosName).Value;
+                    if (filterValue == "/DCTDecode" || filterValue == "/DCT")
+                    {
+                        // DCT filters get the stream dictionary itself as their parameters in
+                        // place of the /DecodeParms entry.
+                        decodeParms[i] = this;
+                    }
+                }
+
+                if (this.handlerLength)
+                {
+                    stream.Position = this.firstLine.Position;
+                }
+
+                PdfBlockStream decodedStream = new PdfBlockStream();
+                TemplateOptions.ShowTemplate(stream, filters, decodeParms, this.handlerLength, ref decodedStream);
+                if (this.handlerLength)
+                {
+                    this.firstLine.Position = stream.Position;
+                }
+
+                return decodedStream;
+            }
+        }
+
+        public byte[] Stream
+        {
+            get
+            {
+                if (this.firstLine == null)
+                {
+                    return null;
+                }
+
+                // Assumes the stored stream is a block stream; any other kind gives null here and
+                // then an exception.
+                return (this.firstLine as PdfBlockStream).ClearPartition();
+            }
+
+            set
+            {
+                if (value != null)
+                {
+                    this.firstLine = new PdfBlockStream();
+                    this.firstLine.Write(value, 0, value.Length);
+                }
+                else
+                {
+                    this.firstLine = null;
+                }
+            }
+        }
+
+        public override string ToString()
+        {
+            return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
+        }
+
+        internal override void DisposeActivator(Pdf.Pcl.LineConverter logID, long childWindow)
+        {
+            // In incremental mode an unchanged stream is not rewritten.
+            if ((!this.TogglePath) && logID.CloseDialog)
+            {
+                return;
+            }
+
+            if (logID.ExitDrive != this.saveContextID)
+            {
+                this.saveContextID = logID.ExitDrive;
+
+                PdfStream stream = this.firstLine;
+
+                if (stream != null)
+                {
+                    stream.Position = 0;
+
+                    // The data is transformed through the context's handler with this object's
+                    // number before writing; /Length is set from the result, so it matches the
+                    // bytes actually written.
+                    stream = (logID.ListAspect.UnregisterDevice(stream, (int)this.DisableConfig, 0)) as PdfStream;
+
+                    // Setting /Length marks the dictionary dirty as a side effect.
+                    this["/Length"] = new PdfCosNumber(stream.Length);
+                }
+
+                logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
+                TextFileStack.CleanWindow(logID.CleanWindow, this.DisableConfig);
+
+                TextFileStack.BuildNode(logID.CleanWindow, "0 obj\n");
+
+                this.FreeIcon(logID, this.DisableConfig);
+
+                if (stream != null)
+                {
+                    TextFileStack.BuildNode(logID.CleanWindow, "\nstream\n");
+                    stream.WriteTo(logID.CleanWindow);
+                    TextFileStack.BuildNode(logID.CleanWindow, "\nendstream");
+                }
+
+                TextFileStack.BuildNode(logID.CleanWindow, "\nendobj\r\n");
+            }
+        }
+    }
+}

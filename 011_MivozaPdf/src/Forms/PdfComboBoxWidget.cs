@@ -1,0 +1,178 @@
+using System;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Core;
+using Mivoza.Pdf.Rendering;
+using Mivoza.Pdf.Pcl;
+using Mivoza.Pdf.Annotations;
+
+namespace Mivoza.Pdf.Forms
+{
+    /// <summary>
+    /// Draws a drop-down's normal appearance: the border and background, then the selected item's
+    /// name as one line of text.
+    /// </summary>
+    public class PdfComboBoxWidget : PdfFieldWidget
+    {
+        public PdfComboBoxWidget()
+        {
+        }
+
+
+        internal PdfComboBoxWidget(PdfCosDictionary dictionary)
+            : base(dictionary)
+        {
+        }
+
+
+        internal PdfComboBoxField ReplaceQueue
+        {
+            get
+            {
+                return Field as PdfComboBoxField;
+            }
+        }
+
+        internal override void RegisterDialog()
+        {
+            // Returns before drawing anything when this check holds.
+            if (SelectMenuItem.BuildNode)
+            {
+                return;
+            }
+
+
+            PdfStandardRectangle rectangle = SelectMenuItem;
+
+            int rotation = Rotation;
+
+            double width = rectangle.Width;
+            double height = rectangle.Height;
+
+            // At 90 or 270 degrees the appearance box is the rectangle turned, so width and height
+            // swap; for example a 100x20 rectangle gives a 20x100 box.
+            switch (rotation)
+            {
+                case 90:
+                case 270:
+                case -90:
+                case -270:
+
+                    double temp = width;
+                    width = height;
+                    height = temp;
+                    break;
+            }
+
+            NormalAppearance = new PdfAnnotationAppearance(width, height);
+
+            NormalAppearance.Graphics.DisconnectEditor();
+
+            PdfCosArray matrix = OpenPage();
+
+            appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
+
+            CloseNode(appearance);
+
+            // Four insets, used as left, bottom, right and top below.
+            double[] margins = ResolveAssembly(appearance, false);
+
+
+            StoreSite.ListPciture(appearance.Graphics.ExitDrive.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
+
+            StoreSite.DisableReference(appearance.Graphics.ExitDrive.InternalStream);
+
+            // With no font or no selection only the frame is drawn, and DR and DA are left as they
+            // were.
+            if (Font == null || ReplaceQueue.SelectedIndex == -1)
+            {
+                return;
+            }
+
+            PdfCosDictionary resources = DeletePackage[PdfNames.DR] as PdfCosDictionary;
+
+            if (resources == null)
+            {
+                resources = new PdfCosDictionary();
+                DeletePackage[PdfNames.DR] = resources;
+            }
+
+            // A new font dictionary replaces any earlier one, so DR ends up holding only this
+            // font.
+            PdfCosDictionary fonts = new PdfCosDictionary();
+            resources[PdfNames.Font] = fonts;
+            fonts[Font.DisposeActivator] = Font.AttachPane;
+            string defaultAppearance = SortMethod(Font, TextColor);
+
+            DeletePackage[PdfNames.DA] = new PdfCosString(defaultAppearance);
+
+            PdfCosDictionary appearanceResources = appearance.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
+
+            if (appearanceResources == null)
+            {
+                appearanceResources = new PdfCosDictionary();
+                appearance.ContentStreamContainer[PdfNames.Resources] = appearanceResources;
+            }
+
+            PdfCosDictionary appearanceFonts = appearanceResources[PdfNames.Font] as PdfCosDictionary;
+
+            if (appearanceFonts == null)
+            {
+                appearanceFonts = new PdfCosDictionary();
+                appearanceResources[PdfNames.Font] = appearanceFonts;
+            }
+
+            appearanceFonts[Font.DisposeActivator] = Font.AttachPane;
+
+            PdfCosArray procSet = new PdfCosArray();
+            procSet.Add(PdfNames.PDF);
+            procSet.Add(PdfNames.Text);
+            procSet.Add(PdfNames.ImageC);
+            procSet.Add(PdfNames.ImageB);
+            procSet.Add(PdfNames.ImageI);
+
+            appearanceResources[PdfNames.ProcSet] = procSet;
+
+            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "/Tx BMC\nBT\n");
+            string fontSetting = SortMethod(Font, TextColor);
+
+            // A size of 0 means auto size; the text is drawn at 10 points and the size goes back
+            // to 0 afterwards, so it stays auto.
+            if (Font.Size == 0)
+            {
+                Font.Size = 10;
+                fontSetting = SortMethod(Font, TextColor);
+                Font.Size = 0;
+            }
+
+            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, fontSetting);
+            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "\n");
+
+            // Puts the text in the middle of the box height; when the font is taller than the box
+            // the baseline is set to 1, which keeps it on the box.
+            double textY = (height - Font.DisableView) / 2;
+
+            if (textY < 0)
+            {
+                textY = 1;
+            }
+
+            // The text starts twice the left inset in from the edge, and never less than 2 units.
+            double textX = System.Math.Max(margins[0] * 2, 2);
+
+            TextFileStack.ExitDrive(appearance.Graphics.ExitDrive.InternalStream, new double[] { textX, textY });
+
+            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "Td\n");
+
+
+            byte[] textBytes = Font.PrintMethod(ReplaceQueue.SelectedItem.Name);
+
+            appearance.Graphics.ExitDrive.InternalStream.Write(textBytes, 0, textBytes.Length);
+
+            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, " Tj\n");
+            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "ET\nEMC\n");
+
+            appearance.Graphics.CompressAndClose();
+        }
+    }
+}

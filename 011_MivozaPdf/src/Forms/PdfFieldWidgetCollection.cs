@@ -1,0 +1,147 @@
+using System;
+using System.Collections.Generic;
+using Mivoza.Pdf.Core.IO;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Core.Fonts;
+using Mivoza.Pdf.Core;
+using System.Collections.ObjectModel;
+using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Actions;
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Forms
+{
+    /// <summary>
+    /// Widgets of one field; keeps each widget's Field back-reference and the field's Kids/Parent
+    /// entries in step.
+    /// </summary>
+    public class PdfFieldWidgetCollection : System.Collections.ObjectModel.Collection<PdfFieldWidget>
+    {
+        private PdfField field;
+
+        internal PdfFieldWidgetCollection(PdfField field)
+        {
+            this.field = field;
+        }
+
+        protected override void InsertItem(int index, PdfFieldWidget newItem)
+        {
+            // A widget belongs to at most one field; remove it from its old field first.
+            if (newItem.Field != null)
+            {
+                if (newItem.Field == field)
+                {
+                    throw new ArgumentException("The field widget cannot be added twice to the same field");
+                }
+                else
+                {
+                    throw new ArgumentException("The field widget already belongs to another field. First remove the widget from the first field and then add it to this field.");
+                }
+            }
+
+            if (field.Type != PdfFieldType.Signature && newItem is PdfSignatureWidget)
+            {
+                throw new ArgumentException("A PdfSignatureWidget can be added only to a PdfSignatureField.");
+            }
+
+            if (field.Type != PdfFieldType.TextBox && newItem is PdfTextBoxWidget)
+            {
+                throw new ArgumentException("A PdfTextBoxWidget can be added only to a PdfTextBoxField.");
+            }
+
+            if (field.Type != PdfFieldType.PushButton && newItem is PdfPushButtonWidget)
+            {
+                throw new ArgumentException("A PdfPushButtonWidget can be added only to a PdfPushButtonField.");
+            }
+
+            if (field.Type != PdfFieldType.ComboBox && newItem is PdfComboBoxWidget)
+            {
+                throw new ArgumentException("A PdfDropDownListWidget can be added only to a PdfDropDownListField.");
+            }
+
+            if (field.Type != PdfFieldType.CheckBox && newItem is PdfCheckBoxWidget)
+            {
+                throw new ArgumentException("A PdfCheckBoxWidget can be added only to a PdfCheckBoxField.");
+            }
+
+
+            if (newItem is PdfRadioButtonWidget)
+            {
+                if (field.Type != PdfFieldType.RadioButton)
+                {
+                    throw new ArgumentException("A PdfRadioButtonItem can be added only to a PdfRadioButtonListField.");
+                }
+
+                PdfCosArray radioKids = field.ToggleImage[PdfNames.Kids] as PdfCosArray;
+
+                if (radioKids != null && radioKids.IndexOf(newItem.DeletePackage) == -1)
+                {
+                    radioKids.Add(newItem.DeletePackage);
+                    newItem.DeletePackage[PdfNames.Parent] = field.ToggleImage;
+                }
+            }
+
+            if (IndexOf(newItem) == -1)
+            {
+                // A widget that shares the field's own dictionary is not added to Kids.
+                if (newItem.DeletePackage != field.ToggleImage)
+                {
+                    field.PrintMethod();
+
+                    PdfCosArray kids = field.ToggleImage[PdfNames.Kids] as PdfCosArray;
+
+                    if (kids.IndexOf(newItem.DeletePackage) == -1)
+                    {
+                        kids.Add(newItem.DeletePackage);
+
+                        newItem.DeletePackage[PdfNames.Parent] = field.ToggleImage;
+                    }
+                }
+
+                base.InsertItem(index, newItem);
+                // Field is assigned only after the insert, because the check at the top throws for
+                // any widget whose Field is already set.
+                newItem.Field = field;
+
+                var appearance = newItem.NormalAppearance;
+
+            }
+        }
+
+        protected override void SetItem(int index, PdfFieldWidget newItem)
+        {
+            // No type or ownership checks are made on replace, and Kids is left unchanged.
+            PdfFieldWidget oldItem = Items[index];
+            oldItem.Field = null;
+            base.SetItem(index, newItem);
+            newItem.Field = field;
+        }
+
+        protected override void RemoveItem(int index)
+        {
+            PdfFieldWidget item = Items[index];
+            // Runs before Field is cleared, while the reference still points at the owning field.
+            item.Field.PrintMethod();
+            item.Field = null;
+
+            PdfCosArray kids = field.ToggleImage[PdfNames.Kids] as PdfCosArray;
+            kids.Remove(item.DeletePackage);
+
+            item.DeletePackage[PdfNames.Parent] = null;
+
+            // Also takes the widget off its page, so a page's field list and its annotations stay
+            // consistent.
+            if (item.Page != null)
+            {
+                item.Page.Annotations.Remove(item);
+            }
+
+            base.RemoveItem(index);
+        }
+
+        protected override void ClearItems()
+        {
+            base.ClearItems();
+        }
+    }
+}

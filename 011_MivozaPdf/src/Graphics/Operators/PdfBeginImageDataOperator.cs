@@ -1,0 +1,101 @@
+using System;
+using System.Collections.Generic;
+using Mivoza.Pdf.Core.Cos;
+using System.IO;
+
+namespace Mivoza.Pdf.Graphics.Operators
+{
+    /// <summary>
+    /// Inline image: writes the BI header, the dictionary entries, ID, the raw bytes and EI as one
+    /// unit.
+    /// </summary>
+    public class PdfBeginImageDataOperator : PdfContentStreamOperator
+    {
+        public PdfBeginImageDataOperator() : base(PdfContentStreamOperatorType.BeginImageData)
+        {
+        }
+
+        public PdfBeginImageDataOperator(PdfCosDictionary imageDictionary, byte[] imageData) : base(PdfContentStreamOperatorType.BeginImageData)
+        {
+            this.imageDictionary = imageDictionary;
+            this.imageData = imageData;
+        }
+
+        private PdfCosDictionary imageDictionary;
+
+        public PdfCosDictionary ImageDictionary
+        {
+            get
+            {
+                return this.imageDictionary;
+            }
+            set
+            {
+                // A null dictionary is refused here, though the constructor accepts one.
+                if (value == null)
+                {
+                    throw new ArgumentNullException("ImageDictionary");
+                }
+
+                this.imageDictionary = value;
+            }
+        }
+
+        private byte[] imageData;
+
+        public byte[] ImageData
+        {
+            get
+            {
+                return this.imageData;
+            }
+            set
+            {
+                this.imageData = value;
+            }
+        }
+
+        internal override void ClearControl(Stream stream)
+        {
+            // With no dictionary, nothing is written at all, not even the operator.
+            if (this.imageDictionary != null)
+            {
+                Pcl.TextFileStack.BuildNode(stream, "BI\n");
+
+                Pcl.LineConverter lineConverter = new Pcl.LineConverter(0, stream, new Pcl.ViewList(), false);
+
+                foreach (KeyValuePair<PdfCosName, PdfCosObject> entry in this.imageDictionary.DisableDrive)
+                {
+                    Pcl.TextFileStack.BuildNode(stream, entry.Key.Value);
+
+                    // Space separates the key from its value; a newline ends each entry.
+                    stream.WriteByte(32);
+
+                    // Dictionary values are written as indirect references with generation 0.
+                    if (entry.Value is PdfCosDictionaryContainer)
+                    {
+                        Pcl.TextFileStack.CleanWindow(stream, new long[] { ((PdfCosDictionaryContainer)entry.Value).DisableConfig });
+                        Pcl.TextFileStack.BuildNode(stream, "0 R");
+                    }
+                    else
+                    {
+                        entry.Value.DisposeActivator(lineConverter, 0);
+                    }
+
+                    stream.WriteByte(10);
+                }
+
+                Pcl.TextFileStack.BuildNode(stream, "ID\n");
+
+                // Throws if ImageData is null while a dictionary is set.
+                stream.Write(this.imageData, 0, this.imageData.Length);
+
+                // Newline keeps EI apart from the last data byte.
+                stream.WriteByte(10);
+
+                Pcl.TextFileStack.BuildNode(stream, "EI\n");
+            }
+        }
+    }
+
+}

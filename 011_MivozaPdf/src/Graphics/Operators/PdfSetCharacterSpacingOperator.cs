@@ -1,0 +1,46 @@
+using System.IO;
+
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Graphics.Operators
+{
+	/// <summary>
+	/// Extra space added after each glyph, in unscaled text space units.
+	/// </summary>
+	public class PdfSetCharacterSpacingOperator : PdfContentStreamOperator
+	{
+		public PdfSetCharacterSpacingOperator()
+			: base(PdfContentStreamOperatorType.SetCharacterSpacing)
+		{
+		}
+
+		public PdfSetCharacterSpacingOperator(double characterSpacing)
+			: base(PdfContentStreamOperatorType.SetCharacterSpacing)
+		{
+			this.characterSpacing = characterSpacing;
+		}
+
+		public double CharacterSpacing
+		{
+			get
+			{
+				return this.characterSpacing;
+			}
+			set
+			{
+				this.characterSpacing = value;
+			}
+		}
+
+		/// <summary>
+		/// Written as given, with no clamping. Negative values bring characters closer together.
+		/// </summary>
+		internal override void ClearControl(Stream stream)
+		{
+			TextFileStack.ExitDrive(stream, new double[] { this.characterSpacing });
+			base.ClearControl(stream);
+		}
+
+		private double characterSpacing;
+	}
+}

@@ -1,0 +1,40 @@
+using System.IO;
+
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Graphics.Operators
+{
+	/// <summary>
+	/// Horizontal text scaling, written unchecked as one number.
+	/// </summary>
+	public class PdfSetTextHorizontalScalingOperator : PdfContentStreamOperator
+	{
+		private double scaling;
+
+		public PdfSetTextHorizontalScalingOperator()
+			: base(PdfContentStreamOperatorType.SetTextHorizontalScaling)
+		{
+		}
+
+		public PdfSetTextHorizontalScalingOperator(double horizontalScaling)
+			: base(PdfContentStreamOperatorType.SetTextHorizontalScaling)
+		{
+			scaling = horizontalScaling;
+		}
+
+		public double HorizontalScaling
+		{
+			get { return scaling; }
+			set
+			{
+				scaling = value;
+			}
+		}
+
+		internal override void ClearControl(Stream stream)
+		{
+			TextFileStack.ExitDrive(stream, new double[] {scaling});
+			base.ClearControl(stream);
+		}
+	}
+}

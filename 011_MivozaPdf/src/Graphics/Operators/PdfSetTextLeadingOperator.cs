@@ -1,0 +1,41 @@
+using System.IO;
+
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Graphics.Operators
+{
+	/// <summary>
+	/// Text leading, the line spacing used by later line moves, written as one number.
+	/// </summary>
+	public class PdfSetTextLeadingOperator : PdfContentStreamOperator
+	{
+		private double leading;
+
+		public PdfSetTextLeadingOperator()
+			: base(PdfContentStreamOperatorType.SetTextLeading)
+		{
+		}
+
+		public PdfSetTextLeadingOperator(double textLeading)
+			: base(PdfContentStreamOperatorType.SetTextLeading)
+		{
+			leading = textLeading;
+		}
+
+		public double TextLeading
+		{
+			get { return leading; }
+			set
+			{
+				leading = value;
+			}
+		}
+
+		internal override void ClearControl(Stream stream)
+		{
+			TextFileStack.ExitDrive(stream, new double[] {leading});
+			base.ClearControl(stream);
+		}
+
+	}
+}

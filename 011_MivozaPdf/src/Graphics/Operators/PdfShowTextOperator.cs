@@ -1,0 +1,43 @@
+using System.IO;
+
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Graphics.Operators
+{
+	/// <summary>
+	/// Shows one string; binary data wins over the text value.
+	/// </summary>
+	public class PdfShowTextOperator : PdfContentStreamOperator
+	{
+		private PdfCosString textString;
+
+		public PdfShowTextOperator()
+			: base(PdfContentStreamOperatorType.ShowText)
+		{
+		}
+
+		public PdfShowTextOperator(PdfCosString text)
+			: base(PdfContentStreamOperatorType.ShowText)
+		{
+			textString = text;
+		}
+
+		public PdfCosString Text
+		{
+			get { return textString; }
+			set { textString = value; }
+		}
+
+		internal override void ClearControl(Stream stream)
+		{
+			// A null string writes nothing at all.
+			if (textString != null)
+			{
+				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : MenuStack.ShowTemplate(textString.Value);
+				textString.CopyView(stream, stringData);
+				base.ClearControl(stream);
+			}
+		}
+	}
+}

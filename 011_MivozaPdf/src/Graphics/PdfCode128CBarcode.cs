@@ -1,0 +1,223 @@
+using System;
+using System.Text;
+using Mivoza.Pdf.Pcl;
+
+namespace Mivoza.Pdf.Graphics
+{
+    /// <summary>
+    /// Numeric-only variant. Digits are packed two per symbol, so each symbol carries a value from
+    /// 00 to 99.
+    /// </summary>
+    public class PdfCode128CBarcode : PdfCode128Barcode
+    {
+        internal const char messageCollection = 'ú';
+        internal const char pathDisposed = 'û';
+
+        public PdfCode128CBarcode()
+        {
+        }
+
+        public PdfCode128CBarcode(string data)
+            : base(data)
+        {
+        }
+
+        /// <summary>
+        /// The base table is set up first and the digit-pair table below then overwrites entries by
+        /// key.
+        /// </summary>
+        protected override void Initialize()
+        {
+            base.Initialize();
+            this.startSymbol = 'þ';
+            // Besides the digits, only the 'ð' control character is accepted in the input.
+            this.allowedSymbols = "0123456789ð";
+            // Entries 0 to 99 use a char whose code equals the entry's value. That lets a parsed
+            // digit pair be cast straight to a char key, both here and in the checksum.
+            this.firstName['\0'] = new DomainProvider('\u0000', 0, new byte[]{2, 1, 2, 2, 2, 2});
+            this.firstName['\u0001'] = new DomainProvider('\u0001', 1, new byte[]{2, 2, 2, 1, 2, 2});
+            this.firstName['\u0002'] = new DomainProvider('\u0002', 2, new byte[]{2, 2, 2, 2, 2, 1});
+            this.firstName['\u0003'] = new DomainProvider('\u0003', 3, new byte[]{1, 2, 1, 2, 2, 3});
+            this.firstName['\u0004'] = new DomainProvider('\u0004', 4, new byte[]{1, 2, 1, 3, 2, 2});
+            this.firstName['\u0005'] = new DomainProvider('\u0005', 5, new byte[]{1, 3, 1, 2, 2, 2});
+            this.firstName['\u0006'] = new DomainProvider('\u0006', 6, new byte[]{1, 2, 2, 2, 1, 3});
+            this.firstName['\u0007'] = new DomainProvider('\u0007', 7, new byte[]{1, 2, 2, 3, 1, 2});
+            this.firstName['\u0008'] = new DomainProvider('\u0008', 8, new byte[]{1, 3, 2, 2, 1, 2});
+            this.firstName['\t'] = new DomainProvider('\t', 9, new byte[]{2, 2, 1, 2, 1, 3});
+            this.firstName['\n'] = new DomainProvider('\n', 10, new byte[]{2, 2, 1, 3, 1, 2});
+            this.firstName['\u000b'] = new DomainProvider('\u000b', 11, new byte[]{2, 3, 1, 2, 1, 2});
+            this.firstName['\f'] = new DomainProvider('\f', 12, new byte[]{1, 1, 2, 2, 3, 2});
+            this.firstName['\r'] = new DomainProvider('\r', 13, new byte[]{1, 2, 2, 1, 3, 2});
+            this.firstName['\u000e'] = new DomainProvider('\u000e', 14, new byte[]{1, 2, 2, 2, 3, 1});
+            this.firstName['\u000f'] = new DomainProvider('\u000f', 15, new byte[]{1, 1, 3, 2, 2, 2});
+            this.firstName['\u0010'] = new DomainProvider('\u0010', 16, new byte[]{1, 2, 3, 1, 2, 2});
+            this.firstName['\u0011'] = new DomainProvider('\u0011', 17, new byte[]{1, 2, 3, 2, 2, 1});
+            this.firstName['\u0012'] = new DomainProvider('\u0012', 18, new byte[]{2, 2, 3, 2, 1, 1});
+            this.firstName['\u0013'] = new DomainProvider('\u0013', 19, new byte[]{2, 2, 1, 1, 3, 2});
+            this.firstName['\u0014'] = new DomainProvider('\u0014', 20, new byte[]{2, 2, 1, 2, 3, 1});
+            this.firstName['\u0015'] = new DomainProvider('\u0015', 21, new byte[]{2, 1, 3, 2, 1, 2});
+            this.firstName['\u0016'] = new DomainProvider('\u0016', 22, new byte[]{2, 2, 3, 1, 1, 2});
+            this.firstName['\u0017'] = new DomainProvider('\u0017', 23, new byte[]{3, 1, 2, 1, 3, 1});
+            this.firstName['\u0018'] = new DomainProvider('\u0018', 24, new byte[]{3, 1, 1, 2, 2, 2});
+            this.firstName['\u0019'] = new DomainProvider('\u0019', 25, new byte[]{3, 2, 1, 1, 2, 2});
+            this.firstName['\u001a'] = new DomainProvider('\u001a', 26, new byte[]{3, 2, 1, 2, 2, 1});
+            this.firstName['\u001b'] = new DomainProvider('\u001b', 27, new byte[]{3, 1, 2, 2, 1, 2});
+            this.firstName['\u001c'] = new DomainProvider('\u001c', 28, new byte[]{3, 2, 2, 1, 1, 2});
+            this.firstName['\u001d'] = new DomainProvider('\u001d', 29, new byte[]{3, 2, 2, 2, 1, 1});
+            this.firstName['\u001e'] = new DomainProvider('\u001e', 30, new byte[]{2, 1, 2, 1, 2, 3});
+            this.firstName['\u001f'] = new DomainProvider('\u001f', 31, new byte[]{2, 1, 2, 3, 2, 1});
+            this.firstName[' '] = new DomainProvider(' ', 32, new byte[]{2, 3, 2, 1, 2, 1});
+            this.firstName['!'] = new DomainProvider('!', 33, new byte[]{1, 1, 1, 3, 2, 3});
+            this.firstName['\"'] = new DomainProvider('\"', 34, new byte[]{1, 3, 1, 1, 2, 3});
+            this.firstName['#'] = new DomainProvider('#', 35, new byte[]{1, 3, 1, 3, 2, 1});
+            this.firstName['$'] = new DomainProvider('$', 36, new byte[]{1, 1, 2, 3, 1, 3});
+            this.firstName['%'] = new DomainProvider('%', 37, new byte[]{1, 3, 2, 1, 1, 3});
+            this.firstName['&'] = new DomainProvider('&', 38, new byte[]{1, 3, 2, 3, 1, 1});
+            this.firstName['\''] = new DomainProvider('\'', 39, new byte[]{2, 1, 1, 3, 1, 3});
+            this.firstName['('] = new DomainProvider('(', 40, new byte[]{2, 3, 1, 1, 1, 3});
+            this.firstName[')'] = new DomainProvider(')', 41, new byte[]{2, 3, 1, 3, 1, 1});
+            this.firstName['*'] = new DomainProvider('*', 42, new byte[]{1, 1, 2, 1, 3, 3});
+            this.firstName['+'] = new DomainProvider('+', 43, new byte[]{1, 1, 2, 3, 3, 1});
+            this.firstName[','] = new DomainProvider(',', 44, new byte[]{1, 3, 2, 1, 3, 1});
+            this.firstName['-'] = new DomainProvider('-', 45, new byte[]{1, 1, 3, 1, 2, 3});
+            this.firstName['.'] = new DomainProvider('.', 46, new byte[]{1, 1, 3, 3, 2, 1});
+            this.firstName['/'] = new DomainProvider('/', 47, new byte[]{1, 3, 3, 1, 2, 1});
+            this.firstName['0'] = new DomainProvider('0', 48, new byte[]{3, 1, 3, 1, 2, 1});
+            this.firstName['1'] = new DomainProvider('1', 49, new byte[]{2, 1, 1, 3, 3, 1});
+            this.firstName['2'] = new DomainProvider('2', 50, new byte[]{2, 3, 1, 1, 3, 1});
+            this.firstName['3'] = new DomainProvider('3', 51, new byte[]{2, 1, 3, 1, 1, 3});
+            this.firstName['4'] = new DomainProvider('4', 52, new byte[]{2, 1, 3, 3, 1, 1});
+            this.firstName['5'] = new DomainProvider('5', 53, new byte[]{2, 1, 3, 1, 3, 1});
+            this.firstName['6'] = new DomainProvider('6', 54, new byte[]{3, 1, 1, 1, 2, 3});
+            this.firstName['7'] = new DomainProvider('7', 55, new byte[]{3, 1, 1, 3, 2, 1});
+            this.firstName['8'] = new DomainProvider('8', 56, new byte[]{3, 3, 1, 1, 2, 1});
+            this.firstName['9'] = new DomainProvider('9', 57, new byte[]{3, 1, 2, 1, 1, 3});
+            this.firstName[':'] = new DomainProvider(':', 58, new byte[]{3, 1, 2, 3, 1, 1});
+            this.firstName[';'] = new DomainProvider(';', 59, new byte[]{3, 3, 2, 1, 1, 1});
+            this.firstName['<'] = new DomainProvider('<', 60, new byte[]{3, 1, 4, 1, 1, 1});
+            this.firstName['='] = new DomainProvider('=', 61, new byte[]{2, 2, 1, 4, 1, 1});
+            this.firstName['>'] = new DomainProvider('>', 62, new byte[]{4, 3, 1, 1, 1, 1});
+            this.firstName['?'] = new DomainProvider('?', 63, new byte[]{1, 1, 1, 2, 2, 4});
+            this.firstName['@'] = new DomainProvider('@', 64, new byte[]{1, 1, 1, 4, 2, 2});
+            this.firstName['A'] = new DomainProvider('A', 65, new byte[]{1, 2, 1, 1, 2, 4});
+            this.firstName['B'] = new DomainProvider('B', 66, new byte[]{1, 2, 1, 4, 2, 1});
+            this.firstName['C'] = new DomainProvider('C', 67, new byte[]{1, 4, 1, 1, 2, 2});
+            this.firstName['D'] = new DomainProvider('D', 68, new byte[]{1, 4, 1, 2, 2, 1});
+            this.firstName['E'] = new DomainProvider('E', 69, new byte[]{1, 1, 2, 2, 1, 4});
+            this.firstName['F'] = new DomainProvider('F', 70, new byte[]{1, 1, 2, 4, 1, 2});
+            this.firstName['G'] = new DomainProvider('G', 71, new byte[]{1, 2, 2, 1, 1, 4});
+            this.firstName['H'] = new DomainProvider('H', 72, new byte[]{1, 2, 2, 4, 1, 1});
+            this.firstName['I'] = new DomainProvider('I', 73, new byte[]{1, 4, 2, 1, 1, 2});
+            this.firstName['J'] = new DomainProvider('J', 74, new byte[]{1, 4, 2, 2, 1, 1});
+            this.firstName['K'] = new DomainProvider('K', 75, new byte[]{2, 4, 1, 2, 1, 1});
+            this.firstName['L'] = new DomainProvider('L', 76, new byte[]{2, 2, 1, 1, 1, 4});
+            this.firstName['M'] = new DomainProvider('M', 77, new byte[]{4, 1, 3, 1, 1, 1});
+            this.firstName['N'] = new DomainProvider('N', 78, new byte[]{2, 4, 1, 1, 1, 2});
+            this.firstName['O'] = new DomainProvider('O', 79, new byte[]{1, 3, 4, 1, 1, 1});
+            this.firstName['P'] = new DomainProvider('P', 80, new byte[]{1, 1, 1, 2, 4, 2});
+            this.firstName['Q'] = new DomainProvider('Q', 81, new byte[]{1, 2, 1, 1, 4, 2});
+            this.firstName['R'] = new DomainProvider('R', 82, new byte[]{1, 2, 1, 2, 4, 1});
+            this.firstName['S'] = new DomainProvider('S', 83, new byte[]{1, 1, 4, 2, 1, 2});
+            this.firstName['T'] = new DomainProvider('T', 84, new byte[]{1, 2, 4, 1, 1, 2});
+            this.firstName['U'] = new DomainProvider('U', 85, new byte[]{1, 2, 4, 2, 1, 1});
+            this.firstName['V'] = new DomainProvider('V', 86, new byte[]{4, 1, 1, 2, 1, 2});
+            this.firstName['W'] = new DomainProvider('W', 87, new byte[]{4, 2, 1, 1, 1, 2});
+            this.firstName['X'] = new DomainProvider('X', 88, new byte[]{4, 2, 1, 2, 1, 1});
+            this.firstName['Y'] = new DomainProvider('Y', 89, new byte[]{2, 1, 2, 1, 4, 1});
+            this.firstName['Z'] = new DomainProvider('Z', 90, new byte[]{2, 1, 4, 1, 2, 1});
+            this.firstName['['] = new DomainProvider('[', 91, new byte[]{4, 1, 2, 1, 2, 1});
+            this.firstName['\\'] = new DomainProvider('\\', 92, new byte[]{1, 1, 1, 1, 4, 3});
+            this.firstName[']'] = new DomainProvider(']', 93, new byte[]{1, 1, 1, 3, 4, 1});
+            this.firstName['^'] = new DomainProvider('^', 94, new byte[]{1, 3, 1, 1, 4, 1});
+            this.firstName['_'] = new DomainProvider('_', 95, new byte[]{1, 1, 4, 1, 1, 3});
+            this.firstName['`'] = new DomainProvider('`', 96, new byte[]{1, 1, 4, 3, 1, 1});
+            this.firstName['a'] = new DomainProvider('a', 97, new byte[]{4, 1, 1, 1, 1, 3});
+            this.firstName['b'] = new DomainProvider('b', 98, new byte[]{4, 1, 1, 3, 1, 1});
+            this.firstName['c'] = new DomainProvider('c', 99, new byte[]{1, 1, 3, 1, 4, 1});
+            // The control, start and stop characters sit outside the pair range, so they cannot
+            // collide with a digit pair. Their values (102, 101, 100, 105) are not their char
+            // codes.
+            this.firstName['ð'] = new DomainProvider('ð', 102, new byte[]{4, 1, 1, 1, 3, 1});
+            this.firstName['ú'] = new DomainProvider('ú', 101, new byte[]{3, 1, 1, 1, 4, 1});
+            this.firstName['û'] = new DomainProvider('û', 100, new byte[]{1, 1, 4, 1, 3, 1});
+            this.firstName['þ'] = new DomainProvider('þ', 105, new byte[]{2, 1, 1, 2, 3, 2});
+            // The stop pattern has seven widths where every other entry has six. Its value of -1
+            // keeps it out of any value-based lookup.
+            this.firstName['ÿ'] = new DomainProvider('ÿ', -1, new byte[]{2, 3, 3, 1, 1, 1, 2});
+        }
+
+        /// <summary>
+        /// Returns a single check symbol, or null when checksums are disabled.
+        /// </summary>
+        protected internal override char[] GetCheckSumSymbols()
+        {
+            if (this.enableCheckSum)
+            {
+                DomainProvider symbolInfo = this.firstName[this.startSymbol];
+                // The start symbol's value opens the sum with weight 1, ahead of the data pairs.
+                int sum = symbolInfo.QuoteOptions;
+                string digits = this.GetDataForChecksum();
+                // The padding must match GetDataToEncode, or the weights would shift against the
+                // encoded pairs.
+                if (digits.Length % 2 == 1)
+                {
+                    digits = "0" + digits;
+                }
+
+                int i;
+                // Each pair value is weighted by its 1-based position. For "1234": 105 + 12*1 +
+                // 34*2 = 185, and 185 % 103 = 82.
+                for (i = 0; i < digits.Length; i += 2)
+                {
+                    int value = Int32.Parse(digits.Substring(i, 2));
+                    symbolInfo = this.firstName[(char)value];
+                    // A pair with no table entry adds nothing, but it still takes up its weight
+                    // position.
+                    if (symbolInfo != null)
+                    {
+                        sum = sum + symbolInfo.QuoteOptions * (i / 2 + 1);
+                    }
+                }
+
+                // The modulo-103 result always lies in 0 to 102.
+                sum = sum % 103;
+                char checkSymbol = this.GetSymbolByValue(sum);
+
+                return new[] {checkSymbol};
+            }
+
+            return null;
+        }
+
+        /// <summary>
+        /// Override this to checksum something other than the raw data. It must stay a string of
+        /// digits, because the checksum parses it in pairs.
+        /// </summary>
+        protected internal virtual string GetDataForChecksum()
+        {
+            return this.data;
+        }
+
+        /// <summary>
+        /// Packs the digits two per char. An odd count gets a leading "0", so "123" becomes the
+        /// chars with codes 1 and 23. Any non-digit pair makes Int32.Parse throw.
+        /// </summary>
+        protected override string GetDataToEncode(string originalData)
+        {
+            var sb = new StringBuilder();
+            string digits = originalData;
+            if (originalData.Length % 2 == 1)
+            {
+                digits = "0" + digits;
+            }
+
+            for (int i = 0; i < digits.Length; i = i + 2)
+            {
+                char symbol = (char)Int32.Parse(digits.Substring(i, 2));
+                sb.Append(symbol);
+            }
+
+            return sb.ToString();
+        }
+    }
+}

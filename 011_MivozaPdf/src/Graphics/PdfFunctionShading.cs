@@ -1,0 +1,139 @@
+using Mivoza.Pdf.Core;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.PdfFunctions;
+
+namespace Mivoza.Pdf.Graphics
+{
+	/// <summary>
+	/// Function-based (type 1) shading. No function is set by default.
+	/// </summary>
+	public class PdfFunctionShading : PdfShading
+	{
+		private PdfFunction function;
+		public PdfFunctionShading()
+		{
+			this.QuoteOptions[PdfNames.ShadingType] = new PdfCosNumber(1.0);
+		}
+		internal PdfFunctionShading(PdfCosDictionaryContainer dictionary)
+			: base(dictionary)
+		{
+			var pdfCosDictionary = dictionary[PdfNames.Function] as PdfCosDictionary;
+			if (pdfCosDictionary != null)
+			{
+				this.function = PdfFunction.CreateFromCosFunction(pdfCosDictionary);
+			}
+		}
+		public PdfFunction Function
+		{
+			get
+			{
+				return this.function; 
+			}
+			set
+			{
+				if (value == null)
+				{
+					throw new System.ArgumentNullException("Function", "Function cannot be null.");
+				}
+				this.function = value; 
+				this.QuoteOptions[PdfNames.Function] = this.function.QuoteOptions;
+			}
+		}
+		/// <summary>
+		/// Read as raw numbers from /Domain, or null when the entry is absent.
+		/// </summary>
+		public double[] Domain
+		{
+			get
+			{
+				double[] result = null;
+				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
+				if (array != null)
+				{
+					result = array.RegisterDialog();
+				}
+				return result;
+			}
+			set
+			{
+				if (value != null)
+				{
+					if (value.Length != 4)
+					{
+						throw new System.ArgumentOutOfRangeException("Domain", "Domain array must have 4 elements.");
+					}
+					// All four bounds are clamped into [0,1] in place, so {-1, 0.5, 3, 1} is
+					// stored as {0, 0.5, 1, 1}.
+					if (value[0] < 0)
+					{
+						value[0] = 0;
+					}
+					if (value[0] > 1)
+					{
+						value[0] = 1;
+					}
+					if (value[1] < 0)
+					{
+						value[1] = 0;
+					}
+					if (value[1] > 1)
+					{
+						value[1] = 1;
+					}
+					if (value[2] < 0)
+					{
+						value[2] = 0;
+					}
+					if (value[2] > 1)
+					{
+						value[2] = 1;
+					}
+					if (value[3] < 0)
+					{
+						value[3] = 0;
+					}
+					if (value[3] > 1)
+					{
+						value[3] = 1;
+					}
+					this.QuoteOptions[PdfNames.Domain] = new PdfCosArray(value);
+				}
+				else
+				{
+					this.QuoteOptions[PdfNames.Domain] = null;
+				}
+			}
+		}
+		/// <summary>
+		/// Must have exactly six numbers. Setting null removes the entry.
+		/// </summary>
+		public double[] Matrix
+		{
+			get
+			{
+				double[] result = null;
+				var array = this.QuoteOptions[PdfNames.Matrix] as PdfCosArray;
+				if (array != null)
+				{
+					result = array.RegisterDialog();
+				}
+				return result;
+			}
+			set
+			{
+				if (value != null)
+				{
+					if (value.Length != 6)
+					{
+						throw new System.ArgumentOutOfRangeException("Matrix", "Matrix array must have 6 elements.");
+					}
+					this.QuoteOptions[PdfNames.Matrix] = new PdfCosArray(value);
+				}
+				else
+				{
+					this.QuoteOptions[PdfNames.Matrix] = null;
+				}
+			}
+		}
+	}
+}

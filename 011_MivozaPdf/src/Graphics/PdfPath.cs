@@ -1,0 +1,382 @@
+using System;
+using Mivoza.Pdf.Core;
+
+namespace Mivoza.Pdf.Graphics
+{
+    /// <summary>
+    /// Builds path operators into a block stream while tracking an axis-aligned bounding box of
+    /// every point written.
+    /// </summary>
+    public class PdfPath
+    {
+        private double minXValue;
+        private double minYValue;
+        private double maxXValue;
+        private double maxYValue;
+        private PdfBlockStream operators;
+
+        /// <summary>
+        /// Reflection of the last curve's second control point about its end point, used by
+        /// smooth-curve calls; null after any non-curve segment.
+        /// </summary>
+        private PdfPoint alignmentOffset;
+        /// <summary>
+        /// Current point of the path.
+        /// </summary>
+        private PdfPoint controlPointOffset;
+        /// <summary>
+        /// Start of the current subpath, restored by CloseSubpath.
+        /// </summary>
+        private PdfPoint currentControlPoint;
+
+        public PdfPath()
+        {
+            this.operators = new PdfBlockStream();
+
+            this.currentControlPoint = new PdfPoint();
+            this.controlPointOffset = new PdfPoint();
+            this.alignmentOffset = null;
+
+            // Min starts at MaxValue and max at MinValue so the first point sets all four; until
+            // then the bounds are inverted.
+            this.minXValue = this.minYValue = double.MaxValue;
+            this.maxXValue = this.maxYValue = double.MinValue;
+        }
+
+        internal PdfBlockStream ListAspect
+        {
+            get
+            {
+                return this.operators;
+            }
+        }
+
+        internal PdfPoint OrderContext
+        {
+            get
+            {
+                return this.controlPointOffset;
+            }
+        }
+
+        internal PdfVisualRectangle FormatCondition
+        {
+            get
+            {
+                // Example: points (1,2) and (4,6) give a rectangle at (1,2) with width 3 and
+                // height 4.
+                return new PdfVisualRectangle(this.minXValue, this.minYValue, this.maxXValue - this.minXValue, this.maxYValue - this.minYValue);
+            }
+        }
+
+        private void UpdateBounds(double x, double y)
+        {
+            if (x < this.minXValue)
+            {
+                this.minXValue = x;
+            }
+
+            if (y < this.minYValue)
+            {
+                this.minYValue = y;
+            }
+
+            if (x > this.maxXValue)
+            {
+                this.maxXValue = x;
+            }
+
+            if (y > this.maxYValue)
+            {
+                this.maxYValue = y;
+            }
+
+        }
+
+        /// <summary>
+        /// Also records the subpath start for CloseSubpath.
+        /// </summary>
+        public void StartSubpath(double x, double y)
+        {
+            this.controlPointOffset.X = x;
+            this.controlPointOffset.Y = y;
+
+            this.currentControlPoint.X = x;
+            this.currentControlPoint.Y = y;
+
+            Pcl.StoreSite.CleanDevice(this.operators, x, y);
+            // A move breaks curve smoothing, so the reflected control point is cleared.
+            this.alignmentOffset = null;
+
+            this.UpdateBounds(x, y);
+        }
+
+        /// <summary>
+        /// Relative move: offsets are added to the current point.
+        /// </summary>
+        internal void SelectProcess(double x, double y)
+        {
+            this.controlPointOffset.X += x;
+            this.controlPointOffset.Y += y;
+
+            this.currentControlPoint.X = this.controlPointOffset.X;
+            this.currentControlPoint.Y = this.controlPointOffset.Y;
+
+            Pcl.StoreSite.CleanDevice(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
+            this.alignmentOffset = null;
+
+            this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+        }
+
+        public void AddLineTo(double x, double y)
+        {
+            this.controlPointOffset.X = x;
+            this.controlPointOffset.Y = y;
+
+            Pcl.StoreSite.ProcessStub(this.operators, x, y);
+            this.alignmentOffset = null;
+
+            this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+        }
+
+        internal void DeployLine(double x, double y)
+        {
+            this.controlPointOffset.X += x;
+            this.controlPointOffset.Y += y;
+
+            Pcl.StoreSite.ProcessStub(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
+            this.alignmentOffset = null;
+
+            this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+        }
+
+        /// <summary>
+        /// The null check comes first, but an empty array still passes it and then fails when the
+        /// last point is read.
+        /// </summary>
+        public void AddPolyLineTo(PdfPoint[] points)
+        {
+            if (points == null)
+            {
+                throw new ArgumentNullException("points", "points cannot be null.");
+            }
+
+            for (int i = 0; i < points.Length; i++)
+            {
+                Pcl.StoreSite.ProcessStub(this.operators, points[i].X, points[i].Y);
+
+                this.UpdateBounds(points[i].X, points[i].Y);
+            }
+
+            // The current point becomes the last point of the polyline.
+            this.controlPointOffset.X = points[points.Length - 1].X;
+            this.controlPointOffset.Y = points[points.Length - 1].Y;
+
+            this.alignmentOffset = null;
+        }
+
+        public void AddPolygon(PdfPoint[] points)
+        {
+            if (points == null || points.Length == 0)
+            {
+                throw new ArgumentNullException("points", "points cannot be null or empty.");
+            }
+
+            // The first polygon point is not passed to UpdateBounds.
+            Pcl.StoreSite.CleanDevice(this.operators, points[0].X, points[0].Y);
+
+            for (int i = 1; i < points.Length; i++)
+            {
+                Pcl.StoreSite.ProcessStub(this.operators, points[i].X, points[i].Y);
+
+                this.UpdateBounds(points[i].X, points[i].Y);
+            }
+
+            // The polygon is closed here.
+            Pcl.StoreSite.ClearResource(this.operators);
+
+            this.controlPointOffset.X = points[points.Length - 1].X;
+            this.controlPointOffset.Y = points[points.Length - 1].Y;
+
+            this.alignmentOffset = null;
+        }
+
+        public void AddRectangle(double left, double top, double width, double height)
+        {
+            Pcl.StoreSite.ListPciture(this.operators, left, top, width, height, 0.0);
+
+            // Bounds cover opposite corners; a negative width or height still works, since each
+            // coordinate is compared separately.
+            this.UpdateBounds(left, top);
+
+            this.UpdateBounds(left + width, top + height);
+        }
+
+        public void AddRoundRectangle(double left, double top, double width, double height, double ellipseWidth, double ellipseHeight)
+        {
+            Pcl.StoreSite.LoadRegistry(this.operators, left, top, width, height, ellipseWidth, ellipseHeight, 0.0);
+
+            this.UpdateBounds(left, top);
+
+            this.UpdateBounds(left + width, top + height);
+        }
+
+        public void AddBezierTo(double x1, double y1, double x2, double y2, double x3, double y3)
+        {
+            Pcl.StoreSite.AllocateMenuItem(this.operators, x1, y1, x2, y2, x3, y3);
+
+            this.controlPointOffset.X = x3;
+            this.controlPointOffset.Y = y3;
+
+            // Reflected control point for a following smooth curve. Example: end (4,4), second
+            // control (3,2) gives (5,6).
+            this.alignmentOffset = new PdfPoint(x3 + (x3 - x2), y3 + (y3 - y2));
+
+            this.UpdateBounds(x1, y1);
+            this.UpdateBounds(x2, y2);
+            this.UpdateBounds(x3, y3);
+        }
+
+        /// <summary>
+        /// Relative cubic: all three points are offsets from the current point.
+        /// </summary>
+        internal void GenerateTemplate(double x1, double y1, double x2, double y2, double x3, double y3)
+        {
+            this.AddBezierTo(this.controlPointOffset.X + x1, this.controlPointOffset.Y + y1,
+                this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2,
+                this.controlPointOffset.X + x3, this.controlPointOffset.Y + y3);
+        }
+
+        /// <summary>
+        /// Smooth cubic: the first control point is the reflected one from the previous curve, or
+        /// the current point if there is none.
+        /// </summary>
+        internal void ToggleImage(double x2, double y2, double x3, double y3)
+        {
+            if (this.alignmentOffset != null)
+            {
+                Pcl.StoreSite.AllocateMenuItem(this.operators,
+                    this.alignmentOffset.X, this.alignmentOffset.Y,
+                    x2, y2, x3, y3);
+
+                this.UpdateBounds(this.alignmentOffset.X, this.alignmentOffset.Y);
+            }
+            else
+            {
+                Pcl.StoreSite.AllocateMenuItem(this.operators,
+                    this.controlPointOffset.X, this.controlPointOffset.Y,
+                    x2, y2, x3, y3);
+
+                this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+            }
+
+            this.UpdateBounds(x2, y2);
+            this.UpdateBounds(x3, y3);
+
+            this.controlPointOffset.X = x3;
+            this.controlPointOffset.Y = y3;
+
+            this.alignmentOffset = new PdfPoint(x3 + (x3 - x2), y3 + (y3 - y2));
+
+        }
+
+        internal void ClearPartition(double x2, double y2, double x3, double y3)
+        {
+            this.ToggleImage(this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2, this.controlPointOffset.X + x3, this.controlPointOffset.Y + y3);
+        }
+
+        /// <summary>
+        /// Quadratic curve raised to a cubic. Each cubic control point lies two thirds of the way
+        /// toward the quadratic control. Example: start (0,0), control (3,3), end (6,0) gives (2,2)
+        /// and (4,2).
+        /// </summary>
+        internal void DisableView(double x1, double y1, double x2, double y2)
+        {
+
+            double xq1 = ((2.0 * x1) / 3.0) + (this.controlPointOffset.X / 3.0);
+            double yq1 = ((2.0 * y1) / 3.0) + (this.controlPointOffset.Y / 3.0);
+
+            double xq2 = ((2.0 * x1) / 3.0) + (x2 / 3.0);
+            double yq2 = ((2.0 * y1) / 3.0) + (y2 / 3.0);
+
+            Pcl.StoreSite.AllocateMenuItem(this.operators, xq1, yq1, xq2, yq2, x2, y2);
+
+            this.controlPointOffset.X = x2;
+            this.controlPointOffset.Y = y2;
+
+            this.UpdateBounds(xq1, yq1);
+            this.UpdateBounds(xq2, yq2);
+            this.UpdateBounds(x2, y2);
+
+            // Reflects the quadratic control point for use by TestPciture.
+            this.alignmentOffset = new PdfPoint(x2 + (x2 - x1), y2 + (y2 - y1));
+        }
+
+        internal void ViewDirectory(double x1, double y1, double x2, double y2)
+        {
+            this.DisableView(this.controlPointOffset.X + x1, this.controlPointOffset.Y + y1, this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2);
+        }
+
+        /// <summary>
+        /// Smooth quadratic: the control point is the reflected one, or the current point if there
+        /// is none.
+        /// </summary>
+        internal void TestPciture(double x2, double y2)
+        {
+            if (this.alignmentOffset != null)
+            {
+                this.DisableView(this.alignmentOffset.X, this.alignmentOffset.Y, x2, y2);
+            }
+            else
+            {
+                this.DisableView(this.controlPointOffset.X, this.controlPointOffset.Y, x2, y2);
+            }
+        }
+
+        internal void PrintMethod(double x2, double y2)
+        {
+            this.TestPciture(this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2);
+        }
+
+        public void AddPolyBezierTo(PdfPoint[] points)
+        {
+            if (points == null)
+            {
+                throw new ArgumentNullException("points", "points cannot be null.");
+            }
+
+            // Points are read in threes; a length not divisible by 3 reads past the end and
+            // throws.
+            if (points.Length < 3)
+            {
+                throw new ArgumentException("points array must have at least 3 elements.", "points");
+            }
+
+            for (int i = 0; i < points.Length; i += 3)
+            {
+                this.AddBezierTo(points[i].X, points[i].Y, points[i + 1].X, points[i + 1].Y, points[i + 2].X, points[i + 2].Y);
+            }
+        }
+
+        public void AddEllipse(double left, double top, double width, double height)
+        {
+            Pcl.StoreSite.FreeIcon(this.operators, left, top, width, height, 0.0);
+
+            this.UpdateBounds(left, top);
+
+            this.UpdateBounds(left + width, top + height);
+        }
+
+        /// <summary>
+        /// The current point returns to the subpath start, matching what a PDF viewer does on
+        /// close.
+        /// </summary>
+        public void CloseSubpath()
+        {
+            this.controlPointOffset.X = this.currentControlPoint.X;
+            this.controlPointOffset.Y = this.currentControlPoint.Y;
+
+            Pcl.StoreSite.ClearResource(this.operators);
+        }
+    }
+}

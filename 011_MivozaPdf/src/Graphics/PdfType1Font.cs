@@ -1,0 +1,242 @@
+namespace Mivoza.Pdf.Graphics
+{
+    using System;
+    using System.IO;
+    using Mivoza.Pdf;
+    using Mivoza.Pdf.Core;
+    using Mivoza.Pdf.Core.Cos;
+    using Mivoza.Pdf.Core.Encodings;
+    using Mivoza.Pdf.Pcl;
+
+    /// <summary>
+    /// Represents the Type 1 PDF font.
+    /// </summary>
+    public class PdfType1Font : PdfFont
+    {
+        private double[] widths;
+
+        /// <summary>
+        /// Initializes a new instance of the PdfType1Font class.
+        /// </summary>
+        /// <param name="metricsStream">AFM or PFM stream containing font metrics.</param>
+        /// <param name="isAfm">Indicates whether this is AFM stream or not. true for AFM stream and false for PFM stream.</param>
+        /// <param name="fontStream">Stream containing font data; null for 14 standard fonts.</param>
+        /// <param name="size">Font size.</param>
+        /// <param name="embed">Flag indicating whether to embed font or not.</param>
+        internal PdfType1Font(Stream metricsStream, bool isAfm, Stream fontStream, double size, bool embed)
+        {
+            this.Size = size;
+
+            AddinCollection metrics;
+            if (isAfm)
+            {
+                metrics = TreeNodeProvider.ShowTemplate(metricsStream);
+            }
+            else
+            {
+                ConditionConverter pfmReader = new ConditionConverter(string.Empty);
+                metrics = pfmReader.DisableActivator(metricsStream);
+            }
+
+            this.AttachPane = this.OrderCommand(metrics, embed ? fontStream : null);
+            this.encoding = PcitureResolver.ToggleImage;
+            this.DisableConfig();
+        }
+
+        /// <summary>
+        /// Iniitializes a new instance of the PdfType1Font class with existing PDF type 1 font dictionary.
+        /// </summary>
+        /// <param name="dictionary">Pdf type 1 font dictionary.</param>
+        internal PdfType1Font(PdfCosDictionary dictionary)
+        {
+            this.AttachPane = dictionary;
+
+            PdfCosArray pdfCosArray = dictionary[PdfNames.Widths] as PdfCosArray;
+            if (pdfCosArray != null)
+            {
+                double[] widthsArray = pdfCosArray.RegisterDialog();
+                int firstChar = dictionary.AllocateMenuItem("/FirstChar", 0);
+                int lastChar = dictionary.AllocateMenuItem("/LastChar", 255);
+                this.widths = new double[256];
+                for (int ii = firstChar; ii <= lastChar; ii++)
+                {
+                    this.widths[ii] = widthsArray[ii - firstChar];
+                }
+            }
+
+            this.encoding = PdfEncoding.SelectProcess(dictionary[PdfNames.Encoding]);
+            this.DisableConfig();
+        }
+
+        /// <summary>
+        /// Creates a new instance of the PdfType1Font class based on AFM and PFM metrics.
+        /// </summary>
+        /// <param name="metricsStream">AFM stream containing font metrics.</param>
+        /// <param name="fontStream">Stream containing font data; null for 14 standard fonts.</param>
+        /// <param name="size">Font size.</param>
+        /// <param name="embed">Flag indicating whether to embed font or not.</param>
+        /// <returns>New instance of the PdfType1Font class.</returns>
+        public static PdfType1Font CreateWithAfmMetrics(Stream metricsStream, Stream fontStream, double size, bool embed)
+        {
+            return new PdfType1Font(metricsStream, true, fontStream, size, embed);
+        }
+
+        /// <summary>
+        /// Creates a new instance of the PdfType1Font class based on AFM and PFM metrics.
+        /// </summary>
+        /// <param name="metricsStream">PFM stream containing font metrics.</param>
+        /// <param name="fontStream">Stream containing font data; null for 14 standard fonts.</param>
+        /// <param name="size">Font size.</param>
+        /// <param name="embed">Flag indicating whether to embed font or not.</param>
+        /// <returns>New instance of the PdfType1Font class.</returns>
+        public static PdfType1Font CreateWithPfmMetrics(Stream metricsStream, Stream fontStream, double size, bool embed)
+        {
+            return new PdfType1Font(metricsStream, false, fontStream, size, embed);
+        }
+
+        private PdfCosDictionaryContainer OrderCommand(AddinCollection metrics, Stream fontStream)
+        {
+            this.widths = new double[256];
+            for (int ii = 0; ii < 256; ii++)
+            {
+                if (metrics.ClearResource.ContainsKey(ii))
+                {
+                    this.widths[ii] = metrics.ClearResource[ii];
+                }
+                else
+                {
+                    this.widths[ii] = metrics.ProcessStub;
+                }
+            }
+
+            // build FontDescriptor dictionary
+            PdfCosDictionaryContainer fontDescriptorDictionary = new PdfCosDictionaryContainer();
+            fontDescriptorDictionary[PdfNames.Type] = PdfNames.FontDescriptor;
+            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + VectorFactory.DisconnectEditor(metrics.DisposeLine));
+            fontDescriptorDictionary[PdfNames.CapHeight] = new PdfCosNumber(metrics.PublishProcess);
+            fontDescriptorDictionary[PdfNames.Ascent] = new PdfCosNumber(metrics.DisableConfig);
+            fontDescriptorDictionary[PdfNames.Descent] = new PdfCosNumber(metrics.ListImage);
+            fontDescriptorDictionary[PdfNames.ItalicAngle] = new PdfCosNumber(metrics.PrintConnection);
+            fontDescriptorDictionary[PdfNames.StemV] = new PdfCosNumber(metrics.UpdateTreeNode);
+            fontDescriptorDictionary[PdfNames.FontBBox] = new PdfCosArray(metrics.DisposeActivator);
+            fontDescriptorDictionary[PdfNames.Flags] = new PdfCosNumber(metrics.CleanDevice);
+
+            if (fontStream != null)
+            {
+                int[] length;
+                PdfBlockStream pfbStream = PcitureSerializer.ShowTemplate(fontStream, out length);
+                PdfCosStream fontFileStream = new PdfCosStream();
+                fontFileStream.InternalStream = TemplateOptions.CleanWindow(pfbStream);
+                pfbStream.Dispose();
+                pfbStream = null;
+
+                fontFileStream[PdfNames.Filter] = PdfNames.FlateDecode;
+                fontFileStream[PdfNames.Length1] = new PdfCosNumber(length[0]);
+                fontFileStream[PdfNames.Length2] = new PdfCosNumber(length[1]);
+                fontFileStream[PdfNames.Length3] = new PdfCosNumber(length[2]);
+                fontDescriptorDictionary[PdfNames.FontFile] = fontFileStream;
+            }
+
+            PdfCosDictionaryContainer fontDictionary = new PdfCosDictionaryContainer();
+            fontDictionary[PdfNames.Type] = PdfNames.Font;
+            fontDictionary[PdfNames.Subtype] = PdfNames.Type1;
+            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + VectorFactory.DisconnectEditor(metrics.DisposeLine));
+            fontDictionary[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(metrics.DisposeLine));
+            fontDictionary[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
+            fontDictionary[PdfNames.FirstChar] = new PdfCosNumber(0);
+            fontDictionary[PdfNames.LastChar] = new PdfCosNumber(255);
+            PdfCosArray widthsArray = new PdfCosArray(this.widths);
+            fontDictionary[PdfNames.Widths] = widthsArray;
+            fontDictionary[PdfNames.FontDescriptor] = fontDescriptorDictionary;
+            return fontDictionary;
+        }
+
+        private void DisableConfig()
+        {
+            PdfCosDictionary fontDescriptor = this.AttachPane[PdfNames.FontDescriptor] as PdfCosDictionary;
+            if (fontDescriptor != null)
+            {
+                string name = VectorFactory.QuoteOptions(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
+
+                PdfCosArray bboxarr = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
+                if (bboxarr == null)
+                {
+                    bboxarr = new PdfCosArray(new double[4]);
+                }
+
+                double ascent = fontDescriptor.ProcessStub("/Ascent", default(double));
+                double descent = fontDescriptor.ProcessStub("/Descent", default(double));
+                double leading = fontDescriptor.ProcessStub("/Leading", default(double));
+                double capHeight = fontDescriptor.ProcessStub("/CapHeight", default(double));
+                double Xheight = fontDescriptor.ProcessStub("/XHeight", default(double));
+                double stemV = fontDescriptor.ProcessStub("/StemV", default(double));
+                double stemH = fontDescriptor.ProcessStub("/StemH", default(double));
+                double averageWidth = fontDescriptor.ProcessStub("/AvgWidth", default(double));
+                double maxWidth = fontDescriptor.ProcessStub("/MaxWidth", default(double));
+                this.fontMetrics = new PdfFontMetrics(name, ascent, descent, leading, capHeight, Xheight, stemV, stemH, averageWidth, maxWidth, bboxarr.RegisterDialog());
+            }
+        }
+
+        internal override double DisableView
+        {
+            get
+            {
+                // 750 is default glyph height of a 14 default font
+                double capHeight = 750;
+
+                PdfCosDictionary fontDescriptor = this.AttachPane[PdfNames.FontDescriptor] as PdfCosDictionary;
+                if (fontDescriptor != null)
+                {
+                    capHeight = fontDescriptor.ProcessStub("/CapHeight", -1);
+                    if (capHeight < 0) // if CapHeight is missing or undefined
+                    {
+                        capHeight = fontDescriptor.ProcessStub("/Ascent", -1); // use ascent instead
+                        if (capHeight < 0) // if both CapHeight and Ascent are missing or undefined
+                        {
+                            capHeight = 750; // use default value, 750 in this case, see PDF Reference 1.7, page 417
+                        }
+                    }
+                }
+
+                return (this.Size * capHeight) / 1000;
+            }
+        }
+
+        internal override double ViewDirectory
+        {
+            get
+            {
+                // Type1 font package has size of 1000 * 1
+                return this.Size;
+            }
+        }
+
+        internal override bool TestPciture
+        {
+            get
+            {
+                return true;
+            }
+        }
+
+        internal override byte[] PrintMethod(string logID)
+        {
+            logID = "(" + this.NavigateIcon(logID) + ")";
+            byte[] result = this.encoding.ListAspect(logID);
+            return result;
+        }
+
+        internal override double PrintConnection(char logID)
+        {
+            byte[] bytes = PcitureResolver.ToggleImage.ListAspect(logID.ToString());
+            double result = 0;
+
+            if (bytes[0] < this.widths.Length)
+            {
+                result = this.widths[bytes[0]];
+            }
+
+            return result;
+        }
+    }
+}

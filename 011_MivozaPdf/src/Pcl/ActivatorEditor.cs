@@ -1,0 +1,86 @@
+using System.Collections.Generic;
+using Mivoza.Pdf.Core;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Graphics.Operators;
+using Mivoza.Pdf.Transforms;
+
+namespace Mivoza.Pdf.Pcl
+{
+    /// <summary>
+    /// Represents a page transform that collects all page content operators and keeps only form XObject display operators in the output.
+    /// </summary>
+    internal class ActivatorEditor : PdfPageTransform
+    {
+        /// <summary>
+        /// Collects every operator seen, in order, including those that are dropped from the
+        /// output.
+        /// </summary>
+        PdfContentStreamOperatorCollection operators;
+
+        internal ActivatorEditor()
+        {
+            operators = new PdfContentStreamOperatorCollection();
+        }
+
+        internal PdfContentStreamOperatorCollection DisposeLine
+        {
+            get
+            {
+                return operators;
+            }
+        }
+
+        /// <summary>
+        /// Sets up a fresh output stream and operator list, then runs the parser over each stream
+        /// in the Contents array.
+        /// </summary>
+        internal override void ListAspect()
+        {
+            transformedStreams.Push(new PdfBlockStream());
+
+            outputOperators = new List<PdfContentStreamOperator>();
+
+            Setup();
+
+            // Only an array of content streams is parsed. When Contents is a single stream or is
+            // absent, no operators are collected.
+            PdfCosArray a = context.ContentStreamContainer[PdfNames.Contents] as PdfCosArray;
+
+            if (a != null)
+            {
+                DeviceType cleaner = new DeviceType(this);
+
+                cleaner.Context = context;
+
+                for (int i = 0; i < a.Length; i++)
+                {
+                    // Array entries that are not streams are skipped.
+                    PdfCosStream stm = a[i] as PdfCosStream;
+
+                    if (stm != null)
+                    {
+                        cleaner.ParseContent(stm.DecodedStream, false, false);
+                    }
+                }
+
+                cleaner.HandleEndParsing();
+            }
+
+            CleanUp();
+        }
+
+        protected override void TransformOperator(PdfContentStreamOperator input, List<PdfContentStreamOperator> output)
+        {
+            // Only form XObject display operators reach the output. All other operators are kept
+            // only in the collection.
+            operators.Add(input);
+
+            PdfDisplayFormXObjectOperator displayOp = input as PdfDisplayFormXObjectOperator;
+
+            if (displayOp != null)
+            {
+                output.Add(displayOp);
+            }
+        }
+    }
+}

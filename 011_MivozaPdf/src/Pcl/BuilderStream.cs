@@ -1,0 +1,58 @@
+using System;
+using Mivoza.Pdf.Pcl;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.DigitalSignatures;
+
+namespace Mivoza.Pdf.Pcl
+{
+    /// <summary>
+    /// Holds text that is written out exactly as it is, without escaping; used for placeholders
+    /// that are overwritten in place later.
+    /// </summary>
+    internal class BuilderStream : PdfCosObject
+    {
+        private string blocks;
+
+        internal BuilderStream()
+        { 
+        }
+
+        internal BuilderStream(string value) : this()
+        {
+            this.Value = value;
+        }
+
+        internal string Value
+        {
+            get { return this.blocks; }
+            set
+            {
+                // An empty value is refused, so a placeholder always has some width.
+                if (value == null || value.Length == 0)
+                    throw new ArgumentNullException("Value property cannot be null or empty.");
+
+                this.blocks = value;
+            }
+        }
+
+        public override string ToString()
+        {
+            return this.blocks;
+        }
+
+        internal override void Save(LineConverter output, long objectIndex)
+        {
+            AsyncBuffer.WriteString(output.StreamToWrite, this.ToString());
+        }
+
+        protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)
+        {
+            BuilderStream n = objectToMatch as BuilderStream;
+
+            if (n == null)
+                return false;
+
+            return n.Value == this.Value;
+        }
+    }
+}

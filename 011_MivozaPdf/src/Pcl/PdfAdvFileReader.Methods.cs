@@ -1,0 +1,1474 @@
+namespace Mivoza.Pdf.Pcl
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Globalization;
+    using System.IO;
+    using Mivoza.Pdf.Core;
+    using Mivoza.Pdf.Core.Cos;
+    using Mivoza.Pdf.Core.Exceptions;
+    using Mivoza.Pdf.Core.Security;
+
+    partial class ToolboxType
+    {
+        /// <summary>
+        /// Checks if file is valid pdf file and detects pdf version.
+        /// </summary>
+        /// <returns>
+        /// True if file is valid pdf file; otherwise false.
+        /// </returns>
+        internal bool FreeIcon()
+        {
+            this.parser.Seek(0, SeekOrigin.Begin);
+
+            this.parser.Read(buffer, 0, 1 * 1024);
+
+            // "%PDF-"
+            byte[] firstLineSignature = new byte[] { 37, 80, 68, 70, 45 };
+            int index = VectorFactory.ShowTemplate(buffer, 0, firstLineSignature);
+
+            if (index >= 0)
+            {
+                this.versionString = PcitureResolver.ToggleImage.OrderContext(buffer, index + 5, 3);
+            }
+
+            return index >= 0;
+        }
+
+        /// <summary>
+        /// Detects file startxref position
+        /// </summary>
+        /// <returns>
+        /// startxref position
+        /// </returns>
+        internal long DetachTextFile()
+        {
+            byte[] pdfBody = new byte[4096];
+            long startxPosition = -1;
+
+            long seekPosition = this.parser.Length < pdfBody.Length ? 0 : this.parser.Length - pdfBody.Length;
+            this.parser.Seek(seekPosition, SeekOrigin.Begin);
+
+            int read = this.parser.Read(pdfBody, 0, pdfBody.Length);
+
+            if (read > 0)
+            {
+                // "startxref"
+                byte[] startxrefTokenBytes = new byte[] { 115, 116, 97, 114, 116, 120, 114, 101, 102 };
+                for (int i = read - startxrefTokenBytes.Length; i >= 0; i--)
+                {
+                    bool found = VectorFactory.DisableActivator(pdfBody, i, startxrefTokenBytes, 0, startxrefTokenBytes.Length);
+                    if (found)
+                    {
+                        i += 9;
+                        while (i < read && VectorFactory.DisconnectDockingPane(pdfBody[i]))
+                        {
+                            i++;
+                        }
+
+                        int startxrefTokenStart = i;
+                        while (i < read && pdfBody[i] >= 48 && pdfBody[i] <= 57)
+                        {
+                            i++;
+                        }
+
+                        startxPosition = (long)MenuStack.BuildNode(pdfBody, startxrefTokenStart, i - startxrefTokenStart);
+                        break;
+                    }
+                }
+            }
+
+            return startxPosition;
+        }
+
+        /// <summary>
+        /// Decodes document refrence tables and trailer
+        /// </summary>
+        internal bool RemoveMenuItem(byte[] buffer, long startxPosition)
+        {
+            /*
+             * A conforming reader should read a file's cross-reference section and
+             * trailer as follows:
+    1. Read the last line of the file, containing only the token
+        startxref as demonstrated in the example shown in 7.5.5, "File Trailer."
+    2. One line above that is the byte offset from the beginning of the file to
+        the beginning of the cross-reference section (denoted by xref in
+        documents written to conform to previous versions of this standard). Jump
+        (that is, seek) to that location in the file.
+    3. If the file has more than one cross-reference table section, the
+        document or an update to the document shall contain a hybrid-reference
+        file as described in 7.5.8.4, "Compatibility with Applications that do not
+        Support Compressed Reference Streams."
+    4. Confirm that this location is the beginning of a cross-reference section.
+        Normally, this location is marked by the xref keyword, but a file with
+        cross-reference streams contains an indirect object instead. The
+        cross-reference stream dictionary serves the same function as do the
+        trailer dictionary and cross-reference section when cross-reference
+        streams are used.
+    5. Read the cross-reference information.
+    6. If there is a Prev entry in the cross-reference stream dictionary or a prior
+        cross-reference keyword followed by a trailer dictionary, jump back to
+        step 2 using this Prev entry or the byte returned by the prior cross-
+        reference keyword as the startxref value.
+    7. If there is an XRefStm key in a cross-reference stream dictionary, jump to
+        the location pointed by the XRefStm entry before continuing to step 8.
+    8. Use the information in the trailer dictionary or cross-reference stream
+        dictionary as described in 7.5.5, "File Trailer".
+    9. The trailer of a hybrid-reference file (described in
+        7.5.8.4, "Compatibility with Applications that do not Support Compressed
+        Reference Streams") contains an additional entry—XRefStm—whose
+        value is the file location of a cross-reference stream containing objects
+        that were moved into object streams. Jump to this location the next time a
+        cross-reference section is read. When finished, continue to step 5.
+            */
+
+            if (this.RebuildTreeNode(buffer, startxPosition))
+            {
+                PdfCosStream trailerStream = this.trailerStreams[this.trailerStreams.Count - 1];
+                long xrefStm = (long)trailerStream.ProcessStub("/XRefStm", -1d);
+                if (xrefStm > 0 && !this.RemoveMenuItem(buffer, xrefStm))
+                {
+                    return false;
+                }
+
+                long prev = (long)trailerStream.ProcessStub("/Prev", -1d);
+                if (prev > 0 && !this.RemoveMenuItem(buffer, prev))
+                {
+                    return false;
+                }
+
+                return true;
+            }
+
+            return false;
+        }
+
+        /// <summary>
+        /// Reads all cross reference sections and trailers.
+        /// </summary>
+        internal bool RebuildTreeNode(byte[] buffer, long startxPosition)
+        {
+            bool success = false;
+            this.parser.Seek(startxPosition, SeekOrigin.Begin);
+
+            int nextChar = this.parser.ReadByte();
+            while (VectorFactory.DisconnectDockingPane(nextChar))
+            {
+                nextChar = this.parser.ReadByte();
+            }
+
+            this.parser.Seek(-1, SeekOrigin.Current);
+
+            if (nextChar == 120)
+            {
+                success = this.FindAddin(buffer);
+            }
+            else if (nextChar >= 48 && nextChar <= 57)
+            {
+                success = this.QuoteMemory(buffer);
+            }
+
+            return success;
+        }
+
+        /// <summary>
+        /// Reads cross reference table and trailer until all trailers are consumed.
+        /// </summary>
+        /// <returns>
+        /// True if cross reference section is read ok; otherwise false.
+        /// </returns>
+        private bool FindAddin(byte[] buffer)
+        {
+            // "xref"
+            byte[] xrefToken = new byte[] { 120, 114, 101, 102 };
+            this.parser.ViewDirectory(buffer);
+
+            if (VectorFactory.ShowTemplate(buffer, 0, xrefToken) == -1)
+            {
+                return false;
+            }
+
+            StoreLoader type;
+            while (true)
+            {
+                this.tokenizer.DisconnectEditor.DisconnectEditor();
+
+                int peek = this.parser.Peek();
+                if (peek < 48 || peek > 57)
+                {
+                    break;
+                }
+
+                int read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                if (type != 0)
+                {
+                    return false;
+                }
+
+                int first = (int)MenuStack.BuildNode(buffer, 0, read);
+                read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                if (type != 0)
+                {
+                    return false;
+                }
+
+                int count = (int)MenuStack.BuildNode(buffer, 0, read);
+
+                if (first < 0 || count < 0 || (long)first + count > this.parser.Length)
+                {
+                    return false;
+                }
+
+                this.Attach(first + count);
+
+                for (int i = first; i < first + count; i++)
+                {
+                    read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                    if (type != 0)
+                    {
+                        return false;
+                    }
+
+                    long punkt = (long)MenuStack.BuildNode(buffer, 0, read);
+
+                    read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                    if (type != 0)
+                    {
+                        return false;
+                    }
+
+                    int generation = (int)MenuStack.BuildNode(buffer, 0, read);
+
+                    read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type); // Entry flag n or f.
+
+                    char exitDrive = (char)buffer[0];
+
+                    if (punkt == 0 && generation == 65535 && exitDrive == 'f' && i == 1)
+                    {
+                        i = 0;
+                    }
+
+                    if (this.objects[i] == null)
+                    {
+                        this.objects[i] = new ToolboxSerializer(punkt, generation, exitDrive);
+                    }
+                }
+            }
+
+            // Read "trailer"
+            this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+            if (type != StoreLoader.logToken)
+            {
+                return false;
+            }
+
+            this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type); // Dictionary
+            if (type != StoreLoader.nextOutput)
+            {
+                return false;
+            }
+
+            PdfCosDictionary trailerDictionary = this.tokenizer.CleanWindow(buffer, 0, 0);
+            if (trailerDictionary == null)
+            {
+                return false;
+            }
+
+            PdfCosStream trailerStream = trailerDictionary.LoadRegistry();
+            this.trailerStreams.Add(trailerStream);
+
+            return true;
+        }
+
+        /// <summary>
+        /// Reads xref stream.
+        /// </summary>
+        /// <returns>
+        /// True if cross reference stream is read ok; otherwise false.
+        /// </returns>
+        internal bool QuoteMemory(byte[] buffer)
+        {
+            bool success = false;
+
+            PdfCosStream xrefStream = this.tokenizer.FormatCondition(buffer) as PdfCosStream;
+            if (xrefStream != null)
+            {
+                this.knownStream = true;
+                this.trailerStreams.Add(xrefStream);
+
+                int size = xrefStream.AllocateMenuItem("/Size", 0);
+                if (size < 0 || size > this.parser.Length)
+                {
+                    return false;
+                }
+
+                this.Attach(size);
+
+                if (xrefStream.RemoveMenuItem >= this.objects.Length)
+                {
+                    if (xrefStream.RemoveMenuItem >= this.parser.Length)
+                    {
+                        return false;
+                    }
+
+                    this.Attach(xrefStream.RemoveMenuItem + 1);
+                }
+
+                PdfCosArray wArray = xrefStream["/W"] as PdfCosArray;
+                if (wArray != null)
+                {
+                    int width1 = wArray.SelectMenuItem(0);
+                    int width2 = wArray.SelectMenuItem(1);
+                    int width3 = wArray.SelectMenuItem(2);
+
+                    PdfBlockStream decodedXrefStream = xrefStream.DecodedStream as PdfBlockStream;
+                    PdfCosArray indexArray = xrefStream["/Index"] as PdfCosArray;
+                    if (indexArray == null)
+                    {
+                        success = this.RemoveAspect(decodedXrefStream, 0, size, width1, width2, width3);
+                    }
+                    else
+                    {
+                        for (int indexArrayIndex = 0; indexArrayIndex < indexArray.Length; indexArrayIndex += 2)
+                        {
+                            int first = indexArray.SelectMenuItem(indexArrayIndex);
+                            int entries = indexArray.SelectMenuItem(indexArrayIndex + 1);
+
+                            if (first < 0 || entries < 0 || (long)first + entries > this.parser.Length)
+                            {
+                                return false;
+                            }
+
+                            this.Attach(first + entries);
+
+                            success = this.RemoveAspect(decodedXrefStream, first, entries, width1, width2, width3);
+                        }
+                    }
+                }
+            }
+
+            return success;
+        }
+
+        /// <summary>
+        /// Processes xref entries.
+        /// </summary>
+        internal bool RemoveAspect(PdfBlockStream decodedXrefStream, int first, int entries, int width1, int width2, int width3)
+        {
+            for (int i = first; i < first + entries; i++)
+            {
+                int type = 0;
+                int field1 = 0;
+                int field2 = 0;
+
+                for (int byteCounter = 0; byteCounter < width1; byteCounter++)
+                {
+                    type = (type << 8) + decodedXrefStream.ReadByte();
+                }
+
+                for (int byteCounter = 0; byteCounter < width2; byteCounter++)
+                {
+                    field1 = (field1 << 8) + decodedXrefStream.ReadByte();
+                }
+
+                for (int byteCounter = 0; byteCounter < width3; byteCounter++)
+                {
+                    field2 = (field2 << 8) + decodedXrefStream.ReadByte();
+                }
+
+                if (this.objects[i] == null)
+                {
+                    char objectType = width1 == 0 ? 'n' : type == 0 ? 'f' : type == 1 ? 'n' : type == 2 ? 'o' : '\0';
+                    long punkt = width2 == 0 ? 0 : field1;
+                    int generation = width3 == 0 ? 0 : field2;
+                    this.objects[i] = new ToolboxSerializer(punkt, generation, objectType);
+                }
+            }
+
+            return true;
+        }
+
+        /// <summary>
+        /// Resolves an indirect reference
+        /// </summary>
+        /// <param name="reference">
+        /// The reference.
+        /// </param>
+        /// <returns>
+        /// The <see cref="PdfCosObject"/>.
+        /// </returns>
+        internal PdfCosObject NavigateGroup(NetworkResolver reference, PdfSecurityHandler securityHandler)
+        {
+            PdfCosObject obj = null;
+
+            long objectNumber = (long)reference.DisableConfig;
+
+            if (objectNumber > 0 && objectNumber < this.objects.Length)
+            {
+                ToolboxSerializer entry = this.objects[objectNumber];
+                if (entry != null)
+                {
+                    obj = entry.CleanWindow;
+                    if (obj == null)
+                    {
+                        switch (entry.ExitDrive)
+                        {
+                            case 'n':
+                                this.parser.Seek(entry.DisconnectEditor, SeekOrigin.Begin);
+
+                                obj = this.tokenizer.FormatCondition(this.buffer);
+                                PdfCosStream stream = obj as PdfCosStream;
+                                if (stream != null)
+                                {
+                                    if (stream.QuoteMemory > 0 && stream.InternalStream == null)
+                                    {
+                                        NetworkResolver lengthReference = stream[PdfNames.Length] as NetworkResolver;
+                                        if (lengthReference != null)
+                                        {
+                                            PdfCosNumber streamLength = this.NavigateGroup(lengthReference, securityHandler) as PdfCosNumber;
+                                            if (streamLength != null)
+                                            {
+                                                this.parser.Seek((long)stream.QuoteMemory, SeekOrigin.Begin);
+                                                stream.InternalStream = this.tokenizer.CloseDialog((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, securityHandler, this.buffer);
+                                            }
+                                        }
+                                    }
+                                }
+
+                                break;
+                            case 'o':
+                                NetworkResolver reference1 = new NetworkResolver((int)entry.DisconnectEditor, 0);
+                                PdfCosStream objectStream = this.NavigateGroup(reference1, securityHandler) as PdfCosStream;
+                                this.SelectMenuItem(objectStream, (int)objectNumber);
+                                obj = this.objects[objectNumber].CleanWindow;
+
+                                PdfCosDictionary dictionary = obj as PdfCosDictionary;
+                                if (dictionary != null)
+                                {
+                                    PdfCosDictionaryContainer trailer = new PdfCosDictionaryContainer(dictionary);
+                                    trailer.RemoveMenuItem = objectNumber;
+                                    trailer.OriginalObjectNumber = objectNumber;
+                                    this.objects[objectNumber].CleanWindow = trailer;
+                                    obj = trailer;
+                                }
+
+                                break;
+                            case 'f':
+                                obj = PdfCosNull.JoinDirectory;
+                                break;
+                        }
+
+                        entry.CleanWindow = obj;
+                    }
+                }
+            }
+
+            return obj;
+        }
+
+        /// <summary>
+        /// Decodes obj stream and assigns values to local objects.
+        /// </summary>
+        /// <param name="objectStream">
+        /// The object Stream.
+        /// </param>
+        private void SelectMenuItem(PdfCosStream objectStream, int objectNumber)
+        {
+            int n = objectStream.AllocateMenuItem("/N", 0);
+            int first = objectStream.AllocateMenuItem("/First", 0);
+
+            int[] objNumbers = new int[n];
+            int[] offsets = new int[n];
+
+            PdfBlockStream decodedObjStm = objectStream.DecodedStream as PdfBlockStream;
+            CommandDesigner reader = new CommandDesigner(decodedObjStm);
+            StoreLoader tokenType = StoreLoader.activeValues;
+            for (int i = 0; i < n; i++)
+            {
+                int read = reader.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                if (tokenType == 0)
+                {
+                    objNumbers[i] = (int)MenuStack.BuildNode(this.buffer, 0, read);
+                }
+
+                read = reader.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                if (tokenType == 0)
+                {
+                    offsets[i] = (int)MenuStack.BuildNode(this.buffer, 0, read);
+                }
+            }
+
+            for (int i = 0; i < n; i++)
+            {
+                PdfCosObject obj;
+                if (objNumbers[i] < 1 || (objNumbers[i] >= this.objects.Length))
+                {
+                    throw new PdfInvalidDataException(string.Format(CultureInfo.InvariantCulture, "Object {0} is out of range (1..{1})", objNumbers[i], this.objects.Length - 1));
+                }
+
+                decodedObjStm.Seek(first + offsets[i], SeekOrigin.Begin);
+                obj = reader.OrderContext(this.buffer, objNumbers[i]);
+
+                if (this.objects[objNumbers[i]].ExitDrive == 'o' && this.objects[objNumbers[i]].DisconnectEditor == objectStream.RemoveMenuItem)
+                {
+                    this.objects[objNumbers[i]].CleanWindow = obj;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Resolves all indirect references.
+        /// </summary>
+        internal void PrintDialog()
+        {
+            for (int i = 0; i < this.objects.Length; i++)
+            {
+                if (this.objects[i] == null || this.objects[i].CleanWindow == null)
+                {
+                    continue;
+                }
+
+                switch (this.objects[i].CleanWindow.Type)
+                {
+                    case PdfCosObjectType.Cos:
+                    case PdfCosObjectType.Dictionary:
+                        this.RegisterDialog(this.objects[i].CleanWindow as PdfCosDictionary);
+                        break;
+                    case PdfCosObjectType.Array:
+                        this.SortComponent(this.objects[i].CleanWindow as PdfCosArray);
+                        break;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Iterates recursively dictionary and resolves indirect references
+        /// </summary>
+        private void RegisterDialog(PdfCosDictionary dictionary)
+        {
+            string[] keys = dictionary.Keys;
+            foreach (string key in keys)
+            {
+                switch (dictionary[key].Type)
+                {
+                    case PdfCosObjectType.IndirectReference:
+                        PdfCosObject resolved = this.NavigateGroup(dictionary[key] as NetworkResolver, this.securityHandler);
+                        if (resolved == null)
+                        {
+                            resolved = PdfCosNull.JoinDirectory;
+                        }
+
+                        dictionary[key] = resolved;
+                        break;
+                    case PdfCosObjectType.Dictionary:
+                        this.RegisterDialog(dictionary[key] as PdfCosDictionary);
+                        break;
+                    case PdfCosObjectType.Array:
+                        this.SortComponent(dictionary[key] as PdfCosArray);
+                        break;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Iterates recursively array and resolves indirect references.
+        /// </summary>
+        /// <param name="array">
+        /// The array.
+        /// </param>
+        private void SortComponent(PdfCosArray array)
+        {
+            for (int i = 0; i < array.Length; i++)
+            {
+                switch (array[i].Type)
+                {
+                    case PdfCosObjectType.IndirectReference:
+                        PdfCosObject resolved = this.NavigateGroup(array[i] as NetworkResolver, this.securityHandler);
+                        if (resolved == null)
+                        {
+                            resolved = PdfCosNull.JoinDirectory;
+                        }
+
+                        array[i] = resolved;
+                       
+                        break;
+                    case PdfCosObjectType.Dictionary:
+                        this.RegisterDialog(array[i] as PdfCosDictionary);
+                        break;
+
+                    case PdfCosObjectType.Array:
+                        this.SortComponent(array[i] as PdfCosArray);
+                        break;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Navigates all page tree and set object ids.
+        /// </summary>
+        private void NavigateIcon(PdfCosDictionary dictionary)
+        {
+            if (dictionary["/Visited"] != null)
+            {
+                return;
+            }
+
+            dictionary["/Visited"] = PdfCosNull.JoinDirectory;
+
+            PdfCosArray kids = dictionary[PdfNames.Kids] as PdfCosArray;
+            if (kids == null)
+            {
+                NetworkResolver reference = dictionary[PdfNames.Kids] as NetworkResolver;
+                if (reference != null)
+                {
+                    kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                }
+            }
+
+            int count = dictionary.AllocateMenuItem("/Count", 0);
+            if (kids != null)
+            {
+                if (kids.Length != count)
+                {
+                    for (int i = 0; i < kids.Length; i++)
+                    {
+                        NetworkResolver kid = kids[i] as NetworkResolver;
+                        if (kid != null)
+                        {
+                            PdfCosObject kidObject = this.NavigateGroup(kid, this.securityHandler);
+                            if (kidObject != null)
+                            {
+                                kids[i] = kidObject;
+                                this.NavigateIcon(kidObject as PdfCosDictionaryContainer);
+                            }
+                        }
+                    }
+
+                    kids.TogglePath = false;
+                }
+                else
+                {
+                    for (int i = 0; i < kids.Length; i++)
+                    {
+                        this.pageNodes.Add(kids[i]);
+                    }
+                }
+            }
+
+            dictionary.ResolveBookmark("/Visited");
+
+            dictionary.TogglePath = false;
+        }
+
+        /// <summary>
+        /// Navigates all page tree and set object ids and retrieve page nodes objects.
+        /// </summary>
+        private void DisableReference(PdfCosDictionary dictionary)
+        {
+            if (dictionary["/Visited"] != null)
+            {
+                return;
+            }
+
+            dictionary["/Visited"] = PdfCosNull.JoinDirectory;
+
+            PdfCosArray kids = dictionary[PdfNames.Kids] as PdfCosArray;
+            if (kids == null)
+            {
+                NetworkResolver reference = dictionary[PdfNames.Kids] as NetworkResolver;
+                if (reference != null)
+                {
+                    kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                }
+            }
+            
+            NetworkResolver parent = dictionary[PdfNames.Parent] as NetworkResolver;
+            if (parent != null)
+            {
+                dictionary[PdfNames.Parent] = this.NavigateGroup(parent, this.securityHandler);
+            }
+
+            if (kids != null)
+            {
+                for (int i = 0; i < kids.Length; i++)
+                {
+                    PdfCosDictionary kid = kids[i] as PdfCosDictionary;
+                    if (kid == null)
+                    {
+                        NetworkResolver reference = kids[i] as NetworkResolver;
+                        if (reference != null)
+                        {
+                            kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        }
+                    }
+
+                    if (kid != null)
+                    {
+                        kids[i] = kid;
+                        this.DisableReference(kid as PdfCosDictionaryContainer);
+                    }
+                    else
+                    {
+                        kids.RemoveAt(i);
+                        i--;
+
+                        // recursively update count
+                        PdfCosDictionary container = dictionary;
+                        PdfCosDictionary parentCandidate = dictionary;
+                        while (container != null)
+                        {
+                            int count = container.AllocateMenuItem(PdfNames.Count, 0);
+                            if (count != 0)
+                            {
+                                count--;
+                                container[PdfNames.Count] = new PdfCosNumber(count);
+                            }
+
+                            parentCandidate = container[PdfNames.Parent] as PdfCosDictionary;
+                            if (parentCandidate == null)
+                            {
+                                NetworkResolver parentReference = container[PdfNames.Parent] as NetworkResolver;
+                                if (parentReference != null)
+                                {
+                                    parentCandidate = this.NavigateGroup(parentReference, this.securityHandler) as PdfCosDictionary;
+                                }
+                            }
+
+                            container = parentCandidate;
+                        }
+                    }
+                }
+
+                kids.TogglePath = false;
+            }
+            else
+            {
+                this.pageNodes.Add(dictionary);
+                this.pageNodeNumbers.Add((dictionary as PdfCosDictionaryContainer).OriginalObjectNumber);
+            }
+
+            dictionary.ResolveBookmark("/Visited");
+
+            dictionary.TogglePath = false;
+        }
+
+        /// <summary>
+        /// Fixes pages kids structure.
+        /// </summary>
+        internal void UnregisterDevice()
+        {
+            PdfCosDictionary pages = this.trailer[PdfNames.Pages] as PdfCosDictionary;
+            this.UnregisterDevice(pages);
+        }
+
+        private void UnregisterDevice(PdfCosDictionary dictionary)
+        {
+            if (dictionary["/Visited"] != null)
+            {
+                return;
+            }
+
+            dictionary["/Visited"] = PdfCosNull.JoinDirectory;
+
+            PdfCosArray kids = dictionary[PdfNames.Kids] as PdfCosArray;
+            if (kids == null)
+            {
+                NetworkResolver reference = dictionary[PdfNames.Kids] as NetworkResolver;
+                if (reference != null)
+                {
+                    kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                }
+            }
+
+            if (kids != null)
+            {
+                for (int i = 0; i < kids.Length; i++)
+                {
+                    PdfCosDictionary kid = kids[i] as PdfCosDictionary;
+                    if (kid == null)
+                    {
+                        NetworkResolver reference = kids[i] as NetworkResolver;
+                        if (reference != null)
+                        {
+                            kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        }
+                    }
+
+                    if (kid != null)
+                    {
+                        kids[i] = kid;
+                        this.DisableReference(kid as PdfCosDictionaryContainer);
+                    }
+                }
+
+                kids.TogglePath = false;
+            }
+            else
+            {
+                this.pageNodeNumbers.Add((dictionary as PdfCosDictionaryContainer).OriginalObjectNumber);
+            }
+
+            dictionary.ResolveBookmark("/Visited");
+
+            dictionary.TogglePath = false;
+        }
+
+        /// <summary>
+        /// Decrypts all streams and strings
+        /// </summary>
+        internal void PrintConnection()
+        {
+            for (int i = 0; i < this.objects.Length; i++)
+            {
+                if (this.objects[i] != null && this.objects[i].CleanWindow == null)
+                {
+                    switch (this.objects[i].ExitDrive)
+                    {
+                        case 'n':
+                            this.parser.Seek(this.objects[i].DisconnectEditor, SeekOrigin.Begin);
+                            this.objects[i].CleanWindow = this.tokenizer.FormatCondition(this.buffer);
+                            PdfCosStream stream = this.objects[i].CleanWindow as PdfCosStream;
+                            if (stream != null && stream.QuoteMemory > 0 && stream.InternalStream == null)
+                            {
+                                NetworkResolver lengthReference = stream[PdfNames.Length] as NetworkResolver;
+                                if (lengthReference != null)
+                                {
+                                    PdfCosNumber streamLength = this.NavigateGroup(lengthReference, this.securityHandler) as PdfCosNumber;
+
+                                    if (streamLength == null)
+                                    {
+                                        int width = stream.AllocateMenuItem(PdfNames.Width, 0);
+                                        int height = stream.AllocateMenuItem(PdfNames.Height, 0);
+                                        streamLength = new PdfCosNumber(width * height * 3);
+                                    }
+
+                                    if (streamLength != null)
+                                    {
+                                        this.parser.Seek(stream.QuoteMemory, SeekOrigin.Begin);
+                                        stream.InternalStream = this.tokenizer.CloseDialog((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, this.securityHandler, this.buffer);
+                                    }
+                                }
+                            }
+
+                            break;
+                        case 'o':
+                            NetworkResolver reference = new NetworkResolver((int)this.objects[i].DisconnectEditor, 0);
+                            PdfCosStream objectStream = this.NavigateGroup(reference, this.securityHandler) as PdfCosStream;
+                            this.SelectMenuItem(objectStream, i);
+
+                            break;
+                        case 'f':
+                            this.objects[i].CleanWindow = PdfCosNull.JoinDirectory;
+                            break;
+                    }
+                }
+            }
+        }
+
+        internal void CloneXmlFile(string name)
+        {
+            PdfCosDictionary container = this.trailer;
+            PdfCosObject destination = container[name];
+            if (destination == null)
+            {
+                PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+                if (names == null)
+                {
+                    NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                    if (reference != null)
+                    {
+                        names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        if (names != null)
+                        {
+                            this.trailer[PdfNames.Names] = names;
+                        }
+                    }
+                }
+
+                if (names != null)
+                {
+                    container = names;
+                    destination = container[name];
+                }
+            }
+
+            if (destination != null && destination.Type == PdfCosObjectType.IndirectReference)
+            {
+                destination = this.NavigateGroup(destination as NetworkResolver, this.securityHandler);
+            }
+
+            if (destination != null)
+            {
+                container[name] = destination;
+
+                if (destination.Type == PdfCosObjectType.Cos || destination.Type == PdfCosObjectType.Dictionary || destination.Type == PdfCosObjectType.Array)
+                {
+                    this.CloseNode(destination, false);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Loads outlines.
+        /// </summary>
+        internal PdfCosDictionary AttachPane()
+        {
+            this.NavigateIcon(this.trailer[PdfNames.Pages] as PdfCosDictionary);
+
+            PdfCosDictionary outlines = this.trailer[PdfNames.Outlines] as PdfCosDictionary;
+            if (outlines == null)
+            {
+                NetworkResolver reference = this.trailer[PdfNames.Outlines] as NetworkResolver;
+                if (reference != null)
+                {
+                    outlines = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                }
+            }
+
+            if (outlines != null)
+            {
+                this.CloseNode(outlines, true);
+            }
+
+            return outlines;
+        }
+
+        /// <summary>
+        /// Loades JavaScript collection.
+        /// </summary>
+        internal void DisposeActivator()
+        {
+            PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+            if (names == null)
+            {
+                NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                if (reference != null)
+                {
+                    names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    if (names != null)
+                    {
+                        this.trailer[PdfNames.Names] = names;
+                    }
+                }
+            }
+
+            if (names != null)
+            {
+                PdfCosDictionary javaScript = names[PdfNames.JavaScript] as PdfCosDictionary;
+                if (javaScript == null)
+                {
+                    NetworkResolver reference = names[PdfNames.JavaScript] as NetworkResolver;
+                    if (reference != null)
+                    {
+                        javaScript = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    }
+                }
+
+                if (javaScript != null)
+                {
+                    names[PdfNames.JavaScript] = javaScript;
+                    this.CloseNode(javaScript, true);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Loads embedded files collection.
+        /// </summary>
+        internal void ReduceStore()
+        {
+            PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+            if (names == null)
+            {
+                NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                if (reference != null)
+                {
+                    names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    if (names != null)
+                    {
+                        this.trailer[PdfNames.Names] = names;
+                    }
+                }
+            }
+
+            if (names != null)
+            {
+                PdfCosDictionary embeddedFiles = names[PdfNames.EmbeddedFiles] as PdfCosDictionary;
+                if (embeddedFiles == null)
+                {
+                    NetworkResolver reference = names[PdfNames.EmbeddedFiles] as NetworkResolver;
+                    if (reference != null)
+                    {
+                        embeddedFiles = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    }
+                }
+
+                if (embeddedFiles != null)
+                {
+                    names[PdfNames.EmbeddedFiles] = embeddedFiles;
+                    this.CloseNode(embeddedFiles, true);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Loads destinations.
+        /// </summary>
+        internal void FormatClient()
+        {
+            PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+            if (names == null)
+            {
+                NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                if (reference != null)
+                {
+                    names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    if (names != null)
+                    {
+                        this.trailer[PdfNames.Names] = names;
+                    }
+                }
+            }
+
+            if (names != null)
+            {
+                PdfCosDictionary dests = names[PdfNames.Dests] as PdfCosDictionary;
+                if (dests == null)
+                {
+                    NetworkResolver reference = names[PdfNames.Dests] as NetworkResolver;
+                    if (reference != null)
+                    {
+                        dests = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    }
+                }
+
+                if (dests != null)
+                {
+                    names[PdfNames.Dests] = dests;
+                    this.CloseNode(dests, true);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Yeilds a page dictionary.
+        /// </summary>
+        internal PdfCosDictionary EditSelection(int pageNumber, bool includeAnnotations, bool includeInheritedResources)
+        {
+            if (pageNumber < 0 || pageNumber >= this.pageCount)
+            {
+                throw new ArgumentOutOfRangeException("pageNumber");
+            }
+
+            PdfCosDictionary pageDictionary = this.SortMethod(pageNumber);
+
+            string[] keys = pageDictionary.Keys;
+            foreach (string key in keys)
+            {
+                switch (key)
+                {
+                    case "/Annots":
+                        if (!includeAnnotations)
+                        {
+                            continue;
+                        }
+
+                        this.CloseNode(pageDictionary[PdfNames.Annots], false);
+                        break;
+                    case "/Contents":
+                        if (!includeInheritedResources)
+                        {
+                            continue;
+                        }
+
+                        PdfCosObject contentsObject = pageDictionary[PdfNames.Contents];
+                        if (contentsObject.Type != PdfCosObjectType.IndirectReference)
+                        {
+                            continue;
+                        }
+
+                        NetworkResolver contentsReference = contentsObject as NetworkResolver;
+                        long contentsObjectNumber = contentsReference.DisableConfig;
+
+                        contentsObject = this.NavigateGroup(contentsReference, this.securityHandler);
+                        if (contentsObject.Type != PdfCosObjectType.Cos)
+                        {
+                            continue;
+                        }
+
+                        this.objects[contentsObjectNumber].CleanWindow = null;
+
+                        PdfCosArray contentArray = new PdfCosArray();
+                        contentArray.Add(contentsReference);
+                        pageDictionary[PdfNames.Contents] = contentArray;
+
+                        break;
+                    case "/Resources":
+                        PdfCosObject resourceObject = pageDictionary[PdfNames.Resources];
+                        if (resourceObject.Type == PdfCosObjectType.IndirectReference)
+                        {
+                            resourceObject = this.NavigateGroup(resourceObject as NetworkResolver, this.securityHandler);
+                        }
+
+                        if (resourceObject == null)
+                        {
+                            continue;
+                        }
+
+                        pageDictionary[PdfNames.Resources] = resourceObject;
+
+                        PdfCosDictionary resourceDictionary = resourceObject as PdfCosDictionary;
+                        NetworkResolver resourceReference = resourceDictionary[PdfNames.Font] as NetworkResolver;
+                        if (resourceReference != null)
+                        {
+                            resourceDictionary[PdfNames.Font] = this.NavigateGroup(resourceReference, this.securityHandler);
+                        }
+
+                        resourceReference = resourceDictionary[PdfNames.XObject] as NetworkResolver;
+                        if (resourceReference != null)
+                        {
+                            resourceDictionary[PdfNames.XObject] = this.NavigateGroup(resourceReference, this.securityHandler);
+                        }
+
+                        resourceReference = resourceDictionary[PdfNames.ColorSpace] as NetworkResolver;
+                        if (resourceReference != null)
+                        {
+                            resourceDictionary[PdfNames.ColorSpace] = this.NavigateGroup(resourceReference, this.securityHandler);
+                        }
+
+                        resourceReference = resourceDictionary[PdfNames.Pattern] as NetworkResolver;
+                        if (resourceReference != null)
+                        {
+                            resourceDictionary[PdfNames.Pattern] = this.NavigateGroup(resourceReference, this.securityHandler);
+                        }
+
+                        resourceReference = resourceDictionary[PdfNames.Shading] as NetworkResolver;
+                        if (resourceReference != null)
+                        {
+                            resourceDictionary[PdfNames.Shading] = this.NavigateGroup(resourceReference, this.securityHandler);
+                        }
+
+                        resourceReference = resourceDictionary[PdfNames.Properties] as NetworkResolver;
+                        if (resourceReference != null)
+                        {
+                            resourceDictionary[PdfNames.Properties] = this.NavigateGroup(resourceReference, this.securityHandler);
+                        }
+
+                        resourceDictionary.TogglePath = false;
+                        break;
+                    default:
+                        PdfCosObject valueObject = pageDictionary[key];
+                        if (valueObject.Type == PdfCosObjectType.IndirectReference)
+                        {
+                            valueObject = this.NavigateGroup(valueObject as NetworkResolver, this.securityHandler);
+                            pageDictionary[key] = valueObject;
+                        }
+
+                        break;
+                }
+            }
+
+            pageDictionary.TogglePath = false;
+
+            return pageDictionary;
+        }
+
+        /// <summary>
+        /// Yeilds a page dictionary.
+        /// </summary>
+        internal PdfCosDictionary PublishProcess(int pageNumber, bool includeAnnotations, bool includeInheritedResources)
+        {
+            if (pageNumber < 0 || pageNumber >= this.pageCount)
+            {
+                throw new ArgumentOutOfRangeException("pageNumber");
+            }
+
+            ToolboxSerializer[] objectMap = this.objects;
+            if (includeAnnotations && !includeInheritedResources)
+            {
+                this.objects = new ToolboxSerializer[objectMap.Length];
+                for (int i = 0; i < this.objects.Length; i++)
+                {
+                    if (objectMap[i] != null)
+                    {
+                        this.objects[i] = new ToolboxSerializer(objectMap[i]);
+                    }
+                }
+            }
+
+            PdfCosDictionary pageDictionary = this.SortMethod(pageNumber);
+            this.DisableConfig(pageDictionary);
+
+            if (includeAnnotations)
+            {
+                long number = (pageDictionary as PdfCosDictionaryContainer).OriginalObjectNumber;
+                pageDictionary = LineInfo.ShowTemplate(pageDictionary);
+
+                (pageDictionary as PdfCosDictionaryContainer).OriginalObjectNumber = number;
+                this.CloseNode(pageDictionary, true);
+            }
+
+            this.OrderCommand(pageDictionary, PdfNames.MediaBox);
+            this.OrderCommand(pageDictionary, PdfNames.CropBox);
+            this.OrderCommand(pageDictionary, PdfNames.TrimBox);
+            this.OrderCommand(pageDictionary, PdfNames.BleedBox);
+            this.OrderCommand(pageDictionary, PdfNames.ArtBox);
+
+            this.objects = objectMap;
+
+            return pageDictionary;
+        }
+
+        private void OrderCommand(PdfCosDictionary pageDictionary, PdfCosName boxName)
+        {
+            // Find appropriate *Box if page doesn't have itself
+            // We have to iterate over whole tree branch - page is leaf
+            if (pageDictionary[boxName] == null)
+            {
+                PdfCosArray boxArray = null;
+                if (pageDictionary[PdfNames.Parent] != null)
+                {
+                    // First check current parent - it's a dummy check if parent node was created recently
+                    // but it can prevent a long rash iterate of tree branch
+                    NetworkResolver parentRef = pageDictionary[PdfNames.Parent] as NetworkResolver;
+                    while (parentRef != null)
+                    {
+                        ToolboxSerializer map = this.objects[parentRef.DisableConfig];
+
+                        if (map == null)
+                        {
+                            break;
+                        }
+
+                        PdfCosDictionary parent = map.CleanWindow as PdfCosDictionary;
+                        if (parent == null)
+                        {
+                            break;
+                        }
+
+                        boxArray = parent[boxName] as PdfCosArray;
+                        if (boxArray != null)
+                        {
+                            break;
+                        }
+
+                        parentRef = parent[PdfNames.Parent] as NetworkResolver;
+                    }
+
+                    // Now we have to iterate over parent node tree
+                    PdfCosDictionary parentDict = pageDictionary[PdfNames.Parent] as PdfCosDictionary;
+                    while (parentDict != null)
+                    {
+                        boxArray = parentDict[boxName] as PdfCosArray;
+                        if (boxArray == null)
+                        {
+                            NetworkResolver boxRef = parentDict[boxName] as NetworkResolver;
+                            if (boxRef != null)
+                            {
+                                ToolboxSerializer map = this.objects[boxRef.DisableConfig];
+                                if (map == null)
+                                {
+                                    // Not so good, stop and return null
+                                    break;
+                                }
+
+                                if (map.CleanWindow == null)
+                                {
+                                    map.CleanWindow = this.NavigateGroup(boxRef, this.securityHandler) as PdfCosArray;
+                                }
+
+                                boxArray = map.CleanWindow as PdfCosArray;
+                            }
+                        }
+
+                        if (boxArray != null)
+                        {
+                            break;
+                        }
+
+                        parentDict = parentDict[PdfNames.Parent] as PdfCosDictionary;
+                    }
+                }
+
+                // Lets rock our page now
+                if (boxArray != null)
+                {
+                    pageDictionary[boxName] = boxArray;
+                }
+            }
+        }
+
+        private void DisableConfig(PdfCosDictionary pageDictionary)
+        {
+            // Same sh*t for resources
+            if (pageDictionary[PdfNames.Resources] == null)
+            {
+                PdfCosDictionary resources = null;
+                if (pageDictionary[PdfNames.Parent] != null)
+                {
+                    // First check current parent - it's a dummy check if parent node was created recently
+                    // but it can prevent a long rash iterate of tree branch
+                    NetworkResolver parentRef = pageDictionary[PdfNames.Parent] as NetworkResolver;
+                    while (parentRef != null)
+                    {
+                        ToolboxSerializer map = this.objects[parentRef.DisableConfig];
+
+                        if (map == null)
+                        {
+                            break;
+                        }
+
+                        PdfCosDictionary parent = map.CleanWindow as PdfCosDictionary;
+                        if (parent == null)
+                        {
+                            break;
+                        }
+
+                        resources = parent[PdfNames.Resources] as PdfCosDictionary;
+                        if (resources != null)
+                        {
+                            break;
+                        }
+
+                        parentRef = parent[PdfNames.Parent] as NetworkResolver;
+                    }
+
+                    // Now we have to iterate over parent node tree
+                    PdfCosDictionary parentDict = pageDictionary[PdfNames.Parent] as PdfCosDictionary;
+                    while (parentDict != null)
+                    {
+                        resources = parentDict[PdfNames.Resources] as PdfCosDictionary;
+                        if (resources != null)
+                        {
+                            break;
+                        }
+
+                        parentDict = parentDict[PdfNames.Parent] as PdfCosDictionary;
+                    }
+                }
+
+                if (resources != null)
+                {
+                    pageDictionary[PdfNames.Resources] = resources;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Yeilds a page dictionary without any inheritable attributes.
+        /// </summary>
+        internal PdfCosDictionary ListImage(int pageNumber)
+        {
+            if (pageNumber < 0 || pageNumber >= this.pageCount)
+            {
+                throw new ArgumentOutOfRangeException("pageNumber");
+            }
+
+            PdfCosDictionary pageDictionary = this.SortMethod(pageNumber);
+            this.OrderCommand(pageDictionary, PdfNames.MediaBox);
+            this.OrderCommand(pageDictionary, PdfNames.CropBox);
+
+            PdfCosDictionary flattenProps = new PdfCosDictionary();
+
+            flattenProps[PdfNames.MediaBox] = pageDictionary[PdfNames.MediaBox];
+            flattenProps[PdfNames.CropBox] = pageDictionary[PdfNames.CropBox];
+            flattenProps[PdfNames.Rotate] = pageDictionary[PdfNames.Rotate];
+            flattenProps[PdfNames.Contents] = pageDictionary[PdfNames.Contents];
+
+            flattenProps[PdfNames.Resources] = pageDictionary[PdfNames.Resources];
+
+            this.CloseNode(flattenProps, true);
+
+            this.OrderCommand(flattenProps, PdfNames.MediaBox);
+            this.OrderCommand(flattenProps, PdfNames.CropBox);
+            return flattenProps;
+        }
+
+
+        #region Class properties
+
+        /// <summary>
+        /// The main reader object.
+        /// </summary>
+        internal CommandDesigner ToggleReference
+        {
+            get
+            {
+                return this.tokenizer;
+            }
+        }
+
+        internal PdfSecurityHandler UpdateTreeNode
+        {
+            get
+            {
+                return this.securityHandler;
+            }
+        }
+
+        internal string ClearResource
+        {
+            get
+            {
+                return this.versionString;
+            }
+        }
+
+        internal long CleanDevice
+        {
+            get
+            {
+                return this.startxPosition;
+            }
+        }
+
+        internal bool ProcessStub
+        {
+            get
+            {
+                return this.knownStream;
+            }
+        }
+
+        internal DeviceContext AllocateMenuItem
+        {
+            get
+            {
+                return this.trailer;
+            }
+        }
+
+        internal PdfCosDictionary JoinSymbol
+        {
+            get
+            {
+                return this.optionalContentProperties;
+            }
+        }
+
+        internal PdfCosDictionaryContainer ListConnection
+        {
+            get
+            {
+                return this.documentInformation;
+            }
+        }
+
+        internal ToolboxSerializer[] ResolveBookmark
+        {
+            get
+            {
+                return this.objects;
+            }
+        }
+
+        internal List<PdfCosObject> ListPciture
+        {
+            get
+            {
+                return this.pageNodes;
+            }
+        }
+        #endregion
+    }
+}

@@ -1,0 +1,130 @@
+using System;
+using System.Collections.Generic;
+using Mivoza.Pdf.Pcl;
+using Mivoza.Pdf.Core.Primitives;
+using Mivoza.Pdf.DigitalSignatures;
+using Mivoza.Pdf.Core;
+using Mivoza.Pdf.Core.Cos;
+
+namespace Mivoza.Pdf.Pcl
+{
+    internal class PdfCosStream : PdfCosDictionaryContainer
+    {
+        private PdfDigitalSignature _digitalSignature;
+        private long contentsIndex;
+        private long byteRangeIndex;
+        private long saveObjectNameIndex;
+
+
+        /// <summary>
+        /// The signature is only stored here; Save fills in the dictionary.
+        /// </summary>
+        internal PdfCosStream(PdfDigitalSignature digitalSignature)
+        {
+            this._digitalSignature = digitalSignature;
+        }
+
+
+        internal PdfCosStream(PdfCosDictionary dictionary)
+        {
+            string[] keys = dictionary.Keys;
+
+            foreach (string key in keys)
+            {
+                // Every entry is copied through Clean, so this stream does not share the
+                // dictionary's values.
+                this[key] = dictionary[key].Clean();
+            }
+
+            PdfCosString str = dictionary[PdfNames.Contents] as PdfCosString;
+
+            string hexContents;
+
+            if (str != null)
+            {
+                // The existing Contents is kept as raw hex text so that it is written unchanged
+                // and not as an encoded string.
+                hexContents = PdfHexCoding.HEXEncode(str.BinaryValue);
+
+                this[PdfNames.Contents] = new BuilderStream(hexContents);
+            }
+
+            // Fixed-width blank brackets keep room for the byte ranges, which are written in place
+            // at ByteRangeIndex after saving.
+            this[PdfNames.ByteRange] = new BuilderStream("[                                ]"); // placeholder for signature.
+        }
+
+        internal long ContentsIndex
+        {
+            get { return this.contentsIndex; }
+            set { this.contentsIndex = value; }
+        }
+
+        internal long ByteRangeIndex
+        {
+            get { return this.byteRangeIndex; }
+            set { this.byteRangeIndex = value; }
+        }
+
+        internal long SaveObjectNameIndex
+        {
+            get { return this.saveObjectNameIndex; }
+            set { this.saveObjectNameIndex = value; }
+        }
+
+        internal override void Save(LineConverter output, long objectIndex)
+        {
+            // 4096 zero bytes give 8192 hex characters of room for the signature, which must fit
+            // in that space.
+            int streamLength = 4096;
+
+            string emptyStr = PdfHexCoding.HEXEncode(new byte[streamLength]);
+
+            // Save always replaces Contents, including the value copied by the constructor.
+            this[PdfNames.Contents] = new BuilderStream(emptyStr); // placeholder for signature.
+
+            // The cross-reference entry records where this object begins in the stream.
+            output.XrefTable[this.DomainValue] = output.StreamToWrite.Position;
+            
+            AsyncBuffer.WriteRef(output.StreamToWrite, this.DomainValue);
+            AsyncBuffer.WriteString(output.StreamToWrite, "0 obj\n");
+            AsyncBuffer.WriteString(output.StreamToWrite, "<<\n");
+
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.UpdateNameSpace)
+            {
+                PdfCosDictionaryContainer dic = p.Value as PdfCosDictionaryContainer;
+
+                if (dic != null)
+                {
+                    AsyncBuffer.WriteString(output.StreamToWrite, p.Key.Value + " ");
+                    AsyncBuffer.WriteRef(output.StreamToWrite, dic.DomainValue);
+                    AsyncBuffer.WriteString(output.StreamToWrite, "0 R\n");
+                }
+                else
+                {
+                    AsyncBuffer.WriteString(output.StreamToWrite, p.Key.Value + " ");
+
+                    // Positions are taken after the key and its space and before the value, so
+                    // they point at the value to overwrite later.
+                    if (p.Key.Equals(PdfNames.ByteRange) == true)
+                        this.byteRangeIndex = output.StreamToWrite.Position;
+
+                    if (p.Key.Equals(PdfNames.Contents) == true)
+                        this.contentsIndex = output.StreamToWrite.Position;
+
+                    p.Value.Save(output, objectIndex);
+
+                    // End position of the Contents value; together with contentsIndex it marks the
+                    // gap left out of the signed range.
+                    if (p.Key.Equals(PdfNames.Contents) == true)
+                        this.saveObjectNameIndex = output.StreamToWrite.Position;
+                }
+            }
+
+            AsyncBuffer.WriteString(output.StreamToWrite, ">>");
+
+            AsyncBuffer.WriteString(output.StreamToWrite, "\nendobj\r\n");
+        }
+    }
+
+}

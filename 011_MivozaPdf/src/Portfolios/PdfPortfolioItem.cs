@@ -1,0 +1,350 @@
+using Mivoza.Pdf.Core;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Pcl;
+using System;
+
+namespace Mivoza.Pdf.Portfolios
+{
+    /// <summary>
+    /// Represents a PDF portfolio item.
+    /// </summary>
+    public class PdfPortfolioItem
+    {
+        #region Constructors
+
+        /// <summary>
+        /// Creates a new <see cref="PdfPortfolioItem"/> instance.
+        /// </summary>
+        public PdfPortfolioItem()
+        {
+            // Builds the chain parameters → stream → file dictionary that Payload, MimeType and
+            // the dates read through.
+            PdfCosEmbeddedFileDictionary paramsDictionary = new PdfCosEmbeddedFileDictionary();
+            PdfCosEmbeddedFileStream stream = new PdfCosEmbeddedFileStream();
+            stream.Dictionary = paramsDictionary;
+
+            m_embeddedFileParamsDictionary = new PdfEmbeddedFileParameters();
+            m_embeddedFileParamsDictionary.Dictionary = stream;
+
+            // Kept in step with FileName by the FileName setter.
+            m_itemValueString = new PdfCosString();
+
+            DateTime dateTime = DateTime.Now;
+
+            this.CreationDate = dateTime;
+            this.ModifyDate = dateTime;
+        }
+
+        internal PdfPortfolioItem(PdfCosDictionary dictionary)
+        {
+            m_itemValueString = new PdfCosString();
+            // Unlike the public constructor, a loaded item has its dates overwritten with the
+            // current time below.
+            m_embeddedFileParamsDictionary = new PdfEmbeddedFileParameters(dictionary);
+
+            PdfCosDictionary attributesDictionary = dictionary[PdfNames.CI] as PdfCosDictionary;
+
+            if (attributesDictionary != null)
+            {
+                m_collectionItemAttributes = new PdfPortfolioItemAttributes(attributesDictionary);
+            }
+
+            DateTime dateTime = DateTime.Now;
+
+            // Setting the dates here also builds any missing levels of the embedded file chain.
+            this.CreationDate = dateTime;
+            this.ModifyDate = dateTime;
+        }
+
+        internal PdfPortfolioItem(byte[] data)
+            : this()
+        {
+            // Payload rejects null, so this constructor throws on null data.
+            this.Payload = data;
+        }
+
+        #endregion
+
+        #region Properties
+
+        internal PdfEmbeddedFileParameters EmbeddedFileParameters
+        {
+            get
+            {
+                return m_embeddedFileParamsDictionary;
+            }
+            set
+            {
+                m_embeddedFileParamsDictionary = value;
+            }
+        }
+
+        internal PdfCosString ValueString
+        {
+            get
+            {
+                return m_itemValueString;
+            }
+            set
+            {
+                m_itemValueString = value;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets the resource data that can be associated with this item.
+        /// </summary>
+        public byte[] Payload
+        {
+            get
+            {
+                byte[] payload = null;
+
+                // Any missing level of the chain reads as null instead of throwing.
+                if (m_embeddedFileParamsDictionary != null && m_embeddedFileParamsDictionary.Dictionary != null && m_embeddedFileParamsDictionary.Dictionary.Dictionary != null)
+                {
+                    payload = m_embeddedFileParamsDictionary.Dictionary.Dictionary.Payload;
+                }
+
+                return payload;
+            }
+            set
+            {
+                // The item holds no empty payload; clearing it is not possible through this
+                // setter.
+                if (value == null)
+                {
+                    throw new ArgumentNullException("Data");
+                }
+
+                // Each missing level of the chain is created in order, so that the next level can
+                // be assigned.
+                if (m_embeddedFileParamsDictionary == null)
+                {
+                    m_embeddedFileParamsDictionary = new PdfEmbeddedFileParameters();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary = new PdfCosEmbeddedFileStream();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary.Dictionary = new PdfCosEmbeddedFileDictionary();
+                }
+
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.Payload = value;
+                // Replacing the payload also resets both dates on the embedded file to the current
+                // time.
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.CreationDate = DateTime.Now;
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.ModificationDate = DateTime.Now;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets the file name of this item.
+        /// </summary>
+        public string FileName
+        {
+            get
+            {
+                return m_embeddedFileParamsDictionary.FileName;
+            }
+            set
+            {
+                // An unchanged name writes nothing, so ValueString is left alone.
+                if (value != this.FileName)
+                {
+                    m_embeddedFileParamsDictionary.FileName = value;
+                    m_itemValueString.Value = value;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets a MIME type of an embedded file or attachment.
+        ///  </summary>
+        public string MimeType
+        {
+            get
+            {
+                string mimeType = null;
+
+                if (m_embeddedFileParamsDictionary != null && m_embeddedFileParamsDictionary.Dictionary != null && m_embeddedFileParamsDictionary.Dictionary.Dictionary != null)
+                {
+                    mimeType = m_embeddedFileParamsDictionary.Dictionary.Dictionary.MimeType;
+                }
+
+                return mimeType;
+            }
+            set
+            {
+                if (m_embeddedFileParamsDictionary == null)
+                {
+                    m_embeddedFileParamsDictionary = new PdfEmbeddedFileParameters();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary = new PdfCosEmbeddedFileStream();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary.Dictionary = new PdfCosEmbeddedFileDictionary();
+                }
+
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.MimeType = value;
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.ModificationDate = DateTime.Now;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets the description of this item.
+        /// </summary>
+        public string Description
+        {
+            get
+            {
+                return m_embeddedFileParamsDictionary.Description;
+            }
+            set
+            {
+                m_embeddedFileParamsDictionary.Description = value;
+                // Changing the description also updates ModifyDate.
+                this.ModifyDate = DateTime.Now;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets the timestamp of the creation of this item.
+        /// </summary>
+        public DateTime CreationDate
+        {
+            get
+            {
+                DateTime creationDate = DateTime.MinValue;
+
+                if (m_embeddedFileParamsDictionary != null && m_embeddedFileParamsDictionary.Dictionary != null && m_embeddedFileParamsDictionary.Dictionary.Dictionary != null)
+                {
+                    creationDate = m_embeddedFileParamsDictionary.Dictionary.Dictionary.CreationDate;
+                }
+
+                return creationDate;
+            }
+            set
+            {
+                if (m_embeddedFileParamsDictionary == null)
+                {
+                    m_embeddedFileParamsDictionary = new PdfEmbeddedFileParameters();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary = new PdfCosEmbeddedFileStream();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary.Dictionary = new PdfCosEmbeddedFileDictionary();
+                }
+
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.CreationDate = value;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets the timestamp of the last modification of this item.
+        /// </summary>
+        public DateTime ModifyDate
+        {
+            get
+            {
+                DateTime modificationDate = DateTime.MinValue;
+
+                if (m_embeddedFileParamsDictionary != null && m_embeddedFileParamsDictionary.Dictionary != null && m_embeddedFileParamsDictionary.Dictionary.Dictionary != null)
+                {
+                    modificationDate = m_embeddedFileParamsDictionary.Dictionary.Dictionary.ModificationDate;
+                }
+
+                return modificationDate;
+            }
+            set
+            {
+                if (m_embeddedFileParamsDictionary == null)
+                {
+                    m_embeddedFileParamsDictionary = new PdfEmbeddedFileParameters();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary = new PdfCosEmbeddedFileStream();
+                }
+
+                if (m_embeddedFileParamsDictionary.Dictionary.Dictionary == null)
+                {
+                    m_embeddedFileParamsDictionary.Dictionary.Dictionary = new PdfCosEmbeddedFileDictionary();
+                }
+
+                m_embeddedFileParamsDictionary.Dictionary.Dictionary.ModificationDate = value;
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets a collection of attributes associated with this item.
+        /// </summary>
+        public PdfPortfolioItemAttributes Attributes
+        {
+            get
+            {
+                return m_collectionItemAttributes;
+            }
+            set
+            {
+                if (m_collectionItemAttributes != value)
+                {
+                    m_collectionItemAttributes = value;
+
+                    if (m_collectionItemAttributes != null)
+                    {
+                        // Attributes go into the file specification dictionary under CI, not into
+                        // the embedded file stream.
+                        m_embeddedFileParamsDictionary.FileSpecDictionary[PdfNames.CI] = m_collectionItemAttributes.Dictionary;
+                    }
+                    else
+                    {
+                        m_embeddedFileParamsDictionary.FileSpecDictionary[PdfNames.CI] = null;
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Gets or sets the folder this item belongs to.
+        /// </summary>
+        public PdfPortfolioFolder Folder
+        {
+            get
+            {
+                return m_folder;
+            }
+            set
+            {
+                // Only kept in memory; it does not add the item to any folder's dictionary.
+                m_folder = value;
+            }
+        }
+
+        #endregion
+
+        #region Fields
+
+        private PdfEmbeddedFileParameters m_embeddedFileParamsDictionary;
+        private PdfCosString m_itemValueString;
+        private PdfPortfolioItemAttributes m_collectionItemAttributes;
+        private PdfPortfolioFolder m_folder;
+
+        #endregion
+    }
+}

@@ -1,0 +1,13 @@
+namespace Mivoza.Pdf.Spatial
+{
+    public enum PdfFractionDisplay
+    {
+        /// <summary>
+        /// Decimal is zero and therefore the default.
+        /// </summary>
+        Decimal,
+        Fraction,
+        Round,
+        Truncate
+    }
+}

@@ -1,0 +1,60 @@
+namespace Mivoza.Pdf.Standards
+{
+    /// <summary>
+    /// Values are implicit from 0, so any insertion renumbers every later error and changes stored
+    /// or compared integer codes.
+    /// </summary>
+    public enum PdfAError
+    {
+        InvalidPdfADocument,
+        DocumentAttachmentsAreNotAllowed,
+        OptionalContentIsNotAllowed,
+        DocumentAdditionalActionsAreNotAllowed,
+        DocumentOpenActionTypeIsNotAllowed,
+        DocumentMetadataIsMissing,
+        DocumentAcroFormNeedAppearancesKeyIsNotAllowed,
+        FieldWidgetActionIsNotAllowed,
+        FieldWidgetAdditionalActionsAreNotAllowed,
+        FieldWidgetAppearanceIsMissing,
+        FieldAdditionalActionsAreNotAllowed,
+        AnnotationTypeIsNotAllowed,
+        AnnotationAdditionalActionsAreNotAllowed,
+        AnnotationOpacityIsNotAllowed,
+        AnnotationFKeyIsMissing,
+        AnnotationIsNotVisible,
+        AnnotationIsHidden,
+        AnnotationIsNotPrintable,
+        TextAnnotationCanBeZoomed,
+        TextAnnotationCanBeRotated,
+        AnnotationColorIsNotRgb,
+        AnnotationInteriorColorIsNotRgb,
+        AnnotationNormalAppearanceIsMissing,
+        AnnotationAppearancesAreNotAllowed,
+        AnnotationAppearanceIsInvalid,
+        AnnotationActionTypeIsNotAllowed,
+        XObjectSoftMaskIsNotAllowed,
+        XObjectTransparencyGroupIsNotAllowed,
+        ExtendedGraphicStateSoftMaskIsNotAllowed,
+        ExtendedGraphicStateBlendModeIsNotAllowed,
+        ExtendedGraphicStateAlphaChannelIsNotAllowed,
+        ExtendedGraphicStateTRKeyIsNotAllowed,
+        ExtendedGraphicStateTR2KeyIsNotAllowed,
+        ExtendedGraphicStateRenderingIntentIsNotAllowed,
+        ImageAlternatesKeyIsNotAllowed,
+        ImageOPIKeyIsNotAllowed,
+        ImageInterpolateKeyIsNotAllowed,
+        ImageRenderingIntentIsNotAllowed,
+        XObjectOPIKeyIsNotAllowed,
+        XObjectSubtype2KeyIsNotAllowed,
+        XObjectPSKeyIsNotAllowed,
+        XObjectRefKeyIsNotAllowed,
+        PostScriptFormXObjectIsNotAllowed,
+        StandardPdfFontIsNotAllowed,
+        Type1FontIsNotEmbedded,
+        TrueTypeFontIsNotEmbedded,
+        Type0FontIsNotEmbedded,
+        RgbCmykMixIsNotAllowed,
+        RgbOutputProfileDoesNotMatchDocumentContent,
+        CmykOutputProfileDoesNotMatchDocumentContent
+    }
+}
