@@ -429,37 +429,37 @@ Partial Public Class AddinModule
         End Try
     End Sub
 
-    Public ReadOnly Property StatisticsDaemonResetEvent As Threading.ManualResetEvent
+    Public ReadOnly Property StatisticsDaemonResetEvent As System.Threading.ManualResetEvent
         Get
             Return _mreStatisticsDaemon
         End Get
     End Property
 
-    Public ReadOnly Property ConnectionManualEvent As Threading.ManualResetEvent
+    Public ReadOnly Property ConnectionManualEvent As System.Threading.ManualResetEvent
         Get
             Return _connectionRoutineEvent
         End Get
     End Property
 
-    Public ReadOnly Property OfflineSendStartedManualEvent As Threading.ManualResetEvent
+    Public ReadOnly Property OfflineSendStartedManualEvent As System.Threading.ManualResetEvent
         Get
             Return _offlineSendStartedRoutineEvent
         End Get
     End Property
 
-    Public ReadOnly Property ComplianceManualEvent As Threading.ManualResetEvent
+    Public ReadOnly Property ComplianceManualEvent As System.Threading.ManualResetEvent
         Get
             Return _complianceSendRoutineEvent
         End Get
     End Property
 
-    Public ReadOnly Property ReportItemsManualEvent As Threading.ManualResetEvent
+    Public ReadOnly Property ReportItemsManualEvent As System.Threading.ManualResetEvent
         Get
             Return _reportItemsRoutineEvent
         End Get
     End Property
 
-    Public ReadOnly Property EmailSyncAutoResetEvent As Threading.AutoResetEvent
+    Public ReadOnly Property EmailSyncAutoResetEvent As System.Threading.AutoResetEvent
         Get
             Return _emailSyncAutoResetEvent
         End Get

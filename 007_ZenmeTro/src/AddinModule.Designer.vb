@@ -231,12 +231,12 @@ Partial Public Class AddinModule
         primaryAccountStoreEntryID = String.Empty
         deletedItemsFolderEntryID = String.Empty
 
-        _mreStatisticsDaemon = New Threading.ManualResetEvent(False)
-        _connectionRoutineEvent = New Threading.ManualResetEvent(False)
-        _offlineSendStartedRoutineEvent = New Threading.ManualResetEvent(False)
-        _complianceSendRoutineEvent = New Threading.ManualResetEvent(False)
-        _reportItemsRoutineEvent = New Threading.ManualResetEvent(False)
-        _emailSyncAutoResetEvent = New Threading.AutoResetEvent(False)
+        _mreStatisticsDaemon = New System.Threading.ManualResetEvent(False)
+        _connectionRoutineEvent = New System.Threading.ManualResetEvent(False)
+        _offlineSendStartedRoutineEvent = New System.Threading.ManualResetEvent(False)
+        _complianceSendRoutineEvent = New System.Threading.ManualResetEvent(False)
+        _reportItemsRoutineEvent = New System.Threading.ManualResetEvent(False)
+        _emailSyncAutoResetEvent = New System.Threading.AutoResetEvent(False)
 
         inlineResponsesDictionary = New Dictionary(Of Integer, Outlook.MailItem)
 

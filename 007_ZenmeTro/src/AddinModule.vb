@@ -36,14 +36,14 @@ Partial Public Class AddinModule
     Public outlookItemEvents As OutlookItemEventsClass
     Public outlookDeletedItemEvents As OutlookDeletedItemsEventsClass
     Public outlookSentItemEvents As OutlookSentItemsEventsClass
-    Private _gatheringStatistics As Threading.Thread
-    Private _offlineSendRoutine As Threading.Thread
-    Private _complianceSendRoutine As Threading.Thread
-    Private _reportItemsRoutine As Threading.Thread
-    Private _emailUploadRoutine As Threading.Thread
-    Private _sendReceiveEmailUploadRoutine As Threading.Thread
-    Private _clickedEmailUploadRoutine As Threading.Thread
-    Private _emailSyncRoutine As Threading.Thread
+    Private _gatheringStatistics As System.Threading.Thread
+    Private _offlineSendRoutine As System.Threading.Thread
+    Private _complianceSendRoutine As System.Threading.Thread
+    Private _reportItemsRoutine As System.Threading.Thread
+    Private _emailUploadRoutine As System.Threading.Thread
+    Private _sendReceiveEmailUploadRoutine As System.Threading.Thread
+    Private _clickedEmailUploadRoutine As System.Threading.Thread
+    Private _emailSyncRoutine As System.Threading.Thread
     Private WithEvents AdxBackstageView As ADXBackstageView
     ' Backstage Custom commands
     Friend WithEvents AdxBackstageFastCommandButtonExit As ADXBackstageFastCommandButton
@@ -104,7 +104,7 @@ Partial Public Class AddinModule
     Private _defenderSkippedFolders As HashSet(Of String)
 
     Private Shared _mapiLogonRan As Object
-    Private Shared MapiLogonCompleteSemaphore As Threading.SemaphoreSlim
+    Private Shared MapiLogonCompleteSemaphore As System.Threading.SemaphoreSlim
     Public _deletedItemTracking As String
     Public outboxFolderEntryID As String
     Public sentItemsFolderEntryID As String
@@ -115,16 +115,16 @@ Partial Public Class AddinModule
     ''' </summary>
     Private Shared _primaryStoreId As String = String.Empty
 
-    Private _mreStatisticsDaemon As Threading.ManualResetEvent
-    Private _connectionRoutineEvent As Threading.ManualResetEvent
-    Private _offlineSendStartedRoutineEvent As Threading.ManualResetEvent
-    Private _complianceSendRoutineEvent As Threading.ManualResetEvent
-    Private _reportItemsRoutineEvent As Threading.ManualResetEvent
+    Private _mreStatisticsDaemon As System.Threading.ManualResetEvent
+    Private _connectionRoutineEvent As System.Threading.ManualResetEvent
+    Private _offlineSendStartedRoutineEvent As System.Threading.ManualResetEvent
+    Private _complianceSendRoutineEvent As System.Threading.ManualResetEvent
+    Private _reportItemsRoutineEvent As System.Threading.ManualResetEvent
     ''' <summary>
     ''' An AutoResetEvent returns to unsignaled after releasing one waiter, so each Set wakes the
     ''' sync loop once. The ManualResetEvents above stay signaled until they are reset.
     ''' </summary>
-    Private _emailSyncAutoResetEvent As Threading.AutoResetEvent
+    Private _emailSyncAutoResetEvent As System.Threading.AutoResetEvent
     Public inlineResponsesDictionary As Dictionary(Of Integer, Outlook.MailItem)
 
     Private _buttonClickProcessing As Boolean

@@ -12,7 +12,7 @@ Module AutoForwardBackground
     ''' Nothing is sent when the user answered "no", unless email_on_no is set. The message is saved
     ''' under a new GUID file name, attached to the alert, then the file is removed.
     ''' </summary>
-    Public Sub sendLog(item As IRDOMail, ComplianceAlert As ZenmeTroAPI.ComplianceAlert, alertType As AlertType, isEmailSent As Boolean, Optional isFilterTriggerAlert As Boolean = False)
+    Public Sub sendLog(item As IRDOMail, ComplianceAlert As ZenmeTroAPI.af.ComplianceAlert, alertType As AlertType, isEmailSent As Boolean, Optional isFilterTriggerAlert As Boolean = False)
         Dim folder_path As String
         Dim id As System.Guid
         Dim file_path As String = String.Empty
@@ -38,7 +38,7 @@ Module AutoForwardBackground
     ''' For a file the caller has already saved. This overload does not delete filePath; the caller
     ''' still owns that file.
     ''' </summary>
-    Public Sub sendLog(id As String, ComplianceAlert As ZenmeTroAPI.ComplianceAlert, alertType As AlertType, isEmailSent As Boolean, filePath As String, Optional isFilterTriggerAlert As Boolean = False)
+    Public Sub sendLog(id As String, ComplianceAlert As ZenmeTroAPI.af.ComplianceAlert, alertType As AlertType, isEmailSent As Boolean, filePath As String, Optional isFilterTriggerAlert As Boolean = False)
         Dim folder_path As String
 
         If (ComplianceAlert.UserSelection <> "no") OrElse ComplianceAlert.email_on_no Then
@@ -62,7 +62,7 @@ Module AutoForwardBackground
 
             item = rdoSession.GetMessageFromID(itemEntryID, storeEntryID)
 
-            Dim alert As New ZenmeTroAPI.ComplianceAlert() With {
+            Dim alert As New ZenmeTroAPI.af.ComplianceAlert() With {
                 .forward_to = Compliance.To,
                 .forward_subject = Compliance.Subject,
                 .email_on_no = False,
@@ -137,7 +137,7 @@ Module AutoForwardBackground
     ''' neither deleted nor released here.
     ''' </summary>
     Public Sub sendLog(rdoMail As RDOMail, Compliance As Zenbetra.API.Model.Scribe.V1.Emails.Status.Compliance, alertType As AlertType, Optional isFilterTriggerAlert As Boolean = False)
-        Dim alert As New ZenmeTroAPI.ComplianceAlert() With {
+        Dim alert As New ZenmeTroAPI.af.ComplianceAlert() With {
                 .forward_to = Compliance.To,
                 .forward_subject = Compliance.Subject,
                 .email_on_no = False,
@@ -218,7 +218,7 @@ Module AutoForwardBackground
     ''' Builds the alert in the compliance folder and sends it from the first mail account. An empty
     ''' recipient list raises an exception, which is logged, and then nothing is sent.
     ''' </summary>
-    Public Sub sendByUser(folder_path As String, id As String, file_path As String, ComplianceAlert As ZenmeTroAPI.ComplianceAlert,
+    Public Sub sendByUser(folder_path As String, id As String, file_path As String, ComplianceAlert As ZenmeTroAPI.af.ComplianceAlert,
                                  alertType As AlertType, isEmailSent As Boolean, Optional isFilterTriggerAlert As Boolean = False)
         Dim mailbody As String = String.Empty
         Dim alertLog As String = String.Empty

@@ -207,7 +207,7 @@ Public Module BackgroundCheck
       createLogEntry(LogEntryType.Metrics, $"Timeout Set: {timeout} ms, ProcessedLive: {checkEmailInput.processedLive}", "", Nothing, "", "")
 
       While totalWaitedTime < timeout
-         Threading.Thread.Sleep(timeout / 100)
+         System.Threading.Thread.Sleep(timeout / 100)
          totalWaitedTime += timeout / 100
          If ct1.IsCancellationRequested Then
             createLogEntry(LogEntryType.Debug, "Cancelling timeout", totalWaitedTime & " / " & timeout, Nothing, "", "")

@@ -394,7 +394,7 @@ Public Class EmailSyncDaemon
                 If lastSync <> String.Empty Then
                     Try
                         createLogEntry(LogEntryType.Info, "starting deserializing")
-                        lastSyncOutput = JsonConvert.DeserializeObject(Of ZenmeTroAPI.AccountAPI_class.API_LastSyncDateOutput)(lastSync)
+                        lastSyncOutput = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_LastSyncDateOutput)(lastSync)
                     Catch ex1 As Exception
                         ' A failed parse is forced onto the non-zero branch below, which handles
                         ' it the same way as rejected credentials.

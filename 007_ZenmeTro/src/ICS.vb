@@ -57,8 +57,8 @@ Module ICS
         Dim existing_folder_list As Dictionary(Of String, folder_data) = New Dictionary(Of String, folder_data)()
         Dim updated_folder_list As Dictionary(Of String, folder_data) = New Dictionary(Of String, folder_data)()
         Dim source_keys As Dictionary(Of String, Date) = New Dictionary(Of String, Date)
-        Dim emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData) = New List(Of ZenmeTroAPI.ZenmeTroAPI.emailData)
-        Dim badEmails As New ZenmeTroAPI.ZenmeTroAPI.badEmails
+        Dim emails As List(Of ZenmeTroAPI.af.emailData) = New List(Of ZenmeTroAPI.af.emailData)
+        Dim badEmails As New ZenmeTroAPI.af.badEmails
         Dim current_store_ID As String = String.Empty
         Dim cached_data As cache_data = New cache_data()
 
@@ -387,7 +387,7 @@ Module ICS
     End Function
     Public Sub get_LastUploadedTimestamp()
 
-        Dim API As New ZenmeTroAPI.ZenmeTroAPI
+        Dim API As New ZenmeTroAPI.af
         Dim lastSync_response As String = String.Empty
 
         Try
@@ -414,7 +414,7 @@ Module ICS
 
             Try
                 createLogEntry(LogEntryType.Info, "starting deserializing", "", Nothing, "", "")
-                lastSyncOutput = JsonConvert.DeserializeObject(Of ZenmeTroAPI.ZenmeTroAPI.API_LastSyncDateOutput)(lastSync_response)
+                lastSyncOutput = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_LastSyncDateOutput)(lastSync_response)
             Catch ex As Exception
                 ' Keeps the previous response object but marks it unusable, so the timestamp and
                 ' force flag below are not applied.
@@ -858,13 +858,13 @@ Module ICS
 
 
     '******LOOPING THROUGH FOLDERS THAT HAVE CHANGED******
-    Public Function loop_folders(ByRef rSession As RDOSession, folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, cache_data_str As String) As Dictionary(Of String, folder_data)
+    Public Function loop_folders(ByRef rSession As RDOSession, folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, cache_data_str As String) As Dictionary(Of String, folder_data)
 
         Dim rFolder As RDOFolder2 = Nothing
         Dim folder_lookup As String = " MessageClass Like 'IPM.Note%' "
         Dim syncMessages As RDOSyncMessagesCollection = Nothing
 
-        Dim API As New ZenmeTroAPI.ZenmeTroAPI()
+        Dim API As New ZenmeTroAPI.af()
 
         Dim temp_folderName As String = String.Empty
 
@@ -1057,7 +1057,7 @@ Module ICS
 
     End Function
 
-    Public Sub checkInbox(ByRef rSession As RDOSession, ByRef folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, ByRef ZenmeTroAPI As ZenmeTroAPI.ZenmeTroAPI)
+    Public Sub checkInbox(ByRef rSession As RDOSession, ByRef folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, ByRef ZenmeTroAPI As ZenmeTroAPI.af)
 
         Dim rFolder As RDOFolder2 = Nothing
         Dim folder_lookup As String = " MessageClass LIKE 'IPM.Note%' "
@@ -1120,7 +1120,7 @@ Module ICS
         End Try
     End Sub
 
-    Public Sub checkSentItems(ByRef rSession As RDOSession, ByRef folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, ByRef ZenmeTroAPI As ZenmeTroAPI.ZenmeTroAPI)
+    Public Sub checkSentItems(ByRef rSession As RDOSession, ByRef folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, ByRef ZenmeTroAPI As ZenmeTroAPI.af)
 
         Dim rFolder As RDOFolder2 = Nothing
         Dim folder_lookup As String = " MessageClass LIKE 'IPM.Note%' "
@@ -1178,7 +1178,7 @@ Module ICS
             End If
         End Try
     End Sub
-    Public Sub checkRedirectFolders(ByRef rSession As RDOSession, ByRef folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, ByRef ZenmeTroAPI As ZenmeTroAPI.ZenmeTroAPI)
+    Public Sub checkRedirectFolders(ByRef rSession As RDOSession, ByRef folder_sync_data As Dictionary(Of String, folder_data), ByRef source_keys As Dictionary(Of String, Date), ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, ByRef ZenmeTroAPI As ZenmeTroAPI.af)
 
         Dim rFolder As RDOFolder2 = Nothing
         Dim folder_lookup As String = " MessageClass LIKE 'IPM.Note%' "
@@ -1294,7 +1294,7 @@ Module ICS
     End Sub
 
 
-    Public Sub loop_emails(SyncItems As RDOSyncMessagesCollection, folder_source_key_str As String, ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, ByRef source_keys As Dictionary(Of String, Date), ZenmeTroAPI As ZenmeTroAPI.ZenmeTroAPI)
+    Public Sub loop_emails(SyncItems As RDOSyncMessagesCollection, folder_source_key_str As String, ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, ByRef source_keys As Dictionary(Of String, Date), ZenmeTroAPI As ZenmeTroAPI.af)
 
         Dim Item As RDOSyncMessageItem = Nothing
         Dim count As Integer = 0
@@ -1349,7 +1349,7 @@ Module ICS
 
     End Sub
 
-    Public Sub process_SyncMessageItem(Item As IRDOSyncMessageItem, ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, temp_lastEmailSyncTime As Date)
+    Public Sub process_SyncMessageItem(Item As IRDOSyncMessageItem, ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, temp_lastEmailSyncTime As Date)
 
         Dim rMessage As RDOMail = Nothing
         Dim email_data As New temp_email_data
@@ -1405,8 +1405,8 @@ Module ICS
 
     Public Sub upload_emails(ByRef rSession As RDOSession, source_keys As Dictionary(Of String, Date), new_folder_sync_data As String, storeID As String, temp_lastEmailSyncTime As Date, cache_data_str As String)
 
-        Dim emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData) = New List(Of ZenmeTroAPI.ZenmeTroAPI.emailData)
-        Dim badEmails As New ZenmeTroAPI.ZenmeTroAPI.badEmails
+        Dim emails As List(Of ZenmeTroAPI.af.emailData) = New List(Of ZenmeTroAPI.af.emailData)
+        Dim badEmails As New ZenmeTroAPI.af.badEmails
 
 
         Try
@@ -1434,8 +1434,8 @@ Module ICS
 
     Public Sub upload_cached_emails(ByRef rSession As RDOSession, source_keys As Dictionary(Of String, Date), storeID As String, temp_lastEmailSyncTime As Date, cache_data_str As String)
 
-        Dim emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData) = New List(Of ZenmeTroAPI.ZenmeTroAPI.emailData)
-        Dim badEmails As New ZenmeTroAPI.ZenmeTroAPI.badEmails
+        Dim emails As List(Of ZenmeTroAPI.af.emailData) = New List(Of ZenmeTroAPI.af.emailData)
+        Dim badEmails As New ZenmeTroAPI.af.badEmails
 
 
         Try
@@ -1455,13 +1455,13 @@ Module ICS
 
     End Sub
 
-    Public Function loop_email_ids(ByRef rSession As RDOSession, source_keys As Dictionary(Of String, Date), storeID As String, ByRef emails As List(Of ZenmeTroAPI.ZenmeTroAPI.emailData), ByRef badEmails As ZenmeTroAPI.ZenmeTroAPI.badEmails, temp_lastEmailSyncTime As Date, cache_data_str As String, Optional is_cache_sync As Boolean = False) As Boolean
+    Public Function loop_email_ids(ByRef rSession As RDOSession, source_keys As Dictionary(Of String, Date), storeID As String, ByRef emails As List(Of ZenmeTroAPI.af.emailData), ByRef badEmails As ZenmeTroAPI.af.badEmails, temp_lastEmailSyncTime As Date, cache_data_str As String, Optional is_cache_sync As Boolean = False) As Boolean
 
 
         Dim rMessage As RDOMail = Nothing
         Dim email_data As New temp_email_data
         Dim rStore As RDOExchangeMailboxStore = Nothing
-        Dim API As New ZenmeTroAPI.ZenmeTroAPI
+        Dim API As New ZenmeTroAPI.af
         Dim count As Integer = 0
         Dim MAPI_network_err_count As Integer = 0
         Dim MAPI_not_found As Integer = 0

@@ -984,7 +984,7 @@ FinishLoop:
     ''' object, and later steps such as AddSignature act on it. cancel accumulates over all
     ''' responses: once set, later messages are not shown but are still recorded.
     ''' </summary>
-    Public Sub CallUserResponse(ByRef API_CheckEmailReturnStr As String, ByRef API_CheckEmailReturn As API_CheckEmailOutput, ByRef ZenmeTroAPI As ZenmeTroAPI.af, ByRef errorTrack As Boolean, ByRef total_check_watch As Stopwatch, ByRef checkEmailInput As ZenmeTroAPI.af.checkEmailBus, test As Boolean, ByRef Item As RDOMail, ByRef cancel As Boolean, cancellationToken As Threading.CancellationToken)
+    Public Sub CallUserResponse(ByRef API_CheckEmailReturnStr As String, ByRef API_CheckEmailReturn As API_CheckEmailOutput, ByRef ZenmeTroAPI As ZenmeTroAPI.af, ByRef errorTrack As Boolean, ByRef total_check_watch As Stopwatch, ByRef checkEmailInput As ZenmeTroAPI.af.checkEmailBus, test As Boolean, ByRef Item As RDOMail, ByRef cancel As Boolean, cancellationToken As System.Threading.CancellationToken)
 
         Dim userResponseInput As New Zenbetra.API.Model.ApiExternal.CheckEmailUserResponse.CheckEmailUserResponseInput
         Dim NetworkTime As Double
@@ -1449,7 +1449,7 @@ SentYes:
     ''' reads cancel afterwards to decide whether the send goes ahead. item is ByRef because
     ''' CallUserResponse may replace it with a moved or associated item.
     ''' </summary>
-    Public Sub CheckEmail(ByRef item As RDOMail, ByRef cancel As Boolean, test As Boolean, cancellationToken As Threading.CancellationToken)
+    Public Sub CheckEmail(ByRef item As RDOMail, ByRef cancel As Boolean, test As Boolean, cancellationToken As System.Threading.CancellationToken)
         'Get passed a mail
         '- get information from the mail
         '- AI get recipients

@@ -29,7 +29,7 @@ Public Class OnboardingEmailWorker
     ''' Same flow as the base class. When the queue drains, it also finishes the catch-up sync or
     ''' asks the sync thread for more.
     ''' </summary>
-    Public Overrides Sub ProcessQueue(queue As Zenbetra.Common.Utilities.PersistentConcurrentQueue(Of EmailUploadMessageContext), cancellationToken As Threading.CancellationToken)
+    Public Overrides Sub ProcessQueue(queue As Zenbetra.Common.Utilities.PersistentConcurrentQueue(Of EmailUploadMessageContext), cancellationToken As System.Threading.CancellationToken)
         Dim cloudAccessRestrictPendingAction As EmailUploadMessageContext = Nothing
 
         'return or continue based on executing conditions

@@ -43,7 +43,7 @@ Public Class RDOPersistence
         If rdoMail IsNot Nothing Then
             ' Hash and version come from one parse of the same headers, so they always belong
             ' together.
-            Dim hash As ElveNix.IO.ParsedEmailHash = ElveNix.FoundationHelper.GetEmailHash(RDOHelper.GetEmailHeaders(rdoMail))
+            Dim hash As ElveNix.IO.ParsedEmailHash = FoundationHelper.GetEmailHash(RDOHelper.GetEmailHeaders(rdoMail))
             Return New PersistenceData With {
                 .EntryId = rdoMail.EntryID,
                 .TsEmailId = methodOfIdRetrieval.Invoke(rdoMail),

@@ -4,7 +4,7 @@ Public NotInheritable Class ZenbetraNotificationIcon
   Implements IDisposable
 
   Private Shared WithEvents _icon As NotifyIcon
-  Private Shared ReadOnly _instance As Lazy(Of ZenbetraNotificationIcon) = New Lazy(Of ZenbetraNotificationIcon)(AddressOf Initialise, Threading.LazyThreadSafetyMode.ExecutionAndPublication)
+  Private Shared ReadOnly _instance As Lazy(Of ZenbetraNotificationIcon) = New Lazy(Of ZenbetraNotificationIcon)(AddressOf Initialise, System.Threading.LazyThreadSafetyMode.ExecutionAndPublication)
   Private Shared ReadOnly _iconLock As Object = New Object()
 
   Public Shared ReadOnly Property Instance As ZenbetraNotificationIcon

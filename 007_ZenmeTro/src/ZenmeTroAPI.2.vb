@@ -243,7 +243,7 @@ Partial Module ZenmeTroAPI
         Public Function checkEmail_new3(
             checkEmailInput As checkEmailBus,
             ByRef email As emailData,
-            Optional ct As Threading.CancellationToken = Nothing
+            Optional ct As System.Threading.CancellationToken = Nothing
         ) As String
             If checkEmailInput.filters_str IsNot Nothing AndAlso checkEmailInput.filters_str <> String.Empty Then
                 createLogEntry(LogEntryType.Debug, $"- filters as string", "", Nothing, "", "")

@@ -36,9 +36,7 @@ Partial Public Module ZenmeTroAPI
 
 
 
-	Partial Public Class cr_api
-
-		Public version As String
+	Partial Public Class af
 
 		Public Sub New()
 			version = My.Application.Info.Version.ToString
@@ -326,17 +324,6 @@ Partial Public Module ZenmeTroAPI
 
 			Public Shared ReadOnly MinimalAutoCompleteSynchronizationTimeSpan As TimeSpan = TimeSpan.FromMinutes(30)
 			Public Shared ReadOnly MaximumAutoCompleteSynchronizationTimeSpan As TimeSpan = TimeSpan.FromDays(1)
-
-			' ReadOnly backing fields for fields whose type has changed.
-
-			<JsonProperty("diagnostics_mode_enabled")>
-			Private ReadOnly _diagnosticsModeEnabled As Boolean
-
-			<JsonProperty("diagnostics_mode_expiry")>
-			Private ReadOnly _diagnosticsModeExpiryDate As DateTime?
-
-			<JsonProperty("diagnostics_debugging_flags")>
-			Private ReadOnly _diagnosticsDebuggingFlags As JObject
 
 			<JsonPropertyAttribute("addin_check_method")>
 			Public CheckMethod As Integer = 2
