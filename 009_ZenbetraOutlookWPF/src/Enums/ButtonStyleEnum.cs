@@ -8,6 +8,10 @@ namespace Zenbetra.Outlook.WPF.Enums
         EmptyRedButtonStyle,
         FullRedButtonStyle,
         FullBlueButtonStyle,
-        EmptyGreyButtonStyle
+        EmptyGreyButtonStyle,
+        // The names the add-in uses for the same styles.
+        Primary = FullBlueButtonStyle,
+        Secondary = EmptyGreyButtonStyle,
+        Negative = FullRedButtonStyle
     }
 }
