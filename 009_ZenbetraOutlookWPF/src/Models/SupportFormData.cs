@@ -357,7 +357,7 @@ namespace Zenbetra.Outlook.WPF.Models
             // Nullable<bool>.ToString gives an empty string when there is no value, so an unknown
             // status prints as a blank after "=".
             sb.AppendLine("Exchange Connection Status = " + this.ExchangeConnectionStatus.ToString());
-            sb.AppendLine("Internet Connection Status =" + this.InternetConnectionStatus.ToString());
+            sb.AppendLine("Internet Connection Status = " + this.InternetConnectionStatus.ToString());
             sb.AppendLine("Zenbetra Connection Status = " + this.ZenbetraConnectionStatus.ToString());
 
             sb.AppendLine("Proxy Detected = " + this.ProxyDetected.ToString());
