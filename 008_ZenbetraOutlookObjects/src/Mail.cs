@@ -197,9 +197,9 @@ namespace Zenbetra.Outlook.Objects
     {
       get
       {
-        // Only the first four characters are compared, after lowering case. "RE: Budget" gives
-        // "re: " and is a reply, "FW: Notes" gives "fw: " and is a forward, "Re:x" stays
-        // new_email.
+        // Compared after lowering case: the reply prefix on the first four characters, the forward
+        // prefixes on the start of the subject. "RE: Budget" is a reply, "FW: Notes" and "Fwd: Notes"
+        // are forwards, "Re:x" stays new_email.
         var availableReplyStrings = new[] { "re: " };
         var availableForwardStrings = new[] { "fw: ", "fwd: " };
         var emailType = "new_email";
@@ -217,7 +217,7 @@ namespace Zenbetra.Outlook.Objects
             {
               emailType = "reply";
             }
-            else if (availableForwardStrings.Any(s => s.Equals(subjectFirstFourLetters)))
+            else if (availableForwardStrings.Any(s => subject.ToLower().StartsWith(s, StringComparison.Ordinal)))
             {
               emailType = "forward";
             }

@@ -320,10 +320,10 @@ namespace Zenbetra.Outlook.Objects
             // The check runs only when the derived object is first created, not on later reads.
             // The Lazy caches an exception thrown here, so a first access off the main thread
             // makes every later access throw it too.
-            if(_respectRunningOnMainThreadOnly && Thread.CurrentThread.ManagedThreadId != Constants.MAIN_THREAD_ID)
+            if(_respectRunningOnMainThreadOnly && Thread.CurrentThread.ManagedThreadId != MAIN_THREAD_ID)
             {
                 var e = new InvalidOperationException(
-                    $"Cannot access Outlook Object Model instance off the main thread.  MainThreadId: {Constants.MAIN_THREAD_ID.ToString()}, ThreadId: {Thread.CurrentThread.ManagedThreadId.ToString()}");
+                    $"Cannot access Outlook Object Model instance off the main thread.  MainThreadId: {MAIN_THREAD_ID.ToString()}, ThreadId: {Thread.CurrentThread.ManagedThreadId.ToString()}");
                 _logger.Error(e.Message);
                 throw e;
             }
@@ -335,10 +335,10 @@ namespace Zenbetra.Outlook.Objects
         {
             _logger.Warn("Populating backing source: Redemption.");
 
-            if (_respectRunningOnMainThreadOnly && Thread.CurrentThread.ManagedThreadId != Constants.MAIN_THREAD_ID)
+            if (_respectRunningOnMainThreadOnly && Thread.CurrentThread.ManagedThreadId != MAIN_THREAD_ID)
             {
                 var e = new InvalidOperationException(
-                    $"Cannot access Outlook Object Model instance off the main thread.  MainThreadId: {Constants.MAIN_THREAD_ID.ToString()}, ThreadId: {Thread.CurrentThread.ManagedThreadId.ToString()}");
+                    $"Cannot access Outlook Object Model instance off the main thread.  MainThreadId: {MAIN_THREAD_ID.ToString()}, ThreadId: {Thread.CurrentThread.ManagedThreadId.ToString()}");
                 _logger.Error(e.Message);
                 throw e;
             }

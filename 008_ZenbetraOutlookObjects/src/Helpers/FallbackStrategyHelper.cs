@@ -15,7 +15,7 @@ namespace Zenbetra.Outlook.Objects.Helpers
         /// Lazy iterator: yields the result of every method that does not throw, in order, so
         /// callers usually take the first.
         /// </summary>
-        public static IEnumerable<T> ReturnFallbackStrategy<T>(IEnumerable<Func<T>> methods)
+        public static IEnumerable<T> ReturnFallbackStrategy<T>(params Func<T>[] methods)
         {
             int iteration = 0;
             List<Exception> capturedExceptions = new List<Exception>();

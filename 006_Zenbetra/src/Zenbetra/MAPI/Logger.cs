@@ -42,7 +42,7 @@ namespace Zenbetra.MAPI
                 
                 traceEntry = trace + valueEntry + timeEntry;
 
-                // Levels not listed here are not logged.
+                // Verbose is written as Trace and Metric as Info; levels not listed here are not logged.
                 switch (level)
                 {
                     case LogEntryType.Fatal:
@@ -61,7 +61,11 @@ namespace Zenbetra.MAPI
                         logger.Info(err, traceEntry);
                         break;
                     case LogEntryType.Trace:
+                    case LogEntryType.Verbose:
                         logger.Trace(err, traceEntry);
+                        break;
+                    case LogEntryType.Metric:
+                        logger.Info(err, traceEntry);
                         break;
                 }
 
