@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.DirectoryServices;
 using System.DirectoryServices.Protocols;
+using System.Globalization;
 using System.Linq;
 using System.Text;
 
@@ -396,7 +397,7 @@ namespace Zenbetra.LDAP
                 // server, path or credential throws here and not at first use.
                 var searcher = new DirectorySearcher(ldap)
                 {
-                    Filter = "*"
+                    Filter = "(objectClass=*)"
                 };
                 searcher.FindAll();
             }
@@ -422,7 +423,7 @@ namespace Zenbetra.LDAP
                 ldap = new DirectoryEntry(string.IsNullOrEmpty(baseDn) ? string.Format(LDAPProperties.LDAP_CONNECTION, server, port.ToString()) : string.Format(LDAPProperties.LDAP_CONNECTION_WITH_DC, server, port.ToString(), baseDn), username, password, AuthenticationTypes.SecureSocketsLayer);
                 var searcher = new DirectorySearcher(ldap)
                 {
-                    Filter = "*"
+                    Filter = "(objectClass=*)"
                 };
                 searcher.FindAll();
             }
@@ -502,7 +503,7 @@ namespace Zenbetra.LDAP
                 ldap = new DirectoryEntry(path);
                 var searcher = new DirectorySearcher(ldap)
                 {
-                    Filter = "*"
+                    Filter = "(objectClass=*)"
                 };
                 searcher.FindAll();
             }
@@ -741,15 +742,15 @@ namespace Zenbetra.LDAP
                         case LDAPProperties.LDAP_PROPERTY_WHEN_CREATED:
                             if (result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CREATED] != null && result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CREATED].Count > 0)
                             {
-                                // DateTime.Parse throws on a value it cannot read; that exception
+                                // ParseLdapTime throws on a value it cannot read; that exception
                                 // propagates to the caller's catch.
-                                obj.created = DateTime.Parse(result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CREATED][0].ToString());
+                                obj.created = ParseLdapTime(result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CREATED][0]);
                             }
                             break;
                         case LDAPProperties.LDAP_PROPERTY_WHEN_CHANGED:
                             if (result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CHANGED] != null && result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CHANGED].Count > 0)
                             {
-                                obj.modified = DateTime.Parse(result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CHANGED][0].ToString());
+                                obj.modified = ParseLdapTime(result.Properties[LDAPProperties.LDAP_PROPERTY_WHEN_CHANGED][0]);
                             }
                             break;
                         case LDAPProperties.LDAP_PROPERTY_MAIL:
@@ -778,6 +779,19 @@ namespace Zenbetra.LDAP
                 throw;
             }
             return obj;
+        }
+
+        /// <summary>
+        /// Windows hands whenCreated/whenChanged back as DateTime; other clients (Mono) hand back
+        /// the GeneralizedTime string, such as "20240102030405.0Z", which DateTime.Parse rejects.
+        /// </summary>
+        private static DateTime ParseLdapTime(object value)
+        {
+            if (value is DateTime)
+            {
+                return (DateTime)value;
+            }
+            return DateTime.ParseExact(value.ToString(), new[] { "yyyyMMddHHmmss.FFFFFFFK", "yyyyMMddHHmmssK" }, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal);
         }
 
         /// <summary>
