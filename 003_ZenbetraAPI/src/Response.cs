@@ -31,5 +31,13 @@ namespace Zenbetra.API
             // Null is rejected here, because null is what marks a failed response.
             this.rawResponse = rawResponse ?? throw new ArgumentNullException("rawResponse");
         }
+
+        /// <summary>
+        /// Takes over another response's body, or its failure.
+        /// </summary>
+        protected Response(Response response)
+        {
+            rawResponse = response.rawResponse;
+        }
     }
 }

@@ -1,7 +1,13 @@
+using System.Runtime.Serialization;
+
 namespace Zenbetra.API.Model.Scribe.V1.Emails.Feedback {
     /// <summary>
-    /// Member names are lower case, and renaming one changes its text wherever it is serialized by
-    /// name.
+    /// The serialized text of a member is its EnumMember value, lower case (the member name where
+    /// it has none).
     /// </summary>
-    public enum EmailUpdateType { phishing, deleted, expanded }
+    public enum EmailUpdateType {
+        phishing,
+        [EnumMember(Value = "deleted")] Deleted,
+        [EnumMember(Value = "expanded")] ExpandPanel
+    }
 }

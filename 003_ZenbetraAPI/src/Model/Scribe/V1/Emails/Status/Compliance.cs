@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using Zenbetra.Common.Models;
 using Newtonsoft.Json;
 
 namespace Zenbetra.API.Model.Scribe.V1.Emails.Status {

@@ -20,7 +20,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         public string Id { get; set; }
 
         /// <summary>
-        /// Read and written as the enum member name, such as "fail" or "not_found", rather than its
+        /// Read and written as the enum member's text, such as "failed" or "not_found", rather than its
         /// number.
         /// </summary>
         [JsonProperty("status")]
@@ -54,7 +54,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         {
             get
             {
-                if (this.Status == EmailStatusType.not_found)
+                if (this.Status == EmailStatusType.NotFound)
                     return false;
 
                 if (FilterTriggers != null)
@@ -63,8 +63,8 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
                     {
                         // One action of any other type is enough to make the status unresolved,
                         // whatever the trigger's Resolved flag says.
-                        var nonWarningPaneCount = filterTrigger.TriggerActions.Where((ta) => ta.Action != TriggerActionType.show_warning_panel).Count();
-                        if (filterTrigger.TriggerActions.Any(ta => ta.Action == TriggerActionType.show_warning_panel) && !filterTrigger.Resolved)
+                        var nonWarningPaneCount = filterTrigger.TriggerActions.Where((ta) => ta.Action != TriggerActionType.WarningPane).Count();
+                        if (filterTrigger.TriggerActions.Any(ta => ta.Action == TriggerActionType.WarningPane) && !filterTrigger.Resolved)
                             return false;
 
                         if (nonWarningPaneCount > 0)
@@ -77,7 +77,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         }
 
         /// <summary>
-        /// True only when Status is fail and at least one trigger has a show_warning_panel action.
+        /// True only when Status is failed and at least one trigger has a show_warning_panel action.
         /// Null trigger or action lists are skipped rather than failing.
         /// </summary>
         [JsonIgnore]
@@ -85,7 +85,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         {
             get
             {
-                if (Status == EmailStatusType.fail && FilterTriggers != null)
+                if (Status == EmailStatusType.failed && FilterTriggers != null)
                 {
                     foreach (var filterTrigger in FilterTriggers)
                     {
@@ -94,7 +94,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
                         {
                             foreach (var triggerAction in actions)
                             {
-                                if (triggerAction.Action == TriggerActionType.show_warning_panel)
+                                if (triggerAction.Action == TriggerActionType.WarningPane)
                                 {
                                     return true;
                                 }

@@ -1,15 +1,42 @@
+using System.Runtime.Serialization;
+
 namespace Zenbetra.API.Model.Scribe.V1.Emails.Status {
     /// <summary>
-    /// Members are named in snake_case. Renaming or reordering them changes the serialized name or
-    /// the integer value.
+    /// The serialized text of a member is its EnumMember value, in snake_case (the member name
+    /// where it has none). Reordering members changes the integer value.
     /// </summary>
-    public enum EmailStatusType { processed, pending, failed, not_found, resolved, ignore }
+    public enum EmailStatusType {
+        [EnumMember(Value = "processed")] CheckComplete,
+        [EnumMember(Value = "pending")] Checking,
+        failed,
+        [EnumMember(Value = "not_found")] NotFound,
+        [EnumMember(Value = "resolved")] Resolved,
+        [EnumMember(Value = "ignore")] Ignored
+    }
 
     public enum PollerType { fast_poller, slow_poller, old_poller}
 
     public enum HttpMethodType { GET, POST, PUT, DELETE }
 
-    public enum TriggerActionType { warn, block, send_compliance_alert, show_warning_panel, delete_email, call_api }
+    public enum TriggerActionType {
+        warn,
+        [EnumMember(Value = "block")] BlockAll,
+        [EnumMember(Value = "send_compliance_alert")] ShowTriggeredAutoForwardBanner,
+        [EnumMember(Value = "show_warning_panel")] WarningPane,
+        [EnumMember(Value = "delete_email")] SoftDeleteProhibitedMessage,
+        call_api,
+        [EnumMember(Value = "block_all_external")] BlockAllExternal,
+        [EnumMember(Value = "display_toast")] DisplayToast,
+        [EnumMember(Value = "label_alert")] LabelAlert,
+        [EnumMember(Value = "report_phishing")] ReportPhishing,
+        [EnumMember(Value = "undefined")] Undefined
+    }
 
-    public enum DeleteMethod { delete, trash }
+    /// <summary>
+    /// HardDeleteEmails ("trash") moves the item to Deleted Items; SoftDelete ("delete") soft-deletes it.
+    /// </summary>
+    public enum DeleteMethod {
+        [EnumMember(Value = "delete")] SoftDelete,
+        [EnumMember(Value = "trash")] HardDeleteEmails
+    }
 }

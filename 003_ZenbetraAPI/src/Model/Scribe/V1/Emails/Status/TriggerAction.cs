@@ -8,7 +8,7 @@ using Zenbetra.Common.Models;
 namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
 {
     /// <summary>
-    /// Action, Method and DeleteMethod are read and written as enum member names. Equality and
+    /// Action, Method and DeleteMethod are read and written as the enum members' texts. Equality and
     /// hashing cover only Panel, Message and MoreDetails. Two actions that differ only in Action
     /// type, Compliance, the flags, TickRecipients, Method, Path, Body, Query or DeleteMethod
     /// compare equal.
