@@ -670,7 +670,7 @@ Public Module Checker
                     Try
                         recipient = recipients(i)
                         If CType(recipient, Object).Sendable Then
-                            Dim recipientAddress As String = getRecipientSMTPAddress(recipient, TS_tracking_ID)
+                            Dim recipientAddress As String = GetRecipientAddress(recipient, TS_tracking_ID)
                             ' In RTF the break is \line followed by \cf4, which selects entry 4 of
                             ' the colour table in the server's RTF. Plain text uses a normal line
                             ' break.

@@ -365,7 +365,7 @@ Public Class EmailSyncDaemon
         Return listOfIDs
     End Function
 
-    Private Shared Function getLastSyncData(Optional ByVal syncMethod As SyncMethod = SyncMethod.UNKNOWN) As String
+    Friend Shared Function getLastSyncData(Optional ByVal syncMethod As SyncMethod = SyncMethod.UNKNOWN) As String
         Dim lastSync As String = String.Empty
         Dim lastSyncFilter As String = String.Empty
         Dim lastSyncTracker As Date = Nothing

@@ -85,3 +85,29 @@ Public Enum AddinModuleMessages As Integer
     ForceResync
 
 End Enum
+
+''' <summary>
+''' Messages the item-send path posts to the add-in module, beside AddinModuleMessages.
+''' </summary>
+Public Enum SendMessages As Integer
+
+    Calendar_Item_Sending = 16448
+
+    Calendar_Item_Options_Updated
+
+End Enum
+
+''' <summary>
+''' The timings Outlook records for an add-in under its resiliency key.
+''' </summary>
+Public Enum OutlookActivityTimings
+
+    Startup
+
+    Shutdown
+
+    FolderSwitch
+
+    ItemLoad
+
+End Enum

@@ -63,6 +63,18 @@ Public NotInheritable Class ZenbetraNotificationIcon
     Return contextMenu
   End Function
 
+  Private Shared Sub menuItemSupport_Click(sender As Object, e As EventArgs)
+    Try
+      ShowSupportForm()
+    Catch ex As Exception
+      createLogEntry(LogEntryType.Error, "Error on opening the support form", "", ex, "", "")
+    End Try
+  End Sub
+
+  Private Shared Sub menuItemAbout_Click(sender As Object, e As EventArgs)
+    ZenbetraMessageBox($"Zenbetra for Outlook{vbCrLf}Version {versionID}", MsgBoxStyle.OkOnly Or MsgBoxStyle.Information, "About Zenbetra")
+  End Sub
+
   Public Sub Notify(title As String, contents As String, upTimeMS As Integer)
     ' Holds the lock so RemoveIcon can't dispose the icon while a balloon is being shown.
     SyncLock _iconLock
