@@ -1,0 +1,116 @@
+// Stand-in for the remote service's storage: what the stand-in was sent, kept per user in
+// memory and in <data folder>/state.json, plus the tenant files it reads (settings.json,
+// rules.json), written with defaults when missing.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+
+namespace ServiceStandIn
+{
+    class UserState
+    {
+        public DateTime? LastEmailTimestamp;
+        public string LastEmailMessageId;
+        public DateTime? LastSearchTimestamp;
+        public bool FinishedInitialSyncing;
+        public Dictionary<string, int> BadEmails = new Dictionary<string, int>();
+        public JObject LastCheckin;
+        public JObject LastProgress;
+        public Dictionary<string, JObject> Responses = new Dictionary<string, JObject>();
+        public Dictionary<string, List<string>> AllowLists = new Dictionary<string, List<string>>();
+        public List<string> YesAndAdd = new List<string>();
+    }
+
+    class StoredEmail
+    {
+        public int Number;
+        public string Owner;
+        public JObject Email;
+        public DateTime Created;
+        public DateTime Modified;
+        public List<string> Feedback = new List<string>();
+        public HashSet<int> ResolvedFilters = new HashSet<int>();
+    }
+
+    class State
+    {
+        public Dictionary<string, UserState> Users = new Dictionary<string, UserState>();
+        public Dictionary<string, StoredEmail> Emails = new Dictionary<string, StoredEmail>();
+        public int EmailCount;
+    }
+
+    class Store
+    {
+        public const string DefaultToken = "local-token";
+
+        private readonly string _folder;
+        public readonly object Lock = new object();
+        public State State;
+
+        public Store(string folder)
+        {
+            _folder = folder;
+            string path = Path.Combine(folder, "state.json");
+            State = File.Exists(path) ? JsonConvert.DeserializeObject<State>(File.ReadAllText(path)) : new State();
+            WriteIfMissing("settings.json", new JObject
+            {
+                ["api_token"] = DefaultToken,
+                ["internal_domains"] = new JArray(),
+                ["blocked_extensions"] = new JArray("exe", "js", "vbs", "bat", "scr"),
+                ["force_resync_users"] = new JArray(),
+                ["user_settings"] = new JObject
+                {
+                    ["has_guardian"] = true,
+                    ["has_rb"] = true,
+                    ["has_enforcer"] = false,
+                    ["has_inbound_check"] = true,
+                    ["is_allowed_to_sync"] = true,
+                    ["sync_period"] = 90,
+                    ["status_poll_interval"] = 5000,
+                    ["status_poller_threshold_base_size"] = 50,
+                    ["status_poller_threshold_ratio"] = 2,
+                    ["status_poll_item_lifetime"] = 600000,
+                    ["ribbon_item_delete_method"] = "trash",
+                    ["use_new_upload_queuing"] = true,
+                },
+            });
+            WriteIfMissing("rules.json", new JArray());
+        }
+
+        private void WriteIfMissing(string name, JToken content)
+        {
+            string path = Path.Combine(_folder, name);
+            if (!File.Exists(path))
+                File.WriteAllText(path, content.ToString());
+        }
+
+        /// <summary>The tenant's settings file, read on every use so it can be edited while running.</summary>
+        public JObject Settings => JObject.Parse(File.ReadAllText(Path.Combine(_folder, "settings.json")));
+
+        public JArray Rules => JArray.Parse(File.ReadAllText(Path.Combine(_folder, "rules.json")));
+
+        public UserState User(string username)
+        {
+            string key = (username ?? "").ToLowerInvariant();
+            if (!State.Users.TryGetValue(key, out var user))
+                State.Users[key] = user = new UserState();
+            return user;
+        }
+
+        public void Save()
+        {
+            string path = Path.Combine(_folder, "state.json");
+            File.WriteAllText(path + ".tmp", JsonConvert.SerializeObject(State));
+            if (File.Exists(path))
+                File.Delete(path);
+            File.Move(path + ".tmp", path);
+        }
+
+        public void AppendLog(string name, string line)
+        {
+            File.AppendAllText(Path.Combine(_folder, name), line + "\n");
+        }
+    }
+}
