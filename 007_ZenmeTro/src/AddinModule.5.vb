@@ -346,9 +346,9 @@ Partial Public Class AddinModule
                         WindowsAPIManager.UIContext.Context.Send(
                         Sub()
                             For Each trigger In status.FilterTriggers
-                                ' The trigger actions are run again here with the extra True flag,
-                                ' on the UI thread, before the status is persisted.
-                                trigger.TriggerActions = HandleTriggerActions(trigger.TriggerActions, item, False, True)
+                                ' The trigger actions are run again here, directly on the UI thread,
+                                ' before the status is persisted.
+                                trigger.TriggerActions = Module1.HandleTriggerActions(trigger.TriggerActions, item, False)
                             Next
                             If status.IsResolved Then
                                 status.Status = EmailStatusType.CheckComplete

@@ -12,7 +12,7 @@ Public Class AddressSelect
 
     Private ReadOnly _mode As Integer
     Private ReadOnly addressList As New System.Windows.Forms.CheckedListBox With {.Dock = System.Windows.Forms.DockStyle.Fill, .CheckOnClick = True}
-    Private ReadOnly WithEvents okButton As New System.Windows.Forms.Button With {.Dock = System.Windows.Forms.DockStyle.Bottom, .Text = "OK"}
+    Private WithEvents okButton As New System.Windows.Forms.Button With {.Dock = System.Windows.Forms.DockStyle.Bottom, .Text = "OK"}
 
     Public Sub New(addresses As List(Of String), logId As String, product As String, userName As String, mode As Integer)
         _mode = mode

@@ -754,7 +754,7 @@ Module BackgroundWorkers
                         ' EntryID, SentOn and ReceivedTime are selected, newest modification
                         ' first.
                         Dim mySqlQuery As String = "SELECT EntryID, SentOn, ReceivedTime from FOLDER where " & output.filter & " order by LastModificationTime desc"
-                        Dim rootStoreId = Split(get_user_root_Store_FolderID(session), "--")(0)
+                        Dim rootStoreId = Split(ICS.get_user_root_Store_FolderID(session), "--")(0)
                         If DebuggingFlags.SYNC_NO_MAPI_RUN Then
                             listOfIDs = New List(Of KeyValuePair(Of String, DateTime))
                         Else

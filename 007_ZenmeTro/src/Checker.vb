@@ -30,7 +30,7 @@ Public Module Checker
     Public Sub CheckEmailTest(ByVal Item As Object)
         Try
             Dim rulehit = False
-            CheckEmail(Item, rulehit, True)
+            MultithreadedChecker.CheckEmail(Zenbetra.MAPI.MAPIManager.RdoSession.GetRDOObjectFromOutlookObject(Item), rulehit, True, Zenbetra.Common.Windows.WindowsAPIManager.UIContext.CancellationTokenSource.Token)
         Catch ex As Exception
             Module1.createLogEntry(LogEntryType.Error, "general error", , ex)
         End Try
@@ -83,7 +83,7 @@ Public Module Checker
 
         Dim api_checkEmailInput = New API_CheckEmailInput_JSON
 
-        For Each filter In checkEmailInput.filters
+        For Each filter As KeyValuePair(Of String, API_Regex_filters) In checkEmailInput.filters
             regex_filters_return = Nothing
             Try
                 regex_filters_return = check_AI_regex(filter.Value, String.Empty, checkEmailInput.emailBody, emailHTMLBody, emailContentBody, String.Empty, checkEmailInput.emailSubject,
@@ -250,7 +250,7 @@ Public Module Checker
                     messageBoxText = "It looks like you are currently offline and therefore Zenbetra is unable to check your email, please select one of the below options." & vbCrLf & vbCrLf & vbCrLf & "CHECK: Try to check again" & vbCrLf & vbCrLf & "SEND: Continue sending the email without checking" & vbCrLf & vbCrLf & "RETURN: Go back your email draft"
                 End If
 
-                Dim warning2 As New RuleWarningMsgBox(messageBoxText, String.Empty, buttonsText, "Zenbetra Warning")
+                Dim warning2 As New RuleWarningMsgBox(messageBoxText, String.Empty, buttonsText, "Zenbetra Warning", False, False, False)
                 warning2.ShowDialog(COMHelper.GetParentWin32Window)
                 createLogEntry(LogEntryType.Error, "Retry message shown", warning2.UserSelection, , , TS_tracking_ID)
                 Select Case warning2.UserSelection
@@ -604,14 +604,14 @@ Public Module Checker
                         ' In test mode, an example box is shown when the server returned no
                         ' warnings, so the tester still sees an outcome.
                         If test Then
-                            Dim warning2 As New RuleWarningMsgBox("You would not have seen any messages." & vbCrLf, String.Empty, "Block", "Zenbetra Example Warning")
+                            Dim warning2 As New RuleWarningMsgBox("You would not have seen any messages." & vbCrLf, String.Empty, "Block", "Zenbetra Example Warning", False, False, False)
                             warning2.ShowDialog(COMHelper.GetParentWin32Window)
                         End If
                         createLogEntry(LogEntryType.Info, $"No Alerts to show for this email. Ts-Tracking-Id: {checkEmailInput.TS_tracking_ID}")
                     End If
                 Else
                     If test Then
-                        Dim warning2 As New RuleWarningMsgBox("Error trying to check email." & vbCrLf, String.Empty, "Block", "Zenbetra Example Warning")
+                        Dim warning2 As New RuleWarningMsgBox("Error trying to check email." & vbCrLf, String.Empty, "Block", "Zenbetra Example Warning", False, False, False)
                         warning2.ShowDialog(COMHelper.GetParentWin32Window)
                     End If
                     If totalResponse > check_threshold Then

@@ -9,7 +9,7 @@ Public Class ConnectionTestUI
 
     Private ReadOnly progressBar As New System.Windows.Forms.ProgressBar With {.Dock = System.Windows.Forms.DockStyle.Top}
     Private ReadOnly summaryBox As New System.Windows.Forms.TextBox With {.Dock = System.Windows.Forms.DockStyle.Fill, .Multiline = True, .ReadOnly = True, .ScrollBars = System.Windows.Forms.ScrollBars.Vertical}
-    Private ReadOnly WithEvents closeButton As New System.Windows.Forms.Button With {.Dock = System.Windows.Forms.DockStyle.Bottom, .Text = "Close"}
+    Private WithEvents closeButton As New System.Windows.Forms.Button With {.Dock = System.Windows.Forms.DockStyle.Bottom, .Text = "Close"}
 
     Public Sub New()
         Text = "Zenbetra Connection Test"

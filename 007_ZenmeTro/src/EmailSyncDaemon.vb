@@ -532,8 +532,8 @@ Public Class EmailSyncDaemon
             Case SyncMethod.UNKNOWN
                 ' Dates are written as day, English month abbreviation and year, then the
                 ' culture's long time, such as "5 Mar" followed by year and time.
-                lastSync1 = Day(lastEmailSyncTime) & " " & Choose(Month(lastEmailSyncTime), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & " " & Year(lastEmailSyncTime) & " " & FormatDateTime(lastEmailSyncTime, DateFormat.LongTime)
-                cutoffTimeString = Day(cutoffTime) & " " & Choose(Month(cutoffTime), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & " " & Year(cutoffTime) & " " & FormatDateTime(cutoffTime, DateFormat.LongTime)
+                lastSync1 = DateAndTime.Day(lastEmailSyncTime) & " " & Choose(Month(lastEmailSyncTime), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & " " & Year(lastEmailSyncTime) & " " & FormatDateTime(lastEmailSyncTime, DateFormat.LongTime)
+                cutoffTimeString = DateAndTime.Day(cutoffTime) & " " & Choose(Month(cutoffTime), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & " " & Year(cutoffTime) & " " & FormatDateTime(cutoffTime, DateFormat.LongTime)
                 lastSyncFilter = "(((""http://schemas.microsoft.com/mapi/proptag/0x0E060040"" > '" & lastSync1 & "' AND ""http://schemas.microsoft.com/mapi/proptag/0x0E060040"" <= '" & cutoffTimeString & "') OR (""http://schemas.microsoft.com/mapi/proptag/0x00390040"" > '" & lastSync1 & "' AND ""http://schemas.microsoft.com/mapi/proptag/0x00390040"" <= '" & cutoffTimeString & "')) AND (""http://schemas.microsoft.com/mapi/proptag/0x001a001e"" Like 'IPM.Note%'))"
         End Select
         Return lastSyncFilter

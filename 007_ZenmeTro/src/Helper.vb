@@ -179,7 +179,7 @@ Public Class Helper
             Try
                 createLogEntry(LogEntryType.Debug, "ItemSend: Using OOM item for checking live.",
                 "", Nothing, "", "")
-                Checker.CheckEmail(item, cancel)
+                MultithreadedChecker.CheckEmail(Zenbetra.MAPI.MAPIManager.RdoSession.GetRDOObjectFromOutlookObject(item), cancel, False, Zenbetra.Common.Windows.WindowsAPIManager.UIContext.CancellationTokenSource.Token)
             Catch ex As Exception
                 createLogEntry(LogEntryType.Error, "ItemSend: The live check fails.", "", ex,
                            "", "")
@@ -357,7 +357,7 @@ Public Class Helper
             createLogEntry(LogEntryType.Debug, "ItemSend: Using OOM item for checking live.",
             "", Nothing, "", "")
 
-            Checker.CheckEmail(item, cancel)
+            MultithreadedChecker.CheckEmail(Zenbetra.MAPI.MAPIManager.RdoSession.GetRDOObjectFromOutlookObject(item), cancel, False, Zenbetra.Common.Windows.WindowsAPIManager.UIContext.CancellationTokenSource.Token)
         Catch ex As Exception
             createLogEntry(LogEntryType.Error, "ItemSend: The live check fails.", "", ex,
                            "", "")

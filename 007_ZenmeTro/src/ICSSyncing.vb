@@ -879,7 +879,7 @@ Module ICSSyncing
                     createLogEntry(LogEntryType.Information, "SyncFolder extract emailID loop progress", $"{count} / {folder_sync_data.Count}")
                     ' The first count is the number of folders still left: with 12 folders, after
                     ' the 10th this reports 2 of 12.
-                    update_progress(ZenmeTroAPI, "ics", folder_sync_data.Count - count, folder_sync_data.Count)
+                    update_progress(ZenmeTroAPI, "ics", folder_sync_data.Count - count, folder_sync_data.Count, -1, -1)
                 End If
                 ' CanSync is checked once per folder, after that folder's items are queued and its
                 ' state saved; the thrown message is the sentinel that GetNewEntryIDs matches.

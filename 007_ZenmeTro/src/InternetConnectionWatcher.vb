@@ -319,7 +319,7 @@ Public Class InternetConnectionWatcher
     Private ReadOnly _lock As Object = New Object()
     Private Shared _wasConnectionLost As Boolean = False
     Private _client As WebClient = Nothing
-    Private _log As Logger = Nothing
+    Private _log As NLog.Logger = Nothing
     ''' <summary>
     ''' Lazy uses its default thread-safe mode, so the constructor runs once even if first
     ''' accessed from several threads.
