@@ -79,6 +79,8 @@ namespace Zenbetra.Tests
             {
                 if (_process != null && !_process.HasExited)
                     _process.Kill();
+                _process?.WaitForExit(5000);
+                Directory.Delete(DataFolder, true);
             }
             catch (Exception)
             {
