@@ -28,7 +28,16 @@ namespace Zenbetra.Common.Utilities
                 foreach (string line in File.ReadAllLines(filePath))
                 {
                     if (line.StartsWith("+"))
-                        _items.AddLast(JsonConvert.DeserializeObject<T>(line.Substring(1)));
+                    {
+                        try
+                        {
+                            _items.AddLast(JsonConvert.DeserializeObject<T>(line.Substring(1)));
+                        }
+                        catch (JsonException)
+                        {
+                            // A line cut short when the process ended during a write.
+                        }
+                    }
                     else if (line.StartsWith("-") && _items.Count > 0)
                         _items.RemoveFirst();
                 }

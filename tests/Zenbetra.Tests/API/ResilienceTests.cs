@@ -14,6 +14,12 @@ namespace Zenbetra.Tests.API
 {
     public class ResilienceTests
     {
+        static ResilienceTests()
+        {
+            // Starting the stand-in sets no_proxy for 127.0.0.1 before the first request.
+            _ = StandInService.Url;
+        }
+
         private static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
