@@ -32,9 +32,11 @@ namespace ServiceStandIn
                 {
                     context = _listener.GetContext();
                 }
-                catch (Exception) when (!_listener.IsListening)
+                catch (Exception)
                 {
-                    return;
+                    if (!_listener.IsListening)
+                        return;
+                    continue;
                 }
                 ThreadPool.QueueUserWorkItem(_ => Serve(context));
             }
