@@ -6,6 +6,7 @@ using System.Windows.Automation;
 using System.Reflection;
 using Common.API;
 using Common.API.RichEdit;
+using OutlookUtils.Util;
 using RichEdit = Common.API.RichEdit;
 
 namespace OutlookUtils
