@@ -1,0 +1,44 @@
+// Stand-in for the rest of Redemption's session that the add-in calls: the profile's stores, default
+// folders, messages by entry ID, its user and address book, and the Exchange connection state.
+using System;
+using System.Linq;
+using System.Runtime.InteropServices;
+
+namespace Redemption
+{
+    public partial interface IRDOSession
+    {
+        RDOMail GetMessageFromID(string EntryIDMessage, object EntryIDStore = null, object Flags = null);
+
+        RDOAddressBook AddressBook { get; }
+    }
+
+    public partial class RDOSession
+    {
+        public RDOStores Stores => new RDOStores(Profile);
+
+        public RDOAddressBook AddressBook => Profile.AddressBook;
+
+        public RDOAddressEntry CurrentUser => Profile.CurrentUser;
+
+        public rdoExchangeConnectionMode ExchangeConnectionMode => Profile.ExchangeConnectionMode;
+
+        public string ExchangeMailboxServerName => Profile.ExchangeMailboxServerName;
+
+        public bool Offline => Profile.Offline;
+
+        public RDOFolder GetDefaultFolder(rdoDefaultFolders FolderType) => Stores.DefaultStore.GetDefaultFolder(FolderType);
+
+        public RDOMail GetMessageFromID(string EntryIDMessage, object EntryIDStore = null, object Flags = null)
+        {
+            return Profile.Stores
+                .Where(s => EntryIDStore == null || CompareEntryIDs(s.EntryID, (string)EntryIDStore))
+                .Select(s => s.FindMessage(EntryIDMessage))
+                .FirstOrDefault(m => m != null)
+                ?? throw new COMException("Error in IMsgStore.OpenEntry: MAPI_E_NOT_FOUND", unchecked((int)0x8004010F));
+        }
+
+        /// <summary>Entry IDs are hex strings here; two name the same object when they match without regard to case.</summary>
+        public bool CompareEntryIDs(string EntryID1, string EntryID2) => string.Equals(EntryID1, EntryID2, StringComparison.OrdinalIgnoreCase);
+    }
+}
