@@ -97,10 +97,10 @@ memberOf: cn=Admins,dc=zen,dc=test
 
         public SlapdFixture()
         {
+            var script = FindScript();
             Directory.CreateDirectory(_dir);
             var ldif = Path.Combine(_dir, "data.ldif");
             File.WriteAllText(ldif, Ldif);
-            var script = FindScript();
             var errors = "";
             for (int i = 1; i <= 20; i++)
             {

@@ -13,7 +13,7 @@ namespace OutlookUtils.Util
         /// </summary>
         public static int Send(this uint msg, IntPtr hWnd, IntPtr wParam, IntPtr lParam)
         {
-            return SendMessage(hWnd, msg, wParam, lParam).ToInt32();
+            return (int)SendMessage(hWnd, msg, wParam, lParam).ToInt64();
         }
     }
 }
