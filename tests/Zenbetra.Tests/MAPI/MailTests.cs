@@ -1,0 +1,75 @@
+using System;
+using Microsoft.Office.Interop.Outlook;
+using Redemption;
+using Xunit;
+using Zenbetra.Outlook.Objects;
+
+namespace Zenbetra.Tests.MAPI
+{
+    [Collection("MAPIManager")]
+    public class MailTests
+    {
+        private const string ReplyToTag = "http://schemas.microsoft.com/mapi/proptag/0x1042001F";
+
+        private readonly MapiHostFixture _host;
+
+        public MailTests(MapiHostFixture host)
+        {
+            _host = host;
+        }
+
+        private RDOMail NewMail(string subject)
+        {
+            var store = _host.NewStore();
+            var mail = store.GetDefaultFolder(rdoDefaultFolders.olFolderInbox).Items.Add();
+            mail.Subject = subject;
+            mail.Body = "body of " + subject;
+            mail.UserProperties.Add("TSReplyEmailId", rdoUserPropertyType.olText).Value = "ts-42";
+            mail.UserProperties.Add(ReplyToTag, rdoUserPropertyType.olText).Value = "<parent@example.test>";
+            mail.Save();
+            return mail;
+        }
+
+        [Fact]
+        public void Mail_OverAnRdoMail_ReadsItAndOpensTheOutlookItem()
+        {
+            var rdoMail = NewMail("RE: budget");
+            var mail = new Mail(rdoMail, false);
+
+            Assert.Equal("RE: budget", mail.Subject);
+            Assert.Equal("body of RE: budget", mail.Body);
+            Assert.Equal("reply", mail.EmailType);
+            Assert.Equal("<parent@example.test>", mail.ReplyTo);
+            Assert.Equal("ts-42", mail.ZenbetraReplyEmailId);
+            Assert.Equal(rdoMail.EntryID, mail.OomBackingSource.EntryID);
+        }
+
+        [Fact]
+        public void Mail_OverAnOutlookItem_FallsBackToRedemptionForABlankSubject()
+        {
+            var rdoMail = NewMail("Fwd: minutes");
+            object opened = _host.Application.GetNamespace("MAPI").GetItemFromID(rdoMail.EntryID, rdoMail.Store.EntryID);
+            var item = (MailItem)opened;
+            item.Body = "edited";
+            item.Subject = " ";
+
+            var mail = new Mail(item, false);
+
+            Assert.Equal("edited", mail.Body);
+            Assert.Equal("<parent@example.test>", mail.ReplyTo);
+            Assert.Equal("Fwd: minutes", mail.Subject);
+            Assert.Equal("forward", mail.EmailType);
+        }
+
+        [Theory]
+        [InlineData("re: lunch", "reply")]
+        [InlineData("FW: notes", "forward")]
+        [InlineData("FWD: notes", "forward")]
+        [InlineData("Fwd:notes", "new_email")]
+        [InlineData("Review", "new_email")]
+        public void EmailType_FollowsTheSubjectPrefix(string subject, string expected)
+        {
+            Assert.Equal(expected, new Mail(NewMail(subject), false).EmailType);
+        }
+    }
+}
