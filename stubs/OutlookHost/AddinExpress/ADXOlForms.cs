@@ -13,27 +13,74 @@ using Outlook = Microsoft.Office.Interop.Outlook;
 
 namespace AddinExpress.OL
 {
-    public enum ADXOlCachingStrategy { None = 0, OneInstanceForAllFolders = 1, OneInstanceForAllItems = 2 }
-    [Flags] public enum ADXOlExplorerItemTypes { olMailItem = 1, olAppointmentItem = 2, olContactItem = 8 }
-    public enum ADXOlExplorerLayout { Unknown = 0, BottomReadingPane = 10 }
-    [Flags] public enum ADXOlInspectorItemTypes { olMail = 2, olMeeting = 512 }
-    public enum ADXOlInspectorLayout { Unknown = 0, BottomSubpane = 1 }
-    public enum ADXOlInspectorMode { Read = 1, Compose = 2 }
-    public enum ADXRegionBorderStyle { None = 0 }
-    public enum ADXOlSplitterBehavior { None = 0, Standard = 1 }
+    public enum ADXOlCachingStrategy
+    {
+        None = 0,
+        OneInstanceForAllFolders = 1,
+        OneInstanceForAllItems = 2
+    }
+    [Flags]
+    public enum ADXOlExplorerItemTypes
+    {
+        olMailItem = 1,
+        olAppointmentItem = 2,
+        olContactItem = 8
+    }
+    public enum ADXOlExplorerLayout
+    {
+        Unknown = 0,
+        BottomReadingPane = 10
+    }
+    [Flags]
+    public enum ADXOlInspectorItemTypes
+    {
+        olMail = 2,
+        olMeeting = 512
+    }
+    public enum ADXOlInspectorLayout
+    {
+        Unknown = 0,
+        BottomSubpane = 1
+    }
+    public enum ADXOlInspectorMode
+    {
+        Read = 1,
+        Compose = 2
+    }
+    public enum ADXRegionBorderStyle
+    {
+        None = 0
+    }
+    public enum ADXOlSplitterBehavior
+    {
+        None = 0,
+        Standard = 1
+    }
 
     public class BeforeFormInstanceCreateEventArgs : EventArgs
     {
-        public BeforeFormInstanceCreateEventArgs(object explorerObj, object inspectorObj) { ExplorerObj = explorerObj; InspectorObj = inspectorObj; }
+        public BeforeFormInstanceCreateEventArgs(object explorerObj, object inspectorObj)
+        {
+            ExplorerObj = explorerObj;
+            InspectorObj = inspectorObj;
+        }
+
         public object ExplorerObj { get; }
+
         public object InspectorObj { get; }
+
         public bool Cancel { get; set; }
     }
 
     public class ErrorEventArgs : EventArgs
     {
-        public ErrorEventArgs(Exception exception) { Exception = exception; }
+        public ErrorEventArgs(Exception exception)
+        {
+            Exception = exception;
+        }
+
         public Exception Exception { get; }
+
         public bool Handled { get; set; }
     }
 
@@ -42,12 +89,18 @@ namespace AddinExpress.OL
 
     public class ADXOlFormsManager : Component
     {
-        public ADXOlFormsManager(IContainer container) { container?.Add(this); Items = new ADXOlFormsCollection(this); }
+        public ADXOlFormsManager(IContainer container)
+        {
+            container?.Add(this);
+            Items = new ADXOlFormsCollection(this);
+        }
 
         public ADXOlFormsCollection Items { get; }
+
         public ADXAddinModule Owner { get; private set; }
 
         public event ADXOlBeforeFormInstanceCreate_EventHandler ADXBeforeFormInstanceCreate;
+
         public event ADXOlFormsManagerError_EventHandler OnError;
 
         public void SetOwner(ADXAddinModule owner) => Owner = owner;
@@ -64,47 +117,70 @@ namespace AddinExpress.OL
         {
             var args = new ErrorEventArgs(ex);
             OnError?.Invoke(this, args);
-            if (!args.Handled) throw ex;
+            if (!args.Handled)
+            {
+                throw ex;
+            }
         }
     }
 
     public class ADXOlFormsCollection : Collection<ADXOlFormsCollectionItem>
     {
-        private readonly ADXOlFormsManager manager;
-        internal ADXOlFormsCollection(ADXOlFormsManager manager) { this.manager = manager; }
+        private readonly ADXOlFormsManager _manager;
+
+        internal ADXOlFormsCollection(ADXOlFormsManager manager)
+        {
+            _manager = manager;
+        }
 
         protected override void InsertItem(int index, ADXOlFormsCollectionItem item)
         {
-            item.Manager = manager;
+            item.Manager = _manager;
             base.InsertItem(index, item);
         }
     }
 
     public class ADXOlFormsCollectionItem : Component
     {
-        private readonly List<ADXOlForm> instances = new List<ADXOlForm>();
+        private readonly List<ADXOlForm> _instances = new List<ADXOlForm>();
 
-        public ADXOlFormsCollectionItem(IContainer container) { container?.Add(this); }
+        public ADXOlFormsCollectionItem(IContainer container)
+        {
+            container?.Add(this);
+        }
 
         internal ADXOlFormsManager Manager { get; set; }
+
         public ADXOlCachingStrategy Cached { get; set; }
+
         public bool Enabled { get; set; } = true;
+
         public ADXOlExplorerItemTypes ExplorerItemTypes { get; set; }
+
         public ADXOlExplorerLayout ExplorerLayout { get; set; }
+
         public string FormClassName { get; set; }
+
         public ADXOlInspectorItemTypes InspectorItemTypes { get; set; }
+
         public ADXOlInspectorLayout InspectorLayout { get; set; }
+
         public ADXOlInspectorMode InspectorMode { get; set; }
+
         public bool IsHiddenStateAllowed { get; set; }
+
         public bool IsMinimizedStateAllowed { get; set; }
+
         public ADXRegionBorderStyle RegionBorder { get; set; }
+
         public ADXOlSplitterBehavior Splitter { get; set; }
 
-        public int FormInstanceCount => instances.Count;
-        public ADXOlForm FormInstances(int index) => instances[index];
+        public int FormInstanceCount => _instances.Count;
+
+        public ADXOlForm FormInstances(int index) => _instances[index];
 
         /// <summary>The form region shown in this Outlook window, or Nothing.</summary>
-        public ADXOlForm GetForm(object window) => instances.FirstOrDefault(f => ReferenceEquals(f.ExplorerObj ?? f.InspectorObj, window));
+        public ADXOlForm GetForm(object window) => _instances.FirstOrDefault(f => ReferenceEquals(f.ExplorerObj ?? f.InspectorObj, window));
 
         /// <summary>The form region of the active window, or Nothing.</summary>
         public ADXOlForm GetCurrentForm()
@@ -116,32 +192,51 @@ namespace AddinExpress.OL
         /// <summary>Creates the form region in the window, unless there is one or ADXBeforeFormInstanceCreate cancels it.</summary>
         public void ApplyTo(object window)
         {
-            if (!Enabled || window == null || GetForm(window) != null) return;
+            if (!Enabled || window == null || GetForm(window) != null)
+            {
+                return;
+            }
             var explorer = window as Outlook.Explorer;
             var inspector = window as Outlook.Inspector;
-            if (!Manager.BeforeFormInstanceCreate(explorer, inspector)) return;
+            if (!Manager.BeforeFormInstanceCreate(explorer, inspector))
+            {
+                return;
+            }
             try
             {
                 var owner = Manager.Owner;
                 var form = (ADXOlForm)Activator.CreateInstance(owner.GetType().Assembly.GetType(FormClassName, true));
                 form.Attach(this, owner, explorer, inspector);
-                instances.Add(form);
+                _instances.Add(form);
                 form.RaiseBeforeFormShow();
             }
-            catch (Exception ex) { Manager.RaiseError(ex); }
+            catch (Exception ex)
+            {
+                Manager.RaiseError(ex);
+            }
         }
     }
 
     public class ADXPostMessageReceivedEventArgs : EventArgs
     {
-        public ADXPostMessageReceivedEventArgs(IntPtr wParam, object lParam) { WParam = wParam; LParam = lParam; }
+        public ADXPostMessageReceivedEventArgs(IntPtr wParam, object lParam)
+        {
+            WParam = wParam;
+            LParam = lParam;
+        }
+
         public IntPtr WParam { get; }
+
         public object LParam { get; }
     }
 
     public class ADXFolderSwitchEventArgs : EventArgs
     {
-        public ADXFolderSwitchEventArgs(object folderObj) { FolderObj = folderObj; }
+        public ADXFolderSwitchEventArgs(object folderObj)
+        {
+            FolderObj = folderObj;
+        }
+
         public object FolderObj { get; }
     }
 
@@ -153,15 +248,23 @@ namespace AddinExpress.OL
     public class ADXOlForm : Form
     {
         public ADXOlFormsCollectionItem Item { get; private set; }
+
         public ADXAddinModule AddinModule { get; private set; }
+
         public object OutlookAppObj => AddinModule?.HostApplication;
+
         public object ExplorerObj { get; private set; }
+
         public object InspectorObj { get; private set; }
+
         public IntPtr CurrentOutlookWindowHandle => AddinModule?.GetOutlookWindowHandle(ExplorerObj ?? InspectorObj) ?? IntPtr.Zero;
+
         public int DPI => (int)Math.Round(AutoScaleDimensions.Height > 0 ? 96f * CurrentAutoScaleDimensions.Height / AutoScaleDimensions.Height : 96f);
 
         public event ADXPostMessageReceived_EventHandler ADXPostMessageReceived;
+
         public event ADXFolderSwitch_EventHandler ADXFolderSwitch;
+
         public event ADXBeforeFormShow_EventHandler ADXBeforeFormShow;
 
         internal void Attach(ADXOlFormsCollectionItem item, ADXAddinModule module, object explorer, object inspector)
@@ -174,11 +277,15 @@ namespace AddinExpress.OL
         {
             var context = SynchronizationContext.Current;
             var e = new ADXPostMessageReceivedEventArgs(wParam, lParam);
-            if (context != null) context.Post(_ => ADXPostMessageReceived?.Invoke(this, e), null);
+            if (context != null)
+            {
+                context.Post(_ => ADXPostMessageReceived?.Invoke(this, e), null);
+            }
             else ADXPostMessageReceived?.Invoke(this, e);
         }
 
         public void RaiseFolderSwitch(object folder) => ADXFolderSwitch?.Invoke(this, new ADXFolderSwitchEventArgs(folder));
+
         public void RaiseBeforeFormShow() => ADXBeforeFormShow?.Invoke();
     }
 }

@@ -13,7 +13,11 @@ namespace AddinExpress.MSO
 
     public class ADXOlItemSendEventArgs : ADXCancelEventArgs
     {
-        public ADXOlItemSendEventArgs(object item) { Item = item; }
+        public ADXOlItemSendEventArgs(object item)
+        {
+            Item = item;
+        }
+
         public object Item { get; }
     }
 
@@ -27,56 +31,164 @@ namespace AddinExpress.MSO
 
     public class ADXOutlookAppEvents : Component
     {
-        public ADXOutlookAppEvents(IContainer container) { container?.Add(this); }
+        public ADXOutlookAppEvents(IContainer container)
+        {
+            container?.Add(this);
+        }
 
         /// <summary>Events go to the handlers only while Enabled.</summary>
         public bool Enabled { get; set; } = true;
+
         public HandledOutlookEvents HandleEvents { get; set; }
 
         public class HandledOutlookEvents
         {
             public HandledOutlookEvents(bool handleItemEvents, bool handleFolderEvents)
-            { HandleItemEvents = handleItemEvents; HandleFolderEvents = handleFolderEvents; }
-            public bool HandleItemEvents { get; }
-            public bool HandleFolderEvents { get; }
+            {
+            }
         }
 
         public event EventHandler Startup;
+
         public event EventHandler Quit;
+
         public event ADXOlItemSend_EventHandler ItemSend;
+
         public event ADXOlNewMailEx_EventHandler NewMailEx;
+
         public event ADXOlInspector_EventHandler InspectorActivate;
+
         public event ADXOlInspector_EventHandler InspectorClose;
+
         public event ADXOlExplorer_EventHandler ExplorerActivate;
+
         public event ADXOlExplorer_EventHandler ExplorerSelectionChange;
+
         public event ADXOlExplorer_EventHandler ExplorerFolderSwitch;
+
         public event ADXOlExplorer_EventHandler ExplorerClose;
+
         public event ADXOlInlineResponseEx_EventHandler ExplorerInlineResponseEx;
+
         public event ADXOlInlineResponseCloseEx_EventHandler ExplorerInlineResponseCloseEx;
+
         public event ADXOlSearch_EventHandler AdvancedSearchComplete;
+
         public event ADXOlSearch_EventHandler AdvancedSearchStopped;
 
-        public void RaiseStartup() { if (Enabled) Startup?.Invoke(this, EventArgs.Empty); }
-        public void RaiseQuit() { if (Enabled) Quit?.Invoke(this, EventArgs.Empty); }
+        public void RaiseStartup()
+        {
+            if (Enabled)
+            {
+                Startup?.Invoke(this, EventArgs.Empty);
+            }
+        }
+
+        public void RaiseQuit()
+        {
+            if (Enabled)
+            {
+                Quit?.Invoke(this, EventArgs.Empty);
+            }
+        }
 
         /// <summary>Returns True when a handler cancelled the send.</summary>
         public bool RaiseItemSend(object item)
         {
             var e = new ADXOlItemSendEventArgs(item);
-            if (Enabled) ItemSend?.Invoke(this, e);
+            if (Enabled)
+            {
+                ItemSend?.Invoke(this, e);
+            }
             return e.Cancel;
         }
 
-        public void RaiseNewMailEx(string entryIDCollection) { if (Enabled) NewMailEx?.Invoke(this, entryIDCollection); }
-        public void RaiseInspectorActivate(object inspector, string folderName) { if (Enabled) InspectorActivate?.Invoke(this, inspector, folderName); }
-        public void RaiseInspectorClose(object inspector, string folderName) { if (Enabled) InspectorClose?.Invoke(this, inspector, folderName); }
-        public void RaiseExplorerActivate(object explorer) { if (Enabled) ExplorerActivate?.Invoke(this, explorer); }
-        public void RaiseExplorerSelectionChange(object explorer) { if (Enabled) ExplorerSelectionChange?.Invoke(this, explorer); }
-        public void RaiseExplorerFolderSwitch(object explorer) { if (Enabled) ExplorerFolderSwitch?.Invoke(this, explorer); }
-        public void RaiseExplorerClose(object explorer) { if (Enabled) ExplorerClose?.Invoke(this, explorer); }
-        public void RaiseExplorerInlineResponseEx(object itemObject, object sourceObject) { if (Enabled) ExplorerInlineResponseEx?.Invoke(this, itemObject, sourceObject); }
-        public void RaiseExplorerInlineResponseCloseEx(object sourceObject) { if (Enabled) ExplorerInlineResponseCloseEx?.Invoke(this, sourceObject); }
-        public void RaiseAdvancedSearchComplete(object search) { if (Enabled) AdvancedSearchComplete?.Invoke(this, search); }
-        public void RaiseAdvancedSearchStopped(object search) { if (Enabled) AdvancedSearchStopped?.Invoke(this, search); }
+        public void RaiseNewMailEx(string entryIDCollection)
+        {
+            if (Enabled)
+            {
+                NewMailEx?.Invoke(this, entryIDCollection);
+            }
+        }
+
+        public void RaiseInspectorActivate(object inspector, string folderName)
+        {
+            if (Enabled)
+            {
+                InspectorActivate?.Invoke(this, inspector, folderName);
+            }
+        }
+
+        public void RaiseInspectorClose(object inspector, string folderName)
+        {
+            if (Enabled)
+            {
+                InspectorClose?.Invoke(this, inspector, folderName);
+            }
+        }
+
+        public void RaiseExplorerActivate(object explorer)
+        {
+            if (Enabled)
+            {
+                ExplorerActivate?.Invoke(this, explorer);
+            }
+        }
+
+        public void RaiseExplorerSelectionChange(object explorer)
+        {
+            if (Enabled)
+            {
+                ExplorerSelectionChange?.Invoke(this, explorer);
+            }
+        }
+
+        public void RaiseExplorerFolderSwitch(object explorer)
+        {
+            if (Enabled)
+            {
+                ExplorerFolderSwitch?.Invoke(this, explorer);
+            }
+        }
+
+        public void RaiseExplorerClose(object explorer)
+        {
+            if (Enabled)
+            {
+                ExplorerClose?.Invoke(this, explorer);
+            }
+        }
+
+        public void RaiseExplorerInlineResponseEx(object itemObject, object sourceObject)
+        {
+            if (Enabled)
+            {
+                ExplorerInlineResponseEx?.Invoke(this, itemObject, sourceObject);
+            }
+        }
+
+        public void RaiseExplorerInlineResponseCloseEx(object sourceObject)
+        {
+            if (Enabled)
+            {
+                ExplorerInlineResponseCloseEx?.Invoke(this, sourceObject);
+            }
+        }
+
+        public void RaiseAdvancedSearchComplete(object search)
+        {
+            if (Enabled)
+            {
+                AdvancedSearchComplete?.Invoke(this, search);
+            }
+        }
+
+        public void RaiseAdvancedSearchStopped(object search)
+        {
+            if (Enabled)
+            {
+                AdvancedSearchStopped?.Invoke(this, search);
+            }
+        }
     }
 }

@@ -16,69 +16,154 @@ namespace AddinExpress.MSO
 
     public abstract class ADXOutlookItemEvents : IDisposable
     {
-        private static readonly List<ADXOutlookItemEvents> connected = new List<ADXOutlookItemEvents>();
+        private static readonly List<ADXOutlookItemEvents> _connected = new List<ADXOutlookItemEvents>();
 
-        protected ADXOutlookItemEvents(ADXAddinModule module) { Module = module; }
+        protected ADXOutlookItemEvents(ADXAddinModule module)
+        {
+            Module = module;
+        }
 
         public ADXAddinModule Module { get; }
+
         public object ItemObj { get; private set; }
+
         public bool IsConnected => ItemObj != null;
 
         /// <summary>The sinks now connected to the item, for the runner to deliver the item's events to.</summary>
         public static ADXOutlookItemEvents[] SinksOf(object item)
         {
-            lock (connected) return connected.Where(s => ReferenceEquals(s.ItemObj, item)).ToArray();
+            lock (_connected) return _connected.Where(s => ReferenceEquals(s.ItemObj, item)).ToArray();
         }
 
         public bool ConnectTo(object anItem, bool eventClassReleasesComObject)
         {
-            if (anItem == null) return false;
+            if (anItem == null)
+            {
+                return false;
+            }
             RemoveConnection();
             ItemObj = anItem;
-            lock (connected) connected.Add(this);
+            lock (_connected) _connected.Add(this);
             return true;
         }
 
         public void RemoveConnection()
         {
-            lock (connected) connected.Remove(this);
+            lock (_connected) _connected.Remove(this);
             ItemObj = null;
         }
 
         public void Dispose() => RemoveConnection();
 
-        public virtual void ProcessAttachmentAdd(object attachment) { }
-        public virtual void ProcessAttachmentRead(object attachment) { }
-        public virtual void ProcessAttachmentRemove(object attachment) { }
-        public virtual void ProcessBeforeAttachmentSave(object attachment, ADXCancelEventArgs e) { }
-        public virtual void ProcessBeforeAttachmentAdd(object attachment, ADXCancelEventArgs e) { }
-        public virtual void ProcessBeforeAttachmentPreview(object attachment, ADXCancelEventArgs e) { }
-        public virtual void ProcessBeforeAttachmentRead(object attachment, ADXCancelEventArgs e) { }
-        public virtual void ProcessBeforeAttachmentWriteToTempFile(object attachment, ADXCancelEventArgs e) { }
-        public virtual void ProcessBeforeCheckNames(ADXCancelEventArgs e) { }
-        public virtual void ProcessClose(ADXCancelEventArgs e) { }
-        public virtual void ProcessOpen(ADXCancelEventArgs e) { }
-        public virtual void ProcessSend(ADXCancelEventArgs e) { }
-        public virtual void ProcessWrite(ADXCancelEventArgs e) { }
-        public virtual void ProcessBeforeAutoSave(ADXCancelEventArgs e) { }
-        public virtual void ProcessCustomAction(object action, object response, ADXCancelEventArgs e) { }
-        public virtual void ProcessCustomPropertyChange(string name) { }
-        public virtual void ProcessPropertyChange(string name) { }
-        public virtual void ProcessForward(object forward, ADXCancelEventArgs e) { }
-        public virtual void ProcessReply(object response, ADXCancelEventArgs e) { }
-        public virtual void ProcessReplyAll(object response, ADXCancelEventArgs e) { }
-        public virtual void ProcessRead() { }
-        public virtual void ProcessUnload() { }
-        public virtual void ProcessBeforeRead() { }
-        public virtual void ProcessAfterWrite() { }
-        public virtual void ProcessBeforeDelete(object item, ADXCancelEventArgs e) { }
+        public virtual void ProcessAttachmentAdd(object attachment)
+        {
+        }
+
+        public virtual void ProcessAttachmentRead(object attachment)
+        {
+        }
+
+        public virtual void ProcessAttachmentRemove(object attachment)
+        {
+        }
+
+        public virtual void ProcessBeforeAttachmentSave(object attachment, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessBeforeAttachmentAdd(object attachment, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessBeforeAttachmentPreview(object attachment, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessBeforeAttachmentRead(object attachment, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessBeforeAttachmentWriteToTempFile(object attachment, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessBeforeCheckNames(ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessClose(ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessOpen(ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessSend(ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessWrite(ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessBeforeAutoSave(ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessCustomAction(object action, object response, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessCustomPropertyChange(string name)
+        {
+        }
+
+        public virtual void ProcessPropertyChange(string name)
+        {
+        }
+
+        public virtual void ProcessForward(object forward, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessReply(object response, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessReplyAll(object response, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void ProcessRead()
+        {
+        }
+
+        public virtual void ProcessUnload()
+        {
+        }
+
+        public virtual void ProcessBeforeRead()
+        {
+        }
+
+        public virtual void ProcessAfterWrite()
+        {
+        }
+
+        public virtual void ProcessBeforeDelete(object item, ADXCancelEventArgs e)
+        {
+        }
     }
 
     public abstract class ADXOutlookItemsEvents : IDisposable
     {
-        private Outlook.MAPIFolder folder;
+        private Outlook.MAPIFolder _folder;
 
-        protected ADXOutlookItemsEvents(ADXAddinModule module) { Module = module; }
+        protected ADXOutlookItemsEvents(ADXAddinModule module)
+        {
+            Module = module;
+        }
 
         public ADXAddinModule Module { get; }
 
@@ -87,31 +172,50 @@ namespace AddinExpress.MSO
         {
             RemoveConnection();
             var app = (Outlook._Application)Module.HostApplication;
-            folder = app.Session.GetDefaultFolder((Outlook.OlDefaultFolders)(int)folderType);
-            folder.Items.ItemAdd += OnItemAdd;
-            folder.Items.ItemChange += OnItemChange;
-            folder.Items.ItemRemove += OnItemRemove;
+            _folder = app.Session.GetDefaultFolder((Outlook.OlDefaultFolders)(int)folderType);
+            _folder.Items.ItemAdd += OnItemAdd;
+            _folder.Items.ItemChange += OnItemChange;
+            _folder.Items.ItemRemove += OnItemRemove;
         }
 
         public void RemoveConnection()
         {
-            if (folder == null) return;
-            folder.Items.ItemAdd -= OnItemAdd;
-            folder.Items.ItemChange -= OnItemChange;
-            folder.Items.ItemRemove -= OnItemRemove;
-            folder = null;
+            if (_folder == null)
+            {
+                return;
+            }
+            _folder.Items.ItemAdd -= OnItemAdd;
+            _folder.Items.ItemChange -= OnItemChange;
+            _folder.Items.ItemRemove -= OnItemRemove;
+            _folder = null;
         }
 
         public void Dispose() => RemoveConnection();
 
-        private void OnItemAdd(object item) => ItemAdd(item, folder);
-        private void OnItemChange(object item) => ItemChange(item, folder);
-        private void OnItemRemove() => ItemRemove(folder);
+        private void OnItemAdd(object item) => ItemAdd(item, _folder);
 
-        public virtual void ItemAdd(object item, object sourceFolder) { }
-        public virtual void ItemChange(object item, object sourceFolder) { }
-        public virtual void ItemRemove(object sourceFolder) { }
-        public virtual void BeforeFolderMove(object moveTo, object sourceFolder, ADXCancelEventArgs e) { }
-        public virtual void BeforeItemMove(object item, object moveTo, object sourceFolder, ADXCancelEventArgs e) { }
+        private void OnItemChange(object item) => ItemChange(item, _folder);
+
+        private void OnItemRemove() => ItemRemove(_folder);
+
+        public virtual void ItemAdd(object item, object sourceFolder)
+        {
+        }
+
+        public virtual void ItemChange(object item, object sourceFolder)
+        {
+        }
+
+        public virtual void ItemRemove(object sourceFolder)
+        {
+        }
+
+        public virtual void BeforeFolderMove(object moveTo, object sourceFolder, ADXCancelEventArgs e)
+        {
+        }
+
+        public virtual void BeforeItemMove(object item, object moveTo, object sourceFolder, ADXCancelEventArgs e)
+        {
+        }
     }
 }

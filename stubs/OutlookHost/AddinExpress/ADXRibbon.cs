@@ -5,19 +5,31 @@ using System;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace AddinExpress.MSO
 {
     [Flags]
-    public enum ADXRibbons { msrOutlookMailRead = 0x100, msrOutlookMailCompose = 0x200, msrOutlookExplorer = 0x4000000 }
+    public enum ADXRibbons
+    {
+        msrOutlookMailRead = 0x100,
+        msrOutlookMailCompose = 0x200,
+        msrOutlookExplorer = 0x4000000
+    }
 
-    public enum ADXRibbonXControlSize { Regular = 0, Large = 1 }
+    public enum ADXRibbonXControlSize
+    {
+        Regular = 0,
+        Large = 1
+    }
 
     public enum ADXRibbonControlPropertyType
     {
-        ADXRibbonControlPropertyType_Enabled = 1, ADXRibbonControlPropertyType_Visible = 2,
-        ADXRibbonControlPropertyType_Caption = 3, ADXRibbonControlPropertyType_Pressed = 4
+        ADXRibbonControlPropertyType_Enabled = 1,
+        ADXRibbonControlPropertyType_Visible = 2,
+        ADXRibbonControlPropertyType_Caption = 3,
+        ADXRibbonControlPropertyType_Pressed = 4
     }
 
     /// <summary>The control a ribbon callback comes from, and the window (Explorer or Inspector) it sits in.</summary>
@@ -25,30 +37,47 @@ namespace AddinExpress.MSO
     {
         object Context { get; }
         string Id { get; }
-        string Tag { get; }
     }
 
     public class ADXRibbonControlContext : IRibbonControl
     {
-        public ADXRibbonControlContext(string id, object context) { Id = id; Context = context; }
+        public ADXRibbonControlContext(string id, object context)
+        {
+            Id = id;
+            Context = context;
+        }
+
         public object Context { get; }
+
         public string Id { get; }
-        public string Tag => "";
     }
 
     public class ADXRibbonPropertyChangingEventArgs : EventArgs
     {
         public ADXRibbonPropertyChangingEventArgs(ADXRibbonControlPropertyType propertyType, object value, object context)
-        { PropertyType = propertyType; Value = value; Context = context; }
+        {
+            PropertyType = propertyType;
+            Value = value;
+            Context = context;
+        }
+
         public ADXRibbonControlPropertyType PropertyType { get; }
+
         public object Value { get; set; }
+
         public object Context { get; }
     }
 
     public class ADXRibbonBeforeLoadEventArgs : EventArgs
     {
-        public ADXRibbonBeforeLoadEventArgs(string ribbonId, string xml) { RibbonID = ribbonId; Xml = xml; }
+        public ADXRibbonBeforeLoadEventArgs(string ribbonId, string xml)
+        {
+            RibbonID = ribbonId;
+            Xml = xml;
+        }
+
         public string RibbonID { get; }
+
         public string Xml { get; set; }
     }
 
@@ -62,15 +91,29 @@ namespace AddinExpress.MSO
     /// <summary>What every ribbon component shares: its id, the ribbons it shows on, its child controls.</summary>
     public abstract class ADXRibbonComponent : Component
     {
-        protected ADXRibbonComponent() { }
-        protected ADXRibbonComponent(IContainer container) { container?.Add(this); }
+        protected ADXRibbonComponent()
+        {
+        }
+
+        protected ADXRibbonComponent(IContainer container)
+        {
+            container?.Add(this);
+        }
+
         public string Id { get; set; }
+
         public string IdMso { get; set; }
+
         public string Caption { get; set; }
+
         public ADXRibbons Ribbons { get; set; }
+
         public bool Visible { get; set; } = true;
+
         public bool Enabled { get; set; } = true;
+
         public Color ImageTransparentColor { get; set; }
+
         public ADXRibbonControlCollection Controls { get; } = new ADXRibbonControlCollection();
 
         public event ADXRibbonPropertyChanging_EventHandler PropertyChanging;
@@ -86,28 +129,65 @@ namespace AddinExpress.MSO
 
     public class ADXRibbonTab : ADXRibbonComponent
     {
-        public ADXRibbonTab() { }
-        public ADXRibbonTab(IContainer container) : base(container) { }
-        public int InvalidateCount { get; private set; }
-        public void Invalidate() => InvalidateCount++;
+        public ADXRibbonTab()
+        {
+        }
+
+        public ADXRibbonTab(IContainer container) : base(container)
+        {
+        }
+
+        /// <summary>Office asks again for the Visible and Enabled state of the tab's controls, in the active window.</summary>
+        public void Invalidate()
+        {
+            var context = ((Microsoft.Office.Interop.Outlook._Application)ADXAddinModule.CurrentInstance?.HostApplication)?.ActiveWindow();
+            Refresh(this, context);
+        }
+
+        private static void Refresh(ADXRibbonComponent component, object context)
+        {
+            foreach (var control in component.Controls.OfType<ADXRibbonComponent>())
+            {
+                control.Visible = (bool)control.RaisePropertyChanging(ADXRibbonControlPropertyType.ADXRibbonControlPropertyType_Visible, control.Visible, context);
+                control.Enabled = (bool)control.RaisePropertyChanging(ADXRibbonControlPropertyType.ADXRibbonControlPropertyType_Enabled, control.Enabled, context);
+                Refresh(control, context);
+            }
+        }
     }
 
     public class ADXRibbonGroup : ADXRibbonComponent
     {
-        public ADXRibbonGroup() { }
-        public ADXRibbonGroup(IContainer container) : base(container) { }
+        public ADXRibbonGroup()
+        {
+        }
+
+        public ADXRibbonGroup(IContainer container) : base(container)
+        {
+        }
+
         public bool AutoScale { get; set; }
     }
 
     public class ADXRibbonButton : ADXRibbonComponent
     {
-        public ADXRibbonButton() { }
-        public ADXRibbonButton(IContainer container) : base(container) { }
+        public ADXRibbonButton()
+        {
+        }
+
+        public ADXRibbonButton(IContainer container) : base(container)
+        {
+        }
+
         public int Image { get; set; } = -1;
+
         public ImageList ImageList { get; set; }
+
         public Image Glyph { get; set; }
+
         public string ScreenTip { get; set; }
+
         public string SuperTip { get; set; }
+
         public ADXRibbonXControlSize Size { get; set; }
 
         public event ADXRibbonOnAction_EventHandler OnClick;
@@ -117,8 +197,14 @@ namespace AddinExpress.MSO
 
     public class ADXRibbonCheckBox : ADXRibbonComponent
     {
-        public ADXRibbonCheckBox() { }
-        public ADXRibbonCheckBox(IContainer container) : base(container) { }
+        public ADXRibbonCheckBox()
+        {
+        }
+
+        public ADXRibbonCheckBox(IContainer container) : base(container)
+        {
+        }
+
         public bool Pressed { get; set; }
 
         public event ADXRibbonOnAction_EventHandler OnClick;
@@ -133,20 +219,32 @@ namespace AddinExpress.MSO
 
     public class ADXBackstageView : ADXRibbonComponent
     {
-        public ADXBackstageView() { }
-        public ADXBackstageView(IContainer container) : base(container) { }
+        public ADXBackstageView()
+        {
+        }
+
+        public ADXBackstageView(IContainer container) : base(container)
+        {
+        }
 
         public event ADXBackstageShowHide_EventHandler OnShow;
+
         public event ADXBackstageShowHide_EventHandler OnHide;
 
         public void RaiseOnShow(object context) => OnShow?.Invoke(this, context);
+
         public void RaiseOnHide(object context) => OnHide?.Invoke(this, context);
     }
 
     public class ADXBackstageFastCommandButton : ADXRibbonComponent
     {
-        public ADXBackstageFastCommandButton() { }
-        public ADXBackstageFastCommandButton(IContainer container) : base(container) { }
+        public ADXBackstageFastCommandButton()
+        {
+        }
+
+        public ADXBackstageFastCommandButton(IContainer container) : base(container)
+        {
+        }
 
         public event ADXBackstageClick_EventHandler OnClick;
 

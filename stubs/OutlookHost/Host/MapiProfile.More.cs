@@ -11,6 +11,10 @@ namespace OutlookHost
 
         public string ExchangeMailboxServerName { get; set; } = "";
 
+        public string ExchangeMailboxServerVersion { get; set; } = "";
+
+        public RDOExchangeConnectionProperties ExchangeConnectionProperties { get; } = new RDOExchangeConnectionProperties();
+
         public RDOAddressEntry CurrentUser { get; set; }
 
         public RDOAddressBook AddressBook { get; } = new RDOAddressBook();

@@ -4,39 +4,48 @@ using System.Collections.Generic;
 
 namespace Microsoft.Office.Core
 {
-    public enum MsoAppLanguageID { msoLanguageIDInstall = 1, msoLanguageIDUI = 2, msoLanguageIDHelp = 3 }
+    public enum MsoAppLanguageID
+    {
+        msoLanguageIDInstall = 1,
+        msoLanguageIDUI = 2,
+        msoLanguageIDHelp = 3
+    }
 
     public class LanguageSettings
     {
-        private readonly Dictionary<MsoAppLanguageID, int> ids = new Dictionary<MsoAppLanguageID, int>();
+        private readonly Dictionary<MsoAppLanguageID, int> _ids = new Dictionary<MsoAppLanguageID, int>();
 
         /// <summary>Starts every language as the given LCID (1033 is en-US).</summary>
         public LanguageSettings(int lcid = 1033)
         {
-            ids[MsoAppLanguageID.msoLanguageIDInstall] = ids[MsoAppLanguageID.msoLanguageIDUI] = ids[MsoAppLanguageID.msoLanguageIDHelp] = lcid;
+            _ids[MsoAppLanguageID.msoLanguageIDInstall] = _ids[MsoAppLanguageID.msoLanguageIDUI] = _ids[MsoAppLanguageID.msoLanguageIDHelp] = lcid;
         }
 
-        public int LanguageID(MsoAppLanguageID id) => ids[id];
+        public int LanguageID(MsoAppLanguageID id) => _ids[id];
     }
 
     public class COMAddIn
     {
         public string ProgId { get; set; }
+
         public string Description { get; set; }
+
         public string Guid { get; set; }
+
         public bool Connect { get; set; }
+
         public int Creator { get; set; }
     }
 
     /// <summary>The add-ins registered with the host; Item is 1-based or takes a ProgId.</summary>
     public class COMAddIns
     {
-        private readonly List<COMAddIn> list = new List<COMAddIn>();
+        private readonly List<COMAddIn> _list = new List<COMAddIn>();
 
-        public int Count => list.Count;
+        public int Count => _list.Count;
 
-        public COMAddIn Item(object index) => index is string progId ? list.Find(a => a.ProgId == progId) : list[System.Convert.ToInt32(index) - 1];
+        public COMAddIn Item(object index) => index is string progId ? _list.Find(a => a.ProgId == progId) : _list[System.Convert.ToInt32(index) - 1];
 
-        public void Add(COMAddIn addIn) => list.Add(addIn);
+        public void Add(COMAddIn addIn) => _list.Add(addIn);
     }
 }

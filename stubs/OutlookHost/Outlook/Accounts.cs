@@ -40,7 +40,5 @@ namespace Microsoft.Office.Interop.Outlook
             : RdoAccount.AccountType == rdoAccountType.atPOP3 ? OlAccountType.olPop3 : OlAccountType.olOtherAccount;
 
         public Recipient CurrentUser => RdoAccount.CurrentUser == null ? null : new Recipient(RdoAccount.CurrentUser);
-
-        public string SmtpAddress => RdoAccount.CurrentUser?.SMTPAddress;
     }
 }

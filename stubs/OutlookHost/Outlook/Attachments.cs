@@ -1,7 +1,6 @@
 // Stand-in for Outlook's attachments (Attachments, Attachment): views of the message's attachments.
 using System;
 using System.Collections;
-using System.IO;
 using System.Linq;
 using Redemption;
 
@@ -46,7 +45,5 @@ namespace Microsoft.Office.Interop.Outlook
         public int Size => _attachment.Size;
 
         public PropertyAccessor PropertyAccessor => new PropertyAccessor(t => _attachment.Fields[t], (t, v) => _attachment.Fields[t] = v);
-
-        public void SaveAsFile(string Path) => File.WriteAllBytes(Path, _attachment.AsArray);
     }
 }

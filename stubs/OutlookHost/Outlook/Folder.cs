@@ -34,6 +34,8 @@ namespace Microsoft.Office.Interop.Outlook
 
         public Items Items => Items.Of(Folder);
 
+        public Store Store => new Store(Folder.Store);
+
         public Folders Folders => new Folders(Folder);
 
         internal static Folder Wrap(RDOFolder folder) => folder == null ? null : new Folder(folder);
@@ -109,5 +111,22 @@ namespace Microsoft.Office.Interop.Outlook
         public IEnumerator GetEnumerator() => _folder.Items.Snapshot().Select(MAPIFolder.WrapItem).ToList().GetEnumerator();
 
         internal static Items Of(RDOFolder folder) => _byFolder.GetValue(folder, f => new Items(f));
+    }
+
+    /// <summary>A message store of the profile.</summary>
+    public partial class Store
+    {
+        private readonly RDOStore _store;
+
+        internal Store(RDOStore store)
+        {
+            _store = store;
+        }
+
+        public string DisplayName => _store.Name;
+
+        public string StoreID => _store.EntryID;
+
+        public MAPIFolder GetRootFolder() => MAPIFolder.Wrap(_store.IPMRootFolder);
     }
 }

@@ -81,6 +81,15 @@ namespace Microsoft.Office.Interop.Outlook
             }
         }
 
+        /// <summary>Opens the item in an inspector of the running Outlook, which becomes the active window.</summary>
+        public void Display(object Modal = null) => Host.Activate(GetInspector);
+
+        /// <summary>The inspector showing the item (a new one when none is open).</summary>
+        public Inspector GetInspector =>
+            Host.Inspectors.List.FirstOrDefault(i => (i.CurrentItem as MailItem)?.EntryID == EntryID) ?? new Inspector(this);
+
+        private static Application Host => (Application)ADXAddinModule.CurrentInstance.HostApplication;
+
         /// <summary>Sends the saved item: it goes to Sent Items (ItemAdd there follows).</summary>
         public void Send()
         {
@@ -162,6 +171,20 @@ namespace Microsoft.Office.Interop.Outlook
     public partial class MeetingItem
     {
         public string MessageClass => Message.MessageClass;
+
+        public string SenderName => Message.SenderName;
+
+        public string SenderEmailAddress => Message.SenderEmailAddress;
+
+        public string HTMLBody => Message.HTMLBody;
+
+        public OlBodyFormat BodyFormat => (OlBodyFormat)Message.BodyFormat;
+
+        public Attachments Attachments => new Attachments(Message.Attachments);
+
+        public PropertyAccessor PropertyAccessor => new PropertyAccessor(t => Message.Fields[t], (t, v) => Message.Fields[t] = v);
+
+        public Account SendUsingAccount => Message.Account == null ? null : new Account(Message.Account);
 
         public object Parent => MAPIFolder.Wrap(Message.Parent);
 

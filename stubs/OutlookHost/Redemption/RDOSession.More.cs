@@ -27,6 +27,15 @@ namespace Redemption
 
         public bool Offline => Profile.Offline;
 
+        public string ExchangeMailboxServerVersion => Profile.ExchangeMailboxServerVersion;
+
+        public RDOExchangeConnectionProperties ExchangeConnectionProperties => Profile.ExchangeConnectionProperties;
+
+        /// <summary>The version of the MAPI system (this stand-in's).</summary>
+        public string MAPIVersion => typeof(RDOSession).Assembly.GetName().Version.ToString();
+
+        public dynamic GetRDOObjectFromOutlookObject(object OutlookObject, object ShareMapiObject) => GetRDOObjectFromOutlookObject(OutlookObject);
+
         public RDOFolder GetDefaultFolder(rdoDefaultFolders FolderType) => Stores.DefaultStore.GetDefaultFolder(FolderType);
 
         public RDOMail GetMessageFromID(string EntryIDMessage, object EntryIDStore = null, object Flags = null)
@@ -40,5 +49,23 @@ namespace Redemption
 
         /// <summary>Entry IDs are hex strings here; two name the same object when they match without regard to case.</summary>
         public bool CompareEntryIDs(string EntryID1, string EntryID2) => string.Equals(EntryID1, EntryID2, StringComparison.OrdinalIgnoreCase);
+    }
+
+    /// <summary>How the profile reaches its Exchange server over HTTP (RPC over HTTP settings).</summary>
+    public partial class RDOExchangeConnectionProperties
+    {
+        public int ROH_AuthScheme { get; set; }
+
+        public bool ROH_HttpFirstOnFast { get; set; }
+
+        public bool ROH_HttpFirstOnSlow { get; set; }
+
+        public bool ROH_MutualAuthentication { get; set; }
+
+        public bool ROH_OnlySSL { get; set; } = true;
+
+        public string ROH_ProxyPrincipalName { get; set; } = "";
+
+        public string ROH_ProxyServer { get; set; } = "";
     }
 }
