@@ -478,7 +478,7 @@ Partial Public Class AddinModule
                             ' With the DB enabled, every status other than NotFound is processed.
                             ' With it disabled, only actionable, selected or warning-pane statuses
                             ' are.
-                            If Not Settings.DBSetting = DBEnabled.DBDisabled Then
+                            If Not Settings.DBSetting = SQLiteSetting.Off Then
                                 createLogEntry(LogEntryType.Debug, $"DB enabled - calling ProcessEmailStatus. Status: {status.Status.ToString()}, HasWarningPane: {status.HasWarningPane}, TsEmailId: {currentEmailId}")
                                 ProcessEmailStatus(kvp.Key, status)
 

@@ -80,7 +80,7 @@ Partial Public Class AddinModule
                         ' This is not awaited, so the action is marked handled even if sending the
                         ' log later fails.
                         Task.Run(Async Function()
-                                     AutoForwardBackground.sendLog(mailItem, Settings.MailiciousMailboxAlert, AlertType.MaliciousMailbox, True, True)
+                                     AutoForwardBackground.sendLog(mailItem.EntryID, mailItem.Store.EntryID, Settings.MailiciousMailboxAlert, AlertType.MaliciousMailbox, True, True)
                                  End Function)
                         handledTriggerActions.Add(tA)
 

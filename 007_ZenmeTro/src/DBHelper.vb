@@ -4,6 +4,7 @@ Imports System.Threading
 Imports Newtonsoft.Json
 Imports SQLite
 Imports Zenbetra.API.Model.Scribe.V1.Emails.Status
+Imports Zenbetra.Common.Extensions
 Imports Zenbetra.Common.Logging
 Imports ElveNix
 Imports ElveNix.Crypto

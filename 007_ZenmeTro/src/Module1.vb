@@ -85,6 +85,7 @@ Public Module Module1
     Public account_DaysToKeepOffline As Integer
     Public account_FullCachedMode As Boolean
 
+    Public storedEntryID As String = String.Empty
     Public storedUniqueEmailId As String = String.Empty
     Public storedTSMessageID As String = String.Empty
     Public storedReplyID As String = String.Empty
@@ -125,7 +126,7 @@ Public Module Module1
     ''' <summary>
     ''' The shape of Zenbetra.MAPI.Logger.createLogEntry, written to the add-in's local log.
     ''' </summary>
-    Public Sub createLogEntry(level As LogEntryType, trace As String, Optional value As String = "", Optional ex As Exception = Nothing, Optional timings As String = "", Optional trackingId As String = "")
+    Public Sub createLogEntry(level As LogEntryType, Optional trace As String = "", Optional value As String = "", Optional ex As Exception = Nothing, Optional timings As String = "", Optional trackingId As String = "")
         If Not String.IsNullOrWhiteSpace(trackingId) Then trace = $"[{trackingId}] {trace}"
         Zenbetra.MAPI.Logger.createLogEntry(My.LogManager.Local, level, trace, value, ex, timings)
     End Sub

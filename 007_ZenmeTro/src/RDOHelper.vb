@@ -772,7 +772,7 @@ Public Class RDOHelper
     Public Shared Function GetPRSearchKey(ByVal item As RDOMail) As String
         Dim resultID As String = String.Empty
         Try
-            resultID = ConvertMAPIBinaryToHexString(item.Item(PR_SEARCH_KEY))
+            resultID = ConvertMAPIBinaryToHexString(item.Item(Consts.PR_SEARCH_KEY))
         Catch ex As Exception
             resultID = String.Empty
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.Debug, "Error getting PR_SEARCH_KEY", "", ex, "", "")
@@ -784,7 +784,7 @@ Public Class RDOHelper
         Dim resultID As String = String.Empty
         Try
             Dim trackingID As String = GetSearchKeyTrackingID(item)
-            resultID = ConvertMAPIBinaryToHexString(item.Item(PR_SEARCH_KEY))
+            resultID = ConvertMAPIBinaryToHexString(item.Item(Consts.PR_SEARCH_KEY))
 
             ' An existing tracking ID that already contains the current search key is carried
             ' forward. Otherwise a new one is derived from the key. Because Contains("") is always

@@ -1079,7 +1079,7 @@ Module Syncing
 
                     If temp_updateEmailsOutput.synccode = 0 Then
                         'update successful
-                        Settings.IsAllowedToSync = temp_updateEmailsOutput.EnableSync()
+                        Settings.IsAllowedToSync = temp_updateEmailsOutput.EnableSync
                         createLogEntry(LogEntryType.Info, $"Converting flag to allow syncing from update_email response to Settings, {NameOf(temp_updateEmailsOutput.EnableSync)}: {temp_updateEmailsOutput.EnableSync}",)
 
                         ' Manual uploads never move the sync checkpoint, and the checkpoint never

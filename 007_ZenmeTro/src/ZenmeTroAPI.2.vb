@@ -236,9 +236,8 @@ Partial Module ZenmeTroAPI
         End Function
 
         ''' <summary>
-        ''' Overload that takes the bus object. It turns filters_str into filters, then passes every
-        ''' field by position to the long overload, so the argument order must match that overload's
-        ''' parameters.
+        ''' Overload that takes the bus object. It turns filters_str into filters, then checks the
+        ''' bus with CheckEmail.
         ''' </summary>
         Public Function checkEmail_new3(
             checkEmailInput As checkEmailBus,
@@ -263,41 +262,7 @@ Partial Module ZenmeTroAPI
                 ' replaced with Nothing. When filters_str is empty, the existing filters are kept.
                 checkEmailInput.filters = filters_dict
             End If
-            Return checkEmail_new3(
-                checkEmailInput.username,
-                checkEmailInput.token,
-                checkEmailInput.tenant,
-                checkEmailInput.sandpitClient,
-                checkEmailInput.emailType,
-                checkEmailInput.replyTo,
-                checkEmailInput.sender,
-                checkEmailInput.ai_recipients,
-                checkEmailInput.recip_count,
-                checkEmailInput.rb_recipients,
-                checkEmailInput.emailAttachments,
-                checkEmailInput.emailBody,
-                checkEmailInput.emailSubject,
-                checkEmailInput.attachmentTotalSize,
-                checkEmailInput.filters,
-                checkEmailInput.is_exchange,
-                checkEmailInput.API_SyncrulesDownloadString,
-                checkEmailInput.API_ExchangeUserRules,
-                checkEmailInput.attachmentData,
-                checkEmailInput.click_time,
-                checkEmailInput.req_time, checkEmailInput.replyRecipients,
-                checkEmailInput.replyID,
-                checkEmailInput.replyTsEmailId,
-                checkEmailInput.machine_name,
-                checkEmailInput.timings,
-                checkEmailInput.has_DL,
-                checkEmailInput.TS_email_Id,
-                checkEmailInput.TS_tracking_ID,
-                checkEmailInput.autocomplete,
-                checkEmailInput.method,
-                checkEmailInput.ExtractedData,
-                email,
-                ct
-            )
+            Return CheckEmail(checkEmailInput, email)
         End Function
 
     End Class

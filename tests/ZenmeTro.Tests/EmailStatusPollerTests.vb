@@ -1,0 +1,38 @@
+Imports Zenbetra.API.Model.Scribe.V1.Emails.Status
+Imports Zenbetra.Outlook.Filters
+
+Public Class EmailStatusPollerTests
+
+    Private ReadOnly _finished As New List(Of Dictionary(Of String, EmailStatus))
+
+    Private Function NewPoller(keepAlive As Boolean) As EmailStatusPoller
+        StandIn.UseStandIn()
+        Return New EmailStatusPoller(AddinModule.ZenbetraWebClient, My.LogManager.Remote, My.LogManager.Local,
+                                     Sub(data) _finished.Add(data), Function(entryId) keepAlive,
+                                     60000, 1000, 150, AppMetrics.Instance)
+    End Function
+
+    <Fact>
+    Public Sub AQueuedEmailComesBackWithItsStatusUnderItsEntryId()
+        Dim poller = NewPoller(False)
+        poller.AddRangeToQueue(New Dictionary(Of String, String) From {{"entry-1", "unknown-email-1"}})
+
+        poller.PollOnce()
+
+        Dim data = Assert.Single(_finished)
+        Assert.Equal(EmailStatusType.NotFound, data("entry-1").Status)
+        Assert.Equal(0, poller.QueuedCount)
+    End Sub
+
+    <Fact>
+    Public Sub ADelayedEmailIsNotPolledBeforeItsTime()
+        Dim poller = NewPoller(False)
+        poller.AddRangeToQueue(New Dictionary(Of String, String) From {{"entry-2", "unknown-email-2"}}, 60000)
+
+        poller.PollOnce()
+
+        Assert.Empty(_finished)
+        Assert.Equal(1, poller.QueuedCount)
+    End Sub
+
+End Class

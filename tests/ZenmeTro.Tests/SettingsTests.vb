@@ -1,0 +1,50 @@
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class SettingsTests
+
+    <Fact>
+    Public Sub SettingsComeFromTheRegistryKeyAndTheService()
+        Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
+            key.SetValue("CR_Domain", StandIn.Url)
+            key.SetValue("CR_Token", StandIn.Token)
+            key.SetValue("UserName", StandIn.User)
+        End Using
+        Module1.Settings = New ZenmeTroAPI.af.API_SettingsOutput()
+
+        Module1.get_registry_settings()
+        Module1.updateProcess()
+
+        Assert.Equal(StandIn.Url, Module1.CR_Domain)
+        Assert.Equal(StandIn.User, Module1.UserName)
+        Assert.True(Module1.Settings.HasInboundCheck)
+        Assert.True(Module1.Settings.UseNewUploadQueuing)
+        Assert.Contains("example.com", Module1.Settings.InternalDomains)
+    End Sub
+
+    <Fact>
+    Public Sub AWrongTokenLeavesTheSettingsAsTheyWere()
+        StandIn.UseStandIn()
+        Module1.CR_Token = "not-the-token"
+        Dim before = New ZenmeTroAPI.af.API_SettingsOutput()
+        Module1.Settings = before
+
+        Module1.updateProcess()
+
+        Assert.Same(before, Module1.Settings)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingRegistryValueKeepsWhatWasSet()
+        Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
+            key.DeleteValue("CR_DisableIcon", False)
+        End Using
+        Module1.CR_DisableIcon = "true"
+
+        Module1.get_registry_settings()
+
+        Assert.Equal("true", Module1.CR_DisableIcon)
+    End Sub
+
+End Class
