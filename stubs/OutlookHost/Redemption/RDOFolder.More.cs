@@ -1,5 +1,7 @@
 // Stand-in for the rest of Redemption's folder objects that the add-in calls: RDOFolder2 (the interface
 // every folder has here), the folder's path, kind, store and user fields, and its Exchange synchronizer.
+using System.Threading;
+
 namespace Redemption
 {
     public enum rdoFolderKind
@@ -41,9 +43,9 @@ namespace Redemption
 
         public rdoFolderKind FolderKind => Store.SearchRootFolder == this || Parent == Store.SearchRootFolder ? rdoFolderKind.fkSearch : rdoFolderKind.fkGeneric;
 
-        public RDOFolderFields FolderFields => _folderFields ?? (_folderFields = new RDOFolderFields());
+        public RDOFolderFields FolderFields => LazyInitializer.EnsureInitialized(ref _folderFields);
 
-        public RDOFolderSynchronizer ExchangeSynchronizer => _synchronizer ?? (_synchronizer = new RDOFolderSynchronizer(this));
+        public RDOFolderSynchronizer ExchangeSynchronizer => LazyInitializer.EnsureInitialized(ref _synchronizer, () => new RDOFolderSynchronizer(this));
     }
 
     /// <summary>The user fields defined on a folder.</summary>
@@ -88,7 +90,12 @@ namespace Redemption
 
         public void RaiseMessageAdded(RDOMail message) => MessageAdded?.Invoke(message);
 
-        public void RaiseMessageChanged(RDOMail message) => MessageChanged?.Invoke(message);
+        /// <summary>The message was saved: the folder's and the message's handlers hear of it.</summary>
+        public void RaiseMessageChanged(RDOMail message)
+        {
+            MessageChanged?.Invoke(message);
+            message.RaiseModified();
+        }
 
         internal void RaiseMessageRemoved(RDOMail message) => MessageRemoved?.Invoke(message);
     }

@@ -5,6 +5,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Text;
+using System.Threading;
 using OutlookHost;
 
 namespace Redemption
@@ -24,14 +25,14 @@ namespace Redemption
     {
         private RDOMailFields _fields;
         private RDORecipients _recipients;
-        private RDOAttachments _attachments;
+        private RDOAttachments _attachments = new RDOAttachments();
 
         public event Action OnModified;
         public event Action OnDeleted;
         public event IRDOMailEvents_OnMovedExEventHandler OnMovedEx;
 
         /// <summary>The message's MAPI properties by tag or DASL name (also its default member).</summary>
-        public RDOMailFields Fields => _fields ?? (_fields = new RDOMailFields(this));
+        public RDOMailFields Fields => LazyInitializer.EnsureInitialized(ref _fields, () => new RDOMailFields(this));
 
         public dynamic this[object PropTag]
         {
@@ -39,7 +40,7 @@ namespace Redemption
             set => Fields[PropTag] = value;
         }
 
-        public RDORecipients Recipients => _recipients ?? (_recipients = new RDORecipients(this));
+        public RDORecipients Recipients => LazyInitializer.EnsureInitialized(ref _recipients, () => new RDORecipients(this));
 
         /// <summary>The To recipients' names, separated by ";"; setting it replaces them.</summary>
         public string To
@@ -57,7 +58,7 @@ namespace Redemption
 
         public RDORecipients ReplyRecipients { get; } = new RDORecipients(null);
 
-        public RDOAttachments Attachments => _attachments ?? (_attachments = new RDOAttachments());
+        public RDOAttachments Attachments => _attachments;
 
         public string HTMLBody { get; set; }
 

@@ -5,6 +5,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
+using System.Threading;
 using OutlookHost;
 
 namespace Redemption
@@ -39,7 +40,7 @@ namespace Redemption
         /// <summary>True for the profile's default store (its first).</summary>
         public bool Default => Profile?.Stores.FirstOrDefault() == this;
 
-        public RDOFolder SearchRootFolder => _searchRootFolder ?? (_searchRootFolder = new RDOFolder(this, null, "Finder", "IPM.Note"));
+        public RDOFolder SearchRootFolder => LazyInitializer.EnsureInitialized(ref _searchRootFolder, () => new RDOFolder(this, null, "Finder", "IPM.Note"));
 
         internal MapiProfile Profile => MapiProfile.Of(this);
 
