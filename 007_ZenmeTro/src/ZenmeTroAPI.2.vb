@@ -76,6 +76,44 @@ Partial Module ZenmeTroAPI
             ' Later steps assign fields on timings, so it must not be Nothing from here on.
             checkEmailInput.timings = If(checkEmailInput.timings, New API_internal_timings)
 
+            ' The timed steps of the check, each run by spCheck.Time.
+            Dim syncData As New SyncData With {.Extractors = Settings.Extractors}
+            Dim setEmailData As Action = Sub()
+                                             Try
+                                                 initialEmail = New ElveNix.EmailParser(syncData).Parse(parsedEmail)
+                                             Catch ex As Exception
+                                                 createLogEntry(LogEntryType.ERROR_MSG, "Exception on Foundation Email Scanning in the Add-in", "", ex, "", "")
+                                                 initialEmail = New ParsedEmail With {
+                                                     .Attachments = GenerateDataOnUnexpectedFoundationEvent(checkEmailInput.emailAttachments, FoundationCode.error),
+                                                     .ParsedPlainTextBody = GenerateBodyDataOnUnexpectedFoundationEvent(),
+                                                     .ReturnedRegexFilters = New Dictionary(Of String, IList(Of String))}
+                                             End Try
+                                         End Sub
+            Dim setEmailSubject As Action = Sub()
+                                                input_main.subject = checkEmailInput.emailSubject
+                                                If initialEmail.SubjectWords IsNot Nothing Then input_main.subject_words = initialEmail.SubjectWords.ToList()
+                                                input_main.parsed_subject = ScanSubjectWithFoundation(syncData, New Subject With {.SubjectText = checkEmailInput.emailSubject, .Id = Guid.NewGuid().ToString()})
+                                            End Sub
+            Dim deserializeDB As Action = Sub()
+                                              If Not String.IsNullOrEmpty(checkEmailInput.API_SyncrulesDownloadString) Then
+                                                  API_Rulesinput = JsonConvert.DeserializeObject(Of API_RuleSyncOutputUser)(checkEmailInput.API_SyncrulesDownloadString)
+                                              End If
+                                          End Sub
+            Dim _createEmailBodyOutput As Action = Sub() emailBodyOutput = getEmailBodyData(checkEmailInput.emailBody, checkEmailInput.emailSubject, checkEmailInput.replyTo)
+            Dim checkRules As Action = Sub()
+                                           Dim rulesActivated As Boolean
+                                           Dim keywordList, inStrKeywordList, wildcardKeywordList As String
+                                           Dim attachmentNames = If(checkEmailInput.emailAttachments Is Nothing, String.Empty, String.Join(",", checkEmailInput.emailAttachments.Select(Function(a) a.name)))
+                                           checkRules2(input_main, API_Rulesinput.rule_updates, rulesActivated, keywordList, inStrKeywordList, wildcardKeywordList,
+                                                       input_main.email_type, checkEmailInput.recip_count, checkEmailInput.rb_recipients, input_main.has_attachment,
+                                                       checkEmailInput.attachmentTotalSize, checkEmailInput.emailAttachments, exhaustiveTessList,
+                                                       emailBodyOutput.current, emailBodyOutput.old, checkEmailInput.emailSubject, attachmentNames,
+                                                       lower_username, checkEmailInput.has_DL, checkEmailInput.attachmentData)
+                                       End Sub
+            Dim setReturnVariable As Action = Sub() data.JsonCompressed = compressStringUpload(JsonConvert.SerializeObject(input_main))
+            Dim setSerialFinal As Action = Sub() postData = JsonConvert.SerializeObject(data)
+            Dim setAPICall As Action = Sub() outdata = requestCheck(data)
+
             Dim tsEmailId As String = email.TS_tracking_ID
             Try
                 If Settings.HasGuardian Or Settings.HasRuleBuilder Or Settings.HasEnforcer Then
@@ -85,7 +123,7 @@ Partial Module ZenmeTroAPI
                     parsedEmail = CheckEmailHelper.ConvertEmailInput(checkEmailInput)
 
 
-                    Dim timeCheckInSF As TimeSpan = spCheck.Time(AddressOf setEmailData)
+                    Dim timeCheckInSF As TimeSpan = spCheck.Time(setEmailData)
                     timings.Append($"  check in foundation: {timeCheckInSF.TotalMilliseconds:F2}ms {vbCrLf}")
                     If parsedEmail.Attachments IsNot Nothing AndAlso parsedEmail.Attachments.Any Then
                         input_main.has_attachment = True 'Populate bool for has_attachment to be true if email has any attachments
@@ -112,14 +150,14 @@ Partial Module ZenmeTroAPI
                     End If
 
                     ' Foundation filter tag checks
-                    timings.Append($"  AI - emailSubject: {spCheck.Time(AddressOf setEmailSubject).TotalMilliseconds:F2}ms {vbCrLf}")
+                    timings.Append($"  AI - emailSubject: {spCheck.Time(setEmailSubject).TotalMilliseconds:F2}ms {vbCrLf}")
 
                     'get API rules.
                     If Settings.HasRuleBuilder Then
                         ' Rules are loaded only if there is a non-empty sync download string or
                         ' Exchange user rules.
                         If (checkEmailInput.API_SyncrulesDownloadString IsNot Nothing AndAlso checkEmailInput.API_SyncrulesDownloadString <> String.Empty) Or checkEmailInput.API_ExchangeUserRules IsNot Nothing Then
-                            Dim timeToDeserialiseDB As TimeSpan = spCheck.Time(AddressOf deserializeDB)
+                            Dim timeToDeserialiseDB As TimeSpan = spCheck.Time(deserializeDB)
                             timings.Append($"  RB - deserialise DB: {timeToDeserialiseDB.TotalMilliseconds:F2}ms {vbCrLf}")
                             checkEmailInput.timings.rb_deserialise = setTime(spCheck.Elapsed.TotalMilliseconds)
 
@@ -133,7 +171,7 @@ Partial Module ZenmeTroAPI
                                 If API_Rulesinput.rule_ids IsNot Nothing AndAlso API_Rulesinput.rule_ids.Count > 0 Then
 
                                     'get API output
-                                    timings.Append($"  RB - emailBodyOutput: {spCheck.Time(AddressOf _createEmailBodyOutput).TotalMilliseconds:F2}ms {vbCrLf}")
+                                    timings.Append($"  RB - emailBodyOutput: {spCheck.Time(_createEmailBodyOutput).TotalMilliseconds:F2}ms {vbCrLf}")
 
                                     checkEmailInput.timings.split_body = setTime(spCheck.Elapsed.TotalMilliseconds)
 
@@ -146,7 +184,7 @@ Partial Module ZenmeTroAPI
                                     End If
 
                                     ' Here we are validating the rules against the API data. Here we're adding any rules that match BODY CRITERIA to a list, to be part of the new JSON return
-                                    timings.Append($"  RB - checkrules: {spCheck.Time(AddressOf checkRules).TotalMilliseconds:F2}ms {vbCrLf}")
+                                    timings.Append($"  RB - checkrules: {spCheck.Time(checkRules).TotalMilliseconds:F2}ms {vbCrLf}")
                                     checkEmailInput.timings.check_rules = setTime(spCheck.Elapsed.TotalMilliseconds)
                                     Trace.WriteLine(DateTime.Now.ToString & " -  checkEmail - finished checks")
 
@@ -197,12 +235,12 @@ Partial Module ZenmeTroAPI
                     ' req_time is UTC, while data.LocalTime above is machine-local time.
                     input_main.req_time = DateTime.UtcNow
 
-                    Dim timeForSerialise As TimeSpan = spCheck.Time(AddressOf setReturnVariable)
+                    Dim timeForSerialise As TimeSpan = spCheck.Time(setReturnVariable)
                     timings.Append($"  Serialize return: {timeForSerialise.TotalMilliseconds:F2}ms {vbCrLf}")
                     checkEmailInput.timings.serial_compress = setTime(timeForSerialise.TotalMilliseconds)
 
                     ' output data
-                    Dim time_to_set_serial_final As TimeSpan = spCheck.Time(AddressOf setSerialFinal)
+                    Dim time_to_set_serial_final As TimeSpan = spCheck.Time(setSerialFinal)
                     timings.Append($"  Serialize return: {time_to_set_serial_final.TotalMilliseconds:F2}ms {vbCrLf}")
                     checkEmailInput.timings.serial_final = setTime(time_to_set_serial_final.TotalMilliseconds)
                     ' postData carries the API token set on data.ApiToken, so it is logged only
@@ -212,7 +250,7 @@ Partial Module ZenmeTroAPI
 
                     ' Recorded in UTC immediately before the timed API call.
                     Checker.TimeOfAPICall = DateTime.UtcNow
-                    timings.Append($"  API call: {spCheck.Time(AddressOf setAPICall).TotalMilliseconds:F2}ms {vbCrLf}")
+                    timings.Append($"  API call: {spCheck.Time(setAPICall).TotalMilliseconds:F2}ms {vbCrLf}")
 
                     createLogEntry(LogEntryType.Debug, "  checkEmail - API time: " & vbCrLf & timings.ToString, "", Nothing, "", "")
                     createLogEntry(LogEntryType.Trace, "Check Email Timings", JsonConvert.SerializeObject(checkEmailInput.timings, Formatting.None), Nothing, "", "")
