@@ -94,6 +94,7 @@ namespace ElveNix
 
             // See if the type suggested by the name is the same as what we parse.
             var fileNameExtension = FileNameExtension.CreateFromFileName(attachment.Name);
+            builder.SetSuggestedType(fileNameExtension);
             // A name with no extension or non-alphanumeric characters maps to an empty extension,
             // which then depends on the factory returning null or a checker that fails.
             var typedChecker = FileTypeCheckerFactory.GetFileTypeChecker(fileNameExtension);

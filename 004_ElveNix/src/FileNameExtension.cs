@@ -77,20 +77,18 @@ namespace ElveNix
         {
             if(ReferenceEquals(this, obj)) return true;
             var other = obj as FileNameExtension;
-            if(other == null) return false;
+            if(ReferenceEquals(other, null)) return false;
             return this.extension.Equals(other.extension);
         }
 
         public static bool operator ==(FileNameExtension obj1, FileNameExtension obj2)
         {
-            // obj1 is dereferenced, so comparing with a null left side throws instead of returning
-            // false.
-            return obj1.Equals(obj2);
+            return ReferenceEquals(obj1, null) ? ReferenceEquals(obj2, null) : obj1.Equals(obj2);
         }
 
         public static bool operator !=(FileNameExtension obj1, FileNameExtension obj2)
         {
-            return !obj1.Equals(obj2);
+            return !(obj1 == obj2);
         }
 
         public override int GetHashCode()

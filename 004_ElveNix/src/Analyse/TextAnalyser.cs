@@ -38,7 +38,7 @@ namespace ElveNix.Analyse
         
         /// <summary>
         /// Positions are word indexes counted from zero, not character offsets; the comparison is
-        /// exact and case-sensitive. E.g. "a b a" with keyword "a" gives [0, 2].
+        /// exact, with the keyword lowercased like the words. E.g. "a b a" with keyword "a" gives [0, 2].
         /// </summary>
         private List<int> GetPositions(string keyword, string searchString)
         {
@@ -48,7 +48,7 @@ namespace ElveNix.Analyse
             int idx = 0;
             foreach (var word in words)
             {
-                if ( word == keyword )
+                if ( word == keyword.ToLower() )
 				{
 					positions.Add(idx);
 				}

@@ -14,6 +14,9 @@ namespace ElveNix.IO
         old_body = 6,
         header = 7,
         attachment = 8,
-        email = 9
+        email = 9,
+        headers = 10,
+        attachment_filename = 11,
+        message = 12
     }
 }

@@ -1,6 +1,4 @@
-using ElveNix.Core;
 using NLog;
-using ElveNix.Checkers.Factory;
 using ElveNix.IO;
 
 namespace ElveNix.Identification

@@ -1,6 +1,4 @@
 using NLog;
-using ElveNix.Checkers.Factory;
-using ElveNix.Core;
 using ElveNix.Identification;
 using ElveNix.IO;
 

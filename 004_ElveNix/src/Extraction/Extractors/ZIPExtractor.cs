@@ -2,7 +2,6 @@ using System.Linq;
 using SharpCompress.Archives.Zip;
 using ElveNix.Extraction.Extractors.OOXML;
 using ElveNix.IO;
-using ElveNix.Utilities;
 using System.Collections.Generic;
 using SharpCompress.Archives;
 using SharpCompress.Common;
