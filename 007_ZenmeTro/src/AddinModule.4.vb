@@ -1,5 +1,5 @@
 Imports System.Threading
-Imports ZenmeTro.Redemption
+Imports Redemption
 Imports AddinExpress.MSO
 Imports AddinExpress.OL
 Imports System.Runtime.InteropServices
@@ -71,9 +71,9 @@ Partial Public Class AddinModule
             Dim result = False
 
             Select Case Settings.CheckMethod
-                Case Settings.CheckStrategy.LiveRDO, Settings.CheckStrategy.LiveOOM
+                Case CheckEmailStrategy.RDO_Live, CheckEmailStrategy.OOM_Live
                     result = False
-                Case Settings.CheckStrategy.RDO_RDO, Settings.CheckStrategy.RDO_OOM
+                Case CheckEmailStrategy.RDO_Offline_RDO_Live, CheckEmailStrategy.RDO_Offline_OOM_Live
                     result = True
             End Select
 
@@ -119,13 +119,13 @@ Partial Public Class AddinModule
             createLogEntry(LogEntryType.Debug, "ItemSend check method", Settings.CheckMethod)
 
             Select Case Settings.CheckMethod
-                Case Settings.CheckStrategy.LiveOOM
+                Case CheckEmailStrategy.OOM_Live
                     Helper.HandleItem_LiveOOM(e.Item, e.Cancel)
-                Case Settings.CheckStrategy.LiveRDO
+                Case CheckEmailStrategy.RDO_Live
                     Helper.HandleItemSend_LiveRDO(e.Item, e.Cancel)
-                Case Settings.CheckStrategy.RDO_OOM
+                Case CheckEmailStrategy.RDO_Offline_OOM_Live
                     Helper.HandleItemSend_RDO_OOM(e.Item, e.Cancel)
-                Case Settings.CheckStrategy.RDO_RDO
+                Case CheckEmailStrategy.RDO_Offline_RDO_Live
                     Helper.HandleItemSend_RDO_RDO(e.Item, e.Cancel)
                 ' An unknown check strategy falls back to the live OOM check.
                 Case Else

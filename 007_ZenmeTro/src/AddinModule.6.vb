@@ -149,10 +149,10 @@ Partial Public Class AddinModule
                             createLogEntry(LogEntryType.Info, "DebuggingFlags.SYNC_NO_PROCESS_DATA", DebuggingFlags.SYNC_NO_PROCESS_DATA, Nothing, "", "")
                         End If
 
-                        ' Only AllowUpload and DenyUpload change anything here, and any other
+                        ' Only AwaitingUpload and DenyUpload change anything here, and any other
                         ' status leaves the email untouched.
                         If Settings.HasInboundCheck AndAlso Not DebuggingFlags.NO_DEFENDER_CHECK Then
-                            If processStatus = MailUploadStatus.AllowUpload Then
+                            If processStatus = MailUploadStatus.AwaitingUpload Then
                                 If Not Settings.SkipPollerForUploads Then
                                     ' Only allowed emails get a status key, and only when polling
                                     ' is not skipped for uploads. id_unique_dict collects them

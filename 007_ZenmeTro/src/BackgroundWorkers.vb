@@ -198,7 +198,7 @@ Module BackgroundWorkers
                         ' is set. Denied items are marked Resolved locally instead. Any other
                         ' status does neither.
                         If Settings.HasInboundCheck AndAlso Not DebuggingFlags.NO_DEFENDER_CHECK Then
-                            If uploadStatus = MailUploadStatus.AllowUpload Then
+                            If uploadStatus = MailUploadStatus.AwaitingUpload Then
                                 If Not Settings.SkipPollerForUploads Then
                                     AddEmailStatusKey(rdomsg, emailStatusKeys, tempEmailData.entryID, tempEmailData.email_unique_email_id)
                                 End If
@@ -827,7 +827,7 @@ Module BackgroundWorkers
                                     End If
 
                                     If Settings.HasInboundCheck AndAlso Not DebuggingFlags.NO_DEFENDER_CHECK Then
-                                        If uploadStatus = MailUploadStatus.AllowUpload Then
+                                        If uploadStatus = MailUploadStatus.AwaitingUpload Then
                                             If Not Settings.SkipPollerForUploads Then
                                                 AddEmailStatusKey(rdoMAILITEM, zenmeTroDefaults, tempEmailData.entryID, tempEmailData.email_unique_email_id)
                                             End If

@@ -114,7 +114,7 @@ Public Module Checker
                     If scope.Location = ElveNix.IO.LocationType.Message Then
                         Dim nativeExtractor As ElveNix.IO.ExtractorMapiProperty
                         Select Case extractor.Method
-                            Case ElveNix.IO.MethodType.MapiProperty
+                            Case ElveNix.IO.MethodType.mapi_property
                                 If extractor.GetType() Is GetType(ElveNix.IO.ExtractorMapiProperty) Then
                                     nativeExtractor = CType(extractor, ElveNix.IO.ExtractorMapiProperty)
                                     Dim result = New ElveNix.IO.ExtractedDataMapiPropertySet

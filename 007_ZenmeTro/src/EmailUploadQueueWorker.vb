@@ -338,7 +338,7 @@ Public MustInherit Class EmailUploadQueueWorker
                         ' Approved messages get a status key that goes to the poller only after
                         ' the batch uploads. Denied messages are marked resolved at once. Any
                         ' other status does neither.
-                        If uploadStatus = MailUploadStatus.ApprovedForUpload Then
+                        If uploadStatus = MailUploadStatus.AwaitingUpload Then
                             If Not Settings.SkipPollerForUploads Then
                                 BackgroundWorkers.AddEmailStatusKey(mail, EmailStatusKeys, email.entryID, email.email_unique_email_id)
                             End If

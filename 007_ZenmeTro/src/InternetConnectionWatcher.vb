@@ -29,7 +29,7 @@ Public Class InternetConnectionWatcher
         _log = My.LogManager.Local
         _client = New WebClient()
         _client.CachePolicy = New System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.BypassCache)
-        Results = New InternetConnectionResults(InternetConnectionCheckOptions.na)
+        Results = New InternetConnectionResults(InternetConnectionCheckOptions.None)
     End Sub
 
     'Starts a new backgroup task
