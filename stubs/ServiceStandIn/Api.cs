@@ -66,21 +66,6 @@ namespace ServiceStandIn
 
         private static string Json(JToken token) => token.ToString(Formatting.None);
 
-        private static string Domain(string address)
-        {
-            int at = (address ?? "").LastIndexOf('@');
-            return at < 0 ? "" : address.Substring(at + 1).ToLowerInvariant();
-        }
-
-        private List<string> InternalDomains(string username)
-        {
-            var domains = Store.Settings["internal_domains"].Values<string>().Select(d => d.ToLowerInvariant()).ToList();
-            string own = Domain(username);
-            if (own != "" && !domains.Contains(own))
-                domains.Add(own);
-            return domains;
-        }
-
         /// <summary>The tenant's user settings, with the values that depend on this user.</summary>
         private JObject Checkin(string username, JObject request)
         {
@@ -89,7 +74,7 @@ namespace ServiceStandIn
             user.LastCheckin = request;
             var answer = (JObject)settings["user_settings"].DeepClone();
             answer["synccode"] = 0;
-            answer["internal_domains"] = new JArray(InternalDomains(username));
+            answer["internal_domains"] = new JArray(Store.InternalDomains(username));
             answer["has_finished_initial_syncing"] = user.FinishedInitialSyncing;
             // Mail older than the cached months and days is out of reach of the sync; with no
             // cache window the tenant's sync period applies.
@@ -208,7 +193,7 @@ namespace ServiceStandIn
             var valid = Store.Rules.OfType<JObject>()
                 .Where(r => !((bool?)r["deleted"] ?? false))
                 .Where(r => r["users"] == null || !r["users"].Any() || r["users"].Values<string>().Any(u =>
-                    string.Equals(u, username, StringComparison.OrdinalIgnoreCase) || string.Equals(u, Domain(username), StringComparison.OrdinalIgnoreCase)))
+                    string.Equals(u, username, StringComparison.OrdinalIgnoreCase) || string.Equals(u, Store.Domain(username), StringComparison.OrdinalIgnoreCase)))
                 .ToList();
             var updates = new JArray();
             foreach (var rule in valid.Where(r => (DateTime?)r["modified"] > snapshot))

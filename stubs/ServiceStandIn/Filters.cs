@@ -24,10 +24,7 @@ namespace ServiceStandIn
             var email = stored.Email;
             var triggers = new JArray();
             string owner = stored.Owner ?? "";
-            int at = owner.LastIndexOf('@');
-            var internalDomains = new HashSet<string>(store.Settings["internal_domains"].Values<string>().Select(d => d.ToLowerInvariant()));
-            if (at >= 0)
-                internalDomains.Add(owner.Substring(at + 1));
+            var internalDomains = new HashSet<string>(store.InternalDomains(owner));
             var user = store.User(owner);
             var allowed = new HashSet<string>(user.AllowLists.Values.SelectMany(l => l).Concat(user.YesAndAdd));
 

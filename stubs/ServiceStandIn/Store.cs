@@ -4,6 +4,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
@@ -90,6 +91,22 @@ namespace ServiceStandIn
         public JObject Settings => JObject.Parse(File.ReadAllText(Path.Combine(_folder, "settings.json")));
 
         public JArray Rules => JArray.Parse(File.ReadAllText(Path.Combine(_folder, "rules.json")));
+
+        public static string Domain(string address)
+        {
+            int at = (address ?? "").LastIndexOf('@');
+            return at < 0 ? "" : address.Substring(at + 1).ToLowerInvariant();
+        }
+
+        /// <summary>The tenant's internal domains and the user's own.</summary>
+        public List<string> InternalDomains(string username)
+        {
+            var domains = Settings["internal_domains"].Values<string>().Select(d => d.ToLowerInvariant()).ToList();
+            string own = Domain(username);
+            if (own != "" && !domains.Contains(own))
+                domains.Add(own);
+            return domains;
+        }
 
         public UserState User(string username)
         {

@@ -1,3 +1,4 @@
+using System;
 using System.Net.Http;
 using System.Threading;
 using System.Threading.Tasks;
@@ -7,9 +8,9 @@ using Zenbetra.API.ResponseValidators;
 namespace Zenbetra.API.RequestExecutorWorkers
 {
     /// <summary>
-    /// Sends again, right away, while the answer fails validation or the send throws an
-    /// HttpRequestException, at most the given number of times. Returns the last answer, or throws
-    /// the last exception.
+    /// Sends again while the answer fails validation or the send throws an HttpRequestException,
+    /// at most the given number of times, right away unless a wait is given. Returns the last
+    /// answer, or throws the last exception.
     /// </summary>
     public class RetryRequestExecutorWorker : IRequestExecutorWorker
     {
@@ -17,13 +18,21 @@ namespace Zenbetra.API.RequestExecutorWorkers
         private readonly IResponseValidator _responseValidator;
         private readonly IProxyHandler _proxyHandler;
         private readonly int _retries;
+        private readonly Func<int, TimeSpan> _wait;
 
         public RetryRequestExecutorWorker(IRequestExecutorWorker inner, IResponseValidator responseValidator, IProxyHandler proxyHandler, int retries)
+            : this(inner, responseValidator, proxyHandler, retries, attempt => TimeSpan.Zero)
+        {
+        }
+
+        /// <param name="wait">The wait before the given retry (1, 2...).</param>
+        protected RetryRequestExecutorWorker(IRequestExecutorWorker inner, IResponseValidator responseValidator, IProxyHandler proxyHandler, int retries, Func<int, TimeSpan> wait)
         {
             _inner = inner;
             _responseValidator = responseValidator;
             _proxyHandler = proxyHandler;
             _retries = retries;
+            _wait = wait;
         }
 
         public Task<HttpResponseMessage> ExecuteAsync(RequestData requestData, CancellationToken cancellationToken)
@@ -33,7 +42,7 @@ namespace Zenbetra.API.RequestExecutorWorkers
             return Policy
                 .Handle<HttpRequestException>()
                 .OrResult<HttpResponseMessage>(message => !_responseValidator.Verify(message))
-                .RetryAsync(_retries, (outcome, attempt) =>
+                .WaitAndRetryAsync(_retries, _wait, (outcome, wait) =>
                 {
                     if (outcome.Exception != null)
                         _proxyHandler.HintProxyChange(false);

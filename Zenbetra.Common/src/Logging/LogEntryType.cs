@@ -22,7 +22,6 @@ namespace Zenbetra.Common.Logging
         Medium,
         Detail,
         Very_Detail,
-        General,
         General_Error,
         GeneralError,
         CommonError,

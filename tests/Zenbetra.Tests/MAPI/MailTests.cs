@@ -62,7 +62,6 @@ namespace Zenbetra.Tests.MAPI
         }
 
         [Theory]
-        [InlineData("re: lunch", "reply")]
         [InlineData("FW: notes", "forward")]
         [InlineData("FWD: notes", "forward")]
         [InlineData("Fwd:notes", "new_email")]

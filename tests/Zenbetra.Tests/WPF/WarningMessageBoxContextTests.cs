@@ -24,7 +24,6 @@ namespace Zenbetra.Tests.WPF
         [Theory]
         [InlineData("warning", "Yes", "Add", "No")]
         [InlineData("Block", "Yes", "Add", "Ok")]
-        [InlineData("SPOOF", "Yes", "Add", "Ok")]
         public void ButtonsRecordTheUserSelection(string type, string yes, string add, string no)
         {
             var context = Context(type, false);

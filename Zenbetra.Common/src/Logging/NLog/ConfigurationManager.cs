@@ -55,7 +55,6 @@ namespace Zenbetra.Common.Logging.NLog
                     var config = LogManager.Configuration;
                     if (config != null)
                         config.Variables["version"] = version ?? string.Empty;
-                    GlobalDiagnosticsContext.Set("version", version);
                 }
             }
             catch (Exception)

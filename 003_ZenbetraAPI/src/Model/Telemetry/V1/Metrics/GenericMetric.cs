@@ -21,7 +21,6 @@ namespace Zenbetra.API.Model.Telemetry.V1.Metrics
 
         public object this[string key]
         {
-            get => _values[key];
             set => _values[key] = value;
         }
 
