@@ -56,6 +56,9 @@ namespace OutlookHost.Runner
         /// <summary>Outlook has shut down (Quit and AddinBeginShutdown raised).</summary>
         public bool Closed { get; private set; }
 
+        /// <summary>Outlook's UI thread has ended, after a quit command or the add-in's own Quit.</summary>
+        public event Action Exited;
+
         /// <summary>The add-in's class in the assembly, found as CreateObject finds it: by its ProgId, or its full name.</summary>
         public static Type FindAddin(string assemblyPath, string progId)
         {
@@ -80,31 +83,42 @@ namespace OutlookHost.Runner
             var started = new ManualResetEventSlim();
             _thread = new Thread(() =>
             {
-                SynchronizationContext.SetSynchronizationContext(new WindowsFormsSynchronizationContext());
-                _ui = new Control();
-                _ui.CreateControl();
-                _ui.BeginInvoke(new Action(() =>
+                try
                 {
-                    try
+                    SynchronizationContext.SetSynchronizationContext(new WindowsFormsSynchronizationContext());
+                    _ui = new Control();
+                    _ui.CreateControl();
+                    _ui.BeginInvoke(new Action(() =>
                     {
-                        Load(addinType);
-                    }
-                    catch (Exception ex)
-                    {
-                        error = ex;
-                        Closed = true;
-                        Application.ExitThread();
-                    }
+                        try
+                        {
+                            Load(addinType);
+                        }
+                        catch (Exception ex)
+                        {
+                            error = ex;
+                            Closed = true;
+                            Application.ExitThread();
+                        }
+                        started.Set();
+                    }));
+                }
+                catch (Exception ex)
+                {
+                    error = ex;
+                    Closed = true;
                     started.Set();
-                }));
+                    return;
+                }
                 Application.Run();
+                Exited?.Invoke();
             });
             _thread.SetApartmentState(ApartmentState.STA);
             _thread.Start();
             started.Wait();
             if (error != null)
             {
-                throw new InvalidOperationException("The add-in could not be loaded: " + error.Message, error);
+                throw new InvalidOperationException("Outlook could not start the add-in: " + error.Message, error);
             }
         }
 
@@ -172,7 +186,11 @@ namespace OutlookHost.Runner
             Profile.AddressBook.GAL.AddressEntries.Add(Profile.CurrentUser);
             Profile.Accounts.Add(new RDOExchangeAccount(_user, _store) { CurrentUser = Profile.CurrentUser });
             OutlookApp = new Outlook.Application(Profile);
-            OutlookApp.Quitting += () => _quitRequested = true;
+            OutlookApp.Quitting += () =>
+            {
+                _quitRequested = true;
+                _ui.BeginInvoke(new Action(Shutdown));
+            };
             Watch(_store.IPMRootFolder);
             _explorer = new Outlook.Explorer(OutlookApp.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox));
             OutlookApp.Activate(_explorer);

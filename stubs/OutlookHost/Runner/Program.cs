@@ -13,17 +13,20 @@ namespace OutlookHost.Runner
             var path = args.Length > 0 ? args[0]
                 : Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "..", "007_ZenmeTro", "src", "bin", "Debug", "net48", "ZenmeTro.dll");
             var runner = new OutlookRunner(Console.Out, args.Length > 1 ? args[1] : "user@example.test");
+            // Outlook's process ends with its UI thread, and so do the threads the add-in left running.
+            runner.Exited += () =>
+            {
+                Console.WriteLine("Outlook closed");
+                Environment.Exit(0);
+            };
             runner.Start(OutlookRunner.FindAddin(Path.GetFullPath(path), "aaZenbetra.AddinModule"));
             Console.WriteLine("commands: " + OutlookRunner.Commands);
             string line;
-            while (!runner.Closed && (line = Console.ReadLine()) != null)
+            while ((line = Console.ReadLine()) != null)
             {
                 runner.Execute(line);
             }
             runner.Quit();
-            Console.WriteLine("Outlook closed");
-            // Outlook's process ends with it, and so do the threads the add-in left running.
-            Environment.Exit(0);
             return 0;
         }
     }
