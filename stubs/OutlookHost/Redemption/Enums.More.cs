@@ -11,6 +11,11 @@ namespace Redemption
         olByValue = 1, olByReference = 4, olEmbeddedItem = 5, olOLE = 6
     }
 
+    public enum redDeleteFlags
+    {
+        dfSoftDelete = 0, dfMoveToDeletedItems = 1, dfHardDelete = 2
+    }
+
     public enum rdoItemType
     {
         olMailItem = 0, olAppointmentItem = 1

@@ -125,8 +125,14 @@ namespace Redemption
             return moved;
         }
 
+        /// <summary>Deletes the message, or with dfMoveToDeletedItems moves it to the store's Deleted Items.</summary>
         public void Delete(object DeleteFlags = null)
         {
+            if (DeleteFlags is redDeleteFlags flags && flags == redDeleteFlags.dfMoveToDeletedItems)
+            {
+                Move(Store.GetDefaultFolder(rdoDefaultFolders.olFolderDeletedItems));
+                return;
+            }
             Remove();
             OnDeleted?.Invoke();
         }
