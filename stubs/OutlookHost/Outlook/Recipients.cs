@@ -100,7 +100,7 @@ namespace Microsoft.Office.Interop.Outlook
         /// <summary>The members of a distribution list.</summary>
         public AddressEntries Members => new AddressEntries(Entry.Members);
 
-        /// <summary>The entry's properties: the SMTP address (PR_SMTP_ADDRESS) and proxy addresses (PR_EMS_AB_PROXY_ADDRESSES).</summary>
+        /// <summary>The entry's properties: display name, address type and address, SMTP address and proxy addresses.</summary>
         public PropertyAccessor PropertyAccessor => new PropertyAccessor(Property, (t, v) => throw new UnauthorizedAccessException("Address entries are read-only."));
 
         /// <summary>The Exchange user of an Exchange user entry, or Nothing.</summary>
@@ -115,10 +115,16 @@ namespace Microsoft.Office.Interop.Outlook
             {
                 switch ((int)((uint)t >> 16))
                 {
+                    case 0x3001:
+                        return Entry.Name;
+                    case 0x3002:
+                        return Entry.Type;
+                    case 0x3003:
+                        return Entry.Address;
                     case 0x39FE:
                         return Entry.SMTPAddress;
                     case 0x800F:
-                        return new object[] { "SMTP:" + Entry.SMTPAddress };
+                        return new[] { "SMTP:" + Entry.SMTPAddress };
                 }
             }
             return null;

@@ -216,7 +216,7 @@ namespace Redemption
                 }
                 if (PropTags.TryParse(PropTag, out var tag))
                 {
-                    var value = _mail.GetProp(tag);
+                    var value = _mail.GetProp(tag) ?? Modelled((int)((uint)tag >> 16));
                     if (value != null)
                     {
                         return value;
@@ -255,6 +255,39 @@ namespace Redemption
                     _values[Key(PropTag)] = value;
                 }
             }
+        }
+
+        /// <summary>The sender, on-behalf-of, creator and search-key properties, from what the message models.</summary>
+        private object Modelled(int propId)
+        {
+            switch (propId)
+            {
+                case 0x0042:
+                    return _mail.SentOnBehalfOfName;
+                case 0x0065:
+                    return _mail.SentOnBehalfOfEmailAddress;
+                case 0x0C1A:
+                    return _mail.SenderName;
+                case 0x0C1E:
+                    return _mail.SenderEmailType;
+                case 0x0C1F:
+                    return _mail.SenderEmailAddress;
+                case 0x5D01:
+                    return _mail.Sender?.SMTPAddress;
+                case 0x5D0A:
+                case 0x5D0B:
+                    return _mail.Store.Profile?.CurrentUser?.SMTPAddress;
+                case 0x300B:
+                    lock (_values)
+                    {
+                        if (!_values.TryGetValue((uint)propId, out var key))
+                        {
+                            _values[(uint)propId] = key = Guid.NewGuid().ToByteArray();
+                        }
+                        return key;
+                    }
+            }
+            return null;
         }
 
         internal void CopyTo(RDOMailFields target)
