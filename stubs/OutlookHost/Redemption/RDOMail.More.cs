@@ -93,7 +93,10 @@ namespace Redemption
         /// <summary>The values of the named properties, in order (Nothing for an absent one).</summary>
         public object[] GetProps(object PropTags) => ((object[])PropTags).Select(t => (object)Fields[t]).ToArray();
 
-        /// <summary>Submits the message: it is sent now and lands in the store's Sent Items, unless DeleteAfterSubmit.</summary>
+        /// <summary>
+        /// Submits the message: it is sent now, from its account's user (else the profile's), and lands in the
+        /// store's Sent Items, unless DeleteAfterSubmit.
+        /// </summary>
         public void Send()
         {
             Submitted = true;
@@ -101,7 +104,7 @@ namespace Redemption
             SentOn = DateTime.UtcNow;
             if (Sender == null)
             {
-                Sender = Account?.CurrentUser;
+                Sender = Account?.CurrentUser ?? Store.Profile?.CurrentUser;
             }
             if (DeleteAfterSubmit)
             {
