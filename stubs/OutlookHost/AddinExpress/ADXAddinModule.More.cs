@@ -13,12 +13,16 @@ namespace AddinExpress.MSO
     [Flags]
     public enum ADXOfficeHostApp
     {
-        ohaExcel = 1, ohaWord = 2, ohaOutlook = 4, ohaPowerPoint = 8
+        ohaExcel = 1,
+        ohaWord = 2,
+        ohaOutlook = 4,
+        ohaPowerPoint = 8
     }
 
     public enum OutlookShutdownBehavior
     {
-        Default = 0, CatchQuitEvent = 1
+        Default = 0,
+        CatchQuitEvent = 1
     }
 
     public class ADXSendMessageEventArgs : EventArgs

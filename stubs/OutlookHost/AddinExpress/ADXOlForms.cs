@@ -19,6 +19,7 @@ namespace AddinExpress.OL
         OneInstanceForAllFolders = 1,
         OneInstanceForAllItems = 2
     }
+
     [Flags]
     public enum ADXOlExplorerItemTypes
     {
@@ -26,31 +27,37 @@ namespace AddinExpress.OL
         olAppointmentItem = 2,
         olContactItem = 8
     }
+
     public enum ADXOlExplorerLayout
     {
         Unknown = 0,
         BottomReadingPane = 10
     }
+
     [Flags]
     public enum ADXOlInspectorItemTypes
     {
         olMail = 2,
         olMeeting = 512
     }
+
     public enum ADXOlInspectorLayout
     {
         Unknown = 0,
         BottomSubpane = 1
     }
+
     public enum ADXOlInspectorMode
     {
         Read = 1,
         Compose = 2
     }
+
     public enum ADXRegionBorderStyle
     {
         None = 0
     }
+
     public enum ADXOlSplitterBehavior
     {
         None = 0,

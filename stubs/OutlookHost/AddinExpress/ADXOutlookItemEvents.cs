@@ -11,7 +11,11 @@ namespace AddinExpress.MSO
 {
     public enum ADXOlDefaultFolders
     {
-        olFolderDeletedItems = 3, olFolderOutbox = 4, olFolderSentMail = 5, olFolderInbox = 6, olFolderDrafts = 16
+        olFolderDeletedItems = 3,
+        olFolderOutbox = 4,
+        olFolderSentMail = 5,
+        olFolderInbox = 6,
+        olFolderDrafts = 16
     }
 
     public abstract class ADXOutlookItemEvents : IDisposable
@@ -29,11 +33,16 @@ namespace AddinExpress.MSO
 
         public bool IsConnected => ItemObj != null;
 
-        /// <summary>The sinks now connected to the item, for the runner to deliver the item's events to.</summary>
+        /// <summary>The sinks now connected to the item (the same object, or the same message), for its events.</summary>
         public static ADXOutlookItemEvents[] SinksOf(object item)
         {
-            lock (_connected) return _connected.Where(s => ReferenceEquals(s.ItemObj, item)).ToArray();
+            lock (_connected)
+            {
+                return _connected.Where(s => ReferenceEquals(s.ItemObj, item) || (EntryIDOf(item) != null && EntryIDOf(item) == EntryIDOf(s.ItemObj))).ToArray();
+            }
         }
+
+        private static string EntryIDOf(object item) => (item as Outlook.MailItem)?.EntryID ?? (item as Outlook.MeetingItem)?.EntryID;
 
         public bool ConnectTo(object anItem, bool eventClassReleasesComObject)
         {
@@ -43,13 +52,19 @@ namespace AddinExpress.MSO
             }
             RemoveConnection();
             ItemObj = anItem;
-            lock (_connected) _connected.Add(this);
+            lock (_connected)
+            {
+                _connected.Add(this);
+            }
             return true;
         }
 
         public void RemoveConnection()
         {
-            lock (_connected) _connected.Remove(this);
+            lock (_connected)
+            {
+                _connected.Remove(this);
+            }
             ItemObj = null;
         }
 

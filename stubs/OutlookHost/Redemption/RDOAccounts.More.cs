@@ -7,7 +7,13 @@ namespace Redemption
 {
     public enum rdoAccountType
     {
-        atOther = 0, atExchange = 1, atPOP3 = 2, atIMAP = 3, atHTTP = 4, atLDAP = 5, atEAS = 6
+        atOther = 0,
+        atExchange = 1,
+        atPOP3 = 2,
+        atIMAP = 3,
+        atHTTP = 4,
+        atLDAP = 5,
+        atEAS = 6
     }
 
     public partial class RDOAccounts

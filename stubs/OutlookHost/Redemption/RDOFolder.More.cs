@@ -6,7 +6,8 @@ namespace Redemption
 {
     public enum rdoFolderKind
     {
-        fkGeneric = 1, fkSearch = 2
+        fkGeneric = 1,
+        fkSearch = 2
     }
 
     public partial interface RDOFolder2

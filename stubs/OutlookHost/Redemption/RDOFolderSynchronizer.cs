@@ -13,17 +13,21 @@ namespace Redemption
 {
     public enum rdoSyncKind
     {
-        sdkNewOrChangedItem = 1, sdkDeletedItem = 2, sdkReadStateChanged = 3
+        sdkNewOrChangedItem = 1,
+        sdkDeletedItem = 2,
+        sdkReadStateChanged = 3
     }
 
     public enum rdoSyncFolderKind
     {
-        sfkNewOrChanged = 1, sfkDeleted = 2
+        sfkNewOrChanged = 1,
+        sfkDeleted = 2
     }
 
     public enum rdoSyncMessageKind
     {
-        smkNewOrUpdated = 1, smkDeleted = 2
+        smkNewOrUpdated = 1,
+        smkDeleted = 2
     }
 
     public partial interface IRDOFolderSynchronizer

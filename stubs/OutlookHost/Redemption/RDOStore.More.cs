@@ -12,7 +12,12 @@ namespace Redemption
 {
     public enum TxStoreKind
     {
-        skUnknown = 0, skPstAnsi = 1, skPstUnicode = 2, skPrimaryExchangeMailbox = 3, skDelegateExchangeMailbox = 4, skPublicFolders = 5
+        skUnknown = 0,
+        skPstAnsi = 1,
+        skPstUnicode = 2,
+        skPrimaryExchangeMailbox = 3,
+        skDelegateExchangeMailbox = 4,
+        skPublicFolders = 5
     }
 
     public partial interface IRDOStore
