@@ -62,6 +62,15 @@ namespace OutlookHost.Runner
         /// <summary>The add-in's class in the assembly, found as CreateObject finds it: by its ProgId, or its full name.</summary>
         public static Type FindAddin(string assemblyPath, string progId)
         {
+            // The add-in's folder is the base its own assemblies are found in, whatever version it names, as in
+            // the domain Add-in Express loads an add-in into under Mono.
+            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
+            {
+                var name = new AssemblyName(e.Name).Name;
+                var path = Path.Combine(Path.GetDirectoryName(assemblyPath), name + ".dll");
+                return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name)
+                    ?? (File.Exists(path) ? Assembly.LoadFrom(path) : null);
+            };
             Type[] types;
             try
             {
@@ -111,7 +120,10 @@ namespace OutlookHost.Runner
                     return;
                 }
                 Application.Run();
-                Exited?.Invoke();
+                if (error == null)
+                {
+                    Exited?.Invoke();
+                }
             });
             _thread.SetApartmentState(ApartmentState.STA);
             _thread.Start();

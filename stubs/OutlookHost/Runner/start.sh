@@ -14,7 +14,7 @@ data="${DATA:-$(mktemp -d)}"
 export MONO_IOMAP=all no_proxy=127.0.0.1,localhost NO_PROXY=127.0.0.1,localhost
 
 for project in stubs/ServiceStandIn/ServiceStandIn.csproj 007_ZenmeTro/src/ZenmeTro.vbproj stubs/OutlookHost/Runner/OutlookRunner.csproj; do
-  dotnet build "$project" -nologo -v q -clp:ErrorsOnly >&2
+  dotnet build "$project" -nologo -v q -clp:"ErrorsOnly;NoSummary" >&2
 done
 
 # The stand-in stops when this process (the runner, after exec) is gone.
