@@ -26,7 +26,7 @@ Public Class AddinCodeTests
         Dim resources As New ResourceManager("ZenmeTro.Resources", GetType(Module1).Assembly)
         Assert.IsType(Of Bitmap)(resources.GetObject("zenbetra"))
         Assert.IsType(Of Bitmap)(resources.GetObject("sync_now"))
-        Assert.IsType(Of Icon)(resources.GetObject("transparent"))
+        Assert.IsType(Of System.Drawing.Icon)(resources.GetObject("transparent"))
 
         Dim ribbon As New ResourceManager("ZenmeTro.AddinModule", GetType(Module1).Assembly)
         Dim images As New System.Windows.Forms.ImageList()

@@ -7,7 +7,7 @@ Public Class EmailStatusPollerTests
 
     Private Function NewPoller(keepAlive As Boolean) As EmailStatusPoller
         StandIn.UseStandIn()
-        Return New EmailStatusPoller(AddinModule.ZenbetraWebClient, My.LogManager.Remote, My.LogManager.Local,
+        Return New EmailStatusPoller(AddinModule.ZenbetraWebClient, ZenmeTro.My.LogManager.Remote, ZenmeTro.My.LogManager.Local,
                                      Sub(data) _finished.Add(data), Function(entryId) keepAlive,
                                      60000, 1000, 150, AppMetrics.Instance)
     End Function

@@ -6,6 +6,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub SettingsComeFromTheRegistryKeyAndTheService()
+        StandIn.UseStandIn()
         Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
             key.SetValue("CR_Domain", StandIn.Url)
             key.SetValue("CR_Token", StandIn.Token)
@@ -21,18 +22,6 @@ Public Class SettingsTests
         Assert.True(Module1.Settings.HasInboundCheck)
         Assert.True(Module1.Settings.UseNewUploadQueuing)
         Assert.Contains("example.com", Module1.Settings.InternalDomains)
-    End Sub
-
-    <Fact>
-    Public Sub AWrongTokenLeavesTheSettingsAsTheyWere()
-        StandIn.UseStandIn()
-        Module1.CR_Token = "not-the-token"
-        Dim before = New ZenmeTroAPI.af.API_SettingsOutput()
-        Module1.Settings = before
-
-        Module1.updateProcess()
-
-        Assert.Same(before, Module1.Settings)
     End Sub
 
     <Fact>

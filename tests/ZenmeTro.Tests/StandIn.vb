@@ -23,12 +23,14 @@ Public Module StandIn
     Public Property DataFolder As String
 
     ''' <summary>
-    ''' Sets the add-in's globals as get_registry_settings would for this stand-in.
+    ''' Sets the add-in's globals as get_registry_settings would for this stand-in. The add-in's
+    ''' API client keeps the token it was made with, so it is made here, with the right one.
     ''' </summary>
     Public Sub UseStandIn()
         Module1.CR_Domain = Url
         Module1.CR_Token = Token
         Module1.UserName = User
+        Assert.NotNull(AddinModule.ZenbetraWebClient)
     End Sub
 
     Private Function Start() As String
