@@ -1,8 +1,11 @@
 // Stands in for Add-in Express's ADXOutlookAppEvents (AddinExpress.MSO): the component that forwards
 // Outlook's application, explorer and inspector events to the add-in. The stand-in Outlook runner raises
-// them through the Raise… methods, in the order Outlook would.
+// them through the Raise… methods, in the order Outlook would; at Startup the component hooks the host's
+// AdvancedSearch completion and passes it on, on the thread Outlook started on.
 using System;
 using System.ComponentModel;
+using System.Threading;
+using Outlook = Microsoft.Office.Interop.Outlook;
 
 namespace AddinExpress.MSO
 {
@@ -35,6 +38,8 @@ namespace AddinExpress.MSO
         {
             container?.Add(this);
         }
+
+        private bool _searchHooked;
 
         /// <summary>Events go to the handlers only while Enabled.</summary>
         public bool Enabled { get; set; } = true;
@@ -78,6 +83,22 @@ namespace AddinExpress.MSO
 
         public void RaiseStartup()
         {
+            if (ADXAddinModule.CurrentInstance?.HostApplication is Outlook.Application app && !_searchHooked)
+            {
+                var context = SynchronizationContext.Current;
+                app.SearchComplete += search =>
+                {
+                    if (context != null)
+                    {
+                        context.Post(_ => RaiseAdvancedSearchComplete(search), null);
+                    }
+                    else
+                    {
+                        RaiseAdvancedSearchComplete(search);
+                    }
+                };
+                _searchHooked = true;
+            }
             if (Enabled)
             {
                 Startup?.Invoke(this, EventArgs.Empty);

@@ -33,7 +33,7 @@ namespace Microsoft.Office.Interop.Outlook
         /// <summary>Quit was called: the runner closes Outlook.</summary>
         public event Action Quitting;
 
-        /// <summary>An AdvancedSearch finished; the runner passes it on as AdvancedSearchComplete.</summary>
+        /// <summary>An AdvancedSearch finished (on a worker thread); ADXOutlookAppEvents passes it on as AdvancedSearchComplete.</summary>
         public event Action<Search> SearchComplete;
 
         public NameSpace Session => GetNamespace("MAPI");
