@@ -9,17 +9,14 @@ namespace Redemption
 {
     public partial class RDOAddressBook
     {
-        public RDOAddressList GAL { get; } = new RDOAddressList("Global Address List");
+        public RDOAddressList GAL { get; } = new RDOAddressList();
     }
 
     public partial class RDOAddressList
     {
-        internal RDOAddressList(string name)
+        internal RDOAddressList()
         {
-            Name = name;
         }
-
-        public string Name { get; }
 
         public RDOAddressEntries AddressEntries { get; } = new RDOAddressEntries();
 

@@ -32,7 +32,6 @@ namespace Redemption
             {
                 attachment.DisplayName = name;
             }
-            attachment.Type = Type is int kind ? kind : (int)rdoAttachmentType.olByValue;
             List.Add(attachment);
             return attachment;
         }
@@ -49,8 +48,6 @@ namespace Redemption
         public string FileName { get; }
 
         public string DisplayName { get; set; }
-
-        public int Type { get; set; }
 
         public int Size => AsArray.Length;
 
