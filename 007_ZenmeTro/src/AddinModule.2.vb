@@ -108,14 +108,14 @@ Partial Public Class AddinModule
                         oneFolder2 = storeFolders.Item(i)
                         If oneFolder2 IsNot Nothing Then
                             Me._defenderSkippedFolders.Add(oneFolder2.EntryID)
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oneFolder2)
+                            Marshal.ReleaseComObject(oneFolder2)
                             oneFolder2 = Nothing
                         End If
                     Catch ex As Exception
                         createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
                     Finally
                         If oneFolder2 IsNot Nothing Then
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oneFolder2)
+                            Marshal.ReleaseComObject(oneFolder2)
                             oneFolder2 = Nothing
                         End If
                     End Try
@@ -136,14 +136,14 @@ Partial Public Class AddinModule
                             oneFolder = subfolders.Item(i)
                             If oneFolder IsNot Nothing Then
                                 Me._defenderSkippedFolders.Add(oneFolder.EntryID)
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oneFolder)
+                                Marshal.ReleaseComObject(oneFolder)
                                 oneFolder = Nothing
                             End If
                         Catch ex As Exception
                             createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
                         Finally
                             If oneFolder IsNot Nothing Then
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oneFolder)
+                                Marshal.ReleaseComObject(oneFolder)
                                 oneFolder = Nothing
                             End If
                         End Try
@@ -185,51 +185,51 @@ Partial Public Class AddinModule
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
         Finally
             If draftFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(draftFolder)
+                Marshal.ReleaseComObject(draftFolder)
                 draftFolder = Nothing
             End If
             If subfolders IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(subfolders)
+                Marshal.ReleaseComObject(subfolders)
                 subfolders = Nothing
             End If
             If syncIssueFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(syncIssueFolder)
+                Marshal.ReleaseComObject(syncIssueFolder)
                 syncIssueFolder = Nothing
             End If
             If serverFailureFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(serverFailureFolder)
+                Marshal.ReleaseComObject(serverFailureFolder)
                 serverFailureFolder = Nothing
             End If
             If localFailureFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(localFailureFolder)
+                Marshal.ReleaseComObject(localFailureFolder)
                 localFailureFolder = Nothing
             End If
             If rssSubscriptionFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rssSubscriptionFolder)
+                Marshal.ReleaseComObject(rssSubscriptionFolder)
                 rssSubscriptionFolder = Nothing
             End If
             If outboxFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(outboxFolder)
+                Marshal.ReleaseComObject(outboxFolder)
                 outboxFolder = Nothing
             End If
             If taskFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(taskFolder)
+                Marshal.ReleaseComObject(taskFolder)
                 taskFolder = Nothing
             End If
             If stores IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(stores)
+                Marshal.ReleaseComObject(stores)
                 stores = Nothing
             End If
             If store IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(store)
+                Marshal.ReleaseComObject(store)
                 store = Nothing
             End If
             If storeFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(storeFolder)
+                Marshal.ReleaseComObject(storeFolder)
                 storeFolder = Nothing
             End If
             If storeFolders IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(storeFolders)
+                Marshal.ReleaseComObject(storeFolders)
                 storeFolders = Nothing
             End If
             Zenbetra.MAPI.MAPIManager.ReleaseSession()
@@ -539,7 +539,7 @@ Partial Public Class AddinModule
                              messageClass.StartsWith("IPM.Schedule.Meeting.Canceled")) Then
                         createLogEntry(Zenbetra.Common.Logging.LogEntryType.DETAIL, "adxOutlookEvents_InspectorActivate: skipping a meeting item. The message class is " & messageClass, "", Nothing, "", "")
                         If Not appointmentItem Is Nothing Then
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(appointmentItem)
+                            Marshal.ReleaseComObject(appointmentItem)
                         End If
                         Return
                     End If

@@ -288,16 +288,16 @@ Partial Public Class AddinModule
         Finally
             ' mailItem is the same reference as itemObj, so this single release covers both.
             If itemObj IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(itemObj)
+                Marshal.ReleaseComObject(itemObj)
                 itemObj = Nothing
             End If
             If rDOMail IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rDOMail)
+                Marshal.ReleaseComObject(rDOMail)
                 rDOMail = Nothing
             End If
 
             If selection IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(selection)
+                Marshal.ReleaseComObject(selection)
                 selection = Nothing
             End If
         End Try

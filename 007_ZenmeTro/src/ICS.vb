@@ -200,7 +200,7 @@ Module ICS
 
 
             If rSession IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rSession)
+                Marshal.ReleaseComObject(rSession)
                 rSession = Nothing
             End If
 
@@ -279,7 +279,7 @@ Module ICS
             createLogEntry(LogEntryType.Error, "general error", "", ex, "", "")
         Finally
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
 
             End If
             rFolder = Nothing
@@ -299,7 +299,7 @@ Module ICS
             createLogEntry(LogEntryType.Error, "general error", "", ex, "", "")
         Finally
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
 
             End If
             rFolder = Nothing
@@ -539,7 +539,7 @@ Module ICS
                     createLogEntry(LogEntryType.Error, "Error iterating SyncFolders", "", ex, "", "")
                 Finally
                     If subFolderSynchronizer IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(subFolderSynchronizer)
+                        Marshal.ReleaseComObject(subFolderSynchronizer)
                         subFolderSynchronizer = Nothing
                     End If
                 End Try
@@ -580,12 +580,12 @@ Module ICS
 
         Finally
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
                 rFolder = Nothing
             End If
 
             If folderSynchronizer IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(folderSynchronizer)
+                Marshal.ReleaseComObject(folderSynchronizer)
                 folderSynchronizer = Nothing
             End If
         End Try
@@ -659,42 +659,42 @@ Module ICS
 
         Finally
             If rRootFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rRootFolder)
+                Marshal.ReleaseComObject(rRootFolder)
                 rRootFolder = Nothing
             End If
 
             If exchangeStore IsNot Nothing Then
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(exchangeStore)
+                Marshal.ReleaseComObject(exchangeStore)
                 exchangeStore = Nothing
             End If
 
             If rStore IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rStore)
+                Marshal.ReleaseComObject(rStore)
                 rStore = Nothing
             End If
 
             If exchangeAccount IsNot Nothing Then
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(exchangeAccount)
+                Marshal.ReleaseComObject(exchangeAccount)
                 exchangeAccount = Nothing
             End If
             If rImapAccount IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rImapAccount)
+                Marshal.ReleaseComObject(rImapAccount)
                 rImapAccount = Nothing
             End If
 
             If rMailAccount IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rMailAccount)
+                Marshal.ReleaseComObject(rMailAccount)
                 rMailAccount = Nothing
             End If
             If rMailAccounts IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rMailAccounts)
+                Marshal.ReleaseComObject(rMailAccounts)
                 rMailAccounts = Nothing
             End If
 
             If rAccounts IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rAccounts)
+                Marshal.ReleaseComObject(rAccounts)
                 rAccounts = Nothing
             End If
 
@@ -785,12 +785,12 @@ Module ICS
         Finally
 
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
                 rFolder = Nothing
             End If
 
             If folderSynchronizer IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(folderSynchronizer)
+                Marshal.ReleaseComObject(folderSynchronizer)
                 folderSynchronizer = Nothing
             End If
 
@@ -1017,14 +1017,14 @@ Module ICS
                     Throw
                 Finally
                     If rFolder IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                        Marshal.ReleaseComObject(rFolder)
                         rFolder = Nothing
                     End If
 
                     updated_folder_data = Nothing
 
                     If syncMessages IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(syncMessages)
+                        Marshal.ReleaseComObject(syncMessages)
                         syncMessages = Nothing
                     End If
                 End Try
@@ -1107,14 +1107,14 @@ Module ICS
             Throw
         Finally
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
                 rFolder = Nothing
             End If
 
             updated_folder_data = Nothing
 
             If syncMessages IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(syncMessages)
+                Marshal.ReleaseComObject(syncMessages)
                 syncMessages = Nothing
             End If
         End Try
@@ -1166,14 +1166,14 @@ Module ICS
             Throw
         Finally
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
                 rFolder = Nothing
             End If
 
             updated_folder_data = Nothing
 
             If syncMessages IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(syncMessages)
+                Marshal.ReleaseComObject(syncMessages)
                 syncMessages = Nothing
             End If
         End Try
@@ -1265,14 +1265,14 @@ Module ICS
 
                 Finally
                     If rFolder IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                        Marshal.ReleaseComObject(rFolder)
                         rFolder = Nothing
                     End If
 
                     updated_folder_data = Nothing
 
                     If syncMessages IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(syncMessages)
+                        Marshal.ReleaseComObject(syncMessages)
                         syncMessages = Nothing
                     End If
                 End Try
@@ -1283,7 +1283,7 @@ Module ICS
             Throw
         Finally
             If rFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rFolder)
+                Marshal.ReleaseComObject(rFolder)
                 rFolder = Nothing
             End If
 
@@ -1332,7 +1332,7 @@ Module ICS
 
                     Finally
                         If Item IsNot Nothing Then
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(Item)
+                            Marshal.ReleaseComObject(Item)
                             Item = Nothing
                         End If
                     End Try
@@ -1377,7 +1377,7 @@ Module ICS
         Finally
             email_data = Nothing
             If rMessage IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rMessage)
+                Marshal.ReleaseComObject(rMessage)
                 rMessage = Nothing
             End If
         End Try
@@ -1636,7 +1636,7 @@ Module ICS
 
                 Finally
                     If rMessage IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rMessage)
+                        Marshal.ReleaseComObject(rMessage)
                         rMessage = Nothing
                     End If
                     email_data = Nothing
@@ -1700,7 +1700,7 @@ Module ICS
 
             If rStore IsNot Nothing Then
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rStore)
+                Marshal.ReleaseComObject(rStore)
                 rStore = Nothing
             End If
 

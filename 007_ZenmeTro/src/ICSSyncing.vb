@@ -554,13 +554,13 @@ Module ICSSyncing
             Throw
         Finally
             If oFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oFolder)
+                Marshal.ReleaseComObject(oFolder)
                 oFolder = Nothing
             End If
             Dim data As folder_data = Nothing
             data = Nothing
             If rSyncItems IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rSyncItems)
+                Marshal.ReleaseComObject(rSyncItems)
                 rSyncItems = Nothing
             End If
         End Try
@@ -619,7 +619,7 @@ Module ICSSyncing
             Dim data As folder_data = Nothing
             data = Nothing
             If rSyncItems IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rSyncItems)
+                Marshal.ReleaseComObject(rSyncItems)
                 rSyncItems = Nothing
             End If
         End Try
@@ -696,11 +696,11 @@ Module ICSSyncing
                     End If
                 Finally
                     If oFolder IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oFolder)
+                        Marshal.ReleaseComObject(oFolder)
                         oFolder = Nothing
                     End If
                     If rSyncItems IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rSyncItems)
+                        Marshal.ReleaseComObject(rSyncItems)
                         rSyncItems = Nothing
                     End If
                 End Try
@@ -864,13 +864,13 @@ Module ICSSyncing
                     Throw
                 Finally
                     If oFolder IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oFolder)
+                        Marshal.ReleaseComObject(oFolder)
                         oFolder = Nothing
                     End If
                     Dim data As folder_data = Nothing
                     data = Nothing
                     If rSyncItems IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rSyncItems)
+                        Marshal.ReleaseComObject(rSyncItems)
                         rSyncItems = Nothing
                     End If
                 End Try

@@ -2,7 +2,8 @@
 ''' Releases only COM objects: a managed object (such as a host stand-in) has nothing to release,
 ''' where the framework's ReleaseComObject would throw. The add-in's calls, Marshal.ReleaseComObject,
 ''' Runtime.InteropServices.Marshal.ReleaseComObject and the unqualified ReleaseComObject alike,
-''' bind here inside ZenmeTro.
+''' bind here inside ZenmeTro (the calls once written System.Runtime.InteropServices.Marshal now
+''' read Marshal).
 ''' </summary>
 Friend Module Marshal
     Public Function ReleaseComObject(o As Object) As Integer

@@ -72,7 +72,7 @@ Public Class RDOHelper
                     My.LogManager.Local.[Error](ex, "A User Property can't be removed.")
                 Finally
                     If rdoUserProperty IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+                        Marshal.ReleaseComObject(rdoUserProperty)
                         rdoUserProperty = Nothing
                     End If
                 End Try
@@ -83,7 +83,7 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, "User properties can't be removed.")
         Finally
             If rdoUserProperties IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperties)
+                Marshal.ReleaseComObject(rdoUserProperties)
                 rdoUserProperties = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.RemoveUserProperties.Finish")
@@ -108,11 +108,11 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, "Can't remove user property", upName)
         Finally
             If rdoUserProperty IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+                Marshal.ReleaseComObject(rdoUserProperty)
                 rdoUserProperty = Nothing
             End If
             If rdoUserProperties IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperties)
+                Marshal.ReleaseComObject(rdoUserProperties)
                 rdoUserProperties = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.RemoveUserProperty.Finish")
@@ -140,11 +140,11 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, "A user property value can't be retrieved.")
         Finally
             If rdoUserProperty IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+                Marshal.ReleaseComObject(rdoUserProperty)
                 rdoUserProperty = Nothing
             End If
             If rdoUserProperties IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperties)
+                Marshal.ReleaseComObject(rdoUserProperties)
                 rdoUserProperties = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.GetUserProperty.Finish")
@@ -249,7 +249,7 @@ Public Class RDOHelper
 
             ' Set to Nothing right after release so the Finally block does not release the same
             ' reference a second time.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+            Marshal.ReleaseComObject(rdoUserProperty)
             rdoUserProperty = Nothing
         Catch ex As Exception
             ' Unlike most helpers in this class, property and JSON errors are rethrown to the
@@ -257,11 +257,11 @@ Public Class RDOHelper
             Throw
         Finally
             If rdoUserProperty IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+                Marshal.ReleaseComObject(rdoUserProperty)
                 rdoUserProperty = Nothing
             End If
             If rdoUserProperties IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperties)
+                Marshal.ReleaseComObject(rdoUserProperties)
                 rdoUserProperties = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.AddTsStatusUserProperty.Finish")
@@ -323,17 +323,17 @@ Public Class RDOHelper
                 End Try
             End Try
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+            Marshal.ReleaseComObject(rdoUserProperty)
             rdoUserProperty = Nothing
         Catch ex As Exception
             Throw
         Finally
             If rdoUserProperty IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperty)
+                Marshal.ReleaseComObject(rdoUserProperty)
                 rdoUserProperty = Nothing
             End If
             If rdoUserProperties IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoUserProperties)
+                Marshal.ReleaseComObject(rdoUserProperties)
                 rdoUserProperties = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.AddTsStatusUserProperty.Finish")
@@ -364,17 +364,17 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, System.Reflection.MethodInfo.GetCurrentMethod().Name)
         Finally
             If rdoFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoFolder)
+                Marshal.ReleaseComObject(rdoFolder)
                 rdoFolder = Nothing
             End If
             If rdoParent IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoParent)
+                Marshal.ReleaseComObject(rdoParent)
                 rdoParent = Nothing
             End If
             ' The caller's item reference is released here, so only the returned object may be
             ' used after this call.
             If item IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
+                Marshal.ReleaseComObject(item)
                 item = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.MoveToDrafts.Finish")
@@ -403,7 +403,7 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, System.Reflection.MethodInfo.GetCurrentMethod().Name)
         Finally
             If rdoStore IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoStore)
+                Marshal.ReleaseComObject(rdoStore)
                 rdoStore = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.GetIDsForMail.Finish")
@@ -450,11 +450,11 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, System.Reflection.MethodInfo.GetCurrentMethod().Name)
         Finally
             If rdoStore IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoStore)
+                Marshal.ReleaseComObject(rdoStore)
                 rdoStore = Nothing
             End If
             If rdoAppointmentItem IsNot Nothing AndAlso rdoMeetingItem IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoMeetingItem)
+                Marshal.ReleaseComObject(rdoMeetingItem)
                 rdoMeetingItem = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.GetIDsForAppointment.Finish")
@@ -534,7 +534,7 @@ Public Class RDOHelper
             My.LogManager.Local.[Error](ex, System.Reflection.MethodInfo.GetCurrentMethod().Name)
         Finally
             If rdoFolder IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rdoFolder)
+                Marshal.ReleaseComObject(rdoFolder)
                 rdoFolder = Nothing
             End If
             My.LogManager.Local.Trace("Metric.RDOHelper.MoveToOutbox.Finish")
@@ -729,7 +729,7 @@ Public Class RDOHelper
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.General_Error, "general error", "", ex, "", "")
         Finally
             If store IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(store)
+                Marshal.ReleaseComObject(store)
                 store = Nothing
             End If
         End Try
@@ -851,7 +851,7 @@ Public Class RDOHelper
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.General_Error, "Error occurred on adding attachment", "", ex, "", "")
         Finally
             If attachment IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(attachment)
+                Marshal.ReleaseComObject(attachment)
                 attachment = Nothing
             End If
         End Try

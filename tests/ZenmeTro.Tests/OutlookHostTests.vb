@@ -1,0 +1,82 @@
+Imports System.Threading
+Imports Redemption
+Imports Zenbetra.MAPI
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+''' <summary>
+''' The add-in over the stand-in Outlook (stubs/OutlookHost): one profile with a primary Exchange
+''' mailbox and an open explorer, the add-in module made as Add-in Express makes it, and
+''' MAPIManager logged on to the profile as the add-in's start does.
+''' </summary>
+Public Class OutlookHostFixture
+    Public ReadOnly Property Store As RDOExchangeMailboxStore
+    Public ReadOnly Property App As Outlook.Application
+    Public ReadOnly Property Addin As AddinModule
+
+    Public Sub New()
+        Dim profile As New OutlookHost.MapiProfile("Outlook-" & Guid.NewGuid().ToString("N"))
+        _Store = New RDOExchangeMailboxStore(StandIn.User)
+        profile.Stores.Add(Store)
+        profile.CurrentUser = New RDOAddressEntry("tester", StandIn.User, "EX")
+        profile.Accounts.Add(New RDOExchangeAccount(StandIn.User, Store) With {.CurrentUser = profile.CurrentUser})
+        _App = New Outlook.Application(profile)
+        App.Activate(New Outlook.Explorer(App.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)))
+        _Addin = New AddinModule With {.HostApplication = App}
+        MAPIManager.Initialize(App.GetNamespace("MAPI").MAPIOBJECT, NLog.LogManager.CreateNullLogger(), Thread.CurrentThread.ManagedThreadId)
+    End Sub
+
+    ''' <summary>
+    ''' A saved message in the folder, opened as Outlook's item.
+    ''' </summary>
+    Public Function NewItem(folder As rdoDefaultFolders, subject As String) As Object
+        Dim mail = Store.GetDefaultFolder(folder).Items.Add()
+        mail.Subject = subject
+        mail.To = "someone@example.com"
+        mail.Save()
+        Return App.GetNamespace("MAPI").GetItemFromID(mail.EntryID, Store.EntryID)
+    End Function
+End Class
+
+<CollectionDefinition("OutlookHost")>
+Public Class OutlookHostCollection
+    Implements ICollectionFixture(Of OutlookHostFixture)
+End Class
+
+<Collection("OutlookHost")>
+Public Class OutlookHostTests
+    Private ReadOnly _host As OutlookHostFixture
+
+    Public Sub New(host As OutlookHostFixture)
+        _host = host
+    End Sub
+
+    <Fact>
+    Public Sub AnOutlookItemKeepsTheEmailIdGivenToItsMessage()
+        Dim item = _host.NewItem(rdoDefaultFolders.olFolderInbox, "id kept")
+        Dim persistence As New COMPersistence()
+
+        Dim given = persistence.GetOrSetPersistedEmailData(item).TsEmailId
+        Dim read = persistence.GetPersistedEmailData(item).TsEmailId
+
+        Assert.False(String.IsNullOrEmpty(given))
+        Assert.Equal(given, read)
+        Assert.Equal(given, RDOHelper.GetTsEmailID(MAPIManager.RdoSession.GetRDOObjectFromOutlookObject(item)))
+    End Sub
+
+    <Fact>
+    Public Sub ASentItemGoesToTheHiddenFolderMarkedForTheOfflineSender()
+        Dim hidden = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Folders.Add("Zenbetra Scanning")
+        MAPIManager.Context.OfflineSendFolderID = hidden.EntryID
+        MAPIManager.Context.OfflineSendStoreID = hidden.StoreID
+        Dim item = _host.NewItem(rdoDefaultFolders.olFolderDrafts, "to be checked")
+        Dim cancel As Boolean
+
+        Helper.HandleItemSend_RDO_OOM(item, cancel)
+
+        Assert.True(cancel)
+        Assert.Equal(1, hidden.Items.Count)
+        Dim moved As RDOMail = hidden.Items.Item(1)
+        Assert.Equal("to be checked", moved.Subject)
+        Assert.False(String.IsNullOrEmpty(RDOHelper.GetUserProperty(moved, Consts.UP_OfflineSentItem_Marker)))
+    End Sub
+End Class
