@@ -37,8 +37,7 @@ namespace OutlookHost.Runner
         private ADXOutlookAppEvents _events;
         private RDOStore _store;
         private Outlook.Explorer _explorer;
-        private Control _ui;
-        private Thread _thread;
+        private static Control _ui;
         private bool _quitRequested;
 
         public OutlookRunner(TextWriter output, string user)
@@ -56,7 +55,7 @@ namespace OutlookHost.Runner
         /// <summary>Outlook has shut down (Quit and AddinBeginShutdown raised).</summary>
         public bool Closed { get; private set; }
 
-        /// <summary>Outlook's UI thread has ended, after a quit command or the add-in's own Quit.</summary>
+        /// <summary>Outlook has shut down, after a quit command or the add-in's own Quit.</summary>
         public event Action Exited;
 
         /// <summary>The add-in's class in the assembly, found as CreateObject finds it: by its ProgId, or its full name.</summary>
@@ -85,52 +84,17 @@ namespace OutlookHost.Runner
                 ?? throw new TypeLoadException($"No add-in with ProgId {progId} in {assemblyPath}");
         }
 
-        /// <summary>Starts Outlook's UI thread, loads the add-in there and returns once the start events were raised.</summary>
+        /// <summary>Loads the add-in on Outlook's UI thread and raises the start events there.</summary>
         public void Start(Type addinType)
         {
-            Exception error = null;
-            var started = new ManualResetEventSlim();
-            _thread = new Thread(() =>
+            try
             {
-                try
-                {
-                    SynchronizationContext.SetSynchronizationContext(new WindowsFormsSynchronizationContext());
-                    _ui = new Control();
-                    _ui.CreateControl();
-                    _ui.BeginInvoke(new Action(() =>
-                    {
-                        try
-                        {
-                            Load(addinType);
-                        }
-                        catch (Exception ex)
-                        {
-                            error = ex;
-                            Closed = true;
-                            Application.ExitThread();
-                        }
-                        started.Set();
-                    }));
-                }
-                catch (Exception ex)
-                {
-                    error = ex;
-                    Closed = true;
-                    started.Set();
-                    return;
-                }
-                Application.Run();
-                if (error == null)
-                {
-                    Exited?.Invoke();
-                }
-            });
-            _thread.SetApartmentState(ApartmentState.STA);
-            _thread.Start();
-            started.Wait();
-            if (error != null)
+                UI().Invoke(new Action(() => Load(addinType)));
+            }
+            catch (Exception ex)
             {
-                throw new InvalidOperationException("Outlook could not start the add-in: " + error.Message, error);
+                Closed = true;
+                throw new InvalidOperationException("Outlook could not start the add-in: " + ex.GetBaseException().Message, ex);
             }
         }
 
@@ -169,24 +133,58 @@ namespace OutlookHost.Runner
                     Shutdown();
                 }
             }));
-            if (Closed)
-            {
-                _thread.Join();
-            }
         }
 
-        /// <summary>Closes Outlook: Quit, then AddinBeginShutdown, then the UI thread ends.</summary>
+        /// <summary>Closes Outlook: Quit, then AddinBeginShutdown.</summary>
         public void Quit()
         {
-            if (_thread == null || !_thread.IsAlive)
-            {
-                return;
-            }
-            if (!Closed)
+            if (!Closed && _ui != null)
             {
                 _ui.Invoke(new Action(Shutdown));
             }
-            _thread.Join();
+        }
+
+        /// <summary>
+        /// Outlook's UI thread: an STA thread running a WinForms message loop. There is one for the process, as
+        /// Mono's WinForms posts every WindowsFormsSynchronizationContext to the thread that made the first.
+        /// </summary>
+        private static Control UI()
+        {
+            lock (typeof(OutlookRunner))
+            {
+                if (_ui == null)
+                {
+                    Exception error = null;
+                    var ready = new ManualResetEventSlim();
+                    var thread = new Thread(() =>
+                    {
+                        try
+                        {
+                            SynchronizationContext.SetSynchronizationContext(new WindowsFormsSynchronizationContext());
+                            var ui = new Control();
+                            ui.CreateControl();
+                            _ui = ui;
+                        }
+                        catch (Exception ex)
+                        {
+                            error = ex;
+                        }
+                        ready.Set();
+                        if (error == null)
+                        {
+                            Application.Run();
+                        }
+                    }) { IsBackground = true };
+                    thread.SetApartmentState(ApartmentState.STA);
+                    thread.Start();
+                    ready.Wait();
+                    if (error != null)
+                    {
+                        throw error;
+                    }
+                }
+                return _ui;
+            }
         }
 
         private void Load(Type addinType)
@@ -245,7 +243,7 @@ namespace OutlookHost.Runner
             Closed = true;
             Raise("Quit", _events.RaiseQuit);
             Raise("AddinBeginShutdown", Addin.RaiseAddinBeginShutdown);
-            Application.ExitThread();
+            Exited?.Invoke();
         }
 
         /// <summary>The add-in's event component and ribbon controls, as its designer code made them.</summary>
