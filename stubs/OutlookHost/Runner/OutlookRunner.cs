@@ -556,7 +556,7 @@ namespace OutlookHost.Runner
             var root = _store.IPMRootFolder;
             for (var i = 1; i <= root.Folders.Count; i++)
             {
-                if (root.Folders[i].Name.Replace(" ", "").StartsWith(name.Replace(" ", ""), StringComparison.OrdinalIgnoreCase))
+                if (name.Length > 0 && root.Folders[i].Name.Replace(" ", "").StartsWith(name.Replace(" ", ""), StringComparison.OrdinalIgnoreCase))
                 {
                     return root.Folders[i];
                 }
