@@ -79,4 +79,21 @@ Public Class OutlookHostTests
         Assert.Equal("to be checked", moved.Subject)
         Assert.False(String.IsNullOrEmpty(RDOHelper.GetUserProperty(moved, Consts.UP_OfflineSentItem_Marker)))
     End Sub
+    <Fact>
+    Public Sub ADaysLogsGoToSupportZipped()
+        Dim logs = Path.Combine(Module1.UserFolderPath, "Logs")
+        Directory.CreateDirectory(logs)
+        Dim log = Path.Combine(logs, "support-test.log")
+        File.WriteAllText(log, "a log line")
+        Dim sent = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderSentMail).Items
+        Dim before = sent.Count
+
+        Module1.emailErrorLogs(Date.Today.ToString("yyyyMMdd"))
+        File.Delete(log)
+
+        Assert.Equal(before + 1, sent.Count)
+        Dim mail As RDOMail = sent.Item(sent.Count)
+        Assert.Equal(Consts.ZenbetraSupportAddress, mail.To)
+        Assert.EndsWith(".zip", mail.Attachments.Item(1).FileName)
+    End Sub
 End Class
