@@ -1,0 +1,129 @@
+using System;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using ElveNix;
+using ElveNix.Identification;
+using ElveNix.IO;
+using Xunit;
+
+namespace Zenbetra.Tests.ElveNixParts
+{
+    public class AttachmentScannerTests
+    {
+        private static byte[] Gzip(string text)
+        {
+            var memory = new MemoryStream();
+            using (var gzip = new GZipStream(memory, CompressionMode.Compress, true))
+                gzip.Write(Make.Utf8(text), 0, text.Length);
+            return memory.ToArray();
+        }
+
+        public static TheoryData<string, byte[], string> Signatures => new TheoryData<string, byte[], string>
+        {
+            { "blob", Make.Utf8("\n%PDF-1.4 rest"), "pdf" },
+            { "blob", Make.Ole(("x", new byte[] { 1 })), "compoundbinary" },
+            { "blob", Make.Zip(("a.txt", "a")), "zip" },
+            { "blob", Gzip("hello"), "gz" },
+            { "blob", new byte[] { 0x37, 0x7A, 0xBC, 0xAF, 0x27, 0x1C, 0, 4 }, "7z" },
+            { "blob", Make.Utf8(@"{\rtf1 hello}"), "rtf" },
+            { "notes.TXT", Make.Utf8("hello"), "txt" },
+            { "blob.bin", Make.Utf8("hello"), "" },
+        };
+
+        [Theory]
+        [MemberData(nameof(Signatures))]
+        public void Type_is_identified_by_signature_and_text_by_name(string name, byte[] bytes, string expected)
+        {
+            var builder = new ScannedDataBuilder(Make.File(name, bytes));
+
+            new FileTypeIdentifierOrcherstrator().GetTypeIdentifier().Identify(builder, Make.File(name, bytes));
+
+            Assert.Equal(expected, builder.GetResult().IdentifiedExtension.ToString());
+        }
+
+        [Theory]
+        [InlineData("report.pdf", "zip")]
+        [InlineData("report.zip", "zip")]
+        public void Scan_keeps_the_suggested_type_and_trusts_the_content(string name, string identified)
+        {
+            var data = new AttachmentScanner(Make.Sync()).Scan(Make.File(name, Make.Zip(("a.txt", "a"))));
+
+            Assert.Equal(Path.GetExtension(name).Substring(1), data.SuggestedExtension.ToString());
+            Assert.Equal(identified, data.IdentifiedExtension.ToString());
+            Assert.Single(data.SubAttachments);
+        }
+
+        [Fact]
+        public void Empty_attachment_is_flagged_zero_bytes()
+        {
+            var data = new AttachmentScanner(Make.Sync()).Scan(Make.File("a.txt", new byte[0]));
+
+            Assert.Equal(FoundationCode.zero_bytes, data.FoundationCode);
+        }
+
+        public static TheoryData<string, byte[], string, string> Ooxml => new TheoryData<string, byte[], string, string>
+        {
+            { "a.docx", Make.Ooxml("word/document.xml", ("word/document.xml",
+                "<w:document xmlns:w=\"urn:w\"><w:body><w:p><w:r><w:t>Hello docx</w:t></w:r></w:p>" +
+                "<w:tbl><w:tr><w:tc><w:p><w:r><w:t>Cell text</w:t></w:r></w:p></w:tc></w:tr></w:tbl></w:body></w:document>")),
+                "docx", "Hello docx|Cell text" },
+            { "a.xlsx", Make.Ooxml("xl/workbook.xml", ("xl/workbook.xml", "<workbook xmlns=\"urn:x\"><sheets><sheet name=\"S\" sheetId=\"1\"/></sheets></workbook>"),
+                ("xl/sharedStrings.xml", "<sst xmlns=\"urn:x\"><si><t>Quarterly revenue</t></si></sst>")),
+                "xlsx", "Quarterly revenue" },
+            { "a.pptx", Make.Ooxml("ppt/presentation.xml", ("ppt/slides/slide1.xml",
+                "<p:sld xmlns:p=\"urn:p\" xmlns:a=\"urn:a\"><p:cSld><p:spTree><p:sp><p:txBody><a:p><a:r><a:t>Slide words</a:t></a:r></a:p></p:txBody></p:sp></p:spTree></p:cSld></p:sld>")),
+                "pptx", "Slide words" },
+        };
+
+        [Theory]
+        [MemberData(nameof(Ooxml))]
+        public void Ooxml_text_is_extracted(string name, byte[] bytes, string type, string lines)
+        {
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File(name, bytes));
+
+            Assert.Equal(type, data.IdentifiedExtension.ToString());
+            Assert.Equal(lines.Split('|'), data.PlainText.Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries));
+        }
+
+        [Fact]
+        public void Xlsx_metadata_reports_hidden_sheets_and_document_properties()
+        {
+            var bytes = Make.Ooxml("xl/workbook.xml",
+                ("xl/workbook.xml", "<workbook xmlns=\"urn:x\"><sheets><sheet name=\"S\" sheetId=\"1\" state=\"hidden\"/></sheets></workbook>"),
+                ("docProps/core.xml", "<cp:coreProperties xmlns:cp=\"urn:cp\" xmlns:dc=\"urn:dc\"><dc:title>Budget</dc:title></cp:coreProperties>"));
+
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File("b.xlsx", bytes));
+
+            var hidden = data.ExtractedData.OfType<MetaDataHiddenExcel>().Single();
+            Assert.Equal(ExcelLocation.worksheet, hidden.ExcelObjects.Single().Location);
+            var core = data.ExtractedData.OfType<MetaDataCustomPropertySet>().Single(p => p.Location == "core.xml");
+            Assert.Equal("title=Budget", core.CustomProperties.Select(p => p.Name + "=" + p.Value).Single());
+        }
+
+        /// <summary>A Word stream whose file information block has the encrypted flag set.</summary>
+        private static byte[] EncryptedWordDocument()
+        {
+            var bytes = new byte[1024];
+            bytes[11] = 1;
+            bytes[152] = 93;
+            return bytes;
+        }
+
+        public static TheoryData<byte[], string> Encrypted => new TheoryData<byte[], string>
+        {
+            { Make.Ole(("EncryptionInfo", new byte[] { 4, 0, 4, 0 }), ("EncryptedPackage", new byte[16])), "encryptedopenxml" },
+            { Make.Ole(("\u0005SummaryInformation", new byte[8]), ("\u0005DocumentSummaryInformation", new byte[8]), ("WordDocument", EncryptedWordDocument())), "doc" },
+        };
+
+        [Theory]
+        [MemberData(nameof(Encrypted))]
+        public void Encrypted_office_files_are_marked_encrypted(byte[] bytes, string type)
+        {
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File("secret.bin", bytes));
+
+            Assert.True(data.IsEncrypted);
+            Assert.Equal(type, data.IdentifiedExtension.ToString());
+        }
+    }
+}
