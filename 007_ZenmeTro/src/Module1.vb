@@ -374,10 +374,14 @@ Public Module Autocomplete
 End Module
 
 ''' <summary>
-''' The reachability check the checkers run before they call the service.
+''' The reachability check the checkers run before they call the service: the service itself.
 ''' </summary>
 Public Module NetworkConnections
-    Public CheckHostName As String = Consts.WebAddressZenbetra
+    Public ReadOnly Property CheckHostName As String
+        Get
+            Return CR_Domain
+        End Get
+    End Property
 
     Public Function CheckInternetConnectionIsAvailable() As Boolean
         Return InternetConnectionWatcher.Instance.CheckForInternetConnection()
