@@ -1,5 +1,6 @@
 Imports System.Drawing
 Imports System.Resources
+Imports System.Text
 Imports System.Text.RegularExpressions
 Imports NLog
 Imports NLog.Targets
@@ -58,6 +59,19 @@ Public Class AddinCodeTests
         Assert.Equal(body & vbCrLf & "--sig--", New PlainTextEmailSigner(New Signature(content, "bottom", False)).SignEmail(body, quoted))
         Assert.Equal("<body>x<p>sig</p></body>", New HTMLEmailSigner(New Signature(content, "bottom", False)).SignEmail("<body>x</body>", quoted))
         Assert.Equal("x", New HTMLEmailSigner(New Signature(New Dictionary(Of String, String), "top", False)).SignEmail("x", quoted))
+    End Sub
+
+    <Fact>
+    Public Sub PasswordProtectionIsSeenInPdfsAndEncryptedOfficeFiles()
+        Dim pdf = Encoding.ASCII.GetBytes("%PDF-1.7" & vbLf & "trailer << /Encrypt 5 0 R >>")
+        Dim ole = New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.Concat(Encoding.Unicode.GetBytes("EncryptedPackage")).ToArray()
+        Dim plain = New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.Concat(Encoding.Unicode.GetBytes("WordDocument")).ToArray()
+
+        Assert.True(AttachmentTest.isPasswordProtectedPDF(New MemoryStream(pdf)))
+        Assert.False(AttachmentTest.isPasswordProtectedPDF(New MemoryStream(Encoding.ASCII.GetBytes("%PDF-1.7 trailer << /Root 1 0 R >>"))))
+        Assert.True(AttachmentTest.IsPasswordProtected(New MemoryStream(ole)))
+        Assert.False(AttachmentTest.IsPasswordProtected(New MemoryStream(plain)))
+        Assert.False(AttachmentTest.IsPasswordProtected(New MemoryStream(Encoding.Unicode.GetBytes("EncryptedPackage"))))
     End Sub
 
 End Class
