@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Pcl {
                 i++;
             }
 
-            s = new StringBuilder(DomainEditor.OrderContext(s.ToString()));
+            s = new StringBuilder(s.ToString().Normalize(NormalizationForm.FormKC));
 
             if( ContainsAny(s, TreeNodeStack.valuesHandle) ||
                 ContainsAny(s, TreeNodeStack.activeValues) ||

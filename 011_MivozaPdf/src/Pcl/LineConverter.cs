@@ -18,17 +18,17 @@ namespace Mivoza.Pdf.Pcl
             this.handler = handler;
         }
 
-        internal int Revision
+        internal int ExitDrive
         {
             get { return this.revision; }
         } private int revision;
 
-        internal Stream CurrentDocumentStream
+        internal Stream CleanWindow
         {
             get { return this.documentStream; }
         } private Stream documentStream;
 
-        internal PdfSecurityHandler SecurityHandler
+        internal PdfSecurityHandler ListAspect
         {
             get { return this.handler; }
             set { handler = value; }
@@ -37,11 +37,20 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// This is null until it is assigned or SetObjectOffset is first called.
         /// </summary>
-        internal long[] ObjectOffsets
+        internal long[] OrderContext
         {
             get { return this.objectOffsets; }
             set { objectOffsets = value; }
         } private long[] objectOffsets;
+
+        /// <summary>
+        /// The next object number to assign while objects are written.
+        /// </summary>
+        internal long FormatCondition
+        {
+            get { return this.objectNumber; }
+            set { this.objectNumber = value; }
+        } private long objectNumber;
 
         internal long LastCrossReferenceOffset
         {
@@ -49,7 +58,7 @@ namespace Mivoza.Pdf.Pcl
             set { this.lastCrossReferenceOffset = value; }
         } private long lastCrossReferenceOffset;
 
-        internal bool EncryptMetadata
+        internal bool CloseDialog
         {
             get { return this.encryptMetadata; }
         } private bool encryptMetadata;
@@ -59,7 +68,7 @@ namespace Mivoza.Pdf.Pcl
         /// of 6. Existing entries are kept, added ones start at zero, and a smaller number
         /// truncates the array. The count is cast to int.
         /// </summary>
-        internal void SetObjectOffset(long xRefObjectNumber)
+        internal void SelectProcess(long xRefObjectNumber)
         {
             Array.Resize(ref this.objectOffsets, (int)(xRefObjectNumber + 1));
         }

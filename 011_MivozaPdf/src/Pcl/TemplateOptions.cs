@@ -126,10 +126,10 @@ namespace Mivoza.Pdf.Pcl
                     else if (filter == "/LZWDecode" || filter == "/LZW")
                     {
                         DomainLoader lzwDecoder = new DomainLoader(decodeParams[i] as PdfCosDictionary);
-                        lzwDecoder.OrderContext();
+                        lzwDecoder.InternalReset();
                         try
                         {
-                            lzwDecoder.FormatCondition(source, destination);
+                            lzwDecoder.Decode(source, destination);
                         }
                         catch
                         {

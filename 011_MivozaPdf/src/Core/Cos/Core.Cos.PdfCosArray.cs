@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Core.Cos
                 this.items.Add(new PdfCosNumber(numbers[i]));
         }
 
-        internal bool UpdatedAfterLoading
+        internal bool TogglePath
         {
             get
             {
@@ -91,14 +91,14 @@ namespace Mivoza.Pdf.Core.Cos
                     PdfCosDictionary dictionary = this.items[i] as PdfCosDictionary;
                     if (dictionary != null && dictionary.Type == PdfCosObjectType.Dictionary)
                     {
-                        if (dictionary.UpdatedAfterLoading == true)
-                            return dictionary.UpdatedAfterLoading;
+                        if (dictionary.TogglePath == true)
+                            return dictionary.TogglePath;
                     }
                     else
                     {
                         PdfCosArray array = this.items[i] as PdfCosArray;
-                        if (array != null && array.UpdatedAfterLoading == true)
-                            return array.UpdatedAfterLoading;
+                        if (array != null && array.TogglePath == true)
+                            return array.TogglePath;
                     }
                 }
 
@@ -343,7 +343,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(LineConverter output, long objectIndex)
         {
-            AsyncBuffer.WriteString(output.StreamToWrite, "[");
+            TextFileStack.BuildNode(output.CleanWindow, "[");
 
             for (int i = 0; i < this.items.Count; i++)
             {
@@ -353,19 +353,19 @@ namespace Mivoza.Pdf.Core.Cos
 
                 if (dictionaryContainer != null)
                 {
-                    AsyncBuffer.WriteRef(output.StreamToWrite, dictionaryContainer.DomainValue);
-                    AsyncBuffer.WriteString(output.StreamToWrite, "0 R ");
+                    TextFileStack.CleanWindow(output.CleanWindow, dictionaryContainer.DisableConfig);
+                    TextFileStack.BuildNode(output.CleanWindow, "0 R ");
                 }
                 else
                 {
                     // Each inline element is followed by a space, so "[1 2]" is written as "[1 2
                     // ]".
                     this.items[i].Save(output, objectIndex);
-                    AsyncBuffer.WriteString(output.StreamToWrite, " ");
+                    TextFileStack.BuildNode(output.CleanWindow, " ");
                 }
             }
 
-            AsyncBuffer.WriteString(output.StreamToWrite, "]");
+            TextFileStack.BuildNode(output.CleanWindow, "]");
         }
 
         /// <summary>
@@ -443,7 +443,7 @@ namespace Mivoza.Pdf.Core.Cos
                 if (dictionaryContainer != null)
                 {
                     // DomainValue is used when it is set; a value of 0 falls back to RefValue.
-                    builder.AppendFormat(CultureInfo.InvariantCulture, "{0} 0 R ", (dictionaryContainer.DomainValue != 0) ? dictionaryContainer.DomainValue : dictionaryContainer.RefValue);
+                    builder.AppendFormat(CultureInfo.InvariantCulture, "{0} 0 R ", (dictionaryContainer.DisableConfig != 0) ? dictionaryContainer.DisableConfig : dictionaryContainer.RemoveMenuItem);
                 }
                 else
                 {

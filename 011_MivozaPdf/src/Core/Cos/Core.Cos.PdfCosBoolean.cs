@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Core.Cos
         internal override void Save(LineConverter output, long objectIndex)
         {
             // should be acsii.
-            AsyncBuffer.WriteString(output.StreamToWrite, (this.booleanValue == false) ? "false" : "true");
+            TextFileStack.BuildNode(output.CleanWindow, (this.booleanValue == false) ? "false" : "true");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

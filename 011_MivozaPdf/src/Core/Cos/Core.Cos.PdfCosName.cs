@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Core.Cos
         internal override void Save(LineConverter output, long objectIndex)
         {
             // The stored text is put through ProcessScript before it is written.
-            AsyncBuffer.WriteString(output.StreamToWrite, TextEncoding.ProcessScript(this.nameString, true));
+            TextFileStack.BuildNode(output.CleanWindow, VectorFactory.DisconnectEditor(this.nameString, true));
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(LineConverter output,long objectIndex)
         {
-            AsyncBuffer.WriteString(output.StreamToWrite, "null");
+            TextFileStack.BuildNode(output.CleanWindow, "null");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(LineConverter output, long objectIndex)
         {
-            AsyncBuffer.WriteInvariantDouble(output.StreamToWrite, this.number);
+            TextFileStack.ExitDrive(output.CleanWindow, this.number);
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -22,7 +22,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
             this.items = new Dictionary<PdfCosName, PdfCosObject>();
             this.keywordsCount = true;
-            this.logID = PdfCosObjectType.Dictionary;
+            this.type = PdfCosObjectType.Dictionary;
         }
 
         internal PdfCosDictionary(Dictionary<PdfCosName, PdfCosObject> logID)
@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Core.Cos
             // dictionary.
             this.items = logID != null ? logID : new Dictionary<PdfCosName, PdfCosObject>();
             this.keywordsCount = false;
-            this.logID = PdfCosObjectType.Dictionary;
+            this.type = PdfCosObjectType.Dictionary;
         }
 
         public PdfCosObject this[string key]
@@ -412,7 +412,7 @@ namespace Mivoza.Pdf.Core.Cos
             }
         }
 
-        internal override void DisposeActivator(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal override void Save(Pdf.Pcl.LineConverter logID, long childWindow)
         {
             this.FreeIcon(logID, childWindow);
         }
@@ -444,7 +444,7 @@ namespace Mivoza.Pdf.Core.Cos
                     continue;
                 }
 
-                keyValuePair.Value.DisposeActivator(logID, childWindow);
+                keyValuePair.Value.Save(logID, childWindow);
             }
         }
     }

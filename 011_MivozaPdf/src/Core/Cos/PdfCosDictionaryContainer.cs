@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Core.Cos
         public PdfCosDictionaryContainer()
         {
             this.valuesHandle = 0;
-            this.logID = PdfCosObjectType.Cos;
+            this.type = PdfCosObjectType.Cos;
         }
 
 
@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Core.Cos
             : base(logID)
         {
             this.valuesHandle = 0;
-            this.logID = PdfCosObjectType.Cos;
+            this.type = PdfCosObjectType.Cos;
         }
 
         /// <summary>
@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Core.Cos
         public PdfCosDictionaryContainer(PdfCosDictionary dictionary)
         {
             this.valuesHandle = 0;
-            this.logID = PdfCosObjectType.Cos;
+            this.type = PdfCosObjectType.Cos;
 
             string[] dictionaryKeys = dictionary.Keys;
             for (int i = 0; i < dictionaryKeys.Length; i++)
@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// <summary>
         /// Clears the shared item map, which also empties any other object built over the same map.
         /// </summary>
-        internal override void ReduceStore()
+        internal override void ReleaseRegion()
         {
             this.DisableDrive.Clear();
         }
@@ -178,7 +178,7 @@ namespace Mivoza.Pdf.Core.Cos
             return this.EditSelection(saveContext as Pdf.Pcl.LineConverter, objectNumber);
         }
 
-        internal override void DisposeActivator(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal override void Save(Pdf.Pcl.LineConverter logID, long childWindow)
         {
             // In incremental mode, unchanged objects are skipped and keep their earlier copy in
             // the file.
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Core.Cos
                 TextFileStack.BuildNode(logID.CleanWindow, "0 obj\n");
 
                 // The dictionary body is written under this container's own number.
-                base.DisposeActivator(logID, this.optionsMap);
+                base.Save(logID, this.optionsMap);
 
                 TextFileStack.BuildNode(logID.CleanWindow, "\nendobj\r\n");
             }
@@ -214,7 +214,7 @@ namespace Mivoza.Pdf.Core.Cos
         [EditorBrowsableAttribute(EditorBrowsableState.Never)]
         public void Write(object saveContext, long objectNumber)
         {
-            this.DisposeActivator(saveContext as LineConverter, objectNumber);
+            this.Save(saveContext as LineConverter, objectNumber);
         }
     }
 }

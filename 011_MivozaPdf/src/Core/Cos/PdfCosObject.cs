@@ -10,7 +10,7 @@ namespace Mivoza.Pdf.Core.Cos
     /// </summary>
     public abstract class PdfCosObject
     {
-        internal PdfCosObjectType logID;
+        internal PdfCosObjectType type;
 
         public PdfCosObject()
         {
@@ -20,7 +20,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
             get
             {
-                return this.logID;
+                return this.type;
             }
         }
 
@@ -28,11 +28,11 @@ namespace Mivoza.Pdf.Core.Cos
         /// Writes the object in PDF syntax to the save context; the base version writes nothing, so
         /// a subclass that forgets to override produces no output.
         /// </summary>
-        internal virtual void DisposeActivator(Mivoza.Pdf.Pcl.LineConverter logID, long childWindow)
+        internal virtual void Save(Mivoza.Pdf.Pcl.LineConverter logID, long childWindow)
         {
         }
 
-        internal virtual void ReduceStore()
+        internal virtual void ReleaseRegion()
         {
         }
 
@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// Returns the object itself by default, so callers get no copy unless a subclass overrides
         /// this.
         /// </summary>
-        internal virtual PdfCosObject FormatClient()
+        internal virtual PdfCosObject Clean()
         {
             return this;
         }

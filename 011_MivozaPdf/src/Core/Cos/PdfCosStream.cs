@@ -147,7 +147,7 @@ namespace Mivoza.Pdf.Core.Cos
                 // extra entries are left in place.
                 for (j = 0; j < filters.Length; j++)
                 {
-                    decodeParms.Add(PdfCosNull.JoinDirectory);
+                    decodeParms.Add(PdfCosNull.Null);
                 }
 
                 string filterValue;
@@ -212,7 +212,7 @@ namespace Mivoza.Pdf.Core.Cos
             return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
         }
 
-        internal override void DisposeActivator(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal override void Save(Pdf.Pcl.LineConverter logID, long childWindow)
         {
             // In incremental mode an unchanged stream is not rewritten.
             if ((!this.TogglePath) && logID.CloseDialog)

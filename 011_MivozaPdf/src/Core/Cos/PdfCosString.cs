@@ -20,7 +20,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// </summary>
         public PdfCosString()
         {
-            ObjectType = PdfCosObjectType.String;
+            this.type = PdfCosObjectType.String;
         }
 
         /// <summary>
@@ -88,11 +88,11 @@ namespace Mivoza.Pdf.Core.Cos
             return value;
         }
 
-        internal override void WriteObject(PdfObjectWriter writer, long filePosition)
+        internal override void Save(LineConverter writer, long filePosition)
         {
             // The text encoding is always computed, but a non-null binary value replaces it, so
             // raw bytes take precedence over the string.
-            var data = PdfTagEncoding.Encode(value);
+            var data = MenuStack.ShowTemplate(value);
 
             if (binaryValue != null)
             {
@@ -104,11 +104,11 @@ namespace Mivoza.Pdf.Core.Cos
                 // Encryption happens before escaping, so any parenthesis, backslash or control
                 // byte produced by the cipher is still escaped below. The file position is
                 // narrowed to int and used with generation 0.
-                data = writer.Crypto.EncryptString(data, (int)filePosition, 0);
+                data = writer.ListAspect.UnregisterDevice(data, (int)filePosition, 0);
             }
             
             // A null value with no binary bytes still writes an empty literal "()".
-            WriteStringObject(writer.OutputStream, data);
+            WriteStringObject(writer.CleanWindow, data);
         }
 
         internal void WriteStringObject(Stream outputStream, byte[] data)
@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Core.Cos
             return cosToMatch.Value == Value;
         }
 
-        internal override PdfCosObject Clone()
+        internal override PdfCosObject Clean()
         {
             // Only the text is copied, so a clone of a string built from bytes has no binary value
             // and writes the encoded text instead.

@@ -254,7 +254,7 @@ namespace Mivoza.Pdf.Core.Security
             set { _permitionFlags = value; }
         }
 
-        internal override void DisableReference()
+        internal override void PrepareEncryption()
         {
             EditSelection(null);
         }
@@ -880,7 +880,7 @@ namespace Mivoza.Pdf.Core.Security
             securityHandler.OrderCommand = revision;
             securityHandler.UserPassword = password;
             securityHandler.OwnerPassword = password;
-            securityHandler.PublishProcess = documentId;
+            securityHandler.DocumentId = documentId;
 
             if (algType == 1)
             {

@@ -1,0 +1,7 @@
+// Namespaces that files of this part name in a using directive while the part declares nothing in
+// them (or while the files that do are not yet built).
+namespace Mivoza.Pdf.Primitives { }
+namespace Mivoza.Pdf.DigitalSignatures { }
+namespace Mivoza.Pdf.GL { }
+namespace Mivoza.Pdf.IO.IL { }
+namespace Mivoza.Pdf.IO.Windows.Text { }

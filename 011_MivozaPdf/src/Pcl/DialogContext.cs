@@ -1,0 +1,10 @@
+namespace Mivoza.Pdf.Pcl
+{
+    /// <summary>
+    /// Value type of the engine interfaces in Annotations/Mivoza.PDF.cs and Pcl/OutlineDesigner.cs; no
+    /// built code uses its members yet.
+    /// </summary>
+    internal class DialogContext
+    {
+    }
+}

@@ -1,0 +1,113 @@
+namespace Mivoza.Pdf.Pcl
+{
+    using System;
+    using System.IO;
+    using System.IO.Compression;
+
+    /// <summary>
+    /// Zlib (RFC 1950) compressor or decompressor writing into an output stream: DiskSet.logID
+    /// compresses, DiskSet.childWindow decompresses. Data goes in through SelectProcess, DeployLine
+    /// finishes it.
+    /// </summary>
+    internal class EmulatorSet
+    {
+        private readonly Stream output;
+        private readonly DiskSet mode;
+        private readonly MemoryStream input = new MemoryStream();
+        private DeflateStream deflater;
+        private uint adlerA = 1;
+        private uint adlerB = 0;
+
+        internal EmulatorSet(Stream output, DiskSet mode, NetworkQueue level)
+        {
+            this.output = output;
+            this.mode = mode;
+            if (mode == DiskSet.logID)
+            {
+                this.output.WriteByte(0x78);
+                this.output.WriteByte(0x9C);
+                this.deflater = new DeflateStream(output, level == NetworkQueue.logID ? CompressionLevel.NoCompression : CompressionLevel.Optimal, true);
+            }
+        }
+
+        /// <summary>
+        /// Takes count bytes; returns how many of them were left unused (always 0: all are kept).
+        /// </summary>
+        internal int SelectProcess(byte[] buffer, int offset, int count)
+        {
+            if (this.mode == DiskSet.logID)
+            {
+                for (int i = offset; i < offset + count; i++)
+                {
+                    this.adlerA = (this.adlerA + buffer[i]) % 65521;
+                    this.adlerB = (this.adlerB + this.adlerA) % 65521;
+                }
+
+                this.deflater.Write(buffer, offset, count);
+            }
+            else
+            {
+                this.input.Write(buffer, offset, count);
+            }
+
+            return 0;
+        }
+
+        /// <summary>
+        /// Finishes: writes the rest of the compressed data and the checksum, or inflates what was
+        /// given. Damaged compressed data yields what could be inflated before the damage.
+        /// </summary>
+        internal void DeployLine()
+        {
+            if (this.mode == DiskSet.logID)
+            {
+                if (this.deflater != null)
+                {
+                    this.deflater.Dispose();
+                    this.deflater = null;
+                    uint adler = (this.adlerB << 16) | this.adlerA;
+                    this.output.WriteByte((byte)(adler >> 24));
+                    this.output.WriteByte((byte)(adler >> 16));
+                    this.output.WriteByte((byte)(adler >> 8));
+                    this.output.WriteByte((byte)adler);
+                }
+
+                return;
+            }
+
+            byte[] data = this.input.ToArray();
+            int start = 0;
+            if (data.Length >= 2 && (data[0] & 0x0F) == 8 && ((data[0] << 8) | data[1]) % 31 == 0)
+            {
+                start = (data[1] & 0x20) != 0 ? 6 : 2;
+            }
+
+            this.input.SetLength(0);
+            if (start >= data.Length)
+            {
+                return;
+            }
+
+            byte[] buffer = new byte[4096];
+            using (DeflateStream inflater = new DeflateStream(new MemoryStream(data, start, data.Length - start), CompressionMode.Decompress))
+            {
+                try
+                {
+                    int read;
+                    while ((read = inflater.Read(buffer, 0, buffer.Length)) > 0)
+                    {
+                        this.output.Write(buffer, 0, read);
+                    }
+                }
+                catch (InvalidDataException)
+                {
+                }
+            }
+        }
+
+        internal void GenerateTemplate()
+        {
+            this.output.Flush();
+        }
+    }
+}
