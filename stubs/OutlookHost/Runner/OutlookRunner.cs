@@ -61,15 +61,6 @@ namespace OutlookHost.Runner
         /// <summary>The add-in's class in the assembly, found as CreateObject finds it: by its ProgId, or its full name.</summary>
         public static Type FindAddin(string assemblyPath, string progId)
         {
-            // The add-in's folder is the base its own assemblies are found in, whatever version it names, as in
-            // the domain Add-in Express loads an add-in into under Mono.
-            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
-            {
-                var name = new AssemblyName(e.Name).Name;
-                var path = Path.Combine(Path.GetDirectoryName(assemblyPath), name + ".dll");
-                return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name)
-                    ?? (File.Exists(path) ? Assembly.LoadFrom(path) : null);
-            };
             Type[] types;
             try
             {
@@ -87,6 +78,16 @@ namespace OutlookHost.Runner
         /// <summary>Loads the add-in on Outlook's UI thread and raises the start events there.</summary>
         public void Start(Type addinType)
         {
+            // The add-in's folder is the base its own assemblies are found in, whatever version it names, as in
+            // the domain Add-in Express loads an add-in into under Mono.
+            var folder = Path.GetDirectoryName(addinType.Assembly.Location);
+            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
+            {
+                var name = new AssemblyName(e.Name).Name;
+                var path = Path.Combine(folder, name + ".dll");
+                return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name)
+                    ?? (File.Exists(path) ? Assembly.LoadFrom(path) : null);
+            };
             try
             {
                 UI().Invoke(new Action(() => Load(addinType)));
