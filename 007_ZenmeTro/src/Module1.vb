@@ -312,13 +312,13 @@ Public Module Module1
     End Function
 
     ''' <summary>
-    ''' The folder and filter of the next sync window: the primary store's root folder and the
-    ''' filter the email sync computes from the service's last sync.
+    ''' The folder and filter of the next sync window: the primary store's root folder (quoted, as
+    ''' an Outlook search scope) and the filter the email sync computes from the service's last sync.
     ''' </summary>
     Public Function getLastSyncDataRedemption(method As SyncMethod) As getLastSyncDataRedemptionOutput
         Dim output As getLastSyncDataRedemptionOutput
         output.filter = EmailSyncDaemon.getLastSyncData(method)
-        output.path = If(String.IsNullOrEmpty(output.filter), String.Empty, MAPIManager.RdoSession.Stores.DefaultStore.IPMRootFolder.FolderPath)
+        output.path = If(String.IsNullOrEmpty(output.filter), String.Empty, "'" & MAPIManager.RdoSession.Stores.DefaultStore.IPMRootFolder.FolderPath & "'")
         Return output
     End Function
 
