@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
+using System.Text;
 using ElveNix;
 using ElveNix.Identification;
 using ElveNix.IO;
@@ -17,6 +18,48 @@ namespace Zenbetra.Tests.ElveNixParts
             using (var gzip = new GZipStream(memory, CompressionMode.Compress, true))
                 gzip.Write(Make.Utf8(text), 0, text.Length);
             return memory.ToArray();
+        }
+
+        /// <summary>gzip data carrying the stored file name, as gzip and tar tools write it.</summary>
+        private static byte[] NamedGzip(string name, byte[] bytes)
+        {
+            var memory = new MemoryStream();
+            using (var gzip = new SharpCompress.Compressors.Deflate.GZipStream(memory, SharpCompress.Compressors.CompressionMode.Compress) { FileName = name })
+                gzip.Write(bytes, 0, bytes.Length);
+            return memory.ToArray();
+        }
+
+        /// <summary>A ustar archive, as tar tools write it, holding one small text file per name.</summary>
+        private static byte[] Tar(params string[] names)
+        {
+            var tar = new MemoryStream();
+            foreach (var name in names)
+            {
+                byte[] body = Make.Utf8("text of " + name), header = new byte[512];
+                void Put(int at, string text) => Encoding.ASCII.GetBytes(text).CopyTo(header, at);
+                Put(0, name);
+                Put(100, "0000644\0" + "0000000\0" + "0000000\0" + Convert.ToString(body.Length, 8).PadLeft(11, '0') + "\0" + "00000000000\0" + "        0");
+                Put(257, "ustar\0" + "00");
+                Put(148, Convert.ToString(header.Sum(b => b), 8).PadLeft(6, '0') + "\0 ");
+                tar.Write(header, 0, 512);
+                tar.Write(body, 0, body.Length);
+                tar.Write(new byte[512 - body.Length % 512], 0, 512 - body.Length % 512);
+            }
+            tar.Write(new byte[1024], 0, 1024);
+            return tar.ToArray();
+        }
+
+        [Theory]
+        [InlineData("h.gz", false, "h.txt")]
+        [InlineData("a.tgz", true, "x.txt|y.txt")]
+        public void Gzip_gives_its_file_or_the_files_of_the_tar_inside(string name, bool tar, string children)
+        {
+            var bytes = tar ? NamedGzip("a.tar", Tar("x.txt", "y.txt")) : NamedGzip("h.txt", Make.Utf8("hello"));
+
+            var data = new AttachmentScanner(Make.Sync()).Scan(Make.File(name, bytes));
+
+            Assert.Equal("gz", data.IdentifiedExtension.ToString());
+            Assert.Equal(children.Split('|'), data.SubAttachments.Select(a => a.Name));
         }
 
         public static TheoryData<string, byte[], string> Signatures => new TheoryData<string, byte[], string>
