@@ -394,6 +394,10 @@ namespace OutlookHost.Runner
         {
             var inspector = OutlookApp.ActiveInspector() ?? throw new InvalidOperationException("no compose window is open");
             var item = (Outlook.MailItem)inspector.CurrentItem;
+            if (item.Sent)
+            {
+                throw new InvalidOperationException("the open item is not a draft");
+            }
             var e = new ADXCancelEventArgs();
             foreach (var sink in ADXOutlookItemEvents.SinksOf(item))
             {
