@@ -22,7 +22,7 @@ namespace Zenbetra.Tests.ElveNixParts
                 HtmlBody = "<p>Please pay</p>",
                 Headers = new[] { "From: a@corp.example", "To: c@corp.example, b@corp.example", "Subject: Quarterly report" },
                 Recipients = new List<Contact> { new Contact { Address = "c@corp.example" } },
-                Attachments = new[] { Make.File("notes.txt", notes), Make.File("pack.zip", Make.Zip(("inner.txt", "code ABC-77"))) },
+                Attachments = new[] { Make.File("notes.txt", notes), Make.File("pack.zip", Make.Zip(("docs/inner.txt", "code ABC-77"))) },
             };
             var sync = Make.Sync(Make.Regex("codes", LocationType.attachment_content, @"ABC-\d+"), Make.Regex("inv", LocationType.new_body, @"INV-\d+"));
 

@@ -62,7 +62,7 @@ namespace ElveNix.Extraction.Extractors {
                     invalidPathChars.CopyTo(invalidChars, 0);
                     invalidFileNameChars.CopyTo(invalidChars, invalidPathChars.Length);
 
-                    if (key.IndexOfAny(invalidChars) == -1) {
+                    if (Path.GetFileName(key).IndexOfAny(invalidChars) == -1) {
                         entryName = new FileInfo(key).Name;
                     }
                 }
