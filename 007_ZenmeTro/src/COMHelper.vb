@@ -93,12 +93,16 @@ Public Class COMHelper
     End Function
 
     ''' <summary>
-    ''' Items in Drafts, Outbox, Deleted Items or Junk get no defender check.
+    ''' Items in Drafts, Outbox, Deleted Items or Junk get no defender check. A folder the profile
+    ''' lacks (a store without Junk) forbids nothing.
     ''' </summary>
     Public Shared Function IsForbiddenFolder(item As Object) As Boolean
         Dim folderId As String = item.Parent.EntryID
         For Each kind In {Outlook.OlDefaultFolders.olFolderDrafts, Outlook.OlDefaultFolders.olFolderOutbox, Outlook.OlDefaultFolders.olFolderDeletedItems, Outlook.OlDefaultFolders.olFolderJunk}
-            If CompareEntryIDs(folderId, App.Session.GetDefaultFolder(kind).EntryID) Then Return True
+            Try
+                If CompareEntryIDs(folderId, App.Session.GetDefaultFolder(kind).EntryID) Then Return True
+            Catch ex As System.Runtime.InteropServices.COMException
+            End Try
         Next
         Return False
     End Function

@@ -96,4 +96,10 @@ Public Class OutlookHostTests
         Assert.Equal(Consts.ZenbetraSupportAddress, mail.To)
         Assert.EndsWith(".zip", mail.Attachments.Item(1).FileName)
     End Sub
+    <Fact>
+    Public Sub OnlyItemsOutsideDraftsOutboxAndDeletedItemsGetTheDefenderCheck()
+        Assert.False(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderInbox, "inbox item")))
+        Assert.True(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderDrafts, "draft item")))
+        Assert.True(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderDeletedItems, "deleted item")))
+    End Sub
 End Class
