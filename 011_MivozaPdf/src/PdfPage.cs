@@ -229,7 +229,7 @@ namespace Mivoza.Pdf
 								{
 									for (int i = 0; i < on.Length; i++)
 									{
-										NetworkResolver iref = on[i] as NetworkResolver;
+										PdfCosIndirectReference iref = on[i] as PdfCosIndirectReference;
 
 										if (iref != null)
 										{
@@ -251,7 +251,7 @@ namespace Mivoza.Pdf
 								{
 									for (int i = 0; i < off.Length; i++)
 									{
-										NetworkResolver iref = off[i] as NetworkResolver;
+										PdfCosIndirectReference iref = off[i] as PdfCosIndirectReference;
 
 										if (iref != null)
 										{
@@ -267,7 +267,7 @@ namespace Mivoza.Pdf
 								{
 									for (int i = 0; i < locked.Length; i++)
 									{
-										NetworkResolver iref = locked[i] as NetworkResolver;
+										PdfCosIndirectReference iref = locked[i] as PdfCosIndirectReference;
 
 										if (iref != null)
 										{
@@ -314,7 +314,7 @@ namespace Mivoza.Pdf
 				}
 				else
 				{
-					NetworkResolver ir = ContentStreamContainer[PdfNames.Contents] as NetworkResolver;
+					PdfCosIndirectReference ir = ContentStreamContainer[PdfNames.Contents] as PdfCosIndirectReference;
 
 					if (ir != null)
 					{

@@ -185,7 +185,7 @@ namespace Mivoza.Pdf.Core
 					}
 					else
 					{
-						var reference = new NetworkResolver((Int32)objectNumber, 0);
+						var reference = new PdfCosIndirectReference((Int32)objectNumber, 0);
 						result = mPdfStructure.NavigateGroup(reference, mSecurityHandler);
 
 						obj.CleanWindow = result;
@@ -416,7 +416,7 @@ namespace Mivoza.Pdf.Core
 					var pageDirectDest = linkAnnotation.Destination as PdfPageDirectDestination;
 					if (pageDirectDest != null)
 					{
-						var reference = pageDirectDest.QuoteOptions[0] as NetworkResolver;
+						var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 						if (reference != null)
 						{
 							var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
@@ -440,7 +440,7 @@ namespace Mivoza.Pdf.Core
 
 							if (pageDirectDest != null)
 							{
-								var reference = pageDirectDest.QuoteOptions[0] as NetworkResolver;
+								var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 
 								if (reference != null)
 								{
@@ -486,7 +486,7 @@ namespace Mivoza.Pdf.Core
 				var pageDirectDest = namedDests[i].Destination as PdfPageDirectDestination;
 				if (pageDirectDest != null)
 				{
-					var reference = pageDirectDest.QuoteOptions[0] as NetworkResolver;
+					var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
 						var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
@@ -547,7 +547,7 @@ namespace Mivoza.Pdf.Core
 				var pageDirectDest = currentOutline.Destination as PdfPageDirectDestination;
 				if (pageDirectDest != null)
 				{
-					var reference = pageDirectDest.QuoteOptions[0] as NetworkResolver;
+					var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
 						var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
@@ -569,7 +569,7 @@ namespace Mivoza.Pdf.Core
 						pageDirectDest = goToAction.Destination as PdfPageDirectDestination;
 						if (pageDirectDest != null)
 						{
-							var reference = pageDirectDest.QuoteOptions[0] as NetworkResolver;
+							var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 							if (reference != null)
 							{
 								var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);

@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Pcl
                             return null;
                         }
 
-                        array.Add(new NetworkResolver(integerPart, fractionPart));
+                        array.Add(new PdfCosIndirectReference(integerPart, fractionPart));
                         numberCount = 0;
                         break;
                     case StoreLoader.childKeywords:
@@ -213,7 +213,7 @@ namespace Mivoza.Pdf.Pcl
                         array.Add(new PdfCosBoolean(false));
                         break;
                     case StoreLoader.activeValues:
-                        array.Add(PdfCosNull.JoinDirectory);
+                        array.Add(PdfCosNull.Null);
                         break;
                     default:
                         return null;
@@ -338,7 +338,7 @@ namespace Mivoza.Pdf.Pcl
                             cosObject = new PdfCosBoolean(false);
                             break;
                         case StoreLoader.activeValues:
-                            cosObject = PdfCosNull.JoinDirectory;
+                            cosObject = PdfCosNull.Null;
                             break;
                         case StoreLoader.logID:
                             // A number value needs up to two more tokens to tell a plain number
@@ -377,7 +377,7 @@ namespace Mivoza.Pdf.Pcl
 
                                 if (cosSourceType == StoreLoader.optionsMap)
                                 {
-                                    cosObject = new NetworkResolver((int)tokenReference, (int)tokenRevisionStamp);
+                                    cosObject = new PdfCosIndirectReference((int)tokenReference, (int)tokenRevisionStamp);
                                     break;
                                 }
                             }
@@ -571,7 +571,7 @@ namespace Mivoza.Pdf.Pcl
                     }
                     else
                     {
-                        cosObject = PdfCosNull.JoinDirectory;
+                        cosObject = PdfCosNull.Null;
                     }
 
                     break;
@@ -582,7 +582,7 @@ namespace Mivoza.Pdf.Pcl
                     cosObject = new PdfCosBoolean(false);
                     break;
                 case StoreLoader.activeValues:
-                    cosObject = PdfCosNull.JoinDirectory;
+                    cosObject = PdfCosNull.Null;
                     break;
                 // A top-level number also needs lookahead. If the next token is activeQuery or
                 // valuesHandle, it was a plain number. That token has already been read, so
@@ -613,7 +613,7 @@ namespace Mivoza.Pdf.Pcl
 
                             if (cosSourceType == StoreLoader.optionsMap)
                             {
-                                cosObject = new NetworkResolver(numberValue, revisionValue);
+                                cosObject = new PdfCosIndirectReference(numberValue, revisionValue);
                                 break;
                             }
                         }
@@ -625,7 +625,7 @@ namespace Mivoza.Pdf.Pcl
                 // valuesHandle right after the header gives an empty object, which is treated as
                 // null.
                 case StoreLoader.valuesHandle:
-                    cosObject = PdfCosNull.JoinDirectory;
+                    cosObject = PdfCosNull.Null;
                     objectResolved = true;
                     break;
                 default:

@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Pcl
                     }
                     else
                     {
-                        NetworkResolver reference = annotations[i] as NetworkResolver;
+                        PdfCosIndirectReference reference = annotations[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             copy.Add(reference);

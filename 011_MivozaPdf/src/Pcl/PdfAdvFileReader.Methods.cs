@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Pcl
             StoreLoader type;
             while (true)
             {
-                this.tokenizer.DisconnectEditor.DisconnectEditor();
+                this.tokenizer.Tokenizer.DisconnectEditor();
 
                 int peek = this.parser.Peek();
                 if (peek < 48 || peek > 57)
@@ -199,14 +199,14 @@ namespace Mivoza.Pdf.Pcl
                     break;
                 }
 
-                int read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                int read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
                 if (type != 0)
                 {
                     return false;
                 }
 
                 int first = (int)MenuStack.BuildNode(buffer, 0, read);
-                read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
                 if (type != 0)
                 {
                     return false;
@@ -223,7 +223,7 @@ namespace Mivoza.Pdf.Pcl
 
                 for (int i = first; i < first + count; i++)
                 {
-                    read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                    read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
                     if (type != 0)
                     {
                         return false;
@@ -231,7 +231,7 @@ namespace Mivoza.Pdf.Pcl
 
                     long punkt = (long)MenuStack.BuildNode(buffer, 0, read);
 
-                    read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+                    read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
                     if (type != 0)
                     {
                         return false;
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Pcl
 
                     int generation = (int)MenuStack.BuildNode(buffer, 0, read);
 
-                    read = this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type); // Entry flag n or f.
+                    read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type); // Entry flag n or f.
 
                     char exitDrive = (char)buffer[0];
 
@@ -256,19 +256,19 @@ namespace Mivoza.Pdf.Pcl
             }
 
             // Read "trailer"
-            this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type);
+            this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
             if (type != StoreLoader.logToken)
             {
                 return false;
             }
 
-            this.tokenizer.DisconnectEditor.FormatCondition(buffer, out type); // Dictionary
+            this.tokenizer.Tokenizer.FormatCondition(buffer, out type); // Dictionary
             if (type != StoreLoader.nextOutput)
             {
                 return false;
             }
 
-            PdfCosDictionary trailerDictionary = this.tokenizer.CleanWindow(buffer, 0, 0);
+            PdfCosDictionary trailerDictionary = this.tokenizer.ParseDictionary(buffer, 0, 0);
             if (trailerDictionary == null)
             {
                 return false;
@@ -290,7 +290,7 @@ namespace Mivoza.Pdf.Pcl
         {
             bool success = false;
 
-            PdfCosStream xrefStream = this.tokenizer.FormatCondition(buffer) as PdfCosStream;
+            PdfCosStream xrefStream = this.tokenizer.ParseObject(buffer) as PdfCosStream;
             if (xrefStream != null)
             {
                 this.knownStream = true;
@@ -317,9 +317,9 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosArray wArray = xrefStream["/W"] as PdfCosArray;
                 if (wArray != null)
                 {
-                    int width1 = wArray.SelectMenuItem(0);
-                    int width2 = wArray.SelectMenuItem(1);
-                    int width3 = wArray.SelectMenuItem(2);
+                    int width1 = wArray.ReplaceNextAttributeValue(0);
+                    int width2 = wArray.ReplaceNextAttributeValue(1);
+                    int width3 = wArray.ReplaceNextAttributeValue(2);
 
                     PdfBlockStream decodedXrefStream = xrefStream.DecodedStream as PdfBlockStream;
                     PdfCosArray indexArray = xrefStream["/Index"] as PdfCosArray;
@@ -331,8 +331,8 @@ namespace Mivoza.Pdf.Pcl
                     {
                         for (int indexArrayIndex = 0; indexArrayIndex < indexArray.Length; indexArrayIndex += 2)
                         {
-                            int first = indexArray.SelectMenuItem(indexArrayIndex);
-                            int entries = indexArray.SelectMenuItem(indexArrayIndex + 1);
+                            int first = indexArray.ReplaceNextAttributeValue(indexArrayIndex);
+                            int entries = indexArray.ReplaceNextAttributeValue(indexArrayIndex + 1);
 
                             if (first < 0 || entries < 0 || (long)first + entries > this.parser.Length)
                             {
@@ -397,39 +397,39 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// The <see cref="PdfCosObject"/>.
         /// </returns>
-        internal PdfCosObject NavigateGroup(NetworkResolver reference, PdfSecurityHandler securityHandler)
+        internal PdfCosObject NavigateGroup(PdfCosIndirectReference reference, PdfSecurityHandler securityHandler)
         {
             PdfCosObject obj = null;
 
-            long objectNumber = (long)reference.DisableConfig;
+            long objectNumber = (long)reference.RefValue;
 
             if (objectNumber > 0 && objectNumber < this.objects.Length)
             {
                 ToolboxSerializer entry = this.objects[objectNumber];
                 if (entry != null)
                 {
-                    obj = entry.CleanWindow;
+                    obj = entry.ObjectEncryptionKey;
                     if (obj == null)
                     {
-                        switch (entry.ExitDrive)
+                        switch (entry.BuildAction)
                         {
                             case 'n':
-                                this.parser.Seek(entry.DisconnectEditor, SeekOrigin.Begin);
+                                this.parser.Seek(entry.ObjectNumber, SeekOrigin.Begin);
 
-                                obj = this.tokenizer.FormatCondition(this.buffer);
+                                obj = this.tokenizer.ParseObject(this.buffer);
                                 PdfCosStream stream = obj as PdfCosStream;
                                 if (stream != null)
                                 {
                                     if (stream.QuoteMemory > 0 && stream.InternalStream == null)
                                     {
-                                        NetworkResolver lengthReference = stream[PdfNames.Length] as NetworkResolver;
+                                        PdfCosIndirectReference lengthReference = stream[PdfNames.Length] as PdfCosIndirectReference;
                                         if (lengthReference != null)
                                         {
                                             PdfCosNumber streamLength = this.NavigateGroup(lengthReference, securityHandler) as PdfCosNumber;
                                             if (streamLength != null)
                                             {
                                                 this.parser.Seek((long)stream.QuoteMemory, SeekOrigin.Begin);
-                                                stream.InternalStream = this.tokenizer.CloseDialog((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, securityHandler, this.buffer);
+                                                stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, securityHandler, this.buffer);
                                             }
                                         }
                                     }
@@ -437,10 +437,10 @@ namespace Mivoza.Pdf.Pcl
 
                                 break;
                             case 'o':
-                                NetworkResolver reference1 = new NetworkResolver((int)entry.DisconnectEditor, 0);
+                                PdfCosIndirectReference reference1 = new PdfCosIndirectReference((int)entry.ObjectNumber, 0);
                                 PdfCosStream objectStream = this.NavigateGroup(reference1, securityHandler) as PdfCosStream;
                                 this.SelectMenuItem(objectStream, (int)objectNumber);
-                                obj = this.objects[objectNumber].CleanWindow;
+                                obj = this.objects[objectNumber].ObjectEncryptionKey;
 
                                 PdfCosDictionary dictionary = obj as PdfCosDictionary;
                                 if (dictionary != null)
@@ -448,17 +448,17 @@ namespace Mivoza.Pdf.Pcl
                                     PdfCosDictionaryContainer trailer = new PdfCosDictionaryContainer(dictionary);
                                     trailer.RemoveMenuItem = objectNumber;
                                     trailer.OriginalObjectNumber = objectNumber;
-                                    this.objects[objectNumber].CleanWindow = trailer;
+                                    this.objects[objectNumber].ObjectEncryptionKey = trailer;
                                     obj = trailer;
                                 }
 
                                 break;
                             case 'f':
-                                obj = PdfCosNull.JoinDirectory;
+                                obj = PdfCosNull.Null;
                                 break;
                         }
 
-                        entry.CleanWindow = obj;
+                        entry.ObjectEncryptionKey = obj;
                     }
                 }
             }
@@ -485,13 +485,13 @@ namespace Mivoza.Pdf.Pcl
             StoreLoader tokenType = StoreLoader.activeValues;
             for (int i = 0; i < n; i++)
             {
-                int read = reader.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                int read = reader.Tokenizer.FormatCondition(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     objNumbers[i] = (int)MenuStack.BuildNode(this.buffer, 0, read);
                 }
 
-                read = reader.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                read = reader.Tokenizer.FormatCondition(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     offsets[i] = (int)MenuStack.BuildNode(this.buffer, 0, read);
@@ -507,11 +507,11 @@ namespace Mivoza.Pdf.Pcl
                 }
 
                 decodedObjStm.Seek(first + offsets[i], SeekOrigin.Begin);
-                obj = reader.OrderContext(this.buffer, objNumbers[i]);
+                obj = reader.ParseObjectRef(this.buffer, objNumbers[i]);
 
-                if (this.objects[objNumbers[i]].ExitDrive == 'o' && this.objects[objNumbers[i]].DisconnectEditor == objectStream.RemoveMenuItem)
+                if (this.objects[objNumbers[i]].BuildAction == 'o' && this.objects[objNumbers[i]].ObjectNumber == objectStream.RemoveMenuItem)
                 {
-                    this.objects[objNumbers[i]].CleanWindow = obj;
+                    this.objects[objNumbers[i]].ObjectEncryptionKey = obj;
                 }
             }
         }
@@ -523,19 +523,19 @@ namespace Mivoza.Pdf.Pcl
         {
             for (int i = 0; i < this.objects.Length; i++)
             {
-                if (this.objects[i] == null || this.objects[i].CleanWindow == null)
+                if (this.objects[i] == null || this.objects[i].ObjectEncryptionKey == null)
                 {
                     continue;
                 }
 
-                switch (this.objects[i].CleanWindow.Type)
+                switch (this.objects[i].ObjectEncryptionKey.Type)
                 {
                     case PdfCosObjectType.Cos:
                     case PdfCosObjectType.Dictionary:
-                        this.RegisterDialog(this.objects[i].CleanWindow as PdfCosDictionary);
+                        this.RegisterDialog(this.objects[i].ObjectEncryptionKey as PdfCosDictionary);
                         break;
                     case PdfCosObjectType.Array:
-                        this.SortComponent(this.objects[i].CleanWindow as PdfCosArray);
+                        this.SortComponent(this.objects[i].ObjectEncryptionKey as PdfCosArray);
                         break;
                 }
             }
@@ -552,10 +552,10 @@ namespace Mivoza.Pdf.Pcl
                 switch (dictionary[key].Type)
                 {
                     case PdfCosObjectType.IndirectReference:
-                        PdfCosObject resolved = this.NavigateGroup(dictionary[key] as NetworkResolver, this.securityHandler);
+                        PdfCosObject resolved = this.NavigateGroup(dictionary[key] as PdfCosIndirectReference, this.securityHandler);
                         if (resolved == null)
                         {
-                            resolved = PdfCosNull.JoinDirectory;
+                            resolved = PdfCosNull.Null;
                         }
 
                         dictionary[key] = resolved;
@@ -583,10 +583,10 @@ namespace Mivoza.Pdf.Pcl
                 switch (array[i].Type)
                 {
                     case PdfCosObjectType.IndirectReference:
-                        PdfCosObject resolved = this.NavigateGroup(array[i] as NetworkResolver, this.securityHandler);
+                        PdfCosObject resolved = this.NavigateGroup(array[i] as PdfCosIndirectReference, this.securityHandler);
                         if (resolved == null)
                         {
-                            resolved = PdfCosNull.JoinDirectory;
+                            resolved = PdfCosNull.Null;
                         }
 
                         array[i] = resolved;
@@ -613,12 +613,12 @@ namespace Mivoza.Pdf.Pcl
                 return;
             }
 
-            dictionary["/Visited"] = PdfCosNull.JoinDirectory;
+            dictionary["/Visited"] = PdfCosNull.Null;
 
             PdfCosArray kids = dictionary[PdfNames.Kids] as PdfCosArray;
             if (kids == null)
             {
-                NetworkResolver reference = dictionary[PdfNames.Kids] as NetworkResolver;
+                PdfCosIndirectReference reference = dictionary[PdfNames.Kids] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
@@ -632,7 +632,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     for (int i = 0; i < kids.Length; i++)
                     {
-                        NetworkResolver kid = kids[i] as NetworkResolver;
+                        PdfCosIndirectReference kid = kids[i] as PdfCosIndirectReference;
                         if (kid != null)
                         {
                             PdfCosObject kidObject = this.NavigateGroup(kid, this.securityHandler);
@@ -670,19 +670,19 @@ namespace Mivoza.Pdf.Pcl
                 return;
             }
 
-            dictionary["/Visited"] = PdfCosNull.JoinDirectory;
+            dictionary["/Visited"] = PdfCosNull.Null;
 
             PdfCosArray kids = dictionary[PdfNames.Kids] as PdfCosArray;
             if (kids == null)
             {
-                NetworkResolver reference = dictionary[PdfNames.Kids] as NetworkResolver;
+                PdfCosIndirectReference reference = dictionary[PdfNames.Kids] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
                 }
             }
             
-            NetworkResolver parent = dictionary[PdfNames.Parent] as NetworkResolver;
+            PdfCosIndirectReference parent = dictionary[PdfNames.Parent] as PdfCosIndirectReference;
             if (parent != null)
             {
                 dictionary[PdfNames.Parent] = this.NavigateGroup(parent, this.securityHandler);
@@ -695,7 +695,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosDictionary kid = kids[i] as PdfCosDictionary;
                     if (kid == null)
                     {
-                        NetworkResolver reference = kids[i] as NetworkResolver;
+                        PdfCosIndirectReference reference = kids[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -727,7 +727,7 @@ namespace Mivoza.Pdf.Pcl
                             parentCandidate = container[PdfNames.Parent] as PdfCosDictionary;
                             if (parentCandidate == null)
                             {
-                                NetworkResolver parentReference = container[PdfNames.Parent] as NetworkResolver;
+                                PdfCosIndirectReference parentReference = container[PdfNames.Parent] as PdfCosIndirectReference;
                                 if (parentReference != null)
                                 {
                                     parentCandidate = this.NavigateGroup(parentReference, this.securityHandler) as PdfCosDictionary;
@@ -768,12 +768,12 @@ namespace Mivoza.Pdf.Pcl
                 return;
             }
 
-            dictionary["/Visited"] = PdfCosNull.JoinDirectory;
+            dictionary["/Visited"] = PdfCosNull.Null;
 
             PdfCosArray kids = dictionary[PdfNames.Kids] as PdfCosArray;
             if (kids == null)
             {
-                NetworkResolver reference = dictionary[PdfNames.Kids] as NetworkResolver;
+                PdfCosIndirectReference reference = dictionary[PdfNames.Kids] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
@@ -787,7 +787,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosDictionary kid = kids[i] as PdfCosDictionary;
                     if (kid == null)
                     {
-                        NetworkResolver reference = kids[i] as NetworkResolver;
+                        PdfCosIndirectReference reference = kids[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -820,17 +820,17 @@ namespace Mivoza.Pdf.Pcl
         {
             for (int i = 0; i < this.objects.Length; i++)
             {
-                if (this.objects[i] != null && this.objects[i].CleanWindow == null)
+                if (this.objects[i] != null && this.objects[i].ObjectEncryptionKey == null)
                 {
-                    switch (this.objects[i].ExitDrive)
+                    switch (this.objects[i].BuildAction)
                     {
                         case 'n':
-                            this.parser.Seek(this.objects[i].DisconnectEditor, SeekOrigin.Begin);
-                            this.objects[i].CleanWindow = this.tokenizer.FormatCondition(this.buffer);
-                            PdfCosStream stream = this.objects[i].CleanWindow as PdfCosStream;
+                            this.parser.Seek(this.objects[i].ObjectNumber, SeekOrigin.Begin);
+                            this.objects[i].ObjectEncryptionKey = this.tokenizer.ParseObject(this.buffer);
+                            PdfCosStream stream = this.objects[i].ObjectEncryptionKey as PdfCosStream;
                             if (stream != null && stream.QuoteMemory > 0 && stream.InternalStream == null)
                             {
-                                NetworkResolver lengthReference = stream[PdfNames.Length] as NetworkResolver;
+                                PdfCosIndirectReference lengthReference = stream[PdfNames.Length] as PdfCosIndirectReference;
                                 if (lengthReference != null)
                                 {
                                     PdfCosNumber streamLength = this.NavigateGroup(lengthReference, this.securityHandler) as PdfCosNumber;
@@ -845,20 +845,20 @@ namespace Mivoza.Pdf.Pcl
                                     if (streamLength != null)
                                     {
                                         this.parser.Seek(stream.QuoteMemory, SeekOrigin.Begin);
-                                        stream.InternalStream = this.tokenizer.CloseDialog((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, this.securityHandler, this.buffer);
+                                        stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, this.securityHandler, this.buffer);
                                     }
                                 }
                             }
 
                             break;
                         case 'o':
-                            NetworkResolver reference = new NetworkResolver((int)this.objects[i].DisconnectEditor, 0);
+                            PdfCosIndirectReference reference = new PdfCosIndirectReference((int)this.objects[i].ObjectNumber, 0);
                             PdfCosStream objectStream = this.NavigateGroup(reference, this.securityHandler) as PdfCosStream;
                             this.SelectMenuItem(objectStream, i);
 
                             break;
                         case 'f':
-                            this.objects[i].CleanWindow = PdfCosNull.JoinDirectory;
+                            this.objects[i].ObjectEncryptionKey = PdfCosNull.Null;
                             break;
                     }
                 }
@@ -874,7 +874,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
                 if (names == null)
                 {
-                    NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                    PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
                     if (reference != null)
                     {
                         names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -894,7 +894,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (destination != null && destination.Type == PdfCosObjectType.IndirectReference)
             {
-                destination = this.NavigateGroup(destination as NetworkResolver, this.securityHandler);
+                destination = this.NavigateGroup(destination as PdfCosIndirectReference, this.securityHandler);
             }
 
             if (destination != null)
@@ -918,7 +918,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionary outlines = this.trailer[PdfNames.Outlines] as PdfCosDictionary;
             if (outlines == null)
             {
-                NetworkResolver reference = this.trailer[PdfNames.Outlines] as NetworkResolver;
+                PdfCosIndirectReference reference = this.trailer[PdfNames.Outlines] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     outlines = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -941,7 +941,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
             if (names == null)
             {
-                NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -957,7 +957,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosDictionary javaScript = names[PdfNames.JavaScript] as PdfCosDictionary;
                 if (javaScript == null)
                 {
-                    NetworkResolver reference = names[PdfNames.JavaScript] as NetworkResolver;
+                    PdfCosIndirectReference reference = names[PdfNames.JavaScript] as PdfCosIndirectReference;
                     if (reference != null)
                     {
                         javaScript = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -980,7 +980,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
             if (names == null)
             {
-                NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -996,7 +996,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosDictionary embeddedFiles = names[PdfNames.EmbeddedFiles] as PdfCosDictionary;
                 if (embeddedFiles == null)
                 {
-                    NetworkResolver reference = names[PdfNames.EmbeddedFiles] as NetworkResolver;
+                    PdfCosIndirectReference reference = names[PdfNames.EmbeddedFiles] as PdfCosIndirectReference;
                     if (reference != null)
                     {
                         embeddedFiles = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -1019,7 +1019,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
             if (names == null)
             {
-                NetworkResolver reference = this.trailer[PdfNames.Names] as NetworkResolver;
+                PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -1035,7 +1035,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosDictionary dests = names[PdfNames.Dests] as PdfCosDictionary;
                 if (dests == null)
                 {
-                    NetworkResolver reference = names[PdfNames.Dests] as NetworkResolver;
+                    PdfCosIndirectReference reference = names[PdfNames.Dests] as PdfCosIndirectReference;
                     if (reference != null)
                     {
                         dests = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -1087,8 +1087,8 @@ namespace Mivoza.Pdf.Pcl
                             continue;
                         }
 
-                        NetworkResolver contentsReference = contentsObject as NetworkResolver;
-                        long contentsObjectNumber = contentsReference.DisableConfig;
+                        PdfCosIndirectReference contentsReference = contentsObject as PdfCosIndirectReference;
+                        long contentsObjectNumber = contentsReference.RefValue;
 
                         contentsObject = this.NavigateGroup(contentsReference, this.securityHandler);
                         if (contentsObject.Type != PdfCosObjectType.Cos)
@@ -1096,7 +1096,7 @@ namespace Mivoza.Pdf.Pcl
                             continue;
                         }
 
-                        this.objects[contentsObjectNumber].CleanWindow = null;
+                        this.objects[contentsObjectNumber].ObjectEncryptionKey = null;
 
                         PdfCosArray contentArray = new PdfCosArray();
                         contentArray.Add(contentsReference);
@@ -1107,7 +1107,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosObject resourceObject = pageDictionary[PdfNames.Resources];
                         if (resourceObject.Type == PdfCosObjectType.IndirectReference)
                         {
-                            resourceObject = this.NavigateGroup(resourceObject as NetworkResolver, this.securityHandler);
+                            resourceObject = this.NavigateGroup(resourceObject as PdfCosIndirectReference, this.securityHandler);
                         }
 
                         if (resourceObject == null)
@@ -1118,37 +1118,37 @@ namespace Mivoza.Pdf.Pcl
                         pageDictionary[PdfNames.Resources] = resourceObject;
 
                         PdfCosDictionary resourceDictionary = resourceObject as PdfCosDictionary;
-                        NetworkResolver resourceReference = resourceDictionary[PdfNames.Font] as NetworkResolver;
+                        PdfCosIndirectReference resourceReference = resourceDictionary[PdfNames.Font] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
                             resourceDictionary[PdfNames.Font] = this.NavigateGroup(resourceReference, this.securityHandler);
                         }
 
-                        resourceReference = resourceDictionary[PdfNames.XObject] as NetworkResolver;
+                        resourceReference = resourceDictionary[PdfNames.XObject] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
                             resourceDictionary[PdfNames.XObject] = this.NavigateGroup(resourceReference, this.securityHandler);
                         }
 
-                        resourceReference = resourceDictionary[PdfNames.ColorSpace] as NetworkResolver;
+                        resourceReference = resourceDictionary[PdfNames.ColorSpace] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
                             resourceDictionary[PdfNames.ColorSpace] = this.NavigateGroup(resourceReference, this.securityHandler);
                         }
 
-                        resourceReference = resourceDictionary[PdfNames.Pattern] as NetworkResolver;
+                        resourceReference = resourceDictionary[PdfNames.Pattern] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
                             resourceDictionary[PdfNames.Pattern] = this.NavigateGroup(resourceReference, this.securityHandler);
                         }
 
-                        resourceReference = resourceDictionary[PdfNames.Shading] as NetworkResolver;
+                        resourceReference = resourceDictionary[PdfNames.Shading] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
                             resourceDictionary[PdfNames.Shading] = this.NavigateGroup(resourceReference, this.securityHandler);
                         }
 
-                        resourceReference = resourceDictionary[PdfNames.Properties] as NetworkResolver;
+                        resourceReference = resourceDictionary[PdfNames.Properties] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
                             resourceDictionary[PdfNames.Properties] = this.NavigateGroup(resourceReference, this.securityHandler);
@@ -1160,7 +1160,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosObject valueObject = pageDictionary[key];
                         if (valueObject.Type == PdfCosObjectType.IndirectReference)
                         {
-                            valueObject = this.NavigateGroup(valueObject as NetworkResolver, this.securityHandler);
+                            valueObject = this.NavigateGroup(valueObject as PdfCosIndirectReference, this.securityHandler);
                             pageDictionary[key] = valueObject;
                         }
 
@@ -1230,17 +1230,17 @@ namespace Mivoza.Pdf.Pcl
                 {
                     // First check current parent - it's a dummy check if parent node was created recently
                     // but it can prevent a long rash iterate of tree branch
-                    NetworkResolver parentRef = pageDictionary[PdfNames.Parent] as NetworkResolver;
+                    PdfCosIndirectReference parentRef = pageDictionary[PdfNames.Parent] as PdfCosIndirectReference;
                     while (parentRef != null)
                     {
-                        ToolboxSerializer map = this.objects[parentRef.DisableConfig];
+                        ToolboxSerializer map = this.objects[parentRef.RefValue];
 
                         if (map == null)
                         {
                             break;
                         }
 
-                        PdfCosDictionary parent = map.CleanWindow as PdfCosDictionary;
+                        PdfCosDictionary parent = map.ObjectEncryptionKey as PdfCosDictionary;
                         if (parent == null)
                         {
                             break;
@@ -1252,7 +1252,7 @@ namespace Mivoza.Pdf.Pcl
                             break;
                         }
 
-                        parentRef = parent[PdfNames.Parent] as NetworkResolver;
+                        parentRef = parent[PdfNames.Parent] as PdfCosIndirectReference;
                     }
 
                     // Now we have to iterate over parent node tree
@@ -1262,22 +1262,22 @@ namespace Mivoza.Pdf.Pcl
                         boxArray = parentDict[boxName] as PdfCosArray;
                         if (boxArray == null)
                         {
-                            NetworkResolver boxRef = parentDict[boxName] as NetworkResolver;
+                            PdfCosIndirectReference boxRef = parentDict[boxName] as PdfCosIndirectReference;
                             if (boxRef != null)
                             {
-                                ToolboxSerializer map = this.objects[boxRef.DisableConfig];
+                                ToolboxSerializer map = this.objects[boxRef.RefValue];
                                 if (map == null)
                                 {
                                     // Not so good, stop and return null
                                     break;
                                 }
 
-                                if (map.CleanWindow == null)
+                                if (map.ObjectEncryptionKey == null)
                                 {
-                                    map.CleanWindow = this.NavigateGroup(boxRef, this.securityHandler) as PdfCosArray;
+                                    map.ObjectEncryptionKey = this.NavigateGroup(boxRef, this.securityHandler) as PdfCosArray;
                                 }
 
-                                boxArray = map.CleanWindow as PdfCosArray;
+                                boxArray = map.ObjectEncryptionKey as PdfCosArray;
                             }
                         }
 
@@ -1308,17 +1308,17 @@ namespace Mivoza.Pdf.Pcl
                 {
                     // First check current parent - it's a dummy check if parent node was created recently
                     // but it can prevent a long rash iterate of tree branch
-                    NetworkResolver parentRef = pageDictionary[PdfNames.Parent] as NetworkResolver;
+                    PdfCosIndirectReference parentRef = pageDictionary[PdfNames.Parent] as PdfCosIndirectReference;
                     while (parentRef != null)
                     {
-                        ToolboxSerializer map = this.objects[parentRef.DisableConfig];
+                        ToolboxSerializer map = this.objects[parentRef.RefValue];
 
                         if (map == null)
                         {
                             break;
                         }
 
-                        PdfCosDictionary parent = map.CleanWindow as PdfCosDictionary;
+                        PdfCosDictionary parent = map.ObjectEncryptionKey as PdfCosDictionary;
                         if (parent == null)
                         {
                             break;
@@ -1330,7 +1330,7 @@ namespace Mivoza.Pdf.Pcl
                             break;
                         }
 
-                        parentRef = parent[PdfNames.Parent] as NetworkResolver;
+                        parentRef = parent[PdfNames.Parent] as PdfCosIndirectReference;
                     }
 
                     // Now we have to iterate over parent node tree

@@ -45,8 +45,8 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(LineConverter output, long objectIndex)
         {
-            AsyncBuffer.WriteRef(output.StreamToWrite, this.value, this.generation);
-            AsyncBuffer.WriteString(output.StreamToWrite, "R");
+            TextFileStack.CleanWindow(output.CleanWindow, this.value, this.generation);
+            TextFileStack.BuildNode(output.CleanWindow, "R");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Pcl
         {
             this.securityHandler = new ViewList();
 
-            NetworkResolver encryptReference = this.trailerStreams[0]["/Encrypt"] as NetworkResolver;
+            PdfCosIndirectReference encryptReference = this.trailerStreams[0]["/Encrypt"] as PdfCosIndirectReference;
             if (encryptReference != null)
             {
                 PdfCosDictionaryContainer encryptDictionary = this.NavigateGroup(encryptReference, this.securityHandler) as PdfCosDictionaryContainer;
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Pcl
                     }
 
                     this.securityHandler = PdfStandardSecurityHandler.JoinSymbol(encryptDictionary, encryptionKeyPart1, password);
-                    this.tokenizer.QuoteOptions = this.securityHandler;
+                    this.tokenizer.SecurityHandler = this.securityHandler;
                 }
             }
         }
@@ -109,7 +109,7 @@ namespace Mivoza.Pdf.Pcl
 
             this.securityHandler = new ViewList();
 
-            NetworkResolver encryptReference = this.trailerStreams[0]["/Encrypt"] as NetworkResolver;
+            PdfCosIndirectReference encryptReference = this.trailerStreams[0]["/Encrypt"] as PdfCosIndirectReference;
             if (encryptReference != null)
             {
                 PdfCosDictionaryContainer encryptDictionary = this.NavigateGroup(encryptReference, this.securityHandler) as PdfCosDictionaryContainer;
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal void DisableView()
         {
-            NetworkResolver rootReference = this.trailerStreams[0][PdfNames.Root] as NetworkResolver;
+            PdfCosIndirectReference rootReference = this.trailerStreams[0][PdfNames.Root] as PdfCosIndirectReference;
             if (rootReference == null)
             {
                 throw new PdfInvalidDataException("Root entry is missing in file trailer.");
@@ -165,7 +165,7 @@ namespace Mivoza.Pdf.Pcl
             this.trailer.RemoveMenuItem = catalog.RemoveMenuItem;
             this.trailer.OriginalObjectNumber = catalog.RemoveMenuItem;
 
-            this.objects[catalog.RemoveMenuItem].CleanWindow = this.trailer;
+            this.objects[catalog.RemoveMenuItem].ObjectEncryptionKey = this.trailer;
         }
 
         /// <summary>
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Pcl
             this.optionalContentProperties = this.trailer[PdfNames.OCProperties] as PdfCosDictionary;
             if (this.optionalContentProperties == null)
             {
-                NetworkResolver reference = this.trailer[PdfNames.OCProperties] as NetworkResolver;
+                PdfCosIndirectReference reference = this.trailer[PdfNames.OCProperties] as PdfCosIndirectReference;
                 if (reference != null)
                 {
                     this.optionalContentProperties = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosDictionary d = this.optionalContentProperties[PdfNames.D] as PdfCosDictionary;
                 if (d == null)
                 {
-                    NetworkResolver reference = this.optionalContentProperties[PdfNames.D] as NetworkResolver;
+                    PdfCosIndirectReference reference = this.optionalContentProperties[PdfNames.D] as PdfCosIndirectReference;
                     if (reference != null)
                     {
                         d = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -205,7 +205,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosArray on = d[PdfNames.ON] as PdfCosArray;
                     if (on == null)
                     {
-                        NetworkResolver reference = d[PdfNames.ON] as NetworkResolver;
+                        PdfCosIndirectReference reference = d[PdfNames.ON] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             on = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
@@ -219,7 +219,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosArray off = d[PdfNames.OFF] as PdfCosArray;
                     if (off == null)
                     {
-                        NetworkResolver reference = d[PdfNames.OFF] as NetworkResolver;
+                        PdfCosIndirectReference reference = d[PdfNames.OFF] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             off = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
@@ -233,7 +233,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosArray locked = d[PdfNames.Locked] as PdfCosArray;
                     if (locked == null)
                     {
-                        NetworkResolver reference = d[PdfNames.Locked] as NetworkResolver;
+                        PdfCosIndirectReference reference = d[PdfNames.Locked] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             locked = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal void TestPciture()
         {
-            NetworkResolver infoReference = this.trailerStreams[0][PdfNames.Info] as NetworkResolver;
+            PdfCosIndirectReference infoReference = this.trailerStreams[0][PdfNames.Info] as PdfCosIndirectReference;
             if (infoReference != null)
             {
                 this.documentInformation = this.NavigateGroup(infoReference, this.securityHandler) as PdfCosDictionaryContainer;
@@ -272,7 +272,7 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal PdfCosDictionary DisposeLine()
         {
-            NetworkResolver pagesReference = this.trailer[PdfNames.Pages] as NetworkResolver;
+            PdfCosIndirectReference pagesReference = this.trailer[PdfNames.Pages] as PdfCosIndirectReference;
             if (pagesReference == null)
             {
                 throw new PdfInvalidDataException("Pages entry is missing in document catalog.");
@@ -288,8 +288,8 @@ namespace Mivoza.Pdf.Pcl
             if (obj.Type == PdfCosObjectType.Dictionary)
             {
                 pages = new PdfCosDictionaryContainer(obj as PdfCosDictionary);
-                pages.RemoveMenuItem = pagesReference.DisableConfig;
-                pages.OriginalObjectNumber = pagesReference.DisableConfig;
+                pages.RemoveMenuItem = pagesReference.RefValue;
+                pages.OriginalObjectNumber = pagesReference.RefValue;
             }
             else
             {
@@ -300,7 +300,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (pages[PdfNames.Count] != null && pages[PdfNames.Count].Type == PdfCosObjectType.IndirectReference)
             {
-                PdfCosObject countObj = this.NavigateGroup(pages[PdfNames.Count] as NetworkResolver, this.securityHandler);
+                PdfCosObject countObj = this.NavigateGroup(pages[PdfNames.Count] as PdfCosIndirectReference, this.securityHandler);
                 pages[PdfNames.Count] = countObj;
             }
 
@@ -364,9 +364,9 @@ namespace Mivoza.Pdf.Pcl
 
                     for (int i = 0; i < this.objects.Length; i++)
                     {
-                        if (this.objects[i] != null && this.objects[i].ExitDrive == 'n')
+                        if (this.objects[i] != null && this.objects[i].BuildAction == 'n')
                         {
-                            if (this.objects[i].DisconnectEditor < 0 || this.objects[i].DisconnectEditor >= this.parser.Length)
+                            if (this.objects[i].ObjectNumber < 0 || this.objects[i].ObjectNumber >= this.parser.Length)
                             {
                                 supported = false;
 
@@ -436,7 +436,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosArray kids = node[PdfNames.Kids] as PdfCosArray;
                 if (kids == null)
                 {
-                    NetworkResolver reference = node[PdfNames.Kids] as NetworkResolver;
+                    PdfCosIndirectReference reference = node[PdfNames.Kids] as PdfCosIndirectReference;
                     if (reference != null)
                     {
                         kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
@@ -454,7 +454,7 @@ namespace Mivoza.Pdf.Pcl
                     kid = kids[i] as PdfCosDictionary;
                     if (kid == null)
                     {
-                        NetworkResolver reference = kids[i] as NetworkResolver;
+                        PdfCosIndirectReference reference = kids[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
                             kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
@@ -505,7 +505,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosObjectType valueType = value.Type;
                             if (valueType == PdfCosObjectType.IndirectReference)
                             {
-                                value = this.NavigateGroup(value as NetworkResolver, this.securityHandler);
+                                value = this.NavigateGroup(value as PdfCosIndirectReference, this.securityHandler);
                                 if (value != null)
                                 {
                                     PdfCosObject original = dictionary[keys[i]];
@@ -540,7 +540,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosObjectType valueType = value.Type;
                             if (valueType == PdfCosObjectType.IndirectReference)
                             {
-                                value = this.NavigateGroup(value as NetworkResolver, this.securityHandler);
+                                value = this.NavigateGroup(value as PdfCosIndirectReference, this.securityHandler);
                                 if (value != null)
                                 {
                                     if (value.Type == PdfCosObjectType.Cos)
@@ -606,7 +606,7 @@ namespace Mivoza.Pdf.Pcl
             do
             {
                 tokenPosition = this.parser.Position;
-                read = this.tokenizer.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                read = this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     previousNumberPosition = lastNumberPosition;
@@ -668,7 +668,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (tokenType == StoreLoader.nextOutput)
                 {
-                    PdfCosDictionary trailerDictionary = this.tokenizer.CleanWindow(this.buffer, 0, 0);
+                    PdfCosDictionary trailerDictionary = this.tokenizer.ParseDictionary(this.buffer, 0, 0);
                     if (trailerDictionary[PdfNames.Encrypt] != null)
                     {
                         encrypt = trailerDictionary[PdfNames.Encrypt];
@@ -732,10 +732,10 @@ namespace Mivoza.Pdf.Pcl
             long streamStart = 0;
             PdfCosDictionary dictionary = null;
 
-            this.tokenizer.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+            this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
             if (tokenType == StoreLoader.nextOutput)
             {
-                dictionary = this.tokenizer.CleanWindow(this.buffer, 0, 0);
+                dictionary = this.tokenizer.ParseDictionary(this.buffer, 0, 0);
                 if (dictionary == null)
                 {
                     throw new PdfInvalidDataException("Cannot parse dictionary.");
@@ -756,7 +756,7 @@ namespace Mivoza.Pdf.Pcl
                 }
 
                 length = dictionary.AllocateMenuItem("/Length", 0);
-                if (length == 0 && dictionary[PdfNames.Length] is NetworkResolver)
+                if (length == 0 && dictionary[PdfNames.Length] is PdfCosIndirectReference)
                 {
                     length++;
                 }
@@ -764,7 +764,7 @@ namespace Mivoza.Pdf.Pcl
 
             while (tokenType != StoreLoader.activeQuery && tokenType != StoreLoader.valuesHandle && tokenType != StoreLoader.valuesPosition && tokenType != StoreLoader.valuesList)
             {
-                this.tokenizer.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
             }
 
             if (tokenType == StoreLoader.activeQuery)
@@ -783,7 +783,7 @@ namespace Mivoza.Pdf.Pcl
                 if (length > 0)
                 {
                     this.parser.Position = streamStart + length;
-                    this.tokenizer.DisconnectEditor.FormatCondition(this.buffer, out tokenType);
+                    this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
                     if (tokenType != StoreLoader.handlerLength)
                     {
                         this.parser.Position = streamStart;
@@ -821,11 +821,11 @@ namespace Mivoza.Pdf.Pcl
         internal void JoinDirectory()
         {
             PdfCosDictionary trailerDictionary = this.trailerStreams[0];
-            NetworkResolver rootReference = trailerDictionary[PdfNames.Root] as NetworkResolver;
+            PdfCosIndirectReference rootReference = trailerDictionary[PdfNames.Root] as PdfCosIndirectReference;
             if (rootReference != null)
             {
-                ToolboxSerializer entry = this.objects[rootReference.DisableConfig];
-                this.trailer = new DeviceContext(entry.CleanWindow as PdfCosDictionary);
+                ToolboxSerializer entry = this.objects[rootReference.RefValue];
+                this.trailer = new DeviceContext(entry.ObjectEncryptionKey as PdfCosDictionary);
             }
         }
         #endregion

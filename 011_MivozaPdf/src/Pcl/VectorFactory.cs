@@ -77,6 +77,22 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
+        /// Returns the index of the first occurrence of token in buffer at or after offset, or -1.
+        /// </summary>
+        internal static int ShowTemplate(byte[] buffer, int offset, byte[] token)
+        {
+            for (int i = offset; i <= buffer.Length - token.Length; i++)
+            {
+                if (DisableActivator(buffer, i, token, 0, token.Length))
+                {
+                    return i;
+                }
+            }
+
+            return -1;
+        }
+
+        /// <summary>
         /// True when length bytes of a from aOffset equal those of b from bOffset.
         /// </summary>
         internal static bool DisableActivator(byte[] a, int aOffset, byte[] b, int bOffset, int length)
