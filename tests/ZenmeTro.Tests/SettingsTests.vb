@@ -36,4 +36,22 @@ Public Class SettingsTests
         Assert.Equal("true", Module1.CR_DisableIcon)
     End Sub
 
+    <Fact>
+    Public Sub MetricsArePostedToTheServiceLogUnderTheUser()
+        StandIn.UseStandIn()
+        Dim metric As New Zenbetra.API.Model.Telemetry.V1.Metrics.GenericMetric(StandIn.Token, StandIn.User, Module1.versionID)
+        metric.Add("rows_removed", 7)
+
+        Module1.PostMetrics(Zenbetra.Common.Logging.LogEntryType.Metrics, metric, "db_metrics")
+
+        Dim log = Path.Combine(StandIn.DataFolder, "addin_log.jsonl")
+        Dim deadline = Date.UtcNow.AddSeconds(10)
+        While Not (File.Exists(log) AndAlso File.ReadAllText(log).Contains("db_metrics")) AndAlso Date.UtcNow < deadline
+            System.Threading.Thread.Sleep(50)
+        End While
+        Dim entry = File.ReadAllLines(log).Last(Function(l) l.Contains("db_metrics"))
+        Assert.Contains(StandIn.User, entry)
+        Assert.Contains("""rows_removed"":7", entry)
+    End Sub
+
 End Class
