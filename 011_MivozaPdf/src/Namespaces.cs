@@ -5,3 +5,7 @@ namespace Mivoza.Pdf.DigitalSignatures { }
 namespace Mivoza.Pdf.GL { }
 namespace Mivoza.Pdf.IO.IL { }
 namespace Mivoza.Pdf.IO.Windows.Text { }
+namespace Mivoza.Pdf.Core.IO { }
+namespace Mivoza.Pdf.Core.Fonts { }
+namespace Mivoza.Pdf.Logical { }
+namespace Mivoza.Pdf.Graphics.Svg { }

@@ -22,7 +22,7 @@ namespace Mivoza.Pdf
     /// </summary>
     public class PdfFixedDocument : PdfDocument
     {
-        private PdfIncrementalWriter pdfIncrementalWriter;
+        private LineConverter pdfIncrementalWriter;
         private PdfDocumentFeatures documentFeatures;
         private long originalDocumentVersion;
         private PdfCosObject[] cosObjects;
@@ -468,7 +468,7 @@ namespace Mivoza.Pdf
             }
         }
 
-        internal PdfIncrementalWriter IncrementalWriter
+        internal LineConverter IncrementalWriter
         {
             get
             {
@@ -1453,7 +1453,7 @@ namespace Mivoza.Pdf
                 securityHandler.PrepareEncryption();
             }
 
-            this.pdfIncrementalWriter = this.pdfFile.BeginIncrementalSave(stream, securityHandler, this.originalDocumentVersion);
+            this.pdfIncrementalWriter = this.pdfFile.CreateWriter(stream, securityHandler, this.originalDocumentVersion);
         }
 
         /// <summary>
@@ -1481,9 +1481,9 @@ namespace Mivoza.Pdf
 
             this.BeforeWrite();
 
-            this.pdfFile.EndIncrementalSave(this.pdfIncrementalWriter, this.id);
+            this.pdfFile.CompleteWrite(this.pdfIncrementalWriter, this.id);
 
-            this.AfterWrite(this.pdfIncrementalWriter.TargetStream);
+            this.AfterWrite(this.pdfIncrementalWriter.CleanWindow);
         }
 
         /// <summary>

@@ -594,7 +594,7 @@ if(action != null)
         /// long.MaxValue marks a value as absent. Flags replaces all three bits and returns, so
         /// SetFlags and ClearFlags are then ignored.
         /// </summary>
-        internal virtual void ApplyFieldDetail(ProcessType detail)
+        internal virtual void ApplyFieldDetail(FDFFieldNode detail)
         {
 if(detail.Flags != long.MaxValue)
             {
@@ -766,7 +766,7 @@ if(value != DefaultValue)
                 FieldDictionary[PdfNames.DV] = new PdfCosName(fieldDefaultValue);
             }
         }
-        internal override void ApplyFieldDetail(ProcessType detail)
+        internal override void ApplyFieldDetail(FDFFieldNode detail)
         {
 // Read-only is lifted while the value is applied and restored afterwards. Flags from the detail
 // are applied last, by the base call.

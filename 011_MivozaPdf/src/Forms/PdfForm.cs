@@ -377,7 +377,7 @@ namespace Mivoza.Pdf.Forms
 			// no error.
 			if (dataFormat == PdfFormDataFormat.FDF)
 			{
-				VectorSet fdf = VectorSet.ExitDrive(stream);
+				FDFDataDOM fdf = FDFDataDOM.Load(stream);
 				ImportFormData(fdf);
 			}
 
@@ -393,11 +393,11 @@ namespace Mivoza.Pdf.Forms
 			}
 		}
 
-		internal void ImportFormData(VectorSet fdf)
+		internal void ImportFormData(FDFDataDOM fdf)
 		{
 			for (int i = 0; i < fdf.DisconnectEditor.Count; i++)
 			{
-				ProcessType fdfField = fdf.DisconnectEditor[i];
+				FDFFieldNode fdfField = fdf.Fields[i];
 
 				// FDF entries whose name matches no field are skipped, and a value that fails to
 				// apply is ignored, so one bad entry does not stop the rest.

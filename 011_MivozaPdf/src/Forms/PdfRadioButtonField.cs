@@ -250,7 +250,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void SelectProcess(ProcessType data)
+        internal override void SelectProcess(FDFFieldNode data)
         {
             // ReadOnly is lifted so imported data can change the selection, then restored before
             // the base import runs.

@@ -312,7 +312,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void SelectProcess(ProcessType e)
+        internal override void SelectProcess(FDFFieldNode e)
         {
             // ReadOnly is lifted for the assignment and then restored.
             bool readonly1 = ReadOnly;

@@ -678,6 +678,13 @@ public virtual void ConvertToRgb(double[] color, int colorOffset, byte[] rgb, in
 [EditorBrowsable(EditorBrowsableState.Never)]
 public virtual void Init() {
 }
+/// <summary>
+/// Converts color components to the components of the space's device equivalent; a device space
+/// copies them as they are.
+/// </summary>
+internal virtual void ToggleImage(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset) {
+Array.Copy(components, componentsOffset, resultComponents, resultComponentsOffset, ColorComponentCount);
+}
 internal virtual PdfColor ClearPartition(double[] values) {
 return null;
 }

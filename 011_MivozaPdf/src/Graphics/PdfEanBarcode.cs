@@ -376,47 +376,47 @@ namespace Mivoza.Pdf.Graphics
             // Keys '\0' to '\t' are the left-half base set and '\x0010' to '\x0019' the alternate
             // set; GetDataToEncode reaches them by adding digit value plus parity offset, so these
             // keys must stay exactly 0x10 apart.
-            this.symbols['\0'] = new Pcl.BarcodeSymbol('\0', 0, new byte[5] { 0x00, 0x03, 0x02, 0x01, 0x01 });
-            this.symbols['\x0001'] = new Pcl.BarcodeSymbol('\x0001', 1, new byte[5] { 0x00, 0x02, 0x02, 0x02, 0x01 });
-            this.symbols['\x0002'] = new Pcl.BarcodeSymbol('\x0002', 2, new byte[5] { 0x00, 0x02, 0x01, 0x02, 0x02 });
-            this.symbols['\x0003'] = new Pcl.BarcodeSymbol('\x0003', 3, new byte[5] { 0x00, 0x01, 0x04, 0x01, 0x01 });
-            this.symbols['\x0004'] = new Pcl.BarcodeSymbol('\x0004', 4, new byte[5] { 0x00, 0x01, 0x01, 0x03, 0x02 });
-            this.symbols['\x0005'] = new Pcl.BarcodeSymbol('\x0005', 5, new byte[5] { 0x00, 0x01, 0x02, 0x03, 0x01 });
-            this.symbols['\x0006'] = new Pcl.BarcodeSymbol('\x0006', 6, new byte[5] { 0x00, 0x01, 0x01, 0x01, 0x04 });
-            this.symbols['\x0007'] = new Pcl.BarcodeSymbol('\x0007', 7, new byte[5] { 0x00, 0x01, 0x03, 0x01, 0x02 });
-            this.symbols['\b'] = new Pcl.BarcodeSymbol('\b', 8, new byte[5] { 0x00, 0x01, 0x02, 0x01, 0x03 });
-            this.symbols['\t'] = new Pcl.BarcodeSymbol('\t', 9, new byte[5] { 0x00, 0x03, 0x01, 0x01, 0x02 });
-            this.symbols['\x0010'] = new Pcl.BarcodeSymbol('\x0010', 0, new byte[5] { 0x00, 0x01, 0x01, 0x02, 0x03 });
-            this.symbols['\x0011'] = new Pcl.BarcodeSymbol('\x0011', 1, new byte[5] { 0x00, 0x01, 0x02, 0x02, 0x02 });
-            this.symbols['\x0012'] = new Pcl.BarcodeSymbol('\x0012', 2, new byte[5] { 0x00, 0x02, 0x02, 0x01, 0x02 });
-            this.symbols['\x0013'] = new Pcl.BarcodeSymbol('\x0013', 3, new byte[5] { 0x00, 0x01, 0x01, 0x04, 0x01 });
-            this.symbols['\x0014'] = new Pcl.BarcodeSymbol('\x0014', 4, new byte[5] { 0x00, 0x02, 0x03, 0x01, 0x01 });
-            this.symbols['\x0015'] = new Pcl.BarcodeSymbol('\x0015', 5, new byte[5] { 0x00, 0x01, 0x03, 0x02, 0x01 });
-            this.symbols['\x0016'] = new Pcl.BarcodeSymbol('\x0016', 6, new byte[5] { 0x00, 0x04, 0x01, 0x01, 0x01 });
-            this.symbols['\x0017'] = new Pcl.BarcodeSymbol('\x0017', 7, new byte[5] { 0x00, 0x02, 0x01, 0x03, 0x01 });
-            this.symbols['\x0018'] = new Pcl.BarcodeSymbol('\x0018', 8, new byte[5] { 0x00, 0x03, 0x01, 0x02, 0x01 });
-            this.symbols['\x0019'] = new Pcl.BarcodeSymbol('\x0019', 9, new byte[5] { 0x00, 0x02, 0x01, 0x01, 0x03 });
+            this.symbols['\0'] = new Pcl.DomainProvider('\0', 0, new byte[5] { 0x00, 0x03, 0x02, 0x01, 0x01 });
+            this.symbols['\x0001'] = new Pcl.DomainProvider('\x0001', 1, new byte[5] { 0x00, 0x02, 0x02, 0x02, 0x01 });
+            this.symbols['\x0002'] = new Pcl.DomainProvider('\x0002', 2, new byte[5] { 0x00, 0x02, 0x01, 0x02, 0x02 });
+            this.symbols['\x0003'] = new Pcl.DomainProvider('\x0003', 3, new byte[5] { 0x00, 0x01, 0x04, 0x01, 0x01 });
+            this.symbols['\x0004'] = new Pcl.DomainProvider('\x0004', 4, new byte[5] { 0x00, 0x01, 0x01, 0x03, 0x02 });
+            this.symbols['\x0005'] = new Pcl.DomainProvider('\x0005', 5, new byte[5] { 0x00, 0x01, 0x02, 0x03, 0x01 });
+            this.symbols['\x0006'] = new Pcl.DomainProvider('\x0006', 6, new byte[5] { 0x00, 0x01, 0x01, 0x01, 0x04 });
+            this.symbols['\x0007'] = new Pcl.DomainProvider('\x0007', 7, new byte[5] { 0x00, 0x01, 0x03, 0x01, 0x02 });
+            this.symbols['\b'] = new Pcl.DomainProvider('\b', 8, new byte[5] { 0x00, 0x01, 0x02, 0x01, 0x03 });
+            this.symbols['\t'] = new Pcl.DomainProvider('\t', 9, new byte[5] { 0x00, 0x03, 0x01, 0x01, 0x02 });
+            this.symbols['\x0010'] = new Pcl.DomainProvider('\x0010', 0, new byte[5] { 0x00, 0x01, 0x01, 0x02, 0x03 });
+            this.symbols['\x0011'] = new Pcl.DomainProvider('\x0011', 1, new byte[5] { 0x00, 0x01, 0x02, 0x02, 0x02 });
+            this.symbols['\x0012'] = new Pcl.DomainProvider('\x0012', 2, new byte[5] { 0x00, 0x02, 0x02, 0x01, 0x02 });
+            this.symbols['\x0013'] = new Pcl.DomainProvider('\x0013', 3, new byte[5] { 0x00, 0x01, 0x01, 0x04, 0x01 });
+            this.symbols['\x0014'] = new Pcl.DomainProvider('\x0014', 4, new byte[5] { 0x00, 0x02, 0x03, 0x01, 0x01 });
+            this.symbols['\x0015'] = new Pcl.DomainProvider('\x0015', 5, new byte[5] { 0x00, 0x01, 0x03, 0x02, 0x01 });
+            this.symbols['\x0016'] = new Pcl.DomainProvider('\x0016', 6, new byte[5] { 0x00, 0x04, 0x01, 0x01, 0x01 });
+            this.symbols['\x0017'] = new Pcl.DomainProvider('\x0017', 7, new byte[5] { 0x00, 0x02, 0x01, 0x03, 0x01 });
+            this.symbols['\x0018'] = new Pcl.DomainProvider('\x0018', 8, new byte[5] { 0x00, 0x03, 0x01, 0x02, 0x01 });
+            this.symbols['\x0019'] = new Pcl.DomainProvider('\x0019', 9, new byte[5] { 0x00, 0x02, 0x01, 0x01, 0x03 });
             // The right half encodes the printable digits as they are, so these four-entry
             // patterns are keyed by the characters themselves.
-            this.symbols['0'] = new Pcl.BarcodeSymbol('0', 0, new byte[4] { 0x03, 0x02, 0x01, 0x01 });
-            this.symbols['1'] = new Pcl.BarcodeSymbol('1', 1, new byte[4] { 0x02, 0x02, 0x02, 0x01 });
-            this.symbols['2'] = new Pcl.BarcodeSymbol('2', 2, new byte[4] { 0x02, 0x01, 0x02, 0x02 });
-            this.symbols['3'] = new Pcl.BarcodeSymbol('3', 3, new byte[4] { 0x01, 0x04, 0x01, 0x01 });
-            this.symbols['4'] = new Pcl.BarcodeSymbol('4', 4, new byte[4] { 0x01, 0x01, 0x03, 0x02 });
-            this.symbols['5'] = new Pcl.BarcodeSymbol('5', 5, new byte[4] { 0x01, 0x02, 0x03, 0x01 });
-            this.symbols['6'] = new Pcl.BarcodeSymbol('6', 6, new byte[4] { 0x01, 0x01, 0x01, 0x04 });
-            this.symbols['7'] = new Pcl.BarcodeSymbol('7', 7, new byte[4] { 0x01, 0x03, 0x01, 0x02 });
-            this.symbols['8'] = new Pcl.BarcodeSymbol('8', 8, new byte[4] { 0x01, 0x02, 0x01, 0x03 });
-            this.symbols['9'] = new Pcl.BarcodeSymbol('9', 9, new byte[4] { 0x03, 0x01, 0x01, 0x02 });
+            this.symbols['0'] = new Pcl.DomainProvider('0', 0, new byte[4] { 0x03, 0x02, 0x01, 0x01 });
+            this.symbols['1'] = new Pcl.DomainProvider('1', 1, new byte[4] { 0x02, 0x02, 0x02, 0x01 });
+            this.symbols['2'] = new Pcl.DomainProvider('2', 2, new byte[4] { 0x02, 0x01, 0x02, 0x02 });
+            this.symbols['3'] = new Pcl.DomainProvider('3', 3, new byte[4] { 0x01, 0x04, 0x01, 0x01 });
+            this.symbols['4'] = new Pcl.DomainProvider('4', 4, new byte[4] { 0x01, 0x01, 0x03, 0x02 });
+            this.symbols['5'] = new Pcl.DomainProvider('5', 5, new byte[4] { 0x01, 0x02, 0x03, 0x01 });
+            this.symbols['6'] = new Pcl.DomainProvider('6', 6, new byte[4] { 0x01, 0x01, 0x01, 0x04 });
+            this.symbols['7'] = new Pcl.DomainProvider('7', 7, new byte[4] { 0x01, 0x03, 0x01, 0x02 });
+            this.symbols['8'] = new Pcl.DomainProvider('8', 8, new byte[4] { 0x01, 0x02, 0x01, 0x03 });
+            this.symbols['9'] = new Pcl.DomainProvider('9', 9, new byte[4] { 0x03, 0x01, 0x01, 0x02 });
             // '\xF0' begins the add-on and '\xF1' separates its digits; GetSupplementSymbols emits
             // both.
-            this.symbols['\xF0'] = new Pcl.BarcodeSymbol('\xF0', 0, new byte[3] { 0x01, 0x01, 0x02 });
-            this.symbols['\xF1'] = new Pcl.BarcodeSymbol('\xF1', 1, new byte[3] { 0x00, 0x01, 0x01 });
-            this.symbols['\xFD'] = new Pcl.BarcodeSymbol('\xFD', 0, new byte[3] { 0x01, 0x01, 0x01 });
+            this.symbols['\xF0'] = new Pcl.DomainProvider('\xF0', 0, new byte[3] { 0x01, 0x01, 0x02 });
+            this.symbols['\xF1'] = new Pcl.DomainProvider('\xF1', 1, new byte[3] { 0x00, 0x01, 0x01 });
+            this.symbols['\xFD'] = new Pcl.DomainProvider('\xFD', 0, new byte[3] { 0x01, 0x01, 0x01 });
             // A pattern beginning with 0 draws no bar first, so the centre pattern starts with a
             // space.
-            this.symbols['\xFE'] = new Pcl.BarcodeSymbol('\xFE', 0, new byte[6] { 0x00, 0x01, 0x01, 0x01, 0x01, 0x01 });
-            this.symbols['\xFF'] = new Pcl.BarcodeSymbol('\xFF', 0, new byte[3] { 0x01, 0x01, 0x01 });
+            this.symbols['\xFE'] = new Pcl.DomainProvider('\xFE', 0, new byte[6] { 0x00, 0x01, 0x01, 0x01, 0x01, 0x01 });
+            this.symbols['\xFF'] = new Pcl.DomainProvider('\xFF', 0, new byte[3] { 0x01, 0x01, 0x01 });
         }
 
         /// <summary>
@@ -674,7 +674,7 @@ namespace Mivoza.Pdf.Graphics
                 string extensionBars = GetSupplementSymbols();
                 for (int i = 0; i < extensionBars.Length; i++)
                 {
-                    Pcl.BarcodeSymbol symbol = this.symbols[extensionBars[i]];
+                    Pcl.DomainProvider symbol = this.symbols[extensionBars[i]];
                     // Widths are counted at one module each and then scaled by xDimension.
                     calc += symbol.GetWidth(1) * xDimension;
                 }
@@ -776,7 +776,7 @@ namespace Mivoza.Pdf.Graphics
                     corrYHt = (correctionY) + (startY / 2.0);
                 }
 
-                double width = RenderSymbol(encodedString[i], currentX, startPoint + corrYHt, height - correctionY, barWidth);
+                double width = RebuildTreeNode(encodedString[i], currentX, startPoint + corrYHt, height - correctionY, barWidth);
                 currentX += width;
             }
 
@@ -859,7 +859,7 @@ namespace Mivoza.Pdf.Graphics
         /// sign so neighbouring elements grow and shrink by the same amount and the total width
         /// stays constant.
         /// </summary>
-        internal override double RenderSymbol(char code, double x, double y,
+        internal override double RebuildTreeNode(char code, double x, double y,
             double height, double moduleWidth)
         {
             int tempReducer = 1;
@@ -877,7 +877,7 @@ namespace Mivoza.Pdf.Graphics
                 tempReducer = 1;
             }
 
-            Pcl.BarcodeSymbol symbol = symbols[code];
+            Pcl.DomainProvider symbol = symbols[code];
             double xCord = x;
             x = left + x;
             if (symbol != null)
@@ -938,7 +938,7 @@ namespace Mivoza.Pdf.Graphics
                 string code = GetSupplementSymbols();
                 for (int i = 0; i < code.Length; i++)
                 {
-                    double calcWidth = RenderSymbol(code[i], currentX, barsY, realSuppCaptionHeight, halfXdim);
+                    double calcWidth = RebuildTreeNode(code[i], currentX, barsY, realSuppCaptionHeight, halfXdim);
                     currentX += calcWidth;
                 }
 

@@ -106,6 +106,13 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
+        /// Called when a graphics group ends; page graphics override it.
+        /// </summary>
+        internal virtual void AfterGraphicsGroupEnd()
+        {
+        }
+
+        /// <summary>
         /// Clears the content and the graphics state stack.
         /// </summary>
         internal virtual void Reset()

@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Graphics
 
             for (int i = 0; i < encodedString.Length; i++)
             {
-                double width = RenderSymbol(encodedString[i], currentX, startPoint, actualHeightPart, xDimension);
+                double width = RebuildTreeNode(encodedString[i], currentX, startPoint, actualHeightPart, xDimension);
                 currentX += width + intercharacterGapSize * xDimension;
             }
 
@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override double RenderSymbol(char code, double x, double y, double height, double moduleWidth)
+        internal override double RebuildTreeNode(char code, double x, double y, double height, double moduleWidth)
         {
             Pcl.PostalBarcodeSymbol symbol = (Pcl.PostalBarcodeSymbol)this.symbols[code];
             double xCord = x;

@@ -1,0 +1,50 @@
+using Mivoza.Pdf.Core;
+using Mivoza.Pdf.Core.Cos;
+
+namespace Mivoza.Pdf.Graphics
+{
+    /// <summary>
+    /// Represents the Pattern colorspace: colors paint with a pattern instead of components.
+    /// </summary>
+    public class PdfPatternColorSpace : PdfColorSpace
+    {
+        private PdfPattern pattern;
+
+        /// <summary>
+        /// Initializes a new instance of the PdfPatternColorSpace class with the pattern it paints.
+        /// </summary>
+        public PdfPatternColorSpace(PdfPattern pattern)
+            : base(PdfNames.Pattern)
+        {
+            this.pattern = pattern;
+            this.type = PdfColorSpaceType.Pattern;
+        }
+
+        /// <summary>
+        /// Gets the pattern.
+        /// </summary>
+        public PdfPattern Pattern
+        {
+            get
+            {
+                return this.pattern;
+            }
+        }
+
+        internal override string SelectProcess
+        {
+            get
+            {
+                return "/Pattern";
+            }
+        }
+
+        internal override PdfColorSpaceType DeployLine
+        {
+            get
+            {
+                return PdfColorSpaceType.Pattern;
+            }
+        }
+    }
+}
