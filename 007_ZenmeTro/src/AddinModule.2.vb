@@ -421,8 +421,11 @@ Partial Public Class AddinModule
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.DETAIL, "", "", Nothing, "", "")
             justOpened = True
             olApp = DirectCast(OutlookApp, Outlook.Application)
+            Zenbetra.MAPI.MAPIManager.Initialize(OutlookApp.Session.MAPIOBJECT, My.LogManager.Local, System.Threading.Thread.CurrentThread.ManagedThreadId)
             Zenbetra.Common.Windows.WindowsAPIManager.UIContext.Initialize()
             Task.Delay(TimeSpan.FromSeconds(10)).ContinueWith(Sub(t As Task)
+                                                                  HandleAddinInitialize()
+                                                                  InternetConnectionWatcher.Initialize(Zenbetra.Common.Windows.WindowsAPIManager.UIContext.CancellationTokenSource.Token)
                                                               End Sub, TaskScheduler.FromCurrentSynchronizationContext())
         Catch ex As Exception
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
@@ -446,6 +449,62 @@ Partial Public Class AddinModule
         Catch ex As Exception
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
 
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' The messages the add-in posts to itself (AddinModuleMessages), handled on the UI thread.
+    ''' </summary>
+    Private Sub AddinModule_OnSendMessage(sender As Object, e As AddinExpress.MSO.ADXSendMessageEventArgs) Handles Me.OnSendMessage
+
+        Try
+            Select Case e.Message
+                Case AddinModuleMessages.InternetConnectionTurnedOn
+                    ConnectionManualEvent.Set()
+                    If InternetConnectionWatcher.IsSyncRequired Then EmailSyncAutoResetEvent.Set()
+                Case AddinModuleMessages.InternetConnectionTurnedOff
+                    ConnectionManualEvent.Reset()
+                Case AddinModuleMessages.RunSendRecieveEmailSyncTimer
+                    sendRecieveEmailTimer.Start()
+                Case AddinModuleMessages.StartSendRecieve
+                    OutlookApp.Session.SendAndReceive(False)
+                Case AddinModuleMessages.InitializeDaemons
+                    initialiseDaemons()
+                Case AddinModuleMessages.ShowNonexistantMessageActionResponse
+                    ZenbetraMessageBox("Zenbetra does not know this email yet. It has been sent again, please retry in a moment.", MsgBoxStyle.OkOnly, "Zenbetra")
+                Case AddinModuleMessages.ShowUnsupportedItemMessage
+                    ZenbetraMessageBox("This item is not a supported mailItem type.", MsgBoxStyle.OkOnly, "Zenbetra")
+                Case AddinModuleMessages.InvalidateDefenderUI
+                    Dim form = AdxOlFormsCollectionItem.GetCurrentForm()
+                    If form IsNot Nothing Then form.ADXPostMessage(form.Handle, Nothing)
+                Case AddinModuleMessages.UpdateDefenderState
+                    ExtractSkippedFolderIds()
+                Case AddinModuleMessages.ItemDeleted
+                    ReportItemsManualEvent.Set()
+                Case AddinModuleMessages.CreateTrayIcon
+                    ZenbetraNotificationIcon.InitialiseIcon()
+                Case AddinModuleMessages.EmailUploadItemQueued
+                    EmailSyncDaemon.OnboardingEmailUploadWorker.EmailUploadManualEvent.Set()
+                Case AddinModuleMessages.EmailSyncStart
+                    EmailSyncAutoResetEvent.Set()
+                Case AddinModuleMessages.OfflineStateChanged
+                    If InternetConnectionWatcher.IsOfflineSyncRequired Then EmailSyncAutoResetEvent.Set()
+                Case AddinModuleMessages.SendReceiveEmailUploadItemQueued
+                    SendReceiveEmailUploadWorker.EmailUploadManualEvent.Set()
+                Case AddinModuleMessages.ClickedEmailUploadItemQueued
+                    ClickedEmailUploadWorker.EmailUploadManualEvent.Set()
+                Case AddinModuleMessages.UpdateDefenderUI
+                    Dim context As DefenderNotificationContext = Nothing
+                    While DefenderQueue.TryDequeue(context)
+                        ApplyDefenderToItemExplorers(context.EntryID, context.Status)
+                        ApplyDefenderToItemInspectors(context.EntryID, context.Status)
+                    End While
+                Case AddinModuleMessages.ForceResync
+                    EmailSyncDaemon.ForceResync(True)
+            End Select
+        Catch ex As Exception
+            createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
         End Try
 
     End Sub

@@ -103,6 +103,29 @@ Partial Public Class AddinModule
             createLogEntry(LogEntryType.Error, "An error when a report items daemon thread is created.", "", ex)
         End Try
 
+        Try
+            ' The email sync and the three upload queues it and the send, receive and click
+            ' handlers fill.
+            If _emailSyncRoutine Is Nothing Then
+                _emailSyncRoutine = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf EmailSyncDaemon.Run)) With {.Name = "EmailSyncDaemon", .Priority = ThreadPriority.Lowest, .IsBackground = True}
+                _emailSyncRoutine.Start(WindowsAPIManager.UIContext.CancellationTokenSource.Token)
+            End If
+            If _emailUploadRoutine Is Nothing Then
+                _emailUploadRoutine = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf EmailSyncDaemon.OnboardingEmailUploadWorker.Run)) With {.Name = "OnboardingEmailWorker", .Priority = ThreadPriority.Lowest, .IsBackground = True}
+                _emailUploadRoutine.Start(WindowsAPIManager.UIContext.CancellationTokenSource.Token)
+            End If
+            If _sendReceiveEmailUploadRoutine Is Nothing Then
+                _sendReceiveEmailUploadRoutine = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf SendReceiveEmailUploadWorker.Run)) With {.Name = "SendReceiveEmailWorker", .Priority = ThreadPriority.Lowest, .IsBackground = True}
+                _sendReceiveEmailUploadRoutine.Start(WindowsAPIManager.UIContext.CancellationTokenSource.Token)
+            End If
+            If _clickedEmailUploadRoutine Is Nothing Then
+                _clickedEmailUploadRoutine = New System.Threading.Thread(New ParameterizedThreadStart(AddressOf ClickedEmailUploadWorker.Run)) With {.Name = "ClickedEmailWorker", .Priority = ThreadPriority.Lowest, .IsBackground = True}
+                _clickedEmailUploadRoutine.Start(WindowsAPIManager.UIContext.CancellationTokenSource.Token)
+            End If
+        Catch ex As Exception
+            createLogEntry(LogEntryType.Error, "An error when an email sync or upload thread is created.", "", ex)
+        End Try
+
         ' An interval of zero or less disables statistics gathering.
         If Settings.StatisticsLogInterval > 0 Then
             Try

@@ -665,6 +665,7 @@ Module BackgroundWorkers
                     End If
                 End If
                 startUpDone = True
+                AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.InitializeDaemons)
 
 
                 syncEmailsTimer.Interval = New TimeSpan(0, 0, 10)

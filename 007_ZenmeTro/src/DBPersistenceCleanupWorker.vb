@@ -44,7 +44,7 @@ Public Class DBPersistenceCleanupWorker
 
         If HasDBExceededSizeThreshold(databaseStats) Then
 
-            If syncInProcess Then
+            If synInProgress Then
                 createLogEntry(LogEntryType.GeneralError, "Syncing is in progress database cleanup routine not executed", "", Nothing, "", "")
                 Return
             End If

@@ -66,11 +66,11 @@ Public Module Module1
     Public hasAutoCompleteList As Boolean
     Public BackgroundWorkerIsBusy As Long
 
-    Public cleanupTimer As System.Windows.Threading.DispatcherTimer
-    Public ruleSyncTimer As System.Windows.Threading.DispatcherTimer
-    Public syncEmailsTimer As System.Windows.Threading.DispatcherTimer
-    Public DBCleanupTimer As System.Windows.Threading.DispatcherTimer
-    Public sendRecieveEmailTimer As System.Windows.Forms.Timer
+    Public WithEvents cleanupTimer As System.Windows.Threading.DispatcherTimer
+    Public WithEvents ruleSyncTimer As System.Windows.Threading.DispatcherTimer
+    Public WithEvents syncEmailsTimer As System.Windows.Threading.DispatcherTimer
+    Public WithEvents DBCleanupTimer As System.Windows.Threading.DispatcherTimer
+    Public WithEvents sendRecieveEmailTimer As System.Windows.Forms.Timer
 
     Public emailSyncInterval As Integer = 300000
     Public ruleSyncIntervalMin As Integer = 300000
@@ -134,6 +134,48 @@ Public Module Module1
     Public Sub createLogEntry(level As LogEntryType, trace As String, e As Exception)
         createLogEntry(level, trace, "", e)
     End Sub
+
+#Region "Timers"
+    ''' <summary>
+    ''' Checks for updates (the settings from the service); its completion starts the timer again.
+    ''' </summary>
+    Private Sub cleanupTimer_Tick(sender As Object, e As EventArgs) Handles cleanupTimer.Tick
+        cleanupTimer.Stop()
+        If Not BackgroundWorkers.CheckUpdatesBackgroundWorker.IsBusy Then BackgroundWorkers.CheckUpdatesBackgroundWorker.RunWorkerAsync()
+    End Sub
+
+    ''' <summary>
+    ''' Syncs the rules; the worker stops the timer and starts it again when done.
+    ''' </summary>
+    Private Sub ruleSyncTimer_Tick(sender As Object, e As EventArgs) Handles ruleSyncTimer.Tick
+        If BackgroundWorkers.SyncRulesBackgroundWorker.IsBusy Then Return
+        syncRulesInProcess = True
+        BackgroundWorkers.SyncRulesBackgroundWorker.RunWorkerAsync()
+    End Sub
+
+    ''' <summary>
+    ''' Starts the email sync: the sync daemon's with the new upload queuing, else the sync workers,
+    ''' whose completion starts the timer again.
+    ''' </summary>
+    Private Sub syncEmailsTimer_Tick(sender As Object, e As EventArgs) Handles syncEmailsTimer.Tick
+        syncEmailsTimer.Stop()
+        If Not CanSync OrElse syncInProcess Then Return
+        If Settings.UseNewUploadQueuing Then
+            AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.EmailSyncStart)
+        Else
+            Syncing.sync_emails_start()
+        End If
+    End Sub
+
+    Private Sub sendRecieveEmailTimer_Tick(sender As Object, e As EventArgs) Handles sendRecieveEmailTimer.Tick
+        sendRecieveEmailTimer.Stop()
+        If CanSync AndAlso Not syncInProcess Then Syncing.sync_emails_start(True)
+    End Sub
+
+    Private Sub DBCleanupTimer_Tick(sender As Object, e As EventArgs) Handles DBCleanupTimer.Tick
+        Call New DBPersistenceCleanupWorker(Settings.DBMaxFileSize).CleanUpDB(syncInProcess)
+    End Sub
+#End Region
 
     Public Function ZenbetraMessageBox(text As String, style As MsgBoxStyle, title As String) As MsgBoxResult
         Return MsgBox(text, style, title)

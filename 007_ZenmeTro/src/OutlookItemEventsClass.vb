@@ -31,6 +31,32 @@ Partial Public Class OutlookItemEventsClass
     End Property
 
     ''' <summary>
+    ''' Connects to the Outlook item and to its RDO message, whose modify, move and delete events
+    ''' the handlers below take.
+    ''' </summary>
+    Public Shadows Function ConnectTo(ByVal anItem As Object, ByVal eventClassReleasesComObject As Boolean) As Boolean
+        RemoveConnection()
+        If Not MyBase.ConnectTo(anItem, eventClassReleasesComObject) Then Return False
+        _rdoItem = TryCast(MAPIManager.RdoSession.GetRDOObjectFromOutlookObject(anItem), Redemption.RDOMail)
+        If _rdoItem IsNot Nothing Then
+            AddHandler _rdoItem.OnModified, AddressOf RDOItem_OnMessageModified
+            AddHandler _rdoItem.OnMovedEx, AddressOf RDOItem_OnMovedEx
+            AddHandler _rdoItem.OnDeleted, AddressOf RDOItem_OnDeleted
+        End If
+        Return True
+    End Function
+
+    Public Shadows Sub RemoveConnection()
+        If _rdoItem IsNot Nothing Then
+            RemoveHandler _rdoItem.OnModified, AddressOf RDOItem_OnMessageModified
+            RemoveHandler _rdoItem.OnMovedEx, AddressOf RDOItem_OnMovedEx
+            RemoveHandler _rdoItem.OnDeleted, AddressOf RDOItem_OnDeleted
+            _rdoItem = Nothing
+        End If
+        MyBase.RemoveConnection()
+    End Sub
+
+    ''' <summary>
     ''' DirectCast throws when the wrapped item isn't a MailItem; the handlers use TryCast on
     ''' ItemObj where a non-mail item must be tolerated.
     ''' </summary>
