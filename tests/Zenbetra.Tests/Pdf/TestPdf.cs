@@ -1,0 +1,158 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Security.Cryptography;
+using System.Text;
+
+namespace Zenbetra.Tests.Pdf
+{
+    /// <summary>
+    /// Writes small PDF files for the tests: pages with text, an Info dictionary, a Flate-compressed
+    /// content stream, and the standard security handler (RC4, 128 bit, revision 3) with a user password.
+    /// </summary>
+    internal static class TestPdf
+    {
+        private static readonly byte[] Padding = {
+            0x28, 0xBF, 0x4E, 0x5E, 0x4E, 0x75, 0x8A, 0x41, 0x64, 0x00, 0x4E, 0x56, 0xFF, 0xFA, 0x01, 0x08,
+            0x2E, 0x2E, 0x00, 0xB6, 0xD0, 0x68, 0x3E, 0x80, 0x2F, 0x0C, 0xA9, 0xFE, 0x64, 0x53, 0x69, 0x7A };
+
+        internal static byte[] Build(string[] pageTexts, IDictionary<string, string> info = null, bool flate = false, string userPassword = null)
+        {
+            var objects = new List<Func<int, byte[], string>>();
+            // 1 catalog, 2 pages, 3 font, then per page: page + content; then info
+            int pageCount = pageTexts.Length;
+            int firstPage = 4;
+            int infoNumber = firstPage + 2 * pageCount;
+            byte[] id = Enumerable.Range(1, 16).Select(i => (byte)(i * 7)).ToArray();
+            byte[] key = null, o = null, u = null;
+            const int permissions = -4;
+            if (userPassword != null)
+            {
+                byte[] owner = Pad("owner");
+                byte[] user = Pad(userPassword);
+                using (var md5 = MD5.Create())
+                {
+                    byte[] h = md5.ComputeHash(owner);
+                    for (int i = 0; i < 50; i++) h = md5.ComputeHash(h);
+                    byte[] ok = h.Take(16).ToArray();
+                    o = Rc4(ok, user);
+                    for (int i = 1; i <= 19; i++) o = Rc4(ok.Select(b => (byte)(b ^ i)).ToArray(), o);
+                    byte[] k = md5.ComputeHash(user.Concat(o).Concat(BitConverter.GetBytes(permissions)).Concat(id).ToArray());
+                    for (int i = 0; i < 50; i++) k = md5.ComputeHash(k.Take(16).ToArray());
+                    key = k.Take(16).ToArray();
+                    byte[] uu = Rc4(key, md5.ComputeHash(Padding.Concat(id).ToArray()));
+                    for (int i = 1; i <= 19; i++) uu = Rc4(key.Select(b => (byte)(b ^ i)).ToArray(), uu);
+                    u = uu.Concat(new byte[16]).ToArray();
+                }
+            }
+
+            var body = new Dictionary<int, byte[]>();
+            body[1] = Ascii("<< /Type /Catalog /Pages 2 0 R >>");
+            body[2] = Ascii("<< /Type /Pages /Count " + pageCount + " /Kids [" + string.Join(" ", Enumerable.Range(0, pageCount).Select(i => (firstPage + 2 * i) + " 0 R")) + "] >>");
+            body[3] = Ascii("<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>");
+            for (int i = 0; i < pageCount; i++)
+            {
+                int pageNumber = firstPage + 2 * i;
+                body[pageNumber] = Ascii("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Resources << /Font << /F1 3 0 R >> >> /Contents " + (pageNumber + 1) + " 0 R >>");
+                byte[] content = Ascii("BT /F1 12 Tf 72 720 Td (" + pageTexts[i] + ") Tj ET");
+                string filter = "";
+                if (flate)
+                {
+                    content = Zlib(content);
+                    filter = " /Filter /FlateDecode";
+                }
+                if (key != null) content = Rc4(ObjectKey(key, pageNumber + 1), content);
+                body[pageNumber + 1] = Ascii("<< /Length " + content.Length + filter + " >>\nstream\n").Concat(content).Concat(Ascii("\nendstream")).ToArray();
+            }
+            int size = infoNumber;
+            if (info != null)
+            {
+                var sb = new StringBuilder("<< ");
+                foreach (var entry in info)
+                {
+                    byte[] value = Encoding.GetEncoding(28591).GetBytes(entry.Value);
+                    if (key != null) value = Rc4(ObjectKey(key, infoNumber), value);
+                    sb.Append("/" + entry.Key + " <" + BitConverter.ToString(value).Replace("-", "") + "> ");
+                }
+                body[infoNumber] = Ascii(sb.Append(">>").ToString());
+                size = infoNumber + 1;
+            }
+            int encryptNumber = size;
+            if (key != null)
+            {
+                body[encryptNumber] = Ascii("<< /Filter /Standard /V 2 /R 3 /Length 128 /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> >>");
+                size++;
+            }
+
+            var output = new MemoryStream();
+            Write(output, Ascii("%PDF-1.4\n"));
+            var offsets = new long[size];
+            for (int n = 1; n < size; n++)
+            {
+                offsets[n] = output.Position;
+                Write(output, Ascii(n + " 0 obj\n"));
+                Write(output, body[n]);
+                Write(output, Ascii("\nendobj\n"));
+            }
+            long xref = output.Position;
+            var x = new StringBuilder("xref\n0 " + size + "\n0000000000 65535 f \n");
+            for (int n = 1; n < size; n++) x.Append(offsets[n].ToString("0000000000") + " 00000 n \n");
+            x.Append("trailer\n<< /Size " + size + " /Root 1 0 R");
+            if (info != null) x.Append(" /Info " + infoNumber + " 0 R");
+            if (key != null) x.Append(" /Encrypt " + encryptNumber + " 0 R");
+            x.Append(" /ID [<" + Hex(id) + "> <" + Hex(id) + ">] >>\nstartxref\n" + xref + "\n%%EOF\n");
+            Write(output, Ascii(x.ToString()));
+            return output.ToArray();
+        }
+
+        private static byte[] ObjectKey(byte[] key, int objectNumber)
+        {
+            using (var md5 = MD5.Create())
+                return md5.ComputeHash(key.Concat(new[] { (byte)objectNumber, (byte)(objectNumber >> 8), (byte)(objectNumber >> 16), (byte)0, (byte)0 }).ToArray()).Take(16).ToArray();
+        }
+
+        private static byte[] Pad(string password)
+        {
+            return Encoding.ASCII.GetBytes(password).Concat(Padding).Take(32).ToArray();
+        }
+
+        private static byte[] Rc4(byte[] key, byte[] data)
+        {
+            byte[] s = Enumerable.Range(0, 256).Select(i => (byte)i).ToArray();
+            for (int i = 0, j = 0; i < 256; i++)
+            {
+                j = (j + s[i] + key[i % key.Length]) & 255;
+                byte t = s[i]; s[i] = s[j]; s[j] = t;
+            }
+            var result = new byte[data.Length];
+            for (int n = 0, i = 0, j = 0; n < data.Length; n++)
+            {
+                i = (i + 1) & 255;
+                j = (j + s[i]) & 255;
+                byte t = s[i]; s[i] = s[j]; s[j] = t;
+                result[n] = (byte)(data[n] ^ s[(s[i] + s[j]) & 255]);
+            }
+            return result;
+        }
+
+        private static byte[] Zlib(byte[] data)
+        {
+            var output = new MemoryStream();
+            output.WriteByte(0x78);
+            output.WriteByte(0x9C);
+            using (var deflate = new DeflateStream(output, CompressionMode.Compress, true))
+                deflate.Write(data, 0, data.Length);
+            uint a = 1, b = 0;
+            foreach (byte d in data) { a = (a + d) % 65521; b = (b + a) % 65521; }
+            uint adler = (b << 16) | a;
+            output.Write(new[] { (byte)(adler >> 24), (byte)(adler >> 16), (byte)(adler >> 8), (byte)adler }, 0, 4);
+            return output.ToArray();
+        }
+
+        private static string Hex(byte[] data) => BitConverter.ToString(data).Replace("-", "");
+        private static byte[] Ascii(string text) => Encoding.ASCII.GetBytes(text);
+        private static void Write(Stream s, byte[] b) => s.Write(b, 0, b.Length);
+    }
+}
