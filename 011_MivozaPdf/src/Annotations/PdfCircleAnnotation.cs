@@ -187,7 +187,7 @@ namespace Mivoza.Pdf.Annotations
             }
         }
 
-        internal override PdfStandardRectangle SelectMenuItem
+        internal override PdfStandardRectangle Rectangle
         {
             get
             {
@@ -205,7 +205,7 @@ namespace Mivoza.Pdf.Annotations
         /// Builds the Form XObject normal appearance (/AP /N) from the current rectangle, rotation,
         /// opacity, colours and border width.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             PdfCosStream appearanceStream = new PdfCosStream();
 

@@ -319,7 +319,7 @@ namespace Mivoza.Pdf.Annotations
             }
         }
 
-        internal override PdfStandardRectangle SelectMenuItem
+        internal override PdfStandardRectangle Rectangle
         {
             get
             {
@@ -433,7 +433,7 @@ namespace Mivoza.Pdf.Annotations
         /// This rebuilds the normal appearance stream from the rectangle, rotation, colours, border
         /// and text.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             // Returns without touching the appearance when the rectangle's BuildNode is set.
             if (this.SelectMenuItem.BuildNode)

@@ -250,7 +250,7 @@ namespace Mivoza.Pdf.Annotations
         /// <summary>
         /// Predefines appearance of the annotation. Can be called multiple times to update annotation appearance.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             // create template.
             PdfCosStream appearanceStub = new PdfCosStream();

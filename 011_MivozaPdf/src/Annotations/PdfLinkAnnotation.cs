@@ -287,7 +287,7 @@ namespace Mivoza.Pdf.Annotations
 
         #region Internal Properties
 
-        internal override PdfStandardRectangle AnnotationRectangle
+        internal override PdfStandardRectangle Rectangle
         {
             get
             {
@@ -306,7 +306,7 @@ namespace Mivoza.Pdf.Annotations
 
         #region Internal Methods
 
-        internal override void UpdateAppearance()
+        internal override void CreateAppearance()
         {
             PdfCosStream appearanceN = new PdfCosStream();
 

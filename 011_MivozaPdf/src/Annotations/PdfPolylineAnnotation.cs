@@ -238,7 +238,7 @@ namespace Mivoza.Pdf.Annotations
 			}
 		}
 
-		internal override void DrawTemplate()
+		internal override void CreateAppearance()
 		{
 			PdfCosStream normalAppearance = new PdfCosStream();
 			normalAppearance[PdfNames.Type] = PdfNames.XObject;

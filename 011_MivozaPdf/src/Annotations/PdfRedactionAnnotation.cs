@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.Annotations
         /// <summary>
         /// A new rectangle changes the bounding box, so both appearances are rebuilt.
         /// </summary>
-        internal override PdfStandardRectangle SelectMenuItem
+        internal override PdfStandardRectangle Rectangle
         {
             get
             {
@@ -226,7 +226,7 @@ namespace Mivoza.Pdf.Annotations
         /// Builds the border form as the normal appearance and the overlay form as both rollover
         /// and down appearances, then stores them in /AP.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             var borderFormStream = new PdfCosStream();
             borderFormStream[PdfNames.Type] = PdfNames.XObject;

@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Annotations
         /// placeholder the appearance is removed. For a loaded appearance, only its matrix is
         /// refreshed.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             if (this.isStandardAppearance)
             {

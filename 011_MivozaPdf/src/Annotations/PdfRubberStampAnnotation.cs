@@ -44,12 +44,12 @@ namespace Mivoza.Pdf.Annotations
 
 		#endregion // PdfStampAnnotation(PdfCosDictionary dictionary)
 
-		#region internal override void RegenerateAppearance()
+		#region internal override void CreateAppearance()
 
 		/// <summary>
 		/// Regenerates default appearance.
 		/// </summary>
-		internal override void RegenerateAppearance()
+		internal override void CreateAppearance()
 		{
 			// A null name is replaced by a single space, so the text form has a nonzero width.
 			string stampName = (this.StampName ?? " ").ToUpper();
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Annotations
 			appearance = new PdfAnnotationAppearance(stream);
 		}
 
-		#endregion // internal override void RegenerateAppearance()
+		#endregion // internal override void CreateAppearance()
 
 		#region public string StampName - R/W
 
@@ -304,9 +304,9 @@ namespace Mivoza.Pdf.Annotations
 
 		#endregion // public PdfColor Color - R/W
 
-		#region internal override PdfStandardRectangle InternalRectangle - R/W
+		#region internal override PdfStandardRectangle Rectangle - R/W
 
-		internal override PdfStandardRectangle InternalRectangle
+		internal override PdfStandardRectangle Rectangle
 		{
 			get
 			{
@@ -320,7 +320,7 @@ namespace Mivoza.Pdf.Annotations
 			}
 		}
 
-		#endregion // internal override PdfStandardRectangle InternalRectangle - R/W
+		#endregion // internal override PdfStandardRectangle Rectangle - R/W
 	}
 
 	#endregion // PdfStampAnnotation

@@ -272,12 +272,12 @@ namespace Mivoza.Pdf.Annotations
 
 		#endregion // public double Duration - R/W
 
-		#region internal override void RegenerateAppearance()
+		#region internal override void CreateAppearance()
 
 		/// <summary>
 		/// Regenerates default appearance.
 		/// </summary>
-		internal override void RegenerateAppearance()
+		internal override void CreateAppearance()
 		{
 			if (this.isStandardAppearance)
 			{
@@ -313,7 +313,7 @@ namespace Mivoza.Pdf.Annotations
 			}
 		}
 
-		#endregion // internal override void RegenerateAppearance()
+		#endregion // internal override void CreateAppearance()
 
 		#region public string MovieFile - R/W
 

@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Annotations
         /// <summary>
         /// Changing the rectangle rebuilds the appearance so the drawing follows the new size.
         /// </summary>
-        internal override PdfStandardRectangle SelectMenuItem
+        internal override PdfStandardRectangle Rectangle
         {
             get
             {
@@ -206,7 +206,7 @@ namespace Mivoza.Pdf.Annotations
         /// Rebuilds the normal appearance from the current properties and replaces /AP, discarding
         /// any earlier appearance.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             PdfCosStream appearanceStream = new PdfCosStream();
             appearanceStream[PdfNames.Type] = PdfNames.XObject;

@@ -174,7 +174,7 @@ namespace Mivoza.Pdf.Annotations
         /// the stored appearance stays in step with those properties.
         /// </summary>
         [SuppressMessage("Microsoft.Performance", "CA1806:DoNotIgnoreMethodResults")]
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             PdfCosStream formStream = new PdfCosStream();
             formStream[PdfNames.Type] = PdfNames.XObject;

@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
 
 		#region Internal Properties
 
-		internal override PdfStandardRectangle SelectMenuItem
+		internal override PdfStandardRectangle Rectangle
 		{
 			get
 			{
@@ -165,7 +165,7 @@ namespace Mivoza.Pdf.Annotations
 		/// Rebuilds the normal appearance from the current type, colour, rectangle, rotation and
 		/// opacity. Every setter that changes one of these calls it again.
 		/// </summary>
-		internal override void RegisterDialog()
+		internal override void CreateAppearance()
 		{
 			PdfCosStream stream = new PdfCosStream();
             stream[PdfNames.Type] = PdfNames.XObject;

@@ -37,19 +37,19 @@ namespace Mivoza.Pdf.DigitalSignatures {
 
         internal long ReplaceForm {
             get {
-                return this.rootCaption.ReplaceForm;
+                return this.rootCaption.ContentsIndex;
             }
         }
 
         internal long SortMethod {
             get {
-                return this.rootCaption.SortMethod;
+                return this.rootCaption.ByteRangeIndex;
             }
         }
 
         internal long CloseNode {
             get {
-                return this.rootCaption.CloseNode;
+                return this.rootCaption.SaveObjectNameIndex;
             }
         }
 

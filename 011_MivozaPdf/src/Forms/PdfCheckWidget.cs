@@ -700,7 +700,7 @@ namespace Mivoza.Pdf.Forms
 		/// Rebuilds only the /N on and off appearances. /R and /D are left as they are. Nothing is
 		/// drawn when the rectangle reports BuildNode.
 		/// </summary>
-		internal override void RegisterDialog()
+		internal override void CreateAppearance()
 		{
 			if (this.SelectMenuItem.BuildNode == true)
 			{

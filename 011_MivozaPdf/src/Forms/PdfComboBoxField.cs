@@ -134,7 +134,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void SelectProcess(FDFFieldNode process)
+        internal override void ApplyFieldDetail(FDFFieldNode process)
         {
             bool readOnly = ReadOnly;
             ReadOnly = false;

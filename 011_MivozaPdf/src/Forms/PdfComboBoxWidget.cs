@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             // Returns before drawing anything when this check holds.
             if (SelectMenuItem.BuildNode)

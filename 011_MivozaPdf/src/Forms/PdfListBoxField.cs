@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Forms
 			PopulateField();
 		}
 
-		internal override void SelectProcess(FDFFieldNode field)
+		internal override void ApplyFieldDetail(FDFFieldNode field)
 		{
 			// The selection is set with ReadOnly switched off for a moment, so the incoming value
 			// still lands on a read-only field.

@@ -119,7 +119,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             if (this.SelectMenuItem.BuildNode)
             {

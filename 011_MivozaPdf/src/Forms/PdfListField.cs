@@ -354,7 +354,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void DeployLine(FormManager manager)
+        internal override void ApplyFieldData(FormManager manager)
         {
             // Lifts ReadOnly for the moment so the value can be applied, then puts the caller's
             // setting back.

@@ -333,7 +333,7 @@ namespace Mivoza.Pdf.Forms
         /// Regenerates only the normal (/N) appearance; rollover and down appearances are left as
         /// stored.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             if (SelectMenuItem.BuildNode == true)
                 return;

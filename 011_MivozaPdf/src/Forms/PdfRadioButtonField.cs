@@ -250,7 +250,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void SelectProcess(FDFFieldNode data)
+        internal override void ApplyFieldDetail(FDFFieldNode data)
         {
             // ReadOnly is lifted so imported data can change the selection, then restored before
             // the base import runs.
@@ -285,7 +285,7 @@ namespace Mivoza.Pdf.Forms
                 NoToggleToOff = !((data.DeployLine & 16384) == 16384);
         }
 
-        internal override void DeployLine(FormManager manager)
+        internal override void ApplyFieldData(FormManager manager)
         {
             // Same ReadOnly lift as import so the manager's value can be applied to a read-only
             // field.

@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Forms
         /// <summary>
         /// Sets Normal Appearance of widget.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             // Nothing is drawn for an unsigned field.
             if (SignatureField.Signature == null)

@@ -312,7 +312,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void SelectProcess(FDFFieldNode e)
+        internal override void ApplyFieldDetail(FDFFieldNode e)
         {
             // ReadOnly is lifted for the assignment and then restored.
             bool readonly1 = ReadOnly;
@@ -355,7 +355,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void DeployLine(FormManager e)
+        internal override void ApplyFieldData(FormManager e)
         {
             // Same as above: ReadOnly is lifted only for the assignment.
             bool readonly1 = ReadOnly;

@@ -53,7 +53,7 @@ namespace Mivoza.Pdf.Forms
         /// Rebuilds the normal appearance stream: border, comb dividers, font resources, DA string,
         /// then the text inside a /Tx BMC ... EMC block.
         /// </summary>
-        internal override void RegisterDialog()
+        internal override void CreateAppearance()
         {
             if (SelectMenuItem.BuildNode)
             {

@@ -14,7 +14,7 @@ namespace Mivoza.Pdf.Graphics
 	{
 		#region Private Fields
 
-        private EmulatorTree _extendedFont;
+        private PclFontStandard _extendedFont;
 
         private PdfStandardFontFace _fontFace;
 
@@ -455,7 +455,7 @@ namespace Mivoza.Pdf.Graphics
 
 		#region Internal Methods
 
-		internal override double PrintConnection(char character)
+		internal override double GetCharacterWidth(char character)
 		{
             if (this._extendedFont == null)
             {
@@ -468,7 +468,7 @@ namespace Mivoza.Pdf.Graphics
 
 		
 
-		internal override double DisableView
+		internal override double Extra
 		{
 			get
 			{
@@ -486,7 +486,7 @@ namespace Mivoza.Pdf.Graphics
 
 
 
-		internal override double ViewDirectory
+		internal override double Height
 		{
 			get
 			{
@@ -504,7 +504,7 @@ namespace Mivoza.Pdf.Graphics
 
 
 
-		internal override bool TestPciture
+		internal override bool IsEmbedded
 		{
 			get
 			{
@@ -546,7 +546,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			else
 			{
-                this._extendedFont = new EmulatorTree(this._fontFace, Size);
+                this._extendedFont = new PclFontStandard(this._fontFace, Size);
 
                 font = this._extendedFont.AttachPane as PdfCosDictionaryContainer;
 
@@ -598,7 +598,7 @@ namespace Mivoza.Pdf.Graphics
 
 
 
-		internal override byte[] PrintMethod(string enableSetting)
+		internal override byte[] InternalEncodeString(string enableSetting)
 		{
             if (this._extendedFont != null)
             {

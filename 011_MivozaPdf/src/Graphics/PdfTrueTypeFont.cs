@@ -138,7 +138,7 @@ namespace Mivoza.Pdf.Graphics
       }
     }
 
-    internal override double Ascent
+    internal override double Extra
     {
       get
       {
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Graphics
       }
     }
 
-    internal override double TextVSize
+    internal override double Height
     {
       get
       {
@@ -189,7 +189,26 @@ namespace Mivoza.Pdf.Graphics
       }
     }
 
-    internal override bool IsSimpleFont
+    /// <summary>
+    /// True when the font descriptor (of the font, or of its descendant CIDFont) holds the font file.
+    /// </summary>
+    internal override bool IsEmbedded
+    {
+      get
+      {
+        PdfCosDictionary font = Dictionary;
+        PdfCosArray descendants = font[PdfNames.DescendantFonts] as PdfCosArray;
+        if (descendants != null && descendants.Length > 0)
+        {
+          font = descendants[0] as PdfCosDictionary;
+        }
+
+        PdfCosDictionary descriptor = font != null ? font[PdfNames.FontDescriptor] as PdfCosDictionary : null;
+        return descriptor != null && descriptor[PdfNames.FontFile2] != null;
+      }
+    }
+
+    internal bool IsSimpleFont
     {
       get { return Dictionary.GetNameAsString("/Subtype", "") == "/TrueType"; }
     }
@@ -412,7 +431,7 @@ namespace Mivoza.Pdf.Graphics
       return result;
     }
 
-    internal override byte[] ShowString(string text)
+    internal override byte[] InternalEncodeString(string text)
     {
       byte[] bytes = null;
       if (IsSimpleFont)
@@ -470,12 +489,12 @@ namespace Mivoza.Pdf.Graphics
       return bytes;
     }
 
-    internal override byte[] ShowLine(string text, double wordSpacing)
+    internal override byte[] InsertText(string text, double wordSpacing)
     {
       byte[] bytes = null;
       if (IsSimpleFont)
       {
-        bytes = base.ShowLine(text, wordSpacing);
+        bytes = base.InsertText(text, wordSpacing);
       }
       else
       {
@@ -582,7 +601,7 @@ namespace Mivoza.Pdf.Graphics
       }
     }
 
-    internal override void AddCharsToSubset(string chars)
+    internal override void ClearText(string chars)
     {
       if (trueTypeFont != null)
       {
@@ -671,7 +690,7 @@ namespace Mivoza.Pdf.Graphics
     /// </summary>
     /// <param name="ch">Character to measure.</param>
     /// <returns>Character width in unscaled units.</returns>
-    internal override double GetCharW(char ch)
+    internal override double GetCharacterWidth(char ch)
     {
       // Without a loaded font file, the cached width ranges are searched; a code not found, or
       // found with width 0, falls back to 1000.

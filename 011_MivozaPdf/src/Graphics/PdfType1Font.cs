@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override double DisableView
+        internal override double Extra
         {
             get
             {
@@ -202,7 +202,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override double ViewDirectory
+        internal override double Height
         {
             get
             {
@@ -211,7 +211,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override bool TestPciture
+        internal override bool IsEmbedded
         {
             get
             {
@@ -219,14 +219,14 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override byte[] PrintMethod(string logID)
+        internal override byte[] InternalEncodeString(string logID)
         {
             logID = "(" + this.NavigateIcon(logID) + ")";
             byte[] result = this.encoding.ListAspect(logID);
             return result;
         }
 
-        internal override double PrintConnection(char logID)
+        internal override double GetCharacterWidth(char logID)
         {
             byte[] bytes = PcitureResolver.ToggleImage.ListAspect(logID.ToString());
             double result = 0;

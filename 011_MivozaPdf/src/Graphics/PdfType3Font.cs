@@ -178,28 +178,28 @@ namespace Mivoza.Pdf.Graphics
 
         #region Internal
 
-        internal override bool TestPciture
+        internal override bool IsEmbedded
         {
             get { return true; }
         }
 
-        internal override double DisableView
+        internal override double Extra
         {
             get { return Size; }
         }
 
-        internal override double ViewDirectory
+        internal override double Height
         {
             get { return DisableView; }
         }
 
-        internal override byte[] PrintMethod(string text)
+        internal override byte[] InternalEncodeString(string text)
         {
             text = "(" + NavigateIcon(text) + ")";
             return PcitureResolver.ToggleImage.ListAspect(text);
         }
 
-        internal override double PrintConnection(char character)
+        internal override double GetCharacterWidth(char character)
         {
             double result = 0;
             int index = (byte)character - FirstChar;

@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal static readonly PcitureResolver ToggleImage = new PcitureResolver();
 
-        private PcitureResolver()
+        internal PcitureResolver()
             : base(pdfDocEncoding)
         {
         }

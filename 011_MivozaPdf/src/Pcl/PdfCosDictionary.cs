@@ -9,13 +9,13 @@ using Mivoza.Pdf.Core.Primitives;
 
 namespace Mivoza.Pdf.Pcl
 {
-    internal class PdfCosDictionary : PdfCosDictionaryContainer
+    internal class PclFontWalkDictionary : PdfCosDictionaryContainer
     {
-        internal PdfCosDictionary()
+        internal PclFontWalkDictionary()
         {
         }
 
-        internal PdfCosDictionary(Mivoza.Pdf.Core.Cos.PdfCosDictionary dict)
+        internal PclFontWalkDictionary(Mivoza.Pdf.Core.Cos.PdfCosDictionary dict)
             : base(dict)
         {
         }

@@ -8,14 +8,14 @@ namespace Mivoza.Pdf.Pcl
     /// Keeps an arbitrary object with it; whatever is stored, it is always written as the keyword
     /// null.
     /// </summary>
-    internal class PdfCosNull : PdfCosObject
+    internal class PclCosNull : PdfCosObject
     {
         private object savedObj;
 
-        internal PdfCosNull()
+        internal PclCosNull()
         {
         }
-        internal PdfCosNull(object saveObj)
+        internal PclCosNull(object saveObj)
         {
             this.savedObj = saveObj;
         }

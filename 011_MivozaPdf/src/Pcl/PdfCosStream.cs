@@ -8,7 +8,7 @@ using Mivoza.Pdf.Core.Cos;
 
 namespace Mivoza.Pdf.Pcl
 {
-    internal class PdfCosStream : PdfCosDictionaryContainer
+    internal class DiskStream : PdfCosDictionaryContainer
     {
         private PdfDigitalSignature _digitalSignature;
         private long contentsIndex;
@@ -19,13 +19,13 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The signature is only stored here; Save fills in the dictionary.
         /// </summary>
-        internal PdfCosStream(PdfDigitalSignature digitalSignature)
+        internal DiskStream(PdfDigitalSignature digitalSignature)
         {
             this._digitalSignature = digitalSignature;
         }
 
 
-        internal PdfCosStream(PdfCosDictionary dictionary)
+        internal DiskStream(PdfCosDictionary dictionary)
         {
             string[] keys = dictionary.Keys;
 

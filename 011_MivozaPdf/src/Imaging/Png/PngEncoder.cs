@@ -3,7 +3,7 @@ using System.IO;
 using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Pcl;
-using Mivoza.Pdf.Pcl.PcitureResolver;
+using static Mivoza.Pdf.Pcl.PcitureResolver;
 
 namespace Mivoza.Pdf.Imaging.Png
 {
