@@ -49,6 +49,16 @@ namespace Redemption
 
         internal MapiProfile Profile => MapiProfile.Of(this);
 
+        /// <summary>Adds a default folder of a mail message class under the parent (the IPM root when omitted).</summary>
+        internal RDOFolder AddDefaultFolder(rdoDefaultFolders kind, string name, RDOFolder parent = null)
+        {
+            parent = parent ?? IPMRootFolder;
+            var folder = new RDOFolder(this, parent, name, "IPM.Note");
+            parent.Folders.List.Add(folder);
+            _defaultFolders[kind] = folder;
+            return folder;
+        }
+
         public RDOMail GetMessageFromID(string EntryID, object Flags = null)
         {
             return FindMessage(EntryID)
@@ -56,7 +66,10 @@ namespace Redemption
         }
     }
 
-    /// <summary>An Exchange mailbox, primary or delegate, cached in an OST file.</summary>
+    /// <summary>
+    /// An Exchange mailbox, primary or delegate, cached in an OST file, with the folders Outlook adds to one:
+    /// Junk Email, RSS Subscriptions and Sync Issues (with Conflicts, Local Failures and Server Failures).
+    /// </summary>
     public partial class RDOExchangeMailboxStore : RDOStore, IRDOExchangeStore
     {
         private readonly bool _primary;
@@ -64,6 +77,12 @@ namespace Redemption
         public RDOExchangeMailboxStore(string name, bool primary = true) : base(name)
         {
             _primary = primary;
+            AddDefaultFolder(rdoDefaultFolders.olFolderJunk, "Junk Email");
+            AddDefaultFolder(rdoDefaultFolders.olFolderRssSubscriptions, "RSS Subscriptions");
+            var syncIssues = AddDefaultFolder(rdoDefaultFolders.olFolderSyncIssues, "Sync Issues");
+            AddDefaultFolder(rdoDefaultFolders.olFolderConflicts, "Conflicts", syncIssues);
+            AddDefaultFolder(rdoDefaultFolders.olFolderLocalFailures, "Local Failures", syncIssues);
+            AddDefaultFolder(rdoDefaultFolders.olFolderServerFailures, "Server Failures", syncIssues);
         }
 
         public override TxStoreKind StoreKind => _primary ? TxStoreKind.skPrimaryExchangeMailbox : TxStoreKind.skDelegateExchangeMailbox;
