@@ -193,7 +193,7 @@ namespace Mivoza.Pdf
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> item in fontWrapper.DisableDrive)
             {
-                if (item.Value == font.AttachPane)
+                if (item.Value == font.CosDictionary)
                 {
                     resourceName = item.Key.Value;
                     break;
@@ -211,7 +211,7 @@ namespace Mivoza.Pdf
                     resourceName = string.Format("/F{0}", index);
                 }
 
-                fontWrapper[resourceName] = font.AttachPane;
+                fontWrapper[resourceName] = font.CosDictionary;
             }
 
             return resourceName;

@@ -24,7 +24,7 @@ namespace Mivoza.Pdf {
 
         public PdfCosDictionary CosDictionary {
         	get {  
-        		return this.pdfFile.CloseDialog;  
+        		return this.pdfFile.TrailerDictionary;  
         	}
         }
 
@@ -52,10 +52,10 @@ namespace Mivoza.Pdf {
                 if (this.documentSecurityStore == null) {
                     // Null removes the DSS entry from the catalog; otherwise the store's own
                     // dictionary is linked in.
-                    this.pdfFile.CloseDialog[PdfNames.DSS] = null;
+                    this.pdfFile.TrailerDictionary[PdfNames.DSS] = null;
                 }
                 else {
-                    this.pdfFile.CloseDialog[PdfNames.DSS] = this.documentSecurityStore.DisconnectEditor;
+                    this.pdfFile.TrailerDictionary[PdfNames.DSS] = this.documentSecurityStore.DisconnectEditor;
                 }
             }
         }
@@ -90,7 +90,7 @@ namespace Mivoza.Pdf {
 
         public virtual void Save(Stream stream, PdfSecurityHandler securityHandler, bool enableObjectCompression) {
             // The ID passes through as it is; it stays null unless InitDocument has run.
-            this.pdfFile.TestPciture(stream, this.id, securityHandler, enableObjectCompression);
+            this.pdfFile.WriteDocument(stream, this.id, securityHandler, enableObjectCompression);
         }
     }
 }

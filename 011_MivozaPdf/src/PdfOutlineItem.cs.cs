@@ -185,7 +185,7 @@ namespace Mivoza.Pdf
                 // Only a three-element array is read as RGB; any other shape yields black.
                 if (arr != null && arr.Length == 3)
                 {
-                    double[] components = arr.RegisterDialog();
+                    double[] components = arr.ReadArrayData();
 
                     // Components in 0..1 are scaled and rounded, e.g. 0.5 gives 255 * 0.5 + 0.5 =
                     // 128.

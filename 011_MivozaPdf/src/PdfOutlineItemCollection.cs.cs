@@ -95,7 +95,7 @@ namespace Mivoza.Pdf
             {
                 // Top-level items point their Parent at the document's Outlines dictionary, since
                 // there is no parent item; this needs Document to be set.
-                PdfCosDictionary first = _document.ToggleReference.CloseDialog[PdfNames.Outlines] as PdfCosDictionary;
+                PdfCosDictionary first = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
 
                 if (first != null)
                 {
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf
             }
             else
             {
-                dir = _document.ToggleReference.CloseDialog[PdfNames.Outlines] as PdfCosDictionary;
+                dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
             }
 
             // When IsProc is set, the parent's Count is left alone.
@@ -198,7 +198,7 @@ namespace Mivoza.Pdf
             }
             else
             {
-                dir = _document.ToggleReference.CloseDialog[PdfNames.Outlines] as PdfCosDictionary;
+                dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
             }
 
             if (index == 0)
@@ -250,7 +250,7 @@ namespace Mivoza.Pdf
             }
             else
             {
-                dir = _document.ToggleReference.CloseDialog[PdfNames.Outlines] as PdfCosDictionary;
+                dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
             }
 
             dir[PdfNames.First] = null;
@@ -297,7 +297,7 @@ namespace Mivoza.Pdf
                 }
                 else
                 {
-                    dir = _document.ToggleReference.CloseDialog[PdfNames.Outlines] as PdfCosDictionary;
+                    dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
                 }
 
                 dir[PdfNames.First] = newItem.OutlineDictionary;
@@ -326,7 +326,7 @@ namespace Mivoza.Pdf
                 }
                 else
                 {
-                    dir = _document.ToggleReference.CloseDialog[PdfNames.Outlines] as PdfCosDictionary;
+                    dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
                 }
 
                 dir[PdfNames.Last] = newItem.OutlineDictionary;

@@ -80,11 +80,11 @@ namespace Mivoza.Pdf
 			ContentStreamContainer[PdfNames.Contents] = contents;
 
 			contents.Add(m_PageExistingContent.DisableView);
-			contents.Add(m_PageExistingContent.ExitDrive);
+			contents.Add(m_PageExistingContent.ContentStream);
 			contents.Add(m_PageExistingContent.ViewDirectory);
 
 			MediaBox = new PdfStandardRectangle(0.0d, 0.0d, 612.0d, 792.0d);
-			m_PageExistingContent.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
+			m_PageExistingContent.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 			m_PageGraphics = m_PageExistingContent;
 
 			m_AnnotationCollection = new PdfAnnotationCollection(this);
@@ -233,7 +233,7 @@ namespace Mivoza.Pdf
 
 										if (iref != null)
 										{
-											if (iref.DisableConfig == dict.OriginalObjectNumber)
+											if (iref.RefValue == dict.OriginalObjectNumber)
 											{
 												oc.DefaultState = PdfOptionalContentGroupDefaultState.On;
 											}
@@ -255,7 +255,7 @@ namespace Mivoza.Pdf
 
 										if (iref != null)
 										{
-											if (iref.DisableConfig == dict.OriginalObjectNumber)
+											if (iref.RefValue == dict.OriginalObjectNumber)
 											{
 												oc.DefaultState = PdfOptionalContentGroupDefaultState.Off;
 											}
@@ -271,7 +271,7 @@ namespace Mivoza.Pdf
 
 										if (iref != null)
 										{
-											if (iref.DisableConfig == dict.OriginalObjectNumber)
+											if (iref.RefValue == dict.OriginalObjectNumber)
 											{
 												oc.Locked = true;
 											}
@@ -355,16 +355,16 @@ namespace Mivoza.Pdf
 
 			// insert content layer graphics objects at the begining of contents array
 			pageContents.Insert(0, m_PageContentGraphics.DisableView);
-			pageContents.Insert(1, m_PageContentGraphics.ExitDrive);
+			pageContents.Insert(1, m_PageContentGraphics.ContentStream);
 			pageContents.Insert(2, m_PageContentGraphics.ViewDirectory);
 
 			// add existing content layer graphics objects at the end of contents array
 			pageContents.Add(m_PageExistingContent.DisableView);
-			pageContents.Add(m_PageExistingContent.ExitDrive);
+			pageContents.Add(m_PageExistingContent.ContentStream);
 			pageContents.Add(m_PageExistingContent.ViewDirectory);
 
-			m_PageContentGraphics.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
-			m_PageExistingContent.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
+			m_PageContentGraphics.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
+			m_PageExistingContent.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 			// New drawing goes over the existing content by default. SetGraphicsPosition can
 			// switch it to the layer under the original content.
 			m_PageGraphics = m_PageExistingContent;
@@ -417,13 +417,13 @@ namespace Mivoza.Pdf
 		{
 			for (int i = 0; i < m_AnnotationCollection.Count; i++)
 			{
-				string subtype = m_AnnotationCollection[i].DeletePackage.JoinSymbol("/Subtype", "");
+				string subtype = m_AnnotationCollection[i].CosDict.JoinSymbol("/Subtype", "");
 
 				if (subtype == "/Widget")
 				{
 					// Each widget that resolves to a field dictionary is swapped, in place, for
 					// the first widget of the field built from it.
-					PdfCosDictionary widgetDict = BuilderConverter.DisconnectEditor(m_AnnotationCollection[i].DeletePackage);
+					PdfCosDictionary widgetDict = BuilderConverter.DisconnectEditor(m_AnnotationCollection[i].CosDict);
 
 					if (widgetDict != null)
 					{
@@ -533,15 +533,15 @@ namespace Mivoza.Pdf
 		// Writes Q operator as the last operator on rendering operators stream. 
 		internal override void AttachPane()
 		{
-			StoreSite.NavigateIcon(m_PageGraphics.ExitDrive.InternalStream);
+			StoreSite.NavigateIcon(m_PageGraphics.ContentStream.InternalStream);
 		}
 
 		// Writes page matrix on rendering operators stream
 		internal override void DisposeActivator()
 		{
-			StoreSite.DisposeLine(m_PageGraphics.ExitDrive.InternalStream);
+			StoreSite.DisposeLine(m_PageGraphics.ContentStream.InternalStream);
 			PdfStandardRectangle box = m_CropBox != null ? m_CropBox : m_MediaBox;
-			StoreSite.DeployLine(m_PageGraphics.ExitDrive.InternalStream, box.LLX, box.LLY, box.URX, box.URY, Rotation);
+			StoreSite.DeployLine(m_PageGraphics.ContentStream.InternalStream, box.LLX, box.LLY, box.URX, box.URY, Rotation);
 		}
 
 		// Removes image objects from page resources dictionary.
@@ -712,7 +712,7 @@ namespace Mivoza.Pdf
 				if (m_MediaBox != value)
 				{
 					m_MediaBox = value;
-					ContentStreamContainer[PdfNames.MediaBox] = m_MediaBox.DisableActivator;
+					ContentStreamContainer[PdfNames.MediaBox] = m_MediaBox.CosArray;
 				}
 
 				// A crop box takes precedence for the graphics matrices, so a media box change
@@ -721,12 +721,12 @@ namespace Mivoza.Pdf
 				{
 					if (m_PageContentGraphics != null)
 					{
-						m_PageContentGraphics.TestPciture(m_MediaBox);
+						m_PageContentGraphics.SetToPage(m_MediaBox);
 					}
 
 					if (m_PageExistingContent != null)
 					{
-						m_PageExistingContent.TestPciture(m_MediaBox);
+						m_PageExistingContent.SetToPage(m_MediaBox);
 					}
 				}
 			}
@@ -751,19 +751,19 @@ namespace Mivoza.Pdf
 				else if (m_CropBox != value)
 				{
 					m_CropBox = value;
-					ContentStreamContainer[PdfNames.CropBox] = m_CropBox.DisableActivator;
+					ContentStreamContainer[PdfNames.CropBox] = m_CropBox.CosArray;
 				}
 
 				// Both layers are refreshed even when the crop box is removed, so that they fall
 				// back to the media box.
 				if (m_PageContentGraphics != null)
 				{
-					m_PageContentGraphics.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
+					m_PageContentGraphics.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 				}
 
 				if (m_PageExistingContent != null)
 				{
-					m_PageExistingContent.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
+					m_PageExistingContent.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 				}
 			}
 		}
@@ -787,7 +787,7 @@ namespace Mivoza.Pdf
 				else if (m_ArtBox != value)
 				{
 					m_ArtBox = value;
-					ContentStreamContainer[PdfNames.ArtBox] = m_ArtBox.DisableActivator;
+					ContentStreamContainer[PdfNames.ArtBox] = m_ArtBox.CosArray;
 				}
 			}
 		}
@@ -811,7 +811,7 @@ namespace Mivoza.Pdf
 				else if (m_TrimBox != value)
 				{
 					m_TrimBox = value;
-					ContentStreamContainer[PdfNames.TrimBox] = m_TrimBox.DisableActivator;
+					ContentStreamContainer[PdfNames.TrimBox] = m_TrimBox.CosArray;
 				}
 			}
 		}
@@ -835,7 +835,7 @@ namespace Mivoza.Pdf
 				else if (m_BleedBox != value)
 				{
 					m_BleedBox = value;
-					ContentStreamContainer[PdfNames.BleedBox] = m_BleedBox.DisableActivator;
+					ContentStreamContainer[PdfNames.BleedBox] = m_BleedBox.CosArray;
 				}
 			}
 		}
@@ -1015,12 +1015,12 @@ namespace Mivoza.Pdf
 							// Take into account rotation while creating page cropbox matrix.
 							if (m_PageContentGraphics != null)
 							{
-								m_PageContentGraphics.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
+								m_PageContentGraphics.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 							}
 
 							if (m_PageExistingContent != null)
 							{
-								m_PageExistingContent.TestPciture(m_CropBox != null ? m_CropBox : m_MediaBox);
+								m_PageExistingContent.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 							}
 						}
 
@@ -1100,7 +1100,7 @@ namespace Mivoza.Pdf
 				throw new InvalidOperationException("The page must be included in a document before it can be saved.");
 			}
 
-			if (m_Document.DisableDrive == null)
+			if (m_Document.IncrementalWriter == null)
 			{
 				throw new InvalidOperationException("Save procedure must be initiated using PdfDocument.BeginSave before saving the page.");
 			}
@@ -1111,20 +1111,20 @@ namespace Mivoza.Pdf
 
 			// The returned dictionary's keys are the objects to write, in the order in which they
 			// are numbered and written.
-			Dictionary<XmlFileService, bool> objectsToSave = m_Document.ToggleReference.CloseDialog.DeletePackage(contentStreamContainer);
+			Dictionary<XmlFileService, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(contentStreamContainer);
 
 			// Object numbers continue from the writer's current counter. Each object advances it
 			// by as many numbers as it consumes.
-			long objectNumber = m_Document.DisableDrive.FormatCondition;
+			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
 
 			foreach (KeyValuePair<XmlFileService, bool> o in objectsToSave)
 			{
-				objectNumber = o.Key.AssignObjectNumber(m_Document.DisableDrive, objectNumber);
+				objectNumber = o.Key.AssignObjectNumber(m_Document.IncrementalWriter, objectNumber);
 			}
 
 			// The writer is told that the last number used is objectNumber - 1, before any object
 			// is written.
-			m_Document.DisableDrive.SelectProcess(objectNumber - 1);
+			m_Document.IncrementalWriter.SelectProcess(objectNumber - 1);
 
 			PdfCosName type = null;
 			PdfCosDictionaryContainer dict = null;
@@ -1144,12 +1144,12 @@ namespace Mivoza.Pdf
 					}
 				}
 
-				o.Key.Write(m_Document.DisableDrive, o.Key.Number);
+				o.Key.Write(m_Document.IncrementalWriter, o.Key.Number);
 			}
 
 			// The counter is stored back so that the next page or image save continues after these
 			// numbers.
-			m_Document.DisableDrive.FormatCondition = objectNumber;
+			m_Document.IncrementalWriter.FormatCondition = objectNumber;
 
 			m_AnnotationCollection = null;
 			m_FieldCollection = null;
@@ -1182,7 +1182,7 @@ namespace Mivoza.Pdf
 				throw new InvalidOperationException("The page must be included in a document before images can be saved.");
 			}
 
-			if (m_Document.DisableDrive == null)
+			if (m_Document.IncrementalWriter == null)
 			{
 				throw new InvalidOperationException("Save procedure must be initiated using PdfDocument.BeginSave before saving the images.");
 			}
@@ -1207,7 +1207,7 @@ namespace Mivoza.Pdf
 						{
 							// Each image stream is collected together with the objects it
 							// references.
-							Dictionary<XmlFileService, bool> objectsToSave = m_Document.ToggleReference.CloseDialog.DeletePackage(imgData);
+							Dictionary<XmlFileService, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(imgData);
 
 							foreach (KeyValuePair<XmlFileService, bool> o in objectsToSave)
 							{
@@ -1218,21 +1218,21 @@ namespace Mivoza.Pdf
 				}
 			}
 
-			long objectNumber = m_Document.DisableDrive.FormatCondition;
+			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
 
 			for (int i = 0; i < imgObjects.Count; i++)
 			{
-				objectNumber = imgObjects[i].AssignObjectNumber(m_Document.DisableDrive, objectNumber);
+				objectNumber = imgObjects[i].AssignObjectNumber(m_Document.IncrementalWriter, objectNumber);
 			}
 
-			m_Document.DisableDrive.SelectProcess(objectNumber - 1);
+			m_Document.IncrementalWriter.SelectProcess(objectNumber - 1);
 
 			for (int i = 0; i < imgObjects.Count; i++)
 			{
-				imgObjects[i].Write(m_Document.DisableDrive, imgObjects[i].Number);
+				imgObjects[i].Write(m_Document.IncrementalWriter, imgObjects[i].Number);
 			}
 
-			m_Document.DisableDrive.FormatCondition = objectNumber;
+			m_Document.IncrementalWriter.FormatCondition = objectNumber;
 
 			for (int i = 0; i < imgObjects.Count; i++)
 			{
@@ -1256,12 +1256,12 @@ namespace Mivoza.Pdf
 				throw new InvalidOperationException("The page must be included in a document before images can be saved.");
 			}
 
-			if (m_Document.DisableDrive == null)
+			if (m_Document.IncrementalWriter == null)
 			{
 				throw new InvalidOperationException("Save procedure must be initiated using PdfDocument.BeginSave before saving the images.");
 			}
 
-			long objectNumber = m_Document.DisableDrive.FormatCondition;
+			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
 
 			PdfCosArray contents = contentStreamContainer[PdfNames.Contents] as PdfCosArray;
 
@@ -1273,13 +1273,13 @@ namespace Mivoza.Pdf
 				// left for the normal page save.
 				if (imgData != null && imgData[PdfNames.Filter] != null)
 				{
-					objectNumber = imgData.EditSelection(m_Document.DisableDrive, objectNumber);
+					objectNumber = imgData.EditSelection(m_Document.IncrementalWriter, objectNumber);
 				}
 			}
 
 			// The same numbering scheme is used as in Save: reserve the numbers, report the last
 			// one, then write.
-			m_Document.DisableDrive.SelectProcess(objectNumber - 1);
+			m_Document.IncrementalWriter.SelectProcess(objectNumber - 1);
 
 			for (int i = 0; i < contents.Length; i++)
 			{
@@ -1287,12 +1287,12 @@ namespace Mivoza.Pdf
 
 				if (imgData != null && imgData[PdfNames.Filter] != null)
 				{
-					imgData.DisposeActivator(m_Document.DisableDrive, imgData.DisableConfig);
+					imgData.Save(m_Document.IncrementalWriter, imgData.DisableConfig);
 					imgData.InternalStream = null;
 				}
 			}
 
-			m_Document.DisableDrive.FormatCondition = objectNumber;
+			m_Document.IncrementalWriter.FormatCondition = objectNumber;
 		}
 
 		/// <summary>

@@ -29,7 +29,7 @@ namespace Mivoza.Pdf
 
             // The catalog's /Pages entry is taken as a container dictionary; every later step
             // reads and writes the tree through this root node.
-            m_rootNode = document.InternalFile.Trailer[PdfNames.Pages] as PdfCosDictionaryContainer;
+            m_rootNode = document.ToggleReference.Trailer[PdfNames.Pages] as PdfCosDictionaryContainer;
 
             // The root's /Count is only a fallback; when the file has a parsed page tree, its
             // flattened list of page dictionaries decides how many pages are wrapped.
@@ -45,18 +45,18 @@ namespace Mivoza.Pdf
                 m_rootNode[PdfNames.Count] = new PdfCosNumber(0);
             }
 
-          if(document.InternalFile.PageTree!=null)
+          if(document.ToggleReference.PageTree!=null)
             {
-              count = document.InternalFile.PageTree.PageDictionaries.Count;
+              count = document.ToggleReference.PageTree.PageDictionaries.Count;
             }
 
             for (int i = 0; i < count; i++)
             {
-              PdfPage page = new PdfPage(document.InternalFile.PageTree.PageDictionaries[i] as PdfCosDictionaryContainer, create, emulate, isInterlaceEnable);
+              PdfPage page = new PdfPage(document.ToggleReference.PageTree.PageDictionaries[i] as PdfCosDictionaryContainer, create, emulate, isInterlaceEnable);
               page.Document = Document;
               // Wrapping an existing page must not mark it as changed, so loading alone leaves the
               // page dictionary unmodified.
-              page.m_pageDictionary.IsModified = false;
+              page.ContentStreamContainer.IsModified = false;
               
               // The base insert is called directly so that loaded pages are not inserted into the
               // tree again or have their fields and layers merged.
@@ -75,7 +75,7 @@ namespace Mivoza.Pdf
             PdfCosArray kids = m_rootNode[PdfNames.Kids] as PdfCosArray;
             // A page dictionary that already sits directly under the root is ignored, so adding
             // the same page twice leaves both the list and the tree unchanged.
-            if (kids.IndexOf(newItem.m_pageDictionary) ==-1)
+            if (kids.IndexOf(newItem.ContentStreamContainer) ==-1)
             {
                 base.InsertItem(index, newItem);
 
@@ -84,8 +84,8 @@ namespace Mivoza.Pdf
                 // to.
                 if (kids.Length == 0)
                 {
-                    kids.Insert(index, newItem.m_pageDictionary);
-                    newItem.m_pageDictionary[PdfNames.Parent] = m_rootNode;
+                    kids.Insert(index, newItem.ContentStreamContainer);
+                    newItem.ContentStreamContainer[PdfNames.Parent] = m_rootNode;
                     m_rootNode[PdfNames.Count] = new PdfCosNumber((double)kids.Length);
                 }
                 else
@@ -122,11 +122,11 @@ namespace Mivoza.Pdf
                         // Optional content groups are matched by their underlying object; a group
                         // already known to the document replaces the page's copy, and a new one is
                         // added to the document's root node.
-                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.RootNode.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].CosObject);
+                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.ExitDrive.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].CosObject);
 
                         if (ocg == null)
                         {
-                            Document.OptionalContentProperties.RootNode.Add(newItem.OptionalContentGroups[i]);
+                            Document.OptionalContentProperties.ExitDrive.Add(newItem.OptionalContentGroups[i]);
                         }
                         else
                         {
@@ -154,8 +154,8 @@ namespace Mivoza.Pdf
 
             // Replacement writes into the root's own kids at the same index, so it assumes a flat
             // tree where the collection index matches the position under the root.
-            kids[index] = newItem.m_pageDictionary;
-            newItem.m_pageDictionary[PdfNames.Parent] = m_rootNode;
+            kids[index] = newItem.ContentStreamContainer;
+            newItem.ContentStreamContainer[PdfNames.Parent] = m_rootNode;
             m_rootNode[PdfNames.Count] = new PdfCosNumber((double)kids.Length);
 
             newItem.Document = Document;
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf
         {
             for (int index = 0; index < Count; index++)
             {
-                if (this[index].m_pageDictionary == dictionary)
+                if (this[index].ContentStreamContainer == dictionary)
                 {
                     return index;
                 }

@@ -236,7 +236,7 @@ namespace Mivoza.Pdf
 				PdfCosArray rangeArray = preferences[PdfNames.PrintPageRange] as PdfCosArray;
 				if (rangeArray != null)
 				{
-					range = rangeArray.PrintDialog();
+					range = rangeArray.AcquireLayout();
 				}
 				return range;
 			}

@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Actions
                 if (pdf3DAnnotation != null)
                 {
                     // The action refers to the annotation's own dictionary under /TA.
-                    this.CosAction[PdfNames.TA] = pdf3DAnnotation.DeletePackage;
+                    this.CosAction[PdfNames.TA] = pdf3DAnnotation.CosDict;
                 }
                 else
                 {

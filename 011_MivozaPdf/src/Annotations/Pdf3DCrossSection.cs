@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Annotations {
 				double[] center = null;
 				Mivoza.Pdf.Core.Cos.PdfCosArray array = cosDictionary[Mivoza.Pdf.Core.PdfNames.C] as Mivoza.Pdf.Core.Cos.PdfCosArray;
 				if (array != null) {
-					center = array.RegisterDialog();
+					center = array.ReadArrayData();
 				}
 				return center;
 			}
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Annotations {
 					// back as doubles.
 					orientation = new object[orientationArray.Length];
 					for (int i = 0; i < orientation.Length; ++i) {
-						if (orientationArray.NavigateGroup(i) is Mivoza.Pdf.Core.Cos.PdfCosNull)
+						if (orientationArray.UpdateNextValue(i) is Mivoza.Pdf.Core.Cos.PdfCosNull)
 							orientation[i] = null;
 						else
 							orientation[i] = orientationArray.GetElementAsNumber(i);

@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Annotations {
 				double[] matrix = null;
 				Mivoza.Pdf.Core.Cos.PdfCosArray array = cosDictionary[Mivoza.Pdf.Core.PdfNames.M] as Mivoza.Pdf.Core.Cos.PdfCosArray;
 				if (array != null) {
-					matrix = array.RegisterDialog();
+					matrix = array.ReadArrayData();
 				}
 				return matrix;
 			}

@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Annotations
 				PdfCosArray pdfCosArray = dictionary[PdfNames.C2W] as PdfCosArray;
 				if (pdfCosArray != null)
 				{
-					result = pdfCosArray.RegisterDialog();
+					result = pdfCosArray.ReadArrayData();
 				}
 				return result;
 			}

@@ -546,7 +546,7 @@ namespace Mivoza.Pdf.Annotations
 										value.URY = t;
 								}
 
-								cosDictionary[PdfNames.Rect] = value.DisableActivator;
+								cosDictionary[PdfNames.Rect] = value.CosArray;
 						}
 				}
 
@@ -927,7 +927,7 @@ namespace Mivoza.Pdf.Annotations
 								var bboxMatrixValue = normalCosStream[PdfNames.Matrix] as PdfCosArray;
 								if (bboxMatrixValue != null)
 								{
-										matrix = bboxMatrixValue.RegisterDialog();
+										matrix = bboxMatrixValue.ReadArrayData();
 										pdfMatrix = new PdfMatrix(matrix[0], matrix[1], matrix[2], matrix[3], matrix[4], matrix[5]);
 								}
 
@@ -940,7 +940,7 @@ namespace Mivoza.Pdf.Annotations
 										normalCosStream[PdfNames.BBox] = bboxValue;
 								}
 
-								double[] currentBBox = bboxValue.RegisterDialog();
+								double[] currentBBox = bboxValue.ReadArrayData();
 								currentBBox = pdfMatrix.TransformRectangle(currentBBox[0], currentBBox[1], currentBBox[2], currentBBox[3]);
 
 								// Maps the transformed bbox onto the rectangle: a 100 by 50 bbox

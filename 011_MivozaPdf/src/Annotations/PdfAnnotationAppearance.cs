@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Annotations
 			set
 			{
 				//Get bounding box.
-				double[] bbox = ( ( ContentStreamContainer[ PdfNames.BBox ] as PdfCosArray ).RegisterDialog() );
+				double[] bbox = ( ( ContentStreamContainer[ PdfNames.BBox ] as PdfCosArray ).ReadArrayData() );
 
 				//Compose cois.
 				double[] matrix = null;

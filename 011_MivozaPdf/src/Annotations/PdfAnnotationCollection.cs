@@ -37,11 +37,11 @@ namespace Mivoza.Pdf.Annotations
 
                 // An annotation whose dictionary is already in /Annots is not inserted again, but
                 // its /P link is then left unset.
-                if (annotsArray.IndexOf(newItem.DeletePackage) == -1)
+                if (annotsArray.IndexOf(newItem.CosDict) == -1)
                 {
-                    annotsArray.Insert(index, newItem.DeletePackage);
+                    annotsArray.Insert(index, newItem.CosDict);
                     // /P points the annotation dictionary back at the page that holds it.
-                    newItem.DeletePackage[PdfNames.P] = page.ContentStreamContainer;
+                    newItem.CosDict[PdfNames.P] = page.ContentStreamContainer;
                 }
             }
         }
@@ -63,8 +63,8 @@ namespace Mivoza.Pdf.Annotations
 
             // Writes to the same slot as the list, which assumes /Annots has at least index+1
             // entries.
-            annotsArray[index] = newItem.DeletePackage;
-            newItem.DeletePackage[PdfNames.P] = page.ContentStreamContainer;
+            annotsArray[index] = newItem.CosDict;
+            newItem.CosDict[PdfNames.P] = page.ContentStreamContainer;
         }
 
         protected override void RemoveItem(int index)
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Clears each annotation's /P link to the page before the whole /Annots entry is
                 // dropped.
-                this[i].DeletePackage[PdfNames.P] = null;
+                this[i].CosDict[PdfNames.P] = null;
             }
 
             page.ContentStreamContainer[PdfNames.Annots] = null;

@@ -30,12 +30,12 @@ namespace Mivoza.Pdf.Annotations
         /// <returns>PdfCircleAnnotation instance.</returns>
         public PdfCircleAnnotation()
         {
-            DeletePackage[PdfNames.Subtype] = PdfNames.Circle;
+            CosDict[PdfNames.Subtype] = PdfNames.Circle;
             // Starts as a 1×1 rectangle with a red (RGB 1,0,0) border colour.
-            DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[4] { 0, 0, 1, 1 });
-            DeletePackage[PdfNames.C] = new PdfCosArray(new double[3] { 1, 0, 0 });
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[4] { 0, 0, 1, 1 });
+            CosDict[PdfNames.C] = new PdfCosArray(new double[3] { 1, 0, 0 });
             annotationType = PdfAnnotationType.Circle;
-            RegisterDialog();
+            CreateAppearance();
         }
 
         internal PdfCircleAnnotation(PdfCosDictionary cosDictionary)
@@ -52,10 +52,10 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor value = null;
-                PdfCosArray interiorColorArray = DeletePackage[PdfNames.IC] as PdfCosArray;
+                PdfCosArray interiorColorArray = CosDict[PdfNames.IC] as PdfCosArray;
                 if (interiorColorArray != null)
                 {
-                    double[] interiorColorVector = interiorColorArray.RegisterDialog();
+                    double[] interiorColorVector = interiorColorArray.ReadArrayData();
                     switch (interiorColorVector.Length)
                     {
                         case 1:
@@ -88,13 +88,13 @@ namespace Mivoza.Pdf.Annotations
                             throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                         }
                         PdfCosArray interiorColorArray = new PdfCosArray(value.ViewDirectory);
-                        DeletePackage[PdfNames.IC] = interiorColorArray;
+                        CosDict[PdfNames.IC] = interiorColorArray;
                     }
                     else
                     {
-                        DeletePackage[PdfNames.IC] = null;
+                        CosDict[PdfNames.IC] = null;
                     }
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -107,10 +107,10 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor value = null;
-                PdfCosArray cColorArray = DeletePackage[PdfNames.C] as PdfCosArray;
+                PdfCosArray cColorArray = CosDict[PdfNames.C] as PdfCosArray;
                 if (cColorArray != null)
                 {
-                    double[] cColorVector = cColorArray.RegisterDialog();
+                    double[] cColorVector = cColorArray.ReadArrayData();
                     switch (cColorVector.Length)
                     {
                         case 1:
@@ -137,13 +137,13 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("BorderColor", "BorderColor must be Gray, RGB or CMYK.");
                     }
                     PdfCosArray cColorArray = new PdfCosArray(value.ViewDirectory);
-                    DeletePackage[PdfNames.C] = cColorArray;
+                    CosDict[PdfNames.C] = cColorArray;
                 }
                 else
                 {
-                    DeletePackage[PdfNames.C] = null;
+                    CosDict[PdfNames.C] = null;
                 }
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // With no /BS dictionary, or no /W in it, the width is 1.
                 double width = 1;
-                PdfCosDictionary borderStyleDictionary = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                PdfCosDictionary borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyleDictionary != null)
                 {
                     width = borderStyleDictionary.ProcessStub("/W", 1);
@@ -173,16 +173,16 @@ namespace Mivoza.Pdf.Annotations
                 }
                 if (value != BorderWidth)
                 {
-                    PdfCosDictionary borderStyleDictionary = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                    PdfCosDictionary borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
                     if (borderStyleDictionary == null)
                     {
                         borderStyleDictionary = new PdfCosDictionary();
-                        DeletePackage[PdfNames.BS] = borderStyleDictionary;
+                        CosDict[PdfNames.BS] = borderStyleDictionary;
                         // A new /BS dictionary gets style /S (solid).
                         borderStyleDictionary[PdfNames.S] = PdfNames.S;
                     }
                     borderStyleDictionary[PdfNames.W] = new PdfCosNumber(value);
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -197,7 +197,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 base.SelectMenuItem = value;
                 // Resizing the rectangle regenerates the appearance to fit it.
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -236,7 +236,7 @@ namespace Mivoza.Pdf.Annotations
             }
             appearanceStream[PdfNames.Resources] = resourcesDictionary;
 
-            PdfStandardRectangle sr = SelectMenuItem;
+            PdfStandardRectangle sr = Rectangle;
 
             double boundingBoxWidth = sr.Width;
             double boundingBoxHeight = sr.Height;
@@ -315,7 +315,7 @@ namespace Mivoza.Pdf.Annotations
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();
             appearanceDictionary[PdfNames.N] = appearanceStream;
-            DeletePackage[PdfNames.AP] = appearanceDictionary;
+            CosDict[PdfNames.AP] = appearanceDictionary;
             // Replaces any previous /AP with a dictionary holding only the normal appearance.
             appearance = new PdfAnnotationAppearance(appearanceStream);
         }

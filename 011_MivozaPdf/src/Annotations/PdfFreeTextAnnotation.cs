@@ -23,9 +23,9 @@ namespace Mivoza.Pdf.Annotations
             // The DA is set before the property setters run. The BorderColor setter rewrites DA
             // while no font is set yet, so it holds only the colour until the Font setter adds
             // "Tf".
-            DeletePackage[PdfNames.Subtype] = PdfNames.FreeText;
+            CosDict[PdfNames.Subtype] = PdfNames.FreeText;
             // This matches the defaults set just below: Courier 12, black.
-            DeletePackage[PdfNames.DA] = new PdfCosString("/Courier 12 Tf 0 0 0 rg");
+            CosDict[PdfNames.DA] = new PdfCosString("/Courier 12 Tf 0 0 0 rg");
             BorderColor = new PdfRgbColor(0, 0, 0);
             BorderWidth = 1;
             Font = new PdfStandardFont(PdfStandardFontFace.Courier, 12);
@@ -58,13 +58,13 @@ namespace Mivoza.Pdf.Annotations
                     if (value != null)
                     {
                         // PdfString because of unicode
-                        DeletePackage[PdfNames.Contents] = new PdfCosString(value);
+                        CosDict[PdfNames.Contents] = new PdfCosString(value);
                     }
                     else
                     {
-                        DeletePackage[PdfNames.Contents] = null;
+                        CosDict[PdfNames.Contents] = null;
                     }
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -79,10 +79,10 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfColor color = null;
                 // array
-                PdfCosArray array = DeletePackage[PdfNames.C] as PdfCosArray;
+                PdfCosArray array = CosDict[PdfNames.C] as PdfCosArray;
                 if (array != null)
                 {
-                    double[] doubles = array.RegisterDialog();
+                    double[] doubles = array.ReadArrayData();
                     switch (doubles.Length)
                     {
                         // gray
@@ -115,13 +115,13 @@ namespace Mivoza.Pdf.Annotations
                     }
 
                     double[] doubles = value.ViewDirectory;
-                    DeletePackage[PdfNames.C] = new PdfCosArray(doubles);
+                    CosDict[PdfNames.C] = new PdfCosArray(doubles);
                 }
                 else
                 {
-                    DeletePackage[PdfNames.C] = null;
+                    CosDict[PdfNames.C] = null;
                 }
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -159,7 +159,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 double width = 1;
-                PdfCosDictionary borderStyleDict = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                PdfCosDictionary borderStyleDict = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyleDict != null)
                 {
                     // With no BS dictionary or no W entry, the width is 1.
@@ -177,17 +177,17 @@ namespace Mivoza.Pdf.Annotations
                 // appearance.
                 if (value != this.BorderWidth)
                 {
-                    PdfCosDictionary borderStyle = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                    PdfCosDictionary borderStyle = CosDict[PdfNames.BS] as PdfCosDictionary;
                     if (borderStyle == null)
                     {
                         borderStyle = new PdfCosDictionary();
-                        DeletePackage[PdfNames.BS] = borderStyle;
+                        CosDict[PdfNames.BS] = borderStyle;
                         // A newly made BS dictionary gets its S entry before W is written.
                         borderStyle[PdfNames.S] = PdfNames.S;
                     }
 
                     borderStyle[PdfNames.W] = new PdfCosNumber(value);
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -207,7 +207,7 @@ namespace Mivoza.Pdf.Annotations
                 // DA and the DR font entry are rewritten together, so the name in "Tf" always has
                 // a matching resource.
                 UpdateDefaultAppearance(_defaultResource, TextColor);
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -220,7 +220,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor color = null;
-                string tf = BuilderConverter.DisconnectDockingPane(this.DeletePackage);
+                string tf = BuilderConverter.DisconnectDockingPane(this.CosDict);
                 if (tf != "")
                 {
                     string[] strings = tf.Split(new char[] { ' ', '\n', '\r' }, StringSplitOptions.RemoveEmptyEntries);
@@ -315,7 +315,7 @@ namespace Mivoza.Pdf.Annotations
                 // Font is kept and only the colour part of DA changes. A null value drops the
                 // colour operator from DA.
                 UpdateDefaultAppearance(_defaultResource, value);
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -329,7 +329,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 base.SelectMenuItem = value;
                 // A new rectangle changes the appearance size, so the appearance is regenerated.
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Annotations
             base.SortComponent();
             string tfName = "";
             double tfSize = 0;
-            string tf = BuilderConverter.DisconnectDockingPane(this.DeletePackage);
+            string tf = BuilderConverter.DisconnectDockingPane(this.CosDict);
             if (tf != "")
             {
                 // Splitting on '/' strips the slash from the font name, so it is added back when
@@ -363,7 +363,7 @@ namespace Mivoza.Pdf.Annotations
             }
             if (tfName != "")
             {
-                PdfCosDictionary tfObject = BuilderConverter.BuildNode(this.DeletePackage, tfName);
+                PdfCosDictionary tfObject = BuilderConverter.BuildNode(this.CosDict, tfName);
                 if (tfObject != null)
                 {
                     _defaultResource = PdfFont.FormatClient(tfObject);
@@ -379,18 +379,18 @@ namespace Mivoza.Pdf.Annotations
         {
             // create DA string
             string defaultappearance = GetAppearanceFontString(defaultResource, color);
-            DeletePackage[PdfNames.DA] = new PdfCosString(defaultappearance);
+            CosDict[PdfNames.DA] = new PdfCosString(defaultappearance);
             if (defaultResource != null)
             {
-                PdfCosDictionary dr = DeletePackage[PdfNames.DR] as PdfCosDictionary;
+                PdfCosDictionary dr = CosDict[PdfNames.DR] as PdfCosDictionary;
                 if (dr == null)
                 {
                     dr = new PdfCosDictionary();
-                    DeletePackage[PdfNames.DR] = dr;
+                    CosDict[PdfNames.DR] = dr;
                 }
                 // This replaces the whole font dictionary, so DR lists only the current font.
                 PdfCosDictionary fonts = new PdfCosDictionary();
-                fonts[defaultResource.DisposeActivator] = defaultResource.AttachPane;
+                fonts[defaultResource.DisposeActivator] = defaultResource.CosDictionary;
                 dr[PdfNames.Font] = fonts;
             }
         }
@@ -493,15 +493,15 @@ namespace Mivoza.Pdf.Annotations
                         PdfCosDictionary egs = new PdfCosDictionary();
                         egs["/Opacity"] = gsdics;
                         resources[PdfNames.ExtGState] = egs;
-                        TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "/Opacity gs\r\n");
+                        TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Opacity gs\r\n");
                     }
 
                     // border
                     border = this.DrawBorder(this.appearance, false);
                     // The area inside the border is set up before the fill. For example, a 100 x
                     // 50 box with border 1 gives a rectangle at (1, 1) sized 98 x 48.
-                    StoreSite.ListPciture(appearance.Graphics.ExitDrive.InternalStream, border[0], border[1], width - border[0] - border[2], height - border[1] - border[3], 0);
-                    StoreSite.DisableReference(appearance.Graphics.ExitDrive.InternalStream);
+                    StoreSite.ListPciture(appearance.Graphics.ContentStream.InternalStream, border[0], border[1], width - border[0] - border[2], height - border[1] - border[3], 0);
+                    StoreSite.DisableReference(appearance.Graphics.ContentStream.InternalStream);
 
                     // The background is filled only when C holds a colour.
                     PdfColor interiorColor = InteriorColor;
@@ -518,19 +518,19 @@ namespace Mivoza.Pdf.Annotations
                 }
 
                 // resources
-                PdfCosDictionary dr = this.DeletePackage[PdfNames.DR] as PdfCosDictionary;
+                PdfCosDictionary dr = this.CosDict[PdfNames.DR] as PdfCosDictionary;
                 if (dr == null)
                 {
                     dr = new PdfCosDictionary();
-                    this.DeletePackage[PdfNames.DR] = dr;
+                    this.CosDict[PdfNames.DR] = dr;
                 }
                 // fonts
                 PdfCosDictionary f = new PdfCosDictionary();
                 dr[PdfNames.Font] = f;
-                f[Font.DisposeActivator] = Font.AttachPane;
+                f[Font.DisposeActivator] = Font.CosDictionary;
                 // default appearance
                 string da = GetAppearanceFontString(Font, TextColor);
-                this.DeletePackage[PdfNames.DA] = new PdfCosString(da);
+                this.CosDict[PdfNames.DA] = new PdfCosString(da);
                 string text = Contents;
                 // paintFont may differ from Font when the text needs glyphs Font does not supply.
                 // That font must then be set up with the text and listed in the appearance
@@ -539,7 +539,7 @@ namespace Mivoza.Pdf.Annotations
 
                 if (paintFont != Font)
                 {
-                    paintFont.DisableReference(text);
+                    paintFont.ClearText(text);
                 }
                 {
                     PdfCosDictionary fonts = resources[PdfNames.Font] as PdfCosDictionary;
@@ -550,13 +550,13 @@ namespace Mivoza.Pdf.Annotations
                     }
                     // The font used for painting goes into the appearance resources, while DR
                     // keeps Font.
-                    fonts[paintFont.DisposeActivator] = paintFont.AttachPane;
+                    fonts[paintFont.DisposeActivator] = paintFont.CosDictionary;
                     // begin marked context
-                    TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "/Tx BMC\nBT\n");
+                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
                     string fontAppearance = this.GetAppearanceFontString(paintFont, TextColor);
                     // font
-                    TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, fontAppearance);
-                    TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "\n");
+                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontAppearance);
+                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
 
                     List<string> lines = null;
                     double tY = 0.0;
@@ -585,13 +585,13 @@ namespace Mivoza.Pdf.Annotations
                         // Td moves relative to the previous line. The first line moves by (inset,
                         // tY), and later lines move by (0, -size × leading) because
                         // previousOffsetX cancels the inset.
-                        TextFileStack.ExitDrive(appearance.Graphics.ExitDrive.InternalStream, new double[] { offsetX - previousOffsetX, offsetY });
-                        TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "Td\n");
+                        TextFileStack.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { offsetX - previousOffsetX, offsetY });
+                        TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
                         // Line breaks left by the layout are trimmed so they are not encoded as
                         // glyphs.
-                        byte[] textBytes = paintFont.PrintMethod(lines[i].TrimEnd(new char[] { '\r', '\n' }));
-                        appearance.Graphics.ExitDrive.InternalStream.Write(textBytes, 0, textBytes.Length);
-                        TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, " Tj\n");
+                        byte[] textBytes = paintFont.InternalEncodeString(lines[i].TrimEnd(new char[] { '\r', '\n' }));
+                        appearance.Graphics.ContentStream.InternalStream.Write(textBytes, 0, textBytes.Length);
+                        TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
                         previousOffsetX = offsetX;
                         // After the first line, each line steps down by one leading. For example,
                         // size 12 gives steps of about 14.4.
@@ -599,7 +599,7 @@ namespace Mivoza.Pdf.Annotations
                     }
 
                     // end marked context
-                    TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "ET\nEMC\n");
+                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
                 } // fontEnd
 
                 appearance.Graphics.CompressAndClose();
@@ -626,18 +626,18 @@ namespace Mivoza.Pdf.Annotations
 
                 // The rectangle path is inset by half the line width so the stroke stays fully
                 // inside the box. For example, width 2 and box 100 give corners at 1 and 99.
-                StoreSite.CleanDevice(appearance.Graphics.ExitDrive.InternalStream, width / 2, width / 2);
-                StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, w - width / 2, width / 2);
-                StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, w - width / 2, h - width / 2);
-                StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, width / 2, h - width / 2);
-                StoreSite.ClearResource(appearance.Graphics.ExitDrive.InternalStream);
+                StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
+                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, width / 2);
+                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, h - width / 2);
+                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, h - width / 2);
+                StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-                StoreSite.PrintConnection(appearance.Graphics.ExitDrive.InternalStream, color.ColorSpace.SelectProcess);
+                StoreSite.PrintConnection(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
                 int componentsCount = color.DisableView(doubleBuffer, 0);
-                StoreSite.AttachPane(appearance.Graphics.ExitDrive.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
+                StoreSite.AttachPane(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
-                StoreSite.GenerateTemplate(appearance.Graphics.ExitDrive.InternalStream, width);
-                StoreSite.EditSelection(appearance.Graphics.ExitDrive.InternalStream);
+                StoreSite.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
+                StoreSite.EditSelection(appearance.Graphics.ContentStream.InternalStream);
                 // Each side reports the full stroke width so the content rectangle starts inside
                 // the border.
                 top = left = right = bottom = width;
@@ -654,17 +654,17 @@ namespace Mivoza.Pdf.Annotations
             double w = appearance.Width;
             double h = appearance.Height;
             {
-                StoreSite.CleanDevice(appearance.Graphics.ExitDrive.InternalStream, 0, 0);
-                StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, w, 0);
-                StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, w, h);
-                StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, 0, h);
-                StoreSite.ClearResource(appearance.Graphics.ExitDrive.InternalStream);
+                StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0, 0);
+                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, 0);
+                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, h);
+                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0, h);
+                StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-                StoreSite.CloneXmlFile(appearance.Graphics.ExitDrive.InternalStream, color.ColorSpace.SelectProcess);
+                StoreSite.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
                 int componentsCount = color.DisableView(doubleBuffer, 0);
-                StoreSite.ReduceStore(appearance.Graphics.ExitDrive.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
+                StoreSite.ReduceStore(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
-                StoreSite.PublishProcess(appearance.Graphics.ExitDrive.InternalStream);
+                StoreSite.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
             }
         }
     }

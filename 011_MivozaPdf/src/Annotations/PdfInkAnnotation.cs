@@ -18,11 +18,11 @@ namespace Mivoza.Pdf.Annotations
         public PdfInkAnnotation()
         {
             // set required fields.
-            DeletePackage[PdfNames.Subtype] = PdfNames.Ink;
+            CosDict[PdfNames.Subtype] = PdfNames.Ink;
             // A new annotation starts with no paths, a 1 by 1 Rect and a colour of 1, 0, 0.
-            DeletePackage[PdfNames.InkList] = new PdfCosArray();
-            DeletePackage[PdfNames.Rect] = new PdfCosArray(0, 0, 1, 1);
-            DeletePackage[PdfNames.C] = new PdfCosArray(1, 0, 0);
+            CosDict[PdfNames.InkList] = new PdfCosArray();
+            CosDict[PdfNames.Rect] = new PdfCosArray(0, 0, 1, 1);
+            CosDict[PdfNames.C] = new PdfCosArray(1, 0, 0);
             annotationType = PdfAnnotationType.Ink;
         }
 
@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfPoint[][] points = null;
-                PdfCosArray inkList = DeletePackage[PdfNames.InkList] as PdfCosArray;
+                PdfCosArray inkList = CosDict[PdfNames.InkList] as PdfCosArray;
                 if (inkList != null && inkList.Length > 0)
                 {
                     points = new PdfPoint[inkList.Length][];
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
                 {
                     // A null value removes the ink list entirely and returns without rebuilding
                     // the appearance.
-                    DeletePackage[PdfNames.InkList] = null;
+                    CosDict[PdfNames.InkList] = null;
                     return;
                 }
 
@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Annotations
                 bool pathExists = false;
 
                 PdfCosArray pdfInkList = new PdfCosArray();
-                DeletePackage[PdfNames.InkList] = pdfInkList;
+                CosDict[PdfNames.InkList] = pdfInkList;
 
                 for (int i = 0; i < value.Length; i++)
                 {
@@ -133,11 +133,11 @@ namespace Mivoza.Pdf.Annotations
                 // Rect changes only when at least one non-null point was stored; otherwise the
                 // previous Rect stays.
                 if (pathExists)
-                    DeletePackage[PdfNames.Rect] = new PdfCosArray(minX - 25, minY - 25, maxX + 25, maxY + 25); // Just in case if we have a "thick" pen lets make rectangle a little bit larger.
+                    CosDict[PdfNames.Rect] = new PdfCosArray(minX - 25, minY - 25, maxX + 25, maxY + 25); // Just in case if we have a "thick" pen lets make rectangle a little bit larger.
 
                 // The appearance is rebuilt after every change so the drawing matches the stored
                 // paths.
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -149,10 +149,10 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor color = null;
-                PdfCosArray inkColor = DeletePackage[PdfNames.C] as PdfCosArray;
+                PdfCosArray inkColor = CosDict[PdfNames.C] as PdfCosArray;
                 if (inkColor != null)
                 {
-                    double[] colorValues = inkColor.RegisterDialog();
+                    double[] colorValues = inkColor.ReadArrayData();
                     // Only 1, 3 or 4 components map to a colour; any other count makes the getter
                     // return null.
                     switch (colorValues.Length)
@@ -185,11 +185,11 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException(nameof(InkColor), "InkColor must be Gray, RGB or CMYK.");
 
                     double[] colorValues = value.ViewDirectory;
-                    DeletePackage[PdfNames.C] = new PdfCosArray(colorValues);
+                    CosDict[PdfNames.C] = new PdfCosArray(colorValues);
                 }
                 else
-                    DeletePackage[PdfNames.C] = null;
-                RegisterDialog();
+                    CosDict[PdfNames.C] = null;
+                CreateAppearance();
             }
         }
 
@@ -202,7 +202,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // With no border style dictionary, or no /W in it, the width defaults to 1.
                 double width = 1;
-                PdfCosDictionary borderStyle = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                PdfCosDictionary borderStyle = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyle != null)
                     width = borderStyle.ProcessStub("/W", 1);
                 return width;
@@ -215,18 +215,18 @@ namespace Mivoza.Pdf.Annotations
                 // The appearance is rebuilt only when the width actually changes.
                 if (value != InkWidth)
                 {
-                    PdfCosDictionary borderStyle = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                    PdfCosDictionary borderStyle = CosDict[PdfNames.BS] as PdfCosDictionary;
                     if (borderStyle != null)
                         borderStyle[PdfNames.W] = new PdfCosNumber(value);
                     else
                     {
                         borderStyle = new PdfCosDictionary();
-                        DeletePackage[PdfNames.BS] = borderStyle;
+                        CosDict[PdfNames.BS] = borderStyle;
                         // A new border style dictionary gets style /S and the requested width.
                         borderStyle[PdfNames.S] = PdfNames.S;
                         borderStyle[PdfNames.W] = new PdfCosNumber(value);
                     }
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -285,7 +285,7 @@ namespace Mivoza.Pdf.Annotations
             TextFileStack.BuildNode(appearanceStub.InternalStream, opacityMarker);
 
             // set visible rectangle.
-            PdfStandardRectangle rectangle = SelectMenuItem;
+            PdfStandardRectangle rectangle = Rectangle;
             double width = rectangle.Width;
             double height = rectangle.Height;
 
@@ -321,7 +321,7 @@ namespace Mivoza.Pdf.Annotations
                 // them.
                 TextFileStack.BuildNode(appearanceStub.InternalStream, "w\n");
 
-                PdfCosArray pdfInkList = DeletePackage[PdfNames.InkList] as PdfCosArray;
+                PdfCosArray pdfInkList = CosDict[PdfNames.InkList] as PdfCosArray;
                 if (pdfInkList != null)
                 {
                     for (int i = 0; i < pdfInkList.Length; i++)
@@ -329,7 +329,7 @@ namespace Mivoza.Pdf.Annotations
                         PdfCosArray pdfPath = pdfInkList[i] as PdfCosArray;
                         if (pdfPath != null && pdfPath.Length > 0)
                         {
-                            double[] path = pdfPath.RegisterDialog();
+                            double[] path = pdfPath.ReadArrayData();
                             if (path.Length > 1)
                             {
                                 // Coordinates are made relative to the lower-left corner of Rect
@@ -367,7 +367,7 @@ namespace Mivoza.Pdf.Annotations
             apearance[PdfNames.N] = appearanceStub;
             // The new stream replaces any earlier normal appearance, which lets this method be
             // called repeatedly.
-            DeletePackage[PdfNames.AP] = apearance;
+            CosDict[PdfNames.AP] = apearance;
             appearance = new PdfAnnotationAppearance(appearanceStub);
         }
     }

@@ -19,11 +19,11 @@ namespace Mivoza.Pdf.Annotations
     {
       // A new annotation defaults to a red line from (0,0) to (1,1) with a matching unit Rect. The
       // appearance is built once these entries exist.
-      m_annotationDictionary[PdfNames.Subtype] = PdfNames.Line;
+      CosDict[PdfNames.Subtype] = PdfNames.Line;
 
-      m_annotationDictionary[PdfNames.C] = new PdfCosArray(1.0, 0.0, 0.0);
-      m_annotationDictionary[PdfNames.Rect] = new PdfCosArray(0.0, 0.0, 1.0, 1.0);
-      m_annotationDictionary[PdfNames.L] = new PdfCosArray(0.0, 0.0, 1.0, 1.0);
+      CosDict[PdfNames.C] = new PdfCosArray(1.0, 0.0, 0.0);
+      CosDict[PdfNames.Rect] = new PdfCosArray(0.0, 0.0, 1.0, 1.0);
+      CosDict[PdfNames.L] = new PdfCosArray(0.0, 0.0, 1.0, 1.0);
 
       annotationType = PdfAnnotationType.Line;
 
@@ -50,10 +50,10 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfColor interiorColor = null;
 
-        PdfCosArray colorArray = m_annotationDictionary[PdfNames.IC] as PdfCosArray;
+        PdfCosArray colorArray = CosDict[PdfNames.IC] as PdfCosArray;
         if (colorArray != null)
         {
-          double[] cosPoints = colorArray.ToDoubleArray();
+          double[] cosPoints = colorArray.ReadArrayData();
           switch (cosPoints.Length)
           {
             case 1:
@@ -89,11 +89,11 @@ namespace Mivoza.Pdf.Annotations
             double[] values = value.ColorComponents;
             // Only Gray, RGB and CMYK reach this point, so the array has 1, 3 or 4 entries, which
             // is what the getter can read back.
-            m_annotationDictionary[PdfNames.IC] = new PdfCosArray(values);
+            CosDict[PdfNames.IC] = new PdfCosArray(values);
           }
           else
           {
-            m_annotationDictionary[PdfNames.IC] = null;
+            CosDict[PdfNames.IC] = null;
           }
 
           CreateAppearance();
@@ -110,10 +110,10 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfColor lineColor = null;
 
-        PdfCosArray colorArray = m_annotationDictionary[PdfNames.C] as PdfCosArray;
+        PdfCosArray colorArray = CosDict[PdfNames.C] as PdfCosArray;
         if (colorArray != null)
         {
-          double[] cosPoints = colorArray.ToDoubleArray();
+          double[] cosPoints = colorArray.ReadArrayData();
           switch (cosPoints.Length)
           {
             case 1:
@@ -143,12 +143,12 @@ namespace Mivoza.Pdf.Annotations
           }
 
           double[] values = value.ColorComponents;
-          m_annotationDictionary[PdfNames.C] = new PdfCosArray(values);
+          CosDict[PdfNames.C] = new PdfCosArray(values);
         }
         else
         {
           // With no line color, the appearance draws no stroke.
-          m_annotationDictionary[PdfNames.C] = null;
+          CosDict[PdfNames.C] = null;
         }
 
         CreateAppearance();
@@ -163,11 +163,11 @@ namespace Mivoza.Pdf.Annotations
       get
       {
         double borderWidth = 1.0;
-        PdfCosDictionary borderStyleDictionary = m_annotationDictionary[PdfNames.BS] as PdfCosDictionary;
+        PdfCosDictionary borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
         if (borderStyleDictionary != null)
         {
           // The width falls back to 1 when BS or its W entry is absent.
-          borderWidth = borderStyleDictionary.GetNumber("/W", 1.0);
+          borderWidth = borderStyleDictionary.ProcessStub("/W", 1.0);
         }
 
         return borderWidth;
@@ -184,17 +184,17 @@ namespace Mivoza.Pdf.Annotations
 
         if (value != LineWidth)
         {
-          PdfCosDictionary borderStyleDictionary = m_annotationDictionary[PdfNames.BS] as PdfCosDictionary;
+          PdfCosDictionary borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
           if (borderStyleDictionary == null)
           {
             borderStyleDictionary = new PdfCosDictionary();
-            m_annotationDictionary[PdfNames.BS] = borderStyleDictionary;
+            CosDict[PdfNames.BS] = borderStyleDictionary;
             // A new border style dictionary is marked solid so the width has a style to apply to.
             borderStyleDictionary[PdfNames.S] = PdfNames.S; // solid line style.
           }
           borderStyleDictionary[PdfNames.W] = new PdfCosNumber(value);
 
-          PdfCosArray linePoints = m_annotationDictionary[PdfNames.L] as PdfCosArray;
+          PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
           // Rect is recomputed only when L holds exactly four numbers. Otherwise the old Rect
           // stays.
           if (linePoints != null && linePoints.Length == 4)
@@ -208,7 +208,7 @@ namespace Mivoza.Pdf.Annotations
             // The bounding rectangle pads the line's extent by five times the width on every side
             // so the end markers fit; for example, a line from (10,20) to (50,80) with width 2
             // gives Rect (0,10,60,90).
-            m_annotationDictionary[PdfNames.Rect] = new PdfCosArray(Math.Min(x1, x2) - 5 * borderWidth, Math.Min(y1, y2) - 5 * borderWidth, Math.Max(x1, x2) + 5 * borderWidth, Math.Max(y1, y2) + 5 * borderWidth);
+            CosDict[PdfNames.Rect] = new PdfCosArray(Math.Min(x1, x2) - 5 * borderWidth, Math.Min(y1, y2) - 5 * borderWidth, Math.Max(x1, x2) + 5 * borderWidth, Math.Max(y1, y2) + 5 * borderWidth);
           }
 
           CreateAppearance();
@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfLineEndSymbol symbolType = PdfLineEndSymbol.None;
 
-        PdfCosArray endingStyles = m_annotationDictionary.GetArray("/LE", null);
+        PdfCosArray endingStyles = CosDict.GetArray("/LE", null);
         if (endingStyles != null)
         {
           // Unrecognized ending names leave the result as None.
@@ -256,13 +256,13 @@ namespace Mivoza.Pdf.Annotations
         {
           // A new ending array starts with /None at both ends, so setting one end leaves the other
           // end without a marker.
-          PdfCosArray endingStyles = m_annotationDictionary[PdfNames.LE] as PdfCosArray;
+          PdfCosArray endingStyles = CosDict[PdfNames.LE] as PdfCosArray;
           if (endingStyles == null)
           {
             endingStyles = new PdfCosArray();
             endingStyles.Add(new PdfCosName("/None"));
             endingStyles.Add(new PdfCosName("/None"));
-            m_annotationDictionary[PdfNames.LE] = endingStyles;
+            CosDict[PdfNames.LE] = endingStyles;
           }
           // The PDF name comes from the enum member name, so the enum names must match the PDF
           // ending names exactly.
@@ -281,7 +281,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfLineEndSymbol symbolType = PdfLineEndSymbol.None;
 
-        PdfCosArray endingStyles = m_annotationDictionary.GetArray("/LE", null);
+        PdfCosArray endingStyles = CosDict.GetArray("/LE", null);
         if (endingStyles != null)
         {
           PdfCosName startSymbol = endingStyles[1] as PdfCosName;
@@ -309,13 +309,13 @@ namespace Mivoza.Pdf.Annotations
       {
         if (value != EndLineSymbol)
         {
-          PdfCosArray endingStyles = m_annotationDictionary[PdfNames.LE] as PdfCosArray;
+          PdfCosArray endingStyles = CosDict[PdfNames.LE] as PdfCosArray;
           if (endingStyles == null)
           {
             endingStyles = new PdfCosArray();
             endingStyles.Add(new PdfCosName("/None"));
             endingStyles.Add(new PdfCosName("/None"));
-            m_annotationDictionary[PdfNames.LE] = endingStyles;
+            CosDict[PdfNames.LE] = endingStyles;
           }
           endingStyles[1] = new PdfCosName("/" + value.ToString());
           CreateAppearance();
@@ -350,7 +350,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfPoint startPoint = null;
 
-        PdfCosArray linePoints = m_annotationDictionary[PdfNames.L] as PdfCosArray;
+        PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
         if (linePoints != null && linePoints.Length == 4)
         {
           startPoint = new PdfPoint();
@@ -372,7 +372,7 @@ namespace Mivoza.Pdf.Annotations
         if (Page == null) { throw new ArgumentException("The annotation must be added to a page before setting the StartPoint property."); }
         if (value == null) { throw new ArgumentNullException("StartPoint"); }
 
-        PdfCosArray baseLinePoints = m_annotationDictionary[PdfNames.L] as PdfCosArray;
+        PdfCosArray baseLinePoints = CosDict[PdfNames.L] as PdfCosArray;
         // When L is missing or malformed, a default line from (0,0) to (1,1) is built and then
         // updated.
         if (baseLinePoints == null || baseLinePoints.Length != 4)
@@ -394,7 +394,7 @@ namespace Mivoza.Pdf.Annotations
         double borderWidth = LineWidth;
         // The padded Rect combines the new start point with the existing end point, using the same
         // five-width margin as LineWidth.
-        m_annotationDictionary[PdfNames.Rect] = new PdfCosArray(Math.Min(value.X, oldX2) - 5 * borderWidth, Math.Min(value.Y, oldY2) - 5 * borderWidth,  Math.Max(value.X, oldX2) + 5 * borderWidth,  Math.Max(value.Y, oldY2) + 5 * borderWidth);
+        CosDict[PdfNames.Rect] = new PdfCosArray(Math.Min(value.X, oldX2) - 5 * borderWidth, Math.Min(value.Y, oldY2) - 5 * borderWidth,  Math.Max(value.X, oldX2) + 5 * borderWidth,  Math.Max(value.Y, oldY2) + 5 * borderWidth);
 
         CreateAppearance();
       }
@@ -409,7 +409,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfPoint endPoint = null;
 
-        PdfCosArray linePoints = m_annotationDictionary[PdfNames.L] as PdfCosArray;
+        PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
         if (linePoints != null && linePoints.Length == 4)
         {
           endPoint = new PdfPoint();
@@ -427,7 +427,7 @@ namespace Mivoza.Pdf.Annotations
         if (Page == null) { throw new ArgumentException("The annotation must be added to a page before setting the EndPoint property."); }
         if (value == null) { throw new ArgumentNullException("EndPoint"); }
 
-        PdfCosArray baseLinePoints = m_annotationDictionary[PdfNames.L] as PdfCosArray;
+        PdfCosArray baseLinePoints = CosDict[PdfNames.L] as PdfCosArray;
         if (baseLinePoints == null || baseLinePoints.Length != 4)
         {
           baseLinePoints = new PdfCosArray();
@@ -447,7 +447,7 @@ namespace Mivoza.Pdf.Annotations
         double borderWidth = LineWidth;
         // The padded Rect combines the new end point with the existing start point, using the same
         // five-width margin as LineWidth.
-        m_annotationDictionary[PdfNames.Rect] = new PdfCosArray(Math.Min(value.X, oldX1) - 5 * borderWidth, Math.Min(value.Y, oldY1) - 5 * borderWidth, Math.Max(value.X, oldX1) + 5 * borderWidth, Math.Max(value.Y, oldY1) + 5 * borderWidth);
+        CosDict[PdfNames.Rect] = new PdfCosArray(Math.Min(value.X, oldX1) - 5 * borderWidth, Math.Min(value.Y, oldY1) - 5 * borderWidth, Math.Max(value.X, oldX1) + 5 * borderWidth, Math.Max(value.Y, oldY1) + 5 * borderWidth);
 
         CreateAppearance();
       }
@@ -488,7 +488,7 @@ namespace Mivoza.Pdf.Annotations
       // empty when opacity is not used.
       PdfProcessor.AppendStreamString(appearanceStream.InternalStream, opacityOperator);
 
-      PdfStandardRectangle baseRectangle = BaseRectangle;
+      PdfStandardRectangle baseRectangle = Rectangle;
 
       double annotationWidth = baseRectangle.Width;
       double annotationHeight = baseRectangle.Height;
@@ -545,7 +545,7 @@ namespace Mivoza.Pdf.Annotations
         PdfProcessor.AppendStreamString(appearanceStream.InternalStream, "w\n");
       }
 
-      PdfCosArray linePoints = m_annotationDictionary[PdfNames.L] as PdfCosArray;
+      PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
       if (linePoints != null && linePoints.Length == 4)
       {
         // The end points are shifted by the lower-left corner of Rect because the appearance BBox
@@ -574,7 +574,7 @@ namespace Mivoza.Pdf.Annotations
 
       // Each rebuild replaces the whole normal appearance, so any other appearance entries are
       // dropped.
-      m_annotationDictionary[PdfNames.AP] = apDictionary;
+      CosDict[PdfNames.AP] = apDictionary;
       appearance = new PdfAnnotationAppearance(appearanceStream);
     }
 

@@ -26,22 +26,22 @@ namespace Mivoza.Pdf.Annotations
         {
             // New links default to invert highlighting and a 1x1 rectangle until a real rectangle
             // is assigned.
-            CosAnnotation[PdfNames.Subtype] = PdfNames.Link;
-            CosAnnotation[PdfNames.H] = PdfNames.I;
-            CosAnnotation[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            CosDict[PdfNames.Subtype] = PdfNames.Link;
+            CosDict[PdfNames.H] = PdfNames.I;
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
             annotationType = PdfAnnotationType.Link;
         }
 
         internal PdfLinkAnnotation(PdfCosDictionary logID) : base(logID)
         {
-            PdfCosDictionary actionDict = CosAnnotation[PdfNames.A] as PdfCosDictionary;
+            PdfCosDictionary actionDict = CosDict[PdfNames.A] as PdfCosDictionary;
 
             if (actionDict != null)
             {
                 action = PdfAction.CreateAction(actionDict);
             }
 
-            PdfCosArray destArray = CosAnnotation[PdfNames.Dest] as PdfCosArray;
+            PdfCosArray destArray = CosDict[PdfNames.Dest] as PdfCosArray;
 
             if (destArray != null)
             {
@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // /Dest may also be a string or a name, and both become a named destination; if
                 // neither matches, destination stays null.
-                PdfCosString destStr = CosAnnotation[PdfNames.Dest] as PdfCosString;
+                PdfCosString destStr = CosDict[PdfNames.Dest] as PdfCosString;
 
                 if (destStr != null)
                 {
@@ -69,7 +69,7 @@ namespace Mivoza.Pdf.Annotations
                 }
                 else
                 {
-                    PdfCosName destName = CosAnnotation[PdfNames.Dest] as PdfCosName;
+                    PdfCosName destName = CosDict[PdfNames.Dest] as PdfCosName;
 
                     if (destName != null)
                     {
@@ -102,13 +102,13 @@ namespace Mivoza.Pdf.Annotations
                     // in both the field and the /A or /Dest entry.
                     if (action != null)
                     {
-                        CosAnnotation[PdfNames.A] = action.CosAction;
-                        CosAnnotation[PdfNames.Dest] = null;
+                        CosDict[PdfNames.A] = action.CosAction;
+                        CosDict[PdfNames.Dest] = null;
                         destination = null;
                     }
                     else
                     {
-                        CosAnnotation[PdfNames.A] = null;
+                        CosDict[PdfNames.A] = null;
                     }
                 }
             }
@@ -129,12 +129,12 @@ namespace Mivoza.Pdf.Annotations
 
                     if (destination == null)
                     {
-                        CosAnnotation[PdfNames.Dest] = null;
+                        CosDict[PdfNames.Dest] = null;
                     }
                     else
                     {
-                        CosAnnotation[PdfNames.Dest] = destination.CosDestination;
-                        CosAnnotation[PdfNames.A] = null;
+                        CosDict[PdfNames.Dest] = destination.CosDestination;
+                        CosDict[PdfNames.A] = null;
                         action = null;
                     }
                 }
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Annotations
 
                 // A missing /H, or any value other than /I, /O or /P (including /N), reads back as
                 // None.
-                string style = CosAnnotation.GetString("/H", "");
+                string style = CosDict.GetString("/H", "");
 
                 switch (style)
                 {
@@ -176,7 +176,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Writes the first letter of the enum name as a PDF name, so Invert becomes /I,
                 // Outline /O and Push /P; None becomes /N.
-                CosAnnotation[PdfNames.H] = new PdfCosName("/" + value.ToString().Substring(0, 1));
+                CosDict[PdfNames.H] = new PdfCosName("/" + value.ToString().Substring(0, 1));
             }
         }
 
@@ -186,11 +186,11 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfColor returnValue = null;
 
-                PdfCosArray cArray = CosAnnotation[PdfNames.C] as PdfCosArray;
+                PdfCosArray cArray = CosDict[PdfNames.C] as PdfCosArray;
 
                 if (cArray != null)
                 {
-                    double[] c = cArray.ToDoubleArray();
+                    double[] c = cArray.ReadArrayData();
 
                     // Any component count other than 1, 3 or 4 yields null, as if no colour were
                     // set.
@@ -228,15 +228,15 @@ namespace Mivoza.Pdf.Annotations
                     }
 
                     double[] c = value.Components;
-                    CosAnnotation[PdfNames.C] = new PdfCosArray(c);
+                    CosDict[PdfNames.C] = new PdfCosArray(c);
                 }
                 else
                 {
-                    CosAnnotation[PdfNames.C] = null;
+                    CosDict[PdfNames.C] = null;
                 }
 
                 // The border is redrawn even when the colour is set to the same value or cleared.
-                UpdateAppearance();
+                CreateAppearance();
             }
         }
 
@@ -246,11 +246,11 @@ namespace Mivoza.Pdf.Annotations
             {
                 double returnValue = 1.0;
 
-                PdfCosDictionary bs = CosAnnotation[PdfNames.BS] as PdfCosDictionary;
+                PdfCosDictionary bs = CosDict[PdfNames.BS] as PdfCosDictionary;
 
                 if (bs != null)
                 {
-                    returnValue = bs.GetNumber("/W", 1.0);
+                    returnValue = bs.ProcessStub("/W", 1.0);
                 }
 
                 return returnValue;
@@ -266,19 +266,19 @@ namespace Mivoza.Pdf.Annotations
                 // counts as width 1.
                 if (value != BorderWidth)
                 {
-                    PdfCosDictionary bs = CosAnnotation[PdfNames.BS] as PdfCosDictionary;
+                    PdfCosDictionary bs = CosDict[PdfNames.BS] as PdfCosDictionary;
 
                     if (bs == null)
                     {
                         bs = new PdfCosDictionary();
-                        CosAnnotation[PdfNames.BS] = bs;
+                        CosDict[PdfNames.BS] = bs;
                         // A new /BS gets style /S (solid) before its width is written.
                         bs[PdfNames.S] = PdfNames.S;
                     }
 
                     bs[PdfNames.W] = new PdfCosNumber(value);
 
-                    UpdateAppearance();
+                    CreateAppearance();
                 }
             }
         }
@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Annotations
                 base.AnnotationRectangle = value;
                 // The appearance depends on the rectangle size, so it must be rebuilt whenever the
                 // rectangle changes.
-                UpdateAppearance();
+                CreateAppearance();
             }
         }
 
@@ -322,7 +322,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceN[PdfNames.Resources] = resources;
 
-            PdfStandardRectangle rect = AnnotationRectangle;
+            PdfStandardRectangle rect = Rectangle;
 
             double width = rect.Width;
             double height = rect.Height;
@@ -374,7 +374,7 @@ namespace Mivoza.Pdf.Annotations
             PdfCosDictionary appearanceDict = new PdfCosDictionary();
             appearanceDict[PdfNames.N] = appearanceN;
 
-            CosAnnotation[PdfNames.AP] = appearanceDict;
+            CosDict[PdfNames.AP] = appearanceDict;
 
             // Keeps the wrapper in step with the /AP /N stream that was just written.
             appearance = new PdfAnnotationAppearance(appearanceN);

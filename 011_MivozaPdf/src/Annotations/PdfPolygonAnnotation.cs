@@ -9,11 +9,11 @@ namespace Mivoza.Pdf.Annotations
 		{
 			// Only Subtype and the annotation type differ from a polyline; DrawTemplate closes the
 			// path for this type.
-			dictionary[PdfNames.Subtype] = PdfNames.Polygon;
-			dictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
-			dictionary[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
+			CosDict[PdfNames.Subtype] = PdfNames.Polygon;
+			CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+			CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
 			annotationType = PdfAnnotationType.Polygon;
-			DrawTemplate();
+			CreateAppearance();
 		}
 
 		internal PdfPolygonAnnotation(PdfCosDictionary dictionary): base(dictionary)

@@ -10,11 +10,11 @@ namespace Mivoza.Pdf.Annotations
 	{
 		public PdfPolylineAnnotation()
 		{
-			dictionary[PdfNames.Subtype] = PdfNames.PolyLine;
-			dictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
-			dictionary[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
+			CosDict[PdfNames.Subtype] = PdfNames.PolyLine;
+			CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+			CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
 			annotationType = PdfAnnotationType.Polyline;
-			DrawTemplate();
+			CreateAppearance();
 		}
 
 		internal PdfPolylineAnnotation(PdfCosDictionary dictionary): base(dictionary)
@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Annotations
 			get
 			{
 				PdfPoint[] points = null;
-				PdfCosArray vertices = dictionary[PdfNames.Vertices] as PdfCosArray;
+				PdfCosArray vertices = CosDict[PdfNames.Vertices] as PdfCosArray;
 				if (vertices != null && vertices.Length > 0)
 				{
 					// Vertices hold flat x,y pairs; an odd trailing number is dropped by the
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Annotations
 				}
 				if (value == null)
 				{
-					dictionary[PdfNames.Vertices] = null;
+					CosDict[PdfNames.Vertices] = null;
 					return;
 				}
 				else
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Annotations
 					bool hasPoints = false;
 
 					PdfCosArray vertices = new PdfCosArray();
-					dictionary[PdfNames.Vertices] = vertices;
+					CosDict[PdfNames.Vertices] = vertices;
 
 					for (int i = 0; i < value.Length; i++)
 					{
@@ -99,11 +99,11 @@ namespace Mivoza.Pdf.Annotations
 					{
 						// Rect is the vertex bounds padded by 25 on each side, e.g. points
 						// (100,200) and (300,250) give [75 175 325 275].
-						dictionary[PdfNames.Rect] = new PdfCosArray(new double[] { minx - 25, miny - 25, maxx + 25, maxy + 25 });
+						CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { minx - 25, miny - 25, maxx + 25, maxy + 25 });
 					}
 				}
 				// Clearing the points returns early and keeps the old appearance stream.
-				DrawTemplate();
+				CreateAppearance();
 			}
 		}
 
@@ -124,10 +124,10 @@ namespace Mivoza.Pdf.Annotations
 			get
 			{
 				PdfColor color = null;
-				PdfCosArray colorCos = dictionary[PdfNames.IC] as PdfCosArray;
+				PdfCosArray colorCos = CosDict[PdfNames.IC] as PdfCosArray;
 				if (colorCos != null)
 				{
-					double[] c = colorCos.ToDoubleArray();
+					double[] c = colorCos.ReadArrayData();
 					switch (c.Length)
 					{
 						case 1: color = new PdfGrayColor(c[0]); break;
@@ -152,13 +152,13 @@ namespace Mivoza.Pdf.Annotations
 							throw new System.ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
 						}
 						double[] c = value.ComponentValues;
-						dictionary[PdfNames.IC] = new PdfCosArray(c);
+						CosDict[PdfNames.IC] = new PdfCosArray(c);
 					}
 					else
 					{
-						dictionary[PdfNames.IC] = null;
+						CosDict[PdfNames.IC] = null;
 					}
-					DrawTemplate();
+					CreateAppearance();
 				}
 			}
 		}
@@ -168,10 +168,10 @@ namespace Mivoza.Pdf.Annotations
 			get
 			{
 				PdfColor color = null;
-				PdfCosArray colorCos = dictionary[PdfNames.C] as PdfCosArray;
+				PdfCosArray colorCos = CosDict[PdfNames.C] as PdfCosArray;
 				if (colorCos != null)
 				{
-					double[] c = colorCos.ToDoubleArray();
+					double[] c = colorCos.ReadArrayData();
 					switch (c.Length)
 					{
 						case 1: color = new PdfGrayColor(c[0]); break;
@@ -190,13 +190,13 @@ namespace Mivoza.Pdf.Annotations
 						throw new System.ArgumentOutOfRangeException("LineColor", "LineColor must be Gray, RGB or CMYK.");
 					}
 					double[] c = value.ComponentValues;
-					dictionary[PdfNames.C] = new PdfCosArray(c);
+					CosDict[PdfNames.C] = new PdfCosArray(c);
 				}
 				else
 				{
-					dictionary[PdfNames.C] = null;
+					CosDict[PdfNames.C] = null;
 				}
-				DrawTemplate();
+				CreateAppearance();
 			}
 		}
 
@@ -206,11 +206,11 @@ namespace Mivoza.Pdf.Annotations
 			{
 				double width = 1;
 
-				PdfCosDictionary borderStyle = dictionary[PdfNames.BS] as PdfCosDictionary;
+				PdfCosDictionary borderStyle = CosDict[PdfNames.BS] as PdfCosDictionary;
 				if (borderStyle != null)
 				{
 					// A missing border style or W entry means width 1.
-					width = borderStyle.GetNumber("/W", 1);
+					width = borderStyle.ProcessStub("/W", 1);
 				}
 				return width;
 			}
@@ -223,17 +223,17 @@ namespace Mivoza.Pdf.Annotations
 				// Setting the current width does nothing, avoiding a redraw.
 				if (value != LineWidth)
 				{
-					PdfCosDictionary borderStyle = dictionary[PdfNames.BS] as PdfCosDictionary;
+					PdfCosDictionary borderStyle = CosDict[PdfNames.BS] as PdfCosDictionary;
 					if (borderStyle == null)
 					{
 						borderStyle = new PdfCosDictionary();
-						dictionary[PdfNames.BS] = borderStyle;
+						CosDict[PdfNames.BS] = borderStyle;
 
 						borderStyle[PdfNames.S] = PdfNames.S;
 					}
 
 					borderStyle[PdfNames.W] = new PdfCosNumber(value);
-					DrawTemplate();
+					CreateAppearance();
 				}
 			}
 		}
@@ -273,7 +273,7 @@ namespace Mivoza.Pdf.Annotations
 			normalAppearance.InternalStream = new PdfBlockStream();
 			ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, op);
 
-			PdfStandardRectangle visualRectangle = StandardRectangle;
+			PdfStandardRectangle visualRectangle = Rectangle;
 
 			double w = visualRectangle.Width;
 			double h = visualRectangle.Height;
@@ -333,10 +333,10 @@ namespace Mivoza.Pdf.Annotations
 				ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, "w\n");
 			}
 
-			PdfCosArray verticesCos = dictionary[PdfNames.Vertices] as PdfCosArray;
+			PdfCosArray verticesCos = CosDict[PdfNames.Vertices] as PdfCosArray;
 			if (verticesCos != null && verticesCos.Length > 0)
 			{
-				double[] vertices = verticesCos.ToDoubleArray();
+				double[] vertices = verticesCos.ReadArrayData();
 				if (vertices.Length > 1)
 				{
 					// Vertices are in page space, so they are shifted by the rectangle's
@@ -376,7 +376,7 @@ namespace Mivoza.Pdf.Annotations
 			PdfCosDictionary ap = new PdfCosDictionary();
 			ap[PdfNames.N] = normalAppearance;
 
-			dictionary[PdfNames.AP] = ap;
+			CosDict[PdfNames.AP] = ap;
 
 			// The cached appearance is replaced together with the AP entry so both describe the
 			// same stream.

@@ -16,12 +16,12 @@ namespace Mivoza.Pdf.Annotations
         {
             // A new annotation starts with a 1x1 rectangle and black border and interior arrays,
             // so the appearance can be built right away below.
-            DeletePackage[PdfNames.Subtype] = PdfNames.Redact;
-            DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
-            DeletePackage[PdfNames.C] = new PdfCosArray(new double[3]);
-            DeletePackage[PdfNames.IC] = new PdfCosArray(new double[3]);
+            CosDict[PdfNames.Subtype] = PdfNames.Redact;
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            CosDict[PdfNames.C] = new PdfCosArray(new double[3]);
+            CosDict[PdfNames.IC] = new PdfCosArray(new double[3]);
             annotationType = PdfAnnotationType.Redaction;
-            RegisterDialog();
+            CreateAppearance();
         }
         /// <summary>
         /// Wraps an existing dictionary without rebuilding its appearance. A stored overlay stream
@@ -47,10 +47,10 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfRgbColor result = null;
-                var colorArray = DeletePackage[PdfNames.IC] as PdfCosArray;
+                var colorArray = CosDict[PdfNames.IC] as PdfCosArray;
                 if (colorArray != null)
                 {
-                    var values = colorArray.RegisterDialog();
+                    var values = colorArray.ReadArrayData();
                     switch (values.Length)
                     {
                         case 1:
@@ -79,13 +79,13 @@ namespace Mivoza.Pdf.Annotations
                 {
                     if (value != null)
                     {
-                        DeletePackage[PdfNames.IC] = new PdfCosArray(value.ViewDirectory);
+                        CosDict[PdfNames.IC] = new PdfCosArray(value.ViewDirectory);
                     }
                     else
                     {
-                        DeletePackage[PdfNames.IC] = null;
+                        CosDict[PdfNames.IC] = null;
                     }
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -98,10 +98,10 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor result = null;
-                var colorArray = DeletePackage[PdfNames.C] as PdfCosArray;
+                var colorArray = CosDict[PdfNames.C] as PdfCosArray;
                 if (colorArray != null)
                 {
-                    var values = colorArray.RegisterDialog();
+                    var values = colorArray.ReadArrayData();
                     switch (values.Length)
                     {
                         case 1:
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Annotations
                         (value.ColorSpace.Type == PdfColorSpaceType.Rgb) ||
                         (value.ColorSpace.Type == PdfColorSpaceType.Cmyk))
                     {
-                        DeletePackage[PdfNames.C] = new PdfCosArray(value.ViewDirectory);
+                        CosDict[PdfNames.C] = new PdfCosArray(value.ViewDirectory);
                     }
                     else
                     {
@@ -140,9 +140,9 @@ namespace Mivoza.Pdf.Annotations
                 }
                 else
                 {
-                    DeletePackage[PdfNames.C] = null;
+                    CosDict[PdfNames.C] = null;
                 }
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -154,7 +154,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 double result = 1;
-                var borderStyleDictionary = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                var borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyleDictionary != null)
                 {
                     result = borderStyleDictionary.ProcessStub("/W", 1);
@@ -170,17 +170,17 @@ namespace Mivoza.Pdf.Annotations
                 }
                 if (value != BorderWidth)
                 {
-                    var borderStyleDictionary = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                    var borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
                     // The border style dictionary is created on first use and marked with a solid
                     // style, so that only /W needs setting afterwards.
                     if (borderStyleDictionary == null)
                     {
                         borderStyleDictionary = new PdfCosDictionary();
-                        DeletePackage[PdfNames.BS] = borderStyleDictionary;
+                        CosDict[PdfNames.BS] = borderStyleDictionary;
                         borderStyleDictionary[PdfNames.S] = PdfNames.S;  // solid border style is default
                     }
                     borderStyleDictionary[PdfNames.W] = new PdfCosNumber(value);
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -197,11 +197,11 @@ namespace Mivoza.Pdf.Annotations
                 overlayAppearance = value;
                 if (overlayAppearance != null)
                 {
-                    DeletePackage[PdfNames.RO] = overlayAppearance.ContentStreamContainer;
+                    CosDict[PdfNames.RO] = overlayAppearance.ContentStreamContainer;
                 }
                 else
                 {
-                    DeletePackage[PdfNames.RO] = null;
+                    CosDict[PdfNames.RO] = null;
                 }
             }
         }
@@ -218,7 +218,7 @@ namespace Mivoza.Pdf.Annotations
             set
             {
                 base.SelectMenuItem = value;
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -306,7 +306,7 @@ namespace Mivoza.Pdf.Annotations
             // The same stream object serves both the rollover and the down appearance.
             appearanceDictionary[PdfNames.D] = rolloverStreamContainer;
 
-            DeletePackage[PdfNames.AP] = appearanceDictionary;
+            CosDict[PdfNames.AP] = appearanceDictionary;
             appearance = new PdfAnnotationAppearance(borderFormStream);
         }
 

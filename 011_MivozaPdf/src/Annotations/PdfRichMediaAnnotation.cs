@@ -16,21 +16,21 @@ namespace Mivoza.Pdf.Annotations
         private PdfFormXObject placeholder;
         public PdfRichMediaAnnotation()
         {
-            this.DeletePackage[PdfNames.Subtype] = PdfNames.RichMedia;
+            this.CosDict[PdfNames.Subtype] = PdfNames.RichMedia;
             this.annotationType = PdfAnnotationType.RichMedia;
             this.content = new PdfRichMediaContent();
             // The content and settings objects are linked into the dictionary at creation, so
             // later changes to them are reflected in it.
-            this.DeletePackage[PdfNames.RichMediaContent] = this.content.BuildNode;
+            this.CosDict[PdfNames.RichMediaContent] = this.content.BuildNode;
             this.settings = new PdfRichMediaSettings();
-            this.DeletePackage[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+            this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
         }
 
         internal PdfRichMediaAnnotation(PdfCosDictionary annotationDictionary)
             : base(annotationDictionary)
         {
             this.annotationType = PdfAnnotationType.RichMedia;
-            var settingsDictionary = this.DeletePackage[PdfNames.RichMediaSettings] as PdfCosDictionary;
+            var settingsDictionary = this.CosDict[PdfNames.RichMediaSettings] as PdfCosDictionary;
             if (settingsDictionary != null)
             {
                 this.settings = new PdfRichMediaSettings(settingsDictionary);
@@ -38,16 +38,16 @@ namespace Mivoza.Pdf.Annotations
             else
             {
                 this.settings = new PdfRichMediaSettings();
-                this.DeletePackage[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+                this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
             }
             // No empty content is created when the entry is missing, so content can stay null
             // after loading.
-            var contentDictionary = this.DeletePackage[PdfNames.RichMediaContent] as PdfCosDictionary;
+            var contentDictionary = this.CosDict[PdfNames.RichMediaContent] as PdfCosDictionary;
             if (contentDictionary != null)
             {
                 this.content = new PdfRichMediaContent(contentDictionary);
             }
-            var mkDictionary = this.DeletePackage[PdfNames.MK] as PdfCosDictionary;
+            var mkDictionary = this.CosDict[PdfNames.MK] as PdfCosDictionary;
             if (mkDictionary != null)
             {
                 var iconStream = mkDictionary[PdfNames.I] as PdfCosStream;
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 this.settings = value;
                 // Setting null removes the entry from the dictionary.
-                this.DeletePackage[PdfNames.RichMediaSettings] = this.settings != null ? this.settings.BuildNode : null;
+                this.CosDict[PdfNames.RichMediaSettings] = this.settings != null ? this.settings.BuildNode : null;
             }
         }
         public PdfRichMediaContent RichMediaContent
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Annotations
                 if (this.content == null)
                 {
                     this.content = new PdfRichMediaContent();
-                    this.DeletePackage[PdfNames.RichMediaContent] = this.content.BuildNode;
+                    this.CosDict[PdfNames.RichMediaContent] = this.content.BuildNode;
                 }
                 // Always writes to asset slot 0, under the fixed name FlashData.
                 var flashData = new PdfRichMediaAsset("FlashData", value);
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Annotations
                 if (this.settings == null)
                 {
                     this.settings = new PdfRichMediaSettings();
-                    this.DeletePackage[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+                    this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
                 }
                 this.settings.MediaActivation.ActivationCondition = value;
             }
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Annotations
                 if (this.settings == null)
                 {
                     this.settings = new PdfRichMediaSettings();
-                    this.DeletePackage[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+                    this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
                 }
                 this.settings.MediaDeactivation.DeactivationCondition = value;
             }
@@ -194,29 +194,29 @@ namespace Mivoza.Pdf.Annotations
                     this.placeholder = value;
                     if (this.placeholder != null)
                     {
-                        var mKDictionary = this.DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                        var mKDictionary = this.CosDict[PdfNames.MK] as PdfCosDictionary;
                         if (mKDictionary == null)
                         {
                             mKDictionary = new PdfCosDictionary();
-                            this.DeletePackage[PdfNames.MK] = mKDictionary;
+                            this.CosDict[PdfNames.MK] = mKDictionary;
                         }
                         mKDictionary[PdfNames.I] = this.placeholder.ContentStreamContainer;
                     }
                     else
                     {
-                        var mKDictionary = this.DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                        var mKDictionary = this.CosDict[PdfNames.MK] as PdfCosDictionary;
                         if (mKDictionary != null)
                         {
                             mKDictionary[PdfNames.I] = null;
                             // Removes /MK once clearing the icon leaves it empty.
                             if (mKDictionary.Count == 0)
                             {
-                                this.DeletePackage[PdfNames.MK] = null;
+                                this.CosDict[PdfNames.MK] = null;
                             }
                         }
                     }
                     this.isStandardAppearance = true;
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }

@@ -258,7 +258,7 @@ namespace Mivoza.Pdf.Annotations
 				PdfCosArray cosarray = base.CosDictionary[PdfNames.C] as PdfCosArray;
 				if (cosarray != null)
 				{
-					double[] dcolor = cosarray.ToDoubleArray();
+					double[] dcolor = cosarray.ReadArrayData();
 
 					// An array of any other length gives a null color.
 					switch (dcolor.Length)

@@ -22,18 +22,18 @@ namespace Mivoza.Pdf.Annotations
 
         public PdfSoundAnnotation()
         {
-            this.DeletePackage[PdfNames.Subtype] = PdfNames.Sound;
-            this.DeletePackage[PdfNames.Name] = PdfNames.Note;
+            this.CosDict[PdfNames.Subtype] = PdfNames.Sound;
+            this.CosDict[PdfNames.Name] = PdfNames.Note;
             // Default 20 by 20 rectangle at the origin, before any placement on a page.
-            this.DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 20, 20 });
+            this.CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 20, 20 });
             // Default colour is black as a three-component RGB array, which InteriorColor reads
             // back as an RGB colour.
-            this.DeletePackage[PdfNames.C] = new PdfCosArray(new double[] { 0, 0, 0 });
+            this.CosDict[PdfNames.C] = new PdfCosArray(new double[] { 0, 0, 0 });
 
             this.soundStream = new PdfCosStream();
             // The stream is placed in the dictionary before its /Type is set; both refer to the
             // same object, so the order does not matter.
-            this.DeletePackage[PdfNames.Sound] = this.soundStream;
+            this.CosDict[PdfNames.Sound] = this.soundStream;
             this.soundStream[PdfNames.Type] = PdfNames.Sound;
             
             this.annotationType = PdfAnnotationType.Sound;
@@ -56,12 +56,12 @@ namespace Mivoza.Pdf.Annotations
         {
             this.annotationType = PdfAnnotationType.Sound;
 
-            this.soundStream = this.DeletePackage[PdfNames.Sound] as PdfCosStream;
+            this.soundStream = this.CosDict[PdfNames.Sound] as PdfCosStream;
 
             if (this.soundStream == null)
             {
                 this.soundStream = new PdfCosStream();
-                this.DeletePackage[PdfNames.Sound] = this.soundStream;
+                this.CosDict[PdfNames.Sound] = this.soundStream;
             }
 
             // Forced on every load so the sound stream always carries /Type /Sound, even when the
@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Substring(1) drops the leading slash of the stored name, so "/Note" reads back
                 // as "Note".
-                string ret = this.DeletePackage.JoinSymbol("/Name", "/").Substring(1);
+                string ret = this.CosDict.JoinSymbol("/Name", "/").Substring(1);
                 return VectorFactory.QuoteOptions(ret);
             }
             set
@@ -95,12 +95,12 @@ namespace Mivoza.Pdf.Annotations
                     // form with no rebuild.
                     if (PdfTextAnnotationName.ShowTemplate(value) == true)
                     {
-                        this.DeletePackage[PdfNames.Name] = new PdfCosName("/" + value);
+                        this.CosDict[PdfNames.Name] = new PdfCosName("/" + value);
                         this.RegisterDialog();
                         return;
                     }
 
-                    this.DeletePackage[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
+                    this.CosDict[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
                 }
             }
         }       
@@ -114,11 +114,11 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfColor ret = null;
 
-                PdfCosArray cArray = this.DeletePackage[PdfNames.C] as PdfCosArray;
+                PdfCosArray cArray = this.CosDict[PdfNames.C] as PdfCosArray;
 
                 if (cArray != null)
                 {
-                    double[] values = cArray.RegisterDialog();
+                    double[] values = cArray.ReadArrayData();
 
                     // The array length selects the colour space: 1 is gray, 3 is RGB and 4 is
                     // CMYK; any other length yields null.
@@ -154,12 +154,12 @@ namespace Mivoza.Pdf.Annotations
 
                     double[] data = value.ViewDirectory;
 
-                    this.DeletePackage[PdfNames.C] = new PdfCosArray(data);
+                    this.CosDict[PdfNames.C] = new PdfCosArray(data);
                 }
                 else
                 {
                     // A null colour removes /C instead of storing an empty array.
-                    this.DeletePackage[PdfNames.C] = null;
+                    this.CosDict[PdfNames.C] = null;
                 }
 
                 this.RegisterDialog();
@@ -176,11 +176,11 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfColor ret = new PdfRgbColor(0, 0, 0);
 
-                PdfCosArray ocArray = this.DeletePackage["/XFPDF:OC"] as PdfCosArray;
+                PdfCosArray ocArray = this.CosDict["/XFPDF:OC"] as PdfCosArray;
 
                 if (ocArray != null)
                 {
-                    double[] values = ocArray.RegisterDialog();
+                    double[] values = ocArray.ReadArrayData();
 
                     switch (values.Length)
                     {
@@ -216,7 +216,7 @@ namespace Mivoza.Pdf.Annotations
 
                 double[] data = value.ViewDirectory;
 
-                this.DeletePackage["/XFPDF:OC"] = new PdfCosArray(data);
+                this.CosDict["/XFPDF:OC"] = new PdfCosArray(data);
                 this.RegisterDialog();
             }
         }
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Annotations
                     {
                         PdfCosDictionary appearanceDictionary = new PdfCosDictionary();
                         appearanceDictionary[PdfNames.N] = this.appearance.ContentStreamContainer;
-                        this.DeletePackage[PdfNames.AP] = appearanceDictionary;
+                        this.CosDict[PdfNames.AP] = appearanceDictionary;
                         // Marks the appearance as caller-supplied rather than generated.
                         this.isStandardAppearance = false;
 
@@ -257,13 +257,13 @@ namespace Mivoza.Pdf.Annotations
                             if (this.page != null)
                             {
                                 PdfStandardRectangle standardRectangle = NetworkScope.BuildNode(visualRectangle, this.page);
-                                this.DeletePackage[PdfNames.Rect] = standardRectangle.DisableActivator;
+                                this.CosDict[PdfNames.Rect] = standardRectangle.CosArray;
                             }
                         }
                     }
                     else
                     {
-                        this.DeletePackage[PdfNames.AP] = null;
+                        this.CosDict[PdfNames.AP] = null;
                     }
                 }
             }

@@ -15,10 +15,10 @@ namespace Mivoza.Pdf.Annotations
     {        
         public PdfSquareAnnotation()
         {
-            this.DeletePackage[PdfNames.Subtype] = PdfNames.Square;
+            this.CosDict[PdfNames.Subtype] = PdfNames.Square;
             // Default 1 by 1 rectangle with a red border colour.
-            this.DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
-            this.DeletePackage[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
+            this.CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            this.CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
 
             this.annotationType = PdfAnnotationType.Square;
             this.RegisterDialog();
@@ -39,11 +39,11 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfColor ret = null;
                 // The fill colour lives in /IC, separate from the /C border colour.
-                PdfCosArray daArray = this.DeletePackage[PdfNames.IC] as PdfCosArray;
+                PdfCosArray daArray = this.CosDict[PdfNames.IC] as PdfCosArray;
 
                 if (daArray != null)
                 {
-                    double[] values = daArray.RegisterDialog();
+                    double[] values = daArray.ReadArrayData();
 
                     switch (values.Length)
                     {
@@ -79,11 +79,11 @@ namespace Mivoza.Pdf.Annotations
 
                         double[] data = value.ViewDirectory;
 
-                        this.DeletePackage[PdfNames.IC] = new PdfCosArray(data);
+                        this.CosDict[PdfNames.IC] = new PdfCosArray(data);
                     }
                     else
                     {
-                        this.DeletePackage[PdfNames.IC] = null;
+                        this.CosDict[PdfNames.IC] = null;
                     }
 
                     this.RegisterDialog();
@@ -96,11 +96,11 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor ret = null;
-                PdfCosArray cArray = this.DeletePackage[PdfNames.C] as PdfCosArray;
+                PdfCosArray cArray = this.CosDict[PdfNames.C] as PdfCosArray;
                 
                 if (cArray != null)
                 {
-                    double[] values = cArray.RegisterDialog();
+                    double[] values = cArray.ReadArrayData();
 
                     switch (values.Length)
                     {
@@ -132,11 +132,11 @@ namespace Mivoza.Pdf.Annotations
 
                     double[] data = value.ViewDirectory;
 
-                    this.DeletePackage[PdfNames.C] = new PdfCosArray(data);
+                    this.CosDict[PdfNames.C] = new PdfCosArray(data);
                 }
                 else
                 {
-                    this.DeletePackage[PdfNames.C] = null;
+                    this.CosDict[PdfNames.C] = null;
                 }
 
                 this.RegisterDialog();
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Defaults to a 1-unit border when /BS or its /W entry is missing.
                 double ret = 1d;
-                PdfCosDictionary bsDictionary = this.DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                PdfCosDictionary bsDictionary = this.CosDict[PdfNames.BS] as PdfCosDictionary;
 
                 if (bsDictionary != null)
                 {
@@ -168,12 +168,12 @@ namespace Mivoza.Pdf.Annotations
 
                 if (value != this.BorderWidth)
                 {
-                    PdfCosDictionary bsDictionary = this.DeletePackage[PdfNames.BS] as PdfCosDictionary;
+                    PdfCosDictionary bsDictionary = this.CosDict[PdfNames.BS] as PdfCosDictionary;
                     
                     if (bsDictionary == null)
                     {
                         bsDictionary = new PdfCosDictionary();
-                        this.DeletePackage[PdfNames.BS] = bsDictionary;
+                        this.CosDict[PdfNames.BS] = bsDictionary;
                         // A newly created border style dictionary gets /S set to PdfNames.S before
                         // the width is written.
                         bsDictionary[PdfNames.S] = PdfNames.S;
@@ -320,7 +320,7 @@ namespace Mivoza.Pdf.Annotations
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();
             appearanceDictionary[PdfNames.N] = appearanceStream;
-            this.DeletePackage[PdfNames.AP] = appearanceDictionary;
+            this.CosDict[PdfNames.AP] = appearanceDictionary;
 
             this.appearance = new PdfAnnotationAppearance(appearanceStream);
         }

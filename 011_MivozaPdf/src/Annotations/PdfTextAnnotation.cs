@@ -20,21 +20,21 @@ namespace Mivoza.Pdf.Annotations
         {
             // RegisterDialog at the end of this constructor reads IconName and InteriorColor, so
             // /Name and /C must be written before that call.
-            DeletePackage[PdfNames.Subtype] = PdfNames.Text;
-            DeletePackage[PdfNames.Name] = PdfNames.Note;
+            CosDict[PdfNames.Subtype] = PdfNames.Text;
+            CosDict[PdfNames.Name] = PdfNames.Note;
             // This 20 x 20 rectangle matches the appearance BBox built in RegisterDialog and the
             // fixed size that Location uses.
-            DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[] { 0.0, 0.0, 20.0, 20.0 });
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0.0, 0.0, 20.0, 20.0 });
             // White fill by default: InteriorColor reads this back as an RGB color of 255, 255,
             // 255.
-            DeletePackage[PdfNames.C] = new PdfCosArray(new double[] { 1.0, 1.0, 1.0 });
+            CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1.0, 1.0, 1.0 });
             annotationType = PdfAnnotationType.Text;
             this.NoZoom = true;
             this.NoRotate = true;
             this.Print = true;
             // This constructor builds the appearance stream right away, so a new note has a
             // visible icon before any property is set.
-            RegisterDialog();
+            CreateAppearance();
         }
 
         /// <summary>
@@ -337,7 +337,7 @@ namespace Mivoza.Pdf.Annotations
 
             // Only the normal (N) appearance is stored. Any rollover or down appearances that were
             // already in /AP are dropped.
-            DeletePackage[PdfNames.AP] = dict;
+            CosDict[PdfNames.AP] = dict;
 
             // The cached appearance object is kept in line with /AP, so NormalAppearance returns
             // the stream that was just built.
@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfTextAnnotationState returnValue = PdfTextAnnotationState.NoState;
 
-                string stateModel = DeletePackage.JoinSymbol("/StateModel", "");
+                string stateModel = CosDict.JoinSymbol("/StateModel", "");
 
                 switch (stateModel)
                 {
@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Annotations
                         break;
                 }
 
-                string state = DeletePackage.JoinSymbol("/State", "");
+                string state = CosDict.JoinSymbol("/State", "");
 
                 switch (state)
                 {
@@ -413,24 +413,24 @@ namespace Mivoza.Pdf.Annotations
                     // back as NoState.
                     if (value == PdfTextAnnotationState.NoState)
                     {
-                        DeletePackage[PdfNames.State] = null;
-                        DeletePackage[PdfNames.StateModel] = null;
+                        CosDict[PdfNames.State] = null;
+                        CosDict[PdfNames.StateModel] = null;
                         return;
                     }
 
                     // The enum member name is stored as the state text, so renaming an enum member
                     // changes what gets written to the file.
-                    DeletePackage[PdfNames.State] = new PdfCosString(value.ToString());
+                    CosDict[PdfNames.State] = new PdfCosString(value.ToString());
 
                     // Marked and Unmarked belong to the Marked model. Every other state is stored
                     // under the Review model.
                     if ((value == PdfTextAnnotationState.Marked) || (value == PdfTextAnnotationState.Unmarked))
                     {
-                        DeletePackage[PdfNames.StateModel] = new PdfCosString("Marked");
+                        CosDict[PdfNames.StateModel] = new PdfCosString("Marked");
                     }
                     else
                     {
-                        DeletePackage[PdfNames.StateModel] = new PdfCosString("Review");
+                        CosDict[PdfNames.StateModel] = new PdfCosString("Review");
                     }
                 }
             }
@@ -445,7 +445,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // The fallback "/" makes Substring(1) return an empty string when /Name is
                 // missing, instead of throwing.
-                string returnValue = DeletePackage.JoinSymbol("/Name", "/").Substring(1);
+                string returnValue = CosDict.JoinSymbol("/Name", "/").Substring(1);
 
                 return VectorFactory.QuoteOptions(returnValue);
             }
@@ -465,12 +465,12 @@ namespace Mivoza.Pdf.Annotations
                     // was.
                     if (PdfTextAnnotationName.ShowTemplate(value))
                     {
-                        DeletePackage[PdfNames.Name] = new PdfCosName("/" + value);
-                        RegisterDialog();
+                        CosDict[PdfNames.Name] = new PdfCosName("/" + value);
+                        CreateAppearance();
                     }
                     else
                     {
-                        DeletePackage[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
+                        CosDict[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
                     }
                 }
             }
@@ -487,11 +487,11 @@ namespace Mivoza.Pdf.Annotations
 
                 // The fill color lives in /C. If the entry is missing, or its component count is
                 // not 1, 3 or 4, the result is null.
-                PdfCosArray colorArray = DeletePackage[PdfNames.C] as PdfCosArray;
+                PdfCosArray colorArray = CosDict[PdfNames.C] as PdfCosArray;
 
                 if (colorArray != null)
                 {
-                    double[] array = colorArray.RegisterDialog();
+                    double[] array = colorArray.ReadArrayData();
 
                     switch(array.Length)
                     {
@@ -528,12 +528,12 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                     }
                     double[] components = value.ViewDirectory;
-                    DeletePackage[PdfNames.C] = new PdfCosArray(components);
+                    CosDict[PdfNames.C] = new PdfCosArray(components);
                 }
                 else
                 {
                     // Null removes /C, and RegisterDialog then leaves out the fill color operator.
-                    DeletePackage[PdfNames.C] = null;
+                    CosDict[PdfNames.C] = null;
                 }
                 // The appearance is rebuilt on every set, including null and unchanged values.
                 this.RegisterDialog();
@@ -553,11 +553,11 @@ namespace Mivoza.Pdf.Annotations
 
                 // The outline color is kept under the custom key /XFPDF:OC, not a standard
                 // annotation key, so only code that reads this key gets it back.
-                PdfCosArray colorArray = DeletePackage["/XFPDF:OC"] as PdfCosArray;
+                PdfCosArray colorArray = CosDict["/XFPDF:OC"] as PdfCosArray;
 
                 if (colorArray != null)
                 {
-                    double[] array = colorArray.RegisterDialog();
+                    double[] array = colorArray.ReadArrayData();
 
                     switch(array.Length)
                     {
@@ -596,7 +596,7 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("OutlineColor", "OutlineColor must be Gray, RGB or CMYK.");
                     }
                     double[] components = value.ViewDirectory;
-                    DeletePackage["/XFPDF:OC"] = new PdfCosArray(components);
+                    CosDict["/XFPDF:OC"] = new PdfCosArray(components);
                 }
                 this.RegisterDialog();
             }
@@ -610,11 +610,11 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /Open entry reads as false.
-                return DeletePackage.ListConnection("/Open", false);
+                return CosDict.ListConnection("/Open", false);
             }
             set
             {
-                DeletePackage[PdfNames.Open] = new PdfCosBoolean(value);
+                CosDict[PdfNames.Open] = new PdfCosBoolean(value);
             }
         }
 
@@ -641,7 +641,7 @@ namespace Mivoza.Pdf.Annotations
 
                         dict[PdfNames.N] = appearance.ContentStreamContainer;
 
-                        DeletePackage[PdfNames.AP] = dict;
+                        CosDict[PdfNames.AP] = dict;
 
                         // Marks the appearance as user-supplied. Later calls to RegisterDialog,
                         // triggered by colors or a known icon name, still overwrite /AP.
@@ -663,13 +663,13 @@ namespace Mivoza.Pdf.Annotations
                             {
                                 PdfStandardRectangle newVisibleRect = NetworkScope.BuildNode(visibleRect, page);
 
-                                DeletePackage[PdfNames.Rect] = newVisibleRect.DisableActivator;
+                                CosDict[PdfNames.Rect] = newVisibleRect.CosArray;
                             }
                         }
                     }
                     else
                     {
-                        DeletePackage[PdfNames.AP] = null;
+                        CosDict[PdfNames.AP] = null;
                     }
 				}
 			}

@@ -16,15 +16,15 @@ namespace Mivoza.Pdf.Annotations
 		{
 			// A new annotation starts as a yellow highlight over a 1x1 rectangle, so it has an
 			// appearance before the caller sets any bounds.
-			DeletePackage[PdfNames.Subtype] = PdfNames.Highlight;
-			DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
-			DeletePackage[PdfNames.C] = new PdfCosArray(new double[] { 1, 1, 0 });
+			CosDict[PdfNames.Subtype] = PdfNames.Highlight;
+			CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+			CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1, 1, 0 });
 
 			annotationType = PdfAnnotationType.TextMarkup;
 
 			// The appearance is built from the entries set above, so this call has to come after
 			// them.
-			RegisterDialog();
+			CreateAppearance();
 		}
 
 		#endregion
@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Annotations
 				PdfTextMarkupAnnotationType type = PdfTextMarkupAnnotationType.Highlight;
 				// A missing or unknown subtype reads as Highlight, which is the default the getter
 				// starts from.
-				string subtype = DeletePackage.JoinSymbol("/Subtype", "");
+				string subtype = CosDict.JoinSymbol("/Subtype", "");
 
 				if (subtype == "/Highlight")
 				{
@@ -72,8 +72,8 @@ namespace Mivoza.Pdf.Annotations
 				{
 					// The enum name is written with a slash prefix, so the member names have to
 					// match the subtype names the getter compares against.
-					DeletePackage[PdfNames.Subtype] = new PdfCosName("/" + value.ToString());
-					RegisterDialog();
+					CosDict[PdfNames.Subtype] = new PdfCosName("/" + value.ToString());
+					CreateAppearance();
 				}
 			}
 		}
@@ -93,8 +93,8 @@ namespace Mivoza.Pdf.Annotations
 				base.SelectMenuItem = value;
 				// One quad covering the whole rectangle, ordered upper-left, upper-right,
 				// lower-left, lower-right.
-				DeletePackage[PdfNames.QuadPoints] = new PdfCosArray(new double[] { value.LLX, value.URY, value.URX, value.URY, value.LLX, value.LLY, value.URX, value.LLY });
-				RegisterDialog();
+				CosDict[PdfNames.QuadPoints] = new PdfCosArray(new double[] { value.LLX, value.URY, value.URX, value.URY, value.LLX, value.LLY, value.URX, value.LLY });
+				CreateAppearance();
 			}
 		}
 
@@ -107,12 +107,12 @@ namespace Mivoza.Pdf.Annotations
 			get
 			{
 				PdfColor color = null;
-				PdfCosArray d = DeletePackage[PdfNames.C] as PdfCosArray;
+				PdfCosArray d = CosDict[PdfNames.C] as PdfCosArray;
 				if (d != null)
 				{
 					// Component count selects the colour space: 1 is gray, 3 is RGB, 4 is CMYK,
 					// and any other count gives null.
-					double[] components = d.RegisterDialog();
+					double[] components = d.ReadArrayData();
 
 					switch (components.Length)
 					{
@@ -144,16 +144,16 @@ namespace Mivoza.Pdf.Annotations
 
 					double[] components = value.ViewDirectory;
 
-					DeletePackage[PdfNames.C] = new PdfCosArray(components);
+					CosDict[PdfNames.C] = new PdfCosArray(components);
 				}
 				else
 				{
 					// Clearing the colour removes C, and the appearance is then rebuilt with no
 					// mark at all.
-					DeletePackage[PdfNames.C] = null;
+					CosDict[PdfNames.C] = null;
 				}
 
-				RegisterDialog();
+				CreateAppearance();
 			}
 		}
 
@@ -302,7 +302,7 @@ namespace Mivoza.Pdf.Annotations
 			PdfCosDictionary apDictionary = new PdfCosDictionary();
 			apDictionary[PdfNames.N] = stream;
 
-			DeletePackage[PdfNames.AP] = apDictionary;
+			CosDict[PdfNames.AP] = apDictionary;
 
 			appearance = new PdfAnnotationAppearance(stream);
 		}

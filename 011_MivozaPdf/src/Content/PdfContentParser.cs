@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Content
 
                 // A negative length means the tokenizer rejected the input, and the whole parse is
                 // aborted with an exception.
-                tokenLength = logID.DisconnectEditor.FormatCondition(workBuffer, out lineType);
+                tokenLength = logID.Tokenizer.FormatCondition(workBuffer, out lineType);
                 if (tokenLength < 0)
                 {
                     throw new PdfInvalidPageContentException("Invalid token in page content stream.");
@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Content
                         objectOperandList.Add(operand);
                         break;
                     case StoreLoader.nextOutput:
-                        operand = logID.CleanWindow(workBuffer, 0, 0);
+                        operand = logID.ParseDictionary(workBuffer, 0, 0);
                         objectOperandList.Add(operand);
                         break;
                     case StoreLoader.rootNames:
@@ -812,18 +812,18 @@ namespace Mivoza.Pdf.Content
         {
             if (imageDictionary == null)
             {
-                imageDictionary = logID.CleanWindow(workBuffer, 0, 0);
+                imageDictionary = logID.ParseDictionary(workBuffer, 0, 0);
             }
 
             // One whitespace byte after ID, or a CR LF pair, separates the keyword from the image
             // data and is not part of it.
-            int b = logID.BuildNode.Peek();
+            int b = logID.Stream.Peek();
             if (b == '\r' || b == '\n' || b == ' ')
             {
-                logID.BuildNode.ReadByte();
-                if (logID.BuildNode.Peek() == '\n')
+                logID.Stream.ReadByte();
+                if (logID.Stream.Peek() == '\n')
                 {
-                    b = logID.BuildNode.ReadByte();
+                    b = logID.Stream.ReadByte();
                 }
             }
 
@@ -895,19 +895,19 @@ namespace Mivoza.Pdf.Content
 
             if (decodeImageData == true)
             {
-                imageStream.InternalStream = logID.BuildNode;
+                imageStream.InternalStream = logID.Stream;
                 imageStream.FindAddin = true;
-                long imageDataStartPosition = logID.BuildNode.Position;
+                long imageDataStartPosition = logID.Stream.Position;
                 visualImage = PdfImageDecoder.Decode(imageStream, true, true, null);
-                long imageDataEndPosition = logID.BuildNode.Position;
+                long imageDataEndPosition = logID.Stream.Position;
                 // If the decoder did not move the shared reader, the data length is skipped by
                 // hand so the EI search starts after the image bytes.
                 if (imageDataStartPosition == imageDataEndPosition)
                 {
-                    logID.BuildNode.Position = logID.BuildNode.Position + visualImage.ImageStream.Length;
+                    logID.Stream.Position = logID.Stream.Position + visualImage.ImageStream.Length;
                 }
 
-                b = logID.BuildNode.Peek();
+                b = logID.Stream.Peek();
                 // If the next byte is I, the E is treated as already read, with a space before it,
                 // so the loop below can match EI.
                 if (b == 'I')
@@ -918,7 +918,7 @@ namespace Mivoza.Pdf.Content
                 else if (b == 'E')
                 {
                     prevByte = ' ';
-                    logID.BuildNode.ReadByte();
+                    logID.Stream.ReadByte();
                 }
             }
             else if (imageStream[PdfNames.Filter] == null)
@@ -957,7 +957,7 @@ namespace Mivoza.Pdf.Content
                         break;
                 }
 
-                logID.BuildNode.Position += (imageSizeInBytes * heightSize);
+                logID.Stream.Position += (imageSizeInBytes * heightSize);
                 b = ' ';
             }
 
@@ -966,8 +966,8 @@ namespace Mivoza.Pdf.Content
             {
                 if (b == 'E')
                 {
-                    b = logID.BuildNode.ReadByte();
-                    if (b == 'I' && VectorFactory.DisconnectDockingPane(logID.BuildNode.Peek()) &&
+                    b = logID.Stream.ReadByte();
+                    if (b == 'I' && VectorFactory.DisconnectDockingPane(logID.Stream.Peek()) &&
                         (VectorFactory.DisconnectDockingPane(prevByte) || prevByte == '>' || prevByte == '~'))
                     {
                         break;
@@ -975,7 +975,7 @@ namespace Mivoza.Pdf.Content
                 }
 
                 prevByte = b;
-                b = logID.BuildNode.ReadByte();
+                b = logID.Stream.ReadByte();
             }
 
             return visualImage;

@@ -179,16 +179,16 @@ namespace Mivoza.Pdf.Core
 
 				if (obj != null)
 				{
-					if (obj.CleanWindow != null)
+					if (obj.ObjectEncryptionKey != null)
 					{
-						result = obj.CleanWindow;
+						result = obj.ObjectEncryptionKey;
 					}
 					else
 					{
 						var reference = new PdfCosIndirectReference((Int32)objectNumber, 0);
 						result = mPdfStructure.NavigateGroup(reference, mSecurityHandler);
 
-						obj.CleanWindow = result;
+						obj.ObjectEncryptionKey = result;
 					}
 				}
 			}
@@ -240,7 +240,7 @@ namespace Mivoza.Pdf.Core
 
 				var rect = new PdfStandardRectangle(p1.X, p1.Y, p2.X, p2.Y);
 
-				page[PdfNames.CropBox] = rect.DisableActivator;
+				page[PdfNames.CropBox] = rect.CosArray;
 			}
 
 			var pageContent = new PdfPageContent(page);
@@ -419,7 +419,7 @@ namespace Mivoza.Pdf.Core
 						var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 						if (reference != null)
 						{
-							var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
+							var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 							if (pageNumber >= 0)
 							{
@@ -444,7 +444,7 @@ namespace Mivoza.Pdf.Core
 
 								if (reference != null)
 								{
-									var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
+									var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 									if (pageNumber >= 0)
 									{
@@ -489,7 +489,7 @@ namespace Mivoza.Pdf.Core
 					var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
-						var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
+						var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 						if (pageNumber >= 0)
 						{
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Core
 					var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
-						var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
+						var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 						if (pageNumber >= 0)
 						{
@@ -572,7 +572,7 @@ namespace Mivoza.Pdf.Core
 							var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
 							if (reference != null)
 							{
-								var pageNumber = mPdfStructure.ReplaceForm(reference.DisableConfig);
+								var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 								if (pageNumber >= 0)
 								{
@@ -845,7 +845,7 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				mDocumentInformation.DisposeActivator(writer, mDocumentInformation.DisableConfig);
+				mDocumentInformation.Save(writer, mDocumentInformation.DisableConfig);
 			}
 
 			// The encryption dictionary is written with a no-op handler so its own strings stay
@@ -854,7 +854,7 @@ namespace Mivoza.Pdf.Core
 			{
 				activeHandler = writer.ListAspect;
 				writer.ListAspect = new ViewList();
-				mEncryptionDictionary.DisposeActivator(writer, mEncryptionDictionary.DisableConfig);
+				mEncryptionDictionary.Save(writer, mEncryptionDictionary.DisableConfig);
 				writer.ListAspect = activeHandler;
 			}
 
@@ -961,7 +961,7 @@ namespace Mivoza.Pdf.Core
 				}
 
 				trailer[PdfNames.ID] = idArray;
-				trailer.DisposeActivator(writer, 0);
+				trailer.Save(writer, 0);
 			}
 			else
 			{
@@ -995,7 +995,7 @@ namespace Mivoza.Pdf.Core
 				// The xref stream itself must never be encrypted, so a no-op handler is installed
 				// just before it is written.
 				writer.ListAspect = new ViewList();
-				xrefStream.DisposeActivator(writer, 0);
+				xrefStream.Save(writer, 0);
 			}
 
 			TextFileStack.BuildNode(writer.CleanWindow, "\r\nstartxref\r\n");
@@ -1058,14 +1058,14 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				mDocumentInformation.DisposeActivator(writer, mDocumentInformation.DisableConfig);
+				mDocumentInformation.Save(writer, mDocumentInformation.DisableConfig);
 			}
 
 			if (mEncryptionDictionary != null)
 			{
 				var activeHandler = writer.ListAspect;
 				writer.ListAspect = new ViewList();
-				mEncryptionDictionary.DisposeActivator(writer, mEncryptionDictionary.DisableConfig);
+				mEncryptionDictionary.Save(writer, mEncryptionDictionary.DisableConfig);
 				writer.ListAspect = activeHandler;
 			}
 
@@ -1133,7 +1133,7 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				mDocumentInformation.DisposeActivator(writer, mDocumentInformation.DisableConfig);
+				mDocumentInformation.Save(writer, mDocumentInformation.DisableConfig);
 			}
 
 			foreach (var kvp in objects)

@@ -20,11 +20,11 @@ namespace Mivoza.Pdf.Forms
             {
                 // A missing calculation order array is created on the form at once, so the form
                 // always has one while this collection exists.
-                PdfCosArray array = form.ListAspect[PdfNames.CO] as PdfCosArray;
+                PdfCosArray array = form.Root[PdfNames.CO] as PdfCosArray;
                 if (array == null)
                 {
                     array = new PdfCosArray();
-                    form.ListAspect[PdfNames.CO] = array;
+                    form.Root[PdfNames.CO] = array;
                 }
             }
         }
@@ -40,16 +40,16 @@ namespace Mivoza.Pdf.Forms
             // both lists.
             if (base.IndexOf(newItem) == -1)
             {
-                PdfCosArray array = form.ListAspect[PdfNames.CO] as PdfCosArray;
+                PdfCosArray array = form.Root[PdfNames.CO] as PdfCosArray;
                 if (array == null)
                 {
                     array = new PdfCosArray();
-                    form.ListAspect[PdfNames.CO] = array;
+                    form.Root[PdfNames.CO] = array;
                 }
                 base.InsertItem(index, newItem);
                 // The stored array is updated at the same index as the list, so both stay in the
                 // same order.
-                array.Insert(index, newItem.ToggleImage);
+                array.Insert(index, newItem.FieldDictionary);
             }
         }
 
@@ -61,14 +61,14 @@ namespace Mivoza.Pdf.Forms
         protected override void SetItem(int index, PdfField newItem)
         {
             base.SetItem(index, newItem);
-            PdfCosArray array = form.ListAspect[PdfNames.CO] as PdfCosArray;
+            PdfCosArray array = form.Root[PdfNames.CO] as PdfCosArray;
             if (array == null)
             {
                 array = new PdfCosArray();
-                form.ListAspect[PdfNames.CO] = array;
+                form.Root[PdfNames.CO] = array;
             }
             // The array entry is replaced at the same index to keep it in step with the list.
-            array[index] = newItem.ToggleImage;
+            array[index] = newItem.FieldDictionary;
         }
 
         /// <summary>
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Forms
         protected override void RemoveItem(int index)
         {
             base.RemoveItem(index);
-            PdfCosArray array = form.ListAspect[PdfNames.CO] as PdfCosArray;
+            PdfCosArray array = form.Root[PdfNames.CO] as PdfCosArray;
             // This assumes the array is present; after Clear it is removed, and a removal then
             // fails with a null reference.
             array.RemoveAt(index);
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Forms
         {
             // Clearing drops the stored array altogether instead of emptying it; a later insert
             // creates a new one.
-            form.ListAspect[PdfNames.CO] = null;
+            form.Root[PdfNames.CO] = null;
             base.ClearItems();
         }
     }

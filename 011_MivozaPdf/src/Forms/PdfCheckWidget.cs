@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Forms
 			exportValue = "Yes";
 			optionIndex = -1;
 
-			PdfCosDictionary apCosDictionary = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+			PdfCosDictionary apCosDictionary = CosDict[PdfNames.AP] as PdfCosDictionary;
 
 			if (apCosDictionary != null)
 			{
@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Forms
 						{
 							exportValue = VectorFactory.QuoteOptions(key.Substring(1));
 
-							PdfCosDictionary formFieldParent = DeletePackage[PdfNames.Parent] as PdfCosDictionary;
+							PdfCosDictionary formFieldParent = CosDict[PdfNames.Parent] as PdfCosDictionary;
 
 							if (formFieldParent == null)
 							{
@@ -128,17 +128,17 @@ namespace Mivoza.Pdf.Forms
 		{
 			get
 			{
-				return DeletePackage.JoinSymbol("/AS", "/Off");
+				return CosDict.JoinSymbol("/AS", "/Off");
 			}
 			set
 			{
 				if (value != this.PrintToolbar)
 				{
-					DeletePackage[PdfNames.AS] = new PdfCosName(value);
+					CosDict[PdfNames.AS] = new PdfCosName(value);
 
-					if (DeletePackage.JoinSymbol("/V", "") != "")
+					if (CosDict.JoinSymbol("/V", "") != "")
 					{
-						DeletePackage[PdfNames.V] = new PdfCosName(value);
+						CosDict[PdfNames.V] = new PdfCosName(value);
 					}
 				}
 			}
@@ -159,7 +159,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				PdfCheckStyle checkStyle = PdfCheckStyle.Unknown;
 
-				PdfCosDictionary mkCosDictionary = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+				PdfCosDictionary mkCosDictionary = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 				if (mkCosDictionary != null)
 				{
@@ -202,12 +202,12 @@ namespace Mivoza.Pdf.Forms
 				// regenerated afterwards in either case.
 				if (value != PdfCheckStyle.Unknown)
 				{
-					PdfCosDictionary mkCosDictionary = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+					PdfCosDictionary mkCosDictionary = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 					if (mkCosDictionary == null)
 					{
 						mkCosDictionary = new PdfCosDictionary();
-						DeletePackage[PdfNames.MK] = mkCosDictionary;
+						CosDict[PdfNames.MK] = mkCosDictionary;
 					}
 
 					string checkSymbol = "4";
@@ -241,7 +241,7 @@ namespace Mivoza.Pdf.Forms
 				}
 				else
 				{
-					PdfCosDictionary mkCosDictionary = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+					PdfCosDictionary mkCosDictionary = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 					if (mkCosDictionary != null)
 					{
@@ -249,11 +249,11 @@ namespace Mivoza.Pdf.Forms
 
 						if (mkCosDictionary.Count == 0)
 						{
-							DeletePackage[PdfNames.MK] = null;
+							CosDict[PdfNames.MK] = null;
 						}
 					}
 				}
-				RegisterDialog();
+				CreateAppearance();
 			}
 		}
 
@@ -287,7 +287,7 @@ namespace Mivoza.Pdf.Forms
 
 					this.exportValue = value;
 
-					PdfCosDictionary apCosDictionary = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+					PdfCosDictionary apCosDictionary = CosDict[PdfNames.AP] as PdfCosDictionary;
 
 					if (apCosDictionary != null)
 					{
@@ -334,7 +334,7 @@ namespace Mivoza.Pdf.Forms
 
 				// The value lives on the field dictionary. When the widget dictionary has no /T,
 				// it is a kid, and /V is written on its /Parent instead.
-				PdfCosDictionary formFieldDictionary = this.Field.ToggleImage;
+				PdfCosDictionary formFieldDictionary = this.Field.FieldDictionary;
 
 				if (formFieldDictionary.JoinSymbol("/T", "") == "")
 				{
@@ -541,12 +541,12 @@ namespace Mivoza.Pdf.Forms
 
 			if (stateAppearance != null)
 			{
-				PdfCosDictionary apCosDictionary = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+				PdfCosDictionary apCosDictionary = CosDict[PdfNames.AP] as PdfCosDictionary;
 
 				if (apCosDictionary == null)
 				{
 					apCosDictionary = new PdfCosDictionary();
-					DeletePackage[PdfNames.AP] = apCosDictionary;
+					CosDict[PdfNames.AP] = apCosDictionary;
 				}
 
 				PdfCosDictionary normalAppearancesCosDictionary = apCosDictionary[appearanceSetting] as PdfCosDictionary;
@@ -561,7 +561,7 @@ namespace Mivoza.Pdf.Forms
 			}
 			else
 			{
-				PdfCosDictionary apCosDictionary = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+				PdfCosDictionary apCosDictionary = CosDict[PdfNames.AP] as PdfCosDictionary;
 
 				if (apCosDictionary != null)
 				{
@@ -590,7 +590,7 @@ namespace Mivoza.Pdf.Forms
 		/// </summary>
 		internal override void SortComponent()
 		{
-			PdfCosDictionary apCosDictionary = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+			PdfCosDictionary apCosDictionary = CosDict[PdfNames.AP] as PdfCosDictionary;
 
 			if (apCosDictionary != null)
 			{
@@ -727,7 +727,7 @@ namespace Mivoza.Pdf.Forms
 			this.CheckedStateNormalAppearance = new PdfAnnotationAppearance(width, height);
 			this.CheckedStateNormalAppearance.Graphics.DisconnectEditor();
 
-			PdfCosArray matrix = OpenPage();
+			PdfCosArray matrix = CreateMatrix();
 
 			// Uses the backing fields directly, because the property setters above have already
 			// stored the new appearances under their state names.
@@ -775,19 +775,19 @@ namespace Mivoza.Pdf.Forms
 			{
 				int savedColor = borderColor.DisableView(doubleBuffer, 0);
 
-				StoreSite.CloneXmlFile(stateAppearance.Graphics.ExitDrive.InternalStream, borderColor.ColorSpace.SelectProcess);
+				StoreSite.CloneXmlFile(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
 
-				StoreSite.ReduceStore(stateAppearance.Graphics.ExitDrive.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
+				StoreSite.ReduceStore(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
 
-				StoreSite.PrintConnection(stateAppearance.Graphics.ExitDrive.InternalStream, borderColor.ColorSpace.SelectProcess);
+				StoreSite.PrintConnection(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
 
-				StoreSite.AttachPane(stateAppearance.Graphics.ExitDrive.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
+				StoreSite.AttachPane(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
 
 				switch (this.CheckStyle)
 				{
 					case PdfCheckStyle.Check:
 					{
-						var stack = stateAppearance.Graphics.ExitDrive.InternalStream;
+						var stack = stateAppearance.Graphics.ContentStream.InternalStream;
 						// These four matrices place the fixed glyph path. Translate to the
 						// top-left of the box, scale the path's nominal extent (11.83 x 11.426) to
 						// the box, shift by the path's own origin, then flip the y axis. Changing
@@ -797,45 +797,45 @@ namespace Mivoza.Pdf.Forms
 						StoreSite.TestPciture(stack, 1, 0, 0, 1, -1.3007813, 1.4000387);
 						StoreSite.TestPciture(stack, 1, 0, 0, -1, 0, 0);
 						string checkPath = "12.867188 1.4000387 m 13.130859 1.85707 l 11.414063 3.0699606 9.8232422 4.6051168 8.3583984 6.4625387 c 6.8935547 8.3199606 5.8359375 10.139297 5.1855469 11.920547 c 4.7988281 12.175429 l 4.4648438 12.392226 4.1777344 12.609023 3.9375 12.82582 c 3.8964844 12.614882 3.7822266 12.275039 3.5947266 11.806289 c 3.3925781 11.305312 l 2.953125 10.221328 2.5825195 9.4640036 2.2807617 9.0333395 c 1.9790039 8.6026754 1.6523438 8.3697653 1.3007813 8.334609 c 1.7753906 7.9010153 2.1884766 7.6842184 2.5400391 7.6842184 c 3.0263672 7.6842184 3.5595703 8.3375387 4.1396484 9.6441793 c 4.4560547 10.347304 l 5.4931641 8.4898825 6.7456055 6.778945 8.2133789 5.2144918 c 9.6811523 3.6500387 11.232422 2.3785543 12.867188 1.4000387 c f ";
-						TextFileStack.BuildNode(stateAppearance.Graphics.ExitDrive.InternalStream, checkPath);
+						TextFileStack.BuildNode(stateAppearance.Graphics.ContentStream.InternalStream, checkPath);
 						break;
 					}
 					case PdfCheckStyle.Circle:
 					{
-						StoreSite.FreeIcon(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
-						StoreSite.PublishProcess(stateAppearance.Graphics.ExitDrive.InternalStream);
+						StoreSite.FreeIcon(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
+						StoreSite.PublishProcess(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Cross:
 					{
 						// Draws two diagonals corner to corner with line width 1 and strokes them,
 						// so the cross fills the inset box.
-						StoreSite.GenerateTemplate(stateAppearance.Graphics.ExitDrive.InternalStream, 1);
-						StoreSite.ResolveBookmark(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.URX, boundingBox.URY);
-						StoreSite.ResolveBookmark(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX, boundingBox.URY, boundingBox.URX, boundingBox.LLY);
-						StoreSite.EditSelection(stateAppearance.Graphics.ExitDrive.InternalStream);
+						StoreSite.GenerateTemplate(stateAppearance.Graphics.ContentStream.InternalStream, 1);
+						StoreSite.ResolveBookmark(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.URX, boundingBox.URY);
+						StoreSite.ResolveBookmark(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.URY, boundingBox.URX, boundingBox.LLY);
+						StoreSite.EditSelection(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Diamond:
 					{
 						// Draws the four edge midpoints of the box as a closed path, filled in the
 						// text colour.
-						StoreSite.CleanDevice(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX, boundingBox.LLY + boundingBox.Height / 2);
-						StoreSite.ProcessStub(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.URY);
-						StoreSite.ProcessStub(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.URX, boundingBox.LLY + boundingBox.Height / 2);
-						StoreSite.ProcessStub(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.LLY);
-						StoreSite.PublishProcess(stateAppearance.Graphics.ExitDrive.InternalStream);
+						StoreSite.CleanDevice(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY + boundingBox.Height / 2);
+						StoreSite.ProcessStub(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.URY);
+						StoreSite.ProcessStub(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.URX, boundingBox.LLY + boundingBox.Height / 2);
+						StoreSite.ProcessStub(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.LLY);
+						StoreSite.PublishProcess(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Square:
 					{
-						StoreSite.ListPciture(stateAppearance.Graphics.ExitDrive.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
-						StoreSite.PublishProcess(stateAppearance.Graphics.ExitDrive.InternalStream);
+						StoreSite.ListPciture(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
+						StoreSite.PublishProcess(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Star:
 					{
-						var stack = stateAppearance.Graphics.ExitDrive.InternalStream;
+						var stack = stateAppearance.Graphics.ContentStream.InternalStream;
 						StoreSite.TestPciture(stack, 1, 0, 0, 1, boundingBox.LLX, boundingBox.URY);
 						// This uses the same placement as Check, with the star path's own extent
 						// (11.9 x 11.324) and origin.
@@ -843,7 +843,7 @@ namespace Mivoza.Pdf.Forms
 						StoreSite.TestPciture(stack, 1, 0, 0, 1, -1.7688802, 3.052578);
 						StoreSite.TestPciture(stack, 1, 0, 0, -1, 0, 0);
 						string checkPath = "7.71875 3.052578 m 9.1236982 7.3774481 l 13.66862 7.3774481 l 9.9954424 10.051928 l 11.400391 14.376797 l 7.71875 11.702318 l 4.0371094 14.376797 l 5.4420571 10.051928 l 1.7688802 7.3774481 l 6.3138022 7.3774481 l f";
-						TextFileStack.BuildNode(stateAppearance.Graphics.ExitDrive.InternalStream, checkPath);
+						TextFileStack.BuildNode(stateAppearance.Graphics.ContentStream.InternalStream, checkPath);
 						break;
 					}
 				}

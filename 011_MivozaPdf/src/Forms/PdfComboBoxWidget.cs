@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Forms
 
             NormalAppearance.Graphics.DisconnectEditor();
 
-            PdfCosArray matrix = OpenPage();
+            PdfCosArray matrix = CreateMatrix();
 
             appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
 
@@ -78,9 +78,9 @@ namespace Mivoza.Pdf.Forms
             double[] margins = ResolveAssembly(appearance, false);
 
 
-            StoreSite.ListPciture(appearance.Graphics.ExitDrive.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
+            StoreSite.ListPciture(appearance.Graphics.ContentStream.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
 
-            StoreSite.DisableReference(appearance.Graphics.ExitDrive.InternalStream);
+            StoreSite.DisableReference(appearance.Graphics.ContentStream.InternalStream);
 
             // With no font or no selection only the frame is drawn, and DR and DA are left as they
             // were.
@@ -89,22 +89,22 @@ namespace Mivoza.Pdf.Forms
                 return;
             }
 
-            PdfCosDictionary resources = DeletePackage[PdfNames.DR] as PdfCosDictionary;
+            PdfCosDictionary resources = CosDict[PdfNames.DR] as PdfCosDictionary;
 
             if (resources == null)
             {
                 resources = new PdfCosDictionary();
-                DeletePackage[PdfNames.DR] = resources;
+                CosDict[PdfNames.DR] = resources;
             }
 
             // A new font dictionary replaces any earlier one, so DR ends up holding only this
             // font.
             PdfCosDictionary fonts = new PdfCosDictionary();
             resources[PdfNames.Font] = fonts;
-            fonts[Font.DisposeActivator] = Font.AttachPane;
+            fonts[Font.DisposeActivator] = Font.CosDictionary;
             string defaultAppearance = SortMethod(Font, TextColor);
 
-            DeletePackage[PdfNames.DA] = new PdfCosString(defaultAppearance);
+            CosDict[PdfNames.DA] = new PdfCosString(defaultAppearance);
 
             PdfCosDictionary appearanceResources = appearance.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Forms
                 appearanceResources[PdfNames.Font] = appearanceFonts;
             }
 
-            appearanceFonts[Font.DisposeActivator] = Font.AttachPane;
+            appearanceFonts[Font.DisposeActivator] = Font.CosDictionary;
 
             PdfCosArray procSet = new PdfCosArray();
             procSet.Add(PdfNames.PDF);
@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Forms
 
             appearanceResources[PdfNames.ProcSet] = procSet;
 
-            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "/Tx BMC\nBT\n");
+            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
             string fontSetting = SortMethod(Font, TextColor);
 
             // A size of 0 means auto size; the text is drawn at 10 points and the size goes back
@@ -145,12 +145,12 @@ namespace Mivoza.Pdf.Forms
                 Font.Size = 0;
             }
 
-            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, fontSetting);
-            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "\n");
+            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontSetting);
+            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
 
             // Puts the text in the middle of the box height; when the font is taller than the box
             // the baseline is set to 1, which keeps it on the box.
-            double textY = (height - Font.DisableView) / 2;
+            double textY = (height - Font.Extra) / 2;
 
             if (textY < 0)
             {
@@ -160,17 +160,17 @@ namespace Mivoza.Pdf.Forms
             // The text starts twice the left inset in from the edge, and never less than 2 units.
             double textX = System.Math.Max(margins[0] * 2, 2);
 
-            TextFileStack.ExitDrive(appearance.Graphics.ExitDrive.InternalStream, new double[] { textX, textY });
+            TextFileStack.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
 
-            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "Td\n");
+            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
 
 
-            byte[] textBytes = Font.PrintMethod(ReplaceQueue.SelectedItem.Name);
+            byte[] textBytes = Font.InternalEncodeString(ReplaceQueue.SelectedItem.Name);
 
-            appearance.Graphics.ExitDrive.InternalStream.Write(textBytes, 0, textBytes.Length);
+            appearance.Graphics.ContentStream.InternalStream.Write(textBytes, 0, textBytes.Length);
 
-            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, " Tj\n");
-            TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "ET\nEMC\n");
+            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
 
             appearance.Graphics.CompressAndClose();
         }

@@ -53,7 +53,7 @@ public class PdfField
                 bool firstIteration = true;
                 while(true)
                 {
-                    string partialFieldName = fieldDictionary.GetDirectString("/T", "");
+                    string partialFieldName = fieldDictionary.JoinSymbol("/T", "");
                     if(partialFieldName == "" && !firstIteration)
                     {
                         break;
@@ -235,7 +235,7 @@ public class PdfField
         {
             get
             {
-                return _Dictionary.GetDirectString("/TU", null);
+                return _Dictionary.JoinSymbol("/TU", null);
             }
             set
             {
@@ -256,7 +256,7 @@ public class PdfField
         {
             get
             {
-                return _Dictionary.GetDirectString("/TM", null);
+                return _Dictionary.JoinSymbol("/TM", null);
             }
             set
             {
@@ -398,7 +398,7 @@ public class PdfField
         }
         protected virtual object GetFieldValue()
         {
-            return _Dictionary.GetDirectString("/V", "");
+            return _Dictionary.JoinSymbol("/V", "");
         }
         protected virtual void SetFieldValue(object value)
         {
@@ -410,7 +410,7 @@ public class PdfField
         }
         protected virtual object GetFieldDefaultValue()
         {
-            return _Dictionary.GetDirectString("/DV", "");
+            return _Dictionary.JoinSymbol("/DV", "");
         }
         protected virtual void SetFieldDefaultValue(object value)
         {
@@ -429,7 +429,7 @@ public class PdfField
         /// </summary>
         internal void FlattenField()
         {
-            string subtype = _Dictionary.GetDirectString("/Subtype", "");
+            string subtype = _Dictionary.JoinSymbol("/Subtype", "");
             if(subtype == "/Widget")
             {
                 int widgetIndex = -1;
@@ -474,7 +474,7 @@ public class PdfField
         /// </summary>
         internal void InitializeField()
         {
-            string subtype = _Dictionary.GetDirectString("/Subtype", "");
+            string subtype = _Dictionary.JoinSymbol("/Subtype", "");
             if(subtype == "/Widget")
             {
                 PdfFieldWidget fieldWidget = CreateWidget(_Dictionary);
@@ -772,15 +772,15 @@ if(value != DefaultValue)
 // are applied last, by the base call.
 bool readOnly = ReadOnly;
 ReadOnly = false;
-if(detail.ExportValue.Length > 0)
+if(detail.Value.Length > 0)
             {
                 int offset = 0;
                 // A leading slash is stripped, so "/Yes" is matched as "Yes".
-                if(detail.ExportValue.StartsWith("/"))
+                if(detail.Value.StartsWith("/"))
                 {
                     offset = 1;
                 }
-                Value = detail.ExportValue.Substring(offset);
+                Value = detail.Value.Substring(offset);
             }
             ReadOnly = readOnly;
             base.ApplyFieldDetail(detail);

@@ -30,12 +30,12 @@ namespace Mivoza.Pdf.Forms
 
             if (form != null)
             {
-                PdfCosArray fields = form.ListAspect[PdfNames.Fields] as PdfCosArray;
+                PdfCosArray fields = form.Root[PdfNames.Fields] as PdfCosArray;
 
                 if (fields == null)
                 {
                     fields = new PdfCosArray();
-                    form.ListAspect[PdfNames.Fields] = fields;
+                    form.Root[PdfNames.Fields] = fields;
                 }
             }
         }
@@ -112,8 +112,8 @@ namespace Mivoza.Pdf.Forms
             // new field itself is not stored.
             if (this[newItem.Name] != null)
             {
-                newItem.PrintMethod();
-                this[newItem.Name].PrintMethod();
+                newItem.InitializeField();
+                this[newItem.Name].InitializeField();
 
                 for (int i = 0; i < newItem.Widgets.Count; i++)
                 {
@@ -133,8 +133,8 @@ namespace Mivoza.Pdf.Forms
 
                 if (documentField != null)
                 {
-                    newItem.PrintMethod();
-                    documentField.PrintMethod();
+                    newItem.InitializeField();
+                    documentField.InitializeField();
 
                     for (int i = 0; i < newItem.Widgets.Count; i++)
                     {
@@ -260,7 +260,7 @@ namespace Mivoza.Pdf.Forms
 
                 for (int j = 0; j < widgets.Count; j++)
                 {
-                    if (widgets[j].DeletePackage == dictionary)
+                    if (widgets[j].CosDict == dictionary)
                     {
                         return widgets[j];
                     }

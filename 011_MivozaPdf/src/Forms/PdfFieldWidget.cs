@@ -24,11 +24,11 @@ namespace Mivoza.Pdf.Forms
 
 		internal PdfFieldWidget()
 		{
-			DeletePackage[PdfNames.Subtype] = PdfNames.Widget;
+			CosDict[PdfNames.Subtype] = PdfNames.Widget;
 			PdfCosDictionary borderStyleDict = new PdfCosDictionary();
 			borderStyleDict[PdfNames.S] = PdfNames.S;
 			borderStyleDict[PdfNames.W] = new PdfCosNumber(1.0);
-			DeletePackage[PdfNames.BS] = borderStyleDict;
+			CosDict[PdfNames.BS] = borderStyleDict;
 			annotationType = PdfAnnotationType.Widget;
 		}
 
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				PdfColor color = null;
 
-				PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+				PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 				if (mkDict != null)
 				{
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Forms
 
 					if (bcArray != null)
 					{
-						double[] values = bcArray.RegisterDialog();
+						double[] values = bcArray.ReadArrayData();
 
 						switch (values.Length)
 						{
@@ -134,12 +134,12 @@ namespace Mivoza.Pdf.Forms
 						throw new ArgumentOutOfRangeException("BorderColor", "BorderColor must be Gray, RGB or CMYK.");
 					}
 
-					PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+					PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 					if (mkDict == null)
 					{
 						mkDict = new PdfCosDictionary();
-						DeletePackage[PdfNames.MK] = mkDict;
+						CosDict[PdfNames.MK] = mkDict;
 					}
 
 					double[] values = value.ViewDirectory;
@@ -148,7 +148,7 @@ namespace Mivoza.Pdf.Forms
 				}
 				else
 				{
-					PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+					PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 					if (mkDict != null)
 					{
@@ -158,13 +158,13 @@ namespace Mivoza.Pdf.Forms
 
 						if (mkDict.Count == 0)
 						{
-							DeletePackage[PdfNames.MK] = null;
+							CosDict[PdfNames.MK] = null;
 						}
 					}
 				}
 
 				// The appearance is rebuilt on every assignment, including null.
-				RegisterDialog();
+				CreateAppearance();
 			}
 		}
 
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				double width = 1.0;
 
-				PdfCosDictionary bsDict = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+				PdfCosDictionary bsDict = CosDict[PdfNames.BS] as PdfCosDictionary;
 
 				if (bsDict != null)
 				{
@@ -199,17 +199,17 @@ namespace Mivoza.Pdf.Forms
 				// rebuilding the appearance for a no-op.
 				if (value != BorderWidth)
 				{
-					PdfCosDictionary bsDict = DeletePackage[PdfNames.BS] as PdfCosDictionary;
+					PdfCosDictionary bsDict = CosDict[PdfNames.BS] as PdfCosDictionary;
 
 					if (bsDict == null)
 					{
 						bsDict = new PdfCosDictionary();
-						DeletePackage[PdfNames.BS] = bsDict;
+						CosDict[PdfNames.BS] = bsDict;
 						bsDict[PdfNames.S] = PdfNames.S;
 					}
 
 					bsDict[PdfNames.W] = new PdfCosNumber(value);
-					RegisterDialog();
+					CreateAppearance();
 				}
 			}
 		}
@@ -223,7 +223,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				PdfColor color = null;
 
-				PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+				PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 				if (mkDict != null)
 				{
@@ -231,7 +231,7 @@ namespace Mivoza.Pdf.Forms
 
 					if (bgArray != null)
 					{
-						double[] values = bgArray.RegisterDialog();
+						double[] values = bgArray.ReadArrayData();
 
 						switch (values.Length)
 						{
@@ -264,12 +264,12 @@ namespace Mivoza.Pdf.Forms
 						throw new ArgumentOutOfRangeException("BackgroundColor", "BackgroundColor must be Gray, RGB or CMYK.");
 					}
 
-					PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+					PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 					if (mkDict == null)
 					{
 						mkDict = new PdfCosDictionary();
-						DeletePackage[PdfNames.MK] = mkDict;
+						CosDict[PdfNames.MK] = mkDict;
 					}
 
 					double[] values = value.ViewDirectory;
@@ -278,7 +278,7 @@ namespace Mivoza.Pdf.Forms
 				}
 				else
 				{
-					PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+					PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 					if (mkDict != null)
 					{
@@ -286,12 +286,12 @@ namespace Mivoza.Pdf.Forms
 
 						if (mkDict.Count == 0)
 						{
-							DeletePackage[PdfNames.MK] = null;
+							CosDict[PdfNames.MK] = null;
 						}
 					}
 				}
 
-				RegisterDialog();
+				CreateAppearance();
 			}
 		}
 
@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				PdfColor color = null;
 
-				string command = BuilderConverter.DisconnectDockingPane(DeletePackage);
+				string command = BuilderConverter.DisconnectDockingPane(CosDict);
 
 				if (command != "")
 				{
@@ -414,7 +414,7 @@ namespace Mivoza.Pdf.Forms
 				// The font is kept and only the color in the default appearance string is
 				// replaced, so text color and font are always written together.
 				ExtractBitmap(widgetFont, value);
-				RegisterDialog();
+				CreateAppearance();
 			}
 		}
 
@@ -426,7 +426,7 @@ namespace Mivoza.Pdf.Forms
 			get
 			{
 				int rotation = 0;
-				PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+				PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 				if (mkDict != null)
 				{
@@ -448,16 +448,16 @@ namespace Mivoza.Pdf.Forms
 					case 270:
 						if (value != Rotation)
 						{
-							PdfCosDictionary mkDict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+							PdfCosDictionary mkDict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
 							if (mkDict == null)
 							{
 								mkDict = new PdfCosDictionary();
-								DeletePackage[PdfNames.MK] = mkDict;
+								CosDict[PdfNames.MK] = mkDict;
 							}
 
 							mkDict[PdfNames.R] = new PdfCosNumber((double)value);
-							RegisterDialog();
+							CreateAppearance();
 						}
 
 						break;
@@ -490,7 +490,7 @@ namespace Mivoza.Pdf.Forms
 				// The current text color is read back from the existing string before it is
 				// rewritten, so changing the font keeps the color.
 				ExtractBitmap(widgetFont, TextColor);
-				RegisterDialog();
+				CreateAppearance();
 			}
 		}
 
@@ -563,7 +563,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				// The enum value is written as the raw annotation flags number, replacing every
 				// other flag bit.
-				DeletePackage[PdfNames.F] = new PdfCosNumber((double)(int)value);
+				CosDict[PdfNames.F] = new PdfCosNumber((double)(int)value);
 			}
 		}
 
@@ -689,7 +689,7 @@ namespace Mivoza.Pdf.Forms
 			string fontRef = "";
 			double fontSize = 0;
 
-			string command = BuilderConverter.DisconnectDockingPane(DeletePackage);
+			string command = BuilderConverter.DisconnectDockingPane(CosDict);
 			if (command != "")
 			{
 				string[] tokens = command.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
@@ -714,7 +714,7 @@ namespace Mivoza.Pdf.Forms
 			// resolves it; otherwise the previous font stays.
 			if (fontRef != "")
 			{
-				PdfCosDictionary fontDict = BuilderConverter.BuildNode(DeletePackage, fontRef);
+				PdfCosDictionary fontDict = BuilderConverter.BuildNode(CosDict, fontRef);
 
 				if (fontDict != null)
 				{
@@ -732,7 +732,7 @@ namespace Mivoza.Pdf.Forms
 		{
 			base.ReplaceForm();
 
-			PdfCosDictionary aaDict = DeletePackage[PdfNames.AA] as PdfCosDictionary;
+			PdfCosDictionary aaDict = CosDict[PdfNames.AA] as PdfCosDictionary;
 
 			if (aaDict != null)
 			{
@@ -781,20 +781,20 @@ namespace Mivoza.Pdf.Forms
 		{
 			string command = SortMethod(font, tcolor);
 
-			DeletePackage[PdfNames.DA] = new PdfCosString(command);
+			CosDict[PdfNames.DA] = new PdfCosString(command);
 
 			if (font != null)
 			{
-				PdfCosDictionary drDict = DeletePackage[PdfNames.DR] as PdfCosDictionary;
+				PdfCosDictionary drDict = CosDict[PdfNames.DR] as PdfCosDictionary;
 
 				if (drDict == null)
 				{
 					drDict = new PdfCosDictionary();
-					DeletePackage[PdfNames.DR] = drDict;
+					CosDict[PdfNames.DR] = drDict;
 				}
 
 				PdfCosDictionary fontDict = new PdfCosDictionary();
-				fontDict[font.DisposeActivator] = font.AttachPane;
+				fontDict[font.DisposeActivator] = font.CosDictionary;
 				// The font resource dictionary is replaced, holding only the current font under
 				// its resource name.
 				drDict[PdfNames.Font] = fontDict;
@@ -812,18 +812,18 @@ namespace Mivoza.Pdf.Forms
 
 				// Fills the full appearance rectangle from origin to width and height with the
 				// background color; nothing is drawn when no background color is set.
-				StoreSite.CleanDevice(appearance.Graphics.ExitDrive.InternalStream, 0.0, 0.0);
-				StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, width, 0.0);
-				StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, width, height);
-				StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, 0.0, height);
-				StoreSite.ClearResource(appearance.Graphics.ExitDrive.InternalStream);
+				StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0.0, 0.0);
+				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, 0.0);
+				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, height);
+				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0.0, height);
+				StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-				StoreSite.CloneXmlFile(appearance.Graphics.ExitDrive.InternalStream, bgColor.ColorSpace.SelectProcess);
+				StoreSite.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.SelectProcess);
 
 				int valueLen = bgColor.DisableView(doubleBuffer, 0);
-				StoreSite.ReduceStore(appearance.Graphics.ExitDrive.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
+				StoreSite.ReduceStore(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
 
-				StoreSite.PublishProcess(appearance.Graphics.ExitDrive.InternalStream);
+				StoreSite.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
 			}
 		}
 
@@ -848,19 +848,19 @@ namespace Mivoza.Pdf.Forms
 				// The border path is inset by half the line width so the stroke stays inside the
 				// box. Example: width 2 on a 100 x 20 box strokes a rectangle from (1,1) to
 				// (99,19).
-				StoreSite.CleanDevice(appearance.Graphics.ExitDrive.InternalStream, width / 2, width / 2);
-				StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, b_width - width / 2, width / 2);
-				StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, b_width - width / 2, b_height - width / 2);
-				StoreSite.ProcessStub(appearance.Graphics.ExitDrive.InternalStream, width / 2, b_height - width / 2);
-				StoreSite.ClearResource(appearance.Graphics.ExitDrive.InternalStream);
+				StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
+				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, width / 2);
+				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, b_height - width / 2);
+				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, b_height - width / 2);
+				StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-				StoreSite.PrintConnection(appearance.Graphics.ExitDrive.InternalStream, brColor.ColorSpace.SelectProcess);
+				StoreSite.PrintConnection(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.SelectProcess);
 
 				int valueLen = brColor.DisableView(doubleBuffer, 0);
-				StoreSite.AttachPane(appearance.Graphics.ExitDrive.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
+				StoreSite.AttachPane(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
 
-				StoreSite.GenerateTemplate(appearance.Graphics.ExitDrive.InternalStream, width);
-				StoreSite.EditSelection(appearance.Graphics.ExitDrive.InternalStream);
+				StoreSite.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
+				StoreSite.EditSelection(appearance.Graphics.ContentStream.InternalStream);
 
 				// Returns the insets top, bottom, left, right, each the full border width when a
 				// border is drawn and zero otherwise.

@@ -72,29 +72,29 @@ namespace Mivoza.Pdf.Forms
                     throw new ArgumentException("A PdfRadioButtonItem can be added only to a PdfRadioButtonListField.");
                 }
 
-                PdfCosArray radioKids = field.ToggleImage[PdfNames.Kids] as PdfCosArray;
+                PdfCosArray radioKids = field.FieldDictionary[PdfNames.Kids] as PdfCosArray;
 
-                if (radioKids != null && radioKids.IndexOf(newItem.DeletePackage) == -1)
+                if (radioKids != null && radioKids.IndexOf(newItem.CosDict) == -1)
                 {
-                    radioKids.Add(newItem.DeletePackage);
-                    newItem.DeletePackage[PdfNames.Parent] = field.ToggleImage;
+                    radioKids.Add(newItem.CosDict);
+                    newItem.CosDict[PdfNames.Parent] = field.FieldDictionary;
                 }
             }
 
             if (IndexOf(newItem) == -1)
             {
                 // A widget that shares the field's own dictionary is not added to Kids.
-                if (newItem.DeletePackage != field.ToggleImage)
+                if (newItem.CosDict != field.FieldDictionary)
                 {
-                    field.PrintMethod();
+                    field.InitializeField();
 
-                    PdfCosArray kids = field.ToggleImage[PdfNames.Kids] as PdfCosArray;
+                    PdfCosArray kids = field.FieldDictionary[PdfNames.Kids] as PdfCosArray;
 
-                    if (kids.IndexOf(newItem.DeletePackage) == -1)
+                    if (kids.IndexOf(newItem.CosDict) == -1)
                     {
-                        kids.Add(newItem.DeletePackage);
+                        kids.Add(newItem.CosDict);
 
-                        newItem.DeletePackage[PdfNames.Parent] = field.ToggleImage;
+                        newItem.CosDict[PdfNames.Parent] = field.FieldDictionary;
                     }
                 }
 
@@ -121,13 +121,13 @@ namespace Mivoza.Pdf.Forms
         {
             PdfFieldWidget item = Items[index];
             // Runs before Field is cleared, while the reference still points at the owning field.
-            item.Field.PrintMethod();
+            item.Field.InitializeField();
             item.Field = null;
 
-            PdfCosArray kids = field.ToggleImage[PdfNames.Kids] as PdfCosArray;
-            kids.Remove(item.DeletePackage);
+            PdfCosArray kids = field.FieldDictionary[PdfNames.Kids] as PdfCosArray;
+            kids.Remove(item.CosDict);
 
-            item.DeletePackage[PdfNames.Parent] = null;
+            item.CosDict[PdfNames.Parent] = null;
 
             // Also takes the widget off its page, so a page's field list and its annotations stay
             // consistent.

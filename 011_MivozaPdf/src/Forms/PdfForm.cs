@@ -127,8 +127,8 @@ namespace Mivoza.Pdf.Forms
 			if (this._fieldCollection[fullName] != null)
 			{
 				parent = _fieldCollection[fullName];
-				parent.PrintMethod();
-				field.PrintMethod();
+				parent.InitializeField();
+				field.InitializeField();
 
 				// merge fields
 				for (int i = 0; i < field.Widgets.Count; i++)
@@ -215,7 +215,7 @@ namespace Mivoza.Pdf.Forms
 		/// </summary>
 		internal void RemoveFieldFromForm(PdfField field)
 		{
-			PdfCosDictionary previousRef = field.ToggleImage;
+			PdfCosDictionary previousRef = field.FieldDictionary;
 			PdfCosDictionary refParent = previousRef[PdfNames.Parent] as PdfCosDictionary;
 
 			while (refParent != null)
@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Forms
 					{
 						PdfCosDictionary pageDic = _parentDocument.Pages[k].ContentStreamContainer;
 						PdfCosArray annots = pageDic[PdfNames.Annots] as PdfCosArray;
-						if (annots != null && annots.IndexOf(field.Widgets[j].DeletePackage) != -1)
+						if (annots != null && annots.IndexOf(field.Widgets[j].CosDict) != -1)
 						{
 							pidx = k;
 							break;
@@ -331,7 +331,7 @@ namespace Mivoza.Pdf.Forms
 			_fieldCollection.Clear();
 			_acroFormDictionary = new PdfCosDictionaryContainer();
 			_acroFormDictionary[PdfNames.Fields] = new PdfCosArray();
-			_parentDocument.ToggleReference.CloseDialog[PdfNames.AcroForm] = _acroFormDictionary;
+			_parentDocument.ToggleReference.TrailerDictionary[PdfNames.AcroForm] = _acroFormDictionary;
 		}
 
 		internal void CreateCyclicReferences(PdfCosArray fields, bool withPath, Dictionary<PdfCosDictionary, bool> tempFormRefs)
@@ -395,7 +395,7 @@ namespace Mivoza.Pdf.Forms
 
 		internal void ImportFormData(FDFDataDOM fdf)
 		{
-			for (int i = 0; i < fdf.DisconnectEditor.Count; i++)
+			for (int i = 0; i < fdf.Fields.Count; i++)
 			{
 				FDFFieldNode fdfField = fdf.Fields[i];
 
@@ -577,7 +577,7 @@ namespace Mivoza.Pdf.Forms
 					FormDataToFdf(fields, docfield);
 				}
 			}
-			container.DisposeActivator(writer, 1L);
+			container.Save(writer, 1L);
 			TextFileStack.BuildNode(stream, "trailer\n<</Root 1 0 R>>\n");
 			stream.Flush();
 		}

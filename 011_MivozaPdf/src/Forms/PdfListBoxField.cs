@@ -10,30 +10,30 @@ namespace Mivoza.Pdf.Forms
 		public PdfListBoxField(string name)
 			: base(name)
 		{
-			DisposeLine(name);
+			CheckFieldNamePartValidity(name);
 
 			Type = PdfFieldType.ListBox;
 
-			ToggleImage[PdfNames.FT] = PdfNames.Ch;
-			ToggleImage[PdfNames.Type] = PdfNames.Annot;
-			ToggleImage[PdfNames.Subtype] = PdfNames.Widget;
+			FieldDictionary[PdfNames.FT] = PdfNames.Ch;
+			FieldDictionary[PdfNames.Type] = PdfNames.Annot;
+			FieldDictionary[PdfNames.Subtype] = PdfNames.Widget;
 
 			// The field is created with a placeholder 1x1 rectangle at the origin.
-			ToggleImage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+			FieldDictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
 			// 4 is the annotation print flag.
-			ToggleImage[PdfNames.F] = new PdfCosNumber(4);// print
-			ToggleImage[PdfNames.T] = new PdfCosString(name);//name
-			ToggleImage[PdfNames.Opt] = new PdfCosArray();//options
+			FieldDictionary[PdfNames.F] = new PdfCosNumber(4);// print
+			FieldDictionary[PdfNames.T] = new PdfCosString(name);//name
+			FieldDictionary[PdfNames.Opt] = new PdfCosArray();//options
 
 			PdfCosDictionary borderDictionary = new PdfCosDictionary();
 			// The border style S means solid, with width 1.
 			borderDictionary[PdfNames.S] = PdfNames.S;
 			borderDictionary[PdfNames.W] = new PdfCosNumber(1);
-			ToggleImage[PdfNames.BS] = borderDictionary;//border style
+			FieldDictionary[PdfNames.BS] = borderDictionary;//border style
 
-			ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
+			ParentField = BuilderConverter.ExitDrive(FieldDictionary);
 
-			NavigateIcon();
+			InitializeField();
 			this.Widgets[0].Font = new PdfStandardFont(PdfStandardFontFace.Helvetica, 10);
 			this.Widgets[0].TextColor = new PdfRgbColor(0, 0, 0);
 		}
@@ -49,16 +49,16 @@ namespace Mivoza.Pdf.Forms
 				options = new PdfCosArray();
 				fieldRoot[PdfNames.Opt]=options;
 			}
-			this.ToggleImage=fieldRoot;
+			this.FieldDictionary=fieldRoot;
 
 			// Only a root field takes the given full name and copies the dictionary's settings;
 			// kids keep the name given to the base constructor.
 			if (isRoot)
 			{
 				this.name=fullName;
-				this.ClearPartition=BuilderConverter.ExitDrive(ToggleImage);
+				this.ClearPartition=BuilderConverter.ExitDrive(FieldDictionary);
 			}
-			NavigateIcon();
+			InitializeField();
 			PopulateField();
 		}
 
@@ -68,28 +68,28 @@ namespace Mivoza.Pdf.Forms
 			// still lands on a read-only field.
 			bool readOnly = this.ReadOnly;
 			this.ReadOnly = false;
-			AttachPane = field.FormatCondition;
+			AttachPane = field.Value;
 			this.ReadOnly = readOnly;
 
 			base.SelectProcess(field);
 			// Bit 19 holds the sort flag and bit 26 the commit-on-selection-change flag;
 			// long.MaxValue means no value was supplied.
-			if (field.CloseDialog != long.MaxValue)
+			if (field.FieldFlags != long.MaxValue)
 			{
-				Sort = (field.CloseDialog & (1 << 19)) == (1 << 19);
-				CommitOnSelectionChange = (field.CloseDialog & (1 << 26)) == (1 << 26);
+				Sort = (field.FieldFlags & (1 << 19)) == (1 << 19);
+				CommitOnSelectionChange = (field.FieldFlags & (1 << 26)) == (1 << 26);
 			}
 			else
 			{
-				if (field.SelectProcess != long.MaxValue)
+				if (field.SetFieldFlags != long.MaxValue)
 				{
-					Sort = (field.CloseDialog & (1 << 19)) == (1 << 19);
-					CommitOnSelectionChange = (field.CloseDialog & (1 << 26)) == (1 << 26);
+					Sort = (field.FieldFlags & (1 << 19)) == (1 << 19);
+					CommitOnSelectionChange = (field.FieldFlags & (1 << 26)) == (1 << 26);
 				}
-				if (field.DeployLine!= long.MaxValue)
+				if (field.ClearFieldFlags!= long.MaxValue)
 				{
-					Sort = (field.CloseDialog & (1 << 19)) != (1 << 19);
-					CommitOnSelectionChange = (field.CloseDialog & (1 << 26)) != (1 << 26);
+					Sort = (field.FieldFlags & (1 << 19)) != (1 << 19);
+					CommitOnSelectionChange = (field.FieldFlags & (1 << 26)) != (1 << 26);
 				}
 			}
 		}

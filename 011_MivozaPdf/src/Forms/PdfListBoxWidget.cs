@@ -157,8 +157,8 @@ namespace Mivoza.Pdf.Forms
             this.CloseNode(this.appearance);
             double[] th = this.ResolveAssembly(this.appearance, false);
 
-            StoreSite.ListPciture(this.appearance.Graphics.ExitDrive.InternalStream, th[0], th[1], w - th[0] - th[2], h - th[1] - th[3], 0);
-            StoreSite.DisableReference(this.appearance.Graphics.ExitDrive.InternalStream);
+            StoreSite.ListPciture(this.appearance.Graphics.ContentStream.InternalStream, th[0], th[1], w - th[0] - th[2], h - th[1] - th[3], 0);
+            StoreSite.DisableReference(this.appearance.Graphics.ContentStream.InternalStream);
 
             // Without a font only the frame is drawn, and the DR, DA and item text steps below are
             // skipped.
@@ -167,22 +167,22 @@ namespace Mivoza.Pdf.Forms
                 return;
             }
 
-            PdfCosDictionary daDict = this.DeletePackage[PdfNames.DR] as PdfCosDictionary;
+            PdfCosDictionary daDict = this.CosDict[PdfNames.DR] as PdfCosDictionary;
             if (daDict == null)
             {
                 daDict = new PdfCosDictionary();
-                this.DeletePackage[PdfNames.DR] = daDict;
+                this.CosDict[PdfNames.DR] = daDict;
             }
 
             PdfCosDictionary res = new PdfCosDictionary();
             // The font dictionary under DR is replaced rather than merged, so afterwards it holds
             // only this widget's font.
             daDict[PdfNames.Font] = res;
-            res[this.Font.DisposeActivator] = this.Font.AttachPane;
+            res[this.Font.DisposeActivator] = this.Font.CosDictionary;
 
             string fl = this.SortMethod(this.Font, this.TextColor);
 
-            this.DeletePackage[PdfNames.DA] = new PdfCosString(fl);
+            this.CosDict[PdfNames.DA] = new PdfCosString(fl);
            
             // The appearance stream gets its own font resource under the same name that DA uses,
             // because the content stream selects the font by that name.
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.Forms
                 apRes[PdfNames.Font] = apRof;
             }
 
-            apRof[this.Font.DisposeActivator] = this.Font.AttachPane;
+            apRof[this.Font.DisposeActivator] = this.Font.CosDictionary;
 
             PdfCosArray procset = new PdfCosArray();
             procset.Add(PdfNames.PDF);
@@ -259,7 +259,7 @@ namespace Mivoza.Pdf.Forms
             }
             
             // The /Tx BMC marked-content block opened here is closed by the EMC written after ET.
-            TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, "/Tx BMC\n");
+            TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\n");
 
             // The highlight is painted before BT so the item text lands on top of it. The row
             // offset counts from startIndex, so it follows the scrolled window.
@@ -273,15 +273,15 @@ namespace Mivoza.Pdf.Forms
                 this.appearance.Graphics.DrawRectangle(brush, 0, yf, w, fo);
             }
 
-            TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, "BT\n");
+            TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "BT\n");
 
             // The same DA string is written inside the text object to set its font and color.
             string defApText;
             defApText = this.SortMethod(this.Font, this.TextColor);
 
 
-            TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, defApText);
-            TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, "\n");
+            TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, defApText);
+            TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "\n");
 
 
             double y;
@@ -293,13 +293,13 @@ namespace Mivoza.Pdf.Forms
 
             for (int i = startIndex; i <= endIndex; ++i)
             {
-                TextFileStack.ExitDrive(this.appearance.Graphics.ExitDrive.InternalStream, new double[] { x, y });
-                TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, "Td\n");
+                TextFileStack.ExitDrive(this.appearance.Graphics.ContentStream.InternalStream, new double[] { x, y });
+                TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "Td\n");
 
-                byte[] ch = this.Font.PrintMethod(this.ListBoxField.Items[i].Name);
-                this.appearance.Graphics.ExitDrive.InternalStream.Write(ch, 0, ch.Length);
+                byte[] ch = this.Font.InternalEncodeString(this.ListBoxField.Items[i].Name);
+                this.appearance.Graphics.ContentStream.InternalStream.Write(ch, 0, ch.Length);
 
-                TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, " Tj\n");
+                TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
                 // Td is relative after the first row, so x 0 and a negative row height move one
                 // row straight down.
@@ -308,7 +308,7 @@ namespace Mivoza.Pdf.Forms
 
             }
         
-            TextFileStack.BuildNode(this.appearance.Graphics.ExitDrive.InternalStream, "ET\nEMC\n");
+            TextFileStack.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
 
             this.appearance.Graphics.CompressAndClose();
         }

@@ -43,14 +43,14 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
                 // Bit 524288 is tested alone; the setter clears it with its complement (-524289)
                 // so other flag bits stay unchanged.
                 return (flags & 524288) == 524288;
             }
             set
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
 
                 if (value)
                 {
@@ -61,7 +61,7 @@ namespace Mivoza.Pdf.Forms
                     flags &= -524289;
                 }
 
-                ViewDirectory = flags;
+                FieldFlags = flags;
             }
         }
 
@@ -69,13 +69,13 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
                 // Same pattern for bit 67108864; -67108865 is its complement.
                 return (flags & 67108864) == 67108864;
             }
             set
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
 
                 if (value)
                 {
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Forms
                     flags &= -67108865;
                 }
 
-                ViewDirectory = flags;
+                FieldFlags = flags;
             }
         }
 
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Forms
                     indexArray = new PdfCosArray(new double[] { selectedIndex });
                 }
 
-                ToggleImage[PdfNames.I] = indexArray;
+                FieldDictionary[PdfNames.I] = indexArray;
             }
         }
 
@@ -249,15 +249,15 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         internal protected void PopulateField()
         {
-            string currentValue = ToggleImage.JoinSymbol("/V", null);
+            string currentValue = FieldDictionary.JoinSymbol("/V", null);
             // Bit 262144 is the same bit the combo box's Editable property uses.
-            edit = (ViewDirectory & 262144) == 262144;
+            edit = (FieldFlags & 262144) == 262144;
 
             // Set around the bulk load and cleared at the end; an exception inside the loop would
             // leave it set.
             activeQuery.DisconnectDockingPane = true;
 
-            PdfCosArray options = ToggleImage[PdfNames.Opt] as PdfCosArray;
+            PdfCosArray options = FieldDictionary[PdfNames.Opt] as PdfCosArray;
 
             if (options != null)
             {
@@ -265,21 +265,21 @@ namespace Mivoza.Pdf.Forms
                 {
                     PdfListItem item = null;
                     // Each option is either a two-string pair or a single string.
-                    PdfCosArray pair = options.NavigateGroup(i) as PdfCosArray;
+                    PdfCosArray pair = options.UpdateNextValue(i) as PdfCosArray;
 
                     if (pair != null)
                     {
                         string itemValue = null;
                         string itemName = null;
 
-                        PdfCosString valueString = pair.NavigateGroup(0) as PdfCosString;
+                        PdfCosString valueString = pair.UpdateNextValue(0) as PdfCosString;
 
                         if (valueString != null)
                         {
                             itemValue = valueString.Value;
                         }
 
-                        PdfCosString nameString = pair.NavigateGroup(1) as PdfCosString;
+                        PdfCosString nameString = pair.UpdateNextValue(1) as PdfCosString;
 
                         if (nameString != null)
                         {
@@ -305,7 +305,7 @@ namespace Mivoza.Pdf.Forms
                     }
                     else
                     {
-                        PdfCosString text = options.NavigateGroup(i) as PdfCosString;
+                        PdfCosString text = options.UpdateNextValue(i) as PdfCosString;
 
                         if (text != null)
                         {

@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Forms
             {
                 // Each item is mirrored into Opt as a [value, name] pair at the same index. Opt
                 // must already exist and stay index-aligned with this collection.
-                PdfCosArray opt = this.parentField.ToggleImage[PdfNames.Opt] as PdfCosArray;
+                PdfCosArray opt = this.parentField.FieldDictionary[PdfNames.Opt] as PdfCosArray;
 
                 PdfCosArray op = new PdfCosArray();
                 op.Add(new PdfCosString(newItem.Value));
@@ -70,7 +70,7 @@ namespace Mivoza.Pdf.Forms
         {
             if (!this.syncSuspended)
             {
-                PdfCosArray opt = this.parentField.ToggleImage[PdfNames.Opt] as PdfCosArray;
+                PdfCosArray opt = this.parentField.FieldDictionary[PdfNames.Opt] as PdfCosArray;
 
                 PdfCosArray op = new PdfCosArray();
                 op.Add(new PdfCosString(newItem.Value));
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Forms
         {
             if (!this.syncSuspended)
             {
-                PdfCosArray opt = this.parentField.ToggleImage[PdfNames.Opt] as PdfCosArray;
+                PdfCosArray opt = this.parentField.FieldDictionary[PdfNames.Opt] as PdfCosArray;
                 opt.RemoveAt(index);
             }          
 
@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Forms
         protected override void ClearItems()
         {
             // Clearing always empties Opt, whatever the suspend flag says.
-            PdfCosArray opt = this.parentField.ToggleImage[PdfNames.Opt] as PdfCosArray;
+            PdfCosArray opt = this.parentField.FieldDictionary[PdfNames.Opt] as PdfCosArray;
             opt.Clear();
 
             base.ClearItems();

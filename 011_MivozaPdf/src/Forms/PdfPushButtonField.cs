@@ -42,26 +42,26 @@ namespace Mivoza.Pdf.Forms
             this.DisposeLine(name);
             this.Type = PdfFieldType.PushButton;
 
-            this.ToggleImage[PdfNames.FT] = PdfNames.Btn;
+            this.FieldDictionary[PdfNames.FT] = PdfNames.Btn;
             // Ff bit 17 (1 << 16 = 65536) marks this button field as a push button.
-            this.ToggleImage[PdfNames.Ff] = new PdfCosNumber(1 << 16);
-            this.ToggleImage[PdfNames.Type] = PdfNames.Annot;
-            this.ToggleImage[PdfNames.Subtype] = PdfNames.Widget;
-            this.ToggleImage[PdfNames.H] = PdfNames.I;
+            this.FieldDictionary[PdfNames.Ff] = new PdfCosNumber(1 << 16);
+            this.FieldDictionary[PdfNames.Type] = PdfNames.Annot;
+            this.FieldDictionary[PdfNames.Subtype] = PdfNames.Widget;
+            this.FieldDictionary[PdfNames.H] = PdfNames.I;
             // This is a 1x1 placeholder rectangle at the origin.
-            this.ToggleImage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            this.FieldDictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
             // F value 4 is the annotation Print flag.
-            this.ToggleImage[PdfNames.F] = new PdfCosNumber(4);
-            this.ToggleImage[PdfNames.T] = new PdfCosString(name);
+            this.FieldDictionary[PdfNames.F] = new PdfCosNumber(4);
+            this.FieldDictionary[PdfNames.T] = new PdfCosString(name);
 
             PdfCosDictionary dict = new PdfCosDictionary();
             // The border style is solid with a width of 1.
             dict[PdfNames.S] = PdfNames.S;
             dict[PdfNames.W] = new PdfCosNumber(1);
 
-            this.ToggleImage[PdfNames.BS] = dict;
+            this.FieldDictionary[PdfNames.BS] = dict;
 
-            this.ClearPartition = BuilderConverter.ExitDrive(this.ToggleImage);
+            this.ClearPartition = BuilderConverter.ExitDrive(this.FieldDictionary);
 
             this.NavigateIcon();
 
@@ -78,12 +78,12 @@ namespace Mivoza.Pdf.Forms
             : base(name)
         {
             this.Type = PdfFieldType.PushButton;
-            this.ToggleImage = dict;
+            this.FieldDictionary = dict;
 
             if (checkName)
             {
                 this.name = name;
-                this.ClearPartition = BuilderConverter.ExitDrive(this.ToggleImage);
+                this.ClearPartition = BuilderConverter.ExitDrive(this.FieldDictionary);
             }
 
             this.NavigateIcon();

@@ -39,19 +39,19 @@ namespace Mivoza.Pdf.Forms
                         // Setting a non-null appearance creates /AP on demand and stores the
                         // stream under /R; clearing removes /R and drops /AP once it holds no
                         // entries.
-                        var appearance_dict = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+                        var appearance_dict = CosDict[PdfNames.AP] as PdfCosDictionary;
 
                         if (appearance_dict == null)
                         {
                             appearance_dict = new PdfCosDictionary();
-                            DeletePackage[PdfNames.AP] = appearance_dict;
+                            CosDict[PdfNames.AP] = appearance_dict;
                         }
 
                         appearance_dict[PdfNames.R] = rolloverAppearance.ContentStreamContainer;
                     }
                     else
                     {
-                        var appearance_dict = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+                        var appearance_dict = CosDict[PdfNames.AP] as PdfCosDictionary;
 
                         if (appearance_dict != null)
                         {
@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Forms
                             appearance_dict[PdfNames.R] = null;
 
                             if (appearance_dict.Count == 0)
-                                DeletePackage[PdfNames.AP] = null;
+                                CosDict[PdfNames.AP] = null;
                         }
                     }
                 }
@@ -80,26 +80,26 @@ namespace Mivoza.Pdf.Forms
                     {
                         // Same pattern as the rollover appearance, but under the /D key used for
                         // the pressed state.
-                        var appearance_dict = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+                        var appearance_dict = CosDict[PdfNames.AP] as PdfCosDictionary;
 
                         if (appearance_dict == null)
                         {
                             appearance_dict = new PdfCosDictionary();
-                            DeletePackage[PdfNames.AP] = appearance_dict;
+                            CosDict[PdfNames.AP] = appearance_dict;
                         }
 
                         appearance_dict[PdfNames.D] = downAppearance.ContentStreamContainer;
                     }
                     else
                     {
-                        var appearance_dict = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+                        var appearance_dict = CosDict[PdfNames.AP] as PdfCosDictionary;
 
                         if (appearance_dict != null)
                         {
                             appearance_dict[PdfNames.D] = null;
 
                             if (appearance_dict.Count == 0)
-                                DeletePackage[PdfNames.AP] = null;
+                                CosDict[PdfNames.AP] = null;
                         }
                     }
                 }
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Forms
             {
                 var mode = PdfPushButtonHighlightMode.None;
 
-                string mode_name = DeletePackage.JoinSymbol("/H", "");
+                string mode_name = CosDict.JoinSymbol("/H", "");
 
                 switch (mode_name)
                 {
@@ -132,7 +132,7 @@ namespace Mivoza.Pdf.Forms
             }
             // Writes the first letter of the enum name, e.g. Invert becomes /I and Outline becomes
             // /O, matching the getter's cases.
-            set => DeletePackage[PdfNames.H] = new PdfCosName("/" + value.ToString().Substring(0, 1));
+            set => CosDict[PdfNames.H] = new PdfCosName("/" + value.ToString().Substring(0, 1));
         }
 
         public string Caption
@@ -141,7 +141,7 @@ namespace Mivoza.Pdf.Forms
             {
                 string caption = "";
 
-                var appearance_ctrl = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                 if (appearance_ctrl != null)
                     caption = appearance_ctrl.JoinSymbol("/CA", "");
@@ -154,32 +154,32 @@ namespace Mivoza.Pdf.Forms
                 // drops /MK if that leaves it empty.
                 if (!string.IsNullOrEmpty(value))
                 {
-                    PdfCosDictionary appearance_ctrl = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                    PdfCosDictionary appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                     if (appearance_ctrl == null)
                     {
                         appearance_ctrl = new PdfCosDictionary();
-                        DeletePackage[PdfNames.MK] = appearance_ctrl;
+                        CosDict[PdfNames.MK] = appearance_ctrl;
                     }
 
                     appearance_ctrl[PdfNames.CA] = new PdfCosString(value);
                 }
                 else
                 {
-                    var appearance_ctrl = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                    var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                     if (appearance_ctrl != null)
                     {
                         appearance_ctrl[PdfNames.CA] = null;
 
                         if (appearance_ctrl.Count == 0)
-                            DeletePackage[PdfNames.MK] = null;
+                            CosDict[PdfNames.MK] = null;
                     }
                 }
 
                 // Runs for both set and clear, so the normal appearance always reflects the
                 // current caption.
-                RegisterDialog();
+                CreateAppearance();
             }
         }
 
@@ -199,12 +199,12 @@ namespace Mivoza.Pdf.Forms
                         if (iconSize == null || iconSize.Height == 0 && iconSize.Width == 0)
                             iconSize = new PdfSize(icon.Width, icon.Height);
 
-                        PdfCosDictionary appearance_dict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                        PdfCosDictionary appearance_dict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                         if (appearance_dict == null)
                         {
                             appearance_dict = new PdfCosDictionary();
-                            DeletePackage[PdfNames.MK] = appearance_dict;
+                            CosDict[PdfNames.MK] = appearance_dict;
                         }
 
                         // The form XObject stream itself is stored as /MK /I, so the icon is
@@ -213,18 +213,18 @@ namespace Mivoza.Pdf.Forms
                     }
                     else
                     {
-                        var appearance_dict = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                        var appearance_dict = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                         if (appearance_dict != null)
                         {
                             appearance_dict[PdfNames.I] = null;
 
                             if (appearance_dict.Count == 0)
-                                DeletePackage[PdfNames.MK] = null;
+                                CosDict[PdfNames.MK] = null;
                         }
                     }
 
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -237,7 +237,7 @@ namespace Mivoza.Pdf.Forms
                 if (iconSize != value)
                 {
                     iconSize = value;
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -248,7 +248,7 @@ namespace Mivoza.Pdf.Forms
             {
                 var layout = PdfPushButtonIconLayout.NoIcon;
 
-                var appearance_ctrl = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                 if (appearance_ctrl != null)
                     layout = (PdfPushButtonIconLayout) appearance_ctrl.AllocateMenuItem("/TP", 0);
@@ -261,16 +261,16 @@ namespace Mivoza.Pdf.Forms
                 // writes /TP nor redraws.
                 if (IconLayout != value)
                 {
-                    var appearance_ctrl = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+                    var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                     if (appearance_ctrl == null)
                     {
                         appearance_ctrl = new PdfCosDictionary();
-                        DeletePackage[PdfNames.MK] = appearance_ctrl;
+                        CosDict[PdfNames.MK] = appearance_ctrl;
                     }
 
                     appearance_ctrl[PdfNames.TP] = new PdfCosNumber((int) value);
-                    RegisterDialog();
+                    CreateAppearance();
                 }
             }
         }
@@ -278,14 +278,14 @@ namespace Mivoza.Pdf.Forms
         public PdfStringHorizontalAlign Align
         {
             // A missing /Q defaults to 1, i.e. the enum member with value 1.
-            get => (PdfStringHorizontalAlign) DeletePackage.AllocateMenuItem("/Q", 1);
+            get => (PdfStringHorizontalAlign) CosDict.AllocateMenuItem("/Q", 1);
 
             set
             {
                 if (value != Align)
                 {
-                    DeletePackage[PdfNames.Q] = new PdfCosNumber((int) value);
-                    RegisterDialog();
+                    CosDict[PdfNames.Q] = new PdfCosNumber((int) value);
+                    CreateAppearance();
                 }
             }
         }
@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Forms
         {
             base.SortComponent();
 
-            var appearance_dict = DeletePackage[PdfNames.AP] as PdfCosDictionary;
+            var appearance_dict = CosDict[PdfNames.AP] as PdfCosDictionary;
 
             if (appearance_dict != null)
             {
@@ -318,7 +318,7 @@ namespace Mivoza.Pdf.Forms
                     downAppearance = new PdfAnnotationAppearance(d_appearance_container);
             }
 
-            var appearance_ctrl = DeletePackage[PdfNames.MK] as PdfCosDictionary;
+            var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
             if (appearance_ctrl != null)
             {
@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Forms
 
             NormalAppearance = new PdfAnnotationAppearance(width, height);
             NormalAppearance.Graphics.DisconnectEditor();
-            var matrix = OpenPage();
+            var matrix = CreateMatrix();
             appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
             DrawAppearance(appearance, "/N");
         }
@@ -378,8 +378,8 @@ namespace Mivoza.Pdf.Forms
             double[] borderWidth = ResolveAssembly(targetAppearance, appearanceKey == "/D");
             // Inner rectangle is the appearance box minus the four border widths returned for
             // left, bottom, right and top.
-            StoreSite.ListPciture(targetAppearance.Graphics.ExitDrive.InternalStream, borderWidth[0], borderWidth[1], width - borderWidth[0] - borderWidth[2], height - borderWidth[1] - borderWidth[3], 0);
-            StoreSite.DisableReference(targetAppearance.Graphics.ExitDrive.InternalStream);
+            StoreSite.ListPciture(targetAppearance.Graphics.ContentStream.InternalStream, borderWidth[0], borderWidth[1], width - borderWidth[0] - borderWidth[2], height - borderWidth[1] - borderWidth[3], 0);
+            StoreSite.DisableReference(targetAppearance.Graphics.ContentStream.InternalStream);
 
             string caption = Caption;
 
@@ -388,7 +388,7 @@ namespace Mivoza.Pdf.Forms
                 // The appearance font, when set, wins over the field font for the resource entry
                 // and the text encoding.
                 var font = appearanceFont != null ? appearanceFont : Font;
-                font.DisableReference(caption);
+                font.ClearText(caption);
 
                 var resources = targetAppearance.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -406,7 +406,7 @@ namespace Mivoza.Pdf.Forms
                     resources[PdfNames.Font] = dict;
                 }
 
-                dict[font.DisposeActivator] = font.AttachPane;
+                dict[font.DisposeActivator] = font.CosDictionary;
 
                 // ProcSet is replaced, not merged, on every redraw.
                 var procSet = new PdfCosArray();
@@ -417,7 +417,7 @@ namespace Mivoza.Pdf.Forms
                 procSet.Add(PdfNames.ImageI);
                 resources[PdfNames.ProcSet] = procSet;
 
-                TextFileStack.BuildNode(targetAppearance.Graphics.ExitDrive.InternalStream, "BT\n");
+                TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "BT\n");
                 string fontSetting = SortMethod(font, TextColor);
 
                 // Size 0 (auto) is fixed at 10 points and the font setting string rebuilt, so the
@@ -428,18 +428,18 @@ namespace Mivoza.Pdf.Forms
                     fontSetting = SortMethod(font, TextColor);
                 }
 
-                TextFileStack.BuildNode(targetAppearance.Graphics.ExitDrive.InternalStream, fontSetting + "\n");
+                TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, fontSetting + "\n");
 
                 // Vertically centres one line; when the line is taller than the box the baseline
                 // sits at 1 instead of going negative.
-                double textY = (height - Font.DisableView)/2.0;
+                double textY = (height - Font.Extra)/2.0;
 
                 if (textY < 0.0)
                     textY = 1.0;
 
                 // This value stays only when Align is outside the four cases below; each listed
                 // alignment overwrites it.
-                double textX = (width - (borderWidth[0] + 2.0)- (borderWidth[1] + 2.0) - Font.UnregisterDevice(caption))/2.0;
+                double textX = (width - (borderWidth[0] + 2.0)- (borderWidth[1] + 2.0) - Font.GetTextWidth(caption))/2.0;
 
                 switch (Align)
                 {
@@ -450,10 +450,10 @@ namespace Mivoza.Pdf.Forms
                         textX = Math.Max(borderWidth[0]*2.0, 2.0);
                         break;
                     case PdfStringHorizontalAlign.Center:
-                        textX = (width - Font.UnregisterDevice(caption))/2.0;
+                        textX = (width - Font.GetTextWidth(caption))/2.0;
                         break;
                     case PdfStringHorizontalAlign.Right:
-                        textX = width - (borderWidth[2] + 2.0) - Font.UnregisterDevice(caption);
+                        textX = width - (borderWidth[2] + 2.0) - Font.GetTextWidth(caption);
                         break;
                 }
 
@@ -469,10 +469,10 @@ namespace Mivoza.Pdf.Forms
                             // Icon and one text line are centred as a block, e.g. height 40, line
                             // 10, icon 16 gives iconY 7 and the caption baseline at 7 + 16 + 10 +
                             // 1 = 34.
-                            double iconY = (height - Font.DisableView - iconSize.Height)/2.0;
+                            double iconY = (height - Font.Extra - iconSize.Height)/2.0;
                             targetAppearance.Graphics.DrawFormXObject(icon, (targetAppearance.Width - iconSize.Width)/2.0, iconY, iconSize.Width, iconSize.Height);
 
-                            textY = iconY + iconSize.Height + Font.DisableView + 1.0;
+                            textY = iconY + iconSize.Height + Font.Extra + 1.0;
                         }
 
                             break;
@@ -480,11 +480,11 @@ namespace Mivoza.Pdf.Forms
                         {
                             // Mirror of IconTop: the icon is lifted by one line plus 1 and the
                             // caption placed one line height below it.
-                            double iconY = (height - Font.DisableView - iconSize.Height)/2.0 + Font.DisableView + 1.0;
+                            double iconY = (height - Font.Extra - iconSize.Height)/2.0 + Font.Extra + 1.0;
 
                             targetAppearance.Graphics.DrawFormXObject(icon, (targetAppearance.Width - iconSize.Width)/2.0, iconY, iconSize.Width, iconSize.Height);
 
-                            textY = iconY - Font.DisableView;
+                            textY = iconY - Font.Extra;
                         }
 
                             break;
@@ -519,17 +519,17 @@ namespace Mivoza.Pdf.Forms
                             {
                                 case PdfStringHorizontalAlign.Left:
                                 case PdfStringHorizontalAlign.Justified:
-                                    targetAppearance.Graphics.DrawFormXObject(icon, textX + Font.UnregisterDevice(caption) + 1.0, iconY, iconSize.Width, iconSize.Height);
+                                    targetAppearance.Graphics.DrawFormXObject(icon, textX + Font.GetTextWidth(caption) + 1.0, iconY, iconSize.Width, iconSize.Height);
                                     break;
                                 case PdfStringHorizontalAlign.Center:
                                     // Shifting left by half the icon keeps caption plus icon
                                     // centred as a pair.
                                     textX -= iconSize.Width/2.0;
-                                    targetAppearance.Graphics.DrawFormXObject(icon, textX + Font.UnregisterDevice(caption) + 1.0, iconY, iconSize.Width, iconSize.Height);
+                                    targetAppearance.Graphics.DrawFormXObject(icon, textX + Font.GetTextWidth(caption) + 1.0, iconY, iconSize.Width, iconSize.Height);
                                     break;
                                 case PdfStringHorizontalAlign.Right:
                                     textX -= iconSize.Width;
-                                    targetAppearance.Graphics.DrawFormXObject(icon, textX + Font.UnregisterDevice(caption) + 1.0, iconY, iconSize.Width, iconSize.Height);
+                                    targetAppearance.Graphics.DrawFormXObject(icon, textX + Font.GetTextWidth(caption) + 1.0, iconY, iconSize.Width, iconSize.Height);
                                     break;
                             }
                         }
@@ -547,17 +547,17 @@ namespace Mivoza.Pdf.Forms
                 // IconOnly draws no caption; IconOverlay draws the caption over the centred icon.
                 if (IconLayout != PdfPushButtonIconLayout.IconOnly)
                 {
-                    TextFileStack.ExitDrive(targetAppearance.Graphics.ExitDrive.InternalStream, new double[] { textX, textY });
-                    TextFileStack.BuildNode(targetAppearance.Graphics.ExitDrive.InternalStream, "Td\n");
+                    TextFileStack.ExitDrive(targetAppearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
+                    TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "Td\n");
 
                     // The caption is written as bytes already encoded by the font, between Td and
                     // Tj.
-                    byte[] code = font.PrintMethod(caption);
-                    targetAppearance.Graphics.ExitDrive.InternalStream.Write(code, 0, code.Length);
+                    byte[] code = font.InternalEncodeString(caption);
+                    targetAppearance.Graphics.ContentStream.InternalStream.Write(code, 0, code.Length);
 
-                    TextFileStack.BuildNode(targetAppearance.Graphics.ExitDrive.InternalStream, " Tj\n");
+                    TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
-                    TextFileStack.BuildNode(targetAppearance.Graphics.ExitDrive.InternalStream, "ET\n");
+                    TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
                 }
 
                 // Runs only inside the caption branch, so an appearance with no font or caption is

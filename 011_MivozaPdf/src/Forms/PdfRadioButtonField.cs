@@ -13,53 +13,53 @@ namespace Mivoza.Pdf.Forms
     {
         public PdfRadioButtonField(string name) : base(name)
         {
-            DisposeLine(name);
+            CheckFieldNamePartValidity(name);
 
             Type = PdfFieldType.RadioButton;
 
-            ToggleImage[PdfNames.FT] = PdfNames.Btn;
-            ToggleImage[PdfNames.T] = new PdfCosString(name);
-            ToggleImage[PdfNames.V] = PdfNames.Off;
-            ToggleImage[PdfNames.Kids] = new PdfCosArray();
+            FieldDictionary[PdfNames.FT] = PdfNames.Btn;
+            FieldDictionary[PdfNames.T] = new PdfCosString(name);
+            FieldDictionary[PdfNames.V] = PdfNames.Off;
+            FieldDictionary[PdfNames.Kids] = new PdfCosArray();
             // 32768 is the radio flag bit of /Ff; without it the /Btn field reads as a check box.
-            ToggleImage[PdfNames.Ff] = new PdfCosNumber(32768);
+            FieldDictionary[PdfNames.Ff] = new PdfCosNumber(32768);
 
-            ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
+            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
         }
 
         internal PdfRadioButtonField(string fieldName, PdfCosDictionary dictionary, bool setName) : base(fieldName)
         {
-            DisposeLine(fieldName);
+            CheckFieldNamePartValidity(fieldName);
 
             Type = PdfFieldType.RadioButton;
-            ToggleImage = dictionary;
+            FieldDictionary = dictionary;
             if (setName == true)
             {
                 name = fieldName;
-                ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
+                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
             }
-            NavigateIcon();
+            InitializeField();
         }
 
         public bool NoToggleToOff
         {
             get
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
                 // 16384 is the NoToggleToOff flag bit: when set, clicking the selected button does
                 // not clear it.
                 return (flags & 16384) == 16384;
             }
             set
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
 
                 if (value == true)
                     flags |= 16384;
                 else
                     flags &= ~16384;
 
-                ViewDirectory = flags;
+                FieldFlags = flags;
             }
         }
 
@@ -67,21 +67,21 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
                 // 33554432 is the RadiosInUnison bit: widgets sharing an export value turn on and
                 // off together.
                 return (flags & 33554432) == 33554432;
             }
             set
             {
-                int flags = ViewDirectory;
+                int flags = FieldFlags;
 
                 if (value == true)
                     flags |= 33554432;
                 else
                     flags &= ~33554432;
 
-                ViewDirectory = flags;
+                FieldFlags = flags;
             }
         }
 
@@ -246,7 +246,7 @@ namespace Mivoza.Pdf.Forms
             if (value != Value)
             {
                 string nValue = value != null ? value.ToString() : "";
-                ToggleImage[PdfNames.DV] = new PdfCosName(nValue);
+                FieldDictionary[PdfNames.DV] = new PdfCosName(nValue);
             }
         }
 
@@ -257,11 +257,11 @@ namespace Mivoza.Pdf.Forms
             bool readOnly = ReadOnly;
             ReadOnly = false;
 
-            if (data.FormatCondition.Length > 0)
+            if (data.Value.Length > 0)
             {
                 // A leading "/" is stripped so a name like "/Yes" matches export value "Yes".
-                int start = data.FormatCondition.StartsWith("/", StringComparison.Ordinal) ? 1 : 0;
-                AttachPane = data.FormatCondition.Substring(start);
+                int start = data.Value.StartsWith("/", StringComparison.Ordinal) ? 1 : 0;
+                AttachPane = data.Value.Substring(start);
             }
 
             ReadOnly = readOnly;
@@ -269,20 +269,20 @@ namespace Mivoza.Pdf.Forms
 
             // Flag sources are checked in order and long.MaxValue means absent; this one, when
             // present, settles NoToggleToOff and skips the rest.
-            if (data.CloseDialog != long.MaxValue)
+            if (data.FieldFlags != long.MaxValue)
             {
-                NoToggleToOff = (data.CloseDialog & 16384) == 16384;
+                NoToggleToOff = (data.FieldFlags & 16384) == 16384;
                 return;
             }
 
-            if (data.SelectProcess != long.MaxValue)
+            if (data.SetFieldFlags != long.MaxValue)
             {
-                NoToggleToOff = (data.SelectProcess & 16384) == 16384;
+                NoToggleToOff = (data.SetFieldFlags & 16384) == 16384;
             }
 
             // Bit 16384 set here clears NoToggleToOff, the reverse of the two sources above.
-            if (data.DeployLine != long.MaxValue)
-                NoToggleToOff = !((data.DeployLine & 16384) == 16384);
+            if (data.ClearFieldFlags != long.MaxValue)
+                NoToggleToOff = !((data.ClearFieldFlags & 16384) == 16384);
         }
 
         internal override void ApplyFieldData(FormManager manager)

@@ -21,23 +21,23 @@ namespace Mivoza.Pdf.Forms
         {
             // Key names are set explicitly so the dictionary is a valid widget annotation even
             // before it is attached to a field.
-            DeletePackage[PdfNames.Type] = PdfNames.Annot;
-            DeletePackage[PdfNames.Subtype] = PdfNames.Widget;
-            DeletePackage[PdfNames.H] = PdfNames.I;
-            DeletePackage[PdfNames.AS] = PdfNames.Off;
+            CosDict[PdfNames.Type] = PdfNames.Annot;
+            CosDict[PdfNames.Subtype] = PdfNames.Widget;
+            CosDict[PdfNames.H] = PdfNames.I;
+            CosDict[PdfNames.AS] = PdfNames.Off;
             // A 1x1 placeholder rectangle; the real placement is expected to be set later.
-            DeletePackage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
             // The value 4 sets the print bit of the annotation flags, so the widget is printed
             // with the page.
-            DeletePackage[PdfNames.F] = new PdfCosNumber(4); /* print flag */
+            CosDict[PdfNames.F] = new PdfCosNumber(4); /* print flag */
             // The normal appearance dictionary starts with a /Yes entry holding a null
             // placeholder, which the checked appearance later replaces.
             var apd = new PdfCosDictionary();
-            apd[PdfNames.Yes] = PdfCosNull.JoinDirectory;
+            apd[PdfNames.Yes] = PdfCosNull.Null;
             var ap = new PdfCosDictionary();
             ap[PdfNames.N] = apd;
 
-            DeletePackage[PdfNames.AP] = ap;
+            CosDict[PdfNames.AP] = ap;
 
             // ZapfDingbats is the font whose glyphs serve as check marks; size 1 matches the 1x1
             // appearances below.

@@ -34,25 +34,25 @@ namespace Mivoza.Pdf.Forms
         /// <param name="name">Name of the field – String type.</param>
         public PdfSignatureField(string name) : base(name)
         {
-            DisposeLine(name);
+            CheckFieldNamePartValidity(name);
             Type = PdfFieldType.Signature;
             // /Sig is the field type that marks this field as a signature field.
-            ToggleImage[PdfNames.FT] = PdfNames.Sig;
-            ToggleImage[PdfNames.T] = new PdfCosString(name);
-            ToggleImage[PdfNames.Type] = PdfNames.Annot;
-            ToggleImage[PdfNames.Subtype] = PdfNames.Widget;
-            ToggleImage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            FieldDictionary[PdfNames.FT] = PdfNames.Sig;
+            FieldDictionary[PdfNames.T] = new PdfCosString(name);
+            FieldDictionary[PdfNames.Type] = PdfNames.Annot;
+            FieldDictionary[PdfNames.Subtype] = PdfNames.Widget;
+            FieldDictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
             // The value 4 sets the print bit of the annotation flags.
-            ToggleImage[PdfNames.F] = new PdfCosNumber(4); /* print flag */
+            FieldDictionary[PdfNames.F] = new PdfCosNumber(4); /* print flag */
             var bs = new PdfCosDictionary();
             // A solid border, 1 unit wide, by default.
             bs[PdfNames.S] = (PdfCosName) PdfNames.S;
             bs[PdfNames.W] = new PdfCosNumber(1);
-            ToggleImage[PdfNames.BS] = bs;
+            FieldDictionary[PdfNames.BS] = bs;
             // The field and widget share one dictionary, so this must run after every key above is
             // set.
-            ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
-            NavigateIcon();
+            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            InitializeField();
         }
 
         /// <summary>
@@ -62,25 +62,25 @@ namespace Mivoza.Pdf.Forms
         internal PdfSignatureField(string name, PdfCosDictionary dictionary, bool loadName) : base(name)
         {
             Type = PdfFieldType.Signature;
-            ToggleImage = dictionary;
+            FieldDictionary = dictionary;
 
             // A missing or non-dictionary /Lock leaves the lock action null.
-            var lock_dictionary = ToggleImage[PdfNames.Lock] as PdfCosDictionary;
+            var lock_dictionary = FieldDictionary[PdfNames.Lock] as PdfCosDictionary;
             if (lock_dictionary != null)
                 sfLock = new PdfSignatureLockFieldAction(lock_dictionary);
 
             // The name is recomputed from the dictionary only when the caller asks for it.
             if (loadName)
             {
-                ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
+                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
             }
 
             // A /V that is not a dictionary leaves the field unsigned.
-            var dictionary1 = ToggleImage[PdfNames.V] as PdfCosDictionary;
+            var dictionary1 = FieldDictionary[PdfNames.V] as PdfCosDictionary;
             if (dictionary1 != null)
                 signature = new PdfDigitalSignature(dictionary1);
 
-            NavigateIcon();
+            InitializeField();
         }
 
         /// <summary>
@@ -94,9 +94,9 @@ namespace Mivoza.Pdf.Forms
                 // Setting null removes /V, and the appearance is rebuilt to match.
                 signature = value;
                 if (signature == null)
-                    ToggleImage[PdfNames.V] = null;
+                    FieldDictionary[PdfNames.V] = null;
                 else
-                    ToggleImage[PdfNames.V] = signature.ClearControl;
+                    FieldDictionary[PdfNames.V] = signature.ClearControl;
                 // Keeps the visible stamp in sync with the signature; a null signature clears the
                 // appearance.
                 CreateAppearance();
@@ -114,9 +114,9 @@ namespace Mivoza.Pdf.Forms
                 sfLock = value;
                 // Setting null removes /Lock from the dictionary entirely.
                 if (sfLock == null)
-                    ToggleImage[PdfNames.Lock] = null;
+                    FieldDictionary[PdfNames.Lock] = null;
                 else
-                    ToggleImage[PdfNames.Lock] = sfLock.DisableActivator;
+                    FieldDictionary[PdfNames.Lock] = sfLock.DisableActivator;
             }
         }
 

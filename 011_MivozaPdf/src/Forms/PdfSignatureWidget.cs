@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Forms
             NormalAppearance = new PdfAnnotationAppearance(width, height);
             // The rotation matrix has to be on the appearance stream for the swapped box to render
             // upright.
-            PdfCosArray matrix = OpenPage();
+            PdfCosArray matrix = CreateMatrix();
             appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
 
             var standardFont = new PdfStandardFont(PdfStandardFontFace.Helvetica, 10);
@@ -84,10 +84,10 @@ namespace Mivoza.Pdf.Forms
             if (cosTime != null)
                 txt4 = string.Format(CultureInfo.InvariantCulture, "{0}", MenuStack.ExitDrive(cosTime.Value));
 
-            double txt1width = standardFont.UnregisterDevice(txt1);
-            double txt2width = standardFont.UnregisterDevice(txt2);
-            double txt3width = standardFont.UnregisterDevice(txt3);
-            double txt4width = standardFont.UnregisterDevice(txt4);
+            double txt1width = standardFont.GetTextWidth(txt1);
+            double txt2width = standardFont.GetTextWidth(txt2);
+            double txt3width = standardFont.GetTextWidth(txt3);
+            double txt4width = standardFont.GetTextWidth(txt4);
 
             double formWidth = Math.Max(txt1width, txt2width);
             formWidth = Math.Max(formWidth, txt3width);

@@ -33,18 +33,18 @@ namespace Mivoza.Pdf.Forms
         /// <param name="name">Name of the field.</param>
         public PdfTextBoxField(string name) : base(name)
         {
-            DisposeLine(name);
+            CheckFieldNamePartValidity(name);
             Type = PdfFieldType.TextBox;
-            ToggleImage[PdfNames.FT] = PdfNames.Tx;
-            ToggleImage[PdfNames.Type] = PdfNames.Annot;
-            ToggleImage[PdfNames.Subtype] = PdfNames.Widget;
-            ToggleImage[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
-            ToggleImage[PdfNames.F] = new PdfCosNumber(4); /* print flag */
-            ToggleImage[PdfNames.T] = new PdfCosString(name);
+            FieldDictionary[PdfNames.FT] = PdfNames.Tx;
+            FieldDictionary[PdfNames.Type] = PdfNames.Annot;
+            FieldDictionary[PdfNames.Subtype] = PdfNames.Widget;
+            FieldDictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            FieldDictionary[PdfNames.F] = new PdfCosNumber(4); /* print flag */
+            FieldDictionary[PdfNames.T] = new PdfCosString(name);
             var bs = new PdfCosDictionary();
             bs[PdfNames.S] = (PdfCosName) PdfNames.S;
             bs[PdfNames.W] = new PdfCosNumber(1);
-            ToggleImage[PdfNames.BS] = bs;
+            FieldDictionary[PdfNames.BS] = bs;
 
             // Scroll is set to true, which clears the do-not-scroll bit.
             Scroll = true;
@@ -52,8 +52,8 @@ namespace Mivoza.Pdf.Forms
 
             // Runs after every dictionary key is set so the derived name sees the final
             // dictionary.
-            ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
-            NavigateIcon();
+            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            InitializeField();
 
             // Widgets exists only after NavigateIcon, so the default font and color have to be set
             // after it.
@@ -64,13 +64,13 @@ namespace Mivoza.Pdf.Forms
         internal PdfTextBoxField(string name, PdfCosDictionary dictionary, bool loadName) : base(name)
         {
             Type = PdfFieldType.TextBox;
-            ToggleImage = dictionary;
+            FieldDictionary = dictionary;
             if (loadName)
             {
                 this.name = name;
-                ClearPartition = BuilderConverter.ExitDrive(ToggleImage);
+                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
             }
-            NavigateIcon();
+            InitializeField();
         }
 
         /// <summary>
@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Forms
         public string Text
         {
             // Null when /V is absent.
-            get { return ToggleImage.JoinSymbol("/V", null); }
+            get { return FieldDictionary.JoinSymbol("/V", null); }
             set { SetFieldValue(value); }
         }
 
@@ -90,17 +90,17 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 return (temp & MultilineFlag) == MultilineFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp |= MultilineFlag;
                 else
                     temp &= ~MultilineFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
                 // Multiline excludes password and comb, so turning it on clears both.
                 if (Multiline)
                 {
@@ -117,18 +117,18 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 // The flag is negative: a set bit means scrolling is off.
                 return (temp & DoNotScrollFlag) != DoNotScrollFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp &= ~DoNotScrollFlag;
                 else
                     temp |= DoNotScrollFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
             }
         }
 
@@ -139,18 +139,18 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 // The flag is negative: a set bit means spell-check is off.
                 return (temp & DoNotSpellCheckFlag) != DoNotSpellCheckFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp &= ~DoNotSpellCheckFlag;
                 else
                     temp |= DoNotSpellCheckFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
             }
         }
 
@@ -161,17 +161,17 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 return (temp & PasswordFlag) == PasswordFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp |= PasswordFlag;
                 else
                     temp &= ~PasswordFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
                 // Password excludes multiline and comb.
                 if (Password)
                 {
@@ -188,17 +188,17 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 return (temp & CombFlag) == CombFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp |= CombFlag;
                 else
                     temp &= ~CombFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
                 // Comb excludes multiline and password.
                 if (value)
                 {
@@ -215,17 +215,17 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 return (temp & FileSelectFlag) == FileSelectFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp |= FileSelectFlag;
                 else
                     temp &= ~FileSelectFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
                 // A file-select field cannot spell-check, must scroll, and cannot be password or
                 // multiline.
                 if (FileSelect)
@@ -243,15 +243,15 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         public string DefaultValue
         {
-            get { return ToggleImage.JoinSymbol("/DV", null); }
+            get { return FieldDictionary.JoinSymbol("/DV", null); }
             set
             {
                 if (value == null)
                 {
-                    ToggleImage[PdfNames.DV] = null;
+                    FieldDictionary[PdfNames.DV] = null;
                     return;
                 }
-                ToggleImage[PdfNames.DV] = new PdfCosString(value);
+                FieldDictionary[PdfNames.DV] = new PdfCosString(value);
             }
         }
 
@@ -259,17 +259,17 @@ namespace Mivoza.Pdf.Forms
         {
             get
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 return (temp & RichTextFlag) == RichTextFlag;
             }
             set
             {
-                int temp = ViewDirectory;
+                int temp = FieldFlags;
                 if (value)
                     temp |= RichTextFlag;
                 else
                     temp &= ~RichTextFlag;
-                ViewDirectory = temp;
+                FieldFlags = temp;
             }
         }
 
@@ -279,13 +279,13 @@ namespace Mivoza.Pdf.Forms
         public int MaxLength
         {
             // A missing /MaxLen is read as 0.
-            get { return ToggleImage.AllocateMenuItem("/MaxLen", 0); }
+            get { return FieldDictionary.AllocateMenuItem("/MaxLen", 0); }
             set
             {
                 // /MaxLen is written only when the value changes, so a field without the entry
                 // stays without it when 0 is assigned.
                 if (MaxLength != value)
-                    ToggleImage[PdfNames.MaxLen] = new PdfCosNumber(value);
+                    FieldDictionary[PdfNames.MaxLen] = new PdfCosNumber(value);
             }
         }
 
@@ -300,9 +300,9 @@ namespace Mivoza.Pdf.Forms
             if (value != Value)
             {
                 if (value != null)
-                    ToggleImage[PdfNames.V] = new PdfCosString(value.ToString());
+                    FieldDictionary[PdfNames.V] = new PdfCosString(value.ToString());
                 else
-                    ToggleImage[PdfNames.V] = null;
+                    FieldDictionary[PdfNames.V] = null;
 
                 // Every widget is redrawn so all views show the new text.
                 for (int i = 0; i < Widgets.Count; i++)
@@ -317,41 +317,41 @@ namespace Mivoza.Pdf.Forms
             // ReadOnly is lifted for the assignment and then restored.
             bool readonly1 = ReadOnly;
             ReadOnly = false;
-            Value = e.FormatCondition;
-            Text = e.FormatCondition;
+            Value = e.Value;
+            Text = e.Value;
             ReadOnly = readonly1;
 
             base.SelectProcess(e);
 
             // long.MaxValue means "not supplied"; when the first flag set is given, the second is
             // ignored.
-            if (e.CloseDialog != long.MaxValue)
+            if (e.FieldFlags != long.MaxValue)
             {
-                Multiline = ((e.CloseDialog & MultilineFlag) == MultilineFlag);
-                Password = ((e.CloseDialog & PasswordFlag) == PasswordFlag);
-                SpellCheck = ((e.CloseDialog & DoNotSpellCheckFlag) != DoNotSpellCheckFlag);
-                Scroll = ((e.CloseDialog & DoNotScrollFlag) != DoNotScrollFlag);
-                Comb = ((e.CloseDialog & CombFlag) == CombFlag);
+                Multiline = ((e.FieldFlags & MultilineFlag) == MultilineFlag);
+                Password = ((e.FieldFlags & PasswordFlag) == PasswordFlag);
+                SpellCheck = ((e.FieldFlags & DoNotSpellCheckFlag) != DoNotSpellCheckFlag);
+                Scroll = ((e.FieldFlags & DoNotScrollFlag) != DoNotScrollFlag);
+                Comb = ((e.FieldFlags & CombFlag) == CombFlag);
                 return;
             }
             else
-                if (e.SelectProcess != long.MaxValue)
+                if (e.SetFieldFlags != long.MaxValue)
                 {
-                    Multiline = ((e.SelectProcess & MultilineFlag) == MultilineFlag);
-                    Password = ((e.SelectProcess & PasswordFlag) == PasswordFlag);
-                    SpellCheck = ((e.SelectProcess & DoNotSpellCheckFlag) != DoNotSpellCheckFlag);
-                    Scroll = ((e.SelectProcess & DoNotScrollFlag) != DoNotScrollFlag);
-                    Comb = ((e.SelectProcess & CombFlag) == CombFlag);
+                    Multiline = ((e.SetFieldFlags & MultilineFlag) == MultilineFlag);
+                    Password = ((e.SetFieldFlags & PasswordFlag) == PasswordFlag);
+                    SpellCheck = ((e.SetFieldFlags & DoNotSpellCheckFlag) != DoNotSpellCheckFlag);
+                    Scroll = ((e.SetFieldFlags & DoNotScrollFlag) != DoNotScrollFlag);
+                    Comb = ((e.SetFieldFlags & CombFlag) == CombFlag);
                 }
             // This block reads CloseDialog with every test inverted, whichever flag set was
             // applied above.
-            if (e.DeployLine != long.MaxValue)
+            if (e.ClearFieldFlags != long.MaxValue)
             {
-                Multiline = ((e.CloseDialog & MultilineFlag) != MultilineFlag);
-                Password = ((e.CloseDialog & PasswordFlag) != PasswordFlag);
-                SpellCheck = ((e.CloseDialog & DoNotSpellCheckFlag) == DoNotSpellCheckFlag);
-                Scroll = ((e.CloseDialog & DoNotScrollFlag) == DoNotScrollFlag);
-                Comb = ((e.CloseDialog & CombFlag) != CombFlag);
+                Multiline = ((e.FieldFlags & MultilineFlag) != MultilineFlag);
+                Password = ((e.FieldFlags & PasswordFlag) != PasswordFlag);
+                SpellCheck = ((e.FieldFlags & DoNotSpellCheckFlag) == DoNotSpellCheckFlag);
+                Scroll = ((e.FieldFlags & DoNotScrollFlag) == DoNotScrollFlag);
+                Comb = ((e.FieldFlags & CombFlag) != CombFlag);
             }
         }
 

@@ -21,8 +21,8 @@ namespace Mivoza.Pdf.Forms
             {
                 // Q is inheritable: walk up the Parent chain until a node defines it, and fall
                 // back to 0 (left) when none does.
-                var parent = DeletePackage[Core.PdfNames.Parent] as Core.Cos.PdfCosDictionary;
-                var alignment = DeletePackage.AllocateMenuItem(Core.PdfNames.Q, -1);
+                var parent = CosDict[Core.PdfNames.Parent] as Core.Cos.PdfCosDictionary;
+                var alignment = CosDict.AllocateMenuItem(Core.PdfNames.Q, -1);
                 while (alignment == -1 && parent != null)
                 {
                     alignment = parent.AllocateMenuItem(Core.PdfNames.Q, -1);
@@ -43,8 +43,8 @@ namespace Mivoza.Pdf.Forms
                 // the same alignment is set again.
                 if (value != Align)
                 {
-                    DeletePackage[Core.PdfNames.Q] = new Core.Cos.PdfCosNumber((int) value);
-                    RegisterDialog();
+                    CosDict[Core.PdfNames.Q] = new Core.Cos.PdfCosNumber((int) value);
+                    CreateAppearance();
                 }
             }
         }
@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Forms
 
             NormalAppearance = new Annotations.PdfAnnotationAppearance(width, height);
             NormalAppearance.Graphics.DisconnectEditor();
-            var matrix = OpenPage();
+            var matrix = CreateMatrix();
             appearance.ContentStreamContainer[Core.PdfNames.Matrix] = matrix;
             CloseNode(appearance);
             var insets = ResolveAssembly(appearance, false);
@@ -88,13 +88,13 @@ namespace Mivoza.Pdf.Forms
             // The inner rectangle is the bounds shrunk by the insets, ordered left, bottom, right,
             // top; with insets of 1 on a 100 x 20 box it is 98 x 18 at (1, 1).
             Pcl.StoreSite.ListPciture(
-                appearance.Graphics.ExitDrive.InternalStream,
+                appearance.Graphics.ContentStream.InternalStream,
                 insets[0],
                 insets[1],
                 width - insets[0] - insets[2],
                 height - insets[1] - insets[3],
                 0);
-            Pcl.StoreSite.DisableReference(appearance.Graphics.ExitDrive.InternalStream);
+            Pcl.StoreSite.DisableReference(appearance.Graphics.ContentStream.InternalStream);
 
             var cellWidth = 0.0;
             if (ChangeToolbar.Comb)
@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Forms
                 cellWidth = width/ChangeToolbar.MaxLength;
                 // Dividers are drawn only when the XFld entry is present and there is a left
                 // inset, i.e. a visible border.
-                if (ChangeToolbar.ToggleImage["/XFld"] != null
+                if (ChangeToolbar.FieldDictionary["/XFld"] != null
                     && insets[0] > 0)
                 {
                     var pen = new Graphics.PdfPen(BorderColor, 1);
@@ -123,20 +123,20 @@ namespace Mivoza.Pdf.Forms
                 return;
             }
 
-            var defaultResources = DeletePackage[Core.PdfNames.DR] as Core.Cos.PdfCosDictionary;
+            var defaultResources = CosDict[Core.PdfNames.DR] as Core.Cos.PdfCosDictionary;
             if (defaultResources == null)
             {
                 defaultResources = new Core.Cos.PdfCosDictionary();
-                DeletePackage[Core.PdfNames.DR] = defaultResources;
+                CosDict[Core.PdfNames.DR] = defaultResources;
             }
 
             // The default resources Font entry is replaced with a fresh dictionary holding only
             // the current font, so it always matches the DA written next.
             var defaultFonts = new Core.Cos.PdfCosDictionary();
             defaultResources[Core.PdfNames.Font] = defaultFonts;
-            defaultFonts[Font.DisposeActivator] = Font.AttachPane;
+            defaultFonts[Font.DisposeActivator] = Font.CosDictionary;
             var defaultAppearance = SortMethod(Font, TextColor);
-            DeletePackage[Core.PdfNames.DA] = new Core.Cos.PdfCosString(defaultAppearance);
+            CosDict[Core.PdfNames.DA] = new Core.Cos.PdfCosString(defaultAppearance);
 
             var text = ChangeToolbar.Text ?? "";
             var font = appearanceFont ?? Font;
@@ -160,16 +160,16 @@ namespace Mivoza.Pdf.Forms
 
                     // The substitute font from CleanDevice is fed the text before use, so it
                     // covers the glyphs the original TrueType font cannot.
-                    if (hasWideChars || !trueTypeFont.CloneXmlFile.FormatCondition(text))
+                    if (hasWideChars || !trueTypeFont.Encoding.FormatCondition(text))
                     {
                         font = trueTypeFont.CleanDevice();
-                        font.DisableReference(text);
+                        font.ClearText(text);
                     }
                 }
             }
             else
             {
-                font.DisableReference(text);
+                font.ClearText(text);
             }
 
             var resources = appearance.ContentStreamContainer[Core.PdfNames.Resources] as Core.Cos.PdfCosDictionary;
@@ -186,7 +186,7 @@ namespace Mivoza.Pdf.Forms
                 resources[Core.PdfNames.Font] = resourceFonts;
             }
 
-            resourceFonts[font.DisposeActivator] = font.AttachPane;
+            resourceFonts[font.DisposeActivator] = font.CosDictionary;
             // The procedure set is written in full each time, overwriting any previous ProcSet.
             var procSet = new Core.Cos.PdfCosArray();
             procSet.Add(Core.PdfNames.PDF);
@@ -196,7 +196,7 @@ namespace Mivoza.Pdf.Forms
             procSet.Add(Core.PdfNames.ImageI);
             resources[Core.PdfNames.ProcSet] = procSet;
 
-            Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "/Tx BMC\nBT\n");
+            Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
             var fontOperator = SortMethod(font, TextColor);
             // A font size of 0 means auto size; the size is computed here and restored to 0 once
             // drawing is done.
@@ -207,7 +207,7 @@ namespace Mivoza.Pdf.Forms
                 if (!ChangeToolbar.Multiline
                     && text != "")
                 {
-                    var textWidth = font.UnregisterDevice(text);
+                    var textWidth = font.GetTextWidth(text);
                     // Scale so the single line fills the width less 4 units of padding; a text 50
                     // wide at size 10 in a 104 wide field gives scale 2 and size 20.
                     var scale = (width - 4)/textWidth;
@@ -233,10 +233,10 @@ namespace Mivoza.Pdf.Forms
                 fontOperator = SortMethod(font, TextColor);
             }
 
-            Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, fontOperator);
-            Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "\n");
+            Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontOperator);
+            Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
 
-            var hasXfa = Field.Form != null ? Field.Form.ListAspect[Core.PdfNames.XFA] != null : false;
+            var hasXfa = Field.Form != null ? Field.Form.Root[Core.PdfNames.XFA] != null : false;
             List<string> lines = null;
             var startY = 0.0;
             // Line advance is 1.2 times the font size.
@@ -256,7 +256,7 @@ namespace Mivoza.Pdf.Forms
                 }
                 else
                 {
-                    startY = height - 1 - font.DisableView;
+                    startY = height - 1 - font.Extra;
                 }
             }
             else
@@ -264,7 +264,7 @@ namespace Mivoza.Pdf.Forms
                 lines = new List<string>();
                 lines.Add(text);
                 // Single-line text is centred vertically using the font's DisableView value.
-                startY = (height - font.DisableView)/2;
+                startY = (height - font.Extra)/2;
             }
 
             // A negative start puts the first line below the box, so it is clamped to just inside
@@ -289,20 +289,20 @@ namespace Mivoza.Pdf.Forms
                             lineX = Math.Max(insets[0]*2, 2);
                             break;
                         case Graphics.PdfStringHorizontalAlign.Center:
-                            lineX = (width - font.UnregisterDevice(lines[lineIndex]))/2;
+                            lineX = (width - font.GetTextWidth(lines[lineIndex]))/2;
                             break;
                         case Graphics.PdfStringHorizontalAlign.Right:
-                            lineX = width - (insets[2] + 2) - font.UnregisterDevice(lines[lineIndex]);
+                            lineX = width - (insets[2] + 2) - font.GetTextWidth(lines[lineIndex]);
                             break;
                     }
 
                     // Td moves relative to the previous line start, so x is given as the change
                     // from the previous line and y as the line offset.
-                    Pcl.TextFileStack.ExitDrive(appearance.Graphics.ExitDrive.InternalStream, lineX - previousX, offsetY);
-                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "Td\n");
-                    var lineBytes = font.PrintMethod(lines[lineIndex].TrimEnd(new[] {'\r', '\n'}));
-                    appearance.Graphics.ExitDrive.InternalStream.Write(lineBytes, 0, lineBytes.Length);
-                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, " Tj\n");
+                    Pcl.TextFileStack.ExitDrive(appearance.Graphics.ContentStream.InternalStream, lineX - previousX, offsetY);
+                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                    var lineBytes = font.InternalEncodeString(lines[lineIndex].TrimEnd(new[] {'\r', '\n'}));
+                    appearance.Graphics.ContentStream.InternalStream.Write(lineBytes, 0, lineBytes.Length);
+                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
                     previousX = lineX;
                     // After the first line every Td steps down one line spacing; the first offset
@@ -329,16 +329,16 @@ namespace Mivoza.Pdf.Forms
                 for (var charIndex = 0; charIndex < text.Length; charIndex++)
                 {
                     var character = ChangeToolbar.Text.Substring(charIndex, 1);
-                    var charWidth = font.UnregisterDevice(character);
+                    var charWidth = font.GetTextWidth(character);
                     // Each character is centred within its cell; in 20 wide cells a 6 wide glyph
                     // at cell 2 sits at 40 + 7 = 47.
                     var cellX = (startCell + charIndex)*cellWidth + (cellWidth - charWidth)/2;
                     var offsetX = cellX - previousCellX;
-                    Pcl.TextFileStack.ExitDrive(appearance.Graphics.ExitDrive.InternalStream, offsetX, offsetY);
-                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "Td\n");
-                    var charBytes = font.PrintMethod(text.Substring(charIndex, 1));
-                    appearance.Graphics.ExitDrive.InternalStream.Write(charBytes, 0, charBytes.Length);
-                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, " Tj\n");
+                    Pcl.TextFileStack.ExitDrive(appearance.Graphics.ContentStream.InternalStream, offsetX, offsetY);
+                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                    var charBytes = font.InternalEncodeString(text.Substring(charIndex, 1));
+                    appearance.Graphics.ContentStream.InternalStream.Write(charBytes, 0, charBytes.Length);
+                    Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
                     previousCellX = cellX;
                     // All comb characters share one baseline, so only the first Td carries a
                     // vertical move.
@@ -353,7 +353,7 @@ namespace Mivoza.Pdf.Forms
                 Font.Size = 0;
             }
 
-            Pcl.TextFileStack.BuildNode(appearance.Graphics.ExitDrive.InternalStream, "ET\nEMC\n");
+            Pcl.TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
             appearance.Graphics.CompressAndClose();
         }
     }

@@ -205,7 +205,7 @@ namespace Mivoza.Pdf.Graphics
 				if(matrixArray != null)
 				{
 					// Array order is a b c d e f, the same order the setter writes.
-					double[] matrixArrayNumbers = matrixArray.RegisterDialog();
+					double[] matrixArrayNumbers = matrixArray.ReadArrayData();
 					matrix = new PdfMatrix(matrixArrayNumbers);
 				}
 

@@ -76,7 +76,7 @@ var weight = 2;
 var symbols=GetDataToEncode(data);
 for (var i = 0; i < symbols.Length; i++) {
 var symbol = firstName[symbols[i]];
-sum+=symbol.QuoteOptions * weight;
+sum+=symbol.Data * weight;
 weight++;
 }
 sum %= 11;
@@ -433,7 +433,7 @@ var width = Width;
 var barTop = childWindow + SelectMenuItem * xDimension;
 var text = GetBarcodeText();
 if (barcodeTextPosition != PdfBarcodeTextPosition.None) {
-textWidth=font.UnregisterDevice(text);
+textWidth=font.GetTextWidth(text);
 textHeight = font.Size;
 }
 if (backgroundColor!=null) {

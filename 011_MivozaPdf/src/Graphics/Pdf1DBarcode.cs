@@ -261,7 +261,7 @@ namespace Mivoza.Pdf.Graphics
 			string barcodeText = GetBarcodeText();
 			if (barcodeTextPosition != PdfBarcodeTextPosition.None)
 			{
-				textHeightInPoints = font.UnregisterDevice(barcodeText);
+				textHeightInPoints = font.GetTextWidth(barcodeText);
 				textYGap = font.Size;
 			}
 

@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
-					var numberArray = array.RegisterDialog();
+					var numberArray = array.ReadArrayData();
 					result = new PdfPoint(numberArray[0], numberArray[1]);
 				}
 				return result;
@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
-					var numberArray = array.RegisterDialog();
+					var numberArray = array.ReadArrayData();
 					result = new PdfPoint(numberArray[2], numberArray[3]);
 				}
 				return result;
@@ -129,7 +129,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
 				if (array != null)
 				{
-					result = array.RegisterDialog();
+					result = array.ReadArrayData();
 				}
 				return result;
 			}

@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray point = dictionary[PdfNames.WhitePoint] as PdfCosArray;
                 if (point != null)
                 {
-                    whitePoint = point.RegisterDialog();
+                    whitePoint = point.ReadArrayData();
                 }
 
                 return whitePoint;
@@ -196,7 +196,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray point = dictionary[PdfNames.BlackPoint] as PdfCosArray;
                 if (point != null)
                 {
-                    blackPoint = point.RegisterDialog();
+                    blackPoint = point.ReadArrayData();
                 }
 
                 return blackPoint;

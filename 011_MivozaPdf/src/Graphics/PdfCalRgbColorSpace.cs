@@ -206,7 +206,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray point = dictionary[PdfNames.WhitePoint] as PdfCosArray;
                 if (point != null)
                 {
-                    whitePoint = point.RegisterDialog();
+                    whitePoint = point.ReadArrayData();
                 }
 
                 return whitePoint;
@@ -236,7 +236,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray point = dictionary[PdfNames.BlackPoint] as PdfCosArray;
                 if (point != null)
                 {
-                    blackPoint = point.RegisterDialog();
+                    blackPoint = point.ReadArrayData();
                 }
 
                 return blackPoint;
@@ -274,7 +274,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray value = dictionary[PdfNames.Gamma] as PdfCosArray;
                 if (value != null)
                 {
-                    gamma = value.RegisterDialog();
+                    gamma = value.ReadArrayData();
                 }
 
                 return gamma;
@@ -314,7 +314,7 @@ namespace Mivoza.Pdf.Graphics
 
                 if (value != null)
                 {
-                    matrix = value.RegisterDialog();
+                    matrix = value.ReadArrayData();
                 }
 
                 return matrix;

@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Graphics
                 
                 DomainProvider pointerProvider = firstName[startSymbol];
                 
-                System.Int32 fileType = pointerProvider.QuoteOptions;
+                System.Int32 fileType = pointerProvider.Data;
                 System.Int32 len;
                 
                 for (len = 0; len < encodedData.Length; len++)
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Graphics
                     // Keys with no entry are skipped and add nothing to the sum.
                     if (null != pointerProvider)
                     {
-                        fileType += pointerProvider.QuoteOptions * (len + 1);
+                        fileType += pointerProvider.Data * (len + 1);
                     }
                 }
                 
@@ -168,7 +168,7 @@ namespace Mivoza.Pdf.Graphics
                     firstName[originalData[0]] = code128A.FormatMenu[originalData[0]];
                     
                     pointerProvider = code128A.FormatMenu[originalData[0]];
-                    checkSum = (checkSum + pointerProvider.QuoteOptions) % 103;
+                    checkSum = (checkSum + pointerProvider.Data) % 103;
                     
                     System.Char byteData = code128A.GetSymbolByValue(checkSum);
                     
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Graphics
                 firstName[originalData[0]] = code128B.FormatMenu[originalData[0]];
 
                 pointerProvider = code128B.FormatMenu[originalData[0]];
-                checkSum = (checkSum + pointerProvider.QuoteOptions) % 103;
+                checkSum = (checkSum + pointerProvider.Data) % 103;
 
                 System.Char byteData2 = code128B.GetSymbolByValue(checkSum);
 
@@ -232,7 +232,7 @@ namespace Mivoza.Pdf.Graphics
 
                 pointerProvider = code128C.FormatMenu[byteData];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
             else if (-1 != code128B.RemoveResource.IndexOf(originalData[0]) && 
@@ -261,14 +261,14 @@ namespace Mivoza.Pdf.Graphics
 
                 pointerProvider = code128B.FormatMenu[originalData[0]];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 // logPosition is the one based weight of the next key in the check sum and must
                 // advance for every emitted key, including switches and shifts.
                 logPosition++;
 
                 pointerProvider = code128B.FormatMenu[originalData[1]];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
             else if (-1 != code128A.RemoveResource.IndexOf(originalData[0]) &&
@@ -297,12 +297,12 @@ namespace Mivoza.Pdf.Graphics
 
                 pointerProvider = code128A.FormatMenu[originalData[0]];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
 
                 pointerProvider = code128A.FormatMenu[originalData[1]];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
             else if (-1 != code128B.RemoveResource.IndexOf(originalData[0]))
@@ -324,7 +324,7 @@ namespace Mivoza.Pdf.Graphics
 
                 pointerProvider = code128B.FormatMenu[originalData[0]];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
             else
@@ -346,7 +346,7 @@ namespace Mivoza.Pdf.Graphics
 
                 pointerProvider = code128A.FormatMenu[originalData[0]];
 
-                checkSum += pointerProvider.QuoteOptions * logPosition;
+                checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
             
@@ -376,7 +376,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128A.FormatMenu['ü'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         // The loop restarts with C active, and index does not advance.
@@ -393,7 +393,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128A.FormatMenu[originalData[index]];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         index++;
@@ -413,7 +413,7 @@ namespace Mivoza.Pdf.Graphics
 
                             pointerProvider = code128A.FormatMenu['û'];
 
-                            checkSum += pointerProvider.QuoteOptions * logPosition;
+                            checkSum += pointerProvider.Data * logPosition;
                             logPosition++;
 
                             continue;
@@ -432,12 +432,12 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128A.FormatMenu['ô'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         pointerProvider = code128B.FormatMenu[originalData[index]];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         index++;
@@ -469,7 +469,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128B.FormatMenu['ü'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         continue;
@@ -485,7 +485,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128B.FormatMenu[originalData[index]];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         index++;
@@ -505,7 +505,7 @@ namespace Mivoza.Pdf.Graphics
 
                             pointerProvider = code128B.FormatMenu['ú'];
 
-                            checkSum += pointerProvider.QuoteOptions * logPosition;
+                            checkSum += pointerProvider.Data * logPosition;
                             logPosition++;
 
                             continue;
@@ -523,12 +523,12 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128B.FormatMenu['ô'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         pointerProvider = code128A.FormatMenu[originalData[index]];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         index++;
@@ -553,7 +553,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128C.FormatMenu[byteData];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                     else if (index + 1 < originalData.Length &&
@@ -568,7 +568,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128C.FormatMenu['û'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                     else if (index + 1 < originalData.Length &&
@@ -583,7 +583,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128C.FormatMenu['ú'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                     else if (-1 != code128B.RemoveResource.IndexOf(originalData[index]))
@@ -596,7 +596,7 @@ namespace Mivoza.Pdf.Graphics
 
                         pointerProvider = code128C.FormatMenu['û'];
 
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                     else
@@ -609,7 +609,7 @@ namespace Mivoza.Pdf.Graphics
                         
                         pointerProvider = code128C.FormatMenu['ú'];
                         
-                        checkSum += pointerProvider.QuoteOptions * logPosition;
+                        checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                 }

@@ -155,7 +155,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 DomainProvider symbolInfo = this.firstName[this.startSymbol];
                 // The start symbol's value opens the sum with weight 1, ahead of the data pairs.
-                int sum = symbolInfo.QuoteOptions;
+                int sum = symbolInfo.Data;
                 string digits = this.GetDataForChecksum();
                 // The padding must match GetDataToEncode, or the weights would shift against the
                 // encoded pairs.
@@ -175,7 +175,7 @@ namespace Mivoza.Pdf.Graphics
                     // position.
                     if (symbolInfo != null)
                     {
-                        sum = sum + symbolInfo.QuoteOptions * (i / 2 + 1);
+                        sum = sum + symbolInfo.Data * (i / 2 + 1);
                     }
                 }
 

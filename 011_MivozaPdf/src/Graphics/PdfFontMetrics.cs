@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Graphics
 
 				if (bBox != null && bBox.Length == 4)
 				{
-					double[] b = bBox.RegisterDialog();
+					double[] b = bBox.ReadArrayData();
 
 					ascent = Math.Abs(b[3] - b[1]);
 
@@ -207,7 +207,7 @@ namespace Mivoza.Pdf.Graphics
 
 				if (pdfWidths != null)
 				{
-					widths = pdfWidths.PrintDialog();
+					widths = pdfWidths.AcquireLayout();
 				}
 
 				int firstChar = fontDictionary.AllocateMenuItem("/FirstChar", 0);
@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Graphics
 
 						if (pdfWidths != null)
 						{
-							widths = pdfWidths.PrintDialog();
+							widths = pdfWidths.AcquireLayout();
 						}
 
 						int firstChar = fontDictionary.AllocateMenuItem("/FirstChar", 0);
@@ -363,7 +363,7 @@ namespace Mivoza.Pdf.Graphics
 
 									if (wArray != null)
 									{
-										double[] w = wArray.RegisterDialog();
+										double[] w = wArray.ReadArrayData();
 
 										for (int j = 0; j < w.Length; j++)
 										{

@@ -47,14 +47,14 @@ namespace Mivoza.Pdf.Graphics
 
             //Create graphics.
             graphics = new PdfGraphics( this );
-            graphics.ExitDrive = contentStreamContainer as PdfCosStream;
+            graphics.ContentStream = contentStreamContainer as PdfCosStream;
             // The content buffer has to exist before anything is written to it, including the
             // initial line just below.
-            graphics.ExitDrive.InternalStream = new PdfBlockStream();
+            graphics.ContentStream.InternalStream = new PdfBlockStream();
 
             // Writes the bounding rectangle into the content as its first operation.
             // DisposeActivator emits the same call from the current BBox.
-            StoreSite.DeployLine( graphics.ExitDrive.InternalStream, 0.0d, 0.0d, width, height, 0 );
+            StoreSite.DeployLine( graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
         }
 
         
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Graphics
 
             //Create graphics.
             graphics = new PdfGraphics( this );
-            graphics.ExitDrive = contentStreamContainer as PdfCosStream;
+            graphics.ContentStream = contentStreamContainer as PdfCosStream;
 
             //Parse transparency group.
             PdfCosDictionary groupDictionary = contentStreamContainer[PdfNames.Group] as PdfCosDictionary;
@@ -117,10 +117,10 @@ namespace Mivoza.Pdf.Graphics
 
 
             this.graphics = new PdfGraphics( this );
-            this.graphics.ExitDrive = contentStreamContainer as PdfCosStream;
-            this.graphics.ExitDrive.InternalStream = new PdfBlockStream();
+            this.graphics.ContentStream = contentStreamContainer as PdfCosStream;
+            this.graphics.ContentStream.InternalStream = new PdfBlockStream();
 
-            StoreSite.DeployLine( this.graphics.ExitDrive.InternalStream, 0.0d, 0.0d, width, height, 0 );
+            StoreSite.DeployLine( this.graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
 
             // The image's orientation is reset to the identity value while drawing, so DrawImage
             // does not apply it a second time, and then restored below. If DrawImage throws, the
@@ -184,8 +184,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         internal override void AttachPane()
         {
-            StoreSite.TestPciture( graphics.ExitDrive.InternalStream, 1, 0, 0, 1, 0, Height );
-            StoreSite.TestPciture( graphics.ExitDrive.InternalStream, 1, 0, 0, -1, 0, 0 );
+            StoreSite.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, 1, 0, Height );
+            StoreSite.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, -1, 0, 0 );
         }
 
         internal override void DisposeActivator()
@@ -197,7 +197,7 @@ namespace Mivoza.Pdf.Graphics
             double x1 = bbox.GetElementAsNumber( 2 );
             double y1 = bbox.GetElementAsNumber( 3 );
 
-            StoreSite.DeployLine( graphics.ExitDrive.InternalStream, x0, y0, x1, y1, 0 );
+            StoreSite.DeployLine( graphics.ContentStream.InternalStream, x0, y0, x1, y1, 0 );
         }
 
 
@@ -350,7 +350,7 @@ namespace Mivoza.Pdf.Graphics
                 // null.
                 if( cosMatrix != null && cosMatrix.Length == 6 )
                 {
-                    matrix = new PdfMatrix(cosMatrix.RegisterDialog());
+                    matrix = new PdfMatrix(cosMatrix.ReadArrayData());
                 }
 
                 return matrix;

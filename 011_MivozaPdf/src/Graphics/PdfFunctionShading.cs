@@ -50,7 +50,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
 				if (array != null)
 				{
-					result = array.RegisterDialog();
+					result = array.ReadArrayData();
 				}
 				return result;
 			}
@@ -115,7 +115,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Matrix] as PdfCosArray;
 				if (array != null)
 				{
-					result = array.RegisterDialog();
+					result = array.ReadArrayData();
 				}
 				return result;
 			}

@@ -1400,13 +1400,13 @@ namespace Mivoza.Pdf.Graphics
 
             if (font is PdfTrueTypeFont)
             {
-                var fontComponent = font.AttachPane["/XFPDF:P"] as FileScope;
+                var fontComponent = font.CosDictionary["/XFPDF:P"] as FileScope;
                 if (fontComponent != null)
                 {
                     ((PdfTrueTypeFont)font).ListImage = fontComponent.SortComponent as DatabaseConverter;
                 }
 
-                ((PdfTrueTypeFont)font).DisableReference(s);
+                ((PdfTrueTypeFont)font).ClearText(s);
             }
 
             //acquiring text rendering mode
@@ -1419,7 +1419,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             //converts text to bytes which are written to the page content
-            byte[] stringBytes = font.PrintMethod(s);
+            byte[] stringBytes = font.InternalEncodeString(s);
 
             //calculate offsets for aligning text
             ViewManager.DisconnectDockingPane(s, font, horizontalAlign, verticalAlign, ref x, ref y, rotation);
@@ -1429,8 +1429,8 @@ namespace Mivoza.Pdf.Graphics
             //draw underline and strikethrough
             if (font.Underline || font.Strikethrough)
             {
-                double descent = font.UnregisterDevice("i");
-                double ascent = font.UnregisterDevice("m");
+                double descent = font.GetTextWidth("i");
+                double ascent = font.GetTextWidth("m");
                 // Same thickness rule as the other text paths: a tenth of the width of "i" when
                 // "i" and "m" have equal width, otherwise a third. The pen uses 75% of the result.
                 double lineWidth = descent == ascent ? descent / 10 : descent / 3;
@@ -1444,7 +1444,7 @@ namespace Mivoza.Pdf.Graphics
                     double lineX1 = x;
                     double lineY1 = y + lineWidth;
 
-                    double lineX2 = lineX1 + font.UnregisterDevice(s);
+                    double lineX2 = lineX1 + font.GetTextWidth(s);
                     double lineY2 = y + lineWidth;
 
                     // note: change line coordinates if rotation needs to be applied
@@ -1457,7 +1457,7 @@ namespace Mivoza.Pdf.Graphics
                 if (font.Strikethrough)
                 {
                     double lineX1 = x;
-                    double lineX2 = lineX1 + font.UnregisterDevice(s);
+                    double lineX2 = lineX1 + font.GetTextWidth(s);
 
                     double lineY1 = y;
                     double lineY2 = y;
@@ -1466,8 +1466,8 @@ namespace Mivoza.Pdf.Graphics
                     // one line width.
                     if (font.StrikethroughOffset == 0)
                     {
-                        lineY1 = lineY1 - font.DisableView / 2 + lineWidth;
-                        lineY2 = lineY2 - font.DisableView / 2 + lineWidth;
+                        lineY1 = lineY1 - font.Extra / 2 + lineWidth;
+                        lineY2 = lineY2 - font.Extra / 2 + lineWidth;
                     }
                     else
                     {
@@ -1519,13 +1519,13 @@ namespace Mivoza.Pdf.Graphics
 
             if (stringAppearanceOptions.Font is PdfTrueTypeFont)
             {
-                var fontComponent = stringAppearanceOptions.Font.AttachPane["/XFPDF:P"] as FileScope;
+                var fontComponent = stringAppearanceOptions.Font.CosDictionary["/XFPDF:P"] as FileScope;
                 if(fontComponent != null)
                 {
                     ((PdfTrueTypeFont)stringAppearanceOptions.Font).ListImage = fontComponent.SortComponent as DatabaseConverter;
                 }
  
-                ((PdfTrueTypeFont)stringAppearanceOptions.Font).DisableReference(s);
+                ((PdfTrueTypeFont)stringAppearanceOptions.Font).ClearText(s);
             }
 
             //acquiring text rendering mode
@@ -1579,7 +1579,7 @@ namespace Mivoza.Pdf.Graphics
                     //find place where to render text
                     double x = 0;
 
-                    double lineWidth = stringAppearanceOptions.Font.UnregisterDevice(str);
+                    double lineWidth = stringAppearanceOptions.Font.GetTextWidth(str);
 
                     if (stringLayoutOptions.HorizontalAlign == PdfStringHorizontalAlign.Left)
                     {
@@ -1609,7 +1609,7 @@ namespace Mivoza.Pdf.Graphics
                     }
                     else
                     {
-                        lineBytes = stringAppearanceOptions.Font.PrintMethod(str);
+                        lineBytes = stringAppearanceOptions.Font.InternalEncodeString(str);
                     }
 
                     StoreSite.SelectMenuItem(this.contentStream.InternalStream, lineBytes);
@@ -1620,7 +1620,7 @@ namespace Mivoza.Pdf.Graphics
 
                     // The next line is lower by the font line height plus the layout's spacing
                     // adjustment, so the relative y move is negative.
-                    prevY = -(stringAppearanceOptions.Font.ViewDirectory + stringLayoutOptions.LineSpacingAdjustment);
+                    prevY = -(stringAppearanceOptions.Font.Height + stringLayoutOptions.LineSpacingAdjustment);
                     prevX = x;
                     offsetY -= prevY;
                 }
@@ -1629,8 +1629,8 @@ namespace Mivoza.Pdf.Graphics
 
                 if (stringAppearanceOptions.Font.Underline || stringAppearanceOptions.Font.Strikethrough)
                 {
-                    double descent = stringAppearanceOptions.Font.UnregisterDevice("i");
-                    double ascent = stringAppearanceOptions.Font.UnregisterDevice("m");
+                    double descent = stringAppearanceOptions.Font.GetTextWidth("i");
+                    double ascent = stringAppearanceOptions.Font.GetTextWidth("m");
                     double lineWidth = descent == ascent ? descent / 10 : descent / 3;
 
                     // The pen here uses the full computed line width, without the 75% factor used
@@ -1657,10 +1657,10 @@ namespace Mivoza.Pdf.Graphics
                         if (stringAppearanceOptions.Font.Strikethrough)
                         {
                             double lineX1 = underlines[i];
-                            double lineY1 = underlines[i + 1] - stringAppearanceOptions.Font.DisableView / 2;
+                            double lineY1 = underlines[i + 1] - stringAppearanceOptions.Font.Extra / 2;
 
                             double lineX2 = lineX1 + underlines[i + 2];
-                            double lineY2 = underlines[i + 1] - stringAppearanceOptions.Font.DisableView / 2;
+                            double lineY2 = underlines[i + 1] - stringAppearanceOptions.Font.Extra / 2;
 
                             // note: change line coordinates if rotation needs to be applied
                             StoreSite.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
@@ -2087,13 +2087,13 @@ namespace Mivoza.Pdf.Graphics
                     // is encoded below. Keep this order when the two calls are changed.
                     if (txt.Font is PdfTrueTypeFont)
                     {
-                        var fontComponent = txt.Font.AttachPane["/XFPDF:P"] as FileScope;
+                        var fontComponent = txt.Font.CosDictionary["/XFPDF:P"] as FileScope;
                         if(fontComponent != null)
                         {
                             ((PdfTrueTypeFont)txt.Font).ListImage = fontComponent.SortComponent as DatabaseConverter;
                         }
 
-                        ((PdfTrueTypeFont)txt.Font).DisableReference(text);
+                        ((PdfTrueTypeFont)txt.Font).ClearText(text);
                     }
 
                     StoreSite.SortComponent(this.contentStream.InternalStream, fontName, txt.Font.Size);
@@ -2110,7 +2110,7 @@ namespace Mivoza.Pdf.Graphics
                     else
                     {
                         txtWidth = txt.SelectProcess;
-                        txtBytes = txt.Font.PrintMethod(text);
+                        txtBytes = txt.Font.InternalEncodeString(text);
                     }
 
                     // The text width now excludes the script area. The scripts are drawn after the
@@ -2129,7 +2129,7 @@ namespace Mivoza.Pdf.Graphics
                         {
                             // The leader character is measured once. The gap is then filled with
                             // as many whole copies as fit.
-                            double gapWidth = txt.Font.UnregisterDevice(tabTxt.UnregisterDevice.ToString());
+                            double gapWidth = txt.Font.GetTextWidth(tabTxt.UnregisterDevice.ToString());
 
                             int reps = (int)(gap / gapWidth);
 
@@ -2138,7 +2138,7 @@ namespace Mivoza.Pdf.Graphics
                                 //fill the gap with the leader character
                                 StoreSite.RegisterDialog(this.contentStream.InternalStream, gap - reps * gapWidth, 0);
                                 string push = "".PadLeft(reps, tabTxt.UnregisterDevice);
-                                byte[] pushBytes = tabTxt.Font.PrintMethod(push);
+                                byte[] pushBytes = tabTxt.Font.InternalEncodeString(push);
                                 StoreSite.SelectMenuItem(this.contentStream.InternalStream, pushBytes);
 
                                 gap = reps * gapWidth;
@@ -2251,13 +2251,13 @@ namespace Mivoza.Pdf.Graphics
 
                     if (txtItem.Font is PdfTrueTypeFont)
                     {
-                        var fontComponent = txtItem.Font.AttachPane["/XFPDF:P"] as FileScope;
+                        var fontComponent = txtItem.Font.CosDictionary["/XFPDF:P"] as FileScope;
                         if (fontComponent != null)
                         {
                             ((PdfTrueTypeFont)txtItem.Font).ListImage = fontComponent.SortComponent as DatabaseConverter;
                         }
 
-                        ((PdfTrueTypeFont)txtItem.Font).DisableReference(txtItem.Text);
+                        ((PdfTrueTypeFont)txtItem.Font).ClearText(txtItem.Text);
                     }
 
                     StoreSite.SortComponent(this.contentStream.InternalStream, fontName, txtItem.Font.Size);
@@ -2267,7 +2267,7 @@ namespace Mivoza.Pdf.Graphics
                     double baseHeightDiff = Math.Max(txtItem.DisposeLine, txtItem.TestPciture);
 
                     txtWidth = txtItem.SelectProcess;
-                    txtBytes = txtItem.Font.PrintMethod(txtItem.Text);
+                    txtBytes = txtItem.Font.InternalEncodeString(txtItem.Text);
 
                     txtWidth -= baseHeightDiff;
 
@@ -2320,8 +2320,8 @@ namespace Mivoza.Pdf.Graphics
                     {
                         if (txt.Font.Underline || txt.Font.Strikethrough)
                         {
-                            double descent = txt.Font.UnregisterDevice("i");
-                            double ascent = txt.Font.UnregisterDevice("m");
+                            double descent = txt.Font.GetTextWidth("i");
+                            double ascent = txt.Font.GetTextWidth("m");
                             // Line thickness comes from glyph widths. When "i" and "m" have equal
                             // width, it is a tenth of that width; otherwise it is a third of the
                             // width of "i". For example, widths of 6 and 6 give 0.6, while widths
@@ -2345,7 +2345,7 @@ namespace Mivoza.Pdf.Graphics
                             {
                                 // A StrikethroughOffset of zero means "not set": the line is then
                                 // drawn half of DisableView above the baseline.
-                                double heightFix = txt.Font.StrikethroughOffset == 0 ? txt.Font.DisableView / 2 : txt.Font.StrikethroughOffset;
+                                double heightFix = txt.Font.StrikethroughOffset == 0 ? txt.Font.Extra / 2 : txt.Font.StrikethroughOffset;
                                 StoreSite.CleanDevice(this.contentStream.InternalStream, prevX, prevY - heightFix);
                                 StoreSite.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY - heightFix);
                             }
@@ -2385,8 +2385,8 @@ namespace Mivoza.Pdf.Graphics
                             {
                                 if (scrItem.Font.Underline || scrItem.Font.Strikethrough)
                                 {
-                                    double descent = scrItem.Font.UnregisterDevice("i");
-                                    double ascent = scrItem.Font.UnregisterDevice("m");
+                                    double descent = scrItem.Font.GetTextWidth("i");
+                                    double ascent = scrItem.Font.GetTextWidth("m");
                                     double lineWidth = descent == ascent ? descent / 10 : descent / 3;
 
                                     PdfPen pen = new PdfPen(scrItem.TextColor.Color, lineWidth * 0.75);
@@ -2402,8 +2402,8 @@ namespace Mivoza.Pdf.Graphics
 
                                     if (scrItem.Font.Strikethrough)
                                     {
-                                        StoreSite.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY - scrItem.Font.DisableView / 2));
-                                        StoreSite.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY - scrItem.Font.DisableView / 2);
+                                        StoreSite.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY - scrItem.Font.Extra / 2));
+                                        StoreSite.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY - scrItem.Font.Extra / 2);
                                     }
 
                                     StoreSite.EditSelection(this.contentStream.InternalStream);

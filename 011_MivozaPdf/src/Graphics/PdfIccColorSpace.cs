@@ -154,7 +154,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray rangeArray = profileStream[PdfNames.Range] as PdfCosArray;
                 if (rangeArray != null)
                 {
-                    range = rangeArray.RegisterDialog();
+                    range = rangeArray.ReadArrayData();
                 }
                 return range;
             }

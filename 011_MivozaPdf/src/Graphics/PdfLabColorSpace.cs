@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Graphics
         PdfCosArray wp = d[PdfNames.WhitePoint] as PdfCosArray;
         if (wp != null)
         {
-          whitepoint = wp.RegisterDialog();
+          whitepoint = wp.ReadArrayData();
         }
 
         return whitepoint;
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Graphics
         PdfCosArray wp = d[PdfNames.BlackPoint] as PdfCosArray;
         if (wp != null)
         {
-          blackpoint = wp.RegisterDialog();
+          blackpoint = wp.ReadArrayData();
         }
 
         return blackpoint;
@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Graphics
         PdfCosArray wp = d[PdfNames.Range] as PdfCosArray;
         if (wp != null)
         {
-          range = wp.RegisterDialog();
+          range = wp.ReadArrayData();
         }
 
         return range;

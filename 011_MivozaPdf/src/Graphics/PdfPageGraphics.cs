@@ -114,7 +114,7 @@ namespace Mivoza.Pdf.Graphics
             // The group is stored under its name in the page's Properties resource, which is the
             // name the BDC marker written below refers to.
             properties[ocg.Name] = ocg.CosObject;
-            page.Document.OptionalContentProperties.Ocgs.Add(ocg);
+            page.Document.OptionalContentProperties.CleanWindow.Add(ocg);
             if (page.OptionalContentGroups.IndexOf(ocg) == -1)
             {
                 // IsInternalUpdate is raised around the Add so the collection can tell this

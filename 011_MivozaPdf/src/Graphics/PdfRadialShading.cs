@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
-					var numberArray = array.RegisterDialog();
+					var numberArray = array.ReadArrayData();
 					result = new PdfPoint(numberArray[0], numberArray[1]);
 				}
 				return result;
@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
-					var numberArray = array.RegisterDialog();
+					var numberArray = array.ReadArrayData();
 					result = numberArray[2];
 				}
 				return result;
@@ -132,7 +132,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
-					var numberArray = array.RegisterDialog();
+					var numberArray = array.ReadArrayData();
 					result = new PdfPoint(numberArray[3], numberArray[4]);
 				}
 				return result;
@@ -159,7 +159,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
-					var numberArray = array.RegisterDialog();
+					var numberArray = array.ReadArrayData();
 					result = numberArray[5];
 				}
 				return result;
@@ -183,7 +183,7 @@ namespace Mivoza.Pdf.Graphics
 				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
 				if (array != null)
 				{
-					result = array.RegisterDialog();
+					result = array.ReadArrayData();
 				}
 				return result;
 			}

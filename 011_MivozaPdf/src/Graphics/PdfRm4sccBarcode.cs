@@ -112,8 +112,8 @@ namespace Mivoza.Pdf.Graphics
                     ConditionDesigner item = (ConditionDesigner)firstName[this.data[i]];
                     // Sums the high bytes. For "A1", rows 2+1=3 and columns 5+2=7, giving 7 % 6 =
                     // 1 and checkSumTable[3][1] = 'C'.
-                    row += item.QuoteOptions >> 8;
-                    col += item.QuoteOptions & 0xFF;
+                    row += item.Data >> 8;
+                    col += item.Data & 0xFF;
                 }
 
                 // Reducing only after the loop is safe because each weight is at most 5, so an int

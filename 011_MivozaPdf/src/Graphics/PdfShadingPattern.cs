@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosArray cosArray = mContainer[PdfNames.Matrix] as PdfCosArray;
                 if (cosArray != null)
                 {
-                    double[] values = cosArray.RegisterDialog();
+                    double[] values = cosArray.ReadArrayData();
                     matrix = new PdfMatrix(values);
                 }
                 return (matrix);

@@ -24,7 +24,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal PdfStandardFont(Mivoza.Pdf.Core.Cos.PdfCosDictionary fontFace)
 		{
-			AttachPane = fontFace;
+			CosDictionary = fontFace;
 
 			string baseFont = fontFace.JoinSymbol("/BaseFont", null);
 
@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Graphics
 
 			Strikethrough = false;
 
-			AttachPane = CreateFontDictionary();
+			CosDictionary = CreateFontDictionary();
 		}
 
 
@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Graphics
 
 			Strikethrough = font.Strikethrough;
 
-			AttachPane = CreateFontDictionary();
+			CosDictionary = CreateFontDictionary();
 		}
 
 		#endregion
@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Graphics
 				{
                     this._fontFace = value;
 
-					AttachPane = CreateFontDictionary();					
+					CosDictionary = CreateFontDictionary();					
 				}
 			}
 		}
@@ -463,7 +463,7 @@ namespace Mivoza.Pdf.Graphics
 
                 return ContextTree.valuesPosition[(int)this._fontFace][b[0]];
             }
-            return this._extendedFont.PublishProcess(character);
+            return this._extendedFont.GetCharacterWidth(character);
 		}
 
 		
@@ -478,7 +478,7 @@ namespace Mivoza.Pdf.Graphics
                 }
                 else
                 {
-                    return this._extendedFont.DisableView;
+                    return this._extendedFont.Extra;
                 }
 
 			}
@@ -496,7 +496,7 @@ namespace Mivoza.Pdf.Graphics
                 }
                 else
                 {
-                    return this._extendedFont.ViewDirectory;
+                    return this._extendedFont.Height;
                 }
 
 			}
@@ -514,7 +514,7 @@ namespace Mivoza.Pdf.Graphics
                 }
                 else
                 {
-                    return this._extendedFont.TestPciture;
+                    return this._extendedFont.IsEmbedded;
                 }
 			}
 		}
@@ -548,7 +548,7 @@ namespace Mivoza.Pdf.Graphics
 			{
                 this._extendedFont = new PclFontStandard(this._fontFace, Size);
 
-                font = this._extendedFont.AttachPane as PdfCosDictionaryContainer;
+                font = this._extendedFont.CosDictionary as PdfCosDictionaryContainer;
 
                 encoding = new StubStack();
 			}
@@ -602,7 +602,7 @@ namespace Mivoza.Pdf.Graphics
 		{
             if (this._extendedFont != null)
             {
-                return this._extendedFont.PrintMethod(enableSetting);
+                return this._extendedFont.InternalEncodeString(enableSetting);
             }
             else
             {

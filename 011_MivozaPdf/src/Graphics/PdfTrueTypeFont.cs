@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Graphics
         {
           // Substring(1) drops the leading slash of the name; the "/" default keeps this from
           // throwing when /BaseFont is absent.
-          name = dictionary.GetNameAsString("/BaseFont", "/").Substring(1);
+          name = dictionary.JoinSymbol("/BaseFont", "/").Substring(1);
           // remove prefix
           int prefixIndex = name.IndexOf("+");
           if (prefixIndex != -1)
@@ -160,10 +160,10 @@ namespace Mivoza.Pdf.Graphics
         // The 750 default is always overwritten here; it applies again only when both /Ascent and
         // /CapHeight are missing or negative. With Size 12 and /Ascent 900 the result is 12 * 900
         // / 1000 = 10.8.
-        ascent = fontDesc.GetNumericValue("/Ascent", -1);
+        ascent = fontDesc.ProcessStub("/Ascent", -1);
         if (ascent < 0)
         {
-          ascent = fontDesc.GetNumericValue("/CapHeight", -1);
+          ascent = fontDesc.ProcessStub("/CapHeight", -1);
           if (ascent < 0)
           {
             ascent = 750;
@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Graphics
 
       if (fontDesc != null)
       {
-        string fontName = FontNameUtility.Normalize(fontDesc.GetNameAsString("/FontName", "/").Substring(1));
+        string fontName = FontNameUtility.Normalize(fontDesc.JoinSymbol("/FontName", "/").Substring(1));
         PdfCosArray fontBBox = fontDesc[PdfNames.FontBBox] as PdfCosArray;
         if (fontBBox == null)
         {
@@ -260,15 +260,15 @@ namespace Mivoza.Pdf.Graphics
           fontBBox = new PdfCosArray(new double[4]);
         }
 
-        var ascent = fontDesc.GetNumericValue("/Ascent", 0);
-        var descent = fontDesc.GetNumericValue("/Descent", 0);
-        var leading = fontDesc.GetNumericValue("/Leading", 0);
-        var capHeight = fontDesc.GetNumericValue("/CapHeight", 0);
-        var xHeight = fontDesc.GetNumericValue("/XHeight", 0);
-        var stemV = fontDesc.GetNumericValue("/StemV", 0);
-        var stemH = fontDesc.GetNumericValue("/StemH", 0);
-        var avgWidth = fontDesc.GetNumericValue("/AvgWidth", 0);
-        var maxWidth = fontDesc.GetNumericValue("/MaxWidth", 0);
+        var ascent = fontDesc.ProcessStub("/Ascent", 0);
+        var descent = fontDesc.ProcessStub("/Descent", 0);
+        var leading = fontDesc.ProcessStub("/Leading", 0);
+        var capHeight = fontDesc.ProcessStub("/CapHeight", 0);
+        var xHeight = fontDesc.ProcessStub("/XHeight", 0);
+        var stemV = fontDesc.ProcessStub("/StemV", 0);
+        var stemH = fontDesc.ProcessStub("/StemH", 0);
+        var avgWidth = fontDesc.ProcessStub("/AvgWidth", 0);
+        var maxWidth = fontDesc.ProcessStub("/MaxWidth", 0);
         fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ToRectangle());
       }
     }
@@ -673,7 +673,7 @@ namespace Mivoza.Pdf.Graphics
     public void UpdateCharsSubset(char[] chars)
     {
       string sChars = new string(chars);
-      AddCharsToSubset(sChars);
+      ClearText(sChars);
     }
 
     /// <summary>

@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Graphics
                 metrics = pfmReader.DisableActivator(metricsStream);
             }
 
-            this.AttachPane = this.OrderCommand(metrics, embed ? fontStream : null);
+            this.CosDictionary = this.OrderCommand(metrics, embed ? fontStream : null);
             this.encoding = PcitureResolver.ToggleImage;
             this.DisableConfig();
         }
@@ -49,12 +49,12 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="dictionary">Pdf type 1 font dictionary.</param>
         internal PdfType1Font(PdfCosDictionary dictionary)
         {
-            this.AttachPane = dictionary;
+            this.CosDictionary = dictionary;
 
             PdfCosArray pdfCosArray = dictionary[PdfNames.Widths] as PdfCosArray;
             if (pdfCosArray != null)
             {
-                double[] widthsArray = pdfCosArray.RegisterDialog();
+                double[] widthsArray = pdfCosArray.ReadArrayData();
                 int firstChar = dictionary.AllocateMenuItem("/FirstChar", 0);
                 int lastChar = dictionary.AllocateMenuItem("/LastChar", 255);
                 this.widths = new double[256];
@@ -153,7 +153,7 @@ namespace Mivoza.Pdf.Graphics
 
         private void DisableConfig()
         {
-            PdfCosDictionary fontDescriptor = this.AttachPane[PdfNames.FontDescriptor] as PdfCosDictionary;
+            PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
             if (fontDescriptor != null)
             {
                 string name = VectorFactory.QuoteOptions(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Graphics
                 double stemH = fontDescriptor.ProcessStub("/StemH", default(double));
                 double averageWidth = fontDescriptor.ProcessStub("/AvgWidth", default(double));
                 double maxWidth = fontDescriptor.ProcessStub("/MaxWidth", default(double));
-                this.fontMetrics = new PdfFontMetrics(name, ascent, descent, leading, capHeight, Xheight, stemV, stemH, averageWidth, maxWidth, bboxarr.RegisterDialog());
+                this.fontMetrics = new PdfFontMetrics(name, ascent, descent, leading, capHeight, Xheight, stemV, stemH, averageWidth, maxWidth, bboxarr.ReadArrayData());
             }
         }
 
@@ -184,7 +184,7 @@ namespace Mivoza.Pdf.Graphics
                 // 750 is default glyph height of a 14 default font
                 double capHeight = 750;
 
-                PdfCosDictionary fontDescriptor = this.AttachPane[PdfNames.FontDescriptor] as PdfCosDictionary;
+                PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
                 if (fontDescriptor != null)
                 {
                     capHeight = fontDescriptor.ProcessStub("/CapHeight", -1);

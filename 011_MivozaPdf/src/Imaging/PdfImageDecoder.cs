@@ -260,7 +260,7 @@ namespace Mivoza.Pdf.Imaging
 
 				for (int i = 0; i < filters.Length; i++)
 				{
-					parameters.Add(PdfCosNull.JoinDirectory);
+					parameters.Add(PdfCosNull.Null);
 				}
 			}
 
@@ -402,7 +402,7 @@ namespace Mivoza.Pdf.Imaging
 
 			if (decodeArray != null)
 			{
-				double[] temp = decodeArray.RegisterDialog();
+				double[] temp = decodeArray.ReadArrayData();
 
 				int length = Math.Min(colorComponents * 2, temp.Length);
 
@@ -432,7 +432,7 @@ namespace Mivoza.Pdf.Imaging
 
 			if (tmpMask != null)
 			{
-				int[] temp = tmpMask.PrintDialog();
+				int[] temp = tmpMask.AcquireLayout();
 
 				int length = Math.Min(temp.Length, colorComponents * 2);
 

@@ -540,7 +540,7 @@ namespace Mivoza.Pdf.Pcl
 
                             // Only TrueType fonts for which TestPciture is true are replaced;
                             // other TrueType fonts are returned unchanged.
-                            if (trueTypeFont != null && trueTypeFont.TestPciture)
+                            if (trueTypeFont != null && trueTypeFont.IsEmbedded)
                             {
                                 if (optionsMap.ContainsKey("Font:" + trueTypeFont.DisposeActivator))
                                 {
@@ -560,7 +560,7 @@ namespace Mivoza.Pdf.Pcl
                     case PdfFontType.TypeCIDFontType0:
                         // A font whose CloneXmlFile is a StubStack is kept as it is; otherwise a
                         // cached or new EmulatorTree is used.
-                        if (logID.CloneXmlFile != null && logID.CloneXmlFile is StubStack)
+                        if (logID.Encoding != null && logID.Encoding is StubStack)
                         {
                             outputDevice = logID;
                         }
@@ -568,13 +568,13 @@ namespace Mivoza.Pdf.Pcl
                         else
                         {
                             if (optionsMap.ContainsKey("Font:HanyangSystemsGothicMedium"))
-                                outputDevice = optionsMap["Font:HanyangSystemsGothicMedium"] as EmulatorTree;
+                                outputDevice = optionsMap["Font:HanyangSystemsGothicMedium"] as PclFontStandard;
 
                             else
                             {
                                 // The cached font is created with the first font's size, and later
                                 // reuses return that same object.
-                                outputDevice = new EmulatorTree(EditorContext.firstLine, logID.Size);
+                                outputDevice = new PclFontStandard(EditorContext.firstLine, logID.Size);
                                 optionsMap["Font:HanyangSystemsGothicMedium"] = outputDevice;
                             }
 
@@ -583,7 +583,7 @@ namespace Mivoza.Pdf.Pcl
                         break;
 
                     case PdfFontType.TypeCIDFontType2:
-                        if (logID.CloneXmlFile != null && logID.CloneXmlFile is StubStack)
+                        if (logID.Encoding != null && logID.Encoding is StubStack)
                         {
                             outputDevice = logID;
                         }
@@ -591,11 +591,11 @@ namespace Mivoza.Pdf.Pcl
                         else
                         {
                             if (optionsMap.ContainsKey("Font:SinoTypeSongLight"))
-                                outputDevice = optionsMap["Font:SinoTypeSongLight"] as EmulatorTree;
+                                outputDevice = optionsMap["Font:SinoTypeSongLight"] as PclFontStandard;
 
                             else
                             {
-                                outputDevice = new EmulatorTree(EditorContext.syncObjectToken, logID.Size);
+                                outputDevice = new PclFontStandard(EditorContext.syncObjectToken, logID.Size);
                                 optionsMap["Font:SinoTypeSongLight"] = outputDevice;
                             }
                         }
@@ -603,7 +603,7 @@ namespace Mivoza.Pdf.Pcl
                         break;
 
                     case PdfFontType.TypeCIDFontType0_Kozmin:
-                        if (logID.CloneXmlFile != null && logID.CloneXmlFile is StubStack)
+                        if (logID.Encoding != null && logID.Encoding is StubStack)
                         {
                             outputDevice = logID;
                         }
@@ -611,11 +611,11 @@ namespace Mivoza.Pdf.Pcl
                         else
                         {
                             if (optionsMap.ContainsKey("Font:KozMinProVIRegular"))
-                                outputDevice = optionsMap["Font:KozMinProVIRegular"] as EmulatorTree;
+                                outputDevice = optionsMap["Font:KozMinProVIRegular"] as PclFontStandard;
 
                             else
                             {
-                                outputDevice = new EmulatorTree(EditorContext.activeValues, logID.Size);
+                                outputDevice = new PclFontStandard(EditorContext.activeValues, logID.Size);
                                 optionsMap["Font:KozMinProVIRegular"] = outputDevice;
                             }
 

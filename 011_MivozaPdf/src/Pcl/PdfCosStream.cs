@@ -84,11 +84,11 @@ namespace Mivoza.Pdf.Pcl
             this[PdfNames.Contents] = new BuilderStream(emptyStr); // placeholder for signature.
 
             // The cross-reference entry records where this object begins in the stream.
-            output.XrefTable[this.DomainValue] = output.StreamToWrite.Position;
+            output.XrefTable[this.DomainValue] = output.CleanWindow.Position;
             
-            AsyncBuffer.WriteRef(output.StreamToWrite, this.DomainValue);
-            AsyncBuffer.WriteString(output.StreamToWrite, "0 obj\n");
-            AsyncBuffer.WriteString(output.StreamToWrite, "<<\n");
+            AsyncBuffer.WriteRef(output.CleanWindow, this.DomainValue);
+            AsyncBuffer.WriteString(output.CleanWindow, "0 obj\n");
+            AsyncBuffer.WriteString(output.CleanWindow, "<<\n");
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.UpdateNameSpace)
             {
@@ -96,34 +96,34 @@ namespace Mivoza.Pdf.Pcl
 
                 if (dic != null)
                 {
-                    AsyncBuffer.WriteString(output.StreamToWrite, p.Key.Value + " ");
-                    AsyncBuffer.WriteRef(output.StreamToWrite, dic.DomainValue);
-                    AsyncBuffer.WriteString(output.StreamToWrite, "0 R\n");
+                    AsyncBuffer.WriteString(output.CleanWindow, p.Key.Value + " ");
+                    AsyncBuffer.WriteRef(output.CleanWindow, dic.DomainValue);
+                    AsyncBuffer.WriteString(output.CleanWindow, "0 R\n");
                 }
                 else
                 {
-                    AsyncBuffer.WriteString(output.StreamToWrite, p.Key.Value + " ");
+                    AsyncBuffer.WriteString(output.CleanWindow, p.Key.Value + " ");
 
                     // Positions are taken after the key and its space and before the value, so
                     // they point at the value to overwrite later.
                     if (p.Key.Equals(PdfNames.ByteRange) == true)
-                        this.byteRangeIndex = output.StreamToWrite.Position;
+                        this.byteRangeIndex = output.CleanWindow.Position;
 
                     if (p.Key.Equals(PdfNames.Contents) == true)
-                        this.contentsIndex = output.StreamToWrite.Position;
+                        this.contentsIndex = output.CleanWindow.Position;
 
                     p.Value.Save(output, objectIndex);
 
                     // End position of the Contents value; together with contentsIndex it marks the
                     // gap left out of the signed range.
                     if (p.Key.Equals(PdfNames.Contents) == true)
-                        this.saveObjectNameIndex = output.StreamToWrite.Position;
+                        this.saveObjectNameIndex = output.CleanWindow.Position;
                 }
             }
 
-            AsyncBuffer.WriteString(output.StreamToWrite, ">>");
+            AsyncBuffer.WriteString(output.CleanWindow, ">>");
 
-            AsyncBuffer.WriteString(output.StreamToWrite, "\nendobj\r\n");
+            AsyncBuffer.WriteString(output.CleanWindow, "\nendobj\r\n");
         }
     }
 

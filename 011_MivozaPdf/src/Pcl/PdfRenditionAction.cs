@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Pcl
             set
             {
                 // A null value is not handled here, so an annotation must always be supplied.
-                this.CosAction[PdfNames.AN] = value.DeletePackage;
+                this.CosAction[PdfNames.AN] = value.CosDict;
             }
         }
         /// <summary>

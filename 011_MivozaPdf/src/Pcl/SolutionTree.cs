@@ -260,7 +260,7 @@ namespace Mivoza.Pdf.Pcl
                 // Inline images are consumed here because their binary data is not tokenised. The
                 // dictionary is rebuilt as BI ... ID, and the data is copied byte by byte when
                 // inside the layer.
-                PdfCosDictionary imageDict = logID.CleanWindow(workBuffer, 0, 0);
+                PdfCosDictionary imageDict = logID.ParseDictionary(workBuffer, 0, 0);
 
                 if (childTimer > 0)
                 {
@@ -269,7 +269,7 @@ namespace Mivoza.Pdf.Pcl
                     TextFileStack.BuildNode(nextOutput, "\nID");
                 }
 
-                int ch = logID.BuildNode.ReadByte();
+                int ch = logID.Stream.ReadByte();
 
                 if (childTimer > 0)
                 {
@@ -278,9 +278,9 @@ namespace Mivoza.Pdf.Pcl
 
                 // A CR LF pair after ID counts as one separator, so both bytes are consumed before
                 // the data starts.
-                if (ch == '\r' && logID.BuildNode.Peek() == '\n')
+                if (ch == '\r' && logID.Stream.Peek() == '\n')
                 {
-                    ch = logID.BuildNode.ReadByte();
+                    ch = logID.Stream.ReadByte();
 
                     if (childTimer > 0)
                     {
@@ -337,7 +337,7 @@ namespace Mivoza.Pdf.Pcl
 
                     while (remaining > 0)
                     {
-                        int count = logID.BuildNode.Read(buffer, 0, (int)Math.Min(remaining, (long)buffer.Length));
+                        int count = logID.Stream.Read(buffer, 0, (int)Math.Min(remaining, (long)buffer.Length));
 
                         if (count <= 0)
                         {
@@ -354,7 +354,7 @@ namespace Mivoza.Pdf.Pcl
                 }
                 else
                 {
-                    ch = logID.BuildNode.ReadByte();
+                    ch = logID.Stream.ReadByte();
 
                     if (childTimer > 0)
                     {
@@ -368,14 +368,14 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (ch == 'E')
                     {
-                        ch = logID.BuildNode.ReadByte();
+                        ch = logID.Stream.ReadByte();
 
                         if (childTimer > 0)
                         {
                             nextOutput.WriteByte((byte)ch);
                         }
 
-                        if (ch == 'I' && VectorFactory.DisconnectDockingPane(logID.BuildNode.Peek()) == true)
+                        if (ch == 'I' && VectorFactory.DisconnectDockingPane(logID.Stream.Peek()) == true)
                         {
                             if (VectorFactory.DisconnectDockingPane(prevCh) || prevCh == '>' || prevCh == '~')
                             {
@@ -390,7 +390,7 @@ namespace Mivoza.Pdf.Pcl
                     }
 
                     prevCh = ch;
-                    ch = logID.BuildNode.ReadByte();
+                    ch = logID.Stream.ReadByte();
 
                     if (childTimer > 0)
                     {
@@ -603,7 +603,7 @@ namespace Mivoza.Pdf.Pcl
 
                     for (int i = 0; i < objectOperands.Count; i++)
                     {
-                        objectOperands[i].DisposeActivator(valuesPosition, 0);
+                        objectOperands[i].Save(valuesPosition, 0);
                         nextOutput.WriteByte((byte)' ');
                     }
                 }
@@ -611,7 +611,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     for (int i = 0; i < objectOperands.Count; i++)
                     {
-                        objectOperands[i].DisposeActivator(valuesPosition, 0);
+                        objectOperands[i].Save(valuesPosition, 0);
                         nextOutput.WriteByte((byte)' ');
                     }
 

@@ -1333,7 +1333,7 @@ namespace Mivoza.Pdf.Pcl {
 			TextFileStack.BuildNode(stream, resourceName + " ");
 			// The dictionary is written inline between the tag and BDC.
 			LineConverter sw = new LineConverter(0, stream, new ViewList(), false);
-			dictionary.DisposeActivator(sw, 0L);
+			dictionary.Save(sw, 0L);
 			TextFileStack.BuildNode(stream, " BDC\n");
 		}
 

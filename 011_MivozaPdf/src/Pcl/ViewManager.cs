@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal static void DisconnectDockingPane(string text, PdfFont font, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign verticalAlign, ref double x, ref double y, double angle)
         {
-            double textWidth = font.UnregisterDevice(text);
+            double textWidth = font.GetTextWidth(text);
             DisconnectDockingPane(textWidth, font, horizontalAlign, verticalAlign, ref x, ref y, angle);
         }
 
@@ -81,11 +81,11 @@ namespace Mivoza.Pdf.Pcl
             {
                 // Top alignment shifts down by the font's DisableView height; Middle shifts by
                 // half of it.
-                offsetY = font.DisableView;
+                offsetY = font.Extra;
             }
             if (verticalAlign == PdfStringVerticalAlign.Middle)
             {
-                offsetY = font.DisableView / 2.0;
+                offsetY = font.Extra / 2.0;
             }
             if (verticalAlign == PdfStringVerticalAlign.Bottom)
             {
@@ -165,14 +165,14 @@ namespace Mivoza.Pdf.Pcl
         {
             // firstLineY starts as NaN so the first line that fits can be detected.
             firstLineY = (0.0 / 0.0);
-            double lineHeight = appearance.Font.ViewDirectory;
+            double lineHeight = appearance.Font.Height;
             // A height of zero or less means every line is kept.
             bool unlimitedHeight = layout.Height <= 0.0;
             var visibleLines = new List<string>();
 
             if (layout.VerticalAlign == PdfStringVerticalAlign.Top)
             {
-                firstLineY = appearance.Font.DisableView;
+                firstLineY = appearance.Font.Extra;
                 double scrollContentViewCoordinate = 0.0;
                 for (int i = 0; i < lines.Count; i++)
                 {
@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Pcl
                             // line never carries extra spacing.
                             if (i > 0)
                             {
-                                lineHeight = appearance.Font.ViewDirectory + layout.LineSpacingAdjustment;
+                                lineHeight = appearance.Font.Height + layout.LineSpacingAdjustment;
                             }
                         }
                     }
@@ -203,7 +203,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (layout.VerticalAlign == PdfStringVerticalAlign.Middle)
             {
-                double viewDirectory = appearance.Font.DisableView;
+                double viewDirectory = appearance.Font.Extra;
                 // The block height is one ascent plus (lines - 1) times the spaced line height,
                 // and centering starts half the leftover space from the top.
                 viewDirectory = viewDirectory + ((lines.Count - 1) * (lineHeight + layout.LineSpacingAdjustment));
@@ -211,12 +211,12 @@ namespace Mivoza.Pdf.Pcl
                 double scrollDisplayHeight = lineHeight;
                 for (int i = 0; i < lines.Count; i++)
                 {
-                    scrollDisplayHeight = i == 0 ? appearance.Font.DisableView : lineHeight;
+                    scrollDisplayHeight = i == 0 ? appearance.Font.Extra : lineHeight;
                     if (unlimitedHeight)
                     {
                         if (double.IsNaN(firstLineY))
                         {
-                            firstLineY = scrollContentViewCoordinate + appearance.Font.DisableView;
+                            firstLineY = scrollContentViewCoordinate + appearance.Font.Extra;
                         }
                         visibleLines.Add(lines[i]);
                     } 
@@ -224,11 +224,11 @@ namespace Mivoza.Pdf.Pcl
                     {
                         // Lines that would start above the box when the block is taller than the
                         // box are skipped.
-                        if (scrollContentViewCoordinate + lineHeight > appearance.Font.DisableView)
+                        if (scrollContentViewCoordinate + lineHeight > appearance.Font.Extra)
                         {
                             if (double.IsNaN(firstLineY))
                             {
-                                firstLineY = scrollContentViewCoordinate + appearance.Font.DisableView;
+                                firstLineY = scrollContentViewCoordinate + appearance.Font.Extra;
                             }
                             if ((scrollContentViewCoordinate + scrollDisplayHeight) > layout.Height)
                             {
@@ -240,7 +240,7 @@ namespace Mivoza.Pdf.Pcl
                         scrollContentViewCoordinate = scrollContentViewCoordinate + scrollDisplayHeight;
                         if (i > 0)
                         {
-                            lineHeight = appearance.Font.ViewDirectory + layout.LineSpacingAdjustment;
+                            lineHeight = appearance.Font.Height + layout.LineSpacingAdjustment;
                         }
                     }
 
@@ -266,7 +266,7 @@ namespace Mivoza.Pdf.Pcl
                     else
                     {
                         // Lines stop once the next one would reach above the top edge.
-                        if (scrollContentViewCoordinate - appearance.Font.DisableView > 0.0)
+                        if (scrollContentViewCoordinate - appearance.Font.Extra > 0.0)
                         {
                             visibleLines.Insert(0, lines[i]);
                             scrollContentViewCoordinate = scrollContentViewCoordinate - lineHeight;
@@ -283,7 +283,7 @@ namespace Mivoza.Pdf.Pcl
                         }
                         if (i > 0)
                         {
-                            lineHeight = appearance.Font.ViewDirectory + layout.LineSpacingAdjustment;
+                            lineHeight = appearance.Font.Height + layout.LineSpacingAdjustment;
                         }
                     }
                 }

@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 var array = QuoteOptions[Core.PdfNames.Domain] as PdfCosArray;
                 if (array != null)
                 {
-                    values = array.RegisterDialog();
+                    values = array.ReadArrayData();
                 }
                 return values;
             }
@@ -93,7 +93,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 var array = QuoteOptions[Core.PdfNames.Range] as PdfCosArray;
                 if (array != null)
                 {
-                    values = array.RegisterDialog();
+                    values = array.ReadArrayData();
                 }
                 return values;
             }
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 var array = QuoteOptions[Core.PdfNames.C0] as PdfCosArray;
                 if (array != null)
                 {
-                    values = array.RegisterDialog();
+                    values = array.ReadArrayData();
                 }
                 return values;
             }
@@ -202,7 +202,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 var array = QuoteOptions[Core.PdfNames.C1] as PdfCosArray;
                 if (array != null)
                 {
-                    values = array.RegisterDialog();
+                    values = array.ReadArrayData();
                 }
                 return values;
             }
@@ -327,7 +327,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 var container = cosArray[index] as PdfCosDictionaryContainer;
                 if (container == null)
                 {
-                    var dictionary = cosArray.NavigateGroup(index) as PdfCosDictionary;
+                    var dictionary = cosArray.UpdateNextValue(index) as PdfCosDictionary;
                     if (dictionary != null)
                     {
                         container = dictionary.ListPciture();

@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public PdfSampleFunction()
         {
-            _dictionary[PdfNames.FunctionType] = new PdfCosNumber(0);
+            QuoteOptions[PdfNames.FunctionType] = new PdfCosNumber(0);
         }
 
         /// <summary>
@@ -57,14 +57,14 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public byte[] Samples
         {
-            get { return (_dictionary as PdfCosStream).Stream; }
+            get { return (QuoteOptions as PdfCosStream).Stream; }
             set
             {
                 if (value == null)
                 {
                     throw new ArgumentNullException("Samples");
                 }
-                (_dictionary as PdfCosStream).Stream = value;
+                (QuoteOptions as PdfCosStream).Stream = value;
             }
         }
 
@@ -76,7 +76,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 int[] value = null;
-                PdfCosArray cosarray = _dictionary[PdfNames.Size] as PdfCosArray;
+                PdfCosArray cosarray = QuoteOptions[PdfNames.Size] as PdfCosArray;
                 if (cosarray != null)
                 {
                     value = cosarray.ToIntArray();
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new ArgumentNullException("Size");
                 }
-                _dictionary[PdfNames.Size] = new PdfCosArray(value);
+                QuoteOptions[PdfNames.Size] = new PdfCosArray(value);
             }
         }
 
@@ -102,10 +102,10 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = _dictionary[PdfNames.Encode] as PdfCosArray;
+                PdfCosArray cosarray = QuoteOptions[PdfNames.Encode] as PdfCosArray;
                 if (cosarray != null)
                 {
-                    value = cosarray.ToDoubleArray();
+                    value = cosarray.ReadArrayData();
                 }
                 return value;
             }
@@ -113,11 +113,11 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    _dictionary[PdfNames.Encode] = new PdfCosArray(value);
+                    QuoteOptions[PdfNames.Encode] = new PdfCosArray(value);
                 }
                 else
                 {
-                    _dictionary[PdfNames.Encode] = null;
+                    QuoteOptions[PdfNames.Encode] = null;
                 }
             }
         }
@@ -131,10 +131,10 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = _dictionary[PdfNames.Decode] as PdfCosArray;
+                PdfCosArray cosarray = QuoteOptions[PdfNames.Decode] as PdfCosArray;
                 if (cosarray != null)
                 {
-                    value = cosarray.ToDoubleArray();
+                    value = cosarray.ReadArrayData();
                 }
                 return value;
             }
@@ -142,11 +142,11 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    _dictionary[PdfNames.Decode] = new PdfCosArray(value);
+                    QuoteOptions[PdfNames.Decode] = new PdfCosArray(value);
                 }
                 else
                 {
-                    _dictionary[PdfNames.Decode] = null;
+                    QuoteOptions[PdfNames.Decode] = null;
                 }
             }
         }
@@ -157,10 +157,10 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public int BitsPerSample
         {
-            get { return _dictionary.GetInt("/BitsPerSample", 0); }
+            get { return QuoteOptions.GetInt("/BitsPerSample", 0); }
             set
             {
-                _dictionary[PdfNames.BitsPerSample] = new PdfCosNumber(value);
+                QuoteOptions[PdfNames.BitsPerSample] = new PdfCosNumber(value);
             }
         }
 
@@ -173,10 +173,10 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public PdfFunctionInterpolationMode InterpolationMode
         {
-            get { return (PdfFunctionInterpolationMode)_dictionary.GetInt("/Order", 1); }
+            get { return (PdfFunctionInterpolationMode)QuoteOptions.GetInt("/Order", 1); }
             set
             {
-                _dictionary[PdfNames.Order] = new PdfCosNumber((int)value);
+                QuoteOptions[PdfNames.Order] = new PdfCosNumber((int)value);
             }
         }
 
@@ -385,7 +385,7 @@ namespace Mivoza.Pdf.PdfFunctions
             }
 
             // Create BitStreamReader to read variable size values from stream
-            var sampleStream = (_dictionary as PdfCosStream).DecodedStream;
+            var sampleStream = (QuoteOptions as PdfCosStream).DecodedStream;
 
             // Read pre-calculated samples
             int bits = this.BitsPerSample;

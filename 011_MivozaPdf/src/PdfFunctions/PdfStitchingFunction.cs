@@ -29,11 +29,11 @@ namespace Mivoza.Pdf.PdfFunctions
         internal PdfStitchingFunction(PdfCosDictionary document)
             : base(document)
         {
-            var collection = _dictionary[PdfNames.Functions] as PdfCosArray;
+            var collection = QuoteOptions[PdfNames.Functions] as PdfCosArray;
             if (collection == null)
             {
                 collection = new PdfCosArray();
-                _dictionary[PdfNames.Functions] = collection;
+                QuoteOptions[PdfNames.Functions] = collection;
             }
             functions = new PdfFunctionCollection(collection);
         }
@@ -44,9 +44,9 @@ namespace Mivoza.Pdf.PdfFunctions
         public PdfStitchingFunction()
         {
             PdfCosArray collection = new PdfCosArray();
-            _dictionary[PdfNames.Functions] = collection;
+            QuoteOptions[PdfNames.Functions] = collection;
             functions = new PdfFunctionCollection(collection);
-            _dictionary[PdfNames.FunctionType] = new PdfCosNumber(3);
+            QuoteOptions[PdfNames.FunctionType] = new PdfCosNumber(3);
         }
 
         /// <summary>
@@ -65,10 +65,10 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = _dictionary[PdfNames.Bounds] as PdfCosArray;
+                PdfCosArray cosarray = QuoteOptions[PdfNames.Bounds] as PdfCosArray;
                 if (cosarray != null)
                 {
-                    value = cosarray.ToDoubleArray();
+                    value = cosarray.ReadArrayData();
                 }
                 return value;
             }
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new ArgumentNullException("Bounds");
                 }
-                _dictionary[PdfNames.Bounds] = new PdfCosArray(value);
+                QuoteOptions[PdfNames.Bounds] = new PdfCosArray(value);
             }
         }
 
@@ -90,10 +90,10 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = _dictionary[PdfNames.Encode] as PdfCosArray;
+                PdfCosArray cosarray = QuoteOptions[PdfNames.Encode] as PdfCosArray;
                 if (cosarray != null)
                 {
-                    value = cosarray.ToDoubleArray();
+                    value = cosarray.ReadArrayData();
                 }
                 return value;
             }
@@ -103,7 +103,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new ArgumentNullException("Encode");
                 }
-                _dictionary[PdfNames.Encode] = new PdfCosArray(value);
+                QuoteOptions[PdfNames.Encode] = new PdfCosArray(value);
             }
         }
 

@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Spatial
 				{
 					// Values are read as flat X, Y pairs; an odd trailing value is dropped by the
 					// integer division, so five values give two points.
-					double[] values = cosArray.ToDoubleArray();
+					double[] values = cosArray.ReadArrayData();
 
 					points = new PdfPoint[values.Length / 2];
 
@@ -439,7 +439,7 @@ namespace Mivoza.Pdf.Spatial
 
 				if (cosArray != null)
 				{
-					double[] values = cosArray.ToDoubleArray();
+					double[] values = cosArray.ReadArrayData();
 
 					points = new PdfPoint[values.Length / 2];
 
@@ -492,7 +492,7 @@ namespace Mivoza.Pdf.Spatial
 
 				if (cosArray != null)
 				{
-					double[] values = cosArray.ToDoubleArray();
+					double[] values = cosArray.ReadArrayData();
 
 					points = new PdfPoint[values.Length / 2];
 

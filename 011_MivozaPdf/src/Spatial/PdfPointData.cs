@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Spatial
 
 						if (item != null)
 						{
-							result[i] = item.ToDoubleArray();
+							result[i] = item.ReadArrayData();
 						}
 					}
 				}

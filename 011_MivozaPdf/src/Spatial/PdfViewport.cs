@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Spatial
             if (cosBounds != null)
             {
                 bounds = new PdfStandardRectangle();
-                bounds.DisableActivator = cosBounds;
+                bounds.CosArray = cosBounds;
             }
 
             PdfCosDictionary cosMeasure = cosViewport[PdfNames.Measure] as PdfCosDictionary;
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Spatial
                     throw new System.ArgumentNullException("Bounds");
 
                 bounds = value;
-                cosViewport[PdfNames.BBox] = bounds.DisableActivator;
+                cosViewport[PdfNames.BBox] = bounds.CosArray;
             }
         }
 

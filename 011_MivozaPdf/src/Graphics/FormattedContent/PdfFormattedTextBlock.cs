@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 {
                     return 0;
                 }
-                return m_font.ViewDirectory;
+                return m_font.Height;
             }
         }
 
@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 {
                     return 0;
                 }
-                return m_font.DisableView;
+                return m_font.Extra;
             }
         }
 
@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 double width = 0;
                 if (m_font != null && text != null)
                 {
-                    width = m_font.UnregisterDevice(text);
+                    width = m_font.GetTextWidth(text);
                 }
                 // Superscript and subscript sit at the same place after the text, so only the
                 // wider of the two adds width.

@@ -214,8 +214,8 @@ namespace Mivoza.Pdf.Graphics.Svg
                 // The bounding box becomes [0 0 width height], replacing the initial 1 by 1 size.
                 PdfCosArray matrix = new PdfCosArray(new double[] { 0, 0, width, height });
                 contentStreamContainer[PdfNames.BBox] = matrix;
-                this.Graphics.ExitDrive.InternalStream = new PdfBlockStream();
-                StoreSite.DeployLine(this.Graphics.ExitDrive.InternalStream, 0, 0, width, height, 0);
+                this.Graphics.ContentStream.InternalStream = new PdfBlockStream();
+                StoreSite.DeployLine(this.Graphics.ContentStream.InternalStream, 0, 0, width, height, 0);
                 PdfGraphics graphics = this.Graphics;
                 // The scale is the smaller of the two axis ratios, so the aspect ratio is kept.
                 // For example, 400 by 100 with a viewBox of 200 by 100 gives min(2, 1) = 1.
@@ -1364,7 +1364,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 PdfBrush brush = null;
 
                 CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
-                    new PdfVisualRectangle(x, y, font.UnregisterDevice(node.Content), fontSizeNumber), out pen, out brush);
+                    new PdfVisualRectangle(x, y, font.GetTextWidth(node.Content), fontSizeNumber), out pen, out brush);
 
                 // finally draw
                 PdfStringLayoutOptions layout = new PdfStringLayoutOptions();
@@ -1382,7 +1382,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 // consecutive runs are separated by one space.
                 graphics.DrawString(node.Content + " ", appearance, layout);
 
-                double fsWidth = font.UnregisterDevice(node.Content + " ");
+                double fsWidth = font.GetTextWidth(node.Content + " ");
                 retWidth.Width = dx + fsWidth;
                 retWidth.Height = dy;
 
