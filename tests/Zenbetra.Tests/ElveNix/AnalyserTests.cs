@@ -3,6 +3,7 @@ using System.Linq;
 using ElveNix;
 using ElveNix.Analyse;
 using ElveNix.IO;
+using ElveNix.ML;
 using Newtonsoft.Json;
 using Xunit;
 
@@ -88,6 +89,14 @@ namespace Zenbetra.Tests.ElveNixParts
             var tag = ((ExtractedDataHtmlTag)Assert.Single(parsed.ExtractedData)).Tags.Single();
             Assert.Equal(("a", "the docs", "the <b>docs</b>"), (tag.Identifier, tag.VisibleText, tag.InnerHtml));
             Assert.Equal("http://docs.example/a", tag.Attributes.Single(a => a.Identifier == "href").Value);
+        }
+
+        [Fact]
+        public void Ninja_tokenizer_splits_run_together_words_by_the_cheapest_known_words()
+        {
+            var tokenizer = new NinjaTokenizer(new[] { "the", "cat", "sat", "on", "'s" });
+
+            Assert.Equal(new[] { "The", "cat", "sat", "42", "on", "the", "cat's" }, tokenizer.Split("Thecatsat42, on the cat's"));
         }
 
         [Theory]
