@@ -8,17 +8,45 @@ Imports Newtonsoft.Json.Linq
 ''' process of its own, as the README's start command does, against the stand-in service.
 ''' </summary>
 Public Class StartTests
-    Private Const User As String = "starter@example.com"
-
     <Fact>
     Public Sub TheAddinStartsAgainstTheServiceRunsItsDaemonsAndItsExitButtonShutsItDown()
+        ' The settings are fetched after the add-in's delayed start; the email sync daemon then
+        ' reports its progress.
+        Dim state As JObject = Nothing
+        Dim run = RunOutlook("starter@example.com", Function()
+                                                        state = UserState("starter@example.com")
+                                                        Return state IsNot Nothing AndAlso state("LastProgress").Type <> JTokenType.Null
+                                                    End Function, "click AdxBackstageFastCommandButtonCustomExit")
+
+        Assert.Equal(JTokenType.Object, state("LastCheckin").Type)
+        Assert.Equal(JTokenType.Object, state("LastProgress").Type)
+        Assert.Contains("Settings updated from the service", run.Log)
+        Assert.Contains("Shutdown completed.", run.Log)
+    End Sub
+
+    <Fact>
+    Public Sub ASentMailIsCheckedOverItsMessageAndLandsInSentItems()
+        ' Mail is checked once the add-in has its settings (its products) from the service.
+        Dim run = RunOutlook("sender@example.com", Function() UserState("sender@example.com") IsNot Nothing,
+                             "wait 1", "send someone@example.com | Quarterly numbers | See attached.", "quit")
+
+        Assert.Contains("+ Sent Items: ""Quarterly numbers"" from sender@example.com to someone@example.com", run.Output)
+        Assert.Contains("calling callCheckEmail", run.Log)
+        Assert.DoesNotContain("ItemSend: The live check fails.", run.Log)
+    End Sub
+
+    ''' <summary>
+    ''' Starts Outlook with the add-in for the user, types the commands once ready says so (or after 90 s), and
+    ''' gives what Outlook printed and what the add-in logged until Outlook closed.
+    ''' </summary>
+    Private Shared Function RunOutlook(user As String, ready As Func(Of Boolean), ParamArray commands As String()) As (Output As String, Log As String)
         Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
             key.SetValue("CR_Domain", StandIn.Url)
             key.SetValue("CR_Token", StandIn.Token)
-            key.SetValue("UserName", User)
+            key.SetValue("UserName", user)
         End Using
         Dim appData = Path.Combine(StandIn.DataFolder, "appdata-" & Guid.NewGuid().ToString("N"))
-        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {User}") With {
+        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {user}") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("XDG_CONFIG_HOME") = appData
         Dim output As New StringBuilder()
@@ -30,36 +58,29 @@ Public Class StartTests
                                                        End SyncLock
                                                    End Sub
             outlook.BeginOutputReadLine()
-            ' The settings are fetched after the add-in's delayed start; the email sync daemon
-            ' then reports its progress.
-            Dim state As JObject = Nothing
             Dim deadline = Date.UtcNow.AddSeconds(90)
-            While (state Is Nothing OrElse state("LastProgress").Type = JTokenType.Null) AndAlso Date.UtcNow < deadline AndAlso Not outlook.HasExited
+            While Not ready() AndAlso Date.UtcNow < deadline AndAlso Not outlook.HasExited
                 System.Threading.Thread.Sleep(500)
-                state = UserState()
             End While
-            outlook.StandardInput.WriteLine("click AdxBackstageFastCommandButtonCustomExit")
+            For Each line As String In commands
+                outlook.StandardInput.WriteLine(line)
+            Next
             outlook.StandardInput.Flush()
             Dim closed = outlook.WaitForExit(30000)
             If Not closed Then outlook.Kill()
             Assert.True(closed, output.ToString())
             outlook.WaitForExit()
-
-            Assert.Equal(JTokenType.Object, state("LastCheckin").Type)
-            Assert.Equal(JTokenType.Object, state("LastProgress").Type)
         End Using
         Assert.Contains("Outlook closed", output.ToString())
-        Dim log = File.ReadAllText(Directory.GetFiles(Path.Combine(appData, "ZenmeTro", "Logs"), "20*.log").Single())
-        Assert.Contains("Settings updated from the service", log)
-        Assert.Contains("Shutdown completed.", log)
-    End Sub
+        Return (output.ToString(), File.ReadAllText(Directory.GetFiles(Path.Combine(appData, "ZenmeTro", "Logs"), "20*.log").Single()))
+    End Function
 
     ''' <summary>
     ''' What the stand-in service keeps for the user, once it has a check-in from them.
     ''' </summary>
-    Private Shared Function UserState() As JObject
+    Private Shared Function UserState(user As String) As JObject
         Try
-            Return CType(JObject.Parse(File.ReadAllText(Path.Combine(StandIn.DataFolder, "state.json")))("Users")(User), JObject)
+            Return CType(JObject.Parse(File.ReadAllText(Path.Combine(StandIn.DataFolder, "state.json")))("Users")(user), JObject)
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is Newtonsoft.Json.JsonException
             Return Nothing
         End Try
