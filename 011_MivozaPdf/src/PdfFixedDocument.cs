@@ -213,9 +213,9 @@ namespace Mivoza.Pdf
             // properties; otherwise the source's order array is dropped.
             if (this.optionalContentProperties != null)
             {
-                if (file.PdfStructure.OptionalContentDictionary != null)
+                if (file.PdfStructure.JoinSymbol != null)
                 {
-                    PdfCosDictionary config = file.PdfStructure.OptionalContentDictionary[PdfNames.D] as PdfCosDictionary;
+                    PdfCosDictionary config = file.PdfStructure.JoinSymbol[PdfNames.D] as PdfCosDictionary;
                     if (config != null)
                     {
                         PdfCosArray orderArray = config[PdfNames.Order] as PdfCosArray;
@@ -260,7 +260,7 @@ namespace Mivoza.Pdf
                     {
                         // Groups are matched by the object number they had in their source file,
                         // so a reference whose number matches no group yields no node.
-                        if ((this.optionalContentProperties.CleanWindow[j].CosDictionary as PdfCosDictionaryContainer).OriginalObjectNumber == indirect.ObjectNumber)
+                        if ((this.optionalContentProperties.CleanWindow[j].DisconnectEditor as PdfCosDictionaryContainer).OriginalObjectNumber == indirect.ObjectNumber)
                         {
                             parent = new PdfOptionalContentDisplayTreeNode(this.optionalContentProperties.CleanWindow[j]);
                             list_item.Nodes.Add(parent);
@@ -1094,11 +1094,11 @@ namespace Mivoza.Pdf
         {
             if (this.Form != null)
             {
-                PdfCosDictionary acroFormResources = this.Form.Dictionary[PdfNames.DR] as PdfCosDictionary;
+                PdfCosDictionary acroFormResources = this.Form.Root[PdfNames.DR] as PdfCosDictionary;
 
                 if (this.form != null)
                 {
-                    PdfCosArray fields = this.Form.Dictionary[PdfNames.Fields] as PdfCosArray;
+                    PdfCosArray fields = this.Form.Root[PdfNames.Fields] as PdfCosArray;
 
                     if (fields != null)
                     {
@@ -1122,7 +1122,7 @@ namespace Mivoza.Pdf
                         }
                     }
 
-                    this.Form.Dictionary[PdfNames.DR] = acroFormResources;
+                    this.Form.Root[PdfNames.DR] = acroFormResources;
                 }
             }
         }
@@ -1290,17 +1290,17 @@ namespace Mivoza.Pdf
 
                     if (this.optionalContentProperties.CleanWindow[i].VisibilityState != PdfOptionalContentVisibilityState.Unchanged)
                     {
-                        viewOn.Add(this.optionalContentProperties.CleanWindow[i].CosDictionary);
+                        viewOn.Add(this.optionalContentProperties.CleanWindow[i].DisconnectEditor);
                     }
 
                     if (this.optionalContentProperties.CleanWindow[i].PrintState != PdfOptionalContentPrintState.Unchanged)
                     {
-                        printOn.Add(this.optionalContentProperties.CleanWindow[i].CosDictionary);
+                        printOn.Add(this.optionalContentProperties.CleanWindow[i].DisconnectEditor);
                     }
 
                     if (this.optionalContentProperties.CleanWindow[i].ExportState != PdfOptionalContentExportState.Unchanged)
                     {
-                        exportOn.Add(this.optionalContentProperties.CleanWindow[i].CosDictionary);
+                        exportOn.Add(this.optionalContentProperties.CleanWindow[i].DisconnectEditor);
                     }
                 }
 
@@ -1631,13 +1631,13 @@ namespace Mivoza.Pdf
             {
                 // The object table is indexed by object number and mirrors the parser's
                 // cross-reference entries; missing entries stay null.
-                this.cosObjects = new PdfCosObject[this.pdfFile.PdfStructure.CrossReferenceEntries.Length];
+                this.cosObjects = new PdfCosObject[this.pdfFile.PdfStructure.ResolveBookmark.Length];
 
                 for (int i = 0; i < this.cosObjects.Length; i++)
                 {
-                    if (this.pdfFile.PdfStructure.CrossReferenceEntries[i] != null)
+                    if (this.pdfFile.PdfStructure.ResolveBookmark[i] != null)
                     {
-                        this.cosObjects[i] = this.pdfFile.PdfStructure.CrossReferenceEntries[i].Dictionary;
+                        this.cosObjects[i] = this.pdfFile.PdfStructure.ResolveBookmark[i].ObjectEncryptionKey;
                     }
                 }
             }

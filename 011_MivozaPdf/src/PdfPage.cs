@@ -79,9 +79,9 @@ namespace Mivoza.Pdf
 			PdfCosArray contents = new PdfCosArray();
 			ContentStreamContainer[PdfNames.Contents] = contents;
 
-			contents.Add(m_PageExistingContent.DisableView);
+			contents.Add(m_PageExistingContent.BeginContent);
 			contents.Add(m_PageExistingContent.ContentStream);
-			contents.Add(m_PageExistingContent.ViewDirectory);
+			contents.Add(m_PageExistingContent.EndContent);
 
 			MediaBox = new PdfStandardRectangle(0.0d, 0.0d, 612.0d, 792.0d);
 			m_PageExistingContent.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
@@ -331,8 +331,8 @@ namespace Mivoza.Pdf
 			// Clearing the tracked colour spaces means the first colour operator on this layer is
 			// always written. The state restored by " Q" gives no knowledge of the current colour
 			// space.
-			m_PageExistingContent.CleanWindow.StrokeColorSpace = null;
-			m_PageExistingContent.CleanWindow.FillColorSpace = null;
+			m_PageExistingContent.CurrentGraphicsState.StrokeColorSpace = null;
+			m_PageExistingContent.CurrentGraphicsState.FillColorSpace = null;
 
 			// insert hook stream at the begining of contents array
 			PdfCosStream hook = new PdfCosStream();
@@ -354,14 +354,14 @@ namespace Mivoza.Pdf
 			pageContents.Add(unhook);
 
 			// insert content layer graphics objects at the begining of contents array
-			pageContents.Insert(0, m_PageContentGraphics.DisableView);
+			pageContents.Insert(0, m_PageContentGraphics.BeginContent);
 			pageContents.Insert(1, m_PageContentGraphics.ContentStream);
-			pageContents.Insert(2, m_PageContentGraphics.ViewDirectory);
+			pageContents.Insert(2, m_PageContentGraphics.EndContent);
 
 			// add existing content layer graphics objects at the end of contents array
-			pageContents.Add(m_PageExistingContent.DisableView);
+			pageContents.Add(m_PageExistingContent.BeginContent);
 			pageContents.Add(m_PageExistingContent.ContentStream);
-			pageContents.Add(m_PageExistingContent.ViewDirectory);
+			pageContents.Add(m_PageExistingContent.EndContent);
 
 			m_PageContentGraphics.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);
 			m_PageExistingContent.SetToPage(m_CropBox != null ? m_CropBox : m_MediaBox);

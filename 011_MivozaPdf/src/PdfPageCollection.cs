@@ -29,7 +29,7 @@ namespace Mivoza.Pdf
 
             // The catalog's /Pages entry is taken as a container dictionary; every later step
             // reads and writes the tree through this root node.
-            m_rootNode = document.ToggleReference.Trailer[PdfNames.Pages] as PdfCosDictionaryContainer;
+            m_rootNode = document.ToggleReference.TrailerDictionary[PdfNames.Pages] as PdfCosDictionaryContainer;
 
             // The root's /Count is only a fallback; when the file has a parsed page tree, its
             // flattened list of page dictionaries decides how many pages are wrapped.
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf
                         // Optional content groups are matched by their underlying object; a group
                         // already known to the document replaces the page's copy, and a new one is
                         // added to the document's root node.
-                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.ExitDrive.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].CosObject);
+                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.ExitDrive.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].DisconnectEditor);
 
                         if (ocg == null)
                         {

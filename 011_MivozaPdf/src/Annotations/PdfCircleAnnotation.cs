@@ -191,11 +191,11 @@ namespace Mivoza.Pdf.Annotations
         {
             get
             {
-                return base.SelectMenuItem;
+                return base.Rectangle;
             }
             set
             {
-                base.SelectMenuItem = value;
+                base.Rectangle = value;
                 // Resizing the rectangle regenerates the appearance to fit it.
                 CreateAppearance();
             }

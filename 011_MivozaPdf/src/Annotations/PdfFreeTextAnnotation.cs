@@ -323,11 +323,11 @@ namespace Mivoza.Pdf.Annotations
         {
             get
             {
-                return base.SelectMenuItem;
+                return base.Rectangle;
             }
             set
             {
-                base.SelectMenuItem = value;
+                base.Rectangle = value;
                 // A new rectangle changes the appearance size, so the appearance is regenerated.
                 CreateAppearance();
             }
@@ -436,14 +436,14 @@ namespace Mivoza.Pdf.Annotations
         internal override void CreateAppearance()
         {
             // Returns without touching the appearance when the rectangle's BuildNode is set.
-            if (this.SelectMenuItem.BuildNode)
+            if (this.Rectangle.BuildNode)
             {
                 return;
             }
 
             // normal
             {
-                PdfStandardRectangle rect = this.SelectMenuItem;
+                PdfStandardRectangle rect = this.Rectangle;
                 int rotation = this.Rotation;
                 double width = rect.Width;
                 double height = rect.Height;
@@ -460,7 +460,7 @@ namespace Mivoza.Pdf.Annotations
                 this.NormalAppearance.Graphics.DisconnectEditor();
 
                 // matrix
-                PdfCosArray matrix = this.OpenPage();
+                PdfCosArray matrix = this.CreateMatrix();
                 this.appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
 
                 // resources

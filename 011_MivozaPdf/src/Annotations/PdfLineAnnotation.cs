@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfLineEndSymbol symbolType = PdfLineEndSymbol.None;
 
-        PdfCosArray endingStyles = CosDict.GetArray("/LE", null);
+        PdfCosArray endingStyles = CosDict.ClearResource("/LE", null);
         if (endingStyles != null)
         {
           // Unrecognized ending names leave the result as None.
@@ -281,7 +281,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfLineEndSymbol symbolType = PdfLineEndSymbol.None;
 
-        PdfCosArray endingStyles = CosDict.GetArray("/LE", null);
+        PdfCosArray endingStyles = CosDict.ClearResource("/LE", null);
         if (endingStyles != null)
         {
           PdfCosName startSymbol = endingStyles[1] as PdfCosName;
@@ -486,7 +486,7 @@ namespace Mivoza.Pdf.Annotations
       appearanceStream.InternalStream = new PdfBlockStream();
       // The opacity operator must come first so it applies to everything drawn after it; it is
       // empty when opacity is not used.
-      PdfProcessor.AppendStreamString(appearanceStream.InternalStream, opacityOperator);
+      TextFileStack.BuildNode(appearanceStream.InternalStream, opacityOperator);
 
       PdfStandardRectangle baseRectangle = Rectangle;
 
@@ -503,8 +503,8 @@ namespace Mivoza.Pdf.Annotations
         annotationHeight = baseRectangle.Width;
         double widthScalingFactor = baseRectangle.Width / annotationWidth;
         double heightScalingFactor = baseRectangle.Height / annotationHeight;
-        PdfProcessor.PositionInFrontOfStream(appearanceStream.InternalStream, heightScalingFactor, 0, 0, widthScalingFactor);
-        PdfProcessor.AppendStreamString(appearanceStream.InternalStream, "0 0 cm\n");
+        TextFileStack.ExitDrive(appearanceStream.InternalStream, heightScalingFactor, 0, 0, widthScalingFactor);
+        TextFileStack.BuildNode(appearanceStream.InternalStream, "0 0 cm\n");
       }
 
       double[] bboxArray = new double[] { 0.0, 0.0, annotationWidth, annotationHeight };
@@ -528,21 +528,21 @@ namespace Mivoza.Pdf.Annotations
       if (LineColor != null && lineWidth > 0.0)
       {
         int lineColorDenominator = LineColor.AppendViewOperators(doubleBuffer, 0);
-        PdfProcessor.PositionInFrontOfStream(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
+        TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
         operationIndex += 2;
       }
 
       if (InteriorColor != null)
       {
         int fillColorDenominator = InteriorColor.AppendViewOperators(doubleBuffer, 0);
-        PdfProcessor.PositionInFrontOfStream(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
+        TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
         ++operationIndex;
       }
 
       if (lineWidth > 0.0)
       {
-        PdfProcessor.PositionInFrontOfStream(appearanceStream.InternalStream, lineWidth);
-        PdfProcessor.AppendStreamString(appearanceStream.InternalStream, "w\n");
+        TextFileStack.ExitDrive(appearanceStream.InternalStream, lineWidth);
+        TextFileStack.BuildNode(appearanceStream.InternalStream, "w\n");
       }
 
       PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
@@ -558,10 +558,10 @@ namespace Mivoza.Pdf.Annotations
         PdfPoint startPoint = FindCoords(appearanceStream.InternalStream, point1, point2);
         PdfPoint endPoint = ProcessTerminalTypeCoords(appearanceStream.InternalStream, point1, point2);
 
-        PdfProcessor.PositionInFrontOfStream(appearanceStream.InternalStream, startPoint.X, startPoint.Y);
-        PdfProcessor.AppendStreamString(appearanceStream.InternalStream, "m\n");
-        PdfProcessor.PositionInFrontOfStream(appearanceStream.InternalStream, endPoint.X, endPoint.Y);
-        PdfProcessor.AppendStreamString(appearanceStream.InternalStream, "l " + operations[operationIndex] + "\n");
+        TextFileStack.ExitDrive(appearanceStream.InternalStream, startPoint.X, startPoint.Y);
+        TextFileStack.BuildNode(appearanceStream.InternalStream, "m\n");
+        TextFileStack.ExitDrive(appearanceStream.InternalStream, endPoint.X, endPoint.Y);
+        TextFileStack.BuildNode(appearanceStream.InternalStream, "l " + operations[operationIndex] + "\n");
       }
 
       // Encoding happens only after all content is written. Filter must name the same encoding or
@@ -648,15 +648,15 @@ namespace Mivoza.Pdf.Annotations
       double x2 = arrowBaseX + (arrowLength / 2.0) * Math.Sin(angle);
       double y2 = arrowBaseY + (arrowLength / 2.0) * Math.Cos(angle);
 
-      PdfProcessor.PositionInFrontOfStream(contentStream, x1, y1);
-      PdfProcessor.AppendStreamString(contentStream, "m ");
-      PdfProcessor.PositionInFrontOfStream(contentStream, point1.X, point1.Y);
-      PdfProcessor.AppendStreamString(contentStream, "l ");
-      PdfProcessor.PositionInFrontOfStream(contentStream, x2, y2);
-      PdfProcessor.AppendStreamString(contentStream, "l ");
+      TextFileStack.ExitDrive(contentStream, x1, y1);
+      TextFileStack.BuildNode(contentStream, "m ");
+      TextFileStack.ExitDrive(contentStream, point1.X, point1.Y);
+      TextFileStack.BuildNode(contentStream, "l ");
+      TextFileStack.ExitDrive(contentStream, x2, y2);
+      TextFileStack.BuildNode(contentStream, "l ");
       if (!drawOpenedArrow)
       {
-        PdfProcessor.AppendStreamString(contentStream, "h ");
+        TextFileStack.BuildNode(contentStream, "h ");
       }
 
       // An open arrow leaves the shaft running to the tip. A closed arrow stops the shaft at the
@@ -681,20 +681,20 @@ namespace Mivoza.Pdf.Annotations
 
       // The circle is drawn as four cubic Bezier quarters, counterclockwise, starting and ending
       // at its rightmost point.
-      PdfProcessor.PositionInFrontOfStream(contentStream, point1.X + radius, point1.Y);
-      PdfProcessor.AppendStreamString(contentStream, "m\n");
+      TextFileStack.ExitDrive(contentStream, point1.X + radius, point1.Y);
+      TextFileStack.BuildNode(contentStream, "m\n");
 
-      PdfProcessor.PositionInFrontOfStream(contentStream, point1.X + radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X + radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X, point1.Y + radius);
-      PdfProcessor.AppendStreamString(contentStream, "c\n");
+      TextFileStack.ExitDrive(contentStream, point1.X + radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X + radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X, point1.Y + radius);
+      TextFileStack.BuildNode(contentStream, "c\n");
 
-      PdfProcessor.PositionInFrontOfStream(contentStream, point1.X - radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X - radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X - radius, point1.Y);
-      PdfProcessor.AppendStreamString(contentStream, "c\n");
+      TextFileStack.ExitDrive(contentStream, point1.X - radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X - radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X - radius, point1.Y);
+      TextFileStack.BuildNode(contentStream, "c\n");
 
-      PdfProcessor.PositionInFrontOfStream(contentStream, point1.X - radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X - radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X, point1.Y - radius);
-      PdfProcessor.AppendStreamString(contentStream, "c\n");
+      TextFileStack.ExitDrive(contentStream, point1.X - radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X - radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X, point1.Y - radius);
+      TextFileStack.BuildNode(contentStream, "c\n");
 
-      PdfProcessor.PositionInFrontOfStream(contentStream, point1.X + radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X + radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X + radius, point1.Y);
-      PdfProcessor.AppendStreamString(contentStream, "c\n");
+      TextFileStack.ExitDrive(contentStream, point1.X + radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X + radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X + radius, point1.Y);
+      TextFileStack.BuildNode(contentStream, "c\n");
 
       return new PdfPoint(arrowBaseX, arrowBaseY);
     }

@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Annotations
                 if (destStr != null)
                 {
                     destination = new PdfNamedDestination();
-                    (destination as PdfNamedDestination).CosName = destStr;
+                    (destination as PdfNamedDestination).CleanWindow = destStr;
                 }
                 else
                 {
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Annotations
                     if (destName != null)
                     {
                         destination = new PdfNamedDestination();
-                        (destination as PdfNamedDestination).CosName = destName;
+                        (destination as PdfNamedDestination).CleanWindow = destName;
                     }
                 }
             }
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Annotations
 
                 // A missing /H, or any value other than /I, /O or /P (including /N), reads back as
                 // None.
-                string style = CosDict.GetString("/H", "");
+                string style = CosDict.JoinSymbol("/H", "");
 
                 switch (style)
                 {
@@ -291,11 +291,11 @@ namespace Mivoza.Pdf.Annotations
         {
             get
             {
-                return base.AnnotationRectangle;
+                return base.Rectangle;
             }
             set
             {
-                base.AnnotationRectangle = value;
+                base.Rectangle = value;
                 // The appearance depends on the rectangle size, so it must be rebuilt whenever the
                 // rectangle changes.
                 CreateAppearance();
@@ -354,15 +354,15 @@ namespace Mivoza.Pdf.Annotations
             if (BorderColor != null && borderWidth > 0)
             {
                 int op = BorderColor.WriteStrokeColor(operatorBuffer, 0);
-                PdfContentWriter.WriteBuffer(appearanceN.InternalStream, operatorBuffer, 0, op, true);
+                TextFileStack.DisconnectDockingPane(appearanceN.InternalStream, operatorBuffer, 0, op, true);
 
-                PdfContentWriter.WriteNumbers(appearanceN.InternalStream, borderWidth);
-                PdfContentWriter.WriteText(appearanceN.InternalStream, "w\n");
+                TextFileStack.ExitDrive(appearanceN.InternalStream, borderWidth);
+                TextFileStack.BuildNode(appearanceN.InternalStream, "w\n");
 
                 // Insets the rectangle by half the stroke width so the whole stroke stays inside
                 // the BBox, e.g. width 2 on a 100x20 box draws "1 1 98 18 re".
-                PdfContentWriter.WriteNumbers(appearanceN.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
-                PdfContentWriter.WriteText(appearanceN.InternalStream, "re S\n");
+                TextFileStack.ExitDrive(appearanceN.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
+                TextFileStack.BuildNode(appearanceN.InternalStream, "re S\n");
             }
 
             // The stream is compressed after all content is written, and /Filter is set to match;

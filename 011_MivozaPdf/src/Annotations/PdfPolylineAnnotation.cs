@@ -271,7 +271,7 @@ namespace Mivoza.Pdf.Annotations
 
 			normalAppearance[PdfNames.Resources] = resources;
 			normalAppearance.InternalStream = new PdfBlockStream();
-			ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, op);
+			TextFileStack.BuildNode(normalAppearance.InternalStream, op);
 
 			PdfStandardRectangle visualRectangle = Rectangle;
 
@@ -291,8 +291,8 @@ namespace Mivoza.Pdf.Annotations
 				h = visualRectangle.Width;
 				nw = visualRectangle.Width / w;
 				nh = visualRectangle.Height / h;
-				ContentStreamWriter.WriteNumbers(normalAppearance.InternalStream, new double[] { nh, 0, 0, nw });
-				ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, "0 0 cm\n");
+				TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { nh, 0, 0, nw });
+				TextFileStack.BuildNode(normalAppearance.InternalStream, "0 0 cm\n");
 			}
 
 			double[] bbox = new double[] { 0, 0, w, h };
@@ -316,21 +316,21 @@ namespace Mivoza.Pdf.Annotations
 			if (LineColor != null && lw > 0)
 			{
 				int l = LineColor.GetColorOperators(tmpArray, 0);
-				ContentStreamWriter.WriteColorOperators(normalAppearance.InternalStream, tmpArray, 0, l, true);
+				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, tmpArray, 0, l, true);
 				shouldStroke = 2;
 			}
 
 			if (InteriorColor != null)
 			{
 				int l = InteriorColor.GetColorOperators(tmpArray, 0);
-				ContentStreamWriter.WriteColorOperators(normalAppearance.InternalStream, tmpArray, 0, l, false);
+				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, tmpArray, 0, l, false);
 				shouldStroke++;
 			}
 
 			if (lw > 0)
 			{
-				ContentStreamWriter.WriteNumbers(normalAppearance.InternalStream, new double[] { lw });
-				ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, "w\n");
+				TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { lw });
+				TextFileStack.BuildNode(normalAppearance.InternalStream, "w\n");
 			}
 
 			PdfCosArray verticesCos = CosDict[PdfNames.Vertices] as PdfCosArray;
@@ -343,8 +343,8 @@ namespace Mivoza.Pdf.Annotations
 					// lower-left corner into form space.
 					double x = vertices[0] - visualRectangle.LLX;
 					double y = vertices[1] - visualRectangle.LLY;
-					ContentStreamWriter.WriteNumbers(normalAppearance.InternalStream, new double[] { x, y });
-					ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, "m\n");
+					TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
+					TextFileStack.BuildNode(normalAppearance.InternalStream, "m\n");
 				}
 
 				// With an odd count, i + 1 could read past the end on the last pass.
@@ -352,8 +352,8 @@ namespace Mivoza.Pdf.Annotations
 				{
 					double x = vertices[i] - visualRectangle.LLX;
 					double y = vertices[i + 1] - visualRectangle.LLY;
-					ContentStreamWriter.WriteNumbers(normalAppearance.InternalStream, new double[] { x, y });
-					ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, "l\n");
+					TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
+					TextFileStack.BuildNode(normalAppearance.InternalStream, "l\n");
 				}
 
 				// A paint operator is written only with at least two points; a single point leaves
@@ -362,8 +362,8 @@ namespace Mivoza.Pdf.Annotations
 				{
 					// Only polygons close the path, making the polyline and polygon differ solely
 					// here.
-					if (annotationType == PdfAnnotationType.Polygon) ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, "h ");
-					ContentStreamWriter.WriteAscii(normalAppearance.InternalStream, paintOperator[shouldStroke] + "\n");
+					if (annotationType == PdfAnnotationType.Polygon) TextFileStack.BuildNode(normalAppearance.InternalStream, "h ");
+					TextFileStack.BuildNode(normalAppearance.InternalStream, paintOperator[shouldStroke] + "\n");
 				}
 			}
 

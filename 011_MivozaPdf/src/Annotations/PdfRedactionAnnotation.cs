@@ -213,11 +213,11 @@ namespace Mivoza.Pdf.Annotations
         {
             get
             {
-                return base.SelectMenuItem;
+                return base.Rectangle;
             }
             set
             {
-                base.SelectMenuItem = value;
+                base.Rectangle = value;
                 CreateAppearance();
             }
         }
@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Annotations
                 opacitySource = "/Opacity gs\r\n";
             }
             borderFormStream[PdfNames.Resources] = borderResources;
-            var menuSize = this.SelectMenuItem;
+            var menuSize = this.Rectangle;
             var width = menuSize.Width;
             var height = menuSize.Height;
             const int angle = 90;
@@ -326,7 +326,7 @@ namespace Mivoza.Pdf.Annotations
             overlayResources[PdfNames.ProcSet] = procSet;
             overlayFormStream[PdfNames.Resources] = overlayResources;
 
-            var menuSize = this.SelectMenuItem;
+            var menuSize = this.Rectangle;
             var width = menuSize.Width;
             var height = menuSize.Height;
             const int angle = 90;

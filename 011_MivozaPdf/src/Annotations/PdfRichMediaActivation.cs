@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Annotations
 				configuration = value;
 				// The wrapper and the dictionary entry are kept together, and setting null removes
 				// the entry.
-				activation[PdfNames.Configuration] = configuration != null ? configuration.DisconnectDockingPane : null;
+				activation[PdfNames.Configuration] = configuration != null ? configuration.CosDictionary : null;
 			}
 		}
 

@@ -21,9 +21,9 @@ namespace Mivoza.Pdf.Annotations
             this.content = new PdfRichMediaContent();
             // The content and settings objects are linked into the dictionary at creation, so
             // later changes to them are reflected in it.
-            this.CosDict[PdfNames.RichMediaContent] = this.content.BuildNode;
+            this.CosDict[PdfNames.RichMediaContent] = this.content.CosDictionary;
             this.settings = new PdfRichMediaSettings();
-            this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+            this.CosDict[PdfNames.RichMediaSettings] = this.settings.CosDictionary;
         }
 
         internal PdfRichMediaAnnotation(PdfCosDictionary annotationDictionary)
@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Annotations
             else
             {
                 this.settings = new PdfRichMediaSettings();
-                this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+                this.CosDict[PdfNames.RichMediaSettings] = this.settings.CosDictionary;
             }
             // No empty content is created when the entry is missing, so content can stay null
             // after loading.
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 this.settings = value;
                 // Setting null removes the entry from the dictionary.
-                this.CosDict[PdfNames.RichMediaSettings] = this.settings != null ? this.settings.BuildNode : null;
+                this.CosDict[PdfNames.RichMediaSettings] = this.settings != null ? this.settings.CosDictionary : null;
             }
         }
         public PdfRichMediaContent RichMediaContent
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Annotations
                 if (this.content == null)
                 {
                     this.content = new PdfRichMediaContent();
-                    this.CosDict[PdfNames.RichMediaContent] = this.content.BuildNode;
+                    this.CosDict[PdfNames.RichMediaContent] = this.content.CosDictionary;
                 }
                 // Always writes to asset slot 0, under the fixed name FlashData.
                 var flashData = new PdfRichMediaAsset("FlashData", value);
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Annotations
                 if (this.settings == null)
                 {
                     this.settings = new PdfRichMediaSettings();
-                    this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+                    this.CosDict[PdfNames.RichMediaSettings] = this.settings.CosDictionary;
                 }
                 this.settings.MediaActivation.ActivationCondition = value;
             }
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Annotations
                 if (this.settings == null)
                 {
                     this.settings = new PdfRichMediaSettings();
-                    this.CosDict[PdfNames.RichMediaSettings] = this.settings.BuildNode;
+                    this.CosDict[PdfNames.RichMediaSettings] = this.settings.CosDictionary;
                 }
                 this.settings.MediaDeactivation.DeactivationCondition = value;
             }
@@ -235,10 +235,10 @@ namespace Mivoza.Pdf.Annotations
                     double height = 0;
                     // Falls back to the visual rectangle, and then to a 0x0 appearance when
                     // neither rectangle is set.
-                    if (this.SelectMenuItem != null)
+                    if (this.Rectangle != null)
                     {
-                        width = this.SelectMenuItem.Width;
-                        height = this.SelectMenuItem.Height;
+                        width = this.Rectangle.Width;
+                        height = this.Rectangle.Height;
                     }
                     else if (this.VisualRectangle != null)
                     {
@@ -256,7 +256,7 @@ namespace Mivoza.Pdf.Annotations
             }
             else
             {
-                PdfCosArray normalMatrix = this.OpenPage();
+                PdfCosArray normalMatrix = this.CreateMatrix();
                 this.appearance.ContentStreamContainer[PdfNames.Matrix] = normalMatrix;
             }
         }

@@ -27,11 +27,11 @@ namespace Mivoza.Pdf.Annotations
 			this.content = content;
 			// A missing array is created and stored at once, so later edits always have an array
 			// to write to.
-			PdfCosArray configurations = content.BuildNode[PdfNames.Configurations] as PdfCosArray;
+			PdfCosArray configurations = content.CosDictionary[PdfNames.Configurations] as PdfCosArray;
 			if (configurations == null)
 			{
 				configurations = new PdfCosArray();
-				content.BuildNode[PdfNames.Configurations] = configurations;
+				content.CosDictionary[PdfNames.Configurations] = configurations;
 			}
 			int count = 0;
 			for (int i = 0; i < configurations.Length; i++)
@@ -57,11 +57,11 @@ namespace Mivoza.Pdf.Annotations
 			// Adding an item already in the list is silently ignored.
 			if (IndexOf(newItem) == -1)
 			{
-				PdfCosArray configurations = content.BuildNode[PdfNames.Configurations] as PdfCosArray;
+				PdfCosArray configurations = content.CosDictionary[PdfNames.Configurations] as PdfCosArray;
 				if (configurations == null)
 				{
 					configurations = new PdfCosArray();
-					content.BuildNode[PdfNames.Configurations] = configurations;
+					content.CosDictionary[PdfNames.Configurations] = configurations;
 				}
 
 				//insert item
@@ -69,7 +69,7 @@ namespace Mivoza.Pdf.Annotations
 
 				// Appended at the end of the array whatever the index, so an insert in the middle
 				// leaves the array in a different order from the list.
-				configurations.Add(newItem.DisconnectDockingPane);
+				configurations.Add(newItem.CosDictionary);
 			}
 		}
 
@@ -77,21 +77,21 @@ namespace Mivoza.Pdf.Annotations
 		{
 			base.SetItem(index, newItem);
 
-			PdfCosArray configurations = content.BuildNode[PdfNames.Configurations] as PdfCosArray;
+			PdfCosArray configurations = content.CosDictionary[PdfNames.Configurations] as PdfCosArray;
 			if (configurations == null)
 			{
 				configurations = new PdfCosArray();
-				content.BuildNode[PdfNames.Configurations] = configurations;
+				content.CosDictionary[PdfNames.Configurations] = configurations;
 			}
 
-			configurations[index] = newItem.DisconnectDockingPane;
+			configurations[index] = newItem.CosDictionary;
 		}
 
 		protected override void RemoveItem(int index)
 		{
 			base.RemoveItem(index);
 
-			PdfCosArray configurations = content.BuildNode[PdfNames.Configurations] as PdfCosArray;
+			PdfCosArray configurations = content.CosDictionary[PdfNames.Configurations] as PdfCosArray;
 			if (configurations != null)
 			{
 				configurations.RemoveAt(index);
@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Annotations
 		protected override void ClearItems()
 		{
 			// Removes the Configurations entry entirely instead of leaving an empty array.
-			content.BuildNode[PdfNames.Configurations] = null;
+			content.CosDictionary[PdfNames.Configurations] = null;
 			base.ClearItems();
 		}
 

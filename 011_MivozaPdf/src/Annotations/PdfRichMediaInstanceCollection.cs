@@ -25,11 +25,11 @@ namespace Mivoza.Pdf.Annotations
 		internal PdfRichMediaInstanceCollection(PdfRichMediaConfiguration configuration, PdfRichMediaAssetCollection assets)
 		{
 			this.configuration = configuration;
-			PdfCosArray instances = configuration.DisconnectDockingPane[PdfNames.Instances] as PdfCosArray;
+			PdfCosArray instances = configuration.CosDictionary[PdfNames.Instances] as PdfCosArray;
 			if (instances == null)
 			{
 				instances = new PdfCosArray();
-				configuration.DisconnectDockingPane[PdfNames.Instances] = instances;
+				configuration.CosDictionary[PdfNames.Instances] = instances;
 			}
 			int count = 0;
 			for (int i = 0; i < instances.Length; i++)
@@ -55,18 +55,18 @@ namespace Mivoza.Pdf.Annotations
 			// Adding an item already in the list is silently ignored.
 			if (IndexOf(newItem) == -1)
 			{
-				PdfCosArray instances = configuration.DisconnectDockingPane[PdfNames.Instances] as PdfCosArray;
+				PdfCosArray instances = configuration.CosDictionary[PdfNames.Instances] as PdfCosArray;
 				if (instances == null)
 				{
 					instances = new PdfCosArray();
-					configuration.DisconnectDockingPane[PdfNames.Instances] = instances;
+					configuration.CosDictionary[PdfNames.Instances] = instances;
 				}
 
 				//insert item
 				base.InsertItem(index, newItem);
 
 				// Always appended at the end, whatever index was requested.
-				instances.Add(newItem.BuildNode);
+				instances.Add(newItem.CosDictionary);
 			}
 		}
 
@@ -74,28 +74,28 @@ namespace Mivoza.Pdf.Annotations
 		{
 			base.SetItem(index, newItem);
 
-			PdfCosArray instances = configuration.DisconnectDockingPane[PdfNames.Instances] as PdfCosArray;
+			PdfCosArray instances = configuration.CosDictionary[PdfNames.Instances] as PdfCosArray;
 			if (instances == null)
 			{
 				instances = new PdfCosArray();
-				configuration.DisconnectDockingPane[PdfNames.Instances] = instances;
+				configuration.CosDictionary[PdfNames.Instances] = instances;
 			}
 
-			instances[index] = newItem.BuildNode;
+			instances[index] = newItem.CosDictionary;
 		}
 
 		protected override void RemoveItem(int index)
 		{
 			base.RemoveItem(index);
 
-			PdfCosArray instances = configuration.DisconnectDockingPane[PdfNames.Instances] as PdfCosArray;
+			PdfCosArray instances = configuration.CosDictionary[PdfNames.Instances] as PdfCosArray;
 			instances.RemoveAt(index);
 		}
 
 		protected override void ClearItems()
 		{
 			// Removes the Instances entry entirely, not just its contents.
-			configuration.DisconnectDockingPane[PdfNames.Instances] = null;
+			configuration.CosDictionary[PdfNames.Instances] = null;
 			base.ClearItems();
 		}
 

@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 _activation = value;
                 // Null removes the Activation entry.
-                _dictionary[PdfNames.Activation] = _activation != null ? _activation.CosDictionary : null;
+                _dictionary[PdfNames.Activation] = _activation != null ? _activation.DisconnectDockingPane : null;
             }
         }
 
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Annotations
             internal set
             {
                 _deactivation = value;
-                _dictionary[PdfNames.Deactivation] = _deactivation != null ? _deactivation.CosDictionary : null;
+                _dictionary[PdfNames.Deactivation] = _deactivation != null ? _deactivation.DisableActivator : null;
             }
         }
     }

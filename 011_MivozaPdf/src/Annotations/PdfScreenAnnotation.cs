@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return base.CosDictionary.GetStringValue("/T", "");
+				return base.CosDictionary.JoinSymbol("/T", "");
 			}
 			set
 			{
@@ -214,7 +214,7 @@ namespace Mivoza.Pdf.Annotations
 					// Setting a placeholder takes over from any loaded appearance, which is
 					// replaced by one built from the placeholder.
 					this.isStandardAppearance = true;
-					this.RegenerateAppearance();
+					this.CreateAppearance();
 				}
 			}
 		}
@@ -288,10 +288,10 @@ namespace Mivoza.Pdf.Annotations
 
 					// Size falls back to the visual rectangle and to 0 x 0 when neither rectangle
 					// exists.
-					if (this.InternalRectangle != null)
+					if (this.Rectangle != null)
 					{
-						width = this.InternalRectangle.Width;
-						height = this.InternalRectangle.Height;
+						width = this.Rectangle.Width;
+						height = this.Rectangle.Height;
 					}
 					else if (this.VisualRectangle != null)
 					{

@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Annotations
             this.NoRotate = true;
             this.Print = true;
 
-            this.RegisterDialog();
+            this.CreateAppearance();
         }
 
         /// <summary>
@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Annotations
                     if (PdfTextAnnotationName.ShowTemplate(value) == true)
                     {
                         this.CosDict[PdfNames.Name] = new PdfCosName("/" + value);
-                        this.RegisterDialog();
+                        this.CreateAppearance();
                         return;
                     }
 
@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Annotations
                     this.CosDict[PdfNames.C] = null;
                 }
 
-                this.RegisterDialog();
+                this.CreateAppearance();
             }
         }       
 
@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Annotations
                 double[] data = value.ViewDirectory;
 
                 this.CosDict["/XFPDF:OC"] = new PdfCosArray(data);
-                this.RegisterDialog();
+                this.CreateAppearance();
             }
         }
         

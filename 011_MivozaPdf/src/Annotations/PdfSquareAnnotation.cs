@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Annotations
             this.CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
 
             this.annotationType = PdfAnnotationType.Square;
-            this.RegisterDialog();
+            this.CreateAppearance();
         }
 
         /// <summary>
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Annotations
                         this.CosDict[PdfNames.IC] = null;
                     }
 
-                    this.RegisterDialog();
+                    this.CreateAppearance();
                 }
             }
         }
@@ -139,7 +139,7 @@ namespace Mivoza.Pdf.Annotations
                     this.CosDict[PdfNames.C] = null;
                 }
 
-                this.RegisterDialog();
+                this.CreateAppearance();
             }
         }
         
@@ -181,7 +181,7 @@ namespace Mivoza.Pdf.Annotations
 
                     bsDictionary[PdfNames.W] = new PdfCosNumber(value);
 
-                    this.RegisterDialog();
+                    this.CreateAppearance();
                 }
             }
         }
@@ -193,12 +193,12 @@ namespace Mivoza.Pdf.Annotations
         {
             get
             {
-                return base.SelectMenuItem;
+                return base.Rectangle;
             }
             set
             {
-                base.SelectMenuItem = value;
-                this.RegisterDialog();
+                base.Rectangle = value;
+                this.CreateAppearance();
             }
         }
         
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceStream[PdfNames.Resources] = resourceDictionary;
 
-            PdfStandardRectangle rectangle = this.SelectMenuItem;
+            PdfStandardRectangle rectangle = this.Rectangle;
 
             double width;
             double height;

@@ -536,7 +536,7 @@ namespace Mivoza.Pdf.Annotations
                     CosDict[PdfNames.C] = null;
                 }
                 // The appearance is rebuilt on every set, including null and unchanged values.
-                this.RegisterDialog();
+                this.CreateAppearance();
             }
         }
 
@@ -598,7 +598,7 @@ namespace Mivoza.Pdf.Annotations
                     double[] components = value.ViewDirectory;
                     CosDict["/XFPDF:OC"] = new PdfCosArray(components);
                 }
-                this.RegisterDialog();
+                this.CreateAppearance();
             }
         }
 

@@ -86,11 +86,11 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return base.SelectMenuItem;
+				return base.Rectangle;
 			}
 			set
 			{
-				base.SelectMenuItem = value;
+				base.Rectangle = value;
 				// One quad covering the whole rectangle, ordered upper-left, upper-right,
 				// lower-left, lower-right.
 				CosDict[PdfNames.QuadPoints] = new PdfCosArray(new double[] { value.LLX, value.URY, value.URX, value.URY, value.LLX, value.LLY, value.URX, value.LLY });
@@ -211,7 +211,7 @@ namespace Mivoza.Pdf.Annotations
 
 			stream[PdfNames.Resources] = resourceDictionary;
 
-			PdfStandardRectangle r = this.SelectMenuItem;
+			PdfStandardRectangle r = this.Rectangle;
 
 			//get the rectangle dimensions
 			double width = r.Width;

@@ -702,12 +702,12 @@ namespace Mivoza.Pdf.Forms
 		/// </summary>
 		internal override void CreateAppearance()
 		{
-			if (this.SelectMenuItem.BuildNode == true)
+			if (this.Rectangle.BuildNode == true)
 			{
 				return;
 			}
 
-			PdfStandardRectangle mediaBox = this.SelectMenuItem;
+			PdfStandardRectangle mediaBox = this.Rectangle;
 
 			int rotate = this.Rotation;
 

@@ -143,7 +143,7 @@ namespace Mivoza.Pdf.Forms
             AttachPane = process.Value;
             ReadOnly = readOnly;
 
-            base.SelectProcess(process);
+            base.ApplyFieldDetail(process);
 
             // long.MaxValue means "not given". In every branch the bits are read from CloseDialog,
             // even when only SelectProcess or DeployLine was given.

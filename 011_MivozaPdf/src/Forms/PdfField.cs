@@ -191,9 +191,9 @@ public class PdfField
                     if(Form.Fields[value] != null)
                     {
                         Form.Fields.RemoveInternal(this);
-                        for(int i = 0;i < Form.Document.Pages.Count;i++)
+                        for(int i = 0;i < Form.Owner.Pages.Count;i++)
                         {
-                            Form.Document.Pages[i].Fields.RemoveInternal(this);
+                            Form.Owner.Pages[i].Fields.RemoveInternal(this);
                         }
                     }
                     Form.UnregisterField(this);

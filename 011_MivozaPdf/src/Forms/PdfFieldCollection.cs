@@ -208,11 +208,11 @@ namespace Mivoza.Pdf.Forms
             }
             else
             {
-                for (int i = 0; i < form.OrderContext.Pages.Count; i++)
+                for (int i = 0; i < form.Owner.Pages.Count; i++)
                 {
-                    if (form.OrderContext.Pages[i].Fields != null)
+                    if (form.Owner.Pages[i].Fields != null)
                     {
-                        form.OrderContext.Pages[i].Fields.Clear();
+                        form.Owner.Pages[i].Fields.Clear();
                     }
                 }
             }

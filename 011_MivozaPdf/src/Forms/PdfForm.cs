@@ -407,7 +407,7 @@ namespace Mivoza.Pdf.Forms
 				{
 					try
 					{
-						field.SelectProcess(fdfField);
+						field.ApplyFieldDetail(fdfField);
 					}
 					catch
 					{

@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Forms
 			if (isRoot)
 			{
 				this.name=fullName;
-				this.ClearPartition=BuilderConverter.ExitDrive(FieldDictionary);
+				this.ParentField=BuilderConverter.ExitDrive(FieldDictionary);
 			}
 			InitializeField();
 			PopulateField();
@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Forms
 			AttachPane = field.Value;
 			this.ReadOnly = readOnly;
 
-			base.SelectProcess(field);
+			base.ApplyFieldDetail(field);
 			// Bit 19 holds the sort flag and bit 26 the commit-on-selection-change flag;
 			// long.MaxValue means no value was supplied.
 			if (field.FieldFlags != long.MaxValue)

@@ -121,12 +121,12 @@ namespace Mivoza.Pdf.Forms
 
         internal override void CreateAppearance()
         {
-            if (this.SelectMenuItem.BuildNode)
+            if (this.Rectangle.BuildNode)
             {
                 return;
             }
 
-            PdfStandardRectangle r = this.SelectMenuItem;
+            PdfStandardRectangle r = this.Rectangle;
             int rotate = this.Rotation;
             double w = r.Width;
             double h = r.Height;
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Forms
             this.NormalAppearance = new PdfAnnotationAppearance(w, h);
             this.NormalAppearance.Graphics.DisconnectEditor();
 
-            PdfCosArray matrix = this.OpenPage();
+            PdfCosArray matrix = this.CreateMatrix();
 
             this.appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
             this.CloseNode(this.appearance);

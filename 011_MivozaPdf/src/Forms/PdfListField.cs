@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Forms
 
                     for (int i = 0; i < Widgets.Count; i++)
                     {
-                        Widgets[i].RegisterDialog();
+                        Widgets[i].CreateAppearance();
                     }
                 }
             }

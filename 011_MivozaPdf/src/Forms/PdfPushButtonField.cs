@@ -61,9 +61,9 @@ namespace Mivoza.Pdf.Forms
 
             this.FieldDictionary[PdfNames.BS] = dict;
 
-            this.ClearPartition = BuilderConverter.ExitDrive(this.FieldDictionary);
+            this.ParentField = BuilderConverter.ExitDrive(this.FieldDictionary);
 
-            this.NavigateIcon();
+            this.InitializeField();
 
             // Widgets[0] has to exist at this point. New buttons default to black 10 pt Helvetica.
             this.Widgets[0].Font = new PdfStandardFont(PdfStandardFontFace.Helvetica, 10);
@@ -83,10 +83,10 @@ namespace Mivoza.Pdf.Forms
             if (checkName)
             {
                 this.name = name;
-                this.ClearPartition = BuilderConverter.ExitDrive(this.FieldDictionary);
+                this.ParentField = BuilderConverter.ExitDrive(this.FieldDictionary);
             }
 
-            this.NavigateIcon();
+            this.InitializeField();
         }
 
         /// <summary>

@@ -265,7 +265,7 @@ namespace Mivoza.Pdf.Forms
             }
 
             ReadOnly = readOnly;
-            base.SelectProcess(data);
+            base.ApplyFieldDetail(data);
 
             // Flag sources are checked in order and long.MaxValue means absent; this one, when
             // present, settles NoToggleToOff and skips the rest.

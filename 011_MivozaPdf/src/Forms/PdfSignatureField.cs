@@ -134,7 +134,7 @@ namespace Mivoza.Pdf.Forms
                 return;
             }
 
-            widget.RegisterDialog();
+            widget.CreateAppearance();
         }
     }
 

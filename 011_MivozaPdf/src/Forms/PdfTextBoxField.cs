@@ -307,7 +307,7 @@ namespace Mivoza.Pdf.Forms
                 // Every widget is redrawn so all views show the new text.
                 for (int i = 0; i < Widgets.Count; i++)
                 {
-                    Widgets[i].RegisterDialog();
+                    Widgets[i].CreateAppearance();
                 }
             }
         }
@@ -321,7 +321,7 @@ namespace Mivoza.Pdf.Forms
             Text = e.Value;
             ReadOnly = readonly1;
 
-            base.SelectProcess(e);
+            base.ApplyFieldDetail(e);
 
             // long.MaxValue means "not supplied"; when the first flag set is given, the second is
             // ignored.

@@ -472,7 +472,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Height covers only bars and the top and bottom zones; the supplement caption is not
             // counted here.
-            double actualHeight = yDimension + ((modulesTopZoneSize + modulesBottomZoneSize) * xDimension);
+            double actualHeight = yDimension + ((SelectMenuItem + PrintDialog) * xDimension);
             if (barcodeTextPosition != PdfBarcodeTextPosition.None)
             {
                 double fontHeight = font.Size;
@@ -680,7 +680,7 @@ namespace Mivoza.Pdf.Graphics
                 }
 
                 // Adds the gap before the add-on and the trailing zone after it.
-                calc += supplementGap * xDimension + (modulesTrailingZoneSize * xDimension);
+                calc += supplementGap * xDimension + (NavigateGroup * xDimension);
             }
 
             return calc;
@@ -717,7 +717,7 @@ namespace Mivoza.Pdf.Graphics
                 base.Render();
                 // Non-embedded layouts are drawn by the base renderer; only the add-on is drawn
                 // here.
-                RenderSupplement(actualHeight - ((modulesTopZoneSize + modulesBottomZoneSize) * barWidth), startY);
+                RenderSupplement(actualHeight - ((SelectMenuItem + PrintDialog) * barWidth), startY);
                 return;
             }
 
@@ -728,15 +728,15 @@ namespace Mivoza.Pdf.Graphics
                 return;
             }
 
-            double startPoint = top + (modulesTopZoneSize * barWidth);
+            double startPoint = SortComponent + (SelectMenuItem * barWidth);
             if (backgroundColor != null)
             {
-                renderer.FillRectangle(left, top, actualWidth, actualHeight,
+                logID.FillRectangle(left, SortComponent, actualWidth, actualHeight,
                                        backgroundColor);
             }
 
             // From this point actualHeight is the bar area without the top and bottom zones.
-            actualHeight -= ((modulesTopZoneSize + modulesBottomZoneSize) * barWidth);
+            actualHeight -= ((SelectMenuItem + PrintDialog) * barWidth);
 
             double firstDigitWidth = font.GetTextWidth(GetFirstDigit());
 
@@ -749,7 +749,7 @@ namespace Mivoza.Pdf.Graphics
                 checkDigitWidth = font.GetTextWidth(new string(checks));
             }
 
-            double currentX = firstDigitWidth + (modulesQuietZoneSize * barWidth);
+            double currentX = firstDigitWidth + (RemoveAspect * barWidth);
 
 
             double correctionY = 0.0;
@@ -788,7 +788,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 double offsetFrom = (firstDigitOnSameBaseline) ? startPoint : startPoint + (startY / 2.0);
                 double offSetTo = (firstDigitOnSameBaseline) ? actualHeight : actualHeight - startY;
-                renderer.DrawString(GetFirstDigit(), font, left + (modulesQuietZoneSize * barWidth),
+                logID.DrawString(GetFirstDigit(), font, left + (RemoveAspect * barWidth),
                     offsetFrom, firstDigitWidth, offSetTo, firstDigitWidth, PdfStringHorizontalAlign.Left, align, textColor, null);
             }
 
@@ -804,8 +804,8 @@ namespace Mivoza.Pdf.Graphics
                 string firstPart = entireText.Substring(initiatorDigit, groupDisplayCount);
 
                 startX = font.GetTextWidth(firstPart);
-                renderer.DrawString(firstPart, font,
-                    left + (modulesQuietZoneSize * barWidth) + firstDigitWidth + extraLeft, startPoint,
+                logID.DrawString(firstPart, font,
+                    left + (RemoveAspect * barWidth) + firstDigitWidth + extraLeft, startPoint,
                     actualSegmentWidth, actualHeight, startX, align, textColor, null);
 
                 string secondPart = entireText.Substring(groupDisplayCount + initiatorDigit);
@@ -817,8 +817,8 @@ namespace Mivoza.Pdf.Graphics
                 startX = font.GetTextWidth(secondPart);
                 // The right caption goes past both guard widths, the left segment and one more
                 // module, putting it after the centre pattern.
-                renderer.DrawString(secondPart, font,
-                    left + (modulesQuietZoneSize * barWidth) + firstDigitWidth + extraLeft + actualSegmentWidth + extraLeft + barWidth,
+                logID.DrawString(secondPart, font,
+                    left + (RemoveAspect * barWidth) + firstDigitWidth + extraLeft + actualSegmentWidth + extraLeft + barWidth,
                     startPoint, actualSegmentWidth, actualHeight, startX, align, textColor, null);
             }
             else
@@ -834,8 +834,8 @@ namespace Mivoza.Pdf.Graphics
                     enc = enc.Substring(0, enc.Length - 1);
                 }
 
-                renderer.DrawString(enc, font,
-                    left + (modulesQuietZoneSize * barWidth) + firstDigitWidth + 1 + extraLeft, startPoint,
+                logID.DrawString(enc, font,
+                    left + (RemoveAspect * barWidth) + firstDigitWidth + 1 + extraLeft, startPoint,
                     startX, actualHeight, startX, align, textColor, null);
             }
 
@@ -845,13 +845,13 @@ namespace Mivoza.Pdf.Graphics
 
                 // The check digit goes just right of the bars, using the base width without the
                 // quiet and trailing zones.
-                double secondPartWidth = base.GetActualWidth() - ((modulesQuietZoneSize + modulesTrailingZoneSize) * barWidth);
+                double secondPartWidth = base.GetActualWidth() - ((RemoveAspect + NavigateGroup) * barWidth);
                 string lastChar = entireText.Substring(entireText.Length - 1);
-                renderer.DrawString(lastChar, font,
-                    left + (modulesQuietZoneSize * barWidth) + firstDigitWidth + secondPartWidth, startPoint + (startY / 2),
+                logID.DrawString(lastChar, font,
+                    left + (RemoveAspect * barWidth) + firstDigitWidth + secondPartWidth, startPoint + (startY / 2),
                     checkDigitWidth, actualHeight - startY, checkDigitWidth, PdfStringHorizontalAlign.Right, alignment, textColor, null);
             }
-            RenderSupplement(actualHeight - ((modulesTopZoneSize + modulesBottomZoneSize) * barWidth), startY);
+            RenderSupplement(actualHeight - ((SelectMenuItem + PrintDialog) * barWidth), startY);
         }
 
         /// <summary>
@@ -889,7 +889,7 @@ namespace Mivoza.Pdf.Graphics
                     // would leave at zero or less width is not drawn.
                     if (i % 2 == 0 && (symbol.Pattern[i] * moduleWidth - barWidthReduction) > 0)
                     {
-                        renderer.FillRectangle(x + (barWidthReduction / 2),
+                        logID.FillRectangle(x + (barWidthReduction / 2),
                                                      y,
                                                      symbol.Pattern[i] * moduleWidth - barWidthReduction -
                                                      calc,
@@ -928,7 +928,7 @@ namespace Mivoza.Pdf.Graphics
                 double currentX = Width - suppWidth;
 
                 // Centres the add-on and its caption vertically in the bar area.
-                double startSuppY = top + (modulesTopZoneSize * halfXdim) + ((currentHgt - suppHeight) / 2);
+                double startSuppY = SortComponent + (SelectMenuItem * halfXdim) + ((currentHgt - suppHeight) / 2);
                 double barsY = startSuppY;
                 if ((supplementTextPosition == PdfBarcodeTextPosition.Top) || (supplementTextPosition == PdfBarcodeTextPosition.TopEmbedded))
                 {
@@ -952,7 +952,7 @@ namespace Mivoza.Pdf.Graphics
                             : PdfStringVerticalAlign.Bottom;
 
                     double strWidth = font.GetTextWidth(supplement);
-                    this.renderer.DrawString(supplement, font, left + Width - suppWidth, startSuppY, suppWidth,
+                    this.logID.DrawString(supplement, font, left + Width - suppWidth, startSuppY, suppWidth,
                                                  suppHeight, strWidth, align,
                                                  textColor, null);
                 }

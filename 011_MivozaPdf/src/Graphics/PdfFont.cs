@@ -36,6 +36,17 @@ namespace Mivoza.Pdf.Graphics
         protected string label;
 
         /// <summary>
+        /// The label, the name the font goes by in a resource dictionary.
+        /// </summary>
+        internal string DisposeActivator
+        {
+            get
+            {
+                return this.label;
+            }
+        }
+
+        /// <summary>
         /// The font encoding.
         /// </summary>
         protected PdfEncoding encoding;
@@ -206,7 +217,7 @@ namespace Mivoza.Pdf.Graphics
             
             text = "(" + text + ")";
 
-            return Pdf.Pcl.PdfOperators.ShowTextString.GetBytes(text);
+            return Pdf.Pcl.FontEncodings.Default.GetBytes(text);
         }
         
         internal virtual string EscapeText(string text)

@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Graphics
             _endContent.InternalStream = new PdfBlockStream();
             _endContent.RebuildTreeNode = true;
             // The closing Q matches the q that SetToPage writes at the start of _primary.
-            ContentStreamWriter.WriteOperator(_endContent.InternalStream, " Q\n");
+            TextFileStack.BuildNode(_endContent.InternalStream, " Q\n");
         }
 
         internal PdfCosStream BeginContent
@@ -48,11 +48,11 @@ namespace Mivoza.Pdf.Graphics
             // of stacking q operators.
             _primary.InternalStream.Position = 0;
             _primary.InternalStream.SetLength(0);
-            ContentStreamWriter.WriteOperator(_primary.InternalStream, " q\n");
+            TextFileStack.BuildNode(_primary.InternalStream, " q\n");
             var rotation = ((PdfPage)graphicsContainer).Rotation;
             // Writes the rectangle together with the page rotation, so the prefix follows the
             // page's own orientation.
-            Writer.WriteRectangle(_primary.InternalStream, rectangle.LLX, rectangle.LLY, rectangle.URX, rectangle.URY, rotation);
+            StoreSite.DeployLine(_primary.InternalStream, rectangle.LLX, rectangle.LLY, rectangle.URX, rectangle.URY, rotation);
         }
 
         internal override void AfterGraphicsGroupEnd()
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Graphics
             }
             // The group is stored under its name in the page's Properties resource, which is the
             // name the BDC marker written below refers to.
-            properties[ocg.Name] = ocg.CosObject;
+            properties[ocg.Name] = ocg.DisconnectEditor;
             page.Document.OptionalContentProperties.CleanWindow.Add(ocg);
             if (page.OptionalContentGroups.IndexOf(ocg) == -1)
             {
@@ -124,14 +124,14 @@ namespace Mivoza.Pdf.Graphics
                 page.OptionalContentGroups.IsInternalUpdate = false;
             }
 
-            Writer.WriteBeginMarkedContent(ContentStream.InternalStream, ocg.Name);
+            StoreSite.DeletePackage(ContentStream.InternalStream, ocg.Name);
         }
 
         public void EndOptionalContentGroup()
         {
             // Must be paired with an earlier BeginOptionalContentGroup; nothing here checks that
             // one is open.
-            Writer.WriteEndMarkedContent(ContentStream.InternalStream);
+            StoreSite.JoinDirectory(ContentStream.InternalStream);
         }
     }
 }

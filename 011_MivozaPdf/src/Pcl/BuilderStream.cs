@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(LineConverter output, long objectIndex)
         {
-            AsyncBuffer.WriteString(output.CleanWindow, this.ToString());
+            TextFileStack.BuildNode(output.CleanWindow, this.ToString());
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -25,6 +25,14 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal void DisconnectEditor(string text, PdfFont font, double left, double top, double width, double height, double textHeight, PdfStringVerticalAlign align, PdfColor textColor, PdfColor backgroundColor)
         {
+            this.DrawString(text, font, left, top, width, height, textHeight, PdfStringHorizontalAlign.Center, align, textColor, backgroundColor);
+        }
+
+        /// <summary>
+        /// Writes a caption part aligned in its box.
+        /// </summary>
+        internal void DrawString(string text, PdfFont font, double left, double top, double width, double height, double textHeight, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign align, PdfColor textColor, PdfColor backgroundColor)
+        {
             PdfStringAppearanceOptions appearance = new PdfStringAppearanceOptions();
             appearance.Font = font;
             appearance.Brush = new PdfBrush(textColor);
@@ -34,7 +42,7 @@ namespace Mivoza.Pdf.Pcl
             layout.Y = top;
             layout.Width = width;
             layout.Height = height;
-            layout.HorizontalAlign = PdfStringHorizontalAlign.Center;
+            layout.HorizontalAlign = horizontalAlign;
             layout.VerticalAlign = align;
 
             this.DisableActivator.DrawString(text, appearance, layout);

@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(LineConverter output, long objectIndex)
         {
-            AsyncBuffer.WriteString(output.StreamToWrite, "null");
+            TextFileStack.BuildNode(output.StreamToWrite, "null");
         }
     }
 }

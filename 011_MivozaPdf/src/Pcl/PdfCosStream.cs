@@ -86,9 +86,9 @@ namespace Mivoza.Pdf.Pcl
             // The cross-reference entry records where this object begins in the stream.
             output.XrefTable[this.DomainValue] = output.CleanWindow.Position;
             
-            AsyncBuffer.WriteRef(output.CleanWindow, this.DomainValue);
-            AsyncBuffer.WriteString(output.CleanWindow, "0 obj\n");
-            AsyncBuffer.WriteString(output.CleanWindow, "<<\n");
+            TextFileStack.CleanWindow(output.CleanWindow, this.DomainValue);
+            TextFileStack.BuildNode(output.CleanWindow, "0 obj\n");
+            TextFileStack.BuildNode(output.CleanWindow, "<<\n");
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.UpdateNameSpace)
             {
@@ -96,13 +96,13 @@ namespace Mivoza.Pdf.Pcl
 
                 if (dic != null)
                 {
-                    AsyncBuffer.WriteString(output.CleanWindow, p.Key.Value + " ");
-                    AsyncBuffer.WriteRef(output.CleanWindow, dic.DomainValue);
-                    AsyncBuffer.WriteString(output.CleanWindow, "0 R\n");
+                    TextFileStack.BuildNode(output.CleanWindow, p.Key.Value + " ");
+                    TextFileStack.CleanWindow(output.CleanWindow, dic.DomainValue);
+                    TextFileStack.BuildNode(output.CleanWindow, "0 R\n");
                 }
                 else
                 {
-                    AsyncBuffer.WriteString(output.CleanWindow, p.Key.Value + " ");
+                    TextFileStack.BuildNode(output.CleanWindow, p.Key.Value + " ");
 
                     // Positions are taken after the key and its space and before the value, so
                     // they point at the value to overwrite later.
@@ -121,9 +121,9 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            AsyncBuffer.WriteString(output.CleanWindow, ">>");
+            TextFileStack.BuildNode(output.CleanWindow, ">>");
 
-            AsyncBuffer.WriteString(output.CleanWindow, "\nendobj\r\n");
+            TextFileStack.BuildNode(output.CleanWindow, "\nendobj\r\n");
         }
     }
 

@@ -44,5 +44,27 @@ namespace Mivoza.Pdf.Pcl
                 stream.WriteByte((byte)' ');
             }
         }
+
+        /// <summary>
+        /// Writes count numbers of values from offset, each followed by a space.
+        /// </summary>
+        internal static void ExitDrive(Stream stream, double[] values, int offset, int count)
+        {
+            for (int i = offset; i < offset + count; i++)
+            {
+                ExitDrive(stream, values[i]);
+            }
+        }
+
+        /// <summary>
+        /// Writes count color components of values from offset and the device color operator that
+        /// fits their number: 1 gray (G/g), 3 RGB (RG/rg), 4 CMYK (K/k); upper case strokes.
+        /// </summary>
+        internal static void DisconnectDockingPane(Stream stream, double[] values, int offset, int count, bool stroke)
+        {
+            ExitDrive(stream, values, offset, count);
+            string op = count == 1 ? "g" : count == 3 ? "rg" : "k";
+            BuildNode(stream, (stroke ? op.ToUpperInvariant() : op) + "\n");
+        }
     }
 }

@@ -221,10 +221,10 @@ namespace Mivoza.Pdf.Spatial
 				// assigned.
 				while (cosPsArray.Length < 3)
 				{
-					cosPsArray.Add(PdfCosNull.Value);
+					cosPsArray.Add(PdfCosNull.Null);
 				}
 
-				PdfCosObject v = PdfCosNull.Value;
+				PdfCosObject v = PdfCosNull.Null;
 
 				if (value == PdfPreferredDisplayUnit.Metre)
 				{
@@ -324,10 +324,10 @@ namespace Mivoza.Pdf.Spatial
 
 				while (cosPsArray.Length < 3)
 				{
-					cosPsArray.Add(PdfCosNull.Value);
+					cosPsArray.Add(PdfCosNull.Null);
 				}
 
-				PdfCosObject v = PdfCosNull.Value;
+				PdfCosObject v = PdfCosNull.Null;
 
 				if (value == PdfPreferredDisplayUnit.SquareMetre)
 				{
@@ -408,10 +408,10 @@ namespace Mivoza.Pdf.Spatial
 
 				while (cosPsArray.Length < 3)
 				{
-					cosPsArray.Add(PdfCosNull.Value);
+					cosPsArray.Add(PdfCosNull.Null);
 				}
 
-				PdfCosObject v = PdfCosNull.Value;
+				PdfCosObject v = PdfCosNull.Null;
 
 				if (value == PdfPreferredDisplayUnit.Degree)
 				{
