@@ -165,6 +165,28 @@ namespace Mivoza.Pdf
             }
         }
 
+        /// <summary>
+        /// Sorts the name/script pairs by name, as a name tree's /Names array requires.
+        /// </summary>
+        internal void UpdateCosDictionary()
+        {
+            System.Collections.Generic.List<int> order = new System.Collections.Generic.List<int>();
+            for (int i = 0; i + 1 < this.namesArray.Length; i += 2)
+            {
+                order.Add(i);
+            }
+
+            order.Sort((x, y) => string.CompareOrdinal(this.namesArray.GetElementAsString(x), this.namesArray.GetElementAsString(y)));
+            Mivoza.Pdf.Core.Cos.PdfCosArray sorted = new Mivoza.Pdf.Core.Cos.PdfCosArray();
+            foreach (int i in order)
+            {
+                sorted.Add(this.namesArray[i]);
+                sorted.Add(this.namesArray[i + 1]);
+            }
+
+            this.namesArray = sorted;
+        }
+
         private Mivoza.Pdf.Core.Cos.PdfCosArray FlattenNameTree(Mivoza.Pdf.Core.Cos.PdfCosDictionary root)
         {
             Mivoza.Pdf.Core.Cos.PdfCosArray pdfCosArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();

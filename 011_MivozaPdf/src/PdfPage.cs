@@ -481,7 +481,7 @@ namespace Mivoza.Pdf
 					{
 						// Hidden widgets are still removed from the annotation collection, but
 						// they are not painted into the layer.
-						if (widget.Visibility == PdfFieldWidgetVisibility.Visible || widget.Visibility == PdfFieldWidgetVisibility.Default)
+						if (widget.Visibility == PdfFieldWidgetVisibility.Visible || widget.Visibility == PdfFieldWidgetVisibility.VisibleNonPrintable)
 						{
 							widget.CopyView(fwLayer.InternalStream);
 							draw = true;
@@ -1161,7 +1161,7 @@ namespace Mivoza.Pdf
 
 			// After writing, the dictionary is emptied except for Parent, Resources and Type. This
 			// releases the content and annotations while the page stays reachable in the tree.
-			contentStreamContainer.ReduceStore();
+			contentStreamContainer.ReleaseRegion();
 
 			contentStreamContainer[PdfNames.Parent] = parent;
 			contentStreamContainer[PdfNames.Resources] = resourcesDict;

@@ -33,7 +33,7 @@ namespace Mivoza.Pdf
 
             // The root's /Count is only a fallback; when the file has a parsed page tree, its
             // flattened list of page dictionaries decides how many pages are wrapped.
-            int count = m_rootNode.GetIntegerValue("/Count", 0);
+            int count = m_rootNode.AllocateMenuItem("/Count", 0);
             PdfCosArray kids = m_rootNode[PdfNames.Kids] as PdfCosArray;
 
             // A root without /Kids gets an empty array and /Count 0 so InsertItem can always cast
@@ -45,18 +45,18 @@ namespace Mivoza.Pdf
                 m_rootNode[PdfNames.Count] = new PdfCosNumber(0);
             }
 
-          if(document.ToggleReference.PageTree!=null)
+          if(document.ToggleReference.TrailerDictionary!=null)
             {
-              count = document.ToggleReference.PageTree.PageDictionaries.Count;
+              count = document.ToggleReference.TrailerDictionary.PageDictionaries.Count;
             }
 
             for (int i = 0; i < count; i++)
             {
-              PdfPage page = new PdfPage(document.ToggleReference.PageTree.PageDictionaries[i] as PdfCosDictionaryContainer, create, emulate, isInterlaceEnable);
+              PdfPage page = new PdfPage(document.ToggleReference.TrailerDictionary.PageDictionaries[i] as PdfCosDictionaryContainer, create, emulate, isInterlaceEnable);
               page.Document = Document;
               // Wrapping an existing page must not mark it as changed, so loading alone leaves the
               // page dictionary unmodified.
-              page.ContentStreamContainer.IsModified = false;
+              page.ContentStreamContainer.TogglePath = false;
               
               // The base insert is called directly so that loaded pages are not inserted into the
               // tree again or have their fields and layers merged.
@@ -132,9 +132,9 @@ namespace Mivoza.Pdf
                         {
                             // Events are suppressed while the existing group is swapped in so the
                             // replacement is not reported back as a change to the page's groups.
-                            newItem.OptionalContentGroups.SuppressEvents = true;
+                            newItem.OptionalContentGroups.DisableActivator = true;
                             newItem.OptionalContentGroups[i] = ocg;
-                            newItem.OptionalContentGroups.SuppressEvents = false;
+                            newItem.OptionalContentGroups.DisableActivator = false;
                         }
                     }
                 }

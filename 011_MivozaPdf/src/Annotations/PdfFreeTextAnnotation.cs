@@ -436,7 +436,7 @@ namespace Mivoza.Pdf.Annotations
         internal override void CreateAppearance()
         {
             // Returns without touching the appearance when the rectangle's BuildNode is set.
-            if (this.Rectangle.BuildNode)
+            if (this.Rectangle.IsEmpty)
             {
                 return;
             }

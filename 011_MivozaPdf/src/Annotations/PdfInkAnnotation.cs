@@ -21,8 +21,8 @@ namespace Mivoza.Pdf.Annotations
             CosDict[PdfNames.Subtype] = PdfNames.Ink;
             // A new annotation starts with no paths, a 1 by 1 Rect and a colour of 1, 0, 0.
             CosDict[PdfNames.InkList] = new PdfCosArray();
-            CosDict[PdfNames.Rect] = new PdfCosArray(0, 0, 1, 1);
-            CosDict[PdfNames.C] = new PdfCosArray(1, 0, 0);
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
+            CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1, 0, 0 });
             annotationType = PdfAnnotationType.Ink;
         }
 
@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Annotations
                 // Rect changes only when at least one non-null point was stored; otherwise the
                 // previous Rect stays.
                 if (pathExists)
-                    CosDict[PdfNames.Rect] = new PdfCosArray(minX - 25, minY - 25, maxX + 25, maxY + 25); // Just in case if we have a "thick" pen lets make rectangle a little bit larger.
+                    CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { minX - 25, minY - 25, maxX + 25, maxY + 25 }); // Just in case if we have a "thick" pen lets make rectangle a little bit larger.
 
                 // The appearance is rebuilt after every change so the drawing matches the stored
                 // paths.

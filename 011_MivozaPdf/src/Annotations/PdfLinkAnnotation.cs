@@ -227,7 +227,7 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("BorderColor", "BorderColor must be Gray, RGB or CMYK.");
                     }
 
-                    double[] c = value.Components;
+                    double[] c = value.ViewDirectory;
                     CosDict[PdfNames.C] = new PdfCosArray(c);
                 }
                 else
@@ -353,8 +353,8 @@ namespace Mivoza.Pdf.Annotations
             // invisible while /AP is still replaced.
             if (BorderColor != null && borderWidth > 0)
             {
-                int op = BorderColor.WriteStrokeColor(operatorBuffer, 0);
-                TextFileStack.DisconnectDockingPane(appearanceN.InternalStream, operatorBuffer, 0, op, true);
+                int op = BorderColor.DisableView(doubleBuffer, 0);
+                TextFileStack.DisconnectDockingPane(appearanceN.InternalStream, doubleBuffer, 0, op, true);
 
                 TextFileStack.ExitDrive(appearanceN.InternalStream, borderWidth);
                 TextFileStack.BuildNode(appearanceN.InternalStream, "w\n");

@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Annotations
 						{
 							throw new System.ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
 						}
-						double[] c = value.ComponentValues;
+						double[] c = value.ViewDirectory;
 						CosDict[PdfNames.IC] = new PdfCosArray(c);
 					}
 					else
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Annotations
 					{
 						throw new System.ArgumentOutOfRangeException("LineColor", "LineColor must be Gray, RGB or CMYK.");
 					}
-					double[] c = value.ComponentValues;
+					double[] c = value.ViewDirectory;
 					CosDict[PdfNames.C] = new PdfCosArray(c);
 				}
 				else
@@ -315,15 +315,15 @@ namespace Mivoza.Pdf.Annotations
 			// and the w operator.
 			if (LineColor != null && lw > 0)
 			{
-				int l = LineColor.GetColorOperators(tmpArray, 0);
-				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, tmpArray, 0, l, true);
+				int l = LineColor.DisableView(doubleBuffer, 0);
+				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, true);
 				shouldStroke = 2;
 			}
 
 			if (InteriorColor != null)
 			{
-				int l = InteriorColor.GetColorOperators(tmpArray, 0);
-				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, tmpArray, 0, l, false);
+				int l = InteriorColor.DisableView(doubleBuffer, 0);
+				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, false);
 				shouldStroke++;
 			}
 

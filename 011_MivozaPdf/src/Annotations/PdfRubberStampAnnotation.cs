@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Annotations
 
 			// The form is sized to the text at 10 points, so the later scale to the box stretches
 			// the label to fill it.
-			PdfFormXObject xObject = new PdfFormXObject(font.GetStringWidth(stampName), font.Size);
+			PdfFormXObject xObject = new PdfFormXObject(font.GetTextWidth(stampName), font.Size);
 
 			PdfStringAppearanceOptions appearanceOptions = new PdfStringAppearanceOptions();
 			appearanceOptions.Font = font;
@@ -118,7 +118,7 @@ namespace Mivoza.Pdf.Annotations
 
 			// bbox
 
-			double[] sectionrect = this.Rectangle.ToArray();
+			double[] sectionrect = this.Rectangle.ToStandardArray();
 			// Abs keeps the box positive when the rectangle is stored with its corners reversed,
 			// e.g. [100 50 20 10] gives width 80 and height 40.
 			double[] bbox = new[] { 0.0, 0.0, Math.Abs(sectionrect[2] - sectionrect[0]), Math.Abs(sectionrect[3] - sectionrect[1]) };
@@ -145,12 +145,12 @@ namespace Mivoza.Pdf.Annotations
 			{
 				// The return value is passed on as the number of components written into
 				// numberBuffer.
-				int colorCode = this.Color.FormatComponents(numberBuffer, 0);
+				int colorCode = this.Color.DisableView(doubleBuffer, 0);
 
 				StoreSite.CloneXmlFile(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
-				StoreSite.ReduceStore(stream.InternalStream, this.Color.ColorSpace, numberBuffer, 0, colorCode);
+				StoreSite.ReduceStore(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
 				StoreSite.PrintConnection(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
-				StoreSite.AttachPane(stream.InternalStream, this.Color.ColorSpace, numberBuffer, 0, colorCode);
+				StoreSite.AttachPane(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
 				StoreSite.GenerateTemplate(stream.InternalStream, 1);
 				// The frame is inset by 1 on each side, so a 1-unit line stays inside the box.
 				StoreSite.LoadRegistry(stream.InternalStream, 1, 1, bbox[2] - 2, bbox[3] - 2, 5, 5, 0);
@@ -292,7 +292,7 @@ namespace Mivoza.Pdf.Annotations
 						value.ColorSpace.Type != PdfColorSpaceType.Cmyk)
 						throw new ArgumentOutOfRangeException("Color", "Color must be Gray, RGB or CMYK.");
 
-					double[] dcolor = value.ColorComponents;
+					double[] dcolor = value.ViewDirectory;
 					base.CosDictionary[PdfNames.C] = new PdfCosArray(dcolor);
 				}
 				else

@@ -308,7 +308,7 @@ namespace Mivoza.Pdf.Annotations
 			}
 			else
 			{
-				PdfCosArray matrix = base.GetAppearanceMatrix();
+				PdfCosArray matrix = base.CreateMatrix();
 				this.appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
 			}
 		}

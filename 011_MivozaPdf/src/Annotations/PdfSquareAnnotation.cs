@@ -270,7 +270,7 @@ namespace Mivoza.Pdf.Annotations
             appearanceStream.InternalStream = new PdfBlockStream();
 
             // The opacity state must come first so that it applies to all painting that follows.
-            appearanceStream.InternalStream.BuildNode(opacityText);
+            TextFileStack.BuildNode(appearanceStream.InternalStream, opacityText);
 
             double borderWidth = this.BorderWidth;
 
@@ -291,31 +291,31 @@ namespace Mivoza.Pdf.Annotations
                 // Border colour is written as a stroke colour (last argument true), fill colour as
                 // non-stroking (false).
                 int zoomValue = this.BorderColor.DisableView(this.doubleBuffer, 0);
-                appearanceStream.InternalStream.DisconnectDockingPane(this.doubleBuffer, 0, zoomValue, true);
+                TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, true);
                 paintOperatorIndex = 2;
             }
 
             if (this.InteriorColor != null)
             {
                 int zoomValue = this.InteriorColor.DisableView(this.doubleBuffer, 0);
-                appearanceStream.InternalStream.DisconnectDockingPane(this.doubleBuffer, 0, zoomValue, false);
+                TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, false);
                 paintOperatorIndex++;
             }
 
             if (borderWidth > 0)
             {
-                appearanceStream.InternalStream.ExitDrive(borderWidth);
-                appearanceStream.InternalStream.BuildNode("w\n");
+                TextFileStack.ExitDrive(appearanceStream.InternalStream, borderWidth);
+                TextFileStack.BuildNode(appearanceStream.InternalStream, "w\n");
             }
             
             // The path is inset by half the line width so the stroke stays inside the BBox; e.g.
             // width 2 on a 100 by 40 box draws 1,1,98,38.
-            appearanceStream.InternalStream.ExitDrive(borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
-            appearanceStream.InternalStream.BuildNode("re\n");
-            appearanceStream.InternalStream.BuildNode(collArray[paintOperatorIndex] + "\n");
+            TextFileStack.ExitDrive(appearanceStream.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
+            TextFileStack.BuildNode(appearanceStream.InternalStream, "re\n");
+            TextFileStack.BuildNode(appearanceStream.InternalStream, collArray[paintOperatorIndex] + "\n");
 
             // The content is compressed, and /Filter is set to match.
-            appearanceStream.InternalStream = appearanceStream.InternalStream.CleanWindow();
+            appearanceStream.InternalStream = TemplateOptions.CleanWindow(appearanceStream.InternalStream);
             appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();

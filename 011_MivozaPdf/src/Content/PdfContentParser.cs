@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Content
                         endParsing = true;
                         break;
                     case StoreLoader.childKeywords:
-                        operand = logID.ExitDrive(workBuffer, 0, 0);
+                        operand = logID.ParseArray(workBuffer, 0, 0);
                         objectOperandList.Add(operand);
                         break;
                     case StoreLoader.nextOutput:

@@ -527,7 +527,7 @@ namespace Mivoza.Pdf.Core
 			var result = doc.Outline;
 			// The outline collection is detached from the temporary document before being
 			// returned.
-			result.DisconnectEditor = null;
+			result.Document = null;
 
 			doc = null;
 

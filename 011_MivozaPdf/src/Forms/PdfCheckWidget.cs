@@ -702,7 +702,7 @@ namespace Mivoza.Pdf.Forms
 		/// </summary>
 		internal override void CreateAppearance()
 		{
-			if (this.Rectangle.BuildNode == true)
+			if (this.Rectangle.IsEmpty == true)
 			{
 				return;
 			}

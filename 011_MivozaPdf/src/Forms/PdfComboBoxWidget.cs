@@ -36,13 +36,13 @@ namespace Mivoza.Pdf.Forms
         internal override void CreateAppearance()
         {
             // Returns before drawing anything when this check holds.
-            if (SelectMenuItem.BuildNode)
+            if (Rectangle.BuildNode)
             {
                 return;
             }
 
 
-            PdfStandardRectangle rectangle = SelectMenuItem;
+            PdfStandardRectangle rectangle = Rectangle;
 
             int rotation = Rotation;
 

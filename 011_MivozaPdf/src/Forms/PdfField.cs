@@ -125,7 +125,7 @@ public class PdfField
         {
             get
             {
-                return _Dictionary.GetDirectInteger("/Ff", 0);
+                return _Dictionary.AllocateMenuItem("/Ff", 0);
             }
             set
             {
@@ -196,7 +196,7 @@ public class PdfField
                             Form.Owner.Pages[i].Fields.RemoveInternal(this);
                         }
                     }
-                    Form.UnregisterField(this);
+                    Form.RemoveFieldFromForm(this);
                 }
                 FieldDictionary[Mivoza.Pdf.Core.PdfNames.T] = new Mivoza.Pdf.Core.Cos.PdfCosString(value);
                 // The parent is looked up again after /T changes, so that it reflects the updated
@@ -204,7 +204,7 @@ public class PdfField
                 ParentField = ResourceLoader.FindParentField(_Dictionary);
                 if(Form != null)
                 {
-                    Form.RegisterField(this, value);
+                    Form.AddFieldToForm(this, value);
                 }
                 name = value;
             }
@@ -443,7 +443,7 @@ public class PdfField
                     _Widgets[0].ResourceDictionary = formXObjectReference;
                     if(widgetIndex != -1)
                     {
-                        PdfCosArray pageAnnotations = _Widgets[0].Page.Contents[PdfNames.Annots] as PdfCosArray;
+                        PdfCosArray pageAnnotations = _Widgets[0].Page.ContentStreamContainer[PdfNames.Annots] as PdfCosArray;
                         pageAnnotations[widgetIndex] = formXObjectReference;
                     }
                 }

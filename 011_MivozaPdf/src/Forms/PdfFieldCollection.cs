@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Forms
 
             field.Form = this.form;
 
-            this.form.FormatCondition(field, field.Name);
+            this.form.AddFieldToForm(field, field.Name);
 
             if (this[field.Name] == null)
             {
@@ -185,7 +185,7 @@ namespace Mivoza.Pdf.Forms
                     field.Widgets[i].Page.Annotations.Remove(field.Widgets[i]);
                 }
 
-                form.CloseDialog(field);
+                form.RemoveFieldFromForm(field);
             }
 
             base.RemoveItem(index);

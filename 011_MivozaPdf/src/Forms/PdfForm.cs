@@ -143,7 +143,7 @@ namespace Mivoza.Pdf.Forms
                 // The new field is matched from the top of its ancestor chain downwards: each
                 // level is looked up by its T name in the current Fields or Kids array, and the
                 // search goes one level deeper on every match.
-                List<PdfCosDictionary> heritRefs = field.DisableView;
+                List<PdfCosDictionary> heritRefs = field.FieldPath;
 				PdfCosArray fields = _acroFormDictionary[PdfNames.Fields] as PdfCosArray;
 
 				PdfCosDictionary sameRootDictionary = null;
@@ -401,7 +401,7 @@ namespace Mivoza.Pdf.Forms
 
 				// FDF entries whose name matches no field are skipped, and a value that fails to
 				// apply is ignored, so one bad entry does not stop the rest.
-				PdfField field = _fieldCollection[fdfField.OrderContext];
+				PdfField field = _fieldCollection[fdfField.Name];
 
 				if (field != null)
 				{
@@ -431,7 +431,7 @@ namespace Mivoza.Pdf.Forms
 					{
 						try
 						{
-							field.DeployLine(fields[i]);
+							field.ApplyFieldData(fields[i]);
 						}
 						catch
 						{
@@ -503,7 +503,7 @@ namespace Mivoza.Pdf.Forms
 				{
 					try
 					{
-						field.GenerateTemplate(fieldValue);
+						field.ApplyFieldValue(fieldValue);
 					}
 					catch
 					{

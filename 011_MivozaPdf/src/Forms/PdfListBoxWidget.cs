@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Forms
 
         internal override void CreateAppearance()
         {
-            if (this.Rectangle.BuildNode)
+            if (this.Rectangle.IsEmpty)
             {
                 return;
             }

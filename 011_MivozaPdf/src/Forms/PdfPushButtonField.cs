@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Forms
         public PdfPushButtonField(string name)
             : base(name)
         {
-            this.DisposeLine(name);
+            this.CheckFieldNamePartValidity(name);
             this.Type = PdfFieldType.PushButton;
 
             this.FieldDictionary[PdfNames.FT] = PdfNames.Btn;

@@ -335,10 +335,10 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         internal override void CreateAppearance()
         {
-            if (SelectMenuItem.BuildNode == true)
+            if (Rectangle.BuildNode == true)
                 return;
 
-            var bounds = SelectMenuItem;
+            var bounds = Rectangle;
             int rotation = Rotation;
             double width = bounds.Width;
             double height = bounds.Height;

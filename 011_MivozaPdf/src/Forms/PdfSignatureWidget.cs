@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Forms
             // Nothing is drawn for an unsigned field.
             if (SignatureField.Signature == null)
                 return;
-            var rect = SelectMenuItem;
+            var rect = Rectangle;
             int rotation = Rotation;
             double width = rect.Width, height = rect.Height;
             // For quarter-turn rotations the box is laid out with width and height swapped, so the

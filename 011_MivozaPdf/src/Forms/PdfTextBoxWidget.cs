@@ -55,12 +55,12 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         internal override void CreateAppearance()
         {
-            if (SelectMenuItem.BuildNode)
+            if (Rectangle.BuildNode)
             {
                 return;
             }
 
-            var bounds = SelectMenuItem;
+            var bounds = Rectangle;
             var rotation = Rotation;
             var width = bounds.Width;
             var height = bounds.Height;

@@ -232,7 +232,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
                 // Falls back to 1 when the document has no Gamma entry.
-                double gamma = dictionary.ProcessStub(PdfNames.Gamma, 1);
+                double gamma = dictionary.GetKeyValueAsNumber(PdfNames.Gamma, 1);
                 return gamma;
             }
             set

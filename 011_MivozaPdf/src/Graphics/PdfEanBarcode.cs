@@ -731,7 +731,7 @@ namespace Mivoza.Pdf.Graphics
             double startPoint = SortComponent + (SelectMenuItem * barWidth);
             if (backgroundColor != null)
             {
-                logID.FillRectangle(left, SortComponent, actualWidth, actualHeight,
+                logID.BuildNode(left, SortComponent, actualWidth, actualHeight,
                                        backgroundColor);
             }
 
@@ -889,7 +889,7 @@ namespace Mivoza.Pdf.Graphics
                     // would leave at zero or less width is not drawn.
                     if (i % 2 == 0 && (symbol.Pattern[i] * moduleWidth - barWidthReduction) > 0)
                     {
-                        logID.FillRectangle(x + (barWidthReduction / 2),
+                        logID.BuildNode(x + (barWidthReduction / 2),
                                                      y,
                                                      symbol.Pattern[i] * moduleWidth - barWidthReduction -
                                                      calc,

@@ -474,7 +474,7 @@ namespace Mivoza.Pdf.Graphics
                         }
                         else
                         {                            
-                            PdfCosArray descendantFonts = fontCosDictionary.Value("/DescendantFonts", null) as PdfCosArray;
+                            PdfCosArray descendantFonts = fontCosDictionary.ClearResource("/DescendantFonts", null);
                             
                             if (descendantFonts != null)
                             {                                

@@ -119,9 +119,9 @@ namespace Mivoza.Pdf.Graphics
             {
                 // IsInternalUpdate is raised around the Add so the collection can tell this
                 // internal registration apart from a user edit.
-                page.OptionalContentGroups.IsInternalUpdate = true;
+                page.OptionalContentGroups.DisableActivator = true;
                 page.OptionalContentGroups.Add(ocg);
-                page.OptionalContentGroups.IsInternalUpdate = false;
+                page.OptionalContentGroups.DisableActivator = false;
             }
 
             StoreSite.DeletePackage(ContentStream.InternalStream, ocg.Name);

@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Graphics
 
             if (backgroundColor != null)
             {
-                logID.FillRectangle(left, top, actualWidth, actualHeight,
+                logID.BuildNode(left, SortComponent, actualWidth, actualHeight,
                                        backgroundColor);
             }
 
@@ -109,27 +109,27 @@ namespace Mivoza.Pdf.Graphics
                     // quarter and lower 62.5% bar; any other value draws nothing.
                     if (symbol.BarWidths[i] == 1)
                     {
-                        logID.FillRectangle(x + barWidthReduction / 2, y + height / 2,
+                        logID.BuildNode(x + barWidthReduction / 2, y + height / 2,
                             moduleWidth - barWidthReduction, height / 2, barColor);
                     }
                     if (symbol.BarWidths[i] == 2)
                     {
-                        logID.FillRectangle(x + barWidthReduction / 2, y,
+                        logID.BuildNode(x + barWidthReduction / 2, y,
                             moduleWidth - barWidthReduction, height, barColor);
                     }
                     if (symbol.BarWidths[i] == 3)
                     {
-                        logID.FillRectangle(x + barWidthReduction / 2, y,
+                        logID.BuildNode(x + barWidthReduction / 2, y,
                             moduleWidth - barWidthReduction, 0.625 * height, barColor);
                     }
                     if (symbol.BarWidths[i] == 0)
                     {
-                        logID.FillRectangle(x + barWidthReduction / 2, y + 0.375 * height,
+                        logID.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
                             moduleWidth - barWidthReduction, 0.25 * height, barColor);
                     }
                     if (symbol.BarWidths[i] == 6)
                     {
-                        logID.FillRectangle(x + barWidthReduction / 2, y + 0.375 * height,
+                        logID.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
                             moduleWidth - barWidthReduction, 0.625 * height, barColor);
                     }
                     x += moduleWidth;

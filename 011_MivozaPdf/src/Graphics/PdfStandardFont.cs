@@ -607,7 +607,7 @@ namespace Mivoza.Pdf.Graphics
             else
             {
 
-                enableSetting = "(" + NavigateIcon(enableSetting) + ")";
+                enableSetting = "(" + EscapeText(enableSetting) + ")";
 
                 return PcitureResolver.ToggleImage.ListAspect(enableSetting);
             }

@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Corners are swapped in the given array itself so that LL is always the minimum and
             // UR the maximum. Example: [10 20 0 5] becomes [0 5 10 20].
-            double[] value = array.ToStandardArray();
+            double[] value = array.ReadArrayData();
             if (value[0] > value[2])
             {
                 PdfCosObject temp = array[0];
@@ -276,7 +276,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal double[] ToStandardArray()
         {
-            return array.ToStandardArray();
+            return array.ReadArrayData();
         }
 
         internal bool IsEmpty

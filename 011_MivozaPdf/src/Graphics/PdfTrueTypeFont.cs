@@ -28,8 +28,8 @@ namespace Mivoza.Pdf.Graphics
 
     internal PdfTrueTypeFont(PdfCosDictionary dictionary, bool asImage)
     {
-      Dictionary = dictionary;
-      PdfCosDictionary fontDesc = Dictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
+      CosDictionary = dictionary;
+      PdfCosDictionary fontDesc = CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
       if (fontDesc != null)
       {
         PdfCosStream fontStream = fontDesc[PdfNames.FontFile2] as PdfCosStream;
@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Graphics
     {
       Size = font.Size;
       trueTypeFont = font.TrueTypeFont;
-      Dictionary = font.Dictionary;
+      CosDictionary = font.CosDictionary;
       fontMetrics = font.fontMetrics;
       encoding = font.Encoding;
     }
@@ -124,15 +124,15 @@ namespace Mivoza.Pdf.Graphics
           if (!subsetFonts)
           {
             // remove prefix
-            string fontBaseFont = Dictionary.GetNameAsString("/BaseFont", "");
+            string fontBaseFont = CosDictionary.JoinSymbol("/BaseFont", "");
             int prefixIndex = fontBaseFont.IndexOf("+");
             if (prefixIndex >= 0)
             {
               fontBaseFont = ("/" + fontBaseFont.Substring(prefixIndex + 1));
             }
 
-            Dictionary[PdfNames.BaseFont] = new PdfCosName(fontBaseFont);
-            Dictionary[PdfNames.Name] = new PdfCosName(fontBaseFont);
+            CosDictionary[PdfNames.BaseFont] = new PdfCosName(fontBaseFont);
+            CosDictionary[PdfNames.Name] = new PdfCosName(fontBaseFont);
           }
         }
       }
@@ -146,11 +146,11 @@ namespace Mivoza.Pdf.Graphics
         PdfCosDictionary fontDesc = null;
         if (IsSimpleFont)
         {
-          fontDesc = Dictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
+          fontDesc = CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
         }
         else
         {
-          PdfCosArray fonts = Dictionary[PdfNames.DescendantFonts] as PdfCosArray;
+          PdfCosArray fonts = CosDictionary[PdfNames.DescendantFonts] as PdfCosArray;
           // A composite font must have a /DescendantFonts array whose first entry holds the
           // descriptor, or this throws.
           PdfCosDictionary cidFontDict = fonts[0] as PdfCosDictionary;
@@ -196,7 +196,7 @@ namespace Mivoza.Pdf.Graphics
     {
       get
       {
-        PdfCosDictionary font = Dictionary;
+        PdfCosDictionary font = CosDictionary;
         PdfCosArray descendants = font[PdfNames.DescendantFonts] as PdfCosArray;
         if (descendants != null && descendants.Length > 0)
         {
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Graphics
 
     internal bool IsSimpleFont
     {
-      get { return Dictionary.GetNameAsString("/Subtype", "") == "/TrueType"; }
+      get { return CosDictionary.JoinSymbol("/Subtype", "") == "/TrueType"; }
     }
 
     public string Name
@@ -227,7 +227,7 @@ namespace Mivoza.Pdf.Graphics
       encoding = FontEncodings.Default;
       trueTypeFont.Load();
       name = trueTypeFont.Name;
-      Dictionary = trueTypeFont.CreateDictionary(embed, subset);
+      CosDictionary = trueTypeFont.CreateDictionary(embed, subset);
       RefreshMetrics();
     }
 
@@ -236,10 +236,10 @@ namespace Mivoza.Pdf.Graphics
       // Widths come first and are read from the font dictionary, so they do not depend on the
       // descriptor lookup below.
       RefreshWidths();
-      PdfCosDictionary fontDesc = Dictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
+      PdfCosDictionary fontDesc = CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
       if (fontDesc == null)
       {
-        PdfCosArray fonts = Dictionary[PdfNames.DescendantFonts] as PdfCosArray;
+        PdfCosArray fonts = CosDictionary[PdfNames.DescendantFonts] as PdfCosArray;
         if (fonts != null)
         {
           PdfCosDictionary cidFontDict = fonts[0] as PdfCosDictionary;
@@ -269,7 +269,7 @@ namespace Mivoza.Pdf.Graphics
         var stemH = fontDesc.ProcessStub("/StemH", 0);
         var avgWidth = fontDesc.ProcessStub("/AvgWidth", 0);
         var maxWidth = fontDesc.ProcessStub("/MaxWidth", 0);
-        fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ToRectangle());
+        fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ReadArrayData());
       }
     }
 
@@ -278,10 +278,10 @@ namespace Mivoza.Pdf.Graphics
       List<ushort> charWidths = new List<ushort>();
       PdfCosArray cidWidths = null;
       PdfCosNumber defaultWidth = null;
-      PdfCosArray simpleWidths = Dictionary[PdfNames.Widths] as PdfCosArray;
+      PdfCosArray simpleWidths = CosDictionary[PdfNames.Widths] as PdfCosArray;
       if (simpleWidths == null)
       {
-        PdfCosArray fonts = Dictionary[PdfNames.DescendantFonts] as PdfCosArray;
+        PdfCosArray fonts = CosDictionary[PdfNames.DescendantFonts] as PdfCosArray;
         if (fonts != null)
         {
           PdfCosDictionary cidFontDict = fonts[0] as PdfCosDictionary;
@@ -295,7 +295,7 @@ namespace Mivoza.Pdf.Graphics
 
       if (simpleWidths != null)
       {
-        int charCode = Dictionary.GetIntegerValue("/FirstChar", 0);
+        int charCode = CosDictionary.GetIntegerValue("/FirstChar", 0);
         for (int i = 0; i < simpleWidths.Length; i++)
         {
           double charWidth = simpleWidths.GetElementAsNumber(i);
@@ -358,7 +358,7 @@ namespace Mivoza.Pdf.Graphics
       if (trueTypeFont == null)
       {
         // if the font file is not loaded reacquire it
-        PdfCosDictionary fontDesc = Dictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
+        PdfCosDictionary fontDesc = CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
         if (fontDesc != null)
         {
           PdfCosStream fontStream = fontDesc[PdfNames.FontFile2] as PdfCosStream;
@@ -386,7 +386,7 @@ namespace Mivoza.Pdf.Graphics
       {
         // Builds a new embedded, subset dictionary from the loaded font file, so the copy no
         // longer shares the source dictionary.
-        result = new PdfTrueTypeFont(Dictionary, false) { TrueTypeFont = trueTypeFont, Dictionary = trueTypeFont.CreateDictionary(true, true), Size = Size };
+        result = new PdfTrueTypeFont(CosDictionary, false) { TrueTypeFont = trueTypeFont, CosDictionary = trueTypeFont.CreateDictionary(true, true), Size = Size };
         result.RefreshMetrics();
       }
       return result;
@@ -548,7 +548,7 @@ namespace Mivoza.Pdf.Graphics
       trueTypeFont.ClipGlyphIDs(glyphs);
       if (IsSimpleFont == false)
       {
-        PdfCosArray fonts = Dictionary[PdfNames.DescendantFonts] as PdfCosArray;
+        PdfCosArray fonts = CosDictionary[PdfNames.DescendantFonts] as PdfCosArray;
         PdfCosDictionary cidFontDict = fonts[0] as PdfCosDictionary;
         PdfCosArray widths = cidFontDict[PdfNames.W] as PdfCosArray;
 
@@ -563,7 +563,7 @@ namespace Mivoza.Pdf.Graphics
             for (int index = 0; index < widths.Length; index++)
             {
               var startChar = widths.GetElementAsNumber(index);
-              PdfCosNumber endNumber = widths.GetElement(index + 1) as PdfCosNumber;
+              PdfCosNumber endNumber = widths.UpdateNextValue(index + 1) as PdfCosNumber;
               if (endNumber != null)
               {
                 var endChar = endNumber.Value;

@@ -221,7 +221,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal override byte[] InternalEncodeString(string logID)
         {
-            logID = "(" + this.NavigateIcon(logID) + ")";
+            logID = "(" + this.EscapeText(logID) + ")";
             byte[] result = this.encoding.ListAspect(logID);
             return result;
         }

@@ -373,8 +373,8 @@ namespace Mivoza.Pdf.Imaging
 					case "/LZW":
 						{
 							DomainLoader lzwDecodeFilter = new DomainLoader((parameters[i] as PdfCosDictionary));
-							lzwDecodeFilter.OrderContext();
-							lzwDecodeFilter.FormatCondition((Stream)tempStream, (Stream)tempStream2);
+							lzwDecodeFilter.InternalReset();
+							lzwDecodeFilter.Decode((Stream)tempStream, (Stream)tempStream2);
 						}
 						break;
 

@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Writes a caption part aligned in its box.
         /// </summary>
-        internal void DrawString(string text, PdfFont font, double left, double top, double width, double height, double textHeight, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign align, PdfColor textColor, PdfColor backgroundColor)
+        internal void DrawString(string text, PdfFont font, double left, double top, double width, double height, double textHeight, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign align, PdfColor textColor, PdfColor backgroundColor = null)
         {
             PdfStringAppearanceOptions appearance = new PdfStringAppearanceOptions();
             appearance.Font = font;

@@ -320,7 +320,7 @@ namespace Mivoza.Pdf.Pcl
             double avgWidth = fontDescriptor.ProcessStub("/AvgWidth", 0);
             double maxWidth = fontDescriptor.ProcessStub("/MaxWidth", 0);
             
-            fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ToRectangle());
+            fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ReadArrayData());
         }
         
         internal override double Extra

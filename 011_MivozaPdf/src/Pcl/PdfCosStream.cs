@@ -84,20 +84,20 @@ namespace Mivoza.Pdf.Pcl
             this[PdfNames.Contents] = new BuilderStream(emptyStr); // placeholder for signature.
 
             // The cross-reference entry records where this object begins in the stream.
-            output.XrefTable[this.DomainValue] = output.CleanWindow.Position;
+            output.OrderContext[this.DisableConfig] = output.CleanWindow.Position;
             
-            TextFileStack.CleanWindow(output.CleanWindow, this.DomainValue);
+            TextFileStack.CleanWindow(output.CleanWindow, this.DisableConfig);
             TextFileStack.BuildNode(output.CleanWindow, "0 obj\n");
             TextFileStack.BuildNode(output.CleanWindow, "<<\n");
 
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.UpdateNameSpace)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.DisableDrive)
             {
                 PdfCosDictionaryContainer dic = p.Value as PdfCosDictionaryContainer;
 
                 if (dic != null)
                 {
                     TextFileStack.BuildNode(output.CleanWindow, p.Key.Value + " ");
-                    TextFileStack.CleanWindow(output.CleanWindow, dic.DomainValue);
+                    TextFileStack.CleanWindow(output.CleanWindow, dic.DisableConfig);
                     TextFileStack.BuildNode(output.CleanWindow, "0 R\n");
                 }
                 else

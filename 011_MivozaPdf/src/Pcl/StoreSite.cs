@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		internal static bool BuildNode(PdfStandardRectangle rectangle, PdfPoint[] points)
 		{
-			PdfPoint[] p = rectangle.DisconnectEditor(points);
+			PdfPoint[] p = rectangle.Transform(points);
 			return p.Length > 0;
 		}
 

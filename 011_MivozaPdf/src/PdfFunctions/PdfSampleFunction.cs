@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 PdfCosArray cosarray = QuoteOptions[PdfNames.Size] as PdfCosArray;
                 if (cosarray != null)
                 {
-                    value = cosarray.ToIntArray();
+                    value = cosarray.AcquireLayout();
                 }
                 return value;
             }
@@ -204,8 +204,8 @@ namespace Mivoza.Pdf.PdfFunctions
 
             // Shortcut to function parameters
             int[] size = this.Size; //Samples array dimensions
-            int m = this.DomainLength; //Function dimensions
-            int n = this.DecodeLength; //Range dimensions
+            int m = this.ExitDrive; //Function dimensions
+            int n = this.DisconnectEditor; //Range dimensions
             double[] output = new double[n]; //Return value out of the function
 
             // Domain defines valid input range for the function
@@ -356,8 +356,8 @@ namespace Mivoza.Pdf.PdfFunctions
         private void PrecalculateSamples()
         {
             int i = 0;
-            int count = this.DecodeLength;
-            int m = DomainLength;
+            int count = this.DisconnectEditor;
+            int m = ExitDrive;
             int[] size = this.Size;
 
             if (size == null || size.Length < m)

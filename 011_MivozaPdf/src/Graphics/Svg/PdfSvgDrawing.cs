@@ -1505,7 +1505,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 clipRuleValue = CommandResolver.DisableView(node, this.m_nameCache.GetName("clip-rule"));
             }
 
-            graphics.SetClip(clip, clipRuleValue == "evenodd" ? PdfFillMode.EvenOdd : PdfFillMode.Nonzero);
+            graphics.SetClip(clip, clipRuleValue == "evenodd" ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding);
         }
         #endregion processing node methods
 
