@@ -97,6 +97,11 @@ namespace Mivoza.Pdf
 
 		#region Internal properties
 
+		/// <summary>
+		/// True while the page graphics draw into a graphics group.
+		/// </summary>
+		internal bool InGraphicsGroup { get; set; }
+
 		internal bool SortWindow
 		{
 			get

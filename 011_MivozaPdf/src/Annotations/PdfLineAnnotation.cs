@@ -21,9 +21,9 @@ namespace Mivoza.Pdf.Annotations
       // appearance is built once these entries exist.
       CosDict[PdfNames.Subtype] = PdfNames.Line;
 
-      CosDict[PdfNames.C] = new PdfCosArray(1.0, 0.0, 0.0);
-      CosDict[PdfNames.Rect] = new PdfCosArray(0.0, 0.0, 1.0, 1.0);
-      CosDict[PdfNames.L] = new PdfCosArray(0.0, 0.0, 1.0, 1.0);
+      CosDict[PdfNames.C] = new PdfCosArray(new double[] { 1.0, 0.0, 0.0 });
+      CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { 0.0, 0.0, 1.0, 1.0 });
+      CosDict[PdfNames.L] = new PdfCosArray(new double[] { 0.0, 0.0, 1.0, 1.0 });
 
       annotationType = PdfAnnotationType.Line;
 
@@ -208,7 +208,7 @@ namespace Mivoza.Pdf.Annotations
             // The bounding rectangle pads the line's extent by five times the width on every side
             // so the end markers fit; for example, a line from (10,20) to (50,80) with width 2
             // gives Rect (0,10,60,90).
-            CosDict[PdfNames.Rect] = new PdfCosArray(Math.Min(x1, x2) - 5 * borderWidth, Math.Min(y1, y2) - 5 * borderWidth, Math.Max(x1, x2) + 5 * borderWidth, Math.Max(y1, y2) + 5 * borderWidth);
+            CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { Math.Min(x1, x2) - 5 * borderWidth, Math.Min(y1, y2) - 5 * borderWidth, Math.Max(x1, x2) + 5 * borderWidth, Math.Max(y1, y2) + 5 * borderWidth });
           }
 
           CreateAppearance();
@@ -394,7 +394,7 @@ namespace Mivoza.Pdf.Annotations
         double borderWidth = LineWidth;
         // The padded Rect combines the new start point with the existing end point, using the same
         // five-width margin as LineWidth.
-        CosDict[PdfNames.Rect] = new PdfCosArray(Math.Min(value.X, oldX2) - 5 * borderWidth, Math.Min(value.Y, oldY2) - 5 * borderWidth,  Math.Max(value.X, oldX2) + 5 * borderWidth,  Math.Max(value.Y, oldY2) + 5 * borderWidth);
+        CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { Math.Min(value.X, oldX2) - 5 * borderWidth, Math.Min(value.Y, oldY2) - 5 * borderWidth,  Math.Max(value.X, oldX2) + 5 * borderWidth,  Math.Max(value.Y, oldY2) + 5 * borderWidth });
 
         CreateAppearance();
       }
@@ -447,7 +447,7 @@ namespace Mivoza.Pdf.Annotations
         double borderWidth = LineWidth;
         // The padded Rect combines the new end point with the existing start point, using the same
         // five-width margin as LineWidth.
-        CosDict[PdfNames.Rect] = new PdfCosArray(Math.Min(value.X, oldX1) - 5 * borderWidth, Math.Min(value.Y, oldY1) - 5 * borderWidth, Math.Max(value.X, oldX1) + 5 * borderWidth, Math.Max(value.Y, oldY1) + 5 * borderWidth);
+        CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { Math.Min(value.X, oldX1) - 5 * borderWidth, Math.Min(value.Y, oldY1) - 5 * borderWidth, Math.Max(value.X, oldX1) + 5 * borderWidth, Math.Max(value.Y, oldY1) + 5 * borderWidth });
 
         CreateAppearance();
       }
@@ -566,7 +566,7 @@ namespace Mivoza.Pdf.Annotations
 
       // Encoding happens only after all content is written. Filter must name the same encoding or
       // readers cannot decode the stream.
-      appearanceStream.InternalStream = PdfFlateEncoder.Encode(appearanceStream.InternalStream);
+      appearanceStream.InternalStream = TemplateOptions.CleanWindow(appearanceStream.InternalStream);
       appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
       PdfCosDictionary apDictionary = new PdfCosDictionary();

@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Annotations
 
 				// Compression happens only on the colored branch; without a color the stream holds
 				// just the opacity operator and no filter.
-				stream.InternalStream = FlateCompressor.Compress(stream.InternalStream);
+				stream.InternalStream = TemplateOptions.CleanWindow(stream.InternalStream);
 				stream[PdfNames.Filter] = PdfNames.FlateDecode;
 			}
 
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Annotations
 				// The leading slash of the stored name is stripped, and a missing /Name reads back
 				// as an empty string.
 				string current = base.CosDictionary.JoinSymbol("/Name", "/").Substring(1);
-				return PdfNameHelper.DecodeName(current);
+				return VectorFactory.QuoteOptions(current);
 			}
 			set
 			{

@@ -7,7 +7,7 @@ namespace Mivoza.Pdf.Destinations {
 	/// stands for.
 	/// </summary>
 	public class PdfNamedDestination : PdfDestination {
-		private PdfCosString name;
+		private PdfCosObject name;
 		private PdfDestination destination;
 
 		public PdfNamedDestination() {
@@ -15,9 +15,9 @@ namespace Mivoza.Pdf.Destinations {
 		}
 
 		/// <summary>
-		/// The name as it is written in the file.
+		/// The name as it is written in the file (a string or a name object).
 		/// </summary>
-		internal PdfCosString CleanWindow {
+		internal PdfCosObject CleanWindow {
 			get {
 				return this.name;
 			}
@@ -28,7 +28,9 @@ namespace Mivoza.Pdf.Destinations {
 
 		public string Name {
 			get {
-				return this.name != null ? this.name.Value : null;
+				// A name may be a string or, in older files, a name object.
+				PdfCosName cosName = this.name as PdfCosName;
+				return cosName != null ? cosName.Value.Substring(1) : this.name != null ? this.name.ToString() : null;
 			}
 			set {
 				this.name = value != null ? new PdfCosString(value) : null;

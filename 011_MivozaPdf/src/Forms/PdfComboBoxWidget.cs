@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Forms
         internal override void CreateAppearance()
         {
             // Returns before drawing anything when this check holds.
-            if (Rectangle.BuildNode)
+            if (Rectangle.IsEmpty)
             {
                 return;
             }

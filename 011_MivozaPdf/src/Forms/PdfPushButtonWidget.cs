@@ -335,7 +335,7 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         internal override void CreateAppearance()
         {
-            if (Rectangle.BuildNode == true)
+            if (Rectangle.IsEmpty == true)
                 return;
 
             var bounds = Rectangle;

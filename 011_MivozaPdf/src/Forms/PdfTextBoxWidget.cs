@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         internal override void CreateAppearance()
         {
-            if (Rectangle.BuildNode)
+            if (Rectangle.IsEmpty)
             {
                 return;
             }

@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Graphics
             
             text = "(" + text + ")";
 
-            return Pdf.Pcl.FontEncodings.Default.GetBytes(text);
+            return Pdf.Pcl.FontEncodings.Default.ListAspect(text);
         }
         
         internal virtual string EscapeText(string text)

@@ -29,6 +29,14 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
+        /// Writes a caption part centred in its box.
+        /// </summary>
+        internal void DrawString(string text, PdfFont font, double left, double top, double width, double height, double textHeight, PdfStringVerticalAlign align, PdfColor textColor, PdfColor backgroundColor)
+        {
+            this.DrawString(text, font, left, top, width, height, textHeight, PdfStringHorizontalAlign.Center, align, textColor, backgroundColor);
+        }
+
+        /// <summary>
         /// Writes a caption part aligned in its box.
         /// </summary>
         internal void DrawString(string text, PdfFont font, double left, double top, double width, double height, double textHeight, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign align, PdfColor textColor, PdfColor backgroundColor = null)

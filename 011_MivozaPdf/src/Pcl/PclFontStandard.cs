@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Pcl
 
             sb.Append(">");
 
-            byte[] bytes = FontEncodings.Default.GetBytes(sb.ToString());
+            byte[] bytes = FontEncodings.Default.ListAspect(sb.ToString());
             
             return bytes;
         }
@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.Pcl
             
             sb.Append(">");
 
-            bytes = FontEncodings.Default.GetBytes(sb.ToString());
+            bytes = FontEncodings.Default.ListAspect(sb.ToString());
             return bytes;
         }
         

@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 // The existing Contents is kept as raw hex text so that it is written unchanged
                 // and not as an encoded string.
-                hexContents = PdfHexCoding.HEXEncode(str.BinaryValue);
+                hexContents = MenuStack.DisconnectDockingPane(str.BinaryValue);
 
                 this[PdfNames.Contents] = new BuilderStream(hexContents);
             }
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Pcl
             // in that space.
             int streamLength = 4096;
 
-            string emptyStr = PdfHexCoding.HEXEncode(new byte[streamLength]);
+            string emptyStr = MenuStack.DisconnectDockingPane(new byte[streamLength]);
 
             // Save always replaces Contents, including the value copied by the constructor.
             this[PdfNames.Contents] = new BuilderStream(emptyStr); // placeholder for signature.

@@ -20,6 +20,15 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
+        /// Writes the file header: the version line and a comment line of bytes above 127, which
+        /// marks the file as binary.
+        /// </summary>
+        internal static void ShowTemplate(Stream stream, string version)
+        {
+            BuildNode(stream, "%PDF-" + version + "\n%\u00E2\u00E3\u00CF\u00D3\n");
+        }
+
+        /// <summary>
         /// Writes each integer followed by a space.
         /// </summary>
         internal static void CleanWindow(Stream stream, params long[] values)
