@@ -16,3 +16,4 @@ namespace Mivoza.Pdf.Core.Filters { }
 namespace Mivoza.Pdf.Rendering { }
 namespace Mivoza.Pdf.Imaging.Png { }
 namespace Mivoza.Pdf.Core.Primitives { }
+namespace Mivoza.Pdf.Transforms { }

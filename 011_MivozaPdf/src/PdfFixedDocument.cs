@@ -195,13 +195,13 @@ namespace Mivoza.Pdf
 
                     // Attachments follow the same suffixing rule as script blocks, keyed on the
                     // attachment's name string.
-                    if (this.FileAttachments[attachments[i].NameString.Value] != null)
+                    if (this.FileAttachments[attachments[i].BuildNode.Value] != null)
                     {
-                        attachments[i].NameString.Value = attachments[i].NameString.Value + "_" + count.ToString();
-                        while (this.FileAttachments[attachments[i].NameString.Value] != null)
+                        attachments[i].BuildNode.Value = attachments[i].BuildNode.Value + "_" + count.ToString();
+                        while (this.FileAttachments[attachments[i].BuildNode.Value] != null)
                         {
                             count++;
-                            attachments[i].NameString.Value = attachments[i].NameString.Value + "_" + count.ToString();
+                            attachments[i].BuildNode.Value = attachments[i].BuildNode.Value + "_" + count.ToString();
                         }
                     }
 

@@ -457,7 +457,7 @@ namespace Mivoza.Pdf.Annotations
                 }
 
                 this.NormalAppearance = new PdfAnnotationAppearance(width, height);
-                this.NormalAppearance.Graphics.DisconnectEditor();
+                this.NormalAppearance.Graphics.Reset();
 
                 // matrix
                 PdfCosArray matrix = this.CreateMatrix();

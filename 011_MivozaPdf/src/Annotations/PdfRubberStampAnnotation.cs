@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Annotations
 						this.CreateAppearance();
 					}
 					else
-						base.CosDictionary[PdfNames.Name] = PdfNames.GetMatchingName("/" + PdfNameHelper.EncodeName(value));
+						base.CosDictionary[PdfNames.Name] = PdfNames.GetMatchingName("/" + VectorFactory.DisconnectEditor(value));
 				}
 			}
 		}

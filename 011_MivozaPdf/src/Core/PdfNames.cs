@@ -446,6 +446,7 @@ namespace Mivoza.Pdf.Core
         internal static readonly PdfCosName Thumb = GetMatchingName("/Thumb");
         internal static readonly PdfCosName TilingType = GetMatchingName("/TilingType");
         internal static readonly PdfCosName Title = GetMatchingName("/Title");
+        internal static readonly PdfCosName ToUnicode = GetMatchingName("/ToUnicode");
         internal static readonly PdfCosName Toolbar = GetMatchingName("/Toolbar");
         internal static readonly PdfCosName Transparency = GetMatchingName("/Transparency");
         internal static readonly PdfCosName Transparent = GetMatchingName("/Transparent");

@@ -725,7 +725,7 @@ namespace Mivoza.Pdf.Forms
 			}
 
 			this.CheckedStateNormalAppearance = new PdfAnnotationAppearance(width, height);
-			this.CheckedStateNormalAppearance.Graphics.DisconnectEditor();
+			this.CheckedStateNormalAppearance.Graphics.Reset();
 
 			PdfCosArray matrix = CreateMatrix();
 
@@ -736,7 +736,7 @@ namespace Mivoza.Pdf.Forms
 			DrawAppearance(appearance, "/N", true);
 
 			this.UncheckedStateNormalAppearance = new PdfAnnotationAppearance(width, height);
-			this.UncheckedStateNormalAppearance.Graphics.DisconnectEditor();
+			this.UncheckedStateNormalAppearance.Graphics.Reset();
 
 			offAppearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
 

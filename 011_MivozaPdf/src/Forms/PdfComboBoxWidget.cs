@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Forms
 
             NormalAppearance = new PdfAnnotationAppearance(width, height);
 
-            NormalAppearance.Graphics.DisconnectEditor();
+            NormalAppearance.Graphics.Reset();
 
             PdfCosArray matrix = CreateMatrix();
 

@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Forms
             // so a 200x40 rectangle gives a 40x200 appearance box. Any other value, 180 included,
             // keeps the rectangle's sides.
             this.NormalAppearance = new PdfAnnotationAppearance(w, h);
-            this.NormalAppearance.Graphics.DisconnectEditor();
+            this.NormalAppearance.Graphics.Reset();
 
             PdfCosArray matrix = this.CreateMatrix();
 

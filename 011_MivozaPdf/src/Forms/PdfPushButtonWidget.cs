@@ -358,7 +358,7 @@ namespace Mivoza.Pdf.Forms
             }
 
             NormalAppearance = new PdfAnnotationAppearance(width, height);
-            NormalAppearance.Graphics.DisconnectEditor();
+            NormalAppearance.Graphics.Reset();
             var matrix = CreateMatrix();
             appearance.ContentStreamContainer[PdfNames.Matrix] = matrix;
             DrawAppearance(appearance, "/N");

@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Forms
             }
 
             NormalAppearance = new Annotations.PdfAnnotationAppearance(width, height);
-            NormalAppearance.Graphics.DisconnectEditor();
+            NormalAppearance.Graphics.Reset();
             var matrix = CreateMatrix();
             appearance.ContentStreamContainer[Core.PdfNames.Matrix] = matrix;
             CloseNode(appearance);

@@ -859,7 +859,7 @@ namespace Mivoza.Pdf.Graphics
 
 			// The old drawing must be discarded first, otherwise each change would layer new marks
 			// over the previous ones.
-			graphics.DisconnectEditor();
+			graphics.Reset();
 
 			graphics.QuoteOptions.DisposeActivator();
 

@@ -135,7 +135,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfMatrix formMatrix;
                         if (matrixArray != null)
                         {
-                            formMatrix = new PdfMatrix(matrixArray.RegisterDialog());
+                            formMatrix = new PdfMatrix(matrixArray.ReadArrayData());
                             // The state is copied before the form matrix is applied, so the page
                             // state stays unchanged after the form ends.
                             state = new PdfGraphicsState(state);
@@ -372,16 +372,16 @@ namespace Mivoza.Pdf.Pcl
 
                 // Each glyph records a start and an advance in pairs, so later steps can measure
                 // the gap between neighbours.
-                positions[2 * glyphIndex] = position - corners[0].logID;
+                positions[2 * glyphIndex] = position - corners[0].x;
                 positions[2 * glyphIndex + 1] = advance;
-                corners[0].logID = (position - corners[0].logID) * scale * state.HorizontalScaling;
-                corners[0].childWindow = 0.0D;
-                corners[1].logID = corners[0].logID + advance * scale * state.HorizontalScaling;
-                corners[1].childWindow = 0.0D;
-                corners[2].logID = corners[1].logID;
-                corners[2].childWindow = ascent * scale;
-                corners[3].logID = corners[0].logID;
-                corners[3].childWindow = ascent * scale;
+                corners[0].x = (position - corners[0].x) * scale * state.HorizontalScaling;
+                corners[0].y = 0.0D;
+                corners[1].x = corners[0].x + advance * scale * state.HorizontalScaling;
+                corners[1].y = 0.0D;
+                corners[2].x = corners[1].x;
+                corners[2].y = ascent * scale;
+                corners[3].x = corners[0].x;
+                corners[3].y = ascent * scale;
                 position += advance;
                 matrix.TransformPoints(corners);
             }

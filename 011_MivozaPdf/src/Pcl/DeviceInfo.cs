@@ -277,7 +277,7 @@ namespace Mivoza.Pdf.Pcl
 						PdfCosArray xObjectMatrix = xObjectStream[PdfNames.Matrix] as PdfCosArray;
 						if (xObjectMatrix != null)
 						{
-							PdfMatrix xObjectMtx = new PdfMatrix(xObjectMatrix.RegisterDialog());
+							PdfMatrix xObjectMtx = new PdfMatrix(xObjectMatrix.ReadArrayData());
 							// The state is copied before the form matrix is applied so the
 							// caller's CTM stays untouched once the form is done.
 							graphicsState = new PdfGraphicsState(graphicsState);
@@ -343,7 +343,7 @@ namespace Mivoza.Pdf.Pcl
 							// zero.
 							if (xObjectBBox != null)
 							{
-								double[] bbox = xObjectBBox.RegisterDialog();
+								double[] bbox = xObjectBBox.ReadArrayData();
 
 								// Min and max are taken because the BBox corners may be given in
 								// either order; with bbox 100,50,0,0 the box is 0,0 to 100,50, so
@@ -408,7 +408,7 @@ namespace Mivoza.Pdf.Pcl
 			{
 				// The inline image dictionary is read from the parser's work buffer rather than
 				// from the operands.
-				PdfCosDictionary inlineImage = logID.CleanWindow(workBuffer, 0L, 0);
+				PdfCosDictionary inlineImage = logID.ParseDictionary(workBuffer, 0L, 0);
 
 				PdfVisualImage inlinePdfImage = new PdfVisualImage();
 				inlinePdfImage.ImageID = null;

@@ -379,7 +379,7 @@ namespace Mivoza.Pdf.Pcl
 
                 // A missing or non-array dash operand yields a null dash array rather than an
                 // empty one.
-                double[] dashArray = cosDashArray == null ? null : cosDashArray.RegisterDialog();
+                double[] dashArray = cosDashArray == null ? null : cosDashArray.ReadArrayData();
                 op = new PdfSetLineDashPatternOperator(dashArray, doubleOperands[1]);
             }
             else if (operatorType == PdfContentStreamOperatorType.DisplayXObject)
@@ -431,7 +431,7 @@ namespace Mivoza.Pdf.Pcl
                 // cannot be resolved, so it never refers to an earlier font.
                 if (font != null)
                 {
-                    port = new ConnectionStream(font.AttachPane, null);
+                    port = new ConnectionStream(font.CosDictionary, null);
 
                 }
                 else
@@ -483,7 +483,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 // The inline image header is read from the parser's work buffer before the image
                 // data is consumed.
-                PdfCosDictionary beginImageHeader = logID.CleanWindow(workBuffer, 0L, 0);
+                PdfCosDictionary beginImageHeader = logID.ParseDictionary(workBuffer, 0L, 0);
                 PdfVisualImage image = this.HandleInlineImage(this.context as PdfContentStreamContainer, beginImageHeader, true);
                 byte[] data = new byte[image.ImageStream.Length];
                 MemoryStream stream = new MemoryStream(data);

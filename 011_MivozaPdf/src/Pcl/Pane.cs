@@ -143,7 +143,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosArray arr = stream[PdfNames.Matrix] as PdfCosArray;
                         if (arr != null)
                         {
-                            PdfMatrix m = new PdfMatrix(arr.RegisterDialog());
+                            PdfMatrix m = new PdfMatrix(arr.ReadArrayData());
                             // A copy of the state is made before the form matrix is applied, so
                             // the form's matrix never changes the caller's current transformation.
                             gs = new PdfGraphicsState(gs);
@@ -175,7 +175,7 @@ namespace Mivoza.Pdf.Pcl
             else if (op == PdfContentStreamOperatorType.BeginImage)
             {
                 // parse inline image dictionary.
-                PdfCosDictionary imageDict = logID.CleanWindow(workBuffer, 0L, 0);
+                PdfCosDictionary imageDict = logID.ParseDictionary(workBuffer, 0L, 0);
 
                 PdfVisualImage vi = new PdfVisualImage();
 
@@ -214,10 +214,10 @@ namespace Mivoza.Pdf.Pcl
                 // The single whitespace byte after the inline dictionary is consumed before the
                 // data; a CR LF pair counts as one separator, so the LF is consumed too and not
                 // read as image data.
-                int ch = logID.BuildNode.ReadByte();
-                if (ch == 0x0D && logID.BuildNode.Peek() == 0x0A)
+                int ch = logID.Stream.ReadByte();
+                if (ch == 0x0D && logID.Stream.Peek() == 0x0A)
                 {
-                    ch = logID.BuildNode.ReadByte();
+                    ch = logID.Stream.ReadByte();
                 }
 
                 // When decoding yields an image, its stream, color space and depth are used;

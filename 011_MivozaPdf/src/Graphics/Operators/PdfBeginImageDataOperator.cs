@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Graphics.Operators
                     }
                     else
                     {
-                        entry.Value.DisposeActivator(lineConverter, 0);
+                        entry.Value.Save(lineConverter, 0);
                     }
 
                     stream.WriteByte(10);

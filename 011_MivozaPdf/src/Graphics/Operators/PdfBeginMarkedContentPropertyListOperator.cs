@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Graphics.Operators
             {
                 Pcl.LineConverter lineConverter = new Pcl.LineConverter(0, stream, new Pcl.ViewList(), false);
 
-                this.properties.DisposeActivator(lineConverter, 0);
+                this.properties.Save(lineConverter, 0);
 
                 stream.WriteByte(32);
             }

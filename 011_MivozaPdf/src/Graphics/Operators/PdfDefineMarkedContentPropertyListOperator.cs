@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			{
 				// Writes the name or dictionary through the COS serializer, starting from level 0.
 				LineConverter ctx = new LineConverter(0, stream, new ViewList(), false);
-				this.properties.DisposeActivator(ctx, 0);
+				this.properties.Save(ctx, 0);
 
 				stream.WriteByte((byte)' ');
 			}

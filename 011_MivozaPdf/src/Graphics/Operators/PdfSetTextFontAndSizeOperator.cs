@@ -102,7 +102,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 								fonts = new PdfCosDictionary();
 								resources[PdfNames.Font] = fonts;
 							}
-							fonts[fontName] = font.AttachPane;
+							fonts[fontName] = font.CosDictionary;
 						}
 					}
 				}
