@@ -254,7 +254,7 @@ namespace Mivoza.Pdf.Content
             {
                 Pane imageParser = new Pane();
 
-                imageParser.ResolveAssembly = includeImageData;
+                imageParser.ParseImages = includeImageData;
                 imageParser.Context = page.ContentStreamContainer;
 
                 for (int i = 0; i < contents.Length; i++)
@@ -273,15 +273,15 @@ namespace Mivoza.Pdf.Content
 
                 imageParser.HandleEndParsing();
 
-                for (int i = 0; i < imageParser.DeletePackage.Count; i++)
+                for (int i = 0; i < imageParser.VisualImages.Count; i++)
                 {
-                    for (int j = 0; j < imageParser.DeletePackage[i].ImageCorners.Length; j++)
+                    for (int j = 0; j < imageParser.VisualImages[i].ImageCorners.Length; j++)
                     {
-                        imageParser.DeletePackage[i].ImageCorners[j] = NetworkScope.ShowTemplate(imageParser.DeletePackage[i].ImageCorners[j], page);
+                        imageParser.VisualImages[i].ImageCorners[j] = NetworkScope.ShowTemplate(imageParser.VisualImages[i].ImageCorners[j], page);
                     }
                 }
 
-                images = new PdfVisualImageCollection(imageParser.DeletePackage);
+                images = new PdfVisualImageCollection(imageParser.VisualImages);
             }
 
             return images;

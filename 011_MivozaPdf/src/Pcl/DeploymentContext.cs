@@ -275,7 +275,7 @@ namespace Mivoza.Pdf.Pcl
 
                     PdfMatrix textMatrix = new PdfMatrix(state.CTM);
                     textMatrix.Multiply(state.Tm);
-                    PdfPoint scale = textMatrix.FormatCondition();
+                    PdfPoint scale = new PdfPoint(textMatrix.XScale, textMatrix.YScale);
                     PdfTextFragment fragment = new PdfTextFragment();
                     fragment.FontSize = state.FontSize;
                     fragment.TransformedFontSize = state.FontSize * scale.Y;
@@ -315,7 +315,7 @@ namespace Mivoza.Pdf.Pcl
                 List<PdfTextGlyph> glyphs = fontDecoder.DisconnectDockingPane(bytes);
                 PdfMatrix textMatrix = new PdfMatrix(state.CTM);
                 textMatrix.Multiply(state.Tm);
-                PdfPoint scale = textMatrix.FormatCondition();
+                PdfPoint scale = new PdfPoint(textMatrix.XScale, textMatrix.YScale);
                 PdfTextFragment fragment = new PdfTextFragment();
                 fragment.FontSize = state.FontSize;
                 fragment.TransformedFontSize = state.FontSize * scale.Y;

@@ -757,7 +757,7 @@ namespace Mivoza.Pdf.Pcl
 
 			PdfPathVisualObject pathVisualObject = new PdfPathVisualObject();
 			pathVisualObject.PathItems = new PdfPathItemCollection(pathItems);
-			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.FillOddEven ? PdfFillMode.EvenOdd : PdfFillMode.NonZero;
+			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.FillOddEven ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding;
 
 			if (graphicsState.FillColorSpace.Type == PdfColorSpaceType.Pattern)
 			{
@@ -793,7 +793,7 @@ namespace Mivoza.Pdf.Pcl
 
 			PdfPathVisualObject pathVisualObject = new PdfPathVisualObject();
 			pathVisualObject.PathItems = new PdfPathItemCollection(pathItems);
-			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.FillEvenOddStroke ? PdfFillMode.EvenOdd : PdfFillMode.NonZero;
+			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.FillEvenOddStroke ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding;
 
 			SetStrokePen(graphicsState, pathVisualObject);
 
@@ -831,7 +831,7 @@ namespace Mivoza.Pdf.Pcl
 
 			PdfPathVisualObject pathVisualObject = new PdfPathVisualObject();
 			pathVisualObject.PathItems = new PdfPathItemCollection(pathItems);
-			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.SetClipEvenOdd ? PdfFillMode.EvenOdd : PdfFillMode.NonZero;
+			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.SetClipEvenOdd ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding;
 			pathVisualObject.IsClippingPath = true;
 
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);

@@ -50,7 +50,7 @@ namespace Mivoza.Pdf.Pcl {
 		internal static double DisableActivator(double[] m)
 		{
 			PdfMatrix d = new PdfMatrix(m);
-			return d.ListAspect();
+			return d.Determinant;
 		}
 
 		/// <summary>

@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 						// Binary string data takes precedence; otherwise the text value is
 						// converted to bytes.
 						byte[] stringData = cosString.BinaryValue != null ? cosString.BinaryValue : MenuStack.ShowTemplate(cosString.Value);
-						cosString.CopyView(stream, stringData);
+						cosString.WriteStringObject(stream, stringData);
 					}
 				}
 				stream.WriteByte((byte)']');

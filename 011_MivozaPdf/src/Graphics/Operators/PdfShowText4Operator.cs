@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				// character spacing.
 				TextFileStack.ExitDrive(stream, new double[] {wordSpacingValue, characterSpacingValue});
 				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : MenuStack.ShowTemplate(textString.Value);
-				textString.CopyView(stream, stringData);
+				textString.WriteStringObject(stream, stringData);
 				base.ClearControl(stream);
 			}
 		}

@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			if (textString != null)
 			{
 				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : MenuStack.ShowTemplate(textString.Value);
-				textString.CopyView(stream, stringData);
+				textString.WriteStringObject(stream, stringData);
 				base.ClearControl(stream);
 			}
 		}
