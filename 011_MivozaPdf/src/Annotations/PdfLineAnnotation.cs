@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Annotations
 
           // The point is returned in visual coordinates when the annotation is on a page, and in
           // raw PDF coordinates otherwise.
-          if (Page != null) { startPoint = PdfCoordinateConverter.PdfToVisual(startPoint, Page); }
+          if (Page != null) { startPoint = NetworkScope.ShowTemplate(startPoint, Page); }
         }
 
         return startPoint;
@@ -416,7 +416,7 @@ namespace Mivoza.Pdf.Annotations
           endPoint.X = linePoints.GetElementAsNumber(2);
           endPoint.Y = linePoints.GetElementAsNumber(3);
 
-          if (Page != null) { endPoint = PdfCoordinateConverter.PdfToVisual(endPoint, Page); }
+          if (Page != null) { endPoint = NetworkScope.ShowTemplate(endPoint, Page); }
         }
 
         return endPoint;
@@ -512,7 +512,7 @@ namespace Mivoza.Pdf.Annotations
 
       // The matrix maps the BBox back onto the rotated annotation, so it must be computed after
       // the BBox is final.
-      double[] matrixArray = PdfMatrixHelper.ComputeAppearanceMatrix(bboxArray, annotationRotation);
+      double[] matrixArray = StoreSite.DisconnectDockingPane(bboxArray, annotationRotation);
 
       appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixArray);
 

@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Annotations
 						// template coordinates, the inverse of the setter.
 						if (Page != null)
 						{
-							points[i] = CoordinateHelper.GetPointInTemplateCoordinates(new PdfPoint(x, y), Page);
+							points[i] = NetworkScope.ShowTemplate(new PdfPoint(x, y), Page);
 						}
 						else
 						{
@@ -299,7 +299,7 @@ namespace Mivoza.Pdf.Annotations
 
 			normalAppearance[PdfNames.BBox] = new PdfCosArray(bbox);
 
-			double[] matrix = ConversionHelper.GetMatrix(bbox, rotation);
+			double[] matrix = StoreSite.DisconnectDockingPane(bbox, rotation);
 
 			normalAppearance[PdfNames.Matrix] = new PdfCosArray(matrix);
 

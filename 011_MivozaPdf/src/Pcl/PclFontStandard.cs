@@ -230,7 +230,7 @@ namespace Mivoza.Pdf.Pcl
             fontDescriptor[PdfNames.Type] = PdfNames.FontDescriptor;
             fontDescriptor[PdfNames.FontName] = new PdfCosName(PclCore.BaseFontValue[fontFaceIndex]);
             fontDescriptor[PdfNames.Flags] = new PdfCosNumber(PclCore.FlagsValue[fontFaceIndexBy4]);
-            fontDescriptor[PdfNames.FontBBox] = new PdfCosRawString(PclCore.FontBBoxValue[fontFaceIndexBy4]);
+            fontDescriptor[PdfNames.FontBBox] = new BuilderStream(PclCore.FontBBoxValue[fontFaceIndexBy4]);
             fontDescriptor[PdfNames.ItalicAngle] = new PdfCosNumber(PclCore.FontMetricsNumbers[fontFaceIndexBy4][0]);
             fontDescriptor[PdfNames.Ascent] = new PdfCosNumber(PclCore.FontMetricsNumbers[fontFaceIndexBy4][1]);
             fontDescriptor[PdfNames.Descent] = new PdfCosNumber(PclCore.FontMetricsNumbers[fontFaceIndexBy4][2]);
@@ -249,14 +249,14 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionary cidSystemInfo = new PdfCosDictionary();
             cidSystemInfo[PdfNames.Registry] = new PdfCosString(PclCore.AttributeIdValue[fontFaceIndexBy4][0]);
             cidSystemInfo[PdfNames.Ordering] = new PdfCosString(PclCore.AttributeIdValue[fontFaceIndexBy4][1]);
-            cidSystemInfo[PdfNames.Supplement] = new PdfCosRawString(PclCore.AttributeIdValue[fontFaceIndexBy4][2]);
+            cidSystemInfo[PdfNames.Supplement] = new BuilderStream(PclCore.AttributeIdValue[fontFaceIndexBy4][2]);
             PdfCosDictionaryContainer font = new PdfCosDictionaryContainer();
             font[PdfNames.Type] = PdfNames.Font;
             font[PdfNames.Subtype] = PdfNames.CIDFontType2;
             font[PdfNames.BaseFont] = new PdfCosName(PclCore.BaseFontValue[fontFaceIndex]);
             font[PdfNames.CIDSystemInfo] = cidSystemInfo;
             font[PdfNames.FontDescriptor] = fontDescriptor;
-            font[PdfNames.W] = new PdfCosRawString(PclCore.SubsetIdValue[fontFaceIndexBy4]);
+            font[PdfNames.W] = new BuilderStream(PclCore.SubsetIdValue[fontFaceIndexBy4]);
             font[PdfNames.DW] = new PdfCosNumber(1000.0);
             #endregion
 
@@ -287,7 +287,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosArray fontBBox = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
             if (fontBBox == null)
             {
-                PdfCosRawString fontBBoxRaw = fontDescriptor[PdfNames.FontBBox] as PdfCosRawString;
+                BuilderStream fontBBoxRaw = fontDescriptor[PdfNames.FontBBox] as BuilderStream;
                 if (fontBBoxRaw != null)
                 {
                     // The bounding box may be stored as raw text such as "[0 0 1000 1000]". It is
