@@ -86,6 +86,7 @@ namespace Mivoza.Pdf.Core
         internal static readonly PdfCosName CIDFontType2 = GetMatchingName("/CIDFontType2");
         internal static readonly PdfCosName CIDSet = GetMatchingName("/CIDSet");
         internal static readonly PdfCosName CIDSystemInfo = GetMatchingName("/CIDSystemInfo");
+        internal static readonly PdfCosName CIDToGIDMap = GetMatchingName("/CIDToGIDMap");
         internal static readonly PdfCosName CO = GetMatchingName("/CO");
         internal static readonly PdfCosName CRLs = GetMatchingName("/CRLs");
         internal static readonly PdfCosName CS = GetMatchingName("/CS");
@@ -232,6 +233,8 @@ namespace Mivoza.Pdf.Core
         internal static readonly PdfCosName IN = GetMatchingName("/IN");
         internal static readonly PdfCosName IRT = GetMatchingName("/IRT");
         internal static readonly PdfCosName IV = GetMatchingName("/IV");
+        internal static readonly PdfCosName Identity = GetMatchingName("/Identity");
+        internal static readonly PdfCosName IdentityH = GetMatchingName("/Identity-H");
         internal static readonly PdfCosName Image = GetMatchingName("/Image");
         internal static readonly PdfCosName ImageB = GetMatchingName("/ImageB");
         internal static readonly PdfCosName ImageC = GetMatchingName("/ImageC");

@@ -208,6 +208,15 @@ namespace Mivoza.Pdf.Graphics
       }
     }
 
+    /// <summary>
+    /// Replaces the ligature characters (U+FB00 to U+FB06) by the letters they join, as a simple
+    /// font's encoding has no codes for them.
+    /// </summary>
+    private static string ExpandLigatures(string text)
+    {
+      return text.Replace("\uFB00", "ff").Replace("\uFB01", "fi").Replace("\uFB02", "fl").Replace("\uFB03", "ffi").Replace("\uFB04", "ffl").Replace("\uFB05", "\u017Ft").Replace("\uFB06", "st");
+    }
+
     internal bool IsSimpleFont
     {
       get { return CosDictionary.JoinSymbol("/Subtype", "") == "/TrueType"; }
@@ -371,7 +380,7 @@ namespace Mivoza.Pdf.Graphics
           else
           {
             // the font is not embedded thus try to acquire it from system fonts
-            Stream systemFont = TrueTypeFont.FontStreamFromFamily(Family, 0);
+            Stream systemFont = TrueTypeFont.FontStreamFromFamily(FontNameUtility.Normalize(BaseFontValue.Substring(1)), 0);
             if (systemFont != null)
             {
               trueTypeFont = new TrueTypeFontFile(systemFont);
@@ -513,7 +522,7 @@ namespace Mivoza.Pdf.Graphics
           // Spreads the difference between the target width and the measured text over the spaces;
           // the value is written as a negative adjustment between hex runs, placed just before
           // each space glyph.
-          var width = 1000d * (wordSpacing - MeasureText(text)) / spacesCount / Size;
+          var width = 1000d * (wordSpacing - GetTextWidth(text)) / spacesCount / Size;
           spaceAdjustment = String.Format(CultureInfo.InvariantCulture, ">-{0:0.######}<", width);
         }
 

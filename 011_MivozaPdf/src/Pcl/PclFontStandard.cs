@@ -282,7 +282,7 @@ namespace Mivoza.Pdf.Pcl
 
             // The leading slash of the name is dropped before decoding. A missing name gives "/",
             // so the decoded string is empty.
-            string fontName = PclNameDecoder.Decode(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
+            string fontName = FontNameUtility.Normalize(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
 
             PdfCosArray fontBBox = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
             if (fontBBox == null)
