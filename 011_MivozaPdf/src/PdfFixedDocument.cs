@@ -1116,7 +1116,7 @@ namespace Mivoza.Pdf
                                 PdfCosDictionary fieldResources = dict[PdfNames.DR] as PdfCosDictionary;
                                 if (fieldResources != null)
                                 {
-                                    acroFormResources = PdfCosDictionaryHelper.Merge(acroFormResources, fieldResources);
+                                    acroFormResources = NetworkScope.QuoteOptions(acroFormResources, fieldResources);
                                 }
                             }
                         }

@@ -407,7 +407,7 @@ namespace Mivoza.Pdf
 
 					if (annot == null)
 					{
-						annot = PdfAnnotation.JoinDirectory(adict);
+						annot = PdfAnnotation.CreateAnnotation(adict);
 					}
 
 					m_AnnotationCollection.Add(annot);

@@ -122,11 +122,11 @@ namespace Mivoza.Pdf
                         // Optional content groups are matched by their underlying object; a group
                         // already known to the document replaces the page's copy, and a new one is
                         // added to the document's root node.
-                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.ExitDrive.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].DisconnectEditor);
+                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.CleanWindow.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].DisconnectEditor);
 
                         if (ocg == null)
                         {
-                            Document.OptionalContentProperties.ExitDrive.Add(newItem.OptionalContentGroups[i]);
+                            Document.OptionalContentProperties.CleanWindow.Add(newItem.OptionalContentGroups[i]);
                         }
                         else
                         {

@@ -385,7 +385,7 @@ namespace Mivoza.Pdf.Annotations
         }
 
         // The point is converted before storing, so L always holds PDF coordinates.
-        value = PdfCoordinateConverter.VisualToPdf(value, Page);
+        value = NetworkScope.DisableActivator(value, Page);
         baseLinePoints[0] = new PdfCosNumber(value.X);
         baseLinePoints[1] = new PdfCosNumber(value.Y);
 
@@ -438,7 +438,7 @@ namespace Mivoza.Pdf.Annotations
         }
 
         // The point is converted before storing, so L always holds PDF coordinates.
-        value = PdfCoordinateConverter.VisualToPdf(value, Page);
+        value = NetworkScope.DisableActivator(value, Page);
         baseLinePoints[2] = new PdfCosNumber(value.X);
         baseLinePoints[3] = new PdfCosNumber(value.Y);
 

@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceN[PdfNames.BBox] = new PdfCosArray(bbox);
 
-            double[] matrix = PdfMatrixHelper.GetRotationMatrix(bbox, rotation);
+            double[] matrix = StoreSite.DisconnectDockingPane(bbox, rotation);
 
             appearanceN[PdfNames.Matrix] = new PdfCosArray(matrix);
 

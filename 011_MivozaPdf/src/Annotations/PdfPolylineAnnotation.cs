@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
 						// Vertices array and keeps the previous Rect.
 						if (value[i] != null)
 						{
-							PdfPoint p = CoordinateHelper.GetPointInUserCoordinates(value[i], Page);
+							PdfPoint p = NetworkScope.DisableActivator(value[i], Page);
 							vertices.Add(new PdfCosNumber(p.X));
 							vertices.Add(new PdfCosNumber(p.Y));
 
@@ -367,7 +367,7 @@ namespace Mivoza.Pdf.Annotations
 				}
 			}
 
-			normalAppearance.InternalStream = StreamHelper.CleanStream(normalAppearance.InternalStream);
+			normalAppearance.InternalStream = TemplateOptions.CleanWindow(normalAppearance.InternalStream);
 
 			// The filter entry must follow compression of the stream contents, or readers would
 			// misdecode it.

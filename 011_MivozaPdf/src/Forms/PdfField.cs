@@ -201,7 +201,7 @@ public class PdfField
                 FieldDictionary[Mivoza.Pdf.Core.PdfNames.T] = new Mivoza.Pdf.Core.Cos.PdfCosString(value);
                 // The parent is looked up again after /T changes, so that it reflects the updated
                 // dictionary.
-                ParentField = ResourceLoader.FindParentField(_Dictionary);
+                ParentField = BuilderConverter.ExitDrive(_Dictionary);
                 if(Form != null)
                 {
                     Form.AddFieldToForm(this, value);
@@ -664,7 +664,7 @@ CheckFieldNamePartValidity(name);
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();
             appearanceDictionary[PdfNames.N] = appearanceSubDictionary;
             FieldDictionary[PdfNames.AP] = appearanceDictionary;
-            ParentField = ResourceLoader.FindParentField(FieldDictionary);
+            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
             // This must come after the dictionary is built, since Widgets[0] is used directly
             // below.
             this.InitializeField();
@@ -682,7 +682,7 @@ CheckFieldNamePartValidity(name);
             if(initializeField)
             {
                 this.name = name;
-                ParentField = ResourceLoader.FindParentField(FieldDictionary);
+                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
             }
             InitializeField();
         }

@@ -293,7 +293,7 @@ namespace Mivoza.Pdf.Pcl
                     // The bounding box may be stored as raw text such as "[0 0 1000 1000]". It is
                     // parsed only when it has exactly four numbers, and tokens that fail to parse
                     // become 0.
-                    string[] tokens = fontBBoxRaw.NavigationLabel.Split(new char[] {' ', '[', ']'}, StringSplitOptions.RemoveEmptyEntries);
+                    string[] tokens = fontBBoxRaw.Value.Split(new char[] {' ', '[', ']'}, StringSplitOptions.RemoveEmptyEntries);
                     if (tokens.Length == 4)
                     {
                         fontBBox = new PdfCosArray();
