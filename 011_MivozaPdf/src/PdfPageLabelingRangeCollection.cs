@@ -102,7 +102,7 @@ namespace Mivoza.Pdf
 			PdfCosArray nums = GetNumsArray(true);
 			// Inserting at index 1 writes slots 2 and 3, shifting later pairs by two.
 			nums.Insert(2 * index, new PdfCosNumber((double)newItem.DocumentPageNumber));
-			nums.Insert(2 * index + 1, newItem.DisconnectDockingPane);
+			nums.Insert(2 * index + 1, newItem.RangeDictionary);
 		}
 
 		protected override void SetItem(int index, PdfPageLabelingRange newItem)
@@ -114,7 +114,7 @@ namespace Mivoza.Pdf
 			base.SetItem(index, newItem);
 			PdfCosArray nums = GetNumsArray(true);
 			nums[2 * index] = new PdfCosNumber((double)newItem.DocumentPageNumber);
-			nums[2 * index + 1] = newItem.DisconnectDockingPane;
+			nums[2 * index + 1] = newItem.RangeDictionary;
 		}
 
 		protected override void RemoveItem(int index)

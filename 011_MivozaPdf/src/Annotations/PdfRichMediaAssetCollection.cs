@@ -69,10 +69,10 @@ namespace Mivoza.Pdf.Annotations
 
             // Duplicate check is by reference; inserting an asset whose reference is already
             // present is silently ignored and the list is unchanged.
-            if (namesArray.IndexOf(newItem.CosDictionary.CosReference) == -1)
+            if (namesArray.IndexOf(newItem.DisableActivator.DisconnectDockingPane) == -1)
             {
                 namesArray.Insert(2 * index, new PdfCosString(newItem.AssetName));
-                namesArray.Insert(2 * index + 1, newItem.CosDictionary.CosReference);
+                namesArray.Insert(2 * index + 1, newItem.DisableActivator.DisconnectDockingPane);
 
                 base.InsertItem(index, newItem);
             }
@@ -82,12 +82,12 @@ namespace Mivoza.Pdf.Annotations
         {
             PdfCosArray namesArray = _dictionary[PdfNames.Names] as PdfCosArray;
 
-            if (namesArray.IndexOf(newItem.CosDictionary.CosReference) == -1)
+            if (namesArray.IndexOf(newItem.DisableActivator.DisconnectDockingPane) == -1)
             {
                 // Overwrites the pair at this index in place; a duplicate reference leaves both
                 // the array and the list untouched.
                 namesArray[2 * index] = new PdfCosString(newItem.AssetName);
-                namesArray[2 * index + 1] = newItem.CosDictionary.CosReference;
+                namesArray[2 * index + 1] = newItem.DisableActivator.DisconnectDockingPane;
 
                 base.SetItem(index, newItem);
             }

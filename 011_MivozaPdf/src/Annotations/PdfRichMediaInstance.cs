@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Annotations
             // last one wins.
             for (int i = 0; i < assets.Count; i++)
             {
-                if ((object)assets[i].CosDictionary.CosReference == (object)assetDictionary)
+                if ((object)assets[i].DisableActivator.DisconnectDockingPane == (object)assetDictionary)
                 {
                     _asset = assets[i];
                 }
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Annotations
                 {
                     // Stores a reference so the instance points at the same asset object listed in
                     // the content's asset collection.
-                    _dictionary[PdfNames.Asset] = _asset.CosDictionary.CosReference;
+                    _dictionary[PdfNames.Asset] = _asset.DisableActivator.DisconnectDockingPane;
                 }
                 else
                 {

@@ -301,7 +301,7 @@ namespace Mivoza.Pdf.Graphics
                 if( pointData != null )
                 {
                     // Setting null removes the /PtData entry.
-                    contentStreamContainer[PdfNames.PtData] = pointData.DisableActivator;
+                    contentStreamContainer[PdfNames.PtData] = pointData.CosDictionary;
                 }
                 else
                 {

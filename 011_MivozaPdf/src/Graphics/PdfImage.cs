@@ -235,7 +235,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // The stream holds the point data's own array, so later changes to the point
                     // data show up in it.
-                    this.imageObject[PdfNames.PtData] = this.pointData.DisableActivator;
+                    this.imageObject[PdfNames.PtData] = this.pointData.CosDictionary;
                 }
                 else
                     this.imageObject[PdfNames.PtData] = null;

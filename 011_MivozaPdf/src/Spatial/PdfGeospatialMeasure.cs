@@ -36,14 +36,14 @@ namespace Mivoza.Pdf.Spatial
 
 			if (cosGCS != null)
 			{
-				gcs = PdfCoordinateSystem.FromCosDictionary(cosGCS);
+				gcs = PdfCoordinateSystem.DisableActivator(cosGCS);
 			}
 
 			PdfCosDictionary cosDCS = this.cosMeasure[PdfNames.DCS] as PdfCosDictionary;
 
 			if (cosDCS != null)
 			{
-				dcs = PdfCoordinateSystem.FromCosDictionary(cosDCS);
+				dcs = PdfCoordinateSystem.DisableActivator(cosDCS);
 			}
 		}
 
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Spatial
 				this.gcs = value;
                 // The measure stores the coordinate system's own dictionary, so later changes to
                 // that object show up in the measure.
-                this.cosMeasure[PdfNames.GCS] = this.gcs.CosDictionary;
+                this.cosMeasure[PdfNames.GCS] = this.gcs.ShowTemplate;
 			}
 		}
 
@@ -141,7 +141,7 @@ namespace Mivoza.Pdf.Spatial
 
 				if (this.dcs != null)
 				{
-                    this.cosMeasure[PdfNames.DCS] = this.dcs.CosDictionary;
+                    this.cosMeasure[PdfNames.DCS] = this.dcs.ShowTemplate;
 				}
 				else
 				{

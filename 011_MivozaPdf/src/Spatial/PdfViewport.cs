@@ -142,7 +142,7 @@ namespace Mivoza.Pdf.Spatial
             {
                 pointData = value;
                 if (pointData != null)
-                    cosViewport[PdfNames.PtData] = pointData.DisableActivator;
+                    cosViewport[PdfNames.PtData] = pointData.CosDictionary;
                 else
                     cosViewport[PdfNames.PtData] = null;
             }
