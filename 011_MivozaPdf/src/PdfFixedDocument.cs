@@ -1685,7 +1685,7 @@ namespace Mivoza.Pdf
 
                             if (pageDictionary != null)
                             {
-                                int pageIndex = this.pages.IndexOf(pageDictionary);
+                                int pageIndex = this.pages.GetPageIndex(pageDictionary);
 
                                 if (pageIndex != -1 && pageIndex < this.pages.Count)
                                 {
@@ -1703,7 +1703,7 @@ namespace Mivoza.Pdf
 
                                 if (pageDictionary != null)
                                 {
-                                    int pageIndex = this.pages.IndexOf(pageDictionary);
+                                    int pageIndex = this.pages.GetPageIndex(pageDictionary);
 
                                     if (pageIndex != -1 && pageIndex < this.pages.Count)
                                     {
@@ -1840,7 +1840,7 @@ namespace Mivoza.Pdf
         private void LoadForm(PdfCosDictionary trailer)
         {
             this.form = new PdfForm(this, trailer);
-            this.form.PopulateFormFields();
+            this.form.BuildTree();
         }
 
         private void LoadActions()

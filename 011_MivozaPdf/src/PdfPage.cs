@@ -530,7 +530,7 @@ namespace Mivoza.Pdf
 			{
 				for (int i = 0; i < m_AnnotationCollection.Count; i++)
 				{
-					m_AnnotationCollection[i].ClearControl();
+					m_AnnotationCollection[i].CleanField();
 				}
 			}
 		}

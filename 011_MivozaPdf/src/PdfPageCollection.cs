@@ -102,11 +102,11 @@ namespace Mivoza.Pdf
                 {
                     PdfField formField = Document.Form.Fields[newItem.Fields[i].Name];
 
-                    Document.Form.Fields.AddPageField(newItem.Fields[i]);
+                    Document.Form.Fields.QuoteOptions(newItem.Fields[i]);
                     if (formField != null)
                     {
-                        newItem.Fields.DetachField(newItem.Fields[i]);
-                        newItem.Fields.ReplaceField(i, formField);
+                        newItem.Fields.ExitDrive(newItem.Fields[i]);
+                        newItem.Fields.ListAspect(i, formField);
                     }
                 }
 

@@ -366,7 +366,7 @@ namespace Mivoza.Pdf.Annotations
                 PdfCosDictionary tfObject = BuilderConverter.BuildNode(this.CosDict, tfName);
                 if (tfObject != null)
                 {
-                    _defaultResource = PdfFont.FormatClient(tfObject);
+                    _defaultResource = PdfFont.Load(tfObject);
                     if (_defaultResource != null)
                     {
                         _defaultResource.Size = tfSize;

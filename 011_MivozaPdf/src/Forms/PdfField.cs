@@ -190,10 +190,10 @@ public class PdfField
                     // the new name.
                     if(Form.Fields[value] != null)
                     {
-                        Form.Fields.RemoveInternal(this);
+                        Form.Fields.ExitDrive(this);
                         for(int i = 0;i < Form.Owner.Pages.Count;i++)
                         {
-                            Form.Owner.Pages[i].Fields.RemoveInternal(this);
+                            Form.Owner.Pages[i].Fields.ExitDrive(this);
                         }
                     }
                     Form.RemoveFieldFromForm(this);
@@ -620,7 +620,7 @@ if(detail.Flags != long.MaxValue)
         }
         internal virtual void ApplyFieldData(FormManager manager)
         {
-Value = manager.FieldData;
+Value = manager.DisconnectEditor;
         }
         internal virtual void ApplyFieldValue(string value)
         {
@@ -791,7 +791,7 @@ if(detail.Value.Length > 0)
 // flag is restored after.
 bool readOnly = ReadOnly;
 ReadOnly = false;
-Value = manager.FieldData;
+Value = manager.DisconnectEditor;
 ReadOnly = readOnly;
         }
     }

@@ -718,7 +718,7 @@ namespace Mivoza.Pdf.Forms
 
 				if (fontDict != null)
 				{
-					widgetFont = PdfFont.FormatClient(fontDict);
+					widgetFont = PdfFont.Load(fontDict);
 
 					if (widgetFont != null)
 					{

@@ -421,7 +421,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosDictionary fontContainer = tmp.GetFontResource(fontName);
                     if (fontContainer != null)
                     {
-                        font = PdfFont.FormatClient(fontContainer);
+                        font = PdfFont.Load(fontContainer);
                     }
                 }
 
