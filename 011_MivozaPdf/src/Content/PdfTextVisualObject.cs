@@ -107,6 +107,16 @@ namespace Mivoza.Pdf.Content
             }
         }
         /// <summary>
+        /// The font dictionary the text is shown with.
+        /// </summary>
+        internal PdfCosDictionary AttachPane { get; set; }
+
+        /// <summary>
+        /// The resource name the font is selected by in the content stream.
+        /// </summary>
+        internal string CloneXmlFile { get; set; }
+
+        /// <summary>
         /// Resource dictionary used to resolve names found in RawContent, such as fonts.
         /// </summary>
         internal PdfCosDictionary Resources

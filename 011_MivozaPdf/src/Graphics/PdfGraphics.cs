@@ -1605,7 +1605,7 @@ namespace Mivoza.Pdf.Graphics
                     // not to lines ending in a break.
                     if (stringLayoutOptions.HorizontalAlign == PdfStringHorizontalAlign.Justified && !lineEndsWithBreak && i != lines.Count - 1)
                     {
-                        lineBytes = stringAppearanceOptions.Font.DisposeLine(str, stringLayoutOptions.Width);
+                        lineBytes = stringAppearanceOptions.Font.InsertText(str, stringLayoutOptions.Width);
                     }
                     else
                     {
@@ -1839,7 +1839,7 @@ namespace Mivoza.Pdf.Graphics
 
             for (int paragraphIndex = 0; paragraphIndex < paragraphRenderCount; paragraphIndex++)
             {
-                if (paragraphCollection[paragraphIndex].SelectProcess)
+                if (paragraphCollection[paragraphIndex].IsFirstRowInParagraph)
                 {
                     offsetY += paragraphCollection[paragraphIndex].GenerateTemplate.SpacingBefore;
                     // Only the first paragraph adds its own line height to the top of the
@@ -1912,7 +1912,7 @@ namespace Mivoza.Pdf.Graphics
                 blocks = paragraphCollection[i].CleanWindow;
                 prevX = paragraphCollection[i].ToggleImage;
 
-                if (paragraphCollection[i].SelectProcess)
+                if (paragraphCollection[i].IsFirstRowInParagraph)
                 {
                     prevY += paragraphCollection[i].GenerateTemplate.SpacingBefore;
                 }
@@ -2034,7 +2034,7 @@ namespace Mivoza.Pdf.Graphics
 
             for (int i = 0; i < paragraphRenderCount; i++)
             {
-                if (paragraphCollection[i].SelectProcess)
+                if (paragraphCollection[i].IsFirstRowInParagraph)
                 {
                     // Text moves down the page, so spacing before a paragraph is a negative y
                     // offset.
@@ -2105,7 +2105,7 @@ namespace Mivoza.Pdf.Graphics
                     if (paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog)
                     {
                         txtWidth = txt.DeployLine;
-                        txtBytes = txt.Font.DisposeLine(text, txtWidth);
+                        txtBytes = txt.Font.InsertText(text, txtWidth);
                     }
                     else
                     {
@@ -2299,7 +2299,7 @@ namespace Mivoza.Pdf.Graphics
                 blocks = paragraphCollection[i].CleanWindow;
                 prevX = paragraphCollection[i].ToggleImage;
 
-                if (paragraphCollection[i].SelectProcess)
+                if (paragraphCollection[i].IsFirstRowInParagraph)
                 {
                     prevY += paragraphCollection[i].GenerateTemplate.SpacingBefore;
                 }
@@ -2462,7 +2462,7 @@ namespace Mivoza.Pdf.Graphics
                 blocks = paragraphCollection[i].CleanWindow;
                 prevX = paragraphCollection[i].ToggleImage;
 
-                if (paragraphCollection[i].SelectProcess)
+                if (paragraphCollection[i].IsFirstRowInParagraph)
                 {
                     prevY += paragraphCollection[i].GenerateTemplate.SpacingBefore;
                 }

@@ -861,7 +861,7 @@ namespace Mivoza.Pdf.Graphics
 			// over the previous ones.
 			graphics.Reset();
 
-			graphics.QuoteOptions.DisposeActivator();
+			graphics.GraphicsContainer.DisposeActivator();
 
 			// The background is drawn before the hatch marks so that the marks appear on top.
 			if(this.backgroundBrush != null) graphics.DrawRectangle(this.backgroundBrush, 0, 0, width, height);

@@ -1,3 +1,4 @@
+using System.Collections.Generic;
 using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Core.Cos;
 
@@ -14,7 +15,7 @@ namespace Mivoza.Pdf.Graphics
         /// Initializes a new instance of the PdfPatternColorSpace class with the pattern it paints.
         /// </summary>
         public PdfPatternColorSpace(PdfPattern pattern)
-            : base(PdfNames.Pattern)
+            : base(new PdfCosArray(new List<PdfCosObject> { PdfNames.Pattern, PdfNames.DeviceRGB }))
         {
             this.pattern = pattern;
             this.type = PdfColorSpaceType.Pattern;
@@ -28,6 +29,18 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 return this.pattern;
+            }
+        }
+
+        /// <summary>
+        /// The color space array [/Pattern base]; entry 1 names the color space of an uncolored
+        /// pattern's paint color.
+        /// </summary>
+        internal PdfCosArray AttachPane
+        {
+            get
+            {
+                return this.TestPciture as PdfCosArray;
             }
         }
 

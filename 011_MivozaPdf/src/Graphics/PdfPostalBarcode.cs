@@ -98,36 +98,36 @@ namespace Mivoza.Pdf.Graphics
 
         internal override double RebuildTreeNode(char code, double x, double y, double height, double moduleWidth)
         {
-            Pcl.PostalBarcodeSymbol symbol = (Pcl.PostalBarcodeSymbol)this.firstName[code];
+            Pcl.DomainProvider symbol = (Pcl.DomainProvider)this.firstName[code];
             double xCord = x;
             x = left + x;
             if (symbol != null)
             {
-                for (int i = 0; i < symbol.BarWidths.Length; i++)
+                for (int i = 0; i < symbol.Pattern.Length; i++)
                 {
                     // Codes 1, 2, 3, 0 and 6 choose a lower half, full, upper 62.5%, middle
                     // quarter and lower 62.5% bar; any other value draws nothing.
-                    if (symbol.BarWidths[i] == 1)
+                    if (symbol.Pattern[i] == 1)
                     {
                         logID.BuildNode(x + barWidthReduction / 2, y + height / 2,
                             moduleWidth - barWidthReduction, height / 2, barColor);
                     }
-                    if (symbol.BarWidths[i] == 2)
+                    if (symbol.Pattern[i] == 2)
                     {
                         logID.BuildNode(x + barWidthReduction / 2, y,
                             moduleWidth - barWidthReduction, height, barColor);
                     }
-                    if (symbol.BarWidths[i] == 3)
+                    if (symbol.Pattern[i] == 3)
                     {
                         logID.BuildNode(x + barWidthReduction / 2, y,
                             moduleWidth - barWidthReduction, 0.625 * height, barColor);
                     }
-                    if (symbol.BarWidths[i] == 0)
+                    if (symbol.Pattern[i] == 0)
                     {
                         logID.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
                             moduleWidth - barWidthReduction, 0.25 * height, barColor);
                     }
-                    if (symbol.BarWidths[i] == 6)
+                    if (symbol.Pattern[i] == 6)
                     {
                         logID.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
                             moduleWidth - barWidthReduction, 0.625 * height, barColor);
@@ -135,7 +135,7 @@ namespace Mivoza.Pdf.Graphics
                     x += moduleWidth;
                     // Each bar takes one module followed by a one-module space, except after the
                     // last bar of a symbol.
-                    if (i != symbol.BarWidths.Length - 1)
+                    if (i != symbol.Pattern.Length - 1)
                     {
                         x += moduleWidth;
                     }
