@@ -17,6 +17,37 @@ namespace Mivoza.Pdf.Core.Xml
 
         internal XmlName Name { get; private set; }
 
+        /// <summary>
+        /// Gets the node type; nodes of the tree are elements.
+        /// </summary>
+        internal XmlNodeType Type
+        {
+            get { return XmlNodeType.Element; }
+        }
+
+        /// <summary>
+        /// The document the element was read from; null for elements built in code.
+        /// </summary>
+        internal XmlDocument Document { get; set; }
+
+        /// <summary>
+        /// The declarations of the element's style attribute ("fill: red; stroke: none"), or null
+        /// when it has none.
+        /// </summary>
+        internal Dictionary<string, string> Style
+        {
+            get
+            {
+                string style;
+                if (this.Attributes == null || !this.Attributes.TryGetValue(new XmlName("style"), out style))
+                {
+                    return null;
+                }
+
+                return XmlDocument.ParseDeclarations(style);
+            }
+        }
+
         internal Dictionary<XmlName, string> Attributes { get; set; }
 
         internal List<XmlNode> ChildNodes
