@@ -558,7 +558,7 @@ namespace Mivoza.Pdf.Content
 					if (this.colorSpace.Type == PdfColorSpaceType.Indexed)
 					{
 						(this.colorSpace as PdfIndexedColorSpace).Init();
-						imageEncoder.CleanWindow = (this.colorSpace as PdfIndexedColorSpace).RgbColorTable;
+						imageEncoder.Palette = (this.colorSpace as PdfIndexedColorSpace).RgbColorTable;
 					}
 				}
 
