@@ -484,7 +484,7 @@ namespace Mivoza.Pdf.Forms
 				PdfTrueTypeFont tt = widgetFont as PdfTrueTypeFont;
 				if (tt != null)
 				{
-					tt.ToggleReference = false;
+					tt.Subset = false;
 				}
 
 				// The current text color is read back from the existing string before it is

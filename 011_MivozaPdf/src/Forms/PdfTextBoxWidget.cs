@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Forms
                     // covers the glyphs the original TrueType font cannot.
                     if (hasWideChars || !trueTypeFont.Encoding.FormatCondition(text))
                     {
-                        font = trueTypeFont.CleanDevice();
+                        font = trueTypeFont.CloneAsLocal();
                         font.ClearText(text);
                     }
                 }

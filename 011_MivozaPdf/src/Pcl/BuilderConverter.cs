@@ -549,7 +549,7 @@ namespace Mivoza.Pdf.Pcl
 
                                 else
                                 {
-                                    outputDevice = trueTypeFont.CleanDevice();
+                                    outputDevice = trueTypeFont.CloneAsLocal();
                                     optionsMap["Font:" + trueTypeFont.DisposeActivator] = outputDevice;
                                 }
                             }
