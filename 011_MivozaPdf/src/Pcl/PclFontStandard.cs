@@ -10,16 +10,16 @@ namespace Mivoza.Pdf.Pcl
 {
     internal class PclFontStandard : PdfFont
     {
-        private PclStandardFontFace fontFace;
+        private EditorContext fontFace;
 
         /// <summary>
         /// Initializes a new instance of <c>PclFontStandard</c> class.
         /// </summary>
         internal PclFontStandard(PdfStandardFontFace fontFace, double fontSize)
         {            
-            // PdfStandardFontFace values are offset by 100 from PclStandardFontFace.
+            // PdfStandardFontFace values are offset by 100 from EditorContext.
             int fontId = (int)fontFace;
-            this.fontFace = (PclStandardFontFace)(fontId - 100);
+            this.fontFace = (EditorContext)(fontId - 100);
             this.Size = fontSize;            
             this.CosDictionary = CreatePclDictionary();
             this.ParseFontConfigurationDictionary();
@@ -28,7 +28,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Initializes a new instance of <c>PclFontStandard</c> class.
         /// </summary>
-        internal PclFontStandard(PclStandardFontFace fontFace, double fontSize)
+        internal PclFontStandard(EditorContext fontFace, double fontSize)
         {
             this.fontFace = fontFace;
             this.Size = fontSize;
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Gets or sets the base font face.
         /// </summary>
-        internal PclStandardFontFace StandardFontFace
+        internal EditorContext StandardFontFace
         {
             get
             {
