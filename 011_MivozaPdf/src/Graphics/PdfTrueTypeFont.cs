@@ -104,6 +104,11 @@ namespace Mivoza.Pdf.Graphics
       Initialize(embed, subsetFonts);
     }
 
+    /// <summary>
+    /// The component that embeds the font program when the document is saved.
+    /// </summary>
+    internal DatabaseConverter ListImage { get; set; }
+
     internal TrueTypeFont TrueTypeFont
     {
       get { return trueTypeFont; }

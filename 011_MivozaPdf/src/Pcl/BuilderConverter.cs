@@ -476,7 +476,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (!string.IsNullOrEmpty(childWindow))
             {
-                PdfFontType fontType = ViewManager.ShowTemplate(childWindow);
+                PdfFontType fontType = (PdfFontType)ViewManager.ShowTemplate(childWindow);
 
                 switch (fontType)
                 {
@@ -517,7 +517,7 @@ namespace Mivoza.Pdf.Pcl
 
                             else
                             {
-                                Stream context = DatabaseConverter.ResolveAssembly(faceName, 0);
+                                Stream context = TrueTypeFont.FontStreamFromFamily(faceName, 0);
 
                                 // If no font stream is found for the face, the original font is
                                 // kept and nothing is cached.

@@ -42,6 +42,22 @@ namespace Mivoza.Pdf.Pcl
         internal bool Subset { get; set; }
 
         /// <summary>
+        /// The ToUnicode CMap stream of the dictionary built last.
+        /// </summary>
+        internal PdfCosStream ToUnicode
+        {
+            get { return this.toUnicode; }
+        }
+
+        /// <summary>
+        /// The font program.
+        /// </summary>
+        internal byte[] Program
+        {
+            get { return this.FontProgram(); }
+        }
+
+        /// <summary>
         /// Reads the font tables.
         /// </summary>
         internal void Load()
@@ -157,7 +173,8 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Builds the Type0 font dictionary; with embed the font program goes into /FontFile2.
+        /// Builds the Type0 font dictionary. With embed the font program goes into /FontFile2: at
+        /// once, or with subset when the document is saved.
         /// </summary>
         internal PdfCosDictionary CreateDictionary(bool embed, bool subset)
         {
@@ -179,7 +196,7 @@ namespace Mivoza.Pdf.Pcl
             descriptor[PdfNames.Descent] = new PdfCosNumber(this.hhea.Descender * scale);
             descriptor[PdfNames.CapHeight] = new PdfCosNumber(this.os2.CapHeight * scale);
             descriptor[PdfNames.StemV] = new PdfCosNumber(this.os2.WeightClass > 500 ? 120 : 80);
-            if (embed)
+            if (embed && !subset)
             {
                 PdfCosStream fontFile = new PdfCosStream();
                 byte[] program = this.FontProgram();
@@ -217,6 +234,13 @@ namespace Mivoza.Pdf.Pcl
             font[PdfNames.Encoding] = PdfNames.IdentityH;
             font[PdfNames.DescendantFonts] = descendants;
             font[PdfNames.ToUnicode] = this.toUnicode;
+            if (embed && subset)
+            {
+                // The program is embedded when the document is saved (NetworkScope), together
+                // with the ToUnicode CMap of the characters shown by then.
+                font["/XFPDF:P"] = new FileScope(new DatabaseConverter(this));
+            }
+
             return font;
         }
 
