@@ -440,7 +440,7 @@ public class PdfField
                 PdfCosDictionary formXObjectReference = ResourceLoader.CreateFormRenderingObject(_Dictionary);
                 if(formXObjectReference != null)
                 {
-                    _Widgets[0].ResourceDictionary = formXObjectReference;
+                    _Widgets[0].CosDict = formXObjectReference;
                     if(widgetIndex != -1)
                     {
                         PdfCosArray pageAnnotations = _Widgets[0].Page.ContentStreamContainer[PdfNames.Annots] as PdfCosArray;

@@ -6,7 +6,7 @@ namespace Mivoza.Pdf.Pcl
     /// <summary>
     /// Writes PDF syntax (text, integers, reals) to a stream as ASCII bytes.
     /// </summary>
-    internal static class TextFileStack
+    internal static partial class TextFileStack
     {
         /// <summary>
         /// Writes the text as bytes, one byte per character.
