@@ -11,8 +11,6 @@ namespace Mivoza.Pdf.Logical { }
 namespace Mivoza.Pdf.Graphics.Svg { }
 namespace Mivoza.Pdf.CosMap { }
 namespace Mivoza.Pdf.Imaging { }
-namespace Mivoza.Pdf.Imaging.Tiff { }
-namespace Mivoza.Pdf.Core.Filters { }
 namespace Mivoza.Pdf.Rendering { }
 namespace Mivoza.Pdf.Imaging.Png { }
 namespace Mivoza.Pdf.Core.Primitives { }

@@ -1,0 +1,59 @@
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using Mivoza.Pdf;
+using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Core.Exceptions;
+using Xunit;
+
+namespace Zenbetra.Tests.Pdf
+{
+    /// <summary>
+    /// Mivoza.Pdf stage 1 as ElveNix uses it: a PDF opened from a stream, the text fragments of
+    /// each page, the document information entries, and a password-protected file.
+    /// </summary>
+    public class PdfDocumentTests
+    {
+        private static readonly Dictionary<string, string> Info = new Dictionary<string, string> { { "Title", "Quarterly report" }, { "Author", "Ann" } };
+
+        private static List<string> PageTexts(PdfFixedDocument document)
+        {
+            var texts = new List<string>();
+            foreach (PdfPage page in document.Pages)
+                texts.Add(string.Concat(new PdfContentExtractor(page).ExtractTextFragments().Select(f => f.Text)));
+            return texts;
+        }
+
+        [Fact]
+        public void PagesTextAndDocumentInformation()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Hello world", "Second page" }, Info, flate: true)));
+
+            Assert.Equal(2, document.Pages.Count);
+            Assert.Equal(new[] { "Hello world", "Second page" }, PageTexts(document));
+            PdfCosDictionary information = document.DocumentInformation.CosDictionary;
+            Assert.Equal(new Dictionary<string, string> { { "/Title", "Quarterly report" }, { "/Author", "Ann" } },
+                information.Keys.ToDictionary(k => k, k => ((PdfCosString)information[k]).Value));
+        }
+
+        [Fact]
+        public void EncryptedFileOpensWithItsUserPassword()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Secret text" }, Info, flate: true, userPassword: "pw1")), "pw1");
+
+            Assert.Equal(new[] { "Secret text" }, PageTexts(document));
+            Assert.Equal("Quarterly report", ((PdfCosString)document.DocumentInformation.CosDictionary["/Title"]).Value);
+        }
+
+        [Theory]
+        [InlineData("wrong")]
+        [InlineData(null)]
+        public void EncryptedFileRefusesAWrongOrMissingPassword(string password)
+        {
+            byte[] pdf = TestPdf.Build(new[] { "Secret text" }, Info, userPassword: "pw1");
+
+            Assert.Throws<PdfInvalidPasswordException>(() => new PdfFixedDocument(new MemoryStream(pdf), password));
+        }
+    }
+}
