@@ -11,7 +11,7 @@ namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
     /// Mivoza.Pdf stage 1 as ElveNix uses it: a PDF opened from a stream, the text fragments of
-    /// each page, the document information entries, and a password-protected file.
+    /// each page, the document information entries, and a password-protected file (RC4 and AES).
     /// </summary>
     public class PdfDocumentTests
     {
@@ -37,10 +37,12 @@ namespace Zenbetra.Tests.Pdf
                 information.Keys.ToDictionary(k => k, k => ((PdfCosString)information[k]).Value));
         }
 
-        [Fact]
-        public void EncryptedFileOpensWithItsUserPassword()
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void EncryptedFileOpensWithItsUserPassword(bool aes)
         {
-            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Secret text" }, Info, flate: true, userPassword: "pw1")), "pw1");
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Secret text" }, Info, flate: true, userPassword: "pw1", aes: aes)), "pw1");
 
             Assert.Equal(new[] { "Secret text" }, PageTexts(document));
             Assert.Equal("Quarterly report", ((PdfCosString)document.DocumentInformation.CosDictionary["/Title"]).Value);

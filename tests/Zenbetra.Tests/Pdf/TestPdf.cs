@@ -10,7 +10,7 @@ namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
     /// Writes small PDF files for the tests: pages with text, an Info dictionary, a Flate-compressed
-    /// content stream, and the standard security handler (RC4, 128 bit, revision 3) with a user password.
+    /// content stream, and the standard security handler with a user password (RC4 128 bit revision 3, or AESV2 revision 4).
     /// </summary>
     internal static class TestPdf
     {
@@ -18,7 +18,7 @@ namespace Zenbetra.Tests.Pdf
             0x28, 0xBF, 0x4E, 0x5E, 0x4E, 0x75, 0x8A, 0x41, 0x64, 0x00, 0x4E, 0x56, 0xFF, 0xFA, 0x01, 0x08,
             0x2E, 0x2E, 0x00, 0xB6, 0xD0, 0x68, 0x3E, 0x80, 0x2F, 0x0C, 0xA9, 0xFE, 0x64, 0x53, 0x69, 0x7A };
 
-        internal static byte[] Build(string[] pageTexts, IDictionary<string, string> info = null, bool flate = false, string userPassword = null)
+        internal static byte[] Build(string[] pageTexts, IDictionary<string, string> info = null, bool flate = false, string userPassword = null, bool aes = false)
         {
             var objects = new List<Func<int, byte[], string>>();
             // 1 catalog, 2 pages, 3 font, then per page: page + content; then info
@@ -63,7 +63,7 @@ namespace Zenbetra.Tests.Pdf
                     content = Zlib(content);
                     filter = " /Filter /FlateDecode";
                 }
-                if (key != null) content = Rc4(ObjectKey(key, pageNumber + 1), content);
+                if (key != null) content = Encrypt(key, pageNumber + 1, content, aes);
                 body[pageNumber + 1] = Ascii("<< /Length " + content.Length + filter + " >>\nstream\n").Concat(content).Concat(Ascii("\nendstream")).ToArray();
             }
             int size = infoNumber;
@@ -73,7 +73,7 @@ namespace Zenbetra.Tests.Pdf
                 foreach (var entry in info)
                 {
                     byte[] value = Encoding.GetEncoding(28591).GetBytes(entry.Value);
-                    if (key != null) value = Rc4(ObjectKey(key, infoNumber), value);
+                    if (key != null) value = Encrypt(key, infoNumber, value, aes);
                     sb.Append("/" + entry.Key + " <" + BitConverter.ToString(value).Replace("-", "") + "> ");
                 }
                 body[infoNumber] = Ascii(sb.Append(">>").ToString());
@@ -82,7 +82,9 @@ namespace Zenbetra.Tests.Pdf
             int encryptNumber = size;
             if (key != null)
             {
-                body[encryptNumber] = Ascii("<< /Filter /Standard /V 2 /R 3 /Length 128 /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> >>");
+                body[encryptNumber] = Ascii(aes
+                    ? "<< /Filter /Standard /V 4 /R 4 /Length 128 /CF << /StdCF << /CFM /AESV2 /AuthEvent /DocOpen /Length 16 >> >> /StmF /StdCF /StrF /StdCF /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> >>"
+                    : "<< /Filter /Standard /V 2 /R 3 /Length 128 /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> >>");
                 size++;
             }
 
@@ -107,10 +109,24 @@ namespace Zenbetra.Tests.Pdf
             return output.ToArray();
         }
 
-        private static byte[] ObjectKey(byte[] key, int objectNumber)
+        private static byte[] ObjectKey(byte[] key, int objectNumber, bool aes)
         {
+            var salt = aes ? new byte[] { 0x73, 0x41, 0x6C, 0x54 } : new byte[0];
             using (var md5 = MD5.Create())
-                return md5.ComputeHash(key.Concat(new[] { (byte)objectNumber, (byte)(objectNumber >> 8), (byte)(objectNumber >> 16), (byte)0, (byte)0 }).ToArray()).Take(16).ToArray();
+                return md5.ComputeHash(key.Concat(new[] { (byte)objectNumber, (byte)(objectNumber >> 8), (byte)(objectNumber >> 16), (byte)0, (byte)0 }).Concat(salt).ToArray()).Take(16).ToArray();
+        }
+
+        // RC4, or AES-128-CBC with the IV in front (AESV2).
+        private static byte[] Encrypt(byte[] key, int objectNumber, byte[] data, bool aes)
+        {
+            byte[] objectKey = ObjectKey(key, objectNumber, aes);
+            if (!aes) return Rc4(objectKey, data);
+            using (var cipher = Aes.Create())
+            {
+                cipher.Key = objectKey;
+                cipher.IV = Enumerable.Range(0, 16).Select(i => (byte)(i * 3)).ToArray();
+                return cipher.IV.Concat(cipher.CreateEncryptor().TransformFinalBlock(data, 0, data.Length)).ToArray();
+            }
         }
 
         private static byte[] Pad(string password)
