@@ -11,7 +11,7 @@ namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
     /// Mivoza.Pdf stage 1 as ElveNix uses it: a PDF opened from a stream, the text fragments of
-    /// each page, the document information entries, and a password-protected file (RC4 and AES).
+    /// each page, the document information entries, and a password-protected file (RC4, AES-128, AES-256).
     /// </summary>
     public class PdfDocumentTests
     {
@@ -38,9 +38,10 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Theory]
-        [InlineData(false)]
-        [InlineData(true)]
-        public void EncryptedFileOpensWithItsUserPassword(bool aes)
+        [InlineData(0)]
+        [InlineData(128)]
+        [InlineData(256)]
+        public void EncryptedFileOpensWithItsUserPassword(int aes)
         {
             var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Secret text" }, Info, flate: true, userPassword: "pw1", aes: aes)), "pw1");
 
@@ -49,11 +50,13 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Theory]
-        [InlineData("wrong")]
-        [InlineData(null)]
-        public void EncryptedFileRefusesAWrongOrMissingPassword(string password)
+        [InlineData("wrong", 0)]
+        [InlineData(null, 0)]
+        [InlineData("wrong", 256)]
+        [InlineData(null, 256)]
+        public void EncryptedFileRefusesAWrongOrMissingPassword(string password, int aes)
         {
-            byte[] pdf = TestPdf.Build(new[] { "Secret text" }, Info, userPassword: "pw1");
+            byte[] pdf = TestPdf.Build(new[] { "Secret text" }, Info, userPassword: "pw1", aes: aes);
 
             Assert.Throws<PdfInvalidPasswordException>(() => new PdfFixedDocument(new MemoryStream(pdf), password));
         }

@@ -10,7 +10,7 @@ namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
     /// Writes small PDF files for the tests: pages with text, an Info dictionary, a Flate-compressed
-    /// content stream, and the standard security handler with a user password (RC4 128 bit revision 3, or AESV2 revision 4).
+    /// content stream, and the standard security handler with a user password (RC4 128 bit revision 3, AESV2 revision 4 or AESV3 revision 6).
     /// </summary>
     internal static class TestPdf
     {
@@ -18,7 +18,7 @@ namespace Zenbetra.Tests.Pdf
             0x28, 0xBF, 0x4E, 0x5E, 0x4E, 0x75, 0x8A, 0x41, 0x64, 0x00, 0x4E, 0x56, 0xFF, 0xFA, 0x01, 0x08,
             0x2E, 0x2E, 0x00, 0xB6, 0xD0, 0x68, 0x3E, 0x80, 0x2F, 0x0C, 0xA9, 0xFE, 0x64, 0x53, 0x69, 0x7A };
 
-        internal static byte[] Build(string[] pageTexts, IDictionary<string, string> info = null, bool flate = false, string userPassword = null, bool aes = false)
+        internal static byte[] Build(string[] pageTexts, IDictionary<string, string> info = null, bool flate = false, string userPassword = null, int aes = 0)
         {
             var objects = new List<Func<int, byte[], string>>();
             // 1 catalog, 2 pages, 3 font, then per page: page + content; then info
@@ -28,7 +28,19 @@ namespace Zenbetra.Tests.Pdf
             byte[] id = Enumerable.Range(1, 16).Select(i => (byte)(i * 7)).ToArray();
             byte[] key = null, o = null, u = null;
             const int permissions = -4;
-            if (userPassword != null)
+            byte[] oe = null, ue = null, perms = null;
+            if (userPassword != null && aes == 256)
+            {
+                key = Enumerable.Range(0, 32).Select(i => (byte)(i * 5 + 1)).ToArray();
+                byte[] user = Encoding.UTF8.GetBytes(userPassword), owner = Encoding.UTF8.GetBytes("owner");
+                byte[] uSalts = { 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16 }, oSalts = Enumerable.Reverse(uSalts).ToArray();
+                u = Hash2B(user, uSalts.Take(8).ToArray(), new byte[0]).Concat(uSalts).ToArray();
+                ue = Aes256(Hash2B(user, uSalts.Skip(8).ToArray(), new byte[0]), key, CipherMode.CBC);
+                o = Hash2B(owner, oSalts.Take(8).ToArray(), u).Concat(oSalts).ToArray();
+                oe = Aes256(Hash2B(owner, oSalts.Skip(8).ToArray(), u), key, CipherMode.CBC);
+                perms = Aes256(key, BitConverter.GetBytes(permissions).Concat(new byte[] { 255, 255, 255, 255, (byte)'T', (byte)'a', (byte)'d', (byte)'b', 0, 0, 0, 0 }).ToArray(), CipherMode.ECB);
+            }
+            else if (userPassword != null)
             {
                 byte[] owner = Pad("owner");
                 byte[] user = Pad(userPassword);
@@ -82,7 +94,9 @@ namespace Zenbetra.Tests.Pdf
             int encryptNumber = size;
             if (key != null)
             {
-                body[encryptNumber] = Ascii(aes
+                body[encryptNumber] = Ascii(aes == 256
+                    ? "<< /Filter /Standard /V 5 /R 6 /Length 256 /CF << /StdCF << /CFM /AESV3 /AuthEvent /DocOpen /Length 32 >> >> /StmF /StdCF /StrF /StdCF /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> /OE <" + Hex(oe) + "> /UE <" + Hex(ue) + "> /Perms <" + Hex(perms) + "> >>"
+                    : aes == 128
                     ? "<< /Filter /Standard /V 4 /R 4 /Length 128 /CF << /StdCF << /CFM /AESV2 /AuthEvent /DocOpen /Length 16 >> >> /StmF /StdCF /StrF /StdCF /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> >>"
                     : "<< /Filter /Standard /V 2 /R 3 /Length 128 /P " + permissions + " /O <" + Hex(o) + "> /U <" + Hex(u) + "> >>");
                 size++;
@@ -109,23 +123,58 @@ namespace Zenbetra.Tests.Pdf
             return output.ToArray();
         }
 
-        private static byte[] ObjectKey(byte[] key, int objectNumber, bool aes)
+        private static byte[] ObjectKey(byte[] key, int objectNumber, int aes)
         {
-            var salt = aes ? new byte[] { 0x73, 0x41, 0x6C, 0x54 } : new byte[0];
+            if (aes == 256) return key;
+            var salt = aes == 128 ? new byte[] { 0x73, 0x41, 0x6C, 0x54 } : new byte[0];
             using (var md5 = MD5.Create())
                 return md5.ComputeHash(key.Concat(new[] { (byte)objectNumber, (byte)(objectNumber >> 8), (byte)(objectNumber >> 16), (byte)0, (byte)0 }).Concat(salt).ToArray()).Take(16).ToArray();
         }
 
         // RC4, or AES-128-CBC with the IV in front (AESV2).
-        private static byte[] Encrypt(byte[] key, int objectNumber, byte[] data, bool aes)
+        private static byte[] Encrypt(byte[] key, int objectNumber, byte[] data, int aes)
         {
             byte[] objectKey = ObjectKey(key, objectNumber, aes);
-            if (!aes) return Rc4(objectKey, data);
+            if (aes == 0) return Rc4(objectKey, data);
             using (var cipher = Aes.Create())
             {
                 cipher.Key = objectKey;
                 cipher.IV = Enumerable.Range(0, 16).Select(i => (byte)(i * 3)).ToArray();
                 return cipher.IV.Concat(cipher.CreateEncryptor().TransformFinalBlock(data, 0, data.Length)).ToArray();
+            }
+        }
+
+        // ISO 32000-2 Algorithm 2.B, the revision 6 password hash.
+        private static byte[] Hash2B(byte[] password, byte[] salt, byte[] userKey)
+        {
+            byte[] k;
+            using (var sha = SHA256.Create()) k = sha.ComputeHash(password.Concat(salt).Concat(userKey).ToArray());
+            byte[] e = new byte[0];
+            for (int round = 0; round < 64 || e[e.Length - 1] > round - 32; round++)
+            {
+                byte[] block = password.Concat(k).Concat(userKey).ToArray();
+                byte[] k1 = Enumerable.Repeat(block, 64).SelectMany(b => b).ToArray();
+                using (var cipher = Aes.Create())
+                {
+                    cipher.Mode = CipherMode.CBC;
+                    cipher.Padding = PaddingMode.None;
+                    e = cipher.CreateEncryptor(k.Take(16).ToArray(), k.Skip(16).Take(16).ToArray()).TransformFinalBlock(k1, 0, k1.Length);
+                }
+                int mod = e.Take(16).Sum(b => b) % 3;
+                using (HashAlgorithm hash = mod == 0 ? (HashAlgorithm)SHA256.Create() : mod == 1 ? SHA384.Create() : SHA512.Create()) k = hash.ComputeHash(e);
+            }
+            return k.Take(32).ToArray();
+        }
+
+        private static byte[] Aes256(byte[] key, byte[] data, CipherMode mode)
+        {
+            using (var cipher = Aes.Create())
+            {
+                cipher.Mode = mode;
+                cipher.Padding = PaddingMode.None;
+                cipher.Key = key;
+                cipher.IV = new byte[16];
+                return cipher.CreateEncryptor().TransformFinalBlock(data, 0, data.Length);
             }
         }
 
