@@ -8,9 +8,7 @@ namespace ElveNix.Extraction {
 
         public FileExtractionFactory(SyncData syncData) {
             extractors = new Dictionary<FileNameExtension, IFileExtractor> {
-#if MIVOZA_PDF
                 { FileNameExtension.Pdf, new PDFExtractor(syncData) },
-#endif
                 { FileNameExtension.Zip, new ZIPExtractor(syncData) },
                 { FileNameExtension.GZip, new GZIPExtractor(syncData) },
                 { FileNameExtension.SevenZip, new SevenZIPExtractor(syncData) },

@@ -144,6 +144,19 @@ namespace Zenbetra.Tests.ElveNixParts
             Assert.Equal("title=Budget", core.CustomProperties.Select(p => p.Name + "=" + p.Value).Single());
         }
 
+        [Fact]
+        public void Pdf_text_and_document_information_are_extracted()
+        {
+            var bytes = Zenbetra.Tests.Pdf.TestPdf.Build(new[] { "Hello PDF", "Page two" }, new System.Collections.Generic.Dictionary<string, string> { ["Title"] = "Budget" });
+
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File("a.pdf", bytes));
+
+            Assert.Equal(("pdf", FoundationCode.success), (data.IdentifiedExtension.ToString(), data.FoundationCode));
+            Assert.Equal(new[] { "Hello PDF", "Page two" }, data.PlainText.Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries).Select(l => l.Trim()));
+            var info = data.ExtractedData.OfType<MetaDataCustomPropertySet>().Single(p => p.Location == "DocumentInformation");
+            Assert.Equal("Title=Budget", info.CustomProperties.Select(p => p.Name + "=" + p.Value).Single());
+        }
+
         /// <summary>A Word stream whose file information block has the encrypted flag set.</summary>
         private static byte[] EncryptedWordDocument()
         {
@@ -156,6 +169,7 @@ namespace Zenbetra.Tests.ElveNixParts
         public static TheoryData<byte[], string> Encrypted => new TheoryData<byte[], string>
         {
             { Make.Ole(("EncryptionInfo", new byte[] { 4, 0, 4, 0 }), ("EncryptedPackage", new byte[16])), "encryptedopenxml" },
+            { Zenbetra.Tests.Pdf.TestPdf.Build(new[] { "x" }, userPassword: "pw"), "pdf" },
             { Make.Ole(("\u0005SummaryInformation", new byte[8]), ("\u0005DocumentSummaryInformation", new byte[8]), ("WordDocument", EncryptedWordDocument())), "doc" },
         };
 
