@@ -13,7 +13,9 @@ namespace Redemption
             Parent = parent;
             Name = name;
             DefaultMessageClass = defaultMessageClass;
-            EntryID = "00000000" + Guid.NewGuid().ToString("N").ToUpperInvariant();
+            // Exchange's shape: flags, the store's UID, folder type 1, then the folder's source key (the store's
+            // replica GUID and a global counter) and a pad.
+            EntryID = "00000000" + store.EntryID.Substring(40) + "0100" + store.EntryID.Substring(40) + store.NextGlobalCounter() + "0000";
             Folders = new RDOFolders(this);
             Items = new RDOItems(this);
         }

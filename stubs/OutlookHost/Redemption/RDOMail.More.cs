@@ -27,7 +27,20 @@ namespace Redemption
         private RDORecipients _recipients;
         private RDOAttachments _attachments = new RDOAttachments();
 
-        public event Action OnModified;
+        private Action _onModified;
+        private SynchronizationContext _onModifiedContext;
+
+        /// <summary>Raised after a save through the message loop of the thread that hooked it, as MAPI notifications are.</summary>
+        public event Action OnModified
+        {
+            add
+            {
+                _onModifiedContext = SynchronizationContext.Current;
+                _onModified += value;
+            }
+            remove => _onModified -= value;
+        }
+
         public event Action OnDeleted;
         public event IRDOMailEvents_OnMovedExEventHandler OnMovedEx;
 
@@ -155,7 +168,18 @@ namespace Redemption
             File.WriteAllText(Path, text.ToString());
         }
 
-        internal void RaiseModified() => OnModified?.Invoke();
+        internal void RaiseModified()
+        {
+            var context = _onModifiedContext;
+            if (context != null)
+            {
+                context.Post(_ => _onModified?.Invoke(), null);
+            }
+            else
+            {
+                _onModified?.Invoke();
+            }
+        }
 
         private void Remove()
         {
@@ -180,6 +204,7 @@ namespace Redemption
             target.SentOnBehalfOf = SentOnBehalfOf;
             target.ReceivedByName = ReceivedByName;
             target.Account = Account;
+            target._saved = _saved;
             foreach (RDOUserProperty p in UserProperties)
             {
                 target.UserProperties.Add(p.Name, p.Type).Value = p.Value;

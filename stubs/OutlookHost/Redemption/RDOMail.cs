@@ -8,6 +8,8 @@ namespace Redemption
 {
     public partial class RDOMail
     {
+        private bool _saved;
+
         internal RDOMail(RDOFolder folder)
         {
             Parent = folder;
@@ -40,9 +42,18 @@ namespace Redemption
 
         public int GetIDsFromNames(string GUID, object ID) => Store.GetIDsFromNames(GUID, ID);
 
+        /// <summary>
+        /// Saves the message. Its first save makes it (whoever adds it raises ItemAdd); a later one raises
+        /// OnModified and its folder's ItemChange, as a saved item does.
+        /// </summary>
         public void Save()
         {
             LastModificationTime = DateTime.UtcNow;
+            if (_saved)
+            {
+                Parent.RaiseMessageChanged(this);
+            }
+            _saved = true;
         }
 
         /// <summary>The value of a MAPI property by tag (binary ones as byte[]), or null when absent.</summary>

@@ -10,6 +10,7 @@ namespace Redemption
     {
         private readonly Dictionary<rdoDefaultFolders, RDOFolder> _defaultFolders = new Dictionary<rdoDefaultFolders, RDOFolder>();
         private readonly List<string> _namedProps = new List<string>();
+        private long _globalCounter;
 
         public RDOStore(string name)
         {
@@ -75,6 +76,9 @@ namespace Redemption
                 return key.StartsWith(prefix, StringComparison.Ordinal) ? key.Substring(prefix.Length) : null;
             }
         }
+
+        /// <summary>The next of the store's global counters (6 bytes, in hex), which make its folders' source keys.</summary>
+        internal string NextGlobalCounter() => System.Threading.Interlocked.Increment(ref _globalCounter).ToString("X12");
 
         internal RDOFolder FindFolder(string entryID) => IPMRootFolder.FindFolder(entryID);
 
