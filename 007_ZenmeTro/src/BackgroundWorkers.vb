@@ -657,6 +657,7 @@ Module BackgroundWorkers
                 ' again only by the catch.
                 If Not startUpDone Then
                     'Only do this when starting up the sync
+                    If Not DebuggingFlags.NO_USER_ACCOUNT_DETAILS Then get_user_account_details()
                     If DebuggingFlags.OutlookSafeClosed Then
                         DebuggingFlags.ResetSafeCloseFlag()
                         DebuggingFlags = DebuggingFlags

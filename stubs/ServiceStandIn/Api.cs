@@ -52,6 +52,7 @@ namespace ServiceStandIn
                     case "POST /api_external/sync_progress": answer = SyncProgress(username, request); break;
                     case "POST /api_external/sync_down_rules": answer = SyncDownRules(username, request); break;
                     case "POST /api_external/user_response": answer = UserResponse(username, request); break;
+                    case "POST /api_external/check_email": answer = CheckEmail(username, request); break;
                     case "GET /scribe/v1/emails/status": answer = EmailStatus(query.GetValues("email_id") ?? new string[0]); break;
                     case "POST /scribe/v1/emails/feedback": answer = Feedback(request, ref status); break;
                     case "POST /telemetry/v1/addin_log": answer = AddinLog(request); break;
@@ -76,6 +77,8 @@ namespace ServiceStandIn
             answer["synccode"] = 0;
             answer["internal_domains"] = new JArray(Store.InternalDomains(username));
             answer["has_finished_initial_syncing"] = user.FinishedInitialSyncing;
+            // The user is onboarded at their first check-in.
+            answer["onboarding_start_date"] = user.Onboarded ?? (user.Onboarded = DateTime.Now);
             // Mail older than the cached months and days is out of reach of the sync; with no
             // cache window the tenant's sync period applies.
             DateTime localTime = (DateTime?)request["local_time"] ?? DateTime.Now;
@@ -232,6 +235,50 @@ namespace ServiceStandIn
                     user.YesAndAdd.Add(address.ToLowerInvariant());
             return new JObject { ["synccode"] = 0 };
         }
+
+        /// <summary>
+        /// Checks an email before it is sent (json_comp: the email as the add-in parsed it, gzipped).
+        /// One response per finding, each under a new log id that user_response answers: each rule
+        /// the add-in found met, the recipients outside the internal domains and the allow-lists
+        /// (which the user may add to them), attachments of a blocked type.
+        /// </summary>
+        private JObject CheckEmail(string username, JObject request)
+        {
+            var email = JObject.Parse(Gunzip((string)request["json_comp"]));
+            var responses = new JArray();
+            var rules = Store.Rules.OfType<JObject>().ToList();
+            foreach (int id in (email["rules"] ?? new JArray()).Select(r => (int)r["rule_id"]))
+            {
+                var rule = rules.FirstOrDefault(r => (int)r["rule_id"] == id);
+                if (rule != null)
+                    responses.Add(CheckResponse("rule_builder", "rule_builder", (string)rule["message"] ?? $"This email meets rule {id} of your organisation."));
+            }
+            var external = Filters.External(Store, username, (email["recipients"] ?? new JArray()).Select(r => (string)r["address"]));
+            if (external.Count > 0)
+            {
+                var response = CheckResponse("guardian", "warning", $"This email goes outside your organisation: {string.Join(", ", external)}. Send it anyway?");
+                response["yes_and_add"] = new JArray(external);
+                responses.Add(response);
+            }
+            var blocked = (email["attachments"] ?? new JArray()).Select(a => (string)a["name"] ?? "").Where(n => Filters.Blocked(Store, Path.GetExtension(n))).ToList();
+            if (blocked.Count > 0)
+                responses.Add(CheckResponse("enforcer", "Block", $"Attachments of a blocked type: {string.Join(", ", blocked)}"));
+            return new JObject
+            {
+                ["synccode"] = 0,
+                ["responses"] = responses,
+                ["timings"] = new JObject { ["request_id"] = Guid.NewGuid().ToString("N") },
+            };
+        }
+
+        private JObject CheckResponse(string product, string action, string message) => new JObject
+        {
+            ["product"] = product,
+            ["action"] = action,
+            ["message"] = message,
+            ["more_details"] = "",
+            ["log_id"] = ++Store.State.LogCount,
+        };
 
         private JObject EmailStatus(string[] ids)
         {

@@ -23,15 +23,7 @@ namespace ServiceStandIn
         {
             var email = stored.Email;
             var triggers = new JArray();
-            string owner = stored.Owner ?? "";
-            var internalDomains = new HashSet<string>(store.InternalDomains(owner));
-            var user = store.User(owner);
-            var allowed = new HashSet<string>(user.AllowLists.Values.SelectMany(l => l).Concat(user.YesAndAdd));
-
-            var external = (email["recipients"] ?? new JArray()).OfType<JObject>()
-                .Select(r => ((string)r["address"] ?? "").ToLowerInvariant())
-                .Where(a => a.Contains("@") && !internalDomains.Contains(a.Substring(a.LastIndexOf('@') + 1)) && !allowed.Contains(a))
-                .ToList();
+            var external = External(store, stored.Owner ?? "", (email["recipients"] ?? new JArray()).Select(r => (string)r["address"]));
             if (external.Count > 0)
                 triggers.Add(Trigger(stored, ExternalRecipients, string.Join(";", external), new JObject
                 {
@@ -51,9 +43,8 @@ namespace ServiceStandIn
                     },
                 }));
 
-            var blocked = store.Settings["blocked_extensions"].Values<string>().Select(e => e.TrimStart('.').ToLowerInvariant()).ToList();
             var attachments = (email["attachments"] ?? new JArray()).OfType<JObject>()
-                .Where(a => blocked.Contains(((string)a["extension"] ?? "").TrimStart('.').ToLowerInvariant()))
+                .Where(a => Blocked(store, (string)a["extension"]))
                 .Select(a => (string)a["name"])
                 .ToList();
             if (attachments.Count > 0)
@@ -76,6 +67,21 @@ namespace ServiceStandIn
                 ["date_modified"] = new DateTimeOffset(stored.Modified),
             };
         }
+
+        /// <summary>The addresses, in lower case, outside the owner's internal domains and allow-lists.</summary>
+        public static List<string> External(Store store, string owner, IEnumerable<string> addresses)
+        {
+            var internalDomains = new HashSet<string>(store.InternalDomains(owner));
+            var user = store.User(owner);
+            var allowed = new HashSet<string>(user.AllowLists.Values.SelectMany(l => l).Concat(user.YesAndAdd));
+            return addresses.Select(a => (a ?? "").ToLowerInvariant())
+                .Where(a => a.Contains("@") && !internalDomains.Contains(a.Substring(a.LastIndexOf('@') + 1)) && !allowed.Contains(a))
+                .ToList();
+        }
+
+        /// <summary>Whether the tenant blocks attachments of this extension (given with or without its dot).</summary>
+        public static bool Blocked(Store store, string extension) =>
+            store.Settings["blocked_extensions"].Values<string>().Any(e => string.Equals(e.TrimStart('.'), (extension ?? "").TrimStart('.'), StringComparison.OrdinalIgnoreCase));
 
         private static JObject Trigger(StoredEmail stored, int filterId, string address, JObject action) => new JObject
         {

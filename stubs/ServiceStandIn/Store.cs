@@ -16,6 +16,7 @@ namespace ServiceStandIn
         public string LastEmailMessageId;
         public DateTime? LastSearchTimestamp;
         public bool FinishedInitialSyncing;
+        public DateTime? Onboarded;
         public Dictionary<string, int> BadEmails = new Dictionary<string, int>();
         public JObject LastCheckin;
         public JObject LastProgress;
@@ -40,6 +41,7 @@ namespace ServiceStandIn
         public Dictionary<string, UserState> Users = new Dictionary<string, UserState>();
         public Dictionary<string, StoredEmail> Emails = new Dictionary<string, StoredEmail>();
         public int EmailCount;
+        public int LogCount;
     }
 
     class Store
@@ -67,6 +69,8 @@ namespace ServiceStandIn
                     ["has_rb"] = true,
                     ["has_enforcer"] = false,
                     ["has_inbound_check"] = true,
+                    ["has_defender_ribbon"] = true,
+                    ["check_timeout"] = 5000,
                     ["is_allowed_to_sync"] = true,
                     ["sync_period"] = 90,
                     ["status_poll_interval"] = 5000,

@@ -11,6 +11,7 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Xunit;
 using Zenbetra.API;
+using Zenbetra.API.Model.ApiExternal.CheckEmail;
 using Zenbetra.API.Model.ApiExternal.CheckEmailUserResponse;
 using Zenbetra.API.Model.ApiExternal.GetLastSync;
 using Zenbetra.API.Model.ApiExternal.SyncDownRules;
@@ -38,20 +39,25 @@ namespace Zenbetra.Tests.API
             ClientVersion = "1.0",
         });
 
-        /// <summary>Uploads emails the way the add-in does: JSON array, gzip, base64.</summary>
-        private static Task<Response> Upload(ApiClient client, string user, bool manual, params Email[] emails)
+        /// <summary>JSON, gzip, base64: the way the add-in packs what it uploads.</summary>
+        private static string Pack(object value)
         {
             var gzipped = new MemoryStream();
             using (var gzip = new GZipStream(gzipped, CompressionMode.Compress, true))
             {
-                byte[] json = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(emails));
+                byte[] json = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(value));
                 gzip.Write(json, 0, json.Length);
             }
+            return Convert.ToBase64String(gzipped.ToArray());
+        }
+
+        private static Task<Response> Upload(ApiClient client, string user, bool manual, params Email[] emails)
+        {
             return client.UploadEmailsAsync(new EmailUpload
             {
                 Action = "update_email", ApiToken = Token, Username = user, Version = "1.0", Hostname = "pc1",
                 UploadCount = emails.Length,
-                CompressedEmails = Convert.ToBase64String(gzipped.ToArray()),
+                CompressedEmails = Pack(emails),
                 LastEmail = new LastEmail { MessageId = emails.Last().MessageId, Timestamp = emails.Last().Timestamp },
                 BadEmails = new BadEmails { NoRecipientCount = 1 },
                 IsManualUpload = manual,
@@ -160,6 +166,26 @@ namespace Zenbetra.Tests.API
 
             Assert.Equal(new[] { 1, 2 }, rules["rule_ids"].Values<int>());
             Assert.Equal(2, (int)rules["rule_updates"].Single()["rule_id"]);
+        }
+
+        [Fact]
+        public async Task CheckEmail_WarnsOfOutsideRecipientsAndBlocksBlockedAttachments()
+        {
+            string user = NewUser();
+            var email = new JObject
+            {
+                ["recipients"] = new JArray(new JObject { ["address"] = "colleague@corp.example" }, new JObject { ["address"] = "Partner@Outside.example" }),
+                ["attachments"] = new JArray(new JObject { ["name"] = "report.pdf" }, new JObject { ["name"] = "setup.exe" }),
+            };
+            var response = await Client(user).CheckEmailAsync(new CheckEmailInput { CrAction = "check_email", ApiToken = Token, Username = user, JsonCompressed = Pack(email) });
+
+            var answer = JObject.Parse(response.RawResponse);
+            Assert.Equal(0, (int)answer["synccode"]);
+            var responses = answer["responses"].ToDictionary(r => (string)r["product"]);
+            Assert.Equal(new[] { "partner@outside.example" }, responses["guardian"]["yes_and_add"].Values<string>());
+            Assert.Contains("setup.exe", (string)responses["enforcer"]["message"]);
+            Assert.Equal("Block", (string)responses["enforcer"]["action"]);
+            Assert.Equal(2, answer["responses"].Select(r => (int)r["log_id"]).Distinct().Count());
         }
 
         [Fact]
