@@ -41,12 +41,12 @@ namespace ElveNix.Extraction.Extractors {
 
             foreach (PdfPage page in pdfDocument.Pages) {
                 foreach (PdfTextFragment fragment in new PdfContentExtractor(page).ExtractTextFragments()) {
-                    if (fragment.Text == "\\t") {
+                    if (fragment.Text == "\t") {
                         plainText.Append(" ");
-                    } else if (fragment.Text == "\\r\\n") {
+                    } else if (fragment.Text == "\r\n") {
                         plainText.Append(Environment.NewLine);
-                    } else if (fragment.Text.Contains("\\r\\n")) {
-                        var fragmentText = fragment.Text.Replace("\\r\\n", Environment.NewLine);
+                    } else if (fragment.Text.Contains("\r\n")) {
+                        var fragmentText = fragment.Text.Replace("\r\n", Environment.NewLine);
                         plainText.Append(fragmentText);
                     } else {
                         plainText.Append(fragment.Text);
