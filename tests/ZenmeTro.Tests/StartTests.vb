@@ -16,30 +16,37 @@ Public Class StartTests
         Dim run = RunOutlook("starter@example.com", Function()
                                                         state = UserState("starter@example.com")
                                                         Return state IsNot Nothing AndAlso state("LastProgress").Type <> JTokenType.Null
-                                                    End Function, "click AdxBackstageFastCommandButtonCustomExit")
+                                                    End Function, Nothing, "click AdxBackstageFastCommandButtonCustomExit")
 
         Assert.Equal(JTokenType.Object, state("LastCheckin").Type)
         Assert.Equal(JTokenType.Object, state("LastProgress").Type)
         Assert.Contains("Settings updated from the service", run.Log)
+        Assert.Contains("Set exchange store, value: starter@example.com", run.Log)
         Assert.Contains("Shutdown completed.", run.Log)
     End Sub
 
     <Fact>
-    Public Sub ASentMailIsCheckedOverItsMessageAndLandsInSentItems()
-        ' Mail is checked once the add-in has its settings (its products) from the service.
-        Dim run = RunOutlook("sender@example.com", Function() UserState("sender@example.com") IsNot Nothing,
-                             "wait 1", "send someone@example.com | Quarterly numbers | See attached.", "quit")
+    Public Sub ASentMailIsCheckedOverItsMessageAndLandsInSentItemsUnlessTheServiceWarns()
+        ' Mail is checked once the add-in has its settings (its products) from the service. Mail to
+        ' an outside address stays unsent while the service's warning waits for the user's answer.
+        Const warning As String = "Before a rule warning message box is desplayed."
+        Dim run = RunOutlook("sender@example.com", Function() UserState("sender@example.com") IsNot Nothing, warning,
+                             "wait 1", "send someone@example.com | Quarterly numbers | See attached.", "send partner@outside.test | Offer | Our terms.")
 
         Assert.Contains("+ Sent Items: ""Quarterly numbers"" from sender@example.com to someone@example.com", run.Output)
         Assert.Contains("calling callCheckEmail", run.Log)
         Assert.DoesNotContain("ItemSend: The live check fails.", run.Log)
+        Assert.Contains("This email goes outside your organisation: partner@outside.test", run.Log)
+        Assert.Contains(warning, run.Log)
+        Assert.DoesNotContain("+ Sent Items: ""Offer""", run.Output)
     End Sub
 
     ''' <summary>
     ''' Starts Outlook with the add-in for the user, types the commands once ready says so (or after 90 s), and
-    ''' gives what Outlook printed and what the add-in logged until Outlook closed.
+    ''' gives what Outlook printed and what the add-in logged until Outlook closed, or, with heldOn, until the
+    ''' add-in logged heldOn (a window of the add-in's holding Outlook), when Outlook is ended.
     ''' </summary>
-    Private Shared Function RunOutlook(user As String, ready As Func(Of Boolean), ParamArray commands As String()) As (Output As String, Log As String)
+    Private Shared Function RunOutlook(user As String, ready As Func(Of Boolean), heldOn As String, ParamArray commands As String()) As (Output As String, Log As String)
         Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
             key.SetValue("CR_Domain", StandIn.Url)
             key.SetValue("CR_Token", StandIn.Token)
@@ -66,13 +73,26 @@ Public Class StartTests
                 outlook.StandardInput.WriteLine(line)
             Next
             outlook.StandardInput.Flush()
-            Dim closed = outlook.WaitForExit(30000)
-            If Not closed Then outlook.Kill()
-            Assert.True(closed, output.ToString())
+            If heldOn Is Nothing Then
+                Dim closed = outlook.WaitForExit(30000)
+                If Not closed Then outlook.Kill()
+                Assert.True(closed, output.ToString())
+            Else
+                deadline = Date.UtcNow.AddSeconds(60)
+                While Not AddinLog(appData).Contains(heldOn) AndAlso Date.UtcNow < deadline AndAlso Not outlook.HasExited
+                    System.Threading.Thread.Sleep(500)
+                End While
+                If Not outlook.HasExited Then outlook.Kill()
+            End If
             outlook.WaitForExit()
         End Using
-        Assert.Contains("Outlook closed", output.ToString())
-        Return (output.ToString(), File.ReadAllText(Directory.GetFiles(Path.Combine(appData, "ZenmeTro", "Logs"), "20*.log").Single()))
+        If heldOn Is Nothing Then Assert.Contains("Outlook closed", output.ToString())
+        Return (output.ToString(), AddinLog(appData))
+    End Function
+
+    Private Shared Function AddinLog(appData As String) As String
+        Dim logs = Path.Combine(appData, "ZenmeTro", "Logs")
+        Return If(Directory.Exists(logs), String.Concat(Directory.GetFiles(logs, "20*.log").Select(AddressOf File.ReadAllText)), String.Empty)
     End Function
 
     ''' <summary>
