@@ -22,8 +22,6 @@ namespace ADODB
 
         public int PageCount => (_rows.Count + PageSize - 1) / PageSize;
 
-        public int RecordCount => _rows.Count;
-
         public bool EOF => _position >= _rows.Count;
 
         public Fields Fields { get; }

@@ -13,32 +13,22 @@ namespace AddinExpress.MSO
     [Flags]
     public enum ADXOfficeHostApp
     {
-        ohaExcel = 1,
-        ohaWord = 2,
-        ohaOutlook = 4,
-        ohaPowerPoint = 8
+        ohaOutlook = 4
     }
 
     public enum OutlookShutdownBehavior
     {
-        Default = 0,
         CatchQuitEvent = 1
     }
 
     public class ADXSendMessageEventArgs : EventArgs
     {
-        public ADXSendMessageEventArgs(int message, IntPtr wParam, IntPtr lParam)
+        public ADXSendMessageEventArgs(int message)
         {
             Message = message;
-            WParam = wParam;
-            LParam = lParam;
         }
 
         public int Message { get; }
-
-        public IntPtr WParam { get; }
-
-        public IntPtr LParam { get; }
     }
 
     public class ADXErrorEventArgs : EventArgs
@@ -131,7 +121,7 @@ namespace AddinExpress.MSO
         /// <summary>Posts the message; OnSendMessage gets it later on the host's thread (at once when there is no message loop).</summary>
         public void SendMessage(int message, IntPtr wParam, IntPtr lParam = default(IntPtr))
         {
-            var e = new ADXSendMessageEventArgs(message, wParam, lParam);
+            var e = new ADXSendMessageEventArgs(message);
             var context = _hostContext;
             if (context != null)
             {
@@ -153,7 +143,7 @@ namespace AddinExpress.MSO
         /// <summary>Returns the ribbon XML as the handlers left it.</summary>
         public string RaiseRibbonBeforeLoad(string ribbonId, string xml)
         {
-            var e = new ADXRibbonBeforeLoadEventArgs(ribbonId, xml);
+            var e = new ADXRibbonBeforeLoadEventArgs(xml);
             OnRibbonBeforeLoad?.Invoke(this, e);
             return e.Xml;
         }

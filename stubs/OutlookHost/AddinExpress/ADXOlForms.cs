@@ -15,53 +15,37 @@ namespace AddinExpress.OL
 {
     public enum ADXOlCachingStrategy
     {
-        None = 0,
-        OneInstanceForAllFolders = 1,
-        OneInstanceForAllItems = 2
     }
 
     [Flags]
     public enum ADXOlExplorerItemTypes
     {
-        olMailItem = 1,
-        olAppointmentItem = 2,
-        olContactItem = 8
     }
 
     public enum ADXOlExplorerLayout
     {
-        Unknown = 0,
-        BottomReadingPane = 10
     }
 
     [Flags]
     public enum ADXOlInspectorItemTypes
     {
-        olMail = 2,
-        olMeeting = 512
     }
 
     public enum ADXOlInspectorLayout
     {
-        Unknown = 0,
-        BottomSubpane = 1
     }
 
     public enum ADXOlInspectorMode
     {
-        Read = 1,
-        Compose = 2
     }
 
     public enum ADXRegionBorderStyle
     {
-        None = 0
     }
 
     public enum ADXOlSplitterBehavior
     {
-        None = 0,
-        Standard = 1
+        None = 0
     }
 
     public class BeforeFormInstanceCreateEventArgs : EventArgs
@@ -226,25 +210,16 @@ namespace AddinExpress.OL
 
     public class ADXPostMessageReceivedEventArgs : EventArgs
     {
-        public ADXPostMessageReceivedEventArgs(IntPtr wParam, object lParam)
+        public ADXPostMessageReceivedEventArgs(IntPtr wParam)
         {
             WParam = wParam;
-            LParam = lParam;
         }
 
         public IntPtr WParam { get; }
-
-        public object LParam { get; }
     }
 
     public class ADXFolderSwitchEventArgs : EventArgs
     {
-        public ADXFolderSwitchEventArgs(object folderObj)
-        {
-            FolderObj = folderObj;
-        }
-
-        public object FolderObj { get; }
     }
 
     public delegate void ADXPostMessageReceived_EventHandler(object sender, ADXPostMessageReceivedEventArgs e);
@@ -283,15 +258,13 @@ namespace AddinExpress.OL
         public void ADXPostMessage(IntPtr wParam, object lParam)
         {
             var context = SynchronizationContext.Current;
-            var e = new ADXPostMessageReceivedEventArgs(wParam, lParam);
+            var e = new ADXPostMessageReceivedEventArgs(wParam);
             if (context != null)
             {
                 context.Post(_ => ADXPostMessageReceived?.Invoke(this, e), null);
             }
             else ADXPostMessageReceived?.Invoke(this, e);
         }
-
-        public void RaiseFolderSwitch(object folder) => ADXFolderSwitch?.Invoke(this, new ADXFolderSwitchEventArgs(folder));
 
         public void RaiseBeforeFormShow() => ADXBeforeFormShow?.Invoke();
     }

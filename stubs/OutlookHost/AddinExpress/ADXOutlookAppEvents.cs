@@ -172,43 +172,11 @@ namespace AddinExpress.MSO
             }
         }
 
-        public void RaiseExplorerClose(object explorer)
-        {
-            if (Enabled)
-            {
-                ExplorerClose?.Invoke(this, explorer);
-            }
-        }
-
-        public void RaiseExplorerInlineResponseEx(object itemObject, object sourceObject)
-        {
-            if (Enabled)
-            {
-                ExplorerInlineResponseEx?.Invoke(this, itemObject, sourceObject);
-            }
-        }
-
-        public void RaiseExplorerInlineResponseCloseEx(object sourceObject)
-        {
-            if (Enabled)
-            {
-                ExplorerInlineResponseCloseEx?.Invoke(this, sourceObject);
-            }
-        }
-
         public void RaiseAdvancedSearchComplete(object search)
         {
             if (Enabled)
             {
                 AdvancedSearchComplete?.Invoke(this, search);
-            }
-        }
-
-        public void RaiseAdvancedSearchStopped(object search)
-        {
-            if (Enabled)
-            {
-                AdvancedSearchStopped?.Invoke(this, search);
             }
         }
     }

@@ -12,10 +12,7 @@ namespace AddinExpress.MSO
     public enum ADXOlDefaultFolders
     {
         olFolderDeletedItems = 3,
-        olFolderOutbox = 4,
-        olFolderSentMail = 5,
-        olFolderInbox = 6,
-        olFolderDrafts = 16
+        olFolderSentMail = 5
     }
 
     public abstract class ADXOutlookItemEvents : IDisposable

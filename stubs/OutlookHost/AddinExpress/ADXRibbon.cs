@@ -20,23 +20,19 @@ namespace AddinExpress.MSO
 
     public enum ADXRibbonXControlSize
     {
-        Regular = 0,
         Large = 1
     }
 
     public enum ADXRibbonControlPropertyType
     {
         ADXRibbonControlPropertyType_Enabled = 1,
-        ADXRibbonControlPropertyType_Visible = 2,
-        ADXRibbonControlPropertyType_Caption = 3,
-        ADXRibbonControlPropertyType_Pressed = 4
+        ADXRibbonControlPropertyType_Visible = 2
     }
 
     /// <summary>The control a ribbon callback comes from, and the window (Explorer or Inspector) it sits in.</summary>
     public interface IRibbonControl
     {
         object Context { get; }
-        string Id { get; }
     }
 
     public class ADXRibbonControlContext : IRibbonControl
@@ -70,13 +66,10 @@ namespace AddinExpress.MSO
 
     public class ADXRibbonBeforeLoadEventArgs : EventArgs
     {
-        public ADXRibbonBeforeLoadEventArgs(string ribbonId, string xml)
+        public ADXRibbonBeforeLoadEventArgs(string xml)
         {
-            RibbonID = ribbonId;
             Xml = xml;
         }
-
-        public string RibbonID { get; }
 
         public string Xml { get; set; }
     }

@@ -6,9 +6,7 @@ namespace Microsoft.Office.Core
 {
     public enum MsoAppLanguageID
     {
-        msoLanguageIDInstall = 1,
-        msoLanguageIDUI = 2,
-        msoLanguageIDHelp = 3
+        msoLanguageIDUI = 2
     }
 
     public class LanguageSettings
@@ -18,7 +16,7 @@ namespace Microsoft.Office.Core
         /// <summary>Starts every language as the given LCID (1033 is en-US).</summary>
         public LanguageSettings(int lcid = 1033)
         {
-            _ids[MsoAppLanguageID.msoLanguageIDInstall] = _ids[MsoAppLanguageID.msoLanguageIDUI] = _ids[MsoAppLanguageID.msoLanguageIDHelp] = lcid;
+            _ids[MsoAppLanguageID.msoLanguageIDUI] = lcid;
         }
 
         public int LanguageID(MsoAppLanguageID id) => _ids[id];

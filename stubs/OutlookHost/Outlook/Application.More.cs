@@ -23,7 +23,6 @@ namespace Microsoft.Office.Interop.Outlook
         Inspector ActiveInspector();
         object ActiveWindow();
         void Quit();
-        Search AdvancedSearch(string Scope, object Filter = null, object SearchSubFolders = null, object Tag = null);
     }
 
     public partial class Application

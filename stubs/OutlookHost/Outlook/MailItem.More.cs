@@ -10,18 +10,6 @@ namespace Microsoft.Office.Interop.Outlook
 {
     public partial interface _MailItem
     {
-        string EntryID { get; }
-        string Subject { get; set; }
-        string Body { get; set; }
-        string MessageClass { get; }
-        bool Sent { get; }
-        object Parent { get; }
-        Recipients Recipients { get; }
-        Attachments Attachments { get; }
-        PropertyAccessor PropertyAccessor { get; }
-        UserProperties UserProperties { get; }
-        void Save();
-        void Close(OlInspectorClose SaveMode);
     }
 
     public partial class MailItem : _MailItem

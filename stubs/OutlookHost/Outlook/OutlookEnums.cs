@@ -5,9 +5,7 @@ namespace Microsoft.Office.Interop.Outlook
     {
         olFolderDeletedItems = 3,
         olFolderOutbox = 4,
-        olFolderSentMail = 5,
         olFolderInbox = 6,
-        olFolderCalendar = 9,
         olFolderDrafts = 16,
         olFolderJunk = 23
     }
@@ -15,13 +13,11 @@ namespace Microsoft.Office.Interop.Outlook
     public enum OlInspectorClose
     {
         olSave = 0,
-        olDiscard = 1,
-        olPromptForSave = 2
+        olDiscard = 1
     }
 
     public enum OlBodyFormat
     {
-        olFormatUnspecified = 0,
         olFormatPlain = 1,
         olFormatHTML = 2,
         olFormatRichText = 3
@@ -32,23 +28,16 @@ namespace Microsoft.Office.Interop.Outlook
         olExchange = 0,
         olImap = 1,
         olPop3 = 2,
-        olHttp = 3,
-        olEas = 4,
         olOtherAccount = 5
     }
 
     public enum OlSaveAsType
     {
-        olTXT = 0,
-        olRTF = 1,
-        olMSG = 3,
-        olHTML = 5,
         olMSGUnicode = 9
     }
 
     public enum OlMailRecipientType
     {
-        olOriginator = 0,
         olTo = 1,
         olCC = 2,
         olBCC = 3
@@ -56,11 +45,7 @@ namespace Microsoft.Office.Interop.Outlook
 
     public enum OlUserPropertyType
     {
-        olText = 1,
-        olNumber = 3,
-        olDateTime = 5,
-        olYesNo = 6,
-        olInteger = 20
+        olText = 1
     }
 
     public enum OlExchangeConnectionMode
@@ -92,7 +77,6 @@ namespace Microsoft.Office.Interop.Outlook
         olExchangeUserAddressEntry = 0,
         olExchangeDistributionListAddressEntry = 1,
         olExchangeRemoteUserAddressEntry = 5,
-        olOutlookContactAddressEntry = 10,
         olOutlookDistributionListAddressEntry = 11,
         olSmtpAddressEntry = 30
     }

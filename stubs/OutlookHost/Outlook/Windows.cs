@@ -8,7 +8,6 @@ namespace Microsoft.Office.Interop.Outlook
 {
     public partial interface _Explorer
     {
-        string Caption { get; }
         MAPIFolder CurrentFolder { get; set; }
         Selection Selection { get; }
     }
@@ -48,7 +47,6 @@ namespace Microsoft.Office.Interop.Outlook
 
     public partial interface _Inspector
     {
-        string Caption { get; }
         object CurrentItem { get; }
     }
 

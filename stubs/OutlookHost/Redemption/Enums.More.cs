@@ -3,10 +3,6 @@ namespace Redemption
 {
     public enum rdoSaveAsType
     {
-        olTXT = 0,
-        olRTF = 1,
-        olMSG = 3,
-        olHTML = 5,
         olMSGUnicode = 9,
         olRFC822_Redemption = 1024
     }
@@ -14,21 +10,17 @@ namespace Redemption
     public enum rdoAttachmentType
     {
         olByValue = 1,
-        olByReference = 4,
-        olEmbeddedItem = 5,
-        olOLE = 6
+        olEmbeddedItem = 5
     }
 
     public enum redDeleteFlags
     {
         dfSoftDelete = 0,
-        dfMoveToDeletedItems = 1,
-        dfHardDelete = 2
+        dfMoveToDeletedItems = 1
     }
 
     public enum rdoItemType
     {
-        olMailItem = 0,
-        olAppointmentItem = 1
+        olMailItem = 0
     }
 }

@@ -10,10 +10,7 @@ namespace Redemption
         atOther = 0,
         atExchange = 1,
         atPOP3 = 2,
-        atIMAP = 3,
-        atHTTP = 4,
-        atLDAP = 5,
-        atEAS = 6
+        atIMAP = 3
     }
 
     public partial class RDOAccounts

@@ -18,7 +18,6 @@ namespace Redemption
         string FolderPath { get; }
         string DefaultMessageClass { get; }
         RDOItems Items { get; }
-        RDOFolders Folders { get; }
         RDOFields Fields { get; }
         RDOFolderFields FolderFields { get; }
         RDOFolderSynchronizer ExchangeSynchronizer { get; }

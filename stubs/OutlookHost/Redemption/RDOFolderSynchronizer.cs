@@ -13,9 +13,7 @@ namespace Redemption
 {
     public enum rdoSyncKind
     {
-        sdkNewOrChangedItem = 1,
-        sdkDeletedItem = 2,
-        sdkReadStateChanged = 3
+        sdkNewOrChangedItem = 1
     }
 
     public enum rdoSyncFolderKind
@@ -26,8 +24,7 @@ namespace Redemption
 
     public enum rdoSyncMessageKind
     {
-        smkNewOrUpdated = 1,
-        smkDeleted = 2
+        smkNewOrUpdated = 1
     }
 
     public partial interface IRDOFolderSynchronizer

@@ -13,10 +13,6 @@ namespace Redemption
     public partial interface IRDOMail
     {
         RDOStore Store { get; }
-        string EntryID { get; }
-        string Subject { get; set; }
-        RDOAttachments Attachments { get; }
-        void SaveAs(string Path, object Type = null);
     }
 
     public delegate void IRDOMailEvents_OnMovedExEventHandler(string OldParentEntryID, string NewParentEntryID);

@@ -10,27 +10,6 @@ using OutlookHost;
 
 namespace Redemption
 {
-    public partial interface IRDOSession
-    {
-        string ProfileName { get; }
-
-        object MAPIOBJECT { get; set; }
-
-        void Logon(object ProfileName = null, object Password = null, object ShowDialog = null, object NewSession = null, object ParentWindowHandle = null, object NoMail = null);
-
-        void Logoff();
-
-        RDOStore GetStoreFromID(string EntryIDStore, object Flags = null);
-
-        RDOFolder GetFolderFromID(string EntryIDFolder, object EntryIDStore = null, object Flags = null);
-
-        RDOFolder GetFolderFromPath(string FolderPath);
-
-        RDOAccounts Accounts { get; }
-
-        dynamic GetRDOObjectFromOutlookObject(object OutlookObject);
-    }
-
     public partial class RDOSession : IRDOSession
     {
         private const int MAPI_E_NOT_FOUND = unchecked((int)0x8004010F);
