@@ -165,7 +165,7 @@ namespace Redemption
         public string SyncData { get; }
     }
 
-    /// <summary>A changed folder: its entry ID, and its source key (the entry ID's last 22 bytes for an Exchange ID).</summary>
+    /// <summary>A changed folder: its entry ID, and its source key (the 22 bytes after the folder type in an Exchange entry ID).</summary>
     public partial class RDOSyncFolderItem
     {
         internal RDOSyncFolderItem(string entryID, rdoSyncFolderKind kind)
