@@ -239,7 +239,7 @@ namespace ServiceStandIn
         /// <summary>
         /// Checks an email before it is sent (json_comp: the email as the add-in parsed it, gzipped).
         /// One response per finding, each under a new log id that user_response answers: each rule
-        /// the add-in found met, the recipients outside the internal domains and the allow-lists
+        /// the add-in found met (with the rule's "message" in rules.json), the recipients outside the internal domains and the allow-lists
         /// (which the user may add to them), attachments of a blocked type.
         /// </summary>
         private JObject CheckEmail(string username, JObject request)
