@@ -877,6 +877,7 @@ Module BackgroundWorkers
                                                 ' (restriction AndAlso mapitable) OrElse
                                                 ' UseNewUploadQueuing. With UseNewUploadQueuing on,
                                                 ' mapikeys is cleared whatever the table method.
+                                                RDOHelper.MarkItems(mapikeys, Settings.SyncCount)
                                                 mapikeys.Clear()
                                             End If
                                         Else
@@ -903,6 +904,7 @@ Module BackgroundWorkers
                                     ' Same precedence as above: UseNewUploadQueuing alone is
                                     ' enough to clear mapikeys.
                                     If Settings.MapiTableMethod = "restriction" AndAlso sync_method_used = "mapitable" OrElse Settings.UseNewUploadQueuing Then
+                                        RDOHelper.MarkItems(mapikeys, Settings.SyncCount)
                                         mapikeys.Clear()
                                     End If
                                 Else

@@ -394,6 +394,9 @@ Public MustInherit Class EmailUploadQueueWorker
             ' EmailStatusKeys and the processed entries are kept, and the next upload call sends
             ' them again.
             ProcessedUploadQueue.Clear()
+            ' Mark Items: uploaded (and refused) mail carries the sync count, so the scans skip it.
+            If Not DebuggingFlags.SYNC_NO_MARK_ITEMS Then RDOHelper.MarkItems(EmailUploadEntryIDs, Settings.SyncCount)
+            EmailUploadEntryIDs.Clear()
             ' Must run before Emails.Clear, because LogUploadTime divides by Emails.Count and
             ' reports it.
             LogUploadTime()

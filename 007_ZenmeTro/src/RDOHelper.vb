@@ -649,6 +649,24 @@ Public Class RDOHelper
     End Sub
 
     ''' <summary>
+    ''' Marks each message with the sync count, so the MAPI table scans skip it from now on. A
+    ''' message that can't be opened (moved to another store) is logged and left.
+    ''' </summary>
+    Public Shared Sub MarkItems(ByVal entryIDs As List(Of String), ByVal syncCount As Integer)
+        For Each entryId In entryIDs
+            Dim rdoMail As RDOMail = Nothing
+            Try
+                rdoMail = MAPIManager.RdoSession.GetMessageFromID(entryId, AddinModule.PrimaryStoreID)
+                MAPIManager.AddUserProperty(rdoMail, syncCount)
+            Catch ex As Exception
+                createLogEntry(Zenbetra.Common.Logging.LogEntryType.Warn, "An item can't be marked as synced", entryId, ex, "", "")
+            Finally
+                If rdoMail IsNot Nothing Then rdoMail.ReleaseComObject()
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Writes &lt;LocalAppData&gt;\ZenmeTro\&lt;user&gt;\Zenbetra Compliance
     ''' Alerts\&lt;trackingID&gt;.msg. filePath is returned without an extension so that callers can
     ''' add their own.

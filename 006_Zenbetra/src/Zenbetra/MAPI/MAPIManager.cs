@@ -627,7 +627,7 @@ namespace Zenbetra.MAPI
         /// is stored as an integer property. An existing property of another type is removed and
         /// re-added, so readers always see an integer. mail.Save() commits the change.
         /// </summary>
-        private static void AddUserProperty(RDOMail mail, object value)
+        public static void AddUserProperty(RDOMail mail, object value)
         {
             RDOUserProperties userProperties = null;
             RDOUserProperty userProperty = null;
