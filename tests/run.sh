@@ -2,31 +2,63 @@
 # Builds the solution, then runs every test assembly under Mono (inside xvfb-run) with xunit's
 # console runner and prints the closing line "N passed, N failed, N skipped".
 # Extra arguments go to xunit.console (for example: -namespace Zenbetra.Tests.DB).
+# Each assembly runs in a mono process of its own without an app domain (-noappdomain): unloading a
+# test domain while threads of the code under test or the stand-ins' output readers still run
+# crashes Mono (SIGABRT, ThreadAbortException assertion). The run gets a HOME of its own, so Mono's
+# per-user registry (~/.mono/registry) and the add-in's folders are not shared with other runs.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build ZenmeTro.sln -nologo -clp:ErrorsOnly
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-assemblies=()
-for t in tests/*/bin/Debug/net48/*.Tests.dll; do
-  [ -f "$t" ] && assemblies+=("$t")
-done
 out=$(mktemp -d)
-set +e
-xvfb-run -a mono "$runner" "${assemblies[@]}" -noshadow -nologo -xml "$out/results.xml" "$@"
-set -e
-python3 - "$out/results.xml" <<'PY'
+mkdir "$out/home"
+trap 'rm -rf "$out"' EXIT
+# Mono's LDAP client (Novell.Directory.Ldap) races with its own reader thread at every disconnect
+# (a NullReferenceException in Connection.shutdown, or a SIGABRT from aborting the exiting reader),
+# the more so the busier the process: these namespaces run in a process of their own, unless the
+# caller chose tests.
+alone=(Zenbetra.Tests.LDAP)
+results=()
+crashed=0
+run() { # run ASSEMBLY NAME [xunit args]
+  local t=$1 xml="$out/$2.xml" rc
+  shift 2
+  results+=("$xml")
+  set +e
+  HOME="$out/home" timeout -k 10 1200 xvfb-run -a mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
+  rc=$?
+  set -e
+  # xunit.console exits 1 when a test failed; anything else but 0 is a crash or the time-out.
+  if [ $rc -gt 1 ]; then echo "$t: mono exited with $rc"; crashed=1; fi
+}
+for t in tests/*/bin/Debug/net48/*.Tests.dll; do
+  [ -f "$t" ] || continue
+  name=$(basename "$t" .dll)
+  if [ $# -gt 0 ]; then run "$t" "$name" "$@"; continue; fi
+  own=()
+  others=()
+  for ns in "${alone[@]}"; do
+    if [ -d "tests/$name/${ns#"$name".}" ]; then own+=("$ns"); others+=(-nonamespace "$ns"); fi
+  done
+  run "$t" "$name" "${others[@]}"
+  for ns in "${own[@]}"; do run "$t" "$ns" -namespace "$ns"; done
+done
+python3 - "$crashed" "${results[@]}" <<'PY'
 import sys, xml.etree.ElementTree as ET
-try:
-    root = ET.parse(sys.argv[1]).getroot()
-except Exception:
-    print("0 passed, 0 failed, 0 skipped"); sys.exit(1)
-n = {"passed": 0, "failed": 0, "skipped": 0, "errors": 0}
-for a in root.iter("assembly"):
-    for k in n:
-        n[k] += int(a.get(k, 0))
-    if a.find("errors") is not None:
-        n["errors"] += len(a.find("errors"))
+n = {"passed": 0, "failed": 0, "skipped": 0, "errors": int(sys.argv[1])}
+for path in sys.argv[2:]:
+    try:
+        root = ET.parse(path).getroot()
+    except Exception:
+        print(f"no results in {path}")
+        n["errors"] += 1
+        continue
+    for a in root.iter("assembly"):
+        for k in n:
+            n[k] += int(a.get(k, 0))
+        if a.find("errors") is not None:
+            n["errors"] += len(a.find("errors"))
 print(f"{n['passed']} passed, {n['failed'] + n['errors']} failed, {n['skipped']} skipped")
 sys.exit(1 if n["failed"] or n["errors"] or n["passed"] == 0 else 0)
 PY

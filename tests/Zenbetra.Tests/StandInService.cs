@@ -38,7 +38,7 @@ namespace Zenbetra.Tests
 
             DataFolder = Path.Combine(Path.GetTempPath(), "standin-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(DataFolder);
-            string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServiceStandIn.exe");
+            string exe = Path.Combine(Path.GetDirectoryName(typeof(StandInService).Assembly.Location), "ServiceStandIn.exe");
             _process = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\" {port} \"{DataFolder}\" {Process.GetCurrentProcess().Id}")
             {
                 UseShellExecute = false,

@@ -42,7 +42,7 @@ Public Module StandIn
         listener.Stop()
         DataFolder = Path.Combine(Path.GetTempPath(), "zenmetro-standin-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(DataFolder)
-        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServiceStandIn.exe")
+        Dim exe = Path.Combine(Path.GetDirectoryName(GetType(StandIn).Assembly.Location), "ServiceStandIn.exe")
         _process = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} ""{DataFolder}"" {Process.GetCurrentProcess().Id}") With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True})
         _process.BeginOutputReadLine()

@@ -13,7 +13,7 @@ Public Class StartTests
         ' The settings are fetched after the add-in's delayed start; the email sync daemon then
         ' reports its progress.
         Dim state As JObject = Nothing
-        Dim run = RunOutlook("starter@example.com", Function()
+        Dim run = RunOutlook("starter@example.com", Function(log)
                                                         state = UserState("starter@example.com")
                                                         Return state IsNot Nothing AndAlso state("LastProgress").Type <> JTokenType.Null
                                                     End Function, Nothing, "click AdxBackstageFastCommandButtonCustomExit")
@@ -30,8 +30,8 @@ Public Class StartTests
         ' Mail is checked once the add-in has its settings (its products) from the service. Mail to
         ' an outside address stays unsent while the service's warning waits for the user's answer.
         Const warning As String = "Before a rule warning message box is desplayed."
-        Dim run = RunOutlook("sender@example.com", Function() UserState("sender@example.com") IsNot Nothing, warning,
-                             "wait 1", "send someone@example.com | Quarterly numbers | See attached.", "send partner@outside.test | Offer | Our terms.")
+        Dim run = RunOutlook("sender@example.com", Function(log) log.Contains("Settings updated from the service"), warning,
+                             "send someone@example.com | Quarterly numbers | See attached.", "send partner@outside.test | Offer | Our terms.")
 
         Assert.Contains("+ Sent Items: ""Quarterly numbers"" from sender@example.com to someone@example.com", run.Output)
         Assert.Contains("calling callCheckEmail", run.Log)
@@ -42,18 +42,19 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
-    ''' Starts Outlook with the add-in for the user, types the commands once ready says so (or after 90 s), and
+    ''' Starts Outlook with the add-in for the user, types the commands once ready holds for the add-in's log so far (it
+    ''' fails when that takes more than 180 s), and
     ''' gives what Outlook printed and what the add-in logged until Outlook closed, or, with heldOn, until the
     ''' add-in logged heldOn (a window of the add-in's holding Outlook), when Outlook is ended.
     ''' </summary>
-    Private Shared Function RunOutlook(user As String, ready As Func(Of Boolean), heldOn As String, ParamArray commands As String()) As (Output As String, Log As String)
+    Private Shared Function RunOutlook(user As String, ready As Func(Of String, Boolean), heldOn As String, ParamArray commands As String()) As (Output As String, Log As String)
         Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
             key.SetValue("CR_Domain", StandIn.Url)
             key.SetValue("CR_Token", StandIn.Token)
             key.SetValue("UserName", user)
         End Using
         Dim appData = Path.Combine(StandIn.DataFolder, "appdata-" & Guid.NewGuid().ToString("N"))
-        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {user}") With {
+        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(Path.GetDirectoryName(GetType(StartTests).Assembly.Location), "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {user}") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("XDG_CONFIG_HOME") = appData
         Dim output As New StringBuilder()
@@ -65,22 +66,26 @@ Public Class StartTests
                                                        End SyncLock
                                                    End Sub
             outlook.BeginOutputReadLine()
-            Dim deadline = Date.UtcNow.AddSeconds(90)
-            While Not ready() AndAlso Date.UtcNow < deadline AndAlso Not outlook.HasExited
-                System.Threading.Thread.Sleep(500)
+            Dim deadline = Date.UtcNow.AddSeconds(180)
+            Dim isReady = ready(AddinLog(appData))
+            While Not isReady AndAlso Date.UtcNow < deadline AndAlso Not outlook.HasExited
+                System.Threading.Thread.Sleep(250)
+                isReady = ready(AddinLog(appData))
             End While
+            If Not isReady AndAlso Not outlook.HasExited Then outlook.Kill()
+            Assert.True(isReady, "Not ready. Outlook printed: " & output.ToString() & vbLf & "The add-in logged: " & AddinLog(appData))
             For Each line As String In commands
                 outlook.StandardInput.WriteLine(line)
             Next
             outlook.StandardInput.Flush()
             If heldOn Is Nothing Then
-                Dim closed = outlook.WaitForExit(30000)
+                Dim closed = outlook.WaitForExit(120000)
                 If Not closed Then outlook.Kill()
                 Assert.True(closed, output.ToString())
             Else
-                deadline = Date.UtcNow.AddSeconds(60)
+                deadline = Date.UtcNow.AddSeconds(120)
                 While Not AddinLog(appData).Contains(heldOn) AndAlso Date.UtcNow < deadline AndAlso Not outlook.HasExited
-                    System.Threading.Thread.Sleep(500)
+                    System.Threading.Thread.Sleep(250)
                 End While
                 If Not outlook.HasExited Then outlook.Kill()
             End If

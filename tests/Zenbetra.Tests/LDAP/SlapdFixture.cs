@@ -130,7 +130,7 @@ memberOf: cn=Admins,dc=zen,dc=test
 
         private static string FindScript()
         {
-            for (var dir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory); dir != null; dir = dir.Parent)
+            for (var dir = new DirectoryInfo(Path.GetDirectoryName(typeof(SlapdFixture).Assembly.Location)); dir != null; dir = dir.Parent)
             {
                 var script = Path.Combine(dir.FullName, "stubs", "ldap", "start.sh");
                 if (File.Exists(script))
