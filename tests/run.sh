@@ -5,15 +5,17 @@
 # Each assembly runs in a mono process of its own without an app domain (-noappdomain): unloading a
 # test domain while threads of the code under test or the stand-ins' output readers still run
 # crashes Mono (SIGABRT, ThreadAbortException assertion). The run gets a HOME of its own, so Mono's
-# per-user registry (~/.mono/registry) and the add-in's folders are not shared with other runs.
+# per-user registry (~/.mono/registry) and the add-in's folders are not shared with other runs, and a
+# TMPDIR of its own for the stand-ins' folders, whose slapd is stopped at the end if a test run that
+# crashed left it running.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build ZenmeTro.sln -nologo -clp:ErrorsOnly
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 out=$(mktemp -d)
-mkdir "$out/home"
-trap 'rm -rf "$out"' EXIT
+mkdir "$out/home" "$out/tmp"
+trap 'for p in $(find "$out/tmp" -name slapd.pid); do kill "$(cat "$p")" 2>/dev/null; done; rm -rf "$out"' EXIT
 # Mono's LDAP client (Novell.Directory.Ldap) races with its own reader thread at every disconnect
 # (a NullReferenceException in Connection.shutdown, or a SIGABRT from aborting the exiting reader),
 # the more so the busier the process: these namespaces run in a process of their own, unless the
@@ -26,7 +28,7 @@ run() { # run ASSEMBLY NAME [xunit args]
   shift 2
   results+=("$xml")
   set +e
-  HOME="$out/home" timeout -k 10 1200 xvfb-run -a mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
+  HOME="$out/home" TMPDIR="$out/tmp" timeout -k 10 1200 xvfb-run -a mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
   rc=$?
   set -e
   # xunit.console exits 1 when a test failed; anything else but 0 is a crash or the time-out.
