@@ -77,7 +77,7 @@ Partial Module ZenmeTroAPI
             checkEmailInput.timings = If(checkEmailInput.timings, New API_internal_timings)
 
             ' The timed steps of the check, each run by spCheck.Time.
-            Dim syncData As New SyncData With {.Extractors = Settings.Extractors}
+            Dim syncData As New SyncData With {.Extractors = Settings.Extractors, .Options = Settings.AttachmentOptions, .LowercaseRegex = Settings.LowercaseRegexMatches, .SashimiHost = Settings.SashimiHost}
             Dim setEmailData As Action = Sub()
                                              Try
                                                  initialEmail = New ElveNix.EmailParser(syncData).Parse(parsedEmail)

@@ -343,7 +343,7 @@ Partial Public Module ZenmeTroAPI
 
 
 			<JsonProperty("attachment_options")>
-			Public Property AttachmentOptions As AttachmentOptions
+			Public Property AttachmentOptions As ElveNix.IO.AttachmentOptions
 
 			<JsonProperty("autocomp_range")>
 			Public Property AutoCompleteRange As Integer
@@ -444,7 +444,7 @@ Partial Public Module ZenmeTroAPI
 				StatusPollerThresholdBaseSize = 1000
 				StatusPollerThresholdRatio = 150
 				HasAttachmentContentScanning = False
-				Me.AttachmentOptions = New AttachmentOptions With {
+				Me.AttachmentOptions = New ElveNix.IO.AttachmentOptions With {
 					.MaxFileSize = 100000000,
 					.MaxSubFiles = 100,
 					.MaxSubfileTextSize = 1,

@@ -111,6 +111,12 @@ Partial Public Module ZenmeTroAPI
             <JsonProperty("ribbon_item_delete_method")>
             <JsonConverter(GetType(Newtonsoft.Json.Converters.StringEnumConverter))>
             Public Property RibbonItemDeleteMethod As Emails.Status.DeleteMethod
+            ''' <summary>
+            ''' The Sashimi service the foundation's html_tag and sashimi extractors call, under the
+            ''' key SyncData reads it by.
+            ''' </summary>
+            <JsonProperty("SashimiHost")>
+            Public Property SashimiHost() As String
             <JsonProperty("search_days")>
             Public Property SearchDays() As Integer
             <JsonProperty("search_interval")>

@@ -79,6 +79,8 @@ namespace ServiceStandIn
             answer["has_finished_initial_syncing"] = user.FinishedInitialSyncing;
             // The user is onboarded at their first check-in.
             answer["onboarding_start_date"] = user.Onboarded ?? (user.Onboarded = DateTime.Now);
+            // The Sashimi service is this same stand-in, unless the tenant's settings name another.
+            answer["SashimiHost"] = answer["SashimiHost"] ?? _listener.Prefixes.First();
             // Mail older than the cached months and days is out of reach of the sync; with no
             // cache window the tenant's sync period applies.
             DateTime localTime = (DateTime?)request["local_time"] ?? DateTime.Now;
