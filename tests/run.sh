@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the solution, then runs every test assembly under Mono (inside xvfb-run) with xunit's
+# Builds the solution, then runs every test assembly under Mono (inside one xvfb-run) with xunit's
 # console runner and prints the closing line "N passed, N failed, N skipped".
 # Extra arguments go to xunit.console (for example: -namespace Zenbetra.Tests.DB).
 # Each assembly runs in a mono process of its own without an app domain (-noappdomain): unloading a
@@ -9,6 +9,9 @@
 # TMPDIR of its own for the stand-ins' folders, whose slapd is stopped at the end if a test run that
 # crashed left it running.
 set -euo pipefail
+# One X server for the whole run, on a display number picked at random: an Xvfb that another
+# xvfb-run is still stopping takes the socket of a new one on its display number along with it.
+[ -n "${TESTS_IN_XVFB:-}" ] || TESTS_IN_XVFB=1 exec xvfb-run -a -n $((100 + RANDOM % 900)) bash "$0" "$@"
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build ZenmeTro.sln -nologo -clp:ErrorsOnly
@@ -28,7 +31,7 @@ run() { # run ASSEMBLY NAME [xunit args]
   shift 2
   results+=("$xml")
   set +e
-  HOME="$out/home" TMPDIR="$out/tmp" timeout -k 10 1200 xvfb-run -a mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
+  HOME="$out/home" TMPDIR="$out/tmp" timeout -k 10 1200 mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
   rc=$?
   set -e
   # xunit.console exits 1 when a test failed; anything else but 0 is a crash or the time-out.
