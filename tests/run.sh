@@ -9,9 +9,10 @@
 # TMPDIR of its own for the stand-ins' folders, whose slapd is stopped at the end if a test run that
 # crashed left it running.
 set -euo pipefail
-# One X server for the whole run, on a display number picked at random: an Xvfb that another
-# xvfb-run is still stopping takes the socket of a new one on its display number along with it.
-[ -n "${TESTS_IN_XVFB:-}" ] || TESTS_IN_XVFB=1 exec xvfb-run -a -n $((100 + RANDOM % 900)) bash "$0" "$@"
+# One X server for the whole run, on a display number picked at random (an Xvfb that another
+# xvfb-run is still stopping takes the socket of a new one on its display number along with it),
+# which does not reset when its last client leaves (a client connecting during the reset fails).
+[ -n "${TESTS_IN_XVFB:-}" ] || TESTS_IN_XVFB=1 exec xvfb-run -a -n $((100 + RANDOM % 900)) -s "-screen 0 1280x1024x24 -noreset" bash "$0" "$@"
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build ZenmeTro.sln -nologo -clp:ErrorsOnly
