@@ -18,6 +18,11 @@ Public Class EmailStatusPollerTests
         poller.AddRangeToQueue(New Dictionary(Of String, String) From {{"entry-1", "unknown-email-1"}})
 
         poller.PollOnce()
+        ' The poller's own thread may take the item first; its callback then comes a moment later.
+        Dim deadline = DateTime.UtcNow.AddSeconds(30)
+        While _finished.Count = 0 AndAlso DateTime.UtcNow < deadline
+            System.Threading.Thread.Sleep(50)
+        End While
 
         Dim data = Assert.Single(_finished)
         Assert.Equal(EmailStatusType.NotFound, data("entry-1").Status)
