@@ -105,6 +105,16 @@ namespace Zenbetra.Tests.ElveNixParts
             Assert.Equal(FoundationCode.zero_bytes, data.FoundationCode);
         }
 
+        [Theory]
+        [InlineData(65001)]
+        [InlineData(1252)]
+        public void Text_is_read_in_its_encoding(int codePage)
+        {
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File("a.txt", Encoding.GetEncoding(codePage).GetBytes("café au lait")));
+
+            Assert.Equal("café au lait", data.PlainText.Trim());
+        }
+
         public static TheoryData<string, byte[], string, string> Ooxml => new TheoryData<string, byte[], string, string>
         {
             { "a.docx", Make.Ooxml("word/document.xml", ("word/document.xml",

@@ -85,21 +85,21 @@ namespace ElveNix.Extraction.Extractors {
                     // Expect an additional byte in the 80..bf range
                     if (i == bytes.Length)
                         return false;
-                    if (c < 194 || bytes[i++] > 191)
+                    if (c < 194 || (bytes[i++] & 0xC0) != 0x80)
                         return false;
                 } else if (c < 240) {
                     // Expect two additional bytes in the 80..bf range
                     if (i + 1 >= bytes.Length)
                         return false;
                     byte c2 = bytes[i++];
-                    if (c2 > 191 || c == 224 && c2 < 160 || c == 237 && 160 <= c2 || bytes[i++] > 191)
+                    if ((c2 & 0xC0) != 0x80 || c == 224 && c2 < 160 || c == 237 && 160 <= c2 || (bytes[i++] & 0xC0) != 0x80)
                         return false;
                 } else {
                     // Expect three additional bytes in the 80..bf range
                     if (i + 2 >= bytes.Length)
                         return false;
                     byte c2 = bytes[i++];
-                    if (c2 > 191 || (c << 28) + (c2 - 144) >> 30 != 0 || bytes[i++] > 191 || bytes[i++] > 191)
+                    if ((c2 & 0xC0) != 0x80 || (c << 28) + (c2 - 144) >> 30 != 0 || (bytes[i++] & 0xC0) != 0x80 || (bytes[i++] & 0xC0) != 0x80)
                         return false;
                 }
             }
