@@ -56,6 +56,9 @@ namespace ServiceStandIn
                     case "GET /scribe/v1/emails/status": answer = EmailStatus(query.GetValues("email_id") ?? new string[0]); break;
                     case "POST /scribe/v1/emails/feedback": answer = Feedback(request, ref status); break;
                     case "POST /telemetry/v1/addin_log": answer = AddinLog(request); break;
+                    case "POST /telemetry/v1/metrics": answer = Metrics(username, request); break;
+                    case "POST /api_external/get_ad_sync": answer = AdSync(username); break;
+                    case "POST /api_external/update_ad_groups": answer = UpdateAdGroups(username, request); break;
                     default: return;
                 }
                 Store.Save();
@@ -330,6 +333,64 @@ namespace ServiceStandIn
             request["received"] = DateTime.Now;
             Store.AppendLog("addin_log.jsonl", Json(request));
             return new JObject();
+        }
+
+        /// <summary>Keeps each metric tree the user posts; their number is the user's metric count.</summary>
+        private JObject Metrics(string username, JObject request)
+        {
+            request["received"] = DateTime.Now;
+            Store.User(username).Metrics.Add(request);
+            return new JObject();
+        }
+
+        /// <summary>
+        /// The directory groups stored for the user's domain: those known by address in ad_groups,
+        /// those known by a wildcard name in ad_groups_by_name, each with the members that its last
+        /// update added and removed.
+        /// </summary>
+        private JObject AdSync(string username)
+        {
+            var groups = Store.State.AdGroups.TryGetValue(Store.Domain(username), out var stored) ? stored : new List<JObject>();
+            Func<JObject, JObject> entry = g => new JObject
+            {
+                ["group_id"] = g["group_id"],
+                ["ad_address"] = (string)g["wildcard_name"] ?? g["ad_address"],
+                ["last_updated"] = g["last_updated"],
+                ["additions"] = g["additions"],
+                ["deletions"] = g["deletions"],
+            };
+            return new JObject
+            {
+                ["synccode"] = 0,
+                ["ad_groups"] = new JArray(groups.Where(g => (string)g["wildcard_name"] == null).Select(entry)),
+                ["ad_groups_by_name"] = new JArray(groups.Where(g => (string)g["wildcard_name"] != null).Select(entry)),
+            };
+        }
+
+        /// <summary>
+        /// Stores the groups the client read from the directory for the user's domain, by group id
+        /// (a new group gets the next id), with the members added and removed since the last update.
+        /// </summary>
+        private JObject UpdateAdGroups(string username, JObject request)
+        {
+            string domain = Store.Domain(username);
+            if (!Store.State.AdGroups.TryGetValue(domain, out var groups))
+                Store.State.AdGroups[domain] = groups = new List<JObject>();
+            foreach (JObject update in request["ad_updates"] ?? new JArray())
+            {
+                var old = groups.FirstOrDefault(g => (int)g["group_id"] == ((int?)update["group_id"] ?? 0));
+                var before = old?["emails"].Select(e => (string)e["email_address"]).ToList() ?? new List<string>();
+                var after = (update["emails"] ?? new JArray()).Select(e => (string)e["email_address"]).ToList();
+                var group = (JObject)update.DeepClone();
+                group["group_id"] = old?["group_id"] ?? groups.Select(g => (int)g["group_id"]).DefaultIfEmpty(0).Max() + 1;
+                group["last_updated"] = request["last_updated"] ?? DateTime.Now;
+                group["additions"] = new JArray(after.Except(before, StringComparer.OrdinalIgnoreCase));
+                group["deletions"] = new JArray(before.Except(after, StringComparer.OrdinalIgnoreCase));
+                if (old != null)
+                    groups.Remove(old);
+                groups.Add(group);
+            }
+            return new JObject { ["synccode"] = 0 };
         }
     }
 }

@@ -23,6 +23,7 @@ namespace ServiceStandIn
         public Dictionary<string, JObject> Responses = new Dictionary<string, JObject>();
         public Dictionary<string, List<string>> AllowLists = new Dictionary<string, List<string>>();
         public List<string> YesAndAdd = new List<string>();
+        public List<JObject> Metrics = new List<JObject>();
     }
 
     class StoredEmail
@@ -42,6 +43,7 @@ namespace ServiceStandIn
         public Dictionary<string, StoredEmail> Emails = new Dictionary<string, StoredEmail>();
         public int EmailCount;
         public int LogCount;
+        public Dictionary<string, List<JObject>> AdGroups = new Dictionary<string, List<JObject>>();
     }
 
     class Store

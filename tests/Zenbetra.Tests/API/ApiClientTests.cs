@@ -13,6 +13,8 @@ using Xunit;
 using Zenbetra.API;
 using Zenbetra.API.Model.ApiExternal.CheckEmail;
 using Zenbetra.API.Model.ApiExternal.CheckEmailUserResponse;
+using Zenbetra.API.Model.ApiExternal.GetAdSync;
+using Zenbetra.API.Model.ApiExternal.UpdateAdGroups;
 using Zenbetra.API.Model.ApiExternal.GetLastSync;
 using Zenbetra.API.Model.ApiExternal.SyncDownRules;
 using Zenbetra.API.Model.ApiExternal.SyncProgress;
@@ -20,6 +22,7 @@ using Zenbetra.API.Model.Core.V1.SyncedUserCheckin;
 using Zenbetra.API.Model.Core.V1.UpdateEmail;
 using Zenbetra.API.Model.Scribe.V1.Emails.Feedback;
 using Zenbetra.API.Model.Scribe.V1.Emails.Status;
+using Zenbetra.API.Model.Telemetry.V1;
 using Zenbetra.API.Model.Telemetry.V1.Metrics;
 
 namespace Zenbetra.Tests.API
@@ -227,6 +230,62 @@ namespace Zenbetra.Tests.API
 
             metric.Add("nested", new { depth = 2 });
             await Assert.ThrowsAsync<JsonException>(() => Client(user).PostToAddinLogAsync(metric));
+        }
+
+        private class CheckMetrics : RootMetricModel
+        {
+            [JsonProperty("checks")]
+            public Dictionary<string, int> Checks { get; set; }
+        }
+
+        [Fact]
+        public async Task Metrics_AreKeptPerUser()
+        {
+            string user = NewUser();
+            var client = Client(user);
+            Assert.True((await client.PostMetricsAsync(new CheckMetrics { Checks = new Dictionary<string, int> { ["sent"] = 2 } })).IsSuccessful);
+            Assert.True((await client.PostMetricsAsync(new CheckMetrics { Checks = new Dictionary<string, int> { ["sent"] = 5 } })).IsSuccessful);
+
+            var state = JObject.Parse(File.ReadAllText(Path.Combine(StandInService.DataFolder, "state.json")));
+            var metrics = state["Users"][user]["Metrics"];
+            Assert.Equal(new[] { 2, 5 }, metrics.Select(m => (int)m["checks"]["sent"]));
+        }
+
+        private static GroupsToUpdate Members(string user, string group, params string[] members) => new GroupsToUpdate
+        {
+            ApiToken = Token, Username = user, ServerName = "dc1",
+            Updates = { new GroupMember { Address = group, Emails = members.Select(m => new Address { EmailAddress = m }).ToList() } },
+        };
+
+        [Fact]
+        public void UpdateADGroups_StoresMembershipChanges()
+        {
+            string domain = $"d{Guid.NewGuid():N}.example", user = "admin@" + domain;
+            var client = Client(user);
+            Assert.True(client.UpdateADGroups(Members(user, "sales@" + domain, "a@" + domain, "b@" + domain)).IsSuccessful);
+            Func<Group> stored = () => new Response<GroupsToSync>(client.GetADSync(new RequestAdGroups { ApiToken = Token, Username = user })).DeserialisedResponse.GroupsByEmail.Single();
+            int id = stored().Id;
+
+            var update = Members(user, "sales@" + domain, "b@" + domain, "c@" + domain);
+            update.Updates[0].Id = id;
+            Assert.True(client.UpdateADGroups(update).IsSuccessful);
+
+            var group = stored();
+            Assert.Equal(id, group.Id);
+            Assert.Equal(new[] { "c@" + domain }, group.Additions);
+            Assert.Equal(new[] { "a@" + domain }, group.Deletions);
+        }
+
+        [Fact]
+        public void GetADSync_AnswersTheGroupsOfTheUsersDomain()
+        {
+            string user = $"a@d{Guid.NewGuid():N}.example", other = $"a@d{Guid.NewGuid():N}.example";
+            Client(user).UpdateADGroups(Members(user, "team@corp.example", "b@corp.example"));
+
+            var own = JObject.Parse(Client(user).GetADSync(new RequestAdGroups { ApiToken = Token, Username = user }).RawResponse);
+            var others = JObject.Parse(Client(other).GetADSync(new RequestAdGroups { ApiToken = Token, Username = other }).RawResponse);
+            Assert.Equal(new[] { "team@corp.example" }, own["ad_groups"].Select(g => (string)g["ad_address"]));
+            Assert.Empty(others["ad_groups"]);
         }
     }
 }
