@@ -9,7 +9,7 @@ namespace Zenbetra.Outlook.WPF.Views
 	public partial class Overview
 	{
 		/// <summary>
-		/// The text blocks are filled by name from outside this class; nothing is set here.
+		/// The text blocks are bound to the support data of the form's view-model.
 		/// </summary>
 		public Overview() => InitializeComponent();
 	}

@@ -1,12 +1,18 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Resources;
+using System.Text;
 using Xunit;
 using Zenbetra.Outlook.WPF.Models;
 using Zenbetra.Outlook.WPF.ViewModels;
 
 namespace Zenbetra.Tests.WPF
 {
-    // The support form's model and view-models; its windows need WPF and are not run here.
+    // The support form's model and view-models; its windows need WPF and are not run here, only
+    // their compiled XAML is read.
     public class SupportFormTests
     {
         private class RecordingReport : ISubmitReport, IConnectionTest
@@ -117,6 +123,31 @@ namespace Zenbetra.Tests.WPF
 
             Assert.Equal(new[] { "message:Please make sure all the required information has been filled in.",
                                  "report:Outlook froze on send", "connection" }, callbacks.Calls);
+        }
+
+        /// <summary>The window and its views are compiled into the assembly and bind members their view-model has.</summary>
+        [Theory]
+        [InlineData("src/supportformui.baml", typeof(SupportFormVM), "CurrentViewModel")]
+        [InlineData("src/views/overview.baml", typeof(OverviewVM), "CurrentMain.SupportData.FoldersCount|CurrentMain.SupportData.EmailsCount|" +
+            "CurrentMain.SupportData.ZenbetraConnectionStatus|CurrentMain.SupportData.ExchangeConnectionStatus|CurrentMain.SupportData.InternetConnectionStatus|" +
+            "RunConnecttionTest|CurrentMain.ReportIssue")]
+        [InlineData("src/views/submitreportview.baml", typeof(SubmitReportVM), "CurrentMain.SupportData.IssueDate|CurrentMain.SupportData.IssueHour|" +
+            "CurrentMain.SupportData.IssueMinute|CurrentMain.SupportData.Description|SelectIssueOccurencyCommand|IsIssueReproducibleCommand|" +
+            "ReturnOverviewCommand|CurrentMain.SubmitReport")]
+        public void ViewsBindTheirViewModels(string baml, Type viewModel, string paths)
+        {
+            var assembly = typeof(SupportFormVM).Assembly;
+            var resources = new ResourceReader(assembly.GetManifestResourceStream(assembly.GetName().Name + ".g.resources"));
+            var entry = resources.Cast<DictionaryEntry>().Single(e => (string)e.Key == baml);
+            var bytes = new MemoryStream();
+            ((Stream)entry.Value).CopyTo(bytes);
+            var text = Encoding.ASCII.GetString(bytes.ToArray());
+
+            foreach (var path in paths.Split('|'))
+            {
+                Assert.Contains(path, text);
+                Assert.NotNull(path.Split('.').Aggregate(viewModel, (type, name) => type?.GetProperty(name)?.PropertyType));
+            }
         }
     }
 }
