@@ -114,14 +114,14 @@ namespace Mivoza.Pdf.Pcl
 			{
 				// Inline image data is binary and must be skipped by hand so its bytes are not
 				// read as operators.
-				this.logID.CleanWindow(base.workBuffer, 0, 0);
+				this.logID.ParseDictionary(base.workBuffer, 0, 0);
 
-				int currentByte = this.logID.BuildNode.ReadByte();
+				int currentByte = this.logID.Stream.ReadByte();
 				// A CR LF after the image operator counts as one separator, so both bytes are
 				// consumed.
-				if (currentByte == (char)13 && this.logID.BuildNode.Peek() == (char)10)
+				if (currentByte == (char)13 && this.logID.Stream.Peek() == (char)10)
 				{
-					currentByte = this.logID.BuildNode.ReadByte();
+					currentByte = this.logID.Stream.ReadByte();
 				}
 
 				int previousByte = 0;
@@ -129,10 +129,10 @@ namespace Mivoza.Pdf.Pcl
 				{
 					if (currentByte == (char)69)
 					{
-						currentByte = this.logID.BuildNode.ReadByte();
+						currentByte = this.logID.Stream.ReadByte();
 						// Only an EI followed by the byte accepted by DisconnectDockingPane is
 						// taken as the end marker; an E without it keeps scanning.
-						if (currentByte == (char)73 && VectorFactory.DisconnectDockingPane(this.logID.BuildNode.Peek()))
+						if (currentByte == (char)73 && VectorFactory.DisconnectDockingPane(this.logID.Stream.Peek()))
 						{
 							// EI preceded by the same kind of byte or by 62 ends the image and the
 							// scan returns to normal parsing.
@@ -148,7 +148,7 @@ namespace Mivoza.Pdf.Pcl
 					}
 
 					previousByte = currentByte;
-					currentByte = this.logID.BuildNode.ReadByte();
+					currentByte = this.logID.Stream.ReadByte();
 				}
 			}
 			else if (op == Graphics.Operators.PdfContentStreamOperatorType.BeginMarkedContentPropertyList && objectOperands.Count > 1)
@@ -228,7 +228,7 @@ namespace Mivoza.Pdf.Pcl
 
 					// The copy rereads the raw operator bytes from the source rather than
 					// re-serialising the parsed operands.
-					this.logID.BuildNode.Position = this.operatorStartIndex;
+					this.logID.Stream.Position = this.operatorStartIndex;
 
 					while (remainingLength > 0)
 					{
@@ -236,7 +236,7 @@ namespace Mivoza.Pdf.Pcl
 
 						// Read may return fewer bytes than asked; the loop subtracts the actual
 						// count.
-						count = this.logID.BuildNode.Read(this.copyBuffer, 0, count);
+						count = this.logID.Stream.Read(this.copyBuffer, 0, count);
 
 						this.outputStream.Write(this.copyBuffer, 0, count);
 

@@ -44,12 +44,16 @@ namespace Mivoza.Pdf.Spatial
         /// <returns></returns>
         internal static PdfMeasure OrderContext(PdfCosDictionary dictionary)
         {
-            // Only the GEO subtype is recognised; any other subtype gives null.
+            // The GEO and RL subtypes are recognised; any other subtype gives null.
             PdfMeasure result = null;
             var subtype = (dictionary[PdfNames.Subtype] as PdfCosName);
             if (subtype != null && subtype.Value == "/GEO")
             {
                 result = new PdfGeospatialMeasure(dictionary);
+            }
+            else if (subtype != null && subtype.Value == "/RL")
+            {
+                result = new PdfRectilinearMeasure(dictionary);
             }
             return result;
         }

@@ -46,6 +46,21 @@ namespace Mivoza.Pdf.Spatial
             // The given dictionary is used as it is, so later setters write straight into it and
             // the subtype already in it is left alone.
             cosMeasure = cosDictionary;
+
+            // The number format arrays are wrapped, so the format properties read what the file
+            // holds.
+            xFormat = ReadFormats(PdfNames.X);
+            yFormat = ReadFormats(PdfNames.Y);
+            distanceFormat = ReadFormats(PdfNames.D);
+            areaFormat = ReadFormats(PdfNames.A);
+            angleFormat = ReadFormats(PdfNames.T);
+            slopeFormat = ReadFormats(PdfNames.S);
+        }
+
+        private PdfNumberFormatCollection ReadFormats(PdfCosName key)
+        {
+            PdfCosArray cosArray = cosMeasure[key] as PdfCosArray;
+            return cosArray != null ? new PdfNumberFormatCollection(cosArray) : null;
         }
 
         //R
@@ -88,7 +103,7 @@ namespace Mivoza.Pdf.Spatial
                     throw new ArgumentNullException("X");
 
                 xFormat = value;
-                cosMeasure[PdfNames.X] = xFormat.DisableActivator;
+                cosMeasure[PdfNames.X] = xFormat.CosArray;
             }
         }
 
@@ -107,7 +122,7 @@ namespace Mivoza.Pdf.Spatial
                 // Unlike X, a null Y format clears the entry instead of throwing.
                 yFormat = value;
                 if (yFormat != null)
-                    cosMeasure[PdfNames.Y] = yFormat.DisableActivator;
+                    cosMeasure[PdfNames.Y] = yFormat.CosArray;
                 else
                     cosMeasure[PdfNames.Y] = null;
             }
@@ -132,7 +147,7 @@ namespace Mivoza.Pdf.Spatial
                     throw new ArgumentNullException("Distance");
 
                 distanceFormat = value;
-                cosMeasure[PdfNames.D] = distanceFormat.DisableActivator;
+                cosMeasure[PdfNames.D] = distanceFormat.CosArray;
             }
         }
 
@@ -153,7 +168,7 @@ namespace Mivoza.Pdf.Spatial
                     throw new ArgumentNullException("Area");
 
                 areaFormat = value;
-                cosMeasure[PdfNames.A] = areaFormat.DisableActivator;
+                cosMeasure[PdfNames.A] = areaFormat.CosArray;
             }
         }
 
@@ -173,7 +188,7 @@ namespace Mivoza.Pdf.Spatial
                 // A null angle format clears the T entry.
                 angleFormat = value;
                 if (angleFormat != null)
-                    cosMeasure[PdfNames.T] = angleFormat.DisableActivator;
+                    cosMeasure[PdfNames.T] = angleFormat.CosArray;
                 else
                     cosMeasure[PdfNames.T] = null;
             }
@@ -194,7 +209,7 @@ namespace Mivoza.Pdf.Spatial
                 // A null slope format clears the S entry.
                 slopeFormat = value;
                 if (slopeFormat != null)
-                    cosMeasure[PdfNames.S] = slopeFormat.DisableActivator;
+                    cosMeasure[PdfNames.S] = slopeFormat.CosArray;
                 else
                     cosMeasure[PdfNames.S] = null;
             }
@@ -215,7 +230,7 @@ namespace Mivoza.Pdf.Spatial
                 PdfCosArray cosArray = cosMeasure[PdfNames.O] as PdfCosArray;
                 if (cosArray != null)
                 {
-                    double[] values = cosArray.RegisterDialog();
+                    double[] values = cosArray.ReadArrayData();
                     // Only a two-value array is taken as a point; for example [100 50] gives x =
                     // 100, y = 50.
                     if (values.Length == 2)
