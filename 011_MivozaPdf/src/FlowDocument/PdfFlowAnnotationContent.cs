@@ -397,7 +397,7 @@ namespace Mivoza.Pdf.FlowDocument
 			}
 
 			// add annotation to page
-			PdfPage page = (graphics.QuoteOptions as PdfPage);
+			PdfPage page = (graphics.GraphicsContainer as PdfPage);
 
 			// annotation can only be added on page
 			if (page != null)

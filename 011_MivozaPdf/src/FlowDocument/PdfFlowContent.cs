@@ -78,6 +78,28 @@ namespace Mivoza.Pdf.FlowDocument
         }
 
         /// <summary>
+        /// Gets the height the content takes when laid out at the given width, outer margins included.
+        /// </summary>
+        /// <param name="width">The width available for the content.</param>
+        /// <returns>The content height.</returns>
+        public abstract double GetContentHeight(double width);
+
+        /// <summary>
+        /// Splits the content into the part that fits the given space (slot 0) and the rest for the
+        /// next area (slot 1). The base does not split: content that fits goes whole into slot 0,
+        /// otherwise whole into slot 1.
+        /// </summary>
+        internal virtual PdfFlowContent[] ListConnection(double availableWidth, double availableHeight)
+        {
+            PdfVisualRectangle[] bounds = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
+            double usedHeight = 0;
+
+            ProcessStub();
+            bool fits = AllocateMenuItem(0, 0, availableWidth, availableHeight, bounds, ref usedHeight) == 1;
+            return fits ? new PdfFlowContent[] { this, null } : new PdfFlowContent[] { null, this };
+        }
+
+        /// <summary>
         /// Items default to near alignment unless a derived type overrides this.
         /// </summary>
         internal virtual PdfGraphicAlign AcquireWorkspace()
