@@ -1,0 +1,134 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using Mivoza.Pdf;
+using Mivoza.Pdf.Content;
+using Mivoza.Pdf.FlowDocument;
+using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Graphics.FormattedContent;
+using Mivoza.Pdf.Spatial;
+using Xunit;
+
+namespace Zenbetra.Tests.Pdf
+{
+    /// <summary>
+    /// Mivoza.Pdf stage 2c: a flow document laid out over pages, Bates numbers stamped on an existing
+    /// PDF, a rectilinear measure with number formats; each saved PDF is opened again by the library
+    /// and read by ghostscript.
+    /// </summary>
+    public class PdfFlowDocumentTests
+    {
+        private static PdfFixedDocument SaveAndOpen(PdfDocument document, out string ghostscriptText)
+        {
+            var saved = new MemoryStream();
+            document.Save(saved);
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".pdf");
+            File.WriteAllBytes(file, saved.ToArray());
+            try
+            {
+                var gs = Process.Start(new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- \"" + file + "\"")
+                    { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
+                ghostscriptText = gs.StandardOutput.ReadToEnd();
+                string errors = gs.StandardError.ReadToEnd();
+                gs.WaitForExit();
+                Assert.True(gs.ExitCode == 0 && errors == "", errors);
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+            return new PdfFixedDocument(new MemoryStream(saved.ToArray()));
+        }
+
+        private static string Text(PdfPage page)
+        {
+            return new PdfContentExtractor(page).ExtractText();
+        }
+
+        /// <summary>A 2 x 1 PNG: a red and a blue pixel.</summary>
+        private static MemoryStream Png()
+        {
+            var png = new MemoryStream();
+            using (var bitmap = new System.Drawing.Bitmap(2, 1))
+            {
+                bitmap.SetPixel(0, 0, System.Drawing.Color.Red);
+                bitmap.SetPixel(1, 0, System.Drawing.Color.Blue);
+                bitmap.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+            }
+            png.Position = 0;
+            return png;
+        }
+
+        [Fact]
+        public void FlowDocumentLaysOutHeadingParagraphsTableAndImageWithHeaderAndFooterOverPages()
+        {
+            var document = new PdfFlowDocument();
+            var header = new PdfFlowDocumentHeader { TopMargin = 20 };
+            header.Content.Add(new PdfFlowTextContent(new PdfFormattedContent("Running header")));
+            var footer = new PdfFlowDocumentFooter { BottomMargin = 20 };
+            footer.Content.Add(new PdfFlowTextContent(new PdfFormattedContent("Running footer")));
+            document.HeadersFooters.MainHeader = header;
+            document.HeadersFooters.MainFooter = footer;
+            string filler = string.Join(" ", Enumerable.Repeat("lorem ipsum dolor sit amet", 500));
+
+            document.AddContent(new PdfFlowHeadingContent(new PdfFormattedContent("Chapter one"), 1));
+            document.AddContent(new PdfFlowTextContent(new PdfFormattedContent("First paragraph.")));
+            document.AddContent(new PdfFlowTextContent(new PdfFormattedContent("Second paragraph " + filler + " second ends.")));
+            var table = new PdfFlowTableContent(3) { Border = new PdfPen(PdfRgbColor.Black, 1) };
+            table.Rows.AddRowWithCells("A1", "B1", new PdfPngImage(Png()));
+            var wide = new PdfFlowTableStringCell("AB2 wide") { ColSpan = 2 };
+            table.Rows.AddRowWithCells(wide, "C2");
+            document.AddContent(table);
+            PdfFixedDocument reopened = SaveAndOpen(document, out string ghostscriptText);
+
+            Assert.True(reopened.Pages.Count >= 2);
+            Assert.All(reopened.Pages.Cast<PdfPage>(), page => Assert.Contains("Running header", Text(page)));
+            Assert.All(reopened.Pages.Cast<PdfPage>(), page => Assert.Contains("Running footer", Text(page)));
+            string body = string.Concat(reopened.Pages.Cast<PdfPage>().Select(page => Text(page).Replace("Running header", "").Replace("Running footer", "")));
+            string[] inOrder = { "Chapter one", "First paragraph.", "Second paragraph lorem", "second ends.", "A1", "B1", "AB2 wide", "C2" };
+            int[] positions = inOrder.Select(text => body.IndexOf(text, StringComparison.Ordinal)).ToArray();
+            Assert.DoesNotContain(-1, positions);
+            Assert.Equal(positions.OrderBy(p => p), positions);
+            Assert.DoesNotContain("second ends.", Text(reopened.Pages[0]));
+            PdfVisualImage image = Assert.Single(new PdfContentExtractor(reopened.Pages[reopened.Pages.Count - 1]).ExtractImages(false).Cast<PdfVisualImage>());
+            Assert.Equal(2, image.Width);
+            foreach (string text in new[] { "Chapter one", "AB2 wide", "C2", "Running footer" })
+                Assert.Contains(text, ghostscriptText);
+        }
+
+        [Fact]
+        public void BatesNumbersStampedOnAnExistingPdfAreReadBack()
+        {
+            var existing = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Exhibit one", "Exhibit two", "Exhibit three" }, flate: true)));
+            var provider = new PdfBatesNumberProvider { Prefix = "ZT-", StartNumber = 41, NumberOfDigits = 5 };
+
+            PdfBatesNumber.WriteBatesNumber(existing, provider, new PdfBatesNumberAppearance { Location = new PdfPoint(400, 750) });
+            PdfFixedDocument reopened = SaveAndOpen(existing, out string ghostscriptText);
+
+            Assert.Equal(new[] { "ZT-00041", "ZT-00042", "ZT-00043" }, reopened.Pages.Cast<PdfPage>().Select(PdfBatesNumber.ReadBatesNumber));
+            Assert.Equal(new[] { "Exhibit two", "ZT-00042" }, Text(reopened.Pages[1]).Split('\n').Select(line => line.Trim()));
+            Assert.Contains("ZT-00043", ghostscriptText);
+        }
+
+        [Fact]
+        public void MeasureWithNumberFormatsOnAPageIsReadBack()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add();
+            var feet = new PdfNumberFormat { MeasureUnit = "ft", ConversionFactor = 10, Precision = 100 };
+            var inches = new PdfNumberFormat { MeasureUnit = "in", ConversionFactor = 12, Denominator = 8, FractionDisplay = PdfFractionDisplay.Fraction, ReduceFraction = true, DisplayMeasureUnitAsPrefix = true };
+            var measure = new PdfRectilinearMeasure { ScaleRatio = "1 in = 10 ft", X = new PdfNumberFormatCollection { feet, inches }, Distance = new PdfNumberFormatCollection { feet } };
+            document.Pages[0].Viewports = new PdfViewportCollection { new PdfViewport { Name = "Plan", Bounds = new PdfStandardRectangle(0, 0, 612, 792), Measure = measure } };
+
+            PdfFixedDocument reopened = SaveAndOpen(document, out _);
+
+            var read = Assert.IsType<PdfRectilinearMeasure>(Assert.Single(reopened.Pages[0].Viewports).Measure);
+            Assert.Equal("1 in = 10 ft", read.ScaleRatio);
+            Assert.Equal(new[] { "ft 10 100 Decimal False False", "in 12 8 Fraction True True" },
+                read.X.Select(f => $"{f.MeasureUnit} {f.ConversionFactor} {f.Denominator} {f.FractionDisplay} {f.ReduceFraction} {f.DisplayMeasureUnitAsPrefix}"));
+            Assert.Equal("ft", Assert.Single(read.Distance).MeasureUnit);
+            Assert.Null(read.Area);
+        }
+    }
+}
