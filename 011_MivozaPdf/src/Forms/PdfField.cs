@@ -495,6 +495,30 @@ public class PdfField
             }
         }
         /// <summary>
+        /// A field that is its own widget is split before widgets are added or removed: the widget
+        /// keys move to a new kid under /Kids, which the first widget and its /Annots slot take.
+        /// </summary>
+        internal void PrintMethod()
+        {
+            if(_Dictionary[PdfNames.Kids] == null && _Dictionary.JoinSymbol("/Subtype", "") == "/Widget")
+            {
+                PdfCosDictionary widgetDictionary = BuilderConverter.ShowTemplate(_Dictionary);
+                if(_Widgets.Count > 0 && _Widgets[0].CosDict == _Dictionary)
+                {
+                    if(_Widgets[0].Page != null)
+                    {
+                        PdfCosArray pageAnnotations = _Widgets[0].Page.ContentStreamContainer[PdfNames.Annots] as PdfCosArray;
+                        int widgetIndex = pageAnnotations != null ? pageAnnotations.IndexOf(_Dictionary) : -1;
+                        if(widgetIndex != -1)
+                        {
+                            pageAnnotations[widgetIndex] = widgetDictionary;
+                        }
+                    }
+                    _Widgets[0].CosDict = widgetDictionary;
+                }
+            }
+        }
+        /// <summary>
         /// Widget class follows _Type, so Type must be set before InitializeField runs. A type not
         /// listed here returns null.
         /// </summary>

@@ -112,8 +112,8 @@ namespace Mivoza.Pdf.Forms
             // new field itself is not stored.
             if (this[newItem.Name] != null)
             {
-                newItem.InitializeField();
-                this[newItem.Name].InitializeField();
+                newItem.PrintMethod();
+                this[newItem.Name].PrintMethod();
 
                 for (int i = 0; i < newItem.Widgets.Count; i++)
                 {
@@ -133,8 +133,8 @@ namespace Mivoza.Pdf.Forms
 
                 if (documentField != null)
                 {
-                    newItem.InitializeField();
-                    documentField.InitializeField();
+                    newItem.PrintMethod();
+                    documentField.PrintMethod();
 
                     for (int i = 0; i < newItem.Widgets.Count; i++)
                     {

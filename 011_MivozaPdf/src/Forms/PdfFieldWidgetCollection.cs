@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Forms
                 // A widget that shares the field's own dictionary is not added to Kids.
                 if (newItem.CosDict != field.FieldDictionary)
                 {
-                    field.InitializeField();
+                    field.PrintMethod();
 
                     PdfCosArray kids = field.FieldDictionary[PdfNames.Kids] as PdfCosArray;
 
@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Forms
         {
             PdfFieldWidget item = Items[index];
             // Runs before Field is cleared, while the reference still points at the owning field.
-            item.Field.InitializeField();
+            item.Field.PrintMethod();
             item.Field = null;
 
             PdfCosArray kids = field.FieldDictionary[PdfNames.Kids] as PdfCosArray;

@@ -127,8 +127,8 @@ namespace Mivoza.Pdf.Forms
 			if (this._fieldCollection[fullName] != null)
 			{
 				parent = _fieldCollection[fullName];
-				parent.InitializeField();
-				field.InitializeField();
+				parent.PrintMethod();
+				field.PrintMethod();
 
 				// merge fields
 				for (int i = 0; i < field.Widgets.Count; i++)

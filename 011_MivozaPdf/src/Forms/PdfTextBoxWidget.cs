@@ -51,11 +51,12 @@ namespace Mivoza.Pdf.Forms
 
         /// <summary>
         /// Rebuilds the normal appearance stream: border, comb dividers, font resources, DA string,
-        /// then the text inside a /Tx BMC ... EMC block.
+        /// then the text inside a /Tx BMC ... EMC block. A widget not yet in a text box field gets
+        /// its appearance once it is in one.
         /// </summary>
         internal override void CreateAppearance()
         {
-            if (Rectangle.IsEmpty)
+            if (Rectangle.IsEmpty || ChangeToolbar == null)
             {
                 return;
             }
