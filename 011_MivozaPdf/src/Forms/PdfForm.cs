@@ -485,9 +485,10 @@ namespace Mivoza.Pdf.Forms
 						name = "." + name;
 					}
 
-					if (parentNode.Attributes[xfdfOriginalName] != null && parentNode.Attributes[xfdfOriginalName] != "")
+					string originalName;
+					if (parentNode.Attributes.TryGetValue(xfdfOriginalName, out originalName) && originalName != "")
 					{
-						name = parentNode.Attributes[xfdfOriginalName] + name;
+						name = originalName + name;
 					}
 					else
 					{
@@ -546,7 +547,10 @@ namespace Mivoza.Pdf.Forms
 
 		private void WriteToFdf(Stream stream, string pdfFileName)
 		{
-			LineConverter writer = new LineConverter(0, stream, new ViewList(), false);
+			// A save context other than 0 (a new object's own context), so the catalog is numbered
+			// and written; the offsets array holds object 1.
+			LineConverter writer = new LineConverter(1, stream, new ViewList(), false);
+			writer.SelectProcess(1L);
 			// The header, the object and the trailer are written straight to the stream; the
 			// catalog is object 1, which the trailer's Root 1 0 R points to.
 			TextFileStack.BuildNode(stream, "%FDF-1.2\n");
@@ -566,6 +570,7 @@ namespace Mivoza.Pdf.Forms
 			fdfDocument[PdfNames.ID] = fileId;
 			PdfCosArray fields = new PdfCosArray();
 			fdfDocument[PdfNames.Fields] = fields;
+			container[PdfNames.FDF] = fdfDocument;
 
 			PdfCosArray docFields = _acroFormDictionary[PdfNames.Fields] as PdfCosArray;
 

@@ -66,7 +66,8 @@ namespace Mivoza.Pdf.Core.Xml
         }
 
         /// <summary>
-        /// Reads the document; element names keep their prefixes, text goes to Content.
+        /// Reads the document; element names keep their prefixes, text goes to Content and, as a
+        /// text node, to the element's children.
         /// </summary>
         internal void Load(Stream stream)
         {
@@ -129,6 +130,12 @@ namespace Mivoza.Pdf.Core.Xml
                     else if ((reader.NodeType == System.Xml.XmlNodeType.Text || reader.NodeType == System.Xml.XmlNodeType.CDATA) && current != null)
                     {
                         current.Content = current.Content + reader.Value;
+                        XmlNode text = new XmlNode(names.GetName("#text"));
+                        text.Type = XmlNodeType.Text;
+                        text.Document = this;
+                        text.Content = reader.Value;
+                        text.ParentNode = current;
+                        current.ChildNodes.Add(text);
                     }
                 }
             }

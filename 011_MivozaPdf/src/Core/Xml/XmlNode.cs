@@ -3,8 +3,8 @@ using System.Collections.Generic;
 namespace Mivoza.Pdf.Core.Xml
 {
     /// <summary>
-    /// Element of the small XML tree used for XMP metadata and XFDF: name, attributes (null when
-    /// none), child elements and text content.
+    /// Node of the small XML tree used for XMP metadata, XFDF and SVG: name, attributes (empty
+    /// when none), child elements and text nodes, and text content.
     /// </summary>
     internal class XmlNode
     {
@@ -13,17 +13,16 @@ namespace Mivoza.Pdf.Core.Xml
         internal XmlNode(XmlName name)
         {
             this.Name = name;
+            this.Attributes = new Dictionary<XmlName, string>();
         }
 
         internal XmlName Name { get; private set; }
 
         /// <summary>
-        /// Gets the node type; nodes of the tree are elements.
+        /// Gets the node type: an element, or a text node holding a piece of its parent element's
+        /// text.
         /// </summary>
-        internal XmlNodeType Type
-        {
-            get { return XmlNodeType.Element; }
-        }
+        internal XmlNodeType Type { get; set; }
 
         /// <summary>
         /// The document the element was read from; null for elements built in code.
@@ -153,9 +152,13 @@ namespace Mivoza.Pdf.Core.Xml
                 writer.WriteString(this.Content);
             }
 
+            // Text nodes are written with the element's Content above.
             foreach (XmlNode node in this.childNodes)
             {
-                node.Save(writer);
+                if (node.Type == XmlNodeType.Element)
+                {
+                    node.Save(writer);
+                }
             }
 
             writer.WriteEndElement();
