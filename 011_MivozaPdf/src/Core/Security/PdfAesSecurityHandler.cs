@@ -2,6 +2,7 @@ using System;
 using System.Security.Cryptography;
 using System.Text;
 
+using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Pcl;
 
 namespace Mivoza.Pdf.Core.Security
@@ -14,6 +15,9 @@ namespace Mivoza.Pdf.Core.Security
         private static readonly byte[] aesSalt = new byte[] { 0x73, 0x41, 0x6C, 0x54 };
 
         private byte[] fileKey;
+        private byte[] encryptedUserFileKey;
+        private byte[] encryptedOwnerFileKey;
+        private byte[] encryptedPermissions;
 
         /// <summary>
         /// Gets or sets whether the password is validated as in revision 6 (ISO 32000-2).
@@ -63,6 +67,134 @@ namespace Mivoza.Pdf.Core.Security
                 byte[] encryptedKey = userPasswordMatched ? ue : oe;
                 this.fileKey = aes.CreateDecryptor().TransformFinalBlock(encryptedKey, 0, 32);
             }
+        }
+
+        /// <summary>
+        /// Computes the keys before a file is written: for 256 bit keys those of revision 6
+        /// (ISO 32000-2): a random file key, /U and /UE from the user password (algorithm 8), /O
+        /// and /OE from the owner password (algorithm 9), /Perms (algorithm 10).
+        /// </summary>
+        internal override void EditSelection(byte[] ownerEntry)
+        {
+            if (this.KeySize != 256)
+            {
+                base.EditSelection(ownerEntry);
+                return;
+            }
+
+            RandomNumberGenerator random = RandomNumberGenerator.Create();
+            this.fileKey = new byte[32];
+            random.GetBytes(this.fileKey);
+            // Validation and key salts of the user, then of the owner password.
+            byte[] salts = new byte[32];
+            random.GetBytes(salts);
+
+            this.userKey = this.ComputePasswordEntry(this.UserPassword, salts, 0, null, out this.encryptedUserFileKey);
+            this.ownerKey = this.ComputePasswordEntry(this.OwnerPassword, salts, 16, this.userKey, out this.encryptedOwnerFileKey);
+
+            // Permissions (low byte first), four 0xFF bytes, T or F for EncryptMetadata, "adb" and
+            // four random bytes, encrypted with the file key.
+            byte[] permissions = new byte[16];
+            random.GetBytes(permissions);
+            long flags = this.ListImage;
+            for (int i = 0; i < 4; i++)
+            {
+                permissions[i] = (byte)(flags >> (8 * i));
+                permissions[i + 4] = 0xFF;
+            }
+            permissions[8] = (byte)(this.EncryptMetadata ? 'T' : 'F');
+            permissions[9] = (byte)'a';
+            permissions[10] = (byte)'d';
+            permissions[11] = (byte)'b';
+
+            using (Aes aes = Aes.Create())
+            {
+                aes.Mode = CipherMode.ECB;
+                aes.Padding = PaddingMode.None;
+                aes.Key = this.fileKey;
+                this.encryptedPermissions = aes.CreateEncryptor().TransformFinalBlock(permissions, 0, 16);
+            }
+        }
+
+        /// <summary>
+        /// Algorithms 8 and 9: the 48 byte /U or /O entry (hash of the password and the validation
+        /// salt, then the validation and key salts) and, in encryptedFileKey, the file key
+        /// encrypted with the hash of the password and the key salt. The owner's hashes take the
+        /// /U entry too.
+        /// </summary>
+        private byte[] ComputePasswordEntry(string password, byte[] salts, int saltOffset, byte[] u, out byte[] encryptedFileKey)
+        {
+            byte[] passwordBytes = Encoding.UTF8.GetBytes(AssemblyOptions.ShowTemplate(password ?? ""));
+            if (passwordBytes.Length > 127)
+            {
+                Array.Resize(ref passwordBytes, 127);
+            }
+
+            byte[] entry = new byte[48];
+            Array.Copy(this.ComputePasswordHash(passwordBytes, salts, saltOffset, u), 0, entry, 0, 32);
+            Array.Copy(salts, saltOffset, entry, 32, 16);
+
+            using (Aes aes = Aes.Create())
+            {
+                aes.Mode = CipherMode.CBC;
+                aes.Padding = PaddingMode.None;
+                aes.Key = this.ComputePasswordHash(passwordBytes, salts, saltOffset + 8, u);
+                aes.IV = new byte[16];
+                encryptedFileKey = aes.CreateEncryptor().TransformFinalBlock(this.fileKey, 0, 32);
+            }
+
+            return entry;
+        }
+
+        /// <summary>
+        /// Algorithm 2.B over the SHA-256 hash of the password, the 8 byte salt and the /U entry.
+        /// </summary>
+        private byte[] ComputePasswordHash(byte[] passwordBytes, byte[] salts, int saltOffset, byte[] u)
+        {
+            byte[] input = new byte[passwordBytes.Length + 8 + (u != null ? 48 : 0)];
+            Array.Copy(passwordBytes, 0, input, 0, passwordBytes.Length);
+            Array.Copy(salts, saltOffset, input, passwordBytes.Length, 8);
+            if (u != null)
+            {
+                Array.Copy(u, 0, input, passwordBytes.Length + 8, 48);
+            }
+
+            return this.ComputeStrongHash(passwordBytes, new XmlFileSettings().DisposeLine(input), u);
+        }
+
+        /// <summary>
+        /// The encryption dictionary with the AES crypt filter: algorithm 4 revision 4 (AESV2) for
+        /// 128 bit keys, algorithm 5 revision 6 (AESV3, with /UE /OE /Perms) for 256 bit keys.
+        /// </summary>
+        internal override PdfCosDictionaryContainer FormatClient()
+        {
+            PdfCosDictionaryContainer encryptionDictionary = base.FormatClient();
+            bool revision6 = this.KeySize == 256;
+            encryptionDictionary[PdfNames.V] = new PdfCosNumber(revision6 ? 5 : 4);
+            encryptionDictionary[PdfNames.R] = new PdfCosNumber(revision6 ? 6 : 4);
+
+            PdfCosDictionary cryptFilter = new PdfCosDictionary();
+            cryptFilter["/CFM"] = new PdfCosName(revision6 ? "/AESV3" : "/AESV2");
+            cryptFilter["/AuthEvent"] = new PdfCosName("/DocOpen");
+            cryptFilter[PdfNames.Length] = new PdfCosNumber(this.KeySize / 8);
+            PdfCosDictionary cryptFilters = new PdfCosDictionary();
+            cryptFilters["/StdCF"] = cryptFilter;
+            encryptionDictionary[PdfNames.CF] = cryptFilters;
+            encryptionDictionary["/StmF"] = new PdfCosName("/StdCF");
+            encryptionDictionary["/StrF"] = new PdfCosName("/StdCF");
+            if (!this.EncryptMetadata)
+            {
+                encryptionDictionary["/EncryptMetadata"] = new PdfCosBoolean(false);
+            }
+
+            if (revision6)
+            {
+                encryptionDictionary["/UE"] = new PdfCosString(this.encryptedUserFileKey);
+                encryptionDictionary["/OE"] = new PdfCosString(this.encryptedOwnerFileKey);
+                encryptionDictionary[PdfNames.Perms] = new PdfCosString(this.encryptedPermissions);
+            }
+
+            return encryptionDictionary;
         }
 
         private byte[] GetKey(int objectNumber, int generationNumber)

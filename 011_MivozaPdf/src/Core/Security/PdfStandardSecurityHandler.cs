@@ -757,6 +757,11 @@ namespace Mivoza.Pdf.Core.Security
             encryptionDictionary[PdfNames.U] = new PdfCosString(userKey);
             encryptionDictionary[PdfNames.P] = new PdfCosNumber((int)this.ListImage);
 
+            //algorithm and revision of the keys above: revision 2 for 40-bit keys, revision 3 for
+            //128-bit keys (the AES handler writes revisions 4 and 6).
+            encryptionDictionary[PdfNames.V] = new PdfCosNumber(_keySizeBits == 40 ? 1 : 2);
+            encryptionDictionary[PdfNames.R] = new PdfCosNumber(_keySizeBits == 40 && _mode != 3 ? 2 : 3);
+
             return encryptionDictionary;
         }
 
