@@ -151,7 +151,8 @@ namespace Mivoza.Pdf.Graphics
             }
             
             // A single character gets no remapping. It uses subset A if A holds it, otherwise
-            // subset B, and its check key is stored directly.
+            // subset B, and its check key is the check symbol itself (timerInitialized is the
+            // offset from the check value to it).
             if (1 == originalData.Length)
             {
                 if (-1 != code128A.RemoveResource.IndexOf(originalData[0]))
@@ -172,6 +173,7 @@ namespace Mivoza.Pdf.Graphics
                     
                     System.Char byteData = code128A.GetSymbolByValue(checkSum);
                     
+                    timerInitialized = byteData - checkSum;
                     firstName[byteData] = code128A.FormatMenu[byteData];
                     
                     return originalData;
@@ -193,6 +195,7 @@ namespace Mivoza.Pdf.Graphics
 
                 System.Char byteData2 = code128B.GetSymbolByValue(checkSum);
 
+                timerInitialized = byteData2 - checkSum;
                 firstName[byteData2] = code128B.FormatMenu[byteData2];
                 
                 return originalData;
@@ -643,7 +646,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         private System.Char ResolveStub(System.Char logID)
         {
-            while (null != firstName[logID])
+            while (firstName.ContainsKey(logID))
             {
                 logID = (System.Char)(logID + 256);
             }
