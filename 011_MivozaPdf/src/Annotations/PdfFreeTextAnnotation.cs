@@ -535,7 +535,7 @@ namespace Mivoza.Pdf.Annotations
                 // paintFont may differ from Font when the text needs glyphs Font does not supply.
                 // That font must then be set up with the text and listed in the appearance
                 // resources.
-                PdfFont paintFont = BuilderConverter.OrderContext(Font, text, null);
+                PdfFont paintFont = BuilderConverter.OrderContext(Font, text, new Dictionary<string, object>());
 
                 if (paintFont != Font)
                 {
