@@ -111,9 +111,14 @@ namespace Mivoza.Pdf.Graphics
                 properties = new PdfCosDictionary();
                 resources[PdfNames.Properties] = properties;
             }
-            // The group is stored under its name in the page's Properties resource, which is the
-            // name the BDC marker written below refers to.
-            properties[ocg.Name] = ocg.DisconnectEditor;
+            // The group is stored under its resource name in the page's Properties resource, which
+            // is the name the BDC marker written below refers to.
+            properties[ocg.QuoteOptions] = ocg.DisconnectEditor;
+            // As when a page with groups is added, the document gets its properties on first use.
+            if (page.Document.OptionalContentProperties == null)
+            {
+                page.Document.OptionalContentProperties = new PdfOptionalContentProperties();
+            }
             page.Document.OptionalContentProperties.CleanWindow.Add(ocg);
             if (page.OptionalContentGroups.IndexOf(ocg) == -1)
             {
@@ -124,7 +129,7 @@ namespace Mivoza.Pdf.Graphics
                 page.OptionalContentGroups.DisableActivator = false;
             }
 
-            StoreSite.DeletePackage(ContentStream.InternalStream, ocg.Name);
+            StoreSite.DeletePackage(ContentStream.InternalStream, ocg.QuoteOptions);
         }
 
         public void EndOptionalContentGroup()
