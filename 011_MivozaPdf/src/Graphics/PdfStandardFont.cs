@@ -18,6 +18,8 @@ namespace Mivoza.Pdf.Graphics
 
         private PdfStandardFontFace _fontFace;
 
+        private static readonly PdfEncoding _winAnsiEncoding = PdfEncoding.Create("/WinAnsiEncoding");
+
 		#endregion
 		
 		#region Internal Constructors
@@ -459,7 +461,7 @@ namespace Mivoza.Pdf.Graphics
 		{
             if (this._extendedFont == null)
             {
-                byte[] b = PcitureResolver.ToggleImage.ListAspect(character.ToString());
+                byte[] b = TextEncoding.ListAspect(character.ToString());
 
                 return ContextTree.valuesPosition[(int)this._fontFace][b[0]];
             }
@@ -542,7 +544,7 @@ namespace Mivoza.Pdf.Graphics
 
                 font[PdfNames.BaseFont] = new PdfCosName(ContextTree.logID[stdFontId]);
 
-                encoding = new PcitureResolver();
+                encoding = TextEncoding;
 			}
 			else
 			{
@@ -609,8 +611,18 @@ namespace Mivoza.Pdf.Graphics
 
                 enableSetting = "(" + EscapeText(enableSetting) + ")";
 
-                return PcitureResolver.ToggleImage.ListAspect(enableSetting);
+                return TextEncoding.ListAspect(enableSetting);
             }
+		}
+
+		// The Latin faces are written in /WinAnsiEncoding, as their dictionaries say and their
+		// width tables are indexed; Symbol and ZapfDingbats keep their built-in encodings.
+		private PdfEncoding TextEncoding
+		{
+			get
+			{
+				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? _winAnsiEncoding : PcitureResolver.ToggleImage;
+			}
 		}
 
 		#endregion

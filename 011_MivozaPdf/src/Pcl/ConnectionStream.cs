@@ -20,12 +20,15 @@ namespace Mivoza.Pdf.Pcl
     {
         private readonly PdfEncoding encoding;
         private readonly bool composite;
+        private readonly bool unicodeCodes;
         private readonly Dictionary<int, string>[] toUnicode = new Dictionary<int, string>[5];
         private readonly List<int> codeLengths = new List<int>();
 
         internal ConnectionStream(PdfCosDictionary font, PdfEncodingCollection encodings)
         {
             this.composite = font.JoinSymbol("/Subtype", "") == "/Type0";
+            // The predefined UCS-2 CMaps (UniJIS-UCS2-H, UniGB-UCS2-V ...) take Unicode values as codes.
+            this.unicodeCodes = this.composite && font.JoinSymbol("/Encoding", "").Contains("-UCS2-");
             if (!this.composite)
             {
                 this.encoding = encodings != null ? encodings.SelectProcess(font[PdfNames.Encoding]) : PdfEncoding.SelectProcess(font[PdfNames.Encoding]);
@@ -100,7 +103,7 @@ namespace Mivoza.Pdf.Pcl
                 if (text == null)
                 {
                     char[] characters = this.encoding != null ? this.encoding.CleanWindow(code) : null;
-                    text = characters != null ? new string(characters) : this.composite ? string.Empty : ((char)code).ToString();
+                    text = characters != null ? new string(characters) : this.composite && !this.unicodeCodes ? string.Empty : ((char)code).ToString();
                 }
 
                 glyphs.Add(new PdfTextGlyph { Text = text, DisconnectEditor = code, QuoteOptions = length, GlyphCorners = new PdfPoint[4] { new PdfPoint(), new PdfPoint(), new PdfPoint(), new PdfPoint() } });
