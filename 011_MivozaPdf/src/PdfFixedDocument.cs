@@ -1850,6 +1850,18 @@ namespace Mivoza.Pdf
             if (openDocumentActionDictionary != null)
             {
                 this.openAction = PdfAction.CreateAction(openDocumentActionDictionary);
+
+                // As for outline items and links, a direct destination is bound to the loaded page.
+                PdfGoToAction gotoAction = this.openAction as PdfGoToAction;
+                PdfPageDirectDestination destination = gotoAction != null ? gotoAction.Destination as PdfPageDirectDestination : null;
+                if (destination != null && this.pages != null)
+                {
+                    int pageIndex = this.pages.GetPageIndex(destination.QuoteOptions[0] as PdfCosDictionary);
+                    if (pageIndex != -1)
+                    {
+                        destination.Page = this.pages[pageIndex];
+                    }
+                }
             }
 
             // Load document level additional actions.

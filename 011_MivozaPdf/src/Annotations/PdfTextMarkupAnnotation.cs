@@ -31,7 +31,10 @@ namespace Mivoza.Pdf.Annotations
 
 		#region Internal Constructors
 
-		internal PdfTextMarkupAnnotation(PdfCosDictionary dictionary) : base(dictionary) { }
+		internal PdfTextMarkupAnnotation(PdfCosDictionary dictionary) : base(dictionary)
+		{
+			annotationType = PdfAnnotationType.TextMarkup;
+		}
 
 		#endregion
 

@@ -806,6 +806,8 @@ namespace Mivoza.Pdf.Content
             }
             else
             {
+                // A match carries the page's text, also when the search ignores case.
+                string pageText = input;
                 if ((options & PdfTextSearchOptions.CaseSensitiveSearch) == 0)
                 {
                     input = input.ToLower();
@@ -836,7 +838,7 @@ namespace Mivoza.Pdf.Content
 
                     if (isMatch)
                     {
-                        matches.Add(pattern);
+                        matches.Add(pageText.Substring(foundIndex, pattern.Length));
                         indexes.Add(foundIndex);
                     }
 

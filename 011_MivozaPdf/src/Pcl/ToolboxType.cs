@@ -711,6 +711,13 @@ namespace Mivoza.Pdf.Pcl
             }
             while (tokenType != StoreLoader.valuesList);
 
+            // Data with no trailer at all (not a PDF) gets an empty one, whose missing Root the
+            // catalog loader reports.
+            if (this.trailerStreams.Count == 0)
+            {
+                this.trailerStreams.Add(new PdfCosStream());
+            }
+
             this.Attach(maxObjectNumber + 1);
             for (int i = 0; i < entries.Count; i++)
             {
