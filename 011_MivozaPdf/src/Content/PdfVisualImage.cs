@@ -336,14 +336,14 @@ namespace Mivoza.Pdf.Content
 				throw new InvalidOperationException("Image data has not been extracted for this image.");
 			}
 
-			// JPEG2000 data is never decoded here, so only Native output is allowed for it.
-			if (this.imageFormat == PdfVisualImageFormat.Jpeg2000 && imageSaveFormat != PdfVisualImageSaveFormat.Native)
+			// JPEG2000 data is never decoded here, so only Raw (Native) output is allowed for it.
+			if (this.imageFormat == PdfVisualImageFormat.Jpeg2000 && imageSaveFormat != PdfVisualImageSaveFormat.Raw && imageSaveFormat != PdfVisualImageSaveFormat.Native)
 			{
 				throw new InvalidOperationException("JPEG2000 images can be saved only in JPEG2000 format (PdfEmbeddedImageSaveFormat.Native).");
 			}
 
-			// Native writes the data as stored: JPEG and JPEG2000 data stay compressed.
-			if (imageSaveFormat == PdfVisualImageSaveFormat.Native)
+			// Native, like Raw, writes the data as stored.
+			if (imageSaveFormat == PdfVisualImageSaveFormat.Raw || imageSaveFormat == PdfVisualImageSaveFormat.Native)
 			{
 				this.imageData.WriteTo(stream);
 			}
@@ -353,15 +353,15 @@ namespace Mivoza.Pdf.Content
 
 				if (this.imageFormat == PdfVisualImageFormat.Jpeg)
 				{
-					// JPEG data is decoded to pixels before Raw, TIFF or PNG output; Native keeps
-					// the compressed bytes.
+					// JPEG data is decoded to pixels before TIFF or PNG encoding; Raw keeps the
+					// compressed bytes.
 					PdfVisualImage embeddedImage = PdfImageDecoder.ShowTemplate(this.imageDictionary, true);
 					imageStream = embeddedImage.ImageStream;
 				}
 
 				switch (imageSaveFormat)
 				{
-					// The decoded pixels.
+					// Never reached, because Raw is handled in the branch above.
 					case PdfVisualImageSaveFormat.Raw:
 						imageStream.WriteTo(stream);
 						break;
