@@ -1,0 +1,256 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Text;
+using Mivoza.Pdf;
+using Mivoza.Pdf.Actions;
+using Mivoza.Pdf.Annotations;
+using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Exceptions;
+using Mivoza.Pdf.Core.Security;
+using Mivoza.Pdf.Destinations;
+using Mivoza.Pdf.Forms;
+using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Graphics.OptionalContent;
+using Mivoza.Pdf.Graphics.Svg;
+using Xunit;
+
+namespace Zenbetra.Tests.Pdf
+{
+    /// <summary>
+    /// Mivoza.Pdf documents made, saved and opened again by the library: forms and their data (FDF, XML), encryption
+    /// on save (RC4, AES-128, AES-256 revision 6), Code 128, standard fonts (WinAnsi and CJK text), SVG drawings,
+    /// optional content, free text and highlight annotations, the open action, text search, image data and input
+    /// that is not a PDF.
+    /// </summary>
+    public class PdfRoundTripTests
+    {
+        private static readonly PdfBrush Black = new PdfBrush(new PdfRgbColor(0, 0, 0));
+
+        private static PdfFixedDocument Reopen(PdfFixedDocument document, PdfSecurityHandler handler = null, string password = null)
+        {
+            var stream = new MemoryStream();
+            document.Save(stream, handler);
+            return new PdfFixedDocument(new MemoryStream(stream.ToArray()), password);
+        }
+
+        private static string PageText(PdfPage page)
+        {
+            return string.Concat(new PdfContentExtractor(page).ExtractTextFragments().Select(f => f.Text));
+        }
+
+        private static PdfFixedDocument Form(string name, bool agree, string city)
+        {
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            var text = new PdfTextBoxField("name");
+            page.Fields.Add(text);
+            text.Widgets[0].VisualRectangle = new PdfVisualRectangle(50, 50, 200, 20);
+            var check = new PdfCheckBoxField("agree");
+            page.Fields.Add(check);
+            var nested = new PdfTextBoxField("address.city");
+            page.Fields.Add(nested);
+            if (name != null)
+            {
+                text.Text = name;
+                check.Checked = agree;
+                nested.Text = city;
+            }
+
+            return document;
+        }
+
+        [Fact]
+        public void FormIsSavedAndReopenedWithItsFields()
+        {
+            PdfFixedDocument document = Form("Ann", true, "Springfield");
+            PdfPage page = document.Pages[0];
+            // A second widget, given its font before it joins the field, splits the field from its first widget.
+            var second = new PdfTextBoxWidget();
+            second.Font = new PdfStandardFont(PdfStandardFontFace.Courier, 12);
+            document.Form.Fields["name"].Widgets.Add(second);
+            page.Annotations.Add(second);
+            var radio = new PdfRadioButtonField("choice");
+            radio.Widgets.Add(new PdfRadioButtonWidget { ExportValue = "A" });
+            radio.Widgets.Add(new PdfRadioButtonWidget { ExportValue = "B" });
+            page.Fields.Add(radio);
+            radio.Value = "B";
+
+            PdfFixedDocument reopened = Reopen(document);
+
+            Assert.Equal(new[] { "name=Ann/2", "agree=Yes/1", "address.city=Springfield/1", "choice=B/2" },
+                reopened.Form.Fields.Cast<PdfField>().Select(f => f.Name + "=" + f.Value + "/" + f.Widgets.Count));
+            Assert.Equal(6, reopened.Pages[0].Annotations.Count);
+        }
+
+        [Theory]
+        [InlineData(PdfFormDataFormat.FDF)]
+        [InlineData(PdfFormDataFormat.XML)]
+        public void FormDataIsExportedAndImported(PdfFormDataFormat format)
+        {
+            var data = new MemoryStream();
+            Form("Ann", true, "Springfield").Form.ExportData(data, format, "form.pdf");
+            PdfFixedDocument target = Form(null, false, null);
+
+            target.Form.ImportData(new MemoryStream(data.ToArray()), format);
+
+            Assert.Equal(new object[] { "Ann", "Yes", "Springfield" }, target.Form.Fields.Cast<PdfField>().Select(f => f.Value));
+        }
+
+        [Theory]
+        [InlineData(false, 40)]
+        [InlineData(false, 128)]
+        [InlineData(true, 128)]
+        [InlineData(true, 256)]
+        public void EncryptedOnSaveReopensWithItsPasswords(bool aes, int keySize)
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawString("Secret text", new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 72, 72);
+            document.DocumentInformation = new PdfDocumentInformation { Title = "Secret title" };
+            PdfStandardSecurityHandler handler = aes ? (PdfStandardSecurityHandler)new PdfAesSecurityHandler() : new PdfRc4SecurityHandler();
+            handler.UserPassword = "user";
+            handler.OwnerPassword = "owner";
+            handler.KeySize = keySize;
+            var stream = new MemoryStream();
+            document.Save(stream, handler);
+
+            foreach (string password in new[] { "user", "owner" })
+            {
+                var reopened = new PdfFixedDocument(new MemoryStream(stream.ToArray()), password);
+                Assert.Equal("Secret text", PageText(reopened.Pages[0]));
+                Assert.Equal("Secret title", reopened.DocumentInformation.Title);
+            }
+
+            Assert.Throws<PdfInvalidPasswordException>(() => new PdfFixedDocument(new MemoryStream(stream.ToArray()), "wrong"));
+        }
+
+        private class Code128 : PdfCode128Barcode
+        {
+            internal int[] Values()
+            {
+                return GetBarcodeSymbols().Where(symbol => symbol != stopSymbol).Select(symbol => FormatMenu[symbol].Data).ToArray();
+            }
+        }
+
+        [Theory]
+        [InlineData("Hello-123456", new[] { 104, 40, 69, 76, 76, 79, 13, 99, 12, 34, 56, 58 })]
+        [InlineData("A", new[] { 103, 33, 33 })]
+        public void Code128ChoosesItsSubsetsAndCheckSymbol(string data, int[] values)
+        {
+            var barcode = new Code128 { Data = data };
+            new PdfFixedDocument().Pages.Add().Graphics.DrawBarcode(barcode, 10, 10);
+
+            Assert.Equal(values, barcode.Values());
+        }
+
+        [Fact]
+        public void StandardFontTextIsReadBack()
+        {
+            const string latin = "\u201Cquoted\u201D \u2013 \u2022 \u2122 \u20AC 5 caf\u00E9";
+            const string cjk = "\u65E5\u672C\u8A9E";
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            page.Graphics.DrawString(latin, new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 72, 72);
+            page.Graphics.DrawString(cjk, new PdfStandardFont(PdfStandardFontFace.HeiseiKakuGothicW5, 12), Black, 72, 144);
+
+            Assert.Equal(latin + cjk, PageText(Reopen(document).Pages[0]));
+        }
+
+        [Fact]
+        public void SvgDrawingShowsItsTextInGroups()
+        {
+            const string svg = "<svg xmlns='http://www.w3.org/2000/svg' width='200' height='100'><g><text x='10' y='50' font-size='16'>Hello <tspan>SVG</tspan></text></g></svg>";
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawFormXObject(new PdfSvgDrawing(new MemoryStream(Encoding.UTF8.GetBytes(svg))), 0, 0, 200, 100);
+
+            Assert.Equal("HelloSVG", PageText(Reopen(document).Pages[0]).Replace(" ", ""));
+        }
+
+        [Fact]
+        public void OptionalContentGroupIsWrittenUnderItsResourceName()
+        {
+            var document = new PdfFixedDocument();
+            PdfPageGraphics graphics = document.Pages.Add().Graphics;
+            graphics.BeginOptionalContentGroup(new PdfOptionalContentGroup { Name = "Hidden layer", DefaultState = PdfOptionalContentGroupDefaultState.Off });
+            graphics.DrawString("Layer text", new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 72, 72);
+            graphics.EndOptionalContentGroup();
+
+            PdfPage page = Reopen(document).Pages[0];
+
+            PdfOptionalContentGroup group = Assert.Single(page.OptionalContentGroups);
+            Assert.Equal(new object[] { "Hidden layer", PdfOptionalContentGroupDefaultState.Off }, new object[] { group.Name, group.DefaultState });
+            Assert.Equal("Layer text", PageText(page));
+        }
+
+        [Fact]
+        public void ReopenedDocumentKeepsItsOpenActionAnnotationsAndSearchText()
+        {
+            var document = new PdfFixedDocument();
+            PdfPage first = document.Pages.Add();
+            document.Pages.Add();
+            first.Graphics.DrawString("Hello World, hello again", new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 72, 72);
+            document.OpenAction = new PdfGoToAction { Destination = new PdfPageDirectDestination { Page = document.Pages[1] } };
+            first.Annotations.Add(new PdfTextMarkupAnnotation());
+            var note = new PdfFreeTextAnnotation();
+            first.Annotations.Add(note);
+            note.Font = new PdfStandardFont(PdfStandardFontFace.Helvetica, 12);
+            note.Contents = "Free text";
+
+            PdfFixedDocument reopened = Reopen(document);
+
+            var destination = (PdfPageDirectDestination)((PdfGoToAction)reopened.OpenAction).Destination;
+            Assert.Same(reopened.Pages[1], destination.Page);
+            Assert.Equal(new[] { PdfAnnotationType.TextMarkup, PdfAnnotationType.FreeText }, reopened.Pages[0].Annotations.Select(a => a.Type).ToArray());
+            Assert.Equal("Free text", ((PdfFreeTextAnnotation)reopened.Pages[0].Annotations[1]).Contents);
+            Assert.Equal(new[] { "Hello", "hello" }, new PdfContentExtractor(reopened.Pages[0]).SearchText("HELLO").Cast<PdfTextSearchResult>().Select(r => r.Text));
+        }
+
+        [Fact]
+        public void ImageIsSavedInItsNativeData()
+        {
+            byte[] pixels = Enumerable.Range(0, 4 * 2 * 3).Select(i => (byte)(i * 10)).ToArray();
+            PdfVisualImage image = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(ImagePdf(pixels))).Pages[0]).ExtractImages(true).Cast<PdfVisualImage>().Single();
+            var native = new MemoryStream();
+
+            image.Save(native, PdfVisualImageSaveFormat.Native);
+
+            Assert.Equal(pixels, native.ToArray());
+        }
+
+        [Fact]
+        public void InputThatIsNotAPdfGivesThePdfException()
+        {
+            Assert.Throws<PdfInvalidDataException>(() => new PdfFixedDocument(new MemoryStream(Encoding.ASCII.GetBytes("not a PDF file"))));
+        }
+
+        // A one-page PDF that shows a 4x2 RGB image.
+        private static byte[] ImagePdf(byte[] pixels)
+        {
+            const string content = "q 40 0 0 20 10 10 cm /Im1 Do Q";
+            var objects = new List<byte[]>
+            {
+                Encoding.ASCII.GetBytes("<< /Type /Catalog /Pages 2 0 R >>"),
+                Encoding.ASCII.GetBytes("<< /Type /Pages /Count 1 /Kids [3 0 R] >>"),
+                Encoding.ASCII.GetBytes("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 100 100] /Resources << /XObject << /Im1 5 0 R >> >> /Contents 4 0 R >>"),
+                Encoding.ASCII.GetBytes("<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream"),
+                Encoding.ASCII.GetBytes("<< /Type /XObject /Subtype /Image /Width 4 /Height 2 /ColorSpace /DeviceRGB /BitsPerComponent 8 /Length " + pixels.Length + " >>\nstream\n")
+                    .Concat(pixels).Concat(Encoding.ASCII.GetBytes("\nendstream")).ToArray(),
+            };
+            var output = new MemoryStream();
+            var offsets = new List<long>();
+            output.Write(Encoding.ASCII.GetBytes("%PDF-1.4\n"), 0, 9);
+            for (int i = 0; i < objects.Count; i++)
+            {
+                offsets.Add(output.Position);
+                byte[] bytes = Encoding.ASCII.GetBytes((i + 1) + " 0 obj\n").Concat(objects[i]).Concat(Encoding.ASCII.GetBytes("\nendobj\n")).ToArray();
+                output.Write(bytes, 0, bytes.Length);
+            }
+
+            string trailer = "xref\n0 6\n0000000000 65535 f \n" + string.Concat(offsets.Select(o => o.ToString("0000000000") + " 00000 n \n"))
+                + "trailer\n<< /Size 6 /Root 1 0 R >>\nstartxref\n" + output.Position + "\n%%EOF\n";
+            output.Write(Encoding.ASCII.GetBytes(trailer), 0, trailer.Length);
+            return output.ToArray();
+        }
+    }
+}
