@@ -336,13 +336,14 @@ namespace Mivoza.Pdf.Content
 				throw new InvalidOperationException("Image data has not been extracted for this image.");
 			}
 
-			// JPEG2000 data is never decoded here, so only Raw output is allowed for it.
-			if (this.imageFormat == PdfVisualImageFormat.Jpeg2000 && imageSaveFormat != PdfVisualImageSaveFormat.Raw)
+			// JPEG2000 data is never decoded here, so only Raw (Native) output is allowed for it.
+			if (this.imageFormat == PdfVisualImageFormat.Jpeg2000 && imageSaveFormat != PdfVisualImageSaveFormat.Raw && imageSaveFormat != PdfVisualImageSaveFormat.Native)
 			{
 				throw new InvalidOperationException("JPEG2000 images can be saved only in JPEG2000 format (PdfEmbeddedImageSaveFormat.Native).");
 			}
 
-			if (imageSaveFormat == PdfVisualImageSaveFormat.Raw)
+			// Native, like Raw, writes the data as stored.
+			if (imageSaveFormat == PdfVisualImageSaveFormat.Raw || imageSaveFormat == PdfVisualImageSaveFormat.Native)
 			{
 				this.imageData.WriteTo(stream);
 			}
