@@ -1087,6 +1087,28 @@ namespace Mivoza.Pdf
         }
 
         /// <summary>
+        /// Brings the catalog and the page objects up to date with the document, as Save does
+        /// before writing, so they can be checked before the document is saved.
+        /// </summary>
+        internal void FreeIcon()
+        {
+            for (int i = 0; i < this.pages.Count; i++)
+            {
+                this.pages[i].ReplaceQueue();
+            }
+
+            this.UpdateFormFields();
+            this.UpdateOutline();
+            this.UpdatePageLabels();
+            this.UpdateJavaScriptBlocks();
+            this.UpdateNamedDestinations();
+            this.UpdateFileAttachments();
+            this.UpdateOptionalContentProperties();
+            this.UpdateXmpMetadata();
+            this.FlushPages();
+        }
+
+        /// <summary>
         /// Detaches top-level fields from any parent and merges each field's resources into the
         /// form's default resources.
         /// </summary>

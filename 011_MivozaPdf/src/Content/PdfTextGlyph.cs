@@ -31,5 +31,11 @@ namespace Mivoza.Pdf.Content
 		/// The number of bytes of the character code.
 		/// </summary>
 		internal int QuoteOptions { get; set; }
+
+		/// <summary>
+		/// The advance of the glyph in unscaled text space (font size and character and word
+		/// spacing applied, horizontal scaling not), as CleanStore lays it out.
+		/// </summary>
+		internal double Width { get; set; }
 	}
 }

@@ -382,6 +382,7 @@ namespace Mivoza.Pdf.Pcl
                 corners[2].y = ascent * scale;
                 corners[3].x = corners[0].x;
                 corners[3].y = ascent * scale;
+                glyphs[glyphIndex].Width = advance * scale;
                 position += advance;
                 matrix.TransformPoints(corners);
             }

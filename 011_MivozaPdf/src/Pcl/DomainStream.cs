@@ -92,14 +92,14 @@ namespace Mivoza.Pdf.Pcl
 
                 // Every other operator is copied byte for byte from the source stream in chunks of
                 // at most the buffer size.
-                logID.BuildNode.Position = operatorStartIndex;
+                logID.Stream.Position = operatorStartIndex;
 
                 while (operatorLength > 0)
                 {
                     int readCount = (int)Math.Min(operatorLength, m_buffer.Length);
                     // Read may return fewer bytes than asked, so the remaining length shrinks by
                     // what was actually read.
-                    readCount = logID.BuildNode.Read(m_buffer, 0, readCount);
+                    readCount = logID.Stream.Read(m_buffer, 0, readCount);
                     m_outputStream.Write(m_buffer, 0, readCount);
                     operatorLength -= readCount;
                 }
@@ -124,19 +124,19 @@ namespace Mivoza.Pdf.Pcl
             if (splittedTextOperand != null)
             {
                 LineConverter writer = new LineConverter(0, m_outputStream, new ViewList(), false);
-                splittedTextOperand.DisposeActivator(writer, 0);
+                splittedTextOperand.Save(writer, 0);
                 TextFileStack.BuildNode(m_outputStream, "TJ\n");
             }
             else
             {
-                logID.BuildNode.Position = operatorStartIndex;
+                logID.Stream.Position = operatorStartIndex;
 
                 long operatorLength = operatorEndIndex - operatorStartIndex;
 
                 while (operatorLength > 0)
                 {
                     int readCount = (int)Math.Min(operatorLength, m_buffer.Length);
-                    readCount = logID.BuildNode.Read(m_buffer, 0, readCount);
+                    readCount = logID.Stream.Read(m_buffer, 0, readCount);
                     m_outputStream.Write(m_buffer, 0, readCount);
                     operatorLength -= readCount;
                 }
@@ -188,7 +188,7 @@ namespace Mivoza.Pdf.Pcl
             }
 
             LineConverter writer = new LineConverter(0, m_outputStream, new ViewList(), false);
-            splittedTextOperand.DisposeActivator(writer, 0);
+            splittedTextOperand.Save(writer, 0);
             TextFileStack.BuildNode(m_outputStream, "TJ\n");
         }
 
@@ -379,7 +379,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     // Only areas marked for image redaction are intersected; the clipped polygon
                     // is mapped back into unit image space.
-                    PdfPoint[] intersectPointsUser = scope.ClearPartition[i].DisconnectEditor(redactPointsUser);
+                    PdfPoint[] intersectPointsUser = scope.ClearPartition[i].Transform(redactPointsUser);
 
                     if (intersectPointsUser != null && intersectPointsUser.Length > 0)
                     {
@@ -669,7 +669,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (matrixArray != null)
             {
-                PdfMatrix matrix = new PdfMatrix(matrixArray.RegisterDialog());
+                PdfMatrix matrix = new PdfMatrix(matrixArray.ReadArrayData());
 
                 // The graphics state is copied before applying the form matrix so the caller's CTM
                 // stays as it was.

@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(LineConverter output, long objectIndex)
         {
-            TextFileStack.BuildNode(output.StreamToWrite, "null");
+            TextFileStack.BuildNode(output.CleanWindow, "null");
         }
     }
 }

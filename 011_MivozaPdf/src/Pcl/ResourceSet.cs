@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Pcl
 
                 // A missing View entry reads as Details; an unrecognised value also falls back to
                 // Details.
-                string value = m_dictionary.GetAsciiString(PdfNames.View, "/D");
+                string value = m_dictionary.GetKeyValueAsString(PdfNames.View, "/D");
 
                 switch (value)
                 {
@@ -136,7 +136,7 @@ namespace Mivoza.Pdf.Pcl
 
                     if (m_sortInformation != null)
                     {
-                        m_dictionary[PdfNames.Sort] = m_sortInformation.Dictionary;
+                        m_dictionary[PdfNames.Sort] = m_sortInformation.DisableActivator;
                     }
                     else
                     {
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Pcl
 
                     if (m_portfolioAttributeDefinitions != null)
                     {
-                        m_dictionary[PdfNames.Schema] = m_portfolioAttributeDefinitions.Dictionary;
+                        m_dictionary[PdfNames.Schema] = m_portfolioAttributeDefinitions.CosDictionary;
                     }
                     else
                     {

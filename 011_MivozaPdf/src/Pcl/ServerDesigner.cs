@@ -98,15 +98,15 @@ namespace Mivoza.Pdf.Pcl
             else if (op == PdfContentStreamOperatorType.BeginImage)
             {
                 //skip image contents
-                logID.CleanWindow(workBuffer, 0L, 0);
+                logID.ParseDictionary(workBuffer, 0L, 0);
 
-                int byteValue = logID.BuildNode.ReadByte();
+                int byteValue = logID.Stream.ReadByte();
 
 				// trim eol marker 
 				if (byteValue == '\r')
 				{
-					if (logID.BuildNode.Peek() == '\n')
-						byteValue = logID.BuildNode.ReadByte();
+					if (logID.Stream.Peek() == '\n')
+						byteValue = logID.Stream.ReadByte();
 				}
 
 				int prevByteValue = 0;
@@ -115,11 +115,11 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (byteValue == 'E')
                     {
-                        byteValue = logID.BuildNode.ReadByte();
+                        byteValue = logID.Stream.ReadByte();
 
                         // EI counts only when followed by a delimiter and preceded by a delimiter
                         // or '>', so the same bytes inside image data are passed over.
-                        if (byteValue == 'I' && VectorFactory.DisconnectDockingPane(logID.BuildNode.Peek()))
+                        if (byteValue == 'I' && VectorFactory.DisconnectDockingPane(logID.Stream.Peek()))
                         {
                             if (VectorFactory.DisconnectDockingPane(prevByteValue) || prevByteValue == '>')
                             {
@@ -134,7 +134,7 @@ namespace Mivoza.Pdf.Pcl
                     }
 
                     prevByteValue = byteValue;
-                    byteValue = logID.BuildNode.ReadByte();
+                    byteValue = logID.Stream.ReadByte();
                 }
             }
             else if (op == PdfContentStreamOperatorType.SetStrokeColorSpace)

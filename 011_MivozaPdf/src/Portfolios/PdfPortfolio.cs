@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 PdfVersion pdfVersion = PdfVersion.Unknown;
 
-                string pdfVersionName = InternalFile.Trailer.GetStringValue("/Version", string.Empty);
+                string pdfVersionName = ToggleReference.TrailerDictionary.JoinSymbol("/Version", string.Empty);
 
                 switch (pdfVersionName)
                 {
@@ -114,7 +114,7 @@ namespace Mivoza.Pdf.Portfolios
                     case PdfVersion.Version17: pdfVersionName = "/1.7"; break;
                 }
 
-                InternalFile.Trailer[PdfNames.Version] = new PdfCosName(pdfVersionName);
+                ToggleReference.TrailerDictionary[PdfNames.Version] = new PdfCosName(pdfVersionName);
             }
         }
 
@@ -142,11 +142,11 @@ namespace Mivoza.Pdf.Portfolios
 
                     if (internalVersionExtension != null)
                     {
-                        PdfCosDictionary extensions = InternalFile.Trailer[PdfNames.Extensions] as PdfCosDictionary;
+                        PdfCosDictionary extensions = ToggleReference.TrailerDictionary[PdfNames.Extensions] as PdfCosDictionary;
                         if (extensions == null)
                         {
                             extensions = new PdfCosDictionary();
-                            InternalFile.Trailer[PdfNames.Extensions] = extensions;
+                            ToggleReference.TrailerDictionary[PdfNames.Extensions] = extensions;
                         }
 
                         PdfCosDictionary adbe = extensions[PdfNames.ADBE] as PdfCosDictionary;
@@ -156,17 +156,17 @@ namespace Mivoza.Pdf.Portfolios
                             // When no ADBE entry exists, the extension's own dictionary is stored,
                             // so later changes to it show up in the file. When an entry already
                             // exists, only its two values are copied.
-                            extensions[PdfNames.ADBE] = internalVersionExtension.m_extension;
+                            extensions[PdfNames.ADBE] = internalVersionExtension.DisconnectDockingPane;
                         }
                         else
                         {
-                            adbe[PdfNames.ExtensionLevel] = internalVersionExtension.m_extension[PdfNames.ExtensionLevel];
-                            adbe[PdfNames.BaseVersion] = internalVersionExtension.m_extension[PdfNames.BaseVersion];
+                            adbe[PdfNames.ExtensionLevel] = internalVersionExtension.DisconnectDockingPane[PdfNames.ExtensionLevel];
+                            adbe[PdfNames.BaseVersion] = internalVersionExtension.DisconnectDockingPane[PdfNames.BaseVersion];
                         }
                     }
                     else
                     {
-                        PdfCosDictionary extensions = InternalFile.Trailer[PdfNames.Extensions] as PdfCosDictionary;
+                        PdfCosDictionary extensions = ToggleReference.TrailerDictionary[PdfNames.Extensions] as PdfCosDictionary;
                         if (extensions != null)
                         {
                             PdfCosDictionary adbe = extensions[PdfNames.ADBE] as PdfCosDictionary;
@@ -215,12 +215,12 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return collection.StartupDocument;
+                return collection.Initial;
             }
 
             set
             {
-                collection.StartupDocument = value;
+                collection.Initial = value;
             }
         }
 
@@ -247,12 +247,12 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return collection.AttributeDefinitions;
+                return collection.PortfolioAttributeDefinitions;
             }
 
             set
             {
-                collection.AttributeDefinitions = value;
+                collection.PortfolioAttributeDefinitions = value;
             }
         }
 
@@ -263,7 +263,7 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return collection.RootFolder.Folders;
+                return collection.PortfolioFolder.Folders;
             }
         }
 
@@ -272,21 +272,21 @@ namespace Mivoza.Pdf.Portfolios
         /// </summary>
         protected override void UpdateFileAttachments()
         {
-            if (collection.RootFolder != null)
+            if (collection.PortfolioFolder != null)
             {
                 int index = 0;
                 // Folder ids are numbered again from 0 before the keys are built, because every
                 // key in the name tree includes its folder's id.
-                collection.RootFolder.AssignFolderIds(ref index);
+                collection.PortfolioFolder.EnumerateID(ref index);
             }
 
             if (portfolioItems != null && portfolioItems.Count > 0)
             {
-                PdfCosDictionary namesDictionary = InternalFile.Trailer[PdfNames.Names] as PdfCosDictionary;
+                PdfCosDictionary namesDictionary = ToggleReference.TrailerDictionary[PdfNames.Names] as PdfCosDictionary;
                 if (namesDictionary == null)
                 {
                     namesDictionary = new PdfCosDictionary();
-                    InternalFile.Trailer[PdfNames.Names] = namesDictionary;
+                    ToggleReference.TrailerDictionary[PdfNames.Names] = namesDictionary;
                 }
 
                 PdfCosDictionary efDictionary = namesDictionary[PdfNames.EmbeddedFiles] as PdfCosDictionary;
@@ -296,9 +296,9 @@ namespace Mivoza.Pdf.Portfolios
                     namesDictionary[PdfNames.EmbeddedFiles] = efDictionary;
                 }
 
-                // NamesArray alternates key and value, so entry i is the key and entry i + 1 is
-                // the file specification of item i / 2.
-                for (int i = 0; i < portfolioItems.NamesArray.Length; i += 2)
+                // DisableActivator (the names array) alternates key and value, so entry i is the key
+                // and entry i + 1 is the file specification of item i / 2.
+                for (int i = 0; i < portfolioItems.DisableActivator.Length; i += 2)
                 {
                     string folder = "";
 
@@ -306,25 +306,25 @@ namespace Mivoza.Pdf.Portfolios
                     {
                         // Items in a folder get a "<id>" prefix. For example, folder id 2 and file
                         // "a.pdf" give the key "<2>a.pdf".
-                        folder = "<" + portfolioItems[i / 2].Folder.FolderId + ">";
+                        folder = "<" + portfolioItems[i / 2].Folder.ID + ">";
                     }
 
                     PdfCosString fileName = new PdfCosString(folder + portfolioItems[i / 2].FileName);
 
-                    portfolioItems[i / 2].m_key = fileName;
-                    portfolioItems.NamesArray[i] = fileName;
+                    portfolioItems[i / 2].ValueString = fileName;
+                    portfolioItems.DisableActivator[i] = fileName;
 
                     // /D is rewritten with the new key because the startup file's old key may have
                     // changed after folders were renumbered.
-                    if (collection != null && collection.StartupDocument != null &&
-                        ReferenceEquals(portfolioItems.NamesArray[i + 1], collection.StartupDocument.FileSpecification.CosDictionary))
+                    if (collection != null && collection.Initial != null &&
+                        ReferenceEquals(portfolioItems.DisableActivator[i + 1], collection.Initial.EmbeddedFileParameters.DisconnectDockingPane))
                     {
-                        collection.CosDictionary[PdfNames.D] = fileName;
+                        collection.Dictionary[PdfNames.D] = fileName;
                     }
                 }
 
-                portfolioItems.UpdateNamesArray();
-                efDictionary[PdfNames.Names] = portfolioItems.NamesArray;
+                portfolioItems.DisconnectEditor();
+                efDictionary[PdfNames.Names] = portfolioItems.DisableActivator;
             }
         }
 
@@ -339,7 +339,7 @@ namespace Mivoza.Pdf.Portfolios
             // Attachments are rebuilt before writing so the name tree and /D match the current
             // folders and items.
             UpdateFileAttachments();
-            pdfFile.Save(stream, id, securityHandler, enableObjectCompression);
+            pdfFile.WriteDocument(stream, id, securityHandler, enableObjectCompression);
         }
 
         /// <summary>
@@ -368,14 +368,11 @@ namespace Mivoza.Pdf.Portfolios
             VersionExtension = version;
 
             // Viewers are told to open with the attachments panel; any /Perms entry is removed.
-            file.Trailer[PdfNames.PageMode] = PdfNames.UseAttachments;
-            file.Trailer[PdfNames.Perms] = null;
+            file.TrailerDictionary[PdfNames.PageMode] = PdfNames.UseAttachments;
+            file.TrailerDictionary[PdfNames.Perms] = null;
 
             InitPageCatalog();
             InitCollectionObject();
-            // The page tree is cleared after the catalog is set up, so the portfolio does not keep
-            // the loaded tree of pages.
-            pdfFile.PageTree = null;
         }
 
         //adds one empty page does not have to connect documentation page collection
@@ -384,16 +381,16 @@ namespace Mivoza.Pdf.Portfolios
         {
             // A portfolio catalog still needs a page tree; when it is empty, one Letter-size page
             // (612 by 792 points) is added directly under the root.
-            PdfCosDictionary rootNode = pdfFile.Trailer[PdfNames.Pages] as PdfCosDictionary;
+            PdfCosDictionary rootNode = pdfFile.TrailerDictionary[PdfNames.Pages] as PdfCosDictionary;
             if (rootNode == null)
             {
                 rootNode = new PdfCosDictionaryContainer();
                 rootNode[PdfNames.Type] = PdfNames.Pages;
 
-                pdfFile.Trailer[PdfNames.Pages] = rootNode;
+                pdfFile.TrailerDictionary[PdfNames.Pages] = rootNode;
             }
 
-            int count = rootNode.GetIntegerValue("/Count", 0);
+            int count = rootNode.AllocateMenuItem("/Count", 0);
 
             if (count == 0)
             {
@@ -416,37 +413,37 @@ namespace Mivoza.Pdf.Portfolios
         {
             // The items are read from the catalog's name tree before the collection is parsed,
             // because the startup file and folder links are resolved against their names.
-            portfolioItems = new PdfPortfolioItemCollection(pdfFile.Trailer);
+            portfolioItems = new PdfPortfolioItemCollection(pdfFile.TrailerDictionary);
 
             PdfCosDictionary pdfCollection =
-              pdfFile.Trailer[PdfNames.Collection] as PdfCosDictionary;
+              pdfFile.TrailerDictionary[PdfNames.Collection] as PdfCosDictionary;
 
             if (pdfCollection != null)
             {
-                collection = new Pcl.PdfCollectionDictionary(pdfCollection);
+                collection = new Pcl.ResourceSet(pdfCollection);
 
                 // /D stores the startup file's name-tree key; the last item whose key matches that
                 // string becomes the startup document.
-                string currentKey = collection.CosDictionary.GetStringValue("/D", string.Empty);
+                string currentKey = collection.Dictionary.JoinSymbol("/D", string.Empty);
 
                 if (currentKey != string.Empty)
                 {
-                    for (int i = 0; i < portfolioItems.NamesArray.Length; i += 2)
+                    for (int i = 0; i < portfolioItems.DisableActivator.Length; i += 2)
                     {
-                        PdfCosString pKey = portfolioItems.NamesArray[i] as PdfCosString;
+                        PdfCosString pKey = portfolioItems.DisableActivator[i] as PdfCosString;
                         if (pKey != null && pKey.Value == currentKey)
                         {
-                            collection.StartupDocument = portfolioItems[i / 2];
+                            collection.Initial = portfolioItems[i / 2];
                         }
                     }
                 }
 
-                if (collection.RootFolder != null)
+                if (collection.PortfolioFolder != null)
                 {
 
-                    for (int i = 0; i < portfolioItems.NamesArray.Length; i += 2)
+                    for (int i = 0; i < portfolioItems.DisableActivator.Length; i += 2)
                     {
-                        PdfCosString pdfCosCollectionFolder = portfolioItems.NamesArray[i] as PdfCosString;
+                        PdfCosString pdfCosCollectionFolder = portfolioItems.DisableActivator[i] as PdfCosString;
                         if (pdfCosCollectionFolder != null)
                         {
                             string collectionFolder = pdfCosCollectionFolder.Value;
@@ -463,7 +460,7 @@ namespace Mivoza.Pdf.Portfolios
                                 int folderIndex = -1;
                                 if (int.TryParse(folder, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out folderIndex))
                                 {
-                                    portfolioItems[i / 2].Folder = collection.RootFolder.FindFolder(folderIndex);
+                                    portfolioItems[i / 2].Folder = collection.PortfolioFolder.GetFolder(folderIndex);
                                 }
                             }
                         }
@@ -474,14 +471,14 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // A new collection starts in Details display mode and is stored in the catalog
                 // straight away.
-                collection = new Pcl.PdfCollectionDictionary();
+                collection = new Pcl.ResourceSet();
                 collection.DisplayMode = PdfPortfolioDisplayMode.Details;
 
-                pdfFile.Trailer[PdfNames.Collection] = collection.CosDictionary;
+                pdfFile.TrailerDictionary[PdfNames.Collection] = collection.Dictionary;
             }
         }
 
-        private Pcl.PdfCollectionDictionary collection;
+        private Pcl.ResourceSet collection;
 
         private PdfVersionExtension internalVersionExtension;
 

@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 // Public keys are plain strings; stored keys are "/" plus the name-encoded string,
                 // so lookups and Keys convert in both directions.
-                key = "/" + Pcl.PdfNameEncoder.Encode(key);
+                key = "/" + Pcl.VectorFactory.DisconnectEditor(key);
 
                 if (m_attributeDefinitions.ContainsKey(key))
                 {
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Portfolios
                     throw new System.ArgumentException("'Type' is a reserved key.", "key");
                 }
 
-                key = "/" + Pcl.PdfNameEncoder.Encode(key);
+                key = "/" + Pcl.VectorFactory.DisconnectEditor(key);
 
                 if (value != null)
                 {
@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Portfolios
                         m_attributeDefinitions.Remove(key);
                     }
                     
-                    m_pdfCosAttributeDefinitions.RemoveKey(key);
+                    m_pdfCosAttributeDefinitions.ResolveBookmark(key);
                 }
             }
         }
@@ -127,7 +127,7 @@ namespace Mivoza.Pdf.Portfolios
                 {
                     // The leading slash is removed before decoding, so Keys returns the same
                     // strings the indexer accepts.
-                    keys[i] = Pcl.PdfNameEncoder.Decode(keys[i].Substring(1));
+                    keys[i] = Pcl.VectorFactory.QuoteOptions(keys[i].Substring(1));
                 }
 
                 return keys;

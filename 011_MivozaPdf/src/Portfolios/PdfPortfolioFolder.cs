@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // Returns -1 when no ID is stored, which is below any ID handed out by
                 // EnumerateID.
-                return m_dictionary.GetInt32(PdfNames.ID, -1);
+                return m_dictionary.AllocateMenuItem(PdfNames.ID, -1);
             }
             set
             {
@@ -87,7 +87,7 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return m_dictionary.GetAsciiString(PdfNames.Name, string.Empty);
+                return m_dictionary.GetKeyValueAsString(PdfNames.Name, string.Empty);
             }
             set
             {
@@ -109,7 +109,7 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return m_dictionary.GetAsciiString(PdfNames.Desc, string.Empty);
+                return m_dictionary.GetKeyValueAsString(PdfNames.Desc, string.Empty);
             }
             set
             {
@@ -134,19 +134,19 @@ namespace Mivoza.Pdf.Portfolios
             {
                 DateTime dateTime = DateTime.MinValue;
 
-                string dateString = m_dictionary.GetAsciiString(PdfNames.CreationDate, string.Empty);
+                string dateString = m_dictionary.GetKeyValueAsString(PdfNames.CreationDate, string.Empty);
 
                 // A missing date reads as DateTime.MinValue rather than throwing.
                 if (dateString != string.Empty)
                 {
-                    dateTime = dateString.ToDateTime();
+                    dateTime = MenuStack.ExitDrive(dateString);
                 }
 
                 return dateTime;
             }
             set
             {
-                m_dictionary[PdfNames.CreationDate] = new PdfCosString(value.ToDateString());
+                m_dictionary[PdfNames.CreationDate] = new PdfCosString(MenuStack.QuoteOptions(value));
             }
         }
 
@@ -159,18 +159,18 @@ namespace Mivoza.Pdf.Portfolios
             {
                 DateTime dateTime = DateTime.MinValue;
 
-                string dateString = m_dictionary.GetAsciiString(PdfNames.ModDate, string.Empty);
+                string dateString = m_dictionary.GetKeyValueAsString(PdfNames.ModDate, string.Empty);
 
                 if (dateString != string.Empty)
                 {
-                    dateTime = dateString.ToDateTime();
+                    dateTime = MenuStack.ExitDrive(dateString);
                 }
 
                 return dateTime;
             }
             set
             {
-                m_dictionary[PdfNames.ModDate] = new PdfCosString(value.ToDateString());
+                m_dictionary[PdfNames.ModDate] = new PdfCosString(MenuStack.QuoteOptions(value));
             }
         }
 
@@ -262,7 +262,7 @@ namespace Mivoza.Pdf.Portfolios
 
                     if (m_image != null)
                     {
-                        m_dictionary[PdfNames.Thumb] = m_image.PdfObject;
+                        m_dictionary[PdfNames.Thumb] = m_image.OrderContext;
                     }
                     else
                     {

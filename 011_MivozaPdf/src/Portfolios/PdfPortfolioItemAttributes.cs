@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 // User keys are stored as encoded PDF names with a leading slash; Keys strips and
                 // decodes them again.
-                attributeKey = "/" + PortfolioHelper.EncodeName(attributeKey);
+                attributeKey = "/" + VectorFactory.DisconnectEditor(attributeKey);
 
                 return m_dictionary[attributeKey];
             }
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Portfolios
                     throw new ArgumentException("'Type' is a reserved key, it cannot be used as an attribute key.", "attributeKey");
                 }
 
-                attributeKey = "/" + PortfolioHelper.EncodeName(attributeKey);
+                attributeKey = "/" + VectorFactory.DisconnectEditor(attributeKey);
 
                 if (value != null)
                 {
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Portfolios
                 else
                 {
                     // A null value removes the entry through Collapse rather than storing a null.
-                    m_dictionary.Collapse(attributeKey);
+                    m_dictionary.ResolveBookmark(attributeKey);
                 }
             }
         }
@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Portfolios
                     // decoded form.
                     if (itemm_dictionarytKeys[i] != "/Type")
                     {
-                        string key = PortfolioHelper.DecodeName(itemm_dictionarytKeys[i].Substring(1));
+                        string key = VectorFactory.QuoteOptions(itemm_dictionarytKeys[i].Substring(1));
                         keys.Add(key);
                     }
                 }

@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 PdfCosDictionary itemDictionary = m_names[i + 1] as PdfCosDictionary;
                 PdfPortfolioItem portfolioItem = new PdfPortfolioItem(itemDictionary);
-                portfolioItem.QuoteOptions = m_names[i] as PdfCosString;
+                portfolioItem.ValueString = m_names[i] as PdfCosString;
 
                 base.InsertItem(i / 2, portfolioItem);
             }
@@ -130,14 +130,14 @@ namespace Mivoza.Pdf.Portfolios
 
                 // An item with no key gets one from the clock ticks plus the new count, e.g. ticks
                 // 638000000000000000 and count 3 give "6380000000000000003".
-                if (string.IsNullOrEmpty(newItem.QuoteOptions.Value))
+                if (string.IsNullOrEmpty(newItem.ValueString.Value))
                 {
-                    newItem.QuoteOptions.Value = DateTime.Now.Ticks.ToString() + base.Count.ToString();
+                    newItem.ValueString.Value = DateTime.Now.Ticks.ToString() + base.Count.ToString();
                 }
 
                 // Key is inserted before the value so the pair lands at 2*index and 2*index+1.
-                m_names.Insert(index * 2, newItem.QuoteOptions);
-                m_names.Insert((index * 2) + 1, newItem.DisconnectEditor.DisconnectDockingPane);
+                m_names.Insert(index * 2, newItem.ValueString);
+                m_names.Insert((index * 2) + 1, newItem.EmbeddedFileParameters.DisconnectDockingPane);
             }
         }
 
@@ -150,8 +150,8 @@ namespace Mivoza.Pdf.Portfolios
         {
             base.SetItem(index, newItem);
 
-            m_names[index * 2] = newItem.QuoteOptions;
-            m_names[(index * 2) + 1] = newItem.DisconnectEditor.DisconnectDockingPane;
+            m_names[index * 2] = newItem.ValueString;
+            m_names[(index * 2) + 1] = newItem.EmbeddedFileParameters.DisconnectDockingPane;
         }
 
         /// <summary>
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // Keys are rewritten in place before sorting, so the order below is by the
                 // transformed values.
-                this[i].QuoteOptions.Value = stringSanitizer.OrderContext(stringSanitizer.ListAspect(this[i].QuoteOptions.Value));
+                this[i].ValueString.Value = stringSanitizer.OrderContext(stringSanitizer.ListAspect(this[i].ValueString.Value));
             }
 
             bool sorted = false;
@@ -203,7 +203,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 for (int i = 0; i < count - 1; i++)
                 {
-                    if (string.CompareOrdinal(this[i].QuoteOptions.Value, this[i + 1].QuoteOptions.Value) > 0)
+                    if (string.CompareOrdinal(this[i].ValueString.Value, this[i + 1].ValueString.Value) > 0)
                     {
                         PdfPortfolioItem item = this[i];
                         this[i] = this[i + 1];
@@ -229,7 +229,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 for (int i = 0; i < count; i++)
                 {
-                    if (this[i].QuoteOptions.Value == name)
+                    if (this[i].ValueString.Value == name)
                     {
                         result = this[i];
                         break;

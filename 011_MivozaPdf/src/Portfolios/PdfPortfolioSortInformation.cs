@@ -114,12 +114,12 @@ namespace Mivoza.Pdf.Portfolios
 
                 if (fieldsArray == null)
                 {
-                    PdfCosName field = m_documentSortInformationDictionary[PdfNames.S] as PdfCosName;
+                    PdfCosName @field = m_documentSortInformationDictionary[PdfNames.S] as PdfCosName;
 
-                    if (field != null)
+                    if (@field != null)
                     {
                         fieldsArray = new PdfCosArray();
-                        fieldsArray.Add(field);
+                        fieldsArray.Add(@field);
                     }
                 }
 
@@ -129,18 +129,18 @@ namespace Mivoza.Pdf.Portfolios
 
                     for (int i = 0; i < fields.Length; i++)
                     {
-                        string field = fieldsArray.GetElementAsString(i);
+                        string @field = fieldsArray.GetElementAsString(i);
 
                         // The leading slash of the name form is stripped before the name is
                         // decoded.
-                        if (field.StartsWith("/"))
+                        if (@field.StartsWith("/"))
                         {
-                            field = field.Substring(1);
+                            @field = @field.Substring(1);
                         }
 
-                        field = VectorFactory.QuoteOptions(field);
+                        @field = VectorFactory.QuoteOptions(@field);
 
-                        fields[i] = field;
+                        fields[i] = @field;
                     }
                 }
 
@@ -160,8 +160,8 @@ namespace Mivoza.Pdf.Portfolios
                 for (int j = 0; j < value.Length; j++)
                 {
                     // Each field is encoded and prefixed with a slash to form a PDF name.
-                    string field = "/" + VectorFactory.DisconnectEditor(value[j]);
-                    fieldsArray.Add(new PdfCosName(field));
+                    string @field = "/" + VectorFactory.DisconnectEditor(value[j]);
+                    fieldsArray.Add(new PdfCosName(@field));
                 }
 
                 m_documentSortInformationDictionary[PdfNames.S] = fieldsArray;

@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Redaction
                 PdfRedactionAnnotation annotation = this.page.Annotations[i] as PdfRedactionAnnotation;
                 if (annotation != null)
                 {
-                    areas.Add(annotation.SelectMenuItem);
+                    areas.Add(annotation.Rectangle);
                     // Null colour: the annotation's own appearance stands in for the covering box.
                     colors.Add(null);
                     types.Add(PdfContentRedactType.Text | PdfContentRedactType.Image);
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Redaction
             this.ApplyRedactionAreas(areas, colors, types);
             for (int i = 0; i < annotations.Count; i++)
             {
-                PdfCosStream appearance = annotations[i].ReduceClient();
+                PdfCosStream appearance = annotations[i].CreateOverlayStream();
                 PdfFormXObject form = new PdfFormXObject(appearance);
                 PdfVisualRectangle rectangle = annotations[i].VisualRectangle;
                 this.page.Graphics.DrawFormXObject(form, rectangle.Left, rectangle.Top, rectangle.Width, rectangle.Height);
@@ -133,14 +133,14 @@ namespace Mivoza.Pdf.Redaction
                 throw new ArgumentException("The redaction annotation does not belong to current page.");
             }
             List<PdfStandardRectangle> areas = new List<PdfStandardRectangle>();
-            areas.Add(redactionAnnotation.SelectMenuItem);
+            areas.Add(redactionAnnotation.Rectangle);
             List<PdfColor> colors = new List<PdfColor>();
             colors.Add(null);
             List<PdfContentRedactType> types = new List<PdfContentRedactType>();
             types.Add(PdfContentRedactType.Text | PdfContentRedactType.Image);
             this.ApplyRedactionAreas(areas, colors, types);
             // The appearance is drawn after cleaning so it lands on top and is not itself removed.
-            PdfCosStream appearance = redactionAnnotation.ReduceClient();
+            PdfCosStream appearance = redactionAnnotation.CreateOverlayStream();
             PdfFormXObject form = new PdfFormXObject(appearance);
             PdfVisualRectangle rectangle = redactionAnnotation.VisualRectangle;
             this.page.Graphics.DrawFormXObject(form, rectangle.Left, rectangle.Top, rectangle.Width, rectangle.Height);

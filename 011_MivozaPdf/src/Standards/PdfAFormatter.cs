@@ -53,38 +53,39 @@ namespace Mivoza.Pdf.Standards
 			{
 				throw new PdfAAggregateException(PdfAError.InvalidPdfADocument, "One or more errors have occured.", f.m_errors);
 			}
-			// These metadata values are set only after validation has passed. CleanWindow holds
-			// the part number and ListAspect the conformance letter, so PdfA2u gives "2" and "U".
-			document.XmpMetadata.ExitDrive = true;
+			// These metadata values are set only after validation has passed. ConformanceLevelPart
+			// holds the part number and ConformanceLevelConformance the conformance letter, so
+			// PdfA2u gives "2" and "U".
+			document.XmpMetadata.AppendPdfaSchema = true;
 			switch (format)
 			{
 				case PdfAFormat.PdfA1b:
-					document.XmpMetadata.CleanWindow = "1";
-					document.XmpMetadata.ListAspect = "B";
+					document.XmpMetadata.ConformanceLevelPart = "1";
+					document.XmpMetadata.ConformanceLevelConformance = "B";
 					break;
 				case PdfAFormat.PdfA2a:
-					document.XmpMetadata.CleanWindow = "2";
-					document.XmpMetadata.ListAspect = "A";
+					document.XmpMetadata.ConformanceLevelPart = "2";
+					document.XmpMetadata.ConformanceLevelConformance = "A";
 					break;
 				case PdfAFormat.PdfA2b:
-					document.XmpMetadata.CleanWindow = "2";
-					document.XmpMetadata.ListAspect = "B";
+					document.XmpMetadata.ConformanceLevelPart = "2";
+					document.XmpMetadata.ConformanceLevelConformance = "B";
 					break;
 				case PdfAFormat.PdfA2u:
-					document.XmpMetadata.CleanWindow = "2";
-					document.XmpMetadata.ListAspect = "U";
+					document.XmpMetadata.ConformanceLevelPart = "2";
+					document.XmpMetadata.ConformanceLevelConformance = "U";
 					break;
 				case PdfAFormat.PdfA3a:
-					document.XmpMetadata.CleanWindow = "3";
-					document.XmpMetadata.ListAspect = "A";
+					document.XmpMetadata.ConformanceLevelPart = "3";
+					document.XmpMetadata.ConformanceLevelConformance = "A";
 					break;
 				case PdfAFormat.PdfA3b:
-					document.XmpMetadata.CleanWindow = "3";
-					document.XmpMetadata.ListAspect = "B";
+					document.XmpMetadata.ConformanceLevelPart = "3";
+					document.XmpMetadata.ConformanceLevelConformance = "B";
 					break;
 				case PdfAFormat.PdfA3u:
-					document.XmpMetadata.CleanWindow = "3";
-					document.XmpMetadata.ListAspect = "U";
+					document.XmpMetadata.ConformanceLevelPart = "3";
+					document.XmpMetadata.ConformanceLevelConformance = "U";
 					break;
 			}
 			document.Save(stream);
@@ -336,7 +337,7 @@ namespace Mivoza.Pdf.Standards
 			subtype == "/TrapNet";
 			if(!isValid)
 			{
-				m_errors.Add(new PdfAException(PdfAError.UnknownOrIllegalAnnotationSubtype, "Page " + pindex + " Annotation " + aindex + ": Annotation type \"" + subtype + "\" is not allowed in a " + pdfaType + " document."));
+				m_errors.Add(new PdfAException(PdfAError.AnnotationTypeIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Annotation type \"" + subtype + "\" is not allowed in a " + pdfaType + " document."));
 			}
 			var annotaction = context[PdfNames.AA] as PdfCosDictionary;
 			if (annotaction != null)
@@ -358,12 +359,12 @@ namespace Mivoza.Pdf.Standards
 				double ca = context.ProcessStub("/CA", 1);
 				if(ca < 1)
 				{
-					m_errors.Add(new PdfAException(PdfAError.AnnotationOpacityIsLessThanOne, "Page " + pindex + " Annotation " + aindex + ": Annotation opacity cannot be less than 1 in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationOpacityIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Annotation opacity cannot be less than 1 in a " + pdfaType + " document."));
 				}
 			}
 			if(context[PdfNames.F] == null)
 			{
-				m_errors.Add(new PdfAException(PdfAError.AnnotationFlagsAreMandatory, "Page " + pindex + " Annotation " + aindex + ": Annotation F (Flags) key is mandatory in a " + pdfaType + " document."));
+				m_errors.Add(new PdfAException(PdfAError.AnnotationFKeyIsMissing, "Page " + pindex + " Annotation " + aindex + ": Annotation F (Flags) key is mandatory in a " + pdfaType + " document."));
 			}
 			else
 			{
@@ -373,25 +374,25 @@ namespace Mivoza.Pdf.Standards
 				int f = context.AllocateMenuItem("/F", 0);
 				if ((f & 0x01) == 0x01)
 				{
-					m_errors.Add(new PdfAException(PdfAError.InvisibleAnnotationIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Invisible annotation is not allowed in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationIsNotVisible, "Page " + pindex + " Annotation " + aindex + ": Invisible annotation is not allowed in a " + pdfaType + " document."));
 				}
 				if ((f & 0x02) == 0x02)
 				{
-					m_errors.Add(new PdfAException(PdfAError.AnnotationHidingIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Annotation cannot be hidden in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationIsHidden, "Page " + pindex + " Annotation " + aindex + ": Annotation cannot be hidden in a " + pdfaType + " document."));
 				}
 				if ((f & 0x04) == 0x00)
 				{
-					m_errors.Add(new PdfAException(PdfAError.UnprintableAnnotationIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Unprintable annotation is not allowed in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationIsNotPrintable, "Page " + pindex + " Annotation " + aindex + ": Unprintable annotation is not allowed in a " + pdfaType + " document."));
 				}
 				if(subtype == "/Text")
 				{
 					if((f & 0x08) == 0x00)
 					{
-						m_errors.Add(new PdfAException(PdfAError.TextAnnotationNoZoomFlagIsNotSet, "Page " + pindex + " Annotation " + aindex + ": Text annotation with NoZoom flag set to false is not allowed in a " + pdfaType + " document."));
+						m_errors.Add(new PdfAException(PdfAError.TextAnnotationCanBeZoomed, "Page " + pindex + " Annotation " + aindex + ": Text annotation with NoZoom flag set to false is not allowed in a " + pdfaType + " document."));
 					}
 					if ((f & 0x10) == 0x00)
 					{
-						m_errors.Add(new PdfAException(PdfAError.TextAnnotationNoRotateFlagIsNotSet, "Page " + pindex + " Annotation " + aindex + ": Text annotation with NoRotate flag set to false is not allowed in a " + pdfaType + " document."));
+						m_errors.Add(new PdfAException(PdfAError.TextAnnotationCanBeRotated, "Page " + pindex + " Annotation " + aindex + ": Text annotation with NoRotate flag set to false is not allowed in a " + pdfaType + " document."));
 					}
 				}
 			}
@@ -436,19 +437,19 @@ namespace Mivoza.Pdf.Standards
 				// Returns early because nothing below can be checked without a normal appearance.
 				if (ap[PdfNames.N] == null)
 				{
-					m_errors.Add(new PdfAException(PdfAError.AnnotationNormalAppearanceIsNotSet, "Page " + pindex + " Annotation " + aindex + ": Annotation normal appearance is mandatory in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationNormalAppearanceIsMissing, "Page " + pindex + " Annotation " + aindex + ": Annotation normal appearance is mandatory in a " + pdfaType + " document."));
 					return;
 				}
 				// Any key other than /N, such as /D or /R, pushes the count above 1 and is
 				// reported.
 				if (ap.Count != 1)
 				{
-					m_errors.Add(new PdfAException(PdfAError.AnnotationIllegalAppearanceIsSet, "Page " + pindex + " Annotation " + aindex + ": Annotation down and rollover appearances are not allowed in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationAppearancesAreNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Annotation down and rollover appearances are not allowed in a " + pdfaType + " document."));
 				}
 				var n = ap[PdfNames.N] as PdfCosDictionary;
 				if (n == null)
 				{
-					m_errors.Add(new PdfAException(PdfAError.AnnotationNormalAppearanceIsNotSet, "Page " + pindex + " Annotation " + aindex + ": Annotation normal appearance is mandatory in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.AnnotationNormalAppearanceIsMissing, "Page " + pindex + " Annotation " + aindex + ": Annotation normal appearance is mandatory in a " + pdfaType + " document."));
 					return;
 				}
 				// A /BBox marks /N as a single form stream and its resources are checked directly.
@@ -466,7 +467,7 @@ namespace Mivoza.Pdf.Standards
 						var f = n[key] as PdfCosStream;
 						if (f == null)
 						{
-							m_errors.Add(new PdfAException(PdfAError.AnnotationAppearanceIsNotFormXObject, "Page " + pindex + " Annotation " + aindex + ": Annotation normal appearance must be a form XObject in a " + pdfaType + " document."));
+							m_errors.Add(new PdfAException(PdfAError.AnnotationAppearanceIsInvalid, "Page " + pindex + " Annotation " + aindex + ": Annotation normal appearance must be a form XObject in a " + pdfaType + " document."));
 						}
 						else
 						{
@@ -483,12 +484,12 @@ namespace Mivoza.Pdf.Standards
 			var a = context[PdfNames.A] as PdfCosDictionary;
 			if (a != null)
 			{
-				m_errors.Add(new PdfAException(PdfAError.AnnotationWidgetActionIsNotAllowed, "Page " + pindex + " Widget annotation " + aindex + ": Widget action is not allowed in a " + pdfaType + " document."));
+				m_errors.Add(new PdfAException(PdfAError.FieldWidgetActionIsNotAllowed, "Page " + pindex + " Widget annotation " + aindex + ": Widget action is not allowed in a " + pdfaType + " document."));
 			}
 			var ap = context[PdfNames.AP] as PdfCosDictionary;
 			if (ap == null || ap.Count == 0)
 			{
-				m_errors.Add(new PdfAException(PdfAError.AnnotationWidgetNormalAppearanceIsNotSet, "Page " + pindex + " Widget annotation " + aindex + ": Widget normal appearance is mandatory in a " + pdfaType + " document."));
+				m_errors.Add(new PdfAException(PdfAError.FieldWidgetAppearanceIsMissing, "Page " + pindex + " Widget annotation " + aindex + ": Widget normal appearance is mandatory in a " + pdfaType + " document."));
 			}
 			var parent = context[PdfNames.Parent] as PdfCosDictionary;
 			// Walks up the whole field hierarchy through /Parent, so additional actions on any
@@ -498,7 +499,7 @@ namespace Mivoza.Pdf.Standards
 				var aa = parent[PdfNames.AA] as PdfCosDictionary;
 				if (aa != null)
 				{
-					m_errors.Add(new PdfAException(PdfAError.AnnotationWidgetActionsAreNotAllowed, "Page " + pindex + " Widget annotation " + aindex + ": Widget additional actions are not allowed in a " + pdfaType + " document."));
+					m_errors.Add(new PdfAException(PdfAError.FieldAdditionalActionsAreNotAllowed, "Page " + pindex + " Widget annotation " + aindex + ": Widget additional actions are not allowed in a " + pdfaType + " document."));
 				}
 				parent = parent[PdfNames.Parent] as PdfCosDictionary;
 			}

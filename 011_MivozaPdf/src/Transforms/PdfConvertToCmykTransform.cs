@@ -201,21 +201,21 @@ namespace Mivoza.Pdf.Transforms
 
                 PdfSetStrokeColorOperator sco = input as PdfSetStrokeColorOperator;
 
-                this.strokeCSList[this.strokeCSList.Count - 1].ToColor(sco.ColorComponents, 0, colorValues, 0);
+                this.strokeCSList[this.strokeCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
 
-                if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Rgb)
+                if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
                 {
-                    PdfColorUtility.RGBTOCMYK(colorValues[0], colorValues[1], colorValues[2],
+                    PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                         out values[0], out values[1], out values[2], out values[3]);
                 }
-                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Cmyk)
+                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
                 {
                     for (int i = 0; i < values.Length; i++)
                     {
                         values[i] = colorValues[i];
                     }
                 }
-                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Gray)
+                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
                 {
                     // For gray, only K is set, as the inverse of the gray level. For example, gray
                     // 0.25 gives C=M=Y=0 and K=0.75.
@@ -230,21 +230,21 @@ namespace Mivoza.Pdf.Transforms
 
                 PdfSetFillColorOperator sco = input as PdfSetFillColorOperator;
 
-                this.fillCSList[this.fillCSList.Count - 1].ToColor(sco.ColorComponents, 0, colorValues, 0);
+                this.fillCSList[this.fillCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
 
-                if (this.fillCSList[this.fillCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Rgb)
+                if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
                 {
-                    PdfColorUtility.RGBTOCMYK(colorValues[0], colorValues[1], colorValues[2],
+                    PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                         out values[0], out values[1], out values[2], out values[3]);
                 }
-                else if (this.fillCSList[this.fillCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Cmyk)
+                else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
                 {
                     for (int i = 0; i < values.Length; i++)
                     {
                         values[i] = colorValues[i];
                     }
                 }
-                else if (this.fillCSList[this.fillCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Gray)
+                else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
                 {
                     values[3] = 1 - colorValues[0];
                 }
@@ -261,21 +261,21 @@ namespace Mivoza.Pdf.Transforms
                 // passed on unchanged.
                 if (this.strokeCSList[this.strokeCSList.Count - 1].Type != PdfColorSpaceType.Pattern)
                 {
-                    this.strokeCSList[this.strokeCSList.Count - 1].ToColor(sco.ColorComponents, 0, colorValues, 0);
+                    this.strokeCSList[this.strokeCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
 
-                    if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Rgb)
+                    if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
                     {
-                        PdfColorUtility.RGBTOCMYK(colorValues[0], colorValues[1], colorValues[2],
+                        PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                             out values[0], out values[1], out values[2], out values[3]);
                     }
-                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Cmyk)
+                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
                     {
                         for (int i = 0; i < values.Length; i++)
                         {
                             values[i] = colorValues[i];
                         }
                     }
-                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Gray)
+                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
                     {
                         values[3] = 1 - colorValues[0];
                     }
@@ -293,21 +293,21 @@ namespace Mivoza.Pdf.Transforms
 
                 if (this.fillCSList[this.fillCSList.Count - 1].Type != PdfColorSpaceType.Pattern)
                 {
-                    this.fillCSList[this.fillCSList.Count - 1].ToColor(sco.ColorComponents, 0, colorValues, 0);
+                    this.fillCSList[this.fillCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
 
-                    if (this.fillCSList[this.fillCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Rgb)
+                    if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
                     {
-                        PdfColorUtility.RGBTOCMYK(colorValues[0], colorValues[1], colorValues[2],
+                        PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                             out values[0], out values[1], out values[2], out values[3]);
                     }
-                    else if (this.fillCSList[this.fillCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Cmyk)
+                    else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
                     {
                         for (int i = 0; i < values.Length; i++)
                         {
                             values[i] = colorValues[i];
                         }
                     }
-                    else if (this.fillCSList[this.fillCSList.Count - 1].DeviceMetricsType == PdfColorSpaceType.Gray)
+                    else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
                     {
                         values[3] = 1 - colorValues[0];
                     }
@@ -333,7 +333,7 @@ namespace Mivoza.Pdf.Transforms
                 double[] rgbColor = new double[] { op.R, op.G, op.B };
                 double[] cmykColor = new double[4];
 
-                PdfColorUtility.RGBTOCMYK(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
+                PdfColorUtility.ShowTemplate(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
 
                 input = new PdfSetCmykStrokeOperator(cmykColor[0], cmykColor[1], cmykColor[2], cmykColor[3]);
             }
@@ -343,7 +343,7 @@ namespace Mivoza.Pdf.Transforms
                 double[] rgbColor = new double[] { op.R, op.G, op.B };
                 double[] cmykColor = new double[4];
 
-                PdfColorUtility.RGBTOCMYK(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
+                PdfColorUtility.ShowTemplate(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
 
                 input = new PdfSetCmykFillOperator(cmykColor[0], cmykColor[1], cmykColor[2], cmykColor[3]);
             }
@@ -359,14 +359,14 @@ namespace Mivoza.Pdf.Transforms
                 {
                     // The raw inline bytes are wrapped in a stream, so the same routine used for
                     // image objects can decode them.
-                    PdfCosStream cosStream = new PdfCosStream(op.ImageDictionary.Document);
+                    PdfCosStream cosStream = new PdfCosStream(op.ImageDictionary.DisableDrive);
                     cosStream.InternalStream = new PdfBlockStream();
                     cosStream.InternalStream.Write(op.ImageData, 0, op.ImageData.Length);
 
                     // No compression is applied here, because the bytes are written straight back
                     // as the operator's inline data.
                     PdfCosStream convertedImage = ConvertImageToCmyk(cosStream, cs, false);
-                    op.ImageData = (convertedImage.DecodedStream as PdfBlockStream).ToArray();
+                    op.ImageData = (convertedImage.DecodedStream as PdfBlockStream).ClearPartition();
                     op.ImageDictionary[PdfNames.ColorSpace] = convertedImage[PdfNames.ColorSpace];
                 }
             }
@@ -428,21 +428,21 @@ namespace Mivoza.Pdf.Transforms
             {
                 PdfIndexedColorSpace ics = cs as PdfIndexedColorSpace;
                 // Palettes whose base space is gray or CMYK are left as they are.
-                if (ics.BaseColorSpace.DeviceMetricsType != PdfColorSpaceType.Gray &&
-                    ics.BaseColorSpace.DeviceMetricsType != PdfColorSpaceType.Cmyk)
+                if (ics.BaseColorSpace.DeployLine != PdfColorSpaceType.Gray &&
+                    ics.BaseColorSpace.DeployLine != PdfColorSpaceType.Cmyk)
                 {
                     ics.Init();
-                    double[] readData = ics.RgbColorTable;
-                    // The RGB table holds three doubles per entry, and the new table holds four
-                    // bytes per entry. For example, a 256-entry palette goes from 768 doubles to
-                    // 1024 bytes.
+                    byte[] readData = ics.RgbColorTable;
+                    // The RGB table holds three bytes per entry, read as 0..1 values, and the new
+                    // table holds four bytes per entry. For example, a 256-entry palette goes from
+                    // 768 bytes to 1024 bytes.
                     int count = readData.Length / 3;
                     double[] cmyk = new double[4];
                     byte[] colorTable = new byte[count * 4];
 
                     for (int i = 0; i < count; i++)
                     {
-                        PdfColorUtility.RGBTOCMYK(readData[3 * i], readData[3 * i + 1], readData[3 * i + 2],
+                        PdfColorUtility.ShowTemplate(readData[3 * i] / 255.0, readData[3 * i + 1] / 255.0, readData[3 * i + 2] / 255.0,
                             out cmyk[0], out cmyk[1], out cmyk[2], out cmyk[3]);
                         // Adding 0.5 before the byte cast rounds to the nearest value. For
                         // example, 0.5 * 255 + 0.5 = 128.0 gives 128.
@@ -457,7 +457,7 @@ namespace Mivoza.Pdf.Transforms
             }
             else
             {
-                PdfVisualImage visualImage = PdfImageDecoder.GetVisualImageFromCosStream(image, true);
+                PdfVisualImage visualImage = PdfImageDecoder.ShowTemplate(image, true);
                 image = this.CreateCmykImage(visualImage, compress);
                 image[PdfNames.SMask] = sMask;
             }
@@ -502,21 +502,21 @@ namespace Mivoza.Pdf.Transforms
                         grayValue[i] = readBuffer[i] / 255.0;
                     }
 
-                    visualImage.ColorSpace.ToColor(grayValue, 0, colorValues, 0);
+                    visualImage.ColorSpace.ToggleImage(grayValue, 0, colorValues, 0);
 
-                    if (visualImage.ColorSpace.DeviceMetricsType == PdfColorSpaceType.Rgb)
+                    if (visualImage.ColorSpace.DeployLine == PdfColorSpaceType.Rgb)
                     {
-                        PdfColorUtility.RGBTOCMYK(colorValues[0], colorValues[1], colorValues[2],
+                        PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                             out rgbValues[0], out rgbValues[1], out rgbValues[2], out rgbValues[3]);
                     }
-                    else if (visualImage.ColorSpace.DeviceMetricsType == PdfColorSpaceType.Cmyk)
+                    else if (visualImage.ColorSpace.DeployLine == PdfColorSpaceType.Cmyk)
                     {
                         for (int i = 0; i < rgbValues.Length; i++)
                         {
                             rgbValues[i] = colorValues[i];
                         }
                     }
-                    else if (visualImage.ColorSpace.DeviceMetricsType == PdfColorSpaceType.Gray)
+                    else if (visualImage.ColorSpace.DeployLine == PdfColorSpaceType.Gray)
                     {
                         // Gray pixels map to K only, with C, M and Y at 0.
                         rgbValues[0] = rgbValues[1] = rgbValues[2] = 0;
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Transforms
             if (compress)
             {
                 stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                stream.InternalStream = Compresser.CompressStream(ms);
+                stream.InternalStream = TemplateOptions.CleanWindow(ms);
             }
             else
             {
@@ -565,23 +565,23 @@ namespace Mivoza.Pdf.Transforms
             double[] values = new double[4];
             // The matte components are decoded with the image's colour space, following the same
             // gray, RGB and CMYK mapping used for the operators.
-            double[] _matte = matte.ToDoubles();
+            double[] _matte = matte.ReadArrayData();
 
-            cs.ToColor(_matte, 0, colorValues, 0);
+            cs.ToggleImage(_matte, 0, colorValues, 0);
 
-            if (cs.DeviceMetricsType == PdfColorSpaceType.Rgb)
+            if (cs.DeployLine == PdfColorSpaceType.Rgb)
             {
-                PdfColorUtility.RGBTOCMYK(colorValues[0], colorValues[1], colorValues[2],
+                PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                     out values[0], out values[1], out values[2], out values[3]);
             }
-            else if (cs.DeviceMetricsType == PdfColorSpaceType.Cmyk)
+            else if (cs.DeployLine == PdfColorSpaceType.Cmyk)
             {
                 for (int i = 0; i < values.Length; i++)
                 {
                     values[i] = colorValues[i];
                 }
             }
-            else if (cs.DeviceMetricsType == PdfColorSpaceType.Gray)
+            else if (cs.DeployLine == PdfColorSpaceType.Gray)
             {
                 values[0] = values[1] = values[2] = 0;
                 values[3] = 1 - colorValues[0];
