@@ -1,0 +1,263 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using System.Text;
+using Mivoza.Pdf;
+using Mivoza.Pdf.Annotations;
+using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Portfolios;
+using Mivoza.Pdf.Redaction;
+using Mivoza.Pdf.Standards;
+using Mivoza.Pdf.Transforms;
+using Xunit;
+
+namespace Zenbetra.Tests.Pdf
+{
+    /// <summary>
+    /// Mivoza.Pdf stage 2d: portfolios, redaction, colour transforms and image replacement, PDF/A
+    /// formatting and sound annotations. Each saved PDF is opened again by the library and read by
+    /// ghostscript (text with txtwrite, pixels with png16m at 72 dpi, one pixel a point).
+    /// </summary>
+    public class PdfPortfolioRedactionTests
+    {
+        private static readonly Encoding Latin1 = Encoding.GetEncoding(28591);
+
+        // A 2x1 RGB image: a green pixel, then a blue one.
+        private const string GreenBlueImage = "<< /Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace /DeviceRGB /BitsPerComponent 8 /Length 6 >>\nstream\n\x00\xff\x00\x00\x00\xff\nendstream";
+
+        /// <summary>
+        /// A PDF of one page with the given content and resources; further objects are numbered from 5.
+        /// </summary>
+        private static byte[] OnePage(string mediaBox, string content, string resources, params string[] objects)
+        {
+            var bodies = new List<string>
+            {
+                "<< /Type /Catalog /Pages 2 0 R >>",
+                "<< /Type /Pages /Count 1 /Kids [3 0 R] >>",
+                "<< /Type /Page /Parent 2 0 R /MediaBox [" + mediaBox + "] /Resources " + resources + " /Contents 4 0 R >>",
+                "<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream",
+            };
+            bodies.AddRange(objects);
+            var pdf = new StringBuilder("%PDF-1.4\n");
+            var offsets = new List<int>();
+            for (int i = 0; i < bodies.Count; i++)
+            {
+                offsets.Add(pdf.Length);
+                pdf.Append((i + 1) + " 0 obj\n" + bodies[i] + "\nendobj\n");
+            }
+            int xref = pdf.Length;
+            pdf.Append("xref\n0 " + (bodies.Count + 1) + "\n0000000000 65535 f \n");
+            foreach (int offset in offsets) pdf.Append(offset.ToString("0000000000") + " 00000 n \n");
+            pdf.Append("trailer\n<< /Size " + (bodies.Count + 1) + " /Root 1 0 R >>\nstartxref\n" + xref + "\n%%EOF\n");
+            return Latin1.GetBytes(pdf.ToString());
+        }
+
+        private static byte[] Saved(PdfDocument document)
+        {
+            var stream = new MemoryStream();
+            document.Save(stream);
+            return stream.ToArray();
+        }
+
+        /// <summary>
+        /// Runs ghostscript on the PDF and returns what the device wrote; fails on an error.
+        /// </summary>
+        private static string Ghostscript(byte[] pdf, string device)
+        {
+            string input = Path.GetTempFileName(), output = Path.GetTempFileName();
+            try
+            {
+                File.WriteAllBytes(input, pdf);
+                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r72 -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
+                { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+                using (var gs = Process.Start(start))
+                {
+                    string messages = gs.StandardOutput.ReadToEnd() + gs.StandardError.ReadToEnd();
+                    gs.WaitForExit();
+                    Assert.True(gs.ExitCode == 0 && !messages.Contains("Error"), "ghostscript: " + messages);
+                }
+                return device == "txtwrite" ? File.ReadAllText(output) : Convert.ToBase64String(File.ReadAllBytes(output));
+            }
+            finally
+            {
+                File.Delete(input);
+                File.Delete(output);
+            }
+        }
+
+        private static Bitmap Rendered(byte[] pdf)
+        {
+            return new Bitmap(new MemoryStream(Convert.FromBase64String(Ghostscript(pdf, "png16m"))));
+        }
+
+        private static void AssertPixel(Bitmap page, int x, int y, int r, int g, int b)
+        {
+            Color pixel = page.GetPixel(x, y);
+            Assert.True(Math.Abs(pixel.R - r) <= 2 && Math.Abs(pixel.G - g) <= 2 && Math.Abs(pixel.B - b) <= 2,
+                string.Format("pixel {0},{1} is {2} {3} {4}, expected {5} {6} {7}", x, y, pixel.R, pixel.G, pixel.B, r, g, b));
+        }
+
+        [Fact]
+        public void PortfolioOfTwoFilesInAFolderWithAttributeDefinitionsReadsBack()
+        {
+            var portfolio = new PdfPortfolio();
+            var folder = new PdfPortfolioFolder("Reports");
+            portfolio.Folders.Add(folder);
+            portfolio.AttributeDefinitions = new PdfPortfolioAttributeDefinitions();
+            portfolio.AttributeDefinitions["Author"] = new PdfPortfolioAttributeDefinition { Name = "Author", Type = PdfPortfolioAttributeDefinitionType.String };
+            portfolio.AttributeDefinitions["Pages"] = new PdfPortfolioAttributeDefinition { Name = "Pages", Type = PdfPortfolioAttributeDefinitionType.Number };
+            for (int i = 1; i <= 2; i++)
+            {
+                var item = new PdfPortfolioItem { FileName = "q" + i + ".txt", Payload = Encoding.ASCII.GetBytes("quarter " + i), Folder = folder };
+                item.Attributes = new PdfPortfolioItemAttributes();
+                item.Attributes["Author"] = new PdfCosString("Ann " + i);
+                item.Attributes["Pages"] = new PdfCosNumber(i);
+                portfolio.Items.Add(item);
+            }
+            byte[] pdf = Saved(portfolio);
+
+            var back = new PdfPortfolio(new MemoryStream(pdf));
+            Assert.Equal("Reports", back.Folders.Single().Name);
+            Assert.Equal(new[] { "q1.txt|quarter 1|Reports|Ann 1|1", "q2.txt|quarter 2|Reports|Ann 2|2" },
+                back.Items.Select(item => string.Join("|", item.FileName, Encoding.ASCII.GetString(item.Payload), item.Folder.Name, item.Attributes["Author"], item.Attributes["Pages"])));
+            Assert.Equal(new[] { "Author:String", "Pages:Number" }, back.AttributeDefinitions.Keys.OrderBy(k => k).Select(k => back.AttributeDefinitions[k].Name + ":" + back.AttributeDefinitions[k].Type));
+            Ghostscript(pdf, "txtwrite");
+        }
+
+        [Fact]
+        public void RedactionRemovesTheTextAndImagePixelsInItsAreasAndKeepsTheRest()
+        {
+            // "Hello World" at 20 pt on a 300x200 page, the image drawn at 150,20 as 100x100.
+            var document = new PdfFixedDocument(new MemoryStream(OnePage("0 0 300 200",
+                "BT /F1 20 Tf 20 150 Td (Hello World) Tj ET q 100 0 0 100 150 20 cm /Im1 Do Q",
+                "<< /Font << /F1 5 0 R >> /XObject << /Im1 6 0 R >> >>",
+                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>", GreenBlueImage)));
+            var redactor = new PdfContentRedactor(document.Pages[0]);
+            redactor.BeginRedaction();
+            redactor.RedactArea(new PdfVisualRectangle(80, 20, 120, 40));
+            redactor.RedactArea(new PdfVisualRectangle(210, 90, 30, 60), null, PdfContentRedactType.Image);
+            redactor.ApplyRedaction();
+            byte[] pdf = Saved(document);
+
+            var back = new PdfFixedDocument(new MemoryStream(pdf));
+            Assert.Equal("Hello", new PdfContentExtractor(back.Pages[0]).ExtractText().Trim());
+            Assert.Equal("Hello", Ghostscript(pdf, "txtwrite").Trim());
+            Assert.DoesNotContain("World", Latin1.GetString(Decoded(back)));
+            Bitmap page = Rendered(pdf);
+            AssertPixel(page, 175, 130, 0, 255, 0);
+            AssertPixel(page, 225, 130, 0, 0, 0);
+        }
+
+        // The page's content streams, decoded, one after the other.
+        private static byte[] Decoded(PdfFixedDocument document)
+        {
+            var contents = (PdfCosArray)document.Pages[0].ContentStreamContainer["/Contents"];
+            var all = new MemoryStream();
+            for (int i = 0; i < contents.Length; i++) ((PdfCosStream)contents[i]).DecodedStream.WriteTo(all);
+            return all.ToArray();
+        }
+
+        // A 200x100 page: the left half painted red (or CMYK red with cmyk), the right half the
+        // image: green and blue (in CMYK too with cmyk).
+        private static byte[] ColourPage(bool cmyk)
+        {
+            string image = cmyk ? "\xff\x00\xff\x00\xff\xff\x00\x00" : "\x00\xff\x00\x00\x00\xff";
+            return OnePage("0 0 200 100", (cmyk ? "0 1 1 0 k" : "1 0 0 rg") + " 0 0 100 100 re f q 100 0 0 100 100 0 cm /Im1 Do Q",
+                "<< /XObject << /Im1 5 0 R >> >>",
+                "<< /Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace " + (cmyk ? "/DeviceCMYK" : "/DeviceRGB") + " /BitsPerComponent 8 /Length " + image.Length + " >>\nstream\n" + image + "\nendstream");
+        }
+
+        [Theory]
+        [InlineData("gray", PdfColorSpaceType.Gray, new[] { 54, 54, 54, 184, 184, 184, 18, 18, 18 })]
+        [InlineData("cmyk", PdfColorSpaceType.Cmyk, new[] { 237, 28, 36, 0, 166, 80, 46, 48, 146 })]
+        [InlineData("rgb", PdfColorSpaceType.Rgb, new[] { 237, 28, 36, 0, 166, 80, 46, 48, 146 })]
+        public void ColourPageConvertedRendersInTheTargetColours(string target, PdfColorSpaceType imageColorSpace, int[] pixels)
+        {
+            var document = new PdfFixedDocument(new MemoryStream(ColourPage(target == "rgb")));
+            PdfPageTransform transform = target == "gray" ? new PdfConvertToGrayTransform()
+                : target == "cmyk" ? (PdfPageTransform)new PdfConvertToCmykTransform() : new PdfConvertToRgbTransform();
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
+            byte[] pdf = Saved(document);
+
+            var back = new PdfFixedDocument(new MemoryStream(pdf));
+            Assert.Equal(imageColorSpace, new PdfContentExtractor(back.Pages[0]).ExtractImages(false).Cast<PdfVisualImage>().Single().ColorSpace.Type);
+            Bitmap page = Rendered(pdf);
+            AssertPixel(page, 50, 50, pixels[0], pixels[1], pixels[2]);
+            AssertPixel(page, 125, 50, pixels[3], pixels[4], pixels[5]);
+            AssertPixel(page, 175, 50, pixels[6], pixels[7], pixels[8]);
+        }
+
+        [Fact]
+        public void ReplacedImageRendersInPlaceOfTheOldOne()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(ColourPage(false)));
+            var red = new PdfImage();
+            red.OrderContext.InternalStream = new Mivoza.Pdf.Core.PdfBlockStream();
+            red.OrderContext.InternalStream.Write(new byte[] { 255, 0, 0 }, 0, 3);
+            red.OrderContext["/Width"] = new PdfCosNumber(1);
+            red.OrderContext["/Height"] = new PdfCosNumber(1);
+            red.OrderContext["/ColorSpace"] = new PdfCosName("/DeviceRGB");
+            red.OrderContext["/BitsPerComponent"] = new PdfCosNumber(8);
+            var transform = new PdfReplaceImageTransform { DecodeOldImage = true };
+            int oldWidth = 0;
+            transform.ReplaceImage += (sender, e) => { oldWidth = e.OldImage.Width; e.NewImage = red; };
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
+            byte[] pdf = Saved(document);
+
+            Assert.Equal(2, oldWidth);
+            Assert.Equal(1, new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractImages(false).Cast<PdfVisualImage>().Single().Width);
+            Bitmap page = Rendered(pdf);
+            AssertPixel(page, 125, 50, 255, 0, 0);
+            AssertPixel(page, 175, 50, 255, 0, 0);
+        }
+
+        [Fact]
+        public void PdfAFormatterSavesADocumentWithItsPdfAIdentification()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawRectangle(new PdfBrush(new PdfGrayColor(0.5)), 100, 100, 200, 100);
+            document.DocumentInformation = new PdfDocumentInformation { Title = "Archive" };
+            document.XmpMetadata = new PdfXmpMetadata();
+            var stream = new MemoryStream();
+            PdfAFormatter.Save(document, stream, PdfAFormat.PdfA2b);
+
+            string metadata = new PdfFixedDocument(new MemoryStream(stream.ToArray())).XmpMetadata.Metadata;
+            Assert.Contains("<pdfaid:part>2</pdfaid:part>", metadata);
+            Assert.Contains("<pdfaid:conformance>B</pdfaid:conformance>", metadata);
+            AssertPixel(Rendered(stream.ToArray()), 200, 150, 128, 128, 128);
+        }
+
+        [Fact]
+        public void PdfAFormatterReportsWhyADocumentCannotBeAndWritesNothing()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(OnePage("0 0 200 100", "1 0 0 rg BT /F1 12 Tf 10 50 Td (Hello) Tj ET",
+                "<< /Font << /F1 5 0 R >> >>", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>")));
+            var stream = new MemoryStream();
+
+            var error = Assert.Throws<PdfAAggregateException>(() => PdfAFormatter.Save(document, stream, PdfAFormat.PdfA1b));
+            Assert.Equal(PdfAError.InvalidPdfADocument, error.ErrorCode);
+            Assert.Equal(new[] { PdfAError.DocumentMetadataIsMissing, PdfAError.RgbCmykMixIsNotAllowed, PdfAError.StandardPdfFontIsNotAllowed },
+                error.InnerExceptions.Select(e => e.ErrorCode).ToArray());
+            Assert.Equal(0, stream.Length);
+        }
+
+        [Fact]
+        public void SoundAnnotationNameReadsBack()
+        {
+            var document = new PdfFixedDocument();
+            var annotation = new PdfSoundAnnotation();
+            document.Pages.Add().Annotations.Add(annotation);
+            annotation.IconName = PdfSoundAnnotationName.Microphone;
+            byte[] pdf = Saved(document);
+
+            var back = new PdfFixedDocument(new MemoryStream(pdf));
+            Assert.Equal(PdfSoundAnnotationName.Microphone, ((PdfSoundAnnotation)back.Pages[0].Annotations.Cast<PdfAnnotation>().Single()).IconName);
+            Ghostscript(pdf, "txtwrite");
+        }
+    }
+}
