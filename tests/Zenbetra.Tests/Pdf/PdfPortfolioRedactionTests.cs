@@ -110,13 +110,13 @@ namespace Zenbetra.Tests.Pdf
             portfolio.Folders.Add(folder);
             portfolio.AttributeDefinitions = new PdfPortfolioAttributeDefinitions();
             portfolio.AttributeDefinitions["Author"] = new PdfPortfolioAttributeDefinition { Name = "Author", Type = PdfPortfolioAttributeDefinitionType.String };
-            portfolio.AttributeDefinitions["Pages"] = new PdfPortfolioAttributeDefinition { Name = "Pages", Type = PdfPortfolioAttributeDefinitionType.Number };
+            portfolio.AttributeDefinitions["Page count"] = new PdfPortfolioAttributeDefinition { Name = "Pages", Type = PdfPortfolioAttributeDefinitionType.Number };
             for (int i = 1; i <= 2; i++)
             {
                 var item = new PdfPortfolioItem { FileName = "q" + i + ".txt", Payload = Encoding.ASCII.GetBytes("quarter " + i), Folder = folder };
                 item.Attributes = new PdfPortfolioItemAttributes();
                 item.Attributes["Author"] = new PdfCosString("Ann " + i);
-                item.Attributes["Pages"] = new PdfCosNumber(i);
+                item.Attributes["Page count"] = new PdfCosNumber(i);
                 portfolio.Items.Add(item);
             }
             byte[] pdf = Saved(portfolio);
@@ -124,8 +124,8 @@ namespace Zenbetra.Tests.Pdf
             var back = new PdfPortfolio(new MemoryStream(pdf));
             Assert.Equal("Reports", back.Folders.Single().Name);
             Assert.Equal(new[] { "q1.txt|quarter 1|Reports|Ann 1|1", "q2.txt|quarter 2|Reports|Ann 2|2" },
-                back.Items.Select(item => string.Join("|", item.FileName, Encoding.ASCII.GetString(item.Payload), item.Folder.Name, item.Attributes["Author"], item.Attributes["Pages"])));
-            Assert.Equal(new[] { "Author:String", "Pages:Number" }, back.AttributeDefinitions.Keys.OrderBy(k => k).Select(k => back.AttributeDefinitions[k].Name + ":" + back.AttributeDefinitions[k].Type));
+                back.Items.Select(item => string.Join("|", item.FileName, Encoding.ASCII.GetString(item.Payload), item.Folder.Name, item.Attributes["Author"], item.Attributes["Page count"])));
+            Assert.Equal(new[] { "Author:Author:String", "Page count:Pages:Number" }, back.AttributeDefinitions.Keys.OrderBy(k => k).Select(k => k + ":" + back.AttributeDefinitions[k].Name + ":" + back.AttributeDefinitions[k].Type));
             Ghostscript(pdf, "txtwrite");
         }
 
