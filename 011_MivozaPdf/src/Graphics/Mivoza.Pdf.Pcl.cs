@@ -456,7 +456,7 @@ barTop+=2 * xDimension;
 }
 if (barcodeTextPosition != PdfBarcodeTextPosition.None) {
 var verticalAlign= (barcodeTextPosition==PdfBarcodeTextPosition.Top || barcodeTextPosition==PdfBarcodeTextPosition.TopEmbedded) ? PdfStringVerticalAlign.Top: PdfStringVerticalAlign.Bottom;
-logID.DisconnectEditor(text, font, left, childWindow + SelectMenuItem * xDimension, actualWidth, height, textWidth, verticalAlign, textColor, backgroundColor);
+logID.DrawString(text, font, left, childWindow + SelectMenuItem * xDimension, actualWidth, height, textWidth, verticalAlign, textColor, backgroundColor);
 }
 }
 protected override string GetDataToEncode(string originalData) {

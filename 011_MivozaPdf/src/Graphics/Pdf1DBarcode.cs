@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Graphics
 			if (barcodeTextPosition != PdfBarcodeTextPosition.None)
 			{
 				PdfStringVerticalAlign align = barcodeTextPosition == PdfBarcodeTextPosition.Top || barcodeTextPosition == PdfBarcodeTextPosition.TopEmbedded ? PdfStringVerticalAlign.Top : PdfStringVerticalAlign.Bottom;
-				logID.DisconnectEditor(barcodeText, font, left, childWindow + SelectMenuItem * xDimension, barcodeWidthInPoints, realHeight, textHeightInPoints, align, textColor, backgroundColor);
+				logID.DrawString(barcodeText, font, left, childWindow + SelectMenuItem * xDimension, barcodeWidthInPoints, realHeight, textHeightInPoints, align, textColor, backgroundColor);
 			}
 		}
 

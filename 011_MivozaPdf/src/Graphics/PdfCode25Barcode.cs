@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Graphics
                 return 0;
             }
 
-            return symbolInfo.BuildNode(this.wideToNarrowRatio);
+            return symbolInfo.GetWidth(this.wideToNarrowRatio);
         }
 
         internal override double RebuildTreeNode(char symbol, double x, double y, double height, double narrowBarWidth)
@@ -117,13 +117,13 @@ namespace Mivoza.Pdf.Graphics
             x = this.left + x;
             if (symbolInfo != null)
             {
-                for (int i = 0; i < symbolInfo.ExitDrive.Length; i++)
+                for (int i = 0; i < symbolInfo.Pattern.Length; i++)
                 {
                     // Even indexes are bars and odd indexes are spaces, matching the pattern
                     // layout.
                     if (i % 2 == 0)
                     {
-                        if (symbolInfo.ExitDrive[i] > 1)
+                        if (symbolInfo.Pattern[i] > 1)
                         {
                             // The bar is narrowed by barWidthReduction and shifted by half of it
                             // so that it stays centred. The advance still uses the full width, so
@@ -137,7 +137,7 @@ namespace Mivoza.Pdf.Graphics
                             x += narrowBarWidth;
                         }
                     }
-                    else if (symbolInfo.ExitDrive[i] > 1)
+                    else if (symbolInfo.Pattern[i] > 1)
                     {
                         x += narrowBarWidth * this.wideToNarrowRatio;
                     }

@@ -9,6 +9,12 @@ namespace Mivoza.Pdf.Graphics
 	public class PdfCode39Barcode : Pdf1DBarcode
 	{
 		/// <summary>
+		/// Width of a wide bar or space in narrow ones: an element wider than one module in the
+		/// symbol table is drawn this wide.
+		/// </summary>
+		protected double wideToNarrowRatio;
+
+		/// <summary>
 		/// Instanciates a new instance of <see cref="PdfCode39Barcode"/>.
 		/// </summary>
 		public PdfCode39Barcode()
@@ -32,6 +38,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			startSymbol = '*';
 			stopSymbol = '*';
+			wideToNarrowRatio = 2;
 			allowedSymbols = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ-. $/+%";
 			firstName['0'] = new DomainProvider('0', 0, new byte[] { 1, 1, 1, 2, 2, 1, 2, 1, 1 });
 			firstName['1'] = new DomainProvider('1', 1, new byte[] { 2, 1, 1, 2, 1, 1, 1, 1, 2 });
@@ -77,6 +84,31 @@ namespace Mivoza.Pdf.Graphics
 			firstName['+'] = new DomainProvider('+', 41, new byte[] { 1, 2, 1, 1, 1, 2, 1, 2, 1 });
 			firstName['%'] = new DomainProvider('%', 42, new byte[] { 1, 1, 1, 2, 1, 2, 1, 2, 1 });
 			firstName['*'] = new DomainProvider('*', 43, new byte[] { 1, 2, 1, 1, 2, 1, 2, 1, 1 });
+		}
+
+		internal override double FindAddin(char symbol)
+		{
+			return firstName[symbol].GetWidth(wideToNarrowRatio);
+		}
+
+		/// <summary>
+		/// Draws the symbol's bars (even elements), wide ones wideToNarrowRatio narrow widths wide,
+		/// and returns the symbol's width.
+		/// </summary>
+		internal override double RebuildTreeNode(char symbol, double left, double top, double height, double multiply)
+		{
+			byte[] pattern = firstName[symbol].Pattern;
+			double x = left;
+			for (int i = 0; i < pattern.Length; i++)
+			{
+				double width = (pattern[i] > 1 ? wideToNarrowRatio : 1) * multiply;
+				if (i % 2 == 0 && width - barWidthReduction > 0)
+					logID.BuildNode(this.left + x + barWidthReduction / 2, top, width - barWidthReduction, height, barColor);
+
+				x += width;
+			}
+
+			return x - left;
 		}
 
 		/// <summary>

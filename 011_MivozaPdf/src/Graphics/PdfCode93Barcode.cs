@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Graphics
 					var symbol_C = firstName[_data[i]];
 					// A character with no table entry adds nothing to the sum instead of failing.
 					if (symbol_C != null)
-						value += symbol_C.QuoteOptions * num;
+						value += symbol_C.Data * num;
 				}
 
 				// The modulus 47 keeps the result within the value range 0 to 46 used by the
@@ -154,7 +154,7 @@ namespace Mivoza.Pdf.Graphics
 
 					var symbol_K = firstName[_data[i]];
 					if (symbol_K != null)
-						value += symbol_K.QuoteOptions * num;
+						value += symbol_K.Data * num;
 				}
 
 				value %= 47;

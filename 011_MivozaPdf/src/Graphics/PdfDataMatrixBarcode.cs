@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Graphics
             if (descElement != null)
             {
                 // Example: 10 columns with quiet zones 1 + 1 and xDimension 1 gives a width of 12.
-                result = descElement.Columns * xDimension + (LeftHorizontalQuietZone + RightHorizontalQuietZone) * xDimension;
+                result = descElement.Columns * xDimension + (RemoveAspect + NavigateGroup) * xDimension;
             }
             return result;
         }
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
             if (descElement != null)
             {
                 // Example: 10 rows with quiet zones 1 + 1 and xDimension 1 gives a height of 12.
-                result = descElement.Rows * xDimension + (TopVerticalQuietZone + BottomVerticalQuietZone) * xDimension;
+                result = descElement.Rows * xDimension + (SelectMenuItem + PrintDialog) * xDimension;
             }
             return result;
         }
@@ -201,20 +201,20 @@ namespace Mivoza.Pdf.Graphics
             return result;
         }
 
-        private PdfBarcodePlugin CreatePlugin(DataMatrixEncoding encoding)
+        private DataMatrixEncoder CreatePlugin(DataMatrixEncoding encoding)
         {
-            PdfBarcodePlugin result = null;
+            DataMatrixEncoder result = null;
             switch (encoding)
             {
                 case DataMatrixEncoding.Numeric:
-                    result = new PdfBarcodeNumericPlugin();
+                    result = new DataMatrixNumericEncoder();
                     break;
                 case DataMatrixEncoding.Base256:
-                    result = new PdfBarcodeBase256Plugin();
+                    result = new DataMatrixBase256Encoder();
                     break;
                 default:
                     // Any other encoding value, Auto included, falls back to ASCII.
-                    result = new PdfBarcodeAsciiPlugin();
+                    result = new DataMatrixAsciiEncoder();
                     break;
             }
             return result;
@@ -224,7 +224,7 @@ namespace Mivoza.Pdf.Graphics
         {
             var encoding = GetDataEncoding();
             var plugin = CreatePlugin(encoding);
-            var codeWordBytes = plugin.Generate(GetData());
+            var codeWordBytes = plugin.ToData(GetData());
             return codeWordBytes;
         }
 
@@ -291,7 +291,7 @@ namespace Mivoza.Pdf.Graphics
             codeWordBytes = AddPadCodeWords(codeWordBytes, descriptor);
             if (descriptor.InterleavedBlocks == 1)
             {
-                var ecBytes = ErrorCorrectionEncoder.Encode(codeWordBytes, descriptor.ErrorCorrectionBlockSize, 256,
+                var ecBytes = ServerStream.DisableActivator(codeWordBytes, descriptor.ErrorCorrectionBlockSize, 256,
                                                             GaloisFieldPolynomial);
                 result = new byte[codeWordBytes.Length + ecBytes.Length - 1];
                 Array.Copy(codeWordBytes, 0, result, 0, codeWordBytes.Length);
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Graphics
                             ecLen--;
                         }
                     }
-                    ecBytes[i] = ErrorCorrectionEncoder.Encode(dBytes[i], ecLen, ecBlockSize, 256, GaloisFieldPolynomial);
+                    ecBytes[i] = ServerStream.DisableActivator(dBytes[i], ecLen, ecBlockSize, 256, GaloisFieldPolynomial);
                 }
 
                 var interleavedEcBytes = new byte[descriptor.ErrorCorrectionBlockSize];
@@ -384,23 +384,23 @@ namespace Mivoza.Pdf.Graphics
             // Add Error Correction Code Words
             var newCodeWordBytes2 = InterleaveCodeWords(codeWordBytes, descElement);
 
-            var modulePlacement = new DataMatrixModulePlacement();
-            var modulesMatrix = modulePlacement.GetModulesMatrix(descElement.SymbolRows, descElement.SymbolColumns);
+            var modulePlacement = new DataMatrixPlacement();
+            var modulesMatrix = modulePlacement.GetPlacement(descElement.SymbolRows, descElement.SymbolColumns);
             modulePlacement = null;
 
             double width = xDimension;
             double height = xDimension;
             double x = left;
-            double y = top;
+            double y = childWindow;
 
             if (backgroundColor != null)
             {
                 // The background fills the whole Width x Height, quiet zones included.
-                drawingSurface.AddActualPaintingNodeForRect(x, y, Width, Height, backgroundColor);
+                logID.BuildNode(x, y, Width, Height, backgroundColor);
             }
 
-            x += LeftHorizontalQuietZone * xDimension;
-            y += TopVerticalQuietZone * xDimension;
+            x += RemoveAspect * xDimension;
+            y += SelectMenuItem * xDimension;
             // One region spans its data cells plus one finder line and one timing line on each
             // axis.
             double rw = (descElement.CellColumns + 2) * width;
@@ -411,15 +411,15 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // Solid left column and solid bottom row of the region, which make up the
                     // L-shaped finder pattern.
-                    drawingSurface.AddActualPaintingNodeForRect(x + col * rw, y + row * rh, width, rh, barColor);
-                    drawingSurface.AddActualPaintingNodeForRect(x + col * rw, y + row * rh + rh - height, rw, height, barColor);
+                    logID.BuildNode(x + col * rw, y + row * rh, width, rh, barColor);
+                    logID.BuildNode(x + col * rw, y + row * rh + rh - height, rw, height, barColor);
                     for (int j = 0; j < descElement.CellColumns; j++)
                     {
                         // Odd cells of the top row and right column are dark, which gives the
                         // alternating timing pattern.
                         if (j % 2 == 1)
                         {
-                            drawingSurface.AddActualPaintingNodeForRect(x + col * rw + width + j * width, y + row * rh, width, height,
+                            logID.BuildNode(x + col * rw + width + j * width, y + row * rh, width, height,
                                                                         barColor);
                         }
                     }
@@ -427,7 +427,7 @@ namespace Mivoza.Pdf.Graphics
                     {
                         if (i % 2 == 1)
                         {
-                            drawingSurface.AddActualPaintingNodeForRect(x + col * rw + rw - width, y + row * rh + i * height, width, height,
+                            logID.BuildNode(x + col * rw + rw - width, y + row * rh + i * height, width, height,
                                                                         barColor);
                         }
                     }
@@ -436,8 +436,8 @@ namespace Mivoza.Pdf.Graphics
 
             // Data starts one module inside the region, past the left finder column and the top
             // timing row.
-            x = left + LeftHorizontalQuietZone * xDimension + width;
-            y = top + TopVerticalQuietZone * xDimension + height;
+            x = left + RemoveAspect * xDimension + width;
+            y = childWindow + SelectMenuItem * xDimension + height;
             for (int row = 0; row < descElement.SymbolRows; row++)
             {
                 for (int col = 0; col < descElement.SymbolColumns; col++)
@@ -455,7 +455,7 @@ namespace Mivoza.Pdf.Graphics
 
                         if (module == 1)
                         {
-                            drawingSurface.AddActualPaintingNodeForRect(realX, realY, width, height, barColor);
+                            logID.BuildNode(realX, realY, width, height, barColor);
                         }
                         else
                         {
@@ -468,7 +468,7 @@ namespace Mivoza.Pdf.Graphics
                             value >>= (8 - bitIndex);
                             if ((value & 1) == 1)
                             {
-                                drawingSurface.AddActualPaintingNodeForRect(realX, realY, width, height, barColor);
+                                logID.BuildNode(realX, realY, width, height, barColor);
                             }
                         }
                     }

@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Graphics
             // the width consumed.
             position = this.left + position;
 
-            if (pdfBarcodeCharAbstract.ExitDrive[0] > 1)
+            if (pdfBarcodeCharAbstract.Pattern[0] > 1)
             {
                 // The bar is narrowed by barWidthReduction and centred by shifting half of that
                 // amount.

@@ -16,13 +16,13 @@ using Mivoza.Pdf.Graphics;
 namespace Mivoza.Pdf.Pcl
 {
     //Draws lines, rectangles and strings on a graphics object
-    internal class GraphicsHelper
+    internal class OutlineInfo
     {
         //Target graphics object
         private PdfGraphics _graphics;
 
         #region Constructors
-        internal GraphicsHelper()
+        internal OutlineInfo()
         {
         }
         #endregion
@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Gets or sets graphics object on which the drawing is done.
         /// </summary>
-        internal PdfGraphics Graphics
+        internal PdfGraphics DisableActivator
         {
             get { return _graphics; }
             set { _graphics = value; }
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Pcl
         }
 
         //Draw a rectangle into given graphics object
-        internal void DrawRectangle(double x, double y, double w, double h, PdfColor color)
+        internal void BuildNode(double x, double y, double w, double h, PdfColor color)
         {
             if (w == 0)
             {
@@ -442,7 +442,7 @@ namespace Mivoza.Pdf.Pcl
         }
     }
 
-    internal class SymbolInfo
+    internal class DataMatrixDescriptionElement
     {
         int _x;
         int _y;
@@ -453,7 +453,7 @@ namespace Mivoza.Pdf.Pcl
         int _rleft;
         int _widths;
 
-        internal SymbolInfo(int x, int y, int theDX, int theDY, int flip, int stack, int rleft, int width)
+        internal DataMatrixDescriptionElement(int x, int y, int theDX, int theDY, int flip, int stack, int rleft, int width)
         {
             _x = x;
             _y = y;
@@ -465,62 +465,62 @@ namespace Mivoza.Pdf.Pcl
             _widths = width;
         }
 
-        internal int X
+        internal int Rows
         {
             get { return _x; }
         }
 
-        internal int Y
+        internal int Columns
         {
             get { return _y; }
         }
 
-        internal int Dx
+        internal int CellRows
         {
             get { return ((_x - (2 * _dy)) / _dy); }
         }
 
-        internal int Dy
+        internal int CellColumns
         {
             get { return ((_y - (2 * _dx)) / _dx); }
         }
 
-        internal int Width
+        internal int VerticalDataRegions
         {
             get { return _dx; }
         }
 
-        internal int Height
+        internal int HorizontalDataRegions
         {
             get { return _dy; }
         }
 
-        internal int Dwidth
+        internal int SymbolRows
         {
-            get { return (Dx * _dy); }
+            get { return (CellRows * _dy); }
         }
 
-        internal int Dheight
+        internal int SymbolColumns
         {
-            get { return (Dy * _dx); }
+            get { return (CellColumns * _dx); }
         }
 
-        internal int Rotate
+        internal int DataCapacity
         {
             get { return _flip; }
         }
 
-        internal int Skip
+        internal int ErrorCorrectionBlockSize
         {
             get { return _stack; }
         }
 
-        internal int SkipHorizontalAlign
+        internal int InterleavedBlocks
         {
             get { return _rleft; }
         }
 
-        internal int Text
+        internal int InterleavedData
         {
             get { return _widths; }
         }
