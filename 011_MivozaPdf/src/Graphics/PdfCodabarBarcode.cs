@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Graphics
 			this.firstName['.'] = new DomainProvider('.', 0, new byte[] { 2, 1, 2, 1, 2, 1, 1 });
 			this.firstName['+'] = new DomainProvider('+', 0, new byte[] { 1, 1, 2, 1, 2, 1, 2 });
 			this.firstName['A'] = new DomainProvider('A', 0, new byte[] { 1, 1, 2, 2, 1, 2, 1 });
-			this.firstName['B'] = new DomainProvider('B', 0, new byte[] { 1, 1, 1, 2, 1, 2, 2 });
+			this.firstName['B'] = new DomainProvider('B', 0, new byte[] { 1, 2, 1, 2, 1, 1, 2 });
 		}
 	}
 }

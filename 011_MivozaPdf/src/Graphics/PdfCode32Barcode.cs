@@ -145,9 +145,9 @@ namespace Mivoza.Pdf.Graphics
                 sb.Insert(0, base32Symbols[remainder]);
             }
 
-            // The leading "0" is added once, whatever the length. An input of 0 skips the loop and
-            // yields just "0".
-            return "0" + sb;
+            // The symbol always holds six base-32 characters, so shorter values get leading
+            // zeros. An input of 0 skips the loop and yields "000000".
+            return sb.ToString().PadLeft(6, '0');
         }
 
         protected override string GetBarcodeText()

@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Graphics
 			firstName['1'] = new Pcl.DomainProvider('1', 1, new byte[6] { 1, 1, 1, 2, 1, 3 });
 			firstName['2'] = new Pcl.DomainProvider('2', 2, new byte[6] { 1, 1, 1, 3, 1, 2 });
 			firstName['3'] = new Pcl.DomainProvider('3', 3, new byte[6] { 1, 1, 1, 4, 1, 1 });
-			firstName['4'] = new Pcl.DomainProvider('4', 4, new byte[6] { 1, 2, 1, 1, 1, 2 });
+			firstName['4'] = new Pcl.DomainProvider('4', 4, new byte[6] { 1, 2, 1, 1, 1, 3 });
 			firstName['5'] = new Pcl.DomainProvider('5', 5, new byte[6] { 1, 2, 1, 2, 1, 2 });
 			firstName['6'] = new Pcl.DomainProvider('6', 6, new byte[6] { 1, 2, 1, 3, 1, 1 });
 			firstName['7'] = new Pcl.DomainProvider('7', 7, new byte[6] { 1, 1, 1, 1, 1, 4 });
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Graphics
 			firstName['ÿ'] = new Pcl.DomainProvider('ÿ', 0, new byte[7] { 1, 1, 1, 1, 4, 1, 1 });
 			// These four symbols carry values 43 to 46. They are outside allowedSymbols but can
 			// still be produced as check characters.
-			firstName['û'] = new Pcl.DomainProvider('û', 43, new byte[6] { 1, 2, 1, 2, 2, 0 });
+			firstName['û'] = new Pcl.DomainProvider('û', 43, new byte[6] { 1, 2, 1, 2, 2, 1 });
 			firstName['ü'] = new Pcl.DomainProvider('ü', 44, new byte[6] { 3, 1, 2, 1, 1, 1 });
 			firstName['ý'] = new Pcl.DomainProvider('ý', 45, new byte[6] { 3, 1, 1, 1, 2, 1 });
 			firstName['þ'] = new Pcl.DomainProvider('þ', 46, new byte[6] { 1, 2, 2, 2, 1, 1 });

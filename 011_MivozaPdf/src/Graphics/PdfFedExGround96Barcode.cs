@@ -85,6 +85,22 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
+        /// The Code 128 check symbol: the FNC1 that follows the start symbol takes weight 1, so the
+        /// digit pairs are weighted from 2 on.
+        /// </summary>
+        protected internal override char[] GetCheckSumSymbols()
+        {
+            string digits = GetDataForChecksum();
+            int sum = firstName[startSymbol].Data + firstName['\xF0'].Data;
+            for (int i = 0; i < digits.Length; i += 2)
+            {
+                sum += Int32.Parse(digits.Substring(i, 2)) * (i / 2 + 2);
+            }
+
+            return new[] { GetSymbolByValue(sum % 103) };
+        }
+
+        /// <summary>
         /// Gets barcode symbols.
         /// </summary>
         /// <returns>Returns barcode symbols.</returns>

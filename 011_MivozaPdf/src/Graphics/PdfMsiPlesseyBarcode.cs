@@ -73,11 +73,13 @@ namespace Mivoza.Pdf.Graphics
                         weight = 2;
                 }
 
-                // Results of 10 or 11 need care. A remainder of 1 gives 11 - 1 = 10, and (Char)(48
-                // + 10) is ':' rather than a digit. For "1", the sum is 2 and the check digit is
+                // Results of 10 or 11 need care: 11 becomes '0', and 10 (a remainder of 1) is
+                // written as the two digits "10". For "1", the sum is 2 and the check digit is
                 // 11 - 2 = 9.
                 if (sum % 11 == 0)
                     chs[0] = '0';
+                else if (sum % 11 == 1)
+                    return new Char[] { '1', '0' };
                 else
                     chs[0] = (Char)(48 + (11 - sum % 11));
 

@@ -141,7 +141,7 @@ namespace Mivoza.Pdf.Pcl
             MemoryStream newdata = new MemoryStream();
             for (int i = 0; i < data.Length; i++)
             {
-                if (data[i] < 127)
+                if (data[i] < 128)
                 {
                     bool foundCombo = false;
 
@@ -416,21 +416,21 @@ namespace Mivoza.Pdf.Pcl
             }
 
             byte[] fixedData = data;
-            if (fixedData.Length % 2 == 1)
-            {
-                fixedData = new byte[data.Length + 1];
-                fixedData[0] = 0x30;
-                System.Array.Copy(data, 0, fixedData, 1, data.Length);
-            }
 
             //Numeric data - two numbers go to one byte. A and B are the first two numbers in the block an are added as following: 
             //               CodeWord = (A*10) + B + 130
-            byte[] barcode2D = new byte[fixedData.Length / 2];
+            //An odd last number goes alone as its ASCII codeword (character + 1)
+            byte[] barcode2D = new byte[(fixedData.Length + 1) / 2];
             for (int i = 0; i < barcode2D.Length; i++)
             {
                 if (fixedData[2 * i] < 0x30 || fixedData[2 * i] > 0x39)
                 {
                     throw new PdfBarcodeException("Data can not be encoded using DataMatrix Numeric encoding because it contains an invalid character in position " + (2 * i));
+                }
+                if (2 * i + 1 == fixedData.Length)
+                {
+                    barcode2D[i] = (byte)(fixedData[2 * i] + 1);
+                    break;
                 }
                 if (fixedData[2 * i + 1] < 0x30 || fixedData[2 * i + 1] > 0x39)
                 {
