@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Graphics
 			firstName['1'] = new Pcl.DomainProvider('1', 1, new byte[6] { 1, 1, 1, 2, 1, 3 });
 			firstName['2'] = new Pcl.DomainProvider('2', 2, new byte[6] { 1, 1, 1, 3, 1, 2 });
 			firstName['3'] = new Pcl.DomainProvider('3', 3, new byte[6] { 1, 1, 1, 4, 1, 1 });
-			firstName['4'] = new Pcl.DomainProvider('4', 4, new byte[6] { 1, 2, 1, 1, 1, 2 });
+			firstName['4'] = new Pcl.DomainProvider('4', 4, new byte[6] { 1, 2, 1, 1, 1, 3 });
 			firstName['5'] = new Pcl.DomainProvider('5', 5, new byte[6] { 1, 2, 1, 2, 1, 2 });
 			firstName['6'] = new Pcl.DomainProvider('6', 6, new byte[6] { 1, 2, 1, 3, 1, 1 });
 			firstName['7'] = new Pcl.DomainProvider('7', 7, new byte[6] { 1, 1, 1, 1, 1, 4 });
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Graphics
 			firstName['ÿ'] = new Pcl.DomainProvider('ÿ', 0, new byte[7] { 1, 1, 1, 1, 4, 1, 1 });
 			// These four symbols carry values 43 to 46. They are outside allowedSymbols but can
 			// still be produced as check characters.
-			firstName['û'] = new Pcl.DomainProvider('û', 43, new byte[6] { 1, 2, 1, 2, 2, 0 });
+			firstName['û'] = new Pcl.DomainProvider('û', 43, new byte[6] { 1, 2, 1, 2, 2, 1 });
 			firstName['ü'] = new Pcl.DomainProvider('ü', 44, new byte[6] { 3, 1, 2, 1, 1, 1 });
 			firstName['ý'] = new Pcl.DomainProvider('ý', 45, new byte[6] { 3, 1, 1, 1, 2, 1 });
 			firstName['þ'] = new Pcl.DomainProvider('þ', 46, new byte[6] { 1, 2, 2, 2, 1, 1 });
@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Graphics
 					var symbol_C = firstName[_data[i]];
 					// A character with no table entry adds nothing to the sum instead of failing.
 					if (symbol_C != null)
-						value += symbol_C.QuoteOptions * num;
+						value += symbol_C.Data * num;
 				}
 
 				// The modulus 47 keeps the result within the value range 0 to 46 used by the
@@ -154,7 +154,7 @@ namespace Mivoza.Pdf.Graphics
 
 					var symbol_K = firstName[_data[i]];
 					if (symbol_K != null)
-						value += symbol_K.QuoteOptions * num;
+						value += symbol_K.Data * num;
 				}
 
 				value %= 47;
