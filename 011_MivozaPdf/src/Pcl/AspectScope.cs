@@ -19,5 +19,12 @@ namespace Mivoza.Pdf.Pcl
         {
             throw new PdfUnsupportedDataException("CCITTFaxDecode is not supported.");
         }
+
+        /// <summary>
+        /// Resets the decoder before the next strip of a TIFF image.
+        /// </summary>
+        internal void ClearResource()
+        {
+        }
     }
 }
