@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Every write goes directly to the stream that mGraphics holds at that moment, so
             // nothing is buffered in this class.
-            mGraphics.ExitDrive.InternalStream.WriteByte(b);
+            mGraphics.ContentStream.InternalStream.WriteByte(b);
         }
 
         /// <summary>
@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics
         public void AddOperator(PdfContentStreamOperator op)
         {
             // The operator writes itself to the stream, and no separator is added here.
-            op.ClearControl(mGraphics.ExitDrive.InternalStream);
+            op.ClearControl(mGraphics.ContentStream.InternalStream);
         }
 
         /// <summary>
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void Clear()
         {
-            mGraphics.DisconnectEditor();
+            mGraphics.Reset();
         }
 
         /// <summary>
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ResetPdfCoordinateSystem()
         {
-            mGraphics.QuoteOptions.AttachPane();
+            mGraphics.GraphicsContainer.AttachPane();
         }
 
         /// <summary>
@@ -90,7 +90,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void RestoreVisualCoordinateSystem()
         {
-            mGraphics.QuoteOptions.DisposeActivator();
+            mGraphics.GraphicsContainer.DisposeActivator();
         }
 
         /// <summary>
@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void WriteBytes(byte[] buffer, int offset, int count)
         {
-            mGraphics.ExitDrive.InternalStream.Write(buffer, offset, count);
+            mGraphics.ContentStream.InternalStream.Write(buffer, offset, count);
         }
 
         /// <summary>(PDF 32000-1:2008 - 8.9.6.3)
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Each operator keeps a trailing space, which keeps the next operand or operator apart
             // from it; any fill mode other than NonZeroWinding writes the even-odd form.
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "b " : "b* ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "b " : "b* ");
         }
 
         /// <summary>(PDF 32000-1:2008 - 8.9.6.3)
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void FillNonZeroStroke(PdfFillMode fillMode)
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "B " : "B* ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "B " : "B* ");
         }
 
         /// <summary>
@@ -149,14 +149,14 @@ namespace Mivoza.Pdf.Graphics
 
             // This wraps the same stream so that the name and the properties are serialized in
             // place ahead of the operator.
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ExitDrive.InternalStream, new ViewList(), false);
+            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
 
-            tag.DisposeActivator(streamWrapper, 0L);
-            properties.DisposeActivator(streamWrapper, 0L);
+            tag.Save(streamWrapper, 0L);
+            properties.Save(streamWrapper, 0L);
 
             // The leading space separates the operator from the serialized properties, which may
             // end without whitespace.
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, " BDC ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, " BDC ");
         }
 
         /// <summary>
@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginInlineImage()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "BI ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "BI ");
         }
 
         /// <summary>
@@ -182,7 +182,7 @@ namespace Mivoza.Pdf.Graphics
             // is used as it is returned.
             name = VectorFactory.DisconnectEditor(name, true);
 
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, name + " BMC ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, name + " BMC ");
         }
 
         /// <summary>
@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginText()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "BT ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "BT ");
         }
 
         /// <summary>
@@ -198,7 +198,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginCompatibilitySection()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "BX ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "BX ");
         }
 
         /// <summary>
@@ -208,8 +208,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The operands are written before the operator, following the postfix syntax of
             // content streams.
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { x1, y1, x2, y2, x3, y3 });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "c ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x2, y2, x3, y3 });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "c ");
         }
 
         /// <summary>
@@ -217,8 +217,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ConcatenateMatrix(double a, double b, double c, double d, double e, double f)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { a, b, c, d, e, f });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "cm ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "cm ");
         }
 
         /// <summary>
@@ -233,8 +233,8 @@ namespace Mivoza.Pdf.Graphics
 
             // The color space is registered with the page resources, and the returned resource
             // name is written as the operand.
-            String filename = mGraphics.QuoteOptions.PublishProcess(colorSpace);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, filename + " cs ");
+            String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " cs ");
         }
 
         /// <summary>
@@ -247,8 +247,8 @@ namespace Mivoza.Pdf.Graphics
                 throw (new ArgumentNullException("colorSpace"));
             }
 
-            String filename = mGraphics.QuoteOptions.PublishProcess(colorSpace);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, filename + " CS ");
+            String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " CS ");
         }
 
         /// <summary>
@@ -258,18 +258,18 @@ namespace Mivoza.Pdf.Graphics
         {
             // The brackets are always written, so a null or empty pattern gives "[]" with the
             // phase, which is a solid line.
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "[");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "[");
             if (dashPattern != null)
             {
                 if (dashPattern.Length > 0)
                 {
-                    TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, dashPattern);
+                    TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, dashPattern);
                 }
             }
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "]");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "]");
 
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { dashPhase });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "d ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { dashPhase });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "d ");
         }
 
         /// <summary>
@@ -279,8 +279,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The image is drawn through a resource name, so the image dictionary has to be
             // registered before Do refers to it.
-            String noteText = mGraphics.QuoteOptions.EditSelection(image.CosDictionary);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, noteText + " Do ");
+            String noteText = mGraphics.GraphicsContainer.EditSelection(image.CosDictionary);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " Do ");
         }
 
         /// <summary>
@@ -288,8 +288,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ShowFormXObject(PdfFormXObject xObject)
         {
-            String filename = mGraphics.QuoteOptions.EditSelection(xObject.CosDictionary);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, filename + " Do ");
+            String filename = mGraphics.GraphicsContainer.EditSelection(xObject.CosDictionary);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " Do ");
         }
 
         /// <summary>
@@ -312,12 +312,12 @@ namespace Mivoza.Pdf.Graphics
                 throw (new ArgumentOutOfRangeException("properties", "properties must be either a dictionary or a name object."));
             }
 
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ExitDrive.InternalStream, new ViewList(), false);
+            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
 
-            tag.DisposeActivator(streamWrapper, 0L);
-            properties.DisposeActivator(streamWrapper, 0L);
+            tag.Save(streamWrapper, 0L);
+            properties.Save(streamWrapper, 0L);
 
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, " DP ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, " DP ");
         }
 
         /// <summary>
@@ -325,7 +325,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndInlineImage()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "EI ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "EI ");
         }
 
         /// <summary>
@@ -333,7 +333,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndMarkedContent()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "EMC ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "EMC ");
         }
 
         /// <summary>
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndText()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "ET ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "ET ");
         }
 
         /// <summary>
@@ -349,7 +349,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndCompatibilitySection()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "EX ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "EX ");
         }
 
         /// <summary>
@@ -358,7 +358,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void FillPath(PdfFillMode fillMode)
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "f " : "f* ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "f " : "f* ");
         }
 
         /// <summary>
@@ -369,8 +369,8 @@ namespace Mivoza.Pdf.Graphics
             // Gray is clamped to the range 0..1; for example -0.2 is written as 0 and 1.5 as 1.
             g = g < 0 ? 0 : g > 1 ? 1 : g;
 
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { g });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "g ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "g ");
         }
 
         /// <summary>
@@ -380,8 +380,8 @@ namespace Mivoza.Pdf.Graphics
         {
             g = g < 0 ? 0 : g > 1 ? 1 : g;
 
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { g });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "G ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "G ");
         }
 
         /// <summary>
@@ -389,8 +389,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetExtendedGraphicsState(PdfExtendedGraphicState gs)
         {
-            String noteText = mGraphics.QuoteOptions.DisableConfig(gs);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, noteText + " gs ");
+            String noteText = mGraphics.GraphicsContainer.DisableConfig(gs);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " gs ");
         }
 
         /// <summary>
@@ -398,7 +398,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseSubpath()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "h ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "h ");
         }
 
         /// <summary>
@@ -410,8 +410,8 @@ namespace Mivoza.Pdf.Graphics
             // parameter.
             flatness = flatness < 0 ? 0 : flatness > 100 ? 100 : flatness;
 
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { flatness });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "i ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { flatness });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "i ");
         }
 
         /// <summary>
@@ -419,7 +419,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginInlineImageData()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "ID ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "ID ");
         }
 
         /// <summary>
@@ -429,8 +429,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The enum's integer value is written as the operand, so the enum numbering has to
             // match the PDF codes for join styles.
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { (int) lineJoin });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "j ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineJoin });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "j ");
         }
 
         /// <summary>
@@ -439,8 +439,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetLineCap(PdfLineCap lineCap)
         {
             // As with the join, the cap enum values are written directly as the PDF cap codes.
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { (int) lineCap });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "J ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineCap });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "J ");
         }
 
         /// <summary>
@@ -449,8 +449,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetCmykFillColor(double c, double m, double y, double k)
         {
             // The CMYK components are written as given, with no clamping, unlike gray.
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { c, m, y, k });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "k ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "k ");
         }
 
         /// <summary>
@@ -458,8 +458,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetCmykStrokeColor(double c, double m, double y, double k)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { c, m, y, k });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "K ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "K ");
         }
 
         /// <summary>
@@ -468,8 +468,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void LineTo(double x, double y)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { x, y });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "l ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "l ");
         }
 
         /// <summary>
@@ -477,8 +477,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTo(double x, double y)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { x, y });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "m ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "m ");
         }
 
         /// <summary>
@@ -486,8 +486,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetMiterLimit(double miterLimit)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { miterLimit });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "M ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { miterLimit });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "M ");
         }
 
         /// <summary>
@@ -503,7 +503,7 @@ namespace Mivoza.Pdf.Graphics
             string name = tag.Value;
             name = VectorFactory.DisconnectEditor(name, true);
 
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, name + " MP ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, name + " MP ");
         }
 
         /// <summary>
@@ -511,7 +511,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndPath()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "n ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "n ");
         }
 
         /// <summary>
@@ -519,7 +519,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SaveGraphicsState()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "q ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "q ");
         }
 
         /// <summary>
@@ -528,7 +528,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void RestoreGraphicsState()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Q ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Q ");
         }
 
         /// <summary>
@@ -537,8 +537,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void Rectangle(double x, double y, double width, double height)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { x, y, width, height });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "re ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y, width, height });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "re ");
         }
 
         /// <summary>
@@ -546,8 +546,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetRgbFillColor(double r, double g, double b)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { r, g, b });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "rg ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "rg ");
         }
 
         /// <summary>
@@ -555,8 +555,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetRgbStrokeColor(double r, double g, double b)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { r, g, b });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "RG ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "RG ");
         }
 
         /// <summary>
@@ -564,7 +564,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseAndStrokePath()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "s ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "s ");
         }
 
         /// <summary>
@@ -572,7 +572,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void StrokePath()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "S ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "S ");
         }
 
         /// <summary>
@@ -583,8 +583,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The number of components has to match the current fill color space, which is set
             // with cs; it is not checked here.
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, color);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "sc ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "sc ");
         }
 
         /// <summary>
@@ -592,8 +592,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetStrokeColor(double[] color)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, color);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "SC ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "SC ");
         }
 
         /// <summary>
@@ -622,17 +622,17 @@ namespace Mivoza.Pdf.Graphics
             // both are written, giving for example "0.5 /P1 scn".
             if (color != null)
             {
-                TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, color);
+                TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
             }
             if (pattern != null)
             {
                 // The pattern is added to the resources, and its name is written as the last
                 // operand.
-                String filename = mGraphics.QuoteOptions.ListImage(pattern);
-                TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, filename + " ");
+                String filename = mGraphics.GraphicsContainer.ListImage(pattern);
+                TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
             }
             // When both the color and the pattern are null, "scn" is written with no operands.
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "scn ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "scn ");
         }
 
         /// <summary>
@@ -659,14 +659,14 @@ namespace Mivoza.Pdf.Graphics
         {
             if (color != null)
             {
-                TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, color);
+                TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
             }
             if (pattern != null)
             {
-                String filename = mGraphics.QuoteOptions.ListImage(pattern);
-                TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, filename + " ");
+                String filename = mGraphics.GraphicsContainer.ListImage(pattern);
+                TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
             }
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "SCN ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "SCN ");
         }
 
         /// <summary>
@@ -681,8 +681,8 @@ namespace Mivoza.Pdf.Graphics
 
             // The shading is registered as a resource and painted through its name, which does not
             // involve any pattern.
-            string noteText = mGraphics.QuoteOptions.ToggleReference(sh);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, noteText + " sh ");
+            string noteText = mGraphics.GraphicsContainer.ToggleReference(sh);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " sh ");
         }
 
         /// <summary>
@@ -690,7 +690,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveToStartOfNextTextLine()
         {
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "T* ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "T* ");
         }
 
         /// <summary>
@@ -698,8 +698,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetCharacterSpacing(double characterSpacing)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { characterSpacing });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tc ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { characterSpacing });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tc ");
         }
 
         /// <summary>
@@ -707,8 +707,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTextPosition(double tx, double ty)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { tx, ty });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Td ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Td ");
         }
 
         /// <summary>
@@ -717,8 +717,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTextPositionAndSetLeading(double tx, double ty)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { tx, ty });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "TD ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "TD ");
         }
 
         /// <summary>
@@ -733,10 +733,10 @@ namespace Mivoza.Pdf.Graphics
 
             // The font's resource name is written first and then the size, giving for example "/F1
             // 12 Tf".
-            string noteText = mGraphics.QuoteOptions.OrderCommand(font);
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, noteText + " ");
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { size });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tf ");
+            string noteText = mGraphics.GraphicsContainer.OrderCommand(font);
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { size });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tf ");
         }
 
         /// <summary>
@@ -751,11 +751,11 @@ namespace Mivoza.Pdf.Graphics
 
             // The string is serialized in PDF string syntax directly into the content stream
             // before Tj.
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ExitDrive.InternalStream, new ViewList(), false);
+            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
 
-            text.DisposeActivator(streamWrapper, 0L);
+            text.Save(streamWrapper, 0L);
 
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tj ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tj ");
         }
 
         /// <summary>
@@ -768,11 +768,11 @@ namespace Mivoza.Pdf.Graphics
                 throw (new ArgumentNullException("textArray"));
             }
 
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ExitDrive.InternalStream, new ViewList(), false);
+            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
 
-            textArray.DisposeActivator(streamWrapper, 0L);
+            textArray.Save(streamWrapper, 0L);
 
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "TJ ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "TJ ");
         }
 
         /// <summary>
@@ -780,8 +780,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextLeading(double textLeading)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { textLeading });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "TL ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textLeading });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "TL ");
         }
 
         /// <summary>
@@ -789,8 +789,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextMatrix(double a, double b, double c, double d, double e, double f)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { a, b, c, d, e, f });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tm ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tm ");
         }
 
         /// <summary>
@@ -799,8 +799,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetTextRendering(PdfTextRenderingMode textRenderingMode)
         {
             // Render mode is written as an integer through the long writer, not as a real number.
-            TextFileStack.CleanWindow(mGraphics.ExitDrive.InternalStream, new long[] { (int) textRenderingMode });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tr ");
+            TextFileStack.CleanWindow(mGraphics.ContentStream.InternalStream, new long[] { (int) textRenderingMode });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tr ");
         }
 
         /// <summary>
@@ -808,8 +808,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextRise(double textRise)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { textRise });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Ts ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textRise });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Ts ");
         }
 
         /// <summary>
@@ -817,8 +817,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetWordSpacing(double wordSpacing)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { wordSpacing });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tw ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { wordSpacing });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tw ");
         }
 
         /// <summary>
@@ -826,8 +826,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextHorizontalScaling(double horizontalScaling)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { horizontalScaling });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "Tz ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { horizontalScaling });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tz ");
         }
 
         /// <summary>
@@ -835,8 +835,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void VCurveTo(double x2, double y2, double x3, double y3)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { x2, y2, x3, y3 });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "v ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x2, y2, x3, y3 });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "v ");
         }
 
         /// <summary>
@@ -844,8 +844,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetLineWidth(double lineWidth)
         {
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { lineWidth });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "w ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { lineWidth });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "w ");
         }
 
         /// <summary>
@@ -856,7 +856,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // W only marks the clip; it takes effect after the next painting operator, which is
             // usually "n", so it has to be followed by one.
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "W " : "W* ");
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "W " : "W* ");
         }
 
         /// <summary>
@@ -867,8 +867,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // With y, the second control point is the same as the end point, so only the first
             // control point and the end point are passed.
-            TextFileStack.ExitDrive(mGraphics.ExitDrive.InternalStream, new double[] { x1, y1, x3, y3 });
-            TextFileStack.BuildNode(mGraphics.ExitDrive.InternalStream, "y ");
+            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x3, y3 });
+            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "y ");
         }
 
         #endregion

@@ -32,18 +32,18 @@ namespace Mivoza.Pdf.Graphics
             {
                 name = "Unknown";
             }
-            AttachPane = new PdfCosDictionaryContainer();
-            AttachPane[PdfNames.Name] = new PdfCosName("/" + name);
-            AttachPane[PdfNames.Type] = PdfNames.Font;
-            AttachPane[PdfNames.Subtype] = PdfNames.Type3;
-            AttachPane[PdfNames.FirstChar] = new PdfCosNumber(0);
-            AttachPane[PdfNames.LastChar] = new PdfCosNumber(255);
-            AttachPane[PdfNames.Widths] = new PdfCosArray(new double[256]);
+            CosDictionary = new PdfCosDictionaryContainer();
+            CosDictionary[PdfNames.Name] = new PdfCosName("/" + name);
+            CosDictionary[PdfNames.Type] = PdfNames.Font;
+            CosDictionary[PdfNames.Subtype] = PdfNames.Type3;
+            CosDictionary[PdfNames.FirstChar] = new PdfCosNumber(0);
+            CosDictionary[PdfNames.LastChar] = new PdfCosNumber(255);
+            CosDictionary[PdfNames.Widths] = new PdfCosArray(new double[256]);
 
             FontBBox = new PdfStandardRectangle(0, 0, 0, 0);
             FontMatrix = new PdfMatrix(1, 0, 0, 1, 0, 0);
-            AttachPane[PdfNames.Encoding] = ResolveBookmark();
-            AttachPane[PdfNames.CharProcs] = new PdfCosDictionaryContainer();
+            CosDictionary[PdfNames.Encoding] = ResolveBookmark();
+            CosDictionary[PdfNames.CharProcs] = new PdfCosDictionaryContainer();
             glyphs = new PdfType3GlyphCollection(this);
         }
 
@@ -64,8 +64,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public byte FirstChar
         {
-            get { return (byte)AttachPane.AllocateMenuItem(PdfNames.FirstChar, 0); }
-            set { AttachPane[PdfNames.FirstChar] = new PdfCosNumber(value); }
+            get { return (byte)CosDictionary.AllocateMenuItem(PdfNames.FirstChar, 0); }
+            set { CosDictionary[PdfNames.FirstChar] = new PdfCosNumber(value); }
         }
 
         /// <summary>
@@ -73,8 +73,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public byte LastChar
         {
-            get { return (byte)AttachPane.AllocateMenuItem(PdfNames.LastChar, 255); }
-            set { AttachPane[PdfNames.LastChar] = new PdfCosNumber(value); }
+            get { return (byte)CosDictionary.AllocateMenuItem(PdfNames.LastChar, 255); }
+            set { CosDictionary[PdfNames.LastChar] = new PdfCosNumber(value); }
         }
 
         /// <summary>
@@ -85,11 +85,11 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] widths = null;
-                PdfCosArray widthsObject = AttachPane[PdfNames.Widths] as PdfCosArray;
+                PdfCosArray widthsObject = CosDictionary[PdfNames.Widths] as PdfCosArray;
 
                 if (widthsObject != null)
                 {
-                    widths = widthsObject.RegisterDialog();
+                    widths = widthsObject.ReadArrayData();
                 }
 
                 return widths;
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Graphics
                 if (value == null)
                     throw new ArgumentNullException("Widths");
 
-                AttachPane[PdfNames.Widths] = new PdfCosArray(value);
+                CosDictionary[PdfNames.Widths] = new PdfCosArray(value);
             }
         }
 
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 PdfStandardRectangle rectangle = null;
-                PdfCosArray rectangleArrayObject = AttachPane[PdfNames.FontBBox] as PdfCosArray;
+                PdfCosArray rectangleArrayObject = CosDictionary[PdfNames.FontBBox] as PdfCosArray;
 
                 if (rectangleArrayObject != null && rectangleArrayObject.Length >= 4)
                 {
@@ -125,7 +125,7 @@ namespace Mivoza.Pdf.Graphics
                 if (value == null)
                     throw new ArgumentNullException("FontBBox");
 
-                AttachPane[PdfNames.FontBBox] = value.DisableActivator;
+                CosDictionary[PdfNames.FontBBox] = value.CosArray;
             }
         }
 
@@ -137,11 +137,11 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 PdfMatrix fontMatrix = null;
-                PdfCosArray fontMatrixArrayObject = AttachPane[PdfNames.FontMatrix] as PdfCosArray;
+                PdfCosArray fontMatrixArrayObject = CosDictionary[PdfNames.FontMatrix] as PdfCosArray;
 
                 if (fontMatrixArrayObject != null && fontMatrixArrayObject.Length >= 6)
                 {
-                    fontMatrix = new PdfMatrix(fontMatrixArrayObject.RegisterDialog());
+                    fontMatrix = new PdfMatrix(fontMatrixArrayObject.ReadArrayData());
                 }
 
                 return fontMatrix;
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Graphics
                 if (value == null)
                     throw new ArgumentNullException("FontMatrix");
 
-                AttachPane[PdfNames.FontMatrix] = new PdfCosArray(new double[] { value.M11, value.M12, value.M21, value.M22, value.TX, value.TY });
+                CosDictionary[PdfNames.FontMatrix] = new PdfCosArray(new double[] { value.M11, value.M12, value.M21, value.M22, value.TX, value.TY });
             }
         }
 
@@ -190,12 +190,12 @@ namespace Mivoza.Pdf.Graphics
 
         internal override double Height
         {
-            get { return DisableView; }
+            get { return Extra; }
         }
 
         internal override byte[] InternalEncodeString(string text)
         {
-            text = "(" + NavigateIcon(text) + ")";
+            text = "(" + EscapeText(text) + ")";
             return PcitureResolver.ToggleImage.ListAspect(text);
         }
 
@@ -213,7 +213,7 @@ namespace Mivoza.Pdf.Graphics
                 }
 
             }
-            PdfPoint transformed = FontMatrix.FormatCondition();
+            PdfPoint transformed = FontMatrix.GetScaling();
             return result * transformed.X * 1000;
         }
 

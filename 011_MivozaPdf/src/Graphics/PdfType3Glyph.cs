@@ -56,26 +56,26 @@ namespace Mivoza.Pdf.Graphics
 
 			graphics = new PdfGraphics(this);
 
-			graphics.ExitDrive = contentStreamContainer as PdfCosStream;
+			graphics.ContentStream = contentStreamContainer as PdfCosStream;
 
-			graphics.ExitDrive.InternalStream = new PdfBlockStream();
+			graphics.ContentStream.InternalStream = new PdfBlockStream();
 
 			if (coloredGlyph)
 			{
-				TextFileStack.ExitDrive(graphics.ExitDrive.InternalStream,
+				TextFileStack.ExitDrive(graphics.ContentStream.InternalStream,
 					new double[] { size.Width });
 
-				TextFileStack.BuildNode(graphics.ExitDrive.InternalStream, " 0 d0\n");
+				TextFileStack.BuildNode(graphics.ContentStream.InternalStream, " 0 d0\n");
 			}
 			else
 			{
-				TextFileStack.ExitDrive(graphics.ExitDrive.InternalStream,
+				TextFileStack.ExitDrive(graphics.ContentStream.InternalStream,
 					new double[] { size.Width, 0, bbox.LLX, bbox.LLY, bbox.URX, bbox.URY });
 
-				TextFileStack.BuildNode(graphics.ExitDrive.InternalStream, " d1\n");
+				TextFileStack.BuildNode(graphics.ContentStream.InternalStream, " d1\n");
 			}
 
-			StoreSite.DeployLine(graphics.ExitDrive.InternalStream, 0, 0, size.Width, size.Height, 0);
+			StoreSite.DeployLine(graphics.ContentStream.InternalStream, 0, 0, size.Width, size.Height, 0);
 		}
 
 		#endregion Constructors

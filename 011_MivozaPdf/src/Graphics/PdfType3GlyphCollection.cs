@@ -16,7 +16,7 @@ namespace Mivoza.Pdf.Graphics
 		internal PdfType3GlyphCollection(PdfType3Font font)
 		{
 			this.font = font;
-			charProcs = this.font.AttachPane[PdfNames.CharProcs] as PdfCosDictionary;
+			charProcs = this.font.CosDictionary[PdfNames.CharProcs] as PdfCosDictionary;
 		}
 
 		#endregion Constructors

@@ -36,8 +36,8 @@ namespace Mivoza.Pdf.Graphics.Text
 
 			PdfSize size = new PdfSize();
 
-			size.Width = font.UnregisterDevice(s);
-			size.Height = font.ViewDirectory;
+			size.Width = font.GetTextWidth(s);
+			size.Height = font.Height;
 
 			return size;
 		}
@@ -93,7 +93,7 @@ namespace Mivoza.Pdf.Graphics.Text
 
 				string lineTextTrimmed = lineText.TrimEnd(new char[] { ' ', '\r', '\n', '\t' });
 
-				PdfTextLine line = new PdfTextLine(lineTextTrimmed, new PdfVisualRectangle(0, 0, font.UnregisterDevice(lineTextTrimmed), font.ViewDirectory));
+				PdfTextLine line = new PdfTextLine(lineTextTrimmed, new PdfVisualRectangle(0, 0, font.GetTextWidth(lineTextTrimmed), font.Height));
 
 				wrappedString.Add(line);
 			}
@@ -125,7 +125,7 @@ namespace Mivoza.Pdf.Graphics.Text
 		{
 			PdfTextLineCollection layout = WrapString(s, font, width, forceLongWordsWrap);
 
-			return layout.Count * font.ViewDirectory;
+			return layout.Count * font.Height;
 		}
 
 		/// <summary>
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Graphics.Text
 
 			List<string> lines = ViewManager.DisconnectEditor(s, font, layouting);
 
-			int linesToWrite = Math.Min((int)(height / font.ViewDirectory), lines.Count);
+			int linesToWrite = Math.Min((int)(height / font.Height), lines.Count);
 
 			System.Text.StringBuilder builder = new System.Text.StringBuilder();
 
