@@ -1082,6 +1082,7 @@ namespace Mivoza.Pdf
                 for (int i = 0; i < this.Pages.Count; i++)
                 {
                     this.Pages[i].CloneMenu();
+                    this.Pages[i].CopyPackage();
                 }
             }
         }

@@ -516,7 +516,7 @@ namespace Mivoza.Pdf
 			}
 		}
 
-		// Finillizes form fields which is not referenced by AcroForm.Fields.
+		// Embeds the font programs still pending in the page's resources and in its annotations' appearances.
 		internal void CopyPackage()
 		{
 			PdfCosDictionary resources = ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;

@@ -173,8 +173,9 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Builds the Type0 font dictionary. With embed the font program goes into /FontFile2: at
-        /// once, or with subset when the document is saved.
+        /// Builds the Type0 font dictionary, or without subset a simple TrueType font dictionary.
+        /// With embed the font program goes into /FontFile2: at once, or with subset when the
+        /// document is saved.
         /// </summary>
         internal PdfCosDictionary CreateDictionary(bool embed, bool subset)
         {
@@ -204,6 +205,31 @@ namespace Mivoza.Pdf.Pcl
                 fontFile.InternalStream.Write(program, 0, program.Length);
                 fontFile[PdfNames.Length1] = new PdfCosNumber(program.Length);
                 descriptor[PdfNames.FontFile2] = fontFile;
+            }
+
+            if (!subset)
+            {
+                // A font that is not subset is a simple TrueType font: one byte a character, codes
+                // of WinAnsiEncoding from 32 to 255 (PdfAnsiTrueTypeFont).
+                Encoding winAnsi = Encoding.GetEncoding(1252);
+                double[] widths = new double[224];
+                for (int code = 32; code < 256; code++)
+                {
+                    int glyph = this.GetGlyphID(winAnsi.GetChars(new byte[] { (byte)code })[0]);
+                    widths[code - 32] = glyph >= 0 ? this.GetGlyphWidth(glyph) : 0;
+                }
+
+                PdfCosDictionaryContainer simpleFont = new PdfCosDictionaryContainer();
+                simpleFont[PdfNames.Type] = PdfNames.Font;
+                simpleFont["/Subtype"] = new PdfCosName("/TrueType");
+                simpleFont[PdfNames.BaseFont] = new PdfCosName(baseFont);
+                simpleFont[PdfNames.FirstChar] = new PdfCosNumber(32);
+                simpleFont[PdfNames.LastChar] = new PdfCosNumber(255);
+                simpleFont[PdfNames.Widths] = new PdfCosArray(widths);
+                simpleFont[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
+                simpleFont[PdfNames.FontDescriptor] = descriptor;
+                this.toUnicode = null;
+                return simpleFont;
             }
 
             PdfCosDictionary systemInfo = new PdfCosDictionary();
