@@ -74,9 +74,9 @@ namespace Mivoza.Pdf.Graphics
                         this.activeFrame = 0;
                     }
                     Pcl.FunctionEventArgs imageDirectoryEntry = this.tiffReader.DisableActivator[this.activeFrame];
-                    if (imageDirectoryEntry.DeployLine.ContainsKey(Pcl.DialogLoader.logToken))
+                    if (imageDirectoryEntry.Fields.ContainsKey(Pcl.DialogLoader.logToken))
                     {
-                        Pcl.BuilderList entry = imageDirectoryEntry.DeployLine[Pcl.DialogLoader.logToken];
+                        Pcl.BuilderList entry = imageDirectoryEntry.Fields[Pcl.DialogLoader.logToken];
                         Pcl.MenuItemType compression = (Pcl.MenuItemType)entry.ExitDrive;
                         // These three compression values are refused before any conversion is
                         // attempted.
@@ -85,8 +85,8 @@ namespace Mivoza.Pdf.Graphics
                             throw new TiffDecodeException("Unsupported compression mode in TIFF image.");
                         }
                     }
-                    int width = imageDirectoryEntry.TestPciture;
-                    int height = imageDirectoryEntry.PrintMethod;
+                    int width = imageDirectoryEntry.ImageWidth;
+                    int height = imageDirectoryEntry.ImageLength;
                     // A zero in either dimension makes the product zero, so both sizes are checked
                     // at once.
                     if (width * height == 0)

@@ -120,9 +120,9 @@ namespace Mivoza.Pdf.Graphics
                 frameIndex = 0;
 
             FunctionEventArgs frame = this.decoder.DisableActivator[frameIndex];
-            if (frame.DeployLine.ContainsKey(DialogLoader.logToken))
+            if (frame.Fields.ContainsKey(DialogLoader.logToken))
             {
-                BuilderList compressionTag = frame.DeployLine[DialogLoader.logToken];
+                BuilderList compressionTag = frame.Fields[DialogLoader.logToken];
                 MenuItemType compression = (MenuItemType)(int)compressionTag.ExitDrive;
                 // These three compression modes are refused before any stream is built from the
                 // frame.
@@ -130,8 +130,8 @@ namespace Mivoza.Pdf.Graphics
                     throw new TiffDecodeException("Unsupported compression mode in TIFF image.");
             }
             
-            int width = frame.TestPciture;
-            int height = frame.PrintMethod;
+            int width = frame.ImageWidth;
+            int height = frame.ImageLength;
             // A zero product catches a missing width or height. Very large sizes could overflow
             // the int product.
             if (width * height == 0)

@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Pcl
             return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
         }
 
-        internal override void DisposeActivator(LineConverter logID, long childWindow)
+        internal override void Save(LineConverter logID, long childWindow)
         {
             if ((!this.TogglePath) && logID.CloseDialog)
             {

@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal PackageToken(PdfCosObject logID)
         {
-            this.logID = PdfCosObjectType.CosContainer;
+            this.type = PdfCosObjectType.CosContainer;
             this.childWindow = logID;
         }
 
@@ -116,7 +116,7 @@ namespace Mivoza.Pdf.Pcl
         /// Writes the object only once per context, so a wrapper that is reached twice in one save
         /// is not written twice.
         /// </summary>
-        internal override void DisposeActivator(LineConverter logID, long childWindow)
+        internal override void Save(LineConverter logID, long childWindow)
         {
             if (logID.ExitDrive != this.logToken)
             {
@@ -130,7 +130,7 @@ namespace Mivoza.Pdf.Pcl
                 TextFileStack.BuildNode(logID.CleanWindow, "0 obj\n");
 
                 // The inner object is given this wrapper's number rather than the caller's.
-                this.OrderCommand.DisposeActivator(logID, this.optionsMap);
+                this.OrderCommand.Save(logID, this.optionsMap);
 
                 TextFileStack.BuildNode(logID.CleanWindow, "\nendobj\n");
             }
@@ -145,7 +145,7 @@ namespace Mivoza.Pdf.Pcl
         [EditorBrowsableAttribute(EditorBrowsableState.Never)]
         public void Write(object saveContext, long objectNumber)
         {
-            this.DisposeActivator(saveContext as LineConverter, objectNumber);
+            this.Save(saveContext as LineConverter, objectNumber);
         }
     }
 }

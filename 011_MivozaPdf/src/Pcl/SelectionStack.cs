@@ -67,5 +67,43 @@ namespace Mivoza.Pdf.Pcl
             // childWindow is not negative and is small enough that adding 7 cannot overflow.
             cancelCache = (childWindow + 7) / 8;
         }
+
+        /// <summary>
+        /// Decodes the Group 4 (T.6) coded strips into rows of one bit per pixel, 0 for black, each
+        /// row starting on a byte boundary. Strips coded least significant bit first (fill order 2)
+        /// are read in reverse bit order.
+        /// </summary>
+        internal Mivoza.Pdf.Core.PdfBlockStream DetachTextFile()
+        {
+            Mivoza.Pdf.Core.PdfBlockStream result = new Mivoza.Pdf.Core.PdfBlockStream();
+            int rowsLeft = valuesPosition;
+            for (int i = 0; i < userDataEnabled.Count && rowsLeft > 0; i++)
+            {
+                int rows = nextOutput > 0 && nextOutput < rowsLeft ? nextOutput : rowsLeft;
+                byte[] strip = userDataEnabled[i];
+                if (childKeywords == 2)
+                {
+                    strip = (byte[])strip.Clone();
+                    for (int j = 0; j < strip.Length; j++)
+                    {
+                        int b = strip[j];
+                        int reversed = 0;
+                        for (int bit = 0; bit < 8; bit++) { reversed = (reversed << 1) | ((b >> bit) & 1); }
+                        strip[j] = (byte)reversed;
+                    }
+                }
+
+                Mivoza.Pdf.Core.Cos.PdfCosDictionary decodeParams = new Mivoza.Pdf.Core.Cos.PdfCosDictionary();
+                decodeParams[Mivoza.Pdf.Core.PdfNames.K] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(-1);
+                decodeParams[Mivoza.Pdf.Core.PdfNames.Columns] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(valuesList);
+                decodeParams[Mivoza.Pdf.Core.PdfNames.Rows] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(rows);
+                AspectScope decoder = new AspectScope(decodeParams);
+                decoder.TogglePath(new System.IO.MemoryStream(strip), result);
+                rowsLeft -= rows;
+            }
+
+            result.Position = 0;
+            return result;
+        }
     }
 }

@@ -142,8 +142,8 @@ namespace Mivoza.Pdf.Pcl
 				int length = -1;
 				if (this.fields.ContainsKey(DialogLoader.optionsMap))
 				{
-					BuilderList field = this.fields[DialogLoader.optionsMap];
-					length = (int)field.ExitDrive;
+					BuilderList @field = this.fields[DialogLoader.optionsMap];
+					length = (int)@field.ExitDrive;
 				}
 				return length;
 			}
@@ -159,8 +159,8 @@ namespace Mivoza.Pdf.Pcl
 				int length = -1;
 				if (this.fields.ContainsKey(DialogLoader.fontInitialized))
 				{
-					BuilderList field = this.fields[DialogLoader.fontInitialized];
-					length = (int)field.ExitDrive;
+					BuilderList @field = this.fields[DialogLoader.fontInitialized];
+					length = (int)@field.ExitDrive;
 				}
 				return length;
 			}
@@ -176,8 +176,8 @@ namespace Mivoza.Pdf.Pcl
 				int length = -1;
 				if (this.fields.ContainsKey(DialogLoader.dataCollection))
 				{
-					BuilderList field = this.fields[DialogLoader.dataCollection];
-					length = (int)field.ExitDrive;
+					BuilderList @field = this.fields[DialogLoader.dataCollection];
+					length = (int)@field.ExitDrive;
 				}
 				return length;
 			}
@@ -193,8 +193,8 @@ namespace Mivoza.Pdf.Pcl
 				int d = -1;
 				if (this.fields.ContainsKey(DialogLoader.rootHandler))
 				{
-					BuilderList field = this.fields[DialogLoader.rootHandler];
-					d = (int)field.ExitDrive;
+					BuilderList @field = this.fields[DialogLoader.rootHandler];
+					d = (int)@field.ExitDrive;
 				}
 				return d;
 			}
@@ -563,9 +563,9 @@ namespace Mivoza.Pdf.Pcl
 						DomainLoader decoder = new DomainLoader(null);
 						for (int i = 0; i < this.stripBuffers.Count; i++)
 						{
-							decoder.CleanWindow(null, false);
+							decoder.Initialize(null, false);
 
-							PdfBlockStream stripData = decoder.FormatCondition(new MemoryStream(this.stripBuffers[i]));
+							PdfBlockStream stripData = decoder.Decode(new MemoryStream(this.stripBuffers[i]));
 							if (predictor == 2)
 							{
 								PdfBlockStream predictorStripData = new PdfBlockStream();
@@ -867,8 +867,8 @@ namespace Mivoza.Pdf.Pcl
 							colorComp = 0;
 							remainder = 0;
 
-							decoder.CleanWindow(null, true);
-							decoder.OrderContext();
+							decoder.Initialize(null, true);
+							decoder.InternalReset();
 
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
 							PackageQueue region = new PackageQueue(inputStream, this.stripByteCounts[i]);
@@ -878,8 +878,8 @@ namespace Mivoza.Pdf.Pcl
 							{
 								decoderStream.Position = 0;
 								predictorStream.Position = 0;
-								decoder.ListAspect();
-								decoder.FormatCondition(decoderStream, predictorStream);
+								decoder.Reset();
+								decoder.Decode(decoderStream, predictorStream);
 
 								segmentDeflatedBuffer = predictorStream.Buffer;
 								segmentDeflatedBufferLength = predictorStream.Position;
@@ -1065,8 +1065,8 @@ namespace Mivoza.Pdf.Pcl
 							colorComp = 0;
 							remainder = 0;
 
-							decoder.CleanWindow(null, true);
-							decoder.OrderContext();
+							decoder.Initialize(null, true);
+							decoder.InternalReset();
 
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
 							PackageQueue region = new PackageQueue(inputStream, this.stripByteCounts[i]);
@@ -1076,7 +1076,7 @@ namespace Mivoza.Pdf.Pcl
 							{
 								decoderStream.Position = 0;
 								predictorStream.Position = 0;
-								decoder.FormatCondition(decoderStream, predictorStream);
+								decoder.Decode(decoderStream, predictorStream);
 
 								segmentDeflatedBuffer = predictorStream.Buffer;
 								segmentDeflatedBufferLength = predictorStream.Position;

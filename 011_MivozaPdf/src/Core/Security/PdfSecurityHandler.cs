@@ -48,6 +48,52 @@ namespace Mivoza.Pdf.Core.Security
             return ToBlockStream(this.PrintConnection(ReadAll(stream), objectNumber, generationNumber));
         }
 
+        private MemoryStream partsData;
+        private int partsObjectNumber;
+        private int partsGenerationNumber;
+
+        /// <summary>
+        /// Begins the data of an object that is written in parts (AttachPane) and encrypted as a
+        /// whole when it ends (DisposeActivator).
+        /// </summary>
+        internal void CloneXmlFile(int objectNumber, int generationNumber)
+        {
+            this.partsData = new MemoryStream();
+            this.partsObjectNumber = objectNumber;
+            this.partsGenerationNumber = generationNumber;
+        }
+
+        /// <summary>
+        /// Adds a part of the data of the object begun with CloneXmlFile; it reaches the output
+        /// when the object ends.
+        /// </summary>
+        internal void AttachPane(byte[] data, int offset, int count, Stream output)
+        {
+            this.partsData.Write(data, offset, count);
+        }
+
+        /// <summary>
+        /// Encrypts the data of the object begun with CloneXmlFile and writes it to the output.
+        /// </summary>
+        internal void DisposeActivator(Stream output)
+        {
+            byte[] data = this.UnregisterDevice(this.partsData.ToArray(), this.partsObjectNumber, this.partsGenerationNumber);
+            output.Write(data, 0, data.Length);
+            this.partsData = null;
+        }
+
+        /// <summary>
+        /// Encrypts the data of an object read from the input, from its current position to its
+        /// end, and writes it to the output.
+        /// </summary>
+        internal void ReduceStore(Stream input, Stream output, int objectNumber, int generationNumber)
+        {
+            MemoryStream data = new MemoryStream();
+            input.CopyTo(data);
+            byte[] encrypted = this.UnregisterDevice(data.ToArray(), objectNumber, generationNumber);
+            output.Write(encrypted, 0, encrypted.Length);
+        }
+
         /// <summary>
         /// Returns the encryption dictionary, or null when nothing is encrypted.
         /// </summary>
