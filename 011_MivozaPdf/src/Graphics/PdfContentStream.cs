@@ -65,8 +65,9 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void AddOperator(PdfContentStreamOperator op)
         {
-            // The operator writes itself to the stream, and no separator is added here.
+            // The operator writes itself to the stream; a space keeps it apart from the next one.
             op.ClearControl(mGraphics.ContentStream.InternalStream);
+            mGraphics.ContentStream.InternalStream.WriteByte((byte)' ');
         }
 
         /// <summary>
