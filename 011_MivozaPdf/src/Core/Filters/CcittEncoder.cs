@@ -1,20 +1,78 @@
+using System.IO;
+using BitMiracle.LibTiff.Classic;
 using Mivoza.Pdf.Core.Exceptions;
 
 namespace Mivoza.Pdf.Core.Filters
 {
     /// <summary>
-    /// CCITT Group 4 encoder of bilevel images. The encoder itself is not in this source; until it
-    /// is written, encoding reports the data as unsupported (as the CCITT decoder does).
+    /// CCITT Group 4 encoder of bilevel images, over BitMiracle.LibTiff.NET. The input holds rows of one bit per
+    /// pixel, each row starting on a byte; 1 bits are coded as black runs and 0 bits as white runs, so the data reads
+    /// back the same under /CCITTFaxDecode with /BlackIs1 true, or as a TIFF whose photometric value tells the color
+    /// of 0.
     /// </summary>
     internal class CcittEncoder
     {
+        private readonly int width;
+        private readonly int height;
+        private readonly PdfStream input;
+
         internal CcittEncoder(int width, int height, PdfStream input)
         {
+            this.width = width;
+            this.height = height;
+            this.input = input;
         }
 
         internal PdfStream Encode()
         {
-            throw new PdfUnsupportedDataException("CCITT Group 4 encoding is not supported.");
+            int rowBytes = (this.width + 7) / 8;
+            byte[] samples = new byte[rowBytes * this.height];
+            this.input.Position = 0;
+            int length = 0;
+            int read;
+            while (length < samples.Length && (read = this.input.Read(samples, length, samples.Length - length)) > 0)
+            {
+                length += read;
+            }
+
+            MemoryStream tiffData = new MemoryStream();
+            TiffStream tiffStream = new KeptTiffStream();
+            using (Tiff tiff = Tiff.ClientOpen("g4", "w", tiffData, tiffStream))
+            {
+                tiff.SetField(TiffTag.IMAGEWIDTH, this.width);
+                tiff.SetField(TiffTag.IMAGELENGTH, this.height);
+                tiff.SetField(TiffTag.BITSPERSAMPLE, 1);
+                tiff.SetField(TiffTag.SAMPLESPERPIXEL, 1);
+                tiff.SetField(TiffTag.ROWSPERSTRIP, this.height);
+                tiff.SetField(TiffTag.COMPRESSION, Compression.CCITTFAX4);
+                tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
+                if (tiff.WriteEncodedStrip(0, samples, samples.Length) < 0 || !tiff.WriteDirectory())
+                {
+                    throw new PdfInvalidDataException("The bilevel image could not be encoded with CCITT Group 4.");
+                }
+            }
+
+            tiffData.Position = 0;
+            PdfBlockStream output = new PdfBlockStream();
+            using (Tiff tiff = Tiff.ClientOpen("g4", "r", tiffData, tiffStream))
+            {
+                byte[] coded = new byte[(int)tiff.RawStripSize(0)];
+                tiff.ReadRawStrip(0, coded, 0, coded.Length);
+                output.Write(coded, 0, coded.Length);
+            }
+
+            output.Position = 0;
+            return output;
+        }
+
+        /// <summary>
+        /// Keeps the memory stream open when LibTiff closes the TIFF.
+        /// </summary>
+        private class KeptTiffStream : TiffStream
+        {
+            public override void Close(object clientData)
+            {
+            }
         }
     }
 }
