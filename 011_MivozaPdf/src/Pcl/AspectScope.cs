@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
             MemoryStream coded = new MemoryStream();
             input.CopyTo(coded);
             byte[] data = coded.ToArray();
-            if (this.columns <= 0 || this.columns > 1000000)
+            if (this.columns <= 0)
             {
                 throw new PdfInvalidDataException("Invalid CCITT parameters: /Columns " + this.columns + ".");
             }
