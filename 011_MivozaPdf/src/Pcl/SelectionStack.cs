@@ -69,8 +69,8 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Decodes the Group 4 (T.6) coded strips into rows of one bit per pixel, 0 for black, each
-        /// row starting on a byte boundary. Strips coded least significant bit first (fill order 2)
+        /// Decodes the Group 4 (T.6) coded strips into rows of one bit per pixel, 1 for black (as
+        /// CcittEncoder takes them), each row starting on a byte boundary. Strips coded least significant bit first (fill order 2)
         /// are read in reverse bit order.
         /// </summary>
         internal Mivoza.Pdf.Core.PdfBlockStream DetachTextFile()
@@ -97,6 +97,7 @@ namespace Mivoza.Pdf.Pcl
                 decodeParams[Mivoza.Pdf.Core.PdfNames.K] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(-1);
                 decodeParams[Mivoza.Pdf.Core.PdfNames.Columns] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(valuesList);
                 decodeParams[Mivoza.Pdf.Core.PdfNames.Rows] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(rows);
+                decodeParams[Mivoza.Pdf.Core.PdfNames.BlackIs1] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(true);
                 AspectScope decoder = new AspectScope(decodeParams);
                 decoder.TogglePath(new System.IO.MemoryStream(strip), result);
                 rowsLeft -= rows;
