@@ -7,7 +7,8 @@ namespace Mivoza.Pdf.Pcl
     /// <summary>
     /// Zlib (RFC 1950) compressor or decompressor writing into an output stream: DiskSet.logID
     /// compresses, DiskSet.childWindow decompresses. Data goes in through SelectProcess, DeployLine
-    /// finishes it.
+    /// finishes it. The zlib header goes out with the first data, so a caller may take the output
+    /// written after each call.
     /// </summary>
     internal class EmulatorSet
     {
@@ -17,6 +18,7 @@ namespace Mivoza.Pdf.Pcl
         private DeflateStream deflater;
         private uint adlerA = 1;
         private uint adlerB = 0;
+        private bool headerWritten;
 
         internal EmulatorSet(Stream output, DiskSet mode, NetworkQueue level)
         {
@@ -24,8 +26,6 @@ namespace Mivoza.Pdf.Pcl
             this.mode = mode;
             if (mode == DiskSet.logID)
             {
-                this.output.WriteByte(0x78);
-                this.output.WriteByte(0x9C);
                 this.deflater = new DeflateStream(output, level == NetworkQueue.logID ? CompressionLevel.NoCompression : CompressionLevel.Optimal, true);
             }
         }
@@ -43,6 +43,7 @@ namespace Mivoza.Pdf.Pcl
                     this.adlerB = (this.adlerB + this.adlerA) % 65521;
                 }
 
+                this.WriteHeader();
                 this.deflater.Write(buffer, offset, count);
             }
             else
@@ -63,6 +64,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 if (this.deflater != null)
                 {
+                    this.WriteHeader();
                     this.deflater.Dispose();
                     this.deflater = null;
                     uint adler = (this.adlerB << 16) | this.adlerA;
@@ -102,6 +104,16 @@ namespace Mivoza.Pdf.Pcl
                 catch (InvalidDataException)
                 {
                 }
+            }
+        }
+
+        private void WriteHeader()
+        {
+            if (!this.headerWritten)
+            {
+                this.headerWritten = true;
+                this.output.WriteByte(0x78);
+                this.output.WriteByte(0x9C);
             }
         }
 
