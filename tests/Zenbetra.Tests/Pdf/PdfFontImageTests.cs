@@ -1,0 +1,324 @@
+using System;
+using System.Diagnostics;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.Linq;
+using Mivoza.Pdf;
+using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Cos;
+using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Graphics.Operators;
+using Mivoza.Pdf.Graphics.Text;
+using Xunit;
+
+namespace Zenbetra.Tests.Pdf
+{
+    /// <summary>
+    /// Mivoza.Pdf stage 2a: text in TrueType (Unicode and ANSI) and Type 3 fonts, JPEG, PNG, TIFF, raw and
+    /// colour-masked images, text wrapped by the text engine and a page's operators rewritten through
+    /// PdfContentStream. Each saved file is opened again by the library and read by ghostscript (text with
+    /// txtwrite, pixels with png16m at 72 dpi: one pixel a point, from the top left as the page draws).
+    /// </summary>
+    public class PdfFontImageTests
+    {
+        private static readonly PdfBrush Black = new PdfBrush(new PdfRgbColor(0, 0, 0));
+
+        private static byte[] Saved(PdfFixedDocument document)
+        {
+            var stream = new MemoryStream();
+            document.Save(stream);
+            return stream.ToArray();
+        }
+
+        private static string[] PageTexts(byte[] pdf)
+        {
+            var document = new PdfFixedDocument(new MemoryStream(pdf));
+            return document.Pages.Cast<PdfPage>().Select(p => string.Concat(new PdfContentExtractor(p).ExtractTextFragments().Select(f => f.Text))).ToArray();
+        }
+
+        /// <summary>
+        /// Runs ghostscript on the PDF and returns the file the device wrote; fails on an error.
+        /// </summary>
+        private static byte[] Ghostscript(byte[] pdf, string device)
+        {
+            string input = Path.GetTempFileName(), output = Path.GetTempFileName();
+            try
+            {
+                File.WriteAllBytes(input, pdf);
+                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r72 -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
+                { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+                using (var gs = Process.Start(start))
+                {
+                    string messages = gs.StandardOutput.ReadToEnd() + gs.StandardError.ReadToEnd();
+                    gs.WaitForExit();
+                    Assert.True(gs.ExitCode == 0 && !messages.Contains("Error"), "ghostscript: " + messages);
+                }
+                return File.ReadAllBytes(output);
+            }
+            finally
+            {
+                File.Delete(input);
+                File.Delete(output);
+            }
+        }
+
+        private static string[] GhostscriptLines(byte[] pdf)
+        {
+            return System.Text.Encoding.UTF8.GetString(Ghostscript(pdf, "txtwrite")).Split('\n').Select(l => l.Trim()).Where(l => l.Length > 0).ToArray();
+        }
+
+        private static void AssertColor(Bitmap page, int x, int y, Color expected)
+        {
+            Color pixel = page.GetPixel(x, y);
+            Assert.True(Math.Abs(pixel.R - expected.R) < 40 && Math.Abs(pixel.G - expected.G) < 40 && Math.Abs(pixel.B - expected.B) < 40,
+                "pixel " + x + "," + y + " is " + pixel + ", not " + expected);
+        }
+
+        private static string RepositoryFile(string path)
+        {
+            for (var dir = new DirectoryInfo(Path.GetDirectoryName(typeof(PdfFontImageTests).Assembly.Location)); dir != null; dir = dir.Parent)
+                if (File.Exists(Path.Combine(dir.FullName, path)))
+                    return Path.Combine(dir.FullName, path);
+            throw new FileNotFoundException(path);
+        }
+
+        /// <summary>
+        /// A 40 x 40 picture: red on the left half, blue on the right half; with alpha the blue half is transparent.
+        /// </summary>
+        private static byte[] Picture(ImageFormat format, bool alpha = false)
+        {
+            using (var bitmap = new Bitmap(40, 40, alpha ? PixelFormat.Format32bppArgb : PixelFormat.Format24bppRgb))
+            {
+                for (int y = 0; y < 40; y++)
+                    for (int x = 0; x < 40; x++)
+                        bitmap.SetPixel(x, y, x < 20 ? Color.Red : alpha ? Color.FromArgb(0, 0, 0, 255) : Color.Blue);
+                var stream = new MemoryStream();
+                bitmap.Save(stream, format);
+                return stream.ToArray();
+            }
+        }
+
+        [Fact]
+        public void TextInUnicodeAndAnsiTrueTypeFontsOnTwoPages()
+        {
+            var document = new PdfFixedDocument();
+            var unicode = new PdfUnicodeTrueTypeFont(File.OpenRead("/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"), 24, true);
+            var ansi = new PdfAnsiTrueTypeFont(File.OpenRead(RepositoryFile("010_ZenbetraWindowsForms/src/Aprecu_Font_Files/Lato-Regular.ttf")), 24, true);
+            document.Pages.Add().Graphics.DrawString("Unicode Ωmega text", unicode, Black, 50, 100);
+            document.Pages.Add().Graphics.DrawString("Ansi café text", ansi, Black, 50, 100);
+
+            byte[] pdf = Saved(document);
+
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café text" }, PageTexts(pdf));
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café text" }, GhostscriptLines(pdf));
+            var fonts = new PdfFixedDocument(new MemoryStream(pdf)).Pages.Cast<PdfPage>()
+                .Select(p => ((PdfCosDictionary)p.CosDictionary["/Resources"])["/Font"] as PdfCosDictionary)
+                .Select(f => (PdfCosDictionary)f[f.Keys[0]]).ToArray();
+            // Both fonts are embedded: the Unicode one as a Type0 font, the ANSI one as a simple TrueType font.
+            Assert.Equal(new[] { "/Type0", "/TrueType" }, fonts.Select(f => f.JoinSymbol("/Subtype", "")));
+            var cidFont = (PdfCosDictionary)((PdfCosArray)fonts[0]["/DescendantFonts"])[0];
+            Assert.NotNull(((PdfCosDictionary)cidFont["/FontDescriptor"])["/FontFile2"]);
+            Assert.NotNull(((PdfCosDictionary)fonts[1]["/FontDescriptor"])["/FontFile2"]);
+        }
+
+        [Fact]
+        public void Type3FontWithTwoGlyphs()
+        {
+            var font = new PdfType3Font("Boxes") { FontMatrix = new PdfMatrix(0.001, 0, 0, 0.001, 0, 0), FontBBox = new PdfStandardRectangle(0, 0, 1000, 1000) };
+            var widths = new double[256];
+            widths['A'] = widths['B'] = 1000;
+            font.Widths = widths;
+            // Glyph A fills the upper half of its square, glyph B the lower half (glyph drawings run from the top left).
+            var a = new PdfType3Glyph((byte)'A', new PdfSize(1000, 1000), new PdfStandardRectangle(0, 0, 1000, 1000));
+            a.Graphics.DrawRectangle(Black, 0, 0, 1000, 500);
+            var b = new PdfType3Glyph((byte)'B', new PdfSize(1000, 1000), new PdfStandardRectangle(0, 0, 1000, 1000));
+            b.Graphics.DrawRectangle(Black, 0, 500, 1000, 500);
+            font.Glyphs.Add(a);
+            font.Glyphs.Add(b);
+            font.Size = 100;
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawString("AB", font, new PdfBrush(new PdfRgbColor(255, 0, 0)), 0, 100);
+
+            byte[] pdf = Saved(document);
+
+            Assert.Equal(new[] { "AB" }, PageTexts(pdf));
+            using (var page = new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m"))))
+            {
+                // The baseline is 100 points under the top of the text: A covers 100-150 left, B 150-200 right.
+                AssertColor(page, 50, 125, Color.Red);
+                AssertColor(page, 150, 125, Color.White);
+                AssertColor(page, 50, 175, Color.White);
+                AssertColor(page, 150, 175, Color.Red);
+            }
+        }
+
+        [Fact]
+        public void JpegPngTiffRawAndColorMaskedImages()
+        {
+            var raw = new MemoryStream();
+            for (int i = 0; i < 16; i++)
+                raw.Write(i % 4 < 2 ? new byte[] { 255, 0, 0 } : new byte[] { 0, 0, 255 }, 0, 3);
+            PdfImage Raw()
+            {
+                var image = new PdfRawImage(new MemoryStream(raw.ToArray())) { Width = 4, Height = 4, BitsPerComponent = 8, ColorSpace = new PdfRgbColorSpace() };
+                return image;
+            }
+            var masked = Raw();
+            masked.Mask = new PdfColorMask(new PdfRgbColor(0, 0, 255), new PdfRgbColor(0, 0, 255));
+            PdfImage[] images =
+            {
+                new PdfJpegImage(new MemoryStream(Picture(ImageFormat.Jpeg))),
+                new PdfPngImage(new MemoryStream(Picture(ImageFormat.Png, alpha: true))),
+                new PdfTiffImage(new MemoryStream(Picture(ImageFormat.Tiff))),
+                Raw(),
+                masked,
+            };
+            var document = new PdfFixedDocument();
+            PdfPageGraphics graphics = document.Pages.Add().Graphics;
+            for (int i = 0; i < images.Length; i++)
+            {
+                graphics.DrawRectangle(new PdfBrush(new PdfRgbColor(0, 255, 0)), 100 * i, 0, 80, 80);
+                graphics.DrawImage(images[i], 100 * i, 0, 80, 80);
+            }
+
+            byte[] pdf = Saved(document);
+
+            Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
+            using (var page = new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m"))))
+            {
+                // Left half red everywhere; the right half blue, or the green under it where the PNG's alpha or the mask hides it.
+                Color[] right = { Color.Blue, Color.Lime, Color.Blue, Color.Blue, Color.Lime };
+                for (int i = 0; i < images.Length; i++)
+                {
+                    AssertColor(page, 100 * i + 20, 40, Color.Red);
+                    AssertColor(page, 100 * i + 60, 40, right[i]);
+                }
+            }
+        }
+
+        /// <summary>
+        /// A little-endian TIFF of one 40 x 40 strip.
+        /// </summary>
+        private static byte[] Tiff(int compression, int predictor, int samplesPerPixel, int photometric, byte[] strip)
+        {
+            var entries = new System.Collections.Generic.List<int[]>
+            {
+                new[] { 256, 3, 40 }, new[] { 257, 3, 40 }, new[] { 258, 3, samplesPerPixel == 1 ? 1 : 8 }, new[] { 259, 3, compression },
+                new[] { 262, 3, photometric }, new[] { 273, 4, 8 }, new[] { 277, 3, samplesPerPixel }, new[] { 278, 3, 40 },
+                new[] { 279, 4, strip.Length }, new[] { 317, 3, predictor },
+            };
+            var tiff = new BinaryWriter(new MemoryStream());
+            tiff.Write(new byte[] { (byte)'I', (byte)'I', 42, 0 });
+            tiff.Write(8 + strip.Length);
+            tiff.Write(strip);
+            tiff.Write((short)entries.Count);
+            // Bits per sample of an RGB image are three shorts: they stand after the directory.
+            int bitsOffset = 8 + strip.Length + 2 + 12 * entries.Count + 4;
+            foreach (int[] entry in entries)
+            {
+                bool bits = entry[0] == 258 && samplesPerPixel == 3;
+                tiff.Write((short)entry[0]);
+                tiff.Write((short)(bits ? 3 : entry[1]));
+                tiff.Write(bits ? 3 : 1);
+                if (bits) tiff.Write(bitsOffset);
+                else if (entry[1] == 3) { tiff.Write((short)entry[2]); tiff.Write((short)0); }
+                else tiff.Write(entry[2]);
+            }
+            tiff.Write(0);
+            tiff.Write(new short[] { 8, 8, 8 }.SelectMany(BitConverter.GetBytes).ToArray());
+            return ((MemoryStream)tiff.BaseStream).ToArray();
+        }
+
+        private static byte[] Zlib(byte[] data)
+        {
+            var compressed = new MemoryStream();
+            compressed.Write(new byte[] { 0x78, 0x9C }, 0, 2);
+            using (var deflate = new System.IO.Compression.DeflateStream(compressed, System.IO.Compression.CompressionMode.Compress, true))
+                deflate.Write(data, 0, data.Length);
+            uint a = 1, b = 0;
+            foreach (byte value in data) { a = (a + value) % 65521; b = (b + a) % 65521; }
+            compressed.Write(Enumerable.Reverse(BitConverter.GetBytes((b << 16) | a)).ToArray(), 0, 4);
+            return compressed.ToArray();
+        }
+
+        [Theory]
+        [InlineData("deflate with predictor")]
+        [InlineData("group 4")]
+        [InlineData("deflate written at save")]
+        public void TiffStrips(string kind)
+        {
+            // Rows of 20 red and 20 blue pixels; for Group 4, 20 white and 20 black (1 bits) pixels.
+            byte[] rgb = Enumerable.Range(0, 40 * 40).SelectMany(i => i % 40 < 20 ? new byte[] { 255, 0, 0 } : new byte[] { 0, 0, 255 }).ToArray();
+            byte[] differences = Enumerable.Range(0, 40 * 40).SelectMany(i => i % 40 == 0 ? new byte[] { 255, 0, 0 } : i % 40 == 20 ? new byte[] { 1, 0, 255 } : new byte[3]).ToArray();
+            byte[] bilevel = Enumerable.Range(0, 40).SelectMany(i => new byte[] { 0, 0, 0x0F, 0xFF, 0xFF }).ToArray();
+            var bilevelData = new Mivoza.Pdf.Core.PdfBlockStream();
+            bilevelData.Write(bilevel, 0, bilevel.Length);
+            var group4 = new MemoryStream();
+            new Mivoza.Pdf.Core.Filters.CcittEncoder(40, 40, bilevelData).Encode().CopyTo(group4);
+            PdfImage image =
+                kind == "deflate with predictor" ? new PdfTiffImage(new MemoryStream(Tiff(8, 2, 3, 2, Zlib(differences)))) :
+                kind == "group 4" ? new PdfTiffImage(new MemoryStream(Tiff(4, 1, 1, 0, group4.ToArray()))) :
+                (PdfImage)new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 3, 2, Zlib(rgb))));
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawImage(image, 0, 0, 80, 80);
+
+            byte[] pdf = Saved(document);
+
+            Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
+            using (var page = new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m"))))
+            {
+                AssertColor(page, 20, 40, kind == "group 4" ? Color.White : Color.Red);
+                AssertColor(page, 60, 40, kind == "group 4" ? Color.Black : Color.Blue);
+            }
+        }
+
+        [Fact]
+        public void TextEngineWrapsTextIntoABox()
+        {
+            var font = new PdfStandardFont(PdfStandardFontFace.Helvetica, 12);
+            const string text = "The quick brown fox jumps over the lazy dog and keeps running far away";
+
+            PdfTextLineCollection lines = PdfTextEngine.WrapString(text, font, 150);
+
+            Assert.Equal(new[] { "The quick brown fox jumps", "over the lazy dog and", "keeps running far away" }, lines.Select(l => l.Text));
+            Assert.All(lines, l => Assert.InRange(l.Rectangle.Width, 100, 150));
+            Assert.Equal(36, PdfTextEngine.GetStringHeight(text, font, 150));
+            Assert.Equal("The quick brown fox jumps over the lazy dog and ", PdfTextEngine.GetStringInBox(text, font, 150, 30));
+            var document = new PdfFixedDocument();
+            PdfPageGraphics graphics = document.Pages.Add().Graphics;
+            for (int i = 0; i < lines.Count; i++)
+                graphics.DrawString(lines[i].Text, font, Black, 50, 100 + i * lines[i].Rectangle.Height);
+            byte[] pdf = Saved(document);
+            Assert.Equal(new[] { string.Concat(lines.Select(l => l.Text)) }, PageTexts(pdf));
+            Assert.Equal(lines.Select(l => l.Text), GhostscriptLines(pdf));
+        }
+
+        [Fact]
+        public void PageOperatorsRewrittenThroughContentStream()
+        {
+            var source = new PdfFixedDocument();
+            source.Pages.Add().Graphics.DrawString("Hello world", new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 50, 100);
+            var page = new PdfFixedDocument(new MemoryStream(Saved(source))).Pages[0];
+            PdfContentStreamOperatorCollection operators = new PdfContentExtractor(page).ExtractContentStreamOperators();
+            var document = new PdfFixedDocument();
+            var content = new PdfContentStream(document.Pages.Add().Graphics);
+
+            // The operators are in PDF coordinates; the font operator takes a font of this document.
+            content.ResetPdfCoordinateSystem();
+            foreach (PdfContentStreamOperator op in operators)
+            {
+                var fontOperator = op as PdfSetTextFontAndSizeOperator;
+                if (fontOperator != null)
+                    content.SetTextFontAndSize(new PdfStandardFont(PdfStandardFontFace.Courier, fontOperator.FontSize), fontOperator.FontSize);
+                else
+                    content.AddOperator(op);
+            }
+            content.RestoreVisualCoordinateSystem();
+            byte[] pdf = Saved(document);
+
+            Assert.Equal(new[] { "Hello world" }, PageTexts(pdf));
+            Assert.Equal(new[] { "Hello world" }, GhostscriptLines(pdf));
+        }
+    }
+}
