@@ -452,7 +452,7 @@ namespace Mivoza.Pdf.Graphics
       {
         // Simple fonts write a literal string in parentheses; composite fonts write a hex string
         // of two-byte glyph IDs, where characters without a glyph are dropped.
-        text = "(" + ExpandLigatures(text) + ")";
+        text = "(" + EscapeText(ExpandLigatures(text)) + ")";
         bytes = encoding.ListAspect(text);
       }
       else

@@ -106,12 +106,12 @@ namespace Zenbetra.Tests.Pdf
             var unicode = new PdfUnicodeTrueTypeFont(File.OpenRead("/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"), 24, true);
             var ansi = new PdfAnsiTrueTypeFont(File.OpenRead(RepositoryFile("010_ZenbetraWindowsForms/src/Aprecu_Font_Files/Lato-Regular.ttf")), 24, true);
             document.Pages.Add().Graphics.DrawString("Unicode Ωmega text", unicode, Black, 50, 100);
-            document.Pages.Add().Graphics.DrawString("Ansi café text", ansi, Black, 50, 100);
+            document.Pages.Add().Graphics.DrawString("Ansi café: 1) text", ansi, Black, 50, 100);
 
             byte[] pdf = Saved(document);
 
-            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café text" }, PageTexts(pdf));
-            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café text" }, GhostscriptLines(pdf));
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) text" }, PageTexts(pdf));
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) text" }, GhostscriptLines(pdf));
             var fonts = new PdfFixedDocument(new MemoryStream(pdf)).Pages.Cast<PdfPage>()
                 .Select(p => ((PdfCosDictionary)p.CosDictionary["/Resources"])["/Font"] as PdfCosDictionary)
                 .Select(f => (PdfCosDictionary)f[f.Keys[0]]).ToArray();
