@@ -592,8 +592,7 @@ namespace Mivoza.Pdf.Pcl
                         break;
 
                     default:
-                        more = false;
-                        break;
+                        return;
                 }
                 output.Write(current, 0, rowLength);
                 if (length < rowLength)

@@ -151,6 +151,18 @@ namespace Zenbetra.Tests.Pdf
 
         private static bool IsBlack(Color pixel) => pixel.R + pixel.G + pixel.B < 3 * 128;
 
+        [Fact]
+        public void FlateWithPngPredictorGivesEachRowOnce()
+        {
+            // A Sub row and an Up row of a 3x2 gray image.
+            byte[] rows = TestPdf.Zlib(new byte[] { 1, 10, 5, 5, 2, 1, 1, 1 });
+            PdfCosStream stream = ImageStream(BuildPdf("/Width 3 /Height 2 /ColorSpace /DeviceGray /BitsPerComponent 8 /Filter /FlateDecode /DecodeParms << /Predictor 12 /Columns 3 >>", rows));
+
+            var decoded = new MemoryStream();
+            stream.DecodedStream.CopyTo(decoded);
+            Assert.Equal(new byte[] { 10, 15, 20, 11, 16, 21 }, decoded.ToArray());
+        }
+
         private static PdfVisualImage ExtractImage(byte[] pdf)
         {
             PdfVisualImageCollection images = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractImages(true);

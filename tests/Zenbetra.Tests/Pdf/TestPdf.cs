@@ -202,7 +202,7 @@ namespace Zenbetra.Tests.Pdf
             return result;
         }
 
-        private static byte[] Zlib(byte[] data)
+        internal static byte[] Zlib(byte[] data)
         {
             var output = new MemoryStream();
             output.WriteByte(0x78);
