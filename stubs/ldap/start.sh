@@ -12,12 +12,17 @@ SUFFIX=${LDAP_SUFFIX:-dc=zen,dc=test}; PW=${LDAP_ADMIN_PW:-secret}
 HERE=$(cd "$(dirname "$0")" && pwd)
 SCHEMA=/etc/ldap/schema
 mkdir -p "$DIR/db"
+# As a domain controller does, the root DSE names the directory's default naming context, and a
+# search without a base searches under it.
+printf 'dn:\ndefaultNamingContext: %s\n' "$SUFFIX" > "$DIR/rootdse.ldif"
 cat > "$DIR/slapd.conf" <<CONF
 include $SCHEMA/core.schema
 include $SCHEMA/cosine.schema
 include $HERE/ad.schema
 pidfile $DIR/slapd.pid
 argsfile $DIR/slapd.args
+rootDSE $DIR/rootdse.ldif
+defaultsearchbase "$SUFFIX"
 modulepath /usr/lib/ldap
 moduleload back_mdb
 database mdb
