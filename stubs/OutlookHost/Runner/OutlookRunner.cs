@@ -195,6 +195,11 @@ namespace OutlookHost.Runner
             Profile.Stores.Add(_store);
             Profile.CurrentUser = new RDOAddressEntry(_user.Split('@')[0], _user, "EX");
             Profile.AddressBook.GAL.AddressEntries.Add(Profile.CurrentUser);
+            // The organisation's users and distribution lists, as the directory holds them (GAL_LDIF: an LDIF file).
+            if (!string.IsNullOrEmpty(Environment.GetEnvironmentVariable("GAL_LDIF")))
+            {
+                GlobalAddressList.Load(Profile.AddressBook.GAL, Environment.GetEnvironmentVariable("GAL_LDIF"));
+            }
             Profile.Accounts.Add(new RDOExchangeAccount(_user, _store) { CurrentUser = Profile.CurrentUser });
             OutlookApp = new Outlook.Application(Profile);
             OutlookApp.Quitting += () =>
