@@ -244,7 +244,7 @@ namespace ServiceStandIn
         /// <summary>
         /// Checks an email before it is sent (json_comp: the email as the add-in parsed it, gzipped).
         /// One response per finding, each under a new log id that user_response answers: each rule
-        /// the add-in found met (with the rule's "message" in rules.json), the recipients outside the internal domains and the allow-lists
+        /// the add-in found met and whose recipients trigger the recipients meet (with the rule's "message" in rules.json), the recipients outside the internal domains and the allow-lists
         /// (which the user may add to them), attachments of a blocked type.
         /// </summary>
         private JObject CheckEmail(string username, JObject request)
@@ -255,7 +255,7 @@ namespace ServiceStandIn
             foreach (int id in (email["rules"] ?? new JArray()).Select(r => (int)r["rule_id"]))
             {
                 var rule = rules.FirstOrDefault(r => (int)r["rule_id"] == id);
-                if (rule != null)
+                if (rule != null && RecipientsMet(rule, email))
                     responses.Add(CheckResponse("rule_builder", "rule_builder", (string)rule["message"] ?? $"This email meets rule {id} of your organisation."));
             }
             var external = Filters.External(Store, username, (email["recipients"] ?? new JArray()).Select(r => (string)r["address"]));
@@ -274,6 +274,21 @@ namespace ServiceStandIn
                 ["responses"] = responses,
                 ["timings"] = new JObject { ["request_id"] = Guid.NewGuid().ToString("N") },
             };
+        }
+
+        /// <summary>
+        /// The add-in leaves a rule's recipients trigger to the service: it is met when an address the add-in
+        /// listed for the rules (rb_recipients, the members of the distribution lists it expanded among them) is
+        /// one of the trigger's emails or in one of its domains.
+        /// </summary>
+        private static bool RecipientsMet(JObject rule, JObject email)
+        {
+            var trigger = rule["triggers"]?["recipients"];
+            if (!((bool?)trigger?["activated"] ?? false))
+                return true;
+            var named = (trigger["recipients"] ?? new JArray()).SelectMany(r => (r["emails"] ?? new JArray()).Concat(r["domains"] ?? new JArray()))
+                .Select(a => ((string)a).ToLowerInvariant()).ToList();
+            return (email["rb_recipients"] ?? new JArray()).Values<string>().Any(a => named.Contains(a.ToLowerInvariant()) || named.Contains(Store.Domain(a)));
         }
 
         private JObject CheckResponse(string product, string action, string message) => new JObject
