@@ -48,6 +48,13 @@ Public Class StartTests
     ''' add-in logged heldOn (a window of the add-in's holding Outlook), when Outlook is ended.
     ''' </summary>
     Private Shared Function RunOutlook(user As String, ready As Func(Of String, Boolean), heldOn As String, ParamArray commands As String()) As (Output As String, Log As String)
+        Return RunOutlook(user, ready, heldOn, New Dictionary(Of String, String), commands)
+    End Function
+
+    ''' <summary>
+    ''' As above, with these variables in Outlook's environment.
+    ''' </summary>
+    Private Shared Function RunOutlook(user As String, ready As Func(Of String, Boolean), heldOn As String, environment As IDictionary(Of String, String), ParamArray commands As String()) As (Output As String, Log As String)
         Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
             key.SetValue("CR_Domain", StandIn.Url)
             key.SetValue("CR_Token", StandIn.Token)
@@ -57,6 +64,9 @@ Public Class StartTests
         Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(Path.GetDirectoryName(GetType(StartTests).Assembly.Location), "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {user}") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("XDG_CONFIG_HOME") = appData
+        For Each variable In environment
+            info.EnvironmentVariables(variable.Key) = variable.Value
+        Next
         Dim output As New StringBuilder()
 
         Using outlook = Process.Start(info)
