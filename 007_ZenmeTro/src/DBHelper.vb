@@ -139,6 +139,9 @@ Public Class DBHelper
                                                                MailProperty.TsStatus,
                                                                MailProperty.EmailHash,
                                                                MailProperty.EmailHashVersion))
+            ' The row keeps the mail's email ID, given to the mail here when it has none, as the
+            ' other persistences' GetOrSet do: statuses are stored by it (AddTsStatus).
+            persistedProperties(MailProperty.TsEmailId) = If(TypeOf mail Is Global.Redemption.RDOMail, RDOHelper.GetOrSetTsEmailID(mail), COMHelper.GetOrSetTsEmailId(mail))
 
             ' The select above and this insert take the lock separately, so another thread can
             ' insert the same search key in between. InsertRecord returns -1 when it handled a
