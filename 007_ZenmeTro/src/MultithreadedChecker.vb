@@ -1561,6 +1561,8 @@ SentYes:
                     ' The tracking ID is fetched and the item saved before the checked test below,
                     ' so an already checked item is still saved here.
                     checkEmailInput.TS_tracking_ID = RDOHelper.CheckTrackingID(item, True)
+                    ' The check's upload names the mail by the ID every other upload of it uses.
+                    checkEmailInput.TS_email_Id = PersistenceFactory.Instance.GetPersistenceHelper(item).GetOrSetPersistedEmailData(item).UniqueEmailId
                     item.Save()
 
                     timerInt.Stop()
@@ -1718,6 +1720,9 @@ SentYes:
                         ' returns without waiting. email is captured and may be completed there
                         ' with regex filter results.
                         If cancel = False AndAlso Settings.UseNewUploadQueuing AndAlso CanSync Then 'upload if not canceled
+                            ' The Sent Items handler skips the mail of this search key: it is uploaded
+                            ' here.
+                            Checker.LastCheckEmailPRSearchKey = RDOHelper.GetPRSearchKey(item)
                             Task.Run(Sub()
                                          If email.regex_filters_return Is Nothing And checkEmailInput.filters IsNot Nothing Then email.regex_filters_return = Checker.CreateRegexFiltersReturn(checkEmailInput)
 
