@@ -467,6 +467,10 @@ Partial Public Class AddinModule
                     ConnectionManualEvent.Reset()
                 Case AddinModuleMessages.RunSendRecieveEmailSyncTimer
                     sendRecieveEmailTimer.Start()
+                Case AddinModuleMessages.ResumeStatisticsDaemon
+                    StatisticsDaemonResetEvent.Set()
+                Case AddinModuleMessages.PauseStatisticsDaemon
+                    StatisticsDaemonResetEvent.Reset()
                 Case AddinModuleMessages.StartSendRecieve
                     OutlookApp.Session.SendAndReceive(False)
                 Case AddinModuleMessages.InitializeDaemons

@@ -226,6 +226,7 @@ Public Module Module1
         Settings = newSettings
         If Settings.CpuLongWait > 0 Then cpu_long_wait = Settings.CpuLongWait
         If Settings.CpuShortWait > 0 Then cpu_short_wait = Settings.CpuShortWait
+        StatisticsGathering.RefreshInterval = Settings.StatisticsLogInterval
         If Settings.DiagnosticsModeEnabled Then
             DebuggingFlags.StartAutomatedDiagnostics()
         End If
