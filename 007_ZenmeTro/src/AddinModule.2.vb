@@ -422,6 +422,7 @@ Partial Public Class AddinModule
             justOpened = True
             olApp = DirectCast(OutlookApp, Outlook.Application)
             Zenbetra.MAPI.MAPIManager.Initialize(OutlookApp.Session.MAPIOBJECT, My.LogManager.Local, System.Threading.Thread.CurrentThread.ManagedThreadId)
+            AddHandler Zenbetra.MAPI.MAPIManager.RdoSession.OnConnectionStateChange, AddressOf ExchangeOfflineStateChange
             Zenbetra.Common.Windows.WindowsAPIManager.UIContext.Initialize()
             Task.Delay(TimeSpan.FromSeconds(10)).ContinueWith(Sub(t As Task)
                                                                   HandleAddinInitialize()
@@ -506,6 +507,8 @@ Partial Public Class AddinModule
                     End While
                 Case AddinModuleMessages.ForceResync
                     EmailSyncDaemon.ForceResync(True)
+                Case SendMessages.Calendar_Item_Sending
+                    OfflineSendStartedManualEvent.Set()
             End Select
         Catch ex As Exception
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")

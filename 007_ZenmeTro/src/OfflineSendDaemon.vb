@@ -114,6 +114,9 @@ Public Class OfflineSendDaemon
 
                 Try
 
+                    ' A send that moves an item here after this sets the event again (message
+                    ' 16448).
+                    AddinModule.CurrentInstance.OfflineSendStartedManualEvent.Reset()
                     rdoItemsToProcess = rdoSendFolder.Items
                     rdoTargetItems = rdoItemsToProcess.Restrict(szFind & " is not NULL")
 

@@ -1,13 +1,30 @@
 // Stand-in for the rest of what a MAPI profile holds for the add-in: the connection state of its Exchange
 // account (which the stand-in Outlook runner switches when the user goes offline or online), its user and
 // address book.
+using System;
 using Redemption;
 
 namespace OutlookHost
 {
     public partial class MapiProfile
     {
-        public rdoExchangeConnectionMode ExchangeConnectionMode { get; set; } = rdoExchangeConnectionMode.olCachedConnectedFull;
+        private rdoExchangeConnectionMode _exchangeConnectionMode = rdoExchangeConnectionMode.olCachedConnectedFull;
+
+        /// <summary>The connection state; a change raises ConnectionStateChanged on the thread that made it.</summary>
+        public rdoExchangeConnectionMode ExchangeConnectionMode
+        {
+            get => _exchangeConnectionMode;
+            set
+            {
+                if (value != _exchangeConnectionMode)
+                {
+                    _exchangeConnectionMode = value;
+                    ConnectionStateChanged?.Invoke();
+                }
+            }
+        }
+
+        public event Action ConnectionStateChanged;
 
         public string ExchangeMailboxServerName { get; set; } = "";
 

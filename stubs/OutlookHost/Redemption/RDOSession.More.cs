@@ -1,5 +1,5 @@
 // Stand-in for the rest of Redemption's session that the add-in calls: the profile's stores, default
-// folders, messages by entry ID, its user and address book, and the Exchange connection state.
+// folders, messages by entry ID, its user and address book, and the Exchange connection state and its change.
 using System;
 using System.Linq;
 using System.Runtime.InteropServices;
@@ -26,6 +26,13 @@ namespace Redemption
         public string ExchangeMailboxServerName => Profile.ExchangeMailboxServerName;
 
         public bool Offline => Profile.Offline;
+
+        /// <summary>Fires when the profile's Exchange connection goes offline or online.</summary>
+        public event Action OnConnectionStateChange
+        {
+            add => Profile.ConnectionStateChanged += value;
+            remove => Profile.ConnectionStateChanged -= value;
+        }
 
         public string ExchangeMailboxServerVersion => Profile.ExchangeMailboxServerVersion;
 
