@@ -1,7 +1,9 @@
 Imports System.IO
 Imports System.Threading
 Imports Newtonsoft.Json
+Imports Redemption
 Imports Zenbetra.Common.Logging
+Imports Zenbetra.MAPI
 
 ''' <summary>
 ''' Sends the compliance alerts the checker saved to disk (a .msg and its .json entry, see
@@ -19,6 +21,17 @@ Public Class ComplianceAlertDaemon
     Public Shared Sub Run(parameter As Object)
         Dim token As CancellationToken
         If parameter IsNot Nothing Then token = CType(parameter, CancellationToken)
+        Try
+            ' The alerts are built in the hidden compliance folder under Drafts
+            ' (AutoForwardBackground.sendByUser), made here as OfflineSendDaemon makes its own.
+            Dim drafts = MAPIManager.RdoSession.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts)
+            Dim alertFolder = If(drafts.Folders.Item(Consts.HiddenFolderNameForComplianceAlerts), drafts.Folders.Add(Consts.HiddenFolderNameForComplianceAlerts, rdoDefaultFolders.olFolderDrafts))
+            alertFolder(284426251) = True
+            MAPIManager.Context.ComplianceFolderID = alertFolder.EntryID
+            MAPIManager.Context.ComplianceStoreID = alertFolder.StoreID
+        Catch ex As Exception
+            createLogEntry(LogEntryType.Error, "The compliance alerts folder can't be opened", "", ex)
+        End Try
         While Not token.IsCancellationRequested
             AddinModule.CurrentInstance.ComplianceManualEvent.WaitOne(TimeSpan.FromSeconds(30))
             If token.IsCancellationRequested Then Exit While
@@ -32,6 +45,10 @@ Public Class ComplianceAlertDaemon
         For Each entryFile In Directory.GetFiles(AlertsFolder, "*.json")
             Try
                 Dim entry = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.ComplianceEntry)(File.ReadAllText(entryFile))
+                ' The user's answer and the warning shown are kept beside the alert, which holds
+                ' them out of its JSON.
+                entry.Alert.UserSelection = entry.Response
+                entry.Alert.MessageType = entry.Action
                 Dim msgFile = Path.ChangeExtension(entryFile, ".msg")
                 AutoForwardBackground.sendLog(entry.SourceMsgID, entry.Alert, AlertType.Compliance, entry.Response <> "no", msgFile)
                 File.Delete(msgFile)
