@@ -451,7 +451,7 @@ Module BackgroundWorkers
                             ' The interval is sync_period minutes in milliseconds, but never less
                             ' than ruleSyncIntervalMin; a period of 30 gives 1800000.
                             RulesDatabaseSerialised = output
-                            'note this requires intervel to be transfered 
+                            RulesDatabase = syncData
                             ruleSyncInterval = Max(RulesDatabase.sync_period * 60000, ruleSyncIntervalMin)
 
                             createLogEntry(LogEntryType.Information, "Sent sync success")
