@@ -240,7 +240,7 @@ Module NetworkUtilities
         checkEmailBus.rb_recipients.Add("test@example.com", existingRecipient)
         checkEmailBus.ai_recipients.Add(newRecipient)
 
-        Dim emailData As af.emailData = Nothing
+        Dim emailData As af.emailData = Checker.CreateEmail(checkEmailBus)
         Dim ct As New System.Threading.CancellationToken()
 
         checkEmailResult_Str = ZenmeTroAPI.checkEmail_new3(checkEmailBus, emailData, ct)
