@@ -357,6 +357,9 @@ Partial Public Class AddinModule
 
                 'Figure out outlook version
                 outlook_version = p.MainModule.FileVersionInfo.FileVersion
+                ' A process whose main module carries no file version (a host's own loader) gives
+                ' the version Outlook reports.
+                If String.IsNullOrEmpty(outlook_version) Then outlook_version = Me.HostVersion
                 Helper.LogOutlookInformation(p)
             Catch er As Exception
                 createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "Error on setting outlook version on startup", "", er, "", "")

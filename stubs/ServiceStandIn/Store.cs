@@ -79,6 +79,7 @@ namespace ServiceStandIn
                     ["status_poll_item_lifetime"] = 600000,
                     ["ribbon_item_delete_method"] = "trash",
                     ["use_new_upload_queuing"] = true,
+                    ["addin_sync_method"] = "auto",
                     ["attachment_options"] = new JObject { ["compression_depth"] = 2, ["folder_depth"] = 10, ["max_sub_files"] = 100, ["timeout"] = 5000 },
                     ["extractors"] = new JArray(new JObject { ["id"] = "sashimi", ["method"] = "sashimi", ["scopes"] = new JArray(), ["timeout_in_milliseconds"] = 5000 }),
                 },

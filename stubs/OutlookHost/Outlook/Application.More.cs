@@ -45,7 +45,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public LanguageSettings LanguageSettings { get; } = new LanguageSettings();
 
-        public string Version { get; set; } = "16.0.0.0";
+        public string Version { get; set; } = "16.0.0.17928";
 
         public Explorer ActiveExplorer() => _activeWindow as Explorer ?? Explorers.List.LastOrDefault();
 
