@@ -47,13 +47,13 @@ Public Class StartTests
     ''' gives what Outlook printed and what the add-in logged until Outlook closed, or, with heldOn, until the
     ''' add-in logged heldOn (a window of the add-in's holding Outlook), when Outlook is ended.
     ''' </summary>
-    Private Shared Function RunOutlook(user As String, ready As Func(Of String, Boolean), heldOn As String, ParamArray commands As String()) As (Output As String, Log As String)
+    Friend Shared Function RunOutlook(user As String, ready As Func(Of String, Boolean), heldOn As String, ParamArray commands As String()) As (Output As String, Log As String)
         Using key = Registry.CurrentUser.CreateSubKey(Module1.RegistryKeyPath)
             key.SetValue("CR_Domain", StandIn.Url)
             key.SetValue("CR_Token", StandIn.Token)
             key.SetValue("UserName", user)
         End Using
-        Dim appData = Path.Combine(StandIn.DataFolder, "appdata-" & Guid.NewGuid().ToString("N"))
+        Dim appData = AppDataOf(user)
         Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(Path.GetDirectoryName(GetType(StartTests).Assembly.Location), "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {user}") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("XDG_CONFIG_HOME") = appData
@@ -95,6 +95,13 @@ Public Class StartTests
         Return (output.ToString(), AddinLog(appData))
     End Function
 
+    ''' <summary>
+    ''' The user's application data folder in Outlook's runs (the add-in's folders, logs and store).
+    ''' </summary>
+    Friend Shared Function AppDataOf(user As String) As String
+        Return Path.Combine(StandIn.DataFolder, "appdata-" & user)
+    End Function
+
     Private Shared Function AddinLog(appData As String) As String
         Dim logs = Path.Combine(appData, "ZenmeTro", "Logs")
         Return If(Directory.Exists(logs), String.Concat(Directory.GetFiles(logs, "20*.log").Select(AddressOf File.ReadAllText)), String.Empty)
@@ -103,7 +110,7 @@ Public Class StartTests
     ''' <summary>
     ''' What the stand-in service keeps for the user, once it has a check-in from them.
     ''' </summary>
-    Private Shared Function UserState(user As String) As JObject
+    Friend Shared Function UserState(user As String) As JObject
         Try
             Return CType(JObject.Parse(File.ReadAllText(Path.Combine(StandIn.DataFolder, "state.json")))("Users")(user), JObject)
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is Newtonsoft.Json.JsonException

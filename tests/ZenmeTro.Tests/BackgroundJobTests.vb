@@ -1,0 +1,134 @@
+Imports System.Text
+Imports NLog
+Imports NLog.Targets
+Imports Newtonsoft.Json.Linq
+Imports Redemption
+Imports Zenbetra.Common.Logging
+Imports Zenbetra.MAPI
+
+''' <summary>
+''' The add-in's background jobs, in Outlook's runs (stubs/OutlookHost/Runner) against the stand-in
+''' service where they run there: statuses kept in the local store, checked mail uploaded, statistics.
+''' </summary>
+Public Class BackgroundJobTests
+
+    <Fact>
+    Public Sub WithTheLocalStoreOnAReceivedMailsStatusIsStoredThere()
+        Const user As String = "keeper@example.com"
+        StandIn.UseStandIn()
+        ' The installer makes the store's folder.
+        Dim db = Directory.CreateDirectory(Path.Combine(StartTests.AppDataOf(user), Consts.ApplicationDataAddinFolderName, "DB")).FullName
+        WithSettings(Sub(s) s("sqlite_setting") = "Local",
+                     Sub() StartTests.RunOutlook(user, Function(log) log.Contains("Settings updated from the service"), Nothing,
+                                                 "receive eve@example.org | Invoice | pay now", "wait 15", "quit"))
+
+        Using store As New SQLite.SQLiteConnection(Directory.GetFiles(db, "*.dat").Single())
+            Assert.Contains("""status"":", store.ExecuteScalar(Of String)("select ts_status from email where ts_status <> '' limit 1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACheckedMailIsStoredOnceAtTheService()
+        ' The first mail of a session goes unchecked (README), the second is checked.
+        StartTests.RunOutlook("checked@example.com", Function(log) log.Contains("Settings updated from the service"), Nothing,
+                              "send someone@example.com | Unchecked | one", "send someone@example.com | Checked | two", "wait 15", "quit")
+
+        Dim subjects = JObject.Parse(File.ReadAllText(Path.Combine(StandIn.DataFolder, "state.json")))("Emails").Children(Of JProperty)() _
+            .Where(Function(e) e.Value("Owner").ToString() = "checked@example.com").Select(Function(e) e.Value("Email")("subject").ToString()).ToList()
+        Assert.Equal({"Checked", "Unchecked"}, subjects.OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub StatisticsAreLoggedEachIntervalTheServiceSets()
+        Const user As String = "counted@example.com"
+        StandIn.UseStandIn()
+        Dim statistics = Path.Combine(StartTests.AppDataOf(user), Consts.ApplicationDataAddinFolderName, "Logs")
+        Dim rounds = Function() If(Directory.Exists(statistics), Directory.GetFiles(statistics, "statistics_*.log").Sum(Function(f) File.ReadAllText(f).Split({"- dynamic -"}, StringSplitOptions.None).Length - 1), 0)
+        WithSettings(Sub(s) s("stats_log_interval") = 500,
+                     Sub() StartTests.RunOutlook(user, Function(log) rounds() >= 3, Nothing, "quit"))
+
+        Assert.InRange(rounds(), 3, Integer.MaxValue)
+    End Sub
+
+    <Fact>
+    Public Sub TheConnectionTestsCheckEmailTestPassesAgainstTheService()
+        StandIn.UseStandIn()
+        Dim summary As New StringBuilder()
+
+        Assert.True(NetworkUtilities.APIMethodToTest(New ZenmeTroAPI.af(), 5000, 0, summary, AddressOf NetworkUtilities.TestCheckEmailAPI), summary.ToString())
+        Assert.EndsWith("PASS", summary.ToString().Trim())
+    End Sub
+
+    <Fact>
+    Public Sub EveryKindOfEntryIsWrittenAtTheLevelItNames()
+        Dim target As New MemoryTarget() With {.Layout = "${level}|${message}"}
+        NLog.Config.SimpleConfigurator.ConfigureForTargetLogging(target, LogLevel.Trace)
+
+        Module1.createLogEntry(LogEntryType.ErrorNotify, "notified")
+        Module1.createLogEntry(LogEntryType.Information, "told")
+        Module1.createLogEntry(LogEntryType.DB, "stored")
+
+        Assert.Equal({"Error|notified", "Info|told", "Debug|stored"}, target.Logs)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the action with the tenant's user settings changed, then puts them back.
+    ''' </summary>
+    Private Shared Sub WithSettings(change As Action(Of JObject), action As Action)
+        Dim path = IO.Path.Combine(StandIn.DataFolder, "settings.json")
+        StandIn.UseStandIn()
+        ' The service writes its settings file at its first call.
+        If Not File.Exists(path) Then Call New ZenmeTroAPI.af().getSettings()
+        Dim original = File.ReadAllText(path)
+        Dim settings = JObject.Parse(original)
+        change(CType(settings("user_settings"), JObject))
+        File.WriteAllText(path, settings.ToString())
+        Try
+            action()
+        Finally
+            File.WriteAllText(path, original)
+        End Try
+    End Sub
+
+End Class
+
+<Collection("OutlookHost")>
+Public Class ComplianceAlertTests
+    Private ReadOnly _host As OutlookHostFixture
+
+    Public Sub New(host As OutlookHostFixture)
+        _host = host
+    End Sub
+
+    <Fact>
+    Public Sub ASavedComplianceAlertIsSentWithTheUsersAnswer()
+        StandIn.UseStandIn()
+        Dim checkMethod = Settings.CheckMethod
+        Settings.CheckMethod = CheckEmailStrategy.RDO_Offline_OOM_Live
+        Try
+            Dim mail = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderSentMail).Items.Add()
+            mail.Subject = "Figures"
+            mail.Save()
+            RDOHelper.SaveComplianceAlert(mail, "yes", "warning", New ZenmeTroAPI.af.checkEmailBus With {.username = StandIn.User},
+                                          New ZenmeTroAPI.af.ComplianceAlert With {.forward_to = New List(Of String) From {"compliance@example.com"}, .forward_subject = "Alert: Figures"})
+            Using cancelled As New System.Threading.CancellationTokenSource()
+                cancelled.Cancel()
+                ComplianceAlertDaemon.Run(cancelled.Token)
+            End Using
+            ' Sent, the alert leaves the folder it was made in (it is not kept).
+            Dim sent As New List(Of RDOMail)
+            AddHandler _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Folders.Item(Consts.HiddenFolderNameForComplianceAlerts).MessageRemoved, AddressOf sent.Add
+
+            ComplianceAlertDaemon.SendSavedAlerts()
+
+            Dim alert = Assert.Single(sent)
+            Assert.True(alert.Submitted)
+            Assert.Equal("Alert: Figures", alert.Subject)
+            Assert.Contains("User response: YES", alert.HTMLBody)
+            Assert.Equal(1, alert.Attachments.Count)
+            Assert.Empty(Directory.GetFiles(ComplianceAlertDaemon.AlertsFolder))
+        Finally
+            Settings.CheckMethod = checkMethod
+        End Try
+    End Sub
+End Class
