@@ -1723,15 +1723,17 @@ SentYes:
                             ' The Sent Items handler skips the mail of this search key: it is uploaded
                             ' here.
                             Checker.LastCheckEmailPRSearchKey = RDOHelper.GetPRSearchKey(item)
+                            ' The upload gets its own references: the Finally below clears these.
+                            Dim uploadAPI = ZenmeTroAPI, uploadInput = checkEmailInput
                             Task.Run(Sub()
-                                         If email.regex_filters_return Is Nothing And checkEmailInput.filters IsNot Nothing Then email.regex_filters_return = Checker.CreateRegexFiltersReturn(checkEmailInput)
+                                         If email.regex_filters_return Is Nothing And uploadInput.filters IsNot Nothing Then email.regex_filters_return = Checker.CreateRegexFiltersReturn(uploadInput)
 
                                          ' fake bad emails object
                                          Dim badEmailsObject As badEmails = New badEmails()
 
                                          Dim emailList As List(Of emailData) = New emailData() {email}.ToList()
 
-                                         Syncing.uploadEmails(emailList, badEmailsObject, ZenmeTroAPI, "email_check", Not EmailSyncDaemon.FullSyncCompleted)
+                                         Syncing.uploadEmails(emailList, badEmailsObject, uploadAPI, "email_check", Not EmailSyncDaemon.FullSyncCompleted)
 
                                      End Sub)
                         Else
