@@ -1561,8 +1561,9 @@ SentYes:
                     ' The tracking ID is fetched and the item saved before the checked test below,
                     ' so an already checked item is still saved here.
                     checkEmailInput.TS_tracking_ID = RDOHelper.CheckTrackingID(item, True)
-                    ' The check's upload names the mail by the ID every other upload of it uses.
-                    checkEmailInput.TS_email_Id = PersistenceFactory.Instance.GetPersistenceHelper(item).GetOrSetPersistedEmailData(item).UniqueEmailId
+                    ' The check's upload names the mail by its email ID, which the mail keeps when
+                    ' sent and every other upload of it uses.
+                    checkEmailInput.TS_email_Id = RDOHelper.GetOrSetTsEmailID(item)
                     item.Save()
 
                     timerInt.Stop()
