@@ -4,7 +4,6 @@ Imports NLog.Targets
 Imports Newtonsoft.Json.Linq
 Imports Redemption
 Imports Zenbetra.Common.Logging
-Imports Zenbetra.MAPI
 
 ''' <summary>
 ''' The add-in's background jobs, in Outlook's runs (stubs/OutlookHost/Runner) against the stand-in
@@ -29,7 +28,7 @@ Public Class BackgroundJobTests
 
     <Fact>
     Public Sub ACheckedMailIsStoredOnceAtTheService()
-        ' The first mail of a session goes unchecked (README), the second is checked.
+        ' The service stores each mail once, whether the check uploaded it too or not.
         StartTests.RunOutlook("checked@example.com", Function(log) log.Contains("Settings updated from the service"), Nothing,
                               "send someone@example.com | Unchecked | one", "send someone@example.com | Checked | two", "wait 15", "quit")
 
