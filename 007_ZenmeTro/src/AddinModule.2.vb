@@ -357,6 +357,9 @@ Partial Public Class AddinModule
 
                 'Figure out outlook version
                 outlook_version = p.MainModule.FileVersionInfo.FileVersion
+                ' A process whose main module carries no file version (a host's own loader) gives
+                ' the version Outlook reports.
+                If String.IsNullOrEmpty(outlook_version) Then outlook_version = Me.HostVersion
                 Helper.LogOutlookInformation(p)
             Catch er As Exception
                 createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "Error on setting outlook version on startup", "", er, "", "")
@@ -422,6 +425,7 @@ Partial Public Class AddinModule
             justOpened = True
             olApp = DirectCast(OutlookApp, Outlook.Application)
             Zenbetra.MAPI.MAPIManager.Initialize(OutlookApp.Session.MAPIOBJECT, My.LogManager.Local, System.Threading.Thread.CurrentThread.ManagedThreadId)
+            AddHandler Zenbetra.MAPI.MAPIManager.RdoSession.OnConnectionStateChange, AddressOf ExchangeOfflineStateChange
             Zenbetra.Common.Windows.WindowsAPIManager.UIContext.Initialize()
             Task.Delay(TimeSpan.FromSeconds(10)).ContinueWith(Sub(t As Task)
                                                                   HandleAddinInitialize()
@@ -467,6 +471,10 @@ Partial Public Class AddinModule
                     ConnectionManualEvent.Reset()
                 Case AddinModuleMessages.RunSendRecieveEmailSyncTimer
                     sendRecieveEmailTimer.Start()
+                Case AddinModuleMessages.ResumeStatisticsDaemon
+                    StatisticsDaemonResetEvent.Set()
+                Case AddinModuleMessages.PauseStatisticsDaemon
+                    StatisticsDaemonResetEvent.Reset()
                 Case AddinModuleMessages.StartSendRecieve
                     OutlookApp.Session.SendAndReceive(False)
                 Case AddinModuleMessages.InitializeDaemons
@@ -502,6 +510,8 @@ Partial Public Class AddinModule
                     End While
                 Case AddinModuleMessages.ForceResync
                     EmailSyncDaemon.ForceResync(True)
+                Case SendMessages.Calendar_Item_Sending
+                    OfflineSendStartedManualEvent.Set()
             End Select
         Catch ex As Exception
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")

@@ -1561,6 +1561,9 @@ SentYes:
                     ' The tracking ID is fetched and the item saved before the checked test below,
                     ' so an already checked item is still saved here.
                     checkEmailInput.TS_tracking_ID = RDOHelper.CheckTrackingID(item, True)
+                    ' The check's upload names the mail by its email ID, which the mail keeps when
+                    ' sent and every other upload of it uses.
+                    checkEmailInput.TS_email_Id = RDOHelper.GetOrSetTsEmailID(item)
                     item.Save()
 
                     timerInt.Stop()
@@ -1718,15 +1721,20 @@ SentYes:
                         ' returns without waiting. email is captured and may be completed there
                         ' with regex filter results.
                         If cancel = False AndAlso Settings.UseNewUploadQueuing AndAlso CanSync Then 'upload if not canceled
+                            ' The Sent Items handler skips the mail of this search key: it is uploaded
+                            ' here.
+                            Checker.LastCheckEmailPRSearchKey = RDOHelper.GetPRSearchKey(item)
+                            ' The upload gets its own references: the Finally below clears these.
+                            Dim uploadAPI = ZenmeTroAPI, uploadInput = checkEmailInput
                             Task.Run(Sub()
-                                         If email.regex_filters_return Is Nothing And checkEmailInput.filters IsNot Nothing Then email.regex_filters_return = Checker.CreateRegexFiltersReturn(checkEmailInput)
+                                         If email.regex_filters_return Is Nothing And uploadInput.filters IsNot Nothing Then email.regex_filters_return = Checker.CreateRegexFiltersReturn(uploadInput)
 
                                          ' fake bad emails object
                                          Dim badEmailsObject As badEmails = New badEmails()
 
                                          Dim emailList As List(Of emailData) = New emailData() {email}.ToList()
 
-                                         Syncing.uploadEmails(emailList, badEmailsObject, ZenmeTroAPI, "email_check", Not EmailSyncDaemon.FullSyncCompleted)
+                                         Syncing.uploadEmails(emailList, badEmailsObject, uploadAPI, "email_check", Not EmailSyncDaemon.FullSyncCompleted)
 
                                      End Sub)
                         Else
