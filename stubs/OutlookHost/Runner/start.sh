@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts the program: the service stand-in on 127.0.0.1, the add-in's settings in the user's registry
-# (Mono's file store: CR_Domain pointing at the stand-in, its token, the user), then the stand-in Outlook
+# (Mono's file store: CR_Domain pointing at the stand-in, its token, the user) and its local store's
+# folder (ZenmeTro/DB in the user's application data), as its installer leaves them, then the stand-in Outlook
 # loading the add-in under Xvfb. Type the runner's commands on standard input, one a line ("quit" ends).
 # Usage: bash stubs/OutlookHost/Runner/start.sh [user@domain]
 # Environment: PORT (default: a free one), DATA (the stand-in's data folder; default: a new temp folder),
@@ -29,6 +30,7 @@ using (var key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\Ze
   key.SetValue("CR_Domain", Environment.GetEnvironmentVariable("ZT_DOMAIN"));
   key.SetValue("CR_Token", Environment.GetEnvironmentVariable("ZT_TOKEN"));
   key.SetValue("UserName", Environment.GetEnvironmentVariable("ZT_USER"));
-}'
+}
+System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "ZenmeTro", "DB"));'
 
 exec xvfb-run -a mono stubs/OutlookHost/Runner/bin/Debug/net48/OutlookRunner.exe 007_ZenmeTro/src/bin/Debug/net48/ZenmeTro.dll "$user"
