@@ -108,7 +108,7 @@ Public Class ReportItemsDaemon
 				createLogEntry(LogEntryType.Debug, "Deleted item has no email_id, reuploading", "", Nothing, "", "")
 
 				uniqueEmailId = ReportItemsDaemon.reUploadEmail(rdoMailItem)
-				If Not String.IsNullOrWhiteSpace(storedTSMessageID) Then
+				If Not String.IsNullOrWhiteSpace(uniqueEmailId) Then
 					createLogEntry(LogEntryType.Debug, "Reupload successfull", uniqueEmailId, Nothing, "", "")
 				Else
 					Exit Function
