@@ -208,8 +208,7 @@ Partial Public Class AddinModule
                     If Settings.HasInboundCheck AndAlso Not COMHelper.IsComposedItem(mailItem) AndAlso Not COMHelper.IsForbiddenFolder(item) AndAlso Not DebuggingFlags.NO_DEFENDER_CHECK Then
                         If Not COMHelper.IsInlineResponseOpenedForWindow(explorer, inlineResponsesDictionary) Then
                             If AdxOlFormsCollectionItem IsNot Nothing Then
-                                Dim currentFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
-                                If currentFormRegion IsNot Nothing Then
+                                If HasDefenderFormRegion(window) Then
                                     ' The item is unchanged, so refreshOnly is passed and the
                                     ' status poll is not queued again on each reselection.
                                     processDefender(mailItem, window, True)
@@ -281,13 +280,9 @@ Partial Public Class AddinModule
                             ' GetForm can throw once the explorer has closed. Only that
                             ' HRESULT is logged; other failures are dropped without a log
                             ' entry.
-                            Dim currentFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
-                            If currentFormRegion IsNot Nothing Then
-                                createLogEntry(LogEntryType.ActiveDirectory, "Getting the form region to get the Defender UI validated.")
-                                ' Passing Nothing is the same call processDefender makes for
-                                ' items outside its scope.
-                                currentFormRegion.ShowDefenderForm(Nothing)
-                            End If
+                            ' Passing Nothing is the same call processDefender makes for
+                            ' items outside its scope.
+                            ShowDefenderFormRegion(window, Nothing, "Getting the form region to get the Defender UI validated.")
                         Catch ex As System.Exception
                             If ex.HResult = -2146232828 Then
                                 createLogEntry(5, "An instance of the Explorer window is already closed.")
@@ -377,24 +372,7 @@ Partial Public Class AddinModule
                                     ' GetForm is only called for a window that still passes
                                     ' IsValidWindow.
                                     If COMHelper.IsValidWindow(window) Then
-                                        Dim defenderFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
-
-                                        If defenderFormRegion IsNot Nothing Then
-                                            createLogEntry(3, $"Getting the item with Email ID {storedUniqueEmailId} to get the Defender UI validated.")
-                                            defenderFormRegion.ShowDefenderForm(tsEmailStatus)
-                                        Else
-                                            ' ApplyTo creates the form region for a window that
-                                            ' has none yet, and the region is then looked up
-                                            ' again.
-                                            AdxOlFormsCollectionItem.ApplyTo(window)
-                                            defenderFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
-                                            If defenderFormRegion IsNot Nothing Then
-                                                createLogEntry(3, $"Getting the item with Email ID {storedUniqueEmailId} to get the Defender UI validated.")
-                                                defenderFormRegion.ShowDefenderForm(tsEmailStatus)
-                                            Else
-                                                createLogEntry(5, "DefenderFormRegion is nothing. Can't get an instance of the form region class.")
-                                            End If
-                                        End If
+                                        ApplyDefenderFormRegion(window, tsEmailStatus)
                                     End If
 
                                 Catch ex As Exception
@@ -410,11 +388,7 @@ Partial Public Class AddinModule
                 Else
                     ' Items in Sent Items, items from a secondary account, or items seen with
                     ' no explorer open get an empty panel.
-                    Dim currentFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
-                    If currentFormRegion IsNot Nothing Then
-                        createLogEntry(LogEntryType.ActiveDirectory, "Getting the form item to get the Defender UI validated/hidden.")
-                        currentFormRegion.ShowDefenderForm(Nothing)
-                    End If
+                    ShowDefenderFormRegion(window, Nothing, "Getting the form item to get the Defender UI validated/hidden.")
                     createLogEntry(3, "Item from Sent Items or Secondary Account")
                 End If
             Else
@@ -424,6 +398,54 @@ Partial Public Class AddinModule
             createLogEntry(LogEntryType.Exception, "General error", ex:=ex)
         End Try
         createLogEntry(5, "ProcessDefender Finished")
+    End Sub
+
+    ' The lines that name the defender form region stand in the small methods below, apart from the
+    ' item handlers: where its class can't load (it hosts WPF through WindowsFormsIntegration), only
+    ' these calls fail, in the handlers' Try blocks, and the rest of each handler runs.
+
+    Private Function HasDefenderFormRegion(ByVal window As Object) As Boolean
+        Return TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion) IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' Shows the status in the window's defender form region, if it has one; Nothing clears it.
+    ''' </summary>
+    Private Sub ShowDefenderFormRegion(ByVal window As Object, ByVal status As Zenbetra.API.Model.Scribe.V1.Emails.Status.EmailStatus, ByVal message As String)
+        Dim currentFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
+        If currentFormRegion IsNot Nothing Then
+            createLogEntry(LogEntryType.ActiveDirectory, message)
+            currentFormRegion.ShowDefenderForm(status)
+        End If
+    End Sub
+
+    Private Sub ApplyDefenderFormRegion(ByVal window As Object, ByVal tsEmailStatus As Zenbetra.API.Model.Scribe.V1.Emails.Status.EmailStatus)
+        Dim defenderFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
+
+        If defenderFormRegion IsNot Nothing Then
+            createLogEntry(3, $"Getting the item with Email ID {storedUniqueEmailId} to get the Defender UI validated.")
+            defenderFormRegion.ShowDefenderForm(tsEmailStatus)
+        Else
+            ' ApplyTo creates the form region for a window that
+            ' has none yet, and the region is then looked up
+            ' again.
+            AdxOlFormsCollectionItem.ApplyTo(window)
+            defenderFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(window), DefenderFormRegion)
+            If defenderFormRegion IsNot Nothing Then
+                createLogEntry(3, $"Getting the item with Email ID {storedUniqueEmailId} to get the Defender UI validated.")
+                defenderFormRegion.ShowDefenderForm(tsEmailStatus)
+            Else
+                createLogEntry(5, "DefenderFormRegion is nothing. Can't get an instance of the form region class.")
+            End If
+        End If
+    End Sub
+
+    Private Sub HideDefenderFormRegion(ByVal explorer As Object)
+        Dim currentFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(explorer), DefenderFormRegion)
+        If currentFormRegion IsNot Nothing Then
+            createLogEntry(LogEntryType.ActiveDirectory, "Hiding the form region.")
+            currentFormRegion.Hide()
+        End If
     End Sub
 
     ''' <summary>
@@ -465,11 +487,7 @@ Partial Public Class AddinModule
                         If COMHelper.IsInlineResponseActive(explorer) Then
                             createLogEntry(LogEntryType.Trace, "InlineResponse is opened")
                             If Settings.HasInboundCheck And AdxOlFormsCollectionItem.Enabled AndAlso Not DebuggingFlags.NO_DEFENDER_CHECK Then
-                                Dim currentFormRegion = TryCast(AdxOlFormsCollectionItem.GetForm(explorer), DefenderFormRegion)
-                                If currentFormRegion IsNot Nothing Then
-                                    createLogEntry(LogEntryType.ActiveDirectory, "Hiding the form region.")
-                                    currentFormRegion.Hide()
-                                End If
+                                HideDefenderFormRegion(explorer)
                             End If
                         ElseIf COMHelper.IsInExplorerView(explorer) Then
                             createLogEntry(LogEntryType.Trace, "InlineResponse is absent")

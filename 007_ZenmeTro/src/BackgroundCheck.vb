@@ -97,7 +97,7 @@ Public Module BackgroundCheck
             'Wait for our check of the user is complete, we don't count the UI starting time as part of the check time since it shouldn't add much
             Dim uiTask = MinimumBannerLifetimeAsync(tasks(0), tasks(1), GenerateProgressUITiming(Settings.ProgressUIMinimumUptime))
             uiWatch.Start()
-            SimpleAttachmentScanningProgressIndicator.Pane.Display(New Zenbetra.Outlook.WPF.ViewModels.PopUpProgressBarContext(Settings.WarningIcon))
+            DisplayProgressPane()
 
             ' Blocks until the minimum uptime has passed and the check or the timeout has
             ' finished.
@@ -160,6 +160,14 @@ Public Module BackgroundCheck
       End Try
 
    End Function
+
+   ''' <summary>
+   ''' Shows the progress window of a slow check. It stands apart from TimeoutCheck, which names no
+   ''' WPF class then: where the window's class can't load, only this call fails.
+   ''' </summary>
+   Private Sub DisplayProgressPane()
+      SimpleAttachmentScanningProgressIndicator.Pane.Display(New Zenbetra.Outlook.WPF.ViewModels.PopUpProgressBarContext(Settings.WarningIcon))
+   End Sub
 
    ''' <summary>
    ''' The timing metric is posted even when the API call throws.
