@@ -429,7 +429,10 @@ namespace OutlookHost.Runner
             inspector.Close(Outlook.OlInspectorClose.olDiscard);
         }
 
-        /// <summary>A mail delivered to the Inbox (from | subject | body): ItemAdd there, then NewMailEx.</summary>
+        /// <summary>
+        /// A mail delivered to the Inbox (from | subject | body) as a mail server hands it over: with its Internet
+        /// Message-ID and the transport headers it came with. ItemAdd there, then NewMailEx.
+        /// </summary>
         private void Receive(string[] fields)
         {
             var inbox = _store.GetDefaultFolder(rdoDefaultFolders.olFolderInbox);
@@ -441,6 +444,20 @@ namespace OutlookHost.Runner
             mail.SentOn = mail.ReceivedTime = DateTime.UtcNow;
             mail.Sent = true;
             mail.ReceivedByName = Profile.CurrentUser.Name;
+            var senderDomain = fields[0].Substring(fields[0].LastIndexOf('@') + 1);
+            var messageId = $"<{Guid.NewGuid():N}@{senderDomain}>";
+            var date = mail.SentOn.ToString("r", CultureInfo.InvariantCulture);
+            mail.Fields["http://schemas.microsoft.com/mapi/proptag/0x1035001F"] = messageId;
+            mail.Fields["http://schemas.microsoft.com/mapi/proptag/0x007D001F"] = string.Concat(
+                $"Received: from mail.{senderDomain} by mail.{_user.Substring(_user.LastIndexOf('@') + 1)} with ESMTP; {date}\r\n",
+                $"Return-Path: <{fields[0]}>\r\n",
+                $"Message-ID: {messageId}\r\n",
+                $"Date: {date}\r\n",
+                $"From: {mail.Sender.Name} <{fields[0]}>\r\n",
+                $"To: <{_user}>\r\n",
+                $"Subject: {mail.Subject}\r\n",
+                "MIME-Version: 1.0\r\n",
+                "Content-Type: text/plain; charset=\"utf-8\"\r\n\r\n");
             mail.Save();
             inbox.RaiseMessageAdded(mail);
             Raise("NewMailEx", () => _events.RaiseNewMailEx(mail.EntryID));
@@ -603,11 +620,11 @@ namespace OutlookHost.Runner
                 + (properties.Length > 0 ? $" [{properties}]" : "");
         }
 
-        /// <summary>Prints every message that comes into or leaves the store's folders.</summary>
+        /// <summary>Prints every message that comes into or leaves the store's folders (one that leaves as sent, with its recipients).</summary>
         private void Watch(RDOFolder folder)
         {
             folder.MessageAdded += mail => _out.WriteLine($"+ {folder.Name}: {Describe(mail)}");
-            folder.MessageRemoved += mail => _out.WriteLine($"- {folder.Name}: \"{mail.Subject}\"");
+            folder.MessageRemoved += mail => _out.WriteLine($"- {folder.Name}: " + (mail.Submitted ? "sent " + Describe(mail) : $"\"{mail.Subject}\""));
             for (var i = 1; i <= folder.Folders.Count; i++)
             {
                 Watch(folder.Folders[i]);
