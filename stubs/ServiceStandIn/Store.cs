@@ -63,6 +63,15 @@ namespace ServiceStandIn
                 ["internal_domains"] = new JArray(),
                 ["blocked_extensions"] = new JArray("exe", "js", "vbs", "bat", "scr"),
                 ["force_resync_users"] = new JArray(),
+                // Per trigger action: the subject keywords that set it off (see Filters.cs).
+                ["email_actions"] = new JObject
+                {
+                    ["send_compliance_alert"] = new JObject { ["keywords"] = new JArray(), ["forward_to"] = new JArray(), ["forward_subject"] = "Compliance alert" },
+                    ["delete_email"] = new JObject { ["keywords"] = new JArray(), ["delete_method"] = "trash" },
+                    ["report_phishing"] = new JObject { ["keywords"] = new JArray() },
+                    ["block_all_external"] = new JObject { ["keywords"] = new JArray() },
+                    ["label_alert"] = new JObject { ["keywords"] = new JArray() },
+                },
                 ["user_settings"] = new JObject
                 {
                     ["has_guardian"] = true,
