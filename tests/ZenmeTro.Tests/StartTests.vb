@@ -54,6 +54,8 @@ Public Class StartTests
             key.SetValue("UserName", user)
         End Using
         Dim appData = Path.Combine(StandIn.DataFolder, "appdata-" & Guid.NewGuid().ToString("N"))
+        ' The add-in's local store folder, as the start command makes it.
+        Directory.CreateDirectory(Path.Combine(appData, "ZenmeTro", "DB"))
         Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(Path.GetDirectoryName(GetType(StartTests).Assembly.Location), "OutlookRunner.exe")}"" ""{GetType(AddinModule).Assembly.Location}"" {user}") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("XDG_CONFIG_HOME") = appData
