@@ -15,8 +15,7 @@ Public Class BackgroundJobTests
     Public Sub WithTheLocalStoreOnAReceivedMailsStatusIsStoredThere()
         Const user As String = "keeper@example.com"
         StandIn.UseStandIn()
-        ' The installer makes the store's folder.
-        Dim db = Directory.CreateDirectory(Path.Combine(StartTests.AppDataOf(user), Consts.ApplicationDataAddinFolderName, "DB")).FullName
+        Dim db = Path.Combine(StartTests.AppDataOf(user), Consts.ApplicationDataAddinFolderName, "DB")
         WithSettings(Sub(s) s("sqlite_setting") = "Local",
                      Sub() StartTests.RunOutlook(user, Function(log) log.Contains("Settings updated from the service"), Nothing,
                                                  "receive eve@example.org | Invoice | pay now", "wait 15", "quit"))
