@@ -59,10 +59,9 @@ memberOf: cn=Partners,dc=zen,dc=test
             {"triggers", New JObject From {{"recipients", New JObject From {{"activated", True}, {"recipients", New JArray(New JObject From {{"emails", New JArray("bob@zen.test")}})}}}}}}).ToString())
         Const warning As String = "Before a rule warning message box is desplayed."
         Try
-            ' The first mail of a session goes out unchecked under Mono (README, "What can't run here").
             Dim run = RunOutlook("lists@zen.test", Function(log) log.Contains("Path: /api_external/sync_down_rules"), warning,
                 New Dictionary(Of String, String) From {{"LD_PRELOAD", "libnss_wrapper.so"}, {"NSS_WRAPPER_HOSTS", Path.Combine(folder, "hosts")}, {"GAL_LDIF", Path.Combine(folder, "gal.ldif")}},
-                "wait 2", "send alice@zen.test | First | hello", "send partners@zen.test | Offer | hello", "send sales@zen.test | Figures | hello")
+                "wait 2", "send partners@zen.test | Offer | hello", "send sales@zen.test | Figures | hello")
 
             ' Partners: nothing in the directory, then Carol from Outlook's list; Sales: the list, Alice and Bob.
             Assert.Equal({"0", "3"}, Regex.Matches(run.Log, "recpipients in DL group, value: (\d+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
