@@ -50,7 +50,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public Recipients Recipients => new Recipients(Message.Recipients);
 
-        public Attachments Attachments => new Attachments(Message.Attachments);
+        public Attachments Attachments => new Attachments(Message.Attachments, this);
 
         public PropertyAccessor PropertyAccessor => new PropertyAccessor(t => Message.Fields[t], (t, v) => Message.Fields[t] = v);
 
@@ -168,7 +168,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public OlBodyFormat BodyFormat => (OlBodyFormat)Message.BodyFormat;
 
-        public Attachments Attachments => new Attachments(Message.Attachments);
+        public Attachments Attachments => new Attachments(Message.Attachments, this);
 
         public PropertyAccessor PropertyAccessor => new PropertyAccessor(t => Message.Fields[t], (t, v) => Message.Fields[t] = v);
 

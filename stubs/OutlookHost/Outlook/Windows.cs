@@ -1,6 +1,6 @@
 // Stand-in for Outlook's windows (_Explorer/Explorer, Explorers, _Inspector/Inspector, Inspectors,
 // Selection): the explorers and inspectors the stand-in Outlook runner opens, with the folder shown, the
-// items selected or the item open in each.
+// items selected or the item open in each; closing an inspector raises its item's Close.
 using System.Collections;
 using System.Collections.Generic;
 
@@ -61,9 +61,18 @@ namespace Microsoft.Office.Interop.Outlook
 
         public object CurrentItem { get; }
 
-        /// <summary>Closes the inspector, saving its item first with olSave.</summary>
+        /// <summary>Closes the inspector, saving its item first with olSave; the item's Close goes first to its connected event sinks.</summary>
         public void Close(OlInspectorClose SaveMode)
         {
+            var e = new AddinExpress.MSO.ADXCancelEventArgs();
+            foreach (var sink in AddinExpress.MSO.ADXOutlookItemEvents.SinksOf(CurrentItem))
+            {
+                sink.ProcessClose(e);
+            }
+            if (e.Cancel)
+            {
+                return;
+            }
             if (SaveMode == OlInspectorClose.olSave)
             {
                 ((dynamic)CurrentItem).Save();

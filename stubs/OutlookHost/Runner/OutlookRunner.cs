@@ -376,7 +376,7 @@ namespace OutlookHost.Runner
             }
         }
 
-        /// <summary>A new mail in Drafts (to | subject | body [| attachment file]), opened in a compose inspector.</summary>
+        /// <summary>A new mail in Drafts (to | subject | body [| attachment file]), opened in a compose inspector, where the file is attached (AttachmentAdd).</summary>
         private void Compose(string[] fields)
         {
             var draft = _store.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Items.Add("IPM.Note");
@@ -386,12 +386,13 @@ namespace OutlookHost.Runner
             }
             draft.Subject = fields.ElementAtOrDefault(1) ?? "";
             draft.Body = fields.ElementAtOrDefault(2) ?? "";
+            draft.Save();
+            var inspector = new Outlook.Inspector(OutlookApp.Session.GetItemFromID(draft.EntryID));
+            Show(inspector, "Drafts");
             if (fields.Length > 3)
             {
-                draft.Attachments.Add(Path.GetFullPath(fields[3]));
+                ((Outlook.MailItem)inspector.CurrentItem).Attachments.Add(Path.GetFullPath(fields[3]));
             }
-            draft.Save();
-            Show(new Outlook.Inspector(OutlookApp.Session.GetItemFromID(draft.EntryID)), "Drafts");
         }
 
         /// <summary>Sends the item of the active inspector: its Send event, then ItemSend; unless cancelled it goes (to the Outbox while offline).</summary>
