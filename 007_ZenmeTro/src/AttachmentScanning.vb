@@ -761,9 +761,9 @@ Module AttachmentScanning
 
         Dim tempKeyword As keywordInput = New keywordInput
 
-        ' Keywords are checked against attachment text only when the rule enables attachment
-        ' search.
-        If tempKeywordData.search_attachment Then
+        ' Keywords are checked against attachment text only when the rule searches attachment
+        ' content (the send check reads these keywords under the same setting).
+        If tempKeywordData.search_attachment_content Then
 
             ' Matching ignores case and uses invariant culture, so results do not depend on the
             ' user's locale.

@@ -1653,6 +1653,9 @@ SentYes:
 
                             timerInt.Start()
                             GetAttachmentData(item, checkEmailInput)
+                            ' The keywords that the scans of the draft's attachments found (AttachmentScanning,
+                            ' from the item's AttachmentAdd), for the rules and filters that search attachment content.
+                            checkEmailInput.attachmentData = waitForAttachmentScanning(TryCast(olApp.Session.GetItemFromID(item.EntryID), Microsoft.Office.Interop.Outlook.MailItem))
                             createLogEntry(LogEntryType.WARNING, "attachmentTotalSize", CStr(checkEmailInput.attachmentTotalSize))
                             timerInt.Stop()
 

@@ -145,8 +145,12 @@ Partial Public Class OutlookItemEventsClass
         End Try
     End Sub
 
+    ''' <summary>
+    ''' An attachment added to the draft: its text is scanned in the background while the user
+    ''' writes, and the send check waits for the scan (AttachmentScanning).
+    ''' </summary>
     Public Overrides Sub ProcessAttachmentAdd(ByVal Attachment As Object)
-
+        ProcessAttachmentBackground(TryCast(Attachment, Microsoft.Office.Interop.Outlook.Attachment))
     End Sub
 
     Public Overrides Sub ProcessAttachmentRead(ByVal Attachment As Object)
@@ -161,8 +165,11 @@ Partial Public Class OutlookItemEventsClass
 
     End Sub
 
+    ''' <summary>
+    ''' The closed draft's scanned attachments are dropped.
+    ''' </summary>
     Public Overrides Sub ProcessClose(ByVal E As AddinExpress.MSO.ADXCancelEventArgs)
-
+        AttachmentTracker_flushEmail(ItemObj)
     End Sub
 
     Public Overrides Sub ProcessCustomAction(ByVal Action As Object, ByVal Response As Object, ByVal E As AddinExpress.MSO.ADXCancelEventArgs)
@@ -240,7 +247,7 @@ Partial Public Class OutlookItemEventsClass
     End Sub
 
     Public Overrides Sub ProcessAttachmentRemove(ByVal Attachment As Object)
-
+        RemoveAttachment(TryCast(Attachment, Microsoft.Office.Interop.Outlook.Attachment))
     End Sub
 
     Public Overrides Sub ProcessBeforeAttachmentAdd(ByVal Attachment As Object, ByVal E As AddinExpress.MSO.ADXCancelEventArgs)
