@@ -1,0 +1,35 @@
+Imports Newtonsoft.Json.Linq
+
+Partial Public Class StartTests
+    ''' <summary>
+    ''' A file attached in the compose window is scanned while the mail is written; at send a rule that searches
+    ''' attachment content meets its keyword there (not in the subject or body) and holds the mail, while a mail whose
+    ''' attachment lacks the keyword goes out.
+    ''' </summary>
+    <Fact>
+    Public Sub ARuleMeetsAKeywordInTheTextOfAnAttachedFile()
+        Const user As String = "attaching@example.com"
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "zenmetro-attachments-" & Guid.NewGuid().ToString("N"))).FullName
+        File.WriteAllText(Path.Combine(folder, "plans.txt"), "Project Falcon starts in May.")
+        File.WriteAllText(Path.Combine(folder, "notes.txt"), "The team meets in May.")
+        Assert.NotNull(StandIn.Url)
+        Dim rules = Path.Combine(StandIn.DataFolder, "rules.json")
+        File.WriteAllText(rules, New JArray(New JObject From {{"rule_id", 31}, {"modified", Date.Now.AddDays(-1)}, {"message", "Falcon is named in an attachment."}, {"users", New JArray(user)},
+            {"triggers", New JObject From {{"keywords", New JObject From {{"activated", True}, {"keywords_type", "Any Keywords"}, {"keywords", New JArray("falcon")}, {"search_attachment_content", True}}}}}}).ToString())
+        Const warning As String = "Before a rule warning message box is desplayed."
+        Try
+            ' The first mail of a session goes out unchecked under Mono (README, "What can't run here").
+            Dim run = RunOutlook(user, Function(log) log.Contains("Path: /api_external/sync_down_rules"), warning,
+                "wait 2", "send someone@example.com | First | hello", "send someone@example.com | Notes | see attached | " & Path.Combine(folder, "notes.txt"),
+                "send someone@example.com | Plans | see attached | " & Path.Combine(folder, "plans.txt"))
+
+            Assert.Contains("+ Sent Items: ""Notes""", run.Output)
+            Assert.Contains("""message"":""Falcon is named in an attachment.""", run.Log)
+            Assert.Contains(warning, run.Log)
+            Assert.DoesNotContain("+ Sent Items: ""Plans""", run.Output)
+        Finally
+            File.WriteAllText(rules, "[]")
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+End Class
