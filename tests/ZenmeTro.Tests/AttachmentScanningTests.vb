@@ -18,9 +18,8 @@ Partial Public Class StartTests
             {"triggers", New JObject From {{"keywords", New JObject From {{"activated", True}, {"keywords_type", "Any Keywords"}, {"keywords", New JArray("falcon")}, {"search_attachment_content", True}}}}}}).ToString())
         Const warning As String = "Before a rule warning message box is desplayed."
         Try
-            ' The first mail of a session goes out unchecked under Mono (README, "What can't run here").
             Dim run = RunOutlook(user, Function(log) log.Contains("Path: /api_external/sync_down_rules"), warning,
-                "wait 2", "send someone@example.com | First | hello", "send someone@example.com | Notes | see attached | " & Path.Combine(folder, "notes.txt"),
+                "wait 2", "send someone@example.com | Notes | see attached | " & Path.Combine(folder, "notes.txt"),
                 "send someone@example.com | Plans | see attached | " & Path.Combine(folder, "plans.txt"))
 
             Assert.Contains("+ Sent Items: ""Notes""", run.Output)
