@@ -743,6 +743,9 @@ FinishLoop:
                             End If
 
                             newAttachment.extension = LCase(Path.GetExtension(attachment.FileName))
+                            ' The attachment's content and an id for the foundation scan, as the Outlook-item check gives them.
+                            newAttachment.bytes = attStream?.ToArray()
+                            newAttachment.id = Guid.NewGuid().ToString()
                             ' Bytes divided by 1,000,000, so 2,500,000 bytes gives 2.5.
                             newAttachment.size = attachment.Size / 1000000
 

@@ -23,6 +23,8 @@ Partial Public Class StartTests
                 "send someone@example.com | Plans | see attached | " & Path.Combine(folder, "plans.txt"))
 
             Assert.Contains("+ Sent Items: ""Notes""", run.Output)
+            ' The check's own scan of the attachments (ElveNix) gets their content.
+            Assert.DoesNotContain("Exception on Foundation Email Scanning", run.Log)
             Assert.Contains("""message"":""Falcon is named in an attachment.""", run.Log)
             Assert.Contains(warning, run.Log)
             Assert.DoesNotContain("+ Sent Items: ""Plans""", run.Output)
