@@ -1092,6 +1092,8 @@ namespace Mivoza.Pdf
         /// </summary>
         internal void FreeIcon()
         {
+            // Pages must be prepared before the document-level updates, and flushed after them, so
+            // their changes land in the objects being written.
             for (int i = 0; i < this.pages.Count; i++)
             {
                 this.pages[i].ReplaceQueue();
@@ -1403,29 +1405,7 @@ namespace Mivoza.Pdf
         /// <param name="enableObjectCompression">Indicates whether objects should be compressed.</param>
         public override void Save(Stream stream, PdfSecurityHandler securityHandler, bool enableObjectCompression)
         {
-            // Pages must be prepared before the document-level updates, and flushed after them, so
-            // their changes land in the objects being written.
-            for (int i = 0; i < this.pages.Count; i++)
-            {
-                this.pages[i].ReplaceQueue();
-            }
-
-            this.UpdateFormFields();
-
-            this.UpdateOutline();
-
-            this.UpdatePageLabels();
-
-            this.UpdateJavaScriptBlocks();
-            this.UpdateNamedDestinations();
-
-            this.UpdateFileAttachments();
-
-            this.UpdateOptionalContentProperties();
-
-            this.UpdateXmpMetadata();
-
-            this.FlushPages();
+            this.FreeIcon();
 
             this.BeforeWrite();
 

@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using Mivoza.Pdf;
@@ -23,21 +22,7 @@ namespace Zenbetra.Tests.Pdf
         {
             var saved = new MemoryStream();
             document.Save(saved);
-            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".pdf");
-            File.WriteAllBytes(file, saved.ToArray());
-            try
-            {
-                var gs = Process.Start(new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- \"" + file + "\"")
-                    { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
-                ghostscriptText = gs.StandardOutput.ReadToEnd();
-                string errors = gs.StandardError.ReadToEnd();
-                gs.WaitForExit();
-                Assert.True(gs.ExitCode == 0 && errors == "", errors);
-            }
-            finally
-            {
-                File.Delete(file);
-            }
+            ghostscriptText = System.Text.Encoding.UTF8.GetString(TestPdf.Ghostscript(saved.ToArray(), "txtwrite"));
             return new PdfFixedDocument(new MemoryStream(saved.ToArray()));
         }
 

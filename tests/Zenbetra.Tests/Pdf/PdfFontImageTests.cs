@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
@@ -37,35 +36,9 @@ namespace Zenbetra.Tests.Pdf
             return document.Pages.Cast<PdfPage>().Select(p => string.Concat(new PdfContentExtractor(p).ExtractTextFragments().Select(f => f.Text))).ToArray();
         }
 
-        /// <summary>
-        /// Runs ghostscript on the PDF and returns the file the device wrote; fails on an error.
-        /// </summary>
-        private static byte[] Ghostscript(byte[] pdf, string device)
-        {
-            string input = Path.GetTempFileName(), output = Path.GetTempFileName();
-            try
-            {
-                File.WriteAllBytes(input, pdf);
-                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r72 -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
-                { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
-                using (var gs = Process.Start(start))
-                {
-                    string messages = gs.StandardOutput.ReadToEnd() + gs.StandardError.ReadToEnd();
-                    gs.WaitForExit();
-                    Assert.True(gs.ExitCode == 0 && !messages.Contains("Error"), "ghostscript: " + messages);
-                }
-                return File.ReadAllBytes(output);
-            }
-            finally
-            {
-                File.Delete(input);
-                File.Delete(output);
-            }
-        }
-
         private static string[] GhostscriptLines(byte[] pdf)
         {
-            return System.Text.Encoding.UTF8.GetString(Ghostscript(pdf, "txtwrite")).Split('\n').Select(l => l.Trim()).Where(l => l.Length > 0).ToArray();
+            return System.Text.Encoding.UTF8.GetString(TestPdf.Ghostscript(pdf, "txtwrite")).Split('\n').Select(l => l.Trim()).Where(l => l.Length > 0).ToArray();
         }
 
         private static void AssertColor(Bitmap page, int x, int y, Color expected)
@@ -143,7 +116,7 @@ namespace Zenbetra.Tests.Pdf
             byte[] pdf = Saved(document);
 
             Assert.Equal(new[] { "AB" }, PageTexts(pdf));
-            using (var page = new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m"))))
+            using (var page = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m"))))
             {
                 // The baseline is 100 points under the top of the text: A covers 100-150 left, B 150-200 right.
                 AssertColor(page, 50, 125, Color.Red);
@@ -185,7 +158,7 @@ namespace Zenbetra.Tests.Pdf
             byte[] pdf = Saved(document);
 
             Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
-            using (var page = new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m"))))
+            using (var page = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m"))))
             {
                 // Left half red everywhere; the right half blue, or the green under it where the PNG's alpha or the mask hides it.
                 Color[] right = { Color.Blue, Color.Lime, Color.Blue, Color.Blue, Color.Lime };
@@ -266,7 +239,7 @@ namespace Zenbetra.Tests.Pdf
             byte[] pdf = Saved(document);
 
             Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
-            using (var page = new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m"))))
+            using (var page = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m"))))
             {
                 AssertColor(page, 20, 40, kind == "group 4" ? Color.White : Color.Red);
                 AssertColor(page, 60, 40, kind == "group 4" ? Color.Black : Color.Blue);

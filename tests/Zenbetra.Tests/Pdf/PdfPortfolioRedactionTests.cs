@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.Linq;
@@ -64,35 +63,9 @@ namespace Zenbetra.Tests.Pdf
             return stream.ToArray();
         }
 
-        /// <summary>
-        /// Runs ghostscript on the PDF and returns what the device wrote; fails on an error.
-        /// </summary>
-        private static string Ghostscript(byte[] pdf, string device)
-        {
-            string input = Path.GetTempFileName(), output = Path.GetTempFileName();
-            try
-            {
-                File.WriteAllBytes(input, pdf);
-                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r72 -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
-                { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
-                using (var gs = Process.Start(start))
-                {
-                    string messages = gs.StandardOutput.ReadToEnd() + gs.StandardError.ReadToEnd();
-                    gs.WaitForExit();
-                    Assert.True(gs.ExitCode == 0 && !messages.Contains("Error"), "ghostscript: " + messages);
-                }
-                return device == "txtwrite" ? File.ReadAllText(output) : Convert.ToBase64String(File.ReadAllBytes(output));
-            }
-            finally
-            {
-                File.Delete(input);
-                File.Delete(output);
-            }
-        }
-
         private static Bitmap Rendered(byte[] pdf)
         {
-            return new Bitmap(new MemoryStream(Convert.FromBase64String(Ghostscript(pdf, "png16m"))));
+            return new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m")));
         }
 
         private static void AssertPixel(Bitmap page, int x, int y, int r, int g, int b)
@@ -126,7 +99,7 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { "q1.txt|quarter 1|Reports|Ann 1|1", "q2.txt|quarter 2|Reports|Ann 2|2" },
                 back.Items.Select(item => string.Join("|", item.FileName, Encoding.ASCII.GetString(item.Payload), item.Folder.Name, item.Attributes["Author"], item.Attributes["Page count"])));
             Assert.Equal(new[] { "Author:Author:String", "Page count:Pages:Number" }, back.AttributeDefinitions.Keys.OrderBy(k => k).Select(k => k + ":" + back.AttributeDefinitions[k].Name + ":" + back.AttributeDefinitions[k].Type));
-            Ghostscript(pdf, "txtwrite");
+            TestPdf.Ghostscript(pdf, "txtwrite");
         }
 
         [Fact]
@@ -146,7 +119,7 @@ namespace Zenbetra.Tests.Pdf
 
             var back = new PdfFixedDocument(new MemoryStream(pdf));
             Assert.Equal("Hello", new PdfContentExtractor(back.Pages[0]).ExtractText().Trim());
-            Assert.Equal("Hello", Ghostscript(pdf, "txtwrite").Trim());
+            Assert.Equal("Hello", Encoding.UTF8.GetString(TestPdf.Ghostscript(pdf, "txtwrite")).Trim());
             Assert.DoesNotContain("World", Latin1.GetString(Decoded(back)));
             Bitmap page = Rendered(pdf);
             AssertPixel(page, 175, 130, 0, 255, 0);
@@ -257,7 +230,7 @@ namespace Zenbetra.Tests.Pdf
 
             var back = new PdfFixedDocument(new MemoryStream(pdf));
             Assert.Equal(PdfSoundAnnotationName.Microphone, ((PdfSoundAnnotation)back.Pages[0].Annotations.Cast<PdfAnnotation>().Single()).IconName);
-            Ghostscript(pdf, "txtwrite");
+            TestPdf.Ghostscript(pdf, "txtwrite");
         }
     }
 }

@@ -1,10 +1,12 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
+using Xunit;
 
 namespace Zenbetra.Tests.Pdf
 {
@@ -219,5 +221,31 @@ namespace Zenbetra.Tests.Pdf
         private static string Hex(byte[] data) => BitConverter.ToString(data).Replace("-", "");
         private static byte[] Ascii(string text) => Encoding.ASCII.GetBytes(text);
         private static void Write(Stream s, byte[] b) => s.Write(b, 0, b.Length);
+
+        /// <summary>
+        /// Runs ghostscript on the PDF and returns the file the device wrote; fails on an error.
+        /// </summary>
+        internal static byte[] Ghostscript(byte[] pdf, string device)
+        {
+            string input = Path.GetTempFileName(), output = Path.GetTempFileName();
+            try
+            {
+                File.WriteAllBytes(input, pdf);
+                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r72 -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
+                { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+                using (var gs = Process.Start(start))
+                {
+                    string messages = gs.StandardOutput.ReadToEnd() + gs.StandardError.ReadToEnd();
+                    gs.WaitForExit();
+                    Assert.True(gs.ExitCode == 0 && !messages.Contains("Error"), "ghostscript: " + messages);
+                }
+                return File.ReadAllBytes(output);
+            }
+            finally
+            {
+                File.Delete(input);
+                File.Delete(output);
+            }
+        }
     }
 }
