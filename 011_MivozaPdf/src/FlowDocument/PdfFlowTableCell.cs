@@ -93,14 +93,7 @@ namespace Mivoza.Pdf.FlowDocument
         public uint ColSpan
         {
             get { return m_colSpan; }
-            set
-            {
-                if (value < 1)
-                {
-                    throw new ArgumentOutOfRangeException("ColSpan");
-                }
-                m_colSpan = value;
-            }
+            set { m_colSpan = value; }
         }
 
         /// <summary>
@@ -109,14 +102,7 @@ namespace Mivoza.Pdf.FlowDocument
         public uint RowSpan
         {
             get { return m_rowSpan; }
-            set
-            {
-                if (value < 1)
-                {
-                    throw new ArgumentOutOfRangeException("RowSpan");
-                }
-                m_rowSpan = value;
-            }
+            set { m_rowSpan = value; }
         }
 
         /// <summary>
