@@ -1099,6 +1099,14 @@ namespace Mivoza.Pdf
                 this.pages[i].ReplaceQueue();
             }
 
+            this.UpdateDocumentObjects();
+        }
+
+        /// <summary>
+        /// The document-level updates that every save runs before writing, the pages flushed last.
+        /// </summary>
+        private void UpdateDocumentObjects()
+        {
             this.UpdateFormFields();
             this.UpdateOutline();
             this.UpdatePageLabels();
@@ -1464,22 +1472,7 @@ namespace Mivoza.Pdf
         /// </summary>
         public void EndSave()
         {
-            this.UpdateFormFields();
-
-            this.UpdateOutline();
-
-            this.UpdatePageLabels();
-
-            this.UpdateJavaScriptBlocks();
-            this.UpdateNamedDestinations();
-
-            this.UpdateFileAttachments();
-
-            this.UpdateOptionalContentProperties();
-
-            this.UpdateXmpMetadata();
-
-            this.FlushPages();
+            this.UpdateDocumentObjects();
 
             this.BeforeWrite();
 
