@@ -1,4 +1,3 @@
-using System;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Graphics;
 
@@ -27,11 +26,6 @@ namespace Mivoza.Pdf.Annotations
             }
             set
             {
-                if (value == null)
-                {
-                    throw new ArgumentNullException("Location");
-                }
-
                 PdfVisualRectangle rect = VisualRectangle;
                 VisualRectangle = new PdfVisualRectangle(value.X, value.Y, rect != null ? rect.Width : 20.0, rect != null ? rect.Height : 20.0);
             }

@@ -1,4 +1,3 @@
-using System;
 using Mivoza.Pdf.Graphics.FormattedContent;
 
 namespace Mivoza.Pdf.FlowDocument
@@ -24,11 +23,6 @@ namespace Mivoza.Pdf.FlowDocument
         public PdfFlowHeadingContent(PdfFormattedContent formattedContent, int level)
             : base(formattedContent)
         {
-            if (level < 1)
-            {
-                throw new ArgumentOutOfRangeException("level");
-            }
-
             m_level = level;
         }
 

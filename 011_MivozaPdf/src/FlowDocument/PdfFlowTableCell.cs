@@ -1,4 +1,3 @@
-using System;
 using Mivoza.Pdf.Graphics;
 
 namespace Mivoza.Pdf.FlowDocument
@@ -41,14 +40,7 @@ namespace Mivoza.Pdf.FlowDocument
         public PdfFlowContentMargins InnerMargins
         {
             get { return m_innerMargins; }
-            set
-            {
-                if (value == null)
-                {
-                    throw new ArgumentNullException("InnerMargins");
-                }
-                m_innerMargins = value;
-            }
+            set { m_innerMargins = value; }
         }
 
         /// <summary>

@@ -1,4 +1,3 @@
-using System;
 using Mivoza.Pdf.Core.Exceptions;
 using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Graphics.FormattedContent;
@@ -39,11 +38,6 @@ namespace Mivoza.Pdf.FlowDocument
         /// <param name="formattedContent">The formatted text.</param>
         public PdfFlowTextContent(PdfFormattedContent formattedContent)
         {
-            if (formattedContent == null)
-            {
-                throw new ArgumentNullException("formattedContent");
-            }
-
             this.formattedContent = formattedContent;
         }
 

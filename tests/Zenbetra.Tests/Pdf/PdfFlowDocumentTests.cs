@@ -12,9 +12,9 @@ using Xunit;
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
-    /// Mivoza.Pdf stage 2c: a flow document laid out over pages, Bates numbers stamped on an existing
-    /// PDF, a rectilinear measure with number formats; each saved PDF is opened again by the library
-    /// and read by ghostscript.
+    /// Mivoza.Pdf's flow documents (heading, paragraphs, a table and an image laid out over pages with
+    /// header and footer), Bates numbering of an existing PDF, and measures with number formats; each
+    /// saved PDF is opened again by the library and read by ghostscript.
     /// </summary>
     public class PdfFlowDocumentTests
     {
