@@ -255,9 +255,11 @@ Public Module Module1
 
     ''' <summary>
     ''' Zips the log files written between the two dates and mails them to support with the given
-    ''' text as body.
+    ''' text as body: a user's report to the tenant's support addresses (none: nothing is mailed).
     ''' </summary>
     Public Sub emailErrorLogs(fromDate As Date, toDate As Date, byUser As Boolean, body As String)
+        Dim recipients As String = If(Not byUser, Consts.ZenbetraSupportAddress, String.Join(";", If(Settings.SupportAddresses, New List(Of String)).Where(Function(a) Not String.IsNullOrWhiteSpace(a))))
+        If recipients = String.Empty Then Return
         Dim logFolder As String = Path.Combine(UserFolderPath, "Logs")
         If Not Directory.Exists(logFolder) Then Return
         Dim files = New DirectoryInfo(logFolder).GetFiles().Where(Function(f) f.LastWriteTimeUtc >= fromDate.ToUniversalTime().Date AndAlso f.LastWriteTimeUtc < toDate.ToUniversalTime().Date.AddDays(1)).ToList()
@@ -272,7 +274,7 @@ Public Module Module1
             zip.Save(zipPath)
         End Using
         Dim mail As RDOMail = MAPIManager.RdoSession.GetDefaultFolder(rdoDefaultFolders.olFolderOutbox).Items.Add()
-        mail.To = Consts.ZenbetraSupportAddress
+        mail.To = recipients
         mail.Subject = $"Zenbetra logs {UserName} {fromDate:yyyy-MM-dd}{If(byUser, " (user report)", String.Empty)}"
         mail.Body = body
         mail.Attachments.Add(zipPath)
