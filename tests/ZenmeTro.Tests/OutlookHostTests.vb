@@ -1,4 +1,5 @@
 Imports System.Threading
+Imports Newtonsoft.Json
 Imports Redemption
 Imports Zenbetra.MAPI
 Imports Outlook = Microsoft.Office.Interop.Outlook
@@ -95,6 +96,24 @@ Public Class OutlookHostTests
         Dim mail As RDOMail = sent.Item(sent.Count)
         Assert.Equal(Consts.ZenbetraSupportAddress, mail.To)
         Assert.EndsWith(".zip", mail.Attachments.Item(1).FileName)
+    End Sub
+    <Fact>
+    Public Sub AUsersReportGoesToTheTenantsSupportAddressesOnly()
+        Dim log = Path.Combine(Module1.UserFolderPath, "Logs", "report-test.log")
+        Directory.CreateDirectory(Path.GetDirectoryName(log))
+        File.WriteAllText(log, "a log line")
+        Dim sent = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderSentMail).Items
+        Dim before = sent.Count
+
+        ' The support form's report (SubmitSupportReport), with the tenant's support addresses and without.
+        Module1.Settings = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_SettingsOutput)("{""support_address"": [""help@tenant.test"", ""desk@tenant.test""]}")
+        Module1.emailErrorLogs(Date.Today, Date.UtcNow, True, "what went wrong")
+        Module1.Settings = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_SettingsOutput)("{""support_address"": []}")
+        Module1.emailErrorLogs(Date.Today, Date.UtcNow, True, "what went wrong")
+        File.Delete(log)
+
+        Assert.Equal(before + 1, sent.Count)
+        Assert.Equal("help@tenant.test;desk@tenant.test", sent.Item(sent.Count).To)
     End Sub
     <Fact>
     Public Sub OnlyItemsOutsideDraftsOutboxAndDeletedItemsGetTheDefenderCheck()
