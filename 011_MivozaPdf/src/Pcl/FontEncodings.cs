@@ -3,22 +3,11 @@ namespace Mivoza.Pdf.Pcl
     using Mivoza.Pdf.Core.Encodings;
 
     /// <summary>
-    /// The byte encoding of content-stream text that is written as codes: each character below 256
-    /// is the byte of the same value (ISO 8859-1).
+    /// The byte encoding of content-stream text that is written as codes: WinAnsiEncoding (code
+    /// page 1252), which the simple fonts' dictionaries name and their widths follow.
     /// </summary>
     internal static class FontEncodings
     {
-        internal static readonly PdfEncoding Default = new PdfEncoding(Latin1());
-
-        private static char[] Latin1()
-        {
-            char[] table = new char[256];
-            for (int i = 0; i < 256; i++)
-            {
-                table[i] = (char)i;
-            }
-
-            return table;
-        }
+        internal static readonly PdfEncoding Default = PdfEncoding.Create("/WinAnsiEncoding");
     }
 }
