@@ -169,7 +169,7 @@ var stop = stopSymbol==0 || !showStartStopCharacters ? "" : new string(stopSymbo
 var fnc1 = new string('ð', 1);
 var checkSum = GetCheckSumSymbols();
 var checkText = new string(checkSum[0], 1);
-var symbols=start+fnc1+"01"+data+checkText+stop;
+var symbols=start+fnc1+GetDataToEncode("01"+data+checkText)+GetFnc1CheckSymbol("01"+data+checkText)+stop;
 return symbols;
 }
 }
@@ -230,7 +230,7 @@ var stop = stopSymbol==0 || !showStartStopCharacters ? "" : new string(stopSymbo
 var fnc1 = new string('ð', 1);
 var checkSum = GetCheckSumSymbols();
 var checkText = new string(checkSum[0], 1);
-var symbols=start+fnc1+"00"+data+checkText+stop;
+var symbols=start+fnc1+GetDataToEncode("00"+data+checkText)+GetFnc1CheckSymbol("00"+data+checkText)+stop;
 return symbols;
 }
 }
@@ -510,6 +510,12 @@ var checkDigit=(oddSum+evenSum) % 10;
 checkDigit=(10 - checkDigit) % 10;
 var result=data+(char)(checkDigit+'0');
 return result;
+}
+/// <summary>
+/// The Code 128 check symbol, counting the FNC1 that leads the data.
+/// </summary>
+protected internal override char[] GetCheckSumSymbols() {
+return new[] {GetFnc1CheckSymbol(GetDataForChecksum())};
 }
 protected override string GetBarcodeSymbols() {
 var start= startSymbol==0 || !showStartStopCharacters ? "" : new string(startSymbol, 1);

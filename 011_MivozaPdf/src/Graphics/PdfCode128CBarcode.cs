@@ -190,6 +190,22 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
+        /// The check symbol of a symbol whose data follows an FNC1 (GS1-128): the start value and the
+        /// FNC1 count once each, the digit pairs after them by their position from 2 on, modulo 103.
+        /// </summary>
+        internal char GetFnc1CheckSymbol(string digits)
+        {
+            string pairs = this.GetDataToEncode(digits);
+            int sum = this.firstName[this.startSymbol].Data + this.firstName['\xF0'].Data;
+            for (int i = 0; i < pairs.Length; i++)
+            {
+                sum += pairs[i] * (i + 2);
+            }
+
+            return this.GetSymbolByValue(sum % 103);
+        }
+
+        /// <summary>
         /// Override this to checksum something other than the raw data. It must stay a string of
         /// digits, because the checksum parses it in pairs.
         /// </summary>

@@ -90,14 +90,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         protected internal override char[] GetCheckSumSymbols()
         {
-            string digits = GetDataForChecksum();
-            int sum = firstName[startSymbol].Data + firstName['\xF0'].Data;
-            for (int i = 0; i < digits.Length; i += 2)
-            {
-                sum += Int32.Parse(digits.Substring(i, 2)) * (i / 2 + 2);
-            }
-
-            return new[] { GetSymbolByValue(sum % 103) };
+            return new[] { GetFnc1CheckSymbol(GetDataForChecksum()) };
         }
 
         /// <summary>
