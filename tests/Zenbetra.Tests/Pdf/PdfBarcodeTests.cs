@@ -119,21 +119,19 @@ namespace Zenbetra.Tests.Pdf
         /// </summary>
         private static string[] Read(PdfFixedDocument document, string reader)
         {
-            string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
-            Directory.CreateDirectory(folder);
+            string png = Path.GetTempFileName();
             try
             {
-                string pdf = Path.Combine(folder, "page.pdf"), png = Path.Combine(folder, "page.png");
-                using (var file = File.Create(pdf))
-                    document.Save(file);
-
-                Run("gs", $"-q -dNOPAUSE -dBATCH -sDEVICE=pnggray -r300 -sOutputFile=\"{png}\" \"{pdf}\"");
+                var pdf = new MemoryStream();
+                document.Save(pdf);
+                // The later -r300 overrides the helper's 72 dpi.
+                File.WriteAllBytes(png, TestPdf.Ghostscript(pdf.ToArray(), "pnggray -r300"));
                 string output = Run(reader, reader == "zbarimg" ? $"-q \"{png}\"" : $"-n -N 1 \"{png}\"");
                 return output.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries).OrderBy(s => s).ToArray();
             }
             finally
             {
-                Directory.Delete(folder, true);
+                File.Delete(png);
             }
         }
 
@@ -271,14 +269,17 @@ namespace Zenbetra.Tests.Pdf
             {
                 new PdfEan13Barcode("400638133393"), new PdfEan8Barcode("9638507"), new PdfIsbnBarcode("306406152"), new PdfIsmnBarcode("023012349"),
                 new PdfIssnBarcode("123456700"), new PdfJan13Barcode("1234567890"), new PdfEan128Barcode("09501101020917") { ApplicationIdentifier = "01" },
-                new PdfFedExGround96Barcode("961234567890123456789"),
+                new PdfFedExGround96Barcode("961234567890123456789"), new PdfScc14Barcode("1234567890123"), new PdfSscc18Barcode("01234567890123456"),
+                new PdfUspsPicBarcode("912345678901234567890"),
             };
             for (int i = 0; i < barcodes.Length; i++)
                 graphics.DrawBarcode(barcodes[i], 40 + i % 2 * 280, 30 + i / 2 * 100);
 
             // zbarimg checks the EAN check digits and the Code 128 check symbol; FedEx adds a mod 10
-            // check digit over its last 14 digits (weights 1 and 3: 3) behind FNC1.
-            Assert.Equal(new[] { "CODE-128:0109501101020917", "CODE-128:9612345678901234567893", "EAN-13:4006381333931", "EAN-13:4912345678904", "EAN-13:9771234567003", "EAN-13:9783064061521", "EAN-13:9790230123495", "EAN-8:96385074" },
+            // check digit over its last 14 digits (weights 1 and 3: 3) behind FNC1, SCC-14 (AI 01),
+            // SSCC-18 (AI 00) and USPS PIC one over their data digits (1, 0 and 3).
+            Assert.Equal(new[] { "CODE-128:00012345678901234560", "CODE-128:0109501101020917", "CODE-128:0112345678901231", "CODE-128:9123456789012345678903",
+                "CODE-128:9612345678901234567893", "EAN-13:4006381333931", "EAN-13:4912345678904", "EAN-13:9771234567003", "EAN-13:9783064061521", "EAN-13:9790230123495", "EAN-8:96385074" },
                 Read(document, "zbarimg"));
         }
 

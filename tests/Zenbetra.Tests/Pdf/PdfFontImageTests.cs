@@ -14,8 +14,8 @@ using Xunit;
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
-    /// Mivoza.Pdf stage 2a: text in TrueType (Unicode and ANSI) and Type 3 fonts, JPEG, PNG, TIFF, raw and
-    /// colour-masked images, text wrapped by the text engine and a page's operators rewritten through
+    /// Mivoza.Pdf fonts, images and page drawing: text in TrueType (Unicode and ANSI) and Type 3 fonts, JPEG, PNG,
+    /// TIFF, raw and colour-masked images, text wrapped by the text engine and a page's operators rewritten through
     /// PdfContentStream. Each saved file is opened again by the library and read by ghostscript (text with
     /// txtwrite, pixels with png16m at 72 dpi: one pixel a point, from the top left as the page draws).
     /// </summary>
@@ -79,12 +79,13 @@ namespace Zenbetra.Tests.Pdf
             var unicode = new PdfUnicodeTrueTypeFont(File.OpenRead("/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"), 24, true);
             var ansi = new PdfAnsiTrueTypeFont(File.OpenRead(RepositoryFile("010_ZenbetraWindowsForms/src/Aprecu_Font_Files/Lato-Regular.ttf")), 24, true);
             document.Pages.Add().Graphics.DrawString("Unicode Ωmega text", unicode, Black, 50, 100);
-            document.Pages.Add().Graphics.DrawString("Ansi café: 1) text", ansi, Black, 50, 100);
+            // The ANSI font writes WinAnsiEncoding, whose codes 0x80 to 0x9F hold € – “ ” • ™ ….
+            document.Pages.Add().Graphics.DrawString("Ansi café: 1) € – “text” • ™ …", ansi, Black, 50, 100);
 
             byte[] pdf = Saved(document);
 
-            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) text" }, PageTexts(pdf));
-            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) text" }, GhostscriptLines(pdf));
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) € – “text” • ™ …" }, PageTexts(pdf));
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) € – “text” • ™ …" }, GhostscriptLines(pdf));
             var fonts = new PdfFixedDocument(new MemoryStream(pdf)).Pages.Cast<PdfPage>()
                 .Select(p => ((PdfCosDictionary)p.CosDictionary["/Resources"])["/Font"] as PdfCosDictionary)
                 .Select(f => (PdfCosDictionary)f[f.Keys[0]]).ToArray();
@@ -203,18 +204,6 @@ namespace Zenbetra.Tests.Pdf
             return ((MemoryStream)tiff.BaseStream).ToArray();
         }
 
-        private static byte[] Zlib(byte[] data)
-        {
-            var compressed = new MemoryStream();
-            compressed.Write(new byte[] { 0x78, 0x9C }, 0, 2);
-            using (var deflate = new System.IO.Compression.DeflateStream(compressed, System.IO.Compression.CompressionMode.Compress, true))
-                deflate.Write(data, 0, data.Length);
-            uint a = 1, b = 0;
-            foreach (byte value in data) { a = (a + value) % 65521; b = (b + a) % 65521; }
-            compressed.Write(Enumerable.Reverse(BitConverter.GetBytes((b << 16) | a)).ToArray(), 0, 4);
-            return compressed.ToArray();
-        }
-
         [Theory]
         [InlineData("deflate with predictor")]
         [InlineData("group 4")]
@@ -230,9 +219,9 @@ namespace Zenbetra.Tests.Pdf
             var group4 = new MemoryStream();
             new Mivoza.Pdf.Core.Filters.CcittEncoder(40, 40, bilevelData).Encode().CopyTo(group4);
             PdfImage image =
-                kind == "deflate with predictor" ? new PdfTiffImage(new MemoryStream(Tiff(8, 2, 3, 2, Zlib(differences)))) :
+                kind == "deflate with predictor" ? new PdfTiffImage(new MemoryStream(Tiff(8, 2, 3, 2, TestPdf.Zlib(differences)))) :
                 kind == "group 4" ? new PdfTiffImage(new MemoryStream(Tiff(4, 1, 1, 0, group4.ToArray()))) :
-                (PdfImage)new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 3, 2, Zlib(rgb))));
+                (PdfImage)new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 3, 2, TestPdf.Zlib(rgb))));
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawImage(image, 0, 0, 80, 80);
 
