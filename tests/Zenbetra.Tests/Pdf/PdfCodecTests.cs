@@ -1,9 +1,7 @@
 using System;
-using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Text;
 using BitMiracle.LibTiff.Classic;
 using Mivoza.Pdf;
 using Mivoza.Pdf.Content;
@@ -201,39 +199,14 @@ namespace Zenbetra.Tests.Pdf
 
         private static byte[] Hex(string hex) => Enumerable.Range(0, hex.Length / 2).Select(i => Convert.ToByte(hex.Substring(2 * i, 2), 16)).ToArray();
 
-        private static byte[] Ascii(string text) => Encoding.ASCII.GetBytes(text);
-
         /// <summary>
         /// One page that draws the image /Im0 (object 5); a second stream, if given, is object 6.
         /// </summary>
         private static byte[] BuildPdf(string imageEntries, byte[] imageData, byte[] otherStream = null)
         {
-            string content = "q 80 0 0 60 10 10 cm /Im0 Do Q";
-            var objects = new List<byte[]>
-            {
-                Ascii("<< /Type /Catalog /Pages 2 0 R >>"),
-                Ascii("<< /Type /Pages /Count 1 /Kids [3 0 R] >>"),
-                Ascii("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 100 100] /Resources << /XObject << /Im0 5 0 R >> >> /Contents 4 0 R >>"),
-                Ascii("<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream"),
-                Ascii("<< /Type /XObject /Subtype /Image " + imageEntries + " /Length " + imageData.Length + " >>\nstream\n").Concat(imageData).Concat(Ascii("\nendstream")).ToArray(),
-            };
-            if (otherStream != null)
-                objects.Add(Ascii("<< /Length " + otherStream.Length + " >>\nstream\n").Concat(otherStream).Concat(Ascii("\nendstream")).ToArray());
-
-            var output = new MemoryStream();
-            var offsets = new List<long>();
-            output.Write(Ascii("%PDF-1.5\n"), 0, 9);
-            for (int i = 0; i < objects.Count; i++)
-            {
-                offsets.Add(output.Position);
-                byte[] item = Ascii((i + 1) + " 0 obj\n").Concat(objects[i]).Concat(Ascii("\nendobj\n")).ToArray();
-                output.Write(item, 0, item.Length);
-            }
-            long xref = output.Position;
-            byte[] trailer = Ascii("xref\n0 " + (objects.Count + 1) + "\n0000000000 65535 f \n" + string.Concat(offsets.Select(o => o.ToString("0000000000") + " 00000 n \n")) +
-                "trailer\n<< /Size " + (objects.Count + 1) + " /Root 1 0 R >>\nstartxref\n" + xref + "\n%%EOF\n");
-            output.Write(trailer, 0, trailer.Length);
-            return output.ToArray();
+            string image = TestPdf.Stream("/Type /XObject /Subtype /Image " + imageEntries, imageData);
+            return TestPdf.OnePage("0 0 100 100", "q 80 0 0 60 10 10 cm /Im0 Do Q", "<< /XObject << /Im0 5 0 R >> >>",
+                otherStream == null ? new[] { image } : new[] { image, TestPdf.Stream("", otherStream) });
         }
     }
 }

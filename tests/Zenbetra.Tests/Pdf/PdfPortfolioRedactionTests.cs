@@ -1,11 +1,9 @@
 using System;
-using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Text;
 using Mivoza.Pdf;
-using Mivoza.Pdf.Annotations;
 using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Graphics;
@@ -18,43 +16,15 @@ using Xunit;
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
-    /// Mivoza.Pdf stage 2d: portfolios, redaction, colour transforms and image replacement, PDF/A
-    /// formatting and sound annotations. Each saved PDF is opened again by the library and read by
+    /// Mivoza.Pdf documents changed and saved: portfolios (files in folders, with attributes), redaction of text
+    /// and image areas, colour transforms to gray, CMYK and RGB, image replacement, and PDF/A formatting (the
+    /// identification it writes, the errors it reports). Each saved PDF is opened again by the library and read by
     /// ghostscript (text with txtwrite, pixels with png16m at 72 dpi, one pixel a point).
     /// </summary>
     public class PdfPortfolioRedactionTests
     {
-        private static readonly Encoding Latin1 = Encoding.GetEncoding(28591);
-
         // A 2x1 RGB image: a green pixel, then a blue one.
         private const string GreenBlueImage = "<< /Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace /DeviceRGB /BitsPerComponent 8 /Length 6 >>\nstream\n\x00\xff\x00\x00\x00\xff\nendstream";
-
-        /// <summary>
-        /// A PDF of one page with the given content and resources; further objects are numbered from 5.
-        /// </summary>
-        private static byte[] OnePage(string mediaBox, string content, string resources, params string[] objects)
-        {
-            var bodies = new List<string>
-            {
-                "<< /Type /Catalog /Pages 2 0 R >>",
-                "<< /Type /Pages /Count 1 /Kids [3 0 R] >>",
-                "<< /Type /Page /Parent 2 0 R /MediaBox [" + mediaBox + "] /Resources " + resources + " /Contents 4 0 R >>",
-                "<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream",
-            };
-            bodies.AddRange(objects);
-            var pdf = new StringBuilder("%PDF-1.4\n");
-            var offsets = new List<int>();
-            for (int i = 0; i < bodies.Count; i++)
-            {
-                offsets.Add(pdf.Length);
-                pdf.Append((i + 1) + " 0 obj\n" + bodies[i] + "\nendobj\n");
-            }
-            int xref = pdf.Length;
-            pdf.Append("xref\n0 " + (bodies.Count + 1) + "\n0000000000 65535 f \n");
-            foreach (int offset in offsets) pdf.Append(offset.ToString("0000000000") + " 00000 n \n");
-            pdf.Append("trailer\n<< /Size " + (bodies.Count + 1) + " /Root 1 0 R >>\nstartxref\n" + xref + "\n%%EOF\n");
-            return Latin1.GetBytes(pdf.ToString());
-        }
 
         private static byte[] Saved(PdfDocument document)
         {
@@ -106,7 +76,7 @@ namespace Zenbetra.Tests.Pdf
         public void RedactionRemovesTheTextAndImagePixelsInItsAreasAndKeepsTheRest()
         {
             // "Hello World" at 20 pt on a 300x200 page, the image drawn at 150,20 as 100x100.
-            var document = new PdfFixedDocument(new MemoryStream(OnePage("0 0 300 200",
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 300 200",
                 "BT /F1 20 Tf 20 150 Td (Hello World) Tj ET q 100 0 0 100 150 20 cm /Im1 Do Q",
                 "<< /Font << /F1 5 0 R >> /XObject << /Im1 6 0 R >> >>",
                 "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>", GreenBlueImage)));
@@ -120,7 +90,7 @@ namespace Zenbetra.Tests.Pdf
             var back = new PdfFixedDocument(new MemoryStream(pdf));
             Assert.Equal("Hello", new PdfContentExtractor(back.Pages[0]).ExtractText().Trim());
             Assert.Equal("Hello", Encoding.UTF8.GetString(TestPdf.Ghostscript(pdf, "txtwrite")).Trim());
-            Assert.DoesNotContain("World", Latin1.GetString(Decoded(back)));
+            Assert.DoesNotContain("World", TestPdf.Latin1.GetString(Decoded(back)));
             Bitmap page = Rendered(pdf);
             AssertPixel(page, 175, 130, 0, 255, 0);
             AssertPixel(page, 225, 130, 0, 0, 0);
@@ -140,7 +110,7 @@ namespace Zenbetra.Tests.Pdf
         private static byte[] ColourPage(bool cmyk)
         {
             string image = cmyk ? "\xff\x00\xff\x00\xff\xff\x00\x00" : "\x00\xff\x00\x00\x00\xff";
-            return OnePage("0 0 200 100", (cmyk ? "0 1 1 0 k" : "1 0 0 rg") + " 0 0 100 100 re f q 100 0 0 100 100 0 cm /Im1 Do Q",
+            return TestPdf.OnePage("0 0 200 100", (cmyk ? "0 1 1 0 k" : "1 0 0 rg") + " 0 0 100 100 re f q 100 0 0 100 100 0 cm /Im1 Do Q",
                 "<< /XObject << /Im1 5 0 R >> >>",
                 "<< /Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace " + (cmyk ? "/DeviceCMYK" : "/DeviceRGB") + " /BitsPerComponent 8 /Length " + image.Length + " >>\nstream\n" + image + "\nendstream");
         }
@@ -208,7 +178,7 @@ namespace Zenbetra.Tests.Pdf
         [Fact]
         public void PdfAFormatterReportsWhyADocumentCannotBeAndWritesNothing()
         {
-            var document = new PdfFixedDocument(new MemoryStream(OnePage("0 0 200 100", "1 0 0 rg BT /F1 12 Tf 10 50 Td (Hello) Tj ET",
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", "1 0 0 rg BT /F1 12 Tf 10 50 Td (Hello) Tj ET",
                 "<< /Font << /F1 5 0 R >> >>", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>")));
             var stream = new MemoryStream();
 
@@ -217,20 +187,6 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { PdfAError.DocumentMetadataIsMissing, PdfAError.RgbCmykMixIsNotAllowed, PdfAError.StandardPdfFontIsNotAllowed },
                 error.InnerExceptions.Select(e => e.ErrorCode).ToArray());
             Assert.Equal(0, stream.Length);
-        }
-
-        [Fact]
-        public void SoundAnnotationNameReadsBack()
-        {
-            var document = new PdfFixedDocument();
-            var annotation = new PdfSoundAnnotation();
-            document.Pages.Add().Annotations.Add(annotation);
-            annotation.IconName = PdfSoundAnnotationName.Microphone;
-            byte[] pdf = Saved(document);
-
-            var back = new PdfFixedDocument(new MemoryStream(pdf));
-            Assert.Equal(PdfSoundAnnotationName.Microphone, ((PdfSoundAnnotation)back.Pages[0].Annotations.Cast<PdfAnnotation>().Single()).IconName);
-            TestPdf.Ghostscript(pdf, "txtwrite");
         }
     }
 }

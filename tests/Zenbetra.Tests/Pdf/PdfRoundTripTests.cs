@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -210,7 +209,9 @@ namespace Zenbetra.Tests.Pdf
         public void ImageIsSavedInItsNativeData()
         {
             byte[] pixels = Enumerable.Range(0, 4 * 2 * 3).Select(i => (byte)(i * 10)).ToArray();
-            PdfVisualImage image = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(ImagePdf(pixels))).Pages[0]).ExtractImages(true).Cast<PdfVisualImage>().Single();
+            byte[] pdf = TestPdf.OnePage("0 0 100 100", "q 40 0 0 20 10 10 cm /Im1 Do Q", "<< /XObject << /Im1 5 0 R >> >>",
+                TestPdf.Stream("/Type /XObject /Subtype /Image /Width 4 /Height 2 /ColorSpace /DeviceRGB /BitsPerComponent 8", pixels));
+            PdfVisualImage image = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractImages(true).Cast<PdfVisualImage>().Single();
             var native = new MemoryStream();
 
             image.Save(native, PdfVisualImageSaveFormat.Native);
@@ -222,35 +223,6 @@ namespace Zenbetra.Tests.Pdf
         public void InputThatIsNotAPdfGivesThePdfException()
         {
             Assert.Throws<PdfInvalidDataException>(() => new PdfFixedDocument(new MemoryStream(Encoding.ASCII.GetBytes("not a PDF file"))));
-        }
-
-        // A one-page PDF that shows a 4x2 RGB image.
-        private static byte[] ImagePdf(byte[] pixels)
-        {
-            const string content = "q 40 0 0 20 10 10 cm /Im1 Do Q";
-            var objects = new List<byte[]>
-            {
-                Encoding.ASCII.GetBytes("<< /Type /Catalog /Pages 2 0 R >>"),
-                Encoding.ASCII.GetBytes("<< /Type /Pages /Count 1 /Kids [3 0 R] >>"),
-                Encoding.ASCII.GetBytes("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 100 100] /Resources << /XObject << /Im1 5 0 R >> >> /Contents 4 0 R >>"),
-                Encoding.ASCII.GetBytes("<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream"),
-                Encoding.ASCII.GetBytes("<< /Type /XObject /Subtype /Image /Width 4 /Height 2 /ColorSpace /DeviceRGB /BitsPerComponent 8 /Length " + pixels.Length + " >>\nstream\n")
-                    .Concat(pixels).Concat(Encoding.ASCII.GetBytes("\nendstream")).ToArray(),
-            };
-            var output = new MemoryStream();
-            var offsets = new List<long>();
-            output.Write(Encoding.ASCII.GetBytes("%PDF-1.4\n"), 0, 9);
-            for (int i = 0; i < objects.Count; i++)
-            {
-                offsets.Add(output.Position);
-                byte[] bytes = Encoding.ASCII.GetBytes((i + 1) + " 0 obj\n").Concat(objects[i]).Concat(Encoding.ASCII.GetBytes("\nendobj\n")).ToArray();
-                output.Write(bytes, 0, bytes.Length);
-            }
-
-            string trailer = "xref\n0 6\n0000000000 65535 f \n" + string.Concat(offsets.Select(o => o.ToString("0000000000") + " 00000 n \n"))
-                + "trailer\n<< /Size 6 /Root 1 0 R >>\nstartxref\n" + output.Position + "\n%%EOF\n";
-            output.Write(Encoding.ASCII.GetBytes(trailer), 0, trailer.Length);
-            return output.ToArray();
         }
     }
 }

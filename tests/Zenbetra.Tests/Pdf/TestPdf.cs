@@ -218,6 +218,44 @@ namespace Zenbetra.Tests.Pdf
             return output.ToArray();
         }
 
+        /// <summary>
+        /// A PDF of one page with the given media box, content and resources; further objects (Latin-1 text) are
+        /// numbered from 5.
+        /// </summary>
+        internal static byte[] OnePage(string mediaBox, string content, string resources, params string[] objects)
+        {
+            var bodies = new List<string>
+            {
+                "<< /Type /Catalog /Pages 2 0 R >>",
+                "<< /Type /Pages /Count 1 /Kids [3 0 R] >>",
+                "<< /Type /Page /Parent 2 0 R /MediaBox [" + mediaBox + "] /Resources " + resources + " /Contents 4 0 R >>",
+                "<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream",
+            };
+            bodies.AddRange(objects);
+            var pdf = new StringBuilder("%PDF-1.5\n");
+            var offsets = new List<int>();
+            for (int i = 0; i < bodies.Count; i++)
+            {
+                offsets.Add(pdf.Length);
+                pdf.Append((i + 1) + " 0 obj\n" + bodies[i] + "\nendobj\n");
+            }
+            int xref = pdf.Length;
+            pdf.Append("xref\n0 " + (bodies.Count + 1) + "\n0000000000 65535 f \n");
+            foreach (int offset in offsets) pdf.Append(offset.ToString("0000000000") + " 00000 n \n");
+            pdf.Append("trailer\n<< /Size " + (bodies.Count + 1) + " /Root 1 0 R >>\nstartxref\n" + xref + "\n%%EOF\n");
+            return Latin1.GetBytes(pdf.ToString());
+        }
+
+        /// <summary>
+        /// A stream object with the given dictionary entries and data, as OnePage takes it.
+        /// </summary>
+        internal static string Stream(string entries, byte[] data)
+        {
+            return "<< " + entries + " /Length " + data.Length + " >>\nstream\n" + Latin1.GetString(data) + "\nendstream";
+        }
+
+        internal static readonly Encoding Latin1 = Encoding.GetEncoding(28591);
+
         private static string Hex(byte[] data) => BitConverter.ToString(data).Replace("-", "");
         private static byte[] Ascii(string text) => Encoding.ASCII.GetBytes(text);
         private static void Write(Stream s, byte[] b) => s.Write(b, 0, b.Length);
