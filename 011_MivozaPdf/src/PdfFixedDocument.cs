@@ -1281,9 +1281,11 @@ namespace Mivoza.Pdf
 
         private void UpdateXmpMetadata()
         {
-            if (this.xmpMetadata != null && this.documentInformation != null)
+            // With the PDF/A schema on, the metadata is written even without document information,
+            // from empty information, so that it carries the PDF/A identification.
+            if (this.xmpMetadata != null && (this.documentInformation != null || this.xmpMetadata.AppendPdfaSchema))
             {
-                this.xmpMetadata.OrderContext(this.documentInformation);
+                this.xmpMetadata.OrderContext(this.documentInformation ?? new PdfDocumentInformation(new PdfCosDictionaryContainer()));
             }
         }
 

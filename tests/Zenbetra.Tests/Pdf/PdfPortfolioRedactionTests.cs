@@ -159,12 +159,14 @@ namespace Zenbetra.Tests.Pdf
             AssertPixel(page, 175, 50, 255, 0, 0);
         }
 
-        [Fact]
-        public void PdfAFormatterSavesADocumentWithItsPdfAIdentification()
+        [Theory]
+        [InlineData(true)]
+        [InlineData(false)]
+        public void PdfAFormatterSavesADocumentWithItsPdfAIdentification(bool withDocumentInformation)
         {
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawRectangle(new PdfBrush(new PdfGrayColor(0.5)), 100, 100, 200, 100);
-            document.DocumentInformation = new PdfDocumentInformation { Title = "Archive" };
+            if (withDocumentInformation) document.DocumentInformation = new PdfDocumentInformation { Title = "Archive" };
             document.XmpMetadata = new PdfXmpMetadata();
             var stream = new MemoryStream();
             PdfAFormatter.Save(document, stream, PdfAFormat.PdfA2b);
