@@ -431,7 +431,7 @@ namespace Mivoza.Pdf.Content
 
 				case PdfColorSpaceType.Gray:
 				case PdfColorSpaceType.CalGray:
-					tiffEncoder.PhotometricInterpretation = 0;
+					tiffEncoder.PhotometricInterpretation = 1;
 					break;
 
 				case PdfColorSpaceType.Indexed:
