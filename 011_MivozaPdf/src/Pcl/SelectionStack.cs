@@ -71,9 +71,10 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Decodes the Group 4 (T.6) coded strips into rows of one bit per pixel, 1 for black (as
         /// CcittEncoder takes them), each row starting on a byte boundary. Strips coded least significant bit first (fill order 2)
-        /// are read in reverse bit order.
+        /// are read in reverse bit order. blackIs1 is true for a white-is-zero frame, whose black runs
+        /// are black; in a black-is-zero frame the white runs (0 bits) are the black pixels.
         /// </summary>
-        internal Mivoza.Pdf.Core.PdfBlockStream DetachTextFile()
+        internal Mivoza.Pdf.Core.PdfBlockStream DetachTextFile(bool blackIs1)
         {
             Mivoza.Pdf.Core.PdfBlockStream result = new Mivoza.Pdf.Core.PdfBlockStream();
             int rowsLeft = valuesPosition;
@@ -97,7 +98,7 @@ namespace Mivoza.Pdf.Pcl
                 decodeParams[Mivoza.Pdf.Core.PdfNames.K] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(-1);
                 decodeParams[Mivoza.Pdf.Core.PdfNames.Columns] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(valuesList);
                 decodeParams[Mivoza.Pdf.Core.PdfNames.Rows] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(rows);
-                decodeParams[Mivoza.Pdf.Core.PdfNames.BlackIs1] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(true);
+                decodeParams[Mivoza.Pdf.Core.PdfNames.BlackIs1] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(blackIs1);
                 AspectScope decoder = new AspectScope(decodeParams);
                 decoder.TogglePath(new System.IO.MemoryStream(strip), result);
                 rowsLeft -= rows;

@@ -611,7 +611,7 @@ namespace Mivoza.Pdf.Pcl
 							if (this.fields.ContainsKey(DialogLoader.childKeywords)) { tag = (int)this.fields[DialogLoader.childKeywords].ExitDrive; }
 							if (this.fields.ContainsKey(DialogLoader.handlerLength)) { option = (int)this.fields[DialogLoader.handlerLength].ExitDrive; }
 							SelectionStack decoder = new SelectionStack(compression, this.ImageWidth, this.ImageLength, tag, this.stripBuffers, option);
-							imageData = decoder.DetachTextFile();
+							imageData = decoder.DetachTextFile(colorSpace == DeploymentInvoker.logID);
 						}
 						else
 						{

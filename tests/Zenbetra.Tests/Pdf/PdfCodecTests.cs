@@ -8,6 +8,7 @@ using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
+using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Imaging;
 using Mivoza.Pdf.Pcl;
 using Xunit;
@@ -15,12 +16,12 @@ using Xunit;
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
-    /// The image codecs of Mivoza.Pdf: a JPEG, CCITT, JBIG2 or JPEG 2000 image of a page comes out as pixels through
-    /// PdfContentExtractor.ExtractImages and PdfVisualImage.Save (PNG and TIFF, bilevel TIFF as Group 4); broken data
-    /// gives PdfInvalidDataException. The coded images were made with Debian's tools: an 8x6 red-to-blue gradient
-    /// (convert -quality 95; opj_compress), a 16x8 checkerboard of 2x2 squares (convert -compress Group4, and Fax
-    /// for Group 3), and a JBIG2 page of two symbols from a symbol dictionary in its globals (Huffman-coded, checked
-    /// with jbig2dec -e).
+    /// The image codecs of Mivoza.Pdf: a gray, JPEG, CCITT, JBIG2 or JPEG 2000 image of a page comes out as pixels
+    /// through PdfContentExtractor.ExtractImages and PdfVisualImage.Save (PNG and TIFF, bilevel TIFF as Group 4, which
+    /// PdfTiffImage places again as it was); broken data gives PdfInvalidDataException. The coded images were made
+    /// with Debian's tools: an 8x6 red-to-blue gradient (convert -quality 95; opj_compress), a 16x8 checkerboard of
+    /// 2x2 squares (convert -compress Group4, and Fax for Group 3), and a JBIG2 page of two symbols from a symbol
+    /// dictionary in its globals (Huffman-coded, checked with jbig2dec -e).
     /// </summary>
     public class PdfCodecTests
     {
@@ -73,6 +74,34 @@ namespace Zenbetra.Tests.Pdf
             bool[] black = Enumerable.Range(0, 16 * 8).Select(i => (i % 16 / 2 + i / 16 / 2) % 2 == 0).ToArray();
             Assert.Equal(black, PngPixels(image).Select(IsBlack));
             Assert.Equal(black, TiffPixels(image, Compression.CCITTFAX4).Select(IsBlack));
+        }
+
+        [Fact]
+        public void BilevelTiffSavedByTheLibraryIsPlacedAsItWas()
+        {
+            var tiff = new MemoryStream();
+            ExtractImage(BuildPdf(Bilevel + " /Filter /CCITTFaxDecode /DecodeParms << /K -1 /Columns 16 /Rows 8 >>", Hex(Group4))).Save(tiff, PdfVisualImageSaveFormat.Tiff);
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            page.Width = 16;
+            page.Height = 8;
+            page.Graphics.DrawImage(new PdfTiffImage(new MemoryStream(tiff.ToArray())), 0, 0, 16, 8);
+            var pdf = new MemoryStream();
+            document.Save(pdf);
+
+            bool[] black = Enumerable.Range(0, 16 * 8).Select(i => (i % 16 / 2 + i / 16 / 2) % 2 == 0).ToArray();
+            using (var rendered = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf.ToArray(), "pnggray"))))
+                Assert.Equal(black, Enumerable.Range(0, 16 * 8).Select(i => IsBlack(rendered.GetPixel(i % 16, i / 16))));
+        }
+
+        [Fact]
+        public void GrayImageGivesItsPixels()
+        {
+            byte[] samples = { 0, 64, 128, 255, 255, 128, 64, 0 };
+            PdfVisualImage image = ExtractImage(BuildPdf("/Width 4 /Height 2 /ColorSpace /DeviceGray /BitsPerComponent 8", samples));
+
+            Assert.Equal(samples, PngPixels(image).Select(pixel => pixel.R));
+            Assert.Equal(samples, TiffPixels(image, Compression.NONE).Select(pixel => pixel.R));
         }
 
         [Fact]
