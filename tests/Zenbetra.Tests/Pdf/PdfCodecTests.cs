@@ -1,15 +1,14 @@
 using System;
-using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Text;
 using BitMiracle.LibTiff.Classic;
 using Mivoza.Pdf;
 using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
+using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Imaging;
 using Mivoza.Pdf.Pcl;
 using Xunit;
@@ -17,12 +16,12 @@ using Xunit;
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
-    /// The image codecs of Mivoza.Pdf: a JPEG, CCITT, JBIG2 or JPEG 2000 image of a page comes out as pixels through
-    /// PdfContentExtractor.ExtractImages and PdfVisualImage.Save (PNG and TIFF, bilevel TIFF as Group 4); broken data
-    /// gives PdfInvalidDataException. The coded images were made with Debian's tools: an 8x6 red-to-blue gradient
-    /// (convert -quality 95; opj_compress), a 16x8 checkerboard of 2x2 squares (convert -compress Group4, and Fax
-    /// for Group 3), and a JBIG2 page of two symbols from a symbol dictionary in its globals (Huffman-coded, checked
-    /// with jbig2dec -e).
+    /// The image codecs of Mivoza.Pdf: a gray, JPEG, CCITT, JBIG2 or JPEG 2000 image of a page comes out as pixels
+    /// through PdfContentExtractor.ExtractImages and PdfVisualImage.Save (PNG and TIFF, bilevel TIFF as Group 4, which
+    /// PdfTiffImage places again as it was); broken data gives PdfInvalidDataException. The coded images were made
+    /// with Debian's tools: an 8x6 red-to-blue gradient (convert -quality 95; opj_compress), a 16x8 checkerboard of
+    /// 2x2 squares (convert -compress Group4, and Fax for Group 3), and a JBIG2 page of two symbols from a symbol
+    /// dictionary in its globals (Huffman-coded, checked with jbig2dec -e).
     /// </summary>
     public class PdfCodecTests
     {
@@ -75,6 +74,34 @@ namespace Zenbetra.Tests.Pdf
             bool[] black = Enumerable.Range(0, 16 * 8).Select(i => (i % 16 / 2 + i / 16 / 2) % 2 == 0).ToArray();
             Assert.Equal(black, PngPixels(image).Select(IsBlack));
             Assert.Equal(black, TiffPixels(image, Compression.CCITTFAX4).Select(IsBlack));
+        }
+
+        [Fact]
+        public void BilevelTiffSavedByTheLibraryIsPlacedAsItWas()
+        {
+            var tiff = new MemoryStream();
+            ExtractImage(BuildPdf(Bilevel + " /Filter /CCITTFaxDecode /DecodeParms << /K -1 /Columns 16 /Rows 8 >>", Hex(Group4))).Save(tiff, PdfVisualImageSaveFormat.Tiff);
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            page.Width = 16;
+            page.Height = 8;
+            page.Graphics.DrawImage(new PdfTiffImage(new MemoryStream(tiff.ToArray())), 0, 0, 16, 8);
+            var pdf = new MemoryStream();
+            document.Save(pdf);
+
+            bool[] black = Enumerable.Range(0, 16 * 8).Select(i => (i % 16 / 2 + i / 16 / 2) % 2 == 0).ToArray();
+            using (var rendered = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf.ToArray(), "pnggray"))))
+                Assert.Equal(black, Enumerable.Range(0, 16 * 8).Select(i => IsBlack(rendered.GetPixel(i % 16, i / 16))));
+        }
+
+        [Fact]
+        public void GrayImageGivesItsPixels()
+        {
+            byte[] samples = { 0, 64, 128, 255, 255, 128, 64, 0 };
+            PdfVisualImage image = ExtractImage(BuildPdf("/Width 4 /Height 2 /ColorSpace /DeviceGray /BitsPerComponent 8", samples));
+
+            Assert.Equal(samples, PngPixels(image).Select(pixel => pixel.R));
+            Assert.Equal(samples, TiffPixels(image, Compression.NONE).Select(pixel => pixel.R));
         }
 
         [Fact]
@@ -201,39 +228,14 @@ namespace Zenbetra.Tests.Pdf
 
         private static byte[] Hex(string hex) => Enumerable.Range(0, hex.Length / 2).Select(i => Convert.ToByte(hex.Substring(2 * i, 2), 16)).ToArray();
 
-        private static byte[] Ascii(string text) => Encoding.ASCII.GetBytes(text);
-
         /// <summary>
         /// One page that draws the image /Im0 (object 5); a second stream, if given, is object 6.
         /// </summary>
         private static byte[] BuildPdf(string imageEntries, byte[] imageData, byte[] otherStream = null)
         {
-            string content = "q 80 0 0 60 10 10 cm /Im0 Do Q";
-            var objects = new List<byte[]>
-            {
-                Ascii("<< /Type /Catalog /Pages 2 0 R >>"),
-                Ascii("<< /Type /Pages /Count 1 /Kids [3 0 R] >>"),
-                Ascii("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 100 100] /Resources << /XObject << /Im0 5 0 R >> >> /Contents 4 0 R >>"),
-                Ascii("<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream"),
-                Ascii("<< /Type /XObject /Subtype /Image " + imageEntries + " /Length " + imageData.Length + " >>\nstream\n").Concat(imageData).Concat(Ascii("\nendstream")).ToArray(),
-            };
-            if (otherStream != null)
-                objects.Add(Ascii("<< /Length " + otherStream.Length + " >>\nstream\n").Concat(otherStream).Concat(Ascii("\nendstream")).ToArray());
-
-            var output = new MemoryStream();
-            var offsets = new List<long>();
-            output.Write(Ascii("%PDF-1.5\n"), 0, 9);
-            for (int i = 0; i < objects.Count; i++)
-            {
-                offsets.Add(output.Position);
-                byte[] item = Ascii((i + 1) + " 0 obj\n").Concat(objects[i]).Concat(Ascii("\nendobj\n")).ToArray();
-                output.Write(item, 0, item.Length);
-            }
-            long xref = output.Position;
-            byte[] trailer = Ascii("xref\n0 " + (objects.Count + 1) + "\n0000000000 65535 f \n" + string.Concat(offsets.Select(o => o.ToString("0000000000") + " 00000 n \n")) +
-                "trailer\n<< /Size " + (objects.Count + 1) + " /Root 1 0 R >>\nstartxref\n" + xref + "\n%%EOF\n");
-            output.Write(trailer, 0, trailer.Length);
-            return output.ToArray();
+            string image = TestPdf.Stream("/Type /XObject /Subtype /Image " + imageEntries, imageData);
+            return TestPdf.OnePage("0 0 100 100", "q 80 0 0 60 10 10 cm /Im0 Do Q", "<< /XObject << /Im0 5 0 R >> >>",
+                otherStream == null ? new[] { image } : new[] { image, TestPdf.Stream("", otherStream) });
         }
     }
 }
