@@ -261,15 +261,15 @@ namespace Zenbetra.Tests.Pdf
         private static void Write(Stream s, byte[] b) => s.Write(b, 0, b.Length);
 
         /// <summary>
-        /// Runs ghostscript on the PDF and returns the file the device wrote; fails on an error.
+        /// Runs ghostscript on the PDF at the resolution and returns the file the device wrote; fails on an error.
         /// </summary>
-        internal static byte[] Ghostscript(byte[] pdf, string device)
+        internal static byte[] Ghostscript(byte[] pdf, string device, int resolution = 72)
         {
             string input = Path.GetTempFileName(), output = Path.GetTempFileName();
             try
             {
                 File.WriteAllBytes(input, pdf);
-                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r72 -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
+                var start = new ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -r" + resolution + " -sDEVICE=" + device + " -sOutputFile=" + output + " " + input)
                 { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
                 using (var gs = Process.Start(start))
                 {
