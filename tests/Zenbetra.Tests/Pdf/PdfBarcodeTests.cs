@@ -124,7 +124,6 @@ namespace Zenbetra.Tests.Pdf
             {
                 var pdf = new MemoryStream();
                 document.Save(pdf);
-                // The later -r300 overrides the helper's 72 dpi.
                 File.WriteAllBytes(png, TestPdf.Ghostscript(pdf.ToArray(), "pnggray", 300));
                 string output = Run(reader, reader == "zbarimg" ? $"-q \"{png}\"" : $"-n -N 1 \"{png}\"");
                 return output.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries).OrderBy(s => s).ToArray();
