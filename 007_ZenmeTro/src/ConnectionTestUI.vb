@@ -1,6 +1,7 @@
 ''' <summary>
-''' The support form's connection test: runs NetworkUtilities.ConnectionTestAsync when shown, with
-''' its progress on a bar, and shows the summary it returns.
+''' The support form's connection test: runs NetworkUtilities.ConnectionTestAsync on the thread pool
+''' when shown (its tests block on calls that need this window's thread), with its progress on a
+''' bar, and shows the summary it returns.
 ''' </summary>
 Public Class ConnectionTestUI
     Inherits System.Windows.Forms.Form
@@ -21,7 +22,7 @@ Public Class ConnectionTestUI
 
     Private Async Sub ConnectionTestUI_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         Dim progress As New Progress(Of Integer())(Sub(p) progressBar.Value = Math.Min(p(0), 100))
-        summaryBox.Text = Await NetworkUtilities.ConnectionTestAsync(progress, sendLogs)
+        summaryBox.Text = Await Task.Run(Function() NetworkUtilities.ConnectionTestAsync(progress, sendLogs))
     End Sub
 
     Private Sub closeButton_Click(sender As Object, e As EventArgs) Handles closeButton.Click
