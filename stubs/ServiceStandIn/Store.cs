@@ -84,6 +84,15 @@ namespace ServiceStandIn
                     ["check_timeout"] = 5000,
                     ["is_allowed_to_sync"] = true,
                     ["sync_period"] = 90,
+                    // The add-in's intervals: its settings check (which restarts the rules sync) every three hours,
+                    // so the rules' sync_period (minutes) sets the rules sync in between; statistics hourly (ms); the
+                    // auto-complete sync hourly (s); an offline spell of 5 minutes asks for a sync; the first status
+                    // poll's error report after 30 s.
+                    ["clean_up_interval"] = 10800000,
+                    ["stats_log_interval"] = 3600000,
+                    ["addin_auto_complete_synchronization_interval_in_seconds"] = 3600,
+                    ["min_offline_period"] = 5,
+                    ["first_poll_error_report_threshold_sec"] = 30,
                     ["status_poll_interval"] = 5000,
                     ["status_poller_threshold_base_size"] = 50,
                     ["status_poller_threshold_ratio"] = 2,
