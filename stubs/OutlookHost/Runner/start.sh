@@ -58,6 +58,6 @@ using (var key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\Ze
   key.SetValue("CR_Token", Environment.GetEnvironmentVariable("ZT_TOKEN"));
   key.SetValue("UserName", Environment.GetEnvironmentVariable("ZT_USER"));
 }
-System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "ZenmeTro", "DB"));'
+new System.IO.DirectoryInfo(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "ZenmeTro", "DB")).Create();'
 
 exec xvfb-run -a mono stubs/OutlookHost/Runner/bin/Debug/net48/OutlookRunner.exe 007_ZenmeTro/src/bin/Debug/net48/ZenmeTro.dll "$user"
