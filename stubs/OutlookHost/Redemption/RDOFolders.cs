@@ -23,7 +23,11 @@ namespace Redemption
         {
             var folder = new RDOFolder(_parent.Store, _parent, Name, Type as string ?? "IPM.Note");
             List.Add(folder);
+            FolderAdded?.Invoke(folder);
             return folder;
         }
+
+        /// <summary>A subfolder was created (for the stand-in Outlook runner, which watches it too).</summary>
+        public event System.Action<RDOFolder> FolderAdded;
     }
 }

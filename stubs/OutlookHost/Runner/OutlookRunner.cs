@@ -626,11 +626,15 @@ namespace OutlookHost.Runner
                 + (properties.Length > 0 ? $" [{properties}]" : "");
         }
 
-        /// <summary>Prints every message that comes into or leaves the store's folders (one that leaves as sent, with its recipients).</summary>
+        /// <summary>
+        /// Prints every message that comes into or leaves the store's folders, also those made later (one that leaves as
+        /// sent, with its recipients, also when it is deleted after submit).
+        /// </summary>
         private void Watch(RDOFolder folder)
         {
             folder.MessageAdded += mail => _out.WriteLine($"+ {folder.Name}: {Describe(mail)}");
             folder.MessageRemoved += mail => _out.WriteLine($"- {folder.Name}: " + (mail.Submitted ? "sent " + Describe(mail) : $"\"{mail.Subject}\""));
+            folder.Folders.FolderAdded += Watch;
             for (var i = 1; i <= folder.Folders.Count; i++)
             {
                 Watch(folder.Folders[i]);
