@@ -244,7 +244,9 @@ namespace ServiceStandIn
         /// <summary>
         /// Checks an email before it is sent (json_comp: the email as the add-in parsed it, gzipped).
         /// One response per finding, each under a new log id that user_response answers: each rule
-        /// the add-in found met and whose recipients trigger the recipients meet (with the rule's "message" in rules.json), the recipients outside the internal domains and the allow-lists
+        /// the add-in found met and whose recipients trigger the recipients meet (with the rule's "message" in rules.json, an
+        /// empty one tracking the mail silently, and its "compliance_alert_data", the alerts the add-in sends: forward_to,
+        /// forward_subject, email_on_no, only_email_on_request, initial_message_forward, final_message_forward), the recipients outside the internal domains and the allow-lists
         /// (which the user may add to them), attachments of a blocked type.
         /// </summary>
         private JObject CheckEmail(string username, JObject request)
@@ -256,7 +258,11 @@ namespace ServiceStandIn
             {
                 var rule = rules.FirstOrDefault(r => (int)r["rule_id"] == id);
                 if (rule != null && RecipientsMet(rule, email))
-                    responses.Add(CheckResponse("rule_builder", "rule_builder", (string)rule["message"] ?? $"This email meets rule {id} of your organisation."));
+                {
+                    var response = CheckResponse("rule_builder", "rule_builder", (string)rule["message"] ?? $"This email meets rule {id} of your organisation.");
+                    response["compliance_alert_data"] = rule["compliance_alert_data"] ?? new JArray();
+                    responses.Add(response);
+                }
             }
             var external = Filters.External(Store, username, (email["recipients"] ?? new JArray()).Select(r => (string)r["address"]));
             if (external.Count > 0)

@@ -16,9 +16,9 @@ Public Class BackgroundJobTests
         Const user As String = "keeper@example.com"
         StandIn.UseStandIn()
         Dim db = Path.Combine(StartTests.AppDataOf(user), Consts.ApplicationDataAddinFolderName, "DB")
-        WithSettings(Sub(s) s("sqlite_setting") = "Local",
-                     Sub() StartTests.RunOutlook(user, Function(log) log.Contains("Settings updated from the service"), Nothing,
-                                                 "receive eve@example.org | Invoice | pay now", "wait 15", "quit"))
+        StandIn.WithTenantFile("settings.json", Sub(s) s("user_settings")("sqlite_setting") = "Local",
+                               Function() StartTests.RunOutlook(user, Function(log) log.Contains("Settings updated from the service"), Nothing,
+                                                                "receive eve@example.org | Invoice | pay now", "wait 15", "quit"))
 
         Using store As New SQLite.SQLiteConnection(Directory.GetFiles(db, "*.dat").Single())
             Assert.Contains("""status"":", store.ExecuteScalar(Of String)("select ts_status from email where ts_status <> '' limit 1"))
@@ -42,8 +42,8 @@ Public Class BackgroundJobTests
         StandIn.UseStandIn()
         Dim statistics = Path.Combine(StartTests.AppDataOf(user), Consts.ApplicationDataAddinFolderName, "Logs")
         Dim rounds = Function() If(Directory.Exists(statistics), Directory.GetFiles(statistics, "statistics_*.log").Sum(Function(f) File.ReadAllText(f).Split({"- dynamic -"}, StringSplitOptions.None).Length - 1), 0)
-        WithSettings(Sub(s) s("stats_log_interval") = 500,
-                     Sub() StartTests.RunOutlook(user, Function(log) rounds() >= 3, Nothing, "quit"))
+        StandIn.WithTenantFile("settings.json", Sub(s) s("user_settings")("stats_log_interval") = 500,
+                               Function() StartTests.RunOutlook(user, Function(log) rounds() >= 3, Nothing, "quit"))
 
         Assert.InRange(rounds(), 3, Integer.MaxValue)
     End Sub
@@ -67,25 +67,6 @@ Public Class BackgroundJobTests
         Module1.createLogEntry(LogEntryType.DB, "stored")
 
         Assert.Equal({"Error|notified", "Info|told", "Debug|stored"}, target.Logs)
-    End Sub
-
-    ''' <summary>
-    ''' Runs the action with the tenant's user settings changed, then puts them back.
-    ''' </summary>
-    Private Shared Sub WithSettings(change As Action(Of JObject), action As Action)
-        Dim path = IO.Path.Combine(StandIn.DataFolder, "settings.json")
-        StandIn.UseStandIn()
-        ' The service writes its settings file at its first call.
-        If Not File.Exists(path) Then Call New ZenmeTroAPI.af().getSettings()
-        Dim original = File.ReadAllText(path)
-        Dim settings = JObject.Parse(original)
-        change(CType(settings("user_settings"), JObject))
-        File.WriteAllText(path, settings.ToString())
-        Try
-            action()
-        Finally
-            File.WriteAllText(path, original)
-        End Try
     End Sub
 
 End Class

@@ -2,6 +2,7 @@ Imports System.Diagnostics
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
+Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' Starts stubs/ServiceStandIn (the service the add-in calls) once for the test run, on a free
@@ -32,6 +33,28 @@ Public Module StandIn
         Module1.UserName = User
         Assert.NotNull(AddinModule.ZenbetraWebClient)
     End Sub
+
+    ''' <summary>
+    ''' Runs the test with the stand-in's tenant file (settings.json or rules.json) as edit leaves it, and puts
+    ''' the file back afterwards.
+    ''' </summary>
+    Public Function WithTenantFile(Of T)(name As String, edit As Action(Of JToken), test As Func(Of T)) As T
+        ' The stand-in writes its tenant files at its first call.
+        Using client As New WebClient With {.Proxy = Nothing}
+            client.Headers("X-Api-Token") = Token
+            client.UploadString(Url & "telemetry/v1/addin_log", "{}")
+        End Using
+        Dim file = Path.Combine(DataFolder, name)
+        Dim original = IO.File.ReadAllText(file)
+        Dim content = JToken.Parse(original)
+        edit(content)
+        IO.File.WriteAllText(file, content.ToString())
+        Try
+            Return test()
+        Finally
+            IO.File.WriteAllText(file, original)
+        End Try
+    End Function
 
     Private Function Start() As String
         Environment.SetEnvironmentVariable("no_proxy", "127.0.0.1,localhost")

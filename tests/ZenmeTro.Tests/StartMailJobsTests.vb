@@ -1,4 +1,3 @@
-Imports System.Net
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Newtonsoft.Json
@@ -16,7 +15,7 @@ Partial Public Class StartTests
     Public Sub TheFirstSendOfASessionThatMeetsARuleIsHeld()
         Const user As String = "ruled@example.com"
         Const warning As String = "Before a rule warning message box is desplayed."
-        Dim run = WithTenantFile("rules.json",
+        Dim run = StandIn.WithTenantFile("rules.json",
             Sub(rules) CType(rules, JArray).Add(JObject.Parse("{""rule_id"": 901, ""modified"": ""2024-01-01T00:00:00"", ""users"": [""" & user & """], " &
                 """message"": ""Confidential mail needs a label."", ""triggers"": {""keywords"": {""activated"": true, ""keywords_type"": ""Any Keywords"", " &
                 """keywords"": [""confidential""], ""search_subject"": true}}}")),
@@ -50,7 +49,7 @@ Partial Public Class StartTests
     <Fact>
     Public Sub ASentMailIsForwardedOrDeletedAsTheTenantsComplianceAndProhibitionSettingsSay()
         ' The add-in acts on every status it polls when it keeps statuses in its local store.
-        Dim run = WithTenantFile("settings.json",
+        Dim run = StandIn.WithTenantFile("settings.json",
             Sub(settings)
                 settings("user_settings")("sqlite_setting") = "Roaming"
                 settings("email_actions")("send_compliance_alert")("keywords") = New JArray("ledger")
@@ -65,33 +64,25 @@ Partial Public Class StartTests
         Assert.DoesNotContain("Compliance alert: Embargoed figures", run.Output)
     End Sub
 
+    <Fact>
+    Public Sub AComplianceAlertOfARuleThatFiresIsSentToItsForwardTo()
+        ' The alerts the check saves are sent by the compliance alert daemon, which runs with the background check.
+        Const user As String = "tracked@example.com"
+        Dim run = StandIn.WithTenantFile("settings.json", Sub(settings) settings("user_settings")("addin_check_method") = CInt(CheckEmailStrategy.RDO_Offline_OOM_Live),
+            Function() StandIn.WithTenantFile("rules.json",
+                Sub(rules) CType(rules, JArray).Add(JObject.Parse("{""rule_id"": 902, ""modified"": ""2024-01-01T00:00:00"", ""users"": [""" & user & """], ""message"": """", " &
+                    """triggers"": {""keywords"": {""activated"": true, ""keywords_type"": ""Any Keywords"", ""keywords"": [""ledger""], ""search_subject"": true}}, " &
+                    """compliance_alert_data"": [{""forward_to"": [""compliance@example.com""], ""forward_subject"": ""Ledger mailed""}]}")),
+                Function() RunOutlook(user, AddressOf RulesSynced, "Sending Alert Email", "send colleague@example.com | Ledger totals | Q3.")))
+
+        Assert.Contains("- Zenbetra Compliance Alerts: sent ""Ledger mailed"" from " & user & " to compliance@example.com, 1 attachment(s)", run.Output)
+    End Sub
+
     ''' <summary>
     ''' The add-in's API client logged an answered call of the rule sync.
     ''' </summary>
     Private Shared Function RulesSynced(log As String) As Boolean
         Return Regex.Matches(log, "CallId: (\S+), Path: /api_external/sync_down_rules").Cast(Of Match)().Any(Function(m) log.Contains("StatusCode: OK, CallId: " & m.Groups(1).Value))
-    End Function
-
-    ''' <summary>
-    ''' Runs the test with the stand-in's tenant file (settings.json or rules.json) as edit leaves it, and puts
-    ''' the file back afterwards.
-    ''' </summary>
-    Private Shared Function WithTenantFile(name As String, edit As Action(Of JToken), test As Func(Of (Output As String, Log As String))) As (Output As String, Log As String)
-        ' The stand-in writes its tenant files at its first call.
-        Using client As New WebClient With {.Proxy = Nothing}
-            client.Headers("X-Api-Token") = StandIn.Token
-            client.UploadString(StandIn.Url & "telemetry/v1/addin_log", "{}")
-        End Using
-        Dim file = Path.Combine(StandIn.DataFolder, name)
-        Dim original = IO.File.ReadAllText(file)
-        Dim content = JToken.Parse(original)
-        edit(content)
-        IO.File.WriteAllText(file, content.ToString())
-        Try
-            Return test()
-        Finally
-            IO.File.WriteAllText(file, original)
-        End Try
     End Function
 
     Friend Shared Function StoredEmails() As IEnumerable(Of JToken)
