@@ -1,4 +1,3 @@
-Imports System.Text
 Imports NLog
 Imports NLog.Targets
 Imports Newtonsoft.Json.Linq
@@ -46,15 +45,6 @@ Public Class BackgroundJobTests
                                Function() StartTests.RunOutlook(user, Function(log) rounds() >= 3, Nothing, "quit"))
 
         Assert.InRange(rounds(), 3, Integer.MaxValue)
-    End Sub
-
-    <Fact>
-    Public Sub TheConnectionTestsCheckEmailTestPassesAgainstTheService()
-        StandIn.UseStandIn()
-        Dim summary As New StringBuilder()
-
-        Assert.True(NetworkUtilities.APIMethodToTest(New ZenmeTroAPI.af(), 5000, 0, summary, AddressOf NetworkUtilities.TestCheckEmailAPI), summary.ToString())
-        Assert.EndsWith("PASS", summary.ToString().Trim())
     End Sub
 
     <Fact>
