@@ -154,7 +154,7 @@ namespace Mivoza.Pdf.FlowDocument
             return InnerMargins.Top + InnerMargins.Bottom + HalfWidth(CleanDevice()) + HalfWidth(AllocateMenuItem());
         }
 
-        private static double HalfWidth(PdfPen pen)
+        protected static double HalfWidth(PdfPen pen)
         {
             return pen != null ? pen.Width / 2 : 0;
         }

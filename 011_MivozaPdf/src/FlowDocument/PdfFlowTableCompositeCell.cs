@@ -73,9 +73,7 @@ namespace Mivoza.Pdf.FlowDocument
 
         private double ContentWidth(double cellWidth)
         {
-            PdfPen left = JoinSymbol();
-            PdfPen right = ProcessStub();
-            return cellWidth - InnerMargins.Left - InnerMargins.Right - (left != null ? left.Width / 2 : 0) - (right != null ? right.Width / 2 : 0);
+            return cellWidth - InnerMargins.Left - InnerMargins.Right - HalfWidth(JoinSymbol()) - HalfWidth(ProcessStub());
         }
 
         internal override double ReduceStore(double cellWidth)
@@ -84,9 +82,10 @@ namespace Mivoza.Pdf.FlowDocument
             {
                 widthForCellHeight = cellWidth;
                 cellHeight = base.ReduceStore(cellWidth);
+                double contentWidth = ContentWidth(cellWidth);
                 for (int i = 0; i < m_content.Count; i++)
                 {
-                    cellHeight += m_content[i].GetContentHeight(ContentWidth(cellWidth));
+                    cellHeight += m_content[i].GetContentHeight(contentWidth);
                 }
             }
 
@@ -115,8 +114,8 @@ namespace Mivoza.Pdf.FlowDocument
             PdfPen left = JoinSymbol();
             UpdateTreeNode(graphics, top, ProcessStub(), AllocateMenuItem(), left, x, y, width, height);
 
-            double contentLeft = x + InnerMargins.Left + (left != null ? left.Width / 2 : 0);
-            double contentTop = y + InnerMargins.Top + (top != null ? top.Width / 2 : 0);
+            double contentLeft = x + InnerMargins.Left + HalfWidth(left);
+            double contentTop = y + InnerMargins.Top + HalfWidth(top);
             double contentWidth = ContentWidth(width);
             PdfVisualRectangle[] bounds = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 

@@ -86,31 +86,6 @@ namespace Mivoza.Pdf.Graphics
 			firstName['*'] = new DomainProvider('*', 43, new byte[] { 1, 2, 1, 1, 2, 1, 2, 1, 1 });
 		}
 
-		internal override double FindAddin(char symbol)
-		{
-			return firstName[symbol].GetWidth(wideToNarrowRatio);
-		}
-
-		/// <summary>
-		/// Draws the symbol's bars (even elements), wide ones wideToNarrowRatio narrow widths wide,
-		/// and returns the symbol's width.
-		/// </summary>
-		internal override double RebuildTreeNode(char symbol, double left, double top, double height, double multiply)
-		{
-			byte[] pattern = firstName[symbol].Pattern;
-			double x = left;
-			for (int i = 0; i < pattern.Length; i++)
-			{
-				double width = (pattern[i] > 1 ? wideToNarrowRatio : 1) * multiply;
-				if (i % 2 == 0 && width - barWidthReduction > 0)
-					logID.BuildNode(this.left + x + barWidthReduction / 2, top, width - barWidthReduction, height, barColor);
-
-				x += width;
-			}
-
-			return x - left;
-		}
-
 		/// <summary>
 		/// Returns array of check sum symbols.
 		/// </summary>

@@ -18,8 +18,6 @@ namespace Mivoza.Pdf.Graphics
 
         private PdfStandardFontFace _fontFace;
 
-        private static readonly PdfEncoding _winAnsiEncoding = PdfEncoding.Create("/WinAnsiEncoding");
-
 		#endregion
 		
 		#region Internal Constructors
@@ -621,7 +619,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? _winAnsiEncoding : PcitureResolver.ToggleImage;
+				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? FontEncodings.Default : PcitureResolver.ToggleImage;
 			}
 		}
 

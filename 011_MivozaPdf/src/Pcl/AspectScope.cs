@@ -18,7 +18,6 @@ namespace Mivoza.Pdf.Pcl
         private readonly int rows;
         private readonly bool blackIs1;
         private readonly bool encodedByteAlign;
-        private MemoryStream tiffData;
 
         static AspectScope()
         {
@@ -69,22 +68,9 @@ namespace Mivoza.Pdf.Pcl
 
             // Without /Rows every row is read until the data ends; a row can't take less than one bit.
             int height = this.rows > 0 ? this.rows : (8 * data.Length) + 1;
-            if (this.tiffData == null)
+            MemoryStream tiffData = new MemoryStream();
+            using (Tiff tiff = OpenBilevelWriter(tiffData, this.columns, height, compression))
             {
-                this.tiffData = new MemoryStream();
-            }
-
-            this.tiffData.SetLength(0);
-            TiffStream tiffStream = new KeptTiffStream();
-            using (Tiff tiff = Tiff.ClientOpen("ccitt", "w", this.tiffData, tiffStream))
-            {
-                tiff.SetField(TiffTag.IMAGEWIDTH, this.columns);
-                tiff.SetField(TiffTag.IMAGELENGTH, height);
-                tiff.SetField(TiffTag.BITSPERSAMPLE, 1);
-                tiff.SetField(TiffTag.SAMPLESPERPIXEL, 1);
-                tiff.SetField(TiffTag.ROWSPERSTRIP, height);
-                tiff.SetField(TiffTag.COMPRESSION, compression);
-                tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
                 if (compression == Compression.CCITTFAX3)
                 {
                     tiff.SetField(TiffTag.GROUP3OPTIONS, (this.k > 0 ? Group3Opt.ENCODING2D : 0) | (this.encodedByteAlign ? Group3Opt.FILLBITS : 0));
@@ -94,9 +80,9 @@ namespace Mivoza.Pdf.Pcl
                 tiff.WriteDirectory();
             }
 
-            this.tiffData.Position = 0;
+            tiffData.Position = 0;
             byte[] row = new byte[(this.columns + 7) / 8];
-            using (Tiff tiff = Tiff.ClientOpen("ccitt", "r", this.tiffData, tiffStream))
+            using (Tiff tiff = Tiff.ClientOpen("ccitt", "r", tiffData, new KeptTiffStream()))
             {
                 for (int y = 0; y < height; y++)
                 {
@@ -127,11 +113,27 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Lets go of the memory that the decoder reuses from one strip of a TIFF image to the next.
+        /// Called between the strips of a TIFF image; the decoder keeps no memory from one strip to the next.
         /// </summary>
         internal void ClearResource()
         {
-            this.tiffData = null;
+        }
+
+        /// <summary>
+        /// Opens an in-memory TIFF of one bilevel strip (white is zero) for writing; the stream stays open when the
+        /// TIFF is closed.
+        /// </summary>
+        internal static Tiff OpenBilevelWriter(MemoryStream data, int width, int height, Compression compression)
+        {
+            Tiff tiff = Tiff.ClientOpen("ccitt", "w", data, new KeptTiffStream());
+            tiff.SetField(TiffTag.IMAGEWIDTH, width);
+            tiff.SetField(TiffTag.IMAGELENGTH, height);
+            tiff.SetField(TiffTag.BITSPERSAMPLE, 1);
+            tiff.SetField(TiffTag.SAMPLESPERPIXEL, 1);
+            tiff.SetField(TiffTag.ROWSPERSTRIP, height);
+            tiff.SetField(TiffTag.COMPRESSION, compression);
+            tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
+            return tiff;
         }
 
         private static bool StartsWithEndOfLine(byte[] data)
@@ -154,7 +156,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Keeps the memory stream open when LibTiff closes the TIFF.
         /// </summary>
-        private class KeptTiffStream : TiffStream
+        internal class KeptTiffStream : TiffStream
         {
             public override void Close(object clientData)
             {

@@ -85,13 +85,7 @@ namespace Mivoza.Pdf.Pcl
                 if (childKeywords == 2)
                 {
                     strip = (byte[])strip.Clone();
-                    for (int j = 0; j < strip.Length; j++)
-                    {
-                        int b = strip[j];
-                        int reversed = 0;
-                        for (int bit = 0; bit < 8; bit++) { reversed = (reversed << 1) | ((b >> bit) & 1); }
-                        strip[j] = (byte)reversed;
-                    }
+                    BitMiracle.LibTiff.Classic.Tiff.ReverseBits(strip, strip.Length);
                 }
 
                 Mivoza.Pdf.Core.Cos.PdfCosDictionary decodeParams = new Mivoza.Pdf.Core.Cos.PdfCosDictionary();

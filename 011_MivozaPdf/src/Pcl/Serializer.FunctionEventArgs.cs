@@ -538,16 +538,16 @@ namespace Mivoza.Pdf.Pcl
 				case MenuItemType.activeValues:
 					if (!this.lazyEncoding)
 					{
+						PdfCosDictionary predictorParms = new PdfCosDictionary();
+						predictorParms[PdfNames.Colors] = new PdfCosNumber(this.bitsPerSample.Length);
+						predictorParms[PdfNames.BitsPerComponent] = new PdfCosNumber(this.bitsPerSample[0]);
+						predictorParms[PdfNames.Columns] = image[PdfNames.Width];
+						predictorParms[PdfNames.Predictor] = new PdfCosNumber(2);
 						for (int i = 0; i < this.stripBuffers.Count; i++)
 						{
 							PdfBlockStream stripData = TemplateOptions.ExitDrive(new MemoryStream(this.stripBuffers[i]));
 							if (predictor == 2)
 							{
-								PdfCosDictionary predictorParms = new PdfCosDictionary();
-								predictorParms[PdfNames.Colors] = new PdfCosNumber(this.bitsPerSample.Length);
-								predictorParms[PdfNames.BitsPerComponent] = new PdfCosNumber(this.bitsPerSample[0]);
-								predictorParms[PdfNames.Columns] = image[PdfNames.Width];
-								predictorParms[PdfNames.Predictor] = new PdfCosNumber(2);
 								PdfBlockStream predictorStripData = new PdfBlockStream();
 								TemplateOptions.ListAspect(stripData, predictorParms, predictorStripData);
 								stripData = predictorStripData;

@@ -579,7 +579,7 @@ namespace Mivoza.Pdf.Pcl
                     bool previous = false;
                     for (int b = 0; b < size; b++)
                     {
-                        bool module = pass == 0 ? dark[a, b] : dark[b, a];
+                        bool module = Module(pass, a, b);
                         if (b > 0 && module == previous)
                         {
                             run++;

@@ -211,11 +211,10 @@ namespace Mivoza.Pdf.Pcl
             {
                 // A font that is not subset is a simple TrueType font: one byte a character, codes
                 // of WinAnsiEncoding from 32 to 255 (PdfAnsiTrueTypeFont).
-                Encoding winAnsi = Encoding.GetEncoding(1252);
                 double[] widths = new double[224];
                 for (int code = 32; code < 256; code++)
                 {
-                    int glyph = this.GetGlyphID(winAnsi.GetChars(new byte[] { (byte)code })[0]);
+                    int glyph = this.GetGlyphID(FontEncodings.Default.CleanWindow(code)[0]);
                     widths[code - 32] = glyph >= 0 ? this.GetGlyphWidth(glyph) : 0;
                 }
 

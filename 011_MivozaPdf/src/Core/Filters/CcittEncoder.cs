@@ -1,6 +1,7 @@
 using System.IO;
 using BitMiracle.LibTiff.Classic;
 using Mivoza.Pdf.Core.Exceptions;
+using Mivoza.Pdf.Pcl;
 
 namespace Mivoza.Pdf.Core.Filters
 {
@@ -36,16 +37,8 @@ namespace Mivoza.Pdf.Core.Filters
             }
 
             MemoryStream tiffData = new MemoryStream();
-            TiffStream tiffStream = new KeptTiffStream();
-            using (Tiff tiff = Tiff.ClientOpen("g4", "w", tiffData, tiffStream))
+            using (Tiff tiff = AspectScope.OpenBilevelWriter(tiffData, this.width, this.height, Compression.CCITTFAX4))
             {
-                tiff.SetField(TiffTag.IMAGEWIDTH, this.width);
-                tiff.SetField(TiffTag.IMAGELENGTH, this.height);
-                tiff.SetField(TiffTag.BITSPERSAMPLE, 1);
-                tiff.SetField(TiffTag.SAMPLESPERPIXEL, 1);
-                tiff.SetField(TiffTag.ROWSPERSTRIP, this.height);
-                tiff.SetField(TiffTag.COMPRESSION, Compression.CCITTFAX4);
-                tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
                 if (tiff.WriteEncodedStrip(0, samples, samples.Length) < 0 || !tiff.WriteDirectory())
                 {
                     throw new PdfInvalidDataException("The bilevel image could not be encoded with CCITT Group 4.");
@@ -54,7 +47,7 @@ namespace Mivoza.Pdf.Core.Filters
 
             tiffData.Position = 0;
             PdfBlockStream output = new PdfBlockStream();
-            using (Tiff tiff = Tiff.ClientOpen("g4", "r", tiffData, tiffStream))
+            using (Tiff tiff = Tiff.ClientOpen("g4", "r", tiffData, new AspectScope.KeptTiffStream()))
             {
                 byte[] coded = new byte[(int)tiff.RawStripSize(0)];
                 tiff.ReadRawStrip(0, coded, 0, coded.Length);
@@ -63,16 +56,6 @@ namespace Mivoza.Pdf.Core.Filters
 
             output.Position = 0;
             return output;
-        }
-
-        /// <summary>
-        /// Keeps the memory stream open when LibTiff closes the TIFF.
-        /// </summary>
-        private class KeptTiffStream : TiffStream
-        {
-            public override void Close(object clientData)
-            {
-            }
         }
     }
 }

@@ -29,14 +29,7 @@ namespace Mivoza.Pdf.Core.Security
         /// </summary>
         internal void DisableDrive(bool userPasswordMatched, byte[] u, byte[] ue, byte[] o, byte[] oe, byte[] perms)
         {
-            string password = (userPasswordMatched ? this.UserPassword : this.OwnerPassword) ?? "";
-            byte[] passwordBytes = Encoding.UTF8.GetBytes(AssemblyOptions.ShowTemplate(password));
-            if (passwordBytes.Length > 127)
-            {
-                Array.Resize(ref passwordBytes, 127);
-            }
-
-            byte[] entry = userPasswordMatched ? u : o;
+            byte[] passwordBytes = PasswordBytes(userPasswordMatched ? this.UserPassword : this.OwnerPassword);
             byte[] userKey = null;
             if (!userPasswordMatched)
             {
@@ -44,15 +37,7 @@ namespace Mivoza.Pdf.Core.Security
                 Array.Copy(u, 0, userKey, 0, 48);
             }
 
-            byte[] input = new byte[passwordBytes.Length + 8 + (userKey != null ? 48 : 0)];
-            Array.Copy(passwordBytes, 0, input, 0, passwordBytes.Length);
-            Array.Copy(entry, 40, input, passwordBytes.Length, 8);
-            if (userKey != null)
-            {
-                Array.Copy(userKey, 0, input, passwordBytes.Length + 8, 48);
-            }
-
-            byte[] key = new XmlFileSettings().DisposeLine(input);
+            byte[] key = PasswordSha256(passwordBytes, userPasswordMatched ? u : o, 40, userKey);
             if (this.UseEnhancedPasswordValidation)
             {
                 key = this.ComputeStrongHash(passwordBytes, key, userKey);
@@ -124,12 +109,7 @@ namespace Mivoza.Pdf.Core.Security
         /// </summary>
         private byte[] ComputePasswordEntry(string password, byte[] salts, int saltOffset, byte[] u, out byte[] encryptedFileKey)
         {
-            byte[] passwordBytes = Encoding.UTF8.GetBytes(AssemblyOptions.ShowTemplate(password ?? ""));
-            if (passwordBytes.Length > 127)
-            {
-                Array.Resize(ref passwordBytes, 127);
-            }
-
+            byte[] passwordBytes = PasswordBytes(password);
             byte[] entry = new byte[48];
             Array.Copy(this.ComputePasswordHash(passwordBytes, salts, saltOffset, u), 0, entry, 0, 32);
             Array.Copy(salts, saltOffset, entry, 32, 16);
@@ -151,6 +131,28 @@ namespace Mivoza.Pdf.Core.Security
         /// </summary>
         private byte[] ComputePasswordHash(byte[] passwordBytes, byte[] salts, int saltOffset, byte[] u)
         {
+            return this.ComputeStrongHash(passwordBytes, PasswordSha256(passwordBytes, salts, saltOffset, u), u);
+        }
+
+        /// <summary>
+        /// The password as revision 6 takes it: prepared (AssemblyOptions.ShowTemplate), in UTF-8, at most 127 bytes.
+        /// </summary>
+        private static byte[] PasswordBytes(string password)
+        {
+            byte[] passwordBytes = Encoding.UTF8.GetBytes(AssemblyOptions.ShowTemplate(password ?? ""));
+            if (passwordBytes.Length > 127)
+            {
+                Array.Resize(ref passwordBytes, 127);
+            }
+
+            return passwordBytes;
+        }
+
+        /// <summary>
+        /// The SHA-256 hash of the password, the 8 byte salt at saltOffset and, when given, the 48 byte /U entry.
+        /// </summary>
+        private static byte[] PasswordSha256(byte[] passwordBytes, byte[] salts, int saltOffset, byte[] u)
+        {
             byte[] input = new byte[passwordBytes.Length + 8 + (u != null ? 48 : 0)];
             Array.Copy(passwordBytes, 0, input, 0, passwordBytes.Length);
             Array.Copy(salts, saltOffset, input, passwordBytes.Length, 8);
@@ -159,7 +161,7 @@ namespace Mivoza.Pdf.Core.Security
                 Array.Copy(u, 0, input, passwordBytes.Length + 8, 48);
             }
 
-            return this.ComputeStrongHash(passwordBytes, new XmlFileSettings().DisposeLine(input), u);
+            return new XmlFileSettings().DisposeLine(input);
         }
 
         /// <summary>
