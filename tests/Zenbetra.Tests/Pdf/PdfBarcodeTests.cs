@@ -122,9 +122,7 @@ namespace Zenbetra.Tests.Pdf
             string png = Path.GetTempFileName();
             try
             {
-                var pdf = new MemoryStream();
-                document.Save(pdf);
-                File.WriteAllBytes(png, TestPdf.Ghostscript(pdf.ToArray(), "pnggray", 300));
+                File.WriteAllBytes(png, TestPdf.Ghostscript(TestPdf.Saved(document), "pnggray", 300));
                 string output = Run(reader, reader == "zbarimg" ? $"-q \"{png}\"" : $"-n -N 1 \"{png}\"");
                 return output.Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries).OrderBy(s => s).ToArray();
             }

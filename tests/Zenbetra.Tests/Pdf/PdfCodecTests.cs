@@ -86,11 +86,10 @@ namespace Zenbetra.Tests.Pdf
             page.Width = 16;
             page.Height = 8;
             page.Graphics.DrawImage(new PdfTiffImage(new MemoryStream(tiff.ToArray())), 0, 0, 16, 8);
-            var pdf = new MemoryStream();
-            document.Save(pdf);
+            byte[] pdf = TestPdf.Saved(document);
 
             bool[] black = Enumerable.Range(0, 16 * 8).Select(i => (i % 16 / 2 + i / 16 / 2) % 2 == 0).ToArray();
-            using (var rendered = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf.ToArray(), "pnggray"))))
+            using (var rendered = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "pnggray"))))
                 Assert.Equal(black, Enumerable.Range(0, 16 * 8).Select(i => IsBlack(rendered.GetPixel(i % 16, i / 16))));
         }
 

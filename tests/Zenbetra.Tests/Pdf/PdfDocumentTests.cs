@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using Mivoza.Pdf;
-using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
 using Xunit;
@@ -17,21 +16,13 @@ namespace Zenbetra.Tests.Pdf
     {
         private static readonly Dictionary<string, string> Info = new Dictionary<string, string> { { "Title", "Quarterly report" }, { "Author", "Ann" } };
 
-        private static List<string> PageTexts(PdfFixedDocument document)
-        {
-            var texts = new List<string>();
-            foreach (PdfPage page in document.Pages)
-                texts.Add(string.Concat(new PdfContentExtractor(page).ExtractTextFragments().Select(f => f.Text)));
-            return texts;
-        }
-
         [Fact]
         public void PagesTextAndDocumentInformation()
         {
             var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Hello world", "Second page" }, Info, flate: true)));
 
             Assert.Equal(2, document.Pages.Count);
-            Assert.Equal(new[] { "Hello world", "Second page" }, PageTexts(document));
+            Assert.Equal(new[] { "Hello world", "Second page" }, TestPdf.PageTexts(document));
             PdfCosDictionary information = document.DocumentInformation.CosDictionary;
             Assert.Equal(new Dictionary<string, string> { { "/Title", "Quarterly report" }, { "/Author", "Ann" } },
                 information.Keys.ToDictionary(k => k, k => ((PdfCosString)information[k]).Value));
@@ -45,7 +36,7 @@ namespace Zenbetra.Tests.Pdf
         {
             var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Secret text" }, Info, flate: true, userPassword: "pw1", aes: aes)), "pw1");
 
-            Assert.Equal(new[] { "Secret text" }, PageTexts(document));
+            Assert.Equal(new[] { "Secret text" }, TestPdf.PageTexts(document));
             Assert.Equal("Quarterly report", ((PdfCosString)document.DocumentInformation.CosDictionary["/Title"]).Value);
         }
 

@@ -20,10 +20,9 @@ namespace Zenbetra.Tests.Pdf
     {
         private static PdfFixedDocument SaveAndOpen(PdfDocument document, out string ghostscriptText)
         {
-            var saved = new MemoryStream();
-            document.Save(saved);
-            ghostscriptText = System.Text.Encoding.UTF8.GetString(TestPdf.Ghostscript(saved.ToArray(), "txtwrite"));
-            return new PdfFixedDocument(new MemoryStream(saved.ToArray()));
+            byte[] saved = TestPdf.Saved(document);
+            ghostscriptText = TestPdf.GhostscriptText(saved);
+            return new PdfFixedDocument(new MemoryStream(saved));
         }
 
         private static string Text(PdfPage page)

@@ -23,22 +23,9 @@ namespace Zenbetra.Tests.Pdf
     {
         private static readonly PdfBrush Black = new PdfBrush(new PdfRgbColor(0, 0, 0));
 
-        private static byte[] Saved(PdfFixedDocument document)
-        {
-            var stream = new MemoryStream();
-            document.Save(stream);
-            return stream.ToArray();
-        }
-
-        private static string[] PageTexts(byte[] pdf)
-        {
-            var document = new PdfFixedDocument(new MemoryStream(pdf));
-            return document.Pages.Cast<PdfPage>().Select(p => string.Concat(new PdfContentExtractor(p).ExtractTextFragments().Select(f => f.Text))).ToArray();
-        }
-
         private static string[] GhostscriptLines(byte[] pdf)
         {
-            return System.Text.Encoding.UTF8.GetString(TestPdf.Ghostscript(pdf, "txtwrite")).Split('\n').Select(l => l.Trim()).Where(l => l.Length > 0).ToArray();
+            return TestPdf.GhostscriptText(pdf).Split('\n').Select(l => l.Trim()).Where(l => l.Length > 0).ToArray();
         }
 
         private static void AssertColor(Bitmap page, int x, int y, Color expected)
@@ -82,9 +69,9 @@ namespace Zenbetra.Tests.Pdf
             // The ANSI font writes WinAnsiEncoding, whose codes 0x80 to 0x9F hold € – “ ” • ™ ….
             document.Pages.Add().Graphics.DrawString("Ansi café: 1) € – “text” • ™ …", ansi, Black, 50, 100);
 
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
-            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) € – “text” • ™ …" }, PageTexts(pdf));
+            Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) € – “text” • ™ …" }, TestPdf.PageTexts(new PdfFixedDocument(new MemoryStream(pdf))));
             Assert.Equal(new[] { "Unicode Ωmega text", "Ansi café: 1) € – “text” • ™ …" }, GhostscriptLines(pdf));
             var fonts = new PdfFixedDocument(new MemoryStream(pdf)).Pages.Cast<PdfPage>()
                 .Select(p => ((PdfCosDictionary)p.CosDictionary["/Resources"])["/Font"] as PdfCosDictionary)
@@ -114,10 +101,10 @@ namespace Zenbetra.Tests.Pdf
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawString("AB", font, new PdfBrush(new PdfRgbColor(255, 0, 0)), 0, 100);
 
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
-            Assert.Equal(new[] { "AB" }, PageTexts(pdf));
-            using (var page = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m"))))
+            Assert.Equal(new[] { "AB" }, TestPdf.PageTexts(new PdfFixedDocument(new MemoryStream(pdf))));
+            using (var page = TestPdf.Rendered(pdf))
             {
                 // The baseline is 100 points under the top of the text: A covers 100-150 left, B 150-200 right.
                 AssertColor(page, 50, 125, Color.Red);
@@ -156,10 +143,10 @@ namespace Zenbetra.Tests.Pdf
                 graphics.DrawImage(images[i], 100 * i, 0, 80, 80);
             }
 
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
             Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
-            using (var page = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m"))))
+            using (var page = TestPdf.Rendered(pdf))
             {
                 // Left half red everywhere; the right half blue, or the green under it where the PNG's alpha or the mask hides it.
                 Color[] right = { Color.Blue, Color.Lime, Color.Blue, Color.Blue, Color.Lime };
@@ -225,10 +212,10 @@ namespace Zenbetra.Tests.Pdf
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawImage(image, 0, 0, 80, 80);
 
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
             Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
-            using (var page = new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m"))))
+            using (var page = TestPdf.Rendered(pdf))
             {
                 AssertColor(page, 20, 40, kind == "group 4" ? Color.White : Color.Red);
                 AssertColor(page, 60, 40, kind == "group 4" ? Color.Black : Color.Blue);
@@ -251,8 +238,8 @@ namespace Zenbetra.Tests.Pdf
             PdfPageGraphics graphics = document.Pages.Add().Graphics;
             for (int i = 0; i < lines.Count; i++)
                 graphics.DrawString(lines[i].Text, font, Black, 50, 100 + i * lines[i].Rectangle.Height);
-            byte[] pdf = Saved(document);
-            Assert.Equal(new[] { string.Concat(lines.Select(l => l.Text)) }, PageTexts(pdf));
+            byte[] pdf = TestPdf.Saved(document);
+            Assert.Equal(new[] { string.Concat(lines.Select(l => l.Text)) }, TestPdf.PageTexts(new PdfFixedDocument(new MemoryStream(pdf))));
             Assert.Equal(lines.Select(l => l.Text), GhostscriptLines(pdf));
         }
 
@@ -261,7 +248,7 @@ namespace Zenbetra.Tests.Pdf
         {
             var source = new PdfFixedDocument();
             source.Pages.Add().Graphics.DrawString("Hello world", new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 50, 100);
-            var page = new PdfFixedDocument(new MemoryStream(Saved(source))).Pages[0];
+            var page = new PdfFixedDocument(new MemoryStream(TestPdf.Saved(source))).Pages[0];
             PdfContentStreamOperatorCollection operators = new PdfContentExtractor(page).ExtractContentStreamOperators();
             var document = new PdfFixedDocument();
             var content = new PdfContentStream(document.Pages.Add().Graphics);
@@ -277,9 +264,9 @@ namespace Zenbetra.Tests.Pdf
                     content.AddOperator(op);
             }
             content.RestoreVisualCoordinateSystem();
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
-            Assert.Equal(new[] { "Hello world" }, PageTexts(pdf));
+            Assert.Equal(new[] { "Hello world" }, TestPdf.PageTexts(new PdfFixedDocument(new MemoryStream(pdf))));
             Assert.Equal(new[] { "Hello world" }, GhostscriptLines(pdf));
         }
     }

@@ -23,19 +23,11 @@ namespace Zenbetra.Tests.Pdf
     /// </summary>
     public class PdfPortfolioRedactionTests
     {
-        // A 2x1 RGB image: a green pixel, then a blue one.
-        private const string GreenBlueImage = "<< /Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace /DeviceRGB /BitsPerComponent 8 /Length 6 >>\nstream\n\x00\xff\x00\x00\x00\xff\nendstream";
-
-        private static byte[] Saved(PdfDocument document)
+        // A 2x1 image: a green pixel, then a blue one, in RGB (or CMYK with cmyk).
+        private static string GreenBlueImage(bool cmyk)
         {
-            var stream = new MemoryStream();
-            document.Save(stream);
-            return stream.ToArray();
-        }
-
-        private static Bitmap Rendered(byte[] pdf)
-        {
-            return new Bitmap(new MemoryStream(TestPdf.Ghostscript(pdf, "png16m")));
+            return TestPdf.Stream("/Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace " + (cmyk ? "/DeviceCMYK" : "/DeviceRGB") + " /BitsPerComponent 8",
+                cmyk ? new byte[] { 255, 0, 255, 0, 255, 255, 0, 0 } : new byte[] { 0, 255, 0, 0, 0, 255 });
         }
 
         private static void AssertPixel(Bitmap page, int x, int y, int r, int g, int b)
@@ -62,7 +54,7 @@ namespace Zenbetra.Tests.Pdf
                 item.Attributes["Page count"] = new PdfCosNumber(i);
                 portfolio.Items.Add(item);
             }
-            byte[] pdf = Saved(portfolio);
+            byte[] pdf = TestPdf.Saved(portfolio);
 
             var back = new PdfPortfolio(new MemoryStream(pdf));
             Assert.Equal("Reports", back.Folders.Single().Name);
@@ -79,19 +71,19 @@ namespace Zenbetra.Tests.Pdf
             var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 300 200",
                 "BT /F1 20 Tf 20 150 Td (Hello World) Tj ET q 100 0 0 100 150 20 cm /Im1 Do Q",
                 "<< /Font << /F1 5 0 R >> /XObject << /Im1 6 0 R >> >>",
-                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>", GreenBlueImage)));
+                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>", GreenBlueImage(false))));
             var redactor = new PdfContentRedactor(document.Pages[0]);
             redactor.BeginRedaction();
             redactor.RedactArea(new PdfVisualRectangle(80, 20, 120, 40));
             redactor.RedactArea(new PdfVisualRectangle(210, 90, 30, 60), null, PdfContentRedactType.Image);
             redactor.ApplyRedaction();
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
             var back = new PdfFixedDocument(new MemoryStream(pdf));
             Assert.Equal("Hello", new PdfContentExtractor(back.Pages[0]).ExtractText().Trim());
-            Assert.Equal("Hello", Encoding.UTF8.GetString(TestPdf.Ghostscript(pdf, "txtwrite")).Trim());
+            Assert.Equal("Hello", TestPdf.GhostscriptText(pdf).Trim());
             Assert.DoesNotContain("World", TestPdf.Latin1.GetString(Decoded(back)));
-            Bitmap page = Rendered(pdf);
+            Bitmap page = TestPdf.Rendered(pdf);
             AssertPixel(page, 175, 130, 0, 255, 0);
             AssertPixel(page, 225, 130, 0, 0, 0);
         }
@@ -109,10 +101,8 @@ namespace Zenbetra.Tests.Pdf
         // image: green and blue (in CMYK too with cmyk).
         private static byte[] ColourPage(bool cmyk)
         {
-            string image = cmyk ? "\xff\x00\xff\x00\xff\xff\x00\x00" : "\x00\xff\x00\x00\x00\xff";
             return TestPdf.OnePage("0 0 200 100", (cmyk ? "0 1 1 0 k" : "1 0 0 rg") + " 0 0 100 100 re f q 100 0 0 100 100 0 cm /Im1 Do Q",
-                "<< /XObject << /Im1 5 0 R >> >>",
-                "<< /Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace " + (cmyk ? "/DeviceCMYK" : "/DeviceRGB") + " /BitsPerComponent 8 /Length " + image.Length + " >>\nstream\n" + image + "\nendstream");
+                "<< /XObject << /Im1 5 0 R >> >>", GreenBlueImage(cmyk));
         }
 
         [Theory]
@@ -125,11 +115,11 @@ namespace Zenbetra.Tests.Pdf
             PdfPageTransform transform = target == "gray" ? new PdfConvertToGrayTransform()
                 : target == "cmyk" ? (PdfPageTransform)new PdfConvertToCmykTransform() : new PdfConvertToRgbTransform();
             new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
             var back = new PdfFixedDocument(new MemoryStream(pdf));
             Assert.Equal(imageColorSpace, new PdfContentExtractor(back.Pages[0]).ExtractImages(false).Cast<PdfVisualImage>().Single().ColorSpace.Type);
-            Bitmap page = Rendered(pdf);
+            Bitmap page = TestPdf.Rendered(pdf);
             AssertPixel(page, 50, 50, pixels[0], pixels[1], pixels[2]);
             AssertPixel(page, 125, 50, pixels[3], pixels[4], pixels[5]);
             AssertPixel(page, 175, 50, pixels[6], pixels[7], pixels[8]);
@@ -150,11 +140,11 @@ namespace Zenbetra.Tests.Pdf
             int oldWidth = 0;
             transform.ReplaceImage += (sender, e) => { oldWidth = e.OldImage.Width; e.NewImage = red; };
             new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
-            byte[] pdf = Saved(document);
+            byte[] pdf = TestPdf.Saved(document);
 
             Assert.Equal(2, oldWidth);
             Assert.Equal(1, new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractImages(false).Cast<PdfVisualImage>().Single().Width);
-            Bitmap page = Rendered(pdf);
+            Bitmap page = TestPdf.Rendered(pdf);
             AssertPixel(page, 125, 50, 255, 0, 0);
             AssertPixel(page, 175, 50, 255, 0, 0);
         }
@@ -174,7 +164,7 @@ namespace Zenbetra.Tests.Pdf
             string metadata = new PdfFixedDocument(new MemoryStream(stream.ToArray())).XmpMetadata.Metadata;
             Assert.Contains("<pdfaid:part>2</pdfaid:part>", metadata);
             Assert.Contains("<pdfaid:conformance>B</pdfaid:conformance>", metadata);
-            AssertPixel(Rendered(stream.ToArray()), 200, 150, 128, 128, 128);
+            AssertPixel(TestPdf.Rendered(stream.ToArray()), 200, 150, 128, 128, 128);
         }
 
         [Fact]

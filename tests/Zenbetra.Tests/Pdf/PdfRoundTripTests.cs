@@ -27,16 +27,9 @@ namespace Zenbetra.Tests.Pdf
     {
         private static readonly PdfBrush Black = new PdfBrush(new PdfRgbColor(0, 0, 0));
 
-        private static PdfFixedDocument Reopen(PdfFixedDocument document, PdfSecurityHandler handler = null, string password = null)
+        private static PdfFixedDocument Reopen(PdfFixedDocument document)
         {
-            var stream = new MemoryStream();
-            document.Save(stream, handler);
-            return new PdfFixedDocument(new MemoryStream(stream.ToArray()), password);
-        }
-
-        private static string PageText(PdfPage page)
-        {
-            return string.Concat(new PdfContentExtractor(page).ExtractTextFragments().Select(f => f.Text));
+            return new PdfFixedDocument(new MemoryStream(TestPdf.Saved(document)));
         }
 
         private static PdfFixedDocument Form(string name, bool agree, string city)
@@ -117,7 +110,7 @@ namespace Zenbetra.Tests.Pdf
             foreach (string password in new[] { "user", "owner" })
             {
                 var reopened = new PdfFixedDocument(new MemoryStream(stream.ToArray()), password);
-                Assert.Equal("Secret text", PageText(reopened.Pages[0]));
+                Assert.Equal("Secret text", TestPdf.PageText(reopened.Pages[0]));
                 Assert.Equal("Secret title", reopened.DocumentInformation.Title);
             }
 
@@ -153,7 +146,7 @@ namespace Zenbetra.Tests.Pdf
             page.Graphics.DrawString(latin, new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), Black, 72, 72);
             page.Graphics.DrawString(cjk, new PdfStandardFont(PdfStandardFontFace.HeiseiKakuGothicW5, 12), Black, 72, 144);
 
-            Assert.Equal(latin + cjk, PageText(Reopen(document).Pages[0]));
+            Assert.Equal(latin + cjk, TestPdf.PageText(Reopen(document).Pages[0]));
         }
 
         [Fact]
@@ -163,7 +156,7 @@ namespace Zenbetra.Tests.Pdf
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawFormXObject(new PdfSvgDrawing(new MemoryStream(Encoding.UTF8.GetBytes(svg))), 0, 0, 200, 100);
 
-            Assert.Equal("HelloSVG", PageText(Reopen(document).Pages[0]).Replace(" ", ""));
+            Assert.Equal("HelloSVG", TestPdf.PageText(Reopen(document).Pages[0]).Replace(" ", ""));
         }
 
         [Fact]
@@ -179,7 +172,7 @@ namespace Zenbetra.Tests.Pdf
 
             PdfOptionalContentGroup group = Assert.Single(page.OptionalContentGroups);
             Assert.Equal(new object[] { "Hidden layer", PdfOptionalContentGroupDefaultState.Off }, new object[] { group.Name, group.DefaultState });
-            Assert.Equal("Layer text", PageText(page));
+            Assert.Equal("Layer text", TestPdf.PageText(page));
         }
 
         [Fact]

@@ -1,11 +1,14 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Drawing;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
+using Mivoza.Pdf;
+using Mivoza.Pdf.Content;
 using Xunit;
 
 namespace Zenbetra.Tests.Pdf
@@ -285,5 +288,24 @@ namespace Zenbetra.Tests.Pdf
                 File.Delete(output);
             }
         }
+
+        internal static string GhostscriptText(byte[] pdf) => Encoding.UTF8.GetString(Ghostscript(pdf, "txtwrite"));
+
+        // Rendered by ghostscript at 72 dpi: one pixel a point, from the top left.
+        internal static Bitmap Rendered(byte[] pdf) => new Bitmap(new MemoryStream(Ghostscript(pdf, "png16m")));
+
+        internal static byte[] Saved(PdfDocument document)
+        {
+            var stream = new MemoryStream();
+            document.Save(stream);
+            return stream.ToArray();
+        }
+
+        internal static string PageText(PdfPage page)
+        {
+            return string.Concat(new PdfContentExtractor(page).ExtractTextFragments().Select(f => f.Text));
+        }
+
+        internal static string[] PageTexts(PdfFixedDocument document) => document.Pages.Cast<PdfPage>().Select(PageText).ToArray();
     }
 }
