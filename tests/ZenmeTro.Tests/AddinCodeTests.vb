@@ -17,9 +17,14 @@ Public Class AddinCodeTests
 
         Module1.createLogEntry(LogEntryType.Error, "upload failed", "42", Nothing, "|12ms", "track-1")
         Module1.createLogEntry(LogEntryType.Warning, "constraint", e:=New InvalidOperationException("x"))
+        ' Every kind of entry is written at the level it names.
+        Module1.createLogEntry(LogEntryType.ErrorNotify, "notified")
+        Module1.createLogEntry(LogEntryType.Information, "told")
+        Module1.createLogEntry(LogEntryType.DB, "stored")
 
         Assert.Equal("Error|[track-1] upload failed, value: 42, 12ms", target.Logs(0))
         Assert.StartsWith("Warn|constraint", target.Logs(1))
+        Assert.Equal({"Error|notified", "Info|told", "Debug|stored"}, target.Logs.Skip(2))
     End Sub
 
     <Fact>

@@ -12,24 +12,21 @@ Partial Public Class StartTests
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "zenmetro-attachments-" & Guid.NewGuid().ToString("N"))).FullName
         File.WriteAllText(Path.Combine(folder, "plans.txt"), "Project Falcon starts in May.")
         File.WriteAllText(Path.Combine(folder, "notes.txt"), "The team meets in May.")
-        Assert.NotNull(StandIn.Url)
-        Dim rules = Path.Combine(StandIn.DataFolder, "rules.json")
-        File.WriteAllText(rules, New JArray(New JObject From {{"rule_id", 31}, {"modified", Date.Now.AddDays(-1)}, {"message", "Falcon is named in an attachment."}, {"users", New JArray(user)},
-            {"triggers", New JObject From {{"keywords", New JObject From {{"activated", True}, {"keywords_type", "Any Keywords"}, {"keywords", New JArray("falcon")}, {"search_attachment_content", True}}}}}}).ToString())
-        Const warning As String = "Before a rule warning message box is desplayed."
         Try
-            Dim run = RunOutlook(user, Function(log) log.Contains("Path: /api_external/sync_down_rules"), warning,
-                "wait 2", "send someone@example.com | Notes | see attached | " & Path.Combine(folder, "notes.txt"),
-                "send someone@example.com | Plans | see attached | " & Path.Combine(folder, "plans.txt"))
+            Dim run = StandIn.WithTenantFile("rules.json",
+                Sub(rules) CType(rules, JArray).Add(New JObject From {{"rule_id", 31}, {"modified", Date.Now.AddDays(-1)}, {"message", "Falcon is named in an attachment."}, {"users", New JArray(user)},
+                    {"triggers", New JObject From {{"keywords", New JObject From {{"activated", True}, {"keywords_type", "Any Keywords"}, {"keywords", New JArray("falcon")}, {"search_attachment_content", True}}}}}}),
+                Function() RunOutlook(user, Function(log) log.Contains("Path: /api_external/sync_down_rules"), RuleWarning,
+                    "wait 2", "send someone@example.com | Notes | see attached | " & Path.Combine(folder, "notes.txt"),
+                    "send someone@example.com | Plans | see attached | " & Path.Combine(folder, "plans.txt")))
 
             Assert.Contains("+ Sent Items: ""Notes""", run.Output)
             ' The check's own scan of the attachments (ElveNix) gets their content.
             Assert.DoesNotContain("Exception on Foundation Email Scanning", run.Log)
             Assert.Contains("""message"":""Falcon is named in an attachment.""", run.Log)
-            Assert.Contains(warning, run.Log)
+            Assert.Contains(RuleWarning, run.Log)
             Assert.DoesNotContain("+ Sent Items: ""Plans""", run.Output)
         Finally
-            File.WriteAllText(rules, "[]")
             Directory.Delete(folder, True)
         End Try
     End Sub

@@ -1,8 +1,4 @@
-Imports NLog
-Imports NLog.Targets
-Imports Newtonsoft.Json.Linq
 Imports Redemption
-Imports Zenbetra.Common.Logging
 
 ''' <summary>
 ''' The add-in's background jobs, in Outlook's runs (stubs/OutlookHost/Runner) against the stand-in
@@ -30,8 +26,7 @@ Public Class BackgroundJobTests
         StartTests.RunOutlook("checked@example.com", Function(log) log.Contains("Settings updated from the service"), Nothing,
                               "send someone@example.com | Unchecked | one", "send someone@example.com | Checked | two", "wait 15", "quit")
 
-        Dim subjects = JObject.Parse(File.ReadAllText(Path.Combine(StandIn.DataFolder, "state.json")))("Emails").Children(Of JProperty)() _
-            .Where(Function(e) e.Value("Owner").ToString() = "checked@example.com").Select(Function(e) e.Value("Email")("subject").ToString()).ToList()
+        Dim subjects = StartTests.StoredEmails().Where(Function(e) e("Owner").ToString() = "checked@example.com").Select(Function(e) e("Email")("subject").ToString()).ToList()
         Assert.Equal({"Checked", "Unchecked"}, subjects.OrderBy(Function(s) s))
     End Sub
 
@@ -45,18 +40,6 @@ Public Class BackgroundJobTests
                                Function() StartTests.RunOutlook(user, Function(log) rounds() >= 3, Nothing, "quit"))
 
         Assert.InRange(rounds(), 3, Integer.MaxValue)
-    End Sub
-
-    <Fact>
-    Public Sub EveryKindOfEntryIsWrittenAtTheLevelItNames()
-        Dim target As New MemoryTarget() With {.Layout = "${level}|${message}"}
-        NLog.Config.SimpleConfigurator.ConfigureForTargetLogging(target, LogLevel.Trace)
-
-        Module1.createLogEntry(LogEntryType.ErrorNotify, "notified")
-        Module1.createLogEntry(LogEntryType.Information, "told")
-        Module1.createLogEntry(LogEntryType.DB, "stored")
-
-        Assert.Equal({"Error|notified", "Info|told", "Debug|stored"}, target.Logs)
     End Sub
 
 End Class

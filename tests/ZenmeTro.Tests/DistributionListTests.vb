@@ -53,15 +53,13 @@ memberOf: cn=Partners,dc=zen,dc=test
 ")
         Dim slapd = StartDirectory(folder)
         File.WriteAllText(Path.Combine(folder, "hosts"), slapd.Host & " RootDSE dc=zen,dc=test")
-        Assert.NotNull(StandIn.Url)
-        Dim rules = Path.Combine(StandIn.DataFolder, "rules.json")
-        File.WriteAllText(rules, New JArray(New JObject From {{"rule_id", 23}, {"modified", Date.Now.AddDays(-1)}, {"message", "Bob is on this mail."},
-            {"triggers", New JObject From {{"recipients", New JObject From {{"activated", True}, {"recipients", New JArray(New JObject From {{"emails", New JArray("bob@zen.test")}})}}}}}}).ToString())
-        Const warning As String = "Before a rule warning message box is desplayed."
         Try
-            Dim run = RunOutlook("lists@zen.test", Function(log) log.Contains("Path: /api_external/sync_down_rules"), warning,
-                New Dictionary(Of String, String) From {{"LD_PRELOAD", "libnss_wrapper.so"}, {"NSS_WRAPPER_HOSTS", Path.Combine(folder, "hosts")}, {"GAL_LDIF", Path.Combine(folder, "gal.ldif")}},
-                "wait 2", "send partners@zen.test | Offer | hello", "send sales@zen.test | Figures | hello")
+            Dim run = StandIn.WithTenantFile("rules.json",
+                Sub(rules) CType(rules, JArray).Add(New JObject From {{"rule_id", 23}, {"modified", Date.Now.AddDays(-1)}, {"message", "Bob is on this mail."},
+                    {"triggers", New JObject From {{"recipients", New JObject From {{"activated", True}, {"recipients", New JArray(New JObject From {{"emails", New JArray("bob@zen.test")}})}}}}}}),
+                Function() RunOutlook("lists@zen.test", Function(log) log.Contains("Path: /api_external/sync_down_rules"), RuleWarning,
+                    New Dictionary(Of String, String) From {{"LD_PRELOAD", "libnss_wrapper.so"}, {"NSS_WRAPPER_HOSTS", Path.Combine(folder, "hosts")}, {"GAL_LDIF", Path.Combine(folder, "gal.ldif")}},
+                    "wait 2", "send partners@zen.test | Offer | hello", "send sales@zen.test | Figures | hello"))
 
             ' Partners: nothing in the directory, then Carol from Outlook's list; Sales: the list, Alice and Bob.
             Assert.Equal({"0", "3"}, Regex.Matches(run.Log, "recpipients in DL group, value: (\d+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
@@ -69,9 +67,8 @@ memberOf: cn=Partners,dc=zen,dc=test
             Assert.Contains("added to newRecipients recipient 2, value: carol@zen.test", run.Log)
             Assert.Contains("+ Sent Items: ""Offer"" from lists@zen.test to partners@zen.test", run.Output)
             Assert.Contains("""message"":""Bob is on this mail.""", run.Log)
-            Assert.Contains(warning, run.Log)
+            Assert.Contains(RuleWarning, run.Log)
         Finally
-            File.WriteAllText(rules, "[]")
             Using directoryServer = Process.GetProcessById(slapd.Pid)
                 directoryServer.Kill()
                 directoryServer.WaitForExit(5000)

@@ -10,19 +10,19 @@ Imports Redemption
 ''' </summary>
 Partial Public Class StartTests
     Private Const SettingsFetched As String = "Settings updated from the service"
+    Private Const RuleWarning As String = "Before a rule warning message box is desplayed."
 
     <Fact>
     Public Sub TheFirstSendOfASessionThatMeetsARuleIsHeld()
         Const user As String = "ruled@example.com"
-        Const warning As String = "Before a rule warning message box is desplayed."
         Dim run = StandIn.WithTenantFile("rules.json",
             Sub(rules) CType(rules, JArray).Add(JObject.Parse("{""rule_id"": 901, ""modified"": ""2024-01-01T00:00:00"", ""users"": [""" & user & """], " &
                 """message"": ""Confidential mail needs a label."", ""triggers"": {""keywords"": {""activated"": true, ""keywords_type"": ""Any Keywords"", " &
                 """keywords"": [""confidential""], ""search_subject"": true}}}")),
-            Function() RunOutlook(user, AddressOf RulesSynced, warning, "send colleague@example.com | Confidential plans | Q3."))
+            Function() RunOutlook(user, AddressOf RulesSynced, RuleWarning, "send colleague@example.com | Confidential plans | Q3."))
 
         Assert.Contains("- rule 901, relevant: True", run.Log)
-        Assert.Contains(warning, run.Log)
+        Assert.Contains(RuleWarning, run.Log)
         Assert.DoesNotContain("+ Sent Items: ""Confidential plans""", run.Output)
     End Sub
 

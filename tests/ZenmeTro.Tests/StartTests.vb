@@ -29,15 +29,14 @@ Public Class StartTests
     Public Sub ASentMailIsCheckedOverItsMessageAndLandsInSentItemsUnlessTheServiceWarns()
         ' Mail is checked once the add-in has its settings (its products) from the service. Mail to
         ' an outside address stays unsent while the service's warning waits for the user's answer.
-        Const warning As String = "Before a rule warning message box is desplayed."
-        Dim run = RunOutlook("sender@example.com", Function(log) log.Contains("Settings updated from the service"), warning,
+        Dim run = RunOutlook("sender@example.com", Function(log) log.Contains("Settings updated from the service"), RuleWarning,
                              "send someone@example.com | Quarterly numbers | See attached.", "send partner@outside.test | Offer | Our terms.")
 
         Assert.Contains("+ Sent Items: ""Quarterly numbers"" from sender@example.com to someone@example.com", run.Output)
         Assert.Contains("calling callCheckEmail", run.Log)
         Assert.DoesNotContain("ItemSend: The live check fails.", run.Log)
         Assert.Contains("This email goes outside your organisation: partner@outside.test", run.Log)
-        Assert.Contains(warning, run.Log)
+        Assert.Contains(RuleWarning, run.Log)
         Assert.DoesNotContain("+ Sent Items: ""Offer""", run.Output)
     End Sub
 
