@@ -1282,10 +1282,10 @@ namespace Mivoza.Pdf
         private void UpdateXmpMetadata()
         {
             // With the PDF/A schema on, the metadata is written even without document information,
-            // from empty information, so that it carries the PDF/A identification.
+            // so that it carries the PDF/A identification; its own values are then kept.
             if (this.xmpMetadata != null && (this.documentInformation != null || this.xmpMetadata.AppendPdfaSchema))
             {
-                this.xmpMetadata.OrderContext(this.documentInformation ?? new PdfDocumentInformation(new PdfCosDictionaryContainer()));
+                this.xmpMetadata.OrderContext(this.documentInformation);
             }
         }
 

@@ -126,8 +126,8 @@ namespace Mivoza.Pdf
 
         /// <summary>
         /// Merges the information fields into the existing packet, or builds one, then reserializes
-        /// the whole stream. Any failure is swallowed, which can leave the stream truncated or
-        /// partly written.
+        /// the whole stream. Without information the packet's own values are kept. Any failure is
+        /// swallowed, which can leave the stream truncated or partly written.
         /// </summary>
         internal void OrderContext(PdfDocumentInformation documentInformation)
         {
@@ -194,7 +194,7 @@ namespace Mivoza.Pdf
                     d_Format.ParentNode = documentInformationDescription;                   
                 }
 
-                UpdateDublinCoreDescription(documentInformationDescription, nameCache, documentInformation);
+                if (documentInformation != null) UpdateDublinCoreDescription(documentInformationDescription, nameCache, documentInformation);
 
                 XmlNode adobePdfDescription = rdfDescription.SelectSingleNode("rdf:Description", "xmlns:pdf");
                 if (adobePdfDescription == null)
@@ -207,7 +207,7 @@ namespace Mivoza.Pdf
                     adobePdfDescription.ParentNode = rdfDescription;
                 }
 
-                UpdatePdfDescription(adobePdfDescription, nameCache, documentInformation);
+                if (documentInformation != null) UpdatePdfDescription(adobePdfDescription, nameCache, documentInformation);
 
                 XmlNode xmpDescription = rdfDescription.SelectSingleNode("rdf:Description", "xmlns:xmp");
                 if (xmpDescription == null)
@@ -220,7 +220,7 @@ namespace Mivoza.Pdf
                     xmpDescription.ParentNode = rdfDescription;
                 }
 
-                UpdateXmpDescription(xmpDescription, nameCache, documentInformation);
+                if (documentInformation != null) UpdateXmpDescription(xmpDescription, nameCache, documentInformation);
 
                 if (m_AppendPdfaSchema == true)
                 {

@@ -157,13 +157,18 @@ namespace Zenbetra.Tests.Pdf
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawRectangle(new PdfBrush(new PdfGrayColor(0.5)), 100, 100, 200, 100);
             if (withDocumentInformation) document.DocumentInformation = new PdfDocumentInformation { Title = "Archive" };
-            document.XmpMetadata = new PdfXmpMetadata();
+            // The packet's own title and creator are kept without document information; with it, the information's are written.
+            document.XmpMetadata = new PdfXmpMetadata { Metadata = "<x:xmpmeta xmlns:x=\"adobe:ns:meta/\"><rdf:RDF xmlns:rdf=\"http://www.w3.org/1999/02/22-rdf-syntax-ns#\">" +
+                "<rdf:Description rdf:about=\"\" xmlns:dc=\"http://purl.org/dc/elements/1.1/\"><dc:title><rdf:Alt><rdf:li xml:lang=\"x-default\">Minutes</rdf:li></rdf:Alt></dc:title>" +
+                "<dc:creator><rdf:Seq><rdf:li>Ana</rdf:li></rdf:Seq></dc:creator></rdf:Description></rdf:RDF></x:xmpmeta>" };
             var stream = new MemoryStream();
             PdfAFormatter.Save(document, stream, PdfAFormat.PdfA2b);
 
             string metadata = new PdfFixedDocument(new MemoryStream(stream.ToArray())).XmpMetadata.Metadata;
             Assert.Contains("<pdfaid:part>2</pdfaid:part>", metadata);
             Assert.Contains("<pdfaid:conformance>B</pdfaid:conformance>", metadata);
+            Assert.Contains(withDocumentInformation ? ">Archive<" : ">Minutes<", metadata);
+            Assert.Equal(!withDocumentInformation, metadata.Contains("<rdf:li>Ana</rdf:li>"));
             AssertPixel(TestPdf.Rendered(stream.ToArray()), 200, 150, 128, 128, 128);
         }
 
