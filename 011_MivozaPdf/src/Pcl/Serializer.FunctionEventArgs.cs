@@ -450,6 +450,8 @@ namespace Mivoza.Pdf.Pcl
 				case DeploymentInvoker.logID:
 				case DeploymentInvoker.childWindow:
 					image[PdfNames.ColorSpace] = PdfNames.DeviceGray;
+					// White is zero: the CCITT branch takes it into account (BlackIs1); other data is decoded inverted.
+					if (this.colorSpace == DeploymentInvoker.logID && image[PdfNames.Filter] != PdfNames.CCITTFaxDecode) { image[PdfNames.Decode] = new PdfCosArray(new double[] { 1, 0 }); }
 					break;
 				case DeploymentInvoker.optionsMap:
 					image[PdfNames.ColorSpace] = PdfNames.DeviceRGB;

@@ -161,11 +161,11 @@ namespace Zenbetra.Tests.Pdf
         /// <summary>
         /// A little-endian TIFF of one 40 x 40 strip.
         /// </summary>
-        private static byte[] Tiff(int compression, int predictor, int samplesPerPixel, int photometric, byte[] strip)
+        private static byte[] Tiff(int compression, int predictor, int samplesPerPixel, int photometric, byte[] strip, int bitsPerSample = 8)
         {
             var entries = new System.Collections.Generic.List<int[]>
             {
-                new[] { 256, 3, 40 }, new[] { 257, 3, 40 }, new[] { 258, 3, samplesPerPixel == 1 ? 1 : 8 }, new[] { 259, 3, compression },
+                new[] { 256, 3, 40 }, new[] { 257, 3, 40 }, new[] { 258, 3, bitsPerSample }, new[] { 259, 3, compression },
                 new[] { 262, 3, photometric }, new[] { 273, 4, 8 }, new[] { 277, 3, samplesPerPixel }, new[] { 278, 3, 40 },
                 new[] { 279, 4, strip.Length }, new[] { 317, 3, predictor },
             };
@@ -195,19 +195,24 @@ namespace Zenbetra.Tests.Pdf
         [InlineData("deflate with predictor")]
         [InlineData("group 4")]
         [InlineData("deflate written at save")]
+        [InlineData("white-is-zero gray")]
+        [InlineData("white-is-zero bilevel")]
         public void TiffStrips(string kind)
         {
-            // Rows of 20 red and 20 blue pixels; for Group 4, 20 white and 20 black (1 bits) pixels.
+            // Rows of 20 red and 20 blue pixels; for Group 4 and white-is-zero, 20 white (0 samples) and 20 black pixels.
             byte[] rgb = Enumerable.Range(0, 40 * 40).SelectMany(i => i % 40 < 20 ? new byte[] { 255, 0, 0 } : new byte[] { 0, 0, 255 }).ToArray();
             byte[] differences = Enumerable.Range(0, 40 * 40).SelectMany(i => i % 40 == 0 ? new byte[] { 255, 0, 0 } : i % 40 == 20 ? new byte[] { 1, 0, 255 } : new byte[3]).ToArray();
             byte[] bilevel = Enumerable.Range(0, 40).SelectMany(i => new byte[] { 0, 0, 0x0F, 0xFF, 0xFF }).ToArray();
+            byte[] gray = Enumerable.Range(0, 40 * 40).Select(i => i % 40 < 20 ? (byte)0 : (byte)255).ToArray();
             var bilevelData = new Mivoza.Pdf.Core.PdfBlockStream();
             bilevelData.Write(bilevel, 0, bilevel.Length);
             var group4 = new MemoryStream();
             new Mivoza.Pdf.Core.Filters.CcittEncoder(40, 40, bilevelData).Encode().CopyTo(group4);
             PdfImage image =
                 kind == "deflate with predictor" ? new PdfTiffImage(new MemoryStream(Tiff(8, 2, 3, 2, TestPdf.Zlib(differences)))) :
-                kind == "group 4" ? new PdfTiffImage(new MemoryStream(Tiff(4, 1, 1, 0, group4.ToArray()))) :
+                kind == "group 4" ? new PdfTiffImage(new MemoryStream(Tiff(4, 1, 1, 0, group4.ToArray(), 1))) :
+                kind == "white-is-zero gray" ? new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 1, 0, TestPdf.Zlib(gray)))) :
+                kind == "white-is-zero bilevel" ? new PdfTiffImage(new MemoryStream(Tiff(1, 1, 1, 0, bilevel, 1))) :
                 (PdfImage)new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 3, 2, TestPdf.Zlib(rgb))));
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawImage(image, 0, 0, 80, 80);
@@ -217,8 +222,8 @@ namespace Zenbetra.Tests.Pdf
             Assert.Single(new PdfFixedDocument(new MemoryStream(pdf)).Pages);
             using (var page = TestPdf.Rendered(pdf))
             {
-                AssertColor(page, 20, 40, kind == "group 4" ? Color.White : Color.Red);
-                AssertColor(page, 60, 40, kind == "group 4" ? Color.Black : Color.Blue);
+                AssertColor(page, 20, 40, kind.StartsWith("deflate") ? Color.Red : Color.White);
+                AssertColor(page, 60, 40, kind.StartsWith("deflate") ? Color.Blue : Color.Black);
             }
         }
 
