@@ -617,10 +617,12 @@ namespace Mivoza.Pdf.Pcl
 						}
 						else
 						{
-							if (this.fields.ContainsKey(DialogLoader.childKeywords)) { codecParms[PdfNames.Rows] = new PdfCosNumber(this.fields[DialogLoader.childKeywords].ExitDrive); }
-							AspectScope decoder = new AspectScope(codecParms);
+							long stripRows = this.fields.ContainsKey(DialogLoader.childKeywords) ? this.fields[DialogLoader.childKeywords].ExitDrive : 0;
 							for (int i = 0; i < this.stripBuffers.Count; i++)
 							{
+								// Each strip holds RowsPerStrip rows, the last one what is left of the image.
+								if (stripRows > 0) { codecParms[PdfNames.Rows] = new PdfCosNumber(Math.Min(stripRows, this.ImageLength - (i * stripRows))); }
+								AspectScope decoder = new AspectScope(codecParms);
 								PdfBlockStream stripData = new PdfBlockStream();
 								decoder.TogglePath(new MemoryStream(this.stripBuffers[i]), stripData);
 								stripData.WriteTo(imageData);

@@ -10,6 +10,7 @@ using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Graphics.Operators;
 using Mivoza.Pdf.Graphics.Text;
 using Xunit;
+using LibTiff = BitMiracle.LibTiff.Classic;
 
 namespace Zenbetra.Tests.Pdf
 {
@@ -191,15 +192,38 @@ namespace Zenbetra.Tests.Pdf
             return ((MemoryStream)tiff.BaseStream).ToArray();
         }
 
+        /// <summary>
+        /// A Group 3 (1-D) TIFF of 40 bilevel rows of 5 bytes in strips of 16 rows: the last strip holds 8.
+        /// </summary>
+        private static byte[] Group3Tiff(byte[] bilevel)
+        {
+            var data = new MemoryStream();
+            using (LibTiff.Tiff tiff = LibTiff.Tiff.ClientOpen("group 3", "w", data, new LibTiff.TiffStream()))
+            {
+                tiff.SetField(LibTiff.TiffTag.IMAGEWIDTH, 40);
+                tiff.SetField(LibTiff.TiffTag.IMAGELENGTH, 40);
+                tiff.SetField(LibTiff.TiffTag.BITSPERSAMPLE, 1);
+                tiff.SetField(LibTiff.TiffTag.SAMPLESPERPIXEL, 1);
+                tiff.SetField(LibTiff.TiffTag.PHOTOMETRIC, LibTiff.Photometric.MINISWHITE);
+                tiff.SetField(LibTiff.TiffTag.COMPRESSION, LibTiff.Compression.CCITTFAX3);
+                tiff.SetField(LibTiff.TiffTag.ROWSPERSTRIP, 16);
+                for (int y = 0; y < 40; y++)
+                    tiff.WriteScanline(bilevel.Skip(5 * y).Take(5).ToArray(), y);
+            }
+
+            return data.ToArray();
+        }
+
         [Theory]
         [InlineData("deflate with predictor")]
         [InlineData("group 4")]
         [InlineData("deflate written at save")]
         [InlineData("white-is-zero gray")]
         [InlineData("white-is-zero bilevel")]
+        [InlineData("group 3 with a short last strip")]
         public void TiffStrips(string kind)
         {
-            // Rows of 20 red and 20 blue pixels; for Group 4 and white-is-zero, 20 white (0 samples) and 20 black pixels.
+            // Rows of 20 red and 20 blue pixels; for CCITT and white-is-zero, 20 white (0 samples) and 20 black pixels.
             byte[] rgb = Enumerable.Range(0, 40 * 40).SelectMany(i => i % 40 < 20 ? new byte[] { 255, 0, 0 } : new byte[] { 0, 0, 255 }).ToArray();
             byte[] differences = Enumerable.Range(0, 40 * 40).SelectMany(i => i % 40 == 0 ? new byte[] { 255, 0, 0 } : i % 40 == 20 ? new byte[] { 1, 0, 255 } : new byte[3]).ToArray();
             byte[] bilevel = Enumerable.Range(0, 40).SelectMany(i => new byte[] { 0, 0, 0x0F, 0xFF, 0xFF }).ToArray();
@@ -213,6 +237,7 @@ namespace Zenbetra.Tests.Pdf
                 kind == "group 4" ? new PdfTiffImage(new MemoryStream(Tiff(4, 1, 1, 0, group4.ToArray(), 1))) :
                 kind == "white-is-zero gray" ? new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 1, 0, TestPdf.Zlib(gray)))) :
                 kind == "white-is-zero bilevel" ? new PdfTiffImage(new MemoryStream(Tiff(1, 1, 1, 0, bilevel, 1))) :
+                kind == "group 3 with a short last strip" ? new PdfTiffImage(new MemoryStream(Group3Tiff(bilevel))) :
                 (PdfImage)new PdfXLTiffImage(new MemoryStream(Tiff(8, 1, 3, 2, TestPdf.Zlib(rgb))));
             var document = new PdfFixedDocument();
             document.Pages.Add().Graphics.DrawImage(image, 0, 0, 80, 80);
