@@ -198,14 +198,8 @@ namespace Zenbetra.Tests.Pdf
         private static byte[] Group3Tiff(byte[] bilevel)
         {
             var data = new MemoryStream();
-            using (LibTiff.Tiff tiff = LibTiff.Tiff.ClientOpen("group 3", "w", data, new LibTiff.TiffStream()))
+            using (LibTiff.Tiff tiff = Mivoza.Pdf.Pcl.AspectScope.OpenBilevelWriter(data, 40, 40, LibTiff.Compression.CCITTFAX3))
             {
-                tiff.SetField(LibTiff.TiffTag.IMAGEWIDTH, 40);
-                tiff.SetField(LibTiff.TiffTag.IMAGELENGTH, 40);
-                tiff.SetField(LibTiff.TiffTag.BITSPERSAMPLE, 1);
-                tiff.SetField(LibTiff.TiffTag.SAMPLESPERPIXEL, 1);
-                tiff.SetField(LibTiff.TiffTag.PHOTOMETRIC, LibTiff.Photometric.MINISWHITE);
-                tiff.SetField(LibTiff.TiffTag.COMPRESSION, LibTiff.Compression.CCITTFAX3);
                 tiff.SetField(LibTiff.TiffTag.ROWSPERSTRIP, 16);
                 for (int y = 0; y < 40; y++)
                     tiff.WriteScanline(bilevel.Skip(5 * y).Take(5).ToArray(), y);
