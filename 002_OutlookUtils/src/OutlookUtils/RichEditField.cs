@@ -27,7 +27,7 @@ namespace OutlookUtils
         string content;
         string contentEx;
         int hostVersion;
-        int lastIndex;
+        int lastIndex = -1;
         #endregion
 
         #region NESTED
@@ -354,9 +354,9 @@ namespace OutlookUtils
 
                         if (range != null)
                         {
-                            // A negative lastIndex means Content was read last. In that case the
-                            // delete start is recomputed from the last marker, or left at 0 if
-                            // there is none.
+                            // A negative lastIndex means Content was read last, or ContentEx not
+                            // at all. In that case the delete start is recomputed from the last
+                            // marker, or left at 0 if there is none.
                             if (lastIndex < 0)
                             {
                                 string text = range.GetText();
