@@ -4,6 +4,7 @@ using System.Net;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Reflection;
+using System.Threading;
 using NLog;
 
 namespace Zenbetra.API
@@ -55,6 +56,8 @@ namespace Zenbetra.API
             /// </summary>
             private const int PROXY_LIMIT = 4;
             private int _currentIndex;
+            private readonly Lazy<IWebProxy> _systemProxy = new Lazy<IWebProxy>(WebRequest.GetSystemWebProxy);
+            private WebProxy _explicitProxy;
 
             public HttpClientFactory(ITapiConfig tapiConfig)
             {
@@ -115,7 +118,7 @@ namespace Zenbetra.API
                     // Index 2 uses the system proxy settings with the current user's credentials.
                     case 2:
                         var systemClient = new HttpClientHandler();
-                        systemClient.Proxy = WebRequest.GetSystemWebProxy();
+                        systemClient.Proxy = _systemProxy.Value;
                         systemClient.UseProxy = true;
                         systemClient.Proxy.Credentials = CredentialCache.DefaultNetworkCredentials;
                         return systemClient;
@@ -145,6 +148,7 @@ namespace Zenbetra.API
                     ICredentials credentials = new NetworkCredential(_tapiConfig.ProxyUsername, _tapiConfig.ProxyPwd);
                     proxy = new WebProxy(_tapiConfig.ProxyURL, true, null, credentials);
                 }
+                proxy = Interlocked.CompareExchange(ref _explicitProxy, proxy, null) ?? proxy;
                 return new HttpClientHandler
                 {
                     Proxy = proxy,
@@ -222,8 +226,7 @@ namespace Zenbetra.API
 
                 /// <summary>
                 /// Two handlers count as the same when UseProxy and Proxy are equal. Proxy equality
-                /// is by reference unless the proxy type overrides Equals, so new WebProxy
-                /// instances from an explicit ProxyURL never match an existing key.
+                /// is by reference unless the proxy type overrides Equals.
                 /// </summary>
                 public bool Equals(TapiHandlerMash other)
                 {

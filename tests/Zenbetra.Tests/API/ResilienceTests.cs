@@ -85,6 +85,17 @@ namespace Zenbetra.Tests.API
             Assert.False((await Client($"http://127.0.0.1:{FreePort()}/").CheckEndPointAsync()).IsSuccessful);
         }
 
+        [Fact]
+        public void PooledClient_IsReusedWithAnExplicitOrTheSystemProxy()
+        {
+            var factory = HttpClientFactoryPool.GetHttpClientFactory(new TAPIConfig { BaseAddress = StandInService.Url, Username = Guid.NewGuid().ToString("N"), ProxyURL = "http://127.0.0.1:3128/" });
+            Assert.Same(factory.GetClient(), factory.GetClient());
+            factory = HttpClientFactoryPool.GetHttpClientFactory(new TAPIConfig { BaseAddress = StandInService.Url, Username = Guid.NewGuid().ToString("N") });
+            factory.MoveToNextClient();
+            factory.MoveToNextClient();
+            Assert.Same(factory.GetClient(), factory.GetClient());
+        }
+
         /// <summary>Client 0 goes to a closed port, every other one to the stand-in.</summary>
         private sealed class TwoWayFactory : IHttpClientFactory
         {
