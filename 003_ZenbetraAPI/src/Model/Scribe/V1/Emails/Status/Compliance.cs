@@ -31,13 +31,13 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status {
             hash = OnlyEmailOnRequest.GetHashCode();
 
             if (To != null)
-                hash ^= To.GetHashCode();
+                hash ^= To.Count.GetHashCode();
             if (!string.IsNullOrWhiteSpace(Subject))
-                hash ^= Subject.GetHashCode();
+                hash ^= StringComparer.InvariantCultureIgnoreCase.GetHashCode(Subject);
             if (!string.IsNullOrWhiteSpace(InitialMessageForward))
-                hash ^= InitialMessageForward.GetHashCode();
+                hash ^= StringComparer.InvariantCultureIgnoreCase.GetHashCode(InitialMessageForward);
             if (!string.IsNullOrWhiteSpace(FinalMessageForward))
-                hash ^= FinalMessageForward.GetHashCode();
+                hash ^= StringComparer.InvariantCultureIgnoreCase.GetHashCode(FinalMessageForward);
 
             return hash;
         }
