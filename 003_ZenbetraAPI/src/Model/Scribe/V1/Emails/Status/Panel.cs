@@ -77,7 +77,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         #endregion
 
         /// <summary>
-        /// XOR of the icon, the message box, the button collection's own hash and the non-blank
+        /// XOR of the icon, the message box, the number of buttons and the non-blank
         /// strings. Null, empty and whitespace strings add nothing, so they hash alike.
         /// </summary>
         public override int GetHashCode()
@@ -90,7 +90,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
                 hash = hash ^ this.PanelMessageBox.GetHashCode();
 
             if (PanelButtons != null)
-                hash = hash ^ this.PanelButtons.GetHashCode();
+                hash = hash ^ this.PanelButtons.Count;
 
             if (!string.IsNullOrWhiteSpace(TemplateName))
                 hash = hash ^ this.TemplateName.GetHashCode();
