@@ -178,13 +178,8 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
 
             if (Actions != null)
             {
-                // This is the List's own hash, not one built from the actions it holds.
-                hash = hash ^ Actions.GetHashCode();
-            }
-
-            if (!string.IsNullOrWhiteSpace(Callback))
-            {
-                hash = hash ^ Callback.GetHashCode();
+                // Only the number of actions is used, since Equals ignores their order.
+                hash = hash ^ Actions.Count.GetHashCode();
             }
 
 
