@@ -18,7 +18,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         {
             if (!string.IsNullOrWhiteSpace(Name))
             {
-                return this.Name.GetHashCode();
+                return StringComparer.InvariantCultureIgnoreCase.GetHashCode(this.Name);
             }
 
             return 0;
