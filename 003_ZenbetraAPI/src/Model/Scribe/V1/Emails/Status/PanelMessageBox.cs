@@ -29,7 +29,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
 		public override int GetHashCode()
 		{
 			// A null Text hashes to 0, while an empty Text hashes as the empty string.
-			return this.Text != null ? this.Text.GetHashCode() : 0;
+			return this.Text != null ? StringComparer.InvariantCultureIgnoreCase.GetHashCode(this.Text) : 0;
 		}
 
 		public override bool Equals(object obj)
