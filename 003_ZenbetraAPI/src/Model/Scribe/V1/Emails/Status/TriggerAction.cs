@@ -125,12 +125,12 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
 
             if (!string.IsNullOrWhiteSpace(obj.Message))
             {
-                hash = hash ^ obj.Message.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(obj.Message);
             }
 
             if (!string.IsNullOrWhiteSpace(obj.MoreDetails))
             {
-                hash = hash ^ obj.MoreDetails.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(obj.MoreDetails);
             }
 
             return hash;
