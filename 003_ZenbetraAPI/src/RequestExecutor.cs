@@ -71,18 +71,20 @@ namespace Zenbetra.API
             try
             {
                 Logger.Debug("API call started. CallId: {0}, Path: {1}", requestData.CallId, requestData.Path);
-                var message = await worker.ExecuteAsync(requestData, CancellationToken.None).ConfigureAwait(false);
-                Logger.Debug("API call ended. StatusCode: {0}, CallId: {1}", message.StatusCode, requestData.CallId);
-                // Verify runs again here after any retry worker, so the proxy handler also gets
-                // the final result.
-                if (requestData.ResponseValidator.Verify(message))
+                using (var message = await worker.ExecuteAsync(requestData, CancellationToken.None).ConfigureAwait(false))
                 {
-                    var content = string.Empty;
-                    // Only read the body when it was buffered. With ResponseHeadersRead the result
-                    // is an empty but successful Response.
-                    if (requestData.HttpCompletionOption.Equals(HttpCompletionOption.ResponseContentRead))
-                        content = await message.Content.ReadAsStringAsync().ConfigureAwait(false);
-                    return new Response(content);
+                    Logger.Debug("API call ended. StatusCode: {0}, CallId: {1}", message.StatusCode, requestData.CallId);
+                    // Verify runs again here after any retry worker, so the proxy handler also gets
+                    // the final result.
+                    if (requestData.ResponseValidator.Verify(message))
+                    {
+                        var content = string.Empty;
+                        // Only read the body when it was buffered. With ResponseHeadersRead the result
+                        // is an empty but successful Response.
+                        if (requestData.HttpCompletionOption.Equals(HttpCompletionOption.ResponseContentRead))
+                            content = await message.Content.ReadAsStringAsync().ConfigureAwait(false);
+                        return new Response(content);
+                    }
                 }
             }
             catch (HttpRequestException e)
