@@ -53,12 +53,12 @@ namespace Zenbetra.API {
                 // Each step multiplies by 397 and XORs in the next field's hash, with a null field
                 // adding 0. With only BaseAddress set, hashing to h, the result is h times 397 to
                 // the fifth power, wrapped.
-                hash = (hash * 397) ^ (BaseAddress != null ? BaseAddress.GetHashCode() : 0);
+                hash = (hash * 397) ^ (BaseAddress != null ? StringComparer.InvariantCultureIgnoreCase.GetHashCode(BaseAddress) : 0);
                 hash = (hash * 397) ^ (ApiToken != null ? ApiToken.GetHashCode() : 0);
                 hash = (hash * 397) ^ (UserAuthToken != null ? UserAuthToken.GetHashCode() : 0);
-                hash = (hash * 397) ^ (Username != null ? Username.GetHashCode() : 0);
-                hash = (hash * 397) ^ (Client != null ? Client.GetHashCode() : 0);
-                hash = (hash * 397) ^ (ClientVersion != null ? ClientVersion.GetHashCode() : 0);
+                hash = (hash * 397) ^ (Username != null ? StringComparer.InvariantCultureIgnoreCase.GetHashCode(Username) : 0);
+                hash = (hash * 397) ^ (Client != null ? StringComparer.InvariantCultureIgnoreCase.GetHashCode(Client) : 0);
+                hash = (hash * 397) ^ (ClientVersion != null ? StringComparer.InvariantCultureIgnoreCase.GetHashCode(ClientVersion) : 0);
                 return hash;
             }
         }
