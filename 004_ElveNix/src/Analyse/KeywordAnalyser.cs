@@ -69,7 +69,7 @@ namespace ElveNix.Analyse
             else if (keyword.Contains("*"))
             {
                 // word with wildcard
-                return new Regex(Regex.Escape(keyword).Replace(@"\*", @"\S+"), RegexOptions.IgnoreCase);
+                return new Regex(String.Format(@"((\b|[0-9_]){0}(\b|[0-9_]))", Regex.Escape(keyword).Replace(@"\*", @"\S+")), RegexOptions.IgnoreCase);
             }
             else
             {

@@ -16,6 +16,7 @@ namespace Zenbetra.Tests.ElveNixParts
         [InlineData("cat", false, "concatenate", false)]
         [InlineData("CAT", false, "a cat sat", true)]
         [InlineData("cat*", false, "the catalog", true)]
+        [InlineData("cat*", false, "concatenate", false)]
         [InlineData("cat", true, "concatenate", true)]
         [InlineData("regex_cat", true, "regex_cat", false)]
         public void Keyword_matches_whole_words_wildcards_or_substrings(string keyword, bool substring, string text, bool found)
