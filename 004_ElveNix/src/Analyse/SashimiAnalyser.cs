@@ -64,9 +64,8 @@ namespace ElveNix.Analyse
 
                     var response = sashimiClient.GetFeatures(request, TimeSpan.FromMilliseconds(extractor.TimeoutInMilliseconds), SashimiResponseValidator);
                     FullEmailResponse r = JsonConvert.DeserializeObject<FullEmailResponse>(response.RawResponse);
-                    if (r != null)
+                    if (r != null && r.Features != null)
                     {
-                        // This may be null if the response has no features.
                         features = r.Features;
                     }
                 }
