@@ -167,6 +167,38 @@ namespace Zenbetra.Tests.ElveNixParts
             Assert.Equal("Title=Budget", info.CustomProperties.Select(p => p.Name + "=" + p.Value).Single());
         }
 
+        /// <summary>A Word document of two pieces, 8-bit "Café " and UTF-16 "naïve", whose piece table follows a formatting record.</summary>
+        private static byte[] WordDocument()
+        {
+            var word = new byte[1060];
+            word[76] = 10;
+            word[152] = 93;
+            word[422] = 38;
+            Encoding.GetEncoding(1252).GetBytes("Café ").CopyTo(word, 1024);
+            Encoding.Unicode.GetBytes("naïve").CopyTo(word, 1040);
+            var table = new MemoryStream();
+            var w = new BinaryWriter(table);
+            w.Write((byte)1); w.Write((short)2); w.Write((short)0);
+            w.Write((byte)2); w.Write(28); w.Write(0); w.Write(5); w.Write(10);
+            w.Write((short)0); w.Write(2048 | 1 << 30); w.Write((short)0);
+            w.Write((short)0); w.Write(1040); w.Write((short)0);
+            return Make.Ole(("\u0005SummaryInformation", new byte[8]), ("\u0005DocumentSummaryInformation", new byte[8]), ("WordDocument", word), ("0Table", table.ToArray()));
+        }
+
+        public static TheoryData<byte[], string, string> LegacyOffice => new TheoryData<byte[], string, string>
+        {
+            { WordDocument(), "doc", "Café naïve" },
+        };
+
+        [Theory]
+        [MemberData(nameof(LegacyOffice))]
+        public void Legacy_office_text_is_extracted(byte[] bytes, string type, string text)
+        {
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File("a.bin", bytes));
+
+            Assert.Equal((type, FoundationCode.success, text), (data.IdentifiedExtension.ToString(), data.FoundationCode, data.PlainText.Trim()));
+        }
+
         /// <summary>A Word stream whose file information block has the encrypted flag set.</summary>
         private static byte[] EncryptedWordDocument()
         {

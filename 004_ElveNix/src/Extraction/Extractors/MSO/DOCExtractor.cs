@@ -147,9 +147,16 @@ namespace ElveNix.Extraction.Extractors.MSO
                 using (BinaryReader reader = new BinaryReader(memoryStream))
                 {
                     // Skip Header
+                    byte clxt;
                     do
                     {
-                    } while (reader.ReadByte() != 2);
+                        clxt = reader.ReadByte();
+                        if (clxt == 1)
+                        {
+                            // Prc: skip cbGrpprl bytes of GrpPrl
+                            reader.ReadBytes(reader.ReadInt16());
+                        }
+                    } while (clxt != 2);
 
                     // Read Pcdt
                     Pcdt pcdt = new Pcdt();
@@ -177,6 +184,9 @@ namespace ElveNix.Extraction.Extractors.MSO
 
                             byte[] fcOffsetBytes = reader.ReadBytes(4);
                             BitArray fcOffsetBitArray = new BitArray(fcOffsetBytes);
+
+                            // We don't care about the last two bytes (Prm)
+                            reader.ReadBytes(2);
 
                             // A reference that specifies the offset of the associated text piece.
                             FcCompressed fcCompressed = new FcCompressed
@@ -364,10 +374,11 @@ namespace ElveNix.Extraction.Extractors.MSO
                     int streamPosition = (int)binaryReader.BaseStream.Position;
                     int offset = characterPosition.Offset - streamPosition;
 
-                    binaryReader.ReadBytes(offset);
+                    binaryReader.BaseStream.Position = Math.Min((long)streamPosition + offset, binaryReader.BaseStream.Length);
                         
                     long remaining = binaryReader.BaseStream.Length - binaryReader.BaseStream.Position;
-                    int count = (int)Math.Min(characterPosition.End, remaining);
+                    long length = ((long)characterPosition.End - characterPosition.Start + 1) * (characterPosition.Unicode16 ? 2 : 1);
+                    int count = (int)Math.Max(0L, Math.Min(length, remaining));
 
                     byte[] rawText = binaryReader.ReadBytes(count);
 
@@ -381,13 +392,13 @@ namespace ElveNix.Extraction.Extractors.MSO
                         // Convert back to ascii
                         foreach (byte b in rawText)
                         {
-                            if (b >= 0x82)
+                            if (b >= 0x82 && b < 0xA0)
                             {
                                 stringBuilder8.Append(SpecialCharacterConvertor(b));
                             }
                             else
                             {
-                                stringBuilder8.Append(Encoding.UTF8.GetString(new[] { b }));
+                                stringBuilder8.Append((char)b);
                             }
                         }
                     }
