@@ -185,9 +185,21 @@ namespace Zenbetra.Tests.ElveNixParts
             return Make.Ole(("\u0005SummaryInformation", new byte[8]), ("\u0005DocumentSummaryInformation", new byte[8]), ("WordDocument", word), ("0Table", table.ToArray()));
         }
 
+        private static byte[] Bytes(params object[] parts) => parts.SelectMany(p => p is string t ? Encoding.GetEncoding(1252).GetBytes(t) : p is byte b ? new[] { b } : (byte[])p).ToArray();
+
+        /// <summary>A presentation whose document record holds a UTF-16 and an 8-bit text atom.</summary>
+        private static byte[] Presentation()
+        {
+            var chars = Encoding.Unicode.GetBytes("Grüße");
+            var atoms = Bytes(new byte[] { 0, 0, 0xA0, 0x0F }, BitConverter.GetBytes(chars.Length), chars, new byte[] { 0, 0, 0xA8, 0x0F }, BitConverter.GetBytes(4), "café");
+            var document = Bytes(new byte[] { 0x0F, 0, 0xE8, 0x03 }, BitConverter.GetBytes(atoms.Length), atoms);
+            return Make.Ole(("\u0005SummaryInformation", new byte[8]), ("\u0005DocumentSummaryInformation", new byte[8]), ("Current User", new byte[20]), ("PowerPoint Document", document));
+        }
+
         public static TheoryData<byte[], string, string> LegacyOffice => new TheoryData<byte[], string, string>
         {
             { WordDocument(), "doc", "Café naïve" },
+            { Presentation(), "ppt", "Grüße café" },
         };
 
         [Theory]

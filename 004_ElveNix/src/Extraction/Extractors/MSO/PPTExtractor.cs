@@ -331,7 +331,7 @@ namespace ElveNix.Extraction.Extractors.MSO
                 var spanSlice = byteSpan.Slice(i, RECORD_HEADER_SIZE);
                 var recordHeader = new PPRecordHeader(spanSlice.ToArray());
 
-                if (Enum.IsDefined(typeof(PPRECORDTYPE), recordHeader.RecordType) && (recordHeader.RecordType == PPRECORDTYPE.TextBytesAtom))
+                if (Enum.IsDefined(typeof(PPRECORDTYPE), recordHeader.RecordType) && (recordHeader.RecordType == PPRECORDTYPE.TextBytesAtom || recordHeader.RecordType == PPRECORDTYPE.TextCharsAtom))
                 {
                     var dataOffset = i + RECORD_HEADER_SIZE;
                     if (recordHeader.RecordSize < 0 || recordHeader.RecordSize > bytes.Length - dataOffset)
@@ -340,7 +340,9 @@ namespace ElveNix.Extraction.Extractors.MSO
                     }
 
                     var currentBytes = byteSpan.Slice(dataOffset, recordHeader.RecordSize).ToArray();
-                    strBuilder.Append(Encoding.UTF8.GetString(currentBytes));
+                    strBuilder.Append(recordHeader.RecordType == PPRECORDTYPE.TextCharsAtom
+                        ? Encoding.Unicode.GetString(currentBytes)
+                        : Encoding.GetEncoding("ISO-8859-1").GetString(currentBytes));
                     strBuilder.Append(" ");
                 }
             }
