@@ -187,6 +187,13 @@ namespace Zenbetra.Tests.ElveNixParts
 
         private static byte[] Bytes(params object[] parts) => parts.SelectMany(p => p is string t ? Encoding.GetEncoding(1252).GetBytes(t) : p is byte b ? new[] { b } : (byte[])p).ToArray();
 
+        /// <summary>A BIFF record: type, size, then the data.</summary>
+        private static byte[] Biff(ushort type, params object[] data) => Bytes(BitConverter.GetBytes(type), BitConverter.GetBytes((ushort)Bytes(data).Length), Bytes(data));
+
+        /// <summary>A workbook: BOF, the given records, EOF.</summary>
+        private static byte[] Workbook(params object[] records) =>
+            Make.Ole(("\u0005SummaryInformation", new byte[8]), ("\u0005DocumentSummaryInformation", new byte[8]), ("Workbook", Bytes(Biff(0x0809, new byte[16]), Bytes(records), Biff(0x000A))));
+
         /// <summary>A presentation whose document record holds a UTF-16 and an 8-bit text atom.</summary>
         private static byte[] Presentation()
         {
@@ -199,6 +206,9 @@ namespace Zenbetra.Tests.ElveNixParts
         public static TheoryData<byte[], string, string> LegacyOffice => new TheoryData<byte[], string, string>
         {
             { WordDocument(), "doc", "Café naïve" },
+            { Workbook(), "xls", "" },
+            { Workbook(Biff(0x00FC, BitConverter.GetBytes(2), BitConverter.GetBytes(2), new byte[] { 4, 0, 0 }, "café", new byte[] { 6, 0, 0 }, "Stra"),
+                Biff(0x003C, (byte)1, Encoding.Unicode.GetBytes("ße"))), "xls", "café Straße" },
             { Presentation(), "ppt", "Grüße café" },
         };
 

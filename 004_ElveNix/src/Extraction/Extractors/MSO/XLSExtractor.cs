@@ -355,6 +355,10 @@ namespace ElveNix.Extraction.Extractors.MSO
                         do
                         {
                             headerBytes = binaryReader.ReadBytes(4);
+                            if (headerBytes.Length < 4)
+                            {
+                                break;
+                            }
                             header = new BiffHeader(headerBytes);
                             switch (header.RecordType)
                             {
@@ -395,12 +399,18 @@ namespace ElveNix.Extraction.Extractors.MSO
             var sstRecordHeaderBytes = binaryReader.ReadBytes(8);
 
             var sstRecord = GetBiffRecord(header, sstRecordHeaderBytes) as BiffSST;
+            var remainingInRecord = header.RecordSize - sstRecordHeaderBytes.Length;
             for (var i = 0; i < sstRecord.UniqueCount; i++)
             {
+                if (remainingInRecord <= 0)
+                {
+                    remainingInRecord = new BiffHeader(binaryReader.ReadBytes(4)).RecordSize;
+                }
                 var stringHeader = new SSTStringHeader();
 
                 stringHeader.cch = binaryReader.ReadUInt16();
                 var sstStringFlags = binaryReader.ReadByte();
+                remainingInRecord -= 3;
                 var bitArr = new BitArray(new[] { sstStringFlags });
 
                 stringHeader.fHighByte = Convert.ToInt32(bitArr[0]);
@@ -411,25 +421,45 @@ namespace ElveNix.Extraction.Extractors.MSO
                 if (stringHeader.fRichSt == 1)
                 {
                     stringHeader.cRun = binaryReader.ReadUInt16();
+                    remainingInRecord -= 2;
                 }
 
                 if (stringHeader.fExtSt == 1)
                 {
                     stringHeader.cbExtRst = binaryReader.ReadUInt32();
+                    remainingInRecord -= 4;
                 }
 
                 // if fHighByte, uncompressed string of UTF-16LE
                 // else, compressed string of 8-bit values
-                var size = stringHeader.fHighByte == 0 ? stringHeader.cch : stringHeader.cch * 2;
-                var sstStringBytes = binaryReader.ReadBytes(size);
+                var highByte = stringHeader.fHighByte;
+                var charsLeft = (int)stringHeader.cch;
+                while (charsLeft > 0 && binaryReader.BaseStream.Position < binaryReader.BaseStream.Length)
+                {
+                    if (remainingInRecord <= 0)
+                    {
+                        // Characters continued in a CONTINUE record start with a new flags byte
+                        remainingInRecord = new BiffHeader(binaryReader.ReadBytes(4)).RecordSize - 1;
+                        highByte = binaryReader.ReadByte() & 0x01;
+                    }
+                    var charCount = Math.Min(charsLeft, highByte == 0 ? remainingInRecord : remainingInRecord / 2);
+                    if (charCount <= 0)
+                    {
+                        break;
+                    }
+                    var size = highByte == 0 ? charCount : charCount * 2;
+                    var sstStringBytes = binaryReader.ReadBytes(size);
+                    remainingInRecord -= size;
+                    charsLeft -= charCount;
 
-                if (stringHeader.fHighByte == 1)
-                {
-                    stringBuilder.Append(Encoding.Unicode.GetString(sstStringBytes));
-                }
-                else
-                {
-                    stringBuilder.Append(Encoding.UTF8.GetString(sstStringBytes));
+                    if (highByte == 1)
+                    {
+                        stringBuilder.Append(Encoding.Unicode.GetString(sstStringBytes));
+                    }
+                    else
+                    {
+                        stringBuilder.Append(new string(sstStringBytes.Select(b => (char)b).ToArray()));
+                    }
                 }
 
                 // Tokenize by spaces
@@ -437,17 +467,31 @@ namespace ElveNix.Extraction.Extractors.MSO
 
                 if (stringHeader.fRichSt == 1)
                 {
-                    binaryReader.ReadBytes(stringHeader.cRun * 4);
+                    SkipSstBytes(binaryReader, ref remainingInRecord, stringHeader.cRun * 4);
                 }
 
                 if (stringHeader.fExtSt == 1)
                 {
-                    var remaining = binaryReader.BaseStream.Length - binaryReader.BaseStream.Position;
-                    binaryReader.ReadBytes((int)Math.Min(stringHeader.cbExtRst, remaining));
+                    SkipSstBytes(binaryReader, ref remainingInRecord, stringHeader.cbExtRst);
                 }
             }
 
             return stringBuilder.ToString();
+        }
+
+        private static void SkipSstBytes(BinaryReader binaryReader, ref int remainingInRecord, long count)
+        {
+            while (count > 0 && binaryReader.BaseStream.Position < binaryReader.BaseStream.Length)
+            {
+                if (remainingInRecord <= 0)
+                {
+                    remainingInRecord = new BiffHeader(binaryReader.ReadBytes(4)).RecordSize;
+                }
+                var chunk = (int)Math.Min(count, remainingInRecord);
+                binaryReader.ReadBytes(chunk);
+                remainingInRecord -= chunk;
+                count -= chunk;
+            }
         }
 
         private BiffRecord GetBiffRecord(BiffHeader header, byte[] record)
