@@ -155,6 +155,19 @@ namespace Zenbetra.Tests.ElveNixParts
         }
 
         [Fact]
+        public void Xlsx_hidden_rows_are_found_in_the_sheet_file_that_the_workbook_relates()
+        {
+            var bytes = Make.Ooxml("xl/workbook.xml",
+                ("xl/workbook.xml", "<workbook xmlns=\"urn:x\" xmlns:r=\"urn:r\"><sheets><sheet name=\"S\" sheetId=\"2\" r:id=\"rId1\"/></sheets></workbook>"),
+                ("xl/_rels/workbook.xml.rels", "<Relationships xmlns=\"urn:rel\"><Relationship Id=\"rId1\" Target=\"worksheets/sheet1.xml\"/></Relationships>"),
+                ("xl/worksheets/sheet1.xml", "<worksheet xmlns=\"urn:x\"><sheetData><row r=\"1\" hidden=\"1\"/></sheetData></worksheet>"));
+
+            var data = new AttachmentScanner(Make.Sync(Make.MetaData("m"))).Scan(Make.File("c.xlsx", bytes));
+
+            Assert.Equal(ExcelLocation.row, data.ExtractedData.OfType<MetaDataHiddenExcel>().Single().ExcelObjects.Single().Location);
+        }
+
+        [Fact]
         public void Pdf_text_and_document_information_are_extracted()
         {
             var bytes = Zenbetra.Tests.Pdf.TestPdf.Build(new[] { "Hello PDF", "Page two" }, new System.Collections.Generic.Dictionary<string, string> { ["Title"] = "Budget" });

@@ -148,8 +148,7 @@ namespace ElveNix.Extraction.Extractors.OOXML
                             }
 
                             // Get workbook object for sheet
-                            string sheetId = sheet.Attribute("sheetId").Value;
-                            string sheetKey = EXCEL_WORKSHEET_FOLDER + "sheet" + sheetId + ".xml";
+                            string sheetKey = GetSheetKey(sheet);
                             var sheetEntry = entries.FirstOrDefault(e => e.Key == sheetKey);
                             if (sheetEntry != null)
                             {
@@ -274,6 +273,23 @@ namespace ElveNix.Extraction.Extractors.OOXML
             }
 
             return excelLocations;
+        }
+
+        private string GetSheetKey(XElement sheet)
+        {
+            XAttribute relId = sheet.Attributes().FirstOrDefault(a => a.Name.LocalName == "id");
+            IArchiveEntry relsEntry = entries.FirstOrDefault(e => e.Key == "xl/_rels/workbook.xml.rels");
+            if (relId != null && relsEntry != null)
+            {
+                XElement rels = GetXElement(relsEntry);
+                XElement rel = rels.Elements().FirstOrDefault(r => (string)r.Attribute("Id") == relId.Value);
+                string target = rel != null ? (string)rel.Attribute("Target") : null;
+                if (target != null)
+                {
+                    return target.StartsWith("/") ? target.Substring(1) : "xl/" + target;
+                }
+            }
+            return EXCEL_WORKSHEET_FOLDER + "sheet" + sheet.Attribute("sheetId").Value + ".xml";
         }
 
         private static readonly NLog.Logger logger = NLog.LogManager.GetCurrentClassLogger();
