@@ -273,9 +273,14 @@ namespace Zenbetra.LDAP
             var list = new List<LDAPUser>();
             using (var searcher = new DirectorySearcher(ldap))
             {
-                // The group name is spliced into a DN pattern with wildcard ou and dc parts. The
-                // escaping leaves '*' and ',' as they are.
-                searcher.Filter = string.Format("(&(objectCategory=person)(objectClass=user)(memberOf=cn={0},ou=*,dc=*,dc=*))", EscapeLdapDistinguishNameFilter(groupName));
+                // The group's DN is looked up by cn first, because memberOf holds whole DNs and
+                // does not take wildcards.
+                var groups = GetGroups(ldap, string.Format("(&(objectClass=group)(cn={0}))", EscapeLdapDistinguishNameFilter(groupName)), new[] { LDAPProperties.LDAP_PROPERT_DISTINGUISHED_NAME });
+                if (groups.Count == 0)
+                {
+                    return list;
+                }
+                searcher.Filter = string.Format("(&(objectCategory=person)(objectClass=user)(|{0}))", string.Concat(groups.Select(g => string.Format("(memberOf={0})", EscapeLdapDistinguishNameFilter(g.distinguishedName)))));
                 searcher.PropertiesToLoad.AddRange(properties);
                 searcher.PageSize = 500;
                 foreach (var result in SafeFindAll(searcher))
@@ -442,19 +447,16 @@ namespace Zenbetra.LDAP
             var message = string.Empty;
             try
             {
-                // A blank baseDn skips the connection attempt, so the success message comes back
-                // without contacting the server.
-                if (!string.IsNullOrWhiteSpace(baseDn))
+                // A blank baseDn connects to the server root.
+                baseDn = string.IsNullOrWhiteSpace(baseDn) ? null : baseDn;
+                if (!ssl)
                 {
-                    if (!ssl)
-                    {
-                        // Without SSL, the port argument is ignored and 389 is used.
-                        GetLdapConnection(server, baseDn, username, password);
-                    }
-                    else
-                    {
-                        GetSecureLdapConnection(server, port, baseDn, username, password);
-                    }
+                    // Without SSL, the port argument is ignored and 389 is used.
+                    GetLdapConnection(server, baseDn, username, password);
+                }
+                else
+                {
+                    GetSecureLdapConnection(server, port, baseDn, username, password);
                 }
 
                 message = "The LDAP connection was successful.";

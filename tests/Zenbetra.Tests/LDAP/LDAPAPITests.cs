@@ -23,6 +23,13 @@ namespace Zenbetra.Tests.LDAP
         }
 
         [Fact]
+        public void ValidateLdapTestsTheCredentialsAlsoWithABlankBaseDn()
+        {
+            Assert.Equal("The LDAP connection was successful.", LDAPAPI.ValidateLdap(_ldap.Server, 389, "", SlapdFixture.Admin, SlapdFixture.Password));
+            Assert.NotEqual("The LDAP connection was successful.", LDAPAPI.ValidateLdap(_ldap.Server, 389, "", SlapdFixture.Admin, "wrong"));
+        }
+
+        [Fact]
         public void ConnectsAndListsDistributionGroupsWithoutSecurityGroups()
         {
             var ldap = LDAPAPI.GetLdapConnection(_ldap.Server, SlapdFixture.BaseDn, SlapdFixture.Admin, SlapdFixture.Password);
@@ -40,6 +47,14 @@ namespace Zenbetra.Tests.LDAP
         {
             var mails = LDAPAPI.GetDistributionListMemberEmails(_ldap.Server, SlapdFixture.BaseDn, "sales@zen.test", "Sales");
             Assert.Equal(new[] { "alice@zen.test", "bob@zen.test", "sales@zen.test", "team@zen.test" }, mails.OrderBy(m => m));
+        }
+
+        [Fact]
+        public void ListsTheUsersOfAGroupByItsName()
+        {
+            var ldap = LDAPAPI.GetLdapConnection(_ldap.Server, SlapdFixture.BaseDn, SlapdFixture.Admin, SlapdFixture.Password);
+            var users = LDAPAPI.GetUsersByGroup(ldap, "Team", LDAPProperties.AllUsersProperties);
+            Assert.Equal(new[] { "bob", "carl" }, users.Select(u => u.sAMAccountName).OrderBy(n => n));
         }
 
         [Fact]
