@@ -38,9 +38,9 @@ namespace Zenbetra.MAPI
                                           BindingFlags.GetProperty,
                                           null, userProperty, null).ToString()
                                       );
-                        // Only the no-print bit is removed and every other flag bit is kept. For
-                        // example, 0x5 becomes 0x1.
-                        access = access & ~PR_PRINTABLE_FLAG_NO_PRINT;
+                        // Only the no-print bit is changed and every other flag bit is kept. For
+                        // example, 0x5 becomes 0x1 when made printable.
+                        access = toPrint ? access & ~PR_PRINTABLE_FLAG_NO_PRINT : access | PR_PRINTABLE_FLAG_NO_PRINT;
                         object[] args = new object[1];
                         args[0] = access;
                         // The flags are written back through the same dispatch ID that they were
@@ -75,7 +75,7 @@ namespace Zenbetra.MAPI
                                   BindingFlags.GetProperty,
                                   null, userProperty, null).ToString()
                               );
-                access = access & ~PR_PRINTABLE_FLAG_NO_PRINT;
+                access = toPrint ? access & ~PR_PRINTABLE_FLAG_NO_PRINT : access | PR_PRINTABLE_FLAG_NO_PRINT;
                 object[] args = new object[1];
                 args[0] = access;
                 type.InvokeMember(DISPIDS, BindingFlags.SetProperty, null, userProperty, args);
