@@ -10,13 +10,13 @@ namespace Zenbetra.MAPI
     public static class Helpers
     {
         /// <summary>
-        /// Splits a scope string on single quotes. Input must not be null, because Split is called
+        /// Splits a scope string into the folder paths enclosed in single quotes. Input must not be null, because Split is called
         /// on it directly.
         /// </summary>
         public static List<string> GetFolderPaths(string scope)
         {
-            List<string> foldersArray = null;
-            var scopes = scope.Split('\'');
+            List<string> foldersArray = new List<string>();
+            var scopes = scope.Split(' ');
             for (int i = 0; i < scopes.Length; i++)
             {
                 var temp = scopes[i];
@@ -24,19 +24,21 @@ namespace Zenbetra.MAPI
                 {
                     foldersArray.Add(temp.Trim('\''));
                 }
-                else
+                else if (temp.StartsWith("'"))
                 {
                     var builder = new StringBuilder();
                     builder.Append(temp);
                     for (int j = i + 1; j < scopes.Length; j++)
                     {
                         var temp2 = scopes[j];
+                        builder.Append(' ').Append(temp2);
+                        i = j;
                         if (temp2.EndsWith("'"))
                         {
-                            builder.Append(temp2);
                             break;
                         }
                     }
+                    foldersArray.Add(builder.ToString().Trim('\''));
                 }
             }
 
