@@ -779,6 +779,7 @@ namespace Zenbetra.MAPI
             try
             {
                 // This is only needed for the non-main threads/sessions, you can't release a session on the main thread here
+                lock (_sync)
                 if (_sessions.Count > 0 )
                 {
                     var currentThreadId = Thread.CurrentThread.ManagedThreadId;
@@ -1319,9 +1320,8 @@ namespace Zenbetra.MAPI
                             Logger.createLogEntry(_logger, LogEntryType.Trace, $"Skipping unsupported DefaultMessageClass", tempFolderName);
                             continue;
                         }
-                        // There is no null check on ignore_folders here. A null list throws for
-                        // every folder, and each folder is then only logged and skipped.
-                        if (ignore_folders.Any(w => tempFolderName.Contains(w.ToLower())))
+                        // As in the folder walk, a null or empty ignore list skips no folder.
+                        if ((ignore_folders != null) && ignore_folders.Any(w => tempFolderName.Contains(w.ToLower())))
                         {
                             Logger.createLogEntry(_logger, LogEntryType.Trace, $"Skipping ignore_folder", tempFolderName);
                             continue;
