@@ -206,7 +206,7 @@ namespace Zenbetra.Outlook.Objects
         }
 
         /// <summary>
-        /// The same property tag string is looked up as a user property in both models.
+        /// The same property tag string is read as a MAPI property in both models.
         /// </summary>
         [RedemptionItemPropertyName("http://schemas.microsoft.com/mapi/proptag/0x1042001F"),
             OutlookPropertyName("http://schemas.microsoft.com/mapi/proptag/0x1042001F")]
@@ -222,9 +222,15 @@ namespace Zenbetra.Outlook.Objects
                 var outlookObjectPropertyName = GetAttribute<OutlookPropertyNameAttribute>(nameof(ReplyTo)).PropertyName;
                 var redemptionPropertyName = GetAttribute<RedemptionItemPropertyNameAttribute>(nameof(ReplyTo)).PropertyName;
 
-                // A missing user property comes back as an empty string, not null. The accept-all
+                Func<string> oom = () => GetOutlookSchemaProperty(outlookObjectPropertyName);
+                Func<string> rdo = () => GetRedemptionSchemaProperty(redemptionPropertyName);
+
+                // A missing property comes back as an empty string, not null. The accept-all
                 // filter then returns that empty string.
-                return GetUserProperty<string>(outlookObjectPropertyName, redemptionPropertyName, s => true);
+                var sources = PrimaryAccessModel == PrimaryAccessModel.Redemption
+                    ? FallbackStrategyHelper.ReturnFallbackStrategy(rdo, oom)
+                    : FallbackStrategyHelper.ReturnFallbackStrategy(oom, rdo);
+                return sources.First(s => true);
             }
         }
 
@@ -407,6 +413,44 @@ namespace Zenbetra.Outlook.Objects
             {
                 userProperty?.ReleaseComObject();
                 userProperties?.ReleaseComObject();
+            }
+
+            return propertyValue;
+        }
+
+        private string GetOutlookSchemaProperty(string schemaName)
+        {
+            OL.PropertyAccessor propertyAccessor = null;
+            string propertyValue = string.Empty;
+
+            try
+            {
+                propertyAccessor = OomBackingSource.PropertyAccessor;
+                propertyValue = propertyAccessor.GetProperty(schemaName) as string ?? string.Empty;
+            }
+            catch (Exception e)
+            {
+                Logger.Error($"The property {schemaName} could not be retrieved.  Exception: {e.Message}");
+            }
+            finally
+            {
+                propertyAccessor?.ReleaseComObject();
+            }
+
+            return propertyValue;
+        }
+
+        private string GetRedemptionSchemaProperty(string schemaName)
+        {
+            string propertyValue = string.Empty;
+
+            try
+            {
+                propertyValue = RdoBackingSource.Fields[schemaName]?.ToString() ?? string.Empty;
+            }
+            catch (Exception e)
+            {
+                Logger.Error($"The property {schemaName} could not be retrieved.  Exception: {e.Message}");
             }
 
             return propertyValue;
