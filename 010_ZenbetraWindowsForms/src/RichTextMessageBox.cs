@@ -20,6 +20,7 @@ namespace Zenbetra.Windows.Forms
         }
         [DllImport("user32.dll")]
         private static extern bool HideCaret(IntPtr hWnd);
+        private bool inCaretUpdate;
         /// <summary>
         /// After every message the caret is hidden and the selection is emptied, so the text never
         /// shows a caret or highlight.
@@ -27,10 +28,18 @@ namespace Zenbetra.Windows.Forms
         protected override void WndProc(ref System.Windows.Forms.Message m)
         {
             base.WndProc(ref m);
-            if (Handle != IntPtr.Zero && !DesignMode)
+            if (!inCaretUpdate && Handle != IntPtr.Zero && !DesignMode)
             {
-                HideCaret(Handle);
-                SelectionLength = 0;
+                inCaretUpdate = true;
+                try
+                {
+                    HideCaret(Handle);
+                    SelectionLength = 0;
+                }
+                finally
+                {
+                    inCaretUpdate = false;
+                }
             }
         }
         public override System.Drawing.Size GetPreferredSize(System.Drawing.Size proposedSize)
