@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Actions
                     PdfAction action = PdfAction.CreateAction(cosDictionary);
                     // The base insert is called here so the overridden InsertItem does not try to
                     // add the dictionary to the array it was read from.
-                    base.InsertItem(i, action);
+                    base.InsertItem(this.Count, action);
                 }
             }
         }
@@ -57,9 +57,26 @@ namespace Mivoza.Pdf.Actions
         /// </summary>
         protected override void SetItem(int index, PdfAction action)
         {
-            // Only the managed list is replaced here; the underlying array keeps the old
-            // dictionary at this index.
+            // The old dictionary in the underlying array is replaced by the new one at the same
+            // array position.
+            PdfAction oldAction = this[index];
             base.SetItem(index, action);
+            int cosIndex = oldAction != null ? this.cosArray.IndexOf(oldAction.CosAction) : -1;
+            if (cosIndex != -1)
+            {
+                this.cosArray.Remove(oldAction.CosAction);
+            }
+            if (action != null)
+            {
+                if (cosIndex != -1)
+                {
+                    this.cosArray.Insert(cosIndex, action.CosAction);
+                }
+                else if (this.cosArray.IndexOf(action.CosAction) == -1)
+                {
+                    this.cosArray.Insert(index, action.CosAction);
+                }
+            }
         }
         /// <summary>
         /// Removes the element at the specified index of the collection.
