@@ -86,7 +86,9 @@ namespace Mivoza.Pdf.Actions
                 }
                 else
                 {
-                    // Short scripts replace the stream's content with uncompressed bytes.
+                    // Short scripts replace the stream with a new one holding uncompressed bytes.
+                    jsStream = new PdfCosStream();
+                    this.CosAction[PdfNames.JS] = jsStream;
                     jsStream.InternalStream = new Core.PdfBlockStream();
                     jsStream.InternalStream.Write(btstr, 0, btstr.Length);
                 }

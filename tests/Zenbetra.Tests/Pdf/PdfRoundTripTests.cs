@@ -159,6 +159,21 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal("HelloSVG", TestPdf.PageText(Reopen(document).Pages[0]).Replace(" ", ""));
         }
 
+        [Theory]
+        [InlineData("<svg xmlns='http://www.w3.org/2000/svg' width='100' height='100' viewBox='50 50 100 100'><rect x='50' y='50' width='50' height='100' fill='red'/></svg>")]
+        [InlineData("<svg xmlns='http://www.w3.org/2000/svg' width='100' height='100'><svg width='100' height='100' viewBox='50 50 100 100'><rect x='50' y='50' width='50' height='100' fill='red'/></svg></svg>")]
+        public void SvgViewBoxWithAnOriginMapsItOntoTheDrawing(string svg)
+        {
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            page.Width = 200;
+            page.Height = 100;
+            page.Graphics.DrawFormXObject(new PdfSvgDrawing(new MemoryStream(Encoding.UTF8.GetBytes(svg))), 0, 0, 100, 100);
+            System.Drawing.Bitmap bitmap = TestPdf.Rendered(TestPdf.Saved(document));
+
+            Assert.Equal(new[] { "ffff0000", "ffffffff" }, new[] { bitmap.GetPixel(25, 50).Name, bitmap.GetPixel(75, 50).Name });
+        }
+
         [Fact]
         public void OptionalContentGroupIsWrittenUnderItsResourceName()
         {
@@ -196,6 +211,29 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { PdfAnnotationType.TextMarkup, PdfAnnotationType.FreeText }, reopened.Pages[0].Annotations.Select(a => a.Type).ToArray());
             Assert.Equal("Free text", ((PdfFreeTextAnnotation)reopened.Pages[0].Annotations[1]).Contents);
             Assert.Equal(new[] { "Hello", "hello" }, new PdfContentExtractor(reopened.Pages[0]).SearchText("HELLO").Cast<PdfTextSearchResult>().Select(r => r.Text));
+        }
+
+        [Fact]
+        public void SearchTextFindsAMatchThatStartsOnTheSpaceBetweenTwoFragments()
+        {
+            byte[] pdf = TestPdf.OnePage("0 0 400 100", "BT /F1 12 Tf 20 50 Td (Hello) Tj ET BT /F1 12 Tf 200 50 Td (World) Tj ET",
+                "<< /Font << /F1 5 0 R >> >>", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>");
+
+            PdfTextSearchResult result = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).SearchText(" world").Cast<PdfTextSearchResult>().Single();
+
+            Assert.Equal("World", string.Concat(result.TextFragments.Cast<PdfTextFragment>().Select(f => f.Text)));
+        }
+
+        [Fact]
+        public void JavaScriptActionKeepsAShortScriptSetAfterALongOne()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add();
+            var action = new PdfJavaScriptAction { Script = "app.alert('" + new string('x', 40) + "');" };
+            action.Script = "app.beep(0);";
+            document.OpenAction = action;
+
+            Assert.Equal("app.beep(0);", ((PdfJavaScriptAction)Reopen(document).OpenAction).Script);
         }
 
         [Fact]
