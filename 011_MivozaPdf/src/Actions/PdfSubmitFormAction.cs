@@ -180,9 +180,15 @@ namespace Mivoza.Pdf.Actions
 
                 this.fields = value;
 
-                // The new names are copied only into an existing /Fields array. If the dictionary
-                // has no array, only the in-memory list changes.
+                // The new names are copied into the /Fields array. If the dictionary has no
+                // array, a new one is created first.
                 PdfCosArray cosFields = CosAction[PdfNames.Fields] as PdfCosArray;
+
+                if (cosFields == null)
+                {
+                    cosFields = new PdfCosArray();
+                    CosAction[PdfNames.Fields] = cosFields;
+                }
 
                 if (cosFields != null)
                 {
