@@ -105,9 +105,9 @@ namespace Mivoza.Pdf.Annotations
             {
                 Pdf3DDeactivationMode mode = Pdf3DDeactivationMode.ExplicitDeactivation;
 
-                // Only /PC and /PI are recognised. /XD, a missing entry and unknown symbols all
-                // read as ExplicitDeactivation.
-                switch (this.DisableActivator.JoinSymbol("/D", ""))
+                // Only /PC and /PI are recognised. A missing entry reads as PageInvisible; /XD and
+                // unknown symbols read as ExplicitDeactivation.
+                switch (this.DisableActivator.JoinSymbol("/D", "/PI"))
                 {
                     case "/PC":
                         mode = Pdf3DDeactivationMode.PageClose;
@@ -211,8 +211,8 @@ namespace Mivoza.Pdf.Annotations
         {
             get
             {
-                // A missing /NP reads as true, even though a new instance stores false here.
-                return this.DisableActivator.ListConnection("/NP", true);
+                // A missing /NP reads as false, the same value a new instance stores here.
+                return this.DisableActivator.ListConnection("/NP", false);
             }
             set
             {
