@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Annotations {
 			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.ClearResource("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (saArray == null) {
 				saArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();
-				cosDictionary[Mivoza.Pdf.Core.PdfNames.Saturation] = saArray;
+				cosDictionary[Mivoza.Pdf.Core.PdfNames.SA] = saArray;
 			}
 			// Inserting a section whose dictionary is already present does nothing, so no
 			// duplicate is added.
