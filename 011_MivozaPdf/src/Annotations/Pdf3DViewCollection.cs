@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Annotations
 				if (pdfCosDictionary != null)
 				{
 					Pdf3DView item = new Pdf3DView(pdfCosDictionary);
-					Add(item);
+					base.InsertItem(Count, item);
 				}
 			}
 		}
