@@ -949,9 +949,9 @@ namespace Mivoza.Pdf.Annotations
 								var scaleX = currentBBox[2] == currentBBox[0] ? 0 : fieldWidth / (currentBBox[2] - currentBBox[0]);
 								var scaleY = currentBBox[3] == currentBBox[1] ? 0 : fieldHeight / (currentBBox[3] - currentBBox[1]);
 
-								//apply offset: d = x - left
-								var translationX = minX - currentBBox[0];
-								var translationY = minY - currentBBox[1];
+								//apply offset: d = x - scale * left
+								var translationX = minX - scaleX * currentBBox[0];
+								var translationY = minY - scaleY * currentBBox[1];
 
 								// Writes at the end so earlier flattened annotations in the shared
 								// stream are kept.
