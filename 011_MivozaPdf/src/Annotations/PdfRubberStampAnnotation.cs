@@ -51,8 +51,8 @@ namespace Mivoza.Pdf.Annotations
 		/// </summary>
 		internal override void CreateAppearance()
 		{
-			// A null name is replaced by a single space, so the text form has a nonzero width.
-			string stampName = (this.StampName ?? " ").ToUpper();
+			// A null or empty name is replaced by a single space, so the text form has a nonzero width.
+			string stampName = (string.IsNullOrEmpty(this.StampName) ? " " : this.StampName).ToUpper();
 
 			// create appearance
 
