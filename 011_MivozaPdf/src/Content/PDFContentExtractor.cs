@@ -747,6 +747,14 @@ namespace Mivoza.Pdf.Content
                     glyphBeg = beg;
                 }
 
+                // A match that starts on a space inserted between fragments begins in the next
+                // fragment.
+                if (glyphBeg >= textFragments[currentFragmentIndex].Glyphs.Count)
+                {
+                    currentFragmentIndex++;
+                    glyphBeg = 0;
+                }
+
                 int start = glyphBeg;
 
                 int indexString = 0;
