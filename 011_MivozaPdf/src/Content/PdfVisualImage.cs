@@ -653,7 +653,7 @@ namespace Mivoza.Pdf.Content
 			}
 
 			// Only 1, 8, 24 and 32 bits per pixel can be blanked in place; other depths throw.
-			int bitsPerPixel = this.bitsPerComponent * this.colorSpace.ColorComponentCount;
+			int bitsPerPixel = this.bitsPerComponent * (this.colorSpace != null ? this.colorSpace.ColorComponentCount : 1);
 
 			switch (bitsPerPixel)
 			{
@@ -692,7 +692,7 @@ namespace Mivoza.Pdf.Content
 
 			// Masks the bits from bitOffset for firstBits bits: offset 2 with 3 bits gives
 			// 00111000, inverted to keep the rest.
-			int bitMask = 255 >> bitOffset;
+			int bitMask = (1 << firstBits) - 1;
 			bitMask <<= 8 - (bitOffset + firstBits);
 			bitMask = ~bitMask;
 

@@ -88,6 +88,23 @@ namespace Zenbetra.Tests.Pdf
             AssertPixel(page, 225, 130, 0, 0, 0);
         }
 
+        [Fact]
+        public void RedactionOfAOneBitImageMaskClearsOnlyTheColumnsInItsArea()
+        {
+            // A 16x1 image mask, all samples 0 (painted), drawn over the whole 160x10 page: a column a 10 pt.
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 160 10", "q 160 0 0 10 0 0 cm /Im1 Do Q",
+                "<< /XObject << /Im1 5 0 R >> >>", TestPdf.Stream("/Type /XObject /Subtype /Image /Width 16 /Height 1 /ImageMask true /BitsPerComponent 1", new byte[] { 0, 0 }))));
+            var redactor = new PdfContentRedactor(document.Pages[0]);
+            redactor.BeginRedaction();
+            redactor.RedactArea(new PdfVisualRectangle(30, 0, 10, 10), null, PdfContentRedactType.Image);
+            redactor.ApplyRedaction();
+
+            Bitmap page = TestPdf.Rendered(TestPdf.Saved(document));
+            AssertPixel(page, 25, 5, 0, 0, 0);
+            AssertPixel(page, 35, 5, 255, 255, 255);
+            AssertPixel(page, 55, 5, 0, 0, 0);
+        }
+
         // The page's content streams, decoded, one after the other.
         private static byte[] Decoded(PdfFixedDocument document)
         {
