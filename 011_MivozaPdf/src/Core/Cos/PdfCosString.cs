@@ -192,9 +192,11 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override PdfCosObject Clean()
         {
-            // Only the text is copied, so a clone of a string built from bytes has no binary value
-            // and writes the encoded text instead.
-            return new PdfCosString(value);
+            // Both the text and the binary bytes are copied.
+            return new PdfCosString(value)
+            {
+                binaryValue = binaryValue == null ? null : (byte[])binaryValue.Clone()
+            };
         }
     }
 }
