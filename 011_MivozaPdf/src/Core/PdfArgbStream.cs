@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Core
     {
       get
       {
-        return this.pixels.Length * PixelSize;
+        return (long)this.pixels.Length * PixelSize;
       }
     }
 
@@ -163,7 +163,7 @@ namespace Mivoza.Pdf.Core
         return -1;
       }
 
-      return this.pixels[this.position++];
+      return this.GetByte(this.position++);
     }
 
     /// <summary>
@@ -247,12 +247,22 @@ namespace Mivoza.Pdf.Core
     /// <returns>Next byte from the stream.</returns>
     public override int Peek()
     {
-      if (this.position == this.pixels.Length)
+      if (this.position >= (long)this.pixels.Length * PixelSize)
       {
         return -1;
       }
 
-      return this.pixels[this.position];
+      return this.GetByte(this.position);
+    }
+
+    /// <summary>
+    /// Gets the byte at the specified byte index, in the same layout as <see cref="Read" />.
+    /// </summary>
+    /// <param name="index">Byte index in the stream.</param>
+    /// <returns>Byte value.</returns>
+    private int GetByte(long index)
+    {
+      return BitConverter.GetBytes(this.pixels[index / PixelSize])[index % PixelSize];
     }
 
     /// <summary>
