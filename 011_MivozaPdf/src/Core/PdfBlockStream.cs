@@ -370,9 +370,9 @@ namespace Mivoza.Pdf.Core
           this.position += offset;
           break;
         case SeekOrigin.End:
-          // End counts backwards: the offset is subtracted, then the result is clamped to
+          // End is relative to Length: the offset is added, then the result is clamped to
           // 0..Length.
-          this.position = this.length - offset;
+          this.position = this.length + offset;
           break;
       }
 
@@ -434,9 +434,9 @@ namespace Mivoza.Pdf.Core
     {
       PdfBlockStream result = new PdfBlockStream();
 
-      // The clone shares the block list itself, so writes, and blocks added or removed through
-      // either stream, affect both. Length and cursor are tracked separately.
-      result.blocks = this.blocks;
+      // The clone receives its own copy of every block, so writes, and blocks added or removed through
+      // either stream, do not affect the other. Length and cursor are tracked separately.
+      result.blocks = this.blocks.ConvertAll(block => (byte[])block.Clone());
       result.length = this.length;
       result.position = 0;
 
