@@ -183,7 +183,7 @@ namespace Mivoza.Pdf.Core
 
             System.Buffer.BlockCopy(buffer, offset, this.bytes, (int)this.position, toWrite);
 
-            this.position += count;
+            this.position += toWrite;
         }
 
         /// <summary>
@@ -222,6 +222,11 @@ namespace Mivoza.Pdf.Core
                 System.Buffer.BlockCopy(this.bytes, 0, data, 0, size);
 
                 this.bytes = data;
+
+                if (this.position > data.Length)
+                {
+                    this.position = data.Length;
+                }
             }
         }
 
