@@ -778,7 +778,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// </summary>
         public void CloseCurrentPage()
         {
-            if (!m_pageCompleted)
+            if (!m_pageCompleted && m_currentPage != null)
             {
                 CompletePage();
             }
@@ -792,7 +792,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// </summary>
         public void StartNewPage()
         {
-            if (!m_pageCompleted)
+            if (!m_pageCompleted && m_currentPage != null)
             {
                 CompletePage();
             }
@@ -847,7 +847,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// <param name="enableObjectCompression">A value indicating whether object compression is used.</param>
         public override void Save(Stream stream, PdfSecurityHandler securityHandler, bool enableObjectCompression)
         {
-            if (!m_pageCompleted)
+            if (!m_pageCompleted && m_currentPage != null)
             {
                 CompletePage();
             }

@@ -82,6 +82,12 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void FlowDocumentWithoutContentIsSaved()
+        {
+            Assert.Equal(0, new PdfFixedDocument(new MemoryStream(TestPdf.Saved(new PdfFlowDocument()))).Pages.Count);
+        }
+
+        [Fact]
         public void BatesNumbersStampedOnAnExistingPdfAreReadBack()
         {
             var existing = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Exhibit one", "Exhibit two", "Exhibit three" }, flate: true)));
