@@ -275,8 +275,8 @@ namespace Mivoza.Pdf.Forms
 			// alone.
 			set
 			{
-				// This tests the current value, not the incoming one.
-				if (this.exportValue == null || this.exportValue.Length == 0)
+				// This tests the incoming value.
+				if (value == null || value.Length == 0)
 				{
 					throw new ArgumentException("ExportValue cannot be null or an empty string for a check widget.");
 				}
