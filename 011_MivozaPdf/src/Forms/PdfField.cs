@@ -634,12 +634,12 @@ if(detail.Flags != long.MaxValue)
                 Export = !((detail.SetFlags & 0x00000004L) == 0x00000004L);
             }
             // This runs after SetFlags, so when both are present ClearFlags decides the final
-            // state of every bit.
+            // state of every bit it names.
             if(detail.ClearFlags != long.MaxValue)
             {
-                ReadOnly = !((detail.ClearFlags & 0x00000001L) == 0x00000001L);
-                Required = !((detail.ClearFlags & 0x00000002L) == 0x00000002L);
-                Export = ((detail.ClearFlags & 0x00000004L) == 0x00000004L);
+                ReadOnly = ReadOnly && !((detail.ClearFlags & 0x00000001L) == 0x00000001L);
+                Required = Required && !((detail.ClearFlags & 0x00000002L) == 0x00000002L);
+                Export = Export || ((detail.ClearFlags & 0x00000004L) == 0x00000004L);
             }
         }
         internal virtual void ApplyFieldData(FormManager manager)
