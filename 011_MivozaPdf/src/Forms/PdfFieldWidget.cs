@@ -364,7 +364,7 @@ namespace Mivoza.Pdf.Forms
 									{
 										double v = 0;
 
-										if (!double.TryParse(tokens[j], out v))
+										if (!double.TryParse(tokens[j], NumberStyles.Float, CultureInfo.InvariantCulture, out v))
 										{
 											break;
 										}
