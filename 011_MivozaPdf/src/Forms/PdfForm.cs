@@ -745,7 +745,7 @@ namespace Mivoza.Pdf.Forms
 				if (char.IsDigit(fieldName[0]))
 				{
 					writer.WriteStartElement("field");
-					writer.WriteAttributeString("xfdf:original", fieldName);
+					writer.WriteAttributeString("xfdf", "original", "http://ns.adobe.com/xfdf/", fieldName);
 				}
 				else
 				{

@@ -90,6 +90,21 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new object[] { "Ann", "Yes", "Springfield" }, target.Form.Fields.Cast<PdfField>().Select(f => f.Value));
         }
 
+        [Fact]
+        public void FieldNamedWithADigitIsExportedToXmlAndImported()
+        {
+            var documents = new[] { new PdfFixedDocument(), new PdfFixedDocument() };
+            foreach (PdfFixedDocument document in documents)
+                document.Pages.Add().Fields.Add(new PdfTextBoxField("1st"));
+            ((PdfTextBoxField)documents[0].Form.Fields["1st"]).Text = "one";
+            var data = new MemoryStream();
+            documents[0].Form.ExportData(data, PdfFormDataFormat.XML, "form.pdf");
+
+            documents[1].Form.ImportData(new MemoryStream(data.ToArray()), PdfFormDataFormat.XML);
+
+            Assert.Equal("one", documents[1].Form.Fields["1st"].Value);
+        }
+
         [Theory]
         [InlineData(false, 40)]
         [InlineData(false, 128)]
