@@ -88,6 +88,17 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void ContentSplitByABoxGivesTheHeightOfItsParagraph()
+        {
+            var content = new PdfFormattedContent(string.Join(" ", Enumerable.Repeat("word", 60)));
+            content.Paragraphs.Add(new PdfFormattedParagraph("Second paragraph"));
+
+            PdfFormattedContent fitted = content.SplitByBox(100, 40);
+
+            Assert.Equal(new[] { fitted.Height }, fitted.ParagraphHeights);
+        }
+
+        [Fact]
         public void BatesNumbersStampedOnAnExistingPdfAreReadBack()
         {
             var existing = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Exhibit one", "Exhibit two", "Exhibit three" }, flate: true)));

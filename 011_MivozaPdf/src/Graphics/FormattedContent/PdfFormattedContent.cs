@@ -159,9 +159,17 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                     throw new InvalidOperationException("The ParagraphHeights property can be read after the Wrap method has been called with a specific width.");
                 }
 
-                // One slot per paragraph; this assumes every paragraph produced at least one row,
-                // which the wrap always does.
-                double[] paragraphHeights = new double[m_paragraphs.Count];
+                // One slot per paragraph, or per paragraph start among the rows when those are
+                // more, as on content returned by SplitByBox.
+                int paragraphCount = 0;
+                for (int rowIdx = 0; rowIdx < m_wordRows.Count; rowIdx++)
+                {
+                    if (m_wordRows[rowIdx].IsFirstRowInParagraph || rowIdx == 0)
+                    {
+                        paragraphCount++;
+                    }
+                }
+                double[] paragraphHeights = new double[Math.Max(m_paragraphs.Count, paragraphCount)];
                 int paragraphIdx = -1;
                 // calculate height for all displayed rows.
                 for (int rowIdx = 0; rowIdx < m_wordRows.Count; rowIdx++)
