@@ -298,8 +298,12 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                     for (int blockIndex = 0; blockIndex < m_blocks.Count; blockIndex++)
                     {
                         wordBlock = m_blocks[blockIndex] as PdfFormattedTextBlock;
-                        // Assumes every block is a text block; any other block type would throw
+                        // Only text blocks produce rows; any other block type is skipped
                         // here.
+                        if (wordBlock == null)
+                        {
+                            continue;
+                        }
                         System.Collections.Generic.List<PdfFormattedTextBlock> wordBlocks = wordBlock.DisableReference();
                         if (wordBlocks.Count > 0)
                         {
