@@ -480,8 +480,8 @@ enableCheckSum=true;
 }
 protected override string GetBarcodeText() {
 var text=GetDataForChecksum();
-if (text.StartsWith("91")) {
-// For a 22-digit result starting "91", the groups are 4-4-4-4-4-2.
+if (text.Length==22) {
+// For a 22-digit result, the groups are 4-4-4-4-4-2.
 return text.Substring(0, 4)+' '+text.Substring(4, 4)+' '+text.Substring(8, 4)+' '+text.Substring(12, 4)+' '+text.Substring(16, 4)+' '+text.Substring(20);
 }
 // For a 30-digit result, the groups are 3-5-4-4-4-4-4-2.
@@ -709,6 +709,9 @@ colorSpace=new PdfCmykColorSpace();
 }
 else if (cosName.Value=="/DeviceGray" || cosName.Value=="/G") {
 colorSpace=new PdfGrayColorSpace();
+}
+else if (cosName.Value=="/Pattern") {
+colorSpace=new PdfPatternColorSpace(null);
 }
 }
 else {

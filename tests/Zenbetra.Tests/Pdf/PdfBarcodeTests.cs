@@ -281,6 +281,15 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void UspsPicOfTwentyTwoDigitsShowsItsTextInGroupsOfFour()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawBarcode(new PdfUspsPicBarcode("920123456789012345678"), 40, 30);
+
+            Assert.Equal("9201 2345 6789 0123 4567 80", TestPdf.PageText(new PdfFixedDocument(new MemoryStream(TestPdf.Saved(document))).Pages[0]));
+        }
+
+        [Fact]
         public void QrCodeVersionFollowsDataAndLevelAndTheFormatInformationCarriesTheLevel()
         {
             var levels = new[] { PdfQrBarcodeErrorCorrectionLevel.L, PdfQrBarcodeErrorCorrectionLevel.M, PdfQrBarcodeErrorCorrectionLevel.Q, PdfQrBarcodeErrorCorrectionLevel.H };
