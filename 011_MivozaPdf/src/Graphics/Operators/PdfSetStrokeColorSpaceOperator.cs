@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			{
 				// Only a different object instance marks the space as changed; assigning the same
 				// instance again leaves the flag as it was.
-				colorSpaceChanged = !ReferenceEquals(value, colorSpace);
+				colorSpaceChanged |= !ReferenceEquals(value, colorSpace);
 				colorSpace = value;
 			}
 		}
