@@ -68,8 +68,7 @@ namespace Mivoza.Pdf.Graphics
             targetStream[PdfNames.BBox] = cropBox;
 
             // Several content streams must be decoded and joined into one new stream, because the
-            // form XObject can hold only one. An empty contents array also reaches the else
-            // branch, where contents[0] is read.
+            // form XObject can hold only one. An empty contents array takes neither branch.
             if (contents.Length > 1)
             {
                 //use memory stream to copy and concatenate contents
@@ -90,7 +89,7 @@ namespace Mivoza.Pdf.Graphics
                 targetStream.InternalStream = TemplateOptions.CleanWindow(targetStream.InternalStream);
                 targetStream[PdfNames.Filter] = PdfNames.FlateDecode;
             }
-            else
+            else if (contents.Length == 1)
             {
                 // A single stream is shared as is, still encoded, so its original Filter must be
                 // carried over with it.
