@@ -60,18 +60,18 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
-        /// Produces one gray value from a CalGray value. The offsets are not applied to the input,
-        /// which is always read from index 0.
+        /// Produces one gray value from a CalGray value. The input is read at componentsOffset.
         /// </summary>
         internal override void ToggleImage(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
         {
             double[] wp = this.WhitePoint;
 
-            // Scales the white point by the gray value to get XYZ, then maps XYZ to linear sRGB
-            // with the matrix below.
-            double ca = wp[0] * components[0];
-            double cb = wp[1] * components[0];
-            double cc = wp[2] * components[0];
+            // Scales the white point by the gray value raised to Gamma to get XYZ, then maps XYZ
+            // to linear sRGB with the matrix below.
+            double a = Math.Pow(components[componentsOffset], this.Gamma);
+            double ca = wp[0] * a;
+            double cb = wp[1] * a;
+            double cc = wp[2] * a;
 
             double[] convertedComponents = new double[3];
 
@@ -95,13 +95,14 @@ namespace Mivoza.Pdf.Graphics
         [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
         public override void ConvertToRgb(double[] color, int colorOffset, byte[] rgb, int rgbOffset)
         {
-            // Same path as ToggleImage, but it writes three bytes. colorOffset is not used; the
-            // gray value is always read from color[0].
+            // Same path as ToggleImage, but it writes three bytes. The gray value is read from
+            // color[colorOffset].
             double[] wp = this.WhitePoint;
 
-            double ca = wp[0] * color[0];
-            double cb = wp[1] * color[0];
-            double cc = wp[2] * color[0];
+            double a = Math.Pow(color[colorOffset], this.Gamma);
+            double ca = wp[0] * a;
+            double cb = wp[1] * a;
+            double cc = wp[2] * a;
 
             double[] convertedColor = new double[3];
 
