@@ -193,6 +193,7 @@ namespace Mivoza.Pdf.Graphics
         [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]        
         public override void ConvertToRgb(double[] color, int colorOffset, byte[] rgb, int rgbOffset)
         {
+            color = SliceComponents(color, colorOffset);
             // Colours with more than one component skip the cache and always run the tint
             // transform.
             if (color.Length > 1)
@@ -229,6 +230,7 @@ double[] target, int targetOffset)
         {
             // Components are converted through the tint transform into alternate-space values
             // before being written to target.
+            components = SliceComponents(components, offset);
             double[] alternateColor = this.tintTransform.Calculate(components);
             this.alternateColorSpace.ToggleImage(alternateColor, 0, target, targetOffset);
         }
@@ -241,6 +243,17 @@ double[] target, int targetOffset)
             color.ColorComponents = new double[this.ColorComponentCount];
             Array.Copy(components, color.ColorComponents, color.ColorComponents.Length);
             return color;
+        }
+
+        private double[] SliceComponents(double[] values, int offset)
+        {
+            if (offset == 0)
+            {
+                return values;
+            }
+            double[] result = new double[this.ColorComponentCount];
+            Array.Copy(values, offset, result, 0, result.Length);
+            return result;
         }
     }
 }
