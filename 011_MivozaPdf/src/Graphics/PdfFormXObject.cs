@@ -145,7 +145,9 @@ namespace Mivoza.Pdf.Graphics
                     break;
 
                 case Pcl.TextFileSet.fontInitialized:
-                    this.graphics.DrawImage( image, 0.0d, 0.0d, width, height, 0.0d, PdfFlipDirection.HorizontalFlip );
+                    // A vertical flip is a horizontal flip turned 180 degrees, placed like the
+                    // 180-degree case.
+                    this.graphics.DrawImage( image, width, height, width, height, 180.0d, PdfFlipDirection.HorizontalFlip );
                     break;
 
                 case Pcl.TextFileSet.currentHandler:
