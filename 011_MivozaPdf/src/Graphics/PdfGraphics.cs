@@ -1435,9 +1435,9 @@ namespace Mivoza.Pdf.Graphics
                 // "i" and "m" have equal width, otherwise a third. The pen uses 75% of the result.
                 double lineWidth = descent == ascent ? descent / 10 : descent / 3;
 
-                // The decoration takes the brush color. A string drawn with a pen only has no
-                // brush here.
-                PdfPen linePen = new PdfPen(brush.Color, lineWidth * 0.75);
+                // The decoration takes the brush color. A string drawn with a pen only uses the
+                // pen color.
+                PdfPen linePen = new PdfPen(brush != null ? brush.Color : pen.Color, lineWidth * 0.75);
 
                 if (font.Underline)
                 {
@@ -1635,7 +1635,7 @@ namespace Mivoza.Pdf.Graphics
 
                     // The pen here uses the full computed line width, without the 75% factor used
                     // by the other text paths.
-                    PdfPen linePen = new PdfPen(stringAppearanceOptions.Brush.Color, lineWidth);
+                    PdfPen linePen = new PdfPen(stringAppearanceOptions.Brush != null ? stringAppearanceOptions.Brush.Color : stringAppearanceOptions.Pen.Color, lineWidth);
 
                     for (int i = 0; i < underlines.Count; i += 3)
                     {

@@ -165,6 +165,19 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void UnderlinedTextDrawnWithAPenOnlyIsReadBack()
+        {
+            var font = new PdfStandardFont(PdfStandardFontFace.Helvetica, 12) { Underline = true };
+            var appearance = new PdfStringAppearanceOptions(font, new PdfPen(new PdfRgbColor(255, 0, 0), 1), null);
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            page.Graphics.DrawString("Outlined", appearance, new PdfStringLayoutOptions { X = 72, Y = 72 });
+            page.Graphics.DrawString("Wrapped", appearance, new PdfStringLayoutOptions { X = 72, Y = 144, Width = 200 });
+
+            Assert.Equal("OutlinedWrapped", TestPdf.PageText(Reopen(document).Pages[0]));
+        }
+
+        [Fact]
         public void SvgDrawingShowsItsTextInGroups()
         {
             const string svg = "<svg xmlns='http://www.w3.org/2000/svg' width='200' height='100'><g><text x='10' y='50' font-size='16'>Hello <tspan>SVG</tspan></text></g></svg>";
