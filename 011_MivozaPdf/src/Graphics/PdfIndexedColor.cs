@@ -40,9 +40,8 @@ namespace Mivoza.Pdf.Graphics
             set
             {
                 PdfIndexedColorSpace indexedColorSpace = this.ColorSpace as PdfIndexedColorSpace;
-                // The range check tests the current stored index rather than the incoming value,
-                // using the colour table size.
-                if (this.colorIndex < 0 || this.colorIndex >= indexedColorSpace.ColorCount)
+                // The range check tests the incoming value against the colour table size.
+                if (value < 0 || value >= indexedColorSpace.ColorCount)
                 {
                     throw new ArgumentOutOfRangeException("ColorIndex", "ColorIndex cannot be less than 0 or greater than number of colors defined in the colorspace.");
                 }
