@@ -316,9 +316,8 @@ namespace Mivoza.Pdf.Graphics
                                 {
                                     color[j] = ReadTableComponent(colorTable, i * componentCount + j);
                                 }
-                                // Entries are written at i times the base component count, not the
-                                // target count.
-                                this.baseColorSpace.ToggleImage(color, 0, this.colorTableValues, i * componentCount);
+                                // Entries are written at i times the target component count.
+                                this.baseColorSpace.ToggleImage(color, 0, this.colorTableValues, i * targetComponentCount);
                             }
                             break;
                         }
@@ -344,6 +343,16 @@ namespace Mivoza.Pdf.Graphics
         {
             int index = (int)((double)components[offset]);
             int componentCount = this.baseColorSpace.ColorComponentCount;
+            PdfDeviceNColorSpace deviceNColorSpace = this.baseColorSpace as PdfDeviceNColorSpace;
+            PdfSeparationColorSpace separationColorSpace = this.baseColorSpace as PdfSeparationColorSpace;
+            if (deviceNColorSpace != null)
+            {
+                componentCount = deviceNColorSpace.AlternateColorSpace.ColorComponentCount;
+            }
+            else if (separationColorSpace != null)
+            {
+                componentCount = separationColorSpace.AlternateColorSpace.ColorComponentCount;
+            }
             // Out-of-range indices write nothing; the long multiplication keeps large indices from
             // overflowing int.
             if (index < 0 || (long)componentCount * index + componentCount > this.colorTableValues.Length)
