@@ -615,9 +615,9 @@ namespace Mivoza.Pdf.Graphics
             // a tiny scale.
             if (Math.Abs(1 - width) < 1.0E-7)
                 width = 1;
-            // Both measures use the vector (1, 0), so height always equals width here.
+            // Height is measured from the transformed unit y vector (0, 1).
             line = new PdfPoint[1];
-            line[0] = new PdfPoint(1, 0);
+            line[0] = new PdfPoint(0, 1);
             TransformVectors(line);
             double height = Math.Sqrt(line[0].X * line[0].X + line[0].Y * line[0].Y);
             if (Math.Abs(1 - height) < 1.0E-7)
