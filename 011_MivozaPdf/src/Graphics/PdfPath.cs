@@ -182,8 +182,9 @@ namespace Mivoza.Pdf.Graphics
                 throw new ArgumentNullException("points", "points cannot be null or empty.");
             }
 
-            // The first polygon point is not passed to UpdateBounds.
+            // The first polygon point is also passed to UpdateBounds.
             Pcl.StoreSite.CleanDevice(this.operators, points[0].X, points[0].Y);
+            this.UpdateBounds(points[0].X, points[0].Y);
 
             for (int i = 1; i < points.Length; i++)
             {
