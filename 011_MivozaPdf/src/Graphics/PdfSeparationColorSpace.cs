@@ -174,11 +174,11 @@ namespace Mivoza.Pdf.Graphics
         public override void ConvertToRgb(double[] color, int colorOffset, byte[] rgb, int rgbOffset)
         {
             //cache rgb values for color this will increase performance
-            if (rgbCache.ContainsKey(color[0]))
+            if (rgbCache.ContainsKey(color[colorOffset]))
             {
                 // A cached tint copies its stored bytes into rgb without running the tint function
                 // again.
-                byte[] cachecRgb = rgbCache[color[0]];
+                byte[] cachecRgb = rgbCache[color[colorOffset]];
                 rgb[rgbOffset] = cachecRgb[0];
                 rgb[rgbOffset + 1] = cachecRgb[1];
                 rgb[rgbOffset + 2] = cachecRgb[2];
@@ -188,21 +188,21 @@ namespace Mivoza.Pdf.Graphics
             byte[] transformedRgb = new byte[3];
             // The tint function's output is in the alternate space, which then converts it to RGB
             // in place.
-            double[] transformedResult = tintFunction.Calculate(color);
+            double[] transformedResult = tintFunction.Calculate(new double[] { color[colorOffset] });
             alternateColorSpace.ConvertToRgb(transformedResult, 0, rgb, rgbOffset);
             transformedRgb[0] = rgb[rgbOffset];
             transformedRgb[1] = rgb[rgbOffset + 1];
             transformedRgb[2] = rgb[rgbOffset + 2];
             // Stores a separate copy of the bytes, so later writes to the caller's rgb array do
             // not change the cached entry.
-            rgbCache[color[0]] = transformedRgb;
+            rgbCache[color[colorOffset]] = transformedRgb;
         }
 
         internal override void ToggleImage(double[] source, int sourceOffset, double[] destination, int destinationOffset)
         {
             // Converts in two steps: the tint goes into the alternate space first, and that space
             // then fills destination.
-            double[] alternateValues = tintFunction.Calculate(source);
+            double[] alternateValues = tintFunction.Calculate(new double[] { source[sourceOffset] });
             alternateColorSpace.ToggleImage(alternateValues, 0, destination, destinationOffset);
         }
 
