@@ -31,8 +31,7 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="source">Source PdfStringAppearOptions to get values from.</param>
         public PdfStringLayoutOptions(PdfStringLayoutOptions source)
         {
-            // A null source throws NullReferenceException. LineSpacingAdjustment is not copied and
-            // starts at 0.
+            // A null source throws NullReferenceException.
             horizontalAlign = source.HorizontalAlign;
             verticalAlign = source.VerticalAlign;
             x = source.X;
@@ -41,6 +40,7 @@ namespace Mivoza.Pdf.Graphics
             height = source.Height;
             rotation = source.Rotation;
             forceWordsWrap = source.ForceLongWordsWrap;
+            lineSpacingAdjustment = source.LineSpacingAdjustment;
         }
 
         PdfStringHorizontalAlign horizontalAlign;
@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
-        /// Not set by either constructor, so it starts at 0.
+        /// Not set by the default constructor, so it starts at 0 there.
         /// </summary>
         double lineSpacingAdjustment;
 
