@@ -231,7 +231,7 @@ namespace Mivoza.Pdf.Graphics
             byte[] bytes = PcitureResolver.ToggleImage.ListAspect(logID.ToString());
             double result = 0;
 
-            if (bytes[0] < this.widths.Length)
+            if (this.widths != null && bytes[0] < this.widths.Length)
             {
                 result = this.widths[bytes[0]];
             }
