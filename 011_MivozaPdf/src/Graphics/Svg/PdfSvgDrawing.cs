@@ -180,13 +180,15 @@ namespace Mivoza.Pdf.Graphics.Svg
                 if (parts.Length >= 4)
                 {
                     // The fields are filled in this order: part 0 goes to viewX, part 1 to
-                    // viewMaxY, part 2 to viewMaxX and part 3 to viewY. Width is then part 2 minus
-                    // part 0, and height is part 3 minus part 1. For "0 0 200 100" that gives 200
-                    // by 100.
+                    // viewMaxY, part 2 to viewMaxX and part 3 to viewY. viewMaxX and viewY are then
+                    // shifted by the origin, so width is part 2 and height is part 3. For
+                    // "0 0 200 100" that gives 200 by 100.
                     double.TryParse(parts[0], NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out viewX);
                     double.TryParse(parts[1], NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out viewMaxY);
                     double.TryParse(parts[2], NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out viewMaxX);
                     double.TryParse(parts[3], NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out viewY);
+                    viewMaxX += viewX;
+                    viewY += viewMaxY;
                 }
             }
 
@@ -228,6 +230,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                     // From here on, children draw in viewBox units inside the nested form instead
                     // of directly on this form.
                     graphics = boundaryForm.Graphics;
+                    graphics.TranslateTransform(-viewX, -viewMaxY);
                 }
 
                 for (int i = 0; i < node.ChildNodes.Count; i++)
@@ -460,6 +463,8 @@ namespace Mivoza.Pdf.Graphics.Svg
                 double.TryParse(viewBoxVisibility[2], NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out viewMaxX);
                 double viewMaxY = 0;
                 double.TryParse(viewBoxVisibility[3], NumberStyles.AllowDecimalPoint | NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out viewMaxY);
+                viewMaxX += viewX;
+                viewMaxY += viewY;
 
                 //process
                 if (viewMaxX - viewX > 0 && viewMaxY - viewY > 0)
@@ -604,6 +609,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                         double scaleY = height / (viewMaxY - viewY);
                         graphics.ScaleTransform(scaleX, scaleY);
                     }
+                    graphics.TranslateTransform(-viewX, -viewY);
                 }
             }
         }
