@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Imaging
 				// is derived from the size of the decoded data
 				if ((imageObject.JoinSymbol("/Filter", "").IndexOf("/JPX") != -1))
 				{
-					if (colorSpace == null || colorSpace.Type == PdfColorSpaceType.Indexed)
+					if (imageData != null && (colorSpace == null || colorSpace.Type == PdfColorSpaceType.Indexed))
 					{
 						if (imageData.Length == (width * height * 3))
 						{
@@ -327,6 +327,11 @@ namespace Mivoza.Pdf.Imaging
 
 							if (cosParameters != null)
 							{
+								if (tempStream == imageStream)
+								{
+									tempStream = new PdfBlockStream();
+								}
+
 								tempStreamSwap = tempStream;
 								tempStream = tempStream2;
 								tempStream2 = tempStreamSwap;
