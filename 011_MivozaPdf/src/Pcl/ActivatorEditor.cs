@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Pcl
 
         /// <summary>
         /// Sets up a fresh output stream and operator list, then runs the parser over each stream
-        /// in the Contents array.
+        /// in Contents.
         /// </summary>
         internal override void ListAspect()
         {
@@ -42,9 +42,10 @@ namespace Mivoza.Pdf.Pcl
 
             Setup();
 
-            // Only an array of content streams is parsed. When Contents is a single stream or is
+            // Contents may be an array of content streams or a single stream. When it is
             // absent, no operators are collected.
             PdfCosArray a = context.ContentStreamContainer[PdfNames.Contents] as PdfCosArray;
+            PdfCosStream single = context.ContentStreamContainer[PdfNames.Contents] as PdfCosStream;
 
             if (a != null)
             {
@@ -62,6 +63,16 @@ namespace Mivoza.Pdf.Pcl
                         cleaner.ParseContent(stm.DecodedStream, false, false);
                     }
                 }
+
+                cleaner.HandleEndParsing();
+            }
+            else if (single != null)
+            {
+                DeviceType cleaner = new DeviceType(this);
+
+                cleaner.Context = context;
+
+                cleaner.ParseContent(single.DecodedStream, false, false);
 
                 cleaner.HandleEndParsing();
             }
