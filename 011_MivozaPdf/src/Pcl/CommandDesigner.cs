@@ -222,12 +222,17 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Returns a dictionary even when ParseEntries fails. A malformed dictionary therefore
-        /// shows up as a null entry map, not as a null result.
+        /// Returns null when ParseEntries fails. A malformed dictionary therefore shows up as a
+        /// null result, not as a null entry map.
         /// </summary>
         internal PdfCosDictionary ParseDictionary(byte[] token, long tokenStartRef, int tokenTimestamp)
         {
             var entries = ParseEntries(token, tokenStartRef, tokenTimestamp);
+            if (entries == null)
+            {
+                return null;
+            }
+
             return new PdfCosDictionary(entries);
         }
 
