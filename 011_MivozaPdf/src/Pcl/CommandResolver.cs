@@ -243,12 +243,19 @@ namespace Mivoza.Pdf.Pcl
 			return result;
 		}
 
+		private static double SelectFraction(XmlNode logID, XmlName childWindow, double optionsMap)
+		{
+			bool percent;
+			var result = SelectProcess(logID, childWindow, optionsMap, out percent);
+			return percent ? result / 100d : result;
+		}
+
 		static PdfColor QuoteOptions(XmlNode logID, PdfVisualRectangle childWindow)
 		{
-			var x1 = SelectProcess(logID, new XmlName("x1"), 0d);
-			var y1 = SelectProcess(logID, new XmlName("y1"), 0d);
-			var x2 = SelectProcess(logID, new XmlName("x2"), 1d);
-			var y2 = SelectProcess(logID, new XmlName("y2"), 1d);
+			var x1 = SelectFraction(logID, new XmlName("x1"), 0d);
+			var y1 = SelectFraction(logID, new XmlName("y1"), 0d);
+			var x2 = SelectFraction(logID, new XmlName("x2"), 1d);
+			var y2 = SelectFraction(logID, new XmlName("y2"), 1d);
 
 			string gradientUnits = "objectBoundingBox";
 			// When the attribute is missing, TryGetValue sets the string to null, so the default
@@ -286,11 +293,11 @@ namespace Mivoza.Pdf.Pcl
 
 		static PdfColor ExitDrive(XmlNode logID, PdfVisualRectangle childWindow)
 		{
-			var cx = SelectProcess(logID, new XmlName("cx"), 0d);
-			var cy = SelectProcess(logID, new XmlName("cy"), 0d);
-			var r = SelectProcess(logID, new XmlName("r"), 0.5d);
-			var fx = SelectProcess(logID, new XmlName("fx"), 1d);
-			var fy = SelectProcess(logID, new XmlName("fy"), 1d);
+			var cx = SelectFraction(logID, new XmlName("cx"), 0d);
+			var cy = SelectFraction(logID, new XmlName("cy"), 0d);
+			var r = SelectFraction(logID, new XmlName("r"), 0.5d);
+			var fx = SelectFraction(logID, new XmlName("fx"), 1d);
+			var fy = SelectFraction(logID, new XmlName("fy"), 1d);
 
 			string gradientUnits = "objectBoundingBox";
 			if (!logID.Attributes.TryGetValue(new XmlName("gradientUnits"), out gradientUnits))
@@ -298,10 +305,11 @@ namespace Mivoza.Pdf.Pcl
 
 			if (gradientUnits == "objectBoundingBox")
 			{
-				cx = childWindow.Left + childWindow.Left * cx;
-				cy = childWindow.Top + childWindow.Top * cy;
-				r = childWindow.Left + childWindow.Width * r;
-				fx = childWindow.Top + childWindow.Height * fx;
+				cx = childWindow.Left + childWindow.Width * cx;
+				cy = childWindow.Top + childWindow.Height * cy;
+				r = childWindow.Width * r;
+				fx = childWindow.Left + childWindow.Width * fx;
+				fy = childWindow.Top + childWindow.Height * fy;
 			}
 
 			var func = CleanWindow(logID);
