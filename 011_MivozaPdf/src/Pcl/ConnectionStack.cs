@@ -50,6 +50,10 @@ namespace Mivoza.Pdf.Pcl
                 {
                     decodedStream.WriteByte(value);
                 }
+                else
+                {
+                    decodedStream.ReadByte();
+                }
             }
             // The updated bytes are compressed again and Length is refreshed to match.
             softMask.InternalStream = TemplateOptions.CleanWindow(decodedStream);
