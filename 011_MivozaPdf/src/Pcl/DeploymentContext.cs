@@ -294,7 +294,7 @@ namespace Mivoza.Pdf.Pcl
                     {
                         // Pending trailing adjustments move the pen left for positive values. For
                         // example, 100 at size 12 moves it by -1.2 units.
-                        state.Tlm.Translate(-trailingOffset * state.FontSize / 1000.0D, 0.0D);
+                        state.Tlm.Translate(-trailingOffset * state.FontSize / 1000.0D * state.HorizontalScaling, 0.0D);
                     }
                 }
             }
@@ -395,7 +395,7 @@ namespace Mivoza.Pdf.Pcl
                 totalAdvance = positions[positions.Length - 2] + positions[positions.Length - 1];
             }
 
-            state.Tlm.Translate(totalAdvance * scale, 0.0D);
+            state.Tlm.Translate(totalAdvance * scale * state.HorizontalScaling, 0.0D);
             if ((options != null) && (options.BuildNode != null))
             {
                 positions = this.FilterGlyphsInArea(glyphs, options.BuildNode, options.IncludePartialMatches, positions);
