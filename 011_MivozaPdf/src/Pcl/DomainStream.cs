@@ -689,6 +689,7 @@ namespace Mivoza.Pdf.Pcl
             // Rewound so CleanWindow reads the new content from the start.
             redactProcessor.LoadPane.Position = 0;
             formStream[PdfNames.Filter] = PdfNames.FlateDecode;
+            formStream[PdfNames.DecodeParms] = null;
             formStream.InternalStream = TemplateOptions.CleanWindow(redactProcessor.LoadPane);
         }
     }
