@@ -186,7 +186,7 @@ namespace Mivoza.Pdf.Pcl
                 value = DateTime.Now;
             }
 
-            string result = @"D:" + value.ToString("yyyyMMddHHmmss"); // pdf format D:20140913000000+07'00'
+            string result = @"D:" + value.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture); // pdf format D:20140913000000+07'00'
             TimeSpan utcOffset = AddinDesigner.ShowTemplate(value);
             string sign = utcOffset.Ticks < 0 ? @"-" : @"+";
 
@@ -244,7 +244,7 @@ namespace Mivoza.Pdf.Pcl
 
                 try
                 {
-                    result = DateTime.ParseExact(value, "yyyyMMddHHmmss", null);
+                    result = DateTime.ParseExact(value, "yyyyMMddHHmmss", CultureInfo.InvariantCulture);
 
                     int hours = sign * int.Parse(zone.Substring(0, 2));
                     int minutes = sign * int.Parse(zone.Substring(2, 2));
