@@ -306,9 +306,9 @@ namespace Mivoza.Pdf.Pcl
                     this.Position += offset;
                     break;
                 case SeekOrigin.End:
-                    // End counts backwards: the offset is subtracted. The result goes through
+                    // End is relative to Length: the offset is added. The result goes through
                     // Position, so values at or past Length are ignored.
-                    this.Position = this.length - offset;
+                    this.Position = this.length + offset;
                     break;
             }
 
