@@ -237,16 +237,25 @@ namespace Mivoza.Pdf.Pcl
                         alphaData = new PdfBlockStream();
 
                         var palette = this.alphaData.ClearPartition();
-                        for (var i = 0; i < this.imgWidth * this.imgHeight; i++)
+                        var rowSize = (this.imgWidth * this.channelCount + 7) / 8;
+                        var row = new byte[rowSize];
+                        for (var y = 0; y < this.imgHeight; y++)
                         {
-                            var paletteIndex = this.buffer.ReadByte();
-                            if (paletteIndex >= 0 && paletteIndex < palette.Length)
+                            var rowRead = this.buffer.Read(row, 0, rowSize);
+                            for (var x = 0; x < this.imgWidth; x++)
                             {
-                                alphaData.WriteByte(palette[paletteIndex]);
-                            }
-                            else
-                            {
-                                alphaData.WriteByte(255);
+                                var bitPos = x * this.channelCount;
+                                var paletteIndex = bitPos / 8 < rowRead
+                                    ? (row[bitPos / 8] >> (8 - this.channelCount - bitPos % 8)) & ((1 << this.channelCount) - 1)
+                                    : -1;
+                                if (paletteIndex >= 0 && paletteIndex < palette.Length)
+                                {
+                                    alphaData.WriteByte(palette[paletteIndex]);
+                                }
+                                else
+                                {
+                                    alphaData.WriteByte(255);
+                                }
                             }
                         }
 
@@ -324,7 +333,7 @@ namespace Mivoza.Pdf.Pcl
                             var highByte = src[x * (numChannels + 1) * 16 / 8 + numChannels * 16 / 8];
                             var lowByte = src[x * (numChannels + 1) * 16 / 8 + numChannels * 16 / 8 + 1];
 
-                            avalue = (byte)((highByte + lowByte) / 2);
+                            avalue = highByte;
                         }
                         alpha.WriteByte(avalue);
 
