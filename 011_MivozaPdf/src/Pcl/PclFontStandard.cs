@@ -60,9 +60,9 @@ namespace Mivoza.Pdf.Pcl
                 if (value != this.fontFace)
                 {
                     this.fontFace = value;
-                    // Changing the face rebuilds the whole font dictionary, but the metrics keep
-                    // the values parsed in the constructor.
+                    // Changing the face rebuilds the whole font dictionary and reparses the metrics.
                     this.CosDictionary = this.CreatePclDictionary();
+                    this.ParseFontConfigurationDictionary();
                 }
             }
         }
@@ -100,11 +100,12 @@ namespace Mivoza.Pdf.Pcl
             int wordsPerLine = 0;
             while (counter < size)
             {
-                start = counter;
-                // Records the last space seen before the break. This becomes the wrap point for
-                // the first word.
+                // Until a space is seen, start follows counter, so text without spaces (CJK) breaks
+                // at the overflowing character; after one, start stays at the last space seen.
+                if (sSpacePos == 0)
+                    start = counter;
                 if (text[counter] == ' ')
-                    sSpacePos = counter;
+                    sSpacePos = start = counter;
                 
                 if (text[counter] == '\r' || text[counter] == '\n')
                 {
@@ -152,8 +153,8 @@ namespace Mivoza.Pdf.Pcl
             }
             else
             {
-                // start equals counter whenever the loop breaks, so this branch keeps the
-                // overflowing character plus the ones before it.
+                // start is the last space before the break, so this branch keeps the text up to
+                // and including that space.
                 wordsPerLine = start + 1;
             }
 
