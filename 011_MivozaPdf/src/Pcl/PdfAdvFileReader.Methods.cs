@@ -122,17 +122,27 @@ namespace Mivoza.Pdf.Pcl
         cross-reference section is read. When finished, continue to step 5.
             */
 
+            return this.RemoveMenuItem(buffer, startxPosition, new HashSet<long>());
+        }
+
+        private bool RemoveMenuItem(byte[] buffer, long startxPosition, HashSet<long> visitedOffsets)
+        {
+            if (!visitedOffsets.Add(startxPosition))
+            {
+                return true;
+            }
+
             if (this.RebuildTreeNode(buffer, startxPosition))
             {
                 PdfCosStream trailerStream = this.trailerStreams[this.trailerStreams.Count - 1];
                 long xrefStm = (long)trailerStream.ProcessStub("/XRefStm", -1d);
-                if (xrefStm > 0 && !this.RemoveMenuItem(buffer, xrefStm))
+                if (xrefStm > 0 && !this.RemoveMenuItem(buffer, xrefStm, visitedOffsets))
                 {
                     return false;
                 }
 
                 long prev = (long)trailerStream.ProcessStub("/Prev", -1d);
-                if (prev > 0 && !this.RemoveMenuItem(buffer, prev))
+                if (prev > 0 && !this.RemoveMenuItem(buffer, prev, visitedOffsets))
                 {
                     return false;
                 }
@@ -1338,6 +1348,15 @@ namespace Mivoza.Pdf.Pcl
                     while (parentDict != null)
                     {
                         resources = parentDict[PdfNames.Resources] as PdfCosDictionary;
+                        if (resources == null)
+                        {
+                            PdfCosIndirectReference resourcesRef = parentDict[PdfNames.Resources] as PdfCosIndirectReference;
+                            if (resourcesRef != null)
+                            {
+                                resources = this.NavigateGroup(resourcesRef, this.securityHandler) as PdfCosDictionary;
+                            }
+                        }
+
                         if (resources != null)
                         {
                             break;

@@ -28,6 +28,17 @@ namespace Zenbetra.Tests.Pdf
                 information.Keys.ToDictionary(k => k, k => ((PdfCosString)information[k]).Value));
         }
 
+        [Fact]
+        public void CrossReferenceSectionWhosePrevPointsBackToItselfIsReadOnce()
+        {
+            string pdf = TestPdf.Latin1.GetString(TestPdf.Build(new[] { "Hello world" }));
+            string xref = pdf.Substring(pdf.LastIndexOf("startxref") + 10).Split('\n')[0];
+
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Latin1.GetBytes(pdf.Replace("/Root 1 0 R", "/Root 1 0 R /Prev " + xref))));
+
+            Assert.Equal(new[] { "Hello world" }, TestPdf.PageTexts(document));
+        }
+
         [Theory]
         [InlineData(0)]
         [InlineData(128)]
