@@ -372,9 +372,9 @@ namespace Mivoza.Pdf.Pcl
                     this.Position += offset;
                     break;
                 case SeekOrigin.End:
-                    // End counts backwards: the offset is subtracted. Going through Position keeps
+                    // End is relative to the length: the offset is added. Going through Position keeps
                     // the cache consistent.
-                    this.Position = this.baseStream.Length - offset;
+                    this.Position = this.baseStream.Length + offset;
                     break;
             }
 
@@ -393,6 +393,11 @@ namespace Mivoza.Pdf.Pcl
             while ((index < outputBuffer.Length) && (value != -1))
             {
                 value = this.ReadByte();
+                if (value == -1)
+                {
+                    break;
+                }
+
                 outputBuffer[index] = (byte)value;
                 index++;
 
@@ -400,7 +405,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     value = this.Peek();
 
-                    if (value == '\n')
+                    if (value == '\n' && index < outputBuffer.Length)
                     {
                         value = this.ReadByte();
                         outputBuffer[index] = (byte)value;
