@@ -80,6 +80,11 @@ namespace Mivoza.Pdf.Pcl
 		/// </summary>
 		private uint[] extraSamples;
 
+		/// <summary>
+		/// Holds whether any strip written to the mask has transparent pixels.
+		/// </summary>
+		private bool maskHasTransparency;
+
 		#endregion Fields
 
 		#region Constructors
@@ -227,7 +232,7 @@ namespace Mivoza.Pdf.Pcl
 			if (this.fields.ContainsKey(DialogLoader.propStoreInitialized) && this.fields.ContainsKey(DialogLoader.syncObject))
 			{
 				BuilderList field;
-				field = this.fields[DialogLoader.valuesPosition];
+				field = this.fields[DialogLoader.propStoreInitialized];
 				if (field.CleanWindow != 1 && !this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
 				uint[] offsets = new uint[field.CleanWindow];
 
@@ -242,7 +247,7 @@ namespace Mivoza.Pdf.Pcl
 					}
 				}
 
-				field = this.fields[DialogLoader.cancelCache];
+				field = this.fields[DialogLoader.syncObject];
 				if (field.CleanWindow != 1 && !this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
 				uint[] counts = new uint[field.CleanWindow];
 
@@ -510,6 +515,7 @@ namespace Mivoza.Pdf.Pcl
 			}
 
 			PdfBlockStream sMaskData = null;
+			this.maskHasTransparency = false;
 			if (this.extraSamples != null) { sMaskData = new PdfBlockStream(); }
 			PdfBlockStream imageData = new PdfBlockStream();
 			switch (compression)
@@ -644,6 +650,7 @@ namespace Mivoza.Pdf.Pcl
 					break;
 			}
 
+			if (sMaskData != null && !this.maskHasTransparency) { sMaskData.SetLength(0); }
 			if ((sMaskData != null && sMaskData.Length > 0) || this.lazyEncoding && this.extraSamples != null)
 			{
 				PdfCosStream sMask = null;
@@ -706,7 +713,7 @@ namespace Mivoza.Pdf.Pcl
 				result.Write(sMask, 0, sMask.Length);
 			}
 
-			if (!hasTransparency) { maskStream.SetLength(0); }
+			if (hasTransparency) { this.maskHasTransparency = true; }
 
 			return result;
 		}
@@ -865,7 +872,7 @@ namespace Mivoza.Pdf.Pcl
 						int[] predictor = new int[4];
 						int colorComp = 0;
 						int remainder = 0;
-						int noComps = 0;
+						int noComps = 1;
 						switch (this.colorSpace)
 						{
 							case DeploymentInvoker.optionsMap: noComps = 3; break;
@@ -1026,7 +1033,17 @@ namespace Mivoza.Pdf.Pcl
 								segmentDeflatedBufferLength = segmentDataStream.Position;
 
 								bytesWritten = 0;
-								for (int j = 0; j < segmentDeflatedBufferLength; j += 4) { if (j + 3 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 3]; } }
+								for (int j = 0; j < segmentDeflatedBufferLength; j += 4)
+								{
+									if (j + 3 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 3]; }
+									if (bytesWritten == buffer.Length)
+									{
+										outputStream.Position = 0;
+										encoder.SelectProcess(buffer, 0, bytesWritten);
+										jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+										bytesWritten = 0;
+									}
+								}
 
 								outputStream.Position = 0;
 								encoder.SelectProcess(buffer, 0, bytesWritten);
@@ -1043,7 +1060,17 @@ namespace Mivoza.Pdf.Pcl
 							if (segmentDeflatedBufferLength > 0)
 							{
 								bytesWritten = 0;
-								for (int j = 0; j < segmentDeflatedBufferLength; j += 4) { if (j + 3 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 3]; } }
+								for (int j = 0; j < segmentDeflatedBufferLength; j += 4)
+								{
+									if (j + 3 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 3]; }
+									if (bytesWritten == buffer.Length)
+									{
+										outputStream.Position = 0;
+										encoder.SelectProcess(buffer, 0, bytesWritten);
+										jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+										bytesWritten = 0;
+									}
+								}
 
 								outputStream.Position = 0;
 								encoder.SelectProcess(buffer, 0, bytesWritten);
