@@ -118,7 +118,12 @@ namespace Mivoza.Pdf.Pcl
                     this.CloseNode(encryptDictionary, false);
 
                     PdfCosArray idArray = this.trailerStreams[0]["/ID"] as PdfCosArray;
-                    byte[] encryptionKeyPart2 = (idArray[0] as PdfCosString).BinaryValue;
+                    byte[] encryptionKeyPart2 = null;
+                    if (idArray != null)
+                    {
+                        encryptionKeyPart2 = (idArray[0] as PdfCosString).BinaryValue;
+                    }
+
                     byte[] keyData1;
                     byte[] keyData2;
                     byte[] keyData3;
@@ -459,6 +464,11 @@ namespace Mivoza.Pdf.Pcl
                         {
                             kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
                         }
+                    }
+
+                    if (kid == null)
+                    {
+                        continue;
                     }
 
                     kid = this.SortMethod(kid, pageNumber, ref currentIndex);
