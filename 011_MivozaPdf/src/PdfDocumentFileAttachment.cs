@@ -39,15 +39,19 @@ namespace Mivoza.Pdf {
         }
 
         /// <summary>
-        /// Loaded attachments also get their dates overwritten with the current time on
-        /// construction.
+        /// Loaded attachments keep their stored dates; only missing dates are filled with the
+        /// current time on construction.
         /// </summary>
         internal PdfDocumentFileAttachment(PdfCosDictionary logID) {    
             this.cosFile = new PdfCosString();
             this.fileSpec = new DomainLayout(logID);
             DateTime now = DateTime.Now;
-            this.CreationDate = now;
-            this.ModifyDate = now;
+            if (this.CreationDate == DateTime.MinValue) {
+                this.CreationDate = now;
+            }
+            if (this.ModifyDate == DateTime.MinValue) {
+                this.ModifyDate = now;
+            }
         }
 
         /// <summary>
