@@ -38,8 +38,7 @@ namespace Mivoza.Pdf
             {
                 Mivoza.Pdf.Core.Cos.PdfCosDictionary fileSpec = namesArray[i + 1] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
                 PdfDocumentFileAttachment pdfDocumentFileAttachment = new PdfDocumentFileAttachment(fileSpec);
-                // The name key is taken from the even slot; a non-string there yields a null name
-                // on the attachment.
+                // The name key is taken from the even slot.
                 pdfDocumentFileAttachment.BuildNode = (namesArray[i] as Mivoza.Pdf.Core.Cos.PdfCosString);
                 // Calls the base insert so the override below does not add the same pair to
                 // namesArray a second time.
@@ -98,9 +97,9 @@ namespace Mivoza.Pdf
                 {
                     Mivoza.Pdf.Core.Cos.PdfCosString pdfCosString = pdfCosArray[i] as Mivoza.Pdf.Core.Cos.PdfCosString;
                     Mivoza.Pdf.Core.Cos.PdfCosDictionary pdfCosDictionary = pdfCosArray[i + 1] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
-                    // Pairs whose value is not a dictionary are dropped, but a null or non-string
-                    // key is still kept.
-                    if (pdfCosDictionary != null)
+                    // Pairs whose value is not a dictionary, or whose key is not a string, are
+                    // dropped.
+                    if (pdfCosDictionary != null && pdfCosString != null)
                     {
                         target.Add(pdfCosString);
                         target.Add(pdfCosDictionary);
