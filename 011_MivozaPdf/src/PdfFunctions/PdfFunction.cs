@@ -261,7 +261,7 @@ namespace Mivoza.Pdf.PdfFunctions
         [EditorBrowsable(EditorBrowsableState.Never)]
         public override double[] Calculate(double[] input)
         {
-            // Missing C0 or C1 default to all zeros and a missing Range to 0 to 1 per output.
+            // Missing C0 defaults to all zeros, a missing C1 to all ones and a missing Range to 0 to 1 per output.
             var outputCount = DisconnectEditor;
             var c0 = C0;
             if (c0 == null)
@@ -273,6 +273,10 @@ namespace Mivoza.Pdf.PdfFunctions
             if (c1 == null)
             {
                 c1 = new double[outputCount];
+                for (var index = 0; index < c1.Length; index++)
+                {
+                    c1[index] = 1;
+                }
             }
 
             var range = Range;
@@ -339,7 +343,7 @@ namespace Mivoza.Pdf.PdfFunctions
                     var function = PdfFunction.CreateFromCosFunction(container);
                     // The base insert is used so that loading does not write the dictionaries back
                     // into the array.
-                    base.InsertItem(index, function);
+                    base.InsertItem(Count, function);
                 }
             }
         }
