@@ -109,6 +109,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 }
 
                 (QuoteOptions as PdfCosStream).Stream = value;
+                instructions = null;
             }
         }
 
@@ -390,6 +391,7 @@ namespace Mivoza.Pdf.PdfFunctions
             }
 
             // Evaluate procedures.
+            CleanWindow();
             Execute(stack, 0);
 
             // Pop results from stack.
