@@ -34,6 +34,7 @@ namespace Mivoza.Pdf
         {
             // /JS may be absent, a string or a stream; every case ends with a stream so SourceCode
             // can always read it.
+            this.action = dictionary;
             Mivoza.Pdf.Core.Cos.PdfCosObject pdfCosObject = dictionary[Mivoza.Pdf.Core.PdfNames.JS];
             if (pdfCosObject == null)
             {
@@ -41,7 +42,7 @@ namespace Mivoza.Pdf
                 this.action[Mivoza.Pdf.Core.PdfNames.JS] = pdfCosObject;
                 return;
             }
-            // A string script is copied into a fresh stream, and the new action's /JS points to
+            // A string script is copied into a fresh stream, and the action's /JS points to
             // that stream.
             Mivoza.Pdf.Core.Cos.PdfCosString pdfCosString = pdfCosObject as Mivoza.Pdf.Core.Cos.PdfCosString;
             if (pdfCosString != null)
@@ -119,6 +120,10 @@ namespace Mivoza.Pdf
                     pdfBlockStream = Mivoza.Pdf.Pcl.TemplateOptions.CleanWindow(pdfBlockStream);
                     pdfCosStream[Mivoza.Pdf.Core.PdfNames.Filter] = (Mivoza.Pdf.Core.Cos.PdfCosObject)Mivoza.Pdf.Core.PdfNames.FlateDecode;
                 }
+                else
+                {
+                    pdfCosStream[Mivoza.Pdf.Core.PdfNames.Filter] = null;
+                }
                 pdfCosStream.InternalStream = pdfBlockStream;
             }
         }
@@ -148,8 +153,8 @@ namespace Mivoza.Pdf
             }
             for (int i = 0; i < this.namesArray.Length; i += 2)
             {
-                // The wrapper builds its own action dictionary, so the entry stored back on insert
-                // is that copy, not the one read here.
+                // The wrapper edits the action dictionary read here, so the names array stays
+                // in step with it.
                 Mivoza.Pdf.Core.Cos.PdfCosDictionary scriptAction = this.namesArray[i + 1] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
                 Mivoza.Pdf.PdfJavaScriptBlock pdfJavaScriptBlock = new Mivoza.Pdf.PdfJavaScriptBlock(scriptAction);
                 pdfJavaScriptBlock.BuildNode = (this.namesArray[i] as Mivoza.Pdf.Core.Cos.PdfCosString);
@@ -268,7 +273,14 @@ namespace Mivoza.Pdf
         protected override void SetItem(int index, Mivoza.Pdf.PdfJavaScriptBlock newItem)
         {
             base.SetItem(index, newItem);
-            namesArray[index * 2] = newItem.BuildNode;
+            if (string.IsNullOrEmpty(newItem.Name))
+            {
+                namesArray[index * 2] = new Mivoza.Pdf.Core.Cos.PdfCosString(System.DateTime.Now.Ticks.ToString() + index.ToString());
+            }
+            else
+            {
+                namesArray[index * 2] = newItem.BuildNode;
+            }
             namesArray[index * 2 + 1] = newItem.DisconnectDockingPane;
         }
 
