@@ -154,6 +154,16 @@ namespace Mivoza.Pdf
 
             newItem.Parent = _outlineItem;
 
+            if (_outlineItem == null)
+            {
+                PdfCosDictionary first = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+
+                if (first != null)
+                {
+                    newItem.OutlineDictionary[PdfNames.Parent] = first;
+                }
+            }
+
             this.LinkItem(index, newItem);
         }
 
