@@ -453,11 +453,11 @@ namespace Mivoza.Pdf
 				int x;
 
 				// Check if field widget layer stream already exists
-				for (x = 0; x < pageContents.Length; x++)
+				for (x = 0; pageContents != null && x < pageContents.Length; x++)
 				{
 					PdfCosStream ps = pageContents[x] as PdfCosStream;
 
-					if (ps.JoinSymbol("/XFPdf:Type", "") == "/FormFieldsLayer")
+					if (ps != null && ps.JoinSymbol("/XFPdf:Type", "") == "/FormFieldsLayer")
 					{
 						fwLayer = ps;
 						appendToContents = false;
@@ -510,6 +510,28 @@ namespace Mivoza.Pdf
 				{
 					if (appendToContents)
 					{
+						if (pageContents == null)
+						{
+							pageContents = new PdfCosArray();
+							PdfCosStream content = ContentStreamContainer[PdfNames.Contents] as PdfCosStream;
+
+							if (content != null)
+							{
+								pageContents.Add(content);
+							}
+							else
+							{
+								PdfCosIndirectReference ir = ContentStreamContainer[PdfNames.Contents] as PdfCosIndirectReference;
+
+								if (ir != null)
+								{
+									pageContents.Add(ir);
+								}
+							}
+
+							ContentStreamContainer[PdfNames.Contents] = pageContents;
+						}
+
 						pageContents.Add(fwLayer);
 					}
 				}
@@ -1161,7 +1183,8 @@ namespace Mivoza.Pdf
 			m_PageContentGraphics = null;
 			m_PageExistingContent = null;
 
-			PdfCosDictionary resourcesDict = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
+			PdfCosObject resources = contentStreamContainer[PdfNames.Resources];
+			PdfCosDictionary resourcesDict = resources as PdfCosDictionary;
 			PdfCosObject parent = contentStreamContainer[PdfNames.Parent];
 
 			// After writing, the dictionary is emptied except for Parent, Resources and Type. This
@@ -1169,12 +1192,15 @@ namespace Mivoza.Pdf
 			contentStreamContainer.ReleaseRegion();
 
 			contentStreamContainer[PdfNames.Parent] = parent;
-			contentStreamContainer[PdfNames.Resources] = resourcesDict;
+			contentStreamContainer[PdfNames.Resources] = resources;
 			contentStreamContainer[PdfNames.Type] = PdfNames.Page;
 
 			// Images in the kept resources are dropped, including those inside nested form
 			// XObjects.
-			SplitDisk(resourcesDict);
+			if (resourcesDict != null)
+			{
+				SplitDisk(resourcesDict);
+			}
 		}
 
 		/// <summary>
