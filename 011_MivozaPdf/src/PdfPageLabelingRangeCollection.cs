@@ -98,6 +98,7 @@ namespace Mivoza.Pdf
 			}
 			// The list is updated first, so a null item has already thrown before /Nums is
 			// touched.
+			FlattenPageLabels();
 			base.InsertItem(index, newItem);
 			PdfCosArray nums = GetNumsArray(true);
 			// Inserting at index 1 writes slots 2 and 3, shifting later pairs by two.
@@ -111,6 +112,7 @@ namespace Mivoza.Pdf
 			{
 				throw new ArgumentNullException("PageLabelingRange");
 			}
+			FlattenPageLabels();
 			base.SetItem(index, newItem);
 			PdfCosArray nums = GetNumsArray(true);
 			nums[2 * index] = new PdfCosNumber((double)newItem.DocumentPageNumber);
@@ -119,6 +121,7 @@ namespace Mivoza.Pdf
 
 		protected override void RemoveItem(int index)
 		{
+			FlattenPageLabels();
 			base.RemoveItem(index);
 			PdfCosArray nums = GetNumsArray(false);
 			if (nums != null)
@@ -128,6 +131,24 @@ namespace Mivoza.Pdf
 				// 2*index.
 				nums.RemoveAt(2 * index);
 			}
+		}
+
+		private void FlattenPageLabels()
+		{
+			PdfCosDictionary pageLabels = this.catalog[PdfNames.PageLabels] as PdfCosDictionary;
+			if (pageLabels == null || (pageLabels[PdfNames.Kids] as PdfCosArray) == null)
+			{
+				return;
+			}
+			PdfCosArray nums = new PdfCosArray();
+			for (int i = 0; i < base.Count; i++)
+			{
+				nums.Insert(2 * i, new PdfCosNumber((double)this[i].DocumentPageNumber));
+				nums.Insert(2 * i + 1, this[i].RangeDictionary);
+			}
+			pageLabels = new PdfCosDictionaryContainer();
+			pageLabels[PdfNames.Nums] = nums;
+			this.catalog[PdfNames.PageLabels] = pageLabels;
 		}
 
 		protected override void ClearItems()
