@@ -252,6 +252,7 @@ namespace Mivoza.Pdf
 
                 // The stream is truncated before writing because the whole packet is written out
                 // again each time.
+                m_Stream[PdfNames.Filter] = null;
                 m_Stream.InternalStream.SetLength(0);
                 // The packet header has to come before the XML body and the trailer after it, so
                 // this write order must stay.
@@ -444,7 +445,7 @@ namespace Mivoza.Pdf
             SetChildContent(node, "pdfaid:part", m_ConformanceLevelPart, nameCache);
             SetChildContent(node, "pdfaid:conformance", m_ConformanceLevelConformance, nameCache);
 
-            GetOrAddChild(node, "pdfaExtension:schemas", nameCache);        
+            UpdateExtensionSchemas(GetOrAddChild(node, "pdfaExtension:schemas", nameCache), nameCache);
         }
         
         /// <summary>
