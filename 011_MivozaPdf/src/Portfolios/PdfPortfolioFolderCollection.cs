@@ -43,8 +43,9 @@ namespace Mivoza.Pdf.Portfolios
                 {
                     PdfPortfolioFolder portfolioFolder = new PdfPortfolioFolder(firstChildDictionary);
                     // Calls the base class directly so that loading does not run InsertItem, which
-                    // would rewrite the Parent and Next entries it is reading.
+                    // would rewrite the Next entries it is reading.
                     base.InsertItem(index, portfolioFolder);
+                    portfolioFolder.Parent = m_parent;
                     index = index + 1;
                     firstChildDictionary = firstChildDictionary[PdfNames.Next] as PdfCosDictionary;
                 }
