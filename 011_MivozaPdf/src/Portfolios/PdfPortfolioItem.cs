@@ -38,8 +38,8 @@ namespace Mivoza.Pdf.Portfolios
         internal PdfPortfolioItem(PdfCosDictionary dictionary)
         {
             m_itemValueString = new PdfCosString();
-            // Unlike the public constructor, a loaded item has its dates overwritten with the
-            // current time below.
+            // Unlike the public constructor, a loaded item keeps its stored dates; only missing
+            // dates are set to the current time below.
             m_embeddedFileParamsDictionary = new DomainLayout(dictionary);
 
             PdfCosDictionary attributesDictionary = dictionary[PdfNames.CI] as PdfCosDictionary;
@@ -52,8 +52,14 @@ namespace Mivoza.Pdf.Portfolios
             DateTime dateTime = DateTime.Now;
 
             // Setting the dates here also builds any missing levels of the embedded file chain.
-            this.CreationDate = dateTime;
-            this.ModifyDate = dateTime;
+            if (this.CreationDate == DateTime.MinValue)
+            {
+                this.CreationDate = dateTime;
+            }
+            if (this.ModifyDate == DateTime.MinValue)
+            {
+                this.ModifyDate = dateTime;
+            }
         }
 
         internal PdfPortfolioItem(byte[] data)

@@ -65,6 +65,17 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void PortfolioItemKeepsItsDatesWhenReopened()
+        {
+            var portfolio = new PdfPortfolio();
+            var date = new DateTime(2020, 1, 2, 3, 4, 5);
+            portfolio.Items.Add(new PdfPortfolioItem { FileName = "a.txt", Payload = Encoding.ASCII.GetBytes("a"), CreationDate = date, ModifyDate = date });
+
+            PdfPortfolioItem item = new PdfPortfolio(new MemoryStream(TestPdf.Saved(portfolio))).Items.Single();
+            Assert.Equal(new[] { date, date }, new[] { item.CreationDate, item.ModifyDate });
+        }
+
+        [Fact]
         public void RedactionRemovesTheTextAndImagePixelsInItsAreasAndKeepsTheRest()
         {
             // "Hello World" at 20 pt on a 300x200 page, the image drawn at 150,20 as 100x100.
