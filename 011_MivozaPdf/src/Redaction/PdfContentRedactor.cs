@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Redaction
                     {
                         // Streams failing this test are gathered into pendingContent, because a
                         // content fragment may not be parseable alone; the gathered run is parsed
-                        // as one stream when the next passing stream is reached.
+                        // as one stream when the next passing stream or the array end is reached.
                         if (stream.RebuildTreeNode)
                         {
                             if (pendingContent.Position > 0L)
@@ -197,6 +197,7 @@ namespace Mivoza.Pdf.Redaction
                                     pendingCount--;
                                 }
                                 contents.Insert(firstPendingIndex, stream);
+                                index = firstPendingIndex;
                                 firstPendingIndex = -1;
                                 pendingContent.SetLength(0L);
                             }
@@ -230,6 +231,22 @@ namespace Mivoza.Pdf.Redaction
                     index++;
                 }
                 while (index < contents.Length);
+                if (pendingContent.Position > 0L)
+                {
+                    pendingContent.Position = 0L;
+                    parser.LoadPane = new PdfBlockStream();
+                    parser.ParseContent(pendingContent, true, true);
+                    parser.LoadPane.Position = 0L;
+                    PdfCosStream merged = new PdfCosStream();
+                    merged[PdfNames.Filter] = PdfNames.FlateDecode;
+                    merged.InternalStream = TemplateOptions.CleanWindow((System.IO.Stream) parser.LoadPane);
+                    while (pendingCount > 0)
+                    {
+                        contents.RemoveAt(firstPendingIndex);
+                        pendingCount--;
+                    }
+                    contents.Insert(firstPendingIndex, merged);
+                }
             }
             // Boxes are drawn after the content is rewritten so the cleaning pass does not remove
             // them.

@@ -116,6 +116,20 @@ namespace Zenbetra.Tests.Pdf
             AssertPixel(page, 55, 5, 0, 0, 0);
         }
 
+        [Fact]
+        public void RedactionRemovesTextDrawnOnALoadedPage()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 300 200", "BT /F1 20 Tf 20 150 Td (Hello) Tj ET",
+                "<< /Font << /F1 5 0 R >> >>", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>")));
+            document.Pages[0].Graphics.DrawString("Secret", new PdfStandardFont(PdfStandardFontFace.Helvetica, 20), new PdfBrush(new PdfRgbColor(0, 0, 0)), 20, 100);
+            var redactor = new PdfContentRedactor(document.Pages[0]);
+            redactor.BeginRedaction();
+            redactor.RedactArea(new PdfVisualRectangle(0, 80, 300, 60));
+            redactor.ApplyRedaction();
+
+            Assert.Equal("Hello", TestPdf.GhostscriptText(TestPdf.Saved(document)).Trim());
+        }
+
         // The page's content streams, decoded, one after the other.
         private static byte[] Decoded(PdfFixedDocument document)
         {
