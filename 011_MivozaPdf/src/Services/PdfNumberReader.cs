@@ -57,7 +57,7 @@ namespace Mivoza.Pdf.Services
         /// </summary>
         public static double ReadFixed(System.IO.Stream stream, byte[] buffer)
         {
-            return ((float)PdfNumberReader.ReadUInt(stream, buffer) / 65536f);
+            return ((double)PdfNumberReader.ReadInt(stream, buffer) / 65536.0);
         }
 
         public static ushort ReadUShort(System.IO.Stream stream, byte[] buffer)
