@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Spatial
 
 					// The base insert is called directly because the dictionary is already in the
 					// array, so the override would look it up again for nothing.
-					base.InsertItem(i, numberFormat);
+					base.InsertItem(this.Count, numberFormat);
 				}
 			}
 		}
@@ -77,8 +77,18 @@ namespace Mivoza.Pdf.Spatial
 		/// <param name="viewport">PdfNumberFormat object.</param>
 		protected override void SetItem(int index, PdfNumberFormat viewport)
 		{
-			// Replacing an item changes only the list; the array still holds the old dictionary.
+			// Replacing an item also replaces the old dictionary in the array at its position.
+			PdfCosDictionary replaced = this[index].CosDictionary;
+
 			base.SetItem(index, viewport);
+
+			int position = this.cosArray.IndexOf(replaced);
+
+			if (position != -1)
+			{
+				this.cosArray.Remove(replaced);
+				this.cosArray.Insert(position, viewport.CosDictionary);
+			}
 		}
 
 		/// <summary>
