@@ -29,8 +29,8 @@ namespace Mivoza.Pdf.Spatial
         {
             this.cosViewports = cosViewports;
 
-            // Entries that are not dictionaries are skipped; the index i still advances, so later
-            // items are inserted at their array position rather than at the next free slot.
+            // Entries that are not dictionaries are skipped; later items are inserted at the next
+            // free slot of the list.
             for (int i = 0; i < cosViewports.Length; i++)
             {
                 PdfCosDictionary cosViewport = cosViewports[i] as PdfCosDictionary;
@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Spatial
                     PdfViewport viewport = new PdfViewport(cosViewport);
                     // The base call adds the item without adding its dictionary to the array
                     // again, since the dictionary is already there.
-                    base.InsertItem(i, viewport);
+                    base.InsertItem(Count, viewport);
                 }
             }
         }
@@ -76,8 +76,15 @@ namespace Mivoza.Pdf.Spatial
         /// <param name="viewport">The new value for the item at the specified index.</param>
         protected override void SetItem(int index, PdfViewport viewport)
         {
-            // Only the wrapper list changes here; the array entry at this index is left as it was.
+            // The old viewport's dictionary in the array is replaced by the new one.
+            PdfViewport oldViewport = this[index];
+            int cosIndex = cosViewports.IndexOf(oldViewport.DisconnectEditor);
             base.SetItem(index, viewport);
+            if (cosIndex != -1)
+            {
+                cosViewports.Remove(oldViewport.DisconnectEditor);
+                cosViewports.Insert(cosIndex, viewport.DisconnectEditor);
+            }
         }
 
         /// <summary>
