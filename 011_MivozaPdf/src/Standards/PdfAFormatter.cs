@@ -221,23 +221,34 @@ namespace Mivoza.Pdf.Standards
 			var pages = context[PdfNames.Pages] as PdfCosDictionary;
 			if (pages != null)
 			{
-				// pindex goes up for every entry in /Kids, even ones that are skipped, so page
-				// numbers in messages stay matched to their array positions. Only the direct kids
-				// of the root /Pages node are visited.
+				// pindex goes up for every page entry in /Kids, even ones that are skipped, so page
+				// numbers in messages stay matched to their array positions. Intermediate /Pages
+				// nodes are descended into.
 				int pindex = 0;
 				var kids = pages[PdfNames.Kids] as PdfCosArray;
 				if (kids != null)
 				{
-					for (int k = 0; k < kids.Length; k++)
-					{
-						var kid = kids[k] as PdfCosDictionary;
-						if (kid != null)
-						{
-							CheckPage(kid, pindex, format, pdfaType);
-						}
-						pindex++;
-					}
+					CheckPageTree(kids, ref pindex, format, pdfaType);
 				}
+			}
+		}
+
+		void CheckPageTree(PdfCosArray kids, ref int pindex, PdfAFormat format, string pdfaType)
+		{
+			for (int k = 0; k < kids.Length; k++)
+			{
+				var kid = kids[k] as PdfCosDictionary;
+				var subkids = kid == null ? null : kid[PdfNames.Kids] as PdfCosArray;
+				if (subkids != null)
+				{
+					CheckPageTree(subkids, ref pindex, format, pdfaType);
+					continue;
+				}
+				if (kid != null)
+				{
+					CheckPage(kid, pindex, format, pdfaType);
+				}
+				pindex++;
 			}
 		}
 
@@ -568,12 +579,13 @@ namespace Mivoza.Pdf.Standards
 					m_errors.Add(new PdfAException(PdfAError.PostScriptFormXObjectIsNotAllowed, location + " " + key + " XObject resource: PostScript form XObject is not allowed in a " + pdfaType + " document."));
 				}
 				// The nested resources are checked with the same location, so their errors don't
-				// name the XObject key. Resources of form XObjects that refer back to themselves
-				// would recurse without end.
+				// name the XObject key. Form XObjects already being checked further up are not
+				// entered again.
 				PdfCosDictionary r = x[PdfNames.Resources] as PdfCosDictionary;
-				if(r != null)
+				if(r != null && m_formStack.Add(x))
 				{
 					CheckResources(r, location, format, pdfaType);
+					m_formStack.Remove(x);
 				}
 			}
 		}
@@ -869,17 +881,16 @@ namespace Mivoza.Pdf.Standards
 		void CheckShading(PdfCosDictionary context, string location)
 		{
 			string cs = context.JoinSymbol("/ColorSpace", "");
-			// /DeviceGray falls into both branches, so a gray shading needs both an RGB and a CMYK
-			// output profile. Only one intent can set each flag per profile, so with a single
-			// profile it always raises one of the two errors.
-			if (cs == "/DeviceGray" || cs == "/DeviceRGB")
+			// A gray shading needs either an RGB or a CMYK output profile. With neither, it
+			// raises the RGB error.
+			if (cs == "/DeviceRGB" || (cs == "/DeviceGray" && !m_cmykOutputProfile))
 			{
 				if (!m_rgbOutputProfile)
 				{
 					m_errors.Add(new PdfAException(PdfAError.RgbOutputProfileDoesNotMatchDocumentContent, location + " Shading Resource: Shading content uses RGB colors but the document Output Profile is not set to RGB."));
 				}
 			}
-			if (cs == "/DeviceGray" || cs == "/DeviceCMYK")
+			if (cs == "/DeviceCMYK")
 			{
 				if (!m_cmykOutputProfile)
 				{
@@ -921,6 +932,7 @@ namespace Mivoza.Pdf.Standards
 			return false;
 		}
 		List<PdfAException> m_errors;
+		HashSet<PdfCosStream> m_formStack = new HashSet<PdfCosStream>();
 		bool m_rgbOutputProfile;
 		bool m_cmykOutputProfile;
 	}

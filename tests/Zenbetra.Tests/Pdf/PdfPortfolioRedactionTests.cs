@@ -215,6 +215,26 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void PdfAFormatterSavesAGrayShadingWithAnRgbOutputIntent()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", "/Sh1 sh", "<< /Shading << /Sh1 5 0 R >> >>",
+                "<< /ShadingType 2 /ColorSpace /DeviceGray /Coords [0 0 200 0] /Function << /FunctionType 2 /Domain [0 1] /C0 [0] /C1 [1] /N 1 >> >>")));
+            var profile = new PdfCosStream();
+            profile["/N"] = new PdfCosNumber(3);
+            var intent = new PdfCosDictionary();
+            intent["/S"] = new PdfCosName("/GTS_PDFA1");
+            intent["/DestOutputProfile"] = profile;
+            var intents = new PdfCosArray();
+            intents.Add(intent);
+            document.CosDictionary["/OutputIntents"] = intents;
+            document.XmpMetadata = new PdfXmpMetadata();
+            var stream = new MemoryStream();
+            PdfAFormatter.Save(document, stream, PdfAFormat.PdfA2b);
+
+            Assert.NotEqual(0, stream.Length);
+        }
+
+        [Fact]
         public void PdfAFormatterReportsWhyADocumentCannotBeAndWritesNothing()
         {
             var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", "1 0 0 rg BT /F1 12 Tf 10 50 Td (Hello) Tj ET",
