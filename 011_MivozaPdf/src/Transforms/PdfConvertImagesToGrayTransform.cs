@@ -174,6 +174,46 @@ namespace Mivoza.Pdf.Transforms
                     }
                 }
             }
+            else
+            {
+                // Other depths are read bit by bit. Each row starts on a byte boundary, and each
+                // sample is scaled from 0..maxValue to 0..255.
+                int bpc = image.BitsPerComponent;
+
+                int maxValue = (1 << bpc) - 1;
+
+                int[] samples = new int[3];
+
+                for (int row = 0; row < image.Height; row++)
+                {
+                    int bitBuffer = 0;
+
+                    int bitCount = 0;
+
+                    for (int col = 0; col < image.Width; col++)
+                    {
+                        for (int c = 0; c < 3; c++)
+                        {
+                            while (bitCount < bpc)
+                            {
+                                bitBuffer = (bitBuffer << 8) | (image.ImageStream.ReadByte() & 0xFF);
+
+                                bitCount += 8;
+                            }
+
+                            bitCount -= bpc;
+
+                            samples[c] = (bitBuffer >> bitCount) & maxValue;
+
+                            bitBuffer &= (1 << bitCount) - 1;
+                        }
+
+                        byte blackwhite = (byte)((0.21 * samples[0] + 0.72 * samples[1] + 0.07 * samples[2]) * 255.0 / maxValue + 0.5);
+
+                        blockStream.WriteByte(blackwhite);
+                    }
+                }
+            }
 
             // Rewinds the buffer so that CleanWindow reads the gray samples from the start.
             blockStream.Position = 0;

@@ -168,6 +168,28 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void ColourSetAfterACmykOperatorIsConvertedFromCmykToRgb()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", "0 1 1 0 k 0 0 1 0 sc 0 0 100 100 re f", "<< >>")));
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(new PdfConvertToRgbTransform());
+
+            AssertPixel(TestPdf.Rendered(TestPdf.Saved(document)), 50, 50, 255, 242, 0);
+        }
+
+        [Fact]
+        public void OneBitRgbImageConvertedToGrayKeepsItsPixels()
+        {
+            // The 2x1 image at one bit a component: green (0 1 0), then blue (0 0 1).
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", "q 100 0 0 100 100 0 cm /Im1 Do Q", "<< /XObject << /Im1 5 0 R >> >>",
+                TestPdf.Stream("/Type /XObject /Subtype /Image /Width 2 /Height 1 /ColorSpace /DeviceRGB /BitsPerComponent 1", new byte[] { 0x44 }))));
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(new PdfConvertImagesToGrayTransform());
+            Bitmap page = TestPdf.Rendered(TestPdf.Saved(document));
+
+            AssertPixel(page, 125, 50, 184, 184, 184);
+            AssertPixel(page, 175, 50, 18, 18, 18);
+        }
+
+        [Fact]
         public void ReplacedImageRendersInPlaceOfTheOldOne()
         {
             var document = new PdfFixedDocument(new MemoryStream(ColourPage(false)));
