@@ -248,11 +248,13 @@ namespace Mivoza.Pdf.Transforms
 			{
 				// Gray g maps to RGB (g, g, g), so 0.5 becomes 0.5 0.5 0.5 with no lookup needed.
 				PdfSetGrayStrokeOperator gstroke = input as PdfSetGrayStrokeOperator;
+				strokeColorSpace[strokeColorSpace.Count - 1] = new PdfGrayColorSpace();
 				input = new PdfSetRgbStrokeOperator(gstroke.G, gstroke.G, gstroke.G);
 			}
 			else if (input.Type == PdfContentStreamOperatorType.SetGrayFill)
 			{
 				PdfSetGrayFillOperator gFill = input as PdfSetGrayFillOperator;
+				fillColorSpace[fillColorSpace.Count - 1] = new PdfGrayColorSpace();
 				input = new PdfSetRgbFillOperator(gFill.G, gFill.G, gFill.G);
 			}
 			else if (input.Type == PdfContentStreamOperatorType.SetCmykStroke)
@@ -268,6 +270,7 @@ namespace Mivoza.Pdf.Transforms
 				{
 					colorComp[i] = workBuffer[i] / 255.0d;
 				}
+				strokeColorSpace[strokeColorSpace.Count - 1] = colorSpace;
 				input = new PdfSetRgbStrokeOperator(colorComp[0], colorComp[1], colorComp[2]);
 			}
 			else if (input.Type == PdfContentStreamOperatorType.SetCmykFill)
@@ -283,7 +286,16 @@ namespace Mivoza.Pdf.Transforms
 				{
 					colorComp[i] = workBuffer[i] / 255.0d;
 				}
+				fillColorSpace[fillColorSpace.Count - 1] = colorSpace;
 				input = new PdfSetRgbFillOperator(colorComp[0], colorComp[1], colorComp[2]);
+			}
+			else if (input.Type == PdfContentStreamOperatorType.SetRgbStroke)
+			{
+				strokeColorSpace[strokeColorSpace.Count - 1] = new PdfRgbColorSpace();
+			}
+			else if (input.Type == PdfContentStreamOperatorType.SetRgbFill)
+			{
+				fillColorSpace[fillColorSpace.Count - 1] = new PdfRgbColorSpace();
 			}
 			else if (input.Type == PdfContentStreamOperatorType.BeginImageData)
 			{
@@ -307,6 +319,8 @@ namespace Mivoza.Pdf.Transforms
 					imageData.ImageData = ((PdfBlockStream)converted.DecodedStream).ClearPartition();
 
 					imageData.ImageDictionary[PdfNames.ColorSpace] = converted[PdfNames.ColorSpace];
+					imageData.ImageDictionary[PdfNames.BitsPerComponent] = converted[PdfNames.BitsPerComponent];
+					imageData.ImageDictionary[PdfNames.Filter] = null;
 				}
 			}
 			else if (input.Type == PdfContentStreamOperatorType.DisplayXObject)
