@@ -16,7 +16,7 @@ namespace Mivoza.Pdf.Annotations {
 					Mivoza.Pdf.Core.Cos.PdfCosDictionary csDict = saArray[i] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
 					if (csDict != null) {
 						Pdf3DCrossSection prop = new Pdf3DCrossSection(csDict);
-						base.Add(prop);
+						base.InsertItem(Count, prop);
 					}
 				}
 			}
