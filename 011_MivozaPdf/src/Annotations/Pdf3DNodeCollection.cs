@@ -14,7 +14,7 @@ namespace Mivoza.Pdf.Annotations {
 					Mivoza.Pdf.Core.Cos.PdfCosDictionary ndDict = naArray[i] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
 					if (ndDict != null) {
 						Pdf3DNode prop = new Pdf3DNode(ndDict);
-						base.Add(prop);
+						base.InsertItem(Count, prop);
 					}
 				}
 			}
