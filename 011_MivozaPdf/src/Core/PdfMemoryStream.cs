@@ -257,9 +257,9 @@ namespace Mivoza.Pdf.Core
                     this.position += offset;
                     break;
                 case SeekOrigin.End:
-                    // End counts backwards: the offset is subtracted, then the result is clamped
+                    // End is relative to Length: the offset is added, then the result is clamped
                     // to 0..Length.
-                    this.position = this.bytes.Length - offset;
+                    this.position = this.bytes.Length + offset;
                     break;
             }
 
