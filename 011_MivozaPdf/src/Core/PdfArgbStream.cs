@@ -222,9 +222,9 @@ namespace Mivoza.Pdf.Core
           this.position += offset;
           break;
         case SeekOrigin.End:
-          // End counts backwards: the offset is subtracted, so Seek(10, End) on 4000 bytes gives
+          // End is relative to Length: the offset is added, so Seek(-10, End) on 4000 bytes gives
           // 3990. The result is then clamped to 0..Length.
-          this.position = this.pixels.Length * PixelSize - offset;
+          this.position = this.pixels.Length * PixelSize + offset;
           break;
       }
 
