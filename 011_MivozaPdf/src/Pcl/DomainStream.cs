@@ -479,9 +479,19 @@ namespace Mivoza.Pdf.Pcl
 
             if (image != null)
             {
+                // An image mask is decoded inverted (1 paints), so it is inverted back before it is stored.
+                if (image.IsImageMask)
+                {
+                    byte[] bits = (image.ImageStream as PdfMemoryStream).Buffer;
+                    for (int i = 0; i < bits.Length; i++)
+                    {
+                        bits[i] = (byte)~bits[i];
+                    }
+                }
+
                 // 1-bit images that came in CCITT-coded are re-encoded the same way; everything
                 // else is stored Flate-compressed with the old decode parameters removed.
-                if ((image.BitsPerComponent * image.ColorSpace.ColorComponentCount) == 1)
+                if ((image.BitsPerComponent * (image.ColorSpace != null ? image.ColorSpace.ColorComponentCount : 1)) == 1)
                 {
                     string filter = imageStream.JoinSymbol("/Filter", "");
 
