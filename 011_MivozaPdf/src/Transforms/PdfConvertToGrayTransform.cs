@@ -259,6 +259,7 @@ namespace Mivoza.Pdf.Transforms
                 // gray whichever operator set it.
                 double gr = 0.21 * r + 0.72 * g + 0.07 * b;
 
+                m_StrokeCS[m_StrokeCS.Count - 1] = new PdfCmykColorSpace();
                 input = new PdfSetGrayStrokeOperator(gr);
             }
             else if (input.Type == PdfContentStreamOperatorType.SetCmykFill)
@@ -269,6 +270,7 @@ namespace Mivoza.Pdf.Transforms
                 PdfColorUtility.ConvertCmykToRgb(cp, 0, ref r, ref g, ref b);
                 double gr = 0.21 * r + 0.72 * g + 0.07 * b;
 
+                m_FillCS[m_FillCS.Count - 1] = new PdfCmykColorSpace();
                 input = new PdfSetGrayFillOperator(gr);
             }
             else if (input.Type == PdfContentStreamOperatorType.SetRgbStroke)
@@ -276,6 +278,7 @@ namespace Mivoza.Pdf.Transforms
                 PdfSetRgbStrokeOperator sop = (input as PdfSetRgbStrokeOperator);
                 double gr = 0.21 * sop.R + 0.72 * sop.G + 0.07 * sop.B;
 
+                m_StrokeCS[m_StrokeCS.Count - 1] = new PdfRgbColorSpace();
                 input = new PdfSetGrayStrokeOperator(gr);
             }
             else if (input.Type == PdfContentStreamOperatorType.SetRgbFill)
@@ -283,7 +286,16 @@ namespace Mivoza.Pdf.Transforms
                 PdfSetRgbFillOperator sop = (input as PdfSetRgbFillOperator);
                 double gr = 0.21 * sop.R + 0.72 * sop.G + 0.07 * sop.B;
 
+                m_FillCS[m_FillCS.Count - 1] = new PdfRgbColorSpace();
                 input = new PdfSetGrayFillOperator(gr);
+            }
+            else if (input.Type == PdfContentStreamOperatorType.SetGrayStroke)
+            {
+                m_StrokeCS[m_StrokeCS.Count - 1] = new PdfGrayColorSpace();
+            }
+            else if (input.Type == PdfContentStreamOperatorType.SetGrayFill)
+            {
+                m_FillCS[m_FillCS.Count - 1] = new PdfGrayColorSpace();
             }
             else if (input.Type == PdfContentStreamOperatorType.BeginImageData)
             {
