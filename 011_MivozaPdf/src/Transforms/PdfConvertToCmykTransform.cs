@@ -320,11 +320,13 @@ namespace Mivoza.Pdf.Transforms
                 PdfSetGrayStrokeOperator op = input as PdfSetGrayStrokeOperator;
                 // Gray g becomes K = 1 - g with no C, M or Y. For example, 0 (black) gives K=1,
                 // and 1 (white) gives K=0.
+                this.strokeCSList[this.strokeCSList.Count - 1] = new PdfGrayColorSpace();
                 input = new PdfSetCmykStrokeOperator(0, 0, 0, 1 - op.G);
             }
             else if (input.Type == PdfContentStreamOperatorType.SetGrayFill)
             {
                 PdfSetGrayFillOperator op = input as PdfSetGrayFillOperator;
+                this.fillCSList[this.fillCSList.Count - 1] = new PdfGrayColorSpace();
                 input = new PdfSetCmykFillOperator(0, 0, 0, 1 - op.G);
             }
             else if (input.Type == PdfContentStreamOperatorType.SetRgbStroke)
@@ -335,6 +337,7 @@ namespace Mivoza.Pdf.Transforms
 
                 PdfColorUtility.ShowTemplate(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
 
+                this.strokeCSList[this.strokeCSList.Count - 1] = new PdfRgbColorSpace();
                 input = new PdfSetCmykStrokeOperator(cmykColor[0], cmykColor[1], cmykColor[2], cmykColor[3]);
             }
             else if (input.Type == PdfContentStreamOperatorType.SetRgbFill)
@@ -345,7 +348,16 @@ namespace Mivoza.Pdf.Transforms
 
                 PdfColorUtility.ShowTemplate(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
 
+                this.fillCSList[this.fillCSList.Count - 1] = new PdfRgbColorSpace();
                 input = new PdfSetCmykFillOperator(cmykColor[0], cmykColor[1], cmykColor[2], cmykColor[3]);
+            }
+            else if (input.Type == PdfContentStreamOperatorType.SetCmykStroke)
+            {
+                this.strokeCSList[this.strokeCSList.Count - 1] = new PdfCmykColorSpace();
+            }
+            else if (input.Type == PdfContentStreamOperatorType.SetCmykFill)
+            {
+                this.fillCSList[this.fillCSList.Count - 1] = new PdfCmykColorSpace();
             }
             else if (input.Type == PdfContentStreamOperatorType.BeginImageData)
             {
