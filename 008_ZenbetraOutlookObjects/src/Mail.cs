@@ -254,13 +254,17 @@ namespace Zenbetra.Outlook.Objects
           throw new ObjectDisposedException(GetType().FullName);
         }
 
-        // The schema string is used as a user-property name, not read through a property accessor.
-        // When the property is absent or the lookup fails, the result is an empty string, not
-        // null.
+        // The schema string is read as a MAPI property in both models. When the property is absent
+        // or the lookup fails, the result is an empty string, not null.
         var outlookPropertyName = GetAttribute<OutlookPropertyNameAttribute>("ReplyTo").PropertyName;
         var redemptionPropertyName = GetAttribute<RedemptionItemPropertyNameAttribute>("ReplyTo").PropertyName;
 
-        return GetUserProperty<string>(outlookPropertyName, redemptionPropertyName, s => true);
+        Func<string> outlookStrategy = () => GetOutlookSchemaProperty(outlookPropertyName);
+        Func<string> redemptionStrategy = () => GetRedemptionSchemaProperty(redemptionPropertyName);
+
+        return (PrimaryAccessModel == Zenbetra.Outlook.Objects.PrimaryAccessModel.Redemption
+          ? FallbackStrategyHelper.ReturnFallbackStrategy(redemptionStrategy, outlookStrategy)
+          : FallbackStrategyHelper.ReturnFallbackStrategy(outlookStrategy, redemptionStrategy)).First();
       }
     }
 
@@ -451,6 +455,47 @@ namespace Zenbetra.Outlook.Objects
         {
           userProperties.ReleaseComObject();
         }
+      }
+
+      return value;
+    }
+
+    private string GetOutlookSchemaProperty(string schemaName)
+    {
+      PropertyAccessor propertyAccessor = null;
+      var value = string.Empty;
+
+      try
+      {
+        propertyAccessor = OomBackingSource.PropertyAccessor;
+        value = propertyAccessor.GetProperty(schemaName) as string ?? string.Empty;
+      }
+      catch (System.Exception ex)
+      {
+        Logger.Error($"The property {schemaName} could not be retrieved.  Exception: {ex.Message}");
+      }
+      finally
+      {
+        if (propertyAccessor != null)
+        {
+          propertyAccessor.ReleaseComObject();
+        }
+      }
+
+      return value;
+    }
+
+    private string GetRedemptionSchemaProperty(string schemaName)
+    {
+      var value = string.Empty;
+
+      try
+      {
+        value = RdoBackingSource.Fields[schemaName]?.ToString() ?? string.Empty;
+      }
+      catch (System.Exception ex)
+      {
+        Logger.Error($"The property {schemaName} could not be retrieved.  Exception: {ex.Message}");
       }
 
       return value;

@@ -25,7 +25,7 @@ namespace Zenbetra.Tests.MAPI
             mail.Subject = subject;
             mail.Body = "body of " + subject;
             mail.UserProperties.Add("TSReplyEmailId", rdoUserPropertyType.olText).Value = "ts-42";
-            mail.UserProperties.Add(ReplyToTag, rdoUserPropertyType.olText).Value = "<parent@example.test>";
+            mail.Fields[ReplyToTag] = "<parent@example.test>";
             mail.Save();
             return mail;
         }
