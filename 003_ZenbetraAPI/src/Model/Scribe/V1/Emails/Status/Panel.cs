@@ -93,13 +93,13 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
                 hash = hash ^ this.PanelButtons.Count;
 
             if (!string.IsNullOrWhiteSpace(TemplateName))
-                hash = hash ^ this.TemplateName.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(this.TemplateName);
 
             if (!string.IsNullOrWhiteSpace(this.Style))
-                hash = hash ^ this.Style.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(this.Style);
 
             if (!string.IsNullOrWhiteSpace(this.Background))
-                hash = hash ^ this.Background.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(this.Background);
 
             return hash;
         }
