@@ -143,37 +143,37 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
 
             if (!string.IsNullOrWhiteSpace(Caption))
             {
-                hash = hash ^ Caption.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(Caption);
             }
 
             if (!string.IsNullOrWhiteSpace(Background))
             {
-                hash = hash ^ Background.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(Background);
             }
 
             if (!string.IsNullOrWhiteSpace(BackgroundClick))
             {
-                hash = hash ^ BackgroundClick.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(BackgroundClick);
             }
 
             if (!string.IsNullOrWhiteSpace(Foreground))
             {
-                hash = hash ^ Foreground.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(Foreground);
             }
 
             if (!string.IsNullOrWhiteSpace(ForegroundClick))
             {
-                hash = hash ^ ForegroundClick.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(ForegroundClick);
             }
 
             if (!string.IsNullOrWhiteSpace(ForegroundHover))
             {
-                hash = hash ^ ForegroundHover.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(ForegroundHover);
             }
 
             if (!string.IsNullOrWhiteSpace(BackgroundHover))
             {
-                hash = hash ^ BackgroundHover.GetHashCode();
+                hash = hash ^ StringComparer.InvariantCultureIgnoreCase.GetHashCode(BackgroundHover);
             }
 
             if (Actions != null)
