@@ -114,7 +114,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
 
         /// <summary>
         /// Sums the ASCII bytes of Id, so an Id of "ab" starts at 97 + 98 = 195. That sum is then
-        /// XORed with the trigger collection's own hash and with the Status value.
+        /// XORed with the number of triggers and with the Status value.
         /// </summary>
         public override int GetHashCode()
         {
@@ -127,7 +127,7 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
             }
 
             if (FilterTriggers != null)
-                hash = hash ^ FilterTriggers.GetHashCode();
+                hash = hash ^ FilterTriggers.Count;
 
             hash = hash ^ this.Status.GetHashCode();
 
