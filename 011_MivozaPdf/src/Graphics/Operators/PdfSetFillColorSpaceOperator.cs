@@ -51,9 +51,9 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 			set
 			{
-				// The resource entry is written only when the value differs from the current one
-				// by reference.
-				this.colorSpaceChanged = !(value == this.colorSpace);
+				// The resource entry is written once a value has differed from the current one
+				// by reference; assigning the same instance again leaves the flag as it was.
+				this.colorSpaceChanged |= !(value == this.colorSpace);
 				this.colorSpace = value;
 			}
 		}
