@@ -115,6 +115,13 @@ namespace Mivoza.Pdf.Pcl
 			return false;
 		}
 
+		// A missing key gives long.MaxValue; read as a double, long.MaxValue does not cast back to it.
+		private static long ReadFlags(PdfCosDictionary dict, string key)
+		{
+			PdfCosNumber number = dict[key] as PdfCosNumber;
+			return number != null ? (long)number.Value : long.MaxValue;
+		}
+
 		private void ParseArrayOfFields(PdfCosArray arr, string str, FDFFieldNodeCollection col, List<PdfCosDictionary> parents)
 		{
 			for (int j = 0; j < arr.Length; j++)
@@ -150,12 +157,12 @@ namespace Mivoza.Pdf.Pcl
 					node.Value = fieldDict.JoinSymbol("/V", "");
 					// Missing flag keys keep long.MaxValue, the same marker the entry uses by
 					// default.
-					node.FieldFlags = (long)fieldDict.ProcessStub("/Ff", long.MaxValue);
-					node.SetFieldFlags = (long)fieldDict.ProcessStub("/SetFf", long.MaxValue);
-					node.ClearFieldFlags = (long)fieldDict.ProcessStub("/ClrFf", long.MaxValue);
-					node.Flags = (long)fieldDict.ProcessStub("/F", long.MaxValue);
-					node.SetFlags = (long)fieldDict.ProcessStub("/SetF", long.MaxValue);
-					node.ClearFlags = (long)fieldDict.ProcessStub("/ClrF", long.MaxValue);
+					node.FieldFlags = ReadFlags(fieldDict, "/Ff");
+					node.SetFieldFlags = ReadFlags(fieldDict, "/SetFf");
+					node.ClearFieldFlags = ReadFlags(fieldDict, "/ClrFf");
+					node.Flags = ReadFlags(fieldDict, "/F");
+					node.SetFlags = ReadFlags(fieldDict, "/SetF");
+					node.ClearFlags = ReadFlags(fieldDict, "/ClrF");
 					col.Add(node);
 				}
 			}

@@ -105,6 +105,21 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal("one", documents[1].Form.Fields["1st"].Value);
         }
 
+        [Fact]
+        public void FdfClearMaskClearsOnlyTheFlagsItNames()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfTextBoxField("name");
+            document.Pages.Add().Fields.Add(field);
+            field.ReadOnly = true;
+            field.Export = false;
+            const string fdf = "%FDF-1.2\n1 0 obj\n<< /FDF << /Fields [ << /T (name) /V (Ann) /ClrF 1 >> ] >> >>\nendobj\ntrailer\n<< /Root 1 0 R >>\n%%EOF\n";
+
+            document.Form.ImportData(new MemoryStream(Encoding.ASCII.GetBytes(fdf)), PdfFormDataFormat.FDF);
+
+            Assert.Equal(new object[] { "Ann", false, false, false }, new object[] { field.Value, field.ReadOnly, field.Required, field.Export });
+        }
+
         [Theory]
         [InlineData(false, 40)]
         [InlineData(false, 128)]
