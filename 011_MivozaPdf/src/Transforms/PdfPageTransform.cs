@@ -139,6 +139,7 @@ namespace Mivoza.Pdf.Transforms
                 // Setting a null filter clears a filter the stream had before, so the data matches
                 // its new encoding.
                 this.context.ContentStreamContainer[PdfNames.Filter] = filter;
+                this.context.ContentStreamContainer[PdfNames.DecodeParms] = null;
             }
             this.CleanUp();
         }
