@@ -1,3 +1,6 @@
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+
 Public Class LDAPHelper
     Implements ILDAPHelper
 

@@ -1,1 +1,0 @@
-Imports Outlook = Microsoft.Office.Interop.Outlook
