@@ -1,95 +1,171 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
+using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Core.Cos;
 
 namespace Mivoza.Pdf.Pcl
 {
-	internal class FDFFieldNode
+	internal class FDFDataDOM
 	{
-		private string name;
-		private PdfCosArray arrayValue;
-		/// <summary>
-		/// The value starts empty rather than null, so an entry without a value reads as an empty
-		/// string.
-		/// </summary>
-		private string value = "";
-		/// <summary>
-		/// Every flag defaults to long.MaxValue, which marks that the entry is absent in the data,
-		/// as set by the parser when a key is missing.
-		/// </summary>
-		private long fieldFlags = long.MaxValue;
-		private long setFieldFlags = long.MaxValue;
-		private long clearFieldFlags = long.MaxValue;
-		private long flags = long.MaxValue;
-		private long setFlags = long.MaxValue;
-		private long clearFlags = long.MaxValue;
+		private string path;
+		private FDFFieldNodeCollection fields;
+		private string targetFile;
+		
+		protected FDFDataDOM()
+		{
+			this.path = "";
+			fields = new FDFFieldNodeCollection();
+		}
 
-		internal FDFFieldNode()
+		internal string File
+		{
+			get { return this.path; }
+			set { this.path = value; }
+		}
+
+		public FDFFieldNodeCollection Fields
+		{
+			get { return this.fields; }
+		}
+
+		internal string TargetFile
+		{
+			get { return this.targetFile; }
+		}
+
+		internal static FDFDataDOM Load(Stream stream)
+		{
+			return Load("", stream);
+		}
+
+		internal static FDFDataDOM Load(string path, Stream stream)
+		{
+			FDFDataDOM dom = new FDFDataDOM();
+			dom.File = path;
+			try
+			{
+				dom.Parse(stream);
+			}
+			catch
+			{
+				throw;
+			}
+			finally
+			{
+				// The path is never null from the one argument overload, which passes an empty
+				// string, so this always runs there.
+				if (path != null)
+					dom.CloseFile();		
+			}
+			return dom;
+		}
+
+		internal void CloseFile()
 		{
 		}
 
-		public string Name
+		private void Parse(Stream stream)
 		{
-			get { return this.name; }
-			internal set { this.name = value; }
+			// Parsing starts from the stream's current position, so data can sit after a leading
+			// offset.
+			long start = stream.Position;
+
+			ToolboxType parser = new ToolboxType(stream);
+			parser.ResolveAssembly(start);
+			parser.PrintConnection();
+			parser.PrintDialog();
+			parser.JoinDirectory();
+
+			// Only the FDF dictionary of the trailer is read; without it, no fields are loaded and
+			// the target file stays null.
+			PdfCosDictionary cosFdf = parser.AllocateMenuItem[PdfNames.FDF] as PdfCosDictionary;
+			if (cosFdf != null)
+			{
+				PdfCosArray cosFields = cosFdf[PdfNames.Fields] as PdfCosArray;
+				if (cosFields != null)
+				{
+					ParseArrayOfFields(cosFields, "", this.fields);
+				}
+
+				// The target file is read after the fields, and is empty when the key is missing.
+				this.targetFile = cosFdf.JoinSymbol("/F", "");
+			}
+
+			// The stream is only disposed when a path was given; a stream passed with an empty
+			// path stays open for the caller.
+			if (this.path != "")
+			{
+				stream.Dispose();
+			}
 		}
 
-		public string Value
+		internal void ParseArrayOfFields(PdfCosArray arr, string str, FDFFieldNodeCollection col)
 		{
-			get { return this.value; }
-			internal set { this.value = value; }
+			ParseArrayOfFields(arr, str, col, new List<PdfCosDictionary>());
 		}
 
-		internal long FieldFlags
+		private static bool ContainsReference(List<PdfCosDictionary> parents, PdfCosDictionary dict)
 		{
-			get { return this.fieldFlags; }
-			set { this.fieldFlags = value; }
+			foreach (PdfCosDictionary parent in parents)
+			{
+				if (object.ReferenceEquals(parent, dict))
+					return true;
+			}
+			return false;
 		}
 
-		internal long SetFieldFlags
+		// A missing key gives long.MaxValue; read as a double, long.MaxValue does not cast back to it.
+		private static long ReadFlags(PdfCosDictionary dict, string key)
 		{
-			get { return this.setFieldFlags; }
-			set { this.setFieldFlags = value; }
+			PdfCosNumber number = dict[key] as PdfCosNumber;
+			return number != null ? (long)number.Value : long.MaxValue;
 		}
 
-		internal long ClearFieldFlags
+		private void ParseArrayOfFields(PdfCosArray arr, string str, FDFFieldNodeCollection col, List<PdfCosDictionary> parents)
 		{
-			get { return this.clearFieldFlags; }
-			set { this.clearFieldFlags = value; }
-		}
+			for (int j = 0; j < arr.Length; j++)
+			{
+				PdfCosDictionary fieldDict = arr[j] as PdfCosDictionary;
+				// Entries that are not dictionaries are skipped, and so is a dictionary that is
+				// already among its own ancestors, which stops endless recursion on cyclic kids.
+				if (fieldDict == null || ContainsReference(parents, fieldDict))
+					continue;
 
-		internal long Flags
-		{
-			get { return this.flags; }
-			set { this.flags = value; }
-		}
+				string name = fieldDict.JoinSymbol("/T", "");
+				// Names are joined with dots from the outermost parent, so a parent "a" with kid
+				// "b" gives "a.b".
+				if (str != "")
+					name = str + "." + name;
 
-		internal long SetFlags
-		{
-			get { return this.setFlags; }
-			set { this.setFlags = value; }
-		}
-
-		internal long ClearFlags
-		{
-			get { return this.clearFlags; }
-			set { this.clearFlags = value; }
-		}
-
-		internal PdfCosArray ArrayValue
-		{
-			get { return this.arrayValue; }
-			set { this.arrayValue = value; }
-		}
-	}
-
-	/// <summary>
-	/// The list keeps entries in the order they were read, with full dotted names.
-	/// </summary>
-	internal class FDFFieldNodeCollection : List<FDFFieldNode>
-	{
-		internal FDFFieldNodeCollection()
-		{
+				PdfCosArray rArray = fieldDict[PdfNames.Kids] as PdfCosArray;
+				// Only leaf fields become entries; a kids array that is empty makes the dictionary
+				// itself a leaf.
+				bool hasKids = rArray != null && rArray.Length != 0;
+				if (hasKids)
+				{
+					parents.Add(fieldDict);
+					ParseArrayOfFields(rArray, name, col, parents);
+					// The parent is removed after its kids so that the same dictionary reached
+					// along a different branch is still read.
+					parents.RemoveAt(parents.Count - 1);
+				}
+				else
+				{
+					FDFFieldNode node = new FDFFieldNode();
+					node.Name = name;
+					node.Value = fieldDict.JoinSymbol("/V", "");
+					// Missing flag keys keep long.MaxValue, the same marker the entry uses by
+					// default.
+					node.FieldFlags = ReadFlags(fieldDict, "/Ff");
+					node.SetFieldFlags = ReadFlags(fieldDict, "/SetFf");
+					node.ClearFieldFlags = ReadFlags(fieldDict, "/ClrFf");
+					node.Flags = ReadFlags(fieldDict, "/F");
+					node.SetFlags = ReadFlags(fieldDict, "/SetF");
+					node.ClearFlags = ReadFlags(fieldDict, "/ClrF");
+					col.Add(node);
+				}
+			}
 		}
 	}
 }
