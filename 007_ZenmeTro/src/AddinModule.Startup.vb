@@ -121,7 +121,7 @@ Partial Public Class AddinModule
                     End Try
                 Next
             End If
-            ' Retrieve sub-folders for the Sync Issues folder (issue #372)
+            ' Retrieve sub-folders for the Sync Issues folder
             Try
                 syncIssueFolder = session.GetDefaultFolder(Global.Redemption.rdoDefaultFolders.olFolderSyncIssues)
                 If syncIssueFolder IsNot Nothing Then
@@ -154,7 +154,6 @@ Partial Public Class AddinModule
                     createLogEntry(Zenbetra.Common.Logging.LogEntryType.VERY_DETAIL, "The Sync Issues folder may not exist in some environments.", "", ex, "", "")
                 End If
             End Try
-            ' End Issue #372
             ' This folder may not exists on some computers
             Try
                 serverFailureFolder = session.GetDefaultFolder(Global.Redemption.rdoDefaultFolders.olFolderServerFailures)

@@ -9,7 +9,7 @@ using Xunit;
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
-    /// Mivoza.Pdf stage 1 as ElveNix uses it: a PDF opened from a stream, the text fragments of
+    /// Mivoza.Pdf as ElveNix uses it: a PDF opened from a stream, the text fragments of
     /// each page, the document information entries, and a password-protected file (RC4, AES-128, AES-256).
     /// </summary>
     public class PdfDocumentTests
