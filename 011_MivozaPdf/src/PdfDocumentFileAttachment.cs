@@ -13,7 +13,7 @@ namespace Mivoza.Pdf {
         /// File specification wrapper; the getters tolerate null intermediate parts, but the
         /// setters build any missing ones.
         /// </summary>
-        private DomainLayout fileSpec;
+        private FileSpecification fileSpec;
         private PdfCosString cosFile;
 
         /// <summary>
@@ -22,10 +22,10 @@ namespace Mivoza.Pdf {
         public PdfDocumentFileAttachment() {
             // Builds the embedded-file chain up front so the date and payload setters below find
             // it in place.
-            SolutionInvoker invoker = new SolutionInvoker();
-            NodeSerializer serializer = new NodeSerializer();
+            EmbeddedFile invoker = new EmbeddedFile();
+            EmbeddedFileDictionary serializer = new EmbeddedFileDictionary();
             serializer.BuildNode = invoker;
-            this.fileSpec = new DomainLayout();
+            this.fileSpec = new FileSpecification();
             this.fileSpec.QuoteOptions = serializer; 
             // New attachments state Unspecified explicitly rather than relying on the getter's
             // default.
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf {
         /// </summary>
         internal PdfDocumentFileAttachment(PdfCosDictionary logID) {    
             this.cosFile = new PdfCosString();
-            this.fileSpec = new DomainLayout(logID);
+            this.fileSpec = new FileSpecification(logID);
             DateTime now = DateTime.Now;
             if (this.CreationDate == DateTime.MinValue) {
                 this.CreationDate = now;
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf {
             this.Payload = fileData;
         }
 
-        internal DomainLayout DisconnectDockingPane {
+        internal FileSpecification DisconnectDockingPane {
             get {
                 return this.fileSpec;
             }
@@ -132,13 +132,13 @@ namespace Mivoza.Pdf {
                 }
 
                 if (this.fileSpec == null) {
-                    this.fileSpec = new DomainLayout();
+                    this.fileSpec = new FileSpecification();
                 }
                 if (this.fileSpec.QuoteOptions == null) {
-                    this.fileSpec.QuoteOptions = new NodeSerializer();
+                    this.fileSpec.QuoteOptions = new EmbeddedFileDictionary();
                 }
                 if (this.fileSpec.QuoteOptions.BuildNode == null) {
-                    this.fileSpec.QuoteOptions.BuildNode = new SolutionInvoker();
+                    this.fileSpec.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 // Setting the data also resets both creation and modification dates to the current
@@ -182,13 +182,13 @@ namespace Mivoza.Pdf {
             }
             set {
                 if (this.fileSpec == null) {
-                    this.fileSpec = new DomainLayout();
+                    this.fileSpec = new FileSpecification();
                 }
                 if (this.fileSpec.QuoteOptions == null) {
-                    this.fileSpec.QuoteOptions = new NodeSerializer();
+                    this.fileSpec.QuoteOptions = new EmbeddedFileDictionary();
                 }
                 if (this.fileSpec.QuoteOptions.BuildNode == null) {
-                    this.fileSpec.QuoteOptions.BuildNode = new SolutionInvoker();
+                    this.fileSpec.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
            
                 this.fileSpec.QuoteOptions.BuildNode.BuildNode = value;
@@ -232,13 +232,13 @@ namespace Mivoza.Pdf {
                 // Setting a date creates any missing part of the chain so the value is always
                 // stored.
                 if (this.fileSpec == null) {
-                    this.fileSpec = new DomainLayout();
+                    this.fileSpec = new FileSpecification();
                 }
                 if (this.fileSpec.QuoteOptions == null) {
-                    this.fileSpec.QuoteOptions = new NodeSerializer();
+                    this.fileSpec.QuoteOptions = new EmbeddedFileDictionary();
                 }
                 if (this.fileSpec.QuoteOptions.BuildNode == null) {
-                    this.fileSpec.QuoteOptions.BuildNode = new SolutionInvoker();
+                    this.fileSpec.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 this.fileSpec.QuoteOptions.BuildNode.DisconnectEditor = value;
@@ -263,13 +263,13 @@ namespace Mivoza.Pdf {
             }
             set {
                 if (this.fileSpec == null) {
-                    this.fileSpec = new DomainLayout();
+                    this.fileSpec = new FileSpecification();
                 }
                 if (this.fileSpec.QuoteOptions == null) {
-                    this.fileSpec.QuoteOptions = new NodeSerializer();
+                    this.fileSpec.QuoteOptions = new EmbeddedFileDictionary();
                 }
                 if (this.fileSpec.QuoteOptions.BuildNode == null) {
-                    this.fileSpec.QuoteOptions.BuildNode = new SolutionInvoker();
+                    this.fileSpec.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 this.fileSpec.QuoteOptions.BuildNode.QuoteOptions = value;

@@ -182,7 +182,7 @@ namespace Mivoza.Pdf
         internal void QuoteOptions()
         {
             bool flag = false;
-            Mivoza.Pdf.Pcl.PcitureResolver toggleImage = Mivoza.Pdf.Pcl.PcitureResolver.ToggleImage;
+            Mivoza.Pdf.Pcl.PdfDocEncoding toggleImage = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage;
             for (int i = 0; i < base.Count; i++)
             {
                 base[i].BuildNode.Value = toggleImage.OrderContext(toggleImage.ListAspect(base[i].BuildNode.Value));

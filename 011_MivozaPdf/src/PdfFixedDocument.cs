@@ -22,7 +22,7 @@ namespace Mivoza.Pdf
     /// </summary>
     public class PdfFixedDocument : PdfDocument
     {
-        private LineConverter pdfIncrementalWriter;
+        private SaveContext pdfIncrementalWriter;
         private PdfDocumentFeatures documentFeatures;
         private long originalDocumentVersion;
         private PdfCosObject[] cosObjects;
@@ -468,7 +468,7 @@ namespace Mivoza.Pdf
             }
         }
 
-        internal LineConverter IncrementalWriter
+        internal SaveContext IncrementalWriter
         {
             get
             {
@@ -1148,7 +1148,7 @@ namespace Mivoza.Pdf
                                 PdfCosDictionary fieldResources = dict[PdfNames.DR] as PdfCosDictionary;
                                 if (fieldResources != null)
                                 {
-                                    acroFormResources = NetworkScope.QuoteOptions(acroFormResources, fieldResources);
+                                    acroFormResources = PageHelper.QuoteOptions(acroFormResources, fieldResources);
                                 }
                             }
                         }

@@ -100,7 +100,7 @@ namespace Mivoza.Pdf
                 Mivoza.Pdf.Core.Cos.PdfCosStream pdfCosStream = action[Mivoza.Pdf.Core.PdfNames.JS] as Mivoza.Pdf.Core.Cos.PdfCosStream;
                 // Throws if the decoded stream is not a PdfBlockStream.
                 byte[] array = (pdfCosStream.DecodedStream as Mivoza.Pdf.Core.PdfBlockStream).ClearPartition();
-                text = Mivoza.Pdf.Pcl.MenuStack.DisableActivator(array, 0, array.Length);
+                text = Mivoza.Pdf.Pcl.PdfStringHelper.DisableActivator(array, 0, array.Length);
                 return text;
             }
             set
@@ -109,7 +109,7 @@ namespace Mivoza.Pdf
                 {
                     throw new ArgumentNullException("Script", "script cannot be null.");
                 }
-                byte[] buffer = Mivoza.Pdf.Pcl.PcitureResolver.ToggleImage.ListAspect(value);
+                byte[] buffer = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage.ListAspect(value);
                 Mivoza.Pdf.Core.PdfBlockStream pdfBlockStream = new Mivoza.Pdf.Core.PdfBlockStream();
                 pdfBlockStream.Write(buffer, 0, buffer.Length);
                 Mivoza.Pdf.Core.Cos.PdfCosStream pdfCosStream = action[Mivoza.Pdf.Core.PdfNames.JS] as Mivoza.Pdf.Core.Cos.PdfCosStream;
@@ -117,7 +117,7 @@ namespace Mivoza.Pdf
                 // marked FlateDecode.
                 if (pdfBlockStream.Length > 32L)
                 {
-                    pdfBlockStream = Mivoza.Pdf.Pcl.TemplateOptions.CleanWindow(pdfBlockStream);
+                    pdfBlockStream = Mivoza.Pdf.Pcl.StreamFilters.CleanWindow(pdfBlockStream);
                     pdfCosStream[Mivoza.Pdf.Core.PdfNames.Filter] = (Mivoza.Pdf.Core.Cos.PdfCosObject)Mivoza.Pdf.Core.PdfNames.FlateDecode;
                 }
                 else

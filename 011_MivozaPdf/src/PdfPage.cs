@@ -123,7 +123,7 @@ namespace Mivoza.Pdf
 		{
 			// MediaBox and CropBox must have exactly 4 elements or loading fails. A missing
 			// MediaBox gets a default of 612 x 792.
-			PdfCosArray box = NetworkScope.ExitDrive(pagedict, PdfNames.MediaBox) as PdfCosArray;
+			PdfCosArray box = PageHelper.ExitDrive(pagedict, PdfNames.MediaBox) as PdfCosArray;
 
 			if (box != null)
 			{
@@ -143,7 +143,7 @@ namespace Mivoza.Pdf
 				MediaBox = new PdfStandardRectangle(0.0d, 0.0d, 612.0d, 792.0d);
 			}
 
-			PdfCosArray cropbox = NetworkScope.ExitDrive(pagedict, PdfNames.CropBox) as PdfCosArray;
+			PdfCosArray cropbox = PageHelper.ExitDrive(pagedict, PdfNames.CropBox) as PdfCosArray;
 
 			if (cropbox != null)
 			{
@@ -157,7 +157,7 @@ namespace Mivoza.Pdf
 				}
 			}
 
-			PdfCosArray artbox = NetworkScope.ExitDrive(pagedict, PdfNames.ArtBox) as PdfCosArray;
+			PdfCosArray artbox = PageHelper.ExitDrive(pagedict, PdfNames.ArtBox) as PdfCosArray;
 
 			// Art, trim and bleed boxes of the wrong length are ignored rather than rejected.
 			if (artbox != null && artbox.Length == 4)
@@ -165,14 +165,14 @@ namespace Mivoza.Pdf
 				m_ArtBox = new PdfStandardRectangle(artbox);
 			}
 
-			PdfCosArray trimbox = NetworkScope.ExitDrive(pagedict, PdfNames.TrimBox) as PdfCosArray;
+			PdfCosArray trimbox = PageHelper.ExitDrive(pagedict, PdfNames.TrimBox) as PdfCosArray;
 
 			if (trimbox != null && trimbox.Length == 4)
 			{
 				m_TrimBox = new PdfStandardRectangle(trimbox);
 			}
 
-			PdfCosArray bleedbox = NetworkScope.ExitDrive(pagedict, PdfNames.BleedBox) as PdfCosArray;
+			PdfCosArray bleedbox = PageHelper.ExitDrive(pagedict, PdfNames.BleedBox) as PdfCosArray;
 
 			if (bleedbox != null && bleedbox.Length == 4)
 			{
@@ -343,7 +343,7 @@ namespace Mivoza.Pdf
 			PdfCosStream hook = new PdfCosStream();
 			hook["/MIVOZA.Pdf:Type"] = new PdfCosName("/PageEnvelope");
 			hook.InternalStream = new PdfBlockStream();
-			TextFileStack.BuildNode(hook.InternalStream, " q\n");
+			PdfSyntaxWriter.BuildNode(hook.InternalStream, " q\n");
 			// The opening " q" stream goes in before the content-layer streams are placed at
 			// indices 0 to 2. Those streams end up ahead of it and so sit outside the saved
 			// graphics state.
@@ -352,7 +352,7 @@ namespace Mivoza.Pdf
 			// add hook stream at the end of contents array
 			PdfCosStream unhook = new PdfCosStream();
 			unhook.InternalStream = new PdfBlockStream();
-			TextFileStack.BuildNode(unhook.InternalStream, " Q\n");
+			PdfSyntaxWriter.BuildNode(unhook.InternalStream, " Q\n");
 			// The closing " Q" restores the state saved by the hook. The existing-content streams
 			// added after it therefore start from the default graphics state, whatever the
 			// original content left changed.
@@ -428,11 +428,11 @@ namespace Mivoza.Pdf
 				{
 					// Each widget that resolves to a field dictionary is swapped, in place, for
 					// the first widget of the field built from it.
-					PdfCosDictionary widgetDict = BuilderConverter.DisconnectEditor(m_AnnotationCollection[i].CosDict);
+					PdfCosDictionary widgetDict = FieldDictionaryHelper.DisconnectEditor(m_AnnotationCollection[i].CosDict);
 
 					if (widgetDict != null)
 					{
-						PdfField field = BuilderConverter.CleanWindow(widgetDict, true);
+						PdfField field = FieldDictionaryHelper.CleanWindow(widgetDict, true);
 
 						m_AnnotationCollection[i] = field.Widgets[0];
 						m_FieldCollection.Add(field);
@@ -545,7 +545,7 @@ namespace Mivoza.Pdf
 
 			if (resources != null)
 			{
-				NetworkScope.DisconnectEditor(resources);
+				PageHelper.DisconnectEditor(resources);
 			}
 
 			if (m_AnnotationCollection != null)
@@ -560,15 +560,15 @@ namespace Mivoza.Pdf
 		// Writes Q operator as the last operator on rendering operators stream. 
 		internal override void AttachPane()
 		{
-			StoreSite.NavigateIcon(m_PageGraphics.ContentStream.InternalStream);
+			ContentStreamBuilder.NavigateIcon(m_PageGraphics.ContentStream.InternalStream);
 		}
 
 		// Writes page matrix on rendering operators stream
 		internal override void DisposeActivator()
 		{
-			StoreSite.DisposeLine(m_PageGraphics.ContentStream.InternalStream);
+			ContentStreamBuilder.DisposeLine(m_PageGraphics.ContentStream.InternalStream);
 			PdfStandardRectangle box = m_CropBox != null ? m_CropBox : m_MediaBox;
-			StoreSite.DeployLine(m_PageGraphics.ContentStream.InternalStream, box.LLX, box.LLY, box.URX, box.URY, Rotation);
+			ContentStreamBuilder.DeployLine(m_PageGraphics.ContentStream.InternalStream, box.LLX, box.LLY, box.URX, box.URY, Rotation);
 		}
 
 		// Removes image objects from page resources dictionary.
@@ -636,14 +636,14 @@ namespace Mivoza.Pdf
 				// Writes inline save state operator at the begining of the page content.
 				PdfCosStream hook = new PdfCosStream();
 				hook.InternalStream = new PdfBlockStream();
-				TextFileStack.BuildNode(hook.InternalStream, " q\n");
+				PdfSyntaxWriter.BuildNode(hook.InternalStream, " q\n");
 				contents.Insert(0, hook);
 
 				// Writes inline restore state operator at the end of the page content.
 				PdfCosStream unhook = new PdfCosStream();
 				unhook.InternalStream = new PdfBlockStream();
-				TextFileStack.BuildNode(unhook.InternalStream, " Q\n");
-				TextFileStack.DisableActivator(unhook, m_CropBox != null ? m_CropBox : m_MediaBox);
+				PdfSyntaxWriter.BuildNode(unhook.InternalStream, " Q\n");
+				PdfSyntaxWriter.DisableActivator(unhook, m_CropBox != null ? m_CropBox : m_MediaBox);
 				contents.Add(unhook);
 			}
 		}
@@ -1138,13 +1138,13 @@ namespace Mivoza.Pdf
 
 			// The returned dictionary's keys are the objects to write, in the order in which they
 			// are numbered and written.
-			Dictionary<XmlFileService, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(contentStreamContainer);
+			Dictionary<IIndirectObject, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(contentStreamContainer);
 
 			// Object numbers continue from the writer's current counter. Each object advances it
 			// by as many numbers as it consumes.
 			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
 
-			foreach (KeyValuePair<XmlFileService, bool> o in objectsToSave)
+			foreach (KeyValuePair<IIndirectObject, bool> o in objectsToSave)
 			{
 				objectNumber = o.Key.AssignObjectNumber(m_Document.IncrementalWriter, objectNumber);
 			}
@@ -1156,7 +1156,7 @@ namespace Mivoza.Pdf
 			PdfCosName type = null;
 			PdfCosDictionaryContainer dict = null;
 
-			foreach (KeyValuePair<XmlFileService, bool> o in objectsToSave)
+			foreach (KeyValuePair<IIndirectObject, bool> o in objectsToSave)
 			{
 				dict = o.Key as PdfCosDictionaryContainer;
 
@@ -1218,7 +1218,7 @@ namespace Mivoza.Pdf
 				throw new InvalidOperationException("Save procedure must be initiated using PdfDocument.BeginSave before saving the images.");
 			}
 
-			List<XmlFileService> imgObjects = new List<XmlFileService>();
+			List<IIndirectObject> imgObjects = new List<IIndirectObject>();
 
 			PdfCosDictionary resourcesDict = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -1238,9 +1238,9 @@ namespace Mivoza.Pdf
 						{
 							// Each image stream is collected together with the objects it
 							// references.
-							Dictionary<XmlFileService, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(imgData);
+							Dictionary<IIndirectObject, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(imgData);
 
-							foreach (KeyValuePair<XmlFileService, bool> o in objectsToSave)
+							foreach (KeyValuePair<IIndirectObject, bool> o in objectsToSave)
 							{
 								imgObjects.Add(o.Key);
 							}
@@ -1331,7 +1331,7 @@ namespace Mivoza.Pdf
 		/// </summary>
 		public PdfPoint ConvertVisualPointToStandardPoint(PdfPoint point)
 		{
-			return NetworkScope.DisableActivator(point, this);
+			return PageHelper.DisableActivator(point, this);
 		}
 
 		/// <summary>
@@ -1339,7 +1339,7 @@ namespace Mivoza.Pdf
 		/// </summary>
 		public PdfPoint ConvertStandardPointToVisualPoint(PdfPoint point)
 		{
-			return NetworkScope.ShowTemplate(point, this);
+			return PageHelper.ShowTemplate(point, this);
 		}
 
 		/// <summary>

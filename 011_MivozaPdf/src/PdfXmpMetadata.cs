@@ -256,7 +256,7 @@ namespace Mivoza.Pdf
                 m_Stream.InternalStream.SetLength(0);
                 // The packet header has to come before the XML body and the trailer after it, so
                 // this write order must stay.
-                TextFileStack.BuildNode(m_Stream.InternalStream, "<?xpacket begin=\"\" id=\"W5M0MpCehiHzreSzNTczkc9d\"?>\r\n");
+                PdfSyntaxWriter.BuildNode(m_Stream.InternalStream, "<?xpacket begin=\"\" id=\"W5M0MpCehiHzreSzNTczkc9d\"?>\r\n");
 
                 var settings = new System.Xml.XmlWriterSettings();
                 settings.Encoding = Encoding.UTF8;
@@ -270,7 +270,7 @@ namespace Mivoza.Pdf
                 root.Root.Save(xml);
                 xml.Flush();
 
-                TextFileStack.BuildNode(m_Stream.InternalStream, "\r\n<?xpacket end=\"w\"?>");
+                PdfSyntaxWriter.BuildNode(m_Stream.InternalStream, "\r\n<?xpacket end=\"w\"?>");
             }
             catch
             {
@@ -420,7 +420,7 @@ namespace Mivoza.Pdf
                 createDateWindow.ParentNode = node;
             }
             // Dates are converted to text by the helper before they are stored.
-            createDateWindow.Content = MenuStack.DisconnectEditor(documentInformation.CreationDate);
+            createDateWindow.Content = PdfStringHelper.DisconnectEditor(documentInformation.CreationDate);
 
             XmlNode modifyDateWindow = xmpDescription.SelectSingleNode("xmp:ModifyDate");
             if (modifyDateWindow == null)
@@ -429,7 +429,7 @@ namespace Mivoza.Pdf
                 node.ChildNodes.Add(modifyDateWindow);
                 modifyDateWindow.ParentNode = node;
             }
-            modifyDateWindow.Content = MenuStack.DisconnectEditor(documentInformation.ModifyDate);
+            modifyDateWindow.Content = PdfStringHelper.DisconnectEditor(documentInformation.ModifyDate);
         }
 
         /// <summary>

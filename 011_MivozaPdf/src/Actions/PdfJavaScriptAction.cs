@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Actions
                     // ones are stored raw.
                     if (btstr.Length > 64)
                     {
-                        jsStream.InternalStream = TemplateOptions.CleanWindow(new MemoryStream(btstr));
+                        jsStream.InternalStream = StreamFilters.CleanWindow(new MemoryStream(btstr));
                         jsStream[PdfNames.Filter] = PdfNames.FlateDecode;
                     }
                     else
@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Actions
                     return "";
                 }
                 byte[] bts = (jsStream.DecodedStream as Core.PdfBlockStream).ClearPartition();
-                return MenuStack.DisableActivator(bts, 0, bts.Length);
+                return PdfStringHelper.DisableActivator(bts, 0, bts.Length);
             }
             set
             {
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Actions
                 byte[] btstr = Encoding.BigEndianUnicode.GetBytes("\uFEFF" + value);
                 if (btstr.Length > 64)
                 {
-                    jsStream.InternalStream = TemplateOptions.CleanWindow(new MemoryStream(btstr));
+                    jsStream.InternalStream = StreamFilters.CleanWindow(new MemoryStream(btstr));
                     jsStream[PdfNames.Filter] = PdfNames.FlateDecode;
                 }
                 else

@@ -794,9 +794,9 @@ enum BuilderSet {
 	valuesHandle
 }
 /// <summary>
-/// The delegate takes the source stream, a LineConverter and a long object number.
+/// The delegate takes the source stream, a SaveContext and a long object number.
 /// </summary>
-delegate void ClientLayout(Stream sourceStream,LineConverter saveContext, long objectNumber);
+delegate void ClientLayout(Stream sourceStream,SaveContext saveContext, long objectNumber);
 [Flags]
 enum CommandLayout {
 	logID=1,
@@ -917,7 +917,7 @@ struct DatabaseSite {
 	internal const int syncObjectToken=1969451892;
 	internal const int urlHandle=2020437024;
 }
-enum DeploymentInvoker {
+enum TiffPhotometric {
 	logID,
 	childWindow,
 	optionsMap,
@@ -930,7 +930,7 @@ enum DeploymentInvoker {
 	/// </summary>
 	valuesHandle=8
 }
-enum DialogLoader {
+enum TiffFieldTag {
 	logID=254,
 	childWindow=255,
 	optionsMap=256,
@@ -1006,7 +1006,7 @@ enum DialogLoader {
 	uriToken=532,
 	lockLength=33432,
 }
-enum DiskSet {
+enum ZlibMode {
 	logID,
 	childWindow
 }
@@ -1112,7 +1112,7 @@ enum FormTable {
 	optionsMap,
 	fontInitialized
 }
-enum MenuItemType {
+enum TiffCompression {
 	logID=1,
 	childWindow=2,
 	optionsMap=3,
@@ -1175,7 +1175,7 @@ interface MethodService {
 	int ExitTextFile();
 	DialogContext PrintCommand(int logID,int childWindow);
 }
-enum NetworkQueue {
+enum ZlibLevel {
 	/// <summary>
 	/// Several names share a value here: logID and childWindow are both 0, optionsMap and
 	/// fontInitialized are 1, activeValues and activeQuery are 6, and firstLine and childTimer are

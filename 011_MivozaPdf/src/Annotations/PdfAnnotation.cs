@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Annotations
 						// F is a bit field; 4 is the Print bit read by the Print property, so new
 						// annotations print by default.
 						cosDictionary[PdfNames.F] = new PdfCosNumber(4); //print flag is set.
-						cosDictionary[PdfNames.M] = new PdfCosString(MenuStack.QuoteOptions(DateTime.Now));
+						cosDictionary[PdfNames.M] = new PdfCosString(PdfStringHelper.QuoteOptions(DateTime.Now));
 						cosDictionary[PdfNames.NM] = new PdfCosString(Guid.NewGuid().ToString("D"));
 						cosDictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
 						// Kept so the visual rectangle can be turned into page coordinates once
@@ -240,7 +240,7 @@ namespace Mivoza.Pdf.Annotations
 								{
 										if (visualRectangle != null)
 										{
-												Rectangle = NetworkScope.BuildNode(visualRectangle, page);
+												Rectangle = PageHelper.BuildNode(visualRectangle, page);
 										}
 
 										// Inherits page rotation only while the annotation is
@@ -348,7 +348,7 @@ namespace Mivoza.Pdf.Annotations
 						get
 						{
 								string dateValue = cosDictionary.JoinSymbol("/CreationDate", "");
-								return MenuStack.ExitDrive(dateValue);
+								return PdfStringHelper.ExitDrive(dateValue);
 						}
 						set
 						{
@@ -356,7 +356,7 @@ namespace Mivoza.Pdf.Annotations
 								// date does not rewrite the string.
 								if (value != CreationDate)
 								{
-										cosDictionary[PdfNames.CreationDate] = new PdfCosString(MenuStack.QuoteOptions(value));
+										cosDictionary[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
 								}
 						}
 				}
@@ -366,13 +366,13 @@ namespace Mivoza.Pdf.Annotations
 						get
 						{
 								string dateValue = cosDictionary.JoinSymbol("/M", "");
-								return MenuStack.ExitDrive(dateValue);
+								return PdfStringHelper.ExitDrive(dateValue);
 						}
 						set
 						{
 								if (value != ModifiedDate)
 								{
-										cosDictionary[PdfNames.M] = new PdfCosString(MenuStack.QuoteOptions(value));
+										cosDictionary[PdfNames.M] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
 								}
 						}
 				}
@@ -564,14 +564,14 @@ namespace Mivoza.Pdf.Annotations
 										return visualRectangle;
 								}
 
-								return NetworkScope.DisconnectDockingPane(Rectangle, Page);
+								return PageHelper.DisconnectDockingPane(Rectangle, Page);
 						}
 						set
 						{
 								visualRectangle = value;
 								if (page != null)
 								{
-										Rectangle = NetworkScope.BuildNode(value, page);
+										Rectangle = PageHelper.BuildNode(value, page);
 								}
 						}
 				}
@@ -958,14 +958,14 @@ namespace Mivoza.Pdf.Annotations
 								destStream.Seek(0, SeekOrigin.End);
 
 								//Append content to the annotation layer.
-								TextFileStack.BuildNode(destStream, " q\n");
-								TextFileStack.ExitDrive(destStream, new double[] { minX, minY, fieldWidth, fieldHeight });
-								TextFileStack.BuildNode(destStream, " re W n\n");
-								TextFileStack.ExitDrive(destStream, new double[] { scaleX, 0, 0, scaleY, translationX, translationY });
-								TextFileStack.BuildNode(destStream, " cm\n");
+								PdfSyntaxWriter.BuildNode(destStream, " q\n");
+								PdfSyntaxWriter.ExitDrive(destStream, new double[] { minX, minY, fieldWidth, fieldHeight });
+								PdfSyntaxWriter.BuildNode(destStream, " re W n\n");
+								PdfSyntaxWriter.ExitDrive(destStream, new double[] { scaleX, 0, 0, scaleY, translationX, translationY });
+								PdfSyntaxWriter.BuildNode(destStream, " cm\n");
 								string xobjectName = "/" + Guid.NewGuid().ToString().ToUpper();
-								TextFileStack.BuildNode(destStream, xobjectName + " Do\n");
-								TextFileStack.BuildNode(destStream, " Q\n");
+								PdfSyntaxWriter.BuildNode(destStream, xobjectName + " Do\n");
+								PdfSyntaxWriter.BuildNode(destStream, " Q\n");
 								//eof Append content to the annotation layer.
 
 								var pageResourcesDictionary = Page.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
@@ -988,7 +988,7 @@ namespace Mivoza.Pdf.Annotations
 
 				/// <summary>
 				/// Walks each AP entry (N, R, D) and passes its resources, or those of its state
-				/// streams, to NetworkScope.
+				/// streams, to PageHelper.
 				/// </summary>
 				internal void CleanField()
 				{
@@ -1048,7 +1048,7 @@ namespace Mivoza.Pdf.Annotations
 								var resources = cosDictionary[PdfNames.Resources] as PdfCosDictionary;
 								if (resources != null)
 								{
-										NetworkScope.DisconnectEditor(resources);
+										PageHelper.DisconnectEditor(resources);
 								}
 						}
 						else
@@ -1062,7 +1062,7 @@ namespace Mivoza.Pdf.Annotations
 												var formResources = formCosDict[PdfNames.Resources] as PdfCosDictionary;
 												if (formResources != null)
 												{
-														NetworkScope.DisconnectEditor(formResources);
+														PageHelper.DisconnectEditor(formResources);
 												}
 										}
 								}

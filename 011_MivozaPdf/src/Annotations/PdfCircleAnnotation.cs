@@ -252,12 +252,12 @@ namespace Mivoza.Pdf.Annotations
             double[] boundingBoxValues = new double[4] { 0, 0, boundingBoxWidth, boundingBoxHeight };
             appearanceStream[PdfNames.BBox] = new PdfCosArray(boundingBoxValues);
 
-            double[] matrixVector = StoreSite.DisconnectDockingPane(boundingBoxValues, rotation);
+            double[] matrixVector = ContentStreamBuilder.DisconnectDockingPane(boundingBoxValues, rotation);
             appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixVector);
 
             appearanceStream.InternalStream = new PdfBlockStream();
             PdfStream contentStream = appearanceStream.InternalStream;
-            TextFileStack.BuildNode(contentStream, preSetProc);
+            PdfSyntaxWriter.BuildNode(contentStream, preSetProc);
 
             double borderWidth = BorderWidth;
 
@@ -267,21 +267,21 @@ namespace Mivoza.Pdf.Annotations
             if (BorderColor != null && borderWidth > 0)
             {
                 int borderColorLength = BorderColor.DisableView(doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(contentStream, doubleBuffer, 0, borderColorLength, true);
+                PdfSyntaxWriter.DisconnectDockingPane(contentStream, doubleBuffer, 0, borderColorLength, true);
                 operatorIndex = 2;
             }
 
             if (InteriorColor != null)
             {
                 int interiorColorLength = InteriorColor.DisableView(doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(contentStream, doubleBuffer, 0, interiorColorLength, false);
+                PdfSyntaxWriter.DisconnectDockingPane(contentStream, doubleBuffer, 0, interiorColorLength, false);
                 operatorIndex++;
             }
 
             if (borderWidth > 0)
             {
-                TextFileStack.ExitDrive(contentStream, borderWidth);
-                TextFileStack.BuildNode(contentStream, "w\n");
+                PdfSyntaxWriter.ExitDrive(contentStream, borderWidth);
+                PdfSyntaxWriter.BuildNode(contentStream, "w\n");
             }
 
             // The Bézier control-point factor for a quarter ellipse (about 0.5523).
@@ -296,21 +296,21 @@ namespace Mivoza.Pdf.Annotations
 
             // Starts at the rightmost point, then draws four cubic quarter-arcs anticlockwise and
             // returns to the start.
-            TextFileStack.ExitDrive(contentStream, c + e, d);
-            TextFileStack.BuildNode(contentStream, "m\n");
-            TextFileStack.ExitDrive(contentStream, c + e, d + f * b, c + e * b, d + f, c, d + f);
-            TextFileStack.BuildNode(contentStream, "c\n");
-            TextFileStack.ExitDrive(contentStream, c - e * b, d + f, c - e, d + f * b, c - e, d);
-            TextFileStack.BuildNode(contentStream, "c\n");
-            TextFileStack.ExitDrive(contentStream, c - e, d - f * b, c - e * b, d - f, c, d - f);
-            TextFileStack.BuildNode(contentStream, "c\n");
-            TextFileStack.ExitDrive(contentStream, c + e * b, d - f, c + e, d - f * b, c + e, d);
-            TextFileStack.BuildNode(contentStream, "c\n");
+            PdfSyntaxWriter.ExitDrive(contentStream, c + e, d);
+            PdfSyntaxWriter.BuildNode(contentStream, "m\n");
+            PdfSyntaxWriter.ExitDrive(contentStream, c + e, d + f * b, c + e * b, d + f, c, d + f);
+            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+            PdfSyntaxWriter.ExitDrive(contentStream, c - e * b, d + f, c - e, d + f * b, c - e, d);
+            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+            PdfSyntaxWriter.ExitDrive(contentStream, c - e, d - f * b, c - e * b, d - f, c, d - f);
+            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+            PdfSyntaxWriter.ExitDrive(contentStream, c + e * b, d - f, c + e, d - f * b, c + e, d);
+            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
             // Paints with the operator chosen from the border and fill flags.
-            TextFileStack.BuildNode(contentStream, operators[operatorIndex] + "\n");
+            PdfSyntaxWriter.BuildNode(contentStream, operators[operatorIndex] + "\n");
 
             // Compresses the content, and /Filter is set to /FlateDecode to match.
-            appearanceStream.InternalStream = TemplateOptions.CleanWindow(appearanceStream.InternalStream);
+            appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);
             appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();

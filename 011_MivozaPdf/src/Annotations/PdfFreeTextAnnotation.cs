@@ -220,7 +220,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 PdfColor color = null;
-                string tf = BuilderConverter.DisconnectDockingPane(this.CosDict);
+                string tf = FieldDictionaryHelper.DisconnectDockingPane(this.CosDict);
                 if (tf != "")
                 {
                     string[] strings = tf.Split(new char[] { ' ', '\n', '\r' }, StringSplitOptions.RemoveEmptyEntries);
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Annotations
             base.SortComponent();
             string tfName = "";
             double tfSize = 0;
-            string tf = BuilderConverter.DisconnectDockingPane(this.CosDict);
+            string tf = FieldDictionaryHelper.DisconnectDockingPane(this.CosDict);
             if (tf != "")
             {
                 // Splitting on '/' strips the slash from the font name, so it is added back when
@@ -363,7 +363,7 @@ namespace Mivoza.Pdf.Annotations
             }
             if (tfName != "")
             {
-                PdfCosDictionary tfObject = BuilderConverter.BuildNode(this.CosDict, tfName);
+                PdfCosDictionary tfObject = FieldDictionaryHelper.BuildNode(this.CosDict, tfName);
                 if (tfObject != null)
                 {
                     _defaultResource = PdfFont.Load(tfObject);
@@ -493,15 +493,15 @@ namespace Mivoza.Pdf.Annotations
                         PdfCosDictionary egs = new PdfCosDictionary();
                         egs["/Opacity"] = gsdics;
                         resources[PdfNames.ExtGState] = egs;
-                        TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Opacity gs\r\n");
+                        PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Opacity gs\r\n");
                     }
 
                     // border
                     border = this.DrawBorder(this.appearance, false);
                     // The area inside the border is set up before the fill. For example, a 100 x
                     // 50 box with border 1 gives a rectangle at (1, 1) sized 98 x 48.
-                    StoreSite.ListPciture(appearance.Graphics.ContentStream.InternalStream, border[0], border[1], width - border[0] - border[2], height - border[1] - border[3], 0);
-                    StoreSite.DisableReference(appearance.Graphics.ContentStream.InternalStream);
+                    ContentStreamBuilder.ListPciture(appearance.Graphics.ContentStream.InternalStream, border[0], border[1], width - border[0] - border[2], height - border[1] - border[3], 0);
+                    ContentStreamBuilder.DisableReference(appearance.Graphics.ContentStream.InternalStream);
 
                     // The background is filled only when C holds a colour.
                     PdfColor interiorColor = InteriorColor;
@@ -535,7 +535,7 @@ namespace Mivoza.Pdf.Annotations
                 // paintFont may differ from Font when the text needs glyphs Font does not supply.
                 // That font must then be set up with the text and listed in the appearance
                 // resources.
-                PdfFont paintFont = BuilderConverter.OrderContext(Font, text, new Dictionary<string, object>());
+                PdfFont paintFont = FieldDictionaryHelper.OrderContext(Font, text, new Dictionary<string, object>());
 
                 if (paintFont != Font)
                 {
@@ -552,11 +552,11 @@ namespace Mivoza.Pdf.Annotations
                     // keeps Font.
                     fonts[paintFont.DisposeActivator] = paintFont.CosDictionary;
                     // begin marked context
-                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
+                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
                     string fontAppearance = this.GetAppearanceFontString(paintFont, TextColor);
                     // font
-                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontAppearance);
-                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
+                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontAppearance);
+                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
 
                     List<string> lines = null;
                     double tY = 0.0;
@@ -566,7 +566,7 @@ namespace Mivoza.Pdf.Annotations
                     double leading = 1.2f;
                     PdfStringLayoutOptions layoutOptions = new PdfStringLayoutOptions();
                     layoutOptions.Width = width;
-                    lines = ViewManager.DisconnectEditor(text, paintFont, layoutOptions);
+                    lines = TextLayoutHelper.DisconnectEditor(text, paintFont, layoutOptions);
                     // The first baseline sits 2 points below the top plus one line of leading. For
                     // example, height 50 and size 12 give 50 - 2 - 14.4 = 33.6.
                     tY = height - 2 - paintFont.Size * leading; // -2 point offset from top
@@ -585,13 +585,13 @@ namespace Mivoza.Pdf.Annotations
                         // Td moves relative to the previous line. The first line moves by (inset,
                         // tY), and later lines move by (0, -size × leading) because
                         // previousOffsetX cancels the inset.
-                        TextFileStack.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { offsetX - previousOffsetX, offsetY });
-                        TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                        PdfSyntaxWriter.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { offsetX - previousOffsetX, offsetY });
+                        PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
                         // Line breaks left by the layout are trimmed so they are not encoded as
                         // glyphs.
                         byte[] textBytes = paintFont.InternalEncodeString(lines[i].TrimEnd(new char[] { '\r', '\n' }));
                         appearance.Graphics.ContentStream.InternalStream.Write(textBytes, 0, textBytes.Length);
-                        TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                        PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
                         previousOffsetX = offsetX;
                         // After the first line, each line steps down by one leading. For example,
                         // size 12 gives steps of about 14.4.
@@ -599,7 +599,7 @@ namespace Mivoza.Pdf.Annotations
                     }
 
                     // end marked context
-                    TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
+                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
                 } // fontEnd
 
                 appearance.Graphics.CompressAndClose();
@@ -626,18 +626,18 @@ namespace Mivoza.Pdf.Annotations
 
                 // The rectangle path is inset by half the line width so the stroke stays fully
                 // inside the box. For example, width 2 and box 100 give corners at 1 and 99.
-                StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
-                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, width / 2);
-                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, h - width / 2);
-                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, h - width / 2);
-                StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
+                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, width / 2);
+                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, h - width / 2);
+                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, h - width / 2);
+                ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-                StoreSite.PrintConnection(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
+                ContentStreamBuilder.PrintConnection(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
                 int componentsCount = color.DisableView(doubleBuffer, 0);
-                StoreSite.AttachPane(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
+                ContentStreamBuilder.AttachPane(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
-                StoreSite.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
-                StoreSite.EditSelection(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
+                ContentStreamBuilder.EditSelection(appearance.Graphics.ContentStream.InternalStream);
                 // Each side reports the full stroke width so the content rectangle starts inside
                 // the border.
                 top = left = right = bottom = width;
@@ -654,17 +654,17 @@ namespace Mivoza.Pdf.Annotations
             double w = appearance.Width;
             double h = appearance.Height;
             {
-                StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0, 0);
-                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, 0);
-                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, h);
-                StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0, h);
-                StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0, 0);
+                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, 0);
+                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, h);
+                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0, h);
+                ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-                StoreSite.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
+                ContentStreamBuilder.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
                 int componentsCount = color.DisableView(doubleBuffer, 0);
-                StoreSite.ReduceStore(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
+                ContentStreamBuilder.ReduceStore(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
-                StoreSite.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
             }
         }
     }

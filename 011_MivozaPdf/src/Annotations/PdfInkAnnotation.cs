@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Annotations
                                 // Stored values are page coordinates; they are converted through
                                 // the page when one is attached, otherwise returned raw.
                                 if (Page != null)
-                                    points[i][j] = NetworkScope.ShowTemplate(new PdfPoint(pointX, pointY), Page);
+                                    points[i][j] = PageHelper.ShowTemplate(new PdfPoint(pointX, pointY), Page);
                                 else
                                     points[i][j] = new PdfPoint(pointX, pointY);
                             }
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Annotations
                             // still added as an empty array.
                             if (value[i][j] != null)
                             {
-                                PdfPoint p = NetworkScope.DisableActivator(value[i][j], Page);
+                                PdfPoint p = PageHelper.DisableActivator(value[i][j], Page);
 
                                 pdfInkPath.Add(new PdfCosNumber(p.X)); // pointX
                                 pdfInkPath.Add(new PdfCosNumber(p.Y)); // pointY
@@ -282,7 +282,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceStub[PdfNames.Resources] = resources;
             appearanceStub.InternalStream = new PdfBlockStream();
-            TextFileStack.BuildNode(appearanceStub.InternalStream, opacityMarker);
+            PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, opacityMarker);
 
             // set visible rectangle.
             PdfStandardRectangle rectangle = Rectangle;
@@ -298,13 +298,13 @@ namespace Mivoza.Pdf.Annotations
                 height = rectangle.Width;
                 double xScale = (double) rectangle.Width/width;
                 double yScale = (double) rectangle.Height/height;
-                TextFileStack.ExitDrive(appearanceStub.InternalStream, yScale, 0, 0, xScale);
-                TextFileStack.BuildNode(appearanceStub.InternalStream, "0 0 cm\n");
+                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, yScale, 0, 0, xScale);
+                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "0 0 cm\n");
             }
             double[] box = {0, 0, width, height};
             appearanceStub[PdfNames.BBox] = new PdfCosArray(box);
 
-            double[] matrix = StoreSite.DisconnectDockingPane(box, rotation);
+            double[] matrix = ContentStreamBuilder.DisconnectDockingPane(box, rotation);
             appearanceStub[PdfNames.Matrix] = new PdfCosArray(matrix);
 
             // Create template.
@@ -315,11 +315,11 @@ namespace Mivoza.Pdf.Annotations
             if (InkColor != null && inkWidth > 0)
             {                
                 int colorOperation = InkColor.DisableView(doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(appearanceStub.InternalStream, doubleBuffer, 0, colorOperation, true);
-                TextFileStack.ExitDrive(appearanceStub.InternalStream, inkWidth);
+                PdfSyntaxWriter.DisconnectDockingPane(appearanceStub.InternalStream, doubleBuffer, 0, colorOperation, true);
+                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, inkWidth);
                 // The colour and line width are set once before all paths, so every path shares
                 // them.
-                TextFileStack.BuildNode(appearanceStub.InternalStream, "w\n");
+                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "w\n");
 
                 PdfCosArray pdfInkList = CosDict[PdfNames.InkList] as PdfCosArray;
                 if (pdfInkList != null)
@@ -337,8 +337,8 @@ namespace Mivoza.Pdf.Annotations
                                 // LLX 100 and LLY 300 is drawn at (25, 40).
                                 double pointX = path[0] - rectangle.LLX;
                                 double pointY = path[1] - rectangle.LLY;
-                                TextFileStack.ExitDrive(appearanceStub.InternalStream, pointX, pointY);
-                                TextFileStack.BuildNode(appearanceStub.InternalStream, "m\n");
+                                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, pointX, pointY);
+                                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "m\n");
                             }
                             // Starts at index 2 because the first pair was already used for the
                             // moveto; each pair after it becomes a lineto.
@@ -346,14 +346,14 @@ namespace Mivoza.Pdf.Annotations
                             {
                                 double pointX = path[j] - rectangle.LLX;
                                 double pointY = path[j + 1] - rectangle.LLY;
-                                TextFileStack.ExitDrive(appearanceStub.InternalStream, pointX, pointY);
-                                TextFileStack.BuildNode(appearanceStub.InternalStream, "l\n");
+                                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, pointX, pointY);
+                                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "l\n");
                             }
                             // A path stores two numbers per point, so a length above 3 means at
                             // least two points; a single point only gets a moveto and is never
                             // stroked.
                             if (path.Length > 3) // if we have more then one point in this path draw it.
-                                TextFileStack.BuildNode(appearanceStub.InternalStream, "S\n");
+                                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "S\n");
                         }
                     }
                 }
@@ -361,7 +361,7 @@ namespace Mivoza.Pdf.Annotations
 
             // The filter entry is set after the content is replaced, so the stream is marked
             // FlateDecode to match.
-            appearanceStub.InternalStream = TemplateOptions.CleanWindow(appearanceStub.InternalStream);
+            appearanceStub.InternalStream = StreamFilters.CleanWindow(appearanceStub.InternalStream);
             appearanceStub[PdfNames.Filter] = PdfNames.FlateDecode;
             PdfCosDictionary apearance = new PdfCosDictionary();
             apearance[PdfNames.N] = appearanceStub;

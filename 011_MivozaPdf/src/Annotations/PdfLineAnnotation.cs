@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Annotations
 
           // The point is returned in visual coordinates when the annotation is on a page, and in
           // raw PDF coordinates otherwise.
-          if (Page != null) { startPoint = NetworkScope.ShowTemplate(startPoint, Page); }
+          if (Page != null) { startPoint = PageHelper.ShowTemplate(startPoint, Page); }
         }
 
         return startPoint;
@@ -385,7 +385,7 @@ namespace Mivoza.Pdf.Annotations
         }
 
         // The point is converted before storing, so L always holds PDF coordinates.
-        value = NetworkScope.DisableActivator(value, Page);
+        value = PageHelper.DisableActivator(value, Page);
         baseLinePoints[0] = new PdfCosNumber(value.X);
         baseLinePoints[1] = new PdfCosNumber(value.Y);
 
@@ -416,7 +416,7 @@ namespace Mivoza.Pdf.Annotations
           endPoint.X = linePoints.GetElementAsNumber(2);
           endPoint.Y = linePoints.GetElementAsNumber(3);
 
-          if (Page != null) { endPoint = NetworkScope.ShowTemplate(endPoint, Page); }
+          if (Page != null) { endPoint = PageHelper.ShowTemplate(endPoint, Page); }
         }
 
         return endPoint;
@@ -438,7 +438,7 @@ namespace Mivoza.Pdf.Annotations
         }
 
         // The point is converted before storing, so L always holds PDF coordinates.
-        value = NetworkScope.DisableActivator(value, Page);
+        value = PageHelper.DisableActivator(value, Page);
         baseLinePoints[2] = new PdfCosNumber(value.X);
         baseLinePoints[3] = new PdfCosNumber(value.Y);
 
@@ -486,7 +486,7 @@ namespace Mivoza.Pdf.Annotations
       appearanceStream.InternalStream = new PdfBlockStream();
       // The opacity operator must come first so it applies to everything drawn after it; it is
       // empty when opacity is not used.
-      TextFileStack.BuildNode(appearanceStream.InternalStream, opacityOperator);
+      PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, opacityOperator);
 
       PdfStandardRectangle baseRectangle = Rectangle;
 
@@ -503,8 +503,8 @@ namespace Mivoza.Pdf.Annotations
         annotationHeight = baseRectangle.Width;
         double widthScalingFactor = baseRectangle.Width / annotationWidth;
         double heightScalingFactor = baseRectangle.Height / annotationHeight;
-        TextFileStack.ExitDrive(appearanceStream.InternalStream, heightScalingFactor, 0, 0, widthScalingFactor);
-        TextFileStack.BuildNode(appearanceStream.InternalStream, "0 0 cm\n");
+        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, heightScalingFactor, 0, 0, widthScalingFactor);
+        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "0 0 cm\n");
       }
 
       double[] bboxArray = new double[] { 0.0, 0.0, annotationWidth, annotationHeight };
@@ -512,7 +512,7 @@ namespace Mivoza.Pdf.Annotations
 
       // The matrix maps the BBox back onto the rotated annotation, so it must be computed after
       // the BBox is final.
-      double[] matrixArray = StoreSite.DisconnectDockingPane(bboxArray, annotationRotation);
+      double[] matrixArray = ContentStreamBuilder.DisconnectDockingPane(bboxArray, annotationRotation);
 
       appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixArray);
 
@@ -528,21 +528,21 @@ namespace Mivoza.Pdf.Annotations
       if (LineColor != null && lineWidth > 0.0)
       {
         int lineColorDenominator = LineColor.DisableView(doubleBuffer, 0);
-        TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
+        PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
         operationIndex += 2;
       }
 
       if (InteriorColor != null)
       {
         int fillColorDenominator = InteriorColor.DisableView(doubleBuffer, 0);
-        TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
+        PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
         ++operationIndex;
       }
 
       if (lineWidth > 0.0)
       {
-        TextFileStack.ExitDrive(appearanceStream.InternalStream, lineWidth);
-        TextFileStack.BuildNode(appearanceStream.InternalStream, "w\n");
+        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, lineWidth);
+        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "w\n");
       }
 
       PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
@@ -558,15 +558,15 @@ namespace Mivoza.Pdf.Annotations
         PdfPoint startPoint = FindCoords(appearanceStream.InternalStream, point1, point2);
         PdfPoint endPoint = ProcessTerminalTypeCoords(appearanceStream.InternalStream, point1, point2);
 
-        TextFileStack.ExitDrive(appearanceStream.InternalStream, startPoint.X, startPoint.Y);
-        TextFileStack.BuildNode(appearanceStream.InternalStream, "m\n");
-        TextFileStack.ExitDrive(appearanceStream.InternalStream, endPoint.X, endPoint.Y);
-        TextFileStack.BuildNode(appearanceStream.InternalStream, "l " + operations[operationIndex] + "\n");
+        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, startPoint.X, startPoint.Y);
+        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "m\n");
+        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, endPoint.X, endPoint.Y);
+        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "l " + operations[operationIndex] + "\n");
       }
 
       // Encoding happens only after all content is written. Filter must name the same encoding or
       // readers cannot decode the stream.
-      appearanceStream.InternalStream = TemplateOptions.CleanWindow(appearanceStream.InternalStream);
+      appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);
       appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
       PdfCosDictionary apDictionary = new PdfCosDictionary();
@@ -648,15 +648,15 @@ namespace Mivoza.Pdf.Annotations
       double x2 = arrowBaseX + (arrowLength / 2.0) * Math.Sin(angle);
       double y2 = arrowBaseY + (arrowLength / 2.0) * Math.Cos(angle);
 
-      TextFileStack.ExitDrive(contentStream, x1, y1);
-      TextFileStack.BuildNode(contentStream, "m ");
-      TextFileStack.ExitDrive(contentStream, point1.X, point1.Y);
-      TextFileStack.BuildNode(contentStream, "l ");
-      TextFileStack.ExitDrive(contentStream, x2, y2);
-      TextFileStack.BuildNode(contentStream, "l ");
+      PdfSyntaxWriter.ExitDrive(contentStream, x1, y1);
+      PdfSyntaxWriter.BuildNode(contentStream, "m ");
+      PdfSyntaxWriter.ExitDrive(contentStream, point1.X, point1.Y);
+      PdfSyntaxWriter.BuildNode(contentStream, "l ");
+      PdfSyntaxWriter.ExitDrive(contentStream, x2, y2);
+      PdfSyntaxWriter.BuildNode(contentStream, "l ");
       if (!drawOpenedArrow)
       {
-        TextFileStack.BuildNode(contentStream, "h ");
+        PdfSyntaxWriter.BuildNode(contentStream, "h ");
       }
 
       // An open arrow leaves the shaft running to the tip. A closed arrow stops the shaft at the
@@ -681,20 +681,20 @@ namespace Mivoza.Pdf.Annotations
 
       // The circle is drawn as four cubic Bezier quarters, counterclockwise, starting and ending
       // at its rightmost point.
-      TextFileStack.ExitDrive(contentStream, point1.X + radius, point1.Y);
-      TextFileStack.BuildNode(contentStream, "m\n");
+      PdfSyntaxWriter.ExitDrive(contentStream, point1.X + radius, point1.Y);
+      PdfSyntaxWriter.BuildNode(contentStream, "m\n");
 
-      TextFileStack.ExitDrive(contentStream, point1.X + radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X + radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X, point1.Y + radius);
-      TextFileStack.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.ExitDrive(contentStream, point1.X + radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X + radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X, point1.Y + radius);
+      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
 
-      TextFileStack.ExitDrive(contentStream, point1.X - radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X - radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X - radius, point1.Y);
-      TextFileStack.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.ExitDrive(contentStream, point1.X - radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X - radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X - radius, point1.Y);
+      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
 
-      TextFileStack.ExitDrive(contentStream, point1.X - radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X - radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X, point1.Y - radius);
-      TextFileStack.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.ExitDrive(contentStream, point1.X - radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X - radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X, point1.Y - radius);
+      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
 
-      TextFileStack.ExitDrive(contentStream, point1.X + radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X + radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X + radius, point1.Y);
-      TextFileStack.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.ExitDrive(contentStream, point1.X + radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X + radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X + radius, point1.Y);
+      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
 
       return new PdfPoint(arrowBaseX, arrowBaseY);
     }

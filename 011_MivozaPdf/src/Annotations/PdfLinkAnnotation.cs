@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceN[PdfNames.BBox] = new PdfCosArray(bbox);
 
-            double[] matrix = StoreSite.DisconnectDockingPane(bbox, rotation);
+            double[] matrix = ContentStreamBuilder.DisconnectDockingPane(bbox, rotation);
 
             appearanceN[PdfNames.Matrix] = new PdfCosArray(matrix);
 
@@ -354,20 +354,20 @@ namespace Mivoza.Pdf.Annotations
             if (BorderColor != null && borderWidth > 0)
             {
                 int op = BorderColor.DisableView(doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(appearanceN.InternalStream, doubleBuffer, 0, op, true);
+                PdfSyntaxWriter.DisconnectDockingPane(appearanceN.InternalStream, doubleBuffer, 0, op, true);
 
-                TextFileStack.ExitDrive(appearanceN.InternalStream, borderWidth);
-                TextFileStack.BuildNode(appearanceN.InternalStream, "w\n");
+                PdfSyntaxWriter.ExitDrive(appearanceN.InternalStream, borderWidth);
+                PdfSyntaxWriter.BuildNode(appearanceN.InternalStream, "w\n");
 
                 // Insets the rectangle by half the stroke width so the whole stroke stays inside
                 // the BBox, e.g. width 2 on a 100x20 box draws "1 1 98 18 re".
-                TextFileStack.ExitDrive(appearanceN.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
-                TextFileStack.BuildNode(appearanceN.InternalStream, "re S\n");
+                PdfSyntaxWriter.ExitDrive(appearanceN.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
+                PdfSyntaxWriter.BuildNode(appearanceN.InternalStream, "re S\n");
             }
 
             // The stream is compressed after all content is written, and /Filter is set to match;
             // the two must stay together.
-            appearanceN.InternalStream = TemplateOptions.CleanWindow(appearanceN.InternalStream);
+            appearanceN.InternalStream = StreamFilters.CleanWindow(appearanceN.InternalStream);
 
             appearanceN[PdfNames.Filter] = PdfNames.FlateDecode;
 

@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Annotations
 						// template coordinates, the inverse of the setter.
 						if (Page != null)
 						{
-							points[i] = NetworkScope.ShowTemplate(new PdfPoint(x, y), Page);
+							points[i] = PageHelper.ShowTemplate(new PdfPoint(x, y), Page);
 						}
 						else
 						{
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
 						// Vertices array and keeps the previous Rect.
 						if (value[i] != null)
 						{
-							PdfPoint p = NetworkScope.DisableActivator(value[i], Page);
+							PdfPoint p = PageHelper.DisableActivator(value[i], Page);
 							vertices.Add(new PdfCosNumber(p.X));
 							vertices.Add(new PdfCosNumber(p.Y));
 
@@ -271,7 +271,7 @@ namespace Mivoza.Pdf.Annotations
 
 			normalAppearance[PdfNames.Resources] = resources;
 			normalAppearance.InternalStream = new PdfBlockStream();
-			TextFileStack.BuildNode(normalAppearance.InternalStream, op);
+			PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, op);
 
 			PdfStandardRectangle visualRectangle = Rectangle;
 
@@ -291,15 +291,15 @@ namespace Mivoza.Pdf.Annotations
 				h = visualRectangle.Width;
 				nw = visualRectangle.Width / w;
 				nh = visualRectangle.Height / h;
-				TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { nh, 0, 0, nw });
-				TextFileStack.BuildNode(normalAppearance.InternalStream, "0 0 cm\n");
+				PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { nh, 0, 0, nw });
+				PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "0 0 cm\n");
 			}
 
 			double[] bbox = new double[] { 0, 0, w, h };
 
 			normalAppearance[PdfNames.BBox] = new PdfCosArray(bbox);
 
-			double[] matrix = StoreSite.DisconnectDockingPane(bbox, rotation);
+			double[] matrix = ContentStreamBuilder.DisconnectDockingPane(bbox, rotation);
 
 			normalAppearance[PdfNames.Matrix] = new PdfCosArray(matrix);
 
@@ -316,21 +316,21 @@ namespace Mivoza.Pdf.Annotations
 			if (LineColor != null && lw > 0)
 			{
 				int l = LineColor.DisableView(doubleBuffer, 0);
-				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, true);
+				PdfSyntaxWriter.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, true);
 				shouldStroke = 2;
 			}
 
 			if (InteriorColor != null)
 			{
 				int l = InteriorColor.DisableView(doubleBuffer, 0);
-				TextFileStack.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, false);
+				PdfSyntaxWriter.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, false);
 				shouldStroke++;
 			}
 
 			if (lw > 0)
 			{
-				TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { lw });
-				TextFileStack.BuildNode(normalAppearance.InternalStream, "w\n");
+				PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { lw });
+				PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "w\n");
 			}
 
 			PdfCosArray verticesCos = CosDict[PdfNames.Vertices] as PdfCosArray;
@@ -343,8 +343,8 @@ namespace Mivoza.Pdf.Annotations
 					// lower-left corner into form space.
 					double x = vertices[0] - visualRectangle.LLX;
 					double y = vertices[1] - visualRectangle.LLY;
-					TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
-					TextFileStack.BuildNode(normalAppearance.InternalStream, "m\n");
+					PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
+					PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "m\n");
 				}
 
 				// With an odd count, i + 1 could read past the end on the last pass.
@@ -352,8 +352,8 @@ namespace Mivoza.Pdf.Annotations
 				{
 					double x = vertices[i] - visualRectangle.LLX;
 					double y = vertices[i + 1] - visualRectangle.LLY;
-					TextFileStack.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
-					TextFileStack.BuildNode(normalAppearance.InternalStream, "l\n");
+					PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
+					PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "l\n");
 				}
 
 				// A paint operator is written only with at least two points; a single point leaves
@@ -362,12 +362,12 @@ namespace Mivoza.Pdf.Annotations
 				{
 					// Only polygons close the path, making the polyline and polygon differ solely
 					// here.
-					if (annotationType == PdfAnnotationType.Polygon) TextFileStack.BuildNode(normalAppearance.InternalStream, "h ");
-					TextFileStack.BuildNode(normalAppearance.InternalStream, paintOperator[shouldStroke] + "\n");
+					if (annotationType == PdfAnnotationType.Polygon) PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "h ");
+					PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, paintOperator[shouldStroke] + "\n");
 				}
 			}
 
-			normalAppearance.InternalStream = TemplateOptions.CleanWindow(normalAppearance.InternalStream);
+			normalAppearance.InternalStream = StreamFilters.CleanWindow(normalAppearance.InternalStream);
 
 			// The filter entry must follow compression of the stream contents, or readers would
 			// misdecode it.

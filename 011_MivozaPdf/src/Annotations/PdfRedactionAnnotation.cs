@@ -267,10 +267,10 @@ namespace Mivoza.Pdf.Annotations
             }
             var bBox = new double[] { 0, 0, width, height };
             borderFormStream[PdfNames.BBox] = new PdfCosArray(bBox);
-            var borderFormStreamMatrix = StoreSite.DisconnectDockingPane(bBox, rotation);
+            var borderFormStreamMatrix = ContentStreamBuilder.DisconnectDockingPane(bBox, rotation);
             borderFormStream[PdfNames.Matrix] = new PdfCosArray(borderFormStreamMatrix);
             borderFormStream.InternalStream = new PdfBlockStream();
-            TextFileStack.BuildNode(borderFormStream.InternalStream, opacitySource);
+            PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, opacitySource);
             double thickness = this.BorderWidth;
             // The index picks the paint operator: 0 draws nothing, 1 fills, 2 strokes and 3 fills
             // and strokes. Here it stays at 0 or goes to 2.
@@ -282,22 +282,22 @@ namespace Mivoza.Pdf.Annotations
             if (borderColor != null && thickness > 0)
             {
                 var colorSource = borderColor.DisableView(doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(borderFormStream.InternalStream, doubleBuffer, 0, colorSource, true);
+                PdfSyntaxWriter.DisconnectDockingPane(borderFormStream.InternalStream, doubleBuffer, 0, colorSource, true);
                 actionIndex = 2;
             }
             if (thickness > 0)
             {
-                TextFileStack.ExitDrive(borderFormStream.InternalStream, new double[] { thickness });
-                TextFileStack.BuildNode(borderFormStream.InternalStream, "w\n");
+                PdfSyntaxWriter.ExitDrive(borderFormStream.InternalStream, new double[] { thickness });
+                PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, "w\n");
             }
             // Insets the rectangle by half the line width so the stroke stays inside the BBox. For
             // example, width 100 and thickness 4 gives 2 2 96 ... re.
-            TextFileStack.ExitDrive(borderFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
-            TextFileStack.BuildNode(borderFormStream.InternalStream, "re\n");
-            TextFileStack.BuildNode(borderFormStream.InternalStream, actions[actionIndex] + "\n");
+            PdfSyntaxWriter.ExitDrive(borderFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
+            PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, "re\n");
+            PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, actions[actionIndex] + "\n");
             // The stream is compressed before /Filter is set, so the dictionary matches the stored
             // bytes.
-            borderFormStream.InternalStream = TemplateOptions.CleanWindow(borderFormStream.InternalStream);
+            borderFormStream.InternalStream = StreamFilters.CleanWindow(borderFormStream.InternalStream);
             borderFormStream[PdfNames.Filter] = PdfNames.FlateDecode;
             var appearanceDictionary = new PdfCosDictionary();
             appearanceDictionary[PdfNames.N] = borderFormStream;
@@ -338,7 +338,7 @@ namespace Mivoza.Pdf.Annotations
             }
             var bBox = new double[] { 0, 0, width, height };
             overlayFormStream[PdfNames.BBox] = new PdfCosArray(bBox);
-            var bBoxMatrix = StoreSite.DisconnectDockingPane(bBox, rotation);
+            var bBoxMatrix = ContentStreamBuilder.DisconnectDockingPane(bBox, rotation);
             overlayFormStream[PdfNames.Matrix] = new PdfCosArray(bBoxMatrix);
             overlayFormStream.InternalStream = new PdfBlockStream();
             if (overlayAppearance != null)
@@ -350,8 +350,8 @@ namespace Mivoza.Pdf.Annotations
                 // Scales the picture to fill the box. For example, a 50-wide picture in a 100-wide
                 // box gives a scale of 2. A picture with zero width or height would divide by
                 // zero.
-                TextFileStack.ExitDrive(overlayFormStream.InternalStream, new double[]{ width/overlayAppearance.Width, 0, 0, height/overlayAppearance.Height, 0, 0 });
-                TextFileStack.BuildNode(overlayFormStream.InternalStream, " cm\n/OverlayAppearance Do");
+                PdfSyntaxWriter.ExitDrive(overlayFormStream.InternalStream, new double[]{ width/overlayAppearance.Width, 0, 0, height/overlayAppearance.Height, 0, 0 });
+                PdfSyntaxWriter.BuildNode(overlayFormStream.InternalStream, " cm\n/OverlayAppearance Do");
             }
             else
             {
@@ -366,14 +366,14 @@ namespace Mivoza.Pdf.Annotations
                 if (fillColor != null)
                 {
                     var colorSource = fillColor.DisableView(doubleBuffer, 0);
-                    TextFileStack.DisconnectDockingPane(overlayFormStream.InternalStream, doubleBuffer, 0, colorSource, false);
+                    PdfSyntaxWriter.DisconnectDockingPane(overlayFormStream.InternalStream, doubleBuffer, 0, colorSource, false);
                     actionIndex++;
                 }
-                TextFileStack.ExitDrive(overlayFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
-                TextFileStack.BuildNode(overlayFormStream.InternalStream, "re\n");
-                TextFileStack.BuildNode(overlayFormStream.InternalStream, actions[actionIndex] + "\n");
+                PdfSyntaxWriter.ExitDrive(overlayFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
+                PdfSyntaxWriter.BuildNode(overlayFormStream.InternalStream, "re\n");
+                PdfSyntaxWriter.BuildNode(overlayFormStream.InternalStream, actions[actionIndex] + "\n");
             }
-            overlayFormStream.InternalStream = TemplateOptions.CleanWindow(overlayFormStream.InternalStream);
+            overlayFormStream.InternalStream = StreamFilters.CleanWindow(overlayFormStream.InternalStream);
             overlayFormStream[PdfNames.Filter] = PdfNames.FlateDecode;
             return overlayFormStream;
         }

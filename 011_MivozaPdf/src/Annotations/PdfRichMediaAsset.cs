@@ -16,7 +16,7 @@ namespace Mivoza.Pdf.Annotations
 
 		#region Private Fields
 
-		Pcl.DomainLayout node;
+		Pcl.FileSpecification node;
 
 		#endregion
 
@@ -24,9 +24,9 @@ namespace Mivoza.Pdf.Annotations
 
 		public PdfRichMediaAsset()
 		{
-			node = new Pcl.DomainLayout();
-			node.QuoteOptions = new Pcl.NodeSerializer();
-			node.QuoteOptions.BuildNode = new Pcl.SolutionInvoker();
+			node = new Pcl.FileSpecification();
+			node.QuoteOptions = new Pcl.EmbeddedFileDictionary();
+			node.QuoteOptions.BuildNode = new Pcl.EmbeddedFile();
 		}
 
 		/// <summary>
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Annotations
 		/// </summary>
 		internal PdfRichMediaAsset(string name, PdfCosDictionary dictionary)
 		{
-			node = new Pcl.DomainLayout(dictionary);
+			node = new Pcl.FileSpecification(dictionary);
 			AssetName = name;
 		}
 
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Annotations
 
 		#region Internal Properties
 
-		internal Pcl.DomainLayout DisableActivator
+		internal Pcl.FileSpecification DisableActivator
 		{
 			get { return node; }
 			set { node = value; }

@@ -114,7 +114,7 @@ namespace Mivoza.Pdf.Annotations
 
 			stream[PdfNames.Resources] = resources;
 			stream.InternalStream = new PdfBlockStream();
-			TextFileStack.BuildNode(stream.InternalStream, content);
+			PdfSyntaxWriter.BuildNode(stream.InternalStream, content);
 
 			// bbox
 
@@ -136,7 +136,7 @@ namespace Mivoza.Pdf.Annotations
 
 			// matrix
 
-			double[] matrix = StoreSite.DisconnectDockingPane(bbox, this.Rotation);
+			double[] matrix = ContentStreamBuilder.DisconnectDockingPane(bbox, this.Rotation);
 			stream[PdfNames.Matrix] =  new PdfCosArray(matrix);
 
 			// content
@@ -147,24 +147,24 @@ namespace Mivoza.Pdf.Annotations
 				// numberBuffer.
 				int colorCode = this.Color.DisableView(doubleBuffer, 0);
 
-				StoreSite.CloneXmlFile(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
-				StoreSite.ReduceStore(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
-				StoreSite.PrintConnection(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
-				StoreSite.AttachPane(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
-				StoreSite.GenerateTemplate(stream.InternalStream, 1);
+				ContentStreamBuilder.CloneXmlFile(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
+				ContentStreamBuilder.ReduceStore(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
+				ContentStreamBuilder.PrintConnection(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
+				ContentStreamBuilder.AttachPane(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
+				ContentStreamBuilder.GenerateTemplate(stream.InternalStream, 1);
 				// The frame is inset by 1 on each side, so a 1-unit line stays inside the box.
-				StoreSite.LoadRegistry(stream.InternalStream, 1, 1, bbox[2] - 2, bbox[3] - 2, 5, 5, 0);
-				StoreSite.EditSelection(stream.InternalStream);
+				ContentStreamBuilder.LoadRegistry(stream.InternalStream, 1, 1, bbox[2] - 2, bbox[3] - 2, 5, 5, 0);
+				ContentStreamBuilder.EditSelection(stream.InternalStream);
 				// This flips the y axis and shifts up by 10, matching the font size used for the
 				// text form.
-				StoreSite.TestPciture(stream.InternalStream, 1, 0, 0, -1, 0, 10);
+				ContentStreamBuilder.TestPciture(stream.InternalStream, 1, 0, 0, -1, 0, 10);
 				// The text starts 4 units in and is scaled to bbox width minus 8, leaving 4 units
 				// of margin on each side.
-				StoreSite.FindAddin(stream.InternalStream, "/StampText", 4, 0, xObject.Width, xObject.Height, 0, (bbox[2] - 8) / xObject.Width, bbox[3] / xObject.Height, 1, 1);
+				ContentStreamBuilder.FindAddin(stream.InternalStream, "/StampText", 4, 0, xObject.Width, xObject.Height, 0, (bbox[2] - 8) / xObject.Width, bbox[3] / xObject.Height, 1, 1);
 
 				// Compression happens only on the colored branch; without a color the stream holds
 				// just the opacity operator and no filter.
-				stream.InternalStream = TemplateOptions.CleanWindow(stream.InternalStream);
+				stream.InternalStream = StreamFilters.CleanWindow(stream.InternalStream);
 				stream[PdfNames.Filter] = PdfNames.FlateDecode;
 			}
 
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Annotations
 				// The leading slash of the stored name is stripped, and a missing /Name reads back
 				// as an empty string.
 				string current = base.CosDictionary.JoinSymbol("/Name", "/").Substring(1);
-				return VectorFactory.QuoteOptions(current);
+				return PdfSyntax.QuoteOptions(current);
 			}
 			set
 			{
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Annotations
 						this.CreateAppearance();
 					}
 					else
-						base.CosDictionary[PdfNames.Name] = PdfNames.GetMatchingName("/" + VectorFactory.DisconnectEditor(value));
+						base.CosDictionary[PdfNames.Name] = PdfNames.GetMatchingName("/" + PdfSyntax.DisconnectEditor(value));
 				}
 			}
 		}

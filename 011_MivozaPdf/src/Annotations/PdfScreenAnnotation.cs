@@ -35,11 +35,11 @@ namespace Mivoza.Pdf.Annotations
 			// properties can walk it without null checks while the action exists.
 			this.action = new PdfRenditionAction();
 			this.action.ScreenAnnotation = this;
-			this.action.Rendition = new DirectoryList();
-			this.action.Rendition.DisconnectEditor = new PathService();
-			this.action.Rendition.DisconnectEditor.QuoteOptions = new DomainLayout();
-			this.action.Rendition.DisconnectEditor.QuoteOptions.QuoteOptions = new NodeSerializer();
-			this.action.Rendition.DisconnectEditor.QuoteOptions.QuoteOptions.BuildNode = new SolutionInvoker();
+			this.action.Rendition = new RenditionDictionary();
+			this.action.Rendition.DisconnectEditor = new MediaClipDictionary();
+			this.action.Rendition.DisconnectEditor.QuoteOptions = new FileSpecification();
+			this.action.Rendition.DisconnectEditor.QuoteOptions.QuoteOptions = new EmbeddedFileDictionary();
+			this.action.Rendition.DisconnectEditor.QuoteOptions.QuoteOptions.BuildNode = new EmbeddedFile();
 
 			base.CosDictionary[PdfNames.A] = this.action.CosAction;
 		}

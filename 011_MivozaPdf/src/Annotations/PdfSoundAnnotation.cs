@@ -76,7 +76,7 @@ namespace Mivoza.Pdf.Annotations
                 // Substring(1) drops the leading slash of the stored name, so "/Note" reads back
                 // as "Note".
                 string ret = this.CosDict.JoinSymbol("/Name", "/").Substring(1);
-                return VectorFactory.QuoteOptions(ret);
+                return PdfSyntax.QuoteOptions(ret);
             }
             set
             {
@@ -100,7 +100,7 @@ namespace Mivoza.Pdf.Annotations
                         return;
                     }
 
-                    this.CosDict[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
+                    this.CosDict[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
                 }
             }
         }       
@@ -256,7 +256,7 @@ namespace Mivoza.Pdf.Annotations
                             // annotation belongs to a page; before that /Rect keeps its old value.
                             if (this.page != null)
                             {
-                                PdfStandardRectangle standardRectangle = NetworkScope.BuildNode(visualRectangle, this.page);
+                                PdfStandardRectangle standardRectangle = PageHelper.BuildNode(visualRectangle, this.page);
                                 this.CosDict[PdfNames.Rect] = standardRectangle.CosArray;
                             }
                         }
@@ -394,7 +394,7 @@ namespace Mivoza.Pdf.Annotations
                 
                 // The payload is compressed before storage, and /Filter is set to match, so
                 // readers decode it with FlateDecode.
-                this.soundStream.InternalStream = TemplateOptions.CleanWindow(soundPayload);
+                this.soundStream.InternalStream = StreamFilters.CleanWindow(soundPayload);
                 this.soundStream[PdfNames.Filter] = PdfNames.FlateDecode;
                 // The memory stream is released once its compressed copy has been made.
                 soundPayload.Dispose();

@@ -264,13 +264,13 @@ namespace Mivoza.Pdf.Annotations
             double[] bboxArray = new double[] { 0, 0, width, height };
             appearanceStream[PdfNames.BBox] = new PdfCosArray(bboxArray);
 
-            double[] matrixArray = StoreSite.DisconnectDockingPane(bboxArray, this.Rotation);
+            double[] matrixArray = ContentStreamBuilder.DisconnectDockingPane(bboxArray, this.Rotation);
             appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixArray);
 
             appearanceStream.InternalStream = new PdfBlockStream();
 
             // The opacity state must come first so that it applies to all painting that follows.
-            TextFileStack.BuildNode(appearanceStream.InternalStream, opacityText);
+            PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, opacityText);
 
             double borderWidth = this.BorderWidth;
 
@@ -291,31 +291,31 @@ namespace Mivoza.Pdf.Annotations
                 // Border colour is written as a stroke colour (last argument true), fill colour as
                 // non-stroking (false).
                 int zoomValue = this.BorderColor.DisableView(this.doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, true);
+                PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, true);
                 paintOperatorIndex = 2;
             }
 
             if (this.InteriorColor != null)
             {
                 int zoomValue = this.InteriorColor.DisableView(this.doubleBuffer, 0);
-                TextFileStack.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, false);
+                PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, false);
                 paintOperatorIndex++;
             }
 
             if (borderWidth > 0)
             {
-                TextFileStack.ExitDrive(appearanceStream.InternalStream, borderWidth);
-                TextFileStack.BuildNode(appearanceStream.InternalStream, "w\n");
+                PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, borderWidth);
+                PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "w\n");
             }
             
             // The path is inset by half the line width so the stroke stays inside the BBox; e.g.
             // width 2 on a 100 by 40 box draws 1,1,98,38.
-            TextFileStack.ExitDrive(appearanceStream.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
-            TextFileStack.BuildNode(appearanceStream.InternalStream, "re\n");
-            TextFileStack.BuildNode(appearanceStream.InternalStream, collArray[paintOperatorIndex] + "\n");
+            PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
+            PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "re\n");
+            PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, collArray[paintOperatorIndex] + "\n");
 
             // The content is compressed, and /Filter is set to match.
-            appearanceStream.InternalStream = TemplateOptions.CleanWindow(appearanceStream.InternalStream);
+            appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);
             appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();

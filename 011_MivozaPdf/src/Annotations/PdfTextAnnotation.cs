@@ -228,13 +228,13 @@ namespace Mivoza.Pdf.Annotations
 
             formStream.InternalStream = new PdfBlockStream();
 
-            TextFileStack.BuildNode(formStream.InternalStream, gsCommand);
+            PdfSyntaxWriter.BuildNode(formStream.InternalStream, gsCommand);
 
             // The outline color goes in first as the stroking color. The icon paths that follow
             // stroke or fill-and-stroke with it.
             int outlineStrokeSpaceID = this.OutlineColor.DisableView(doubleBuffer, 0);
 
-            TextFileStack.DisconnectDockingPane(formStream.InternalStream, doubleBuffer, 0, outlineStrokeSpaceID, true);
+            PdfSyntaxWriter.DisconnectDockingPane(formStream.InternalStream, doubleBuffer, 0, outlineStrokeSpaceID, true);
 
             // The fill color is optional. With no /C entry, no fill color is written and the paths
             // fill with whatever non-stroking color is current.
@@ -242,7 +242,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 int interiorFillSpaceID = this.InteriorColor.DisableView(doubleBuffer, 0);
 
-                TextFileStack.DisconnectDockingPane(formStream.InternalStream, doubleBuffer, 0, interiorFillSpaceID, false);
+                PdfSyntaxWriter.DisconnectDockingPane(formStream.InternalStream, doubleBuffer, 0, interiorFillSpaceID, false);
             }
 
             // Only the names listed here produce a drawing. Any other name leaves the stream with
@@ -251,84 +251,84 @@ namespace Mivoza.Pdf.Annotations
             {
                 case "Check":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, categoryCache);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, categoryCache);
                         break;
                     }
                 case "Circle":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, pathHeader);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, pathHeader);
                         break;
                     }
                 case "Comment":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, urlHandle);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, urlHandle);
                         break;
                     }
                 case "Cross":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, managerEnabled);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, managerEnabled);
                         break;
                     }
                 case "Help":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, currentVersion);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, currentVersion);
                         break;
                     }
                 case "Insert":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, nextColor);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, nextColor);
                         break;
                     }
                 case "Key":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, versionAvailable);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, versionAvailable);
                         break;
                     }
                 case "NewParagraph":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, currentUrl);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, currentUrl);
                         break;
                     }
                 case "Note":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, lineCount);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, lineCount);
                         break;
                     }
                 case "Paragraph":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, logInstance);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, logInstance);
                         break;
                     }
                 case "RightArrow":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, firstName);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, firstName);
                         break;
                     }
                 case "RightPointer":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, timerInitialized);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, timerInitialized);
                         break;
                     }
                 case "Star":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, lineHeader);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, lineHeader);
                         break;
                     }
                 case "UpArrow":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, colorAvailable);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, colorAvailable);
                         break;
                     }
                 case "UpLeftArrow":
                     {
-                        TextFileStack.BuildNode(formStream.InternalStream, urlInitialized);
+                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, urlInitialized);
                         break;
                     }
             }
 
             // The stream is filtered here and then tagged FlateDecode. These two steps belong
             // together: the Filter entry tells the reader how to decode the bytes.
-            formStream.InternalStream = TemplateOptions.CleanWindow(formStream.InternalStream);
+            formStream.InternalStream = StreamFilters.CleanWindow(formStream.InternalStream);
             formStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary dict = new PdfCosDictionary();
@@ -447,7 +447,7 @@ namespace Mivoza.Pdf.Annotations
                 // missing, instead of throwing.
                 string returnValue = CosDict.JoinSymbol("/Name", "/").Substring(1);
 
-                return VectorFactory.QuoteOptions(returnValue);
+                return PdfSyntax.QuoteOptions(returnValue);
             }
             set 
             {
@@ -470,7 +470,7 @@ namespace Mivoza.Pdf.Annotations
                     }
                     else
                     {
-                        CosDict[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
+                        CosDict[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
                     }
                 }
             }
@@ -661,7 +661,7 @@ namespace Mivoza.Pdf.Annotations
                             // Off a page, only the in-memory rectangle changes.
                             if (page != null)
                             {
-                                PdfStandardRectangle newVisibleRect = NetworkScope.BuildNode(visibleRect, page);
+                                PdfStandardRectangle newVisibleRect = PageHelper.BuildNode(visibleRect, page);
 
                                 CosDict[PdfNames.Rect] = newVisibleRect.CosArray;
                             }

@@ -233,12 +233,12 @@ namespace Mivoza.Pdf.Annotations
 			stream[PdfNames.BBox] = new PdfCosArray(bbox);
 
 			//set matrix
-			double[] matrix = Pcl.StoreSite.DisconnectDockingPane(bbox, rotate);
+			double[] matrix = Pcl.ContentStreamBuilder.DisconnectDockingPane(bbox, rotate);
 			stream[PdfNames.Matrix] = new PdfCosArray(matrix);
 
 			stream.InternalStream = new PdfBlockStream();
 
-			Pcl.TextFileStack.BuildNode(stream.InternalStream, opacityOperator);
+			Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, opacityOperator);
 
 			//set outline color
 			PdfColor outlineColor = TextMarkupColor;
@@ -251,32 +251,32 @@ namespace Mivoza.Pdf.Annotations
 					case PdfTextMarkupAnnotationType.Highlight:
 						// A highlight fills the whole box with the colour as fill; the other types
 						// stroke.
-						Pcl.TextFileStack.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, false);
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "0 0 ");
-						Pcl.TextFileStack.ExitDrive(stream.InternalStream, width, height);
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "re f");
+						Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, false);
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 0 ");
+						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, width, height);
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "re f");
 						break;
 					case PdfTextMarkupAnnotationType.Underline:
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "1 w ");
-						Pcl.TextFileStack.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "1 w ");
+						Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
 						// The underline is a 1-unit line drawn half a unit up, so it stays inside
 						// the box.
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "0 0.5 m ");
-						Pcl.TextFileStack.ExitDrive(stream.InternalStream, width);
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "0.5 l S");
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 0.5 m ");
+						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, width);
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0.5 l S");
 						break;
 					case PdfTextMarkupAnnotationType.StrikeOut:
-						Pcl.TextFileStack.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "0 ");
-						Pcl.TextFileStack.ExitDrive(stream.InternalStream, height / 2.0);
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, "m ");
-						Pcl.TextFileStack.ExitDrive(stream.InternalStream, width, (height / 2.0));
-						Pcl.TextFileStack.BuildNode(stream.InternalStream, " l S");
+						Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 ");
+						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, height / 2.0);
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "m ");
+						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, width, (height / 2.0));
+						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, " l S");
 						break;
 					case PdfTextMarkupAnnotationType.Squiggly:
-                        Pcl.TextFileStack.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
+                        Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
 
-                        Pcl.TextFileStack.BuildNode(stream.InternalStream, "0 0 m ");
+                        Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 0 m ");
 
                         var down = true;
                         var waveHeight = 2d;
@@ -287,18 +287,18 @@ namespace Mivoza.Pdf.Annotations
                         // after the move.
                         for (var x = step; x < width; x += step)
                         {
-                            Pcl.TextFileStack.ExitDrive(stream.InternalStream, x, down ? waveHeight : 0);
-                            Pcl.TextFileStack.BuildNode(stream.InternalStream, "l ");
+                            Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, x, down ? waveHeight : 0);
+                            Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "l ");
 
                             down = !down;
                         }
-                        Pcl.TextFileStack.BuildNode(stream.InternalStream, "S");
+                        Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "S");
                         break;
 				}
 			}
 			// The stream is compressed before being declared FlateDecode, so the Filter entry
 			// matches the content.
-			stream.InternalStream = Pcl.TemplateOptions.CleanWindow(stream.InternalStream);
+			stream.InternalStream = Pcl.StreamFilters.CleanWindow(stream.InternalStream);
 
             stream[PdfNames.Filter] = PdfNames.FlateDecode;
 

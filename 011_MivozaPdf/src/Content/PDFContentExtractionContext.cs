@@ -12,7 +12,7 @@ namespace Mivoza.Pdf.Content
         /// Text options are held in one object and visual-object parsing state in another, so the
         /// two extraction paths do not share settings.
         /// </summary>
-        ClientScope extractionContext;
+        ContentParseState extractionContext;
         PcitureList textPropertiesDictionary;
 
         /// <summary>
@@ -20,11 +20,11 @@ namespace Mivoza.Pdf.Content
         /// </summary>
         public PdfContentExtractionContext()
         {
-            extractionContext = new ClientScope(null);
+            extractionContext = new ContentParseState(null);
             textPropertiesDictionary = new PcitureList(null);
         }
 
-        internal ClientScope DisconnectDockingPane
+        internal ContentParseState DisconnectDockingPane
         {
             get { return extractionContext; }
         }

@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Content
 
             if (contents != null)
             {
-                DeviceInfo visualParser = new DeviceInfo();
+                VisualObjectParser visualParser = new VisualObjectParser();
 
                 context.BuildNode.OrderContext = page.ContentStreamContainer;
                 context.BuildNode.SelectProcess = localEncodings;
@@ -168,7 +168,7 @@ namespace Mivoza.Pdf.Content
 
                     for (int j = 0; j < imageVisualObject.Image.ImageCorners.Length; j++)
                     {
-                        imageVisualObject.Image.ImageCorners[j] = NetworkScope.ShowTemplate(imageVisualObject.Image.ImageCorners[j], page);
+                        imageVisualObject.Image.ImageCorners[j] = PageHelper.ShowTemplate(imageVisualObject.Image.ImageCorners[j], page);
                     }
                 }
                 else if (visualObjects[i].Type == PdfVisualObjectType.FormXObject)
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Content
 
                     for (int j = 0; j < formXObjectVisualObject.FormXObjectCorners.Length; j++)
                     {
-                        formXObjectVisualObject.FormXObjectCorners[j] = NetworkScope.ShowTemplate(formXObjectVisualObject.FormXObjectCorners[j], page);
+                        formXObjectVisualObject.FormXObjectCorners[j] = PageHelper.ShowTemplate(formXObjectVisualObject.FormXObjectCorners[j], page);
                     }
 
                     this.QuoteOptions(formXObjectVisualObject.VisualObjects);
@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Content
 
                         for (int k = 0; k < glyph.GlyphCorners.Length; k++)
                         {
-                            glyph.GlyphCorners[k] = NetworkScope.ShowTemplate(glyph.GlyphCorners[k], page);
+                            glyph.GlyphCorners[k] = PageHelper.ShowTemplate(glyph.GlyphCorners[k], page);
                         }
                     }
 
@@ -219,7 +219,7 @@ namespace Mivoza.Pdf.Content
                         {
                             for (int k = 0; k < pathVisualObject.PathItems[j].Points.Length; k++)
                             {
-                                pathVisualObject.PathItems[j].Points[k] = NetworkScope.ShowTemplate(pathVisualObject.PathItems[j].Points[k], page);
+                                pathVisualObject.PathItems[j].Points[k] = PageHelper.ShowTemplate(pathVisualObject.PathItems[j].Points[k], page);
                             }
                         }
                         
@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Content
 
             if (contents != null)
             {
-                Pane imageParser = new Pane();
+                VisualImageParser imageParser = new VisualImageParser();
 
                 imageParser.ParseImages = includeImageData;
                 imageParser.Context = page.ContentStreamContainer;
@@ -277,7 +277,7 @@ namespace Mivoza.Pdf.Content
                 {
                     for (int j = 0; j < imageParser.VisualImages[i].ImageCorners.Length; j++)
                     {
-                        imageParser.VisualImages[i].ImageCorners[j] = NetworkScope.ShowTemplate(imageParser.VisualImages[i].ImageCorners[j], page);
+                        imageParser.VisualImages[i].ImageCorners[j] = PageHelper.ShowTemplate(imageParser.VisualImages[i].ImageCorners[j], page);
                     }
                 }
 
@@ -300,7 +300,7 @@ namespace Mivoza.Pdf.Content
 
             if (contents != null)
             {
-                SolutionTree ocgParser = new SolutionTree();
+                OptionalContentExtractor ocgParser = new OptionalContentExtractor();
 
                 ocgParser.JoinDirectory = ocgName;
                 ocgParser.Context = page.ContentStreamContainer;
@@ -330,7 +330,7 @@ namespace Mivoza.Pdf.Content
                     ocgParser.OpenNode.Position = 0;
 
                     PdfCosStream newContentStream = new PdfCosStream();
-                    newContentStream.InternalStream = TemplateOptions.CleanWindow(ocgParser.OpenNode);
+                    newContentStream.InternalStream = StreamFilters.CleanWindow(ocgParser.OpenNode);
                     newContentStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
                     PdfCosDictionary newPageDictionary = new PdfCosDictionary();
@@ -369,10 +369,10 @@ namespace Mivoza.Pdf.Content
                 throw new ArgumentNullException("context");
             }
 
-            return ExitDrive<VectorQueue>(context);
+            return ExitDrive<StyledTextFragmentParser>(context);
         }
 
-        PdfTextFragmentCollection ExitDrive<T>(PdfContentExtractionContext context) where T : DeploymentContext, new()           
+        PdfTextFragmentCollection ExitDrive<T>(PdfContentExtractionContext context) where T : TextFragmentParser, new()           
         {
             PdfTextFragmentCollection textFragments = new PdfTextFragmentCollection(new List<PdfTextFragment>());
 
@@ -383,7 +383,7 @@ namespace Mivoza.Pdf.Content
                 // The visual bounds are converted to page coordinates before parsing starts.
                 if (context.DisconnectDockingPane.DeployLine != null && context.DisconnectDockingPane.DeployLine.VisualExtractionBounds != null)
                 {
-                    context.DisconnectDockingPane.DeployLine.BuildNode = NetworkScope.BuildNode(context.DisconnectDockingPane.DeployLine.VisualExtractionBounds, page);
+                    context.DisconnectDockingPane.DeployLine.BuildNode = PageHelper.BuildNode(context.DisconnectDockingPane.DeployLine.VisualExtractionBounds, page);
                 }
 
                 T textParser = new T();
@@ -455,7 +455,7 @@ namespace Mivoza.Pdf.Content
                         {
                             // Maps glyph corners into the rotated crop box space. The page values
                             // are read once, before the loop.
-                            NetworkScope.ShowTemplate(glyph.GlyphCorners[k], cropBoxLLX, cropBoxLLY, cropBoxURX, cropBoxURY, rotation);
+                            PageHelper.ShowTemplate(glyph.GlyphCorners[k], cropBoxLLX, cropBoxLLY, cropBoxURX, cropBoxURY, rotation);
                         }
                     }
 
@@ -489,7 +489,7 @@ namespace Mivoza.Pdf.Content
 
             StringBuilder text = new StringBuilder();
 
-            PdfTextFragmentCollection textFragments = ExitDrive<DeploymentContext>(context);
+            PdfTextFragmentCollection textFragments = ExitDrive<TextFragmentParser>(context);
 
             for (int i = 0; i < textFragments.Count; i++)
             {
@@ -604,7 +604,7 @@ namespace Mivoza.Pdf.Content
         /// <returns>A PdfContentStreamOperatorCollection object that holds all content stream operators in a pdf page.</returns>
         public PdfContentStreamOperatorCollection ExtractContentStreamOperators()
         {
-            ActivatorEditor parser = new ActivatorEditor();
+            FormXObjectFilterTransform parser = new FormXObjectFilterTransform();
 
             PdfPageTransformer transformer = new PdfPageTransformer(page);
             transformer.ApplyTransform(parser);

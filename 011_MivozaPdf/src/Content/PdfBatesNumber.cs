@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Content
                 PdfCosDictionary DocumentDictionary = new PdfCosDictionary();
 
                 pieceDictionary["/MIVOZAPDF:BatesNumber"] = DocumentDictionary;
-                DocumentDictionary["/LastModified"] = new PdfCosString(MenuStack.QuoteOptions(DateTime.Now));
+                DocumentDictionary["/LastModified"] = new PdfCosString(PdfStringHelper.QuoteOptions(DateTime.Now));
                 DocumentDictionary["/Private"] = new PdfCosName("/BatesN");
                 DocumentDictionary["/DocSettings"] = new PdfCosString(batesProvider);
             }
@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Content
 
             if (contentsArray != null)
             {
-                ComponentManager manager = new ComponentManager();
+                BatesNumberParser manager = new BatesNumberParser();
                 manager.Context = page.ContentStreamContainer;
 
                 for (int i = 0; i < contentsArray.Length; i++)
@@ -140,7 +140,7 @@ namespace Mivoza.Pdf.Content
 
             if (contentsArray != null)
             {
-                ComponentManager manager = new ComponentManager();
+                BatesNumberParser manager = new BatesNumberParser();
                 manager.Context = page.ContentStreamContainer;
                 manager.RegisterDialog = true;
 
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Content
 
                             stream = new PdfCosStream();
                             stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                            stream.InternalStream = TemplateOptions.CleanWindow(manager.SortComponent);
+                            stream.InternalStream = StreamFilters.CleanWindow(manager.SortComponent);
 
                             // Deletes the run's streams one at a time at its start index, then
                             // puts the merged stream in their place.
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.Content
                             // filter was; unfiltered ones receive the output as is.
                             if (stream[PdfNames.Filter] != null)
                             {
-                                stream.InternalStream = TemplateOptions.CleanWindow(manager.SortComponent);
+                                stream.InternalStream = StreamFilters.CleanWindow(manager.SortComponent);
                             }
                             else
                             {

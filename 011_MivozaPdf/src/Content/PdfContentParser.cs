@@ -24,7 +24,7 @@ namespace Mivoza.Pdf.Content
         /// least one state on the stack.
         /// </summary>
         protected Stack<PdfGraphicsState> graphicsState;
-        internal CommandDesigner logID;
+        internal CosObjectParser logID;
         /// <summary>
         /// Volatile so a Stop call from another thread is seen by the parsing loop on its next
         /// token.
@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Content
         [EditorBrowsable(EditorBrowsableState.Never)]
         public void ParseContent(PdfStream stream, bool clearOperandsList, bool notifyEndParsing)
         {
-            StoreLoader lineType;
+            PdfTokenType lineType;
             int tokenLength = 0;
             bool endParsing = false;
             // Both offsets restart at zero, so the first operator's range begins at the start of
@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.Content
             // logID is live only during this call and is reset to null at the end;
             // HandleInlineImage reads from it, so it is only usable from handlers called while
             // parsing.
-            logID = new CommandDesigner(stream);
+            logID = new CosObjectParser(stream);
             while (!endParsing)
             {
                 if (stopRequested == true)
@@ -116,25 +116,25 @@ namespace Mivoza.Pdf.Content
 
                 switch (lineType)
                 {
-                    case StoreLoader.handlerLength:
-                    case StoreLoader.valuesList:
+                    case PdfTokenType.handlerLength:
+                    case PdfTokenType.valuesList:
                         // Either of these token kinds ends the loop normally.
                         endParsing = true;
                         break;
-                    case StoreLoader.childKeywords:
+                    case PdfTokenType.childKeywords:
                         operand = logID.ParseArray(workBuffer, 0, 0);
                         objectOperandList.Add(operand);
                         break;
-                    case StoreLoader.nextOutput:
+                    case PdfTokenType.nextOutput:
                         operand = logID.ParseDictionary(workBuffer, 0, 0);
                         objectOperandList.Add(operand);
                         break;
-                    case StoreLoader.rootNames:
-                        operand = PdfNames.GetMatchingName("/" + PcitureResolver.ToggleImage.OrderContext(workBuffer, 0, tokenLength));
+                    case PdfTokenType.rootNames:
+                        operand = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.OrderContext(workBuffer, 0, tokenLength));
                         objectOperandList.Add(operand);
                         break;
-                    case StoreLoader.logID:
-                    case StoreLoader.childWindow:
+                    case PdfTokenType.logID:
+                    case PdfTokenType.childWindow:
                         // Guards against running past slot 64: a 65th numeric operand before an
                         // operator throws instead of overflowing the array.
                         if (numericOperands[0] >= numericOperands.Length - 1)
@@ -142,9 +142,9 @@ namespace Mivoza.Pdf.Content
                             throw new PdfInvalidPageContentException("Too many operands in page content stream.");
                         }
                         ++numericOperands[0];
-                        numericOperands[(int)numericOperands[0]] = MenuStack.BuildNode(workBuffer, 0, tokenLength);
+                        numericOperands[(int)numericOperands[0]] = PdfStringHelper.BuildNode(workBuffer, 0, tokenLength);
                         break;
-                    case StoreLoader.wrapperToken:
+                    case PdfTokenType.wrapperToken:
                         // The bytes are copied because workBuffer is reused for the next token.
                         byte[] binaryValue = new byte[tokenLength];
                         Array.Copy(workBuffer, binaryValue, tokenLength);
@@ -152,7 +152,7 @@ namespace Mivoza.Pdf.Content
                         (operand as PdfCosString).BinaryValue = binaryValue;
                         objectOperandList.Add(operand);
                         break;
-                    case StoreLoader.childTimer:
+                    case PdfTokenType.childTimer:
                         {
                             // The end of the previous operator becomes this operator's start, so
                             // [operatorStartIndex, operatorEndIndex) covers this operator and the
@@ -169,10 +169,10 @@ namespace Mivoza.Pdf.Content
                             break;
                         }
                     // These token kinds are ignored and do not affect pending operands.
-                    case StoreLoader.versionInstance:
-                    case StoreLoader.firstLine:
-                    case StoreLoader.valuesPosition:
-                    case StoreLoader.userDataEnabled:
+                    case PdfTokenType.versionInstance:
+                    case PdfTokenType.firstLine:
+                    case PdfTokenType.valuesPosition:
+                    case PdfTokenType.userDataEnabled:
                         break;
                 }
             }
@@ -967,8 +967,8 @@ namespace Mivoza.Pdf.Content
                 if (b == 'E')
                 {
                     b = logID.Stream.ReadByte();
-                    if (b == 'I' && VectorFactory.DisconnectDockingPane(logID.Stream.Peek()) &&
-                        (VectorFactory.DisconnectDockingPane(prevByte) || prevByte == '>' || prevByte == '~'))
+                    if (b == 'I' && PdfSyntax.DisconnectDockingPane(logID.Stream.Peek()) &&
+                        (PdfSyntax.DisconnectDockingPane(prevByte) || prevByte == '>' || prevByte == '~'))
                     {
                         break;
                     }

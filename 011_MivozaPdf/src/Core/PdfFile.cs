@@ -19,11 +19,11 @@ namespace Mivoza.Pdf.Core
 	{
 		private Random mRandom;
 		private Int64 mPreviousXrefPosition;
-		private DeviceContext mCatalog;
+		private PdfCatalog mCatalog;
 		private PdfCosDictionaryContainer mDocumentInformation;
 		private PdfCosDictionaryContainer mEncryptionDictionary;
 		private PdfSecurityHandler mSecurityHandler;
-		private ToolboxType mPdfStructure;
+		private PdfAdvFileReader mPdfStructure;
 
 		public PdfFile(Stream stream)
 			: this(stream, null)
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Core
 			pagesDict[PdfNames.Type] = PdfNames.Pages;
 			pagesDict[PdfNames.Count] = new PdfCosNumber(0);
 
-			mCatalog = new DeviceContext();
+			mCatalog = new PdfCatalog();
 
 			mCatalog[PdfNames.Type] = PdfNames.Catalog;
 			mCatalog[PdfNames.Version] = new PdfCosName("/1.4");
@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Core
 
 			var pos = stream.Position;
 
-			var structure = new ToolboxType(stream);
+			var structure = new PdfAdvFileReader(stream);
 
 			// The first parse attempt works from the file's xref. If it fails, parsing falls back
 			// to the other routine, starting from the original position.
@@ -98,8 +98,8 @@ namespace Mivoza.Pdf.Core
 
 			if (structure.UpdateTreeNode != null)
 			{
-				// A ViewList handler means no encryption, so it is reported as None.
-				if (structure.UpdateTreeNode is ViewList)
+				// A PdfNoSecurityHandler handler means no encryption, so it is reported as None.
+				if (structure.UpdateTreeNode is PdfNoSecurityHandler)
 				{
 					result = PdfEncryptionAlgorithm.None;
 				}
@@ -145,7 +145,7 @@ namespace Mivoza.Pdf.Core
 
 			var pos = stream.Position;
 
-			var structure = new ToolboxType(stream);
+			var structure = new PdfAdvFileReader(stream);
 
 			var canParse = structure.DisableDrive();
 
@@ -235,8 +235,8 @@ namespace Mivoza.Pdf.Core
 
 				var rotate = page.AllocateMenuItem(PdfNames.Rotate, 0);
 
-				var p1 = NetworkScope.DisableActivator(new PdfPoint(clipRectangle.Left, clipRectangle.Top), l, b, r, t, rotate);
-				var p2 = NetworkScope.DisableActivator(new PdfPoint(clipRectangle.Left + clipRectangle.Width, clipRectangle.Top + clipRectangle.Height), l, b, r, t, rotate);
+				var p1 = PageHelper.DisableActivator(new PdfPoint(clipRectangle.Left, clipRectangle.Top), l, b, r, t, rotate);
+				var p2 = PageHelper.DisableActivator(new PdfPoint(clipRectangle.Left + clipRectangle.Width, clipRectangle.Top + clipRectangle.Height), l, b, r, t, rotate);
 
 				var rect = new PdfStandardRectangle(p1.X, p1.Y, p2.X, p2.Y);
 
@@ -312,7 +312,7 @@ namespace Mivoza.Pdf.Core
 
 			if (contents != null)
 			{
-				var filteringParser = new SolutionTree();
+				var filteringParser = new OptionalContentExtractor();
 
 				filteringParser.JoinDirectory = ocgName;
 				filteringParser.Context = page;
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Core
 					filteringParser.OpenNode.Position = 0;
 
 					var stream = new PdfCosStream();
-					stream.InternalStream = TemplateOptions.CleanWindow(filteringParser.OpenNode);
+					stream.InternalStream = StreamFilters.CleanWindow(filteringParser.OpenNode);
 					stream[PdfNames.Filter] = PdfNames.FlateDecode;
 
 					var dict = new PdfCosDictionary();
@@ -594,7 +594,7 @@ namespace Mivoza.Pdf.Core
 
 		}
 
-		internal DeviceContext TrailerDictionary
+		internal PdfCatalog TrailerDictionary
 		{
 			get { return mCatalog; }
 		}
@@ -616,7 +616,7 @@ namespace Mivoza.Pdf.Core
 			get { return mSecurityHandler; }
 		}
 
-		internal ToolboxType PdfStructure
+		internal PdfAdvFileReader PdfStructure
 		{
 			get { return mPdfStructure; }
 			set { mPdfStructure = value; }
@@ -666,7 +666,7 @@ namespace Mivoza.Pdf.Core
 		{
 			var pos = stream.Position;
 
-			mPdfStructure = new ToolboxType(stream);
+			mPdfStructure = new PdfAdvFileReader(stream);
 
 			var canParse = mPdfStructure.DisableDrive();
 
@@ -688,7 +688,7 @@ namespace Mivoza.Pdf.Core
 		{
 			var pos = stream.Position;
 
-			mPdfStructure = new ToolboxType(stream);
+			mPdfStructure = new PdfAdvFileReader(stream);
 
 			Int64 previousXrefPosition = 0;
 
@@ -809,15 +809,15 @@ namespace Mivoza.Pdf.Core
 		{
 			var version = mCatalog.JoinSymbol("/Version", "/1.4");
 			version = version.Substring(1);
-			TextFileStack.ShowTemplate(stream, version);
+			PdfSyntaxWriter.ShowTemplate(stream, version);
 		}
 
-		private LineConverter WriteObjects(Stream stream, PdfSecurityHandler securityHandler, Boolean useObjectStreams)
+		private SaveContext WriteObjects(Stream stream, PdfSecurityHandler securityHandler, Boolean useObjectStreams)
 		{
-			// With no handler given, a ViewList is used so that objects are written without
+			// With no handler given, a PdfNoSecurityHandler is used so that objects are written without
 			// encryption.
-			var activeHandler = securityHandler ?? new ViewList();
-			var writer = new LineConverter(mRandom.Next(), stream, activeHandler, false);
+			var activeHandler = securityHandler ?? new PdfNoSecurityHandler();
+			var writer = new SaveContext(mRandom.Next(), stream, activeHandler, false);
 
 			Int64 objectNumber = 1;
 			writer.FormatCondition = objectNumber;
@@ -853,15 +853,15 @@ namespace Mivoza.Pdf.Core
 			if (mEncryptionDictionary != null)
 			{
 				activeHandler = writer.ListAspect;
-				writer.ListAspect = new ViewList();
+				writer.ListAspect = new PdfNoSecurityHandler();
 				mEncryptionDictionary.Save(writer, mEncryptionDictionary.DisableConfig);
 				writer.ListAspect = activeHandler;
 			}
 
 			if (useObjectStreams)
 			{
-				var containers = new List<XmlFileService>();
-				var streams = new List<XmlFileService>();
+				var containers = new List<IIndirectObject>();
+				var streams = new List<IIndirectObject>();
 
 				foreach (var kvp in objects)
 				{
@@ -903,25 +903,25 @@ namespace Mivoza.Pdf.Core
 			return writer;
 		}
 
-		private Int64 WriteXref(LineConverter writer)
+		private Int64 WriteXref(SaveContext writer)
 		{
 			var streamPosition = writer.CleanWindow.Position;
 
 			// Every entry is "10-digit offset, space, 5-digit generation, space, type, CRLF",
 			// which is exactly the 20 bytes each entry must take up.
-			TextFileStack.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "xref\r\n0 {0}\r\n", writer.OrderContext.Length));
-			TextFileStack.BuildNode(writer.CleanWindow, "0000000000 65535 f\r\n");
+			PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "xref\r\n0 {0}\r\n", writer.OrderContext.Length));
+			PdfSyntaxWriter.BuildNode(writer.CleanWindow, "0000000000 65535 f\r\n");
 
 			for (var i = 1; i < writer.OrderContext.Length; i++)
 			{
 				//each xref record is 20 bytes long
-				TextFileStack.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[i]));
+				PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[i]));
 			}
 
 			return streamPosition;
 		}
 
-		private void WriteTrailer(LineConverter writer, Int64 xrefPosition, Int64 previousXrefPosition, Byte[] documentId, Boolean useXrefStream)
+		private void WriteTrailer(SaveContext writer, Int64 xrefPosition, Int64 previousXrefPosition, Byte[] documentId, Boolean useXrefStream)
 		{
 			var id = string.Format(CultureInfo.InvariantCulture,
 				"<{0:X02}{1:X02}{2:X02}{3:X02}{4:X02}{5:X02}{6:X02}{7:X02}{8:X02}{9:X02}{10:X02}{11:X02}{12:X02}{13:X02}{14:X02}{15:X02}>",
@@ -931,15 +931,15 @@ namespace Mivoza.Pdf.Core
 				documentId[12], documentId[13], documentId[14], documentId[15]);
 
 			var idArray = new PdfCosArray();
-			idArray.Add(new BuilderStream(id));
-			idArray.Add(new BuilderStream(id));
+			idArray.Add(new RawText(id));
+			idArray.Add(new RawText(id));
 
 			// A classic trailer is written only for plain tables whose previous section, if any,
 			// was also a plain table. Otherwise the trailer keys go into an xref stream or
 			// dictionary.
 			if (previousXrefPosition >= 0 && !useXrefStream)
 			{
-				TextFileStack.BuildNode(writer.CleanWindow, "trailer\r\n");
+				PdfSyntaxWriter.BuildNode(writer.CleanWindow, "trailer\r\n");
 
 				var trailer = new PdfCosDictionary();
 				trailer[PdfNames.Size] = new PdfCosNumber(writer.OrderContext.Length);
@@ -994,16 +994,16 @@ namespace Mivoza.Pdf.Core
 
 				// The xref stream itself must never be encrypted, so a no-op handler is installed
 				// just before it is written.
-				writer.ListAspect = new ViewList();
+				writer.ListAspect = new PdfNoSecurityHandler();
 				xrefStream.Save(writer, 0);
 			}
 
-			TextFileStack.BuildNode(writer.CleanWindow, "\r\nstartxref\r\n");
-			TextFileStack.ExitDrive(writer.CleanWindow, new double[] { xrefPosition });
-			TextFileStack.BuildNode(writer.CleanWindow, "\r\n%%EOF\r\n");
+			PdfSyntaxWriter.BuildNode(writer.CleanWindow, "\r\nstartxref\r\n");
+			PdfSyntaxWriter.ExitDrive(writer.CleanWindow, new double[] { xrefPosition });
+			PdfSyntaxWriter.BuildNode(writer.CleanWindow, "\r\n%%EOF\r\n");
 		}
 
-		internal LineConverter CreateWriter(Stream stream, PdfSecurityHandler securityHandler, Int64 objectNumber)
+		internal SaveContext CreateWriter(Stream stream, PdfSecurityHandler securityHandler, Int64 objectNumber)
 		{
 			var incremental = true;
 
@@ -1021,9 +1021,9 @@ namespace Mivoza.Pdf.Core
 			}
 
 			var random = new Random();
-			securityHandler = securityHandler ?? new ViewList();
+			securityHandler = securityHandler ?? new PdfNoSecurityHandler();
 
-			var writer = new LineConverter(random.Next(), stream, securityHandler, incremental);
+			var writer = new SaveContext(random.Next(), stream, securityHandler, incremental);
 
 			var pages = mCatalog[PdfNames.Pages] as PdfCosDictionaryContainer;
 			objectNumber = pages.EditSelection(writer, objectNumber);
@@ -1032,7 +1032,7 @@ namespace Mivoza.Pdf.Core
 			return writer;
 		}
 
-		internal void CompleteWrite(LineConverter writer, Byte[] documentId)
+		internal void CompleteWrite(SaveContext writer, Byte[] documentId)
 		{
 			var objectNumber = writer.FormatCondition;
 
@@ -1064,7 +1064,7 @@ namespace Mivoza.Pdf.Core
 			if (mEncryptionDictionary != null)
 			{
 				var activeHandler = writer.ListAspect;
-				writer.ListAspect = new ViewList();
+				writer.ListAspect = new PdfNoSecurityHandler();
 				mEncryptionDictionary.Save(writer, mEncryptionDictionary.DisableConfig);
 				writer.ListAspect = activeHandler;
 			}
@@ -1101,12 +1101,12 @@ namespace Mivoza.Pdf.Core
 			WriteTrailer(writer, xrefPosition, mPreviousXrefPosition, documentId, false);
 		}
 
-		private LineConverter WriteIncrementalObjects(Stream stream, PdfSecurityHandler securityHandler, Int64 objectNumber)
+		private SaveContext WriteIncrementalObjects(Stream stream, PdfSecurityHandler securityHandler, Int64 objectNumber)
 		{
 			var random = new Random();
-			securityHandler = securityHandler ?? new ViewList();
+			securityHandler = securityHandler ?? new PdfNoSecurityHandler();
 
-			var writer = new LineConverter(random.Next(), stream, securityHandler, true);
+			var writer = new SaveContext(random.Next(), stream, securityHandler, true);
 			writer.FormatCondition = objectNumber;
 
 			if (mDocumentInformation != null)
@@ -1144,13 +1144,13 @@ namespace Mivoza.Pdf.Core
 			return writer;
 		}
 
-		private Int64 WriteIncrementalXref(LineConverter writer, Boolean useXrefStream)
+		private Int64 WriteIncrementalXref(SaveContext writer, Boolean useXrefStream)
 		{
 			var streamPosition = writer.CleanWindow.Position;
 
 			if (!useXrefStream)
 			{
-				TextFileStack.BuildNode(writer.CleanWindow, "xref\n");
+				PdfSyntaxWriter.BuildNode(writer.CleanWindow, "xref\n");
 
 				// Each run of consecutive nonzero offsets becomes one subsection, "start count",
 				// followed by its entries. Zero slots are objects left out of this update and
@@ -1165,11 +1165,11 @@ namespace Mivoza.Pdf.Core
 							j++;
 						}
 
-						TextFileStack.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0} {1}\n", i, j));
+						PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0} {1}\n", i, j));
 
 						for (var t = i; t < i + j; t++)
 						{
-							TextFileStack.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[t]));
+							PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[t]));
 						}
 
 						// Together with the loop's own i++, this also skips the slot after the
@@ -1183,7 +1183,7 @@ namespace Mivoza.Pdf.Core
 				// the section is still well formed.
 				if (writer.CleanWindow.Position - streamPosition <= 5)
 				{
-					TextFileStack.BuildNode(writer.CleanWindow, "0 0\n");
+					PdfSyntaxWriter.BuildNode(writer.CleanWindow, "0 0\n");
 				}
 			}
 
@@ -1205,7 +1205,7 @@ namespace Mivoza.Pdf.Core
 			}
 		}
 
-		private PdfCosStream CreateXrefStream(LineConverter writer, Int64 trailerPosition)
+		private PdfCosStream CreateXrefStream(SaveContext writer, Int64 trailerPosition)
 		{
 			//get max xref value
 			writer.OrderContext[writer.OrderContext.Length - 1] = trailerPosition;
@@ -1259,7 +1259,7 @@ namespace Mivoza.Pdf.Core
 
 			var xrefStream = new PdfCosStream();
 			writer.FormatCondition = xrefStream.EditSelection(writer, writer.FormatCondition);
-			xrefStream.InternalStream = TemplateOptions.CleanWindow(stream);
+			xrefStream.InternalStream = StreamFilters.CleanWindow(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
 			xrefStream[PdfNames.W] = new PdfCosArray(new double[] { 1, xrefByteLength, 1 });
@@ -1277,7 +1277,7 @@ namespace Mivoza.Pdf.Core
 			return xrefStream;
 		}
 
-		private PdfCosStream CreateXrefDictionary(LineConverter writer)
+		private PdfCosStream CreateXrefDictionary(SaveContext writer)
 		{
 			//get max xref value
 			var xrefValue = writer.OrderContext[writer.OrderContext.Length - 2];
@@ -1320,7 +1320,7 @@ namespace Mivoza.Pdf.Core
 
 			var xrefStream = new PdfCosStream();
 			writer.FormatCondition = xrefStream.EditSelection(writer, writer.FormatCondition);
-			xrefStream.InternalStream = TemplateOptions.CleanWindow(stream);
+			xrefStream.InternalStream = StreamFilters.CleanWindow(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
 			xrefStream[PdfNames.W] = new PdfCosArray(new double[] { 1, xrefByteLength, 1 });
@@ -1334,13 +1334,13 @@ namespace Mivoza.Pdf.Core
 			return xrefStream;
 		}
 
-		private List<PdfCosStream> CompressCosObject(LineConverter writer, List<XmlFileService> containers, ref Int64 outputObjectNumber)
+		private List<PdfCosStream> CompressCosObject(SaveContext writer, List<IIndirectObject> containers, ref Int64 outputObjectNumber)
 		{
 			var result = new List<PdfCosStream>();
 
 			var localObjectNumber = 0;
 			var objectData = new PdfBlockStream();
-			var objectWriter = new LineConverter(mRandom.Next(), objectData, new ViewList(), false);
+			var objectWriter = new SaveContext(mRandom.Next(), objectData, new PdfNoSecurityHandler(), false);
 			var objectCache = new StringBuilder();
 
 			for (var i = 0; i < containers.Count; i++)
@@ -1365,9 +1365,9 @@ namespace Mivoza.Pdf.Core
 				if (localObjectNumber > 255 || i == (containers.Count - 1))
 				{
 					var cosStream = new PdfCosStream();
-					var objectCacheBytes = PcitureResolver.ToggleImage.ListAspect(objectCache.ToString());
+					var objectCacheBytes = PdfDocEncoding.ToggleImage.ListAspect(objectCache.ToString());
 					var compressedStream = new PdfBlockStream();
-					var compressor = new AddinTree(compressedStream);
+					var compressor = new ZlibCompressor(compressedStream);
 
 					compressor.BuildNode(new MemoryStream(objectCacheBytes));
 					objectData.Position = 0;

@@ -8,19 +8,19 @@ namespace Mivoza.Pdf.DigitalSignatures {
 	/// absent.
 	/// </summary>
 	public class PdfDigitalSignature : PdfCosObject {
-		private DiskStream rootCaption;
+		private SignatureDictionary rootCaption;
         /// <summary>
         /// Defaults to 4 until set through OpenPage.
         /// </summary>
         private int syncObjectToken = 4;
 
         internal PdfDigitalSignature(PdfCosDictionary logID) {
-        	this.rootCaption = new DiskStream(logID);
+        	this.rootCaption = new SignatureDictionary(logID);
             // Set to false on every wrapped dictionary.
             this.rootCaption.TogglePath = false;
 		}
 
-        internal DiskStream ClearControl {
+        internal SignatureDictionary ClearControl {
             get {
                 return this.rootCaption;
             }

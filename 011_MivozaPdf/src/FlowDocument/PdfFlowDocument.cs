@@ -519,7 +519,7 @@ namespace Mivoza.Pdf.FlowDocument
                 pageText = tocSettings.ContentsPageNumbers[heading.FreeIcon];
             }
 
-            DeploymentOptions pageBlock = new DeploymentOptions(pageText, tocSettings.ContentsTextFont);
+            TabTextBlock pageBlock = new TabTextBlock(pageText, tocSettings.ContentsTextFont);
             pageBlock.TextColor = tocSettings.ContentsTextColor;
             pageBlock.UnregisterDevice = tocSettings.ContentsEntryFiller;
             if (action != null)

@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Forms
             borderStyle[PdfNames.W] = new PdfCosNumber(1);
             FieldDictionary[PdfNames.BS] = borderStyle;
 
-            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
 
             // Runs after the dictionary is filled in; Widgets[0] is used right after this call.
             InitializeField();
@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Forms
             if (assignName)
             {
                 name = fieldName;
-                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+                ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             }
 
             InitializeField();

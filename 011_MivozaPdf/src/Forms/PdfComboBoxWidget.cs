@@ -78,9 +78,9 @@ namespace Mivoza.Pdf.Forms
             double[] margins = ResolveAssembly(appearance, false);
 
 
-            StoreSite.ListPciture(appearance.Graphics.ContentStream.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
+            ContentStreamBuilder.ListPciture(appearance.Graphics.ContentStream.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
 
-            StoreSite.DisableReference(appearance.Graphics.ContentStream.InternalStream);
+            ContentStreamBuilder.DisableReference(appearance.Graphics.ContentStream.InternalStream);
 
             // With no font or no selection only the frame is drawn, and DR and DA are left as they
             // were.
@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Forms
 
             appearanceResources[PdfNames.ProcSet] = procSet;
 
-            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
+            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
             string fontSetting = SortMethod(Font, TextColor);
 
             // A size of 0 means auto size; the text is drawn at 10 points and the size goes back
@@ -145,8 +145,8 @@ namespace Mivoza.Pdf.Forms
                 Font.Size = 0;
             }
 
-            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontSetting);
-            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
+            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontSetting);
+            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
 
             // Puts the text in the middle of the box height; when the font is taller than the box
             // the baseline is set to 1, which keeps it on the box.
@@ -160,17 +160,17 @@ namespace Mivoza.Pdf.Forms
             // The text starts twice the left inset in from the edge, and never less than 2 units.
             double textX = System.Math.Max(margins[0] * 2, 2);
 
-            TextFileStack.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
+            PdfSyntaxWriter.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
 
-            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
 
 
             byte[] textBytes = Font.InternalEncodeString(ReplaceQueue.SelectedItem.Name);
 
             appearance.Graphics.ContentStream.InternalStream.Write(textBytes, 0, textBytes.Length);
 
-            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
-            TextFileStack.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
+            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
 
             appearance.Graphics.CompressAndClose();
         }

@@ -201,7 +201,7 @@ public class PdfField
                 FieldDictionary[Mivoza.Pdf.Core.PdfNames.T] = new Mivoza.Pdf.Core.Cos.PdfCosString(value);
                 // The parent is looked up again after /T changes, so that it reflects the updated
                 // dictionary.
-                ParentField = BuilderConverter.ExitDrive(_Dictionary);
+                ParentField = FieldDictionaryHelper.ExitDrive(_Dictionary);
                 if(Form != null)
                 {
                     Form.AddFieldToForm(this, value);
@@ -437,7 +437,7 @@ public class PdfField
                 {
                     widgetIndex = _Widgets[0].Page.Annotations.IndexOf(_Widgets[0]);
                 }
-                PdfCosDictionary formXObjectReference = ResourceLoader.CreateFormRenderingObject(_Dictionary);
+                PdfCosDictionary formXObjectReference = FormFlattening.CreateFormRenderingObject(_Dictionary);
                 if(formXObjectReference != null)
                 {
                     _Widgets[0].CosDict = formXObjectReference;
@@ -502,7 +502,7 @@ public class PdfField
         {
             if(_Dictionary[PdfNames.Kids] == null && _Dictionary.JoinSymbol("/Subtype", "") == "/Widget")
             {
-                PdfCosDictionary widgetDictionary = BuilderConverter.ShowTemplate(_Dictionary);
+                PdfCosDictionary widgetDictionary = FieldDictionaryHelper.ShowTemplate(_Dictionary);
                 if(_Widgets.Count > 0 && _Widgets[0].CosDict == _Dictionary)
                 {
                     if(_Widgets[0].Page != null)
@@ -642,7 +642,7 @@ if(detail.Flags != long.MaxValue)
                 Export = Export || ((detail.ClearFlags & 0x00000004L) == 0x00000004L);
             }
         }
-        internal virtual void ApplyFieldData(FormManager manager)
+        internal virtual void ApplyFieldData(XfdfField manager)
         {
 Value = manager.DisconnectEditor;
         }
@@ -688,7 +688,7 @@ CheckFieldNamePartValidity(name);
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();
             appearanceDictionary[PdfNames.N] = appearanceSubDictionary;
             FieldDictionary[PdfNames.AP] = appearanceDictionary;
-            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             // This must come after the dictionary is built, since Widgets[0] is used directly
             // below.
             this.InitializeField();
@@ -706,7 +706,7 @@ CheckFieldNamePartValidity(name);
             if(initializeField)
             {
                 this.name = name;
-                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+                ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             }
             InitializeField();
         }
@@ -809,7 +809,7 @@ if(detail.Value.Length > 0)
             ReadOnly = readOnly;
             base.ApplyFieldDetail(detail);
         }
-        internal override void ApplyFieldData(FormManager manager)
+        internal override void ApplyFieldData(XfdfField manager)
         {
 // Read-only is lifted here too, so imported data applies even to read-only boxes. The original
 // flag is restored after.

@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				PdfColor color = null;
 
-				string command = BuilderConverter.DisconnectDockingPane(CosDict);
+				string command = FieldDictionaryHelper.DisconnectDockingPane(CosDict);
 
 				if (command != "")
 				{
@@ -689,7 +689,7 @@ namespace Mivoza.Pdf.Forms
 			string fontRef = "";
 			double fontSize = 0;
 
-			string command = BuilderConverter.DisconnectDockingPane(CosDict);
+			string command = FieldDictionaryHelper.DisconnectDockingPane(CosDict);
 			if (command != "")
 			{
 				string[] tokens = command.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
@@ -714,7 +714,7 @@ namespace Mivoza.Pdf.Forms
 			// resolves it; otherwise the previous font stays.
 			if (fontRef != "")
 			{
-				PdfCosDictionary fontDict = BuilderConverter.BuildNode(CosDict, fontRef);
+				PdfCosDictionary fontDict = FieldDictionaryHelper.BuildNode(CosDict, fontRef);
 
 				if (fontDict != null)
 				{
@@ -812,18 +812,18 @@ namespace Mivoza.Pdf.Forms
 
 				// Fills the full appearance rectangle from origin to width and height with the
 				// background color; nothing is drawn when no background color is set.
-				StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0.0, 0.0);
-				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, 0.0);
-				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, height);
-				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0.0, height);
-				StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0.0, 0.0);
+				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, 0.0);
+				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, height);
+				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0.0, height);
+				ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-				StoreSite.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.SelectProcess);
 
 				int valueLen = bgColor.DisableView(doubleBuffer, 0);
-				StoreSite.ReduceStore(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
+				ContentStreamBuilder.ReduceStore(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
 
-				StoreSite.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
 			}
 		}
 
@@ -848,19 +848,19 @@ namespace Mivoza.Pdf.Forms
 				// The border path is inset by half the line width so the stroke stays inside the
 				// box. Example: width 2 on a 100 x 20 box strokes a rectangle from (1,1) to
 				// (99,19).
-				StoreSite.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
-				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, width / 2);
-				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, b_height - width / 2);
-				StoreSite.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, b_height - width / 2);
-				StoreSite.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
+				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, width / 2);
+				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, b_height - width / 2);
+				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, b_height - width / 2);
+				ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
 
-				StoreSite.PrintConnection(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.PrintConnection(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.SelectProcess);
 
 				int valueLen = brColor.DisableView(doubleBuffer, 0);
-				StoreSite.AttachPane(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
+				ContentStreamBuilder.AttachPane(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
 
-				StoreSite.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
-				StoreSite.EditSelection(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
+				ContentStreamBuilder.EditSelection(appearance.Graphics.ContentStream.InternalStream);
 
 				// Returns the insets top, bottom, left, right, each the full border width when a
 				// border is drawn and zero otherwise.

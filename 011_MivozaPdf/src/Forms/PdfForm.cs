@@ -175,8 +175,8 @@ namespace Mivoza.Pdf.Forms
 							// and their Parent is reset to it.
 							if (i + 1 == heritRefs.Count)
 							{
-								BuilderConverter.ShowTemplate(sameRootDictionary);
-								BuilderConverter.ShowTemplate(heritRefs[i]);
+								FieldDictionaryHelper.ShowTemplate(sameRootDictionary);
+								FieldDictionaryHelper.ShowTemplate(heritRefs[i]);
 								PdfCosArray fieldKids = sameRootDictionary[PdfNames.Kids] as PdfCosArray;
 								PdfCosArray addedKids = heritRefs[i][PdfNames.Kids] as PdfCosArray;
 
@@ -282,7 +282,7 @@ namespace Mivoza.Pdf.Forms
 
 			if (fields != null)
 			{
-				BuilderConverter.QuoteOptions(fields, _fieldCollection);
+				FieldDictionaryHelper.QuoteOptions(fields, _fieldCollection);
 			}
 
 			for (int i = 0; i < _fieldCollection.Count; i++)
@@ -383,7 +383,7 @@ namespace Mivoza.Pdf.Forms
 
 			if (dataFormat == PdfFormDataFormat.XFDF)
 			{
-				ContextType xfdf = ContextType.CleanWindow(stream);
+				XfdfDocument xfdf = XfdfDocument.CleanWindow(stream);
 				ImportFormData(xfdf);
 			}
 
@@ -417,9 +417,9 @@ namespace Mivoza.Pdf.Forms
 			}
 		}
 
-		internal void ImportFormData(ContextType xfdf)
+		internal void ImportFormData(XfdfDocument xfdf)
 		{
-			ControlSerializer fields = xfdf.ExitDrive;
+			XfdfFieldCollection fields = xfdf.ExitDrive;
 
 			if (fields != null)
 			{
@@ -549,11 +549,11 @@ namespace Mivoza.Pdf.Forms
 		{
 			// A save context other than 0 (a new object's own context), so the catalog is numbered
 			// and written; the offsets array holds object 1.
-			LineConverter writer = new LineConverter(1, stream, new ViewList(), false);
+			SaveContext writer = new SaveContext(1, stream, new PdfNoSecurityHandler(), false);
 			writer.SelectProcess(1L);
 			// The header, the object and the trailer are written straight to the stream; the
 			// catalog is object 1, which the trailer's Root 1 0 R points to.
-			TextFileStack.BuildNode(stream, "%FDF-1.2\n");
+			PdfSyntaxWriter.BuildNode(stream, "%FDF-1.2\n");
 
 			PdfCosDictionaryContainer container = new PdfCosDictionaryContainer();
 			container.EditSelection(writer, 1L);
@@ -562,7 +562,7 @@ namespace Mivoza.Pdf.Forms
 			fdfDocument[PdfNames.F] = new PdfCosString(pdfFileName);
 
 			PdfCosArray fileId = new PdfCosArray();
-			BuilderStream fId = new BuilderStream(MenuStack.DisconnectDockingPane(_parentDocument.ID));
+			RawText fId = new RawText(PdfStringHelper.DisconnectDockingPane(_parentDocument.ID));
 			// The same ID string is used as both the original and the modified ID.
 			fileId.Add(fId);
 			fileId.Add(fId);
@@ -583,7 +583,7 @@ namespace Mivoza.Pdf.Forms
 				}
 			}
 			container.Save(writer, 1L);
-			TextFileStack.BuildNode(stream, "trailer\n<</Root 1 0 R>>\n");
+			PdfSyntaxWriter.BuildNode(stream, "trailer\n<</Root 1 0 R>>\n");
 			stream.Flush();
 		}
 
@@ -638,7 +638,7 @@ namespace Mivoza.Pdf.Forms
 			// write file ID
 			writer.WriteStartElement("ids");
 
-			string fileId = MenuStack.DisconnectDockingPane(_parentDocument.ID);
+			string fileId = PdfStringHelper.DisconnectDockingPane(_parentDocument.ID);
 			// The first and last characters are stripped, so a value like "<ABCD>" becomes "ABCD"
 			// for the ids attributes.
 			fileId = fileId.Substring(1, fileId.Length - 2);
@@ -694,11 +694,11 @@ namespace Mivoza.Pdf.Forms
 				{
 					writer.WriteStartElement("value");
 					// A value starting with a slash is a name object; the slash is dropped and the
-					// rest is passed through VectorFactory.QuoteOptions before being written.
+					// rest is passed through PdfSyntax.QuoteOptions before being written.
 					if (fieldValue.StartsWith("/"))
 					{
 						fieldValue = fieldValue.Substring(1);
-						fieldValue = VectorFactory.QuoteOptions(fieldValue);
+						fieldValue = PdfSyntax.QuoteOptions(fieldValue);
 					}
 					writer.WriteString(fieldValue);
 					writer.WriteEndElement();
@@ -766,7 +766,7 @@ namespace Mivoza.Pdf.Forms
 					if (fieldValue.StartsWith("/"))
 					{
 						fieldValue = fieldValue.Substring(1);
-						fieldValue = VectorFactory.QuoteOptions(fieldValue);
+						fieldValue = PdfSyntax.QuoteOptions(fieldValue);
 					}
 					writer.WriteString(fieldValue);
 				}

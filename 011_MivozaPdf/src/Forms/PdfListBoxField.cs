@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Forms
 			borderDictionary[PdfNames.W] = new PdfCosNumber(1);
 			FieldDictionary[PdfNames.BS] = borderDictionary;//border style
 
-			ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+			ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
 
 			InitializeField();
 			this.Widgets[0].Font = new PdfStandardFont(PdfStandardFontFace.Helvetica, 10);
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Forms
 			if (isRoot)
 			{
 				this.name=fullName;
-				this.ParentField=BuilderConverter.ExitDrive(FieldDictionary);
+				this.ParentField=FieldDictionaryHelper.ExitDrive(FieldDictionary);
 			}
 			InitializeField();
 			PopulateField();

@@ -354,7 +354,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void ApplyFieldData(FormManager manager)
+        internal override void ApplyFieldData(XfdfField manager)
         {
             // Lifts ReadOnly for the moment so the value can be applied, then puts the caller's
             // setting back.

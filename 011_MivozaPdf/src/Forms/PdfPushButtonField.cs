@@ -61,7 +61,7 @@ namespace Mivoza.Pdf.Forms
 
             this.FieldDictionary[PdfNames.BS] = dict;
 
-            this.ParentField = BuilderConverter.ExitDrive(this.FieldDictionary);
+            this.ParentField = FieldDictionaryHelper.ExitDrive(this.FieldDictionary);
 
             this.InitializeField();
 
@@ -83,7 +83,7 @@ namespace Mivoza.Pdf.Forms
             if (checkName)
             {
                 this.name = name;
-                this.ParentField = BuilderConverter.ExitDrive(this.FieldDictionary);
+                this.ParentField = FieldDictionaryHelper.ExitDrive(this.FieldDictionary);
             }
 
             this.InitializeField();

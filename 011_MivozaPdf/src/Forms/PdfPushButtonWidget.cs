@@ -378,8 +378,8 @@ namespace Mivoza.Pdf.Forms
             double[] borderWidth = ResolveAssembly(targetAppearance, appearanceKey == "/D");
             // Inner rectangle is the appearance box minus the four border widths returned for
             // left, bottom, right and top.
-            StoreSite.ListPciture(targetAppearance.Graphics.ContentStream.InternalStream, borderWidth[0], borderWidth[1], width - borderWidth[0] - borderWidth[2], height - borderWidth[1] - borderWidth[3], 0);
-            StoreSite.DisableReference(targetAppearance.Graphics.ContentStream.InternalStream);
+            ContentStreamBuilder.ListPciture(targetAppearance.Graphics.ContentStream.InternalStream, borderWidth[0], borderWidth[1], width - borderWidth[0] - borderWidth[2], height - borderWidth[1] - borderWidth[3], 0);
+            ContentStreamBuilder.DisableReference(targetAppearance.Graphics.ContentStream.InternalStream);
 
             string caption = Caption;
 
@@ -417,7 +417,7 @@ namespace Mivoza.Pdf.Forms
                 procSet.Add(PdfNames.ImageI);
                 resources[PdfNames.ProcSet] = procSet;
 
-                TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "BT\n");
+                PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "BT\n");
                 string fontSetting = SortMethod(font, TextColor);
 
                 // Size 0 (auto) is fixed at 10 points and the font setting string rebuilt, so the
@@ -428,7 +428,7 @@ namespace Mivoza.Pdf.Forms
                     fontSetting = SortMethod(font, TextColor);
                 }
 
-                TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, fontSetting + "\n");
+                PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, fontSetting + "\n");
 
                 // Vertically centres one line; when the line is taller than the box the baseline
                 // sits at 1 instead of going negative.
@@ -547,17 +547,17 @@ namespace Mivoza.Pdf.Forms
                 // IconOnly draws no caption; IconOverlay draws the caption over the centred icon.
                 if (IconLayout != PdfPushButtonIconLayout.IconOnly)
                 {
-                    TextFileStack.ExitDrive(targetAppearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
-                    TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "Td\n");
+                    PdfSyntaxWriter.ExitDrive(targetAppearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
+                    PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "Td\n");
 
                     // The caption is written as bytes already encoded by the font, between Td and
                     // Tj.
                     byte[] code = font.InternalEncodeString(caption);
                     targetAppearance.Graphics.ContentStream.InternalStream.Write(code, 0, code.Length);
 
-                    TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                    PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
-                    TextFileStack.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
+                    PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
                 }
 
                 // Runs only inside the caption branch, so an appearance with no font or caption is

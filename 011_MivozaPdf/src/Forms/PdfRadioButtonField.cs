@@ -24,7 +24,7 @@ namespace Mivoza.Pdf.Forms
             // 32768 is the radio flag bit of /Ff; without it the /Btn field reads as a check box.
             FieldDictionary[PdfNames.Ff] = new PdfCosNumber(32768);
 
-            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
         }
 
         internal PdfRadioButtonField(string fieldName, PdfCosDictionary dictionary, bool setName) : base(fieldName)
@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Forms
             if (setName == true)
             {
                 name = fieldName;
-                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+                ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             }
             InitializeField();
         }
@@ -285,7 +285,7 @@ namespace Mivoza.Pdf.Forms
                 NoToggleToOff = !((data.ClearFieldFlags & 16384) == 16384);
         }
 
-        internal override void ApplyFieldData(FormManager manager)
+        internal override void ApplyFieldData(XfdfField manager)
         {
             // Same ReadOnly lift as import so the manager's value can be applied to a read-only
             // field.

@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Forms
             FieldDictionary[PdfNames.BS] = bs;
             // The field and widget share one dictionary, so this must run after every key above is
             // set.
-            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             InitializeField();
         }
 
@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Forms
             // The name is recomputed from the dictionary only when the caller asks for it.
             if (loadName)
             {
-                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+                ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             }
 
             // A /V that is not a dictionary leaves the field unsigned.

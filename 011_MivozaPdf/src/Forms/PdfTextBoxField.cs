@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Forms
 
             // Runs after every dictionary key is set so the derived name sees the final
             // dictionary.
-            ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+            ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             InitializeField();
 
             // Widgets exists only after NavigateIcon, so the default font and color have to be set
@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Forms
             if (loadName)
             {
                 this.name = name;
-                ParentField = BuilderConverter.ExitDrive(FieldDictionary);
+                ParentField = FieldDictionaryHelper.ExitDrive(FieldDictionary);
             }
             InitializeField();
         }
@@ -355,7 +355,7 @@ namespace Mivoza.Pdf.Forms
             }
         }
 
-        internal override void ApplyFieldData(FormManager e)
+        internal override void ApplyFieldData(XfdfField e)
         {
             // Same as above: ReadOnly is lifted only for the assignment.
             bool readonly1 = ReadOnly;

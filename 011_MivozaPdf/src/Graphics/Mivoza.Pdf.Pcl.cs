@@ -16,18 +16,18 @@ allowedSymbols="0123456789";
 requiredLength=new[] {5, 9, 11};
 // Each digit maps to five bar heights, and every pattern holds exactly two 2s. The value passed
 // second equals the digit, which is what the checksum relies on.
-firstName['0'] = new ConditionDesigner('0', 0, new byte[] {2, 2, 1, 1, 1});
-firstName['1'] = new ConditionDesigner('1', 1, new byte[] {1, 1, 1, 2, 2});
-firstName['2'] = new ConditionDesigner('2', 2, new byte[] {1, 1, 2, 1, 2});
-firstName['3'] = new ConditionDesigner('3', 3, new byte[] {1, 1, 2, 2, 1});
-firstName['4'] = new ConditionDesigner('4', 4, new byte[] {1, 2, 1, 1, 2});
-firstName['5'] = new ConditionDesigner('5', 5, new byte[] {1, 2, 1, 2, 1});
-firstName['6'] = new ConditionDesigner('6', 6, new byte[] {1, 2, 2, 1, 1});
-firstName['7'] = new ConditionDesigner('7', 7, new byte[] {2, 1, 1, 1, 2});
-firstName['8'] = new ConditionDesigner('8', 8, new byte[] {2, 1, 1, 2, 1});
-firstName['9'] = new ConditionDesigner('9', 9, new byte[] {2, 1, 2, 1, 1});
+firstName['0'] = new PostalBarcodeCharacter('0', 0, new byte[] {2, 2, 1, 1, 1});
+firstName['1'] = new PostalBarcodeCharacter('1', 1, new byte[] {1, 1, 1, 2, 2});
+firstName['2'] = new PostalBarcodeCharacter('2', 2, new byte[] {1, 1, 2, 1, 2});
+firstName['3'] = new PostalBarcodeCharacter('3', 3, new byte[] {1, 1, 2, 2, 1});
+firstName['4'] = new PostalBarcodeCharacter('4', 4, new byte[] {1, 2, 1, 1, 2});
+firstName['5'] = new PostalBarcodeCharacter('5', 5, new byte[] {1, 2, 1, 2, 1});
+firstName['6'] = new PostalBarcodeCharacter('6', 6, new byte[] {1, 2, 2, 1, 1});
+firstName['7'] = new PostalBarcodeCharacter('7', 7, new byte[] {2, 1, 1, 1, 2});
+firstName['8'] = new PostalBarcodeCharacter('8', 8, new byte[] {2, 1, 1, 2, 1});
+firstName['9'] = new PostalBarcodeCharacter('9', 9, new byte[] {2, 1, 2, 1, 1});
 // The start and stop frame is one tall bar. Its value of 0 keeps it out of any digit sum.
-firstName['*'] = new ConditionDesigner('*', 0, new byte[] {2});
+firstName['*'] = new PostalBarcodeCharacter('*', 0, new byte[] {2});
 }
 /// <summary>
 /// The check digit brings the plain digit sum up to a multiple of 10. For example, 12345 sums to
@@ -301,7 +301,7 @@ parityPatterns[16]=new byte[] {0, 0x10, 0x10, 0x10, 0, 0};
 parityPatterns[17]=new byte[] {0, 0x10, 0, 0x10, 0, 0x10};
 parityPatterns[18]=new byte[] {0, 0x10, 0, 0x10, 0x10, 0};
 parityPatterns[19]=new byte[] {0, 0x10, 0x10, 0, 0x10, 0};
-firstName['ÿ']=new DomainProvider('ÿ', 0, new byte[] {0, 1, 1, 1, 1, 1, 1});
+firstName['ÿ']=new BarcodeCharacter('ÿ', 0, new byte[] {0, 1, 1, 1, 1, 1, 1});
 }
 protected override string GetBarcodeText() {
 // The check digit is computed over the expanded 12-digit form, not over the 7 entered digits.
@@ -382,10 +382,10 @@ allowedSymbols="ABCD";
 intercharacterGapSize=0;
 requiredLength=new[] {1};
 barcodeTextPosition=PdfBarcodeTextPosition.None;
-firstName['A'] = new DomainProvider('A', 0, new byte[] {1, 1, 1, 5, 1, 5, 1, 1, 1});
-firstName['B'] = new DomainProvider('B', 1, new byte[] {1, 3, 1, 1, 1, 3, 1, 1, 1, 3, 1});
-firstName['C'] = new DomainProvider('C', 2, new byte[] {1, 1, 1, 3, 1, 3, 1, 3, 1, 1, 1});
-firstName['D'] = new DomainProvider('D', 3, new byte[] {1, 1, 1, 1, 1, 3, 1, 3, 1, 1, 1, 1, 1});
+firstName['A'] = new BarcodeCharacter('A', 0, new byte[] {1, 1, 1, 5, 1, 5, 1, 1, 1});
+firstName['B'] = new BarcodeCharacter('B', 1, new byte[] {1, 3, 1, 1, 1, 3, 1, 1, 1, 3, 1});
+firstName['C'] = new BarcodeCharacter('C', 2, new byte[] {1, 1, 1, 3, 1, 3, 1, 3, 1, 1, 1});
+firstName['D'] = new BarcodeCharacter('D', 3, new byte[] {1, 1, 1, 1, 1, 3, 1, 3, 1, 1, 1, 1, 1});
 }
 }
 public class PdfUspsHorizontalBarcode : Pdf1DBarcode {
@@ -401,8 +401,8 @@ allowedSymbols="1";
 xDimension=9;
 yDimension=72;
 intercharacterGapSize=0;
-firstName['1']=new DomainProvider('1', 1, new byte[] {1, 1});
-firstName['E']=new DomainProvider('E', 1, new byte[] {1});
+firstName['1']=new BarcodeCharacter('1', 1, new byte[] {1, 1});
+firstName['E']=new BarcodeCharacter('E', 1, new byte[] {1});
 }
 protected override double GetActualWidth() {
 // The bars run horizontally, so width comes from the bar length (yDimension) plus the vertical

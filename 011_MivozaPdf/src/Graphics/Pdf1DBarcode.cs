@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics
 			allowedSymbols = "";
 			// The symbol map must exist before Initialize runs, because subclasses fill it in
 			// there.
-			firstName = new Dictionary<char, DomainProvider>();
+			firstName = new Dictionary<char, BarcodeCharacter>();
 			barWidthReduction = 0;
 			// Initialize is virtual and runs from the base constructor, before any subclass
 			// constructor body executes.
@@ -163,10 +163,10 @@ namespace Mivoza.Pdf.Graphics
 		}
 
 		/// <summary>
-		///Represents mapping from the symbols that can be present in barcode to the <see cref="DomainProvider"/> that represents that symbol.
+		///Represents mapping from the symbols that can be present in barcode to the <see cref="BarcodeCharacter"/> that represents that symbol.
 		/// </summary>
-		internal Dictionary<char, DomainProvider> firstName;
-		internal Dictionary<char, DomainProvider> FormatMenu
+		internal Dictionary<char, BarcodeCharacter> firstName;
+		internal Dictionary<char, BarcodeCharacter> FormatMenu
 		{
 			get { return firstName; }
 			set { firstName = value; }
@@ -315,7 +315,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// The indexer throws KeyNotFoundException for a symbol missing from the map, so every
 			// symbol reaching here must have an entry.
-			DomainProvider design = firstName[symbol];
+			BarcodeCharacter design = firstName[symbol];
 			double symbolWidth = left;
 			left = this.left + left;
 			if (design != null)
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Graphics
 		/// <returns>The character width.</returns>
 		internal virtual double FindAddin(char symbol)
 		{
-			DomainProvider design = firstName[symbol];
+			BarcodeCharacter design = firstName[symbol];
 			if (design == null)
 				return 0;
 
@@ -375,7 +375,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// Returns the first symbol with a matching value, in dictionary order, so values
 			// should be unique among symbols.
-			foreach (KeyValuePair<char, DomainProvider> pair in firstName)
+			foreach (KeyValuePair<char, BarcodeCharacter> pair in firstName)
 			{
 				if (pair.Value.Data == checkValue)
 					return pair.Value.Symbol;

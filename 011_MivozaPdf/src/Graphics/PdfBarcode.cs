@@ -8,7 +8,7 @@ namespace Mivoza.Pdf.Graphics
 	/// </summary>
 	public abstract class PdfBarcode
 	{
-		internal OutlineInfo logID;
+		internal BarcodePainter logID;
 
 		protected double left;
 
@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Graphics
 			barColor = new PdfRgbColor(0, 0, 0);
 			textColor = new PdfRgbColor(0, 0, 0);
 
-			logID = new OutlineInfo();
+			logID = new BarcodePainter();
 
 			xDimension = 0.864;
 			yDimension = 50;
@@ -340,7 +340,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			else if (data != null)
 			{
-				return PcitureResolver.ToggleImage.ListAspect(data);
+				return PdfDocEncoding.ToggleImage.ListAspect(data);
 			}
 
 			return null;

@@ -38,24 +38,24 @@ namespace Mivoza.Pdf.Graphics
 
 			// Every Data value is 0, so these entries cannot be told apart by value;
 			// GetSymbolByValue is not meaningful for this barcode.
-			this.firstName['0'] = new DomainProvider('0', 0, new byte[] { 1, 1, 1, 1, 1, 2, 2 });
-			this.firstName['1'] = new DomainProvider('1', 0, new byte[] { 1, 1, 1, 1, 2, 2, 1 });
-			this.firstName['2'] = new DomainProvider('2', 0, new byte[] { 1, 1, 1, 2, 1, 1, 2 });
-			this.firstName['3'] = new DomainProvider('3', 0, new byte[] { 2, 2, 1, 1, 1, 1, 1 });
-			this.firstName['4'] = new DomainProvider('4', 0, new byte[] { 1, 1, 2, 1, 1, 2, 1 });
-			this.firstName['5'] = new DomainProvider('5', 0, new byte[] { 2, 1, 1, 1, 1, 2, 1 });
-			this.firstName['6'] = new DomainProvider('6', 0, new byte[] { 1, 2, 1, 1, 1, 1, 2 });
-			this.firstName['7'] = new DomainProvider('7', 0, new byte[] { 1, 2, 1, 1, 2, 1, 1 });
-			this.firstName['8'] = new DomainProvider('8', 0, new byte[] { 1, 2, 2, 1, 1, 1, 1 });
-			this.firstName['9'] = new DomainProvider('9', 0, new byte[] { 2, 1, 1, 2, 1, 1, 1 });
-			this.firstName['-'] = new DomainProvider('-', 0, new byte[] { 1, 1, 1, 2, 2, 1, 1 });
-			this.firstName['$'] = new DomainProvider('$', 0, new byte[] { 1, 1, 2, 2, 1, 1, 1 });
-			this.firstName[':'] = new DomainProvider(':', 0, new byte[] { 2, 1, 1, 1, 2, 1, 2 });
-			this.firstName['/'] = new DomainProvider('/', 0, new byte[] { 2, 1, 2, 1, 1, 1, 2 });
-			this.firstName['.'] = new DomainProvider('.', 0, new byte[] { 2, 1, 2, 1, 2, 1, 1 });
-			this.firstName['+'] = new DomainProvider('+', 0, new byte[] { 1, 1, 2, 1, 2, 1, 2 });
-			this.firstName['A'] = new DomainProvider('A', 0, new byte[] { 1, 1, 2, 2, 1, 2, 1 });
-			this.firstName['B'] = new DomainProvider('B', 0, new byte[] { 1, 2, 1, 2, 1, 1, 2 });
+			this.firstName['0'] = new BarcodeCharacter('0', 0, new byte[] { 1, 1, 1, 1, 1, 2, 2 });
+			this.firstName['1'] = new BarcodeCharacter('1', 0, new byte[] { 1, 1, 1, 1, 2, 2, 1 });
+			this.firstName['2'] = new BarcodeCharacter('2', 0, new byte[] { 1, 1, 1, 2, 1, 1, 2 });
+			this.firstName['3'] = new BarcodeCharacter('3', 0, new byte[] { 2, 2, 1, 1, 1, 1, 1 });
+			this.firstName['4'] = new BarcodeCharacter('4', 0, new byte[] { 1, 1, 2, 1, 1, 2, 1 });
+			this.firstName['5'] = new BarcodeCharacter('5', 0, new byte[] { 2, 1, 1, 1, 1, 2, 1 });
+			this.firstName['6'] = new BarcodeCharacter('6', 0, new byte[] { 1, 2, 1, 1, 1, 1, 2 });
+			this.firstName['7'] = new BarcodeCharacter('7', 0, new byte[] { 1, 2, 1, 1, 2, 1, 1 });
+			this.firstName['8'] = new BarcodeCharacter('8', 0, new byte[] { 1, 2, 2, 1, 1, 1, 1 });
+			this.firstName['9'] = new BarcodeCharacter('9', 0, new byte[] { 2, 1, 1, 2, 1, 1, 1 });
+			this.firstName['-'] = new BarcodeCharacter('-', 0, new byte[] { 1, 1, 1, 2, 2, 1, 1 });
+			this.firstName['$'] = new BarcodeCharacter('$', 0, new byte[] { 1, 1, 2, 2, 1, 1, 1 });
+			this.firstName[':'] = new BarcodeCharacter(':', 0, new byte[] { 2, 1, 1, 1, 2, 1, 2 });
+			this.firstName['/'] = new BarcodeCharacter('/', 0, new byte[] { 2, 1, 2, 1, 1, 1, 2 });
+			this.firstName['.'] = new BarcodeCharacter('.', 0, new byte[] { 2, 1, 2, 1, 2, 1, 1 });
+			this.firstName['+'] = new BarcodeCharacter('+', 0, new byte[] { 1, 1, 2, 1, 2, 1, 2 });
+			this.firstName['A'] = new BarcodeCharacter('A', 0, new byte[] { 1, 1, 2, 2, 1, 2, 1 });
+			this.firstName['B'] = new BarcodeCharacter('B', 0, new byte[] { 1, 2, 1, 2, 1, 1, 2 });
 		}
 	}
 }

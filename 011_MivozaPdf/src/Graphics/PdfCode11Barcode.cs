@@ -36,21 +36,21 @@ namespace Mivoza.Pdf.Graphics
 			// Set after the base constructor has assigned false, so the check sum is on by default
 			// for this barcode.
 			enableCheckSum = true;
-			firstName['0'] = new DomainProvider('0', 0, new byte[] { 1, 1, 1, 1, 2 });
-			firstName['1'] = new DomainProvider('1', 1, new byte[] { 2, 1, 1, 1, 2 });
-			firstName['2'] = new DomainProvider('2', 2, new byte[] { 1, 2, 1, 1, 2 });
-			firstName['3'] = new DomainProvider('3', 3, new byte[] { 2, 2, 1, 1, 1 });
-			firstName['4'] = new DomainProvider('4', 4, new byte[] { 1, 1, 2, 1, 2 });
-			firstName['5'] = new DomainProvider('5', 5, new byte[] { 2, 1, 2, 1, 1 });
-			firstName['6'] = new DomainProvider('6', 6, new byte[] { 1, 2, 2, 1, 1 });
-			firstName['7'] = new DomainProvider('7', 7, new byte[] { 1, 1, 1, 2, 2 });
-			firstName['8'] = new DomainProvider('8', 8, new byte[] { 2, 1, 1, 2, 1 });
-			firstName['9'] = new DomainProvider('9', 9, new byte[] { 2, 1, 1, 1, 1 });
+			firstName['0'] = new BarcodeCharacter('0', 0, new byte[] { 1, 1, 1, 1, 2 });
+			firstName['1'] = new BarcodeCharacter('1', 1, new byte[] { 2, 1, 1, 1, 2 });
+			firstName['2'] = new BarcodeCharacter('2', 2, new byte[] { 1, 2, 1, 1, 2 });
+			firstName['3'] = new BarcodeCharacter('3', 3, new byte[] { 2, 2, 1, 1, 1 });
+			firstName['4'] = new BarcodeCharacter('4', 4, new byte[] { 1, 1, 2, 1, 2 });
+			firstName['5'] = new BarcodeCharacter('5', 5, new byte[] { 2, 1, 2, 1, 1 });
+			firstName['6'] = new BarcodeCharacter('6', 6, new byte[] { 1, 2, 2, 1, 1 });
+			firstName['7'] = new BarcodeCharacter('7', 7, new byte[] { 1, 1, 1, 2, 2 });
+			firstName['8'] = new BarcodeCharacter('8', 8, new byte[] { 2, 1, 1, 2, 1 });
+			firstName['9'] = new BarcodeCharacter('9', 9, new byte[] { 2, 1, 1, 1, 1 });
 			// '-' takes value 10, so all eleven results of the modulo-11 checks have a symbol.
-			firstName['-'] = new DomainProvider('-', 10, new byte[] { 1, 1, 2, 1, 1 });
+			firstName['-'] = new BarcodeCharacter('-', 10, new byte[] { 1, 1, 2, 1, 1 });
 			// '*' also has value 0, like '0'; lookups by value depend on dictionary order to
 			// return '0'.
-			firstName['*'] = new DomainProvider('*', 0, new byte[] { 1, 1, 2, 2, 1 });
+			firstName['*'] = new BarcodeCharacter('*', 0, new byte[] { 1, 1, 2, 2, 1 });
 		}
 
 		/// <summary>
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Graphics
 
 					// The indexer throws for unmapped characters, so the data must already contain
 					// only allowed symbols.
-					DomainProvider element = this.firstName[data[i]];
+					BarcodeCharacter element = this.firstName[data[i]];
 
 					if (element != null)
 						checkSumC += element.Data * currentLength;
@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
 						if (currentLength == 0)
 							currentLength = 9;
 
-						DomainProvider element = this.firstName[data[i]];
+						BarcodeCharacter element = this.firstName[data[i]];
 
 						if (element != null)
 							checkSumK += element.Data * currentLength;

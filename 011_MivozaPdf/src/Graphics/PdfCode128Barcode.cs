@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Graphics
                 // keys that GetDataToEncode placed in the table.
                 System.String encodedData = GetDataToEncode(data);
                 
-                DomainProvider pointerProvider = firstName[startSymbol];
+                BarcodeCharacter pointerProvider = firstName[startSymbol];
                 
                 System.Int32 fileType = pointerProvider.Data;
                 System.Int32 len;
@@ -125,7 +125,7 @@ namespace Mivoza.Pdf.Graphics
         {
             System.Int32 checkSum = 0;
             
-            DomainProvider pointerProvider = null;
+            BarcodeCharacter pointerProvider = null;
             
             PdfCode128ABarcode code128A = new PdfCode128ABarcode();
             PdfCode128BBarcode code128B = new PdfCode128BBarcode();

@@ -44,18 +44,18 @@ namespace Mivoza.Pdf.Graphics
             this.wideToNarrowRatio = 3.0;
             // Each digit pattern alternates bar and space widths, starting with a bar. Any width
             // above 1 counts as wide.
-            firstName['0'] = new DomainProvider('0', 0, new byte[]{1, 1, 1, 1, 3, 1, 3, 1, 1});
-            firstName['1'] = new DomainProvider('1', 1, new byte[]{3, 1, 1, 1, 1, 1, 1, 1, 3});
-            firstName['2'] = new DomainProvider('2', 2, new byte[]{1, 1, 3, 1, 1, 1, 1, 1, 3});
-            firstName['3'] = new DomainProvider('3', 3, new byte[]{3, 1, 3, 1, 1, 1, 1, 1, 1});
-            firstName['4'] = new DomainProvider('4', 4, new byte[]{1, 1, 1, 1, 3, 1, 1, 1, 3});
-            firstName['5'] = new DomainProvider('5', 5, new byte[]{3, 1, 1, 1, 3, 1, 1, 1, 1});
-            firstName['6'] = new DomainProvider('6', 6, new byte[]{1, 1, 3, 1, 3, 1, 1, 1, 1});
-            firstName['7'] = new DomainProvider('7', 7, new byte[]{1, 1, 1, 1, 1, 1, 3, 1, 3});
-            firstName['8'] = new DomainProvider('8', 8, new byte[]{3, 1, 1, 1, 1, 1, 3, 1, 1});
-            firstName['9'] = new DomainProvider('9', 9, new byte[]{1, 1, 3, 1, 1, 1, 3, 1, 1});
-            firstName['þ'] = new DomainProvider('þ', 0, new byte[]{3, 1, 3, 1, 1});
-            firstName['ÿ'] = new DomainProvider('ÿ', 0, new byte[]{3, 1, 1, 1, 3});
+            firstName['0'] = new BarcodeCharacter('0', 0, new byte[]{1, 1, 1, 1, 3, 1, 3, 1, 1});
+            firstName['1'] = new BarcodeCharacter('1', 1, new byte[]{3, 1, 1, 1, 1, 1, 1, 1, 3});
+            firstName['2'] = new BarcodeCharacter('2', 2, new byte[]{1, 1, 3, 1, 1, 1, 1, 1, 3});
+            firstName['3'] = new BarcodeCharacter('3', 3, new byte[]{3, 1, 3, 1, 1, 1, 1, 1, 1});
+            firstName['4'] = new BarcodeCharacter('4', 4, new byte[]{1, 1, 1, 1, 3, 1, 1, 1, 3});
+            firstName['5'] = new BarcodeCharacter('5', 5, new byte[]{3, 1, 1, 1, 3, 1, 1, 1, 1});
+            firstName['6'] = new BarcodeCharacter('6', 6, new byte[]{1, 1, 3, 1, 3, 1, 1, 1, 1});
+            firstName['7'] = new BarcodeCharacter('7', 7, new byte[]{1, 1, 1, 1, 1, 1, 3, 1, 3});
+            firstName['8'] = new BarcodeCharacter('8', 8, new byte[]{3, 1, 1, 1, 1, 1, 3, 1, 1});
+            firstName['9'] = new BarcodeCharacter('9', 9, new byte[]{1, 1, 3, 1, 1, 1, 3, 1, 1});
+            firstName['þ'] = new BarcodeCharacter('þ', 0, new byte[]{3, 1, 3, 1, 1});
+            firstName['ÿ'] = new BarcodeCharacter('ÿ', 0, new byte[]{3, 1, 1, 1, 3});
         }
 
         /// <summary>
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Graphics
         internal override double FindAddin(char symbol)
         {
             // A symbol missing from the table has width 0 and so takes no space.
-            DomainProvider symbolInfo = this.firstName[symbol];
+            BarcodeCharacter symbolInfo = this.firstName[symbol];
             if (symbolInfo == null)
             {
                 return 0;
@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal override double RebuildTreeNode(char symbol, double x, double y, double height, double narrowBarWidth)
         {
-            DomainProvider symbolInfo = this.firstName[symbol];
+            BarcodeCharacter symbolInfo = this.firstName[symbol];
             double startX = x;
             // Drawing happens in page coordinates offset by left, but the returned advance is
             // relative.

@@ -44,41 +44,41 @@ namespace Mivoza.Pdf.Graphics
             requiredLength = new int[] { 8 };
             showCheckSum = true;
 
-            firstName['0'] = new DomainProvider('0', 0, new byte[] { 1, 1, 1, 3, 3, 1, 3, 1, 1 });
-            firstName['1'] = new DomainProvider('1', 1, new byte[] { 3, 1, 1, 3, 1, 1, 1, 1, 3 });
-            firstName['2'] = new DomainProvider('2', 2, new byte[] { 1, 1, 3, 3, 1, 1, 1, 1, 3 });
-            firstName['3'] = new DomainProvider('3', 3, new byte[] { 3, 1, 3, 3, 1, 1, 1, 1, 1 });
-            firstName['4'] = new DomainProvider('4', 4, new byte[] { 1, 1, 1, 3, 3, 1, 1, 1, 3 });
-            firstName['5'] = new DomainProvider('5', 5, new byte[] { 3, 1, 1, 3, 3, 1, 1, 1, 1 });
-            firstName['6'] = new DomainProvider('6', 6, new byte[] { 1, 1, 3, 3, 3, 1, 1, 1, 1 });
-            firstName['7'] = new DomainProvider('7', 7, new byte[] { 1, 1, 1, 3, 1, 1, 3, 1, 3 });
-            firstName['8'] = new DomainProvider('8', 8, new byte[] { 3, 1, 1, 3, 1, 1, 3, 1, 1 });
-            firstName['9'] = new DomainProvider('9', 9, new byte[] { 1, 1, 3, 3, 1, 1, 3, 1, 1 });
-            firstName['B'] = new DomainProvider('B', 10, new byte[] { 1, 1, 3, 1, 1, 3, 1, 1, 3 });
-            firstName['C'] = new DomainProvider('C', 11, new byte[] { 3, 1, 3, 1, 1, 3, 1, 1, 1 });
-            firstName['D'] = new DomainProvider('D', 12, new byte[] { 1, 1, 1, 1, 3, 3, 1, 1, 3 });
-            firstName['F'] = new DomainProvider('F', 13, new byte[] { 1, 1, 3, 1, 3, 3, 1, 1, 1 });
-            firstName['G'] = new DomainProvider('G', 14, new byte[] { 1, 1, 1, 1, 1, 3, 3, 1, 3 });
-            firstName['H'] = new DomainProvider('H', 15, new byte[] { 3, 1, 1, 1, 1, 3, 3, 1, 1 });
-            firstName['J'] = new DomainProvider('J', 16, new byte[] { 1, 1, 1, 1, 3, 3, 3, 1, 1 });
-            firstName['K'] = new DomainProvider('K', 17, new byte[] { 3, 1, 1, 1, 1, 1, 1, 3, 3 });
-            firstName['L'] = new DomainProvider('L', 18, new byte[] { 1, 1, 3, 1, 1, 1, 1, 3, 3 });
-            firstName['M'] = new DomainProvider('M', 19, new byte[] { 3, 1, 3, 1, 1, 1, 1, 3, 1 });
-            firstName['N'] = new DomainProvider('N', 20, new byte[] { 1, 1, 1, 1, 3, 1, 1, 3, 3 });
-            firstName['P'] = new DomainProvider('P', 21, new byte[] { 1, 1, 3, 1, 3, 1, 1, 3, 1 });
-            firstName['Q'] = new DomainProvider('Q', 22, new byte[] { 1, 1, 1, 1, 1, 1, 3, 3, 3 });
-            firstName['R'] = new DomainProvider('R', 23, new byte[] { 3, 1, 1, 1, 1, 1, 3, 3, 1 });
-            firstName['S'] = new DomainProvider('S', 24, new byte[] { 1, 1, 3, 1, 1, 1, 3, 3, 1 });
-            firstName['T'] = new DomainProvider('T', 25, new byte[] { 1, 1, 1, 1, 3, 1, 3, 3, 1 });
-            firstName['U'] = new DomainProvider('U', 26, new byte[] { 3, 3, 1, 1, 1, 1, 1, 1, 3 });
-            firstName['V'] = new DomainProvider('V', 27, new byte[] { 1, 3, 3, 1, 1, 1, 1, 1, 3 });
-            firstName['W'] = new DomainProvider('W', 28, new byte[] { 3, 3, 3, 1, 1, 1, 1, 1, 1 });
-            firstName['X'] = new DomainProvider('X', 29, new byte[] { 1, 3, 1, 1, 3, 1, 1, 1, 3 });
-            firstName['Y'] = new DomainProvider('Y', 30, new byte[] { 3, 3, 1, 1, 3, 1, 1, 1, 1 });
-            firstName['Z'] = new DomainProvider('Z', 31, new byte[] { 1, 3, 3, 1, 3, 1, 1, 1, 1 });
+            firstName['0'] = new BarcodeCharacter('0', 0, new byte[] { 1, 1, 1, 3, 3, 1, 3, 1, 1 });
+            firstName['1'] = new BarcodeCharacter('1', 1, new byte[] { 3, 1, 1, 3, 1, 1, 1, 1, 3 });
+            firstName['2'] = new BarcodeCharacter('2', 2, new byte[] { 1, 1, 3, 3, 1, 1, 1, 1, 3 });
+            firstName['3'] = new BarcodeCharacter('3', 3, new byte[] { 3, 1, 3, 3, 1, 1, 1, 1, 1 });
+            firstName['4'] = new BarcodeCharacter('4', 4, new byte[] { 1, 1, 1, 3, 3, 1, 1, 1, 3 });
+            firstName['5'] = new BarcodeCharacter('5', 5, new byte[] { 3, 1, 1, 3, 3, 1, 1, 1, 1 });
+            firstName['6'] = new BarcodeCharacter('6', 6, new byte[] { 1, 1, 3, 3, 3, 1, 1, 1, 1 });
+            firstName['7'] = new BarcodeCharacter('7', 7, new byte[] { 1, 1, 1, 3, 1, 1, 3, 1, 3 });
+            firstName['8'] = new BarcodeCharacter('8', 8, new byte[] { 3, 1, 1, 3, 1, 1, 3, 1, 1 });
+            firstName['9'] = new BarcodeCharacter('9', 9, new byte[] { 1, 1, 3, 3, 1, 1, 3, 1, 1 });
+            firstName['B'] = new BarcodeCharacter('B', 10, new byte[] { 1, 1, 3, 1, 1, 3, 1, 1, 3 });
+            firstName['C'] = new BarcodeCharacter('C', 11, new byte[] { 3, 1, 3, 1, 1, 3, 1, 1, 1 });
+            firstName['D'] = new BarcodeCharacter('D', 12, new byte[] { 1, 1, 1, 1, 3, 3, 1, 1, 3 });
+            firstName['F'] = new BarcodeCharacter('F', 13, new byte[] { 1, 1, 3, 1, 3, 3, 1, 1, 1 });
+            firstName['G'] = new BarcodeCharacter('G', 14, new byte[] { 1, 1, 1, 1, 1, 3, 3, 1, 3 });
+            firstName['H'] = new BarcodeCharacter('H', 15, new byte[] { 3, 1, 1, 1, 1, 3, 3, 1, 1 });
+            firstName['J'] = new BarcodeCharacter('J', 16, new byte[] { 1, 1, 1, 1, 3, 3, 3, 1, 1 });
+            firstName['K'] = new BarcodeCharacter('K', 17, new byte[] { 3, 1, 1, 1, 1, 1, 1, 3, 3 });
+            firstName['L'] = new BarcodeCharacter('L', 18, new byte[] { 1, 1, 3, 1, 1, 1, 1, 3, 3 });
+            firstName['M'] = new BarcodeCharacter('M', 19, new byte[] { 3, 1, 3, 1, 1, 1, 1, 3, 1 });
+            firstName['N'] = new BarcodeCharacter('N', 20, new byte[] { 1, 1, 1, 1, 3, 1, 1, 3, 3 });
+            firstName['P'] = new BarcodeCharacter('P', 21, new byte[] { 1, 1, 3, 1, 3, 1, 1, 3, 1 });
+            firstName['Q'] = new BarcodeCharacter('Q', 22, new byte[] { 1, 1, 1, 1, 1, 1, 3, 3, 3 });
+            firstName['R'] = new BarcodeCharacter('R', 23, new byte[] { 3, 1, 1, 1, 1, 1, 3, 3, 1 });
+            firstName['S'] = new BarcodeCharacter('S', 24, new byte[] { 1, 1, 3, 1, 1, 1, 3, 3, 1 });
+            firstName['T'] = new BarcodeCharacter('T', 25, new byte[] { 1, 1, 1, 1, 3, 1, 3, 3, 1 });
+            firstName['U'] = new BarcodeCharacter('U', 26, new byte[] { 3, 3, 1, 1, 1, 1, 1, 1, 3 });
+            firstName['V'] = new BarcodeCharacter('V', 27, new byte[] { 1, 3, 3, 1, 1, 1, 1, 1, 3 });
+            firstName['W'] = new BarcodeCharacter('W', 28, new byte[] { 3, 3, 3, 1, 1, 1, 1, 1, 1 });
+            firstName['X'] = new BarcodeCharacter('X', 29, new byte[] { 1, 3, 1, 1, 3, 1, 1, 1, 3 });
+            firstName['Y'] = new BarcodeCharacter('Y', 30, new byte[] { 3, 3, 1, 1, 3, 1, 1, 1, 1 });
+            firstName['Z'] = new BarcodeCharacter('Z', 31, new byte[] { 1, 3, 3, 1, 3, 1, 1, 1, 1 });
             // '*' is only the start and stop symbol, so its value of 0 never enters the base-32
             // mapping.
-            firstName['*'] = new DomainProvider('*', 0,  new byte[] { 1, 3, 1, 1, 3, 1, 3, 1, 1 });
+            firstName['*'] = new BarcodeCharacter('*', 0,  new byte[] { 1, 3, 1, 1, 3, 1, 3, 1, 1 });
         }
 
         protected internal override char[] GetCheckSumSymbols()

@@ -38,61 +38,61 @@ namespace Mivoza.Pdf.Graphics
 			enableCheckSum = true;
 			intercharacterGapSize = 0;
 
-			firstName['0'] = new Pcl.DomainProvider('0', 0, new byte[6] { 1, 3, 1, 1, 1, 2 });
-			firstName['1'] = new Pcl.DomainProvider('1', 1, new byte[6] { 1, 1, 1, 2, 1, 3 });
-			firstName['2'] = new Pcl.DomainProvider('2', 2, new byte[6] { 1, 1, 1, 3, 1, 2 });
-			firstName['3'] = new Pcl.DomainProvider('3', 3, new byte[6] { 1, 1, 1, 4, 1, 1 });
-			firstName['4'] = new Pcl.DomainProvider('4', 4, new byte[6] { 1, 2, 1, 1, 1, 3 });
-			firstName['5'] = new Pcl.DomainProvider('5', 5, new byte[6] { 1, 2, 1, 2, 1, 2 });
-			firstName['6'] = new Pcl.DomainProvider('6', 6, new byte[6] { 1, 2, 1, 3, 1, 1 });
-			firstName['7'] = new Pcl.DomainProvider('7', 7, new byte[6] { 1, 1, 1, 1, 1, 4 });
-			firstName['8'] = new Pcl.DomainProvider('8', 8, new byte[6] { 1, 3, 1, 2, 1, 1 });
-			firstName['9'] = new Pcl.DomainProvider('9', 9, new byte[6] { 1, 4, 1, 1, 1, 1 });
+			firstName['0'] = new Pcl.BarcodeCharacter('0', 0, new byte[6] { 1, 3, 1, 1, 1, 2 });
+			firstName['1'] = new Pcl.BarcodeCharacter('1', 1, new byte[6] { 1, 1, 1, 2, 1, 3 });
+			firstName['2'] = new Pcl.BarcodeCharacter('2', 2, new byte[6] { 1, 1, 1, 3, 1, 2 });
+			firstName['3'] = new Pcl.BarcodeCharacter('3', 3, new byte[6] { 1, 1, 1, 4, 1, 1 });
+			firstName['4'] = new Pcl.BarcodeCharacter('4', 4, new byte[6] { 1, 2, 1, 1, 1, 3 });
+			firstName['5'] = new Pcl.BarcodeCharacter('5', 5, new byte[6] { 1, 2, 1, 2, 1, 2 });
+			firstName['6'] = new Pcl.BarcodeCharacter('6', 6, new byte[6] { 1, 2, 1, 3, 1, 1 });
+			firstName['7'] = new Pcl.BarcodeCharacter('7', 7, new byte[6] { 1, 1, 1, 1, 1, 4 });
+			firstName['8'] = new Pcl.BarcodeCharacter('8', 8, new byte[6] { 1, 3, 1, 2, 1, 1 });
+			firstName['9'] = new Pcl.BarcodeCharacter('9', 9, new byte[6] { 1, 4, 1, 1, 1, 1 });
 
-			firstName['A'] = new Pcl.DomainProvider('A', 10, new byte[6] { 2, 1, 1, 1, 1, 3 });
-			firstName['B'] = new Pcl.DomainProvider('B', 11, new byte[6] { 2, 1, 1, 2, 1, 2 });
-			firstName['C'] = new Pcl.DomainProvider('C', 12, new byte[6] { 2, 1, 1, 3, 1, 1 });
-			firstName['D'] = new Pcl.DomainProvider('D', 13, new byte[6] { 2, 2, 1, 1, 1, 2 });
-			firstName['E'] = new Pcl.DomainProvider('E', 14, new byte[6] { 2, 2, 1, 2, 1, 1 });
-			firstName['F'] = new Pcl.DomainProvider('F', 15, new byte[6] { 2, 3, 1, 1, 1, 1 });
-			firstName['G'] = new Pcl.DomainProvider('G', 16, new byte[6] { 1, 1, 2, 1, 1, 3 });
-			firstName['H'] = new Pcl.DomainProvider('H', 17, new byte[6] { 1, 1, 2, 2, 1, 2 });
-			firstName['I'] = new Pcl.DomainProvider('I', 18, new byte[6] { 1, 1, 2, 3, 1, 1 });
-			firstName['J'] = new Pcl.DomainProvider('J', 19, new byte[6] { 1, 2, 2, 1, 1, 2 });
-			firstName['K'] = new Pcl.DomainProvider('K', 20, new byte[6] { 1, 3, 2, 1, 1, 1 });
-			firstName['L'] = new Pcl.DomainProvider('L', 21, new byte[6] { 1, 1, 1, 1, 2, 3 });
-			firstName['M'] = new Pcl.DomainProvider('M', 22, new byte[6] { 1, 1, 1, 2, 2, 2 });
-			firstName['N'] = new Pcl.DomainProvider('N', 23, new byte[6] { 1, 1, 1, 3, 2, 1 });
-			firstName['O'] = new Pcl.DomainProvider('O', 24, new byte[6] { 1, 2, 1, 1, 2, 2 });
-			firstName['P'] = new Pcl.DomainProvider('P', 25, new byte[6] { 1, 3, 1, 1, 2, 1 });
-			firstName['Q'] = new Pcl.DomainProvider('Q', 26, new byte[6] { 2, 1, 2, 1, 1, 2 });
-			firstName['R'] = new Pcl.DomainProvider('R', 27, new byte[6] { 2, 1, 2, 2, 1, 1 });
-			firstName['S'] = new Pcl.DomainProvider('S', 28, new byte[6] { 2, 1, 1, 1, 2, 2 });
-			firstName['T'] = new Pcl.DomainProvider('T', 29, new byte[6] { 2, 1, 1, 2, 2, 1 });
-			firstName['U'] = new Pcl.DomainProvider('U', 30, new byte[6] { 2, 2, 1, 1, 2, 1 });
-			firstName['V'] = new Pcl.DomainProvider('V', 31, new byte[6] { 2, 2, 2, 1, 1, 1 });
-			firstName['W'] = new Pcl.DomainProvider('W', 32, new byte[6] { 1, 1, 2, 1, 2, 2 });
-			firstName['X'] = new Pcl.DomainProvider('X', 33, new byte[6] { 1, 1, 2, 2, 2, 1 });
-			firstName['Y'] = new Pcl.DomainProvider('Y', 34, new byte[6] { 1, 2, 2, 1, 2, 1 });
-			firstName['Z'] = new Pcl.DomainProvider('Z', 35, new byte[6] { 1, 2, 3, 1, 1, 1 });
+			firstName['A'] = new Pcl.BarcodeCharacter('A', 10, new byte[6] { 2, 1, 1, 1, 1, 3 });
+			firstName['B'] = new Pcl.BarcodeCharacter('B', 11, new byte[6] { 2, 1, 1, 2, 1, 2 });
+			firstName['C'] = new Pcl.BarcodeCharacter('C', 12, new byte[6] { 2, 1, 1, 3, 1, 1 });
+			firstName['D'] = new Pcl.BarcodeCharacter('D', 13, new byte[6] { 2, 2, 1, 1, 1, 2 });
+			firstName['E'] = new Pcl.BarcodeCharacter('E', 14, new byte[6] { 2, 2, 1, 2, 1, 1 });
+			firstName['F'] = new Pcl.BarcodeCharacter('F', 15, new byte[6] { 2, 3, 1, 1, 1, 1 });
+			firstName['G'] = new Pcl.BarcodeCharacter('G', 16, new byte[6] { 1, 1, 2, 1, 1, 3 });
+			firstName['H'] = new Pcl.BarcodeCharacter('H', 17, new byte[6] { 1, 1, 2, 2, 1, 2 });
+			firstName['I'] = new Pcl.BarcodeCharacter('I', 18, new byte[6] { 1, 1, 2, 3, 1, 1 });
+			firstName['J'] = new Pcl.BarcodeCharacter('J', 19, new byte[6] { 1, 2, 2, 1, 1, 2 });
+			firstName['K'] = new Pcl.BarcodeCharacter('K', 20, new byte[6] { 1, 3, 2, 1, 1, 1 });
+			firstName['L'] = new Pcl.BarcodeCharacter('L', 21, new byte[6] { 1, 1, 1, 1, 2, 3 });
+			firstName['M'] = new Pcl.BarcodeCharacter('M', 22, new byte[6] { 1, 1, 1, 2, 2, 2 });
+			firstName['N'] = new Pcl.BarcodeCharacter('N', 23, new byte[6] { 1, 1, 1, 3, 2, 1 });
+			firstName['O'] = new Pcl.BarcodeCharacter('O', 24, new byte[6] { 1, 2, 1, 1, 2, 2 });
+			firstName['P'] = new Pcl.BarcodeCharacter('P', 25, new byte[6] { 1, 3, 1, 1, 2, 1 });
+			firstName['Q'] = new Pcl.BarcodeCharacter('Q', 26, new byte[6] { 2, 1, 2, 1, 1, 2 });
+			firstName['R'] = new Pcl.BarcodeCharacter('R', 27, new byte[6] { 2, 1, 2, 2, 1, 1 });
+			firstName['S'] = new Pcl.BarcodeCharacter('S', 28, new byte[6] { 2, 1, 1, 1, 2, 2 });
+			firstName['T'] = new Pcl.BarcodeCharacter('T', 29, new byte[6] { 2, 1, 1, 2, 2, 1 });
+			firstName['U'] = new Pcl.BarcodeCharacter('U', 30, new byte[6] { 2, 2, 1, 1, 2, 1 });
+			firstName['V'] = new Pcl.BarcodeCharacter('V', 31, new byte[6] { 2, 2, 2, 1, 1, 1 });
+			firstName['W'] = new Pcl.BarcodeCharacter('W', 32, new byte[6] { 1, 1, 2, 1, 2, 2 });
+			firstName['X'] = new Pcl.BarcodeCharacter('X', 33, new byte[6] { 1, 1, 2, 2, 2, 1 });
+			firstName['Y'] = new Pcl.BarcodeCharacter('Y', 34, new byte[6] { 1, 2, 2, 1, 2, 1 });
+			firstName['Z'] = new Pcl.BarcodeCharacter('Z', 35, new byte[6] { 1, 2, 3, 1, 1, 1 });
 
-			firstName['-'] = new Pcl.DomainProvider('-', 36, new byte[6] { 1, 2, 1, 1, 3, 1 });
-			firstName['.'] = new Pcl.DomainProvider('.', 37, new byte[6] { 3, 1, 1, 1, 1, 2 });
-			firstName[' '] = new Pcl.DomainProvider(' ', 38, new byte[6] { 3, 1, 1, 2, 1, 1 });
-			firstName['$'] = new Pcl.DomainProvider('$', 39, new byte[6] { 3, 2, 1, 1, 1, 1 });
-			firstName['/'] = new Pcl.DomainProvider('/', 40, new byte[6] { 1, 1, 2, 1, 3, 1 });
-			firstName['+'] = new Pcl.DomainProvider('+', 41, new byte[6] { 1, 1, 3, 1, 2, 1 });
-			firstName['%'] = new Pcl.DomainProvider('%', 42, new byte[6] { 2, 1, 1, 1, 3, 1 });
+			firstName['-'] = new Pcl.BarcodeCharacter('-', 36, new byte[6] { 1, 2, 1, 1, 3, 1 });
+			firstName['.'] = new Pcl.BarcodeCharacter('.', 37, new byte[6] { 3, 1, 1, 1, 1, 2 });
+			firstName[' '] = new Pcl.BarcodeCharacter(' ', 38, new byte[6] { 3, 1, 1, 2, 1, 1 });
+			firstName['$'] = new Pcl.BarcodeCharacter('$', 39, new byte[6] { 3, 2, 1, 1, 1, 1 });
+			firstName['/'] = new Pcl.BarcodeCharacter('/', 40, new byte[6] { 1, 1, 2, 1, 3, 1 });
+			firstName['+'] = new Pcl.BarcodeCharacter('+', 41, new byte[6] { 1, 1, 3, 1, 2, 1 });
+			firstName['%'] = new Pcl.BarcodeCharacter('%', 42, new byte[6] { 2, 1, 1, 1, 3, 1 });
 			// The start and stop symbols have value 0, and they are not counted in the check sums.
-			firstName['*'] = new Pcl.DomainProvider('*', 0, new byte[6] { 1, 1, 1, 1, 4, 1 });
+			firstName['*'] = new Pcl.BarcodeCharacter('*', 0, new byte[6] { 1, 1, 1, 1, 4, 1 });
 			// The stop pattern has seven elements, one more than the other patterns.
-			firstName['ÿ'] = new Pcl.DomainProvider('ÿ', 0, new byte[7] { 1, 1, 1, 1, 4, 1, 1 });
+			firstName['ÿ'] = new Pcl.BarcodeCharacter('ÿ', 0, new byte[7] { 1, 1, 1, 1, 4, 1, 1 });
 			// These four symbols carry values 43 to 46. They are outside allowedSymbols but can
 			// still be produced as check characters.
-			firstName['û'] = new Pcl.DomainProvider('û', 43, new byte[6] { 1, 2, 1, 2, 2, 1 });
-			firstName['ü'] = new Pcl.DomainProvider('ü', 44, new byte[6] { 3, 1, 2, 1, 1, 1 });
-			firstName['ý'] = new Pcl.DomainProvider('ý', 45, new byte[6] { 3, 1, 1, 1, 2, 1 });
-			firstName['þ'] = new Pcl.DomainProvider('þ', 46, new byte[6] { 1, 2, 2, 2, 1, 1 });
+			firstName['û'] = new Pcl.BarcodeCharacter('û', 43, new byte[6] { 1, 2, 1, 2, 2, 1 });
+			firstName['ü'] = new Pcl.BarcodeCharacter('ü', 44, new byte[6] { 3, 1, 2, 1, 1, 1 });
+			firstName['ý'] = new Pcl.BarcodeCharacter('ý', 45, new byte[6] { 3, 1, 1, 1, 2, 1 });
+			firstName['þ'] = new Pcl.BarcodeCharacter('þ', 46, new byte[6] { 1, 2, 2, 2, 1, 1 });
 		}
 
 		/// <summary>

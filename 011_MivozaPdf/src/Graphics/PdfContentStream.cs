@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Each operator keeps a trailing space, which keeps the next operand or operator apart
             // from it; any fill mode other than NonZeroWinding writes the even-odd form.
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "b " : "b* ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "b " : "b* ");
         }
 
         /// <summary>(PDF 32000-1:2008 - 8.9.6.3)
@@ -123,7 +123,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void FillNonZeroStroke(PdfFillMode fillMode)
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "B " : "B* ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "B " : "B* ");
         }
 
         /// <summary>
@@ -150,14 +150,14 @@ namespace Mivoza.Pdf.Graphics
 
             // This wraps the same stream so that the name and the properties are serialized in
             // place ahead of the operator.
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
+            SaveContext streamWrapper = new SaveContext(0, mGraphics.ContentStream.InternalStream, new PdfNoSecurityHandler(), false);
 
             tag.Save(streamWrapper, 0L);
             properties.Save(streamWrapper, 0L);
 
             // The leading space separates the operator from the serialized properties, which may
             // end without whitespace.
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, " BDC ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, " BDC ");
         }
 
         /// <summary>
@@ -165,7 +165,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginInlineImage()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "BI ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "BI ");
         }
 
         /// <summary>
@@ -179,11 +179,11 @@ namespace Mivoza.Pdf.Graphics
             }
 
             string name = tag.Value;
-            // The tag is converted by VectorFactory before it is written next to BMC; the result
+            // The tag is converted by PdfSyntax before it is written next to BMC; the result
             // is used as it is returned.
-            name = VectorFactory.DisconnectEditor(name, true);
+            name = PdfSyntax.DisconnectEditor(name, true);
 
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, name + " BMC ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, name + " BMC ");
         }
 
         /// <summary>
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginText()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "BT ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "BT ");
         }
 
         /// <summary>
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginCompatibilitySection()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "BX ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "BX ");
         }
 
         /// <summary>
@@ -209,8 +209,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The operands are written before the operator, following the postfix syntax of
             // content streams.
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x2, y2, x3, y3 });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "c ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x2, y2, x3, y3 });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "c ");
         }
 
         /// <summary>
@@ -218,8 +218,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ConcatenateMatrix(double a, double b, double c, double d, double e, double f)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "cm ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "cm ");
         }
 
         /// <summary>
@@ -235,7 +235,7 @@ namespace Mivoza.Pdf.Graphics
             // The color space is registered with the page resources, and the returned resource
             // name is written as the operand.
             String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " cs ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " cs ");
         }
 
         /// <summary>
@@ -249,7 +249,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " CS ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " CS ");
         }
 
         /// <summary>
@@ -259,18 +259,18 @@ namespace Mivoza.Pdf.Graphics
         {
             // The brackets are always written, so a null or empty pattern gives "[]" with the
             // phase, which is a solid line.
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "[");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "[");
             if (dashPattern != null)
             {
                 if (dashPattern.Length > 0)
                 {
-                    TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, dashPattern);
+                    PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, dashPattern);
                 }
             }
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "]");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "]");
 
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { dashPhase });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "d ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { dashPhase });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "d ");
         }
 
         /// <summary>
@@ -281,7 +281,7 @@ namespace Mivoza.Pdf.Graphics
             // The image is drawn through a resource name, so the image dictionary has to be
             // registered before Do refers to it.
             String noteText = mGraphics.GraphicsContainer.EditSelection(image.CosDictionary);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " Do ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " Do ");
         }
 
         /// <summary>
@@ -290,7 +290,7 @@ namespace Mivoza.Pdf.Graphics
         public void ShowFormXObject(PdfFormXObject xObject)
         {
             String filename = mGraphics.GraphicsContainer.EditSelection(xObject.CosDictionary);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " Do ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " Do ");
         }
 
         /// <summary>
@@ -313,12 +313,12 @@ namespace Mivoza.Pdf.Graphics
                 throw (new ArgumentOutOfRangeException("properties", "properties must be either a dictionary or a name object."));
             }
 
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
+            SaveContext streamWrapper = new SaveContext(0, mGraphics.ContentStream.InternalStream, new PdfNoSecurityHandler(), false);
 
             tag.Save(streamWrapper, 0L);
             properties.Save(streamWrapper, 0L);
 
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, " DP ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, " DP ");
         }
 
         /// <summary>
@@ -326,7 +326,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndInlineImage()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "EI ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "EI ");
         }
 
         /// <summary>
@@ -334,7 +334,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndMarkedContent()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "EMC ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "EMC ");
         }
 
         /// <summary>
@@ -342,7 +342,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndText()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "ET ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "ET ");
         }
 
         /// <summary>
@@ -350,7 +350,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndCompatibilitySection()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "EX ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "EX ");
         }
 
         /// <summary>
@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void FillPath(PdfFillMode fillMode)
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "f " : "f* ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "f " : "f* ");
         }
 
         /// <summary>
@@ -370,8 +370,8 @@ namespace Mivoza.Pdf.Graphics
             // Gray is clamped to the range 0..1; for example -0.2 is written as 0 and 1.5 as 1.
             g = g < 0 ? 0 : g > 1 ? 1 : g;
 
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "g ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "g ");
         }
 
         /// <summary>
@@ -381,8 +381,8 @@ namespace Mivoza.Pdf.Graphics
         {
             g = g < 0 ? 0 : g > 1 ? 1 : g;
 
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "G ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "G ");
         }
 
         /// <summary>
@@ -391,7 +391,7 @@ namespace Mivoza.Pdf.Graphics
         public void SetExtendedGraphicsState(PdfExtendedGraphicState gs)
         {
             String noteText = mGraphics.GraphicsContainer.DisableConfig(gs);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " gs ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " gs ");
         }
 
         /// <summary>
@@ -399,7 +399,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseSubpath()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "h ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "h ");
         }
 
         /// <summary>
@@ -411,8 +411,8 @@ namespace Mivoza.Pdf.Graphics
             // parameter.
             flatness = flatness < 0 ? 0 : flatness > 100 ? 100 : flatness;
 
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { flatness });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "i ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { flatness });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "i ");
         }
 
         /// <summary>
@@ -420,7 +420,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginInlineImageData()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "ID ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "ID ");
         }
 
         /// <summary>
@@ -430,8 +430,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The enum's integer value is written as the operand, so the enum numbering has to
             // match the PDF codes for join styles.
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineJoin });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "j ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineJoin });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "j ");
         }
 
         /// <summary>
@@ -440,8 +440,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetLineCap(PdfLineCap lineCap)
         {
             // As with the join, the cap enum values are written directly as the PDF cap codes.
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineCap });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "J ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineCap });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "J ");
         }
 
         /// <summary>
@@ -450,8 +450,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetCmykFillColor(double c, double m, double y, double k)
         {
             // The CMYK components are written as given, with no clamping, unlike gray.
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "k ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "k ");
         }
 
         /// <summary>
@@ -459,8 +459,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetCmykStrokeColor(double c, double m, double y, double k)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "K ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "K ");
         }
 
         /// <summary>
@@ -469,8 +469,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void LineTo(double x, double y)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "l ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "l ");
         }
 
         /// <summary>
@@ -478,8 +478,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTo(double x, double y)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "m ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "m ");
         }
 
         /// <summary>
@@ -487,8 +487,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetMiterLimit(double miterLimit)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { miterLimit });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "M ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { miterLimit });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "M ");
         }
 
         /// <summary>
@@ -502,9 +502,9 @@ namespace Mivoza.Pdf.Graphics
             }
 
             string name = tag.Value;
-            name = VectorFactory.DisconnectEditor(name, true);
+            name = PdfSyntax.DisconnectEditor(name, true);
 
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, name + " MP ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, name + " MP ");
         }
 
         /// <summary>
@@ -512,7 +512,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndPath()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "n ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "n ");
         }
 
         /// <summary>
@@ -520,7 +520,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SaveGraphicsState()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "q ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "q ");
         }
 
         /// <summary>
@@ -529,7 +529,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void RestoreGraphicsState()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Q ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Q ");
         }
 
         /// <summary>
@@ -538,8 +538,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void Rectangle(double x, double y, double width, double height)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y, width, height });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "re ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y, width, height });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "re ");
         }
 
         /// <summary>
@@ -547,8 +547,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetRgbFillColor(double r, double g, double b)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "rg ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "rg ");
         }
 
         /// <summary>
@@ -556,8 +556,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetRgbStrokeColor(double r, double g, double b)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "RG ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "RG ");
         }
 
         /// <summary>
@@ -565,7 +565,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseAndStrokePath()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "s ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "s ");
         }
 
         /// <summary>
@@ -573,7 +573,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void StrokePath()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "S ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "S ");
         }
 
         /// <summary>
@@ -584,8 +584,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The number of components has to match the current fill color space, which is set
             // with cs; it is not checked here.
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "sc ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "sc ");
         }
 
         /// <summary>
@@ -593,8 +593,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetStrokeColor(double[] color)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "SC ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "SC ");
         }
 
         /// <summary>
@@ -623,17 +623,17 @@ namespace Mivoza.Pdf.Graphics
             // both are written, giving for example "0.5 /P1 scn".
             if (color != null)
             {
-                TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+                PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
             }
             if (pattern != null)
             {
                 // The pattern is added to the resources, and its name is written as the last
                 // operand.
                 String filename = mGraphics.GraphicsContainer.ListImage(pattern);
-                TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
+                PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
             }
             // When both the color and the pattern are null, "scn" is written with no operands.
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "scn ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "scn ");
         }
 
         /// <summary>
@@ -660,14 +660,14 @@ namespace Mivoza.Pdf.Graphics
         {
             if (color != null)
             {
-                TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+                PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
             }
             if (pattern != null)
             {
                 String filename = mGraphics.GraphicsContainer.ListImage(pattern);
-                TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
+                PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
             }
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "SCN ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "SCN ");
         }
 
         /// <summary>
@@ -683,7 +683,7 @@ namespace Mivoza.Pdf.Graphics
             // The shading is registered as a resource and painted through its name, which does not
             // involve any pattern.
             string noteText = mGraphics.GraphicsContainer.ToggleReference(sh);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " sh ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " sh ");
         }
 
         /// <summary>
@@ -691,7 +691,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveToStartOfNextTextLine()
         {
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "T* ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "T* ");
         }
 
         /// <summary>
@@ -699,8 +699,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetCharacterSpacing(double characterSpacing)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { characterSpacing });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tc ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { characterSpacing });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tc ");
         }
 
         /// <summary>
@@ -708,8 +708,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTextPosition(double tx, double ty)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Td ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Td ");
         }
 
         /// <summary>
@@ -718,8 +718,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTextPositionAndSetLeading(double tx, double ty)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "TD ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "TD ");
         }
 
         /// <summary>
@@ -735,9 +735,9 @@ namespace Mivoza.Pdf.Graphics
             // The font's resource name is written first and then the size, giving for example "/F1
             // 12 Tf".
             string noteText = mGraphics.GraphicsContainer.OrderCommand(font);
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " ");
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { size });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tf ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { size });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tf ");
         }
 
         /// <summary>
@@ -752,11 +752,11 @@ namespace Mivoza.Pdf.Graphics
 
             // The string is serialized in PDF string syntax directly into the content stream
             // before Tj.
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
+            SaveContext streamWrapper = new SaveContext(0, mGraphics.ContentStream.InternalStream, new PdfNoSecurityHandler(), false);
 
             text.Save(streamWrapper, 0L);
 
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tj ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tj ");
         }
 
         /// <summary>
@@ -769,11 +769,11 @@ namespace Mivoza.Pdf.Graphics
                 throw (new ArgumentNullException("textArray"));
             }
 
-            LineConverter streamWrapper = new LineConverter(0, mGraphics.ContentStream.InternalStream, new ViewList(), false);
+            SaveContext streamWrapper = new SaveContext(0, mGraphics.ContentStream.InternalStream, new PdfNoSecurityHandler(), false);
 
             textArray.Save(streamWrapper, 0L);
 
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "TJ ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "TJ ");
         }
 
         /// <summary>
@@ -781,8 +781,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextLeading(double textLeading)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textLeading });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "TL ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textLeading });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "TL ");
         }
 
         /// <summary>
@@ -790,8 +790,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextMatrix(double a, double b, double c, double d, double e, double f)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tm ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tm ");
         }
 
         /// <summary>
@@ -800,8 +800,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetTextRendering(PdfTextRenderingMode textRenderingMode)
         {
             // Render mode is written as an integer through the long writer, not as a real number.
-            TextFileStack.CleanWindow(mGraphics.ContentStream.InternalStream, new long[] { (int) textRenderingMode });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tr ");
+            PdfSyntaxWriter.CleanWindow(mGraphics.ContentStream.InternalStream, new long[] { (int) textRenderingMode });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tr ");
         }
 
         /// <summary>
@@ -809,8 +809,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextRise(double textRise)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textRise });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Ts ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textRise });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Ts ");
         }
 
         /// <summary>
@@ -818,8 +818,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetWordSpacing(double wordSpacing)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { wordSpacing });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tw ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { wordSpacing });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tw ");
         }
 
         /// <summary>
@@ -827,8 +827,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextHorizontalScaling(double horizontalScaling)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { horizontalScaling });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "Tz ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { horizontalScaling });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tz ");
         }
 
         /// <summary>
@@ -836,8 +836,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void VCurveTo(double x2, double y2, double x3, double y3)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x2, y2, x3, y3 });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "v ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x2, y2, x3, y3 });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "v ");
         }
 
         /// <summary>
@@ -845,8 +845,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetLineWidth(double lineWidth)
         {
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { lineWidth });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "w ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { lineWidth });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "w ");
         }
 
         /// <summary>
@@ -857,7 +857,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // W only marks the clip; it takes effect after the next painting operator, which is
             // usually "n", so it has to be followed by one.
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "W " : "W* ");
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "W " : "W* ");
         }
 
         /// <summary>
@@ -868,8 +868,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // With y, the second control point is the same as the end point, so only the first
             // control point and the end point are passed.
-            TextFileStack.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x3, y3 });
-            TextFileStack.BuildNode(mGraphics.ContentStream.InternalStream, "y ");
+            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x3, y3 });
+            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "y ");
         }
 
         #endregion

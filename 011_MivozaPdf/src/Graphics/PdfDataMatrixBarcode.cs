@@ -291,7 +291,7 @@ namespace Mivoza.Pdf.Graphics
             codeWordBytes = AddPadCodeWords(codeWordBytes, descriptor);
             if (descriptor.InterleavedBlocks == 1)
             {
-                var ecBytes = ServerStream.DisableActivator(codeWordBytes, descriptor.ErrorCorrectionBlockSize, 256,
+                var ecBytes = ReedSolomonEncoder.DisableActivator(codeWordBytes, descriptor.ErrorCorrectionBlockSize, 256,
                                                             GaloisFieldPolynomial);
                 result = new byte[codeWordBytes.Length + ecBytes.Length - 1];
                 Array.Copy(codeWordBytes, 0, result, 0, codeWordBytes.Length);
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Graphics
                             ecLen--;
                         }
                     }
-                    ecBytes[i] = ServerStream.DisableActivator(dBytes[i], ecLen, ecBlockSize, 256, GaloisFieldPolynomial);
+                    ecBytes[i] = ReedSolomonEncoder.DisableActivator(dBytes[i], ecLen, ecBlockSize, 256, GaloisFieldPolynomial);
                 }
 
                 var interleavedEcBytes = new byte[descriptor.ErrorCorrectionBlockSize];

@@ -376,47 +376,47 @@ namespace Mivoza.Pdf.Graphics
             // Keys '\0' to '\t' are the left-half base set and '\x0010' to '\x0019' the alternate
             // set; GetDataToEncode reaches them by adding digit value plus parity offset, so these
             // keys must stay exactly 0x10 apart.
-            this.firstName['\0'] = new Pcl.DomainProvider('\0', 0, new byte[5] { 0x00, 0x03, 0x02, 0x01, 0x01 });
-            this.firstName['\x0001'] = new Pcl.DomainProvider('\x0001', 1, new byte[5] { 0x00, 0x02, 0x02, 0x02, 0x01 });
-            this.firstName['\x0002'] = new Pcl.DomainProvider('\x0002', 2, new byte[5] { 0x00, 0x02, 0x01, 0x02, 0x02 });
-            this.firstName['\x0003'] = new Pcl.DomainProvider('\x0003', 3, new byte[5] { 0x00, 0x01, 0x04, 0x01, 0x01 });
-            this.firstName['\x0004'] = new Pcl.DomainProvider('\x0004', 4, new byte[5] { 0x00, 0x01, 0x01, 0x03, 0x02 });
-            this.firstName['\x0005'] = new Pcl.DomainProvider('\x0005', 5, new byte[5] { 0x00, 0x01, 0x02, 0x03, 0x01 });
-            this.firstName['\x0006'] = new Pcl.DomainProvider('\x0006', 6, new byte[5] { 0x00, 0x01, 0x01, 0x01, 0x04 });
-            this.firstName['\x0007'] = new Pcl.DomainProvider('\x0007', 7, new byte[5] { 0x00, 0x01, 0x03, 0x01, 0x02 });
-            this.firstName['\b'] = new Pcl.DomainProvider('\b', 8, new byte[5] { 0x00, 0x01, 0x02, 0x01, 0x03 });
-            this.firstName['\t'] = new Pcl.DomainProvider('\t', 9, new byte[5] { 0x00, 0x03, 0x01, 0x01, 0x02 });
-            this.firstName['\x0010'] = new Pcl.DomainProvider('\x0010', 0, new byte[5] { 0x00, 0x01, 0x01, 0x02, 0x03 });
-            this.firstName['\x0011'] = new Pcl.DomainProvider('\x0011', 1, new byte[5] { 0x00, 0x01, 0x02, 0x02, 0x02 });
-            this.firstName['\x0012'] = new Pcl.DomainProvider('\x0012', 2, new byte[5] { 0x00, 0x02, 0x02, 0x01, 0x02 });
-            this.firstName['\x0013'] = new Pcl.DomainProvider('\x0013', 3, new byte[5] { 0x00, 0x01, 0x01, 0x04, 0x01 });
-            this.firstName['\x0014'] = new Pcl.DomainProvider('\x0014', 4, new byte[5] { 0x00, 0x02, 0x03, 0x01, 0x01 });
-            this.firstName['\x0015'] = new Pcl.DomainProvider('\x0015', 5, new byte[5] { 0x00, 0x01, 0x03, 0x02, 0x01 });
-            this.firstName['\x0016'] = new Pcl.DomainProvider('\x0016', 6, new byte[5] { 0x00, 0x04, 0x01, 0x01, 0x01 });
-            this.firstName['\x0017'] = new Pcl.DomainProvider('\x0017', 7, new byte[5] { 0x00, 0x02, 0x01, 0x03, 0x01 });
-            this.firstName['\x0018'] = new Pcl.DomainProvider('\x0018', 8, new byte[5] { 0x00, 0x03, 0x01, 0x02, 0x01 });
-            this.firstName['\x0019'] = new Pcl.DomainProvider('\x0019', 9, new byte[5] { 0x00, 0x02, 0x01, 0x01, 0x03 });
+            this.firstName['\0'] = new Pcl.BarcodeCharacter('\0', 0, new byte[5] { 0x00, 0x03, 0x02, 0x01, 0x01 });
+            this.firstName['\x0001'] = new Pcl.BarcodeCharacter('\x0001', 1, new byte[5] { 0x00, 0x02, 0x02, 0x02, 0x01 });
+            this.firstName['\x0002'] = new Pcl.BarcodeCharacter('\x0002', 2, new byte[5] { 0x00, 0x02, 0x01, 0x02, 0x02 });
+            this.firstName['\x0003'] = new Pcl.BarcodeCharacter('\x0003', 3, new byte[5] { 0x00, 0x01, 0x04, 0x01, 0x01 });
+            this.firstName['\x0004'] = new Pcl.BarcodeCharacter('\x0004', 4, new byte[5] { 0x00, 0x01, 0x01, 0x03, 0x02 });
+            this.firstName['\x0005'] = new Pcl.BarcodeCharacter('\x0005', 5, new byte[5] { 0x00, 0x01, 0x02, 0x03, 0x01 });
+            this.firstName['\x0006'] = new Pcl.BarcodeCharacter('\x0006', 6, new byte[5] { 0x00, 0x01, 0x01, 0x01, 0x04 });
+            this.firstName['\x0007'] = new Pcl.BarcodeCharacter('\x0007', 7, new byte[5] { 0x00, 0x01, 0x03, 0x01, 0x02 });
+            this.firstName['\b'] = new Pcl.BarcodeCharacter('\b', 8, new byte[5] { 0x00, 0x01, 0x02, 0x01, 0x03 });
+            this.firstName['\t'] = new Pcl.BarcodeCharacter('\t', 9, new byte[5] { 0x00, 0x03, 0x01, 0x01, 0x02 });
+            this.firstName['\x0010'] = new Pcl.BarcodeCharacter('\x0010', 0, new byte[5] { 0x00, 0x01, 0x01, 0x02, 0x03 });
+            this.firstName['\x0011'] = new Pcl.BarcodeCharacter('\x0011', 1, new byte[5] { 0x00, 0x01, 0x02, 0x02, 0x02 });
+            this.firstName['\x0012'] = new Pcl.BarcodeCharacter('\x0012', 2, new byte[5] { 0x00, 0x02, 0x02, 0x01, 0x02 });
+            this.firstName['\x0013'] = new Pcl.BarcodeCharacter('\x0013', 3, new byte[5] { 0x00, 0x01, 0x01, 0x04, 0x01 });
+            this.firstName['\x0014'] = new Pcl.BarcodeCharacter('\x0014', 4, new byte[5] { 0x00, 0x02, 0x03, 0x01, 0x01 });
+            this.firstName['\x0015'] = new Pcl.BarcodeCharacter('\x0015', 5, new byte[5] { 0x00, 0x01, 0x03, 0x02, 0x01 });
+            this.firstName['\x0016'] = new Pcl.BarcodeCharacter('\x0016', 6, new byte[5] { 0x00, 0x04, 0x01, 0x01, 0x01 });
+            this.firstName['\x0017'] = new Pcl.BarcodeCharacter('\x0017', 7, new byte[5] { 0x00, 0x02, 0x01, 0x03, 0x01 });
+            this.firstName['\x0018'] = new Pcl.BarcodeCharacter('\x0018', 8, new byte[5] { 0x00, 0x03, 0x01, 0x02, 0x01 });
+            this.firstName['\x0019'] = new Pcl.BarcodeCharacter('\x0019', 9, new byte[5] { 0x00, 0x02, 0x01, 0x01, 0x03 });
             // The right half encodes the printable digits as they are, so these four-entry
             // patterns are keyed by the characters themselves.
-            this.firstName['0'] = new Pcl.DomainProvider('0', 0, new byte[4] { 0x03, 0x02, 0x01, 0x01 });
-            this.firstName['1'] = new Pcl.DomainProvider('1', 1, new byte[4] { 0x02, 0x02, 0x02, 0x01 });
-            this.firstName['2'] = new Pcl.DomainProvider('2', 2, new byte[4] { 0x02, 0x01, 0x02, 0x02 });
-            this.firstName['3'] = new Pcl.DomainProvider('3', 3, new byte[4] { 0x01, 0x04, 0x01, 0x01 });
-            this.firstName['4'] = new Pcl.DomainProvider('4', 4, new byte[4] { 0x01, 0x01, 0x03, 0x02 });
-            this.firstName['5'] = new Pcl.DomainProvider('5', 5, new byte[4] { 0x01, 0x02, 0x03, 0x01 });
-            this.firstName['6'] = new Pcl.DomainProvider('6', 6, new byte[4] { 0x01, 0x01, 0x01, 0x04 });
-            this.firstName['7'] = new Pcl.DomainProvider('7', 7, new byte[4] { 0x01, 0x03, 0x01, 0x02 });
-            this.firstName['8'] = new Pcl.DomainProvider('8', 8, new byte[4] { 0x01, 0x02, 0x01, 0x03 });
-            this.firstName['9'] = new Pcl.DomainProvider('9', 9, new byte[4] { 0x03, 0x01, 0x01, 0x02 });
+            this.firstName['0'] = new Pcl.BarcodeCharacter('0', 0, new byte[4] { 0x03, 0x02, 0x01, 0x01 });
+            this.firstName['1'] = new Pcl.BarcodeCharacter('1', 1, new byte[4] { 0x02, 0x02, 0x02, 0x01 });
+            this.firstName['2'] = new Pcl.BarcodeCharacter('2', 2, new byte[4] { 0x02, 0x01, 0x02, 0x02 });
+            this.firstName['3'] = new Pcl.BarcodeCharacter('3', 3, new byte[4] { 0x01, 0x04, 0x01, 0x01 });
+            this.firstName['4'] = new Pcl.BarcodeCharacter('4', 4, new byte[4] { 0x01, 0x01, 0x03, 0x02 });
+            this.firstName['5'] = new Pcl.BarcodeCharacter('5', 5, new byte[4] { 0x01, 0x02, 0x03, 0x01 });
+            this.firstName['6'] = new Pcl.BarcodeCharacter('6', 6, new byte[4] { 0x01, 0x01, 0x01, 0x04 });
+            this.firstName['7'] = new Pcl.BarcodeCharacter('7', 7, new byte[4] { 0x01, 0x03, 0x01, 0x02 });
+            this.firstName['8'] = new Pcl.BarcodeCharacter('8', 8, new byte[4] { 0x01, 0x02, 0x01, 0x03 });
+            this.firstName['9'] = new Pcl.BarcodeCharacter('9', 9, new byte[4] { 0x03, 0x01, 0x01, 0x02 });
             // '\xF0' begins the add-on and '\xF1' separates its digits; GetSupplementSymbols emits
             // both.
-            this.firstName['\xF0'] = new Pcl.DomainProvider('\xF0', 0, new byte[3] { 0x01, 0x01, 0x02 });
-            this.firstName['\xF1'] = new Pcl.DomainProvider('\xF1', 1, new byte[3] { 0x00, 0x01, 0x01 });
-            this.firstName['\xFD'] = new Pcl.DomainProvider('\xFD', 0, new byte[3] { 0x01, 0x01, 0x01 });
+            this.firstName['\xF0'] = new Pcl.BarcodeCharacter('\xF0', 0, new byte[3] { 0x01, 0x01, 0x02 });
+            this.firstName['\xF1'] = new Pcl.BarcodeCharacter('\xF1', 1, new byte[3] { 0x00, 0x01, 0x01 });
+            this.firstName['\xFD'] = new Pcl.BarcodeCharacter('\xFD', 0, new byte[3] { 0x01, 0x01, 0x01 });
             // A pattern beginning with 0 draws no bar first, so the centre pattern starts with a
             // space.
-            this.firstName['\xFE'] = new Pcl.DomainProvider('\xFE', 0, new byte[6] { 0x00, 0x01, 0x01, 0x01, 0x01, 0x01 });
-            this.firstName['\xFF'] = new Pcl.DomainProvider('\xFF', 0, new byte[3] { 0x01, 0x01, 0x01 });
+            this.firstName['\xFE'] = new Pcl.BarcodeCharacter('\xFE', 0, new byte[6] { 0x00, 0x01, 0x01, 0x01, 0x01, 0x01 });
+            this.firstName['\xFF'] = new Pcl.BarcodeCharacter('\xFF', 0, new byte[3] { 0x01, 0x01, 0x01 });
         }
 
         /// <summary>
@@ -674,7 +674,7 @@ namespace Mivoza.Pdf.Graphics
                 string extensionBars = GetSupplementSymbols();
                 for (int i = 0; i < extensionBars.Length; i++)
                 {
-                    Pcl.DomainProvider symbol = this.firstName[extensionBars[i]];
+                    Pcl.BarcodeCharacter symbol = this.firstName[extensionBars[i]];
                     // Widths are counted at one module each and then scaled by xDimension.
                     calc += symbol.GetWidth(1) * xDimension;
                 }
@@ -877,7 +877,7 @@ namespace Mivoza.Pdf.Graphics
                 tempReducer = 1;
             }
 
-            Pcl.DomainProvider symbol = firstName[code];
+            Pcl.BarcodeCharacter symbol = firstName[code];
             double xCord = x;
             x = left + x;
             if (symbol != null)

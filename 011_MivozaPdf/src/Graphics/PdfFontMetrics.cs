@@ -197,11 +197,11 @@ namespace Mivoza.Pdf.Graphics
 					capHeight = ascent;
 				}
 
-				ConnectionFactory ts = new ConnectionFactory(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
+				SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
                 
 				ts.ToggleImage = new int[256];
 
-				int[] widths = ContextTree.valuesPosition[(int)PdfStandardFontFace.Courier]; // just a reasonable default
+				int[] widths = StandardFontMetrics.valuesPosition[(int)PdfStandardFontFace.Courier]; // just a reasonable default
 
 				PdfCosArray pdfWidths = fontDictionary[PdfNames.Widths] as PdfCosArray;
 
@@ -242,7 +242,7 @@ namespace Mivoza.Pdf.Graphics
 
 					if (fontDescriptor == null)
 					{
-						fontRecordId = Array.IndexOf(ContextTree.logID, baseFont);
+						fontRecordId = Array.IndexOf(StandardFontMetrics.logID, baseFont);
 
 						if (fontRecordId == -1)
 						{
@@ -265,13 +265,13 @@ namespace Mivoza.Pdf.Graphics
 
 						if (fontRecordId != -1)
 						{
-							ConnectionFactory ts = new ConnectionFactory(baseFont, ContextTree.nextOutput[fontRecordId], ContextTree.userDataEnabled[fontRecordId], 0, ContextTree.childKeywords[fontRecordId], ContextTree.cancelCache[fontRecordId], 0, 0, ContextTree.pathDisposed[fontRecordId], 0, ContextTree.messageCollection[fontRecordId]);
+							SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, StandardFontMetrics.nextOutput[fontRecordId], StandardFontMetrics.userDataEnabled[fontRecordId], 0, StandardFontMetrics.childKeywords[fontRecordId], StandardFontMetrics.cancelCache[fontRecordId], 0, 0, StandardFontMetrics.pathDisposed[fontRecordId], 0, StandardFontMetrics.messageCollection[fontRecordId]);
 
-							ts.ToggleImage = (int[])ContextTree.valuesPosition[fontRecordId].Clone();
+							ts.ToggleImage = (int[])StandardFontMetrics.valuesPosition[fontRecordId].Clone();
 
 							if (fontRecordId >= (int)PdfStandardFontFace.Helvetica && fontRecordId < (int)PdfStandardFontFace.Courier)
 							{
-								Dictionary<char, int> winAnsiGlyphs = ContextTree.ListImage(fontRecordId);
+								Dictionary<char, int> winAnsiGlyphs = StandardFontMetrics.ListImage(fontRecordId);
 
 								for (int c = 0; c < 256; c++)
 								{
@@ -294,11 +294,11 @@ namespace Mivoza.Pdf.Graphics
 
 						double capHeight = fontDescriptor.ProcessStub("/CapHeight", 750);
 
-						ConnectionFactory ts = new ConnectionFactory(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
+						SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
 
 						ts.ToggleImage = new int[256];
 
-						int[] widths = ContextTree.valuesPosition[(int)PdfStandardFontFace.Helvetica];	// just a reasonable default
+						int[] widths = StandardFontMetrics.valuesPosition[(int)PdfStandardFontFace.Helvetica];	// just a reasonable default
 
 						PdfCosArray pdfWidths = fontDictionary[PdfNames.Widths] as PdfCosArray;
 
@@ -338,7 +338,7 @@ namespace Mivoza.Pdf.Graphics
 
 					double capHeight = fontDescriptor.ProcessStub("/CapHeight", 750);
 
-					ActivatorCollection ts = new ActivatorCollection(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
+					CidFontMetrics ts = new CidFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
 
 					ts.ClearPartition = fontDictionary.ProcessStub("/DW", 1000);
 

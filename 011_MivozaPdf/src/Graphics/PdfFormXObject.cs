@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Graphics
 
             // Writes the bounding rectangle into the content as its first operation.
             // DisposeActivator emits the same call from the current BBox.
-            StoreSite.DeployLine( graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
+            ContentStreamBuilder.DeployLine( graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
         }
 
         
@@ -120,53 +120,53 @@ namespace Mivoza.Pdf.Graphics
             this.graphics.ContentStream = contentStreamContainer as PdfCosStream;
             this.graphics.ContentStream.InternalStream = new PdfBlockStream();
 
-            StoreSite.DeployLine( this.graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
+            ContentStreamBuilder.DeployLine( this.graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
 
             // The image's orientation is reset to the identity value while drawing, so DrawImage
             // does not apply it a second time, and then restored below. If DrawImage throws, the
             // image is left with the reset value.
-            Pcl.TextFileSet orientation = image.FormatCondition;            
-            image.FormatCondition = Pcl.TextFileSet.logID;
+            Pcl.ImageOrientation orientation = image.FormatCondition;            
+            image.FormatCondition = Pcl.ImageOrientation.logID;
 
             switch( orientation )
             {
-                case Pcl.TextFileSet.logID:
+                case Pcl.ImageOrientation.logID:
                     this.graphics.DrawImage( image, 0.0d, 0.0d, width, height );
                     break;
 
-                case Pcl.TextFileSet.childWindow:
+                case Pcl.ImageOrientation.childWindow:
                     this.graphics.DrawImage( image, 0.0d, 0.0d, width, height, 0.0d, PdfFlipDirection.HorizontalFlip );
                     break;
 
-                case Pcl.TextFileSet.optionsMap:
+                case Pcl.ImageOrientation.optionsMap:
                     // A 180-degree turn about the origin is moved back into the box by placing it
                     // at the far corner (width, height).
                     this.graphics.DrawImage( image, width, height, width, height, 180.0d );
                     break;
 
-                case Pcl.TextFileSet.fontInitialized:
+                case Pcl.ImageOrientation.fontInitialized:
                     // A vertical flip is a horizontal flip turned 180 degrees, placed like the
                     // 180-degree case.
                     this.graphics.DrawImage( image, width, height, width, height, 180.0d, PdfFlipDirection.HorizontalFlip );
                     break;
 
-                case Pcl.TextFileSet.currentHandler:
+                case Pcl.ImageOrientation.currentHandler:
                     // Cases with -90 or 90 degrees are placed at (width, 0) or (0, height) so the
                     // rotated image lands inside the box.
                     this.graphics.DrawImage( image, width, 0.0d, width, height, -90.0d, PdfFlipDirection.HorizontalFlip );
                     break;
 
-                case Pcl.TextFileSet.logToken:
+                case Pcl.ImageOrientation.logToken:
                     // In this case width and height are passed swapped, unlike the other rotated
                     // cases.
                     this.graphics.DrawImage( image, width, 0.0d, height, width, -90.0d );
                     break;
 
-                case Pcl.TextFileSet.keywordsCount:
+                case Pcl.ImageOrientation.keywordsCount:
                     this.graphics.DrawImage( image, 0.0d, height, width, height, 90.0d, PdfFlipDirection.HorizontalFlip );
                     break;
 
-                case Pcl.TextFileSet.valuesHandle:
+                case Pcl.ImageOrientation.valuesHandle:
                     this.graphics.DrawImage( image, 0.0d, height, width, height, 90.0d );
                     break;
 
@@ -186,8 +186,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         internal override void AttachPane()
         {
-            StoreSite.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, 1, 0, Height );
-            StoreSite.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, -1, 0, 0 );
+            ContentStreamBuilder.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, 1, 0, Height );
+            ContentStreamBuilder.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, -1, 0, 0 );
         }
 
         internal override void DisposeActivator()
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Graphics
             double x1 = bbox.GetElementAsNumber( 2 );
             double y1 = bbox.GetElementAsNumber( 3 );
 
-            StoreSite.DeployLine( graphics.ContentStream.InternalStream, x0, y0, x1, y1, 0 );
+            ContentStreamBuilder.DeployLine( graphics.ContentStream.InternalStream, x0, y0, x1, y1, 0 );
         }
 
 

@@ -160,8 +160,8 @@ namespace Mivoza.Pdf.Graphics
 
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
 
-                StoreSite.ResolveBookmark(this.contentStream.InternalStream, x1, y1, x2, y2);
-                StoreSite.EditSelection(this.contentStream.InternalStream);
+                ContentStreamBuilder.ResolveBookmark(this.contentStream.InternalStream, x1, y1, x2, y2);
+                ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
             }
         }
 
@@ -268,21 +268,21 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                StoreSite.ListPciture(this.contentStream.InternalStream, x, y, width, height, rotation);
+                ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, x, y, width, height, rotation);
 
                 // The closing operator depends on what was supplied: pen plus brush fills and
                 // strokes, pen alone strokes, brush alone fills.
                 if (pen != null && brush != null)
                 {
-                    StoreSite.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    StoreSite.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                 }
             }
         }
@@ -389,19 +389,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                StoreSite.TogglePath(this.contentStream.InternalStream, x, y, width, height, ellipseWidth, ellipseHeight, rotation);
+                ContentStreamBuilder.TogglePath(this.contentStream.InternalStream, x, y, width, height, ellipseWidth, ellipseHeight, rotation);
 
                 if (pen != null && brush != null)
                 {
-                    StoreSite.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    StoreSite.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                 }
             }
         }
@@ -480,26 +480,26 @@ namespace Mivoza.Pdf.Graphics
                 {
                     if (fillMode == PdfFillMode.NonZeroWinding)
                     {
-                        StoreSite.DisableConfig(this.contentStream.InternalStream);
+                        ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                     }
                     else
                     {
-                        StoreSite.ListImage(this.contentStream.InternalStream);
+                        ContentStreamBuilder.ListImage(this.contentStream.InternalStream);
                     }
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
                     if (fillMode == PdfFillMode.NonZeroWinding)
                     {
-                        StoreSite.PublishProcess(this.contentStream.InternalStream);
+                        ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                     }
                     else
                     {
-                        StoreSite.OrderCommand(this.contentStream.InternalStream);
+                        ContentStreamBuilder.OrderCommand(this.contentStream.InternalStream);
                     }
                 }
             }
@@ -595,19 +595,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                StoreSite.FreeIcon(this.contentStream.InternalStream, x, y, width, height, rotation);
+                ContentStreamBuilder.FreeIcon(this.contentStream.InternalStream, x, y, width, height, rotation);
 
                 if (pen != null && brush != null)
                 {
-                    StoreSite.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    StoreSite.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                 }
             }
         }
@@ -722,19 +722,19 @@ namespace Mivoza.Pdf.Graphics
 
                 // The last argument picks the shape: 0 is an open arc here, 1 a pie in DrawPie and
                 // 2 a chord in DrawChord.
-                StoreSite.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 0);
+                ContentStreamBuilder.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 0);
 
                 if (pen != null && brush != null)
                 {
-                    StoreSite.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    StoreSite.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                 }
             }
         }
@@ -847,19 +847,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                StoreSite.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 1);
+                ContentStreamBuilder.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 1);
 
                 if (pen != null && brush != null)
                 {
-                    StoreSite.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    StoreSite.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                 }
             }
         }
@@ -972,19 +972,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                StoreSite.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 2);
+                ContentStreamBuilder.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 2);
 
                 if (pen != null && brush != null)
                 {
-                    StoreSite.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    StoreSite.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                 }
             }
         }
@@ -1022,8 +1022,8 @@ namespace Mivoza.Pdf.Graphics
 
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
 
-                StoreSite.RemoveMenuItem(this.contentStream.InternalStream, x1, y1, x2, y2, x3, y3, x4, y4);
-                StoreSite.EditSelection(this.contentStream.InternalStream);
+                ContentStreamBuilder.RemoveMenuItem(this.contentStream.InternalStream, x1, y1, x2, y2, x3, y3, x4, y4);
+                ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
             }
         }
 
@@ -1122,7 +1122,7 @@ namespace Mivoza.Pdf.Graphics
                 returnImageSize.Width = width;
             }
 
-            if (image.FormatCondition == TextFileSet.logID)
+            if (image.FormatCondition == ImageOrientation.logID)
             {
                 // The image is registered once per container under a resource name. Repeated draws
                 // refer to it by that name.
@@ -1135,7 +1135,7 @@ namespace Mivoza.Pdf.Graphics
 
                 // Width and height are passed again as the scale factors, because an image is
                 // drawn onto a unit square.
-                StoreSite.FindAddin(this.contentStream.InternalStream, imageName, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
+                ContentStreamBuilder.FindAddin(this.contentStream.InternalStream, imageName, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
             }
             else
             {
@@ -1268,7 +1268,7 @@ namespace Mivoza.Pdf.Graphics
             // the current fill color.
             graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-            StoreSite.FindAddin(this.contentStream.InternalStream, name, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
+            ContentStreamBuilder.FindAddin(this.contentStream.InternalStream, name, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
 
             return actualSize;
         }
@@ -1400,10 +1400,10 @@ namespace Mivoza.Pdf.Graphics
 
             if (font is PdfTrueTypeFont)
             {
-                var fontComponent = font.CosDictionary["/XFPDF:P"] as FileScope;
+                var fontComponent = font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                 if (fontComponent != null)
                 {
-                    ((PdfTrueTypeFont)font).ListImage = fontComponent.SortComponent as DatabaseConverter;
+                    ((PdfTrueTypeFont)font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
                 }
 
                 ((PdfTrueTypeFont)font).ClearText(s);
@@ -1415,16 +1415,16 @@ namespace Mivoza.Pdf.Graphics
             // brush is present.
             if (textFillMode == -1)
             {
-                textFillMode = ViewManager.DisableActivator(pen, brush);
+                textFillMode = TextLayoutHelper.DisableActivator(pen, brush);
             }
 
             //converts text to bytes which are written to the page content
             byte[] stringBytes = font.InternalEncodeString(s);
 
             //calculate offsets for aligning text
-            ViewManager.DisconnectDockingPane(s, font, horizontalAlign, verticalAlign, ref x, ref y, rotation);
+            TextLayoutHelper.DisconnectDockingPane(s, font, horizontalAlign, verticalAlign, ref x, ref y, rotation);
 
-            StoreSite.QuoteMemory(this.contentStream.InternalStream, stringBytes, fontName, font.Size, textFillMode, x, y, rotation);
+            ContentStreamBuilder.QuoteMemory(this.contentStream.InternalStream, stringBytes, fontName, font.Size, textFillMode, x, y, rotation);
 
             //draw underline and strikethrough
             if (font.Underline || font.Strikethrough)
@@ -1448,8 +1448,8 @@ namespace Mivoza.Pdf.Graphics
                     double lineY2 = y + lineWidth;
 
                     // note: change line coordinates if rotation needs to be applied
-                    StoreSite.ShowTemplate(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
-                    StoreSite.ShowTemplate(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
+                    ContentStreamBuilder.ShowTemplate(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
+                    ContentStreamBuilder.ShowTemplate(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
 
                     this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                 }
@@ -1476,8 +1476,8 @@ namespace Mivoza.Pdf.Graphics
                     }
 
                     // note: change line coordinates if rotation needs to be applied
-                    StoreSite.ShowTemplate(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
-                    StoreSite.ShowTemplate(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
+                    ContentStreamBuilder.ShowTemplate(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
+                    ContentStreamBuilder.ShowTemplate(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
 
                     this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                 }
@@ -1519,10 +1519,10 @@ namespace Mivoza.Pdf.Graphics
 
             if (stringAppearanceOptions.Font is PdfTrueTypeFont)
             {
-                var fontComponent = stringAppearanceOptions.Font.CosDictionary["/XFPDF:P"] as FileScope;
+                var fontComponent = stringAppearanceOptions.Font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                 if(fontComponent != null)
                 {
-                    ((PdfTrueTypeFont)stringAppearanceOptions.Font).ListImage = fontComponent.SortComponent as DatabaseConverter;
+                    ((PdfTrueTypeFont)stringAppearanceOptions.Font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
                 }
  
                 ((PdfTrueTypeFont)stringAppearanceOptions.Font).ClearText(s);
@@ -1532,17 +1532,17 @@ namespace Mivoza.Pdf.Graphics
             int textFillMode = (int)stringAppearanceOptions.Font.TextRenderingMode;
             if (textFillMode == -1)
             {
-                textFillMode = ViewManager.DisableActivator(stringAppearanceOptions.Pen, stringAppearanceOptions.Brush);
+                textFillMode = TextLayoutHelper.DisableActivator(stringAppearanceOptions.Pen, stringAppearanceOptions.Brush);
             }
 
             // Splits the text into lines that fit the layout width. QuoteOptions then trims them
             // and reports the height the lines will occupy.
-            List<string> lines = ViewManager.DisconnectEditor(s, stringAppearanceOptions.Font, stringLayoutOptions);
+            List<string> lines = TextLayoutHelper.DisconnectEditor(s, stringAppearanceOptions.Font, stringLayoutOptions);
 
             double renderedTextHeight = 0;
 
             //apply options before rendering
-            lines = ViewManager.QuoteOptions(lines, stringAppearanceOptions, stringLayoutOptions, out renderedTextHeight);
+            lines = TextLayoutHelper.QuoteOptions(lines, stringAppearanceOptions, stringLayoutOptions, out renderedTextHeight);
 
             //render lines
             if (lines.Count > 0)
@@ -1559,7 +1559,7 @@ namespace Mivoza.Pdf.Graphics
 
                 // The text object starts at the first baseline, offset from the box top by the
                 // rendered height and turned by the rotation.
-                ViewManager.BuildNode(ref lineX, ref lineY, 0, renderedTextHeight, stringLayoutOptions.Rotation);
+                TextLayoutHelper.BuildNode(ref lineX, ref lineY, 0, renderedTextHeight, stringLayoutOptions.Rotation);
 
                 double prevX = 0;
                 double prevY = 0;
@@ -1567,9 +1567,9 @@ namespace Mivoza.Pdf.Graphics
                 // relative move written into the text object.
                 double offsetY = renderedTextHeight;
 
-                StoreSite.RemoveAspect(this.contentStream.InternalStream, textFillMode, lineX, lineY, stringLayoutOptions.Rotation);
+                ContentStreamBuilder.RemoveAspect(this.contentStream.InternalStream, textFillMode, lineX, lineY, stringLayoutOptions.Rotation);
 
-                StoreSite.SortComponent(this.contentStream.InternalStream, fontName, stringAppearanceOptions.Font.Size);
+                ContentStreamBuilder.SortComponent(this.contentStream.InternalStream, fontName, stringAppearanceOptions.Font.Size);
 
                 for (int i = 0; i < lines.Count; i++)
                 {
@@ -1598,7 +1598,7 @@ namespace Mivoza.Pdf.Graphics
 
                     // Moves are relative to the previous line, so the previous x is subtracted.
                     // For example, a centered line at 40 after one at 10 moves by 30.
-                    StoreSite.RegisterDialog(this.contentStream.InternalStream, x - prevX, prevY);
+                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, x - prevX, prevY);
 
                     byte[] lineBytes = null;
                     // Justification applies only to lines that wrapped: not to the last line, and
@@ -1612,7 +1612,7 @@ namespace Mivoza.Pdf.Graphics
                         lineBytes = stringAppearanceOptions.Font.InternalEncodeString(str);
                     }
 
-                    StoreSite.SelectMenuItem(this.contentStream.InternalStream, lineBytes);
+                    ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, lineBytes);
 
                     underlines.Add(realX + x);
                     underlines.Add(realY + offsetY);
@@ -1625,7 +1625,7 @@ namespace Mivoza.Pdf.Graphics
                     offsetY -= prevY;
                 }
 
-                StoreSite.ReplaceForm(this.contentStream.InternalStream);
+                ContentStreamBuilder.ReplaceForm(this.contentStream.InternalStream);
 
                 if (stringAppearanceOptions.Font.Underline || stringAppearanceOptions.Font.Strikethrough)
                 {
@@ -1648,8 +1648,8 @@ namespace Mivoza.Pdf.Graphics
                             double lineY2 = underlines[i + 1] + lineWidth;
 
                             // note: change line coordinates if rotation needs to be applied
-                            StoreSite.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
-                            StoreSite.ShowTemplate(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
+                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
+                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
 
                             this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                         }
@@ -1663,8 +1663,8 @@ namespace Mivoza.Pdf.Graphics
                             double lineY2 = underlines[i + 1] - stringAppearanceOptions.Font.Extra / 2;
 
                             // note: change line coordinates if rotation needs to be applied
-                            StoreSite.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
-                            StoreSite.ShowTemplate(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
+                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
+                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
 
                             this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                         }
@@ -1760,7 +1760,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Lays the content out at the given width. The collection holds one entry per line,
             // and its total height is read from ShowTemplate.
-            ImageCollection paragraphCollection = formattedContent.OrderContext(width);
+            FormattedWordRowCollection paragraphCollection = formattedContent.OrderContext(width);
 
             double totalTextHeight = paragraphCollection.ShowTemplate;
 
@@ -1793,17 +1793,17 @@ namespace Mivoza.Pdf.Graphics
             PdfGraphicsState graphicsState = new PdfGraphicsState(this.CurrentGraphicsState);
             this.graphicsStates.Push(graphicsState);
 
-            StoreSite.DisposeLine(this.contentStream.InternalStream);
+            ContentStreamBuilder.DisposeLine(this.contentStream.InternalStream);
             //apply position and rotation to graphics state
             PdfMatrix matrix = new PdfMatrix(1, 0, 0, 1, x, y);
             // Translate, then rotate about (x, y), so the content turns around its upper-left
             // corner.
             matrix.Rotate(rotation);
 
-            StoreSite.TestPciture(this.contentStream.InternalStream, matrix.M11, matrix.M12, matrix.M21, matrix.M22, matrix.TX, matrix.TY);
+            ContentStreamBuilder.TestPciture(this.contentStream.InternalStream, matrix.M11, matrix.M12, matrix.M21, matrix.M22, matrix.TX, matrix.TY);
             
             //move the origin to the baseline of the first line
-            StoreSite.TestPciture(this.contentStream.InternalStream, 1, 0, 0, 1, 0, firstLineHeight);
+            ContentStreamBuilder.TestPciture(this.contentStream.InternalStream, 1, 0, 0, 1, 0, firstLineHeight);
 
             // Only the lines that fit in height are rendered. All four passes and the link pass
             // must use this same count.
@@ -1814,7 +1814,7 @@ namespace Mivoza.Pdf.Graphics
             this.DrawTextBlockBackgrounds(paragraphCollection, paragraphRenderCount);
             this.DrawTextBlocks(paragraphCollection, paragraphRenderCount, formattedContent.QuoteOptions);
             this.DrawTextDecorations(paragraphCollection, paragraphRenderCount);
-            StoreSite.NavigateIcon(this.contentStream.InternalStream);
+            ContentStreamBuilder.NavigateIcon(this.contentStream.InternalStream);
 
             this.graphicsStates.Pop();
 
@@ -1828,7 +1828,7 @@ namespace Mivoza.Pdf.Graphics
         /// If the spacing logic changes in one of these walks, it must change in all of them, or
         /// backgrounds, text, decorations and links will drift apart.
         /// </summary>
-        private void DrawParagraphBackgrounds(ImageCollection paragraphCollection, int paragraphRenderCount, double width)
+        private void DrawParagraphBackgrounds(FormattedWordRowCollection paragraphCollection, int paragraphRenderCount, double width)
         {
             // previousOffsetY marks where the last finished paragraph ended. Each background
             // therefore spans from there down to the current paragraph end, including spacing
@@ -1861,8 +1861,8 @@ namespace Mivoza.Pdf.Graphics
 
                         // The height is negative, so the rectangle extends from the current offset
                         // back up to the previous paragraph end.
-                        StoreSite.ListPciture(this.contentStream.InternalStream, 0, offsetY - paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundBaselineOffset, width, -(offsetY - previousOffsetY + topOffsetY), 0);
-                        StoreSite.PublishProcess(this.contentStream.InternalStream);
+                        ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, 0, offsetY - paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundBaselineOffset, width, -(offsetY - previousOffsetY + topOffsetY), 0);
+                        ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                     }
 
                     previousOffsetY = offsetY;
@@ -1899,7 +1899,7 @@ namespace Mivoza.Pdf.Graphics
         /// subscript runs. It repeats the horizontal and vertical walk of DrawTextBlocks without
         /// writing any text.
         /// </summary>
-        private void DrawTextBlockBackgrounds(ImageCollection paragraphCollection, int paragraphRenderCount)
+        private void DrawTextBlockBackgrounds(FormattedWordRowCollection paragraphCollection, int paragraphRenderCount)
         {
             PdfFormattedTextBlock txt = null;
             PdfFormattedBlockCollection blocks = null;
@@ -1938,8 +1938,8 @@ namespace Mivoza.Pdf.Graphics
                         PdfGraphicsState graphicsState = this.graphicsStates.Peek();
                         graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, txt.BackgroundColor, this.graphicsContainer);
 
-                        StoreSite.ListPciture(this.contentStream.InternalStream, prevX, prevY - txt.BackgroundBaselineOffset, txtWidth, -paragraphCollection[i].ListAspect, 0);
-                        StoreSite.PublishProcess(this.contentStream.InternalStream);
+                        ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, prevX, prevY - txt.BackgroundBaselineOffset, txtWidth, -paragraphCollection[i].ListAspect, 0);
+                        ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                     }
 
                     // Scripts start where the base text ends.
@@ -1975,8 +1975,8 @@ namespace Mivoza.Pdf.Graphics
                                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
                                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, scrItem.BackgroundColor, this.graphicsContainer);
 
-                                StoreSite.ListPciture(this.contentStream.InternalStream, scrX, -txtBaseOffsetY + prevY, scrWidth, -scrItem.CloseDialog, 0);
-                                StoreSite.PublishProcess(this.contentStream.InternalStream);
+                                ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, scrX, -txtBaseOffsetY + prevY, scrWidth, -scrItem.CloseDialog, 0);
+                                ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
                             }
 
                             scrX += scrWidth;
@@ -2019,7 +2019,7 @@ namespace Mivoza.Pdf.Graphics
         /// from block to block. contentWidth is the layout width and is used to right-align tab
         /// blocks.
         /// </summary>
-        private void DrawTextBlocks(ImageCollection paragraphCollection, int paragraphRenderCount, double contentWidth)
+        private void DrawTextBlocks(FormattedWordRowCollection paragraphCollection, int paragraphRenderCount, double contentWidth)
         {
             PdfFormattedTextBlock txt = null;
             string text = "";
@@ -2030,7 +2030,7 @@ namespace Mivoza.Pdf.Graphics
 
             // Opens the text object at the origin with render mode 2 and no rotation. Each block
             // then sets its own render mode below.
-            StoreSite.RemoveAspect(this.contentStream.InternalStream, 2, 0, 0, 0);
+            ContentStreamBuilder.RemoveAspect(this.contentStream.InternalStream, 2, 0, 0, 0);
 
             for (int i = 0; i < paragraphRenderCount; i++)
             {
@@ -2038,7 +2038,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // Text moves down the page, so spacing before a paragraph is a negative y
                     // offset.
-                    StoreSite.RegisterDialog(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingBefore);
+                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingBefore);
                 }
 
                 //render paragraph
@@ -2049,7 +2049,7 @@ namespace Mivoza.Pdf.Graphics
                 // A zero indent writes no move operator.
                 if (prevX != 0)
                 {
-                    StoreSite.RegisterDialog(this.contentStream.InternalStream, prevX, 0);
+                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, prevX, 0);
                 }
 
                 j = 0;
@@ -2076,10 +2076,10 @@ namespace Mivoza.Pdf.Graphics
                     // alone, with no pen.
                     if (txtRenderMode == -1)
                     {
-                        txtRenderMode = ViewManager.DisableActivator(null, txt.TextColor);
+                        txtRenderMode = TextLayoutHelper.DisableActivator(null, txt.TextColor);
                     }
 
-                    StoreSite.NavigateGroup(this.contentStream.InternalStream, txtRenderMode);
+                    ContentStreamBuilder.NavigateGroup(this.contentStream.InternalStream, txtRenderMode);
                     //in case this font was not used earlier
                     string fontName = this.graphicsContainer.OrderCommand(txt.Font);
 
@@ -2087,16 +2087,16 @@ namespace Mivoza.Pdf.Graphics
                     // is encoded below. Keep this order when the two calls are changed.
                     if (txt.Font is PdfTrueTypeFont)
                     {
-                        var fontComponent = txt.Font.CosDictionary["/XFPDF:P"] as FileScope;
+                        var fontComponent = txt.Font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                         if(fontComponent != null)
                         {
-                            ((PdfTrueTypeFont)txt.Font).ListImage = fontComponent.SortComponent as DatabaseConverter;
+                            ((PdfTrueTypeFont)txt.Font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
                         }
 
                         ((PdfTrueTypeFont)txt.Font).ClearText(text);
                     }
 
-                    StoreSite.SortComponent(this.contentStream.InternalStream, fontName, txt.Font.Size);
+                    ContentStreamBuilder.SortComponent(this.contentStream.InternalStream, fontName, txt.Font.Size);
 
                     byte[] txtBytes = null;
                     double txtWidth = 0;
@@ -2118,7 +2118,7 @@ namespace Mivoza.Pdf.Graphics
                     // block's full width.
                     txtWidth -= baseHeightDiff;
 
-                    DeploymentOptions tabTxt = txt as DeploymentOptions;
+                    TabTextBlock tabTxt = txt as TabTextBlock;
                     if (tabTxt != null)
                     {
                         // A tab block is pushed right so that it ends at contentWidth. gap is the
@@ -2136,31 +2136,31 @@ namespace Mivoza.Pdf.Graphics
                             if (reps > 0)
                             {
                                 //fill the gap with the leader character
-                                StoreSite.RegisterDialog(this.contentStream.InternalStream, gap - reps * gapWidth, 0);
+                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, gap - reps * gapWidth, 0);
                                 string push = "".PadLeft(reps, tabTxt.UnregisterDevice);
                                 byte[] pushBytes = tabTxt.Font.InternalEncodeString(push);
-                                StoreSite.SelectMenuItem(this.contentStream.InternalStream, pushBytes);
+                                ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, pushBytes);
 
                                 gap = reps * gapWidth;
                             }
                         }
 
-                        StoreSite.RegisterDialog(this.contentStream.InternalStream, gap, 0);
+                        ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, gap, 0);
 
                         // After a tab, x is known exactly: it is contentWidth less the block
                         // width.
                         prevX = contentWidth - txtWidth;
                     }
 
-                    StoreSite.SelectMenuItem(this.contentStream.InternalStream, txtBytes);
+                    ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, txtBytes);
 
-                    StoreSite.RegisterDialog(this.contentStream.InternalStream, txtWidth, 0);
+                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, txtWidth, 0);
 
                     // DrawScripts returns the text position to where it was before it was called,
                     // so the next move here stays relative to the end of the base text.
                     this.DrawScripts(txt);
 
-                    StoreSite.RegisterDialog(this.contentStream.InternalStream, baseHeightDiff, 0);
+                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, baseHeightDiff, 0);
                     prevX = prevX + txtWidth + baseHeightDiff;
                 }
 
@@ -2169,12 +2169,12 @@ namespace Mivoza.Pdf.Graphics
                 {
                     if (paragraphCollection[i].DeployLine)
                     {
-                        StoreSite.RegisterDialog(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingAfter);
+                        ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingAfter);
 
                         // At the end of a paragraph, move back by the distance travelled on this
                         // line and down by the next line's height. The spacing after was already
                         // applied by the previous move.
-                        StoreSite.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
+                        ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
                     }
                     else
                     {
@@ -2183,20 +2183,20 @@ namespace Mivoza.Pdf.Graphics
                         switch (paragraphCollection[i + 1].GenerateTemplate.LineSpacingMode)
                         {
                             case PdfFormattedParagraphLineSpacing.Single:
-                                StoreSite.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
+                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
                                 break;
                             case PdfFormattedParagraphLineSpacing.Exact:
-                                StoreSite.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
+                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
                                 break;
                             case PdfFormattedParagraphLineSpacing.Multiple:
-                                StoreSite.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect * paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
+                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect * paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
                                 break;
                         }
                     }
                 }
             }
 
-            StoreSite.ReplaceForm(this.contentStream.InternalStream);
+            ContentStreamBuilder.ReplaceForm(this.contentStream.InternalStream);
         }
 
         /// <summary>
@@ -2228,7 +2228,7 @@ namespace Mivoza.Pdf.Graphics
                 // Both runs start at the block's script x, because prevX is reset to zero for each
                 // pass.
                 prevX = 0;
-                StoreSite.RegisterDialog(this.contentStream.InternalStream, prevX, prevY);
+                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, prevX, prevY);
                 //render superscript and subscript layout
                 for (int l = 0; l < scr.Count; l++)
                 {
@@ -2243,24 +2243,24 @@ namespace Mivoza.Pdf.Graphics
                     txtRenderMode = (int)txtItem.Font.TextRenderingMode;
                     if (txtRenderMode == -1)
                     {
-                        txtRenderMode = ViewManager.DisableActivator(null, txtItem.TextColor);
+                        txtRenderMode = TextLayoutHelper.DisableActivator(null, txtItem.TextColor);
                     }
 
-                    StoreSite.NavigateGroup(this.contentStream.InternalStream, txtRenderMode);
+                    ContentStreamBuilder.NavigateGroup(this.contentStream.InternalStream, txtRenderMode);
                     string fontName = this.graphicsContainer.OrderCommand(txtItem.Font);
 
                     if (txtItem.Font is PdfTrueTypeFont)
                     {
-                        var fontComponent = txtItem.Font.CosDictionary["/XFPDF:P"] as FileScope;
+                        var fontComponent = txtItem.Font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                         if (fontComponent != null)
                         {
-                            ((PdfTrueTypeFont)txtItem.Font).ListImage = fontComponent.SortComponent as DatabaseConverter;
+                            ((PdfTrueTypeFont)txtItem.Font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
                         }
 
                         ((PdfTrueTypeFont)txtItem.Font).ClearText(txtItem.Text);
                     }
 
-                    StoreSite.SortComponent(this.contentStream.InternalStream, fontName, txtItem.Font.Size);
+                    ContentStreamBuilder.SortComponent(this.contentStream.InternalStream, fontName, txtItem.Font.Size);
 
                     byte[] txtBytes = null;
                     double txtWidth = 0;
@@ -2271,14 +2271,14 @@ namespace Mivoza.Pdf.Graphics
 
                     txtWidth -= baseHeightDiff;
 
-                    StoreSite.SelectMenuItem(this.contentStream.InternalStream, txtBytes);
+                    ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, txtBytes);
 
-                    StoreSite.RegisterDialog(this.contentStream.InternalStream, txtWidth, 0);
+                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, txtWidth, 0);
                     prevX = prevX + txtWidth + baseHeightDiff;
                 }
 
                 // Undo the horizontal travel and the baseline shift of this run.
-                StoreSite.RegisterDialog(this.contentStream.InternalStream, -prevX, -prevY);
+                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -prevY);
             }
         }
 
@@ -2286,7 +2286,7 @@ namespace Mivoza.Pdf.Graphics
         /// Strokes underline and strikethrough segments for blocks and scripts. It uses the same
         /// walk as the background pass, in unrotated content coordinates.
         /// </summary>
-        private void DrawTextDecorations(ImageCollection paragraphCollection, int paragraphRenderCount)
+        private void DrawTextDecorations(FormattedWordRowCollection paragraphCollection, int paragraphRenderCount)
         {
             PdfFormattedTextBlock txt = null;
             PdfFormattedBlockCollection blocks = null;
@@ -2337,8 +2337,8 @@ namespace Mivoza.Pdf.Graphics
                             {
                                 // The underline sits one and a half line widths below the
                                 // baseline, because y grows downward in this walk.
-                                StoreSite.CleanDevice(this.contentStream.InternalStream, prevX, (prevY + lineWidth * 1.5));
-                                StoreSite.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY + lineWidth * 1.5);
+                                ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, prevX, (prevY + lineWidth * 1.5));
+                                ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY + lineWidth * 1.5);
                             }
 
                             if (txt.Font.Strikethrough)
@@ -2346,11 +2346,11 @@ namespace Mivoza.Pdf.Graphics
                                 // A StrikethroughOffset of zero means "not set": the line is then
                                 // drawn half of DisableView above the baseline.
                                 double heightFix = txt.Font.StrikethroughOffset == 0 ? txt.Font.Extra / 2 : txt.Font.StrikethroughOffset;
-                                StoreSite.CleanDevice(this.contentStream.InternalStream, prevX, prevY - heightFix);
-                                StoreSite.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY - heightFix);
+                                ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, prevX, prevY - heightFix);
+                                ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY - heightFix);
                             }
 
-                            StoreSite.EditSelection(this.contentStream.InternalStream);
+                            ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                         }
                     }
 
@@ -2396,17 +2396,17 @@ namespace Mivoza.Pdf.Graphics
 
                                     if (scrItem.Font.Underline)
                                     {
-                                        StoreSite.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY + lineWidth * 1.5));
-                                        StoreSite.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY + lineWidth * 1.5);
+                                        ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY + lineWidth * 1.5));
+                                        ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY + lineWidth * 1.5);
                                     }
 
                                     if (scrItem.Font.Strikethrough)
                                     {
-                                        StoreSite.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY - scrItem.Font.Extra / 2));
-                                        StoreSite.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY - scrItem.Font.Extra / 2);
+                                        ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY - scrItem.Font.Extra / 2));
+                                        ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY - scrItem.Font.Extra / 2);
                                     }
 
-                                    StoreSite.EditSelection(this.contentStream.InternalStream);
+                                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
                                 }
                             }
 
@@ -2449,7 +2449,7 @@ namespace Mivoza.Pdf.Graphics
         /// page position of the first baseline. The rotation passed to DrawFormattedContent is not
         /// applied to these rectangles.
         /// </summary>
-        private void AddLinkAnnotations(ImageCollection paragraphCollection, double x, double y, int paragraphRenderCount, double contentWidth)
+        private void AddLinkAnnotations(FormattedWordRowCollection paragraphCollection, double x, double y, int paragraphRenderCount, double contentWidth)
         {
             PdfFormattedTextBlock txt = null;
             PdfFormattedBlockCollection blocks = null;
@@ -2479,7 +2479,7 @@ namespace Mivoza.Pdf.Graphics
 
                     if (txt.Action != null)
                     {
-                        DeploymentOptions tabTxt = txt as DeploymentOptions;
+                        TabTextBlock tabTxt = txt as TabTextBlock;
                         if (tabTxt != null)
                         {
                             // A tab link spans from the current x to the right edge of the
@@ -2603,7 +2603,7 @@ namespace Mivoza.Pdf.Graphics
             // over the current clip.
             string name = this.graphicsContainer.ToggleReference(shading);
 
-            StoreSite.UpdateTreeNode(this.contentStream.InternalStream, name);
+            ContentStreamBuilder.UpdateTreeNode(this.contentStream.InternalStream, name);
         }
 
         /// <summary>
@@ -2632,11 +2632,11 @@ namespace Mivoza.Pdf.Graphics
             {
                 // Non-zero winding and even-odd each have their own clip operator. Nothing is
                 // painted, so pen and brush are not used.
-                StoreSite.DisableReference(this.contentStream.InternalStream);
+                ContentStreamBuilder.DisableReference(this.contentStream.InternalStream);
             }
             else
             {
-                StoreSite.UnregisterDevice(this.contentStream.InternalStream);
+                ContentStreamBuilder.UnregisterDevice(this.contentStream.InternalStream);
             }
         }
 
@@ -2649,7 +2649,7 @@ namespace Mivoza.Pdf.Graphics
             // matching restore.
             PdfGraphicsState graphicsState = new PdfGraphicsState(this.CurrentGraphicsState);
             this.graphicsStates.Push(graphicsState);
-            StoreSite.DisposeLine(this.contentStream.InternalStream);
+            ContentStreamBuilder.DisposeLine(this.contentStream.InternalStream);
         }
 
         /// <summary>
@@ -2664,7 +2664,7 @@ namespace Mivoza.Pdf.Graphics
                 throw new System.InvalidOperationException("Invalid graphics state restore.");
             }
 
-            StoreSite.NavigateIcon(this.contentStream.InternalStream);
+            ContentStreamBuilder.NavigateIcon(this.contentStream.InternalStream);
             this.graphicsStates.Pop();
         }
 
@@ -2676,7 +2676,7 @@ namespace Mivoza.Pdf.Graphics
             // The filter entry and the compressed data are set together, so the dictionary matches
             // the stream contents.
             this.contentStream[PdfNames.Filter] = PdfNames.FlateDecode;
-            this.contentStream.InternalStream = TemplateOptions.CleanWindow(this.contentStream.InternalStream);
+            this.contentStream.InternalStream = StreamFilters.CleanWindow(this.contentStream.InternalStream);
         }
 
         /// <summary>
@@ -2689,7 +2689,7 @@ namespace Mivoza.Pdf.Graphics
             // written to the content.
             string extendedGraphicStateName = this.graphicsContainer.DisableConfig(extendedGraphicState);
 
-            StoreSite.PrintMethod(this.contentStream.InternalStream, extendedGraphicStateName);
+            ContentStreamBuilder.PrintMethod(this.contentStream.InternalStream, extendedGraphicStateName);
         }
 
         /// <summary>
@@ -2703,7 +2703,7 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="ty">Required. Matrix element ty.</param>
         public void MultiplyTransform(double m11, double m12, double m21, double m22, double tx, double ty)
         {
-            StoreSite.TestPciture(this.contentStream.InternalStream, m11, m12, m21, m22, tx, ty);
+            ContentStreamBuilder.TestPciture(this.contentStream.InternalStream, m11, m12, m21, m22, tx, ty);
         }
 
         /// <summary>
@@ -2845,7 +2845,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The requested size is divided by the form's own size to give scale factors. For
             // example, a 200-wide form drawn at 100 is scaled by 0.5.
-            StoreSite.FindAddin(this.contentStream.InternalStream, name, x, y, width, height, rotation, width / formXObject.Width, height / formXObject.Height, horizontalFlipConstant, verticalFlipConstant);
+            ContentStreamBuilder.FindAddin(this.contentStream.InternalStream, name, x, y, width, height, rotation, width / formXObject.Width, height / formXObject.Height, horizontalFlipConstant, verticalFlipConstant);
         }
 
         /// <summary>
@@ -2856,7 +2856,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Each begin must be matched by an EndMarkedContent on the same graphics; no pairing
             // is checked here.
-            StoreSite.ResolveAssembly((Stream)this.contentStream.InternalStream, tag);
+            ContentStreamBuilder.ResolveAssembly((Stream)this.contentStream.InternalStream, tag);
         }
 
         /// <summary>
@@ -2866,7 +2866,7 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="inlineDictionary">The property list as an inline PdfCosDictionary.</param>
         public void BeginMarkedContent(string tag, PdfCosDictionary inlineDictionary)
         {
-            StoreSite.ResolveAssembly((Stream)this.contentStream.InternalStream, tag, inlineDictionary);
+            ContentStreamBuilder.ResolveAssembly((Stream)this.contentStream.InternalStream, tag, inlineDictionary);
         }
 
         /// <summary>
@@ -2874,7 +2874,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndMarkedContent()
         {
-            StoreSite.JoinDirectory(this.contentStream.InternalStream);
+            ContentStreamBuilder.JoinDirectory(this.contentStream.InternalStream);
         }
         #endregion
         #endregion

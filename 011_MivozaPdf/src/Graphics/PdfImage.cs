@@ -12,7 +12,7 @@ namespace Mivoza.Pdf.Graphics
 	public class PdfImage
 	{
 		private PdfCosStream imageObject;
-		private TextFileSet imageFormat;
+		private ImageOrientation imageFormat;
 
 		protected PdfColorSpace colorSpace;
 		private PdfImageMask mask;
@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Graphics
 			this.imageObject[PdfNames.Subtype] = PdfNames.Image;
 			// New images start with this format, which is one of the four formats for which width
 			// and height are not swapped.
-			this.imageFormat = TextFileSet.logID;
+			this.imageFormat = ImageOrientation.logID;
         }
 
 		/// <summary>
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Graphics
 		/// <summary>
 		/// Gets or sets image format.
 		/// </summary>
-		internal TextFileSet FormatCondition
+		internal ImageOrientation FormatCondition
 		{
 			get { return this.imageFormat; }
 			set { this.imageFormat = value; }
@@ -57,7 +57,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// For the four listed formats the stored width is used as it is. For any other format
 			// the stored height is reported instead, so a 100x200 stream reads as 200 wide.
-			get { return (this.imageFormat == TextFileSet.logID || this.imageFormat == TextFileSet.childWindow || this.imageFormat == TextFileSet.fontInitialized || this.imageFormat == TextFileSet.optionsMap) ? this.Width : this.Height; }
+			get { return (this.imageFormat == ImageOrientation.logID || this.imageFormat == ImageOrientation.childWindow || this.imageFormat == ImageOrientation.fontInitialized || this.imageFormat == ImageOrientation.optionsMap) ? this.Width : this.Height; }
 		}
 
         /// <summary>
@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // This mirrors the width property: the four listed formats give the stored height, and
             // other formats give the stored width.
-            get { return (this.imageFormat == TextFileSet.logID || this.imageFormat == TextFileSet.childWindow || this.imageFormat == TextFileSet.fontInitialized || this.imageFormat == TextFileSet.optionsMap) ? this.Height : this.Width; }
+            get { return (this.imageFormat == ImageOrientation.logID || this.imageFormat == ImageOrientation.childWindow || this.imageFormat == ImageOrientation.fontInitialized || this.imageFormat == ImageOrientation.optionsMap) ? this.Height : this.Width; }
         }
 
 		/// <summary>

@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Graphics
                 this.OrderContext.InternalStream.Position = 0;
             }                        
 			this.OrderContext[PdfNames.Filter] = PdfNames.DCTDecode;
-			DeploymentEventArgs decoder = new DeploymentEventArgs(this.OrderContext.InternalStream);
+			JpegDecoder decoder = new JpegDecoder(this.OrderContext.InternalStream);
 			decoder.CleanStore();
             int defaultDecodeValue = 0;
             int defaultAdvanceValue = 1;
@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Graphics
 			this.OrderContext[PdfNames.Decode] = decodeArray;
 			// The format value decides whether width and height are swapped, see the CloseDialog
 			// property.
-			this.FormatCondition = (TextFileSet)decoder.FindAddin;
+			this.FormatCondition = (ImageOrientation)decoder.FindAddin;
 			// This setter throws if the decoded size is zero or less.
 			this.Width = decoder.DetachTextFile;
 			this.Height = decoder.RemoveMenuItem;

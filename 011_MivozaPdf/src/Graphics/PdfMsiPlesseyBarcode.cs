@@ -37,19 +37,19 @@ namespace Mivoza.Pdf.Graphics
             #region Chars
             // Each pair of elements encodes one bit, 1-2 for 0 and 2-1 for 1, giving four bits for
             // the digit value.
-            firstName['0'] = new DomainProvider('0', 0, new byte[] { 1, 2, 1, 2, 1, 2, 1, 2 });
-            firstName['1'] = new DomainProvider('1', 1, new byte[] { 1, 2, 1, 2, 1, 2, 2, 1 });
-            firstName['2'] = new DomainProvider('2', 2, new byte[] { 1, 2, 1, 2, 2, 1, 1, 2 });
-            firstName['3'] = new DomainProvider('3', 3, new byte[] { 1, 2, 1, 2, 2, 1, 2, 1 });
-            firstName['4'] = new DomainProvider('4', 4, new byte[] { 1, 2, 2, 1, 1, 2, 1, 2 });
-            firstName['5'] = new DomainProvider('5', 5, new byte[] { 1, 2, 2, 1, 1, 2, 2, 1 });
-            firstName['6'] = new DomainProvider('6', 6, new byte[] { 1, 2, 2, 1, 2, 1, 1, 2 });
-            firstName['7'] = new DomainProvider('7', 7, new byte[] { 1, 2, 2, 1, 2, 1, 2, 1 });
-            firstName['8'] = new DomainProvider('8', 8, new byte[] { 2, 1, 1, 2, 1, 2, 1, 2 });
-            firstName['9'] = new DomainProvider('9', 9, new byte[] { 2, 1, 1, 2, 1, 2, 2, 1 });
+            firstName['0'] = new BarcodeCharacter('0', 0, new byte[] { 1, 2, 1, 2, 1, 2, 1, 2 });
+            firstName['1'] = new BarcodeCharacter('1', 1, new byte[] { 1, 2, 1, 2, 1, 2, 2, 1 });
+            firstName['2'] = new BarcodeCharacter('2', 2, new byte[] { 1, 2, 1, 2, 2, 1, 1, 2 });
+            firstName['3'] = new BarcodeCharacter('3', 3, new byte[] { 1, 2, 1, 2, 2, 1, 2, 1 });
+            firstName['4'] = new BarcodeCharacter('4', 4, new byte[] { 1, 2, 2, 1, 1, 2, 1, 2 });
+            firstName['5'] = new BarcodeCharacter('5', 5, new byte[] { 1, 2, 2, 1, 1, 2, 2, 1 });
+            firstName['6'] = new BarcodeCharacter('6', 6, new byte[] { 1, 2, 2, 1, 2, 1, 1, 2 });
+            firstName['7'] = new BarcodeCharacter('7', 7, new byte[] { 1, 2, 2, 1, 2, 1, 2, 1 });
+            firstName['8'] = new BarcodeCharacter('8', 8, new byte[] { 2, 1, 1, 2, 1, 2, 1, 2 });
+            firstName['9'] = new BarcodeCharacter('9', 9, new byte[] { 2, 1, 1, 2, 1, 2, 2, 1 });
 
-            firstName[startSymbol] = new DomainProvider(startSymbol, 0, new byte[] { 2, 1 });
-            firstName[stopSymbol] = new DomainProvider(stopSymbol, 0, new byte[] { 1, 2, 1 });
+            firstName[startSymbol] = new BarcodeCharacter(startSymbol, 0, new byte[] { 2, 1 });
+            firstName[stopSymbol] = new BarcodeCharacter(stopSymbol, 0, new byte[] { 1, 2, 1 });
             #endregion
         }
 

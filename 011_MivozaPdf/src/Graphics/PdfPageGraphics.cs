@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Graphics
             _endContent.InternalStream = new PdfBlockStream();
             _endContent.RebuildTreeNode = true;
             // The closing Q matches the q that SetToPage writes at the start of _primary.
-            TextFileStack.BuildNode(_endContent.InternalStream, " Q\n");
+            PdfSyntaxWriter.BuildNode(_endContent.InternalStream, " Q\n");
         }
 
         internal PdfCosStream BeginContent
@@ -48,11 +48,11 @@ namespace Mivoza.Pdf.Graphics
             // of stacking q operators.
             _primary.InternalStream.Position = 0;
             _primary.InternalStream.SetLength(0);
-            TextFileStack.BuildNode(_primary.InternalStream, " q\n");
+            PdfSyntaxWriter.BuildNode(_primary.InternalStream, " q\n");
             var rotation = ((PdfPage)graphicsContainer).Rotation;
             // Writes the rectangle together with the page rotation, so the prefix follows the
             // page's own orientation.
-            StoreSite.DeployLine(_primary.InternalStream, rectangle.LLX, rectangle.LLY, rectangle.URX, rectangle.URY, rotation);
+            ContentStreamBuilder.DeployLine(_primary.InternalStream, rectangle.LLX, rectangle.LLY, rectangle.URX, rectangle.URY, rotation);
         }
 
         internal override void AfterGraphicsGroupEnd()
@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Graphics
             // The Filter entry and the encoded data must change together, or readers would decode
             // the stream wrongly.
             ContentStream[PdfNames.Filter] = PdfNames.FlateDecode;
-            ContentStream.InternalStream = TemplateOptions.CleanWindow(ContentStream.InternalStream);
+            ContentStream.InternalStream = StreamFilters.CleanWindow(ContentStream.InternalStream);
             var contents = (PdfCosArray)graphicsContainer.ContentStreamContainer[PdfNames.Contents];
             // A fresh stream is inserted just after the compressed one so later drawing stays
             // uncompressed and keeps its place in the order.
@@ -129,14 +129,14 @@ namespace Mivoza.Pdf.Graphics
                 page.OptionalContentGroups.DisableActivator = false;
             }
 
-            StoreSite.DeletePackage(ContentStream.InternalStream, ocg.QuoteOptions);
+            ContentStreamBuilder.DeletePackage(ContentStream.InternalStream, ocg.QuoteOptions);
         }
 
         public void EndOptionalContentGroup()
         {
             // Must be paired with an earlier BeginOptionalContentGroup; nothing here checks that
             // one is open.
-            StoreSite.JoinDirectory(ContentStream.InternalStream);
+            ContentStreamBuilder.JoinDirectory(ContentStream.InternalStream);
         }
     }
 }

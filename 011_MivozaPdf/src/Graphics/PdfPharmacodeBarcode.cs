@@ -85,15 +85,15 @@ namespace Mivoza.Pdf.Graphics
 
             // The pattern length doesn't matter; only whether the first byte is greater than 1
             // selects a wide bar.
-            firstName['0'] = new DomainProvider('0', 0, new byte[] { 3 });
-            firstName['1'] = new DomainProvider('1', 1, new byte[] { 1 });
+            firstName['0'] = new BarcodeCharacter('0', 0, new byte[] { 3 });
+            firstName['1'] = new BarcodeCharacter('1', 1, new byte[] { 1 });
 
             #endregion
         }
 
         internal override double RebuildTreeNode(Char symbol, double position, double top, double height, double barWidth)
         {
-            DomainProvider pdfBarcodeCharAbstract = (DomainProvider)this.firstName[symbol];
+            BarcodeCharacter pdfBarcodeCharAbstract = (BarcodeCharacter)this.firstName[symbol];
             double num = position;
             // The position is made absolute for drawing, and the return value converts it back to
             // the width consumed.

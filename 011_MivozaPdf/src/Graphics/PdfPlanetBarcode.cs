@@ -38,17 +38,17 @@ namespace Mivoza.Pdf.Graphics
 
             // Each digit has five bars, with three of type 2 and two of type 1; type 2 appears to
             // mark the taller bar.
-            firstName['0'] = new ConditionDesigner('0', 0, new byte[] { 1, 1, 2, 2, 2 });
-            firstName['1'] = new ConditionDesigner('1', 1, new byte[] { 2, 2, 2, 1, 1 });
-            firstName['2'] = new ConditionDesigner('2', 2, new byte[] { 2, 2, 1, 2, 1 });
-            firstName['3'] = new ConditionDesigner('3', 3, new byte[] { 2, 2, 1, 1, 2 });
-            firstName['4'] = new ConditionDesigner('4', 4, new byte[] { 2, 1, 2, 2, 1 });
-            firstName['5'] = new ConditionDesigner('5', 5, new byte[] { 2, 1, 2, 1, 2 });
-            firstName['6'] = new ConditionDesigner('6', 6, new byte[] { 2, 1, 1, 2, 2 });
-            firstName['7'] = new ConditionDesigner('7', 7, new byte[] { 1, 2, 2, 2, 1 });
-            firstName['8'] = new ConditionDesigner('8', 8, new byte[] { 1, 2, 2, 1, 2 });
-            firstName['9'] = new ConditionDesigner('9', 9, new byte[] { 1, 2, 1, 2, 2 });
-            firstName['*'] = new ConditionDesigner('*', 0, new byte[] { 2 });
+            firstName['0'] = new PostalBarcodeCharacter('0', 0, new byte[] { 1, 1, 2, 2, 2 });
+            firstName['1'] = new PostalBarcodeCharacter('1', 1, new byte[] { 2, 2, 2, 1, 1 });
+            firstName['2'] = new PostalBarcodeCharacter('2', 2, new byte[] { 2, 2, 1, 2, 1 });
+            firstName['3'] = new PostalBarcodeCharacter('3', 3, new byte[] { 2, 2, 1, 1, 2 });
+            firstName['4'] = new PostalBarcodeCharacter('4', 4, new byte[] { 2, 1, 2, 2, 1 });
+            firstName['5'] = new PostalBarcodeCharacter('5', 5, new byte[] { 2, 1, 2, 1, 2 });
+            firstName['6'] = new PostalBarcodeCharacter('6', 6, new byte[] { 2, 1, 1, 2, 2 });
+            firstName['7'] = new PostalBarcodeCharacter('7', 7, new byte[] { 1, 2, 2, 2, 1 });
+            firstName['8'] = new PostalBarcodeCharacter('8', 8, new byte[] { 1, 2, 2, 1, 2 });
+            firstName['9'] = new PostalBarcodeCharacter('9', 9, new byte[] { 1, 2, 1, 2, 2 });
+            firstName['*'] = new PostalBarcodeCharacter('*', 0, new byte[] { 2 });
         }
 
         protected internal override Char[] GetCheckSumSymbols()

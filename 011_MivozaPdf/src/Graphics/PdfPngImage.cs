@@ -23,7 +23,7 @@ namespace Mivoza.Pdf.Graphics
 
         private void LoadImage(Stream stream)
         {
-            PageService decoder = new PageService();
+            PngDecoder decoder = new PngDecoder();
             decoder.CleanWindow(stream);
             // The decoder's stream replaces the one made by the base constructor.
             this.OrderContext = decoder.ListAspect();

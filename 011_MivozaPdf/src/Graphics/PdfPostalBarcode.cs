@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal override double RebuildTreeNode(char code, double x, double y, double height, double moduleWidth)
         {
-            Pcl.DomainProvider symbol = (Pcl.DomainProvider)this.firstName[code];
+            Pcl.BarcodeCharacter symbol = (Pcl.BarcodeCharacter)this.firstName[code];
             double xCord = x;
             x = left + x;
             if (symbol != null)

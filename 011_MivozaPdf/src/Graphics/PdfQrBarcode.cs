@@ -7,8 +7,8 @@ namespace Mivoza.Pdf.Graphics {
     public class PdfQrBarcode : Pdf2DBarcode {
         #region Instance variables
 
-        private Pcl.StoreDesigner qrCodeGenerator;
-        private Pcl.IconToken qrCode;
+        private Pcl.QrCodeEncoder qrCodeGenerator;
+        private Pcl.QrCodeSymbol qrCode;
         private PdfQrBarcodeErrorCorrectionLevel errorCorrectionLevel;
         private PdfQrBarcodeCharacterSet characterSet;
 
@@ -22,7 +22,7 @@ namespace Mivoza.Pdf.Graphics {
             errorCorrectionLevel = PdfQrBarcodeErrorCorrectionLevel.L;
             characterSet = PdfQrBarcodeCharacterSet.ISO88591;
             data = " ";
-            qrCodeGenerator = new Pcl.StoreDesigner();
+            qrCodeGenerator = new Pcl.QrCodeEncoder();
         }
 
         /// <summary>

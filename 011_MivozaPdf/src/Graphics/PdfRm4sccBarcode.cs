@@ -54,46 +54,46 @@ namespace Mivoza.Pdf.Graphics
             // The high byte of the value is the row weight and the low byte is the column weight
             // used by the checksum; the four bytes are per-bar codes read by the postal base
             // class.
-            firstName['0'] = new ConditionDesigner('0', 0x0101, new byte[] { 0, 0, 2, 2 });
-            firstName['1'] = new ConditionDesigner('1', 0x0102, new byte[] { 0, 6, 3, 2 });
-            firstName['2'] = new ConditionDesigner('2', 0x0103, new byte[] { 0, 6, 2, 3 });
-            firstName['3'] = new ConditionDesigner('3', 0x0104, new byte[] { 6, 0, 3, 2 });
-            firstName['4'] = new ConditionDesigner('4', 0x0105, new byte[] { 6, 0, 2, 3 });
-            firstName['5'] = new ConditionDesigner('5', 0x0100, new byte[] { 6, 6, 3, 3 });
-            firstName['6'] = new ConditionDesigner('6', 0x0201, new byte[] { 0, 3, 6, 2 });
-            firstName['7'] = new ConditionDesigner('7', 0x0202, new byte[] { 0, 2, 0, 2 });
-            firstName['8'] = new ConditionDesigner('8', 0x0203, new byte[] { 0, 2, 6, 3 });
-            firstName['9'] = new ConditionDesigner('9', 0x0204, new byte[] { 6, 3, 0, 2 });
-            firstName['A'] = new ConditionDesigner('A', 0x0205, new byte[] { 6, 3, 6, 3 });
-            firstName['B'] = new ConditionDesigner('B', 0x0200, new byte[] { 6, 2, 0, 3 });
-            firstName['C'] = new ConditionDesigner('C', 0x0301, new byte[] { 0, 3, 2, 6 });
-            firstName['D'] = new ConditionDesigner('D', 0x0302, new byte[] { 0, 2, 3, 6 });
-            firstName['E'] = new ConditionDesigner('E', 0x0303, new byte[] { 0, 2, 2, 0 });
-            firstName['F'] = new ConditionDesigner('F', 0x0304, new byte[] { 6, 3, 3, 6 });
-            firstName['G'] = new ConditionDesigner('G', 0x0305, new byte[] { 6, 3, 2, 0 });
-            firstName['H'] = new ConditionDesigner('H', 0x0300, new byte[] { 6, 2, 3, 0 });
-            firstName['I'] = new ConditionDesigner('I', 0x0401, new byte[] { 3, 0, 6, 2 });
-            firstName['J'] = new ConditionDesigner('J', 0x0402, new byte[] { 3, 6, 0, 2 });
-            firstName['K'] = new ConditionDesigner('K', 0x0403, new byte[] { 3, 6, 6, 3 });
-            firstName['L'] = new ConditionDesigner('L', 0x0404, new byte[] { 2, 0, 0, 2 });
-            firstName['M'] = new ConditionDesigner('M', 0x0405, new byte[] { 2, 0, 6, 3 });
-            firstName['N'] = new ConditionDesigner('N', 0x0400, new byte[] { 2, 6, 0, 3 });
-            firstName['O'] = new ConditionDesigner('O', 0x0501, new byte[] { 3, 0, 2, 6 });
-            firstName['P'] = new ConditionDesigner('P', 0x0502, new byte[] { 3, 6, 3, 6 });
-            firstName['Q'] = new ConditionDesigner('Q', 0x0503, new byte[] { 3, 6, 2, 0 });
-            firstName['R'] = new ConditionDesigner('R', 0x0504, new byte[] { 2, 0, 3, 6 });
-            firstName['S'] = new ConditionDesigner('S', 0x0505, new byte[] { 2, 0, 2, 0 });
-            firstName['T'] = new ConditionDesigner('T', 0x0500, new byte[] { 2, 6, 3, 0 });
-            firstName['U'] = new ConditionDesigner('U', 0x0001, new byte[] { 3, 3, 6, 6 });
-            firstName['V'] = new ConditionDesigner('V', 0x0002, new byte[] { 3, 2, 0, 6 });
-            firstName['W'] = new ConditionDesigner('W', 0x0003, new byte[] { 3, 2, 6, 0 });
-            firstName['X'] = new ConditionDesigner('X', 0x0004, new byte[] { 2, 3, 0, 6 });
-            firstName['Y'] = new ConditionDesigner('Y', 0x0005, new byte[] { 2, 3, 6, 0 });
-            firstName['Z'] = new ConditionDesigner('Z', 0x0000, new byte[] { 2, 2, 0, 0 });
+            firstName['0'] = new PostalBarcodeCharacter('0', 0x0101, new byte[] { 0, 0, 2, 2 });
+            firstName['1'] = new PostalBarcodeCharacter('1', 0x0102, new byte[] { 0, 6, 3, 2 });
+            firstName['2'] = new PostalBarcodeCharacter('2', 0x0103, new byte[] { 0, 6, 2, 3 });
+            firstName['3'] = new PostalBarcodeCharacter('3', 0x0104, new byte[] { 6, 0, 3, 2 });
+            firstName['4'] = new PostalBarcodeCharacter('4', 0x0105, new byte[] { 6, 0, 2, 3 });
+            firstName['5'] = new PostalBarcodeCharacter('5', 0x0100, new byte[] { 6, 6, 3, 3 });
+            firstName['6'] = new PostalBarcodeCharacter('6', 0x0201, new byte[] { 0, 3, 6, 2 });
+            firstName['7'] = new PostalBarcodeCharacter('7', 0x0202, new byte[] { 0, 2, 0, 2 });
+            firstName['8'] = new PostalBarcodeCharacter('8', 0x0203, new byte[] { 0, 2, 6, 3 });
+            firstName['9'] = new PostalBarcodeCharacter('9', 0x0204, new byte[] { 6, 3, 0, 2 });
+            firstName['A'] = new PostalBarcodeCharacter('A', 0x0205, new byte[] { 6, 3, 6, 3 });
+            firstName['B'] = new PostalBarcodeCharacter('B', 0x0200, new byte[] { 6, 2, 0, 3 });
+            firstName['C'] = new PostalBarcodeCharacter('C', 0x0301, new byte[] { 0, 3, 2, 6 });
+            firstName['D'] = new PostalBarcodeCharacter('D', 0x0302, new byte[] { 0, 2, 3, 6 });
+            firstName['E'] = new PostalBarcodeCharacter('E', 0x0303, new byte[] { 0, 2, 2, 0 });
+            firstName['F'] = new PostalBarcodeCharacter('F', 0x0304, new byte[] { 6, 3, 3, 6 });
+            firstName['G'] = new PostalBarcodeCharacter('G', 0x0305, new byte[] { 6, 3, 2, 0 });
+            firstName['H'] = new PostalBarcodeCharacter('H', 0x0300, new byte[] { 6, 2, 3, 0 });
+            firstName['I'] = new PostalBarcodeCharacter('I', 0x0401, new byte[] { 3, 0, 6, 2 });
+            firstName['J'] = new PostalBarcodeCharacter('J', 0x0402, new byte[] { 3, 6, 0, 2 });
+            firstName['K'] = new PostalBarcodeCharacter('K', 0x0403, new byte[] { 3, 6, 6, 3 });
+            firstName['L'] = new PostalBarcodeCharacter('L', 0x0404, new byte[] { 2, 0, 0, 2 });
+            firstName['M'] = new PostalBarcodeCharacter('M', 0x0405, new byte[] { 2, 0, 6, 3 });
+            firstName['N'] = new PostalBarcodeCharacter('N', 0x0400, new byte[] { 2, 6, 0, 3 });
+            firstName['O'] = new PostalBarcodeCharacter('O', 0x0501, new byte[] { 3, 0, 2, 6 });
+            firstName['P'] = new PostalBarcodeCharacter('P', 0x0502, new byte[] { 3, 6, 3, 6 });
+            firstName['Q'] = new PostalBarcodeCharacter('Q', 0x0503, new byte[] { 3, 6, 2, 0 });
+            firstName['R'] = new PostalBarcodeCharacter('R', 0x0504, new byte[] { 2, 0, 3, 6 });
+            firstName['S'] = new PostalBarcodeCharacter('S', 0x0505, new byte[] { 2, 0, 2, 0 });
+            firstName['T'] = new PostalBarcodeCharacter('T', 0x0500, new byte[] { 2, 6, 3, 0 });
+            firstName['U'] = new PostalBarcodeCharacter('U', 0x0001, new byte[] { 3, 3, 6, 6 });
+            firstName['V'] = new PostalBarcodeCharacter('V', 0x0002, new byte[] { 3, 2, 0, 6 });
+            firstName['W'] = new PostalBarcodeCharacter('W', 0x0003, new byte[] { 3, 2, 6, 0 });
+            firstName['X'] = new PostalBarcodeCharacter('X', 0x0004, new byte[] { 2, 3, 0, 6 });
+            firstName['Y'] = new PostalBarcodeCharacter('Y', 0x0005, new byte[] { 2, 3, 6, 0 });
+            firstName['Z'] = new PostalBarcodeCharacter('Z', 0x0000, new byte[] { 2, 2, 0, 0 });
 
             // Start and stop have value 0, so a checksum that meets them adds nothing.
-            firstName['('] = new ConditionDesigner('(', 0x0000, new byte[] { 3 });
-            firstName[')'] = new ConditionDesigner(')', 0x0000, new byte[] { 2 });
+            firstName['('] = new PostalBarcodeCharacter('(', 0x0000, new byte[] { 3 });
+            firstName[')'] = new PostalBarcodeCharacter(')', 0x0000, new byte[] { 2 });
         }
 
         protected internal override Char[] GetCheckSumSymbols()
@@ -108,8 +108,8 @@ namespace Mivoza.Pdf.Graphics
                 for (Int32 i = 0; i < this.data.Length; i++)
                 {
                     // Every data character must have an entry in firstName and must be a
-                    // ConditionDesigner, or the lookup or cast fails.
-                    ConditionDesigner item = (ConditionDesigner)firstName[this.data[i]];
+                    // PostalBarcodeCharacter, or the lookup or cast fails.
+                    PostalBarcodeCharacter item = (PostalBarcodeCharacter)firstName[this.data[i]];
                     // Sums the high bytes. For "A1", rows 2+1=3 and columns 5+2=7, giving 7 % 6 =
                     // 1 and checkSumTable[3][1] = 'C'.
                     row += item.Data >> 8;

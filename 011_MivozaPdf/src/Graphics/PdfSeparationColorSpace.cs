@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Graphics
             // The default transform duplicates the tint into four CMYK outputs, each limited to
             // 0..1. A tint of 0.3 gives C = M = Y = K = 0.3.
             tintFunction = new PdfPostScriptFunction() { Domain = new double[] { 0, 1 }, Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 } };
-            (tintFunction as PdfPostScriptFunction).PostScript = PcitureResolver.ToggleImage.ListAspect("{dup dup dup}");
+            (tintFunction as PdfPostScriptFunction).PostScript = PdfDocEncoding.ToggleImage.ListAspect("{dup dup dup}");
             DisposeActivator.Add(tintFunction.QuoteOptions);
             type = PdfColorSpaceType.Separation;
             strokeOperator = "SCN";
@@ -109,7 +109,7 @@ namespace Mivoza.Pdf.Graphics
                 // The stored name starts with '/', which Substring(1) removes before the name is
                 // decoded.
                 string colorant = DisposeActivator.GetElementAsString(1).Substring(1);
-                return VectorFactory.QuoteOptions(colorant);
+                return PdfSyntax.QuoteOptions(colorant);
             }
             set
             {
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentNullException("Colorant", "Colorant cannot be null or empty.");
                 }
 
-                DisposeActivator[1] = new PdfCosName("/" + VectorFactory.DisconnectEditor(value));
+                DisposeActivator[1] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
             }
         }
 

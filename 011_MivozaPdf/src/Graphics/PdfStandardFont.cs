@@ -461,7 +461,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 byte[] b = TextEncoding.ListAspect(character.ToString());
 
-                return ContextTree.valuesPosition[(int)this._fontFace][b[0]];
+                return StandardFontMetrics.valuesPosition[(int)this._fontFace][b[0]];
             }
             return this._extendedFont.GetCharacterWidth(character);
 		}
@@ -474,7 +474,7 @@ namespace Mivoza.Pdf.Graphics
 			{
                 if (this._extendedFont == null)
                 {
-                    return Size * ContextTree.childKeywords[(int)this._fontFace] / 1000;
+                    return Size * StandardFontMetrics.childKeywords[(int)this._fontFace] / 1000;
                 }
                 else
                 {
@@ -540,7 +540,7 @@ namespace Mivoza.Pdf.Graphics
                     font[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
                 }
 
-                font[PdfNames.BaseFont] = new PdfCosName(ContextTree.logID[stdFontId]);
+                font[PdfNames.BaseFont] = new PdfCosName(StandardFontMetrics.logID[stdFontId]);
 
                 encoding = TextEncoding;
 			}
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Graphics
 
                 font = this._extendedFont.CosDictionary as PdfCosDictionaryContainer;
 
-                encoding = new StubStack();
+                encoding = new CjkEncoding();
 			}
 
 			SetFromGraphicsState();
@@ -566,25 +566,25 @@ namespace Mivoza.Pdf.Graphics
             {
                 int stdFontId = (int)this._fontFace;
 
-                System.String fontName = ContextTree.logID[stdFontId].Substring(1);
+                System.String fontName = StandardFontMetrics.logID[stdFontId].Substring(1);
 
-                System.Double[] fontBBox = ContextTree.messageCollection[stdFontId];
+                System.Double[] fontBBox = StandardFontMetrics.messageCollection[stdFontId];
 
-                System.Double fontAscent = ContextTree.nextOutput[stdFontId];
+                System.Double fontAscent = StandardFontMetrics.nextOutput[stdFontId];
 
-                System.Double fontDescent = ContextTree.userDataEnabled[stdFontId];
+                System.Double fontDescent = StandardFontMetrics.userDataEnabled[stdFontId];
 
                 System.Double fontLeading = 0;
 
-                System.Double fontCapHeight = ContextTree.childKeywords[stdFontId];
+                System.Double fontCapHeight = StandardFontMetrics.childKeywords[stdFontId];
 
-                System.Double fontXHeight = ContextTree.cancelCache[stdFontId];
+                System.Double fontXHeight = StandardFontMetrics.cancelCache[stdFontId];
 
                 System.Double fontStemV = 0;
 
                 System.Double fontStemH = 0;
 
-                System.Double fontAverageWidth = ContextTree.pathDisposed[stdFontId];
+                System.Double fontAverageWidth = StandardFontMetrics.pathDisposed[stdFontId];
 
                 System.Double fontMaxWidth = 0;
 
@@ -619,7 +619,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? FontEncodings.Default : PcitureResolver.ToggleImage;
+				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? FontEncodings.Default : PdfDocEncoding.ToggleImage;
 			}
 		}
 

@@ -22,13 +22,13 @@ namespace Mivoza.Pdf.Graphics
             this.Initialize(stream, frameIndex);
         }
 
-        private Pcl.ToolboxTree tiffReader;
+        private Pcl.TiffFileReader tiffReader;
         private int frameCount;
         private int activeFrame;
 
         private void Initialize(Stream stream, int frameIndex)
         {
-            this.tiffReader = new Pcl.ToolboxTree();
+            this.tiffReader = new Pcl.TiffFileReader();
             // The whole stream is parsed here, so FrameCount is known before any frame is
             // selected.
             this.tiffReader.DisconnectDockingPane(stream);
@@ -73,14 +73,14 @@ namespace Mivoza.Pdf.Graphics
                     {
                         this.activeFrame = 0;
                     }
-                    Pcl.FunctionEventArgs imageDirectoryEntry = this.tiffReader.DisableActivator[this.activeFrame];
-                    if (imageDirectoryEntry.Fields.ContainsKey(Pcl.DialogLoader.logToken))
+                    Pcl.TiffFrameDecoder imageDirectoryEntry = this.tiffReader.DisableActivator[this.activeFrame];
+                    if (imageDirectoryEntry.Fields.ContainsKey(Pcl.TiffFieldTag.logToken))
                     {
-                        Pcl.BuilderList entry = imageDirectoryEntry.Fields[Pcl.DialogLoader.logToken];
-                        Pcl.MenuItemType compression = (Pcl.MenuItemType)entry.ExitDrive;
+                        Pcl.TiffField entry = imageDirectoryEntry.Fields[Pcl.TiffFieldTag.logToken];
+                        Pcl.TiffCompression compression = (Pcl.TiffCompression)entry.ExitDrive;
                         // These three compression values are refused before any conversion is
                         // attempted.
-                        if (compression == Pcl.MenuItemType.logToken || compression == Pcl.MenuItemType.keywordsCount || compression == Pcl.MenuItemType.activeQuery)
+                        if (compression == Pcl.TiffCompression.logToken || compression == Pcl.TiffCompression.keywordsCount || compression == Pcl.TiffCompression.activeQuery)
                         {
                             throw new TiffDecodeException("Unsupported compression mode in TIFF image.");
                         }

@@ -27,19 +27,19 @@ namespace Mivoza.Pdf.Graphics
         {
             this.Size = size;
 
-            AddinCollection metrics;
+            Type1FontMetrics metrics;
             if (isAfm)
             {
-                metrics = TreeNodeProvider.ShowTemplate(metricsStream);
+                metrics = AfmReader.ShowTemplate(metricsStream);
             }
             else
             {
-                ConditionConverter pfmReader = new ConditionConverter(string.Empty);
+                PfmReader pfmReader = new PfmReader(string.Empty);
                 metrics = pfmReader.DisableActivator(metricsStream);
             }
 
             this.CosDictionary = this.OrderCommand(metrics, embed ? fontStream : null);
-            this.encoding = PcitureResolver.ToggleImage;
+            this.encoding = PdfDocEncoding.ToggleImage;
             this.DisableConfig();
         }
 
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Graphics
             return new PdfType1Font(metricsStream, false, fontStream, size, embed);
         }
 
-        private PdfCosDictionaryContainer OrderCommand(AddinCollection metrics, Stream fontStream)
+        private PdfCosDictionaryContainer OrderCommand(Type1FontMetrics metrics, Stream fontStream)
         {
             this.widths = new double[256];
             for (int ii = 0; ii < 256; ii++)
@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
             // build FontDescriptor dictionary
             PdfCosDictionaryContainer fontDescriptorDictionary = new PdfCosDictionaryContainer();
             fontDescriptorDictionary[PdfNames.Type] = PdfNames.FontDescriptor;
-            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + VectorFactory.DisconnectEditor(metrics.DisposeLine));
+            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.DisposeLine));
             fontDescriptorDictionary[PdfNames.CapHeight] = new PdfCosNumber(metrics.PublishProcess);
             fontDescriptorDictionary[PdfNames.Ascent] = new PdfCosNumber(metrics.DisableConfig);
             fontDescriptorDictionary[PdfNames.Descent] = new PdfCosNumber(metrics.ListImage);
@@ -124,9 +124,9 @@ namespace Mivoza.Pdf.Graphics
             if (fontStream != null)
             {
                 int[] length;
-                PdfBlockStream pfbStream = PcitureSerializer.ShowTemplate(fontStream, out length);
+                PdfBlockStream pfbStream = PfbReader.ShowTemplate(fontStream, out length);
                 PdfCosStream fontFileStream = new PdfCosStream();
-                fontFileStream.InternalStream = TemplateOptions.CleanWindow(pfbStream);
+                fontFileStream.InternalStream = StreamFilters.CleanWindow(pfbStream);
                 pfbStream.Dispose();
                 pfbStream = null;
 
@@ -140,8 +140,8 @@ namespace Mivoza.Pdf.Graphics
             PdfCosDictionaryContainer fontDictionary = new PdfCosDictionaryContainer();
             fontDictionary[PdfNames.Type] = PdfNames.Font;
             fontDictionary[PdfNames.Subtype] = PdfNames.Type1;
-            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + VectorFactory.DisconnectEditor(metrics.DisposeLine));
-            fontDictionary[PdfNames.Name] = new PdfCosName("/" + VectorFactory.DisconnectEditor(metrics.DisposeLine));
+            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.DisposeLine));
+            fontDictionary[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.DisposeLine));
             fontDictionary[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
             fontDictionary[PdfNames.FirstChar] = new PdfCosNumber(0);
             fontDictionary[PdfNames.LastChar] = new PdfCosNumber(255);
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Graphics
             PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
             if (fontDescriptor != null)
             {
-                string name = VectorFactory.QuoteOptions(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
+                string name = PdfSyntax.QuoteOptions(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
 
                 PdfCosArray bboxarr = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
                 if (bboxarr == null)
@@ -228,7 +228,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal override double GetCharacterWidth(char logID)
         {
-            byte[] bytes = PcitureResolver.ToggleImage.ListAspect(logID.ToString());
+            byte[] bytes = PdfDocEncoding.ToggleImage.ListAspect(logID.ToString());
             double result = 0;
 
             if (this.widths != null && bytes[0] < this.widths.Length)

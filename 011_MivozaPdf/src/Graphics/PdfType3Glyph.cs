@@ -62,20 +62,20 @@ namespace Mivoza.Pdf.Graphics
 
 			if (coloredGlyph)
 			{
-				TextFileStack.ExitDrive(graphics.ContentStream.InternalStream,
+				PdfSyntaxWriter.ExitDrive(graphics.ContentStream.InternalStream,
 					new double[] { size.Width });
 
-				TextFileStack.BuildNode(graphics.ContentStream.InternalStream, " 0 d0\n");
+				PdfSyntaxWriter.BuildNode(graphics.ContentStream.InternalStream, " 0 d0\n");
 			}
 			else
 			{
-				TextFileStack.ExitDrive(graphics.ContentStream.InternalStream,
+				PdfSyntaxWriter.ExitDrive(graphics.ContentStream.InternalStream,
 					new double[] { size.Width, 0, bbox.LLX, bbox.LLY, bbox.URX, bbox.URY });
 
-				TextFileStack.BuildNode(graphics.ContentStream.InternalStream, " d1\n");
+				PdfSyntaxWriter.BuildNode(graphics.ContentStream.InternalStream, " d1\n");
 			}
 
-			StoreSite.DeployLine(graphics.ContentStream.InternalStream, 0, 0, size.Width, size.Height, 0);
+			ContentStreamBuilder.DeployLine(graphics.ContentStream.InternalStream, 0, 0, size.Width, size.Height, 0);
 		}
 
 		#endregion Constructors

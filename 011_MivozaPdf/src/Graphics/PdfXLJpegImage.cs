@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Graphics
             // The position is saved so the stream can be put back after header decoding, because
             // the image data is copied later through the write callback.
             long offset = stream.Position;
-            var currentStream = new ConfigInfo(stream, disposeStream);
+            var currentStream = new CallbackStream(stream, disposeStream);
 			// The image data is written through this callback when the stream is emitted, not read
 			// in now. So the source stream must stay open until then, unless disposeStream gives
 			// ownership.
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Graphics
 			this.OrderContext[PdfNames.Subtype] = PdfNames.Image;			
 			this.OrderContext[PdfNames.Filter] = PdfNames.DCTDecode;
 			
-            DeploymentEventArgs decoder = new DeploymentEventArgs(stream);
+            JpegDecoder decoder = new JpegDecoder(stream);
 			decoder.CleanStore();
             // The stream is rewound to where the image started so the later write sees the whole
             // image.
@@ -69,7 +69,7 @@ namespace Mivoza.Pdf.Graphics
                 decodeArray.Add(new PdfCosNumber((double)defaultAdvanceValue));
             }
 			this.OrderContext[PdfNames.Decode] = decodeArray;
-			this.FormatCondition = (TextFileSet)decoder.FindAddin;
+			this.FormatCondition = (ImageOrientation)decoder.FindAddin;
 			// The Width setter throws if the decoded size is zero or less.
 			this.Width = decoder.DetachTextFile;
 			this.Height = decoder.RemoveMenuItem;
@@ -123,7 +123,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-		private void WriteImageData(System.IO.Stream input, LineConverter commandInfo, long commandLength)
+		private void WriteImageData(System.IO.Stream input, SaveContext commandInfo, long commandLength)
 		{
 			// The length is narrowed to int, so a command longer than int.MaxValue bytes would
 			// wrap.

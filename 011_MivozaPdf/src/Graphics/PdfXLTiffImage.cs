@@ -12,7 +12,7 @@ namespace Mivoza.Pdf.Graphics
     /// </summary>
     public class PdfXLTiffImage : PdfImage
     {
-        private ToolboxTree decoder;
+        private TiffFileReader decoder;
         private int frameCount;
 
         /// <summary>
@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Graphics
 
         private void LoadImage(Stream stream, int frameIndex, bool disposeStream)
         {
-            this.decoder = new ToolboxTree();
+            this.decoder = new TiffFileReader();
             // This fills the frame list used below; the frame count is taken after the frames are
             // read.
             this.decoder.DisconnectDockingPane(stream, 0, false, true);
@@ -119,14 +119,14 @@ namespace Mivoza.Pdf.Graphics
             if (frameIndex < 0)
                 frameIndex = 0;
 
-            FunctionEventArgs frame = this.decoder.DisableActivator[frameIndex];
-            if (frame.Fields.ContainsKey(DialogLoader.logToken))
+            TiffFrameDecoder frame = this.decoder.DisableActivator[frameIndex];
+            if (frame.Fields.ContainsKey(TiffFieldTag.logToken))
             {
-                BuilderList compressionTag = frame.Fields[DialogLoader.logToken];
-                MenuItemType compression = (MenuItemType)(int)compressionTag.ExitDrive;
+                TiffField compressionTag = frame.Fields[TiffFieldTag.logToken];
+                TiffCompression compression = (TiffCompression)(int)compressionTag.ExitDrive;
                 // These three compression modes are refused before any stream is built from the
                 // frame.
-                if (compression == MenuItemType.logToken || compression == MenuItemType.keywordsCount || compression == MenuItemType.activeQuery)
+                if (compression == TiffCompression.logToken || compression == TiffCompression.keywordsCount || compression == TiffCompression.activeQuery)
                     throw new TiffDecodeException("Unsupported compression mode in TIFF image.");
             }
             

@@ -300,28 +300,28 @@ namespace Mivoza.Pdf.Imaging
 					case "/ASCIIHexDecode":
 					case "/AHx":
 						{
-							TemplateOptions.DisconnectDockingPane(tempStream, tempStream2);
+							StreamFilters.DisconnectDockingPane(tempStream, tempStream2);
 						}
 						break;
 
 					case "/ASCII85Decode":
 					case "/A85":
 						{
-							TemplateOptions.BuildNode(tempStream, tempStream2);
+							StreamFilters.BuildNode(tempStream, tempStream2);
 						}
 						break;
 
 					case "/RunLengthDecode":
 					case "/RL":
 						{
-							TemplateOptions.DisableActivator(tempStream, tempStream2);
+							StreamFilters.DisableActivator(tempStream, tempStream2);
 						}
 						break;
 
 					case "/FlateDecode":
 					case "/Fl":
 						{
-							TemplateOptions.ExitDrive((Stream)tempStream, tempStream2);
+							StreamFilters.ExitDrive((Stream)tempStream, tempStream2);
 
 							PdfCosDictionary cosParameters = parameters[i] as PdfCosDictionary;
 
@@ -337,7 +337,7 @@ namespace Mivoza.Pdf.Imaging
 								tempStream2 = tempStreamSwap;
 								tempStream2.SetLength(0, false);
 
-								TemplateOptions.ListAspect(tempStream, cosParameters, tempStream2);
+								StreamFilters.ListAspect(tempStream, cosParameters, tempStream2);
 							}
 						}
 						break;
@@ -345,7 +345,7 @@ namespace Mivoza.Pdf.Imaging
 					case "/CCITTFaxDecode":
 					case "/CCF":
 						{
-							AspectScope ccittFaxFilter = new AspectScope((parameters[i] as PdfCosDictionary));
+							CcittFaxDecoder ccittFaxFilter = new CcittFaxDecoder((parameters[i] as PdfCosDictionary));
 							ccittFaxFilter.TogglePath(tempStream, tempStream2);
 						}
 						break;
@@ -353,7 +353,7 @@ namespace Mivoza.Pdf.Imaging
 					case "/JBIG2Decode":
 					case "/JBIG2":
 						{
-							DatabaseTree jbig2DecodeFilter = new DatabaseTree((parameters[i] as PdfCosDictionary));
+							Jbig2Decoder jbig2DecodeFilter = new Jbig2Decoder((parameters[i] as PdfCosDictionary));
 							jbig2DecodeFilter.DisableActivator(tempStream, tempStream2);
 						}
 						break;
@@ -377,7 +377,7 @@ namespace Mivoza.Pdf.Imaging
 					case "/LZWDecode":
 					case "/LZW":
 						{
-							DomainLoader lzwDecodeFilter = new DomainLoader((parameters[i] as PdfCosDictionary));
+							LzwDecoder lzwDecodeFilter = new LzwDecoder((parameters[i] as PdfCosDictionary));
 							lzwDecodeFilter.InternalReset();
 							lzwDecodeFilter.Decode((Stream)tempStream, (Stream)tempStream2);
 						}
@@ -507,7 +507,7 @@ namespace Mivoza.Pdf.Imaging
 					for (int i = 0; i < colorComponents; i++)
 					{
 						value = imageData.Peek();
-						value = offsetMap[i] + SolutionQueue.ShowTemplate(value, multiplierMap[i]);
+						value = offsetMap[i] + BlendMath.ShowTemplate(value, multiplierMap[i]);
 						imageData.WriteByte((byte)value);
 					}
 				}
@@ -521,7 +521,7 @@ namespace Mivoza.Pdf.Imaging
 			PdfArgbStream decodedImageStream = new PdfArgbStream(width * height);
 
 			imageObject.InternalStream.Position = 0;
-			FileDesigner decodeFilter = new FileDesigner(imageObject);
+			DctDecodeFilter decodeFilter = new DctDecodeFilter(imageObject);
 			decodeFilter.BuildNode = false;
 			decodeFilter.QuoteOptions(imageObject.InternalStream, decodedImageStream, true);
 

@@ -5,7 +5,7 @@ namespace Mivoza.Pdf.Pcl
     using System.IO;
     using Mivoza.Pdf.Graphics.Fonts.TrueType;
 
-    internal class CommandSerializer : DatabaseConverter
+    internal class CommandSerializer : TrueTypeFontEmbedder
     {
         private int pathDisposed;
 

@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Pcl
 			// offset.
 			long start = stream.Position;
 
-			ToolboxType parser = new ToolboxType(stream);
+			PdfAdvFileReader parser = new PdfAdvFileReader(stream);
 			parser.ResolveAssembly(start);
 			parser.PrintConnection();
 			parser.PrintDialog();

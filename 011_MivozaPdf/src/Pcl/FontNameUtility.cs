@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            return VectorFactory.QuoteOptions(fontName);
+            return PdfSyntax.QuoteOptions(fontName);
         }
     }
 }

@@ -4,7 +4,7 @@ namespace Mivoza.Pdf.Pcl
     /// Holds two flags over the dictionary passed to the base scope; neither flag is read or
     /// written anywhere in this class beyond its own properties.
     /// </summary>
-    internal class PcitureList : ClientScope
+    internal class PcitureList : ContentParseState
     {
         private bool logToken;
         private bool keywordsCount;

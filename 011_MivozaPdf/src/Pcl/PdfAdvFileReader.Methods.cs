@@ -9,7 +9,7 @@ namespace Mivoza.Pdf.Pcl
     using Mivoza.Pdf.Core.Exceptions;
     using Mivoza.Pdf.Core.Security;
 
-    partial class ToolboxType
+    partial class PdfAdvFileReader
     {
         /// <summary>
         /// Checks if file is valid pdf file and detects pdf version.
@@ -25,11 +25,11 @@ namespace Mivoza.Pdf.Pcl
 
             // "%PDF-"
             byte[] firstLineSignature = new byte[] { 37, 80, 68, 70, 45 };
-            int index = VectorFactory.ShowTemplate(buffer, 0, firstLineSignature);
+            int index = PdfSyntax.ShowTemplate(buffer, 0, firstLineSignature);
 
             if (index >= 0)
             {
-                this.versionString = PcitureResolver.ToggleImage.OrderContext(buffer, index + 5, 3);
+                this.versionString = PdfDocEncoding.ToggleImage.OrderContext(buffer, index + 5, 3);
             }
 
             return index >= 0;
@@ -57,11 +57,11 @@ namespace Mivoza.Pdf.Pcl
                 byte[] startxrefTokenBytes = new byte[] { 115, 116, 97, 114, 116, 120, 114, 101, 102 };
                 for (int i = read - startxrefTokenBytes.Length; i >= 0; i--)
                 {
-                    bool found = VectorFactory.DisableActivator(pdfBody, i, startxrefTokenBytes, 0, startxrefTokenBytes.Length);
+                    bool found = PdfSyntax.DisableActivator(pdfBody, i, startxrefTokenBytes, 0, startxrefTokenBytes.Length);
                     if (found)
                     {
                         i += 9;
-                        while (i < read && VectorFactory.DisconnectDockingPane(pdfBody[i]))
+                        while (i < read && PdfSyntax.DisconnectDockingPane(pdfBody[i]))
                         {
                             i++;
                         }
@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Pcl
                             i++;
                         }
 
-                        startxPosition = (long)MenuStack.BuildNode(pdfBody, startxrefTokenStart, i - startxrefTokenStart);
+                        startxPosition = (long)PdfStringHelper.BuildNode(pdfBody, startxrefTokenStart, i - startxrefTokenStart);
                         break;
                     }
                 }
@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Pcl
             this.parser.Seek(startxPosition, SeekOrigin.Begin);
 
             int nextChar = this.parser.ReadByte();
-            while (VectorFactory.DisconnectDockingPane(nextChar))
+            while (PdfSyntax.DisconnectDockingPane(nextChar))
             {
                 nextChar = this.parser.ReadByte();
             }
@@ -193,12 +193,12 @@ namespace Mivoza.Pdf.Pcl
             byte[] xrefToken = new byte[] { 120, 114, 101, 102 };
             this.parser.ViewDirectory(buffer);
 
-            if (VectorFactory.ShowTemplate(buffer, 0, xrefToken) == -1)
+            if (PdfSyntax.ShowTemplate(buffer, 0, xrefToken) == -1)
             {
                 return false;
             }
 
-            StoreLoader type;
+            PdfTokenType type;
             while (true)
             {
                 this.tokenizer.Tokenizer.DisconnectEditor();
@@ -215,14 +215,14 @@ namespace Mivoza.Pdf.Pcl
                     return false;
                 }
 
-                int first = (int)MenuStack.BuildNode(buffer, 0, read);
+                int first = (int)PdfStringHelper.BuildNode(buffer, 0, read);
                 read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
                 if (type != 0)
                 {
                     return false;
                 }
 
-                int count = (int)MenuStack.BuildNode(buffer, 0, read);
+                int count = (int)PdfStringHelper.BuildNode(buffer, 0, read);
 
                 if (first < 0 || count < 0 || (long)first + count > this.parser.Length)
                 {
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Pcl
                         return false;
                     }
 
-                    long punkt = (long)MenuStack.BuildNode(buffer, 0, read);
+                    long punkt = (long)PdfStringHelper.BuildNode(buffer, 0, read);
 
                     read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
                     if (type != 0)
@@ -247,7 +247,7 @@ namespace Mivoza.Pdf.Pcl
                         return false;
                     }
 
-                    int generation = (int)MenuStack.BuildNode(buffer, 0, read);
+                    int generation = (int)PdfStringHelper.BuildNode(buffer, 0, read);
 
                     read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type); // Entry flag n or f.
 
@@ -260,20 +260,20 @@ namespace Mivoza.Pdf.Pcl
 
                     if (this.objects[i] == null)
                     {
-                        this.objects[i] = new ToolboxSerializer(punkt, generation, exitDrive);
+                        this.objects[i] = new CrossReferenceEntry(punkt, generation, exitDrive);
                     }
                 }
             }
 
             // Read "trailer"
             this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
-            if (type != StoreLoader.logToken)
+            if (type != PdfTokenType.logToken)
             {
                 return false;
             }
 
             this.tokenizer.Tokenizer.FormatCondition(buffer, out type); // Dictionary
-            if (type != StoreLoader.nextOutput)
+            if (type != PdfTokenType.nextOutput)
             {
                 return false;
             }
@@ -391,7 +391,7 @@ namespace Mivoza.Pdf.Pcl
                     char objectType = width1 == 0 ? 'n' : type == 0 ? 'f' : type == 1 ? 'n' : type == 2 ? 'o' : '\0';
                     long punkt = width2 == 0 ? 0 : field1;
                     int generation = width3 == 0 ? 0 : field2;
-                    this.objects[i] = new ToolboxSerializer(punkt, generation, objectType);
+                    this.objects[i] = new CrossReferenceEntry(punkt, generation, objectType);
                 }
             }
 
@@ -415,7 +415,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (objectNumber > 0 && objectNumber < this.objects.Length)
             {
-                ToolboxSerializer entry = this.objects[objectNumber];
+                CrossReferenceEntry entry = this.objects[objectNumber];
                 if (entry != null)
                 {
                     obj = entry.ObjectEncryptionKey;
@@ -491,20 +491,20 @@ namespace Mivoza.Pdf.Pcl
             int[] offsets = new int[n];
 
             PdfBlockStream decodedObjStm = objectStream.DecodedStream as PdfBlockStream;
-            CommandDesigner reader = new CommandDesigner(decodedObjStm);
-            StoreLoader tokenType = StoreLoader.activeValues;
+            CosObjectParser reader = new CosObjectParser(decodedObjStm);
+            PdfTokenType tokenType = PdfTokenType.activeValues;
             for (int i = 0; i < n; i++)
             {
                 int read = reader.Tokenizer.FormatCondition(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
-                    objNumbers[i] = (int)MenuStack.BuildNode(this.buffer, 0, read);
+                    objNumbers[i] = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);
                 }
 
                 read = reader.Tokenizer.FormatCondition(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
-                    offsets[i] = (int)MenuStack.BuildNode(this.buffer, 0, read);
+                    offsets[i] = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);
                 }
             }
 
@@ -1193,15 +1193,15 @@ namespace Mivoza.Pdf.Pcl
                 throw new ArgumentOutOfRangeException("pageNumber");
             }
 
-            ToolboxSerializer[] objectMap = this.objects;
+            CrossReferenceEntry[] objectMap = this.objects;
             if (includeAnnotations && !includeInheritedResources)
             {
-                this.objects = new ToolboxSerializer[objectMap.Length];
+                this.objects = new CrossReferenceEntry[objectMap.Length];
                 for (int i = 0; i < this.objects.Length; i++)
                 {
                     if (objectMap[i] != null)
                     {
-                        this.objects[i] = new ToolboxSerializer(objectMap[i]);
+                        this.objects[i] = new CrossReferenceEntry(objectMap[i]);
                     }
                 }
             }
@@ -1212,7 +1212,7 @@ namespace Mivoza.Pdf.Pcl
             if (includeAnnotations)
             {
                 long number = (pageDictionary as PdfCosDictionaryContainer).OriginalObjectNumber;
-                pageDictionary = LineInfo.ShowTemplate(pageDictionary);
+                pageDictionary = PageDictionaryCopier.ShowTemplate(pageDictionary);
 
                 (pageDictionary as PdfCosDictionaryContainer).OriginalObjectNumber = number;
                 this.CloseNode(pageDictionary, true);
@@ -1243,7 +1243,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference parentRef = pageDictionary[PdfNames.Parent] as PdfCosIndirectReference;
                     while (parentRef != null)
                     {
-                        ToolboxSerializer map = this.objects[parentRef.RefValue];
+                        CrossReferenceEntry map = this.objects[parentRef.RefValue];
 
                         if (map == null)
                         {
@@ -1275,7 +1275,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosIndirectReference boxRef = parentDict[boxName] as PdfCosIndirectReference;
                             if (boxRef != null)
                             {
-                                ToolboxSerializer map = this.objects[boxRef.RefValue];
+                                CrossReferenceEntry map = this.objects[boxRef.RefValue];
                                 if (map == null)
                                 {
                                     // Not so good, stop and return null
@@ -1321,7 +1321,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference parentRef = pageDictionary[PdfNames.Parent] as PdfCosIndirectReference;
                     while (parentRef != null)
                     {
-                        ToolboxSerializer map = this.objects[parentRef.RefValue];
+                        CrossReferenceEntry map = this.objects[parentRef.RefValue];
 
                         if (map == null)
                         {
@@ -1409,7 +1409,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The main reader object.
         /// </summary>
-        internal CommandDesigner ToggleReference
+        internal CosObjectParser ToggleReference
         {
             get
             {
@@ -1449,7 +1449,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal DeviceContext AllocateMenuItem
+        internal PdfCatalog AllocateMenuItem
         {
             get
             {
@@ -1473,7 +1473,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal ToolboxSerializer[] ResolveBookmark
+        internal CrossReferenceEntry[] ResolveBookmark
         {
             get
             {

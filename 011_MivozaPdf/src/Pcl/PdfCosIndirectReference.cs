@@ -43,10 +43,10 @@ namespace Mivoza.Pdf.Pcl
             return string.Format(CultureInfo.InvariantCulture, "{0} {1} R", this.value, this.generation);
         }
 
-        internal override void Save(LineConverter output, long objectIndex)
+        internal override void Save(SaveContext output, long objectIndex)
         {
-            TextFileStack.CleanWindow(output.CleanWindow, this.value, this.generation);
-            TextFileStack.BuildNode(output.CleanWindow, "R");
+            PdfSyntaxWriter.CleanWindow(output.CleanWindow, this.value, this.generation);
+            PdfSyntaxWriter.BuildNode(output.CleanWindow, "R");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

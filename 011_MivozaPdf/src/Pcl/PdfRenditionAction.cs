@@ -11,7 +11,7 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class PdfRenditionAction : PdfAction
     {
-        protected DirectoryList rendition;
+        protected RenditionDictionary rendition;
         /// <summary>
         /// Initializes a new instance of the <see cref="PdfRenditionAction"/> class.
         /// </summary>
@@ -22,7 +22,7 @@ namespace Mivoza.Pdf.Pcl
             // actions behind.
             this.CosAction[PdfNames.Type] = PdfNames.Action;
             this.CosAction[PdfNames.S] = PdfNames.Rendition;
-            this.Rendition = new DirectoryList();
+            this.Rendition = new RenditionDictionary();
             this.Operation = 0;
             this.CosAction[PdfNames.Next] = null;
         }
@@ -34,13 +34,13 @@ namespace Mivoza.Pdf.Pcl
             {
                 // A rendition is wrapped only when /R is a container dictionary; otherwise
                 // Rendition is null.
-                rendition = new DirectoryList(renditionObject);
+                rendition = new RenditionDictionary(renditionObject);
             }
         }
         /// <summary>
         /// Gets or sets the rendition for the result of this action.
         /// </summary>
-        internal DirectoryList Rendition
+        internal RenditionDictionary Rendition
         {
             get { return rendition; }
             set

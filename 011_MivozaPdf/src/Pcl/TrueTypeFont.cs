@@ -261,9 +261,9 @@ namespace Mivoza.Pdf.Pcl
             font[PdfNames.ToUnicode] = this.toUnicode;
             if (embed && subset)
             {
-                // The program is embedded when the document is saved (NetworkScope), together
+                // The program is embedded when the document is saved (PageHelper), together
                 // with the ToUnicode CMap of the characters shown by then.
-                font["/XFPDF:P"] = new FileScope(new DatabaseConverter(this));
+                font["/XFPDF:P"] = new PendingFontProgram(new TrueTypeFontEmbedder(this));
             }
 
             return font;

@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 instructions = new List<Instruction>();
                 var readHolder = new Byte[64];
 
-                var tokenReserve = new VectorInvoker((QuoteOptions as PdfCosStream).DecodedStream);
+                var tokenReserve = new PdfTokenizer((QuoteOptions as PdfCosStream).DecodedStream);
 
                 ParseProcedure(tokenReserve, readHolder);
             }
@@ -409,13 +409,13 @@ namespace Mivoza.Pdf.PdfFunctions
             return result;
         }
 
-        private Boolean ParseProcedure(VectorInvoker reader, Byte[] buffer)
+        private Boolean ParseProcedure(PdfTokenizer reader, Byte[] buffer)
         {
             var ok = true;
 
             var length = 0;
 
-            var type = StoreLoader.activeValues;
+            var type = PdfTokenType.activeValues;
             
             var listNode = default(PdfPostScriptFunction.Instruction);
 
@@ -438,17 +438,17 @@ namespace Mivoza.Pdf.PdfFunctions
 
                 switch (type)
                 {
-                    case StoreLoader.valuesList:
+                    case PdfTokenType.valuesList:
                         {
                             ok = false;
                             break;
                         }
 
-                    case StoreLoader.logID:
-                    case StoreLoader.childWindow:
+                    case PdfTokenType.logID:
+                    case PdfTokenType.childWindow:
                         {
                             // Number
-                            var value = MenuStack.BuildNode(buffer, 0, length);
+                            var value = PdfStringHelper.BuildNode(buffer, 0, length);
 
                             listNode = new Instruction(InstructionType.Number, value);
 
@@ -457,7 +457,7 @@ namespace Mivoza.Pdf.PdfFunctions
                             break;
                         }
 
-                    case StoreLoader.pathDisposed:
+                    case PdfTokenType.pathDisposed:
                         {
                             // True, false sign. Reserve this position.
                             jumpTag = instructions.Count;
@@ -481,7 +481,7 @@ namespace Mivoza.Pdf.PdfFunctions
                                 else
                                 {
                                     // True, false sign or operator if or else.
-                                    if (type == StoreLoader.pathDisposed)
+                                    if (type == PdfTokenType.pathDisposed)
                                     {
                                         ghostLine = instructions.Count;
 
@@ -501,10 +501,10 @@ namespace Mivoza.Pdf.PdfFunctions
                                         }
                                     }
 
-                                    if (type == StoreLoader.childTimer)
+                                    if (type == PdfTokenType.childTimer)
                                     {
                                         // If or ifelse.
-                                        var keyword = PcitureResolver.ToggleImage.OrderContext(buffer, 0, length);
+                                        var keyword = PdfDocEncoding.ToggleImage.OrderContext(buffer, 0, length);
 
                                         if (keyword == "if")
                                         {
@@ -553,7 +553,7 @@ namespace Mivoza.Pdf.PdfFunctions
                             break;
                         }
 
-                    case StoreLoader.messageCollection:
+                    case PdfTokenType.messageCollection:
                         {
                             // End of procedure.
                             listNode = new Instruction();
@@ -567,10 +567,10 @@ namespace Mivoza.Pdf.PdfFunctions
                             return true;
                         }
 
-                    case StoreLoader.childTimer:
+                    case PdfTokenType.childTimer:
                         {
                             // Operator.
-                            var keyword = PcitureResolver.ToggleImage.OrderContext(buffer, 0, length);
+                            var keyword = PdfDocEncoding.ToggleImage.OrderContext(buffer, 0, length);
 
                             var opCode = Array.IndexOf(operators, keyword);
 

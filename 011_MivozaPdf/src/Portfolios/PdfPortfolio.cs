@@ -420,7 +420,7 @@ namespace Mivoza.Pdf.Portfolios
 
             if (pdfCollection != null)
             {
-                collection = new Pcl.ResourceSet(pdfCollection);
+                collection = new Pcl.CollectionDictionary(pdfCollection);
 
                 // /D stores the startup file's name-tree key; the last item whose key matches that
                 // string becomes the startup document.
@@ -471,14 +471,14 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // A new collection starts in Details display mode and is stored in the catalog
                 // straight away.
-                collection = new Pcl.ResourceSet();
+                collection = new Pcl.CollectionDictionary();
                 collection.DisplayMode = PdfPortfolioDisplayMode.Details;
 
                 pdfFile.TrailerDictionary[PdfNames.Collection] = collection.Dictionary;
             }
         }
 
-        private Pcl.ResourceSet collection;
+        private Pcl.CollectionDictionary collection;
 
         private PdfVersionExtension internalVersionExtension;
 

@@ -139,14 +139,14 @@ namespace Mivoza.Pdf.Portfolios
                 // A missing date reads as DateTime.MinValue rather than throwing.
                 if (dateString != string.Empty)
                 {
-                    dateTime = MenuStack.ExitDrive(dateString);
+                    dateTime = PdfStringHelper.ExitDrive(dateString);
                 }
 
                 return dateTime;
             }
             set
             {
-                m_dictionary[PdfNames.CreationDate] = new PdfCosString(MenuStack.QuoteOptions(value));
+                m_dictionary[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
             }
         }
 
@@ -163,14 +163,14 @@ namespace Mivoza.Pdf.Portfolios
 
                 if (dateString != string.Empty)
                 {
-                    dateTime = MenuStack.ExitDrive(dateString);
+                    dateTime = PdfStringHelper.ExitDrive(dateString);
                 }
 
                 return dateTime;
             }
             set
             {
-                m_dictionary[PdfNames.ModDate] = new PdfCosString(MenuStack.QuoteOptions(value));
+                m_dictionary[PdfNames.ModDate] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
             }
         }
 

@@ -19,11 +19,11 @@ namespace Mivoza.Pdf.Portfolios
         {
             // Builds the chain parameters → stream → file dictionary that Payload, MimeType and
             // the dates read through.
-            SolutionInvoker paramsDictionary = new SolutionInvoker();
-            NodeSerializer stream = new NodeSerializer();
+            EmbeddedFile paramsDictionary = new EmbeddedFile();
+            EmbeddedFileDictionary stream = new EmbeddedFileDictionary();
             stream.BuildNode = paramsDictionary;
 
-            m_embeddedFileParamsDictionary = new DomainLayout();
+            m_embeddedFileParamsDictionary = new FileSpecification();
             m_embeddedFileParamsDictionary.QuoteOptions = stream;
 
             // Kept in step with FileName by the FileName setter.
@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Portfolios
             m_itemValueString = new PdfCosString();
             // Unlike the public constructor, a loaded item keeps its stored dates; only missing
             // dates are set to the current time below.
-            m_embeddedFileParamsDictionary = new DomainLayout(dictionary);
+            m_embeddedFileParamsDictionary = new FileSpecification(dictionary);
 
             PdfCosDictionary attributesDictionary = dictionary[PdfNames.CI] as PdfCosDictionary;
 
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Portfolios
 
         #region Properties
 
-        internal DomainLayout EmbeddedFileParameters
+        internal FileSpecification EmbeddedFileParameters
         {
             get
             {
@@ -127,17 +127,17 @@ namespace Mivoza.Pdf.Portfolios
                 // be assigned.
                 if (m_embeddedFileParamsDictionary == null)
                 {
-                    m_embeddedFileParamsDictionary = new DomainLayout();
+                    m_embeddedFileParamsDictionary = new FileSpecification();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions = new NodeSerializer();
+                    m_embeddedFileParamsDictionary.QuoteOptions = new EmbeddedFileDictionary();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions.BuildNode == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new SolutionInvoker();
+                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 m_embeddedFileParamsDictionary.QuoteOptions.BuildNode.DisconnectDockingPane = value;
@@ -188,17 +188,17 @@ namespace Mivoza.Pdf.Portfolios
             {
                 if (m_embeddedFileParamsDictionary == null)
                 {
-                    m_embeddedFileParamsDictionary = new DomainLayout();
+                    m_embeddedFileParamsDictionary = new FileSpecification();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions = new NodeSerializer();
+                    m_embeddedFileParamsDictionary.QuoteOptions = new EmbeddedFileDictionary();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions.BuildNode == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new SolutionInvoker();
+                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 m_embeddedFileParamsDictionary.QuoteOptions.BuildNode.BuildNode = value;
@@ -243,17 +243,17 @@ namespace Mivoza.Pdf.Portfolios
             {
                 if (m_embeddedFileParamsDictionary == null)
                 {
-                    m_embeddedFileParamsDictionary = new DomainLayout();
+                    m_embeddedFileParamsDictionary = new FileSpecification();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions = new NodeSerializer();
+                    m_embeddedFileParamsDictionary.QuoteOptions = new EmbeddedFileDictionary();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions.BuildNode == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new SolutionInvoker();
+                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 m_embeddedFileParamsDictionary.QuoteOptions.BuildNode.DisconnectEditor = value;
@@ -280,17 +280,17 @@ namespace Mivoza.Pdf.Portfolios
             {
                 if (m_embeddedFileParamsDictionary == null)
                 {
-                    m_embeddedFileParamsDictionary = new DomainLayout();
+                    m_embeddedFileParamsDictionary = new FileSpecification();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions = new NodeSerializer();
+                    m_embeddedFileParamsDictionary.QuoteOptions = new EmbeddedFileDictionary();
                 }
 
                 if (m_embeddedFileParamsDictionary.QuoteOptions.BuildNode == null)
                 {
-                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new SolutionInvoker();
+                    m_embeddedFileParamsDictionary.QuoteOptions.BuildNode = new EmbeddedFile();
                 }
 
                 m_embeddedFileParamsDictionary.QuoteOptions.BuildNode.QuoteOptions = value;
@@ -346,7 +346,7 @@ namespace Mivoza.Pdf.Portfolios
 
         #region Fields
 
-        private DomainLayout m_embeddedFileParamsDictionary;
+        private FileSpecification m_embeddedFileParamsDictionary;
         private PdfCosString m_itemValueString;
         private PdfPortfolioItemAttributes m_collectionItemAttributes;
         private PdfPortfolioFolder m_folder;

@@ -181,7 +181,7 @@ namespace Mivoza.Pdf.Portfolios
 
         internal void DisconnectEditor()
         {
-            PcitureResolver stringSanitizer = PcitureResolver.ToggleImage;
+            PdfDocEncoding stringSanitizer = PdfDocEncoding.ToggleImage;
 
             int count = base.Count;
 

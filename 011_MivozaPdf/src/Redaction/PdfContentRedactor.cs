@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Redaction
             }
             // The visual rectangle is converted against this page before storing, so queued areas
             // stay tied to the page the redactor was built for.
-            PdfStandardRectangle area = NetworkScope.BuildNode(redactionArea, this.page);
+            PdfStandardRectangle area = PageHelper.BuildNode(redactionArea, this.page);
             this.redactionAreas.Add(area);
             this.redactionColors.Add(redactionColor);
             this.redactionTypes.Add(contentRedactType);
@@ -155,8 +155,8 @@ namespace Mivoza.Pdf.Redaction
             PdfCosArray contents = this.page.ContentStreamContainer[PdfNames.Contents] as PdfCosArray;
             if (contents != null)
             {
-                DomainStream parser = new DomainStream();
-                ConnectionHelper context = new ConnectionHelper(this.page.ContentStreamContainer);
+                ContentStreamRedactor parser = new ContentStreamRedactor();
+                RedactionScope context = new RedactionScope(this.page.ContentStreamContainer);
                 context.ClearPartition.AddRange(areas);
                 context.DisableView.AddRange(types);
                 parser.Context = context;
@@ -188,7 +188,7 @@ namespace Mivoza.Pdf.Redaction
                                 // this visit.
                                 stream = new PdfCosStream();
                                 stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                                stream.InternalStream = TemplateOptions.CleanWindow((System.IO.Stream) parser.LoadPane);
+                                stream.InternalStream = StreamFilters.CleanWindow((System.IO.Stream) parser.LoadPane);
                                 // Removing at the same index repeatedly removes the consecutive
                                 // run, since later entries shift down each time.
                                 while (pendingCount > 0)
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Redaction
                                 // rewritten compressed, an unfiltered one is stored plain.
                                 if (stream[PdfNames.Filter] != null)
                                 {
-                                    stream.InternalStream = TemplateOptions.CleanWindow((System.IO.Stream) parser.LoadPane);
+                                    stream.InternalStream = StreamFilters.CleanWindow((System.IO.Stream) parser.LoadPane);
                                 }
                                 else
                                 {
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Redaction
                     parser.LoadPane.Position = 0L;
                     PdfCosStream merged = new PdfCosStream();
                     merged[PdfNames.Filter] = PdfNames.FlateDecode;
-                    merged.InternalStream = TemplateOptions.CleanWindow((System.IO.Stream) parser.LoadPane);
+                    merged.InternalStream = StreamFilters.CleanWindow((System.IO.Stream) parser.LoadPane);
                     while (pendingCount > 0)
                     {
                         contents.RemoveAt(firstPendingIndex);
@@ -255,7 +255,7 @@ namespace Mivoza.Pdf.Redaction
             {
                 if (colors[i] != null)
                 {
-                    PdfVisualRectangle rectangle = NetworkScope.DisconnectDockingPane(areas[i], this.page);
+                    PdfVisualRectangle rectangle = PageHelper.DisconnectDockingPane(areas[i], this.page);
                     brush.Color = colors[i];
                     this.page.Graphics.DrawRectangle(brush, rectangle.Left, rectangle.Top, rectangle.Width, rectangle.Height);
                 }

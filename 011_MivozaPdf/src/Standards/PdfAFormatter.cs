@@ -275,7 +275,7 @@ namespace Mivoza.Pdf.Standards
 				}
 			}
 			bool domore = false, stroke = false, done = false;
-			var cc = new ServerDesigner();
+			var cc = new ColorUsageParser();
 			cc.Context = context;
 			for (int i = 0; i < stream.Length; i++)
 			{
@@ -295,7 +295,7 @@ namespace Mivoza.Pdf.Standards
 				done = done || cc.DeleteDialog;
 			}
 			// HandleEndParsing is called once, after all streams, because the streams of one page
-			// are parsed as a single sequence by the same ServerDesigner.
+			// are parsed as a single sequence by the same ColorUsageParser.
 			cc.HandleEndParsing();
 			// done is collected but never used in this check.
 			if (domore || stroke)

@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Transforms
 
                 newImageStream[PdfNames.ColorSpace] = PdfNames.DeviceGray;
 
-                newImageStream.InternalStream = TemplateOptions.CleanWindow(image.ImageStream);
+                newImageStream.InternalStream = StreamFilters.CleanWindow(image.ImageStream);
             }
             else if (image.ColorSpace.Type == PdfColorSpaceType.Indexed)
             {
@@ -228,7 +228,7 @@ namespace Mivoza.Pdf.Transforms
             // used 4-bit samples.
             newImageStream[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 
-            newImageStream.InternalStream = TemplateOptions.CleanWindow(blockStream);
+            newImageStream.InternalStream = StreamFilters.CleanWindow(blockStream);
 
             return newImageStream;
         }
@@ -261,7 +261,7 @@ namespace Mivoza.Pdf.Transforms
 
             // The index data is copied unchanged, because the same indices now point into the gray
             // palette.
-            newImageStream.InternalStream = TemplateOptions.CleanWindow(image.ImageStream);
+            newImageStream.InternalStream = StreamFilters.CleanWindow(image.ImageStream);
 
             return newImageStream;
         }
@@ -305,7 +305,7 @@ namespace Mivoza.Pdf.Transforms
 
             newImageStream[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 
-            newImageStream.InternalStream = TemplateOptions.CleanWindow(blockStream);
+            newImageStream.InternalStream = StreamFilters.CleanWindow(blockStream);
 
             return newImageStream;
         }

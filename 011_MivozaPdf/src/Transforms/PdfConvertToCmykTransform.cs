@@ -562,7 +562,7 @@ namespace Mivoza.Pdf.Transforms
             if (compress)
             {
                 stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                stream.InternalStream = TemplateOptions.CleanWindow(ms);
+                stream.InternalStream = StreamFilters.CleanWindow(ms);
             }
             else
             {

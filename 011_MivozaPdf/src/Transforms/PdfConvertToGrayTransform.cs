@@ -490,7 +490,7 @@ namespace Mivoza.Pdf.Transforms
             if (converOutput)
             {
                 pis[PdfNames.Filter] = PdfNames.FlateDecode;
-                pis.InternalStream = TemplateOptions.CleanWindow(updatedImageStream);
+                pis.InternalStream = StreamFilters.CleanWindow(updatedImageStream);
             }
             else
             {

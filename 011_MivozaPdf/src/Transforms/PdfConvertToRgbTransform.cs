@@ -454,7 +454,7 @@ namespace Mivoza.Pdf.Transforms
 			if (flatten)
 			{
 				imageXObject[PdfNames.Filter] = PdfNames.FlateDecode;
-				imageXObject.InternalStream = TemplateOptions.CleanWindow(output);
+				imageXObject.InternalStream = StreamFilters.CleanWindow(output);
 			}
 			else
 			{

@@ -91,13 +91,13 @@ namespace Mivoza.Pdf.Transforms
                 contents = new PdfCosArray();
                 contents.Add(this.Context.ContentStreamContainer);
             }
-            DeviceType aParser;
+            PageTransformParser aParser;
             int index;
             PdfCosStream item;
 
             if (contents != null)
             {
-                aParser = new DeviceType(this);
+                aParser = new PageTransformParser(this);
                 aParser.Context = this.context;
                 for (index = 0; index < contents.Length; index++)
                 {
@@ -118,7 +118,7 @@ namespace Mivoza.Pdf.Transforms
             // Output of 16 bytes or less is stored uncompressed and without a filter.
             if (newStream.Length > 16)
             {
-                newStream = TemplateOptions.CleanWindow(newStream);
+                newStream = StreamFilters.CleanWindow(newStream);
                 filter = PdfNames.FlateDecode;
             }
 

@@ -53,7 +53,7 @@ namespace Zenbetra.Tests.Pdf
             byte[] adobe = Hex("ffee000e41646f626500640000000001");
             jpeg = jpeg.Take(2).Concat(exif).Concat(adobe).Concat(jpeg.Skip(2)).ToArray();
 
-            var header = new DeploymentEventArgs(new MemoryStream(jpeg));
+            var header = new JpegDecoder(new MemoryStream(jpeg));
             header.CleanStore();
             Assert.Equal(new[] { 8, 6, 3, 6 }, new[] { header.DetachTextFile, header.RemoveMenuItem, header.RebuildTreeNode, header.FindAddin });
             Assert.True(header.QuoteMemory);
@@ -158,7 +158,7 @@ namespace Zenbetra.Tests.Pdf
                     break;
                 case "jpx":
                     byte[] truncated = Convert.FromBase64String(Jpeg2000).Take(150).ToArray();
-                    Assert.Throws<PdfInvalidDataException>(() => new PartitionInvoker().BuildNode(new MemoryStream(truncated), new PdfBlockStream()));
+                    Assert.Throws<PdfInvalidDataException>(() => new Jpeg2000Decoder().BuildNode(new MemoryStream(truncated), new PdfBlockStream()));
                     break;
             }
         }

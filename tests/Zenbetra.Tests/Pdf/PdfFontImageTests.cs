@@ -198,7 +198,7 @@ namespace Zenbetra.Tests.Pdf
         private static byte[] Group3Tiff(byte[] bilevel)
         {
             var data = new MemoryStream();
-            using (LibTiff.Tiff tiff = Mivoza.Pdf.Pcl.AspectScope.OpenBilevelWriter(data, 40, 40, LibTiff.Compression.CCITTFAX3))
+            using (LibTiff.Tiff tiff = Mivoza.Pdf.Pcl.CcittFaxDecoder.OpenBilevelWriter(data, 40, 40, LibTiff.Compression.CCITTFAX3))
             {
                 tiff.SetField(LibTiff.TiffTag.ROWSPERSTRIP, 16);
                 for (int y = 0; y < 40; y++)

@@ -412,35 +412,35 @@ namespace Mivoza.Pdf.Core.Cos
             }
         }
 
-        internal override void Save(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             this.FreeIcon(logID, childWindow);
         }
 
-        internal void FreeIcon(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal void FreeIcon(Pdf.Pcl.SaveContext logID, long childWindow)
         {
-            TextFileStack.BuildNode(logID.CleanWindow, "<<");
+            PdfSyntaxWriter.BuildNode(logID.CleanWindow, "<<");
             this.DetachTextFile(logID, childWindow);
-            TextFileStack.BuildNode(logID.CleanWindow, ">>");
+            PdfSyntaxWriter.BuildNode(logID.CleanWindow, ">>");
         }
 
-        internal void DetachTextFile(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal void DetachTextFile(Pdf.Pcl.SaveContext logID, long childWindow)
         {
-            Pdf.Pcl.XmlFileService indObject;
+            Pdf.Pcl.IIndirectObject indObject;
             foreach (KeyValuePair<PdfCosName, PdfCosObject> keyValuePair in this.items)
             {
                 // Each key is written in PDF name syntax and followed by a single space before its
                 // value.
-                TextFileStack.BuildNode(logID.CleanWindow, VectorFactory.DisconnectEditor(keyValuePair.Key.Value, true));
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, PdfSyntax.DisconnectEditor(keyValuePair.Key.Value, true));
                 logID.CleanWindow.WriteByte((byte)' ');
 
                 // Any value that can be made indirect is written as "N 0 R" using its number, so
                 // it must already have been numbered in this save.
-                indObject = keyValuePair.Value as Pdf.Pcl.XmlFileService;
+                indObject = keyValuePair.Value as Pdf.Pcl.IIndirectObject;
                 if (indObject != null)
                 {
-                    TextFileStack.CleanWindow(logID.CleanWindow, indObject.Number);
-                    TextFileStack.BuildNode(logID.CleanWindow, "0 R");
+                    PdfSyntaxWriter.CleanWindow(logID.CleanWindow, indObject.Number);
+                    PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 R");
                     continue;
                 }
 

@@ -8,7 +8,7 @@ namespace Mivoza.Pdf.Core.Cos
     /// <summary>
     /// Dictionary that can be written as an indirect object with an object number.
     /// </summary>
-    public class PdfCosDictionaryContainer : PdfCosDictionary, Pdf.Pcl.XmlFileService
+    public class PdfCosDictionaryContainer : PdfCosDictionary, Pdf.Pcl.IIndirectObject
     {
         private long optionsMap;
         private long fontInitialized;
@@ -137,7 +137,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// the next counter value. For example, RemoveMenuItem 12 with counter 40 gives 12 and
         /// returns 40.
         /// </summary>
-        internal virtual long EditSelection(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal virtual long EditSelection(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             if (logID.ExitDrive != this.setObjectNumberContextID)
             {
@@ -175,10 +175,10 @@ namespace Mivoza.Pdf.Core.Cos
         [EditorBrowsableAttribute(EditorBrowsableState.Never)]
         public long AssignObjectNumber(object saveContext, long objectNumber)
         {
-            return this.EditSelection(saveContext as Pdf.Pcl.LineConverter, objectNumber);
+            return this.EditSelection(saveContext as Pdf.Pcl.SaveContext, objectNumber);
         }
 
-        internal override void Save(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             // In incremental mode, unchanged objects are skipped and keep their earlier copy in
             // the file.
@@ -194,14 +194,14 @@ namespace Mivoza.Pdf.Core.Cos
                 // The xref offset is recorded before the header is written, so it points at "N 0
                 // obj".
                 logID.OrderContext[this.optionsMap] = logID.CleanWindow.Position;
-                TextFileStack.CleanWindow(logID.CleanWindow, this.optionsMap);
+                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.optionsMap);
 
-                TextFileStack.BuildNode(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
 
                 // The dictionary body is written under this container's own number.
                 base.Save(logID, this.optionsMap);
 
-                TextFileStack.BuildNode(logID.CleanWindow, "\nendobj\r\n");
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\r\n");
             }
         }
 
@@ -214,7 +214,7 @@ namespace Mivoza.Pdf.Core.Cos
         [EditorBrowsableAttribute(EditorBrowsableState.Never)]
         public void Write(object saveContext, long objectNumber)
         {
-            this.Save(saveContext as LineConverter, objectNumber);
+            this.Save(saveContext as SaveContext, objectNumber);
         }
     }
 }

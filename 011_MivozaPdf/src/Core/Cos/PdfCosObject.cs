@@ -28,7 +28,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// Writes the object in PDF syntax to the save context; the base version writes nothing, so
         /// a subclass that forgets to override produces no output.
         /// </summary>
-        internal virtual void Save(Mivoza.Pdf.Pcl.LineConverter logID, long childWindow)
+        internal virtual void Save(Mivoza.Pdf.Pcl.SaveContext logID, long childWindow)
         {
         }
 

@@ -169,7 +169,7 @@ namespace Mivoza.Pdf.Core.Cos
                 }
 
                 PdfBlockStream decodedStream = new PdfBlockStream();
-                TemplateOptions.ShowTemplate(stream, filters, decodeParms, this.handlerLength, ref decodedStream);
+                StreamFilters.ShowTemplate(stream, filters, decodeParms, this.handlerLength, ref decodedStream);
                 if (this.handlerLength)
                 {
                     this.firstLine.Position = stream.Position;
@@ -212,7 +212,7 @@ namespace Mivoza.Pdf.Core.Cos
             return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
         }
 
-        internal override void Save(Pdf.Pcl.LineConverter logID, long childWindow)
+        internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             // In incremental mode an unchanged stream is not rewritten.
             if ((!this.TogglePath) && logID.CloseDialog)
@@ -240,20 +240,20 @@ namespace Mivoza.Pdf.Core.Cos
                 }
 
                 logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
-                TextFileStack.CleanWindow(logID.CleanWindow, this.DisableConfig);
+                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.DisableConfig);
 
-                TextFileStack.BuildNode(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
 
                 this.FreeIcon(logID, this.DisableConfig);
 
                 if (stream != null)
                 {
-                    TextFileStack.BuildNode(logID.CleanWindow, "\nstream\n");
+                    PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nstream\n");
                     stream.WriteTo(logID.CleanWindow);
-                    TextFileStack.BuildNode(logID.CleanWindow, "\nendstream");
+                    PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendstream");
                 }
 
-                TextFileStack.BuildNode(logID.CleanWindow, "\nendobj\r\n");
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\r\n");
             }
         }
     }

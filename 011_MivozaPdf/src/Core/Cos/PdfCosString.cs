@@ -88,11 +88,11 @@ namespace Mivoza.Pdf.Core.Cos
             return value;
         }
 
-        internal override void Save(LineConverter writer, long filePosition)
+        internal override void Save(SaveContext writer, long filePosition)
         {
             // The text encoding is always computed, but a non-null binary value replaces it, so
             // raw bytes take precedence over the string.
-            var data = MenuStack.ShowTemplate(value);
+            var data = PdfStringHelper.ShowTemplate(value);
 
             if (binaryValue != null)
             {

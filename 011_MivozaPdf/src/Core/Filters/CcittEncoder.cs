@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Core.Filters
             }
 
             MemoryStream tiffData = new MemoryStream();
-            using (Tiff tiff = AspectScope.OpenBilevelWriter(tiffData, this.width, this.height, Compression.CCITTFAX4))
+            using (Tiff tiff = CcittFaxDecoder.OpenBilevelWriter(tiffData, this.width, this.height, Compression.CCITTFAX4))
             {
                 if (tiff.WriteEncodedStrip(0, samples, samples.Length) < 0 || !tiff.WriteDirectory())
                 {
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Core.Filters
 
             tiffData.Position = 0;
             PdfBlockStream output = new PdfBlockStream();
-            using (Tiff tiff = Tiff.ClientOpen("g4", "r", tiffData, new AspectScope.KeptTiffStream()))
+            using (Tiff tiff = Tiff.ClientOpen("g4", "r", tiffData, new CcittFaxDecoder.KeptTiffStream()))
             {
                 byte[] coded = new byte[(int)tiff.RawStripSize(0)];
                 tiff.ReadRawStrip(0, coded, 0, coded.Length);

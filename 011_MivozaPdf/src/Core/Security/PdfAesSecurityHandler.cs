@@ -135,11 +135,11 @@ namespace Mivoza.Pdf.Core.Security
         }
 
         /// <summary>
-        /// The password as revision 6 takes it: prepared (AssemblyOptions.ShowTemplate), in UTF-8, at most 127 bytes.
+        /// The password as revision 6 takes it: prepared (SaslPrep.ShowTemplate), in UTF-8, at most 127 bytes.
         /// </summary>
         private static byte[] PasswordBytes(string password)
         {
-            byte[] passwordBytes = Encoding.UTF8.GetBytes(AssemblyOptions.ShowTemplate(password ?? ""));
+            byte[] passwordBytes = Encoding.UTF8.GetBytes(SaslPrep.ShowTemplate(password ?? ""));
             if (passwordBytes.Length > 127)
             {
                 Array.Resize(ref passwordBytes, 127);
@@ -161,7 +161,7 @@ namespace Mivoza.Pdf.Core.Security
                 Array.Copy(u, 0, input, passwordBytes.Length + 8, 48);
             }
 
-            return new XmlFileSettings().DisposeLine(input);
+            return new Sha256Digest().DisposeLine(input);
         }
 
         /// <summary>

@@ -34,7 +34,7 @@ namespace Mivoza.Pdf.Core.Security
         private long _permitionFlags;
         private byte[] _algorithmKey;
         private int _hash_iter;
-        internal GroupEventArgs KeyHasher;
+        internal Md5Digest KeyHasher;
         private byte[] _computedUserPassword;
         private byte[] _passwordPadding = new byte[] { 0x28, 0xBF, 0x4E, 0x5E, 0x4E, 0x75, 0x8A, 0x41, 0x64, 0x00, 0x4E, 0x56, 0xFF, 0xFA, 0x01, 0x08, 0x2E, 0x2E, 0x00, 0xB6, 0xD0, 0x68, 0x3E, 0x80, 0x2F, 0x0C, 0xA9, 0xFE, 0x64, 0x53, 0x69, 0x7A };
 
@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Core.Security
             set
             {
                 _userPwd = value;
-                _computedUserPassword = _userPwd == null ? null : PcitureResolver.ToggleImage.ListAspect(_userPwd);
+                _computedUserPassword = _userPwd == null ? null : PdfDocEncoding.ToggleImage.ListAspect(_userPwd);
             }
         }
         /// <summary>
@@ -261,7 +261,7 @@ namespace Mivoza.Pdf.Core.Security
 
         internal virtual void EditSelection(byte[] ownerEntry)
         {
-            KeyHasher = new GroupEventArgs();
+            KeyHasher = new Md5Digest();
 
             PadPasswords();
             ComputeOwnerKey(ownerEntry);
@@ -293,7 +293,7 @@ namespace Mivoza.Pdf.Core.Security
                 }
             }
 
-            byte[] computedOwnerPassword = _ownerPwd == null ? null : PcitureResolver.ToggleImage.ListAspect(_ownerPwd);
+            byte[] computedOwnerPassword = _ownerPwd == null ? null : PdfDocEncoding.ToggleImage.ListAspect(_ownerPwd);
 
             if (computedOwnerPassword == null || computedOwnerPassword.Length == 0)
             {
@@ -528,7 +528,7 @@ namespace Mivoza.Pdf.Core.Security
 
                 string pwd = _userPwd ?? "";
 
-                string validationPwd = AssemblyOptions.ShowTemplate(pwd);
+                string validationPwd = SaslPrep.ShowTemplate(pwd);
                 byte[] validationPwdBytes = Encoding.UTF8.GetBytes(validationPwd);
                 int validationPWByteCount = (validationPwdBytes.Length > 127 ? 127 : (int)validationPwdBytes.Length);
                 byte[] validationptrIN = new byte[validationPWByteCount + 8];
@@ -536,7 +536,7 @@ namespace Mivoza.Pdf.Core.Security
                 Array.Copy(validationPwdBytes, 0, validationptrIN, 0, validationPWByteCount);
                 Array.Copy(validationSalt, 0, validationptrIN, validationPWByteCount, 8);
 
-                XmlFileSettings md5_sha = new XmlFileSettings();
+                Sha256Digest md5_sha = new Sha256Digest();
                 byte[] validationHash = md5_sha.DisposeLine(validationptrIN);
                 if (_mode == 6) //encryption revision 6
                 {
@@ -592,7 +592,7 @@ namespace Mivoza.Pdf.Core.Security
 
                 string pwd = _ownerPwd ?? "";
 
-                string validationPwd = AssemblyOptions.ShowTemplate(pwd);
+                string validationPwd = SaslPrep.ShowTemplate(pwd);
                 byte[] validationPwdBytes = Encoding.UTF8.GetBytes(validationPwd);
                 int validationPWByteCount = (validationPwdBytes.Length > 127 ? 127 : (int)validationPwdBytes.Length);
                 byte[] validationInput = new byte[validationPWByteCount + 8 + 48];
@@ -601,7 +601,7 @@ namespace Mivoza.Pdf.Core.Security
                 System.Array.Copy(validationSalt, 0, validationInput, validationPWByteCount, 8);
                 System.Array.Copy(userEntry, 0, validationInput, validationPWByteCount + 8, 48);
 
-                XmlFileSettings md5_sha = new XmlFileSettings();
+                Sha256Digest md5_sha = new Sha256Digest();
                 byte[] validationHash = md5_sha.DisposeLine(validationInput);
                 if (_mode == 6) //encryption revision 6
                 {
@@ -636,7 +636,7 @@ namespace Mivoza.Pdf.Core.Security
 
             //revision 2,3,4 encryption
             //calculating key value differs on different revision.
-            KeyHasher = new GroupEventArgs();
+            KeyHasher = new Md5Digest();
             PadPasswords();
             byte[] oKeySrc = KeyHasher.ListConnection(_paddedOwnerPassword);
             if (_keySizeBits == 128 || _mode == 3)
@@ -680,10 +680,10 @@ namespace Mivoza.Pdf.Core.Security
         }
         protected byte[] ComputeStrongHash(byte[] password, byte[] k, byte[] u)
         {
-            ImageLoader[] hasher = new ImageLoader[3];
-            hasher[0] = new XmlFileSettings();
-            hasher[1] = new OptionsTree(384);
-            hasher[2] = new OptionsTree(512);
+            MessageDigest[] hasher = new MessageDigest[3];
+            hasher[0] = new Sha256Digest();
+            hasher[1] = new Sha512Digest(384);
+            hasher[2] = new Sha512Digest(512);
 
             byte[] k1 = new byte[65536];
             byte[] aesKey = new byte[16];
@@ -710,7 +710,7 @@ namespace Mivoza.Pdf.Core.Security
                 k1Offset = k1Elements;
                 Buffer.BlockCopy(k, 0, aesKey, 0, 16);
                 Buffer.BlockCopy(k, 16, aesInitializationVector, 0, 16);
-                DiskOptions cipher = new DiskOptions();
+                AesBlockCipher cipher = new AesBlockCipher();
                 cipher.CleanWindow(true, aesInitializationVector, aesKey);
                 for (k1Elements = 0; k1Elements < k1Offset; k1Elements += 16)
                 {
@@ -769,7 +769,7 @@ namespace Mivoza.Pdf.Core.Security
         {
             if (encryptionDictionary == null)
             {
-                return new ViewList();
+                return new PdfNoSecurityHandler();
             }
 
             byte[] U, O, UE, OE, Perms;

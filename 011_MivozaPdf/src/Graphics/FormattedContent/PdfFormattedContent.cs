@@ -19,7 +19,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         /// <summary>
         /// Rows produced by the last wrap; valid only while m_wordWrapWidth is not negative.
         /// </summary>
-        Pcl.ImageCollection m_wordRows;
+        Pcl.FormattedWordRowCollection m_wordRows;
         /// <summary>
         /// Negative means no wrap result is cached; Height and ParagraphHeights throw while it
         /// stays negative.
@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
         }
 
-        internal Pcl.ImageCollection DisconnectEditor
+        internal Pcl.FormattedWordRowCollection DisconnectEditor
         {
             get
             {
@@ -262,7 +262,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 return null;
             }
 
-            Pcl.ImageCollection releasedWordRows = new Pcl.ImageCollection();
+            Pcl.FormattedWordRowCollection releasedWordRows = new Pcl.FormattedWordRowCollection();
             // The count is of rows that fit in the height; those leading rows are what get moved
             // out below.
             int releaseRowsCount = FormatCondition(height);
@@ -327,7 +327,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         /// Adopts an already built row list and width as this instance's wrap cache; the list is
         /// not copied.
         /// </summary>
-        internal void CleanWindow(Pcl.ImageCollection wordRows, double wordWrapWidth)
+        internal void CleanWindow(Pcl.FormattedWordRowCollection wordRows, double wordWrapWidth)
         {
             m_wordRows = wordRows;
             m_wordWrapWidth = wordWrapWidth;
@@ -418,7 +418,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // formats text for the specified maximum width.
-        internal Pcl.ImageCollection OrderContext(double wordWrapWidth)
+        internal Pcl.FormattedWordRowCollection OrderContext(double wordWrapWidth)
         {
             // Zero means no width given: reuse the last wrap width, or the maximum width when none
             // is cached.
@@ -446,17 +446,17 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             m_wordWrapWidth = wordWrapWidth;
             double wordRowWidth = wordWrapWidth;
             double iniWordRowWidth = wordRowWidth;
-            m_wordRows = new Pcl.ImageCollection();
+            m_wordRows = new Pcl.FormattedWordRowCollection();
 
             bool isFirstLineInNewParagraph = true; // indicates first line in new paragraph (new paragraph or page).
-            List<Pcl.ToolboxStream> lines = null;
-            Pcl.ToolboxStream line = null;
+            List<Pcl.TextBlockGroup> lines = null;
+            Pcl.TextBlockGroup line = null;
             PdfStringLayoutOptions printOptions = new PdfStringLayoutOptions();
             
             for (int paraIdx = 0; paraIdx < m_paragraphs.Count; paraIdx++)
             {
                 // Each paragraph starts with its own row, marked first, before any text is placed.
-                m_wordRows.Add(new Pcl.MenuStream());
+                m_wordRows.Add(new Pcl.FormattedWordRow());
                 m_wordRows[m_wordRows.Count - 1].GenerateTemplate = m_paragraphs[paraIdx];
                 m_wordRows[m_wordRows.Count - 1].IsFirstRowInParagraph = true;
                 // Room for text is the width less both indents; for example 500 - 20 - 10 = 470.
@@ -499,7 +499,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                         {
                             // new wordRow
 
-                            m_wordRows.Add(new Pcl.MenuStream());
+                            m_wordRows.Add(new Pcl.FormattedWordRow());
                             m_wordRows[m_wordRows.Count - 1].GenerateTemplate = m_paragraphs[paraIdx];
                             iniWordRowWidth = wordRowWidth;
                             // A negative first-line indent is a hanging indent, so later rows gain
@@ -535,7 +535,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                         iniWordRowWidth -= line.SelectProcess;
                         isFirstLineInNewParagraph = false;
 
-                        Pcl.MenuStream wordRow = m_wordRows[m_wordRows.Count - 1];
+                        Pcl.FormattedWordRow wordRow = m_wordRows[m_wordRows.Count - 1];
                         wordRow.GenerateTemplate = m_paragraphs[paraIdx];
                         for (int wordBlockIdx = 0; wordBlockIdx < line.PrintConnection.Count; wordBlockIdx++)
                         {
@@ -555,7 +555,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 // rebuild wordRows if nececery.
                 m_wordRows[wordRowIdx].ViewDirectory();
                 // change wordRow alignment if cell width is > then total wordRow width.
-                m_wordRows[wordRowIdx].ToggleImage = Pcl.MenuStream.DisableView(m_wordRows[wordRowIdx], wordWrapWidth);
+                m_wordRows[wordRowIdx].ToggleImage = Pcl.FormattedWordRow.DisableView(m_wordRows[wordRowIdx], wordWrapWidth);
                 // adjust wordRow colums.
                 iniWordRowWidth = m_wordRows[wordRowIdx].ClearPartition;
                 wordWrapNewRows = m_wordRows[wordRowIdx].CleanWindow;

@@ -287,12 +287,12 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // gets rows created be wordWrap method on the content blocks.
-        internal System.Collections.Generic.List<ToolboxStream> SelectProcess
+        internal System.Collections.Generic.List<TextBlockGroup> SelectProcess
         {
             get
             {
                 PdfFormattedTextBlock wordBlock = null;
-                System.Collections.Generic.List<ToolboxStream> releaseRows = new System.Collections.Generic.List<ToolboxStream>();
+                System.Collections.Generic.List<TextBlockGroup> releaseRows = new System.Collections.Generic.List<TextBlockGroup>();
                 if (m_blocks.Count > 0)
                 {
                     for (int blockIndex = 0; blockIndex < m_blocks.Count; blockIndex++)
@@ -329,7 +329,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                             {
                                 // Each remaining word becomes its own piece; the wrap then packs
                                 // these pieces into rows by width.
-                                ToolboxStream row = new ToolboxStream();
+                                TextBlockGroup row = new TextBlockGroup();
                                 releaseRows.Add(row);
                                 row.PrintConnection.Add(wordBlocks[wordIndex]);
                                 wordIndex++;

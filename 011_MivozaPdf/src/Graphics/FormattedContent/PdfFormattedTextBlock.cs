@@ -413,7 +413,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
 
             // change type if next block is image.
-            if (wordPart is DeploymentOptions)
+            if (wordPart is TabTextBlock)
             {
                 newType = false;
             }

@@ -72,13 +72,13 @@ namespace Mivoza.Pdf.Graphics.Operators
             // followed by a space.
             if (this.tag != null)
             {
-                Pcl.TextFileStack.BuildNode(stream, this.tag.Value);
+                Pcl.PdfSyntaxWriter.BuildNode(stream, this.tag.Value);
                 stream.WriteByte(32);
             }
 
             if (this.properties != null)
             {
-                Pcl.LineConverter lineConverter = new Pcl.LineConverter(0, stream, new Pcl.ViewList(), false);
+                Pcl.SaveContext lineConverter = new Pcl.SaveContext(0, stream, new Pcl.PdfNoSecurityHandler(), false);
 
                 this.properties.Save(lineConverter, 0);
 

@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.tag != null)
 			{
-				TextFileStack.BuildNode(stream, this.tag.Value);
+				PdfSyntaxWriter.BuildNode(stream, this.tag.Value);
 				stream.WriteByte((byte)' ');
 			}
 

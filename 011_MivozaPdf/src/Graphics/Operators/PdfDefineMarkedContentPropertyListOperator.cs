@@ -69,14 +69,14 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.tag != null)
 			{
-				TextFileStack.BuildNode(stream, this.tag.Value);
+				PdfSyntaxWriter.BuildNode(stream, this.tag.Value);
 				stream.WriteByte((byte)' ');
 			}
 
 			if (this.properties != null)
 			{
 				// Writes the name or dictionary through the COS serializer, starting from level 0.
-				LineConverter ctx = new LineConverter(0, stream, new ViewList(), false);
+				SaveContext ctx = new SaveContext(0, stream, new PdfNoSecurityHandler(), false);
 				this.properties.Save(ctx, 0);
 
 				stream.WriteByte((byte)' ');

@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.imageID != null)
 			{
-				TextFileStack.BuildNode(stream, this.imageID.Value);
+				PdfSyntaxWriter.BuildNode(stream, this.imageID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

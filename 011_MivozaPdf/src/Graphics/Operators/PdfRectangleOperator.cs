@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// </summary>
 		internal override void ClearControl(Stream stream)
 		{
-			TextFileStack.ExitDrive(stream, new double[] { this.x, this.y, this.width, this.height });
+			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.x, this.y, this.width, this.height });
 			base.ClearControl(stream);
 		}
 

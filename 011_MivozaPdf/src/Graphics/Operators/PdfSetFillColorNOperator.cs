@@ -55,12 +55,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.colorComponents != null)
 			{
-				TextFileStack.ExitDrive(stream, this.colorComponents);
+				PdfSyntaxWriter.ExitDrive(stream, this.colorComponents);
 			}
 
 			if (this.patternID != null)
 			{
-				TextFileStack.BuildNode(stream, this.patternID.Value);
+				PdfSyntaxWriter.BuildNode(stream, this.patternID.Value);
 				stream.WriteByte((byte)' ');
 			}
 

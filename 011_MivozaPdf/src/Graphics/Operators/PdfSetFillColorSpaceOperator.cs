@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.colorSpaceID != null)
 			{
-				TextFileStack.BuildNode(stream, this.colorSpaceID.Value);
+				PdfSyntaxWriter.BuildNode(stream, this.colorSpaceID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

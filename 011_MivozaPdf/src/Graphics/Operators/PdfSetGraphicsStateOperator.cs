@@ -46,7 +46,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.graphicsStateID != null)
 			{
-				TextFileStack.BuildNode(stream, this.graphicsStateID.Value);
+				PdfSyntaxWriter.BuildNode(stream, this.graphicsStateID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

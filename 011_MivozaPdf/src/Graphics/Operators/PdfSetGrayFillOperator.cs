@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			TextFileStack.ExitDrive(stream, new double[] { this.gray });
+			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.gray });
 			base.ClearControl(stream);
 		}
 

@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// default-constructed instance emits nothing.
 			if (intentName != null)
 			{
-				TextFileStack.BuildNode(stream, intentName.Value);
+				PdfSyntaxWriter.BuildNode(stream, intentName.Value);
 				stream.WriteByte((byte)' ');
 				base.ClearControl(stream);
 			}

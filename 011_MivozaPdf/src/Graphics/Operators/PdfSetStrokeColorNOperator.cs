@@ -44,11 +44,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// command.
 			if (components != null)
 			{
-				TextFileStack.ExitDrive(stream, components);
+				PdfSyntaxWriter.ExitDrive(stream, components);
 			}
 			if (patternName != null)
 			{
-				TextFileStack.BuildNode(stream, patternName.Value);
+				PdfSyntaxWriter.BuildNode(stream, patternName.Value);
 				stream.WriteByte((byte)' ');
 			}
 			// The operator keyword is always written, even when both operands are null.

@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			TextFileStack.CleanWindow(stream, new long[] {renderingMode});
+			PdfSyntaxWriter.CleanWindow(stream, new long[] {renderingMode});
 			base.ClearControl(stream);
 		}
 

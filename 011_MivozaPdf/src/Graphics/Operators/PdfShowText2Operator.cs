@@ -41,14 +41,14 @@ namespace Mivoza.Pdf.Graphics.Operators
 					// Items other than numbers and strings are skipped silently.
 					if (textItems[i].Type == PdfCosObjectType.Number)
 					{
-						TextFileStack.ExitDrive(stream, new double[] {((PdfCosNumber) textItems[i]).Value});
+						PdfSyntaxWriter.ExitDrive(stream, new double[] {((PdfCosNumber) textItems[i]).Value});
 					}
 					else if (textItems[i].Type == PdfCosObjectType.String)
 					{
 						var cosString = ((PdfCosString) textItems[i]);
 						// Binary string data takes precedence; otherwise the text value is
 						// converted to bytes.
-						byte[] stringData = cosString.BinaryValue != null ? cosString.BinaryValue : MenuStack.ShowTemplate(cosString.Value);
+						byte[] stringData = cosString.BinaryValue != null ? cosString.BinaryValue : PdfStringHelper.ShowTemplate(cosString.Value);
 						cosString.WriteStringObject(stream, stringData);
 					}
 				}

@@ -58,8 +58,8 @@ namespace Mivoza.Pdf.Graphics.Operators
 			{
 				// The two spacing numbers precede the string; word spacing comes first, then
 				// character spacing.
-				TextFileStack.ExitDrive(stream, new double[] {wordSpacingValue, characterSpacingValue});
-				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : MenuStack.ShowTemplate(textString.Value);
+				PdfSyntaxWriter.ExitDrive(stream, new double[] {wordSpacingValue, characterSpacingValue});
+				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.ShowTemplate(textString.Value);
 				textString.WriteStringObject(stream, stringData);
 				base.ClearControl(stream);
 			}

@@ -166,8 +166,8 @@ namespace Mivoza.Pdf.Graphics.Svg
             bool heightInPercentage = false;
 
             // A width or height of zero or less falls back to the size taken from the viewBox.
-            double width = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("width"), 0, out widthInPercentage);
-            double height = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("height"), 0, out heightInPercentage);
+            double width = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("width"), 0, out widthInPercentage);
+            double height = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("height"), 0, out heightInPercentage);
 
             String viewBoxCounter = "";
             node.Attributes.TryGetValue(this.m_nameCache.GetName("viewBox"), out viewBoxCounter);
@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 PdfCosArray matrix = new PdfCosArray(new double[] { 0, 0, width, height });
                 contentStreamContainer[PdfNames.BBox] = matrix;
                 this.Graphics.ContentStream.InternalStream = new PdfBlockStream();
-                StoreSite.DeployLine(this.Graphics.ContentStream.InternalStream, 0, 0, width, height, 0);
+                ContentStreamBuilder.DeployLine(this.Graphics.ContentStream.InternalStream, 0, 0, width, height, 0);
                 PdfGraphics graphics = this.Graphics;
                 // The scale is the smaller of the two axis ratios, so the aspect ratio is kept.
                 // For example, 400 by 100 with a viewBox of 200 by 100 gives min(2, 1) = 1.
@@ -258,7 +258,7 @@ namespace Mivoza.Pdf.Graphics.Svg
             {
                 // A use element is replaced by the element it references. If the reference cannot
                 // be resolved, the result is null and the element is skipped.
-                node = CommandResolver.ShowTemplate(node, this.m_nameCache.GetName("xlink:href"));
+                node = SvgHelper.ShowTemplate(node, this.m_nameCache.GetName("xlink:href"));
             }
 
             if (node != null)
@@ -397,13 +397,13 @@ namespace Mivoza.Pdf.Graphics.Svg
 
             // The transform is multiplied into the current matrix, so it composes with the
             // transforms of enclosing groups.
-            PdfMatrix matrix = CommandResolver.ClearPartition(node, this.m_nameCache.GetName("transform"));
+            PdfMatrix matrix = SvgHelper.ClearPartition(node, this.m_nameCache.GetName("transform"));
             if (matrix != null)
             {
                 graphics.MultiplyTransform(matrix.M11, matrix.M12, matrix.M21, matrix.M22, matrix.TX, matrix.TY);
             }
 
-            XmlNode xClip = CommandResolver.DisableActivator(node, this.m_nameCache.GetName("clip-path"));
+            XmlNode xClip = SvgHelper.DisableActivator(node, this.m_nameCache.GetName("clip-path"));
             if (xClip != null)
             {
                 SetupClipping(graphics, node, xClip);
@@ -423,7 +423,7 @@ namespace Mivoza.Pdf.Graphics.Svg
         {
             graphics.SaveGraphicsState();
 
-            XmlNode xClip = CommandResolver.DisableActivator(node, this.m_nameCache.GetName("clip-path"));
+            XmlNode xClip = SvgHelper.DisableActivator(node, this.m_nameCache.GetName("clip-path"));
             if (xClip != null)
             {
                 SetupClipping(graphics, node, xClip);
@@ -436,8 +436,8 @@ namespace Mivoza.Pdf.Graphics.Svg
         /// </summary>
         private void OnProcessSvgNode(PdfGraphics graphics, XmlNode node)
         {
-            double width = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("width"), 0);
-            double height = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("height"), 0);
+            double width = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("width"), 0);
+            double height = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("height"), 0);
 
             // The clip is applied before any viewBox transform, so it stays in the parent's units.
             PdfPath clip = new PdfPath();
@@ -621,16 +621,16 @@ namespace Mivoza.Pdf.Graphics.Svg
 
         private void OnProcessRectangleNode(PdfGraphics graphics, XmlNode node)
         {
-            double x = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("x"), 0);
-            double y = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("y"), 0);
-            double rWidth = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("width"), 0);
-            double rHeight = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("height"), 0);
-            double rx = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("rx"), 0);
-            double ry = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("ry"), 0);
+            double x = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("x"), 0);
+            double y = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("y"), 0);
+            double rWidth = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("width"), 0);
+            double rHeight = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("height"), 0);
+            double rx = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("rx"), 0);
+            double ry = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("ry"), 0);
 
             PdfPen pen = null;
             PdfBrush brush = null;
-            CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+            SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                                          new PdfVisualRectangle(x, y, rWidth, rHeight), out pen, out brush);
 
             // Zero or negative width or height draws nothing, but pen and brush are still resolved
@@ -672,13 +672,13 @@ namespace Mivoza.Pdf.Graphics.Svg
 
         private void OnProcessCircleNode(PdfGraphics graphics, XmlNode node)
         {
-            double cx = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("cx"), 0);
-            double cy = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("cy"), 0);
-            double r = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("r"), 0);
+            double cx = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("cx"), 0);
+            double cy = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("cy"), 0);
+            double r = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("r"), 0);
 
             PdfPen pen = null;
             PdfBrush brush = null;
-            CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+            SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                                          new PdfVisualRectangle(cx - r, cy - r, 2 * r, 2 * r), out pen, out brush);
 
             if (r > 0)
@@ -699,14 +699,14 @@ namespace Mivoza.Pdf.Graphics.Svg
 
         private void OnProcessEllipseNode(PdfGraphics graphics, XmlNode node)
         {
-            double cx = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("cx"), 0);
-            double cy = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("cy"), 0);
-            double rx = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("rx"), 0);
-            double ry = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("ry"), 0);
+            double cx = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("cx"), 0);
+            double cy = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("cy"), 0);
+            double rx = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("rx"), 0);
+            double ry = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("ry"), 0);
 
             PdfPen pen = null;
             PdfBrush brush = null;
-            CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+            SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                                          new PdfVisualRectangle(cx - rx, cy - ry, 2 * rx, 2 * ry), out pen, out brush);
 
             // Only rx is tested. An rx of zero or less draws nothing.
@@ -728,10 +728,10 @@ namespace Mivoza.Pdf.Graphics.Svg
 
         private void OnProcessLineNode(PdfGraphics graphics, XmlNode node)
         {
-            double x1 = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("x1"), 0);
-            double y1 = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("y1"), 0);
-            double x2 = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("x2"), 0);
-            double y2 = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("y2"), 0);
+            double x1 = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("x1"), 0);
+            double y1 = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("y1"), 0);
+            double x2 = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("x2"), 0);
+            double y2 = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("y2"), 0);
             // The bounding box is normalised so that its width and height are never negative,
             // whatever the direction of the line.
             double minX = Math.Min(x1, x2);
@@ -741,7 +741,7 @@ namespace Mivoza.Pdf.Graphics.Svg
 
             PdfPen pen = null;
             PdfBrush brush = null;
-            CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+            SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                                          new PdfVisualRectangle(minX, minY, maxX - minX, maxY - minY), out pen, out brush);
             // Lines are stroked only; a brush resolved from fill is not used.
             graphics.DrawLine(pen, x1, y1, x2, y2);
@@ -809,7 +809,7 @@ namespace Mivoza.Pdf.Graphics.Svg
 
             PdfPen pen = null;
             PdfBrush brush = null;
-            CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+            SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                                          path.FormatCondition, out pen, out brush);
 
             graphics.DrawPath(pen, brush, path);
@@ -842,7 +842,7 @@ namespace Mivoza.Pdf.Graphics.Svg
 
             PdfPen pen = null;
             PdfBrush brush = null;
-            CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+            SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                                          path.FormatCondition, out pen, out brush);
 
             graphics.DrawPath(pen, brush, path);
@@ -1207,7 +1207,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                             lastPoint.X = path.OrderContext.X + lastPoint.X;
                             lastPoint.Y = path.OrderContext.Y + lastPoint.Y;
                         }
-                        rect = CommandResolver.ViewDirectory(path.OrderContext, lastPoint, rx, ry, xRot, largeArcFlag, sweepFlag);
+                        rect = SvgHelper.ViewDirectory(path.OrderContext, lastPoint, rx, ry, xRot, largeArcFlag, sweepFlag);
                         eX = rect[2] - rect[0];
                         eY = rect[3] - rect[1];
                         double nWidth = rect[0] * 2;
@@ -1215,7 +1215,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                         double nx = -rect[4];
                         double ny = -rect[5];
 
-                        pts = StoreSite.SelectProcess(eX, eY, nWidth, nHeight, nx, ny);
+                        pts = ContentStreamBuilder.SelectProcess(eX, eY, nWidth, nHeight, nx, ny);
 
                         // The generated curve points are rotated about the center returned in
                         // rect[2] and rect[3]. The steps are: translate to the origin, rotate by
@@ -1257,8 +1257,8 @@ namespace Mivoza.Pdf.Graphics.Svg
         /// </summary>
         private void OnProcessTextNode(PdfGraphics graphics, XmlNode node)
         {
-            double x = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("x"), 0);
-            double y = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("y"), 0);
+            double x = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("x"), 0);
+            double y = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("y"), 0);
 
             PdfSize rWidth = new PdfSize(0, 0);
             // render text
@@ -1282,7 +1282,7 @@ namespace Mivoza.Pdf.Graphics.Svg
         /// </summary>
         private PdfSize DrawStringOrTextPathFromNode(PdfGraphics graphics, XmlNode node, double x, double y)
         {
-            PdfMatrix matrix = CommandResolver.ClearPartition(node, this.m_nameCache.GetName("transform"));
+            PdfMatrix matrix = SvgHelper.ClearPartition(node, this.m_nameCache.GetName("transform"));
             if (matrix != null)
             {
                 graphics.SaveGraphicsState();
@@ -1293,25 +1293,25 @@ namespace Mivoza.Pdf.Graphics.Svg
 
             // The run's own x and y, if present, replace the running position. dx and dy are then
             // added to it.
-            x = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("x"), x);
-            y = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("y"), y);
-            double dx = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("dx"), 0);
-            double dy = CommandResolver.SelectProcess(node, this.m_nameCache.GetName("dy"), 0);
+            x = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("x"), x);
+            y = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("y"), y);
+            double dx = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("dx"), 0);
+            double dy = SvgHelper.SelectProcess(node, this.m_nameCache.GetName("dy"), 0);
             x += dx;
             y += dy;
 
-            string fontSize = CommandResolver.DisableView(node, this.m_nameCache.GetName("font-size"));
+            string fontSize = SvgHelper.DisableView(node, this.m_nameCache.GetName("font-size"));
             double fontSizeNumber = 0;
             if (fontSize.Length > 0)
             {
-                fontSizeNumber = CommandResolver.CloseDialog(fontSize, fontSizeNumber);
+                fontSizeNumber = SvgHelper.CloseDialog(fontSize, fontSizeNumber);
             }
             if (fontSizeNumber > 0)
             {
                 PdfStringHorizontalAlign rdAlign = PdfStringHorizontalAlign.Left;
                 PdfStringVerticalAlign rdVAlign = PdfStringVerticalAlign.Bottom;
 
-                string textAnchor = CommandResolver.DisableView(node, this.m_nameCache.GetName("text-anchor"));
+                string textAnchor = SvgHelper.DisableView(node, this.m_nameCache.GetName("text-anchor"));
                 switch (textAnchor)
                 {
                     case "start":
@@ -1327,9 +1327,9 @@ namespace Mivoza.Pdf.Graphics.Svg
 
                 // select font
                 PdfFont font = this.regularFont;
-                string fontStyle = CommandResolver.DisableView(node, this.m_nameCache.GetName("font-style"));
+                string fontStyle = SvgHelper.DisableView(node, this.m_nameCache.GetName("font-style"));
                 bool italic = fontStyle == "italic" || fontStyle == "oblique" ? true : false;
-                string fontWeight = CommandResolver.DisableView(node, this.m_nameCache.GetName("font-weight"));
+                string fontWeight = SvgHelper.DisableView(node, this.m_nameCache.GetName("font-weight"));
                 // Weights 600 to 900, "bold" and "bolder" select a bold face. Any other value,
                 // including 500, stays regular.
                 bool fontWeightBold = fontWeight == "bold" || fontWeight == "bolder" ||
@@ -1354,7 +1354,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 font.Size = fontSizeNumber;
 
                 // text decoration
-                string txtDeco = CommandResolver.DisableView(node, this.m_nameCache.GetName("text-decoration"));
+                string txtDeco = SvgHelper.DisableView(node, this.m_nameCache.GetName("text-decoration"));
                 switch (txtDeco)
                 {
                     case "underline":
@@ -1369,7 +1369,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 PdfPen pen = null;
                 PdfBrush brush = null;
 
-                CommandResolver.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
+                SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
                     new PdfVisualRectangle(x, y, font.GetTextWidth(node.Content), fontSizeNumber), out pen, out brush);
 
                 // finally draw
@@ -1414,8 +1414,8 @@ namespace Mivoza.Pdf.Graphics.Svg
         /// </summary>
         private void OnBeforeProcessNode(PdfGraphics graphics, XmlNode node)
         {
-            PdfMatrix matrix = CommandResolver.ClearPartition(node, this.m_nameCache.GetName("transform"));
-            XmlNode xClip = CommandResolver.DisableActivator(node, this.m_nameCache.GetName("clip-path"));
+            PdfMatrix matrix = SvgHelper.ClearPartition(node, this.m_nameCache.GetName("transform"));
+            XmlNode xClip = SvgHelper.DisableActivator(node, this.m_nameCache.GetName("clip-path"));
 
             if (matrix != null || xClip != null)
             {
@@ -1472,12 +1472,12 @@ namespace Mivoza.Pdf.Graphics.Svg
                 // doubled.
                 if (topNode.Name.Value == "rect")
                 {
-                    double x = CommandResolver.SelectProcess(topNode, this.m_nameCache.GetName("x"), 0);
-                    double y = CommandResolver.SelectProcess(topNode, this.m_nameCache.GetName("y"), 0);
-                    double rWidth = CommandResolver.SelectProcess(topNode, this.m_nameCache.GetName("width"), 0);
-                    double rHeight = CommandResolver.SelectProcess(topNode, this.m_nameCache.GetName("height"), 0);
-                    double rx = CommandResolver.SelectProcess(topNode, this.m_nameCache.GetName("rx"), 0);
-                    double ry = CommandResolver.SelectProcess(topNode, this.m_nameCache.GetName("ry"), 0);
+                    double x = SvgHelper.SelectProcess(topNode, this.m_nameCache.GetName("x"), 0);
+                    double y = SvgHelper.SelectProcess(topNode, this.m_nameCache.GetName("y"), 0);
+                    double rWidth = SvgHelper.SelectProcess(topNode, this.m_nameCache.GetName("width"), 0);
+                    double rHeight = SvgHelper.SelectProcess(topNode, this.m_nameCache.GetName("height"), 0);
+                    double rx = SvgHelper.SelectProcess(topNode, this.m_nameCache.GetName("rx"), 0);
+                    double ry = SvgHelper.SelectProcess(topNode, this.m_nameCache.GetName("ry"), 0);
 
                     if (rWidth > 0 && rHeight > 0)
                     {
@@ -1508,7 +1508,7 @@ namespace Mivoza.Pdf.Graphics.Svg
             clipNode.Attributes.TryGetValue(this.m_nameCache.GetName("clip-rule"), out clipRuleValue);
             if (clipRuleValue == null)
             {
-                clipRuleValue = CommandResolver.DisableView(node, this.m_nameCache.GetName("clip-rule"));
+                clipRuleValue = SvgHelper.DisableView(node, this.m_nameCache.GetName("clip-rule"));
             }
 
             graphics.SetClip(clip, clipRuleValue == "evenodd" ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding);

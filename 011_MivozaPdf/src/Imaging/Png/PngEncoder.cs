@@ -3,7 +3,7 @@ using System.IO;
 using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Pcl;
-using static Mivoza.Pdf.Pcl.PcitureResolver;
+using static Mivoza.Pdf.Pcl.PdfDocEncoding;
 
 namespace Mivoza.Pdf.Imaging.Png
 {
@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.Imaging.Png
                 stream.Write(bytes, 0, bytes.Length);
             }
 
-            var crcHandler = new DockingPaneToken();
+            var crcHandler = new Crc32();
             crcHandler.FormatCondition(chunkIdentifier, 0, chunkIdentifier.Length);
 
             if (bytes != null)
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Imaging.Png
                 buffer.Write(row, 0, row.Length);
             }
 
-            buffer = TemplateOptions.CleanWindow(buffer);
+            buffer = StreamFilters.CleanWindow(buffer);
 
             var bufferSize = (int)buffer.Length;
             stream.WriteByte((byte)((bufferSize >> 24) & 0xFF));
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Imaging.Png
 
             buffer.WriteTo(stream);
 
-            var crcHandler = new DockingPaneToken();
+            var crcHandler = new Crc32();
 
             crcHandler.FormatCondition(type, 0, type.Length);
 

@@ -1,0 +1,102 @@
+using System.Globalization;
+using System.IO;
+
+using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Cos;
+
+namespace Mivoza.Pdf.Pcl
+{
+    /// <summary>
+    /// Stream whose data is produced by a callback while saving; /Length is held as an indirect
+    /// number object so its value can be filled in after the data is written.
+    /// </summary>
+    internal class CallbackStream : Mivoza.Pdf.Core.Cos.PdfCosStream
+    {
+        protected Stream childTimer;
+
+        private bool valuesList;
+        internal ClientLayout valuesPosition;
+
+        internal CallbackStream(Stream logID, bool childWindow)
+        {
+            this.childTimer = logID;
+            this.valuesList = childWindow;
+            Mivoza.Pdf.Core.Cos.PdfCosNumber length = new Mivoza.Pdf.Core.Cos.PdfCosNumber();
+            // The length is written as a reference, so the dictionary can go out before its value
+            // is known.
+            Mivoza.Pdf.Pcl.IndirectObject indLength = new Mivoza.Pdf.Pcl.IndirectObject(length);
+
+            this[Mivoza.Pdf.Core.PdfNames.Length] = indLength;
+        }
+
+        internal bool RemoveAspect
+        {
+            get
+            {
+                return this.valuesList;
+            }
+
+            set
+            {
+                this.valuesList = value;
+            }
+        }
+
+        public override string ToString()
+        {
+            return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
+        }
+
+        internal override void Save(SaveContext logID, long childWindow)
+        {
+            if ((!this.TogglePath) && logID.CloseDialog)
+            {
+                return;
+            }
+
+            if (logID.ExitDrive != this.saveContextID)
+            {
+                this.saveContextID = logID.ExitDrive;
+
+                logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
+                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.DisableConfig);
+
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
+
+                this.FreeIcon(logID, this.DisableConfig);
+
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nstream\n");
+
+                // The length is measured as the output positions just before and just after the
+                // callback runs, so only the bytes the callback writes are counted.
+                long position1 = logID.CleanWindow.Position;
+
+                if (this.valuesPosition != null)
+                {
+                    // With no callback set, the stream body is empty and the length comes out as
+                    // 0.
+                    this.valuesPosition(this.childTimer, logID, this.DisableConfig);
+                }
+
+                long position2 = logID.CleanWindow.Position;
+
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendstream");
+
+                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\n");
+
+                IndirectObject length = this[Mivoza.Pdf.Core.PdfNames.Length] as IndirectObject;
+                PdfCosNumber number = length.OrderCommand as PdfCosNumber;
+                // The value is set after the reference has been written, so the length object
+                // itself must be written later in the save to carry this number.
+                number.Value = position2 - position1;
+
+                // The source stream is disposed only when ownership was passed in at construction.
+                if (this.valuesList == true)
+                {
+                    this.childTimer.Dispose();
+                }
+            }
+        }
+
+    }
+}

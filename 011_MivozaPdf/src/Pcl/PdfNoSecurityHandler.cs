@@ -1,0 +1,20 @@
+using Mivoza.Pdf.Core.Security;
+
+namespace Mivoza.Pdf.Pcl
+{
+    /// <summary>
+    /// Security handler of a file that is not encrypted: data passes through unchanged.
+    /// </summary>
+    internal class PdfNoSecurityHandler : PdfSecurityHandler
+    {
+        internal override byte[] UnregisterDevice(byte[] data, int objectNumber, int generationNumber)
+        {
+            return data;
+        }
+
+        internal override byte[] PrintConnection(byte[] data, int objectNumber, int generationNumber)
+        {
+            return data;
+        }
+    }
+}
