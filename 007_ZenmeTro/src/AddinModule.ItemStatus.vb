@@ -68,7 +68,7 @@ Partial Public Class AddinModule
         Dim id_unique_dict As New Dictionary(Of String, String)
         Try
             If DebuggingFlags.NO_SYNCING = False Then
-                ' The queued path only enqueues one context per id and posts message 16425 to the
+                ' The queued path only enqueues one context per id and posts message ClickedEmailUploadItemQueued to the
                 ' module. None of the steps below run on this path.
                 If Settings.UseNewUploadQueuing Then
                     If emailsToReUpload.Count > 0 Then
@@ -77,7 +77,7 @@ Partial Public Class AddinModule
                             ClickedEmailUploadWorker.UploadQueue.Enqueue(emailContext)
                         Next
                         ' The message is posted once per call, after all ids are queued.
-                        AddinModule.CurrentInstance.SendMessage(16425)
+                        AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.ClickedEmailUploadItemQueued)
                     Else
                         ' An empty list posts no message.
                         createLogEntry(LogEntryType.Info, "No emails to reupload", "", Nothing, "", "")

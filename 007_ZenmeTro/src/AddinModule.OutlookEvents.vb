@@ -159,7 +159,7 @@ Partial Public Class AddinModule
                         For Each id As String In ids
                             If RDOHelper.IsMailItemInPrimaryStore(id) Then
                                 SendReceiveEmailUploadWorker.UploadQueue.Enqueue(New EmailUploadMessageContext(id, True))
-                                CurrentInstance.SendMessage(16424)
+                                CurrentInstance.SendMessage(AddinModuleMessages.SendReceiveEmailUploadItemQueued)
                             End If
                         Next
                     Else

@@ -197,7 +197,7 @@ Partial Public Class AddinModule
 
                     Else
                         createLogEntry(LogEntryType.Error, "Email is nothing or not yet sent", "", Nothing, "", "")
-                        CurrentInstance.SendMessage(16409)
+                        CurrentInstance.SendMessage(AddinModuleMessages.ShowUnsupportedItemMessage)
                     End If
 
                 End If
@@ -276,7 +276,7 @@ Partial Public Class AddinModule
 
                         Else
                             createLogEntry(LogEntryType.Error, "Email is nothing or not yet sent", "", Nothing, "", "")
-                            CurrentInstance.SendMessage(16409)
+                            CurrentInstance.SendMessage(AddinModuleMessages.ShowUnsupportedItemMessage)
                         End If
                     End If
                 End If

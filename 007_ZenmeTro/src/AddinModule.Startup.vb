@@ -405,7 +405,7 @@ Partial Public Class AddinModule
             cleanupTimer.Start()
             createLogEntry(Zenbetra.Common.Logging.LogEntryType.MEDIUM, "cleanupTimer has just been started", "", Nothing, "", "")
 
-            Me.SendMessage(16419)
+            Me.SendMessage(AddinModuleMessages.CreateTrayIcon)
             SyncLock EmailSyncDaemon.EmailSyncingLock
                 EmailSyncDaemon.FullSync = True
             End SyncLock
@@ -445,7 +445,7 @@ Partial Public Class AddinModule
                 ConnectionManualEvent.Reset()
                 ComplianceManualEvent.Reset()
             Else
-                Me.SendMessage(16423)
+                Me.SendMessage(AddinModuleMessages.OfflineStateChanged)
                 ConnectionManualEvent.Set()
                 ComplianceManualEvent.Set()
             End If

@@ -207,7 +207,7 @@ Partial Public Class AddinModule
                     If ex.Message = "Responding to a non-existant email" Then
                         PersistenceFactory.Instance.GetPersistenceHelper(mailItem).DeleteTsEmailStatus(mailItem)
                         reuploadEmails(New List(Of String) From {emailGuid}, True, True)
-                        CurrentInstance.SendMessage(16408)
+                        CurrentInstance.SendMessage(AddinModuleMessages.ShowNonexistantMessageActionResponse)
                         Throw
                     Else
                         createLogEntry(LogEntryType.ErrorLog, "Unhandled error calling HandleTriggerActionsAsync", "", ex, "", "")

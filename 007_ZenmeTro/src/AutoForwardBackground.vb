@@ -325,7 +325,7 @@ Module AutoForwardBackground
                                                                alertType.ToString(), isFilterTriggerAlert, alertLog, usersselection, ComplianceAlert.UserJustificationText, isEmailSent), "", Nothing, "", "")
             ' Reached only when Send did not throw.
             If isFilterTriggerAlert Then
-                AddinModule.CurrentInstance.SendMessage(16404)
+                AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.StartSendRecieve)
             End If
 
         Catch ex As Exception

@@ -576,7 +576,7 @@ Public Module Checker
                                     createLogEntry(LogEntryType.Info, $"User cancelled send process but has {alerts.Count} compliance emails, starting send receive event")
                                     ' This runs only when the user cancelled with alerts pending.
                                     ' The log text describes it as starting a send/receive event.
-                                    AddinModule.CurrentInstance.SendMessage(16404)
+                                    AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.StartSendRecieve)
                                 End If
                             End If
 

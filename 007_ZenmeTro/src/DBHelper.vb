@@ -253,9 +253,9 @@ Public Class DBHelper
                         New DefenderNotificationContext(mail.EntryID, status))
 
                     ' The context is enqueued before the message is sent, so whatever handles
-                    ' message 16432 finds it already queued. mail is late-bound, so the object
+                    ' message UpdateDefenderUI finds it already queued. mail is late-bound, so the object
                     ' passed in must expose EntryID.
-                    AddinModule.CurrentInstance.SendMessage(16432)
+                    AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.UpdateDefenderUI)
                 End If
             Else
                 statusType = TsStatusType.HasStatus

@@ -374,7 +374,7 @@ Public Class DefenderFormRegion
                 ' triggers the message.
                 If Me.ClientSize.Height > heightRequiredFactored Then
                     createLogEntry(Debug_, "Defender form's height is greater than actual defender control height")
-                    AddinExpress.MSO.ADXAddinModule.CurrentInstance.SendMessage(CType(&H4020, Integer))
+                    AddinExpress.MSO.ADXAddinModule.CurrentInstance.SendMessage(AddinModuleMessages.InvalidateDefenderUI)
                 End If
             End If
         Catch ex As Exception

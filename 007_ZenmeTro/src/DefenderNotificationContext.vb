@@ -1,7 +1,7 @@
 Imports Zenbetra.API.Model.Scribe.V1.Emails.Status
 
 ''' <summary>
-''' Payload queued for each item whose status has a warning pane; message 16432 applies it to the
+''' Payload queued for each item whose status has a warning pane; message UpdateDefenderUI applies it to the
 ''' windows showing the item. Both values are fixed at construction.
 ''' </summary>
 Public Class DefenderNotificationContext

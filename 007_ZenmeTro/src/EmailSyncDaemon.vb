@@ -101,7 +101,7 @@ Public Class EmailSyncDaemon
                     createLogEntry(LogEntryType.Important, $"Processing cached emails before startup sync",
                                    $"{{""cached_emails_to_process"": {EmailSyncDaemon.OnboardingEmailUploadWorker.UploadQueue.Count}}}")
                     moreToSyncFlag = True
-                    AddinModule.CurrentInstance.SendMessage(16421)
+                    AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.EmailUploadItemQueued)
 
                 Else ' we don't process cached emails, but we will first clear the email cache
                     ' The send/receive cache is cleared only on passes that run a sync, never
@@ -232,7 +232,7 @@ Public Class EmailSyncDaemon
                 ' This discards any sync signal raised during this pass, so the next sync waits
                 ' for a fresh signal.
                 AddinModule.CurrentInstance.EmailSyncAutoResetEvent.Reset()
-                AddinModule.CurrentInstance.SendMessage(16421)
+                AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.EmailUploadItemQueued)
 
             Else
                 createLogEntry(LogEntryType.Info, "No emails found")
@@ -240,7 +240,7 @@ Public Class EmailSyncDaemon
                 ' An empty page with moreToSyncFlag set requests the next page instead of
                 ' finishing. Only an empty result on the last page marks the full sync complete.
                 If moreToSyncFlag = True Then
-                    AddinModule.CurrentInstance.SendMessage(16422)
+                    AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.EmailSyncStart)
                 Else
                     FullSyncCompleted = True
                     AddinModule.CurrentInstance.SendReceiveEmailUploadWorker.IgnoreUpdatingTimestamp = False
@@ -415,7 +415,7 @@ Public Class EmailSyncDaemon
                                 OnboardingEmailUploadWorker.ClearQueues()
                                 ' A server-requested resync clears the onboarding queues here.
                                 ' _forceResync is not changed by this path.
-                                AddinModule.CurrentInstance.SendMessage(16433)
+                                AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.ForceResync)
                             End If
 
                             ' An unset Date holds its default year-1 value, so paging only

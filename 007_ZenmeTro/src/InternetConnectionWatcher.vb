@@ -74,7 +74,7 @@ Public Class InternetConnectionWatcher
                     ' when the connection comes back.
                     _lostConnectionDate = DateTime.UtcNow
                     _wasConnectionLost = False
-                    currentInstance.SendMessage(16390, IntPtr.Zero, IntPtr.Zero)
+                    currentInstance.SendMessage(AddinModuleMessages.InternetConnectionTurnedOn, IntPtr.Zero, IntPtr.Zero)
                 End If
             End If
         Catch ex As TaskCanceledException
@@ -151,7 +151,7 @@ Public Class InternetConnectionWatcher
                     _lostConnectionDate = Date.UtcNow
                     _wasConnectionLost = True
 
-                    AddinModule.CurrentInstance.SendMessage(16391, IntPtr.Zero, IntPtr.Zero)
+                    AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.InternetConnectionTurnedOff, IntPtr.Zero, IntPtr.Zero)
 
                     createLogEntry(LogEntryType.Info, $"Internet Connection lost at {_lostConnectionDate.ToString("s")}", "", Nothing, "", "")
                 End If
@@ -164,7 +164,7 @@ Public Class InternetConnectionWatcher
                 _isNetworkAvailable = isNetworkAvailableNow
                 _isInternetAvailable = isInternetAvailableNow
                 If isInternetAvailableNow Then
-                    AddinModule.CurrentInstance.SendMessage(16390, IntPtr.Zero, IntPtr.Zero)
+                    AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.InternetConnectionTurnedOn, IntPtr.Zero, IntPtr.Zero)
                     createLogEntry(LogEntryType.Info, $"Internet Connection gained at {DateTime.UtcNow.ToString("s")}", "", Nothing, "", "")
                 End If
 

@@ -1772,10 +1772,10 @@ SentYes:
                                 ' but the "Send finished" log is skipped.
                                 If CanSync Then
                                     If Settings.UseNewUploadQueuing Then
-                                        AddinModule.CurrentInstance.SendMessage(16422)
+                                        AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.EmailSyncStart)
                                         Return
                                     Else
-                                        AddinModule.CurrentInstance.SendMessage(16392)
+                                        AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.RunSendRecieveEmailSyncTimer)
                                     End If
                                 End If
                             End If

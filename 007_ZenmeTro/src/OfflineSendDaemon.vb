@@ -115,7 +115,7 @@ Public Class OfflineSendDaemon
                 Try
 
                     ' A send that moves an item here after this sets the event again (message
-                    ' 16448).
+                    ' Calendar_Item_Sending).
                     AddinModule.CurrentInstance.OfflineSendStartedManualEvent.Reset()
                     rdoItemsToProcess = rdoSendFolder.Items
                     rdoTargetItems = rdoItemsToProcess.Restrict(szFind & " is not NULL")
@@ -374,7 +374,7 @@ Public Class OfflineSendDaemon
 
                     If needToWait Then
                         ' This is posted only after a pass that sent at least one item.
-                        AddinModule.CurrentInstance.SendMessage(16392)
+                        AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.RunSendRecieveEmailSyncTimer)
                     End If
 
                     ' counter is not reset here, so it carries on from the item loop and the first

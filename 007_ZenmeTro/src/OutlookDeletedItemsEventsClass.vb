@@ -41,7 +41,7 @@ Public Class OutlookDeletedItemsEventsClass
 
                 ' The entry is enqueued before this message is sent, so whatever handles the
                 ' message can already see it.
-                AddinModule.CurrentInstance.SendMessage(16418)
+                AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.ItemDeleted)
             End If
 
         Catch ex As Exception

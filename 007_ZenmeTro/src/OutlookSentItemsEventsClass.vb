@@ -30,9 +30,9 @@ Public Class OutlookSentItemsEventsClass
                             ' The message Checker last checked is skipped, matched by PR search
                             ' key rather than by entry ID.
                             If RDOHelper.GetPRSearchKey(rdo) <> Checker.LastCheckEmailPRSearchKey Then
-                                ' The entry is queued before message 16424 is posted.
+                                ' The entry is queued before message SendReceiveEmailUploadItemQueued is posted.
                                 AddinModule.CurrentInstance.SendReceiveEmailUploadWorker.UploadQueue.Enqueue(New EmailUploadMessageContext(entryID, True))
-                                AddinModule.CurrentInstance.SendMessage(16424)
+                                AddinModule.CurrentInstance.SendMessage(AddinModuleMessages.SendReceiveEmailUploadItemQueued)
                             End If
                         End If
                     End If

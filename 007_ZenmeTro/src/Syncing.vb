@@ -272,7 +272,7 @@ Module Syncing
                     If addin IsNot Nothing Then
                         addin.primaryAccountStoreEntryID = accountEntryId
                         If Settings.HasInboundCheck AndAlso Not DebuggingFlags.NO_DEFENDER_CHECK Then
-                            addin.SendMessage(16417) 'tell the global addin to get this done
+                            addin.SendMessage(AddinModuleMessages.UpdateDefenderState) 'tell the global addin to get this done
                         End If
                     End If
                 Catch ex As Exception
