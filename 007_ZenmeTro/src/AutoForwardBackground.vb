@@ -258,7 +258,7 @@ Module AutoForwardBackground
 
             ' When background checking is off, the whole send goes to AutoForward. Finally still
             ' releases the objects obtained so far.
-            If CType(AddinModule.CurrentInstance, AddinModule).IsBackGroundCheckEnabled Then
+            If AddinModule.CurrentInstance.IsBackGroundCheckEnabled Then
                 alertFolder = rdoSession.GetFolderFromID(MAPIManager.Context.ComplianceFolderID, MAPIManager.Context.ComplianceStoreID)
 
                 alertItems = alertFolder.Items

@@ -439,7 +439,7 @@ Module BackgroundWorkers
                     createLogEntry(LogEntryType.Error, "Error trying to retrieve update from cloud", , ex)
                     syncSuccess = False
                 End Try
-                createLogEntry(LogEntryType.Status, "Retrieved Rules", CStr(output))
+                createLogEntry(LogEntryType.Status, "Retrieved Rules", output)
                 If Not (output = String.Empty) Then
 
                     Try

@@ -996,7 +996,7 @@ FinishLoop:
 
         Dim responseTimings As String = String.Empty
         Dim complianceFlow As Boolean = False
-        Dim isLiveTrackingEmail As Boolean = CBool(checkEmailInput.processedLive)
+        Dim isLiveTrackingEmail As Boolean = checkEmailInput.processedLive
 
         Try
             'these messages will be messages that contain warning details, which will be displayed to the customer, we will loop through the responses and add it to
@@ -1037,7 +1037,7 @@ FinishLoop:
                 Else
                     ' Only background checks move the mail to Drafts; a live check keeps the item
                     ' where it is.
-                    If Not CBool(checkEmailInput.processedLive) Then
+                    If Not checkEmailInput.processedLive Then
                         Item = RDOHelper.MoveToDrafts(Item)
                     End If
                     RDOHelper.GetIDsForMail(Item, entryIDString, storeIDString)
@@ -1524,7 +1524,7 @@ SentYes:
             End If
 
 
-            If CBool(checkEmailInput.processedLive) Then
+            If checkEmailInput.processedLive Then
                 checkEmailInput.method = 0
             Else
                 checkEmailInput.method = 1
@@ -1681,7 +1681,7 @@ SentYes:
                             ' With SendAllAutoComplete the whole autocomplete list goes on the bus
                             ' and GetSimilar is not called. similar_addresses then stays as the
                             ' empty lists GetRecipients created.
-                            If CBool(Settings.SendAllAutoComplete) Then
+                            If Settings.SendAllAutoComplete Then
                                 checkEmailInput.autocomplete = Autocomplete.autoCompleteAddressList
                                 createLogEntry(LogEntryType.WARNING, "Total autocomplete list count", CStr(Autocomplete.autoCompleteAddressList.Count))
                             Else

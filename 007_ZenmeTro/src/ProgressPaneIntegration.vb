@@ -415,7 +415,7 @@ Public Class AnimatedAttachmentScanningProgressIndicator
     Private _report As Zenbetra.Outlook.WPF.AnimatedProgressWindow = Nothing
 
     Private Sub New()
-        Me._module = DirectCast(AddinModule.CurrentInstance, AddinModule)
+        Me._module = AddinModule.CurrentInstance
     End Sub
     Private Shared _pane As AnimatedAttachmentScanningProgressIndicator = Nothing
     Public Shared ReadOnly Property Pane As AnimatedAttachmentScanningProgressIndicator
@@ -494,7 +494,7 @@ Public Class SimpleAttachmentScanningProgressIndicator
     Private _report As Zenbetra.Outlook.WPF.SimpleProgressWindow = Nothing
 
     Private Sub New()
-        Me._module = DirectCast(AddinModule.CurrentInstance, AddinModule)
+        Me._module = AddinModule.CurrentInstance
     End Sub
 
     Private Shared _pane As SimpleAttachmentScanningProgressIndicator = Nothing
