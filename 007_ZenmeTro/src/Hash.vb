@@ -90,9 +90,7 @@ Module Hash
 
             Next
 
-            Dim hashValue As String = Convert.ToBase64String(hashWithSaltBytes)
-
-            Return hashValue
+            Return Convert.ToBase64String(hashWithSaltBytes)
 
         End Function
 

@@ -1254,8 +1254,7 @@ Module Syncing
         Dim timer As New Stopwatch
         Try
             timer.Start()
-            Dim type As String = CStr(mailItem("http://schemas.microsoft.com/mapi/proptag/0x001A001F")) 'message class
-            Return type
+            Return CStr(mailItem("http://schemas.microsoft.com/mapi/proptag/0x001A001F")) 'message class
         Catch ex As Exception
             createLogEntry(LogEntryType.ErrorNotify, "Error getting email type", , ex, , TS_tracking_ID)
             Return String.Empty
@@ -1272,8 +1271,7 @@ Module Syncing
         Dim timer As New Stopwatch
         Try
             timer.Start()
-            Dim sent_time As Date = CDate(mailItem("http://schemas.microsoft.com/mapi/proptag/0x00390040"))
-            Return sent_time
+            Return CDate(mailItem("http://schemas.microsoft.com/mapi/proptag/0x00390040"))
         Catch ex As Exception
             createLogEntry(LogEntryType.ErrorNotify, "Error getting sent_time", , ex, , TS_tracking_ID)
             ' Nothing here is Date.MinValue. extract_data treats it as a draft.
@@ -1291,8 +1289,7 @@ Module Syncing
         Dim timer As New Stopwatch
         Try
             timer.Start()
-            Dim receivedTime As Date = CDate(mailItem("http://schemas.microsoft.com/mapi/proptag/0x0E060040"))
-            Return receivedTime
+            Return CDate(mailItem("http://schemas.microsoft.com/mapi/proptag/0x0E060040"))
         Catch ex As Exception
             createLogEntry(LogEntryType.ErrorNotify, "Error getting received_time", , ex, , TS_tracking_ID)
             ' Nothing here is Date.MinValue. extract_data then uses the sent time as the
@@ -1437,8 +1434,7 @@ Module Syncing
 
         Try
             timer.Start()
-            Dim recallTime As Date = CDate(mailitem("http://schemas.microsoft.com/mapi/proptag/0x818D0040")) 'PidLidRecallTime
-            Return recallTime
+            Return CDate(mailitem("http://schemas.microsoft.com/mapi/proptag/0x818D0040")) 'PidLidRecallTime
         Catch ex As Exception
             ' A missing recall time gives Nothing, that is Date.MinValue.
             Return Nothing

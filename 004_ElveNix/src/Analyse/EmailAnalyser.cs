@@ -41,8 +41,7 @@ namespace ElveNix.Analyse
         /// </summary>
         public IEnumerable<ExtractedDataBase> Analyse(Email data)
         {
-            var extractedData = syncData.Extractors.SelectMany(e => ExtractEmail(e, data)).ToList();
-            return extractedData;
+            return syncData.Extractors.SelectMany(e => ExtractEmail(e, data)).ToList();
         }
 
         /// <summary>
