@@ -493,12 +493,12 @@ Module ICS
             With CType(rFolder.ExchangeSynchronizer, RDOFolderSynchronizer)
                 With .IncludeSyncProperties
                     .Clear()
-                    .Add(&HFFF0102) 'PR_ENTRYID
-                    .Add(&H3001001F) 'PR_DISPLAY_NAME_W
-                    .Add(&H65E00102) 'PR_SOURCE_KEY
-                    .Add(&HFFB0102) 'PR_STORE_ENTRYID
-                    .Add(&H65E20102) 'PR_CHANGE_KEY
-                    .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
+                    .Add(Consts.MAPI_PR_ENTRYID)
+                    .Add(Consts.MAPI_PR_DISPLAY_NAME_W)
+                    .Add(Consts.MAPI_PR_SOURCE_KEY)
+                    .Add(Consts.MAPI_PR_STORE_ENTRYID)
+                    .Add(Consts.MAPI_PR_CHANGE_KEY)
+                    .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
                 End With
                 folderSynchronizer = .SyncFolders(sync_data,)
             End With
@@ -971,13 +971,13 @@ Module ICS
                     With rFolder.ExchangeSynchronizer
                         With .IncludeSyncProperties
                             .Clear()
-                            .Add(&HFFF0102) 'PR_ENTRYID
-                            .Add(&H37001F) 'PR_SUBJECT_W
-                            .Add(&H65E00102) 'PR_SOURCE_KEY
-                            .Add(&H65E20102) 'PR_CHANGE_KEY
-                            .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                            .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                            .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                            .Add(Consts.MAPI_PR_ENTRYID)
+                            .Add(Consts.MAPI_PR_SUBJECT_W)
+                            .Add(Consts.MAPI_PR_SOURCE_KEY)
+                            .Add(Consts.MAPI_PR_CHANGE_KEY)
+                            .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                            .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                            .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
                         End With
 
                         syncMessages = .SyncItems(item.Value.item_syncData, folder_lookup)
@@ -1077,13 +1077,13 @@ Module ICS
             With rFolder.ExchangeSynchronizer
                 With .IncludeSyncProperties
                     .Clear()
-                    .Add(&HFFF0102) 'PR_ENTRYID
-                    .Add(&H37001F) 'PR_SUBJECT_W
-                    .Add(&H65E00102) 'PR_SOURCE_KEY
-                    .Add(&H65E20102) 'PR_CHANGE_KEY
-                    .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                    .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                    .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                    .Add(Consts.MAPI_PR_ENTRYID)
+                    .Add(Consts.MAPI_PR_SUBJECT_W)
+                    .Add(Consts.MAPI_PR_SOURCE_KEY)
+                    .Add(Consts.MAPI_PR_CHANGE_KEY)
+                    .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                    .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                    .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
                 End With
 
 
@@ -1141,13 +1141,13 @@ Module ICS
             With rFolder.ExchangeSynchronizer
                 With .IncludeSyncProperties
                     .Clear()
-                    .Add(&HFFF0102) 'PR_ENTRYID
-                    .Add(&H37001F) 'PR_SUBJECT_W
-                    .Add(&H65E00102) 'PR_SOURCE_KEY
-                    .Add(&H65E20102) 'PR_CHANGE_KEY
-                    .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                    .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                    .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                    .Add(Consts.MAPI_PR_ENTRYID)
+                    .Add(Consts.MAPI_PR_SUBJECT_W)
+                    .Add(Consts.MAPI_PR_SOURCE_KEY)
+                    .Add(Consts.MAPI_PR_CHANGE_KEY)
+                    .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                    .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                    .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
                 End With
 
                 syncMessages = .SyncItems(folder_sync_data(sentItems_data.source_key).item_syncData, folder_lookup)
@@ -1224,13 +1224,13 @@ Module ICS
                     With rFolder.ExchangeSynchronizer
                         With .IncludeSyncProperties
                             .Clear()
-                            .Add(&HFFF0102) 'PR_ENTRYID
-                            .Add(&H37001F) 'PR_SUBJECT_W
-                            .Add(&H65E00102) 'PR_SOURCE_KEY
-                            .Add(&H65E20102) 'PR_CHANGE_KEY
-                            .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                            .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                            .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                            .Add(Consts.MAPI_PR_ENTRYID)
+                            .Add(Consts.MAPI_PR_SUBJECT_W)
+                            .Add(Consts.MAPI_PR_SOURCE_KEY)
+                            .Add(Consts.MAPI_PR_CHANGE_KEY)
+                            .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                            .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                            .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
                         End With
 
 

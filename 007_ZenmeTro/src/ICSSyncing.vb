@@ -215,12 +215,12 @@ Module ICSSyncing
             Dim rootFolderSync As RDOFolderSynchronizer = oFolder.ExchangeSynchronizer
             With rootFolderSync.IncludeSyncProperties
                 .Clear()
-                .Add(&HFFF0102) 'PR_ENTRYID
-                .Add(&H3001001F) 'PR_DISPLAY_NAME_W
-                .Add(&H65E00102) 'PR_SOURCE_KEY
-                .Add(&HFFB0102) 'PR_STORE_ENTRYID
-                .Add(&H65E20102) 'PR_CHANGE_KEY
-                .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
+                .Add(Consts.MAPI_PR_ENTRYID)
+                .Add(Consts.MAPI_PR_DISPLAY_NAME_W)
+                .Add(Consts.MAPI_PR_SOURCE_KEY)
+                .Add(Consts.MAPI_PR_STORE_ENTRYID)
+                .Add(Consts.MAPI_PR_CHANGE_KEY)
+                .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
             End With
             rSubfolders = rootFolderSync.SyncFolders(sourceKey_to_match)
             Dim count = rSubfolders.Count
@@ -527,13 +527,13 @@ Module ICSSyncing
             Dim rFolderSync As IRDOFolderSynchronizer = oFolder.ExchangeSynchronizer
             With rFolderSync.IncludeSyncProperties
                 .Clear()
-                .Add(&HFFF0102) 'PR_ENTRYID
-                .Add(&H37001F) 'PR_SUBJECT_W
-                .Add(&H65E00102) 'PR_SOURCE_KEY
-                .Add(&H65E20102) 'PR_CHANGE_KEY
-                .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                .Add(Consts.MAPI_PR_ENTRYID)
+                .Add(Consts.MAPI_PR_SUBJECT_W)
+                .Add(Consts.MAPI_PR_SOURCE_KEY)
+                .Add(Consts.MAPI_PR_CHANGE_KEY)
+                .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
             End With
 
             ' The indexer throws if the Inbox source key is not in folder_sync_data; the error is
@@ -588,13 +588,13 @@ Module ICSSyncing
             Dim rFolderSync As IRDOFolderSynchronizer = oFolder.ExchangeSynchronizer
             With rFolderSync.IncludeSyncProperties
                 .Clear()
-                .Add(&HFFF0102) 'PR_ENTRYID
-                .Add(&H37001F) 'PR_SUBJECT_W
-                .Add(&H65E00102) 'PR_SOURCE_KEY
-                .Add(&H65E20102) 'PR_CHANGE_KEY
-                .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                .Add(Consts.MAPI_PR_ENTRYID)
+                .Add(Consts.MAPI_PR_SUBJECT_W)
+                .Add(Consts.MAPI_PR_SOURCE_KEY)
+                .Add(Consts.MAPI_PR_CHANGE_KEY)
+                .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
             End With
 
             ' The indexer throws if the Sent Items source key is not in folder_sync_data; the
@@ -673,13 +673,13 @@ Module ICSSyncing
                     Dim rFolderSync As IRDOFolderSynchronizer = oFolder.ExchangeSynchronizer
                     With rFolderSync.IncludeSyncProperties
                         .Clear()
-                        .Add(&HFFF0102) 'PR_ENTRYID
-                        .Add(&H37001F) 'PR_SUBJECT_W
-                        .Add(&H65E00102) 'PR_SOURCE_KEY
-                        .Add(&H65E20102) 'PR_CHANGE_KEY
-                        .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                        .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                        .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                        .Add(Consts.MAPI_PR_ENTRYID)
+                        .Add(Consts.MAPI_PR_SUBJECT_W)
+                        .Add(Consts.MAPI_PR_SOURCE_KEY)
+                        .Add(Consts.MAPI_PR_CHANGE_KEY)
+                        .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                        .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                        .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
                     End With
                     rSyncItems = rFolderSync.SyncItems(folder_sync_data.Item(redirect_folder).item_syncData, filter_str)
                     createLogEntry(LogEntryType.Information, "Extracting email IDs from folder", foldername & ":" & rSyncItems.Count)
@@ -828,13 +828,13 @@ Module ICSSyncing
                     Dim rFolderSync As RDOFolderSynchronizer = oFolder.ExchangeSynchronizer
                     With rFolderSync.IncludeSyncProperties
                         .Clear()
-                        .Add(&HFFF0102) 'PR_ENTRYID
-                        .Add(&H37001F) 'PR_SUBJECT_W
-                        .Add(&H65E00102) 'PR_SOURCE_KEY
-                        .Add(&H65E20102) 'PR_CHANGE_KEY
-                        .Add(&H30080040) 'PR_LAST_MODIFICATION_TIME
-                        .Add(&H390040) 'PR_CLIENT_SUBMIT_TIME
-                        .Add(&HE060040) 'PR_MESSAGE_DELIVERY_TIME
+                        .Add(Consts.MAPI_PR_ENTRYID)
+                        .Add(Consts.MAPI_PR_SUBJECT_W)
+                        .Add(Consts.MAPI_PR_SOURCE_KEY)
+                        .Add(Consts.MAPI_PR_CHANGE_KEY)
+                        .Add(Consts.MAPI_PR_LAST_MODIFICATION_TIME)
+                        .Add(Consts.MAPI_PR_CLIENT_SUBMIT_TIME)
+                        .Add(Consts.MAPI_PR_MESSAGE_DELIVERY_TIME)
                     End With
                     ' An empty or missing item sync state makes this an initial sync of the whole
                     ' folder.
