@@ -278,9 +278,9 @@ Public Class DefenderFormRegion
 
                     ' Height is capped at 270 units: at factor 1.5 the cap is 405 pixels, and
                     ' after the extra pixel below the region is 406 pixels tall.
-                    Dim limitedByOutlookHeight As Boolean = heightRequiredFactored > CInt(Math.Round(270 * currentDpiFactor))
+                    Dim limitedByOutlookHeight As Boolean = heightRequiredFactored > CInt(Math.Round(Consts.DEFENDER_STANDARD_WARNING_HEIGHT * currentDpiFactor))
                     If limitedByOutlookHeight Then
-                        heightRequiredFactored = CInt(Math.Round(270 * currentDpiFactor))
+                        heightRequiredFactored = CInt(Math.Round(Consts.DEFENDER_STANDARD_WARNING_HEIGHT * currentDpiFactor))
                     End If
 
                     ' A zero measured height means there is nothing to show, so the region is
