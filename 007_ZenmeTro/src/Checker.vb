@@ -1563,18 +1563,18 @@ Public Module Checker
     ''' and the item is saved so the attachment is stored before the caller rewrites the body.
     ''' </summary>
     Private Sub AttachSignatureImage(mailItem As Object)
-        Dim itt = Nothing
+        Dim signatureAttachment = Nothing
         If File.Exists(SignatureImagePath) Then
             Try
-                itt = mailItem.Attachments.Add(SignatureImagePath, rdoAttachmentType.olEmbeddedItem, , "zenbetraicon")
-                itt.PropertyAccessor.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001F", "zenbetraicon")
+                signatureAttachment = mailItem.Attachments.Add(SignatureImagePath, rdoAttachmentType.olEmbeddedItem, , "zenbetraicon")
+                signatureAttachment.PropertyAccessor.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001F", "zenbetraicon")
                 mailItem.save()
                 createLogEntry(LogEntryType.Binding, "Successfully attached image to email for signature")
             Catch ex As Exception
                 createLogEntry(LogEntryType.Error, "Could not attach item", , ex)
             Finally
-                If itt IsNot Nothing Then
-                    Marshal.ReleaseComObject(itt)
+                If signatureAttachment IsNot Nothing Then
+                    Marshal.ReleaseComObject(signatureAttachment)
                 End If
 
             End Try
