@@ -316,7 +316,7 @@ namespace Zenbetra.Outlook.WPF.ViewModels
                 int height = 300;
                 try
                 {
-                    height = Convert.ToInt32((SystemParameters.PrimaryScreenHeight / (double)3));
+                    height = Convert.ToInt32(SystemParameters.PrimaryScreenHeight / 3);
                 }
                 catch (Exception e)
                 {
