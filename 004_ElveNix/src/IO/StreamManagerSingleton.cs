@@ -86,10 +86,10 @@ namespace ElveNix.IO
         private static void Manager_UsageReport(object sender, RecyclableMemoryStreamManager.UsageReportEventArgs e)
         {
             // The pool sizes are long values converted to double because the gauges take doubles.
-            Metrics?.Measure.Gauge.SetValue(SmallPoolInUseGauge, (double)e.SmallPoolInUseBytes);
-            Metrics?.Measure.Gauge.SetValue(SmallPoolFreeGauge, (double)e.SmallPoolFreeBytes);
-            Metrics?.Measure.Gauge.SetValue(LargePoolInUseGauge, (double)e.LargePoolInUseBytes);
-            Metrics?.Measure.Gauge.SetValue(LargePoolFreeGauge, (double)e.LargePoolFreeBytes);
+            Metrics?.Measure.Gauge.SetValue(SmallPoolInUseGauge, e.SmallPoolInUseBytes);
+            Metrics?.Measure.Gauge.SetValue(SmallPoolFreeGauge, e.SmallPoolFreeBytes);
+            Metrics?.Measure.Gauge.SetValue(LargePoolInUseGauge, e.LargePoolInUseBytes);
+            Metrics?.Measure.Gauge.SetValue(LargePoolFreeGauge, e.LargePoolFreeBytes);
         }
 
         public static RecyclableMemoryStreamManager Instance => Manager.Value;
