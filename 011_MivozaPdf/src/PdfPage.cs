@@ -292,8 +292,9 @@ namespace Mivoza.Pdf
 			}
 		}
 
-		// Creates dependencies for adding page content,
-		internal void ConnectPackage()
+		// The page's /Contents as an array: a single stream or reference is wrapped in one, and a page
+		// without contents gets an empty one.
+		private PdfCosArray ContentsArray()
 		{
 			PdfCosArray pageContents = null;
 
@@ -329,6 +330,14 @@ namespace Mivoza.Pdf
 
 				ContentStreamContainer[PdfNames.Contents] = pageContents;
 			}
+
+			return pageContents;
+		}
+
+		// Creates dependencies for adding page content,
+		internal void ConnectPackage()
+		{
+			PdfCosArray pageContents = ContentsArray();
 
 			m_PageContentGraphics = new PdfPageGraphics(this);
 			m_PageExistingContent = new PdfPageGraphics(this);
@@ -512,24 +521,7 @@ namespace Mivoza.Pdf
 					{
 						if (pageContents == null)
 						{
-							pageContents = new PdfCosArray();
-							PdfCosStream content = ContentStreamContainer[PdfNames.Contents] as PdfCosStream;
-
-							if (content != null)
-							{
-								pageContents.Add(content);
-							}
-							else
-							{
-								PdfCosIndirectReference ir = ContentStreamContainer[PdfNames.Contents] as PdfCosIndirectReference;
-
-								if (ir != null)
-								{
-									pageContents.Add(ir);
-								}
-							}
-
-							ContentStreamContainer[PdfNames.Contents] = pageContents;
+							pageContents = ContentsArray();
 						}
 
 						pageContents.Add(fwLayer);
