@@ -186,26 +186,15 @@ namespace Mivoza.Pdf.Transforms
 
                 for (int row = 0; row < image.Height; row++)
                 {
-                    int bitBuffer = 0;
-
-                    int bitCount = 0;
+                    // A reader of its own for each row drops the unused bits at the row's end.
+                    BitStreamReader reader = new BitStreamReader(image.ImageStream);
 
                     for (int col = 0; col < image.Width; col++)
                     {
                         for (int c = 0; c < 3; c++)
                         {
-                            while (bitCount < bpc)
-                            {
-                                bitBuffer = (bitBuffer << 8) | (image.ImageStream.ReadByte() & 0xFF);
-
-                                bitCount += 8;
-                            }
-
-                            bitCount -= bpc;
-
-                            samples[c] = (bitBuffer >> bitCount) & maxValue;
-
-                            bitBuffer &= (1 << bitCount) - 1;
+                            // Past the end of the data the reader gives all ones, read as maxValue.
+                            samples[c] = reader.ReadBits(bpc) & maxValue;
                         }
 
                         byte blackwhite = (byte)((0.21 * samples[0] + 0.72 * samples[1] + 0.07 * samples[2]) * 255.0 / maxValue + 0.5);
