@@ -116,6 +116,9 @@ namespace Mivoza.Pdf
 				case "/1.7":
 					version = PdfVersion.Version17;
 					break;
+				case "/2.0":
+					version = PdfVersion.Version20;
+					break;
 				}
 				return version;
 			}
@@ -154,6 +157,9 @@ namespace Mivoza.Pdf
 					break;
 				case PdfVersion.Version17:
 					baseVersion = "/1.7";
+					break;
+				case PdfVersion.Version20:
+					baseVersion = "/2.0";
 					break;
 				}
 				extensionDictionary[PdfNames.BaseVersion] = new PdfCosName(baseVersion);

@@ -280,6 +280,16 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void VersionExtensionKeepsItsBaseVersion20()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add();
+            document.VersionExtension = new PdfVersionExtension { PdfVersion = PdfVersion.Version20 };
+
+            Assert.Equal(PdfVersion.Version20, Reopen(document).VersionExtension.PdfVersion);
+        }
+
+        [Fact]
         public void ImageIsSavedInItsNativeData()
         {
             byte[] pixels = Enumerable.Range(0, 4 * 2 * 3).Select(i => (byte)(i * 10)).ToArray();
