@@ -323,7 +323,7 @@ Partial Public Class AddinModule
             Zenbetra.Common.Logging.NLog.ConfigurationManager.SetUpEssentialLogging(versionID)
 
         Catch ex As Exception
-            createLogEntry(Zenbetra.Common.Logging.LogEntryType.DETAIL, Environment.NewLine & Environment.NewLine & "................ Starting ..............." & Environment.NewLine, "", Nothing, "", "")
+            createLogEntry(Zenbetra.Common.Logging.LogEntryType.ERROR, "general error", "", ex, "", "")
         End Try
 
     End Sub
