@@ -412,7 +412,8 @@ Partial Public Class AddinModule
             ' The ribbon context is converted to an Inspector. From any other window the
             ' conversion or CurrentItem fails, and the Catch shows the compose-window message.
             myMailItem = control.Context
-            Checker.CheckEmailTest(myMailItem.CurrentItem)
+            myInspector = myMailItem.CurrentItem
+            Checker.CheckEmailTest(myInspector)
         Catch ex As Exception
             ZenbetraMessageBox("Error trying to test email, you must be in an email compose window", MsgBoxStyle.OkOnly,
                               "Zenbetra")
