@@ -126,7 +126,7 @@ Partial Public Class AddinModule
                             Try
                                 rMail = rdoSession.GetMessageFromID(email_id, PrimaryStoreID)
                             Catch tryexceptexcept As Exception
-                                createLogEntry(LogEntryType.Error, "Still can't retrieve item", "", axs, "", "")
+                                createLogEntry(LogEntryType.Error, "Still can't retrieve item", "", tryexceptexcept, "", "")
                                 Continue For
                             End Try
                         End Try
