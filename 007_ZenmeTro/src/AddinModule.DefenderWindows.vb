@@ -54,10 +54,10 @@ Partial Public Class AddinModule
                             singleItem = itemSelection.Item(1)
                             If String.IsNullOrWhiteSpace(singleItem.EntryID) Then
                                 createLogEntry(LogEntryType.Warning, "An item doesn't have EntryID set.", "", Nothing, "", "")
-                                ' An item without an EntryID ends the whole scan here, so later
-                                ' explorer windows are never checked. The Finally block still
+                                ' An item without an EntryID is skipped and the scan moves on to
+                                ' the next explorer window. The Finally block of this pass still
                                 ' releases everything acquired so far.
-                                Return
+                                Continue For
                             End If
                             ' CompareEntryIDs is used instead of string equality because the same
                             ' Outlook item can carry entry ID strings that differ in form. The
@@ -94,6 +94,16 @@ Partial Public Class AddinModule
                     Else
                         createLogEntry(LogEntryType.Info, "An error while iterating over all explorer windows opened.",
                                        "", e, "", "")
+                    End If
+                Finally
+                    If Not singleItem Is Nothing Then
+                        ReleaseComObject(singleItem) : singleItem = Nothing
+                    End If
+                    If Not itemSelection Is Nothing Then
+                        ReleaseComObject(itemSelection) : itemSelection = Nothing
+                    End If
+                    If Not currentExplorer Is Nothing Then
+                        ReleaseComObject(currentExplorer) : currentExplorer = Nothing
                     End If
                 End Try
             Next Item
@@ -142,9 +152,9 @@ Partial Public Class AddinModule
                     singleItem = currentInspector.CurrentItem
                     If String.IsNullOrWhiteSpace(singleItem.EntryID) Then
                         createLogEntry(LogEntryType.Warning, "An item doesn't have EntryID set.", "", Nothing, "", "")
-                        ' An item without an EntryID ends the whole scan, so later inspectors are
-                        ' never checked. The Finally block still releases what is held.
-                        Return
+                        ' An item without an EntryID is skipped and the scan moves on to the next
+                        ' inspector. The Finally block of this pass still releases what is held.
+                        Continue For
                     End If
                     If [nameSpace].CompareEntryIDs(singleItem.EntryID, entryId) Then
                         ApplyDefenderStatusToOutlookWindow(currentInspector, status)
@@ -164,6 +174,13 @@ Partial Public Class AddinModule
                     Else
                         createLogEntry(LogEntryType.Info, "An error while iterating over all inspector windows opened.",
                                        "", e, "", "")
+                    End If
+                Finally
+                    If Not singleItem Is Nothing Then
+                        ReleaseComObject(singleItem) : singleItem = Nothing
+                    End If
+                    If Not currentInspector Is Nothing Then
+                        ReleaseComObject(currentInspector) : currentInspector = Nothing
                     End If
                 End Try
             Next Item
@@ -242,10 +259,22 @@ Partial Public Class AddinModule
                             ReleaseComObject(ce) : ce = Nothing
                         End If
                     End If
+                    If Not ce Is Nothing Then
+                        ReleaseComObject(ce) : ce = Nothing
+                    End If
                 Catch ex As System.Exception
                     ' A failure in one window is logged and the scan continues with the next
                     ' window.
                     createLogEntry(LogEntryType.CheckProblem, "An error while iterating over all explorer windows opened.", "", ex, "", "")
+                    If Not currentItem Is Nothing Then
+                        ReleaseComObject(currentItem) : currentItem = Nothing
+                    End If
+                    If Not ss Is Nothing Then
+                        ReleaseComObject(ss) : ss = Nothing
+                    End If
+                    If Not ce Is Nothing Then
+                        ReleaseComObject(ce) : ce = Nothing
+                    End If
                 End Try
             Next
         Catch ex As System.Exception
@@ -300,6 +329,12 @@ Partial Public Class AddinModule
                     End If
                 Catch ex As System.Exception
                     createLogEntry(LogEntryType.CheckProblem, "An error while iterating over all inspector windows opened.", "", ex, "", "")
+                    If Not currentItem Is Nothing Then
+                        ReleaseComObject(currentItem) : currentItem = Nothing
+                    End If
+                    If Not currentInspector Is Nothing Then
+                        ReleaseComObject(currentInspector) : currentInspector = Nothing
+                    End If
                 End Try
             Next
         Catch ex As System.Exception
