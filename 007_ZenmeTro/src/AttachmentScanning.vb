@@ -315,8 +315,7 @@ Module AttachmentScanning
             Return input
 
         Catch ex As Exception
-            ' Any failure, such as an invalid keyword pattern raising an error in Regex.IsMatch,
-            ' still marks the attachment as processed so waiting callers can continue.
+            ' Any failure still marks the attachment as processed so waiting callers can continue.
             input.attachment.is_processed = True
             createLogEntry(LogEntryType.ERR_, "general error", String.Empty, ex, "", "")
             Return input
@@ -718,9 +717,9 @@ Module AttachmentScanning
 
                     Else
 
-                        ' A keyword without a wildcard goes into the pattern unescaped, so any
-                        ' regex syntax in it acts as syntax.
-                        tempKeyword = keyword
+                        ' A keyword without a wildcard is escaped, so any regex syntax in it is
+                        ' matched literally.
+                        tempKeyword = Regex.Escape(keyword)
 
                     End If
 
@@ -849,9 +848,11 @@ Module AttachmentScanning
             Dim cacheFolderInfo = New DirectoryInfo(folderpath)
             If cacheFolderInfo.Exists Then
                 ' For example "report.docx" gives the filter "report *", which matches "report
-                ' (1).docx" and "report (2).docx" but not "report.docx" itself.
+                ' (1).docx" and "report (2).docx". Only files with the same extension are kept,
+                ' and "report.docx" itself is added when it exists.
                 Dim filter = String.Format("{0} *", Path.GetFileNameWithoutExtension(filename))
-                Dim filesNames As FileInfo() = cacheFolderInfo.GetFiles(filter, SearchOption.TopDirectoryOnly)
+                Dim plainFile As FileInfo = New FileInfo(Path.Combine(folderpath, filename))
+                Dim filesNames As FileInfo() = cacheFolderInfo.GetFiles(filter, SearchOption.TopDirectoryOnly).Where(Function(f) String.Equals(f.Extension, Path.GetExtension(filename), StringComparison.OrdinalIgnoreCase)).Concat(If(plainFile.Exists, {plainFile}, New FileInfo() {})).ToArray()
 
                 If filesNames.Any Then
                     ' LastOrDefault after ascending OrderBy picks the most recently written copy.
