@@ -82,20 +82,23 @@ Public Module BackgroundCheck
 
             ' Polls on its own thread so that Display below is not blocked while waiting for the
             ' pane.
+            'Wait for our check of the user is complete, we don't count the UI starting time as part of the check time since it shouldn't add much
+            Dim uiTask = MinimumBannerLifetimeAsync(tasks(0), tasks(1), GenerateProgressUITiming(Settings.ProgressUIMinimumUptime))
+
             Dim updatePane As New System.Threading.Thread(New ThreadStart( _
                                    Sub()
-                                      'Keep waiting for the Pane to be visible.
-                                      While Not SimpleAttachmentScanningProgressIndicator.Pane.IsVisible()
+                                      'Keep waiting for the Pane to be visible, until the pane lifetime has ended.
+                                      While Not SimpleAttachmentScanningProgressIndicator.Pane.IsVisible() AndAlso Not uiTask.IsCompleted
                                          Thread.Sleep(TimeSpan.FromMilliseconds(100))
                                       End While
                                       'Once the Pane is visible tell it to show a progressbar with no percentage.
-                                      SimpleAttachmentScanningProgressIndicator.Pane.Report()
+                                      If SimpleAttachmentScanningProgressIndicator.Pane.IsVisible() Then
+                                         SimpleAttachmentScanningProgressIndicator.Pane.Report()
+                                      End If
                                    End Sub))
+            updatePane.IsBackground = True
             updatePane.Start()
 
-
-            'Wait for our check of the user is complete, we don't count the UI starting time as part of the check time since it shouldn't add much
-            Dim uiTask = MinimumBannerLifetimeAsync(tasks(0), tasks(1), GenerateProgressUITiming(Settings.ProgressUIMinimumUptime))
             uiWatch.Start()
             DisplayProgressPane()
 
