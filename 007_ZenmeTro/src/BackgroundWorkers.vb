@@ -402,10 +402,12 @@ Module BackgroundWorkers
                 'Check we have a file to read
                 Try
                     If File.Exists(EmailCountFilePath) Then
-                        With My.Computer.FileSystem.OpenTextFileReader(EmailCountFilePath)
-                            emailCount = CInt(.ReadLine)
-                            .Close()
-                        End With
+                        Using countReader As StreamReader = My.Computer.FileSystem.OpenTextFileReader(EmailCountFilePath)
+                            With countReader
+                                emailCount = CInt(.ReadLine)
+                                .Close()
+                            End With
+                        End Using
                     End If
                 Catch ex As Exception
                     createLogEntry(LogEntryType.Error, "Error trying to read email count", , ex)
@@ -850,16 +852,16 @@ Module BackgroundWorkers
                                 End Try
 
 
-                                If CanSync = False And SyncEmailsBackgroundWorker.WorkerSupportsCancellation = True Then
-                                    SyncEmailsBackgroundWorker.CancelAsync()
+                                If CanSync = False And MAPICheckEmailUpdateBackgroundWorker.WorkerSupportsCancellation = True Then
+                                    MAPICheckEmailUpdateBackgroundWorker.CancelAsync()
                                 End If
 
                                 ' Cancel the asynchronous operation.
-                                If SyncEmailsBackgroundWorker.CancellationPending Then
+                                If MAPICheckEmailUpdateBackgroundWorker.CancellationPending Then
 
                                     e.Cancel = True
                                     e.Result = String.Empty
-                                    SyncEmailsBackgroundWorker.ReportProgress(100, "Cancelled.")
+                                    If MAPICheckEmailUpdateBackgroundWorker.WorkerReportsProgress Then MAPICheckEmailUpdateBackgroundWorker.ReportProgress(100, "Cancelled.")
                                     Exit For
                                 End If
 
@@ -916,10 +918,10 @@ Module BackgroundWorkers
                                 End If
                             End If
 
-                            If SyncEmailsBackgroundWorker.CancellationPending = True Then
+                            If MAPICheckEmailUpdateBackgroundWorker.CancellationPending = True Then
                                 e.Cancel = True
                                 e.Result = String.Empty
-                                SyncEmailsBackgroundWorker.ReportProgress(100, "Cancelled.")
+                                If MAPICheckEmailUpdateBackgroundWorker.WorkerReportsProgress Then MAPICheckEmailUpdateBackgroundWorker.ReportProgress(100, "Cancelled.")
                             End If
 
 
@@ -1058,12 +1060,12 @@ Module BackgroundWorkers
 
             End If
 
-            If SyncEmailsBackgroundWorker.CancellationPending = True Then
+            If CheckEmailUpdateBackgroundWorker.CancellationPending = True Then
 
                 e.Cancel = True
                 ' On cancel the result is an empty path and an empty filter.
                 e.Result = output
-                SyncEmailsBackgroundWorker.ReportProgress(100, "Cancelled.")
+                If CheckEmailUpdateBackgroundWorker.WorkerReportsProgress Then CheckEmailUpdateBackgroundWorker.ReportProgress(100, "Cancelled.")
             End If
 
 
