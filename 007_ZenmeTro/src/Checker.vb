@@ -2145,7 +2145,7 @@ Public Module Checker
 
                 time.Start()
                 Try
-                    Dim ProxyAddresses() As String = propertyAccessor.GetProperty(
+                    Dim ProxyAddresses() As Object = propertyAccessor.GetProperty(
                             "http://schemas.microsoft.com/mapi/proptag/0x800F101E")
                     For Each Address As String In ProxyAddresses
                         ' Contains is case-sensitive, so only entries with upper-case "SMTP:" are
