@@ -54,8 +54,8 @@ Public Class DBHelper
 #Region "public methods"
 
     ''' <summary>
-    ''' A corrupt file at open falls back to the temp database. Any other SQLite error returns
-    ''' Nothing, leaving _dbConnection unset so the next access tries again; other exception types
+    ''' A corrupt file at open falls back to the temp database. Any other SQLite error is rethrown,
+    ''' leaving _dbConnection unset so the next access tries again; other exception types
     ''' propagate.
     ''' </summary>
     Private Shared Function GetDBConnection() As IDBConnection
@@ -67,6 +67,8 @@ Public Class DBHelper
                 createLogEntry(LogEntryType.Error, "Database is corrupted, swapping to temp database",
                                sqlEx.Message, sqlEx)
                 dbConn = DBConnectionFactory.Instance.CreateTemp(DBConfig)
+            Else
+                Throw
             End If
         End Try
         Return dbConn
@@ -102,7 +104,8 @@ Public Class DBHelper
                                                                MailProperty.EmailHash, MailProperty.EmailHashVersion))
             ' Only a record with a non-empty hash is inserted; without one the extracted
             ' properties are still returned but not persisted.
-            If Not String.IsNullOrEmpty(persistedProperties(MailProperty.EmailHash)) Then
+            If persistedProperties.ContainsKey(MailProperty.EmailHash) AndAlso
+               Not String.IsNullOrEmpty(persistedProperties(MailProperty.EmailHash)) Then
                 InsertRecord(persistedProperties)
                 createLogEntry(LogEntryType.Debug, "Inserting email into database", persistedProperties(MailProperty.EmailHash))
             Else
@@ -348,7 +351,7 @@ Public Class DBHelper
     End Function
 
     ''' <summary>
-    ''' Returns -1 when a not-null or SQLite error was handled here, otherwise what InsertEmail
+    ''' Returns -1 when a not-null, missing-property or SQLite error was handled here, otherwise what InsertEmail
     ''' returns. The status defaults to "" and NoStatus unless given.
     ''' </summary>
     Public Shared Function InsertRecord(properties As Dictionary(Of MailProperty, String), Optional tsStatus As String = "", Optional tsStatusType As Integer = DBHelper.TsStatusType.NoStatus) As Integer
@@ -366,6 +369,8 @@ Public Class DBHelper
         Catch constraintEx As NotNullConstraintViolationException
             createLogEntry(LogEntryType.Error, "Null Constraint error Inserting record into the database", "", constraintEx)
             createLogEntry(LogEntryType.Warning, "Printing stacktrace for above error", e:=constraintEx)
+        Catch keyEx As KeyNotFoundException
+            createLogEntry(LogEntryType.Error, "Missing mail property Inserting record into the database", "", keyEx)
         Catch sqlEx As SQLiteException
             ValidateSQLiteException(sqlEx, MethodBase.GetCurrentMethod().Name, properties(MailProperty.SearchKey),
                                     properties(MailProperty.TsEmailId),

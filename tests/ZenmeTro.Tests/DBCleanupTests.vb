@@ -7,6 +7,20 @@ Imports Zenbetra.Outlook.DB
 Public Class DBCleanupTests
 
     <Fact>
+    Public Sub ADatabaseThatCannotBeOpenedFindsNoRecord()
+        StandIn.UseStandIn()
+        Dim config = DBHelper.DBConfig
+        DBHelper.DBConfig = New DBConnectionConfig With {.DataStoreFolder = Path.Combine(StandIn.DataFolder, "no-folder-" & Guid.NewGuid().ToString("N")), .SQLiteFolder = "SQLite"}
+        DBHelper.DBConnection = Nothing
+        Try
+            Assert.Null(DBHelper.RetrieveRecordBySearchKey("key1"))
+        Finally
+            DBHelper.DBConfig = config
+            DBHelper.DBConnection = Nothing
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ADatabaseOverItsLimitLosesItsOldestRowsUnlessTheCallerSaysASyncRuns()
         StandIn.UseStandIn()
         Dim folder = Directory.CreateDirectory(Path.Combine(StandIn.DataFolder, "db-" & Guid.NewGuid().ToString("N"))).FullName
