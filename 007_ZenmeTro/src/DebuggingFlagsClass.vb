@@ -275,6 +275,11 @@ Public Class DebuggingFlagsClass
         NO_UPLOAD = False
         NO_SKIPPED_FOLDERS = False
 
+        NO_ITEM_EVENTS_HANDLER_ADDED = False
+        NO_DELETED_ITEM_EVENTS_HANDLER_ADDED = False
+        NO_SENT_ITEM_EVENTS_HANDLER_ADDED = False
+        NO_ADX_OUTLOOK_EVENTS = False
+
         AddinModule.CurrentInstance.ToggleOutlookEventSubscriptions()
     End Sub
 
