@@ -155,9 +155,10 @@ Public Class DefenderFormRegion
 
                 If InspectorObj IsNot Nothing Then
                     If CType(Me.AddinModule, AddinModule).IsBackstageOpened(Me.CurrentOutlookWindowHandle) Then
-                        ' Returns before the counter and the sizing message; the Finally block
-                        ' still records this input as the current status.
+                        ' Returns before the counter and the sizing message; the previous status is
+                        ' kept as the current one so this input is applied on a later call.
                         createLogEntry(Information, "The backstage UI is opened atm. Do not perform any action against the form region until it is closed.")
+                        input = currentStatus
                         Exit Sub
                     End If
 
@@ -193,9 +194,10 @@ Public Class DefenderFormRegion
 
         Catch ex As Exception
             createLogEntry(Error_, "General error", ex:=ex)
+            input = currentStatus
         Finally
-            ' Runs on every path, including the unchanged, backstage and error exits, so the next
-            ' call compares against this input even if the panel was never shown.
+            ' Runs on every path; the backstage and error exits put the previous status back into
+            ' input first, so an input that was never shown is still judged changed next time.
             currentStatus = input
         End Try
     End Sub
