@@ -185,7 +185,7 @@ Public Class EmailSyncDaemon
                         End If
                     Else
 	                    getEntriesWatch.Start()
-                        listOfIDs = runEntryIDSearch("restriction", lastSyncFilter)
+                        listOfIDs = runEntryIDSearch("restriction", lastSync)
 	                    getEntriesWatch.Stop()
 
                         LogGetEntryIDsElapsedTime(getEntriesWatch, listOfIDs.Count(), $"MAPI {"restriction"}")
