@@ -224,6 +224,7 @@ Public MustInherit Class EmailUploadQueueWorker
             ' Blocks Run at WaitOne until a producer sets the event again. Without this reset an
             ' empty queue would make Run spin.
             EmailUploadManualEvent.Reset()
+            If queue.Count > 0 Then EmailUploadManualEvent.Set()
         End If
     End Sub
 
