@@ -22,6 +22,8 @@ Module Hash
 
                 rng.GetNonZeroBytes(saltBytes)
 
+                rng.Dispose()
+
             End If
 
             Dim plainTextBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(plainText)
@@ -74,7 +76,17 @@ Module Hash
 
             End Select
 
-            Dim hashBytes As Byte() = hash.ComputeHash(plainTextWithSaltBytes)
+            Dim hashBytes As Byte()
+
+            Try
+
+                hashBytes = hash.ComputeHash(plainTextWithSaltBytes)
+
+            Finally
+
+                hash.Clear()
+
+            End Try
 
             Dim hashWithSaltBytes As Byte() = New Byte(hashBytes.Length + saltBytes.Length - 1) {}
 
