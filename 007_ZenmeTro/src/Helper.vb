@@ -378,7 +378,9 @@ Public Class Helper
                 localKey = hive64.OpenSubKey("SOFTWARE\\Microsoft\\Cryptography")
                 If Not localKey Is Nothing Then
                     sResult = CStr(localKey.GetValue("MachineGuid"))
+                    localKey.Dispose()
                 End If
+                hive64.Dispose()
             End If
 
             If String.IsNullOrWhiteSpace(sResult) Then
@@ -387,7 +389,9 @@ Public Class Helper
                     localKey = hive32.OpenSubKey("SOFTWARE\\Microsoft\\Cryptography")
                     If Not localKey Is Nothing Then
                         sResult = CStr(localKey.GetValue("MachineGuid"))
+                        localKey.Dispose()
                     End If
+                    hive32.Dispose()
                 End If
             End If
         Catch ex As Exception
@@ -612,11 +616,11 @@ Public Class Helper
             Dim i As Byte = 0
 
             For Each b In range
-                ' The shift advances 8 bits after a byte above 15 and only 4 bits otherwise. For
-                ' example {&H10, &H01} gives 16 Or (1 << 8) = 272, while {&H05, &H01} gives 5 Or
-                ' (1 << 4) = 21.
+                ' The shift advances 8 bits after every byte, so the bytes are read little-endian.
+                ' For example {&H10, &H01} gives 16 Or (1 << 8) = 272, and {&H05, &H01} gives 5 Or
+                ' (1 << 8) = 261.
                 value = value Or (CLng(b) << i)
-                i += IIf(b > 15, 8, 4)
+                i += 8
             Next
             result = value
         Catch ex As Exception
