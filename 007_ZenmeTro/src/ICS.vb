@@ -127,9 +127,9 @@ Module ICS
                     End If
                     process_cached_emails(rSession, current_store_ID, source_keys, cached_data)
 
-                    ' Cleared so the keys just uploaded from the cache are not uploaded a second
-                    ' time by upload_emails in this run.
-                    source_keys.Clear()
+                    ' Reloaded from the ID cache, which now holds only the keys not yet uploaded,
+                    ' so keys already uploaded are not uploaded a second time by upload_emails.
+                    source_keys = get_cache_emailIDs()
                 End If
             End If
 
@@ -161,6 +161,7 @@ Module ICS
                 ' A failed loop makes the next run re-enumerate the whole hierarchy. Unless sync
                 ' is disallowed, this run still goes on to upload the IDs collected so far.
                 reset_folder_list = True
+                updated_folder_list = existing_folder_list
 
                 createLogEntry(LogEntryType.Info, "Error looping folders, restting folder list next time", "", ex, "", "")
 
@@ -587,6 +588,11 @@ Module ICS
             If folderSynchronizer IsNot Nothing Then
                 Marshal.ReleaseComObject(folderSynchronizer)
                 folderSynchronizer = Nothing
+            End If
+
+            If mapiUtils IsNot Nothing Then
+                Marshal.ReleaseComObject(mapiUtils)
+                mapiUtils = Nothing
             End If
         End Try
 
@@ -1099,6 +1105,7 @@ Module ICS
             updated_folder_data.root_store_ID = folder_sync_data(inbox_data.source_key).root_store_ID
             updated_folder_data.source_key = folder_sync_data(inbox_data.source_key).source_key
             updated_folder_data.folder_syncData = folder_sync_data(inbox_data.source_key).folder_syncData
+            updated_folder_data.name = folder_sync_data(inbox_data.source_key).name
             folder_sync_data(inbox_data.source_key) = updated_folder_data
             updated_folder_data = Nothing
 
@@ -1158,6 +1165,7 @@ Module ICS
             updated_folder_data.root_store_ID = folder_sync_data(sentItems_data.source_key).root_store_ID
             updated_folder_data.source_key = folder_sync_data(sentItems_data.source_key).source_key
             updated_folder_data.folder_syncData = folder_sync_data(sentItems_data.source_key).folder_syncData
+            updated_folder_data.name = folder_sync_data(sentItems_data.source_key).name
             folder_sync_data(sentItems_data.source_key) = updated_folder_data
             updated_folder_data = Nothing
 
@@ -1745,6 +1753,7 @@ Module ICS
             force_resync = False
 
         Catch ex As Exception
+            createLogEntry(LogEntryType.Error, "Unable to save folder cache", "", ex, "", "")
 
 
         End Try
