@@ -88,10 +88,10 @@ Module ICSSyncing
 
             get_send_receive_folders(rSessionICS)
             log_connection_type()
-            ' get_sub_folders reads this flag, so it must be cleared before get_folder_sync_data;
-            ' cleared, the stored root sync state is reused.
-            reset_folder_list = False
+            ' get_sub_folders reads this flag, so it is cleared only after get_folder_sync_data;
+            ' cleared, the stored root sync state is reused on later runs.
             folder_sync_data = get_folder_sync_data()
+            reset_folder_list = False
             last_search_time = DateTime.UtcNow
             Dim lastEmailSyncTime As DateTime = Syncing.lastEmailSyncTime
             createLogEntry(LogEntryType.Information, "lastEmailSyncTime", lastEmailSyncTime)
@@ -493,10 +493,10 @@ Module ICSSyncing
             If ignore_folders.Any(Function(w) folderName = w.ToLower) Then
                 Return True
             End If
-            ' Blacklist entries are compared as they are while callers pass a lowercased name, so
-            ' only lowercase blacklist entries can match. Any error counts as not ignored.
+            ' Blacklist entries are lowercased before comparing, as callers pass a lowercased
+            ' name. Any error counts as not ignored.
             If Settings.BlackLists.folders IsNot Nothing Then
-                If Settings.BlackLists.folders.Any(Function(w) folderName = w) Then
+                If Settings.BlackLists.folders.Any(Function(w) folderName = w.ToLower) Then
                     Return True
                 End If
             End If
@@ -547,6 +547,7 @@ Module ICSSyncing
             data.root_store_ID = folder_sync_data.Item(inbox_data.source_key).root_store_ID
             data.source_key = folder_sync_data.Item(inbox_data.source_key).source_key
             data.folder_syncData = folder_sync_data.Item(inbox_data.source_key).folder_syncData
+            data.name = folder_sync_data.Item(inbox_data.source_key).name
             folder_sync_data.Item(inbox_data.source_key) = data
             data = Nothing
         Catch ex As Exception
@@ -685,6 +686,9 @@ Module ICSSyncing
                     createLogEntry(LogEntryType.Information, "Extracting email IDs from folder", foldername & ":" & rSyncItems.Count)
 
                     loop_emails(rSyncItems, folder_sync_data.Item(redirect_folder).entry_ID, emails, badEmails, ZenmeTroAPI)
+                    Dim redirect_data As folder_data = folder_sync_data.Item(redirect_folder)
+                    redirect_data.item_syncData = rSyncItems.SyncData
+                    folder_sync_data.Item(redirect_folder) = redirect_data
 
                 Catch ex As Exception
                     ' Either check treats the error as a missing redirect folder rather than a
@@ -736,8 +740,8 @@ Module ICSSyncing
             ' because assigning into a Dictionary while a For Each enumerates it throws
             ' InvalidOperationException.
             folder_sync_data_total = folder_sync_data.ToDictionary(Function(i) i.Key, Function(i) i.Value)
-            ' This branch works on folder_sync_data itself and never calls save_folder_cache, so
-            ' its new item sync state is returned but not written to the cache file here.
+            ' This branch works on folder_sync_data itself and writes it to the cache file before
+            ' returning it.
             If sync_only_inbox_and_sent = True Then
                 'skipping other folders
                 createLogEntry(LogEntryType.Information, "scan_all_folders=FALSE")
@@ -749,6 +753,9 @@ Module ICSSyncing
                         checkRedirectFolders(rSessionICS, folder_sync_data, emails, badEmails, ZenmeTroAPI)
                     End SyncLock
                 End If
+                save_folder_cache(
+                            JsonConvert.SerializeObject(folder_sync_data)
+                            )
                 Return folder_sync_data
             End If
             'exchange and other email types

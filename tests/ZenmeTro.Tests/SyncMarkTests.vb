@@ -41,4 +41,12 @@ Public Class SyncMarkTests
         Assert.Equal("2", RDOHelper.GetUserProperty(mail, Consts.SYNC_COUNT_PROPERTY_NAME))
         Assert.DoesNotContain(mail.EntryID, scan())
     End Sub
+
+    <Fact>
+    Public Sub AFolderOnTheBlacklistIsLeftOutWhateverTheCaseOfTheEntry()
+        Module1.Settings = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_SettingsOutput)("{""blacklists"": {""folders"": [""Secret""]}}")
+
+        Assert.True(ICSSyncing.is_ignoreFolder("secret"))
+        Assert.False(ICSSyncing.is_ignoreFolder("projects"))
+    End Sub
 End Class
