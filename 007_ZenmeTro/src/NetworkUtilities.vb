@@ -242,8 +242,10 @@ Module NetworkUtilities
 
         Dim emailData As af.emailData = Checker.CreateEmail(checkEmailBus)
         Dim ct As New System.Threading.CancellationToken()
+        Dim checkTask = Task.Run(Function() ZenmeTroAPI.checkEmail_new3(checkEmailBus, emailData, ct))
 
-        checkEmailResult_Str = ZenmeTroAPI.checkEmail_new3(checkEmailBus, emailData, ct)
+        If Task.WaitAny({checkTask}, timeout) < 0 Then Throw New Net.WebException("Check email took longer than the timeout", WebExceptionStatus.Timeout)
+        checkEmailResult_Str = checkTask.GetAwaiter().GetResult()
 
         If Not checkEmailResult_Str = String.Empty Then
             CheckEmailResults = JsonConvert.DeserializeObject(Of af.API_CheckEmailOutput)(checkEmailResult_Str)
