@@ -120,9 +120,9 @@ Public Class OfflineSendDaemon
                     rdoItemsToProcess = rdoSendFolder.Items
                     rdoTargetItems = rdoItemsToProcess.Restrict(szFind & " is not NULL")
 
-                    ' An empty folder makes the worker wait up to 30 s for the start signal, which
-                    ' throttles the loop when there is nothing to send.
-                    If rdoItemsToProcess.Count = 0 Then
+                    ' A folder with no marked item makes the worker wait up to 30 s for the start
+                    ' signal, which throttles the loop when there is nothing to send.
+                    If rdoTargetItems.Count = 0 Then
                         AddinModule.CurrentInstance.OfflineSendStartedManualEvent.WaitOne(TimeSpan.FromSeconds(30), True)
                     End If
 
@@ -397,8 +397,8 @@ Public Class OfflineSendDaemon
 
                     My.LogManager.Local.Debug("Left items count - " & rdoLeftItems.Count)
 
-                    ' This loop keeps repeating while items remain and no cancellation is
-                    ' requested.
+                    ' This loop makes one pass over the items that remain, unless cancellation is
+                    ' requested; items still left are taken up again on the next outer pass.
                     While Not token.IsCancellationRequested And rdoLeftItems.Count > 0
 
                         Dim rdoTrashFolder2 As RDOMail = Nothing
@@ -456,7 +456,17 @@ Public Class OfflineSendDaemon
                                             Marshal.ReleaseComObject(outlookOutboxToSend)
                                             outlookOutboxToSend = Nothing
                                         End If
+
+                                        If rdoTrashFolder2 IsNot Nothing Then
+                                            Marshal.ReleaseComObject(rdoTrashFolder2)
+                                            rdoTrashFolder2 = Nothing
+                                        End If
                                     End Try
+                                End If
+
+                                If rdoDraft IsNot Nothing Then
+                                    Marshal.ReleaseComObject(rdoDraft)
+                                    rdoDraft = Nothing
                                 End If
                             Next
 
@@ -474,6 +484,8 @@ Public Class OfflineSendDaemon
                             End If
 
                         End Try
+
+                        Exit While
 
                     End While
 

@@ -81,6 +81,49 @@ Public Class OutlookHostTests
         Assert.False(String.IsNullOrEmpty(RDOHelper.GetUserProperty(moved, Consts.UP_OfflineSentItem_Marker)))
     End Sub
     <Fact>
+    Public Sub TheOfflineSenderComesBackForAnotherPassPastASubmittedItemLeftInItsFolder()
+        StandIn.UseStandIn()
+        Module1.Settings = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_SettingsOutput)("{""addin_check_method"": 1, ""blacklists"": {}}")
+        Dim wasStarted = Module1.startUpDone
+        Module1.startUpDone = True
+        Dim drafts = MAPIManager.RdoSession.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts)
+        Dim scanning = If(drafts.Folders.Item("Zenbetra Scanning"), drafts.Folders.Add("Zenbetra Scanning"))
+        Dim mail As RDOMail = drafts.Items.Add()
+        mail.Subject = "submitted, never marked"
+        mail.To = "someone@example.com"
+        mail.Send()
+        Dim sent = MAPIManager.RdoSession.GetDefaultFolder(rdoDefaultFolders.olFolderSentMail).Items
+        Dim left = sent.Item(sent.Count).Move(scanning)
+        Dim passStarts = AddinModule.CurrentInstance.OfflineSendStartedManualEvent
+        Dim passes = 0
+        Using stopping As New CancellationTokenSource()
+            InternetConnectionWatcher.Initialize(stopping.Token)
+            Dim deadline = Date.UtcNow.AddSeconds(30)
+            While InternetConnectionWatcher.IsInternetAvailable <> True AndAlso Date.UtcNow < deadline
+                Thread.Sleep(100)
+            End While
+            Dim daemon As New Thread(AddressOf OfflineSendDaemon.Run) With {.IsBackground = True}
+            daemon.Start(stopping.Token)
+
+            ' Each pass of the sender starts by resetting this event.
+            For i = 1 To 3
+                passStarts.Set()
+                deadline = Date.UtcNow.AddSeconds(10)
+                While passStarts.WaitOne(0) AndAlso Date.UtcNow < deadline
+                    Thread.Sleep(100)
+                End While
+                If Not passStarts.WaitOne(0) Then passes += 1
+            Next
+            stopping.Cancel()
+            passStarts.Set()
+            daemon.Join(TimeSpan.FromSeconds(40))
+        End Using
+        left.Delete()
+        Module1.startUpDone = wasStarted
+
+        Assert.Equal(3, passes)
+    End Sub
+    <Fact>
     Public Sub ADaysLogsGoToSupportZipped()
         Dim logs = Path.Combine(Module1.UserFolderPath, "Logs")
         Directory.CreateDirectory(logs)
