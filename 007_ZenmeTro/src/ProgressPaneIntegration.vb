@@ -160,8 +160,8 @@ Public Class SupportFormInfoExtractor
         Catch ex As Exception
             ZenmeTro.My.LogManager.Local.[Error](ex, String.Empty)
         Finally
-            ' The counters are reset even after an error, so the next Run counts from zero.
-            _foldersCount = 0
+            ' The counters are reset even after an error, so the next Run starts from the initial values.
+            _foldersCount = -1
             _itemsCount = 0
         End Try
     End Sub
@@ -291,7 +291,7 @@ Public Class SupportFormInfoExtractor
         Dim rdoStores As Redemption.RDOStores = Nothing
         Dim rdoStore As Redemption.RDOStore = Nothing
         Try
-            Dim sizeBytes As Long = 0
+            Dim sizeBytes As Double = 0
             Dim storePath = String.Empty
 
             rdoStores = Zenbetra.MAPI.MAPIManager.RdoSession.Stores
@@ -316,13 +316,13 @@ Public Class SupportFormInfoExtractor
 
                     Dim sizeCaptions As String() = New String() {"B", "KB", "MB", "GB", "TB"}
                     Dim captionIndex As Integer = 0
-                    ' The loop stops at TB, so larger sizes stay in TB. sizeBytes is a Long, so
-                    ' the "0.##" format never shows decimals.
+                    ' The loop stops at TB, so larger sizes stay in TB. sizeBytes is a Double, so
+                    ' the "0.##" format shows up to two decimals.
                     While sizeBytes >= 1024 And captionIndex < sizeCaptions.Length - 1
                         captionIndex += 1
-                        ' CLng rounds at each step. For example, 1,610,612,736 bytes becomes
-                        ' 1,572,864, then 1,536, then 1.5, which CLng rounds to 2, giving "2 GB".
-                        sizeBytes = CLng(sizeBytes / 1024)
+                        ' No rounding at each step. For example, 1,610,612,736 bytes becomes
+                        ' 1,572,864, then 1,536, then 1.5, giving "1.5 GB".
+                        sizeBytes = sizeBytes / 1024
                     End While
 
                     profileSize = String.Format("{0:0.##} {1}", sizeBytes, sizeCaptions(captionIndex))
