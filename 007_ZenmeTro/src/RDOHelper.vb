@@ -216,9 +216,9 @@ Public Class RDOHelper
                 End If
                 ' The stored JSON is read back only to recover its DateCreated. Every other field
                 ' of the stored status is replaced by the caller's object.
-                existingStatus = JsonConvert.DeserializeObject(Of EmailStatus)(rdoUserProperty.Value)
+                existingStatus = JsonConvert.DeserializeObject(Of EmailStatus)(Convert.ToString(rdoUserProperty.Value))
                 'give existing date created if its not set in status, assume it is an update to existing status.
-                If existingStatus.DateCreated = DateTimeOffset.MinValue Then
+                If existingStatus Is Nothing OrElse existingStatus.DateCreated = DateTimeOffset.MinValue Then
                     status.DateCreated = DateTimeOffset.UtcNow
                 Else
                     'update the new value with the existing date created
@@ -295,9 +295,9 @@ Public Class RDOHelper
                     rdoUserProperties.Remove("ts-status")
                     rdoUserProperty = rdoUserProperties.Add("ts-status", rdoUserPropertyType.olText, False)
                 End If
-                existingStatus = JsonConvert.DeserializeObject(Of EmailStatus)(rdoUserProperty.Value)
+                existingStatus = JsonConvert.DeserializeObject(Of EmailStatus)(Convert.ToString(rdoUserProperty.Value))
                 'give existing date created if its not set in status, assume it is an update to existing status.
-                If existingStatus.DateCreated = DateTimeOffset.MinValue Then
+                If existingStatus Is Nothing OrElse existingStatus.DateCreated = DateTimeOffset.MinValue Then
                     status.DateCreated = DateTimeOffset.UtcNow
                 Else
                     'update the new value with the existing date created

@@ -159,6 +159,15 @@ Public Class OutlookHostTests
         Assert.Equal("help@tenant.test;desk@tenant.test", sent.Item(sent.Count).To)
     End Sub
     <Fact>
+    Public Sub AStatusReplacesATsStatusPropertyThatIsNotText()
+        Dim mail As RDOMail = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderInbox).Items.Add()
+        mail.UserProperties.Add("ts-status", rdoUserPropertyType.olInteger).Value = 5
+
+        RDOHelper.AddTsStatusUserProperty(mail, New Zenbetra.API.Model.Scribe.V1.Emails.Status.EmailStatus With {.Id = "status-1"})
+
+        Assert.Equal("status-1", RDOHelper.getTsEmailStatus(mail).Id)
+    End Sub
+    <Fact>
     Public Sub OnlyItemsOutsideDraftsOutboxAndDeletedItemsGetTheDefenderCheck()
         Assert.False(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderInbox, "inbox item")))
         Assert.True(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderDrafts, "draft item")))
