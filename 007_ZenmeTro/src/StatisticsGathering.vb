@@ -174,6 +174,7 @@ Public Class StatisticsGathering
               .Error(ex, "Can't retrieve RAM and CPU information.")
             End Try
 
+            currentProccess.Refresh()
             .Info("Physical memory usage: {0}", currentProccess.WorkingSet64)
             .Info("Base priority: {0}", currentProccess.BasePriority)
             .Info("Priority class: {0}", currentProccess.PriorityClass)
@@ -287,8 +288,8 @@ Public Class StatisticsGathering
         End Try
 
         ' Zero completes at once, and the setter rejects negatives, so the delay never gets an
-        ' out-of-range value. Cancellation here raises TaskCanceledException, and only that path
-        ' reaches the session release below.
+        ' out-of-range value. Cancellation here raises TaskCanceledException, whose handler
+        ' releases the session below.
         Await Task.Delay(TimeSpan.FromMilliseconds(RefreshInterval), token)
 
         ' An interval of 0 means "wait for a signal": the thread blocks in 5-second slices until
@@ -302,6 +303,8 @@ Public Class StatisticsGathering
         Loop
 
       Loop
+
+      MAPI.MAPIManager.ReleaseSession()
 
 
     Catch ex As TaskCanceledException
