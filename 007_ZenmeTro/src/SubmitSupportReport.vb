@@ -16,7 +16,7 @@ Public Class SubmitSupportReport
 
         SubmitReport(form)
 
-        ' SubmitReport handles its own errors, so this message depends only on whether any
+        ' SubmitReport logs and rethrows its errors, so this message depends only on whether any
         ' non-blank support address is configured.
         If Not Settings.SupportAddresses Is Nothing AndAlso Settings.SupportAddresses.Any(Function(x) Not String.IsNullOrWhiteSpace(x)) Then
           ZenbetraMessageBox("Your report has been successfully submitted to Zenbetra. We will get back to you as soon as possible.", vbInformation + vbOKOnly, "Zenbetra")
@@ -32,12 +32,12 @@ Public Class SubmitSupportReport
 
   Private Sub SubmitReport(form As SupportFormData)
     Try
-      ' IssueDate.Value throws when no date is set. The catch below handles it, and the log range
+      ' IssueDate.Value throws when no date is set. The catch below logs and rethrows it, and the log range
       ' then runs from the issue date to the current UTC time.
       emailErrorLogs(form.IssueDate.Value, Date.UtcNow, True, form.ToString())
     Catch ex As Exception
-      ZenbetraMessageBox("Unable to send report, please contact your IT Administrator.", vbInformation + vbOKOnly, "Zenbetra")
       createLogEntry(LogEntryType.Error, "Unable to create a report and send it out.", "", ex, "", "")
+      Throw
     End Try
   End Sub
 
