@@ -1050,8 +1050,8 @@ Module Syncing
                 For Each tempEmail In emails
                     If tempEmail.ignore = False AndAlso tempEmail.timestamp = Nothing Then
                         createLogEntry(LogEntryType.ErrorNotify, "Possible bad email being uploaded", Environment.StackTrace)
-                        Exit For
-                    ElseIf Not tempEmail.attachments Is Nothing Then
+                    End If
+                    If Not tempEmail.attachments Is Nothing Then
                         For Each tempAttachment In tempEmail.attachments
                             ' The bytes are emptied in place on the caller's attachment objects
                             ' before serializing, so attachment content never goes into the

@@ -43,6 +43,20 @@ Public Class SyncMarkTests
     End Sub
 
     <Fact>
+    Public Sub AnUploadCarriesNoAttachmentBytesAlsoAfterAMailWithoutATimestamp()
+        StandIn.UseStandIn()
+        Module1.Settings = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_SettingsOutput)("{""use_new_upload_queuing"": true}")
+        If Module1.syncEmailsTimer Is Nothing Then Module1.syncEmailsTimer = New System.Windows.Threading.DispatcherTimer()
+        Dim emails = {Date.MinValue, Date.Now}.Select(Function(sent, n) New ZenmeTroAPI.af.emailData With {
+            .ts_email_id = Guid.NewGuid().ToString(), .message_id = $"<{n}@example.com>", .timestamp = sent,
+            .attachments = New List(Of ZenmeTroAPI.af.attachment) From {New ZenmeTroAPI.af.attachment With {.name = "plans.txt", .bytes = Text.Encoding.ASCII.GetBytes("Project Falcon")}}}).ToList()
+
+        Syncing.uploadEmails(emails.ToList(), New ZenmeTroAPI.af.badEmails, New ZenmeTroAPI.af, "restriction")
+
+        Assert.All(emails, Sub(email) Assert.Empty(email.attachments.Single().bytes))
+    End Sub
+
+    <Fact>
     Public Sub AFolderOnTheBlacklistIsLeftOutWhateverTheCaseOfTheEntry()
         Module1.Settings = JsonConvert.DeserializeObject(Of ZenmeTroAPI.af.API_SettingsOutput)("{""blacklists"": {""folders"": [""Secret""]}}")
 
