@@ -78,7 +78,7 @@ Public NotInheritable Class ZenbetraNotificationIcon
   Public Sub Notify(title As String, contents As String, upTimeMS As Integer)
     ' Holds the lock so RemoveIcon can't dispose the icon while a balloon is being shown.
     SyncLock _iconLock
-      _icon.ShowBalloonTip(upTimeMS, title, contents, ToolTipIcon.Info)
+      _icon?.ShowBalloonTip(upTimeMS, title, contents, ToolTipIcon.Info)
       createLogEntry(LogEntryType.Debug, $"Showing tooltip for {upTimeMS}ms with content of {contents}, _icon not null: {_icon IsNot Nothing}", "", Nothing, "", "")
     End SyncLock
   End Sub

@@ -173,4 +173,20 @@ Public Class OutlookHostTests
         Assert.True(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderDrafts, "draft item")))
         Assert.True(COMHelper.IsForbiddenFolder(_host.NewItem(rdoDefaultFolders.olFolderDeletedItems, "deleted item")))
     End Sub
+    <Fact>
+    Public Sub AProhibitedMailIsDeletedAlsoWhenTheTrayIconIsDisabled()
+        Dim mail As RDOMail = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderInbox).Items.Add()
+        mail.Subject = "prohibited mail"
+        mail.Save()
+        Module1.CR_DisableIcon = "true"
+        Zenbetra.Common.Windows.WindowsAPIManager.UIContext.Initialize()
+
+        Dim actions = JsonConvert.DeserializeObject(Of List(Of Zenbetra.API.Model.Scribe.V1.Emails.Status.TriggerAction))("[{""action"": ""delete_email"", ""delete_method"": ""trash""}]")
+        Dim left = AddinModule.HandleTriggerActionsAsync(actions, mail).Result
+        Module1.CR_DisableIcon = String.Empty
+
+        Assert.Empty(left)
+        Dim deleted = _host.Store.GetDefaultFolder(rdoDefaultFolders.olFolderDeletedItems).Items
+        Assert.Equal("prohibited mail", deleted.Item(deleted.Count).Subject)
+    End Sub
 End Class
