@@ -114,7 +114,7 @@ Partial Module ZenmeTroAPI
             Dim setSerialFinal As Action = Sub() postData = JsonConvert.SerializeObject(data)
             Dim setAPICall As Action = Sub() outdata = requestCheck(data)
 
-            Dim tsEmailId As String = email.TS_tracking_ID
+            Dim tsEmailId As String = email?.TS_tracking_ID
             Try
                 If Settings.HasGuardian Or Settings.HasRuleBuilder Or Settings.HasEnforcer Then
                     newcheckEmailOutput.synccode = 0
