@@ -51,6 +51,7 @@ Partial Public Module ZenmeTroAPI
                         Catch ex As Exception
                             charNumber = 0
                         End Try
+                        textObject = String.Empty
                         Select Case areaType
                             Case "b"
                                 If charNumber = 0 Then
