@@ -283,10 +283,10 @@ Partial Public Module ZenmeTroAPI
 			' Rewinds the stream so that Read starts at the first compressed byte.
 			memoryStream.Position = 0
 
-			Dim compressedData = New Byte(CInt(memoryStream.Length)) {}
+			Dim compressedData = New Byte(CInt(memoryStream.Length) - 1) {}
 			memoryStream.Read(compressedData, 0, compressedData.Length)
 
-			Dim gZipBuffer = New Byte(compressedData.Length) {}
+			Dim gZipBuffer = New Byte(compressedData.Length - 1) {}
 			Array.Copy(compressedData, 0, gZipBuffer, 0, compressedData.Length)
 			sw.Stop()
 			createLogEntry(LogEntryType.Timing, String.Format("compressStringUpload: {0}", sw.Elapsed.TotalMilliseconds))
