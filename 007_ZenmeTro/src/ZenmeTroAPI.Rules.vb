@@ -396,7 +396,7 @@ Partial Public Module ZenmeTroAPI
                                         'Return the * symbol
                                         currentkeyword = currentkeyword.Replace("7j1bfc4", "\S+")
                                     Else
-                                        currentkeyword = keyword
+                                        currentkeyword = Regex.Escape(keyword)
                                     End If
                                 End If
 

@@ -27,6 +27,19 @@ Partial Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub ARuleKeywordWithAPlusSignMeetsTheSubjectAsWritten()
+        Const user As String = "plusruled@example.com"
+        Dim run = StandIn.WithTenantFile("rules.json",
+            Sub(rules) CType(rules, JArray).Add(JObject.Parse("{""rule_id"": 902, ""modified"": ""2024-01-01T00:00:00"", ""users"": [""" & user & """], " &
+                """message"": ""Course mail needs a label."", ""triggers"": {""keywords"": {""activated"": true, ""keywords_type"": ""Any Keywords"", " &
+                """keywords"": [""C++""], ""search_subject"": true}}}")),
+            Function() RunOutlook(user, AddressOf RulesSynced, RuleWarning, "send colleague@example.com | C++ course | Q3."))
+
+        Assert.Contains("- rule 902, relevant: True", run.Log)
+        Assert.DoesNotContain("+ Sent Items: ""C++ course""", run.Output)
+    End Sub
+
+    <Fact>
     Public Sub AReceivedMailIsUploaded()
         Const user As String = "receiver@example.com"
         RunOutlook(user, Function(log) log.Contains(SettingsFetched), "uploaded emails", "receive eve@outside.test | Invoice 7 | Pay now.")
