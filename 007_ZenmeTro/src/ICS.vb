@@ -851,7 +851,7 @@ Module ICS
             If ignore_folders.Any(Function(w) folderName = w.ToLower) Then
                 Return True
 
-            ElseIf Settings.BlackLists.folders IsNot Nothing AndAlso Settings.BlackLists.folders.Any(Function(w) folderName = w) Then
+            ElseIf Settings.BlackLists.folders IsNot Nothing AndAlso Settings.BlackLists.folders.Any(Function(w) folderName = w.ToLower) Then
                 Return True
             Else
                 Return False
@@ -963,9 +963,7 @@ Module ICS
 
                     If Settings.BlackLists.folders IsNot Nothing Then
                         If Settings.BlackLists.folders.Count > 0 Then
-                            ' Folder names are lowercased but blacklist entries are compared as
-                            ' they are, so only lowercase entries can match.
-                            If Settings.BlackLists.folders.Any(Function(w) temp_folderName.Contains(w)) Then
+                            If Settings.BlackLists.folders.Any(Function(w) temp_folderName.Contains(w.ToLower)) Then
                                 createLogEntry(LogEntryType.Debug, "Skipping blacklist_folder", temp_folderName, Nothing, "", "")
                                 previous_folder_sync_data(item.Key) = item.Value
                                 Continue For
@@ -1220,7 +1218,7 @@ Module ICS
                         If Settings.BlackLists.folders.Count > 0 Then
                             ' An empty folder name counts as blacklisted, but only while the
                             ' blacklist has entries.
-                            If String.IsNullOrEmpty(temp_folderName) OrElse Settings.BlackLists.folders.Any(Function(w) temp_folderName.Contains(w)) Then
+                            If String.IsNullOrEmpty(temp_folderName) OrElse Settings.BlackLists.folders.Any(Function(w) temp_folderName.Contains(w.ToLower)) Then
                                 createLogEntry(LogEntryType.Debug, "Blacklisted", temp_folderName, Nothing, "", "")
                                 Continue For
                             End If
