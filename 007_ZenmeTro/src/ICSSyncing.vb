@@ -664,7 +664,7 @@ Module ICSSyncing
                     If Settings.BlackLists.folders IsNot Nothing AndAlso Settings.BlackLists.folders.Count > 0 Then
                         ' An empty folder name counts as blacklisted, but only when the blacklist
                         ' has entries.
-                        If String.IsNullOrEmpty(foldername) OrElse Settings.BlackLists.folders.Any(Function(w) foldername.Contains(w)) Then
+                        If String.IsNullOrEmpty(foldername) OrElse Settings.BlackLists.folders.Any(Function(w) foldername.Contains(w.ToLower)) Then
                             createLogEntry(LogEntryType.Trace, "Blacklisted", foldername)
                             Continue For
                         End If
@@ -825,7 +825,7 @@ Module ICSSyncing
 
 
                     If Settings.BlackLists.folders IsNot Nothing AndAlso Settings.BlackLists.folders.Count > 0 Then
-                        If Settings.BlackLists.folders.Any(Function(w) folderName.Contains(w)) Then
+                        If Settings.BlackLists.folders.Any(Function(w) folderName.Contains(w.ToLower)) Then
                             createLogEntry(LogEntryType.Trace, "Skipping blacklist_folder", folderName)
                             folder_sync_data_total(folder.Key) = folder.Value
                             Continue For
