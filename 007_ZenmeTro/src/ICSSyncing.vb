@@ -607,6 +607,7 @@ Module ICSSyncing
             data.root_store_ID = folder_sync_data.Item(sentItems_data.source_key).root_store_ID
             data.source_key = folder_sync_data.Item(sentItems_data.source_key).source_key
             data.folder_syncData = folder_sync_data.Item(sentItems_data.source_key).folder_syncData
+            data.name = folder_sync_data.Item(sentItems_data.source_key).name
             folder_sync_data.Item(sentItems_data.source_key) = data
             data = Nothing
         Catch ex As Exception
