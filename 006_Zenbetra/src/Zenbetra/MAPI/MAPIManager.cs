@@ -1327,9 +1327,7 @@ namespace Zenbetra.MAPI
                             continue;
                         }
 
-                        // Blacklist entries are matched case-sensitively against the lowercased
-                        // name, so only lowercase entries can match.
-                        if ((blacklists_folders != null) && (blacklists_folders.Count > 0) && blacklists_folders.Any(w => tempFolderName.Contains(w)))
+                        if ((blacklists_folders != null) && (blacklists_folders.Count > 0) && blacklists_folders.Any(w => tempFolderName.Contains(w.ToLower())))
                         {
                             Logger.createLogEntry(_logger, LogEntryType.Trace, $"Skipping blacklist_folder", tempFolderName);
                             continue;
@@ -1480,9 +1478,7 @@ namespace Zenbetra.MAPI
                                 continue;
                             }
 
-                            // Blacklist entries are compared as given against the lowercased
-                            // folder name. An entry with capital letters never matches.
-                            if ((blacklists_folders != null) && (blacklists_folders.Count > 0) && blacklists_folders.Any(w => tempFolderName.Contains(w)))
+                            if ((blacklists_folders != null) && (blacklists_folders.Count > 0) && blacklists_folders.Any(w => tempFolderName.Contains(w.ToLower())))
                             {
                                 Logger.createLogEntry(_logger, LogEntryType.Verbose, $"Skipping blacklist_folder", tempFolderName);
                                 continue;
