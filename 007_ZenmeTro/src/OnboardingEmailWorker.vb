@@ -71,6 +71,7 @@ Public Class OnboardingEmailWorker
             Watch.Reset()
 
             EmailUploadManualEvent.Reset()
+            If queue.Count > 0 Then EmailUploadManualEvent.Set()
 
             ' The own event is reset before this signal, so a Set made after the sync thread
             ' refills the queue is not wiped out.
