@@ -519,6 +519,9 @@ namespace Mivoza.Pdf
                     case "/1.7":
                         version = PdfVersion.Version17;
                         break;
+                    case "/2.0":
+                        version = PdfVersion.Version20;
+                        break;
                 }
 
                 return version;
@@ -558,6 +561,9 @@ namespace Mivoza.Pdf
                         break;
                     case (PdfVersion.Version17):
                         versionName = "/1.7";
+                        break;
+                    case (PdfVersion.Version20):
+                        versionName = "/2.0";
                         break;
                 }
 
