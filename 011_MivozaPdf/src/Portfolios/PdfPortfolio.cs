@@ -87,6 +87,7 @@ namespace Mivoza.Pdf.Portfolios
                     case "/1.5": pdfVersion = PdfVersion.Version15; break;
                     case "/1.6": pdfVersion = PdfVersion.Version16; break;
                     case "/1.7": pdfVersion = PdfVersion.Version17; break;
+                    case "/2.0": pdfVersion = PdfVersion.Version20; break;
                 }
 
                 return pdfVersion;
@@ -112,6 +113,7 @@ namespace Mivoza.Pdf.Portfolios
                     case PdfVersion.Version15: pdfVersionName = "/1.5"; break;
                     case PdfVersion.Version16: pdfVersionName = "/1.6"; break;
                     case PdfVersion.Version17: pdfVersionName = "/1.7"; break;
+                    case PdfVersion.Version20: pdfVersionName = "/2.0"; break;
                 }
 
                 ToggleReference.TrailerDictionary[PdfNames.Version] = new PdfCosName(pdfVersionName);
