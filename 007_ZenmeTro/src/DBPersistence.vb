@@ -28,15 +28,16 @@ Public Class DBPersistence
     End Sub
 
     ''' <summary>
-    ''' Unlike the COM version, any non-null object goes to the delegate. Only Nothing yields empty
-    ''' data.
+    ''' Unlike the COM version, any non-null object goes to the delegate. A key it leaves out (an
+    ''' unsupported item, or a getter that failed) reads as empty; Nothing yields empty data.
     ''' </summary>
     Public Function GetPersistenceData(ByVal mailItem As Object, ByVal methodOfDictionaryRetrieval As Func(Of Object, Dictionary(Of DBHelper.MailProperty, String))) As IPersistenceData
         If mailItem IsNot Nothing Then
             Dim mailItemProperites = methodOfDictionaryRetrieval.Invoke(mailItem)
 
-            ' Every MailProperty key read here must be present in the returned dictionary, or the
-            ' indexer throws KeyNotFoundException.
+            For Each key As DBHelper.MailProperty In [Enum].GetValues(GetType(DBHelper.MailProperty))
+                If Not mailItemProperites.ContainsKey(key) Then mailItemProperites(key) = String.Empty
+            Next
             Return New PersistenceData With {
                 .EntryId = mailItemProperites(DBHelper.MailProperty.EntryId),
                 .TsEmailId = mailItemProperites(DBHelper.MailProperty.TsEmailId),

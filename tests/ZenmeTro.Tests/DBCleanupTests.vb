@@ -48,4 +48,19 @@ Public Class DBCleanupTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AnItemThatIsNotAMessageHasEmptyPersistedData()
+        StandIn.UseStandIn()
+        Dim folder = Directory.CreateDirectory(Path.Combine(StandIn.DataFolder, "db-" & Guid.NewGuid().ToString("N"))).FullName
+        DBHelper.DBConnection = DBConnectionFactory.Instance.Create(New DBConnectionConfig With {.DataStoreFolder = folder, .SQLiteFolder = "SQLite"})
+        Try
+            Dim data = New DBPersistence().GetPersistedEmailData(New Object())
+
+            Assert.Equal(String.Empty, data.EntryId)
+            Assert.Equal(String.Empty, data.EmailHash)
+        Finally
+            DBHelper.DBConnection = Nothing
+        End Try
+    End Sub
+
 End Class
