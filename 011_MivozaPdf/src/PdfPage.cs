@@ -352,7 +352,7 @@ namespace Mivoza.Pdf
 			PdfCosStream hook = new PdfCosStream();
 			hook["/MIVOZA.Pdf:Type"] = new PdfCosName("/PageEnvelope");
 			hook.InternalStream = new PdfBlockStream();
-			PdfSyntaxWriter.BuildNode(hook.InternalStream, " q\n");
+			PdfSyntaxWriter.WriteText(hook.InternalStream, " q\n");
 			// The opening " q" stream goes in before the content-layer streams are placed at
 			// indices 0 to 2. Those streams end up ahead of it and so sit outside the saved
 			// graphics state.
@@ -361,7 +361,7 @@ namespace Mivoza.Pdf
 			// add hook stream at the end of contents array
 			PdfCosStream unhook = new PdfCosStream();
 			unhook.InternalStream = new PdfBlockStream();
-			PdfSyntaxWriter.BuildNode(unhook.InternalStream, " Q\n");
+			PdfSyntaxWriter.WriteText(unhook.InternalStream, " Q\n");
 			// The closing " Q" restores the state saved by the hook. The existing-content streams
 			// added after it therefore start from the default graphics state, whatever the
 			// original content left changed.
@@ -628,14 +628,14 @@ namespace Mivoza.Pdf
 				// Writes inline save state operator at the begining of the page content.
 				PdfCosStream hook = new PdfCosStream();
 				hook.InternalStream = new PdfBlockStream();
-				PdfSyntaxWriter.BuildNode(hook.InternalStream, " q\n");
+				PdfSyntaxWriter.WriteText(hook.InternalStream, " q\n");
 				contents.Insert(0, hook);
 
 				// Writes inline restore state operator at the end of the page content.
 				PdfCosStream unhook = new PdfCosStream();
 				unhook.InternalStream = new PdfBlockStream();
-				PdfSyntaxWriter.BuildNode(unhook.InternalStream, " Q\n");
-				PdfSyntaxWriter.DisableActivator(unhook, m_CropBox != null ? m_CropBox : m_MediaBox);
+				PdfSyntaxWriter.WriteText(unhook.InternalStream, " Q\n");
+				PdfSyntaxWriter.WritePageClip(unhook, m_CropBox != null ? m_CropBox : m_MediaBox);
 				contents.Add(unhook);
 			}
 		}

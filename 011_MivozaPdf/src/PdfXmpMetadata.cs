@@ -256,7 +256,7 @@ namespace Mivoza.Pdf
                 m_Stream.InternalStream.SetLength(0);
                 // The packet header has to come before the XML body and the trailer after it, so
                 // this write order must stay.
-                PdfSyntaxWriter.BuildNode(m_Stream.InternalStream, "<?xpacket begin=\"\" id=\"W5M0MpCehiHzreSzNTczkc9d\"?>\r\n");
+                PdfSyntaxWriter.WriteText(m_Stream.InternalStream, "<?xpacket begin=\"\" id=\"W5M0MpCehiHzreSzNTczkc9d\"?>\r\n");
 
                 var settings = new System.Xml.XmlWriterSettings();
                 settings.Encoding = Encoding.UTF8;
@@ -270,7 +270,7 @@ namespace Mivoza.Pdf
                 root.Root.Save(xml);
                 xml.Flush();
 
-                PdfSyntaxWriter.BuildNode(m_Stream.InternalStream, "\r\n<?xpacket end=\"w\"?>");
+                PdfSyntaxWriter.WriteText(m_Stream.InternalStream, "\r\n<?xpacket end=\"w\"?>");
             }
             catch
             {

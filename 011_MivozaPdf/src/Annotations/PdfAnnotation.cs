@@ -958,14 +958,14 @@ namespace Mivoza.Pdf.Annotations
 								destStream.Seek(0, SeekOrigin.End);
 
 								//Append content to the annotation layer.
-								PdfSyntaxWriter.BuildNode(destStream, " q\n");
-								PdfSyntaxWriter.ExitDrive(destStream, new double[] { minX, minY, fieldWidth, fieldHeight });
-								PdfSyntaxWriter.BuildNode(destStream, " re W n\n");
-								PdfSyntaxWriter.ExitDrive(destStream, new double[] { scaleX, 0, 0, scaleY, translationX, translationY });
-								PdfSyntaxWriter.BuildNode(destStream, " cm\n");
+								PdfSyntaxWriter.WriteText(destStream, " q\n");
+								PdfSyntaxWriter.WriteReals(destStream, new double[] { minX, minY, fieldWidth, fieldHeight });
+								PdfSyntaxWriter.WriteText(destStream, " re W n\n");
+								PdfSyntaxWriter.WriteReals(destStream, new double[] { scaleX, 0, 0, scaleY, translationX, translationY });
+								PdfSyntaxWriter.WriteText(destStream, " cm\n");
 								string xobjectName = "/" + Guid.NewGuid().ToString().ToUpper();
-								PdfSyntaxWriter.BuildNode(destStream, xobjectName + " Do\n");
-								PdfSyntaxWriter.BuildNode(destStream, " Q\n");
+								PdfSyntaxWriter.WriteText(destStream, xobjectName + " Do\n");
+								PdfSyntaxWriter.WriteText(destStream, " Q\n");
 								//eof Append content to the annotation layer.
 
 								var pageResourcesDictionary = Page.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;

@@ -257,7 +257,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceStream.InternalStream = new PdfBlockStream();
             PdfStream contentStream = appearanceStream.InternalStream;
-            PdfSyntaxWriter.BuildNode(contentStream, preSetProc);
+            PdfSyntaxWriter.WriteText(contentStream, preSetProc);
 
             double borderWidth = BorderWidth;
 
@@ -267,21 +267,21 @@ namespace Mivoza.Pdf.Annotations
             if (BorderColor != null && borderWidth > 0)
             {
                 int borderColorLength = BorderColor.DisableView(doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(contentStream, doubleBuffer, 0, borderColorLength, true);
+                PdfSyntaxWriter.WriteDeviceColor(contentStream, doubleBuffer, 0, borderColorLength, true);
                 operatorIndex = 2;
             }
 
             if (InteriorColor != null)
             {
                 int interiorColorLength = InteriorColor.DisableView(doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(contentStream, doubleBuffer, 0, interiorColorLength, false);
+                PdfSyntaxWriter.WriteDeviceColor(contentStream, doubleBuffer, 0, interiorColorLength, false);
                 operatorIndex++;
             }
 
             if (borderWidth > 0)
             {
-                PdfSyntaxWriter.ExitDrive(contentStream, borderWidth);
-                PdfSyntaxWriter.BuildNode(contentStream, "w\n");
+                PdfSyntaxWriter.WriteReals(contentStream, borderWidth);
+                PdfSyntaxWriter.WriteText(contentStream, "w\n");
             }
 
             // The Bézier control-point factor for a quarter ellipse (about 0.5523).
@@ -296,18 +296,18 @@ namespace Mivoza.Pdf.Annotations
 
             // Starts at the rightmost point, then draws four cubic quarter-arcs anticlockwise and
             // returns to the start.
-            PdfSyntaxWriter.ExitDrive(contentStream, c + e, d);
-            PdfSyntaxWriter.BuildNode(contentStream, "m\n");
-            PdfSyntaxWriter.ExitDrive(contentStream, c + e, d + f * b, c + e * b, d + f, c, d + f);
-            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
-            PdfSyntaxWriter.ExitDrive(contentStream, c - e * b, d + f, c - e, d + f * b, c - e, d);
-            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
-            PdfSyntaxWriter.ExitDrive(contentStream, c - e, d - f * b, c - e * b, d - f, c, d - f);
-            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
-            PdfSyntaxWriter.ExitDrive(contentStream, c + e * b, d - f, c + e, d - f * b, c + e, d);
-            PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+            PdfSyntaxWriter.WriteReals(contentStream, c + e, d);
+            PdfSyntaxWriter.WriteText(contentStream, "m\n");
+            PdfSyntaxWriter.WriteReals(contentStream, c + e, d + f * b, c + e * b, d + f, c, d + f);
+            PdfSyntaxWriter.WriteText(contentStream, "c\n");
+            PdfSyntaxWriter.WriteReals(contentStream, c - e * b, d + f, c - e, d + f * b, c - e, d);
+            PdfSyntaxWriter.WriteText(contentStream, "c\n");
+            PdfSyntaxWriter.WriteReals(contentStream, c - e, d - f * b, c - e * b, d - f, c, d - f);
+            PdfSyntaxWriter.WriteText(contentStream, "c\n");
+            PdfSyntaxWriter.WriteReals(contentStream, c + e * b, d - f, c + e, d - f * b, c + e, d);
+            PdfSyntaxWriter.WriteText(contentStream, "c\n");
             // Paints with the operator chosen from the border and fill flags.
-            PdfSyntaxWriter.BuildNode(contentStream, operators[operatorIndex] + "\n");
+            PdfSyntaxWriter.WriteText(contentStream, operators[operatorIndex] + "\n");
 
             // Compresses the content, and /Filter is set to /FlateDecode to match.
             appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);

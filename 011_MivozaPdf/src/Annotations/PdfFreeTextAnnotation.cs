@@ -493,7 +493,7 @@ namespace Mivoza.Pdf.Annotations
                         PdfCosDictionary egs = new PdfCosDictionary();
                         egs["/Opacity"] = gsdics;
                         resources[PdfNames.ExtGState] = egs;
-                        PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Opacity gs\r\n");
+                        PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "/Opacity gs\r\n");
                     }
 
                     // border
@@ -552,11 +552,11 @@ namespace Mivoza.Pdf.Annotations
                     // keeps Font.
                     fonts[paintFont.DisposeActivator] = paintFont.CosDictionary;
                     // begin marked context
-                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
+                    PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
                     string fontAppearance = this.GetAppearanceFontString(paintFont, TextColor);
                     // font
-                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontAppearance);
-                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
+                    PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, fontAppearance);
+                    PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "\n");
 
                     List<string> lines = null;
                     double tY = 0.0;
@@ -585,13 +585,13 @@ namespace Mivoza.Pdf.Annotations
                         // Td moves relative to the previous line. The first line moves by (inset,
                         // tY), and later lines move by (0, -size × leading) because
                         // previousOffsetX cancels the inset.
-                        PdfSyntaxWriter.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { offsetX - previousOffsetX, offsetY });
-                        PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                        PdfSyntaxWriter.WriteReals(appearance.Graphics.ContentStream.InternalStream, new double[] { offsetX - previousOffsetX, offsetY });
+                        PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "Td\n");
                         // Line breaks left by the layout are trimmed so they are not encoded as
                         // glyphs.
                         byte[] textBytes = paintFont.InternalEncodeString(lines[i].TrimEnd(new char[] { '\r', '\n' }));
                         appearance.Graphics.ContentStream.InternalStream.Write(textBytes, 0, textBytes.Length);
-                        PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                        PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
                         previousOffsetX = offsetX;
                         // After the first line, each line steps down by one leading. For example,
                         // size 12 gives steps of about 14.4.
@@ -599,7 +599,7 @@ namespace Mivoza.Pdf.Annotations
                     }
 
                     // end marked context
-                    PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
+                    PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
                 } // fontEnd
 
                 appearance.Graphics.CompressAndClose();

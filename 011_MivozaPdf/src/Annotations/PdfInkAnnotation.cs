@@ -282,7 +282,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceStub[PdfNames.Resources] = resources;
             appearanceStub.InternalStream = new PdfBlockStream();
-            PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, opacityMarker);
+            PdfSyntaxWriter.WriteText(appearanceStub.InternalStream, opacityMarker);
 
             // set visible rectangle.
             PdfStandardRectangle rectangle = Rectangle;
@@ -298,8 +298,8 @@ namespace Mivoza.Pdf.Annotations
                 height = rectangle.Width;
                 double xScale = (double) rectangle.Width/width;
                 double yScale = (double) rectangle.Height/height;
-                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, yScale, 0, 0, xScale);
-                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "0 0 cm\n");
+                PdfSyntaxWriter.WriteReals(appearanceStub.InternalStream, yScale, 0, 0, xScale);
+                PdfSyntaxWriter.WriteText(appearanceStub.InternalStream, "0 0 cm\n");
             }
             double[] box = {0, 0, width, height};
             appearanceStub[PdfNames.BBox] = new PdfCosArray(box);
@@ -315,11 +315,11 @@ namespace Mivoza.Pdf.Annotations
             if (InkColor != null && inkWidth > 0)
             {                
                 int colorOperation = InkColor.DisableView(doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(appearanceStub.InternalStream, doubleBuffer, 0, colorOperation, true);
-                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, inkWidth);
+                PdfSyntaxWriter.WriteDeviceColor(appearanceStub.InternalStream, doubleBuffer, 0, colorOperation, true);
+                PdfSyntaxWriter.WriteReals(appearanceStub.InternalStream, inkWidth);
                 // The colour and line width are set once before all paths, so every path shares
                 // them.
-                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "w\n");
+                PdfSyntaxWriter.WriteText(appearanceStub.InternalStream, "w\n");
 
                 PdfCosArray pdfInkList = CosDict[PdfNames.InkList] as PdfCosArray;
                 if (pdfInkList != null)
@@ -337,8 +337,8 @@ namespace Mivoza.Pdf.Annotations
                                 // LLX 100 and LLY 300 is drawn at (25, 40).
                                 double pointX = path[0] - rectangle.LLX;
                                 double pointY = path[1] - rectangle.LLY;
-                                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, pointX, pointY);
-                                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "m\n");
+                                PdfSyntaxWriter.WriteReals(appearanceStub.InternalStream, pointX, pointY);
+                                PdfSyntaxWriter.WriteText(appearanceStub.InternalStream, "m\n");
                             }
                             // Starts at index 2 because the first pair was already used for the
                             // moveto; each pair after it becomes a lineto.
@@ -346,14 +346,14 @@ namespace Mivoza.Pdf.Annotations
                             {
                                 double pointX = path[j] - rectangle.LLX;
                                 double pointY = path[j + 1] - rectangle.LLY;
-                                PdfSyntaxWriter.ExitDrive(appearanceStub.InternalStream, pointX, pointY);
-                                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "l\n");
+                                PdfSyntaxWriter.WriteReals(appearanceStub.InternalStream, pointX, pointY);
+                                PdfSyntaxWriter.WriteText(appearanceStub.InternalStream, "l\n");
                             }
                             // A path stores two numbers per point, so a length above 3 means at
                             // least two points; a single point only gets a moveto and is never
                             // stroked.
                             if (path.Length > 3) // if we have more then one point in this path draw it.
-                                PdfSyntaxWriter.BuildNode(appearanceStub.InternalStream, "S\n");
+                                PdfSyntaxWriter.WriteText(appearanceStub.InternalStream, "S\n");
                         }
                     }
                 }

@@ -486,7 +486,7 @@ namespace Mivoza.Pdf.Annotations
       appearanceStream.InternalStream = new PdfBlockStream();
       // The opacity operator must come first so it applies to everything drawn after it; it is
       // empty when opacity is not used.
-      PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, opacityOperator);
+      PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, opacityOperator);
 
       PdfStandardRectangle baseRectangle = Rectangle;
 
@@ -503,8 +503,8 @@ namespace Mivoza.Pdf.Annotations
         annotationHeight = baseRectangle.Width;
         double widthScalingFactor = baseRectangle.Width / annotationWidth;
         double heightScalingFactor = baseRectangle.Height / annotationHeight;
-        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, heightScalingFactor, 0, 0, widthScalingFactor);
-        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "0 0 cm\n");
+        PdfSyntaxWriter.WriteReals(appearanceStream.InternalStream, heightScalingFactor, 0, 0, widthScalingFactor);
+        PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, "0 0 cm\n");
       }
 
       double[] bboxArray = new double[] { 0.0, 0.0, annotationWidth, annotationHeight };
@@ -528,21 +528,21 @@ namespace Mivoza.Pdf.Annotations
       if (LineColor != null && lineWidth > 0.0)
       {
         int lineColorDenominator = LineColor.DisableView(doubleBuffer, 0);
-        PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
+        PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
         operationIndex += 2;
       }
 
       if (InteriorColor != null)
       {
         int fillColorDenominator = InteriorColor.DisableView(doubleBuffer, 0);
-        PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
+        PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
         ++operationIndex;
       }
 
       if (lineWidth > 0.0)
       {
-        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, lineWidth);
-        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "w\n");
+        PdfSyntaxWriter.WriteReals(appearanceStream.InternalStream, lineWidth);
+        PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, "w\n");
       }
 
       PdfCosArray linePoints = CosDict[PdfNames.L] as PdfCosArray;
@@ -558,10 +558,10 @@ namespace Mivoza.Pdf.Annotations
         PdfPoint startPoint = FindCoords(appearanceStream.InternalStream, point1, point2);
         PdfPoint endPoint = ProcessTerminalTypeCoords(appearanceStream.InternalStream, point1, point2);
 
-        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, startPoint.X, startPoint.Y);
-        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "m\n");
-        PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, endPoint.X, endPoint.Y);
-        PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "l " + operations[operationIndex] + "\n");
+        PdfSyntaxWriter.WriteReals(appearanceStream.InternalStream, startPoint.X, startPoint.Y);
+        PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, "m\n");
+        PdfSyntaxWriter.WriteReals(appearanceStream.InternalStream, endPoint.X, endPoint.Y);
+        PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, "l " + operations[operationIndex] + "\n");
       }
 
       // Encoding happens only after all content is written. Filter must name the same encoding or
@@ -648,15 +648,15 @@ namespace Mivoza.Pdf.Annotations
       double x2 = arrowBaseX + (arrowLength / 2.0) * Math.Sin(angle);
       double y2 = arrowBaseY + (arrowLength / 2.0) * Math.Cos(angle);
 
-      PdfSyntaxWriter.ExitDrive(contentStream, x1, y1);
-      PdfSyntaxWriter.BuildNode(contentStream, "m ");
-      PdfSyntaxWriter.ExitDrive(contentStream, point1.X, point1.Y);
-      PdfSyntaxWriter.BuildNode(contentStream, "l ");
-      PdfSyntaxWriter.ExitDrive(contentStream, x2, y2);
-      PdfSyntaxWriter.BuildNode(contentStream, "l ");
+      PdfSyntaxWriter.WriteReals(contentStream, x1, y1);
+      PdfSyntaxWriter.WriteText(contentStream, "m ");
+      PdfSyntaxWriter.WriteReals(contentStream, point1.X, point1.Y);
+      PdfSyntaxWriter.WriteText(contentStream, "l ");
+      PdfSyntaxWriter.WriteReals(contentStream, x2, y2);
+      PdfSyntaxWriter.WriteText(contentStream, "l ");
       if (!drawOpenedArrow)
       {
-        PdfSyntaxWriter.BuildNode(contentStream, "h ");
+        PdfSyntaxWriter.WriteText(contentStream, "h ");
       }
 
       // An open arrow leaves the shaft running to the tip. A closed arrow stops the shaft at the
@@ -681,20 +681,20 @@ namespace Mivoza.Pdf.Annotations
 
       // The circle is drawn as four cubic Bezier quarters, counterclockwise, starting and ending
       // at its rightmost point.
-      PdfSyntaxWriter.ExitDrive(contentStream, point1.X + radius, point1.Y);
-      PdfSyntaxWriter.BuildNode(contentStream, "m\n");
+      PdfSyntaxWriter.WriteReals(contentStream, point1.X + radius, point1.Y);
+      PdfSyntaxWriter.WriteText(contentStream, "m\n");
 
-      PdfSyntaxWriter.ExitDrive(contentStream, point1.X + radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X + radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X, point1.Y + radius);
-      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.WriteReals(contentStream, point1.X + radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X + radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X, point1.Y + radius);
+      PdfSyntaxWriter.WriteText(contentStream, "c\n");
 
-      PdfSyntaxWriter.ExitDrive(contentStream, point1.X - radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X - radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X - radius, point1.Y);
-      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.WriteReals(contentStream, point1.X - radius * cubicBezierControlPointsConst, point1.Y + radius, point1.X - radius, point1.Y + radius * cubicBezierControlPointsConst, point1.X - radius, point1.Y);
+      PdfSyntaxWriter.WriteText(contentStream, "c\n");
 
-      PdfSyntaxWriter.ExitDrive(contentStream, point1.X - radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X - radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X, point1.Y - radius);
-      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.WriteReals(contentStream, point1.X - radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X - radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X, point1.Y - radius);
+      PdfSyntaxWriter.WriteText(contentStream, "c\n");
 
-      PdfSyntaxWriter.ExitDrive(contentStream, point1.X + radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X + radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X + radius, point1.Y);
-      PdfSyntaxWriter.BuildNode(contentStream, "c\n");
+      PdfSyntaxWriter.WriteReals(contentStream, point1.X + radius * cubicBezierControlPointsConst, point1.Y - radius, point1.X + radius, point1.Y - radius * cubicBezierControlPointsConst, point1.X + radius, point1.Y);
+      PdfSyntaxWriter.WriteText(contentStream, "c\n");
 
       return new PdfPoint(arrowBaseX, arrowBaseY);
     }

@@ -354,15 +354,15 @@ namespace Mivoza.Pdf.Annotations
             if (BorderColor != null && borderWidth > 0)
             {
                 int op = BorderColor.DisableView(doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(appearanceN.InternalStream, doubleBuffer, 0, op, true);
+                PdfSyntaxWriter.WriteDeviceColor(appearanceN.InternalStream, doubleBuffer, 0, op, true);
 
-                PdfSyntaxWriter.ExitDrive(appearanceN.InternalStream, borderWidth);
-                PdfSyntaxWriter.BuildNode(appearanceN.InternalStream, "w\n");
+                PdfSyntaxWriter.WriteReals(appearanceN.InternalStream, borderWidth);
+                PdfSyntaxWriter.WriteText(appearanceN.InternalStream, "w\n");
 
                 // Insets the rectangle by half the stroke width so the whole stroke stays inside
                 // the BBox, e.g. width 2 on a 100x20 box draws "1 1 98 18 re".
-                PdfSyntaxWriter.ExitDrive(appearanceN.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
-                PdfSyntaxWriter.BuildNode(appearanceN.InternalStream, "re S\n");
+                PdfSyntaxWriter.WriteReals(appearanceN.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
+                PdfSyntaxWriter.WriteText(appearanceN.InternalStream, "re S\n");
             }
 
             // The stream is compressed after all content is written, and /Filter is set to match;

@@ -271,7 +271,7 @@ namespace Mivoza.Pdf.Annotations
 
 			normalAppearance[PdfNames.Resources] = resources;
 			normalAppearance.InternalStream = new PdfBlockStream();
-			PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, op);
+			PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, op);
 
 			PdfStandardRectangle visualRectangle = Rectangle;
 
@@ -291,8 +291,8 @@ namespace Mivoza.Pdf.Annotations
 				h = visualRectangle.Width;
 				nw = visualRectangle.Width / w;
 				nh = visualRectangle.Height / h;
-				PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { nh, 0, 0, nw });
-				PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "0 0 cm\n");
+				PdfSyntaxWriter.WriteReals(normalAppearance.InternalStream, new double[] { nh, 0, 0, nw });
+				PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, "0 0 cm\n");
 			}
 
 			double[] bbox = new double[] { 0, 0, w, h };
@@ -316,21 +316,21 @@ namespace Mivoza.Pdf.Annotations
 			if (LineColor != null && lw > 0)
 			{
 				int l = LineColor.DisableView(doubleBuffer, 0);
-				PdfSyntaxWriter.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, true);
+				PdfSyntaxWriter.WriteDeviceColor(normalAppearance.InternalStream, doubleBuffer, 0, l, true);
 				shouldStroke = 2;
 			}
 
 			if (InteriorColor != null)
 			{
 				int l = InteriorColor.DisableView(doubleBuffer, 0);
-				PdfSyntaxWriter.DisconnectDockingPane(normalAppearance.InternalStream, doubleBuffer, 0, l, false);
+				PdfSyntaxWriter.WriteDeviceColor(normalAppearance.InternalStream, doubleBuffer, 0, l, false);
 				shouldStroke++;
 			}
 
 			if (lw > 0)
 			{
-				PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { lw });
-				PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "w\n");
+				PdfSyntaxWriter.WriteReals(normalAppearance.InternalStream, new double[] { lw });
+				PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, "w\n");
 			}
 
 			PdfCosArray verticesCos = CosDict[PdfNames.Vertices] as PdfCosArray;
@@ -343,8 +343,8 @@ namespace Mivoza.Pdf.Annotations
 					// lower-left corner into form space.
 					double x = vertices[0] - visualRectangle.LLX;
 					double y = vertices[1] - visualRectangle.LLY;
-					PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
-					PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "m\n");
+					PdfSyntaxWriter.WriteReals(normalAppearance.InternalStream, new double[] { x, y });
+					PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, "m\n");
 				}
 
 				// With an odd count, i + 1 could read past the end on the last pass.
@@ -352,8 +352,8 @@ namespace Mivoza.Pdf.Annotations
 				{
 					double x = vertices[i] - visualRectangle.LLX;
 					double y = vertices[i + 1] - visualRectangle.LLY;
-					PdfSyntaxWriter.ExitDrive(normalAppearance.InternalStream, new double[] { x, y });
-					PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "l\n");
+					PdfSyntaxWriter.WriteReals(normalAppearance.InternalStream, new double[] { x, y });
+					PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, "l\n");
 				}
 
 				// A paint operator is written only with at least two points; a single point leaves
@@ -362,8 +362,8 @@ namespace Mivoza.Pdf.Annotations
 				{
 					// Only polygons close the path, making the polyline and polygon differ solely
 					// here.
-					if (annotationType == PdfAnnotationType.Polygon) PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, "h ");
-					PdfSyntaxWriter.BuildNode(normalAppearance.InternalStream, paintOperator[shouldStroke] + "\n");
+					if (annotationType == PdfAnnotationType.Polygon) PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, "h ");
+					PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, paintOperator[shouldStroke] + "\n");
 				}
 			}
 

@@ -270,7 +270,7 @@ namespace Mivoza.Pdf.Annotations
             var borderFormStreamMatrix = ContentStreamBuilder.DisconnectDockingPane(bBox, rotation);
             borderFormStream[PdfNames.Matrix] = new PdfCosArray(borderFormStreamMatrix);
             borderFormStream.InternalStream = new PdfBlockStream();
-            PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, opacitySource);
+            PdfSyntaxWriter.WriteText(borderFormStream.InternalStream, opacitySource);
             double thickness = this.BorderWidth;
             // The index picks the paint operator: 0 draws nothing, 1 fills, 2 strokes and 3 fills
             // and strokes. Here it stays at 0 or goes to 2.
@@ -282,19 +282,19 @@ namespace Mivoza.Pdf.Annotations
             if (borderColor != null && thickness > 0)
             {
                 var colorSource = borderColor.DisableView(doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(borderFormStream.InternalStream, doubleBuffer, 0, colorSource, true);
+                PdfSyntaxWriter.WriteDeviceColor(borderFormStream.InternalStream, doubleBuffer, 0, colorSource, true);
                 actionIndex = 2;
             }
             if (thickness > 0)
             {
-                PdfSyntaxWriter.ExitDrive(borderFormStream.InternalStream, new double[] { thickness });
-                PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, "w\n");
+                PdfSyntaxWriter.WriteReals(borderFormStream.InternalStream, new double[] { thickness });
+                PdfSyntaxWriter.WriteText(borderFormStream.InternalStream, "w\n");
             }
             // Insets the rectangle by half the line width so the stroke stays inside the BBox. For
             // example, width 100 and thickness 4 gives 2 2 96 ... re.
-            PdfSyntaxWriter.ExitDrive(borderFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
-            PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, "re\n");
-            PdfSyntaxWriter.BuildNode(borderFormStream.InternalStream, actions[actionIndex] + "\n");
+            PdfSyntaxWriter.WriteReals(borderFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
+            PdfSyntaxWriter.WriteText(borderFormStream.InternalStream, "re\n");
+            PdfSyntaxWriter.WriteText(borderFormStream.InternalStream, actions[actionIndex] + "\n");
             // The stream is compressed before /Filter is set, so the dictionary matches the stored
             // bytes.
             borderFormStream.InternalStream = StreamFilters.CleanWindow(borderFormStream.InternalStream);
@@ -350,8 +350,8 @@ namespace Mivoza.Pdf.Annotations
                 // Scales the picture to fill the box. For example, a 50-wide picture in a 100-wide
                 // box gives a scale of 2. A picture with zero width or height would divide by
                 // zero.
-                PdfSyntaxWriter.ExitDrive(overlayFormStream.InternalStream, new double[]{ width/overlayAppearance.Width, 0, 0, height/overlayAppearance.Height, 0, 0 });
-                PdfSyntaxWriter.BuildNode(overlayFormStream.InternalStream, " cm\n/OverlayAppearance Do");
+                PdfSyntaxWriter.WriteReals(overlayFormStream.InternalStream, new double[]{ width/overlayAppearance.Width, 0, 0, height/overlayAppearance.Height, 0, 0 });
+                PdfSyntaxWriter.WriteText(overlayFormStream.InternalStream, " cm\n/OverlayAppearance Do");
             }
             else
             {
@@ -366,12 +366,12 @@ namespace Mivoza.Pdf.Annotations
                 if (fillColor != null)
                 {
                     var colorSource = fillColor.DisableView(doubleBuffer, 0);
-                    PdfSyntaxWriter.DisconnectDockingPane(overlayFormStream.InternalStream, doubleBuffer, 0, colorSource, false);
+                    PdfSyntaxWriter.WriteDeviceColor(overlayFormStream.InternalStream, doubleBuffer, 0, colorSource, false);
                     actionIndex++;
                 }
-                PdfSyntaxWriter.ExitDrive(overlayFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
-                PdfSyntaxWriter.BuildNode(overlayFormStream.InternalStream, "re\n");
-                PdfSyntaxWriter.BuildNode(overlayFormStream.InternalStream, actions[actionIndex] + "\n");
+                PdfSyntaxWriter.WriteReals(overlayFormStream.InternalStream, new double[] { thickness / 2, thickness / 2, width - thickness, height - thickness });
+                PdfSyntaxWriter.WriteText(overlayFormStream.InternalStream, "re\n");
+                PdfSyntaxWriter.WriteText(overlayFormStream.InternalStream, actions[actionIndex] + "\n");
             }
             overlayFormStream.InternalStream = StreamFilters.CleanWindow(overlayFormStream.InternalStream);
             overlayFormStream[PdfNames.Filter] = PdfNames.FlateDecode;

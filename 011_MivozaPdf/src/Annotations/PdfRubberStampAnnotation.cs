@@ -114,7 +114,7 @@ namespace Mivoza.Pdf.Annotations
 
 			stream[PdfNames.Resources] = resources;
 			stream.InternalStream = new PdfBlockStream();
-			PdfSyntaxWriter.BuildNode(stream.InternalStream, content);
+			PdfSyntaxWriter.WriteText(stream.InternalStream, content);
 
 			// bbox
 

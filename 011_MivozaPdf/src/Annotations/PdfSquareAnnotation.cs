@@ -270,7 +270,7 @@ namespace Mivoza.Pdf.Annotations
             appearanceStream.InternalStream = new PdfBlockStream();
 
             // The opacity state must come first so that it applies to all painting that follows.
-            PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, opacityText);
+            PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, opacityText);
 
             double borderWidth = this.BorderWidth;
 
@@ -291,28 +291,28 @@ namespace Mivoza.Pdf.Annotations
                 // Border colour is written as a stroke colour (last argument true), fill colour as
                 // non-stroking (false).
                 int zoomValue = this.BorderColor.DisableView(this.doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, true);
+                PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, true);
                 paintOperatorIndex = 2;
             }
 
             if (this.InteriorColor != null)
             {
                 int zoomValue = this.InteriorColor.DisableView(this.doubleBuffer, 0);
-                PdfSyntaxWriter.DisconnectDockingPane(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, false);
+                PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, false);
                 paintOperatorIndex++;
             }
 
             if (borderWidth > 0)
             {
-                PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, borderWidth);
-                PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "w\n");
+                PdfSyntaxWriter.WriteReals(appearanceStream.InternalStream, borderWidth);
+                PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, "w\n");
             }
             
             // The path is inset by half the line width so the stroke stays inside the BBox; e.g.
             // width 2 on a 100 by 40 box draws 1,1,98,38.
-            PdfSyntaxWriter.ExitDrive(appearanceStream.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
-            PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, "re\n");
-            PdfSyntaxWriter.BuildNode(appearanceStream.InternalStream, collArray[paintOperatorIndex] + "\n");
+            PdfSyntaxWriter.WriteReals(appearanceStream.InternalStream, borderWidth / 2, borderWidth / 2, width - borderWidth, height - borderWidth);
+            PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, "re\n");
+            PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, collArray[paintOperatorIndex] + "\n");
 
             // The content is compressed, and /Filter is set to match.
             appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);

@@ -228,13 +228,13 @@ namespace Mivoza.Pdf.Annotations
 
             formStream.InternalStream = new PdfBlockStream();
 
-            PdfSyntaxWriter.BuildNode(formStream.InternalStream, gsCommand);
+            PdfSyntaxWriter.WriteText(formStream.InternalStream, gsCommand);
 
             // The outline color goes in first as the stroking color. The icon paths that follow
             // stroke or fill-and-stroke with it.
             int outlineStrokeSpaceID = this.OutlineColor.DisableView(doubleBuffer, 0);
 
-            PdfSyntaxWriter.DisconnectDockingPane(formStream.InternalStream, doubleBuffer, 0, outlineStrokeSpaceID, true);
+            PdfSyntaxWriter.WriteDeviceColor(formStream.InternalStream, doubleBuffer, 0, outlineStrokeSpaceID, true);
 
             // The fill color is optional. With no /C entry, no fill color is written and the paths
             // fill with whatever non-stroking color is current.
@@ -242,7 +242,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 int interiorFillSpaceID = this.InteriorColor.DisableView(doubleBuffer, 0);
 
-                PdfSyntaxWriter.DisconnectDockingPane(formStream.InternalStream, doubleBuffer, 0, interiorFillSpaceID, false);
+                PdfSyntaxWriter.WriteDeviceColor(formStream.InternalStream, doubleBuffer, 0, interiorFillSpaceID, false);
             }
 
             // Only the names listed here produce a drawing. Any other name leaves the stream with
@@ -251,77 +251,77 @@ namespace Mivoza.Pdf.Annotations
             {
                 case "Check":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, categoryCache);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, categoryCache);
                         break;
                     }
                 case "Circle":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, pathHeader);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, pathHeader);
                         break;
                     }
                 case "Comment":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, urlHandle);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, urlHandle);
                         break;
                     }
                 case "Cross":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, managerEnabled);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, managerEnabled);
                         break;
                     }
                 case "Help":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, currentVersion);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, currentVersion);
                         break;
                     }
                 case "Insert":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, nextColor);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, nextColor);
                         break;
                     }
                 case "Key":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, versionAvailable);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, versionAvailable);
                         break;
                     }
                 case "NewParagraph":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, currentUrl);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, currentUrl);
                         break;
                     }
                 case "Note":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, lineCount);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, lineCount);
                         break;
                     }
                 case "Paragraph":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, logInstance);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, logInstance);
                         break;
                     }
                 case "RightArrow":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, firstName);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, firstName);
                         break;
                     }
                 case "RightPointer":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, timerInitialized);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, timerInitialized);
                         break;
                     }
                 case "Star":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, lineHeader);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, lineHeader);
                         break;
                     }
                 case "UpArrow":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, colorAvailable);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, colorAvailable);
                         break;
                     }
                 case "UpLeftArrow":
                     {
-                        PdfSyntaxWriter.BuildNode(formStream.InternalStream, urlInitialized);
+                        PdfSyntaxWriter.WriteText(formStream.InternalStream, urlInitialized);
                         break;
                     }
             }

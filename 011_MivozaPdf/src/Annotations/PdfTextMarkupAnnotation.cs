@@ -238,7 +238,7 @@ namespace Mivoza.Pdf.Annotations
 
 			stream.InternalStream = new PdfBlockStream();
 
-			Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, opacityOperator);
+			Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, opacityOperator);
 
 			//set outline color
 			PdfColor outlineColor = TextMarkupColor;
@@ -251,32 +251,32 @@ namespace Mivoza.Pdf.Annotations
 					case PdfTextMarkupAnnotationType.Highlight:
 						// A highlight fills the whole box with the colour as fill; the other types
 						// stroke.
-						Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, false);
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 0 ");
-						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, width, height);
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "re f");
+						Pcl.PdfSyntaxWriter.WriteDeviceColor(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, false);
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "0 0 ");
+						Pcl.PdfSyntaxWriter.WriteReals(stream.InternalStream, width, height);
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "re f");
 						break;
 					case PdfTextMarkupAnnotationType.Underline:
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "1 w ");
-						Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "1 w ");
+						Pcl.PdfSyntaxWriter.WriteDeviceColor(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
 						// The underline is a 1-unit line drawn half a unit up, so it stays inside
 						// the box.
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 0.5 m ");
-						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, width);
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0.5 l S");
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "0 0.5 m ");
+						Pcl.PdfSyntaxWriter.WriteReals(stream.InternalStream, width);
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "0.5 l S");
 						break;
 					case PdfTextMarkupAnnotationType.StrikeOut:
-						Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 ");
-						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, height / 2.0);
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "m ");
-						Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, width, (height / 2.0));
-						Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, " l S");
+						Pcl.PdfSyntaxWriter.WriteDeviceColor(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "0 ");
+						Pcl.PdfSyntaxWriter.WriteReals(stream.InternalStream, height / 2.0);
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "m ");
+						Pcl.PdfSyntaxWriter.WriteReals(stream.InternalStream, width, (height / 2.0));
+						Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, " l S");
 						break;
 					case PdfTextMarkupAnnotationType.Squiggly:
-                        Pcl.PdfSyntaxWriter.DisconnectDockingPane(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
+                        Pcl.PdfSyntaxWriter.WriteDeviceColor(stream.InternalStream, doubleBuffer, 0, outlineColorComponentLength, true);
 
-                        Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "0 0 m ");
+                        Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "0 0 m ");
 
                         var down = true;
                         var waveHeight = 2d;
@@ -287,12 +287,12 @@ namespace Mivoza.Pdf.Annotations
                         // after the move.
                         for (var x = step; x < width; x += step)
                         {
-                            Pcl.PdfSyntaxWriter.ExitDrive(stream.InternalStream, x, down ? waveHeight : 0);
-                            Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "l ");
+                            Pcl.PdfSyntaxWriter.WriteReals(stream.InternalStream, x, down ? waveHeight : 0);
+                            Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "l ");
 
                             down = !down;
                         }
-                        Pcl.PdfSyntaxWriter.BuildNode(stream.InternalStream, "S");
+                        Pcl.PdfSyntaxWriter.WriteText(stream.InternalStream, "S");
                         break;
 				}
 			}

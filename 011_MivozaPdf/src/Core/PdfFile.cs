@@ -809,7 +809,7 @@ namespace Mivoza.Pdf.Core
 		{
 			var version = mCatalog.JoinSymbol("/Version", "/1.4");
 			version = version.Substring(1);
-			PdfSyntaxWriter.ShowTemplate(stream, version);
+			PdfSyntaxWriter.WriteHeader(stream, version);
 		}
 
 		private SaveContext WriteObjects(Stream stream, PdfSecurityHandler securityHandler, Boolean useObjectStreams)
@@ -909,13 +909,13 @@ namespace Mivoza.Pdf.Core
 
 			// Every entry is "10-digit offset, space, 5-digit generation, space, type, CRLF",
 			// which is exactly the 20 bytes each entry must take up.
-			PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "xref\r\n0 {0}\r\n", writer.OrderContext.Length));
-			PdfSyntaxWriter.BuildNode(writer.CleanWindow, "0000000000 65535 f\r\n");
+			PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "xref\r\n0 {0}\r\n", writer.OrderContext.Length));
+			PdfSyntaxWriter.WriteText(writer.CleanWindow, "0000000000 65535 f\r\n");
 
 			for (var i = 1; i < writer.OrderContext.Length; i++)
 			{
 				//each xref record is 20 bytes long
-				PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[i]));
+				PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[i]));
 			}
 
 			return streamPosition;
@@ -939,7 +939,7 @@ namespace Mivoza.Pdf.Core
 			// dictionary.
 			if (previousXrefPosition >= 0 && !useXrefStream)
 			{
-				PdfSyntaxWriter.BuildNode(writer.CleanWindow, "trailer\r\n");
+				PdfSyntaxWriter.WriteText(writer.CleanWindow, "trailer\r\n");
 
 				var trailer = new PdfCosDictionary();
 				trailer[PdfNames.Size] = new PdfCosNumber(writer.OrderContext.Length);
@@ -998,9 +998,9 @@ namespace Mivoza.Pdf.Core
 				xrefStream.Save(writer, 0);
 			}
 
-			PdfSyntaxWriter.BuildNode(writer.CleanWindow, "\r\nstartxref\r\n");
-			PdfSyntaxWriter.ExitDrive(writer.CleanWindow, new double[] { xrefPosition });
-			PdfSyntaxWriter.BuildNode(writer.CleanWindow, "\r\n%%EOF\r\n");
+			PdfSyntaxWriter.WriteText(writer.CleanWindow, "\r\nstartxref\r\n");
+			PdfSyntaxWriter.WriteReals(writer.CleanWindow, new double[] { xrefPosition });
+			PdfSyntaxWriter.WriteText(writer.CleanWindow, "\r\n%%EOF\r\n");
 		}
 
 		internal SaveContext CreateWriter(Stream stream, PdfSecurityHandler securityHandler, Int64 objectNumber)
@@ -1150,7 +1150,7 @@ namespace Mivoza.Pdf.Core
 
 			if (!useXrefStream)
 			{
-				PdfSyntaxWriter.BuildNode(writer.CleanWindow, "xref\n");
+				PdfSyntaxWriter.WriteText(writer.CleanWindow, "xref\n");
 
 				// Each run of consecutive nonzero offsets becomes one subsection, "start count",
 				// followed by its entries. Zero slots are objects left out of this update and
@@ -1165,11 +1165,11 @@ namespace Mivoza.Pdf.Core
 							j++;
 						}
 
-						PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0} {1}\n", i, j));
+						PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0} {1}\n", i, j));
 
 						for (var t = i; t < i + j; t++)
 						{
-							PdfSyntaxWriter.BuildNode(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[t]));
+							PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[t]));
 						}
 
 						// Together with the loop's own i++, this also skips the slot after the
@@ -1183,7 +1183,7 @@ namespace Mivoza.Pdf.Core
 				// the section is still well formed.
 				if (writer.CleanWindow.Position - streamPosition <= 5)
 				{
-					PdfSyntaxWriter.BuildNode(writer.CleanWindow, "0 0\n");
+					PdfSyntaxWriter.WriteText(writer.CleanWindow, "0 0\n");
 				}
 			}
 

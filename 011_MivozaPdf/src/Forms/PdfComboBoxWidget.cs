@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Forms
 
             appearanceResources[PdfNames.ProcSet] = procSet;
 
-            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
+            PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
             string fontSetting = SortMethod(Font, TextColor);
 
             // A size of 0 means auto size; the text is drawn at 10 points and the size goes back
@@ -145,8 +145,8 @@ namespace Mivoza.Pdf.Forms
                 Font.Size = 0;
             }
 
-            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontSetting);
-            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
+            PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, fontSetting);
+            PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "\n");
 
             // Puts the text in the middle of the box height; when the font is taller than the box
             // the baseline is set to 1, which keeps it on the box.
@@ -160,17 +160,17 @@ namespace Mivoza.Pdf.Forms
             // The text starts twice the left inset in from the edge, and never less than 2 units.
             double textX = System.Math.Max(margins[0] * 2, 2);
 
-            PdfSyntaxWriter.ExitDrive(appearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
+            PdfSyntaxWriter.WriteReals(appearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
 
-            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+            PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "Td\n");
 
 
             byte[] textBytes = Font.InternalEncodeString(ReplaceQueue.SelectedItem.Name);
 
             appearance.Graphics.ContentStream.InternalStream.Write(textBytes, 0, textBytes.Length);
 
-            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
-            PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
+            PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+            PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
 
             appearance.Graphics.CompressAndClose();
         }

@@ -553,7 +553,7 @@ namespace Mivoza.Pdf.Forms
 			writer.SelectProcess(1L);
 			// The header, the object and the trailer are written straight to the stream; the
 			// catalog is object 1, which the trailer's Root 1 0 R points to.
-			PdfSyntaxWriter.BuildNode(stream, "%FDF-1.2\n");
+			PdfSyntaxWriter.WriteText(stream, "%FDF-1.2\n");
 
 			PdfCosDictionaryContainer container = new PdfCosDictionaryContainer();
 			container.EditSelection(writer, 1L);
@@ -583,7 +583,7 @@ namespace Mivoza.Pdf.Forms
 				}
 			}
 			container.Save(writer, 1L);
-			PdfSyntaxWriter.BuildNode(stream, "trailer\n<</Root 1 0 R>>\n");
+			PdfSyntaxWriter.WriteText(stream, "trailer\n<</Root 1 0 R>>\n");
 			stream.Flush();
 		}
 

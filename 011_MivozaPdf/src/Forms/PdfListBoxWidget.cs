@@ -259,7 +259,7 @@ namespace Mivoza.Pdf.Forms
             }
             
             // The /Tx BMC marked-content block opened here is closed by the EMC written after ET.
-            PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\n");
+            PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\n");
 
             // The highlight is painted before BT so the item text lands on top of it. The row
             // offset counts from startIndex, so it follows the scrolled window.
@@ -273,15 +273,15 @@ namespace Mivoza.Pdf.Forms
                 this.appearance.Graphics.DrawRectangle(brush, 0, yf, w, fo);
             }
 
-            PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "BT\n");
+            PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, "BT\n");
 
             // The same DA string is written inside the text object to set its font and color.
             string defApText;
             defApText = this.SortMethod(this.Font, this.TextColor);
 
 
-            PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, defApText);
-            PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "\n");
+            PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, defApText);
+            PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, "\n");
 
 
             double y;
@@ -293,13 +293,13 @@ namespace Mivoza.Pdf.Forms
 
             for (int i = startIndex; i <= endIndex; ++i)
             {
-                PdfSyntaxWriter.ExitDrive(this.appearance.Graphics.ContentStream.InternalStream, new double[] { x, y });
-                PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                PdfSyntaxWriter.WriteReals(this.appearance.Graphics.ContentStream.InternalStream, new double[] { x, y });
+                PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, "Td\n");
 
                 byte[] ch = this.Font.InternalEncodeString(this.ListBoxField.Items[i].Name);
                 this.appearance.Graphics.ContentStream.InternalStream.Write(ch, 0, ch.Length);
 
-                PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
                 // Td is relative after the first row, so x 0 and a negative row height move one
                 // row straight down.
@@ -308,7 +308,7 @@ namespace Mivoza.Pdf.Forms
 
             }
         
-            PdfSyntaxWriter.BuildNode(this.appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
+            PdfSyntaxWriter.WriteText(this.appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
 
             this.appearance.Graphics.CompressAndClose();
         }

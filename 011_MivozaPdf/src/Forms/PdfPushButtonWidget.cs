@@ -417,7 +417,7 @@ namespace Mivoza.Pdf.Forms
                 procSet.Add(PdfNames.ImageI);
                 resources[PdfNames.ProcSet] = procSet;
 
-                PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "BT\n");
+                PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, "BT\n");
                 string fontSetting = SortMethod(font, TextColor);
 
                 // Size 0 (auto) is fixed at 10 points and the font setting string rebuilt, so the
@@ -428,7 +428,7 @@ namespace Mivoza.Pdf.Forms
                     fontSetting = SortMethod(font, TextColor);
                 }
 
-                PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, fontSetting + "\n");
+                PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, fontSetting + "\n");
 
                 // Vertically centres one line; when the line is taller than the box the baseline
                 // sits at 1 instead of going negative.
@@ -547,17 +547,17 @@ namespace Mivoza.Pdf.Forms
                 // IconOnly draws no caption; IconOverlay draws the caption over the centred icon.
                 if (IconLayout != PdfPushButtonIconLayout.IconOnly)
                 {
-                    PdfSyntaxWriter.ExitDrive(targetAppearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
-                    PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "Td\n");
+                    PdfSyntaxWriter.WriteReals(targetAppearance.Graphics.ContentStream.InternalStream, new double[] { textX, textY });
+                    PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, "Td\n");
 
                     // The caption is written as bytes already encoded by the font, between Td and
                     // Tj.
                     byte[] code = font.InternalEncodeString(caption);
                     targetAppearance.Graphics.ContentStream.InternalStream.Write(code, 0, code.Length);
 
-                    PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                    PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
-                    PdfSyntaxWriter.BuildNode(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
+                    PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
                 }
 
                 // Runs only inside the caption branch, so an appearance with no font or caption is

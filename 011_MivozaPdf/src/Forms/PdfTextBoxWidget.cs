@@ -197,7 +197,7 @@ namespace Mivoza.Pdf.Forms
             procSet.Add(Core.PdfNames.ImageI);
             resources[Core.PdfNames.ProcSet] = procSet;
 
-            Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
+            Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
             var fontOperator = SortMethod(font, TextColor);
             // A font size of 0 means auto size; the size is computed here and restored to 0 once
             // drawing is done.
@@ -234,8 +234,8 @@ namespace Mivoza.Pdf.Forms
                 fontOperator = SortMethod(font, TextColor);
             }
 
-            Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, fontOperator);
-            Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "\n");
+            Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, fontOperator);
+            Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "\n");
 
             var hasXfa = Field.Form != null ? Field.Form.Root[Core.PdfNames.XFA] != null : false;
             List<string> lines = null;
@@ -299,11 +299,11 @@ namespace Mivoza.Pdf.Forms
 
                     // Td moves relative to the previous line start, so x is given as the change
                     // from the previous line and y as the line offset.
-                    Pcl.PdfSyntaxWriter.ExitDrive(appearance.Graphics.ContentStream.InternalStream, lineX - previousX, offsetY);
-                    Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                    Pcl.PdfSyntaxWriter.WriteReals(appearance.Graphics.ContentStream.InternalStream, lineX - previousX, offsetY);
+                    Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "Td\n");
                     var lineBytes = font.InternalEncodeString(lines[lineIndex].TrimEnd(new[] {'\r', '\n'}));
                     appearance.Graphics.ContentStream.InternalStream.Write(lineBytes, 0, lineBytes.Length);
-                    Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                    Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
 
                     previousX = lineX;
                     // After the first line every Td steps down one line spacing; the first offset
@@ -335,11 +335,11 @@ namespace Mivoza.Pdf.Forms
                     // at cell 2 sits at 40 + 7 = 47.
                     var cellX = (startCell + charIndex)*cellWidth + (cellWidth - charWidth)/2;
                     var offsetX = cellX - previousCellX;
-                    Pcl.PdfSyntaxWriter.ExitDrive(appearance.Graphics.ContentStream.InternalStream, offsetX, offsetY);
-                    Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "Td\n");
+                    Pcl.PdfSyntaxWriter.WriteReals(appearance.Graphics.ContentStream.InternalStream, offsetX, offsetY);
+                    Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "Td\n");
                     var charBytes = font.InternalEncodeString(text.Substring(charIndex, 1));
                     appearance.Graphics.ContentStream.InternalStream.Write(charBytes, 0, charBytes.Length);
-                    Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
+                    Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, " Tj\n");
                     previousCellX = cellX;
                     // All comb characters share one baseline, so only the first Td carries a
                     // vertical move.
@@ -354,7 +354,7 @@ namespace Mivoza.Pdf.Forms
                 Font.Size = 0;
             }
 
-            Pcl.PdfSyntaxWriter.BuildNode(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
+            Pcl.PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "ET\nEMC\n");
             appearance.Graphics.CompressAndClose();
         }
     }

@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Each operator keeps a trailing space, which keeps the next operand or operator apart
             // from it; any fill mode other than NonZeroWinding writes the even-odd form.
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "b " : "b* ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "b " : "b* ");
         }
 
         /// <summary>(PDF 32000-1:2008 - 8.9.6.3)
@@ -123,7 +123,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void FillNonZeroStroke(PdfFillMode fillMode)
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "B " : "B* ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "B " : "B* ");
         }
 
         /// <summary>
@@ -157,7 +157,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The leading space separates the operator from the serialized properties, which may
             // end without whitespace.
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, " BDC ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, " BDC ");
         }
 
         /// <summary>
@@ -165,7 +165,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginInlineImage()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "BI ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "BI ");
         }
 
         /// <summary>
@@ -183,7 +183,7 @@ namespace Mivoza.Pdf.Graphics
             // is used as it is returned.
             name = PdfSyntax.DisconnectEditor(name, true);
 
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, name + " BMC ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, name + " BMC ");
         }
 
         /// <summary>
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginText()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "BT ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "BT ");
         }
 
         /// <summary>
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginCompatibilitySection()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "BX ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "BX ");
         }
 
         /// <summary>
@@ -209,8 +209,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The operands are written before the operator, following the postfix syntax of
             // content streams.
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x2, y2, x3, y3 });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "c ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x2, y2, x3, y3 });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "c ");
         }
 
         /// <summary>
@@ -218,8 +218,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ConcatenateMatrix(double a, double b, double c, double d, double e, double f)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "cm ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "cm ");
         }
 
         /// <summary>
@@ -235,7 +235,7 @@ namespace Mivoza.Pdf.Graphics
             // The color space is registered with the page resources, and the returned resource
             // name is written as the operand.
             String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " cs ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " cs ");
         }
 
         /// <summary>
@@ -249,7 +249,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " CS ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " CS ");
         }
 
         /// <summary>
@@ -259,18 +259,18 @@ namespace Mivoza.Pdf.Graphics
         {
             // The brackets are always written, so a null or empty pattern gives "[]" with the
             // phase, which is a solid line.
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "[");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "[");
             if (dashPattern != null)
             {
                 if (dashPattern.Length > 0)
                 {
-                    PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, dashPattern);
+                    PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, dashPattern);
                 }
             }
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "]");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "]");
 
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { dashPhase });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "d ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { dashPhase });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "d ");
         }
 
         /// <summary>
@@ -281,7 +281,7 @@ namespace Mivoza.Pdf.Graphics
             // The image is drawn through a resource name, so the image dictionary has to be
             // registered before Do refers to it.
             String noteText = mGraphics.GraphicsContainer.EditSelection(image.CosDictionary);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " Do ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " Do ");
         }
 
         /// <summary>
@@ -290,7 +290,7 @@ namespace Mivoza.Pdf.Graphics
         public void ShowFormXObject(PdfFormXObject xObject)
         {
             String filename = mGraphics.GraphicsContainer.EditSelection(xObject.CosDictionary);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " Do ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " Do ");
         }
 
         /// <summary>
@@ -318,7 +318,7 @@ namespace Mivoza.Pdf.Graphics
             tag.Save(streamWrapper, 0L);
             properties.Save(streamWrapper, 0L);
 
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, " DP ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, " DP ");
         }
 
         /// <summary>
@@ -326,7 +326,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndInlineImage()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "EI ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "EI ");
         }
 
         /// <summary>
@@ -334,7 +334,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndMarkedContent()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "EMC ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "EMC ");
         }
 
         /// <summary>
@@ -342,7 +342,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndText()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "ET ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "ET ");
         }
 
         /// <summary>
@@ -350,7 +350,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndCompatibilitySection()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "EX ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "EX ");
         }
 
         /// <summary>
@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void FillPath(PdfFillMode fillMode)
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "f " : "f* ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "f " : "f* ");
         }
 
         /// <summary>
@@ -370,8 +370,8 @@ namespace Mivoza.Pdf.Graphics
             // Gray is clamped to the range 0..1; for example -0.2 is written as 0 and 1.5 as 1.
             g = g < 0 ? 0 : g > 1 ? 1 : g;
 
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "g ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { g });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "g ");
         }
 
         /// <summary>
@@ -381,8 +381,8 @@ namespace Mivoza.Pdf.Graphics
         {
             g = g < 0 ? 0 : g > 1 ? 1 : g;
 
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { g });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "G ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { g });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "G ");
         }
 
         /// <summary>
@@ -391,7 +391,7 @@ namespace Mivoza.Pdf.Graphics
         public void SetExtendedGraphicsState(PdfExtendedGraphicState gs)
         {
             String noteText = mGraphics.GraphicsContainer.DisableConfig(gs);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " gs ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " gs ");
         }
 
         /// <summary>
@@ -399,7 +399,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseSubpath()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "h ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "h ");
         }
 
         /// <summary>
@@ -411,8 +411,8 @@ namespace Mivoza.Pdf.Graphics
             // parameter.
             flatness = flatness < 0 ? 0 : flatness > 100 ? 100 : flatness;
 
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { flatness });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "i ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { flatness });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "i ");
         }
 
         /// <summary>
@@ -420,7 +420,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void BeginInlineImageData()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "ID ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "ID ");
         }
 
         /// <summary>
@@ -430,8 +430,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The enum's integer value is written as the operand, so the enum numbering has to
             // match the PDF codes for join styles.
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineJoin });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "j ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { (int) lineJoin });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "j ");
         }
 
         /// <summary>
@@ -440,8 +440,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetLineCap(PdfLineCap lineCap)
         {
             // As with the join, the cap enum values are written directly as the PDF cap codes.
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { (int) lineCap });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "J ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { (int) lineCap });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "J ");
         }
 
         /// <summary>
@@ -450,8 +450,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetCmykFillColor(double c, double m, double y, double k)
         {
             // The CMYK components are written as given, with no clamping, unlike gray.
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "k ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "k ");
         }
 
         /// <summary>
@@ -459,8 +459,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetCmykStrokeColor(double c, double m, double y, double k)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "K ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { c, m, y, k });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "K ");
         }
 
         /// <summary>
@@ -469,8 +469,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void LineTo(double x, double y)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "l ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { x, y });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "l ");
         }
 
         /// <summary>
@@ -478,8 +478,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTo(double x, double y)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "m ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { x, y });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "m ");
         }
 
         /// <summary>
@@ -487,8 +487,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetMiterLimit(double miterLimit)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { miterLimit });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "M ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { miterLimit });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "M ");
         }
 
         /// <summary>
@@ -504,7 +504,7 @@ namespace Mivoza.Pdf.Graphics
             string name = tag.Value;
             name = PdfSyntax.DisconnectEditor(name, true);
 
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, name + " MP ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, name + " MP ");
         }
 
         /// <summary>
@@ -512,7 +512,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndPath()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "n ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "n ");
         }
 
         /// <summary>
@@ -520,7 +520,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SaveGraphicsState()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "q ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "q ");
         }
 
         /// <summary>
@@ -529,7 +529,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void RestoreGraphicsState()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Q ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Q ");
         }
 
         /// <summary>
@@ -538,8 +538,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void Rectangle(double x, double y, double width, double height)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x, y, width, height });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "re ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { x, y, width, height });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "re ");
         }
 
         /// <summary>
@@ -547,8 +547,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetRgbFillColor(double r, double g, double b)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "rg ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "rg ");
         }
 
         /// <summary>
@@ -556,8 +556,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetRgbStrokeColor(double r, double g, double b)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "RG ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { r, g, b });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "RG ");
         }
 
         /// <summary>
@@ -565,7 +565,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseAndStrokePath()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "s ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "s ");
         }
 
         /// <summary>
@@ -573,7 +573,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void StrokePath()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "S ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "S ");
         }
 
         /// <summary>
@@ -584,8 +584,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The number of components has to match the current fill color space, which is set
             // with cs; it is not checked here.
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "sc ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, color);
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "sc ");
         }
 
         /// <summary>
@@ -593,8 +593,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetStrokeColor(double[] color)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "SC ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, color);
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "SC ");
         }
 
         /// <summary>
@@ -623,17 +623,17 @@ namespace Mivoza.Pdf.Graphics
             // both are written, giving for example "0.5 /P1 scn".
             if (color != null)
             {
-                PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+                PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, color);
             }
             if (pattern != null)
             {
                 // The pattern is added to the resources, and its name is written as the last
                 // operand.
                 String filename = mGraphics.GraphicsContainer.ListImage(pattern);
-                PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
+                PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " ");
             }
             // When both the color and the pattern are null, "scn" is written with no operands.
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "scn ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "scn ");
         }
 
         /// <summary>
@@ -660,14 +660,14 @@ namespace Mivoza.Pdf.Graphics
         {
             if (color != null)
             {
-                PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, color);
+                PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, color);
             }
             if (pattern != null)
             {
                 String filename = mGraphics.GraphicsContainer.ListImage(pattern);
-                PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, filename + " ");
+                PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " ");
             }
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "SCN ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "SCN ");
         }
 
         /// <summary>
@@ -683,7 +683,7 @@ namespace Mivoza.Pdf.Graphics
             // The shading is registered as a resource and painted through its name, which does not
             // involve any pattern.
             string noteText = mGraphics.GraphicsContainer.ToggleReference(sh);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " sh ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " sh ");
         }
 
         /// <summary>
@@ -691,7 +691,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveToStartOfNextTextLine()
         {
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "T* ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "T* ");
         }
 
         /// <summary>
@@ -699,8 +699,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetCharacterSpacing(double characterSpacing)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { characterSpacing });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tc ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { characterSpacing });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tc ");
         }
 
         /// <summary>
@@ -708,8 +708,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTextPosition(double tx, double ty)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Td ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Td ");
         }
 
         /// <summary>
@@ -718,8 +718,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void MoveTextPositionAndSetLeading(double tx, double ty)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "TD ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { tx, ty });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "TD ");
         }
 
         /// <summary>
@@ -735,9 +735,9 @@ namespace Mivoza.Pdf.Graphics
             // The font's resource name is written first and then the size, giving for example "/F1
             // 12 Tf".
             string noteText = mGraphics.GraphicsContainer.OrderCommand(font);
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, noteText + " ");
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { size });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tf ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { size });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tf ");
         }
 
         /// <summary>
@@ -756,7 +756,7 @@ namespace Mivoza.Pdf.Graphics
 
             text.Save(streamWrapper, 0L);
 
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tj ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tj ");
         }
 
         /// <summary>
@@ -773,7 +773,7 @@ namespace Mivoza.Pdf.Graphics
 
             textArray.Save(streamWrapper, 0L);
 
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "TJ ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "TJ ");
         }
 
         /// <summary>
@@ -781,8 +781,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextLeading(double textLeading)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textLeading });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "TL ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { textLeading });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "TL ");
         }
 
         /// <summary>
@@ -790,8 +790,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextMatrix(double a, double b, double c, double d, double e, double f)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tm ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { a, b, c, d, e, f });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tm ");
         }
 
         /// <summary>
@@ -800,8 +800,8 @@ namespace Mivoza.Pdf.Graphics
         public void SetTextRendering(PdfTextRenderingMode textRenderingMode)
         {
             // Render mode is written as an integer through the long writer, not as a real number.
-            PdfSyntaxWriter.CleanWindow(mGraphics.ContentStream.InternalStream, new long[] { (int) textRenderingMode });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tr ");
+            PdfSyntaxWriter.WriteIntegers(mGraphics.ContentStream.InternalStream, new long[] { (int) textRenderingMode });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tr ");
         }
 
         /// <summary>
@@ -809,8 +809,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextRise(double textRise)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { textRise });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Ts ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { textRise });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Ts ");
         }
 
         /// <summary>
@@ -818,8 +818,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetWordSpacing(double wordSpacing)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { wordSpacing });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tw ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { wordSpacing });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tw ");
         }
 
         /// <summary>
@@ -827,8 +827,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetTextHorizontalScaling(double horizontalScaling)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { horizontalScaling });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "Tz ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { horizontalScaling });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tz ");
         }
 
         /// <summary>
@@ -836,8 +836,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void VCurveTo(double x2, double y2, double x3, double y3)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x2, y2, x3, y3 });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "v ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { x2, y2, x3, y3 });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "v ");
         }
 
         /// <summary>
@@ -845,8 +845,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetLineWidth(double lineWidth)
         {
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { lineWidth });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "w ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { lineWidth });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "w ");
         }
 
         /// <summary>
@@ -857,7 +857,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // W only marks the clip; it takes effect after the next painting operator, which is
             // usually "n", so it has to be followed by one.
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "W " : "W* ");
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, fillMode == PdfFillMode.NonZeroWinding ? "W " : "W* ");
         }
 
         /// <summary>
@@ -868,8 +868,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // With y, the second control point is the same as the end point, so only the first
             // control point and the end point are passed.
-            PdfSyntaxWriter.ExitDrive(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x3, y3 });
-            PdfSyntaxWriter.BuildNode(mGraphics.ContentStream.InternalStream, "y ");
+            PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { x1, y1, x3, y3 });
+            PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "y ");
         }
 
         #endregion

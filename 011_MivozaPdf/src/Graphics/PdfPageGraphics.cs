@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Graphics
             _endContent.InternalStream = new PdfBlockStream();
             _endContent.RebuildTreeNode = true;
             // The closing Q matches the q that SetToPage writes at the start of _primary.
-            PdfSyntaxWriter.BuildNode(_endContent.InternalStream, " Q\n");
+            PdfSyntaxWriter.WriteText(_endContent.InternalStream, " Q\n");
         }
 
         internal PdfCosStream BeginContent
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Graphics
             // of stacking q operators.
             _primary.InternalStream.Position = 0;
             _primary.InternalStream.SetLength(0);
-            PdfSyntaxWriter.BuildNode(_primary.InternalStream, " q\n");
+            PdfSyntaxWriter.WriteText(_primary.InternalStream, " q\n");
             var rotation = ((PdfPage)graphicsContainer).Rotation;
             // Writes the rectangle together with the page rotation, so the prefix follows the
             // page's own orientation.

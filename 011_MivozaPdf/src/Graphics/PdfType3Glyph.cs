@@ -62,17 +62,17 @@ namespace Mivoza.Pdf.Graphics
 
 			if (coloredGlyph)
 			{
-				PdfSyntaxWriter.ExitDrive(graphics.ContentStream.InternalStream,
+				PdfSyntaxWriter.WriteReals(graphics.ContentStream.InternalStream,
 					new double[] { size.Width });
 
-				PdfSyntaxWriter.BuildNode(graphics.ContentStream.InternalStream, " 0 d0\n");
+				PdfSyntaxWriter.WriteText(graphics.ContentStream.InternalStream, " 0 d0\n");
 			}
 			else
 			{
-				PdfSyntaxWriter.ExitDrive(graphics.ContentStream.InternalStream,
+				PdfSyntaxWriter.WriteReals(graphics.ContentStream.InternalStream,
 					new double[] { size.Width, 0, bbox.LLX, bbox.LLY, bbox.URX, bbox.URY });
 
-				PdfSyntaxWriter.BuildNode(graphics.ContentStream.InternalStream, " d1\n");
+				PdfSyntaxWriter.WriteText(graphics.ContentStream.InternalStream, " d1\n");
 			}
 
 			ContentStreamBuilder.DeployLine(graphics.ContentStream.InternalStream, 0, 0, size.Width, size.Height, 0);

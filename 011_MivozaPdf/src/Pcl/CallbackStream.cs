@@ -59,13 +59,13 @@ namespace Mivoza.Pdf.Pcl
                 this.saveContextID = logID.ExitDrive;
 
                 logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.DisableConfig);
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.DisableConfig);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
                 this.FreeIcon(logID, this.DisableConfig);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nstream\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nstream\n");
 
                 // The length is measured as the output positions just before and just after the
                 // callback runs, so only the bytes the callback writes are counted.
@@ -80,9 +80,9 @@ namespace Mivoza.Pdf.Pcl
 
                 long position2 = logID.CleanWindow.Position;
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendstream");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendstream");
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\n");
 
                 IndirectObject length = this[Mivoza.Pdf.Core.PdfNames.Length] as IndirectObject;
                 PdfCosNumber number = length.OrderCommand as PdfCosNumber;

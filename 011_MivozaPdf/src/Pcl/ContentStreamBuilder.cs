@@ -392,34 +392,34 @@ namespace Mivoza.Pdf.Pcl {
 			// Maps a top-down layout to PDF space: it translates, rotates for the page, then flips
 			// Y with 1 0 0 -1. Rotations other than 0, 90, 180, 270 and -90 write nothing.
 			if (pageRotate == 0) {
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 1 ");
-				PdfSyntaxWriter.ExitDrive(stream, x, height);
-				PdfSyntaxWriter.BuildNode(stream, "cm\n");
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 -1 0 0 cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 1 ");
+				PdfSyntaxWriter.WriteReals(stream, x, height);
+				PdfSyntaxWriter.WriteText(stream, "cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 -1 0 0 cm\n");
 			}
 
 			if (pageRotate == 90) {
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 1 ");
-				PdfSyntaxWriter.ExitDrive(stream, x, y);
-				PdfSyntaxWriter.BuildNode(stream, "cm\n");
-				PdfSyntaxWriter.BuildNode(stream, "0 1 -1 0 0 0 cm\n");
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 -1 0 0 cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 1 ");
+				PdfSyntaxWriter.WriteReals(stream, x, y);
+				PdfSyntaxWriter.WriteText(stream, "cm\n");
+				PdfSyntaxWriter.WriteText(stream, "0 1 -1 0 0 0 cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 -1 0 0 cm\n");
 			}
 
 			if (pageRotate == 180) {
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 1 ");
-				PdfSyntaxWriter.ExitDrive(stream, width, y);
-				PdfSyntaxWriter.BuildNode(stream, "cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 1 ");
+				PdfSyntaxWriter.WriteReals(stream, width, y);
+				PdfSyntaxWriter.WriteText(stream, "cm\n");
 				// At 180 only X is mirrored, with no extra Y flip.
-				PdfSyntaxWriter.BuildNode(stream, "-1 0 0 1 0 0 cm\n");
+				PdfSyntaxWriter.WriteText(stream, "-1 0 0 1 0 0 cm\n");
 			}
 
 			if (pageRotate == 270 || pageRotate == -90) {
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 1 ");
-				PdfSyntaxWriter.ExitDrive(stream, width, height);
-				PdfSyntaxWriter.BuildNode(stream, "cm\n");
-				PdfSyntaxWriter.BuildNode(stream, "0 -1 1 0 0 0 cm\n");
-				PdfSyntaxWriter.BuildNode(stream, "1 0 0 -1 0 0 cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 1 ");
+				PdfSyntaxWriter.WriteReals(stream, width, height);
+				PdfSyntaxWriter.WriteText(stream, "cm\n");
+				PdfSyntaxWriter.WriteText(stream, "0 -1 1 0 0 0 cm\n");
+				PdfSyntaxWriter.WriteText(stream, "1 0 0 -1 0 0 cm\n");
 			}
 		}
 
@@ -429,8 +429,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="width">Line width.</param>
 		internal static void GenerateTemplate(Stream stream, double width) {
-			PdfSyntaxWriter.ExitDrive(stream, width);
-			PdfSyntaxWriter.BuildNode(stream, "w\n");
+			PdfSyntaxWriter.WriteReals(stream, width);
+			PdfSyntaxWriter.WriteText(stream, "w\n");
 		}
 
 		/// <summary>
@@ -439,8 +439,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="miterLimit">Miter limit.</param>
 		internal static void ToggleImage(Stream stream, double miterLimit) {
-			PdfSyntaxWriter.ExitDrive(stream, miterLimit);
-			PdfSyntaxWriter.BuildNode(stream, "M\n");
+			PdfSyntaxWriter.WriteReals(stream, miterLimit);
+			PdfSyntaxWriter.WriteText(stream, "M\n");
 		}
 
 		/// <summary>
@@ -449,8 +449,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="cap">Line cap style.</param>
 		internal static void ClearPartition(Stream stream, int cap) {
-			PdfSyntaxWriter.ExitDrive(stream, cap);
-			PdfSyntaxWriter.BuildNode(stream, "J\n");
+			PdfSyntaxWriter.WriteReals(stream, cap);
+			PdfSyntaxWriter.WriteText(stream, "J\n");
 		}
 
 		/// <summary>
@@ -459,8 +459,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="join">Line join style.</param>
 		internal static void DisableView(Stream stream, int join) {
-			PdfSyntaxWriter.ExitDrive(stream, join);
-			PdfSyntaxWriter.BuildNode(stream, "j\n");
+			PdfSyntaxWriter.WriteReals(stream, join);
+			PdfSyntaxWriter.WriteText(stream, "j\n");
 		}
 
 		/// <summary>
@@ -472,15 +472,15 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void ViewDirectory(Stream stream, double[] dash, double phase) {
 			// A null dash array writes an empty array with phase 0, which gives a solid line.
 			if (dash == null) {
-				PdfSyntaxWriter.BuildNode(stream, "[] 0 d\n");
+				PdfSyntaxWriter.WriteText(stream, "[] 0 d\n");
 				return;
 			}
 
-			PdfSyntaxWriter.BuildNode(stream, "[");
-			PdfSyntaxWriter.ExitDrive(stream, dash);
-			PdfSyntaxWriter.BuildNode(stream, "] ");
-			PdfSyntaxWriter.ExitDrive(stream, phase);
-			PdfSyntaxWriter.BuildNode(stream, "d\n");
+			PdfSyntaxWriter.WriteText(stream, "[");
+			PdfSyntaxWriter.WriteReals(stream, dash);
+			PdfSyntaxWriter.WriteText(stream, "] ");
+			PdfSyntaxWriter.WriteReals(stream, phase);
+			PdfSyntaxWriter.WriteText(stream, "d\n");
 		}
 
 		/// <summary>
@@ -494,30 +494,30 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell3x">Horizontal offset.</param>
 		/// <param name="cell3y">Vertical offset.</param>
 		internal static void TestPciture(Stream stream, double cell1x, double cell1y, double cell2x, double cell2y, double cell3x, double cell3y) {
-			PdfSyntaxWriter.ExitDrive(stream, cell1x, cell1y, cell2x, cell2y, cell3x, cell3y);
-			PdfSyntaxWriter.BuildNode(stream, "cm\n");
+			PdfSyntaxWriter.WriteReals(stream, cell1x, cell1y, cell2x, cell2y, cell3x, cell3y);
+			PdfSyntaxWriter.WriteText(stream, "cm\n");
 		}
 
 		/// <summary>
 		/// Builds node. Searches resource from the content stream dictionary of current page and sets graphics state.
 		/// </summary>
 		internal static void PrintMethod(Stream stream, string name) {
-			PdfSyntaxWriter.BuildNode(stream, name);
-			PdfSyntaxWriter.BuildNode(stream, " gs\n");
+			PdfSyntaxWriter.WriteText(stream, name);
+			PdfSyntaxWriter.WriteText(stream, " gs\n");
 		}
 
 		/// <summary>
 		/// Saves graphics state.
 		/// </summary>
 		internal static void DisposeLine(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "q\n");
+			PdfSyntaxWriter.WriteText(stream, "q\n");
 		}
 
 		/// <summary>
 		/// Restores graphics state.
 		/// </summary>
 		internal static void NavigateIcon(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "Q\n");
+			PdfSyntaxWriter.WriteText(stream, "Q\n");
 		}
 
 		/// <summary>
@@ -526,7 +526,7 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void DisableReference(Stream stream) {
 			// W marks the current path as the clip, and n then ends the path without painting it.
 			// A path must be built before this is called.
-			PdfSyntaxWriter.BuildNode(stream, "W\nn\n");
+			PdfSyntaxWriter.WriteText(stream, "W\nn\n");
 		}
 
 		/// <summary>
@@ -534,7 +534,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		internal static void UnregisterDevice(Stream stream) {
 			// Same as above, but uses the even-odd rule for the clip.
-			PdfSyntaxWriter.BuildNode(stream, "W*\nn\n");
+			PdfSyntaxWriter.WriteText(stream, "W*\nn\n");
 		}
             
 		/// <summary>
@@ -543,8 +543,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// If current color space is special and it need more color values, they must be specified in stream.
 		/// </summary>
 		internal static void PrintConnection(Stream stream, string name) {
-			PdfSyntaxWriter.BuildNode(stream, name);
-			PdfSyntaxWriter.BuildNode(stream, " CS\n");
+			PdfSyntaxWriter.WriteText(stream, name);
+			PdfSyntaxWriter.WriteText(stream, " CS\n");
 		}
 
 		/// <summary>
@@ -553,8 +553,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// If current color space is special and it need more color values, they must be specified in stream.
 		/// </summary>
 		internal static void CloneXmlFile(Stream stream, string name) {
-			PdfSyntaxWriter.BuildNode(stream, name);
-			PdfSyntaxWriter.BuildNode(stream, " cs\n");
+			PdfSyntaxWriter.WriteText(stream, name);
+			PdfSyntaxWriter.WriteText(stream, " cs\n");
 		}
 
 		/// <summary>
@@ -564,8 +564,8 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void AttachPane(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
 			// The operator name comes from the colour space, so the number of values written must
 			// match that space.
-			PdfSyntaxWriter.ExitDrive(stream, values, integers, charsToSkip);
-			PdfSyntaxWriter.BuildNode(stream, colorSpace.DisableView + "\n");
+			PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
+			PdfSyntaxWriter.WriteText(stream, colorSpace.DisableView + "\n");
 		}
 
 		/// <summary>
@@ -575,13 +575,13 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void DisposeActivator(Stream stream, PdfColorSpace colorSpace, string pattern, double[] values, int integers, int charsToSkip) {
 			if (values != null)
 			{
-				PdfSyntaxWriter.ExitDrive(stream, values, integers, charsToSkip);
+				PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
 			}
 			if (pattern != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, pattern+" ");
+				PdfSyntaxWriter.WriteText(stream, pattern+" ");
 			}
-			PdfSyntaxWriter.BuildNode(stream, "SCN\n");
+			PdfSyntaxWriter.WriteText(stream, "SCN\n");
 		}
 
 		/// <summary>
@@ -589,8 +589,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// If fill color space doesnt have default color, they must be specified in stream.
 		/// </summary>
 		internal static void ReduceStore(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
-			PdfSyntaxWriter.ExitDrive(stream, values, integers, charsToSkip);
-			PdfSyntaxWriter.BuildNode(stream, colorSpace.ViewDirectory + "\n");
+			PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
+			PdfSyntaxWriter.WriteText(stream, colorSpace.ViewDirectory + "\n");
 		}
 
 		/// <summary>
@@ -599,18 +599,18 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void FormatClient(Stream stream, PdfColorSpace colorSpace, string pattern, double[] values, int integers, int charsToSkip) {
 			if (values != null)
 			{
-				PdfSyntaxWriter.ExitDrive(stream, values, integers, charsToSkip);
+				PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
 			}
 			if (pattern != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, pattern + " ");
+				PdfSyntaxWriter.WriteText(stream, pattern + " ");
 			}
-			PdfSyntaxWriter.BuildNode(stream, "scn\n");
+			PdfSyntaxWriter.WriteText(stream, "scn\n");
 		}
 
 		internal static void EditSelection(Stream stream)
 		{
-			PdfSyntaxWriter.BuildNode(stream, "S\n");
+			PdfSyntaxWriter.WriteText(stream, "S\n");
 		}
 
 
@@ -618,66 +618,66 @@ namespace Mivoza.Pdf.Pcl {
 		/// Fills path using the nonzero winding rule.
 		/// </summary>
 		internal static void PublishProcess(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "f\n");
+			PdfSyntaxWriter.WriteText(stream, "f\n");
 		}
 
 		/// <summary>
 		/// Fills path using the even odd rule.
 		/// </summary>
 		internal static void OrderCommand(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "f*\n");
+			PdfSyntaxWriter.WriteText(stream, "f*\n");
 		}
 
 		/// <summary>
 		/// Fills, then strokes path using the nonzero winding rule.
 		/// </summary>
 		internal static void DisableConfig(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "B\n");
+			PdfSyntaxWriter.WriteText(stream, "B\n");
 		}
 
 		/// <summary>
 		/// Fills, then strokes path using the even odd rule.
 		/// </summary>
 		internal static void ListImage(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "B*\n");
+			PdfSyntaxWriter.WriteText(stream, "B*\n");
 		}
 
 		/// <summary>
 		/// Ends path without filling or stroking.
 		/// </summary>
 		internal static void ToggleReference(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "n\n");
+			PdfSyntaxWriter.WriteText(stream, "n\n");
 		}
 
 		/// <summary>
 		/// Paints area defined by shading pattern.
 		/// </summary>
 		internal static void UpdateTreeNode(Stream stream, string name) {
-			PdfSyntaxWriter.BuildNode(stream, name);
-			PdfSyntaxWriter.BuildNode(stream, " sh\n");
+			PdfSyntaxWriter.WriteText(stream, name);
+			PdfSyntaxWriter.WriteText(stream, " sh\n");
 		}
 
 		/// <summary>
 		/// Closes path.
 		/// </summary>
 		internal static void ClearResource(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "h\n");
+			PdfSyntaxWriter.WriteText(stream, "h\n");
 		}
 
 		/// <summary>
 		/// Begins new subpath at the specified point.
 		/// </summary>
 		internal static void CleanDevice(Stream stream, double x, double y) {
-			PdfSyntaxWriter.ExitDrive(stream, x, y);
-			PdfSyntaxWriter.BuildNode(stream, "m\n");
+			PdfSyntaxWriter.WriteReals(stream, x, y);
+			PdfSyntaxWriter.WriteText(stream, "m\n");
 		}
 
 		/// <summary>
 		/// Appends straight line segment from the current point to the specified point.
 		/// </summary>
 		internal static void ProcessStub(Stream stream, double x, double y) {
-			PdfSyntaxWriter.ExitDrive(stream, x, y);
-			PdfSyntaxWriter.BuildNode(stream, "l\n");
+			PdfSyntaxWriter.WriteReals(stream, x, y);
+			PdfSyntaxWriter.WriteText(stream, "l\n");
 		}
 
 		/// <summary>
@@ -691,8 +691,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell3x">X coordinate of third point.</param>
 		/// <param name="cell3y">Y coordinate of third point.</param>
 		internal static void AllocateMenuItem(Stream stream, double cell1x, double cell1y, double cell2x, double cell2y, double cell3x, double cell3y) {
-			PdfSyntaxWriter.ExitDrive(stream, cell1x, cell1y, cell2x, cell2y, cell3x, cell3y);
-			PdfSyntaxWriter.BuildNode(stream, "c\n");
+			PdfSyntaxWriter.WriteReals(stream, cell1x, cell1y, cell2x, cell2y, cell3x, cell3y);
+			PdfSyntaxWriter.WriteText(stream, "c\n");
 		}
 
 		/// <summary>
@@ -704,8 +704,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell3x">Third point X coordinate.</param>
 		/// <param name="cell3y">Third point Y coordinate.</param>
 		internal static void JoinSymbol(Stream stream, double cell2x, double cell2y, double cell3x, double cell3y) {
-			PdfSyntaxWriter.ExitDrive(stream, cell2x, cell2y, cell3x, cell3y);
-			PdfSyntaxWriter.BuildNode(stream, "v\n");
+			PdfSyntaxWriter.WriteReals(stream, cell2x, cell2y, cell3x, cell3y);
+			PdfSyntaxWriter.WriteText(stream, "v\n");
 		}
 
 		/// <summary>
@@ -717,8 +717,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell3x">Third point X coordinate.</param>
 		/// <param name="cell3y">Third point Y coordinate.</param>
 		internal static void ListConnection(Stream stream, double cell1x, double cell1y, double cell3x, double cell3y) {
-			PdfSyntaxWriter.ExitDrive(stream, cell1x, cell1y, cell3x, cell3y);
-			PdfSyntaxWriter.BuildNode(stream, "y\n");
+			PdfSyntaxWriter.WriteReals(stream, cell1x, cell1y, cell3x, cell3y);
+			PdfSyntaxWriter.WriteText(stream, "y\n");
 		}
 
 		/// <summary>
@@ -1204,15 +1204,15 @@ namespace Mivoza.Pdf.Pcl {
 			}
 
 			// q and Q wrap the two cm operators so they do not affect what is drawn afterwards.
-			PdfSyntaxWriter.BuildNode(stream, "q\n");
-			PdfSyntaxWriter.ExitDrive(stream, cosAngle, sinAngle, -sinAngle, cosAngle, xx, yy);
-			PdfSyntaxWriter.BuildNode(stream, "cm\n");
+			PdfSyntaxWriter.WriteText(stream, "q\n");
+			PdfSyntaxWriter.WriteReals(stream, cosAngle, sinAngle, -sinAngle, cosAngle, xx, yy);
+			PdfSyntaxWriter.WriteText(stream, "cm\n");
 			// The scale factors are multiplied by the flip signs. The minus on the Y scale turns
 			// the image upright in a Y-down layout.
-			PdfSyntaxWriter.ExitDrive(stream, kx*flipV, 0, 0, -ky*flipH, 0, 0);
-			PdfSyntaxWriter.BuildNode(stream, "cm\n");
+			PdfSyntaxWriter.WriteReals(stream, kx*flipV, 0, 0, -ky*flipH, 0, 0);
+			PdfSyntaxWriter.WriteText(stream, "cm\n");
 
-			PdfSyntaxWriter.BuildNode(stream, name + " Do\nQ\n");
+			PdfSyntaxWriter.WriteText(stream, name + " Do\nQ\n");
 		}
 
 		/// <summary>
@@ -1232,17 +1232,17 @@ namespace Mivoza.Pdf.Pcl {
 			double sinAngle = Math.Sin(Math.PI*angle/180);
 			double cosAngle = Math.Cos(Math.PI*angle/180);
 
-			PdfSyntaxWriter.BuildNode(stream, "BT\n");
+			PdfSyntaxWriter.WriteText(stream, "BT\n");
 			// With the matrix (cos, sin, sin, -cos), Y is mirrored so that text is upright in a
 			// Y-down layout. Angle 0 gives 1 0 0 -1 x y.
-			PdfSyntaxWriter.ExitDrive(stream, cosAngle, sinAngle, sinAngle, -cosAngle, x, y);
-			PdfSyntaxWriter.BuildNode(stream, "Tm\n");
-			PdfSyntaxWriter.BuildNode(stream, rendering + " Tr\n");
+			PdfSyntaxWriter.WriteReals(stream, cosAngle, sinAngle, sinAngle, -cosAngle, x, y);
+			PdfSyntaxWriter.WriteText(stream, "Tm\n");
+			PdfSyntaxWriter.WriteText(stream, rendering + " Tr\n");
 		}
 
 		internal static void NavigateGroup(Stream stream, int rendering) {
-			PdfSyntaxWriter.CleanWindow(stream, new long[] { rendering });
-			PdfSyntaxWriter.BuildNode(stream, "Tr\n");
+			PdfSyntaxWriter.WriteIntegers(stream, new long[] { rendering });
+			PdfSyntaxWriter.WriteText(stream, "Tr\n");
 		}
 
 		/// <summary>
@@ -1257,7 +1257,7 @@ namespace Mivoza.Pdf.Pcl {
 			stream.Write(charBytes, 0, charBytes.Length);
 			stream.WriteByte((byte)0x5d);
 
-			PdfSyntaxWriter.BuildNode(stream, " TJ\n");
+			PdfSyntaxWriter.WriteText(stream, " TJ\n");
 		}
 
 		/// <summary>
@@ -1266,32 +1266,32 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="spacing">Spacing between words.</param>
 		internal static void PrintDialog(Stream stream, double spacing) {
-			PdfSyntaxWriter.ExitDrive(stream, spacing);
-			PdfSyntaxWriter.BuildNode(stream, "Tw\n");
+			PdfSyntaxWriter.WriteReals(stream, spacing);
+			PdfSyntaxWriter.WriteText(stream, "Tw\n");
 		}
 
 		/// <summary>
 		/// Moves text to specified position.
 		/// </summary>
 		internal static void RegisterDialog(Stream stream, double x, double y) {
-			PdfSyntaxWriter.ExitDrive(stream, x, y);
-			PdfSyntaxWriter.BuildNode(stream, "Td\n");
+			PdfSyntaxWriter.WriteReals(stream, x, y);
+			PdfSyntaxWriter.WriteText(stream, "Td\n");
 		}
 
 		/// <summary>
 		/// Sets the text font parameter in content stream.
 		/// </summary>
 		internal static void SortComponent(Stream stream, string name, double fontSize) {
-			PdfSyntaxWriter.BuildNode(stream, name + " ");
-			PdfSyntaxWriter.ExitDrive(stream, fontSize);
-			PdfSyntaxWriter.BuildNode(stream, "Tf\n");
+			PdfSyntaxWriter.WriteText(stream, name + " ");
+			PdfSyntaxWriter.WriteReals(stream, fontSize);
+			PdfSyntaxWriter.WriteText(stream, "Tf\n");
 		}
 
 		/// <summary>
 		/// Ends text group - paints encoded string.
 		/// </summary>
 		internal static void ReplaceForm(Stream stream) {
-			PdfSyntaxWriter.BuildNode(stream, "ET\n");
+			PdfSyntaxWriter.WriteText(stream, "ET\n");
 		}
 
 		/// <summary>
@@ -1300,8 +1300,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="spacing">Spacing between chars.</param>
 		internal static void SortMethod(Stream stream, double spacing) {
-			PdfSyntaxWriter.ExitDrive(stream, spacing);
-			PdfSyntaxWriter.BuildNode(stream, "Tc\n");
+			PdfSyntaxWriter.WriteReals(stream, spacing);
+			PdfSyntaxWriter.WriteText(stream, "Tc\n");
 		}
 
 		/// <summary>
@@ -1310,8 +1310,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="scaling">Horizontal scaling value.</param>
 		internal static void CloseNode(Stream stream, double scaling) {
-			PdfSyntaxWriter.ExitDrive(stream, scaling);
-			PdfSyntaxWriter.BuildNode(stream, "Tz\n");
+			PdfSyntaxWriter.WriteReals(stream, scaling);
+			PdfSyntaxWriter.WriteText(stream, "Tz\n");
 		}
 
 		/// <summary>
@@ -1321,7 +1321,7 @@ namespace Mivoza.Pdf.Pcl {
 			// The second argument tells the helper whether the name already starts with "/".
 			string resourceName = PdfSyntax.DisconnectEditor(name, name.StartsWith("/"));
 
-			PdfSyntaxWriter.BuildNode(stream, resourceName + " BMC\n");
+			PdfSyntaxWriter.WriteText(stream, resourceName + " BMC\n");
 		}
 
 		/// <summary>
@@ -1330,11 +1330,11 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void ResolveAssembly(Stream stream, string name, PdfCosDictionary dictionary) {
 			string resourceName = PdfSyntax.DisconnectEditor(name, name.StartsWith("/"));
 
-			PdfSyntaxWriter.BuildNode(stream, resourceName + " ");
+			PdfSyntaxWriter.WriteText(stream, resourceName + " ");
 			// The dictionary is written inline between the tag and BDC.
 			SaveContext sw = new SaveContext(0, stream, new PdfNoSecurityHandler(), false);
 			dictionary.Save(sw, 0L);
-			PdfSyntaxWriter.BuildNode(stream, " BDC\n");
+			PdfSyntaxWriter.WriteText(stream, " BDC\n");
 		}
 
 		/// <summary>
@@ -1343,7 +1343,7 @@ namespace Mivoza.Pdf.Pcl {
 		internal static void DeletePackage(Stream stream, string name) {
 			// name must be the resource name of an optional content entry. The section opened here
 			// must be closed with EMC.
-			PdfSyntaxWriter.BuildNode(stream, "/OC "+ name + " BDC\n");
+			PdfSyntaxWriter.WriteText(stream, "/OC "+ name + " BDC\n");
 		}
 
 		/// <summary>
@@ -1351,7 +1351,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		internal static void JoinDirectory(Stream stream) {
 			// Each EMC must match an earlier BMC or BDC.
-			PdfSyntaxWriter.BuildNode(stream, "EMC\n");
+			PdfSyntaxWriter.WriteText(stream, "EMC\n");
 		}
 	}
 }

@@ -76,13 +76,13 @@ namespace Mivoza.Pdf.Pcl
                         // The Do operator is written back after the XObject is changed in place,
                         // so the page still paints the redacted object; XObjects that are missing
                         // or of other subtypes are dropped from the output.
-                        PdfSyntaxWriter.BuildNode(m_outputStream, name.Value + " Do\n");
+                        PdfSyntaxWriter.WriteText(m_outputStream, name.Value + " Do\n");
                     }
                     else if (subtype == "/Form")
                     {
                         RedactForm(graphicsState.Peek(), context as RedactionScope, xObjectStream);
 
-                        PdfSyntaxWriter.BuildNode(m_outputStream, name.Value + " Do\n");
+                        PdfSyntaxWriter.WriteText(m_outputStream, name.Value + " Do\n");
                     }
                 }
             }
@@ -125,7 +125,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 SaveContext writer = new SaveContext(0, m_outputStream, new PdfNoSecurityHandler(), false);
                 splittedTextOperand.Save(writer, 0);
-                PdfSyntaxWriter.BuildNode(m_outputStream, "TJ\n");
+                PdfSyntaxWriter.WriteText(m_outputStream, "TJ\n");
             }
             else
             {
@@ -147,7 +147,7 @@ namespace Mivoza.Pdf.Pcl
         {
             // A leading newline keeps the rebuilt TJ separated from the operands that come before
             // it.
-            PdfSyntaxWriter.BuildNode(m_outputStream, "\n");
+            PdfSyntaxWriter.WriteText(m_outputStream, "\n");
 
             PdfCosArray splittedTextOperand = new PdfCosArray();
 
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Pcl
 
             SaveContext writer = new SaveContext(0, m_outputStream, new PdfNoSecurityHandler(), false);
             splittedTextOperand.Save(writer, 0);
-            PdfSyntaxWriter.BuildNode(m_outputStream, "TJ\n");
+            PdfSyntaxWriter.WriteText(m_outputStream, "TJ\n");
         }
 
         private PdfCosArray SplitText(PdfGraphicsState graphicsState, ContentParseState scope, PdfCosString textOperand, double startX)

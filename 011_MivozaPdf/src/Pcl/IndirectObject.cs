@@ -125,14 +125,14 @@ namespace Mivoza.Pdf.Pcl
                 // Records where the object starts in the output, keyed by its number; this
                 // position is taken before any bytes of the object are written.
                 logID.OrderContext[this.optionsMap] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.optionsMap);
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.optionsMap);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
                 // The inner object is given this wrapper's number rather than the caller's.
                 this.OrderCommand.Save(logID, this.optionsMap);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\n");
             }
         }
 

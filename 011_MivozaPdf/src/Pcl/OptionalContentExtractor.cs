@@ -264,9 +264,9 @@ namespace Mivoza.Pdf.Pcl
 
                 if (childTimer > 0)
                 {
-                    PdfSyntaxWriter.BuildNode(nextOutput, "\nBI\n");
+                    PdfSyntaxWriter.WriteText(nextOutput, "\nBI\n");
                     imageDict.DetachTextFile(valuesPosition, 0);
-                    PdfSyntaxWriter.BuildNode(nextOutput, "\nID");
+                    PdfSyntaxWriter.WriteText(nextOutput, "\nID");
                 }
 
                 int ch = logID.Stream.ReadByte();
@@ -490,7 +490,7 @@ namespace Mivoza.Pdf.Pcl
 
                         if (childTimer == 0)
                         {
-                            PdfSyntaxWriter.BuildNode(nextOutput, "\n");
+                            PdfSyntaxWriter.WriteText(nextOutput, "\n");
 
                             int graphicsStateCount = this.graphicsState.Count;
                             List<PdfGraphicsState> gsList = new List<PdfGraphicsState>();
@@ -508,7 +508,7 @@ namespace Mivoza.Pdf.Pcl
                             for (int i = 0; i < graphicsStateCount - 1; i++)
                             {
                                 ClearControl(nextOutput, gsList[i]);
-                                PdfSyntaxWriter.BuildNode(nextOutput, "q\n");
+                                PdfSyntaxWriter.WriteText(nextOutput, "q\n");
                             }
 
                             for (int i = 0; i < gsList.Count; i++)
@@ -523,19 +523,19 @@ namespace Mivoza.Pdf.Pcl
                             // closes its own BT, so this BT stays open until the layer's EMC.
                             if (valuesList)
                             {
-                                PdfSyntaxWriter.BuildNode(nextOutput, "BT\n");
+                                PdfSyntaxWriter.WriteText(nextOutput, "BT\n");
 
                                 if (!string.IsNullOrEmpty(graphicsState.FontDictionaryID))
                                 {
-                                    PdfSyntaxWriter.BuildNode(nextOutput, graphicsState.FontDictionaryID + " ");
-                                    PdfSyntaxWriter.ExitDrive(nextOutput, graphicsState.FontSize);
-                                    PdfSyntaxWriter.BuildNode(nextOutput, "Tf\n");
+                                    PdfSyntaxWriter.WriteText(nextOutput, graphicsState.FontDictionaryID + " ");
+                                    PdfSyntaxWriter.WriteReals(nextOutput, graphicsState.FontSize);
+                                    PdfSyntaxWriter.WriteText(nextOutput, "Tf\n");
                                 }
 
-                                PdfSyntaxWriter.CleanWindow(nextOutput, (int)graphicsState.TextRenderingMode);
-                                PdfSyntaxWriter.BuildNode(nextOutput, "Tr\n");
-                                PdfSyntaxWriter.ExitDrive(nextOutput, graphicsState.Tm.M11, graphicsState.Tm.M12, graphicsState.Tm.M21, graphicsState.Tm.M22, graphicsState.Tm.TX, graphicsState.Tm.TY);
-                                PdfSyntaxWriter.BuildNode(nextOutput, "Tm\n");
+                                PdfSyntaxWriter.WriteIntegers(nextOutput, (int)graphicsState.TextRenderingMode);
+                                PdfSyntaxWriter.WriteText(nextOutput, "Tr\n");
+                                PdfSyntaxWriter.WriteReals(nextOutput, graphicsState.Tm.M11, graphicsState.Tm.M12, graphicsState.Tm.M21, graphicsState.Tm.M22, graphicsState.Tm.TX, graphicsState.Tm.TY);
+                                PdfSyntaxWriter.WriteText(nextOutput, "Tm\n");
                             }
                         }
                     }
@@ -569,16 +569,16 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (valuesList)
                     {
-                        PdfSyntaxWriter.BuildNode(nextOutput, "ET\n");
+                        PdfSyntaxWriter.WriteText(nextOutput, "ET\n");
                     }
 
-                    PdfSyntaxWriter.BuildNode(nextOutput, "\nEMC\n");
+                    PdfSyntaxWriter.WriteText(nextOutput, "\nEMC\n");
 
                     // The count is one less than the stack size, matching the graphicsStateCount -
                     // 1 q operators written when the layer began.
                     for (int i = 0; i < this.graphicsState.Count - 1; i++)
                     {
-                        PdfSyntaxWriter.BuildNode(nextOutput, "Q\n");
+                        PdfSyntaxWriter.WriteText(nextOutput, "Q\n");
                     }
                 }
 
@@ -598,7 +598,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (doubleOperands[0] > 0)
                     {
-                        PdfSyntaxWriter.ExitDrive(nextOutput, doubleOperands, 1, (int)doubleOperands[0]);
+                        PdfSyntaxWriter.WriteReals(nextOutput, doubleOperands, 1, (int)doubleOperands[0]);
                     }
 
                     for (int i = 0; i < objectOperands.Count; i++)
@@ -617,12 +617,12 @@ namespace Mivoza.Pdf.Pcl
 
                     if (doubleOperands[0] > 0)
                     {
-                        PdfSyntaxWriter.ExitDrive(nextOutput, doubleOperands, 1, (int)doubleOperands[0]);
+                        PdfSyntaxWriter.WriteReals(nextOutput, doubleOperands, 1, (int)doubleOperands[0]);
                     }
                 }
 
                 string operatorString = PdfContentStreamOperator.CleanStore(op);
-                PdfSyntaxWriter.BuildNode(nextOutput, operatorString + "\n");
+                PdfSyntaxWriter.WriteText(nextOutput, operatorString + "\n");
             }
         }
 
@@ -667,20 +667,20 @@ namespace Mivoza.Pdf.Pcl
             }
 
             ContentStreamBuilder.ViewDirectory(logID, childWindow.DashPattern, childWindow.DashPhase);
-            PdfSyntaxWriter.BuildNode(logID, "BT\n");
+            PdfSyntaxWriter.WriteText(logID, "BT\n");
 
             if (!string.IsNullOrEmpty(childWindow.FontDictionaryID))
             {
-                PdfSyntaxWriter.BuildNode(logID, childWindow.FontDictionaryID + " ");
-                PdfSyntaxWriter.ExitDrive(logID, childWindow.FontSize);
-                PdfSyntaxWriter.BuildNode(logID, "Tf\n");
+                PdfSyntaxWriter.WriteText(logID, childWindow.FontDictionaryID + " ");
+                PdfSyntaxWriter.WriteReals(logID, childWindow.FontSize);
+                PdfSyntaxWriter.WriteText(logID, "Tf\n");
             }
 
-            PdfSyntaxWriter.CleanWindow(logID, (int)childWindow.TextRenderingMode);
-            PdfSyntaxWriter.BuildNode(logID, "Tr\n");
-            PdfSyntaxWriter.ExitDrive(logID, childWindow.Tm.M11, childWindow.Tm.M12, childWindow.Tm.M21, childWindow.Tm.M22, childWindow.Tm.TX, childWindow.Tm.TY);
-            PdfSyntaxWriter.BuildNode(logID, "Tm\n");
-            PdfSyntaxWriter.BuildNode(logID, "ET\n");
+            PdfSyntaxWriter.WriteIntegers(logID, (int)childWindow.TextRenderingMode);
+            PdfSyntaxWriter.WriteText(logID, "Tr\n");
+            PdfSyntaxWriter.WriteReals(logID, childWindow.Tm.M11, childWindow.Tm.M12, childWindow.Tm.M21, childWindow.Tm.M22, childWindow.Tm.TX, childWindow.Tm.TY);
+            PdfSyntaxWriter.WriteText(logID, "Tm\n");
+            PdfSyntaxWriter.WriteText(logID, "ET\n");
         }
     }
 }

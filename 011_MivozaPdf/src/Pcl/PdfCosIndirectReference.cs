@@ -45,8 +45,8 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.CleanWindow(output.CleanWindow, this.value, this.generation);
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, "R");
+            PdfSyntaxWriter.WriteIntegers(output.CleanWindow, this.value, this.generation);
+            PdfSyntaxWriter.WriteText(output.CleanWindow, "R");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

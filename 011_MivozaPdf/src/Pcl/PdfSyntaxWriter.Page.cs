@@ -12,10 +12,10 @@ namespace Mivoza.Pdf.Pcl
         /// Appends to a page-envelope stream the clip to the page box ("x y w h re W n"), so content
         /// written after it stays inside the visible page.
         /// </summary>
-        internal static void DisableActivator(PdfCosStream stream, PdfStandardRectangle box)
+        internal static void WritePageClip(PdfCosStream stream, PdfStandardRectangle box)
         {
-            ExitDrive(stream.InternalStream, box.LLX, box.LLY, box.URX - box.LLX, box.URY - box.LLY);
-            BuildNode(stream.InternalStream, "re W n\n");
+            WriteReals(stream.InternalStream, box.LLX, box.LLY, box.URX - box.LLX, box.URY - box.LLY);
+            WriteText(stream.InternalStream, "re W n\n");
         }
     }
 }

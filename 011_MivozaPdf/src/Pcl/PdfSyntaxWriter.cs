@@ -11,7 +11,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Writes the text as bytes, one byte per character.
         /// </summary>
-        internal static void BuildNode(Stream stream, string text)
+        internal static void WriteText(Stream stream, string text)
         {
             for (int i = 0; i < text.Length; i++)
             {
@@ -23,19 +23,19 @@ namespace Mivoza.Pdf.Pcl
         /// Writes the file header: the version line and a comment line of bytes above 127, which
         /// marks the file as binary.
         /// </summary>
-        internal static void ShowTemplate(Stream stream, string version)
+        internal static void WriteHeader(Stream stream, string version)
         {
-            BuildNode(stream, "%PDF-" + version + "\n%\u00E2\u00E3\u00CF\u00D3\n");
+            WriteText(stream, "%PDF-" + version + "\n%\u00E2\u00E3\u00CF\u00D3\n");
         }
 
         /// <summary>
         /// Writes each integer followed by a space.
         /// </summary>
-        internal static void CleanWindow(Stream stream, params long[] values)
+        internal static void WriteIntegers(Stream stream, params long[] values)
         {
             for (int i = 0; i < values.Length; i++)
             {
-                BuildNode(stream, values[i].ToString(CultureInfo.InvariantCulture));
+                WriteText(stream, values[i].ToString(CultureInfo.InvariantCulture));
                 stream.WriteByte((byte)' ');
             }
         }
@@ -44,12 +44,12 @@ namespace Mivoza.Pdf.Pcl
         /// Writes each real number followed by a space, without exponent and with at most five
         /// decimals.
         /// </summary>
-        internal static void ExitDrive(Stream stream, params double[] values)
+        internal static void WriteReals(Stream stream, params double[] values)
         {
             for (int i = 0; i < values.Length; i++)
             {
                 string text = values[i].ToString("0.#####", CultureInfo.InvariantCulture);
-                BuildNode(stream, text == "-0" ? "0" : text);
+                WriteText(stream, text == "-0" ? "0" : text);
                 stream.WriteByte((byte)' ');
             }
         }
@@ -57,11 +57,11 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Writes count numbers of values from offset, each followed by a space.
         /// </summary>
-        internal static void ExitDrive(Stream stream, double[] values, int offset, int count)
+        internal static void WriteReals(Stream stream, double[] values, int offset, int count)
         {
             for (int i = offset; i < offset + count; i++)
             {
-                ExitDrive(stream, values[i]);
+                WriteReals(stream, values[i]);
             }
         }
 
@@ -69,11 +69,11 @@ namespace Mivoza.Pdf.Pcl
         /// Writes count color components of values from offset and the device color operator that
         /// fits their number: 1 gray (G/g), 3 RGB (RG/rg), 4 CMYK (K/k); upper case strokes.
         /// </summary>
-        internal static void DisconnectDockingPane(Stream stream, double[] values, int offset, int count, bool stroke)
+        internal static void WriteDeviceColor(Stream stream, double[] values, int offset, int count, bool stroke)
         {
-            ExitDrive(stream, values, offset, count);
+            WriteReals(stream, values, offset, count);
             string op = count == 1 ? "g" : count == 3 ? "rg" : "k";
-            BuildNode(stream, (stroke ? op.ToUpperInvariant() : op) + "\n");
+            WriteText(stream, (stroke ? op.ToUpperInvariant() : op) + "\n");
         }
     }
 }

@@ -86,9 +86,9 @@ namespace Mivoza.Pdf.Pcl
             // The cross-reference entry records where this object begins in the stream.
             output.OrderContext[this.DisableConfig] = output.CleanWindow.Position;
             
-            PdfSyntaxWriter.CleanWindow(output.CleanWindow, this.DisableConfig);
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, "0 obj\n");
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, "<<\n");
+            PdfSyntaxWriter.WriteIntegers(output.CleanWindow, this.DisableConfig);
+            PdfSyntaxWriter.WriteText(output.CleanWindow, "0 obj\n");
+            PdfSyntaxWriter.WriteText(output.CleanWindow, "<<\n");
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.DisableDrive)
             {
@@ -96,13 +96,13 @@ namespace Mivoza.Pdf.Pcl
 
                 if (dic != null)
                 {
-                    PdfSyntaxWriter.BuildNode(output.CleanWindow, p.Key.Value + " ");
-                    PdfSyntaxWriter.CleanWindow(output.CleanWindow, dic.DisableConfig);
-                    PdfSyntaxWriter.BuildNode(output.CleanWindow, "0 R\n");
+                    PdfSyntaxWriter.WriteText(output.CleanWindow, p.Key.Value + " ");
+                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dic.DisableConfig);
+                    PdfSyntaxWriter.WriteText(output.CleanWindow, "0 R\n");
                 }
                 else
                 {
-                    PdfSyntaxWriter.BuildNode(output.CleanWindow, p.Key.Value + " ");
+                    PdfSyntaxWriter.WriteText(output.CleanWindow, p.Key.Value + " ");
 
                     // Positions are taken after the key and its space and before the value, so
                     // they point at the value to overwrite later.
@@ -121,9 +121,9 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, ">>");
+            PdfSyntaxWriter.WriteText(output.CleanWindow, ">>");
 
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, "\nendobj\r\n");
+            PdfSyntaxWriter.WriteText(output.CleanWindow, "\nendobj\r\n");
         }
     }
 

@@ -343,7 +343,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, "[");
+            PdfSyntaxWriter.WriteText(output.CleanWindow, "[");
 
             for (int i = 0; i < this.items.Count; i++)
             {
@@ -353,19 +353,19 @@ namespace Mivoza.Pdf.Core.Cos
 
                 if (dictionaryContainer != null)
                 {
-                    PdfSyntaxWriter.CleanWindow(output.CleanWindow, dictionaryContainer.DisableConfig);
-                    PdfSyntaxWriter.BuildNode(output.CleanWindow, "0 R ");
+                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dictionaryContainer.DisableConfig);
+                    PdfSyntaxWriter.WriteText(output.CleanWindow, "0 R ");
                 }
                 else
                 {
                     // Each inline element is followed by a space, so "[1 2]" is written as "[1 2
                     // ]".
                     this.items[i].Save(output, objectIndex);
-                    PdfSyntaxWriter.BuildNode(output.CleanWindow, " ");
+                    PdfSyntaxWriter.WriteText(output.CleanWindow, " ");
                 }
             }
 
-            PdfSyntaxWriter.BuildNode(output.CleanWindow, "]");
+            PdfSyntaxWriter.WriteText(output.CleanWindow, "]");
         }
 
         /// <summary>

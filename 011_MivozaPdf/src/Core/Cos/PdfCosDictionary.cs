@@ -419,9 +419,9 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal void FreeIcon(Pdf.Pcl.SaveContext logID, long childWindow)
         {
-            PdfSyntaxWriter.BuildNode(logID.CleanWindow, "<<");
+            PdfSyntaxWriter.WriteText(logID.CleanWindow, "<<");
             this.DetachTextFile(logID, childWindow);
-            PdfSyntaxWriter.BuildNode(logID.CleanWindow, ">>");
+            PdfSyntaxWriter.WriteText(logID.CleanWindow, ">>");
         }
 
         internal void DetachTextFile(Pdf.Pcl.SaveContext logID, long childWindow)
@@ -431,7 +431,7 @@ namespace Mivoza.Pdf.Core.Cos
             {
                 // Each key is written in PDF name syntax and followed by a single space before its
                 // value.
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, PdfSyntax.DisconnectEditor(keyValuePair.Key.Value, true));
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, PdfSyntax.DisconnectEditor(keyValuePair.Key.Value, true));
                 logID.CleanWindow.WriteByte((byte)' ');
 
                 // Any value that can be made indirect is written as "N 0 R" using its number, so
@@ -439,8 +439,8 @@ namespace Mivoza.Pdf.Core.Cos
                 indObject = keyValuePair.Value as Pdf.Pcl.IIndirectObject;
                 if (indObject != null)
                 {
-                    PdfSyntaxWriter.CleanWindow(logID.CleanWindow, indObject.Number);
-                    PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 R");
+                    PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, indObject.Number);
+                    PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 R");
                     continue;
                 }
 

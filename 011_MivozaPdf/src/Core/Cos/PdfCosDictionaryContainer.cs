@@ -194,14 +194,14 @@ namespace Mivoza.Pdf.Core.Cos
                 // The xref offset is recorded before the header is written, so it points at "N 0
                 // obj".
                 logID.OrderContext[this.optionsMap] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.optionsMap);
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.optionsMap);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
                 // The dictionary body is written under this container's own number.
                 base.Save(logID, this.optionsMap);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\r\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\r\n");
             }
         }
 

@@ -240,20 +240,20 @@ namespace Mivoza.Pdf.Core.Cos
                 }
 
                 logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.CleanWindow(logID.CleanWindow, this.DisableConfig);
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.DisableConfig);
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
                 this.FreeIcon(logID, this.DisableConfig);
 
                 if (stream != null)
                 {
-                    PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nstream\n");
+                    PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nstream\n");
                     stream.WriteTo(logID.CleanWindow);
-                    PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendstream");
+                    PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendstream");
                 }
 
-                PdfSyntaxWriter.BuildNode(logID.CleanWindow, "\nendobj\r\n");
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\r\n");
             }
         }
     }

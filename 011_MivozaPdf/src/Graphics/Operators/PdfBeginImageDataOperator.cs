@@ -60,13 +60,13 @@ namespace Mivoza.Pdf.Graphics.Operators
             // With no dictionary, nothing is written at all, not even the operator.
             if (this.imageDictionary != null)
             {
-                Pcl.PdfSyntaxWriter.BuildNode(stream, "BI\n");
+                Pcl.PdfSyntaxWriter.WriteText(stream, "BI\n");
 
                 Pcl.SaveContext lineConverter = new Pcl.SaveContext(0, stream, new Pcl.PdfNoSecurityHandler(), false);
 
                 foreach (KeyValuePair<PdfCosName, PdfCosObject> entry in this.imageDictionary.DisableDrive)
                 {
-                    Pcl.PdfSyntaxWriter.BuildNode(stream, entry.Key.Value);
+                    Pcl.PdfSyntaxWriter.WriteText(stream, entry.Key.Value);
 
                     // Space separates the key from its value; a newline ends each entry.
                     stream.WriteByte(32);
@@ -74,8 +74,8 @@ namespace Mivoza.Pdf.Graphics.Operators
                     // Dictionary values are written as indirect references with generation 0.
                     if (entry.Value is PdfCosDictionaryContainer)
                     {
-                        Pcl.PdfSyntaxWriter.CleanWindow(stream, new long[] { ((PdfCosDictionaryContainer)entry.Value).DisableConfig });
-                        Pcl.PdfSyntaxWriter.BuildNode(stream, "0 R");
+                        Pcl.PdfSyntaxWriter.WriteIntegers(stream, new long[] { ((PdfCosDictionaryContainer)entry.Value).DisableConfig });
+                        Pcl.PdfSyntaxWriter.WriteText(stream, "0 R");
                     }
                     else
                     {
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics.Operators
                     stream.WriteByte(10);
                 }
 
-                Pcl.PdfSyntaxWriter.BuildNode(stream, "ID\n");
+                Pcl.PdfSyntaxWriter.WriteText(stream, "ID\n");
 
                 // Throws if ImageData is null while a dictionary is set.
                 stream.Write(this.imageData, 0, this.imageData.Length);
@@ -93,7 +93,7 @@ namespace Mivoza.Pdf.Graphics.Operators
                 // Newline keeps EI apart from the last data byte.
                 stream.WriteByte(10);
 
-                Pcl.PdfSyntaxWriter.BuildNode(stream, "EI\n");
+                Pcl.PdfSyntaxWriter.WriteText(stream, "EI\n");
             }
         }
     }

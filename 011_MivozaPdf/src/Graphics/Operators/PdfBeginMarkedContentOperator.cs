@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Graphics.Operators
             // Without a tag, only the operator is written.
             if (this.tag != null)
             {
-                Pcl.PdfSyntaxWriter.BuildNode(stream, this.tag.Value);
+                Pcl.PdfSyntaxWriter.WriteText(stream, this.tag.Value);
                 stream.WriteByte(32);
             }
 

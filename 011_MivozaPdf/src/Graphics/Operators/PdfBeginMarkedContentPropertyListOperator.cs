@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Graphics.Operators
             // followed by a space.
             if (this.tag != null)
             {
-                Pcl.PdfSyntaxWriter.BuildNode(stream, this.tag.Value);
+                Pcl.PdfSyntaxWriter.WriteText(stream, this.tag.Value);
                 stream.WriteByte(32);
             }
 

@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			// The six operands are written in the order the c operator takes them: first control
 			// point, second control point, then end point. Reordering the array changes the curve.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.x1, this.y1, this.x2, this.y2, this.x3, this.y3 });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.x1, this.y1, this.x2, this.y2, this.x3, this.y3 });
 			base.ClearControl(stream);
 		}
 

@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			// Operands go out in the order a b c d e f of the cm operator. For example, 1 0 0 1 50
 			// 20 only translates by (50, 20).
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.m11, this.m12, this.m21, this.m22, this.dx, this.dy });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.m11, this.m12, this.m21, this.m22, this.dx, this.dy });
 			base.ClearControl(stream);
 		}
 

@@ -152,7 +152,7 @@ namespace Mivoza.Pdf.Graphics.Operators
         internal virtual void ClearControl(Stream stream)
         {
             // The base form writes only the operator text; subclasses write their operands first.
-            Pcl.PdfSyntaxWriter.BuildNode(stream, opCodes[this.type]);
+            Pcl.PdfSyntaxWriter.WriteText(stream, opCodes[this.type]);
         }
 
         //interprets character sequences as content type enumeration

@@ -69,7 +69,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.tag != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, this.tag.Value);
+				PdfSyntaxWriter.WriteText(stream, this.tag.Value);
 				stream.WriteByte((byte)' ');
 			}
 

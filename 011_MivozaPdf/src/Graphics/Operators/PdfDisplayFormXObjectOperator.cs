@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.formXObjectID != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, this.formXObjectID.Value);
+				PdfSyntaxWriter.WriteText(stream, this.formXObjectID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

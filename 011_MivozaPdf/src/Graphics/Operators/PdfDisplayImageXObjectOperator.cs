@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.imageID != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, this.imageID.Value);
+				PdfSyntaxWriter.WriteText(stream, this.imageID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

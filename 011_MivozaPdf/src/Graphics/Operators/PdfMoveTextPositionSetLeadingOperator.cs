@@ -50,7 +50,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// </summary>
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.tx, this.ty });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.tx, this.ty });
 			base.ClearControl(stream);
 		}
 

@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// </summary>
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.x, this.y });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.x, this.y });
 			base.ClearControl(stream);
 		}
 

@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// </summary>
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.x, this.y, this.width, this.height });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.x, this.y, this.width, this.height });
 			base.ClearControl(stream);
 		}
 

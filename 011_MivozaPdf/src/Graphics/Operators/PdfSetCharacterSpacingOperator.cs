@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// </summary>
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.characterSpacing });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.characterSpacing });
 			base.ClearControl(stream);
 		}
 

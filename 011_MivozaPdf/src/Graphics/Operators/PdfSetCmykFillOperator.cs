@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// </summary>
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.c, this.m, this.y, this.k });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.c, this.m, this.y, this.k });
 			base.ClearControl(stream);
 		}
 

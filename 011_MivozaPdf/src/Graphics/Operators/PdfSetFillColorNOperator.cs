@@ -55,12 +55,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.colorComponents != null)
 			{
-				PdfSyntaxWriter.ExitDrive(stream, this.colorComponents);
+				PdfSyntaxWriter.WriteReals(stream, this.colorComponents);
 			}
 
 			if (this.patternID != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, this.patternID.Value);
+				PdfSyntaxWriter.WriteText(stream, this.patternID.Value);
 				stream.WriteByte((byte)' ');
 			}
 

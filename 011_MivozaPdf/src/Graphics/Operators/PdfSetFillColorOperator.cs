@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// The constructor may store null, and only the setter rejects it.
-			PdfSyntaxWriter.ExitDrive(stream, this.colorComponents);
+			PdfSyntaxWriter.WriteReals(stream, this.colorComponents);
 			base.ClearControl(stream);
 		}
 

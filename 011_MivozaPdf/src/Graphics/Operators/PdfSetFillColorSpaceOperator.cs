@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.colorSpaceID != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, this.colorSpaceID.Value);
+				PdfSyntaxWriter.WriteText(stream, this.colorSpaceID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.flatness });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.flatness });
 			base.ClearControl(stream);
 		}
 

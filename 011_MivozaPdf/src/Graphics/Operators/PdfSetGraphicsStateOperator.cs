@@ -46,7 +46,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (this.graphicsStateID != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, this.graphicsStateID.Value);
+				PdfSyntaxWriter.WriteText(stream, this.graphicsStateID.Value);
 				stream.WriteByte((byte)' ');
 			}
 			else

@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.gray });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.gray });
 			base.ClearControl(stream);
 		}
 

@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// The enum's numeric value is written as an integer operand.
-			PdfSyntaxWriter.CleanWindow(stream, new long[] { (int)this.lineCap });
+			PdfSyntaxWriter.WriteIntegers(stream, new long[] { (int)this.lineCap });
 			base.ClearControl(stream);
 		}
 

@@ -47,14 +47,14 @@ namespace Mivoza.Pdf.Graphics.Operators
 			stream.WriteByte((byte)'[');
 			if (this.dashArray != null)
 			{
-				PdfSyntaxWriter.ExitDrive(stream, this.dashArray);
+				PdfSyntaxWriter.WriteReals(stream, this.dashArray);
 			}
 			stream.WriteByte((byte)']');
 			stream.WriteByte((byte)' ');
 
 			// The phase is an offset into the pattern. For example, [3 2] 1 starts one unit into
 			// the first dash.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.dashPhase });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.dashPhase });
 
 			base.ClearControl(stream);
 		}

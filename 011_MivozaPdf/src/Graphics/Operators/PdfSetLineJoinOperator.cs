@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// The enum's numeric value is written as an integer operand.
-			PdfSyntaxWriter.CleanWindow(stream, new long[] { (int)this.lineJoin });
+			PdfSyntaxWriter.WriteIntegers(stream, new long[] { (int)this.lineJoin });
 			base.ClearControl(stream);
 		}
 

@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// Not validated. A value of 0 means the thinnest line the device can draw.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.lineWidth });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.lineWidth });
 			base.ClearControl(stream);
 		}
 

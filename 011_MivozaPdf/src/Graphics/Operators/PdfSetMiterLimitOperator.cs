@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// Written as given. Valid miter limits are at least 1.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] { this.miterLimit });
+			PdfSyntaxWriter.WriteReals(stream, new double[] { this.miterLimit });
 			base.ClearControl(stream);
 		}
 

@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// default-constructed instance emits nothing.
 			if (intentName != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, intentName.Value);
+				PdfSyntaxWriter.WriteText(stream, intentName.Value);
 				stream.WriteByte((byte)' ');
 				base.ClearControl(stream);
 			}

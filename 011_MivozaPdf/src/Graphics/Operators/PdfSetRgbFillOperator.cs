@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {red, green, blue});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {red, green, blue});
 			base.ClearControl(stream);
 		}
 	}

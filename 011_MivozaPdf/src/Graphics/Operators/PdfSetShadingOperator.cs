@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// Without a shading name nothing is written, including the operator keyword.
 			if (shadingName != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, shadingName.Value);
+				PdfSyntaxWriter.WriteText(stream, shadingName.Value);
 				stream.WriteByte((byte)' ');
 				base.ClearControl(stream);
 			}

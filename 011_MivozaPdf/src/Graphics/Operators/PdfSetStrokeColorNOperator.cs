@@ -44,11 +44,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// command.
 			if (components != null)
 			{
-				PdfSyntaxWriter.ExitDrive(stream, components);
+				PdfSyntaxWriter.WriteReals(stream, components);
 			}
 			if (patternName != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, patternName.Value);
+				PdfSyntaxWriter.WriteText(stream, patternName.Value);
 				stream.WriteByte((byte)' ');
 			}
 			// The operator keyword is always written, even when both operands are null.

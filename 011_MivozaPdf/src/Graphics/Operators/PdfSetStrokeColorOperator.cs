@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			// Components are not null-checked here, so an instance built with the parameterless
 			// constructor reaches this with null.
-			PdfSyntaxWriter.ExitDrive(stream, components);
+			PdfSyntaxWriter.WriteReals(stream, components);
 			base.ClearControl(stream);
 		}
 

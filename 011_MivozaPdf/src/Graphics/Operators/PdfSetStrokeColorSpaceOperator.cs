@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			if (colorSpaceName != null)
 			{
-				PdfSyntaxWriter.BuildNode(stream, colorSpaceName.Value);
+				PdfSyntaxWriter.WriteText(stream, colorSpaceName.Value);
 				stream.WriteByte((byte)' ');
 				base.ClearControl(stream);
 				// Registration happens after the command is written and only when the space was

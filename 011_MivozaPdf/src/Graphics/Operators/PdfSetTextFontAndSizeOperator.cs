@@ -76,9 +76,9 @@ namespace Mivoza.Pdf.Graphics.Operators
 			{
 				// Operands are the font name then the size, for example a name and 12 giving the
 				// name, a space and 12.
-				PdfSyntaxWriter.BuildNode(stream, fontName.Value);
+				PdfSyntaxWriter.WriteText(stream, fontName.Value);
 				stream.WriteByte((byte)' ');
-				PdfSyntaxWriter.ExitDrive(stream, new double[] {size});
+				PdfSyntaxWriter.WriteReals(stream, new double[] {size});
 				base.ClearControl(stream);
 				// The font is added to the resources only after writing, and only when changed,
 				// non-null and a context exists.

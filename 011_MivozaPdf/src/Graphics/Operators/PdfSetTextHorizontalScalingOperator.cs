@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {scaling});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {scaling});
 			base.ClearControl(stream);
 		}
 	}

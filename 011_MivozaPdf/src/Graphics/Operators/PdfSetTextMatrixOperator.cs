@@ -90,7 +90,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			// The operand order must stay fixed; an identity matrix moved to 72, 720 writes 1 0 0
 			// 1 72 720.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {m11Value, m12Value, m21Value, m22Value, dxValue, dyValue});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {m11Value, m12Value, m21Value, m22Value, dxValue, dyValue});
 			base.ClearControl(stream);
 		}
 

@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.CleanWindow(stream, new long[] {renderingMode});
+			PdfSyntaxWriter.WriteIntegers(stream, new long[] {renderingMode});
 			base.ClearControl(stream);
 		}
 

@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {rise});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {rise});
 			base.ClearControl(stream);
 		}
 

@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		{
 			// Order is width x and y, then lower-left x and y, then upper-right x and y; swapping
 			// corners changes the box written.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {widthX, widthY, lowerLeftX, lowerLeftY, upperRightX, upperRightY});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {widthX, widthY, lowerLeftX, lowerLeftY, upperRightX, upperRightY});
 			base.ClearControl(stream);
 		}
 

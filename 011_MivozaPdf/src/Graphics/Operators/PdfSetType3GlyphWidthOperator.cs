@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
 		internal override void ClearControl(Stream stream)
 		{
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {widthX, widthY});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {widthX, widthY});
 			base.ClearControl(stream);
 		}
 

@@ -41,7 +41,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 					// Items other than numbers and strings are skipped silently.
 					if (textItems[i].Type == PdfCosObjectType.Number)
 					{
-						PdfSyntaxWriter.ExitDrive(stream, new double[] {((PdfCosNumber) textItems[i]).Value});
+						PdfSyntaxWriter.WriteReals(stream, new double[] {((PdfCosNumber) textItems[i]).Value});
 					}
 					else if (textItems[i].Type == PdfCosObjectType.String)
 					{

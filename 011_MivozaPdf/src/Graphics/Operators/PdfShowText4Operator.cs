@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			{
 				// The two spacing numbers precede the string; word spacing comes first, then
 				// character spacing.
-				PdfSyntaxWriter.ExitDrive(stream, new double[] {wordSpacingValue, characterSpacingValue});
+				PdfSyntaxWriter.WriteReals(stream, new double[] {wordSpacingValue, characterSpacingValue});
 				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.ShowTemplate(textString.Value);
 				textString.WriteStringObject(stream, stringData);
 				base.ClearControl(stream);

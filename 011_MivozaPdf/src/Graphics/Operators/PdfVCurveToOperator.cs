@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// Order is the second control point, then the end point.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {control2X, control2Y, endX, endY});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {control2X, control2Y, endX, endY});
 			base.ClearControl(stream);
 		}
 

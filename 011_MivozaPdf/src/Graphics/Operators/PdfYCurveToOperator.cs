@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		internal override void ClearControl(Stream stream)
 		{
 			// Order is the first control point, then the end point.
-			PdfSyntaxWriter.ExitDrive(stream, new double[] {control1X, control1Y, endX, endY});
+			PdfSyntaxWriter.WriteReals(stream, new double[] {control1X, control1Y, endX, endY});
 			base.ClearControl(stream);
 		}
 
