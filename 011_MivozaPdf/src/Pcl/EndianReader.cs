@@ -7,19 +7,19 @@ namespace Mivoza.Pdf.Pcl {
     /// stream.
     /// </summary>
     internal class EndianReader {
-        protected Stream logID;
+        protected Stream stream;
 
         internal EndianReader(Stream stream) {
-            this.logID = stream;
+            this.stream = stream;
         }
 
-        internal virtual int DisconnectDockingPane() {
-            return this.logID.ReadByte();
+        internal virtual int ReadByte() {
+            return this.stream.ReadByte();
         }
 
-        internal byte[] ListAspect(int count) {
+        internal byte[] ReadBytes(int count) {
             byte[] buffer = new byte[count];
-            int bytesRead = this.logID.Read(buffer, 0, buffer.Length);
+            int bytesRead = this.stream.Read(buffer, 0, buffer.Length);
 
             // Returns null when Read gives no bytes, including when count is 0.
             if(bytesRead <= 0) return null;
@@ -35,24 +35,24 @@ namespace Mivoza.Pdf.Pcl {
             return buffer;
         }
 
-        internal virtual short BuildNode() {
+        internal virtual short ReadInt16() {
             return -1;
         }
 
-        internal virtual ushort DisconnectEditor() {
+        internal virtual ushort ReadUInt16() {
             return 0;
         }
 
-        internal virtual int QuoteOptions() {
+        internal virtual int ReadInt32() {
             return -1;
         }
 
-        internal virtual uint ExitDrive() {
+        internal virtual uint ReadUInt32() {
             return 0;
         }
 
-        internal Stream CleanWindow {
-            get { return this.logID; }
+        internal Stream BaseStream {
+            get { return this.stream; }
         }
     }
 }

@@ -31,9 +31,9 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// The little-endian signed 16-bit value.
         /// </returns>
-        internal override short BuildNode()
+        internal override short ReadInt16()
         {
-            this.logID.Read(this.buffer, 0, 2);
+            this.stream.Read(this.buffer, 0, 2);
             // Little-endian: bytes 34 12 give 0x1234. Bytes FF FF give 65535, which the cast to
             // short turns into -1.
             return (short)(this.buffer[0] + this.buffer[1] * 256);
@@ -45,9 +45,9 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// The little-endian unsigned 16-bit value.
         /// </returns>
-        internal override ushort DisconnectEditor()
+        internal override ushort ReadUInt16()
         {
-            this.logID.Read(this.buffer, 0, 2);
+            this.stream.Read(this.buffer, 0, 2);
             return (ushort)(this.buffer[0] + this.buffer[1] * 256);
         }
 
@@ -57,9 +57,9 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// The little-endian signed 32-bit value.
         /// </returns>
-        internal override int QuoteOptions()
+        internal override int ReadInt32()
         {
-            this.logID.Read(this.buffer, 0, 4);
+            this.stream.Read(this.buffer, 0, 4);
             // The top byte times 2^24 wraps in unchecked int arithmetic, so the result is the
             // two's-complement value: FF FF FF FF gives -1.
             return this.buffer[0] + this.buffer[1] * 256 + this.buffer[2] * 256 * 256 + this.buffer[3] * 256 * 256 * 256;
@@ -71,9 +71,9 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// The little-endian unsigned 32-bit value.
         /// </returns>
-        internal override uint ExitDrive()
+        internal override uint ReadUInt32()
         {
-            this.logID.Read(this.buffer, 0, 4);
+            this.stream.Read(this.buffer, 0, 4);
             // The uint multipliers keep the whole sum unsigned: FF FF FF FF gives 4294967295.
             return this.buffer[0] + this.buffer[1] * 256u + this.buffer[2] * 256u * 256u + this.buffer[3] * 256u * 256u * 256u;
         }

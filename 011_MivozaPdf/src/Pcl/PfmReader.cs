@@ -79,71 +79,71 @@ namespace Mivoza.Pdf.Pcl
         {
             PfmHeader
                 header = new PfmHeader();
-            header.version = reader.DisconnectEditor();
-            header.size = reader.ExitDrive();
-            header.copyright = reader.ListAspect(60);
-            header.type = reader.DisconnectEditor();
-            header.points = reader.DisconnectEditor();
-            header.verticalResolution = reader.DisconnectEditor();
-            header.horizontalResolution = reader.DisconnectEditor();
-            header.ascent = reader.DisconnectEditor();
-            header.internalLeading = reader.DisconnectEditor();
-            header.externalLeading = reader.DisconnectEditor();
-            header.italic = (byte)reader.DisconnectDockingPane();
-            header.underline = (byte)reader.DisconnectDockingPane();
-            header.strikeOut = (byte)reader.DisconnectDockingPane();
-            header.weight = reader.DisconnectEditor();
-            header.charSet = (byte)reader.DisconnectDockingPane();
-            header.pixelWidth = reader.DisconnectEditor();
-            header.pixelHeight = reader.DisconnectEditor();
-            header.pitchAndFamily = (byte)reader.DisconnectDockingPane();
-            header.averageWidth = reader.DisconnectEditor();
-            header.maxWidth = reader.DisconnectEditor();
-            header.firstChar = (byte)reader.DisconnectDockingPane();
-            header.lastChar = (byte)reader.DisconnectDockingPane();
-            header.defaultChar = (byte)reader.DisconnectDockingPane();
-            header.breakChar = (byte)reader.DisconnectDockingPane();
-            header.widthBytes = reader.DisconnectEditor();
-            header.device = reader.ExitDrive();
-            header.face = reader.ExitDrive();
-            header.bitsPointer = reader.ExitDrive();
-            header.bitsOffset = reader.ExitDrive();
-            header.sizeFields = reader.DisconnectEditor();
-            header.extMetricsOffset = reader.ExitDrive();
-            header.extentTable = reader.ExitDrive();
-            header.originTable = reader.ExitDrive();
-            header.pairKernTable = reader.ExitDrive();
-            header.trackKernTable = reader.ExitDrive();
-            header.driverInfo = reader.ExitDrive();
+            header.version = reader.ReadUInt16();
+            header.size = reader.ReadUInt32();
+            header.copyright = reader.ReadBytes(60);
+            header.type = reader.ReadUInt16();
+            header.points = reader.ReadUInt16();
+            header.verticalResolution = reader.ReadUInt16();
+            header.horizontalResolution = reader.ReadUInt16();
+            header.ascent = reader.ReadUInt16();
+            header.internalLeading = reader.ReadUInt16();
+            header.externalLeading = reader.ReadUInt16();
+            header.italic = (byte)reader.ReadByte();
+            header.underline = (byte)reader.ReadByte();
+            header.strikeOut = (byte)reader.ReadByte();
+            header.weight = reader.ReadUInt16();
+            header.charSet = (byte)reader.ReadByte();
+            header.pixelWidth = reader.ReadUInt16();
+            header.pixelHeight = reader.ReadUInt16();
+            header.pitchAndFamily = (byte)reader.ReadByte();
+            header.averageWidth = reader.ReadUInt16();
+            header.maxWidth = reader.ReadUInt16();
+            header.firstChar = (byte)reader.ReadByte();
+            header.lastChar = (byte)reader.ReadByte();
+            header.defaultChar = (byte)reader.ReadByte();
+            header.breakChar = (byte)reader.ReadByte();
+            header.widthBytes = reader.ReadUInt16();
+            header.device = reader.ReadUInt32();
+            header.face = reader.ReadUInt32();
+            header.bitsPointer = reader.ReadUInt32();
+            header.bitsOffset = reader.ReadUInt32();
+            header.sizeFields = reader.ReadUInt16();
+            header.extMetricsOffset = reader.ReadUInt32();
+            header.extentTable = reader.ReadUInt32();
+            header.originTable = reader.ReadUInt32();
+            header.pairKernTable = reader.ReadUInt32();
+            header.trackKernTable = reader.ReadUInt32();
+            header.driverInfo = reader.ReadUInt32();
             return header;
         }
         private PfmExtendedTextMetrics ReadExtendedTextMetrics(EndianReader reader, long offset)
         {
-            reader.CleanWindow.Seek(offset, SeekOrigin.Begin);
+            reader.BaseStream.Seek(offset, SeekOrigin.Begin);
             PfmExtendedTextMetrics
                 metrics = new PfmExtendedTextMetrics();
-            metrics.size = reader.DisconnectEditor();
-            metrics.scaleData = reader.ListAspect(12);
-            metrics.capHeight = reader.DisconnectEditor();
-            metrics.xHeight = reader.DisconnectEditor();
-            metrics.lowerCaseAscent = reader.DisconnectEditor();
-            metrics.lowerCaseDescent = reader.DisconnectEditor();
-            metrics.slant = reader.BuildNode();
-            metrics.superScript = reader.BuildNode();
-            metrics.subScript = reader.BuildNode();
-            metrics.superScriptSize = reader.BuildNode();
-            metrics.subScriptSize = reader.BuildNode();
-            metrics.underlineOffset = reader.BuildNode();
-            metrics.underlineWidth = reader.BuildNode();
+            metrics.size = reader.ReadUInt16();
+            metrics.scaleData = reader.ReadBytes(12);
+            metrics.capHeight = reader.ReadUInt16();
+            metrics.xHeight = reader.ReadUInt16();
+            metrics.lowerCaseAscent = reader.ReadUInt16();
+            metrics.lowerCaseDescent = reader.ReadUInt16();
+            metrics.slant = reader.ReadInt16();
+            metrics.superScript = reader.ReadInt16();
+            metrics.subScript = reader.ReadInt16();
+            metrics.superScriptSize = reader.ReadInt16();
+            metrics.subScriptSize = reader.ReadInt16();
+            metrics.underlineOffset = reader.ReadInt16();
+            metrics.underlineWidth = reader.ReadInt16();
             return metrics;
         }
 
         private string ReadName(EndianReader reader, long offset)
         {
-            reader.CleanWindow.Seek(offset, SeekOrigin.Begin);
+            reader.BaseStream.Seek(offset, SeekOrigin.Begin);
 
             byte[] buffer;
-            buffer = reader.ListAspect(256);
+            buffer = reader.ReadBytes(256);
 
             int length = 0;
             for (; length < 256; length++)
@@ -159,11 +159,11 @@ namespace Mivoza.Pdf.Pcl
         private int[] ReadWidths(EndianReader reader, long offset, byte firstChar, byte lastChar)
         {
             int[] widths = new int[lastChar - firstChar + 1];
-            reader.CleanWindow.Seek(offset, SeekOrigin.Begin);
+            reader.BaseStream.Seek(offset, SeekOrigin.Begin);
 
             for (int i = 0; i < widths.Length; i++)
             {
-                widths[i] = reader.DisconnectEditor();
+                widths[i] = reader.ReadUInt16();
             }
             return widths;
         }

@@ -57,8 +57,8 @@ namespace Mivoza.Pdf.Pcl
 
             while (hasNonTransparentPixel)
             {
-                var length = paneList.QuoteOptions();
-                var type = paneList.QuoteOptions();
+                var length = paneList.ReadInt32();
+                var type = paneList.ReadInt32();
 
                 if (type == 0)
                 {
@@ -94,13 +94,13 @@ namespace Mivoza.Pdf.Pcl
                 {
                     //IHDR
                     case 1229472850:
-                        this.imgWidth = paneList.QuoteOptions();
+                        this.imgWidth = paneList.ReadInt32();
                         decodeParams[PdfNames.Columns] = new PdfCosNumber(this.imgWidth);
-                        this.imgHeight = paneList.QuoteOptions();
+                        this.imgHeight = paneList.ReadInt32();
 
-                        this.channelCount = paneList.DisconnectDockingPane();
+                        this.channelCount = paneList.ReadByte();
                         decodeParams[PdfNames.BitsPerComponent] = new PdfCosNumber(this.channelCount);
-                        this.colorSpaceType = paneList.DisconnectDockingPane();
+                        this.colorSpaceType = paneList.ReadByte();
                         switch (this.colorSpaceType)
                         {
                             case 0:
@@ -121,9 +121,9 @@ namespace Mivoza.Pdf.Pcl
                                 break;
                         }
 
-                        var compression = paneList.DisconnectDockingPane();
-                        var filter = paneList.DisconnectDockingPane();
-                        useFlates = paneList.DisconnectDockingPane();
+                        var compression = paneList.ReadByte();
+                        var filter = paneList.ReadByte();
+                        useFlates = paneList.ReadByte();
                         break;
                     //tRNS
                     //transparency of the palette entries

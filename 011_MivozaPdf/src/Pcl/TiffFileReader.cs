@@ -55,35 +55,35 @@ namespace Mivoza.Pdf.Pcl
             else if (byteOrder1 == 'M' && byteOrder2 == 'M') { reader = new BigEndianReader(stream); }
             else { throw new TiffDecodeException("Invalid TIFF image, unknown byte order."); }
 
-            if (reader.DisconnectEditor() != 42) { throw new TiffDecodeException("Invalid TIFF image, unknown TIFF signature."); }
+            if (reader.ReadUInt16() != 42) { throw new TiffDecodeException("Invalid TIFF image, unknown TIFF signature."); }
 
             HashSet<long> directories = new HashSet<long>();
-            long directoryOffset = reader.ExitDrive();
+            long directoryOffset = reader.ReadUInt32();
             while (directoryOffset != 0 && directoryOffset + 2 <= stream.Length && directories.Add(directoryOffset))
             {
                 stream.Seek(directoryOffset, SeekOrigin.Begin);
                 TiffFrameDecoder frame = new TiffFrameDecoder(reader, lazyEncoding);
-                int entryCount = reader.DisconnectEditor();
+                int entryCount = reader.ReadUInt16();
                 for (int i = 0; i < entryCount; i++)
                 {
                     TiffField field = new TiffField();
-                    field.DisconnectEditor = (TiffFieldTag)reader.DisconnectEditor();
-                    int type = reader.DisconnectEditor();
+                    field.DisconnectEditor = (TiffFieldTag)reader.ReadUInt16();
+                    int type = reader.ReadUInt16();
                     field.QuoteOptions = (TiffFieldType)type;
-                    field.CleanWindow = (int)reader.ExitDrive();
+                    field.CleanWindow = (int)reader.ReadUInt32();
 
                     // A single value that fits in the four value bytes stands there, left-justified;
                     // otherwise the four bytes hold the offset of the values.
                     long valuePosition = stream.Position;
-                    if (field.CleanWindow == 1 && (type == 1 || type == 2 || type == 6 || type == 7)) { field.ExitDrive = (uint)reader.DisconnectDockingPane(); }
-                    else if (field.CleanWindow == 1 && (type == 3 || type == 8)) { field.ExitDrive = reader.DisconnectEditor(); }
-                    else { field.ExitDrive = reader.ExitDrive(); }
+                    if (field.CleanWindow == 1 && (type == 1 || type == 2 || type == 6 || type == 7)) { field.ExitDrive = (uint)reader.ReadByte(); }
+                    else if (field.CleanWindow == 1 && (type == 3 || type == 8)) { field.ExitDrive = reader.ReadUInt16(); }
+                    else { field.ExitDrive = reader.ReadUInt32(); }
                     stream.Seek(valuePosition + 4, SeekOrigin.Begin);
 
                     frame.Fields[field.DisconnectEditor] = field;
                 }
 
-                directoryOffset = reader.ExitDrive();
+                directoryOffset = reader.ReadUInt32();
                 long nextDirectoryPosition = stream.Position;
                 if (!lazyEncoding) { frame.DisableReference(); }
                 frame.AttachPane();

@@ -239,11 +239,11 @@ namespace Mivoza.Pdf.Pcl
 				if (offsets.Length == 1) { offsets[0] = field.ExitDrive; }
 				else
 				{
-					this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 					for (int i = 0; i < offsets.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { offsets[i] = this.reader.ExitDrive(); }
-						else { offsets[i] = this.reader.DisconnectEditor(); }
+						if (field.QuoteOptions == TiffFieldType.optionsMap) { offsets[i] = this.reader.ReadUInt32(); }
+						else { offsets[i] = this.reader.ReadUInt16(); }
 					}
 				}
 
@@ -254,11 +254,11 @@ namespace Mivoza.Pdf.Pcl
 				if (counts.Length == 1) { counts[0] = field.ExitDrive; }
 				else
 				{
-					this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 					for (int i = 0; i < counts.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { counts[i] = this.reader.ExitDrive(); }
-						else { counts[i] = this.reader.DisconnectEditor(); }
+						if (field.QuoteOptions == TiffFieldType.optionsMap) { counts[i] = this.reader.ReadUInt32(); }
+						else { counts[i] = this.reader.ReadUInt16(); }
 					}
 				}
 
@@ -268,8 +268,8 @@ namespace Mivoza.Pdf.Pcl
 				{
 					if (!this.FitsInStream(offsets[i], counts[i])) { return; }
 					byte[] data = new byte[counts[i]];
-					this.reader.CleanWindow.Seek(offsets[i], SeekOrigin.Begin);
-					int length = this.reader.CleanWindow.Read(data, 0, data.Length);
+					this.reader.BaseStream.Seek(offsets[i], SeekOrigin.Begin);
+					int length = this.reader.BaseStream.Read(data, 0, data.Length);
 					if (length != data.Length) { return; }
 					this.stripMaskBuffers.Add(data);
 				}
@@ -291,11 +291,11 @@ namespace Mivoza.Pdf.Pcl
 				if (this.stripOffsets.Length == 1) { this.stripOffsets[0] = field.ExitDrive; }
 				else
 				{
-					this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 					for (int i = 0; i < this.stripOffsets.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { this.stripOffsets[i] = this.reader.ExitDrive(); }
-						else { this.stripOffsets[i] = this.reader.DisconnectEditor(); }
+						if (field.QuoteOptions == TiffFieldType.optionsMap) { this.stripOffsets[i] = this.reader.ReadUInt32(); }
+						else { this.stripOffsets[i] = this.reader.ReadUInt16(); }
 					}
 				}
 
@@ -305,11 +305,11 @@ namespace Mivoza.Pdf.Pcl
 				if (this.stripByteCounts.Length == 1) { this.stripByteCounts[0] = field.ExitDrive; }
 				else
 				{
-					this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 					for (int i = 0; i < this.stripByteCounts.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { this.stripByteCounts[i] = this.reader.ExitDrive(); }
-						else { this.stripByteCounts[i] = this.reader.DisconnectEditor(); }
+						if (field.QuoteOptions == TiffFieldType.optionsMap) { this.stripByteCounts[i] = this.reader.ReadUInt32(); }
+						else { this.stripByteCounts[i] = this.reader.ReadUInt16(); }
 					}
 				}
 
@@ -330,8 +330,8 @@ namespace Mivoza.Pdf.Pcl
 				{
 					if (!this.FitsInStream(this.stripOffsets[i], this.stripByteCounts[i])) { return; }
 					byte[] data = new byte[stripByteCounts[i]];
-					this.reader.CleanWindow.Seek(this.stripOffsets[i], SeekOrigin.Begin);
-					int length = this.reader.CleanWindow.Read(data, 0, data.Length);
+					this.reader.BaseStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
+					int length = this.reader.BaseStream.Read(data, 0, data.Length);
 					if (length != data.Length) { return; }
 					this.stripBuffers.Add(data);
 				}
@@ -349,20 +349,20 @@ namespace Mivoza.Pdf.Pcl
 				if (!this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
 				this.colormap = new byte[field.CleanWindow];
 				int length = field.CleanWindow / 3;
-				this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+				this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 				for (int i = 0; i < length; i++)
 				{
-					short c = this.reader.BuildNode();
+					short c = this.reader.ReadInt16();
 					this.colormap[3 * i] = (byte)(255 * (ushort)c / 65535d + 0.5);
 				}
 				for (int i = 0; i < length; i++)
 				{
-					short c = this.reader.BuildNode();
+					short c = this.reader.ReadInt16();
 					this.colormap[3 * i + 1] = (byte)(255 * (ushort)c / 65535d + 0.5);
 				}
 				for (int i = 0; i < length; i++)
 				{
-					short c = this.reader.BuildNode();
+					short c = this.reader.ReadInt16();
 					this.colormap[3 * i + 2] = (byte)(255 * (ushort)c / 65535d + 0.5);
 				}
 			}
@@ -384,12 +384,12 @@ namespace Mivoza.Pdf.Pcl
 				else
 				{
 					if (!this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-					this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 					this.bitsPerSample = new uint[field.CleanWindow];
 					for (int i = 0; i < field.CleanWindow; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.childWindow) { this.bitsPerSample[i] = this.reader.DisconnectEditor(); }
-						else { this.bitsPerSample[i] = this.reader.ExitDrive(); }
+						if (field.QuoteOptions == TiffFieldType.childWindow) { this.bitsPerSample[i] = this.reader.ReadUInt16(); }
+						else { this.bitsPerSample[i] = this.reader.ReadUInt32(); }
 					}
 				}
 			}
@@ -411,12 +411,12 @@ namespace Mivoza.Pdf.Pcl
 				else
 				{
 					if (!this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-					this.reader.CleanWindow.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
 					this.extraSamples = new uint[field.CleanWindow];
 					for (int i = 0; i < field.CleanWindow; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.childWindow) { this.extraSamples[i] = this.reader.DisconnectEditor(); }
-						else { this.extraSamples[i] = this.reader.ExitDrive(); }
+						if (field.QuoteOptions == TiffFieldType.childWindow) { this.extraSamples[i] = this.reader.ReadUInt16(); }
+						else { this.extraSamples[i] = this.reader.ReadUInt32(); }
 					}
 				}
 			}
@@ -429,7 +429,7 @@ namespace Mivoza.Pdf.Pcl
 		/// <param name="length">Length of the region in bytes.</param>
 		private bool FitsInStream(long offset, long length)
 		{
-			long streamLength = this.reader.CleanWindow.Length;
+			long streamLength = this.reader.BaseStream.Length;
 			return offset >= 0 && length >= 0 && offset <= streamLength && length <= streamLength - offset;
 		}
 
@@ -492,7 +492,7 @@ namespace Mivoza.Pdf.Pcl
 			if (!this.lazyEncoding) { image = new PdfCosStream(); }
 			else
 			{
-				CallbackStream jpeg = new CallbackStream(this.reader.CleanWindow, this.extraSamples != null ? false : inverseMask);
+				CallbackStream jpeg = new CallbackStream(this.reader.BaseStream, this.extraSamples != null ? false : inverseMask);
 				jpeg.valuesPosition += new ClientLayout(this.OrderCommand);
 				image = jpeg;
 			}
@@ -656,7 +656,7 @@ namespace Mivoza.Pdf.Pcl
 				PdfCosStream sMask = null;
 				if (this.lazyEncoding)
 				{
-					CallbackStream jpeg = new CallbackStream(this.reader.CleanWindow, inverseMask);
+					CallbackStream jpeg = new CallbackStream(this.reader.BaseStream, inverseMask);
 					jpeg.valuesPosition += new ClientLayout(this.DisableConfig);
 					sMask = jpeg;
 				}
