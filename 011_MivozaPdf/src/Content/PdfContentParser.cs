@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Content
                             operatorStartIndex = operatorEndIndex;
                             operatorEndIndex = stream.Position;
 
-                            PdfContentStreamOperatorType op = PdfContentStreamOperator.ToggleActivity(workBuffer, tokenLength);
+                            PdfContentStreamOperatorType op = PdfContentStreamOperator.TypeOfOpCode(workBuffer, tokenLength);
                             HandleOperator(op, numericOperands, objectOperandList);
                             // Operands are cleared only after the handler returns, so handlers
                             // must copy anything they want to keep.

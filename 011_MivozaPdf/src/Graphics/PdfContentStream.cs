@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics
         public void AddOperator(PdfContentStreamOperator op)
         {
             // The operator writes itself to the stream; a space keeps it apart from the next one.
-            op.ClearControl(mGraphics.ContentStream.InternalStream);
+            op.WriteTo(mGraphics.ContentStream.InternalStream);
             mGraphics.ContentStream.InternalStream.WriteByte((byte)' ');
         }
 

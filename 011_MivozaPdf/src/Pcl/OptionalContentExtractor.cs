@@ -621,7 +621,7 @@ namespace Mivoza.Pdf.Pcl
                     }
                 }
 
-                string operatorString = PdfContentStreamOperator.CleanStore(op);
+                string operatorString = PdfContentStreamOperator.OpCodeOf(op);
                 PdfSyntaxWriter.WriteText(nextOutput, operatorString + "\n");
             }
         }

@@ -157,7 +157,7 @@ namespace Mivoza.Pdf.Transforms
             PdfBlockStream stream = transformedStreams.Peek();
             foreach (var item in this.outputOperators)
             {
-                item.ClearControl(stream);
+                item.WriteTo(stream);
                 // A newline follows each operator so that neighbouring operators stay apart in the
                 // content stream.
                 stream.WriteByte(0x0a);

@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Graphics.Operators
             }
         }
 
-        internal override void ClearControl(Stream stream)
+        internal override void WriteTo(Stream stream)
         {
             // With no dictionary, nothing is written at all, not even the operator.
             if (this.imageDictionary != null)

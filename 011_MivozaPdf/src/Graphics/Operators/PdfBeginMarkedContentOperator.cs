@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Graphics.Operators
             }
         }
 
-        internal override void ClearControl(Stream stream)
+        internal override void WriteTo(Stream stream)
         {
             // Without a tag, only the operator is written.
             if (this.tag != null)
@@ -46,7 +46,7 @@ namespace Mivoza.Pdf.Graphics.Operators
                 stream.WriteByte(32);
             }
 
-            base.ClearControl(stream);
+            base.WriteTo(stream);
         }
     }
 }

@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics.Operators
             }
         }
 
-        internal override void ClearControl(Stream stream)
+        internal override void WriteTo(Stream stream)
         {
             // Operands are written in the order tag, then properties, then the operator, each
             // followed by a space.
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics.Operators
                 stream.WriteByte(32);
             }
 
-            base.ClearControl(stream);
+            base.WriteTo(stream);
         }
     }
 }

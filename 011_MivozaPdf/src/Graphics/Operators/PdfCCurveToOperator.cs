@@ -93,12 +93,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// The six operands are written in the order the c operator takes them: first control
 			// point, second control point, then end point. Reordering the array changes the curve.
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.x1, this.y1, this.x2, this.y2, this.x3, this.y3 });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double x1;

@@ -93,12 +93,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Operands go out in the order a b c d e f of the cm operator. For example, 1 0 0 1 50
 			// 20 only translates by (50, 20).
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.m11, this.m12, this.m21, this.m22, this.dx, this.dy });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double m11;

@@ -149,14 +149,14 @@ namespace Mivoza.Pdf.Graphics.Operators
             }
         }
 
-        internal virtual void ClearControl(Stream stream)
+        internal virtual void WriteTo(Stream stream)
         {
             // The base form writes only the operator text; subclasses write their operands first.
             Pcl.PdfSyntaxWriter.WriteText(stream, opCodes[this.type]);
         }
 
         //interprets character sequences as content type enumeration
-        internal static PdfContentStreamOperatorType OpenPage(string opCode)
+        internal static PdfContentStreamOperatorType TypeOfOpCode(string opCode)
         {
             // Packs the characters big-endian into an int, so "cm" becomes 'c'*256 + 'm' = 99*256
             // + 109 = 25453.
@@ -173,13 +173,13 @@ namespace Mivoza.Pdf.Graphics.Operators
         }
 
         //interprets content type enumeration as operator char sequence
-        internal static string CleanStore(PdfContentStreamOperatorType type)
+        internal static string OpCodeOf(PdfContentStreamOperatorType type)
         {
             return PdfContentStreamOperator.opCodes[type];
         }
 
         //interprets characters sequences as content type enumeration 
-        internal static PdfContentStreamOperatorType ToggleActivity(byte[] buffer, int length)
+        internal static PdfContentStreamOperatorType TypeOfOpCode(byte[] buffer, int length)
         {
             int v = 0;
             int gh = 1;

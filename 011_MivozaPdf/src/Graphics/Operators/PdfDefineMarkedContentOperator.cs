@@ -41,7 +41,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// When the tag is null only the base output is written, so the operator appears without
 		/// its name operand.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.tag != null)
 			{
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				stream.WriteByte((byte)' ');
 			}
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private PdfCosName tag;

@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// The tag is written first, then the property operand, which is either a name or an inline
 		/// dictionary, each followed by a space.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.tag != null)
 			{
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				stream.WriteByte((byte)' ');
 			}
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private PdfCosName tag;

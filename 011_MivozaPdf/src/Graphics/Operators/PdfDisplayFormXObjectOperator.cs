@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// When the ID is null nothing is written, not even the operator, because Do without an
 		/// operand would be invalid.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.formXObjectID != null)
 			{
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				return;
 			}
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private PdfCosName formXObjectID;

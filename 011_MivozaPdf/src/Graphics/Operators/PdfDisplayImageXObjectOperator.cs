@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Nothing is written without an ID, for the same reason as for forms.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.imageID != null)
 			{
@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				return;
 			}
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private PdfCosStream imageStream;

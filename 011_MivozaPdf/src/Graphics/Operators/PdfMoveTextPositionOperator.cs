@@ -47,10 +47,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Offsets are relative to the start of the current line, not absolute coordinates.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.tx, this.ty });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double tx;

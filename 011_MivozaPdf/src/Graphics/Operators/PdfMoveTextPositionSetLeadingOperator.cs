@@ -48,10 +48,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Same operands as the plain move, but this operator also sets the leading to -ty.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.tx, this.ty });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double tx;

@@ -47,10 +47,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Writes "x y" to start a new subpath at that point.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.x, this.y });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double x;

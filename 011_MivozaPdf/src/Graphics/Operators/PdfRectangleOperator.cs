@@ -70,10 +70,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// Operands are origin then size. Negative width or height is passed through without
 		/// change.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.x, this.y, this.width, this.height });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double x;

@@ -35,10 +35,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Written as given, with no clamping. Negative values bring characters closer together.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.characterSpacing });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double characterSpacing;

@@ -70,10 +70,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Operands are written in c m y k order.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.c, this.m, this.y, this.k });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double c;

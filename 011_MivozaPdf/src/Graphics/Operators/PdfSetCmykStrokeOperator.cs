@@ -70,10 +70,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Writes c m y k before the stroke colour operator.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.c, this.m, this.y, this.k });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double c;

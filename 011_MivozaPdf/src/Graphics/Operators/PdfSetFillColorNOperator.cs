@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// Components come first and the pattern name comes last. Either one may be null and is
 		/// then left out.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.colorComponents != null)
 			{
@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				stream.WriteByte((byte)' ');
 			}
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double[] colorComponents;

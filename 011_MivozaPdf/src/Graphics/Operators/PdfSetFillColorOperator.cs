@@ -36,11 +36,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// The constructor may store null, and only the setter rejects it.
 			PdfSyntaxWriter.WriteReals(stream, this.colorComponents);
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double[] colorComponents;

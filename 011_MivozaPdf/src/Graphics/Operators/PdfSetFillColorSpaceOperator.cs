@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.colorSpaceID != null)
 			{
@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 
 			// The operator is written before the resource entry is registered.
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 
 			if (this.colorSpaceChanged)
 			{

@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 		/// <summary>
 		/// Writes nothing without a name. A gs without an operand would be invalid.
 		/// </summary>
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (this.graphicsStateID != null)
 			{
@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				return;
 			}
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private PdfCosName graphicsStateID;

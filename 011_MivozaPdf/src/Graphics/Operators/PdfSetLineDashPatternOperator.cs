@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// The brackets are always written. With a null or empty array the output is "[]
 			// phase", which gives a solid line.
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// the first dash.
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.dashPhase });
 
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double[] dashArray;

@@ -30,11 +30,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// The enum's numeric value is written as an integer operand.
 			PdfSyntaxWriter.WriteIntegers(stream, new long[] { (int)this.lineJoin });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private PdfLineJoin lineJoin;

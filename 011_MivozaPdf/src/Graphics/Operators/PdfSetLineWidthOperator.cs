@@ -30,11 +30,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Not validated. A value of 0 means the thinnest line the device can draw.
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.lineWidth });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double lineWidth;

@@ -30,11 +30,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Written as given. Valid miter limits are at least 1.
 			PdfSyntaxWriter.WriteReals(stream, new double[] { this.miterLimit });
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 		private double miterLimit;

@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// With no intent name, nothing is written at all, not even the operator keyword, so a
 			// default-constructed instance emits nothing.
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			{
 				PdfSyntaxWriter.WriteText(stream, intentName.Value);
 				stream.WriteByte((byte)' ');
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 			}
 		}
 	}

@@ -47,10 +47,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 			set { blue = value < 0 ? 0 : (value > 1 ? 1 : value); }
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] {red, green, blue});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 	}
 }

@@ -60,14 +60,14 @@ namespace Mivoza.Pdf.Graphics.Operators
 				return shading;
 			}
 		}
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Without a shading name nothing is written, including the operator keyword.
 			if (shadingName != null)
 			{
 				PdfSyntaxWriter.WriteText(stream, shadingName.Value);
 				stream.WriteByte((byte)' ');
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 			}
 		}
 	}

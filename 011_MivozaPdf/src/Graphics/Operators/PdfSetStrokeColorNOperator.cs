@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			set { patternName = value; }
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Components come first and the pattern name last, matching the operand order of the
 			// command.
@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				stream.WriteByte((byte)' ');
 			}
 			// The operator keyword is always written, even when both operands are null.
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

@@ -36,12 +36,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Components are not null-checked here, so an instance built with the parameterless
 			// constructor reaches this with null.
 			PdfSyntaxWriter.WriteReals(stream, components);
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

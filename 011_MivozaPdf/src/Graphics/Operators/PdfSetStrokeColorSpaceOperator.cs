@@ -59,13 +59,13 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (colorSpaceName != null)
 			{
 				PdfSyntaxWriter.WriteText(stream, colorSpaceName.Value);
 				stream.WriteByte((byte)' ');
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 				// Registration happens after the command is written and only when the space was
 				// replaced and a context exists.
 				if (colorSpaceChanged)

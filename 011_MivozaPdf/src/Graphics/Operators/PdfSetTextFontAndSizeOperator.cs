@@ -70,7 +70,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			if (fontName != null)
 			{
@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				PdfSyntaxWriter.WriteText(stream, fontName.Value);
 				stream.WriteByte((byte)' ');
 				PdfSyntaxWriter.WriteReals(stream, new double[] {size});
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 				// The font is added to the resources only after writing, and only when changed,
 				// non-null and a context exists.
 				if (fontChanged)

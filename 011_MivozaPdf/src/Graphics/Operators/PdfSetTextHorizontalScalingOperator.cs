@@ -31,10 +31,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] {scaling});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 	}
 }

@@ -86,12 +86,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// The operand order must stay fixed; an identity matrix moved to 72, 720 writes 1 0 0
 			// 1 72 720.
 			PdfSyntaxWriter.WriteReals(stream, new double[] {m11Value, m12Value, m21Value, m22Value, dxValue, dyValue});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

@@ -33,10 +33,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteIntegers(stream, new long[] {renderingMode});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

@@ -87,12 +87,12 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Order is width x and y, then lower-left x and y, then upper-right x and y; swapping
 			// corners changes the box written.
 			PdfSyntaxWriter.WriteReals(stream, new double[] {widthX, widthY, lowerLeftX, lowerLeftY, upperRightX, upperRightY});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

@@ -42,10 +42,10 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			PdfSyntaxWriter.WriteReals(stream, new double[] {widthX, widthY});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			set { textItems = value; }
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// A null array writes nothing, including the brackets and keyword.
 			if (textItems != null)
@@ -53,7 +53,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 					}
 				}
 				stream.WriteByte((byte)']');
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 			}
 		}
 	}

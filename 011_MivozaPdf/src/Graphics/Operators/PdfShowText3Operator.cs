@@ -29,14 +29,14 @@ namespace Mivoza.Pdf.Graphics.Operators
 			set { textString = value; }
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// A null string writes nothing, not even the operator keyword.
 			if (textString != null)
 			{
 				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.ShowTemplate(textString.Value);
 				textString.WriteStringObject(stream, stringData);
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 			}
 		}
 	}

@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Spacing values are not written either when the string is null.
 			if (textString != null)
@@ -61,7 +61,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				PdfSyntaxWriter.WriteReals(stream, new double[] {wordSpacingValue, characterSpacingValue});
 				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.ShowTemplate(textString.Value);
 				textString.WriteStringObject(stream, stringData);
-				base.ClearControl(stream);
+				base.WriteTo(stream);
 			}
 		}
 	}

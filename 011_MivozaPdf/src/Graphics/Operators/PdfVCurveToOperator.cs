@@ -65,11 +65,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Order is the second control point, then the end point.
 			PdfSyntaxWriter.WriteReals(stream, new double[] {control2X, control2Y, endX, endY});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}

@@ -65,11 +65,11 @@ namespace Mivoza.Pdf.Graphics.Operators
 			}
 		}
 
-		internal override void ClearControl(Stream stream)
+		internal override void WriteTo(Stream stream)
 		{
 			// Order is the first control point, then the end point.
 			PdfSyntaxWriter.WriteReals(stream, new double[] {control1X, control1Y, endX, endY});
-			base.ClearControl(stream);
+			base.WriteTo(stream);
 		}
 
 	}
