@@ -117,7 +117,7 @@ namespace Mivoza.Pdf
                 // marked FlateDecode.
                 if (pdfBlockStream.Length > 32L)
                 {
-                    pdfBlockStream = Mivoza.Pdf.Pcl.StreamFilters.CleanWindow(pdfBlockStream);
+                    pdfBlockStream = Mivoza.Pdf.Pcl.StreamFilters.FlateEncode(pdfBlockStream);
                     pdfCosStream[Mivoza.Pdf.Core.PdfNames.Filter] = (Mivoza.Pdf.Core.Cos.PdfCosObject)Mivoza.Pdf.Core.PdfNames.FlateDecode;
                 }
                 else

@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Actions
                     // ones are stored raw.
                     if (btstr.Length > 64)
                     {
-                        jsStream.InternalStream = StreamFilters.CleanWindow(new MemoryStream(btstr));
+                        jsStream.InternalStream = StreamFilters.FlateEncode(new MemoryStream(btstr));
                         jsStream[PdfNames.Filter] = PdfNames.FlateDecode;
                     }
                     else
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Actions
                 byte[] btstr = Encoding.BigEndianUnicode.GetBytes("\uFEFF" + value);
                 if (btstr.Length > 64)
                 {
-                    jsStream.InternalStream = StreamFilters.CleanWindow(new MemoryStream(btstr));
+                    jsStream.InternalStream = StreamFilters.FlateEncode(new MemoryStream(btstr));
                     jsStream[PdfNames.Filter] = PdfNames.FlateDecode;
                 }
                 else

@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Annotations
 				{
 					throw new ArgumentNullException("Content", "Content canot be null.");
 				}
-				(dictionary as PdfCosStream).InternalStream = StreamFilters.CleanWindow(new MemoryStream(value));
+				(dictionary as PdfCosStream).InternalStream = StreamFilters.FlateEncode(new MemoryStream(value));
 				dictionary[PdfNames.Filter] = PdfNames.FlateDecode;
 			}
 		}

@@ -310,7 +310,7 @@ namespace Mivoza.Pdf.Annotations
             PdfSyntaxWriter.WriteText(contentStream, operators[operatorIndex] + "\n");
 
             // Compresses the content, and /Filter is set to /FlateDecode to match.
-            appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);
+            appearanceStream.InternalStream = StreamFilters.FlateEncode(appearanceStream.InternalStream);
             appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();

@@ -361,7 +361,7 @@ namespace Mivoza.Pdf.Annotations
 
             // The filter entry is set after the content is replaced, so the stream is marked
             // FlateDecode to match.
-            appearanceStub.InternalStream = StreamFilters.CleanWindow(appearanceStub.InternalStream);
+            appearanceStub.InternalStream = StreamFilters.FlateEncode(appearanceStub.InternalStream);
             appearanceStub[PdfNames.Filter] = PdfNames.FlateDecode;
             PdfCosDictionary apearance = new PdfCosDictionary();
             apearance[PdfNames.N] = appearanceStub;

@@ -566,7 +566,7 @@ namespace Mivoza.Pdf.Annotations
 
       // Encoding happens only after all content is written. Filter must name the same encoding or
       // readers cannot decode the stream.
-      appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);
+      appearanceStream.InternalStream = StreamFilters.FlateEncode(appearanceStream.InternalStream);
       appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
       PdfCosDictionary apDictionary = new PdfCosDictionary();

@@ -367,7 +367,7 @@ namespace Mivoza.Pdf.Annotations
 
             // The stream is compressed after all content is written, and /Filter is set to match;
             // the two must stay together.
-            appearanceN.InternalStream = StreamFilters.CleanWindow(appearanceN.InternalStream);
+            appearanceN.InternalStream = StreamFilters.FlateEncode(appearanceN.InternalStream);
 
             appearanceN[PdfNames.Filter] = PdfNames.FlateDecode;
 

@@ -367,7 +367,7 @@ namespace Mivoza.Pdf.Annotations
 				}
 			}
 
-			normalAppearance.InternalStream = StreamFilters.CleanWindow(normalAppearance.InternalStream);
+			normalAppearance.InternalStream = StreamFilters.FlateEncode(normalAppearance.InternalStream);
 
 			// The filter entry must follow compression of the stream contents, or readers would
 			// misdecode it.

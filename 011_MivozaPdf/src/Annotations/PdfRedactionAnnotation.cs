@@ -297,7 +297,7 @@ namespace Mivoza.Pdf.Annotations
             PdfSyntaxWriter.WriteText(borderFormStream.InternalStream, actions[actionIndex] + "\n");
             // The stream is compressed before /Filter is set, so the dictionary matches the stored
             // bytes.
-            borderFormStream.InternalStream = StreamFilters.CleanWindow(borderFormStream.InternalStream);
+            borderFormStream.InternalStream = StreamFilters.FlateEncode(borderFormStream.InternalStream);
             borderFormStream[PdfNames.Filter] = PdfNames.FlateDecode;
             var appearanceDictionary = new PdfCosDictionary();
             appearanceDictionary[PdfNames.N] = borderFormStream;
@@ -373,7 +373,7 @@ namespace Mivoza.Pdf.Annotations
                 PdfSyntaxWriter.WriteText(overlayFormStream.InternalStream, "re\n");
                 PdfSyntaxWriter.WriteText(overlayFormStream.InternalStream, actions[actionIndex] + "\n");
             }
-            overlayFormStream.InternalStream = StreamFilters.CleanWindow(overlayFormStream.InternalStream);
+            overlayFormStream.InternalStream = StreamFilters.FlateEncode(overlayFormStream.InternalStream);
             overlayFormStream[PdfNames.Filter] = PdfNames.FlateDecode;
             return overlayFormStream;
         }

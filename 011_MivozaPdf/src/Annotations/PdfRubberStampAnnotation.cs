@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Annotations
 
 				// Compression happens only on the colored branch; without a color the stream holds
 				// just the opacity operator and no filter.
-				stream.InternalStream = StreamFilters.CleanWindow(stream.InternalStream);
+				stream.InternalStream = StreamFilters.FlateEncode(stream.InternalStream);
 				stream[PdfNames.Filter] = PdfNames.FlateDecode;
 			}
 

@@ -394,7 +394,7 @@ namespace Mivoza.Pdf.Annotations
                 
                 // The payload is compressed before storage, and /Filter is set to match, so
                 // readers decode it with FlateDecode.
-                this.soundStream.InternalStream = StreamFilters.CleanWindow(soundPayload);
+                this.soundStream.InternalStream = StreamFilters.FlateEncode(soundPayload);
                 this.soundStream[PdfNames.Filter] = PdfNames.FlateDecode;
                 // The memory stream is released once its compressed copy has been made.
                 soundPayload.Dispose();

@@ -315,7 +315,7 @@ namespace Mivoza.Pdf.Annotations
             PdfSyntaxWriter.WriteText(appearanceStream.InternalStream, collArray[paintOperatorIndex] + "\n");
 
             // The content is compressed, and /Filter is set to match.
-            appearanceStream.InternalStream = StreamFilters.CleanWindow(appearanceStream.InternalStream);
+            appearanceStream.InternalStream = StreamFilters.FlateEncode(appearanceStream.InternalStream);
             appearanceStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary appearanceDictionary = new PdfCosDictionary();

@@ -328,7 +328,7 @@ namespace Mivoza.Pdf.Annotations
 
             // The stream is filtered here and then tagged FlateDecode. These two steps belong
             // together: the Filter entry tells the reader how to decode the bytes.
-            formStream.InternalStream = StreamFilters.CleanWindow(formStream.InternalStream);
+            formStream.InternalStream = StreamFilters.FlateEncode(formStream.InternalStream);
             formStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
             PdfCosDictionary dict = new PdfCosDictionary();

@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Annotations
 			}
 			// The stream is compressed before being declared FlateDecode, so the Filter entry
 			// matches the content.
-			stream.InternalStream = Pcl.StreamFilters.CleanWindow(stream.InternalStream);
+			stream.InternalStream = Pcl.StreamFilters.FlateEncode(stream.InternalStream);
 
             stream[PdfNames.Filter] = PdfNames.FlateDecode;
 

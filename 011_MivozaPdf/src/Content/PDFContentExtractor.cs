@@ -330,7 +330,7 @@ namespace Mivoza.Pdf.Content
                     ocgParser.OpenNode.Position = 0;
 
                     PdfCosStream newContentStream = new PdfCosStream();
-                    newContentStream.InternalStream = StreamFilters.CleanWindow(ocgParser.OpenNode);
+                    newContentStream.InternalStream = StreamFilters.FlateEncode(ocgParser.OpenNode);
                     newContentStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
                     PdfCosDictionary newPageDictionary = new PdfCosDictionary();

@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Content
 
                             stream = new PdfCosStream();
                             stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                            stream.InternalStream = StreamFilters.CleanWindow(manager.SortComponent);
+                            stream.InternalStream = StreamFilters.FlateEncode(manager.SortComponent);
 
                             // Deletes the run's streams one at a time at its start index, then
                             // puts the merged stream in their place.
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.Content
                             // filter was; unfiltered ones receive the output as is.
                             if (stream[PdfNames.Filter] != null)
                             {
-                                stream.InternalStream = StreamFilters.CleanWindow(manager.SortComponent);
+                                stream.InternalStream = StreamFilters.FlateEncode(manager.SortComponent);
                             }
                             else
                             {

@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Core
 					filteringParser.OpenNode.Position = 0;
 
 					var stream = new PdfCosStream();
-					stream.InternalStream = StreamFilters.CleanWindow(filteringParser.OpenNode);
+					stream.InternalStream = StreamFilters.FlateEncode(filteringParser.OpenNode);
 					stream[PdfNames.Filter] = PdfNames.FlateDecode;
 
 					var dict = new PdfCosDictionary();
@@ -1259,7 +1259,7 @@ namespace Mivoza.Pdf.Core
 
 			var xrefStream = new PdfCosStream();
 			writer.FormatCondition = xrefStream.EditSelection(writer, writer.FormatCondition);
-			xrefStream.InternalStream = StreamFilters.CleanWindow(stream);
+			xrefStream.InternalStream = StreamFilters.FlateEncode(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
 			xrefStream[PdfNames.W] = new PdfCosArray(new double[] { 1, xrefByteLength, 1 });
@@ -1320,7 +1320,7 @@ namespace Mivoza.Pdf.Core
 
 			var xrefStream = new PdfCosStream();
 			writer.FormatCondition = xrefStream.EditSelection(writer, writer.FormatCondition);
-			xrefStream.InternalStream = StreamFilters.CleanWindow(stream);
+			xrefStream.InternalStream = StreamFilters.FlateEncode(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
 			xrefStream[PdfNames.W] = new PdfCosArray(new double[] { 1, xrefByteLength, 1 });

@@ -27,9 +27,9 @@ namespace Mivoza.Pdf.DigitalSignatures {
             this.certificate = new PdfCosStream();
             this.certificate.InternalStream = new PdfBlockStream();
             this.certificate.InternalStream.Write(data, 0, data.Length);
-            // The written bytes pass through CleanWindow and the stream is tagged FlateDecode, so
+            // The written bytes pass through FlateEncode and the stream is tagged FlateDecode, so
             // the stored form is the encoded one and Data decodes it back.
-            this.certificate.InternalStream = StreamFilters.CleanWindow(this.certificate.InternalStream);
+            this.certificate.InternalStream = StreamFilters.FlateEncode(this.certificate.InternalStream);
             this.certificate[PdfNames.Filter] = PdfNames.FlateDecode;
         }
 

@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Graphics
                     targetStream.InternalStream.WriteByte(32);
                 }
 
-                targetStream.InternalStream = StreamFilters.CleanWindow(targetStream.InternalStream);
+                targetStream.InternalStream = StreamFilters.FlateEncode(targetStream.InternalStream);
                 targetStream[PdfNames.Filter] = PdfNames.FlateDecode;
             }
             else if (contents.Length == 1)

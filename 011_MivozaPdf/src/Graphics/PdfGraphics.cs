@@ -2676,7 +2676,7 @@ namespace Mivoza.Pdf.Graphics
             // The filter entry and the compressed data are set together, so the dictionary matches
             // the stream contents.
             this.contentStream[PdfNames.Filter] = PdfNames.FlateDecode;
-            this.contentStream.InternalStream = StreamFilters.CleanWindow(this.contentStream.InternalStream);
+            this.contentStream.InternalStream = StreamFilters.FlateEncode(this.contentStream.InternalStream);
         }
 
         /// <summary>

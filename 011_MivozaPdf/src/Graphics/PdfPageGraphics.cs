@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Graphics
             // The Filter entry and the encoded data must change together, or readers would decode
             // the stream wrongly.
             ContentStream[PdfNames.Filter] = PdfNames.FlateDecode;
-            ContentStream.InternalStream = StreamFilters.CleanWindow(ContentStream.InternalStream);
+            ContentStream.InternalStream = StreamFilters.FlateEncode(ContentStream.InternalStream);
             var contents = (PdfCosArray)graphicsContainer.ContentStreamContainer[PdfNames.Contents];
             // A fresh stream is inserted just after the compressed one so later drawing stays
             // uncompressed and keeps its place in the order.

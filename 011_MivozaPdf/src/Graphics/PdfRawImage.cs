@@ -18,8 +18,8 @@ namespace Mivoza.Pdf.Graphics
 
         private void Initialize(Stream stream)
         {
-            // The stream passes through Pcl.StreamFilters.CleanWindow before being stored.
-            this.OrderContext.InternalStream = Pcl.StreamFilters.CleanWindow(stream);
+            // The stream passes through Pcl.StreamFilters.FlateEncode before being stored.
+            this.OrderContext.InternalStream = Pcl.StreamFilters.FlateEncode(stream);
             // The Filter entry is always FlateDecode, so the stream content must already be Flate
             // data for readers to decode it.
             this.OrderContext[PdfNames.Filter] = PdfNames.FlateDecode;

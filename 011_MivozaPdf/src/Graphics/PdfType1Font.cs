@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Graphics
                 int[] length;
                 PdfBlockStream pfbStream = PfbReader.ShowTemplate(fontStream, out length);
                 PdfCosStream fontFileStream = new PdfCosStream();
-                fontFileStream.InternalStream = StreamFilters.CleanWindow(pfbStream);
+                fontFileStream.InternalStream = StreamFilters.FlateEncode(pfbStream);
                 pfbStream.Dispose();
                 pfbStream = null;
 

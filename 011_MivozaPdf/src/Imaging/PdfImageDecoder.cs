@@ -300,28 +300,28 @@ namespace Mivoza.Pdf.Imaging
 					case "/ASCIIHexDecode":
 					case "/AHx":
 						{
-							StreamFilters.DisconnectDockingPane(tempStream, tempStream2);
+							StreamFilters.AsciiHexDecode(tempStream, tempStream2);
 						}
 						break;
 
 					case "/ASCII85Decode":
 					case "/A85":
 						{
-							StreamFilters.BuildNode(tempStream, tempStream2);
+							StreamFilters.Ascii85Decode(tempStream, tempStream2);
 						}
 						break;
 
 					case "/RunLengthDecode":
 					case "/RL":
 						{
-							StreamFilters.DisableActivator(tempStream, tempStream2);
+							StreamFilters.RunLengthDecode(tempStream, tempStream2);
 						}
 						break;
 
 					case "/FlateDecode":
 					case "/Fl":
 						{
-							StreamFilters.ExitDrive((Stream)tempStream, tempStream2);
+							StreamFilters.FlateDecode((Stream)tempStream, tempStream2);
 
 							PdfCosDictionary cosParameters = parameters[i] as PdfCosDictionary;
 
@@ -337,7 +337,7 @@ namespace Mivoza.Pdf.Imaging
 								tempStream2 = tempStreamSwap;
 								tempStream2.SetLength(0, false);
 
-								StreamFilters.ListAspect(tempStream, cosParameters, tempStream2);
+								StreamFilters.UndoPredictor(tempStream, cosParameters, tempStream2);
 							}
 						}
 						break;

@@ -503,14 +503,14 @@ namespace Mivoza.Pdf.Pcl
                     }
                     else
                     {
-                        imageStream.InternalStream = StreamFilters.CleanWindow(image.ImageStream);
+                        imageStream.InternalStream = StreamFilters.FlateEncode(image.ImageStream);
                         imageStream[PdfNames.Filter] = PdfNames.FlateDecode;
                         imageStream[PdfNames.DecodeParms] = null;
                     }
                 }
                 else
                 {
-                    imageStream.InternalStream = StreamFilters.CleanWindow(image.ImageStream);
+                    imageStream.InternalStream = StreamFilters.FlateEncode(image.ImageStream);
                     imageStream[PdfNames.Filter] = PdfNames.FlateDecode;
                     imageStream[PdfNames.DecodeParms] = null;
                 }
@@ -700,7 +700,7 @@ namespace Mivoza.Pdf.Pcl
             redactProcessor.LoadPane.Position = 0;
             formStream[PdfNames.Filter] = PdfNames.FlateDecode;
             formStream[PdfNames.DecodeParms] = null;
-            formStream.InternalStream = StreamFilters.CleanWindow(redactProcessor.LoadPane);
+            formStream.InternalStream = StreamFilters.FlateEncode(redactProcessor.LoadPane);
         }
     }
 }

@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Pcl
                 }
                 // The content is compressed before storing, which is why /Filter is set to
                 // FlateDecode next.
-                stream.InternalStream = Mivoza.Pdf.Pcl.StreamFilters.CleanWindow(new System.IO.MemoryStream(value));
+                stream.InternalStream = Mivoza.Pdf.Pcl.StreamFilters.FlateEncode(new System.IO.MemoryStream(value));
                 stream[Mivoza.Pdf.Core.PdfNames.Filter] = Mivoza.Pdf.Core.PdfNames.FlateDecode;
                 // The uncompressed length goes into both /DL and /Params /Size, so both report the
                 // original byte count, not the compressed one.

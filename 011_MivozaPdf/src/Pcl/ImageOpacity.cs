@@ -34,7 +34,7 @@ namespace Mivoza.Pdf.Pcl
                 softMask[PdfNames.Filter] = PdfNames.FlateDecode;
                 softMask[PdfNames.Subtype] = PdfNames.Image;
                 softMask[PdfNames.ColorSpace] = PdfNames.DeviceGray;
-                softMask.InternalStream = StreamFilters.CleanWindow(maskData);
+                softMask.InternalStream = StreamFilters.FlateEncode(maskData);
                 // Length must match the compressed stream, so it is set after CleanWindow has run.
                 softMask[PdfNames.Length] = new PdfCosNumber((double)softMask.Stream.Length);
                 image[PdfNames.SMask] = softMask;
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
             // The updated bytes are compressed again and Length is refreshed to match.
-            softMask.InternalStream = StreamFilters.CleanWindow(decodedStream);
+            softMask.InternalStream = StreamFilters.FlateEncode(decodedStream);
             softMask[PdfNames.Length] = new PdfCosNumber((double)softMask.Stream.Length);
         }
 	}

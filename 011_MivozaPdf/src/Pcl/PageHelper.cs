@@ -231,7 +231,7 @@ namespace Mivoza.Pdf.Pcl
                             {
                                 fontDescriptor[PdfNames.FontName] = new PdfCosName(baseFont);
                                 PdfCosStream fontFile = new PdfCosStream();
-                                fontFile.InternalStream = StreamFilters.CleanWindow(fontData);
+                                fontFile.InternalStream = StreamFilters.FlateEncode(fontData);
                                 fontFile[PdfNames.Filter] = PdfNames.FlateDecode;
                                 // Length1 records the uncompressed font size, which the FontFile2
                                 // stream requires.
@@ -240,7 +240,7 @@ namespace Mivoza.Pdf.Pcl
                                 if (cidSetData != null)
                                 {
                                     PdfCosStream cidSet = new PdfCosStream();
-                                    cidSet.InternalStream = StreamFilters.CleanWindow(cidSetData);
+                                    cidSet.InternalStream = StreamFilters.FlateEncode(cidSetData);
 
                                     cidSet[PdfNames.Filter] = PdfNames.FlateDecode;
 

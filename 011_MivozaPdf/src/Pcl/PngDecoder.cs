@@ -181,17 +181,17 @@ namespace Mivoza.Pdf.Pcl
             }
 
             this.buffer.Position = 0;
-            var source = StreamFilters.ExitDrive(this.buffer);
+            var source = StreamFilters.FlateDecode(this.buffer);
             this.buffer.SetLength(0, false);
 
             if (useFlates == 0)
             {
-                StreamFilters.ListAspect(source, decodeParams, this.buffer);
+                StreamFilters.UndoPredictor(source, decodeParams, this.buffer);
             }
             else
             {
                 var bytesPerPixel = (this.channelCount * (int)colorsCosNumber.Value + 7) / 8;
-                StreamFilters.CloseDialog(source, this.imgWidth, this.imgHeight, bytesPerPixel, this.buffer);
+                StreamFilters.DecodeInterlacedPng(source, this.imgWidth, this.imgHeight, bytesPerPixel, this.buffer);
             }
         }
 
@@ -221,7 +221,7 @@ namespace Mivoza.Pdf.Pcl
                 case 3:
 
                     var paletteStream = new PdfCosStream();
-                    paletteStream.InternalStream = StreamFilters.CleanWindow(this.imageData);
+                    paletteStream.InternalStream = StreamFilters.FlateEncode(this.imageData);
                     paletteStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
                     var indexedArray = new PdfCosArray();
@@ -279,7 +279,7 @@ namespace Mivoza.Pdf.Pcl
 
             xObject[PdfNames.Filter] = PdfNames.FlateDecode;
 
-            xObject.InternalStream = StreamFilters.CleanWindow(this.buffer);
+            xObject.InternalStream = StreamFilters.FlateEncode(this.buffer);
 
             if (alphaData != null && alphaData.Length > 0)
             {
@@ -291,7 +291,7 @@ namespace Mivoza.Pdf.Pcl
                 smask[PdfNames.Subtype] = PdfNames.Image;
                 smask[PdfNames.ColorSpace] = PdfNames.DeviceGray;
 
-                smask.InternalStream = StreamFilters.CleanWindow(alphaData);
+                smask.InternalStream = StreamFilters.FlateEncode(alphaData);
 
                 xObject[PdfNames.SMask] = smask;
             }

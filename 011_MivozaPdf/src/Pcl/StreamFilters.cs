@@ -8,14 +8,14 @@ namespace Mivoza.Pdf.Pcl
 {
     internal class StreamFilters
     {
-        internal static PdfBlockStream ShowTemplate(Stream input, PdfCosArray filters, PdfCosArray decodeParams)
+        internal static PdfBlockStream Decode(Stream input, PdfCosArray filters, PdfCosArray decodeParams)
         {
             PdfBlockStream output = new PdfBlockStream();
-            ShowTemplate(input, filters, decodeParams, false, ref output);
+            Decode(input, filters, decodeParams, false, ref output);
             return output;
         }
 
-        internal static void ShowTemplate(Stream input, PdfCosArray filters, PdfCosArray decodeParams, bool inlineImage,
+        internal static void Decode(Stream input, PdfCosArray filters, PdfCosArray decodeParams, bool inlineImage,
                                           ref PdfBlockStream output)
         {
             Stream result = input;
@@ -46,17 +46,17 @@ namespace Mivoza.Pdf.Pcl
                     string filter = filters[i].ToString();
                     if (filter == "/ASCIIHexDecode" || filter == "/AHx")
                     {
-                        DisconnectDockingPane(source, destination);
+                        AsciiHexDecode(source, destination);
                         decoded = true;
                     }
                     else if (filter == "/ASCII85Decode" || filter == "/A85")
                     {
-                        BuildNode(source, destination);
+                        Ascii85Decode(source, destination);
                         decoded = true;
                     }
                     else if (filter == "/RunLengthDecode" || filter == "/RL")
                     {
-                        DisableActivator(source, destination);
+                        RunLengthDecode(source, destination);
                         decoded = true;
                     }
                     else if (filter == "/FlateDecode" || filter == "/Fl")
@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Pcl
                         }
                         else
                         {
-                            ExitDrive(source, destination);
+                            FlateDecode(source, destination);
                         }
                         PdfCosDictionary parameters = decodeParams[i] as PdfCosDictionary;
                         if (parameters != null)
@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Pcl
                             source = destination;
                             destination = swap;
                             destination.SetLength(0L, false);
-                            ListAspect(source, parameters, destination);
+                            UndoPredictor(source, parameters, destination);
                         }
                         decoded = true;
                     }
@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Pcl
             output = result as PdfBlockStream;
         }
 
-        internal static void DisableActivator(Stream input, PdfBlockStream output)
+        internal static void RunLengthDecode(Stream input, PdfBlockStream output)
         {
             byte[] buffer = new byte[128];
             int tag;
@@ -203,7 +203,7 @@ namespace Mivoza.Pdf.Pcl
             output.Position = 0;
         }
 
-        internal static void DisconnectDockingPane(Stream input, PdfBlockStream output)
+        internal static void AsciiHexDecode(Stream input, PdfBlockStream output)
         {
             int high = 0;
             int value = 0;
@@ -251,7 +251,7 @@ namespace Mivoza.Pdf.Pcl
             output.Position = 0;
         }
 
-        internal static void BuildNode(Stream input, PdfBlockStream output)
+        internal static void Ascii85Decode(Stream input, PdfBlockStream output)
         {
             int count = 0;
             int tuple = 0;
@@ -377,19 +377,19 @@ namespace Mivoza.Pdf.Pcl
             output.Position = 0L;
         }
 
-        internal static PdfBlockStream ExitDrive(Stream input)
+        internal static PdfBlockStream FlateDecode(Stream input)
         {
             PdfBlockStream output = new PdfBlockStream();
             Inflate(input, output, ZlibMode.childWindow);
             return output;
         }
 
-        internal static void ExitDrive(Stream input, PdfBlockStream output)
+        internal static void FlateDecode(Stream input, PdfBlockStream output)
         {
             Inflate(input, output, ZlibMode.childWindow);
         }
 
-        internal static PdfBlockStream CleanWindow(Stream input)
+        internal static PdfBlockStream FlateEncode(Stream input)
         {
             input.Position = 0L;
             PdfBlockStream output = new PdfBlockStream();
@@ -397,13 +397,13 @@ namespace Mivoza.Pdf.Pcl
             return output;
         }
 
-        internal static void CleanWindow(Stream input, PdfBlockStream output)
+        internal static void FlateEncode(Stream input, PdfBlockStream output)
         {
             input.Position = 0L;
             Inflate(input, output, ZlibMode.logID);
         }
 
-        internal static void ListAspect(Stream input, PdfCosDictionary decodeParams, PdfBlockStream output)
+        internal static void UndoPredictor(Stream input, PdfCosDictionary decodeParams, PdfBlockStream output)
         {
             int predictor = decodeParams.AllocateMenuItem("/Predictor", 0);
             int bitsPerComponent = decodeParams.AllocateMenuItem("/BitsPerComponent", 8);
@@ -602,7 +602,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal static PdfBlockStream CloseDialog(Stream input, int width, int height, int bytesPerPixel,
+        internal static PdfBlockStream DecodeInterlacedPng(Stream input, int width, int height, int bytesPerPixel,
                                                    PdfBlockStream output)
         {
             int[] passWidths = new int[7];

@@ -466,7 +466,7 @@ namespace Mivoza.Pdf.Pcl
 					{
 						PdfCosStream lookup = new PdfCosStream();
 						lookup[PdfNames.Filter] = PdfNames.FlateDecode;
-						lookup.InternalStream = StreamFilters.CleanWindow(new MemoryStream(this.colormap));
+						lookup.InternalStream = StreamFilters.FlateEncode(new MemoryStream(this.colormap));
 
 						PdfCosArray indexed = new PdfCosArray();
 						indexed.Add(PdfNames.Indexed);
@@ -537,7 +537,7 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						imageData.Position = 0;
-						image.InternalStream = StreamFilters.CleanWindow(imageData);
+						image.InternalStream = StreamFilters.FlateEncode(imageData);
 					}
 
 					image[PdfNames.Filter] = PdfNames.FlateDecode;
@@ -553,11 +553,11 @@ namespace Mivoza.Pdf.Pcl
 						predictorParms[PdfNames.Predictor] = new PdfCosNumber(2);
 						for (int i = 0; i < this.stripBuffers.Count; i++)
 						{
-							PdfBlockStream stripData = StreamFilters.ExitDrive(new MemoryStream(this.stripBuffers[i]));
+							PdfBlockStream stripData = StreamFilters.FlateDecode(new MemoryStream(this.stripBuffers[i]));
 							if (predictor == 2)
 							{
 								PdfBlockStream predictorStripData = new PdfBlockStream();
-								StreamFilters.ListAspect(stripData, predictorParms, predictorStripData);
+								StreamFilters.UndoPredictor(stripData, predictorParms, predictorStripData);
 								stripData = predictorStripData;
 							}
 							if (this.extraSamples != null) { stripData = this.PublishProcess(stripData, colorSpace, sMaskData); }
@@ -565,7 +565,7 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						imageData.Position = 0;
-						image.InternalStream = StreamFilters.CleanWindow(imageData);
+						image.InternalStream = StreamFilters.FlateEncode(imageData);
 					}
 
 					image[PdfNames.Filter] = PdfNames.FlateDecode;
@@ -588,7 +588,7 @@ namespace Mivoza.Pdf.Pcl
 							if (predictor == 2)
 							{
 								PdfBlockStream predictorStripData = new PdfBlockStream();
-								StreamFilters.ListAspect(stripData, compressionParms, predictorStripData);
+								StreamFilters.UndoPredictor(stripData, compressionParms, predictorStripData);
 								stripData = predictorStripData;
 							}
 
@@ -597,7 +597,7 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						imageData.Position = 0;
-						image.InternalStream = StreamFilters.CleanWindow(imageData);
+						image.InternalStream = StreamFilters.FlateEncode(imageData);
 					}
 
 					image[PdfNames.Filter] = PdfNames.FlateDecode;
@@ -667,7 +667,7 @@ namespace Mivoza.Pdf.Pcl
 				sMask[PdfNames.Subtype] = PdfNames.Image;
 				sMask[PdfNames.ColorSpace] = PdfNames.DeviceGray;
 				sMask[PdfNames.Filter] = PdfNames.FlateDecode;
-				if (!this.lazyEncoding) { sMask.InternalStream = StreamFilters.CleanWindow(sMaskData); }
+				if (!this.lazyEncoding) { sMask.InternalStream = StreamFilters.FlateEncode(sMaskData); }
 				image[PdfNames.SMask] = sMask;
 			}
 

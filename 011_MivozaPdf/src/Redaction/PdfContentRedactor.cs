@@ -188,7 +188,7 @@ namespace Mivoza.Pdf.Redaction
                                 // this visit.
                                 stream = new PdfCosStream();
                                 stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                                stream.InternalStream = StreamFilters.CleanWindow((System.IO.Stream) parser.LoadPane);
+                                stream.InternalStream = StreamFilters.FlateEncode((System.IO.Stream) parser.LoadPane);
                                 // Removing at the same index repeatedly removes the consecutive
                                 // run, since later entries shift down each time.
                                 while (pendingCount > 0)
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Redaction
                                 // rewritten compressed, an unfiltered one is stored plain.
                                 if (stream[PdfNames.Filter] != null)
                                 {
-                                    stream.InternalStream = StreamFilters.CleanWindow((System.IO.Stream) parser.LoadPane);
+                                    stream.InternalStream = StreamFilters.FlateEncode((System.IO.Stream) parser.LoadPane);
                                 }
                                 else
                                 {
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Redaction
                     parser.LoadPane.Position = 0L;
                     PdfCosStream merged = new PdfCosStream();
                     merged[PdfNames.Filter] = PdfNames.FlateDecode;
-                    merged.InternalStream = StreamFilters.CleanWindow((System.IO.Stream) parser.LoadPane);
+                    merged.InternalStream = StreamFilters.FlateEncode((System.IO.Stream) parser.LoadPane);
                     while (pendingCount > 0)
                     {
                         contents.RemoveAt(firstPendingIndex);

@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Transforms
 
                 newImageStream[PdfNames.ColorSpace] = PdfNames.DeviceGray;
 
-                newImageStream.InternalStream = StreamFilters.CleanWindow(image.ImageStream);
+                newImageStream.InternalStream = StreamFilters.FlateEncode(image.ImageStream);
             }
             else if (image.ColorSpace.Type == PdfColorSpaceType.Indexed)
             {
@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Transforms
             // used 4-bit samples.
             newImageStream[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 
-            newImageStream.InternalStream = StreamFilters.CleanWindow(blockStream);
+            newImageStream.InternalStream = StreamFilters.FlateEncode(blockStream);
 
             return newImageStream;
         }
@@ -250,7 +250,7 @@ namespace Mivoza.Pdf.Transforms
 
             // The index data is copied unchanged, because the same indices now point into the gray
             // palette.
-            newImageStream.InternalStream = StreamFilters.CleanWindow(image.ImageStream);
+            newImageStream.InternalStream = StreamFilters.FlateEncode(image.ImageStream);
 
             return newImageStream;
         }
@@ -294,7 +294,7 @@ namespace Mivoza.Pdf.Transforms
 
             newImageStream[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 
-            newImageStream.InternalStream = StreamFilters.CleanWindow(blockStream);
+            newImageStream.InternalStream = StreamFilters.FlateEncode(blockStream);
 
             return newImageStream;
         }

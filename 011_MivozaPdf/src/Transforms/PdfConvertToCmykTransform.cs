@@ -562,7 +562,7 @@ namespace Mivoza.Pdf.Transforms
             if (compress)
             {
                 stream[PdfNames.Filter] = PdfNames.FlateDecode;
-                stream.InternalStream = StreamFilters.CleanWindow(ms);
+                stream.InternalStream = StreamFilters.FlateEncode(ms);
             }
             else
             {

@@ -490,7 +490,7 @@ namespace Mivoza.Pdf.Transforms
             if (converOutput)
             {
                 pis[PdfNames.Filter] = PdfNames.FlateDecode;
-                pis.InternalStream = StreamFilters.CleanWindow(updatedImageStream);
+                pis.InternalStream = StreamFilters.FlateEncode(updatedImageStream);
             }
             else
             {

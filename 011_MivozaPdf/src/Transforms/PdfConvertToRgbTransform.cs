@@ -454,7 +454,7 @@ namespace Mivoza.Pdf.Transforms
 			if (flatten)
 			{
 				imageXObject[PdfNames.Filter] = PdfNames.FlateDecode;
-				imageXObject.InternalStream = StreamFilters.CleanWindow(output);
+				imageXObject.InternalStream = StreamFilters.FlateEncode(output);
 			}
 			else
 			{

@@ -118,7 +118,7 @@ namespace Mivoza.Pdf.Transforms
             // Output of 16 bytes or less is stored uncompressed and without a filter.
             if (newStream.Length > 16)
             {
-                newStream = StreamFilters.CleanWindow(newStream);
+                newStream = StreamFilters.FlateEncode(newStream);
                 filter = PdfNames.FlateDecode;
             }
 

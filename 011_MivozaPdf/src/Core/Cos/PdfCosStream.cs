@@ -169,7 +169,7 @@ namespace Mivoza.Pdf.Core.Cos
                 }
 
                 PdfBlockStream decodedStream = new PdfBlockStream();
-                StreamFilters.ShowTemplate(stream, filters, decodeParms, this.handlerLength, ref decodedStream);
+                StreamFilters.Decode(stream, filters, decodeParms, this.handlerLength, ref decodedStream);
                 if (this.handlerLength)
                 {
                     this.firstLine.Position = stream.Position;

@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Imaging.Png
                 buffer.Write(row, 0, row.Length);
             }
 
-            buffer = StreamFilters.CleanWindow(buffer);
+            buffer = StreamFilters.FlateEncode(buffer);
 
             var bufferSize = (int)buffer.Length;
             stream.WriteByte((byte)((bufferSize >> 24) & 0xFF));
