@@ -552,15 +552,15 @@ namespace Mivoza.Pdf
 		// Writes Q operator as the last operator on rendering operators stream. 
 		internal override void AttachPane()
 		{
-			ContentStreamBuilder.NavigateIcon(m_PageGraphics.ContentStream.InternalStream);
+			ContentStreamBuilder.RestoreGraphicsState(m_PageGraphics.ContentStream.InternalStream);
 		}
 
 		// Writes page matrix on rendering operators stream
 		internal override void DisposeActivator()
 		{
-			ContentStreamBuilder.DisposeLine(m_PageGraphics.ContentStream.InternalStream);
+			ContentStreamBuilder.SaveGraphicsState(m_PageGraphics.ContentStream.InternalStream);
 			PdfStandardRectangle box = m_CropBox != null ? m_CropBox : m_MediaBox;
-			ContentStreamBuilder.DeployLine(m_PageGraphics.ContentStream.InternalStream, box.LLX, box.LLY, box.URX, box.URY, Rotation);
+			ContentStreamBuilder.RotateToPage(m_PageGraphics.ContentStream.InternalStream, box.LLX, box.LLY, box.URX, box.URY, Rotation);
 		}
 
 		// Removes image objects from page resources dictionary.

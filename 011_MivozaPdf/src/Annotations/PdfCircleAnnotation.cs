@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Annotations
             double[] boundingBoxValues = new double[4] { 0, 0, boundingBoxWidth, boundingBoxHeight };
             appearanceStream[PdfNames.BBox] = new PdfCosArray(boundingBoxValues);
 
-            double[] matrixVector = ContentStreamBuilder.DisconnectDockingPane(boundingBoxValues, rotation);
+            double[] matrixVector = ContentStreamBuilder.BoxRotationMatrix(boundingBoxValues, rotation);
             appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixVector);
 
             appearanceStream.InternalStream = new PdfBlockStream();

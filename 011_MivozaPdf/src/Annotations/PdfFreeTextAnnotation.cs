@@ -500,8 +500,8 @@ namespace Mivoza.Pdf.Annotations
                     border = this.DrawBorder(this.appearance, false);
                     // The area inside the border is set up before the fill. For example, a 100 x
                     // 50 box with border 1 gives a rectangle at (1, 1) sized 98 x 48.
-                    ContentStreamBuilder.ListPciture(appearance.Graphics.ContentStream.InternalStream, border[0], border[1], width - border[0] - border[2], height - border[1] - border[3], 0);
-                    ContentStreamBuilder.DisableReference(appearance.Graphics.ContentStream.InternalStream);
+                    ContentStreamBuilder.AddRotatedRectangle(appearance.Graphics.ContentStream.InternalStream, border[0], border[1], width - border[0] - border[2], height - border[1] - border[3], 0);
+                    ContentStreamBuilder.ClipNonzero(appearance.Graphics.ContentStream.InternalStream);
 
                     // The background is filled only when C holds a colour.
                     PdfColor interiorColor = InteriorColor;
@@ -626,18 +626,18 @@ namespace Mivoza.Pdf.Annotations
 
                 // The rectangle path is inset by half the line width so the stroke stays fully
                 // inside the box. For example, width 2 and box 100 give corners at 1 and 99.
-                ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
-                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, width / 2);
-                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w - width / 2, h - width / 2);
-                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, h - width / 2);
-                ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.MoveTo(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
+                ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, w - width / 2, width / 2);
+                ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, w - width / 2, h - width / 2);
+                ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, width / 2, h - width / 2);
+                ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-                ContentStreamBuilder.PrintConnection(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
+                ContentStreamBuilder.SetStrokeColorSpace(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
                 int componentsCount = color.DisableView(doubleBuffer, 0);
-                ContentStreamBuilder.AttachPane(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
+                ContentStreamBuilder.SetStrokeColor(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
-                ContentStreamBuilder.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
-                ContentStreamBuilder.EditSelection(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.SetLineWidth(appearance.Graphics.ContentStream.InternalStream, width);
+                ContentStreamBuilder.StrokePath(appearance.Graphics.ContentStream.InternalStream);
                 // Each side reports the full stroke width so the content rectangle starts inside
                 // the border.
                 top = left = right = bottom = width;
@@ -654,17 +654,17 @@ namespace Mivoza.Pdf.Annotations
             double w = appearance.Width;
             double h = appearance.Height;
             {
-                ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0, 0);
-                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, 0);
-                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, w, h);
-                ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0, h);
-                ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.MoveTo(appearance.Graphics.ContentStream.InternalStream, 0, 0);
+                ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, w, 0);
+                ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, w, h);
+                ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, 0, h);
+                ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-                ContentStreamBuilder.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
+                ContentStreamBuilder.SetFillColorSpace(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
                 int componentsCount = color.DisableView(doubleBuffer, 0);
-                ContentStreamBuilder.ReduceStore(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
+                ContentStreamBuilder.SetFillColor(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
-                ContentStreamBuilder.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
+                ContentStreamBuilder.FillPath(appearance.Graphics.ContentStream.InternalStream);
             }
         }
     }

@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Annotations
             double[] box = {0, 0, width, height};
             appearanceStub[PdfNames.BBox] = new PdfCosArray(box);
 
-            double[] matrix = ContentStreamBuilder.DisconnectDockingPane(box, rotation);
+            double[] matrix = ContentStreamBuilder.BoxRotationMatrix(box, rotation);
             appearanceStub[PdfNames.Matrix] = new PdfCosArray(matrix);
 
             // Create template.

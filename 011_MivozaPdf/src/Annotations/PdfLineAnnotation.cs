@@ -512,7 +512,7 @@ namespace Mivoza.Pdf.Annotations
 
       // The matrix maps the BBox back onto the rotated annotation, so it must be computed after
       // the BBox is final.
-      double[] matrixArray = ContentStreamBuilder.DisconnectDockingPane(bboxArray, annotationRotation);
+      double[] matrixArray = ContentStreamBuilder.BoxRotationMatrix(bboxArray, annotationRotation);
 
       appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixArray);
 

@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Annotations
 
             appearanceN[PdfNames.BBox] = new PdfCosArray(bbox);
 
-            double[] matrix = ContentStreamBuilder.DisconnectDockingPane(bbox, rotation);
+            double[] matrix = ContentStreamBuilder.BoxRotationMatrix(bbox, rotation);
 
             appearanceN[PdfNames.Matrix] = new PdfCosArray(matrix);
 

@@ -299,7 +299,7 @@ namespace Mivoza.Pdf.Annotations
 
 			normalAppearance[PdfNames.BBox] = new PdfCosArray(bbox);
 
-			double[] matrix = ContentStreamBuilder.DisconnectDockingPane(bbox, rotation);
+			double[] matrix = ContentStreamBuilder.BoxRotationMatrix(bbox, rotation);
 
 			normalAppearance[PdfNames.Matrix] = new PdfCosArray(matrix);
 

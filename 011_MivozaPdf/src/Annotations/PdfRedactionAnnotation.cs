@@ -267,7 +267,7 @@ namespace Mivoza.Pdf.Annotations
             }
             var bBox = new double[] { 0, 0, width, height };
             borderFormStream[PdfNames.BBox] = new PdfCosArray(bBox);
-            var borderFormStreamMatrix = ContentStreamBuilder.DisconnectDockingPane(bBox, rotation);
+            var borderFormStreamMatrix = ContentStreamBuilder.BoxRotationMatrix(bBox, rotation);
             borderFormStream[PdfNames.Matrix] = new PdfCosArray(borderFormStreamMatrix);
             borderFormStream.InternalStream = new PdfBlockStream();
             PdfSyntaxWriter.WriteText(borderFormStream.InternalStream, opacitySource);
@@ -338,7 +338,7 @@ namespace Mivoza.Pdf.Annotations
             }
             var bBox = new double[] { 0, 0, width, height };
             overlayFormStream[PdfNames.BBox] = new PdfCosArray(bBox);
-            var bBoxMatrix = ContentStreamBuilder.DisconnectDockingPane(bBox, rotation);
+            var bBoxMatrix = ContentStreamBuilder.BoxRotationMatrix(bBox, rotation);
             overlayFormStream[PdfNames.Matrix] = new PdfCosArray(bBoxMatrix);
             overlayFormStream.InternalStream = new PdfBlockStream();
             if (overlayAppearance != null)

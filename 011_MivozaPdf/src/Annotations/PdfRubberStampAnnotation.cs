@@ -136,7 +136,7 @@ namespace Mivoza.Pdf.Annotations
 
 			// matrix
 
-			double[] matrix = ContentStreamBuilder.DisconnectDockingPane(bbox, this.Rotation);
+			double[] matrix = ContentStreamBuilder.BoxRotationMatrix(bbox, this.Rotation);
 			stream[PdfNames.Matrix] =  new PdfCosArray(matrix);
 
 			// content
@@ -147,20 +147,20 @@ namespace Mivoza.Pdf.Annotations
 				// numberBuffer.
 				int colorCode = this.Color.DisableView(doubleBuffer, 0);
 
-				ContentStreamBuilder.CloneXmlFile(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
-				ContentStreamBuilder.ReduceStore(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
-				ContentStreamBuilder.PrintConnection(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
-				ContentStreamBuilder.AttachPane(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
-				ContentStreamBuilder.GenerateTemplate(stream.InternalStream, 1);
+				ContentStreamBuilder.SetFillColorSpace(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetFillColor(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
+				ContentStreamBuilder.SetStrokeColorSpace(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetStrokeColor(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
+				ContentStreamBuilder.SetLineWidth(stream.InternalStream, 1);
 				// The frame is inset by 1 on each side, so a 1-unit line stays inside the box.
-				ContentStreamBuilder.LoadRegistry(stream.InternalStream, 1, 1, bbox[2] - 2, bbox[3] - 2, 5, 5, 0);
-				ContentStreamBuilder.EditSelection(stream.InternalStream);
+				ContentStreamBuilder.AddRoundedRectangle(stream.InternalStream, 1, 1, bbox[2] - 2, bbox[3] - 2, 5, 5, 0);
+				ContentStreamBuilder.StrokePath(stream.InternalStream);
 				// This flips the y axis and shifts up by 10, matching the font size used for the
 				// text form.
-				ContentStreamBuilder.TestPciture(stream.InternalStream, 1, 0, 0, -1, 0, 10);
+				ContentStreamBuilder.ConcatenateMatrix(stream.InternalStream, 1, 0, 0, -1, 0, 10);
 				// The text starts 4 units in and is scaled to bbox width minus 8, leaving 4 units
 				// of margin on each side.
-				ContentStreamBuilder.FindAddin(stream.InternalStream, "/StampText", 4, 0, xObject.Width, xObject.Height, 0, (bbox[2] - 8) / xObject.Width, bbox[3] / xObject.Height, 1, 1);
+				ContentStreamBuilder.DrawXObject(stream.InternalStream, "/StampText", 4, 0, xObject.Width, xObject.Height, 0, (bbox[2] - 8) / xObject.Width, bbox[3] / xObject.Height, 1, 1);
 
 				// Compression happens only on the colored branch; without a color the stream holds
 				// just the opacity operator and no filter.

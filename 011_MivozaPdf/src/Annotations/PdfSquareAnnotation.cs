@@ -264,7 +264,7 @@ namespace Mivoza.Pdf.Annotations
             double[] bboxArray = new double[] { 0, 0, width, height };
             appearanceStream[PdfNames.BBox] = new PdfCosArray(bboxArray);
 
-            double[] matrixArray = ContentStreamBuilder.DisconnectDockingPane(bboxArray, this.Rotation);
+            double[] matrixArray = ContentStreamBuilder.BoxRotationMatrix(bboxArray, this.Rotation);
             appearanceStream[PdfNames.Matrix] = new PdfCosArray(matrixArray);
 
             appearanceStream.InternalStream = new PdfBlockStream();

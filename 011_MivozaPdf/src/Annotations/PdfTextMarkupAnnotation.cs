@@ -233,7 +233,7 @@ namespace Mivoza.Pdf.Annotations
 			stream[PdfNames.BBox] = new PdfCosArray(bbox);
 
 			//set matrix
-			double[] matrix = Pcl.ContentStreamBuilder.DisconnectDockingPane(bbox, rotate);
+			double[] matrix = Pcl.ContentStreamBuilder.BoxRotationMatrix(bbox, rotate);
 			stream[PdfNames.Matrix] = new PdfCosArray(matrix);
 
 			stream.InternalStream = new PdfBlockStream();

@@ -775,13 +775,13 @@ namespace Mivoza.Pdf.Forms
 			{
 				int savedColor = borderColor.DisableView(doubleBuffer, 0);
 
-				ContentStreamBuilder.CloneXmlFile(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetFillColorSpace(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
 
-				ContentStreamBuilder.ReduceStore(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
+				ContentStreamBuilder.SetFillColor(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
 
-				ContentStreamBuilder.PrintConnection(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetStrokeColorSpace(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
 
-				ContentStreamBuilder.AttachPane(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
+				ContentStreamBuilder.SetStrokeColor(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
 
 				switch (this.CheckStyle)
 				{
@@ -792,56 +792,56 @@ namespace Mivoza.Pdf.Forms
 						// top-left of the box, scale the path's nominal extent (11.83 x 11.426) to
 						// the box, shift by the path's own origin, then flip the y axis. Changing
 						// the scale divisors or the offsets stretches or moves the mark.
-						ContentStreamBuilder.TestPciture(stack, 1, 0, 0, 1, boundingBox.LLX, boundingBox.URY);
-						ContentStreamBuilder.TestPciture(stack, boundingBox.Width / 11.83, 0, 0, boundingBox.Height / 11.426, 0, 0);
-						ContentStreamBuilder.TestPciture(stack, 1, 0, 0, 1, -1.3007813, 1.4000387);
-						ContentStreamBuilder.TestPciture(stack, 1, 0, 0, -1, 0, 0);
+						ContentStreamBuilder.ConcatenateMatrix(stack, 1, 0, 0, 1, boundingBox.LLX, boundingBox.URY);
+						ContentStreamBuilder.ConcatenateMatrix(stack, boundingBox.Width / 11.83, 0, 0, boundingBox.Height / 11.426, 0, 0);
+						ContentStreamBuilder.ConcatenateMatrix(stack, 1, 0, 0, 1, -1.3007813, 1.4000387);
+						ContentStreamBuilder.ConcatenateMatrix(stack, 1, 0, 0, -1, 0, 0);
 						string checkPath = "12.867188 1.4000387 m 13.130859 1.85707 l 11.414063 3.0699606 9.8232422 4.6051168 8.3583984 6.4625387 c 6.8935547 8.3199606 5.8359375 10.139297 5.1855469 11.920547 c 4.7988281 12.175429 l 4.4648438 12.392226 4.1777344 12.609023 3.9375 12.82582 c 3.8964844 12.614882 3.7822266 12.275039 3.5947266 11.806289 c 3.3925781 11.305312 l 2.953125 10.221328 2.5825195 9.4640036 2.2807617 9.0333395 c 1.9790039 8.6026754 1.6523438 8.3697653 1.3007813 8.334609 c 1.7753906 7.9010153 2.1884766 7.6842184 2.5400391 7.6842184 c 3.0263672 7.6842184 3.5595703 8.3375387 4.1396484 9.6441793 c 4.4560547 10.347304 l 5.4931641 8.4898825 6.7456055 6.778945 8.2133789 5.2144918 c 9.6811523 3.6500387 11.232422 2.3785543 12.867188 1.4000387 c f ";
 						PdfSyntaxWriter.WriteText(stateAppearance.Graphics.ContentStream.InternalStream, checkPath);
 						break;
 					}
 					case PdfCheckStyle.Circle:
 					{
-						ContentStreamBuilder.FreeIcon(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
-						ContentStreamBuilder.PublishProcess(stateAppearance.Graphics.ContentStream.InternalStream);
+						ContentStreamBuilder.AddEllipse(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
+						ContentStreamBuilder.FillPath(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Cross:
 					{
 						// Draws two diagonals corner to corner with line width 1 and strokes them,
 						// so the cross fills the inset box.
-						ContentStreamBuilder.GenerateTemplate(stateAppearance.Graphics.ContentStream.InternalStream, 1);
-						ContentStreamBuilder.ResolveBookmark(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.URX, boundingBox.URY);
-						ContentStreamBuilder.ResolveBookmark(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.URY, boundingBox.URX, boundingBox.LLY);
-						ContentStreamBuilder.EditSelection(stateAppearance.Graphics.ContentStream.InternalStream);
+						ContentStreamBuilder.SetLineWidth(stateAppearance.Graphics.ContentStream.InternalStream, 1);
+						ContentStreamBuilder.AddLine(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.URX, boundingBox.URY);
+						ContentStreamBuilder.AddLine(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.URY, boundingBox.URX, boundingBox.LLY);
+						ContentStreamBuilder.StrokePath(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Diamond:
 					{
 						// Draws the four edge midpoints of the box as a closed path, filled in the
 						// text colour.
-						ContentStreamBuilder.CleanDevice(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY + boundingBox.Height / 2);
-						ContentStreamBuilder.ProcessStub(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.URY);
-						ContentStreamBuilder.ProcessStub(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.URX, boundingBox.LLY + boundingBox.Height / 2);
-						ContentStreamBuilder.ProcessStub(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.LLY);
-						ContentStreamBuilder.PublishProcess(stateAppearance.Graphics.ContentStream.InternalStream);
+						ContentStreamBuilder.MoveTo(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY + boundingBox.Height / 2);
+						ContentStreamBuilder.LineTo(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.URY);
+						ContentStreamBuilder.LineTo(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.URX, boundingBox.LLY + boundingBox.Height / 2);
+						ContentStreamBuilder.LineTo(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX + boundingBox.Width / 2, boundingBox.LLY);
+						ContentStreamBuilder.FillPath(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Square:
 					{
-						ContentStreamBuilder.ListPciture(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
-						ContentStreamBuilder.PublishProcess(stateAppearance.Graphics.ContentStream.InternalStream);
+						ContentStreamBuilder.AddRotatedRectangle(stateAppearance.Graphics.ContentStream.InternalStream, boundingBox.LLX, boundingBox.LLY, boundingBox.Width, boundingBox.Height, 0);
+						ContentStreamBuilder.FillPath(stateAppearance.Graphics.ContentStream.InternalStream);
 						break;
 					}
 					case PdfCheckStyle.Star:
 					{
 						var stack = stateAppearance.Graphics.ContentStream.InternalStream;
-						ContentStreamBuilder.TestPciture(stack, 1, 0, 0, 1, boundingBox.LLX, boundingBox.URY);
+						ContentStreamBuilder.ConcatenateMatrix(stack, 1, 0, 0, 1, boundingBox.LLX, boundingBox.URY);
 						// This uses the same placement as Check, with the star path's own extent
 						// (11.9 x 11.324) and origin.
-						ContentStreamBuilder.TestPciture(stack, boundingBox.Width / 11.9, 0, 0, boundingBox.Height / 11.324, 0, 0);
-						ContentStreamBuilder.TestPciture(stack, 1, 0, 0, 1, -1.7688802, 3.052578);
-						ContentStreamBuilder.TestPciture(stack, 1, 0, 0, -1, 0, 0);
+						ContentStreamBuilder.ConcatenateMatrix(stack, boundingBox.Width / 11.9, 0, 0, boundingBox.Height / 11.324, 0, 0);
+						ContentStreamBuilder.ConcatenateMatrix(stack, 1, 0, 0, 1, -1.7688802, 3.052578);
+						ContentStreamBuilder.ConcatenateMatrix(stack, 1, 0, 0, -1, 0, 0);
 						string checkPath = "7.71875 3.052578 m 9.1236982 7.3774481 l 13.66862 7.3774481 l 9.9954424 10.051928 l 11.400391 14.376797 l 7.71875 11.702318 l 4.0371094 14.376797 l 5.4420571 10.051928 l 1.7688802 7.3774481 l 6.3138022 7.3774481 l f";
 						PdfSyntaxWriter.WriteText(stateAppearance.Graphics.ContentStream.InternalStream, checkPath);
 						break;

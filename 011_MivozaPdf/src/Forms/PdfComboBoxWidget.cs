@@ -78,9 +78,9 @@ namespace Mivoza.Pdf.Forms
             double[] margins = ResolveAssembly(appearance, false);
 
 
-            ContentStreamBuilder.ListPciture(appearance.Graphics.ContentStream.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
+            ContentStreamBuilder.AddRotatedRectangle(appearance.Graphics.ContentStream.InternalStream, margins[0], margins[1], width - margins[0] - margins[2], height - margins[1] - margins[3], 0);
 
-            ContentStreamBuilder.DisableReference(appearance.Graphics.ContentStream.InternalStream);
+            ContentStreamBuilder.ClipNonzero(appearance.Graphics.ContentStream.InternalStream);
 
             // With no font or no selection only the frame is drawn, and DR and DA are left as they
             // were.

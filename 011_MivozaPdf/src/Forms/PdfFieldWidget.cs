@@ -812,18 +812,18 @@ namespace Mivoza.Pdf.Forms
 
 				// Fills the full appearance rectangle from origin to width and height with the
 				// background color; nothing is drawn when no background color is set.
-				ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, 0.0, 0.0);
-				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, 0.0);
-				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width, height);
-				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, 0.0, height);
-				ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.MoveTo(appearance.Graphics.ContentStream.InternalStream, 0.0, 0.0);
+				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, width, 0.0);
+				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, width, height);
+				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, 0.0, height);
+				ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-				ContentStreamBuilder.CloneXmlFile(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetFillColorSpace(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.SelectProcess);
 
 				int valueLen = bgColor.DisableView(doubleBuffer, 0);
-				ContentStreamBuilder.ReduceStore(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
+				ContentStreamBuilder.SetFillColor(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
 
-				ContentStreamBuilder.PublishProcess(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.FillPath(appearance.Graphics.ContentStream.InternalStream);
 			}
 		}
 
@@ -848,19 +848,19 @@ namespace Mivoza.Pdf.Forms
 				// The border path is inset by half the line width so the stroke stays inside the
 				// box. Example: width 2 on a 100 x 20 box strokes a rectangle from (1,1) to
 				// (99,19).
-				ContentStreamBuilder.CleanDevice(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
-				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, width / 2);
-				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, b_height - width / 2);
-				ContentStreamBuilder.ProcessStub(appearance.Graphics.ContentStream.InternalStream, width / 2, b_height - width / 2);
-				ContentStreamBuilder.ClearResource(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.MoveTo(appearance.Graphics.ContentStream.InternalStream, width / 2, width / 2);
+				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, width / 2);
+				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, b_width - width / 2, b_height - width / 2);
+				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, width / 2, b_height - width / 2);
+				ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-				ContentStreamBuilder.PrintConnection(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetStrokeColorSpace(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.SelectProcess);
 
 				int valueLen = brColor.DisableView(doubleBuffer, 0);
-				ContentStreamBuilder.AttachPane(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
+				ContentStreamBuilder.SetStrokeColor(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
 
-				ContentStreamBuilder.GenerateTemplate(appearance.Graphics.ContentStream.InternalStream, width);
-				ContentStreamBuilder.EditSelection(appearance.Graphics.ContentStream.InternalStream);
+				ContentStreamBuilder.SetLineWidth(appearance.Graphics.ContentStream.InternalStream, width);
+				ContentStreamBuilder.StrokePath(appearance.Graphics.ContentStream.InternalStream);
 
 				// Returns the insets top, bottom, left, right, each the full border width when a
 				// border is drawn and zero otherwise.

@@ -157,8 +157,8 @@ namespace Mivoza.Pdf.Forms
             this.CloseNode(this.appearance);
             double[] th = this.ResolveAssembly(this.appearance, false);
 
-            ContentStreamBuilder.ListPciture(this.appearance.Graphics.ContentStream.InternalStream, th[0], th[1], w - th[0] - th[2], h - th[1] - th[3], 0);
-            ContentStreamBuilder.DisableReference(this.appearance.Graphics.ContentStream.InternalStream);
+            ContentStreamBuilder.AddRotatedRectangle(this.appearance.Graphics.ContentStream.InternalStream, th[0], th[1], w - th[0] - th[2], h - th[1] - th[3], 0);
+            ContentStreamBuilder.ClipNonzero(this.appearance.Graphics.ContentStream.InternalStream);
 
             // Without a font only the frame is drawn, and the DR, DA and item text steps below are
             // skipped.

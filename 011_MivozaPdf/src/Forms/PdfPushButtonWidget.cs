@@ -378,8 +378,8 @@ namespace Mivoza.Pdf.Forms
             double[] borderWidth = ResolveAssembly(targetAppearance, appearanceKey == "/D");
             // Inner rectangle is the appearance box minus the four border widths returned for
             // left, bottom, right and top.
-            ContentStreamBuilder.ListPciture(targetAppearance.Graphics.ContentStream.InternalStream, borderWidth[0], borderWidth[1], width - borderWidth[0] - borderWidth[2], height - borderWidth[1] - borderWidth[3], 0);
-            ContentStreamBuilder.DisableReference(targetAppearance.Graphics.ContentStream.InternalStream);
+            ContentStreamBuilder.AddRotatedRectangle(targetAppearance.Graphics.ContentStream.InternalStream, borderWidth[0], borderWidth[1], width - borderWidth[0] - borderWidth[2], height - borderWidth[1] - borderWidth[3], 0);
+            ContentStreamBuilder.ClipNonzero(targetAppearance.Graphics.ContentStream.InternalStream);
 
             string caption = Caption;
 

@@ -88,14 +88,14 @@ namespace Mivoza.Pdf.Forms
 
             // The inner rectangle is the bounds shrunk by the insets, ordered left, bottom, right,
             // top; with insets of 1 on a 100 x 20 box it is 98 x 18 at (1, 1).
-            Pcl.ContentStreamBuilder.ListPciture(
+            Pcl.ContentStreamBuilder.AddRotatedRectangle(
                 appearance.Graphics.ContentStream.InternalStream,
                 insets[0],
                 insets[1],
                 width - insets[0] - insets[2],
                 height - insets[1] - insets[3],
                 0);
-            Pcl.ContentStreamBuilder.DisableReference(appearance.Graphics.ContentStream.InternalStream);
+            Pcl.ContentStreamBuilder.ClipNonzero(appearance.Graphics.ContentStream.InternalStream);
 
             var cellWidth = 0.0;
             if (ChangeToolbar.Comb)

@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Graphics
 
             // Writes the bounding rectangle into the content as its first operation.
             // DisposeActivator emits the same call from the current BBox.
-            ContentStreamBuilder.DeployLine( graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
+            ContentStreamBuilder.RotateToPage( graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
         }
 
         
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Graphics
             this.graphics.ContentStream = contentStreamContainer as PdfCosStream;
             this.graphics.ContentStream.InternalStream = new PdfBlockStream();
 
-            ContentStreamBuilder.DeployLine( this.graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
+            ContentStreamBuilder.RotateToPage( this.graphics.ContentStream.InternalStream, 0.0d, 0.0d, width, height, 0 );
 
             // The image's orientation is reset to the identity value while drawing, so DrawImage
             // does not apply it a second time, and then restored below. If DrawImage throws, the
@@ -186,8 +186,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         internal override void AttachPane()
         {
-            ContentStreamBuilder.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, 1, 0, Height );
-            ContentStreamBuilder.TestPciture( graphics.ContentStream.InternalStream, 1, 0, 0, -1, 0, 0 );
+            ContentStreamBuilder.ConcatenateMatrix( graphics.ContentStream.InternalStream, 1, 0, 0, 1, 0, Height );
+            ContentStreamBuilder.ConcatenateMatrix( graphics.ContentStream.InternalStream, 1, 0, 0, -1, 0, 0 );
         }
 
         internal override void DisposeActivator()
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Graphics
             double x1 = bbox.GetElementAsNumber( 2 );
             double y1 = bbox.GetElementAsNumber( 3 );
 
-            ContentStreamBuilder.DeployLine( graphics.ContentStream.InternalStream, x0, y0, x1, y1, 0 );
+            ContentStreamBuilder.RotateToPage( graphics.ContentStream.InternalStream, x0, y0, x1, y1, 0 );
         }
 
 

@@ -160,8 +160,8 @@ namespace Mivoza.Pdf.Graphics
 
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
 
-                ContentStreamBuilder.ResolveBookmark(this.contentStream.InternalStream, x1, y1, x2, y2);
-                ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                ContentStreamBuilder.AddLine(this.contentStream.InternalStream, x1, y1, x2, y2);
+                ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
             }
         }
 
@@ -268,21 +268,21 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, x, y, width, height, rotation);
+                ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, x, y, width, height, rotation);
 
                 // The closing operator depends on what was supplied: pen plus brush fills and
                 // strokes, pen alone strokes, brush alone fills.
                 if (pen != null && brush != null)
                 {
-                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                 }
             }
         }
@@ -389,19 +389,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                ContentStreamBuilder.TogglePath(this.contentStream.InternalStream, x, y, width, height, ellipseWidth, ellipseHeight, rotation);
+                ContentStreamBuilder.AddEllipticRoundedRectangle(this.contentStream.InternalStream, x, y, width, height, ellipseWidth, ellipseHeight, rotation);
 
                 if (pen != null && brush != null)
                 {
-                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                 }
             }
         }
@@ -480,26 +480,26 @@ namespace Mivoza.Pdf.Graphics
                 {
                     if (fillMode == PdfFillMode.NonZeroWinding)
                     {
-                        ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                        ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                     }
                     else
                     {
-                        ContentStreamBuilder.ListImage(this.contentStream.InternalStream);
+                        ContentStreamBuilder.FillStrokePathEvenOdd(this.contentStream.InternalStream);
                     }
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
                     if (fillMode == PdfFillMode.NonZeroWinding)
                     {
-                        ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                        ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                     }
                     else
                     {
-                        ContentStreamBuilder.OrderCommand(this.contentStream.InternalStream);
+                        ContentStreamBuilder.FillPathEvenOdd(this.contentStream.InternalStream);
                     }
                 }
             }
@@ -595,19 +595,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                ContentStreamBuilder.FreeIcon(this.contentStream.InternalStream, x, y, width, height, rotation);
+                ContentStreamBuilder.AddEllipse(this.contentStream.InternalStream, x, y, width, height, rotation);
 
                 if (pen != null && brush != null)
                 {
-                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                 }
             }
         }
@@ -722,19 +722,19 @@ namespace Mivoza.Pdf.Graphics
 
                 // The last argument picks the shape: 0 is an open arc here, 1 a pie in DrawPie and
                 // 2 a chord in DrawChord.
-                ContentStreamBuilder.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 0);
+                ContentStreamBuilder.AddArc(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 0);
 
                 if (pen != null && brush != null)
                 {
-                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                 }
             }
         }
@@ -847,19 +847,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                ContentStreamBuilder.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 1);
+                ContentStreamBuilder.AddArc(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 1);
 
                 if (pen != null && brush != null)
                 {
-                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                 }
             }
         }
@@ -972,19 +972,19 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                ContentStreamBuilder.DetachTextFile(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 2);
+                ContentStreamBuilder.AddArc(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 2);
 
                 if (pen != null && brush != null)
                 {
-                    ContentStreamBuilder.DisableConfig(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillStrokePath(this.contentStream.InternalStream);
                 }
                 else if (pen != null)
                 {
-                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                 }
                 else
                 {
-                    ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                    ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                 }
             }
         }
@@ -1022,8 +1022,8 @@ namespace Mivoza.Pdf.Graphics
 
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
 
-                ContentStreamBuilder.RemoveMenuItem(this.contentStream.InternalStream, x1, y1, x2, y2, x3, y3, x4, y4);
-                ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                ContentStreamBuilder.AddArcCurve(this.contentStream.InternalStream, x1, y1, x2, y2, x3, y3, x4, y4);
+                ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
             }
         }
 
@@ -1135,7 +1135,7 @@ namespace Mivoza.Pdf.Graphics
 
                 // Width and height are passed again as the scale factors, because an image is
                 // drawn onto a unit square.
-                ContentStreamBuilder.FindAddin(this.contentStream.InternalStream, imageName, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
+                ContentStreamBuilder.DrawXObject(this.contentStream.InternalStream, imageName, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
             }
             else
             {
@@ -1268,7 +1268,7 @@ namespace Mivoza.Pdf.Graphics
             // the current fill color.
             graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-            ContentStreamBuilder.FindAddin(this.contentStream.InternalStream, name, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
+            ContentStreamBuilder.DrawXObject(this.contentStream.InternalStream, name, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
 
             return actualSize;
         }
@@ -1424,7 +1424,7 @@ namespace Mivoza.Pdf.Graphics
             //calculate offsets for aligning text
             TextLayoutHelper.DisconnectDockingPane(s, font, horizontalAlign, verticalAlign, ref x, ref y, rotation);
 
-            ContentStreamBuilder.QuoteMemory(this.contentStream.InternalStream, stringBytes, fontName, font.Size, textFillMode, x, y, rotation);
+            ContentStreamBuilder.DrawText(this.contentStream.InternalStream, stringBytes, fontName, font.Size, textFillMode, x, y, rotation);
 
             //draw underline and strikethrough
             if (font.Underline || font.Strikethrough)
@@ -1448,8 +1448,8 @@ namespace Mivoza.Pdf.Graphics
                     double lineY2 = y + lineWidth;
 
                     // note: change line coordinates if rotation needs to be applied
-                    ContentStreamBuilder.ShowTemplate(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
-                    ContentStreamBuilder.ShowTemplate(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
+                    ContentStreamBuilder.RotatePoint(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
+                    ContentStreamBuilder.RotatePoint(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
 
                     this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                 }
@@ -1476,8 +1476,8 @@ namespace Mivoza.Pdf.Graphics
                     }
 
                     // note: change line coordinates if rotation needs to be applied
-                    ContentStreamBuilder.ShowTemplate(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
-                    ContentStreamBuilder.ShowTemplate(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
+                    ContentStreamBuilder.RotatePoint(x, y, lineX1, lineY1, rotation, out lineX1, out lineY1);
+                    ContentStreamBuilder.RotatePoint(x, y, lineX2, lineY2, rotation, out lineX2, out lineY2);
 
                     this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                 }
@@ -1567,9 +1567,9 @@ namespace Mivoza.Pdf.Graphics
                 // relative move written into the text object.
                 double offsetY = renderedTextHeight;
 
-                ContentStreamBuilder.RemoveAspect(this.contentStream.InternalStream, textFillMode, lineX, lineY, stringLayoutOptions.Rotation);
+                ContentStreamBuilder.BeginText(this.contentStream.InternalStream, textFillMode, lineX, lineY, stringLayoutOptions.Rotation);
 
-                ContentStreamBuilder.SortComponent(this.contentStream.InternalStream, fontName, stringAppearanceOptions.Font.Size);
+                ContentStreamBuilder.SetTextFont(this.contentStream.InternalStream, fontName, stringAppearanceOptions.Font.Size);
 
                 for (int i = 0; i < lines.Count; i++)
                 {
@@ -1598,7 +1598,7 @@ namespace Mivoza.Pdf.Graphics
 
                     // Moves are relative to the previous line, so the previous x is subtracted.
                     // For example, a centered line at 40 after one at 10 moves by 30.
-                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, x - prevX, prevY);
+                    ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, x - prevX, prevY);
 
                     byte[] lineBytes = null;
                     // Justification applies only to lines that wrapped: not to the last line, and
@@ -1612,7 +1612,7 @@ namespace Mivoza.Pdf.Graphics
                         lineBytes = stringAppearanceOptions.Font.InternalEncodeString(str);
                     }
 
-                    ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, lineBytes);
+                    ContentStreamBuilder.ShowText(this.contentStream.InternalStream, lineBytes);
 
                     underlines.Add(realX + x);
                     underlines.Add(realY + offsetY);
@@ -1625,7 +1625,7 @@ namespace Mivoza.Pdf.Graphics
                     offsetY -= prevY;
                 }
 
-                ContentStreamBuilder.ReplaceForm(this.contentStream.InternalStream);
+                ContentStreamBuilder.EndText(this.contentStream.InternalStream);
 
                 if (stringAppearanceOptions.Font.Underline || stringAppearanceOptions.Font.Strikethrough)
                 {
@@ -1648,8 +1648,8 @@ namespace Mivoza.Pdf.Graphics
                             double lineY2 = underlines[i + 1] + lineWidth;
 
                             // note: change line coordinates if rotation needs to be applied
-                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
-                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
+                            ContentStreamBuilder.RotatePoint(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
+                            ContentStreamBuilder.RotatePoint(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
 
                             this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                         }
@@ -1663,8 +1663,8 @@ namespace Mivoza.Pdf.Graphics
                             double lineY2 = underlines[i + 1] - stringAppearanceOptions.Font.Extra / 2;
 
                             // note: change line coordinates if rotation needs to be applied
-                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
-                            ContentStreamBuilder.ShowTemplate(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
+                            ContentStreamBuilder.RotatePoint(realX, realY, lineX1, lineY1, stringLayoutOptions.Rotation, out lineX1, out lineY1);
+                            ContentStreamBuilder.RotatePoint(realX, realY, lineX2, lineY2, stringLayoutOptions.Rotation, out lineX2, out lineY2);
 
                             this.DrawLine(linePen, lineX1, lineY1, lineX2, lineY2);
                         }
@@ -1788,22 +1788,22 @@ namespace Mivoza.Pdf.Graphics
             }
 
             // This save is paired with the restore and pop below, the same way SaveGraphicsState
-            // and RestoreGraphicsState pair DisposeLine with NavigateIcon. The transforms set for
+            // and RestoreGraphicsState pair the q and Q they write. The transforms set for
             // this content therefore do not leak to later drawing.
             PdfGraphicsState graphicsState = new PdfGraphicsState(this.CurrentGraphicsState);
             this.graphicsStates.Push(graphicsState);
 
-            ContentStreamBuilder.DisposeLine(this.contentStream.InternalStream);
+            ContentStreamBuilder.SaveGraphicsState(this.contentStream.InternalStream);
             //apply position and rotation to graphics state
             PdfMatrix matrix = new PdfMatrix(1, 0, 0, 1, x, y);
             // Translate, then rotate about (x, y), so the content turns around its upper-left
             // corner.
             matrix.Rotate(rotation);
 
-            ContentStreamBuilder.TestPciture(this.contentStream.InternalStream, matrix.M11, matrix.M12, matrix.M21, matrix.M22, matrix.TX, matrix.TY);
+            ContentStreamBuilder.ConcatenateMatrix(this.contentStream.InternalStream, matrix.M11, matrix.M12, matrix.M21, matrix.M22, matrix.TX, matrix.TY);
             
             //move the origin to the baseline of the first line
-            ContentStreamBuilder.TestPciture(this.contentStream.InternalStream, 1, 0, 0, 1, 0, firstLineHeight);
+            ContentStreamBuilder.ConcatenateMatrix(this.contentStream.InternalStream, 1, 0, 0, 1, 0, firstLineHeight);
 
             // Only the lines that fit in height are rendered. All four passes and the link pass
             // must use this same count.
@@ -1814,7 +1814,7 @@ namespace Mivoza.Pdf.Graphics
             this.DrawTextBlockBackgrounds(paragraphCollection, paragraphRenderCount);
             this.DrawTextBlocks(paragraphCollection, paragraphRenderCount, formattedContent.QuoteOptions);
             this.DrawTextDecorations(paragraphCollection, paragraphRenderCount);
-            ContentStreamBuilder.NavigateIcon(this.contentStream.InternalStream);
+            ContentStreamBuilder.RestoreGraphicsState(this.contentStream.InternalStream);
 
             this.graphicsStates.Pop();
 
@@ -1861,8 +1861,8 @@ namespace Mivoza.Pdf.Graphics
 
                         // The height is negative, so the rectangle extends from the current offset
                         // back up to the previous paragraph end.
-                        ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, 0, offsetY - paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundBaselineOffset, width, -(offsetY - previousOffsetY + topOffsetY), 0);
-                        ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                        ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, 0, offsetY - paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundBaselineOffset, width, -(offsetY - previousOffsetY + topOffsetY), 0);
+                        ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                     }
 
                     previousOffsetY = offsetY;
@@ -1938,8 +1938,8 @@ namespace Mivoza.Pdf.Graphics
                         PdfGraphicsState graphicsState = this.graphicsStates.Peek();
                         graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, txt.BackgroundColor, this.graphicsContainer);
 
-                        ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, prevX, prevY - txt.BackgroundBaselineOffset, txtWidth, -paragraphCollection[i].ListAspect, 0);
-                        ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                        ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, prevX, prevY - txt.BackgroundBaselineOffset, txtWidth, -paragraphCollection[i].ListAspect, 0);
+                        ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                     }
 
                     // Scripts start where the base text ends.
@@ -1975,8 +1975,8 @@ namespace Mivoza.Pdf.Graphics
                                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
                                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, scrItem.BackgroundColor, this.graphicsContainer);
 
-                                ContentStreamBuilder.ListPciture(this.contentStream.InternalStream, scrX, -txtBaseOffsetY + prevY, scrWidth, -scrItem.CloseDialog, 0);
-                                ContentStreamBuilder.PublishProcess(this.contentStream.InternalStream);
+                                ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, scrX, -txtBaseOffsetY + prevY, scrWidth, -scrItem.CloseDialog, 0);
+                                ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
                             }
 
                             scrX += scrWidth;
@@ -2030,7 +2030,7 @@ namespace Mivoza.Pdf.Graphics
 
             // Opens the text object at the origin with render mode 2 and no rotation. Each block
             // then sets its own render mode below.
-            ContentStreamBuilder.RemoveAspect(this.contentStream.InternalStream, 2, 0, 0, 0);
+            ContentStreamBuilder.BeginText(this.contentStream.InternalStream, 2, 0, 0, 0);
 
             for (int i = 0; i < paragraphRenderCount; i++)
             {
@@ -2038,7 +2038,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // Text moves down the page, so spacing before a paragraph is a negative y
                     // offset.
-                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingBefore);
+                    ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingBefore);
                 }
 
                 //render paragraph
@@ -2049,7 +2049,7 @@ namespace Mivoza.Pdf.Graphics
                 // A zero indent writes no move operator.
                 if (prevX != 0)
                 {
-                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, prevX, 0);
+                    ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, prevX, 0);
                 }
 
                 j = 0;
@@ -2079,7 +2079,7 @@ namespace Mivoza.Pdf.Graphics
                         txtRenderMode = TextLayoutHelper.DisableActivator(null, txt.TextColor);
                     }
 
-                    ContentStreamBuilder.NavigateGroup(this.contentStream.InternalStream, txtRenderMode);
+                    ContentStreamBuilder.SetTextRendering(this.contentStream.InternalStream, txtRenderMode);
                     //in case this font was not used earlier
                     string fontName = this.graphicsContainer.OrderCommand(txt.Font);
 
@@ -2096,7 +2096,7 @@ namespace Mivoza.Pdf.Graphics
                         ((PdfTrueTypeFont)txt.Font).ClearText(text);
                     }
 
-                    ContentStreamBuilder.SortComponent(this.contentStream.InternalStream, fontName, txt.Font.Size);
+                    ContentStreamBuilder.SetTextFont(this.contentStream.InternalStream, fontName, txt.Font.Size);
 
                     byte[] txtBytes = null;
                     double txtWidth = 0;
@@ -2136,31 +2136,31 @@ namespace Mivoza.Pdf.Graphics
                             if (reps > 0)
                             {
                                 //fill the gap with the leader character
-                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, gap - reps * gapWidth, 0);
+                                ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, gap - reps * gapWidth, 0);
                                 string push = "".PadLeft(reps, tabTxt.UnregisterDevice);
                                 byte[] pushBytes = tabTxt.Font.InternalEncodeString(push);
-                                ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, pushBytes);
+                                ContentStreamBuilder.ShowText(this.contentStream.InternalStream, pushBytes);
 
                                 gap = reps * gapWidth;
                             }
                         }
 
-                        ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, gap, 0);
+                        ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, gap, 0);
 
                         // After a tab, x is known exactly: it is contentWidth less the block
                         // width.
                         prevX = contentWidth - txtWidth;
                     }
 
-                    ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, txtBytes);
+                    ContentStreamBuilder.ShowText(this.contentStream.InternalStream, txtBytes);
 
-                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, txtWidth, 0);
+                    ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, txtWidth, 0);
 
                     // DrawScripts returns the text position to where it was before it was called,
                     // so the next move here stays relative to the end of the base text.
                     this.DrawScripts(txt);
 
-                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, baseHeightDiff, 0);
+                    ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, baseHeightDiff, 0);
                     prevX = prevX + txtWidth + baseHeightDiff;
                 }
 
@@ -2169,12 +2169,12 @@ namespace Mivoza.Pdf.Graphics
                 {
                     if (paragraphCollection[i].DeployLine)
                     {
-                        ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingAfter);
+                        ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, 0, -paragraphCollection[i].GenerateTemplate.SpacingAfter);
 
                         // At the end of a paragraph, move back by the distance travelled on this
                         // line and down by the next line's height. The spacing after was already
                         // applied by the previous move.
-                        ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
+                        ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
                     }
                     else
                     {
@@ -2183,20 +2183,20 @@ namespace Mivoza.Pdf.Graphics
                         switch (paragraphCollection[i + 1].GenerateTemplate.LineSpacingMode)
                         {
                             case PdfFormattedParagraphLineSpacing.Single:
-                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
+                                ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect);
                                 break;
                             case PdfFormattedParagraphLineSpacing.Exact:
-                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
+                                ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
                                 break;
                             case PdfFormattedParagraphLineSpacing.Multiple:
-                                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect * paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
+                                ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, -prevX, -paragraphCollection[i + 1].ListAspect * paragraphCollection[i + 1].GenerateTemplate.LineSpacing);
                                 break;
                         }
                     }
                 }
             }
 
-            ContentStreamBuilder.ReplaceForm(this.contentStream.InternalStream);
+            ContentStreamBuilder.EndText(this.contentStream.InternalStream);
         }
 
         /// <summary>
@@ -2228,7 +2228,7 @@ namespace Mivoza.Pdf.Graphics
                 // Both runs start at the block's script x, because prevX is reset to zero for each
                 // pass.
                 prevX = 0;
-                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, prevX, prevY);
+                ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, prevX, prevY);
                 //render superscript and subscript layout
                 for (int l = 0; l < scr.Count; l++)
                 {
@@ -2246,7 +2246,7 @@ namespace Mivoza.Pdf.Graphics
                         txtRenderMode = TextLayoutHelper.DisableActivator(null, txtItem.TextColor);
                     }
 
-                    ContentStreamBuilder.NavigateGroup(this.contentStream.InternalStream, txtRenderMode);
+                    ContentStreamBuilder.SetTextRendering(this.contentStream.InternalStream, txtRenderMode);
                     string fontName = this.graphicsContainer.OrderCommand(txtItem.Font);
 
                     if (txtItem.Font is PdfTrueTypeFont)
@@ -2260,7 +2260,7 @@ namespace Mivoza.Pdf.Graphics
                         ((PdfTrueTypeFont)txtItem.Font).ClearText(txtItem.Text);
                     }
 
-                    ContentStreamBuilder.SortComponent(this.contentStream.InternalStream, fontName, txtItem.Font.Size);
+                    ContentStreamBuilder.SetTextFont(this.contentStream.InternalStream, fontName, txtItem.Font.Size);
 
                     byte[] txtBytes = null;
                     double txtWidth = 0;
@@ -2271,14 +2271,14 @@ namespace Mivoza.Pdf.Graphics
 
                     txtWidth -= baseHeightDiff;
 
-                    ContentStreamBuilder.SelectMenuItem(this.contentStream.InternalStream, txtBytes);
+                    ContentStreamBuilder.ShowText(this.contentStream.InternalStream, txtBytes);
 
-                    ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, txtWidth, 0);
+                    ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, txtWidth, 0);
                     prevX = prevX + txtWidth + baseHeightDiff;
                 }
 
                 // Undo the horizontal travel and the baseline shift of this run.
-                ContentStreamBuilder.RegisterDialog(this.contentStream.InternalStream, -prevX, -prevY);
+                ContentStreamBuilder.MoveTextPosition(this.contentStream.InternalStream, -prevX, -prevY);
             }
         }
 
@@ -2337,8 +2337,8 @@ namespace Mivoza.Pdf.Graphics
                             {
                                 // The underline sits one and a half line widths below the
                                 // baseline, because y grows downward in this walk.
-                                ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, prevX, (prevY + lineWidth * 1.5));
-                                ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY + lineWidth * 1.5);
+                                ContentStreamBuilder.MoveTo(this.contentStream.InternalStream, prevX, (prevY + lineWidth * 1.5));
+                                ContentStreamBuilder.LineTo(this.contentStream.InternalStream, prevX + txtWidth, prevY + lineWidth * 1.5);
                             }
 
                             if (txt.Font.Strikethrough)
@@ -2346,11 +2346,11 @@ namespace Mivoza.Pdf.Graphics
                                 // A StrikethroughOffset of zero means "not set": the line is then
                                 // drawn half of DisableView above the baseline.
                                 double heightFix = txt.Font.StrikethroughOffset == 0 ? txt.Font.Extra / 2 : txt.Font.StrikethroughOffset;
-                                ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, prevX, prevY - heightFix);
-                                ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, prevX + txtWidth, prevY - heightFix);
+                                ContentStreamBuilder.MoveTo(this.contentStream.InternalStream, prevX, prevY - heightFix);
+                                ContentStreamBuilder.LineTo(this.contentStream.InternalStream, prevX + txtWidth, prevY - heightFix);
                             }
 
-                            ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                            ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                         }
                     }
 
@@ -2396,17 +2396,17 @@ namespace Mivoza.Pdf.Graphics
 
                                     if (scrItem.Font.Underline)
                                     {
-                                        ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY + lineWidth * 1.5));
-                                        ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY + lineWidth * 1.5);
+                                        ContentStreamBuilder.MoveTo(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY + lineWidth * 1.5));
+                                        ContentStreamBuilder.LineTo(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY + lineWidth * 1.5);
                                     }
 
                                     if (scrItem.Font.Strikethrough)
                                     {
-                                        ContentStreamBuilder.CleanDevice(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY - scrItem.Font.Extra / 2));
-                                        ContentStreamBuilder.ProcessStub(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY - scrItem.Font.Extra / 2);
+                                        ContentStreamBuilder.MoveTo(this.contentStream.InternalStream, scrX, (-txtBaseOffsetY + prevY - scrItem.Font.Extra / 2));
+                                        ContentStreamBuilder.LineTo(this.contentStream.InternalStream, scrX + scrWidth, -txtBaseOffsetY + prevY - scrItem.Font.Extra / 2);
                                     }
 
-                                    ContentStreamBuilder.EditSelection(this.contentStream.InternalStream);
+                                    ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
                                 }
                             }
 
@@ -2603,7 +2603,7 @@ namespace Mivoza.Pdf.Graphics
             // over the current clip.
             string name = this.graphicsContainer.ToggleReference(shading);
 
-            ContentStreamBuilder.UpdateTreeNode(this.contentStream.InternalStream, name);
+            ContentStreamBuilder.PaintShading(this.contentStream.InternalStream, name);
         }
 
         /// <summary>
@@ -2632,11 +2632,11 @@ namespace Mivoza.Pdf.Graphics
             {
                 // Non-zero winding and even-odd each have their own clip operator. Nothing is
                 // painted, so pen and brush are not used.
-                ContentStreamBuilder.DisableReference(this.contentStream.InternalStream);
+                ContentStreamBuilder.ClipNonzero(this.contentStream.InternalStream);
             }
             else
             {
-                ContentStreamBuilder.UnregisterDevice(this.contentStream.InternalStream);
+                ContentStreamBuilder.ClipEvenOdd(this.contentStream.InternalStream);
             }
         }
 
@@ -2649,7 +2649,7 @@ namespace Mivoza.Pdf.Graphics
             // matching restore.
             PdfGraphicsState graphicsState = new PdfGraphicsState(this.CurrentGraphicsState);
             this.graphicsStates.Push(graphicsState);
-            ContentStreamBuilder.DisposeLine(this.contentStream.InternalStream);
+            ContentStreamBuilder.SaveGraphicsState(this.contentStream.InternalStream);
         }
 
         /// <summary>
@@ -2664,7 +2664,7 @@ namespace Mivoza.Pdf.Graphics
                 throw new System.InvalidOperationException("Invalid graphics state restore.");
             }
 
-            ContentStreamBuilder.NavigateIcon(this.contentStream.InternalStream);
+            ContentStreamBuilder.RestoreGraphicsState(this.contentStream.InternalStream);
             this.graphicsStates.Pop();
         }
 
@@ -2689,7 +2689,7 @@ namespace Mivoza.Pdf.Graphics
             // written to the content.
             string extendedGraphicStateName = this.graphicsContainer.DisableConfig(extendedGraphicState);
 
-            ContentStreamBuilder.PrintMethod(this.contentStream.InternalStream, extendedGraphicStateName);
+            ContentStreamBuilder.SetGraphicsState(this.contentStream.InternalStream, extendedGraphicStateName);
         }
 
         /// <summary>
@@ -2703,7 +2703,7 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="ty">Required. Matrix element ty.</param>
         public void MultiplyTransform(double m11, double m12, double m21, double m22, double tx, double ty)
         {
-            ContentStreamBuilder.TestPciture(this.contentStream.InternalStream, m11, m12, m21, m22, tx, ty);
+            ContentStreamBuilder.ConcatenateMatrix(this.contentStream.InternalStream, m11, m12, m21, m22, tx, ty);
         }
 
         /// <summary>
@@ -2845,7 +2845,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The requested size is divided by the form's own size to give scale factors. For
             // example, a 200-wide form drawn at 100 is scaled by 0.5.
-            ContentStreamBuilder.FindAddin(this.contentStream.InternalStream, name, x, y, width, height, rotation, width / formXObject.Width, height / formXObject.Height, horizontalFlipConstant, verticalFlipConstant);
+            ContentStreamBuilder.DrawXObject(this.contentStream.InternalStream, name, x, y, width, height, rotation, width / formXObject.Width, height / formXObject.Height, horizontalFlipConstant, verticalFlipConstant);
         }
 
         /// <summary>
@@ -2856,7 +2856,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Each begin must be matched by an EndMarkedContent on the same graphics; no pairing
             // is checked here.
-            ContentStreamBuilder.ResolveAssembly((Stream)this.contentStream.InternalStream, tag);
+            ContentStreamBuilder.BeginMarkedContent((Stream)this.contentStream.InternalStream, tag);
         }
 
         /// <summary>
@@ -2866,7 +2866,7 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="inlineDictionary">The property list as an inline PdfCosDictionary.</param>
         public void BeginMarkedContent(string tag, PdfCosDictionary inlineDictionary)
         {
-            ContentStreamBuilder.ResolveAssembly((Stream)this.contentStream.InternalStream, tag, inlineDictionary);
+            ContentStreamBuilder.BeginMarkedContent((Stream)this.contentStream.InternalStream, tag, inlineDictionary);
         }
 
         /// <summary>
@@ -2874,7 +2874,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void EndMarkedContent()
         {
-            ContentStreamBuilder.JoinDirectory(this.contentStream.InternalStream);
+            ContentStreamBuilder.EndMarkedContent(this.contentStream.InternalStream);
         }
         #endregion
         #endregion

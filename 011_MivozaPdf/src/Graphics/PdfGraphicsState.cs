@@ -468,18 +468,18 @@ namespace Mivoza.Pdf.Graphics
 				{
 					// The color space switch is written only when the space differs. It comes
 					// before the component values, so the components are read in the new space.
-					if(!pen.Color.ColorSpace.Equals(this.strokeColorSpace)) ContentStreamBuilder.PrintConnection(stream, colorSpaceName);
+					if(!pen.Color.ColorSpace.Equals(this.strokeColorSpace)) ContentStreamBuilder.SetStrokeColorSpace(stream, colorSpaceName);
 					
 					this.strokeColor = pen.Color.ViewDirectory;
 					this.strokeColorSpace = pen.Color.ColorSpace;
 
 					// Non-pattern colors write their components. Pattern colors write the pattern
 					// name, plus paint components only for uncolored patterns.
-					if(patternName == null) ContentStreamBuilder.AttachPane(stream, this.strokeColorSpace, this.strokeColor, 0, this.strokeColor.Length);
+					if(patternName == null) ContentStreamBuilder.SetStrokeColor(stream, this.strokeColorSpace, this.strokeColor, 0, this.strokeColor.Length);
 					else
 					{
-						if(patternPaintColor == null) ContentStreamBuilder.DisposeActivator(stream, this.strokeColorSpace, patternName, null, 0, 0);
-						else ContentStreamBuilder.DisposeActivator(stream, this.strokeColorSpace, patternName, patternPaintColor, 0, patternPaintColor.Length);
+						if(patternPaintColor == null) ContentStreamBuilder.SetStrokeColorN(stream, this.strokeColorSpace, patternName, null, 0, 0);
+						else ContentStreamBuilder.SetStrokeColorN(stream, this.strokeColorSpace, patternName, patternPaintColor, 0, patternPaintColor.Length);
 					}
 				}
 			}
@@ -489,19 +489,19 @@ namespace Mivoza.Pdf.Graphics
 			if(pen.Width != this.lineWidth)
 			{
 				lineWidth = pen.Width;
-				ContentStreamBuilder.GenerateTemplate(stream, lineWidth);
+				ContentStreamBuilder.SetLineWidth(stream, lineWidth);
 			}
 
 			if(pen.LineCap != this.lineCap)
 			{
 				lineCap = pen.LineCap;
-				ContentStreamBuilder.ClearPartition(stream, (int)this.lineCap);
+				ContentStreamBuilder.SetLineCap(stream, (int)this.lineCap);
 			}
 
 			if(pen.LineJoin != this.lineJoin)
 			{
 				lineJoin = pen.LineJoin;
-				ContentStreamBuilder.DisableView(stream, (int)this.lineJoin);
+				ContentStreamBuilder.SetLineJoin(stream, (int)this.lineJoin);
 			}
 
 			// Dash settings are rewritten when the offset differs or the pattern array is a
@@ -512,7 +512,7 @@ namespace Mivoza.Pdf.Graphics
 				// The pattern is cloned so that later edits to the pen's array do not silently
 				// change the tracked state.
 				dashPattern = pen.DashPattern != null ? (double[])pen.DashPattern.Clone() : null;
-				ContentStreamBuilder.ViewDirectory(stream, dashPattern, this.dashPhase);
+				ContentStreamBuilder.SetLineDashPattern(stream, dashPattern, this.dashPhase);
 			}
 		}
 
@@ -569,16 +569,16 @@ namespace Mivoza.Pdf.Graphics
 			// Fill output is skipped when the brush color matches the tracked fill color.
 			if(!brush.Color.TestPciture(this.fillColor))
 			{
-				if(!brush.Color.ColorSpace.Equals(this.fillColorSpace)) ContentStreamBuilder.CloneXmlFile(stream, colorSpaceName);
+				if(!brush.Color.ColorSpace.Equals(this.fillColorSpace)) ContentStreamBuilder.SetFillColorSpace(stream, colorSpaceName);
 				
 				this.fillColor = brush.Color.ViewDirectory;
 				this.fillColorSpace = brush.Color.ColorSpace;
 
-				if(patternName == null) ContentStreamBuilder.ReduceStore(stream, this.fillColorSpace, this.fillColor, 0, this.fillColor.Length);
+				if(patternName == null) ContentStreamBuilder.SetFillColor(stream, this.fillColorSpace, this.fillColor, 0, this.fillColor.Length);
 				else
 				{
-					if(patternPaintColor == null) ContentStreamBuilder.FormatClient(stream, this.fillColorSpace, patternName, null, 0, 0);
-					else ContentStreamBuilder.FormatClient(stream, this.fillColorSpace, patternName, patternPaintColor, 0, patternPaintColor.Length);
+					if(patternPaintColor == null) ContentStreamBuilder.SetFillColorN(stream, this.fillColorSpace, patternName, null, 0, 0);
+					else ContentStreamBuilder.SetFillColorN(stream, this.fillColorSpace, patternName, patternPaintColor, 0, patternPaintColor.Length);
 				}
 			}
 		}

@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Graphics
             var rotation = ((PdfPage)graphicsContainer).Rotation;
             // Writes the rectangle together with the page rotation, so the prefix follows the
             // page's own orientation.
-            ContentStreamBuilder.DeployLine(_primary.InternalStream, rectangle.LLX, rectangle.LLY, rectangle.URX, rectangle.URY, rotation);
+            ContentStreamBuilder.RotateToPage(_primary.InternalStream, rectangle.LLX, rectangle.LLY, rectangle.URX, rectangle.URY, rotation);
         }
 
         internal override void AfterGraphicsGroupEnd()
@@ -129,14 +129,14 @@ namespace Mivoza.Pdf.Graphics
                 page.OptionalContentGroups.DisableActivator = false;
             }
 
-            ContentStreamBuilder.DeletePackage(ContentStream.InternalStream, ocg.QuoteOptions);
+            ContentStreamBuilder.BeginOptionalContent(ContentStream.InternalStream, ocg.QuoteOptions);
         }
 
         public void EndOptionalContentGroup()
         {
             // Must be paired with an earlier BeginOptionalContentGroup; nothing here checks that
             // one is open.
-            ContentStreamBuilder.JoinDirectory(ContentStream.InternalStream);
+            ContentStreamBuilder.EndMarkedContent(ContentStream.InternalStream);
         }
     }
 }

@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Graphics
             this.currentControlPoint.X = x;
             this.currentControlPoint.Y = y;
 
-            Pcl.ContentStreamBuilder.CleanDevice(this.operators, x, y);
+            Pcl.ContentStreamBuilder.MoveTo(this.operators, x, y);
             // A move breaks curve smoothing, so the reflected control point is cleared.
             this.alignmentOffset = null;
 
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
             this.currentControlPoint.X = this.controlPointOffset.X;
             this.currentControlPoint.Y = this.controlPointOffset.Y;
 
-            Pcl.ContentStreamBuilder.CleanDevice(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
+            Pcl.ContentStreamBuilder.MoveTo(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
             this.alignmentOffset = null;
 
             this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Graphics
             this.controlPointOffset.X = x;
             this.controlPointOffset.Y = y;
 
-            Pcl.ContentStreamBuilder.ProcessStub(this.operators, x, y);
+            Pcl.ContentStreamBuilder.LineTo(this.operators, x, y);
             this.alignmentOffset = null;
 
             this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Graphics
             this.controlPointOffset.X += x;
             this.controlPointOffset.Y += y;
 
-            Pcl.ContentStreamBuilder.ProcessStub(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
+            Pcl.ContentStreamBuilder.LineTo(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
             this.alignmentOffset = null;
 
             this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
@@ -163,7 +163,7 @@ namespace Mivoza.Pdf.Graphics
 
             for (int i = 0; i < points.Length; i++)
             {
-                Pcl.ContentStreamBuilder.ProcessStub(this.operators, points[i].X, points[i].Y);
+                Pcl.ContentStreamBuilder.LineTo(this.operators, points[i].X, points[i].Y);
 
                 this.UpdateBounds(points[i].X, points[i].Y);
             }
@@ -183,18 +183,18 @@ namespace Mivoza.Pdf.Graphics
             }
 
             // The first polygon point is also passed to UpdateBounds.
-            Pcl.ContentStreamBuilder.CleanDevice(this.operators, points[0].X, points[0].Y);
+            Pcl.ContentStreamBuilder.MoveTo(this.operators, points[0].X, points[0].Y);
             this.UpdateBounds(points[0].X, points[0].Y);
 
             for (int i = 1; i < points.Length; i++)
             {
-                Pcl.ContentStreamBuilder.ProcessStub(this.operators, points[i].X, points[i].Y);
+                Pcl.ContentStreamBuilder.LineTo(this.operators, points[i].X, points[i].Y);
 
                 this.UpdateBounds(points[i].X, points[i].Y);
             }
 
             // The polygon is closed here.
-            Pcl.ContentStreamBuilder.ClearResource(this.operators);
+            Pcl.ContentStreamBuilder.ClosePath(this.operators);
 
             this.controlPointOffset.X = points[points.Length - 1].X;
             this.controlPointOffset.Y = points[points.Length - 1].Y;
@@ -204,7 +204,7 @@ namespace Mivoza.Pdf.Graphics
 
         public void AddRectangle(double left, double top, double width, double height)
         {
-            Pcl.ContentStreamBuilder.ListPciture(this.operators, left, top, width, height, 0.0);
+            Pcl.ContentStreamBuilder.AddRotatedRectangle(this.operators, left, top, width, height, 0.0);
 
             // Bounds cover opposite corners; a negative width or height still works, since each
             // coordinate is compared separately.
@@ -215,7 +215,7 @@ namespace Mivoza.Pdf.Graphics
 
         public void AddRoundRectangle(double left, double top, double width, double height, double ellipseWidth, double ellipseHeight)
         {
-            Pcl.ContentStreamBuilder.LoadRegistry(this.operators, left, top, width, height, ellipseWidth, ellipseHeight, 0.0);
+            Pcl.ContentStreamBuilder.AddRoundedRectangle(this.operators, left, top, width, height, ellipseWidth, ellipseHeight, 0.0);
 
             this.UpdateBounds(left, top);
 
@@ -224,7 +224,7 @@ namespace Mivoza.Pdf.Graphics
 
         public void AddBezierTo(double x1, double y1, double x2, double y2, double x3, double y3)
         {
-            Pcl.ContentStreamBuilder.AllocateMenuItem(this.operators, x1, y1, x2, y2, x3, y3);
+            Pcl.ContentStreamBuilder.CurveTo(this.operators, x1, y1, x2, y2, x3, y3);
 
             this.controlPointOffset.X = x3;
             this.controlPointOffset.Y = y3;
@@ -256,7 +256,7 @@ namespace Mivoza.Pdf.Graphics
         {
             if (this.alignmentOffset != null)
             {
-                Pcl.ContentStreamBuilder.AllocateMenuItem(this.operators,
+                Pcl.ContentStreamBuilder.CurveTo(this.operators,
                     this.alignmentOffset.X, this.alignmentOffset.Y,
                     x2, y2, x3, y3);
 
@@ -264,7 +264,7 @@ namespace Mivoza.Pdf.Graphics
             }
             else
             {
-                Pcl.ContentStreamBuilder.AllocateMenuItem(this.operators,
+                Pcl.ContentStreamBuilder.CurveTo(this.operators,
                     this.controlPointOffset.X, this.controlPointOffset.Y,
                     x2, y2, x3, y3);
 
@@ -300,7 +300,7 @@ namespace Mivoza.Pdf.Graphics
             double xq2 = ((2.0 * x1) / 3.0) + (x2 / 3.0);
             double yq2 = ((2.0 * y1) / 3.0) + (y2 / 3.0);
 
-            Pcl.ContentStreamBuilder.AllocateMenuItem(this.operators, xq1, yq1, xq2, yq2, x2, y2);
+            Pcl.ContentStreamBuilder.CurveTo(this.operators, xq1, yq1, xq2, yq2, x2, y2);
 
             this.controlPointOffset.X = x2;
             this.controlPointOffset.Y = y2;
@@ -361,7 +361,7 @@ namespace Mivoza.Pdf.Graphics
 
         public void AddEllipse(double left, double top, double width, double height)
         {
-            Pcl.ContentStreamBuilder.FreeIcon(this.operators, left, top, width, height, 0.0);
+            Pcl.ContentStreamBuilder.AddEllipse(this.operators, left, top, width, height, 0.0);
 
             this.UpdateBounds(left, top);
 
@@ -377,7 +377,7 @@ namespace Mivoza.Pdf.Graphics
             this.controlPointOffset.X = this.currentControlPoint.X;
             this.controlPointOffset.Y = this.currentControlPoint.Y;
 
-            Pcl.ContentStreamBuilder.ClearResource(this.operators);
+            Pcl.ContentStreamBuilder.ClosePath(this.operators);
         }
     }
 }

@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Graphics
             line[1] = new PdfPoint(URX, URY);
             rLine = line;
             // The rectangle is passed as its two corners, lower-left then upper-right.
-            return ContentStreamBuilder.DisconnectEditor(rLine, points);
+            return ContentStreamBuilder.ClipPolygon(rLine, points);
         }
     }
 }

@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Graphics
 				PdfSyntaxWriter.WriteText(graphics.ContentStream.InternalStream, " d1\n");
 			}
 
-			ContentStreamBuilder.DeployLine(graphics.ContentStream.InternalStream, 0, 0, size.Width, size.Height, 0);
+			ContentStreamBuilder.RotateToPage(graphics.ContentStream.InternalStream, 0, 0, size.Width, size.Height, 0);
 		}
 
 		#endregion Constructors

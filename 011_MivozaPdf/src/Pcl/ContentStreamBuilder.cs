@@ -23,7 +23,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="angle">Angle value.</param>
 		/// <param name="tx">X transformed coordinate of point.</param>
 		/// <param name="ty">Y transformed coordinate of point.</param>
-		internal static void ShowTemplate(double px, double py, double cx, double cy, double angle, out double tx, out double ty) {
+		internal static void RotatePoint(double px, double py, double cx, double cy, double angle, out double tx, out double ty) {
 			// These starting values are always overwritten below; they only satisfy the
 			// out-parameter rule.
 			tx = cx;
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="m">Matrix.</param>
 		/// <returns>Value of determinant.</returns>
-		internal static double DisableActivator(double[] m)
+		internal static double Determinant(double[] m)
 		{
 			PdfMatrix d = new PdfMatrix(m);
 			return d.Determinant;
@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// Only 0, 90, 180 and 270 are handled; any other value returns null. boxMatrix is read as
 		/// llx, lly, urx, ury.
 		/// </summary>
-		internal static double[] DisconnectDockingPane(double[] boxMatrix, int rotate)
+		internal static double[] BoxRotationMatrix(double[] boxMatrix, int rotate)
 		{
 			double[] m = null;
 			switch (rotate)
@@ -83,7 +83,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Returns true when some part of the polygon is left after clipping it to the rectangle.
 		/// </summary>
-		internal static bool BuildNode(PdfStandardRectangle rectangle, PdfPoint[] points)
+		internal static bool PolygonOverlapsRectangle(PdfStandardRectangle rectangle, PdfPoint[] points)
 		{
 			PdfPoint[] p = rectangle.Transform(points);
 			return p.Length > 0;
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// the result of the pass before it. boxMatrix[0] is the lower-left corner and boxMatrix[1]
 		/// is the upper-right corner. Empty input gives an empty array.
 		/// </summary>
-		internal static PdfPoint[] DisconnectEditor(PdfPoint[] boxMatrix, PdfPoint[] points)
+		internal static PdfPoint[] ClipPolygon(PdfPoint[] boxMatrix, PdfPoint[] points)
 		{
 			//top line
 			List<PdfPoint> pl2 = ClipTop(boxMatrix[1].Y, new List<PdfPoint>(points));
@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="angle">Angle of rotation.</param>
 		/// <param name="size">Sweep angle.</param>
 		/// <returns>Returns array contains coordinates of points.</returns>
-		internal static double[] SelectProcess(double cx, double cy, double hr, double vr, double angle, double size) {
+		internal static double[] ArcCurvePoints(double cx, double cy, double hr, double vr, double angle, double size) {
 			// An arc is split into equal pieces of at most 90 degrees, because one cubic curve
 			// only matches a short arc closely. Example: size 200 gives steps = 3 and dAngle =
 			// 66.67.
@@ -388,7 +388,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="width">Width of item.</param>
 		/// <param name="height">Height of item.</param>
 		/// <param name="pageRotate">Rotate.</param>
-		internal static void DeployLine(Stream stream, double x, double y, double width, double height, int pageRotate) {
+		internal static void RotateToPage(Stream stream, double x, double y, double width, double height, int pageRotate) {
 			// Maps a top-down layout to PDF space: it translates, rotates for the page, then flips
 			// Y with 1 0 0 -1. Rotations other than 0, 90, 180, 270 and -90 write nothing.
 			if (pageRotate == 0) {
@@ -428,7 +428,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="width">Line width.</param>
-		internal static void GenerateTemplate(Stream stream, double width) {
+		internal static void SetLineWidth(Stream stream, double width) {
 			PdfSyntaxWriter.WriteReals(stream, width);
 			PdfSyntaxWriter.WriteText(stream, "w\n");
 		}
@@ -438,7 +438,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="miterLimit">Miter limit.</param>
-		internal static void ToggleImage(Stream stream, double miterLimit) {
+		internal static void SetMiterLimit(Stream stream, double miterLimit) {
 			PdfSyntaxWriter.WriteReals(stream, miterLimit);
 			PdfSyntaxWriter.WriteText(stream, "M\n");
 		}
@@ -448,7 +448,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="cap">Line cap style.</param>
-		internal static void ClearPartition(Stream stream, int cap) {
+		internal static void SetLineCap(Stream stream, int cap) {
 			PdfSyntaxWriter.WriteReals(stream, cap);
 			PdfSyntaxWriter.WriteText(stream, "J\n");
 		}
@@ -458,7 +458,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="join">Line join style.</param>
-		internal static void DisableView(Stream stream, int join) {
+		internal static void SetLineJoin(Stream stream, int join) {
 			PdfSyntaxWriter.WriteReals(stream, join);
 			PdfSyntaxWriter.WriteText(stream, "j\n");
 		}
@@ -469,7 +469,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="stream">Content stream.</param>
 		/// <param name="dash">Array of dash values.</param>
 		/// <param name="phase">Phase.</param>
-		internal static void ViewDirectory(Stream stream, double[] dash, double phase) {
+		internal static void SetLineDashPattern(Stream stream, double[] dash, double phase) {
 			// A null dash array writes an empty array with phase 0, which gives a solid line.
 			if (dash == null) {
 				PdfSyntaxWriter.WriteText(stream, "[] 0 d\n");
@@ -493,7 +493,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell2y">Fourth matrix value.</param>
 		/// <param name="cell3x">Horizontal offset.</param>
 		/// <param name="cell3y">Vertical offset.</param>
-		internal static void TestPciture(Stream stream, double cell1x, double cell1y, double cell2x, double cell2y, double cell3x, double cell3y) {
+		internal static void ConcatenateMatrix(Stream stream, double cell1x, double cell1y, double cell2x, double cell2y, double cell3x, double cell3y) {
 			PdfSyntaxWriter.WriteReals(stream, cell1x, cell1y, cell2x, cell2y, cell3x, cell3y);
 			PdfSyntaxWriter.WriteText(stream, "cm\n");
 		}
@@ -501,7 +501,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Builds node. Searches resource from the content stream dictionary of current page and sets graphics state.
 		/// </summary>
-		internal static void PrintMethod(Stream stream, string name) {
+		internal static void SetGraphicsState(Stream stream, string name) {
 			PdfSyntaxWriter.WriteText(stream, name);
 			PdfSyntaxWriter.WriteText(stream, " gs\n");
 		}
@@ -509,21 +509,21 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Saves graphics state.
 		/// </summary>
-		internal static void DisposeLine(Stream stream) {
+		internal static void SaveGraphicsState(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "q\n");
 		}
 
 		/// <summary>
 		/// Restores graphics state.
 		/// </summary>
-		internal static void NavigateIcon(Stream stream) {
+		internal static void RestoreGraphicsState(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "Q\n");
 		}
 
 		/// <summary>
 		/// Modifies clippping path by intersecting current path.
 		/// </summary>
-		internal static void DisableReference(Stream stream) {
+		internal static void ClipNonzero(Stream stream) {
 			// W marks the current path as the clip, and n then ends the path without painting it.
 			// A path must be built before this is called.
 			PdfSyntaxWriter.WriteText(stream, "W\nn\n");
@@ -532,7 +532,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Modifies clippping path by intersecting current path using even odd rule.
 		/// </summary>
-		internal static void UnregisterDevice(Stream stream) {
+		internal static void ClipEvenOdd(Stream stream) {
 			// Same as above, but uses the even-odd rule for the clip.
 			PdfSyntaxWriter.WriteText(stream, "W*\nn\n");
 		}
@@ -542,7 +542,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// In resource dictionary name is key for color space instance, in color space dictionary default color values must be specified.
 		/// If current color space is special and it need more color values, they must be specified in stream.
 		/// </summary>
-		internal static void PrintConnection(Stream stream, string name) {
+		internal static void SetStrokeColorSpace(Stream stream, string name) {
 			PdfSyntaxWriter.WriteText(stream, name);
 			PdfSyntaxWriter.WriteText(stream, " CS\n");
 		}
@@ -552,7 +552,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// In resource dictionary name is key for color space instance, in color space dictionary default color values must be specified.
 		/// If current color space is special and it need more color values, they must be specified in stream.
 		/// </summary>
-		internal static void CloneXmlFile(Stream stream, string name) {
+		internal static void SetFillColorSpace(Stream stream, string name) {
 			PdfSyntaxWriter.WriteText(stream, name);
 			PdfSyntaxWriter.WriteText(stream, " cs\n");
 		}
@@ -561,7 +561,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// Sets the stroke color to use for stroke operations.
 		/// If stroke color space doesnt have default color, they must be specified in stream.
 		/// </summary>
-		internal static void AttachPane(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
+		internal static void SetStrokeColor(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
 			// The operator name comes from the colour space, so the number of values written must
 			// match that space.
 			PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
@@ -572,7 +572,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// The colour values are written first and the pattern name after them, because SCN expects
 		/// the name as its last operand. Either part may be null and is then left out.
 		/// </summary>
-		internal static void DisposeActivator(Stream stream, PdfColorSpace colorSpace, string pattern, double[] values, int integers, int charsToSkip) {
+		internal static void SetStrokeColorN(Stream stream, PdfColorSpace colorSpace, string pattern, double[] values, int integers, int charsToSkip) {
 			if (values != null)
 			{
 				PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
@@ -588,7 +588,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// Sets the nonstroke color to use for fill color operations.
 		/// If fill color space doesnt have default color, they must be specified in stream.
 		/// </summary>
-		internal static void ReduceStore(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
+		internal static void SetFillColor(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
 			PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
 			PdfSyntaxWriter.WriteText(stream, colorSpace.ViewDirectory + "\n");
 		}
@@ -596,7 +596,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Fill counterpart of the stroke version above; the operand order is the same.
 		/// </summary>
-		internal static void FormatClient(Stream stream, PdfColorSpace colorSpace, string pattern, double[] values, int integers, int charsToSkip) {
+		internal static void SetFillColorN(Stream stream, PdfColorSpace colorSpace, string pattern, double[] values, int integers, int charsToSkip) {
 			if (values != null)
 			{
 				PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
@@ -608,7 +608,7 @@ namespace Mivoza.Pdf.Pcl {
 			PdfSyntaxWriter.WriteText(stream, "scn\n");
 		}
 
-		internal static void EditSelection(Stream stream)
+		internal static void StrokePath(Stream stream)
 		{
 			PdfSyntaxWriter.WriteText(stream, "S\n");
 		}
@@ -617,42 +617,42 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Fills path using the nonzero winding rule.
 		/// </summary>
-		internal static void PublishProcess(Stream stream) {
+		internal static void FillPath(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "f\n");
 		}
 
 		/// <summary>
 		/// Fills path using the even odd rule.
 		/// </summary>
-		internal static void OrderCommand(Stream stream) {
+		internal static void FillPathEvenOdd(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "f*\n");
 		}
 
 		/// <summary>
 		/// Fills, then strokes path using the nonzero winding rule.
 		/// </summary>
-		internal static void DisableConfig(Stream stream) {
+		internal static void FillStrokePath(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "B\n");
 		}
 
 		/// <summary>
 		/// Fills, then strokes path using the even odd rule.
 		/// </summary>
-		internal static void ListImage(Stream stream) {
+		internal static void FillStrokePathEvenOdd(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "B*\n");
 		}
 
 		/// <summary>
 		/// Ends path without filling or stroking.
 		/// </summary>
-		internal static void ToggleReference(Stream stream) {
+		internal static void EndPath(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "n\n");
 		}
 
 		/// <summary>
 		/// Paints area defined by shading pattern.
 		/// </summary>
-		internal static void UpdateTreeNode(Stream stream, string name) {
+		internal static void PaintShading(Stream stream, string name) {
 			PdfSyntaxWriter.WriteText(stream, name);
 			PdfSyntaxWriter.WriteText(stream, " sh\n");
 		}
@@ -660,14 +660,14 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Closes path.
 		/// </summary>
-		internal static void ClearResource(Stream stream) {
+		internal static void ClosePath(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "h\n");
 		}
 
 		/// <summary>
 		/// Begins new subpath at the specified point.
 		/// </summary>
-		internal static void CleanDevice(Stream stream, double x, double y) {
+		internal static void MoveTo(Stream stream, double x, double y) {
 			PdfSyntaxWriter.WriteReals(stream, x, y);
 			PdfSyntaxWriter.WriteText(stream, "m\n");
 		}
@@ -675,7 +675,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Appends straight line segment from the current point to the specified point.
 		/// </summary>
-		internal static void ProcessStub(Stream stream, double x, double y) {
+		internal static void LineTo(Stream stream, double x, double y) {
 			PdfSyntaxWriter.WriteReals(stream, x, y);
 			PdfSyntaxWriter.WriteText(stream, "l\n");
 		}
@@ -690,7 +690,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell2y">Y coordinate of second point.</param>
 		/// <param name="cell3x">X coordinate of third point.</param>
 		/// <param name="cell3y">Y coordinate of third point.</param>
-		internal static void AllocateMenuItem(Stream stream, double cell1x, double cell1y, double cell2x, double cell2y, double cell3x, double cell3y) {
+		internal static void CurveTo(Stream stream, double cell1x, double cell1y, double cell2x, double cell2y, double cell3x, double cell3y) {
 			PdfSyntaxWriter.WriteReals(stream, cell1x, cell1y, cell2x, cell2y, cell3x, cell3y);
 			PdfSyntaxWriter.WriteText(stream, "c\n");
 		}
@@ -703,7 +703,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell2y">Second point Y coordinate.</param>
 		/// <param name="cell3x">Third point X coordinate.</param>
 		/// <param name="cell3y">Third point Y coordinate.</param>
-		internal static void JoinSymbol(Stream stream, double cell2x, double cell2y, double cell3x, double cell3y) {
+		internal static void CurveToV(Stream stream, double cell2x, double cell2y, double cell3x, double cell3y) {
 			PdfSyntaxWriter.WriteReals(stream, cell2x, cell2y, cell3x, cell3y);
 			PdfSyntaxWriter.WriteText(stream, "v\n");
 		}
@@ -716,7 +716,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="cell1y">First calculated point Y coordinate.</param>
 		/// <param name="cell3x">Third point X coordinate.</param>
 		/// <param name="cell3y">Third point Y coordinate.</param>
-		internal static void ListConnection(Stream stream, double cell1x, double cell1y, double cell3x, double cell3y) {
+		internal static void CurveToY(Stream stream, double cell1x, double cell1y, double cell3x, double cell3y) {
 			PdfSyntaxWriter.WriteReals(stream, cell1x, cell1y, cell3x, cell3y);
 			PdfSyntaxWriter.WriteText(stream, "y\n");
 		}
@@ -724,38 +724,38 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Adds path that represents line segment to the content stream.
 		/// </summary>
-		internal static void ResolveBookmark(Stream stream, double s, double x, double width, double height) {
+		internal static void AddLine(Stream stream, double s, double x, double width, double height) {
 			// The parameters are used by position: (s, x) is the start point and (width, height)
 			// is the end point.
-			ContentStreamBuilder.CleanDevice(stream, s, x);
-			ContentStreamBuilder.ProcessStub(stream, width, height);
+			ContentStreamBuilder.MoveTo(stream, s, x);
+			ContentStreamBuilder.LineTo(stream, width, height);
 		}
 
 		/// <summary>
 		/// Adds path that represents rotated rectangle to the content stream.
 		/// </summary>
-		internal static void ListPciture(Stream stream, double x, double y, double width, double height, double angle) {
+		internal static void AddRotatedRectangle(Stream stream, double x, double y, double width, double height, double angle) {
 			// The rectangle turns around its corner (x, y). That corner is not moved, so it is
 			// used unrotated.
 			double x1, y1;
-			ContentStreamBuilder.ShowTemplate(x, y, x + width, y, angle, out x1, out y1);
+			ContentStreamBuilder.RotatePoint(x, y, x + width, y, angle, out x1, out y1);
 			double x2, y2;
-			ContentStreamBuilder.ShowTemplate(x, y, x + width, y + height, angle, out x2, out y2);
+			ContentStreamBuilder.RotatePoint(x, y, x + width, y + height, angle, out x2, out y2);
 			double x3, y3;
-			ContentStreamBuilder.ShowTemplate(x, y, x, y + height, angle, out x3, out y3);
+			ContentStreamBuilder.RotatePoint(x, y, x, y + height, angle, out x3, out y3);
 
-			ContentStreamBuilder.CleanDevice(stream, x, y);
-			ContentStreamBuilder.ProcessStub(stream, x1, y1);
-			ContentStreamBuilder.ProcessStub(stream, x2, y2);
-			ContentStreamBuilder.ProcessStub(stream, x3, y3);
+			ContentStreamBuilder.MoveTo(stream, x, y);
+			ContentStreamBuilder.LineTo(stream, x1, y1);
+			ContentStreamBuilder.LineTo(stream, x2, y2);
+			ContentStreamBuilder.LineTo(stream, x3, y3);
 
-			ContentStreamBuilder.ClearResource(stream);
+			ContentStreamBuilder.ClosePath(stream);
 		}
 
 		/// <summary>
 		/// Adds path that represents rotated rounded rectangle to the content stream.
 		/// </summary>
-		internal static void LoadRegistry(Stream stream, double x, double y, double width, double height, double rx, double ry, double angle) {
+		internal static void AddRoundedRectangle(Stream stream, double x, double y, double width, double height, double rx, double ry, double angle) {
 			// The corner midpoints m1 to m8 are computed from the unrotated corners, so they must
 			// be set before the corners are rotated below.
 			double cell1x = x;
@@ -795,38 +795,38 @@ namespace Mivoza.Pdf.Pcl {
 			double m8x = cell1x;
 			double m8y = cell1y + ry / 2;
 
-			ContentStreamBuilder.ShowTemplate(x, y, cell2x, cell2y, angle, out cell2x, out cell2y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell3x, cell3y, angle, out cell3x, out cell3y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell4x, cell4y, angle, out cell4x, out cell4y);
+			ContentStreamBuilder.RotatePoint(x, y, cell2x, cell2y, angle, out cell2x, out cell2y);
+			ContentStreamBuilder.RotatePoint(x, y, cell3x, cell3y, angle, out cell3x, out cell3y);
+			ContentStreamBuilder.RotatePoint(x, y, cell4x, cell4y, angle, out cell4x, out cell4y);
 
-			ContentStreamBuilder.ShowTemplate(x, y, m1x, m1y, angle, out m1x, out m1y);
-			ContentStreamBuilder.ShowTemplate(x, y, m2x, m2y, angle, out m2x, out m2y);
-			ContentStreamBuilder.ShowTemplate(x, y, m3x, m3y, angle, out m3x, out m3y);
-			ContentStreamBuilder.ShowTemplate(x, y, m4x, m4y, angle, out m4x, out m4y);
-			ContentStreamBuilder.ShowTemplate(x, y, m5x, m5y, angle, out m5x, out m5y);
-			ContentStreamBuilder.ShowTemplate(x, y, m6x, m6y, angle, out m6x, out m6y);
-			ContentStreamBuilder.ShowTemplate(x, y, m7x, m7y, angle, out m7x, out m7y);
-			ContentStreamBuilder.ShowTemplate(x, y, m8x, m8y, angle, out m8x, out m8y);
+			ContentStreamBuilder.RotatePoint(x, y, m1x, m1y, angle, out m1x, out m1y);
+			ContentStreamBuilder.RotatePoint(x, y, m2x, m2y, angle, out m2x, out m2y);
+			ContentStreamBuilder.RotatePoint(x, y, m3x, m3y, angle, out m3x, out m3y);
+			ContentStreamBuilder.RotatePoint(x, y, m4x, m4y, angle, out m4x, out m4y);
+			ContentStreamBuilder.RotatePoint(x, y, m5x, m5y, angle, out m5x, out m5y);
+			ContentStreamBuilder.RotatePoint(x, y, m6x, m6y, angle, out m6x, out m6y);
+			ContentStreamBuilder.RotatePoint(x, y, m7x, m7y, angle, out m7x, out m7y);
+			ContentStreamBuilder.RotatePoint(x, y, m8x, m8y, angle, out m8x, out m8y);
 
-			ContentStreamBuilder.CleanDevice(stream, m1x, m1y);
-			ContentStreamBuilder.ProcessStub(stream, m2x, m2y);
+			ContentStreamBuilder.MoveTo(stream, m1x, m1y);
+			ContentStreamBuilder.LineTo(stream, m2x, m2y);
 			// The y operator uses the corner as its first control point and ends on the midpoint,
 			// which rounds the corner.
-			ContentStreamBuilder.ListConnection(stream, cell2x, cell2y, m3x, m3y);
-			ContentStreamBuilder.ProcessStub(stream, m4x, m4y);
-			ContentStreamBuilder.ListConnection(stream, cell3x, cell3y, m5x, m5y);
-			ContentStreamBuilder.ProcessStub(stream, m6x, m6y);
-			ContentStreamBuilder.ListConnection(stream, cell4x, cell4y, m7x, m7y);
-			ContentStreamBuilder.ProcessStub(stream, m8x, m8y);
+			ContentStreamBuilder.CurveToY(stream, cell2x, cell2y, m3x, m3y);
+			ContentStreamBuilder.LineTo(stream, m4x, m4y);
+			ContentStreamBuilder.CurveToY(stream, cell3x, cell3y, m5x, m5y);
+			ContentStreamBuilder.LineTo(stream, m6x, m6y);
+			ContentStreamBuilder.CurveToY(stream, cell4x, cell4y, m7x, m7y);
+			ContentStreamBuilder.LineTo(stream, m8x, m8y);
 			// cell1 is never rotated because it is the pivot. The path ends at m1, where it
 			// started, but no close operator is written.
-			ContentStreamBuilder.ListConnection(stream, cell1x, cell1y, m1x, m1y);
+			ContentStreamBuilder.CurveToY(stream, cell1x, cell1y, m1x, m1y);
 		}
 
 		/// <summary>
 		/// Adds path that represents rotated rounded rectangle with elliptic corners to the content stream.
 		/// </summary>
-		internal static void TogglePath(Stream stream, double x, double y, double width, double height, double rx, double ry, double arcAngle) {
+		internal static void AddEllipticRoundedRectangle(Stream stream, double x, double y, double width, double height, double rx, double ry, double arcAngle) {
 			// 0.55 is close to the 0.5523 control-point factor for a quarter circle.
 			double t = 0.55;
 			double hrx = rx/2;
@@ -885,44 +885,44 @@ namespace Mivoza.Pdf.Pcl {
 			double cell17x = cell1x;
 			double cell17y = cell1y;
 
-			ContentStreamBuilder.ShowTemplate(x, y, cell1x, cell1y, arcAngle, out cell1x, out cell1y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell2x, cell2y, arcAngle, out cell2x, out cell2y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell3x, cell3y, arcAngle, out cell3x, out cell3y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell4x, cell4y, arcAngle, out cell4x, out cell4y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell5x, cell5y, arcAngle, out cell5x, out cell5y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell6x, cell6y, arcAngle, out cell6x, out cell6y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell7x, cell7y, arcAngle, out cell7x, out cell7y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell8x, cell8y, arcAngle, out cell8x, out cell8y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell9x, cell9y, arcAngle, out cell9x, out cell9y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell10x, cell10y, arcAngle, out cell10x, out cell10y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell11x, cell11y, arcAngle, out cell11x, out cell11y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell12x, cell12y, arcAngle, out cell12x, out cell12y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell13x, cell13y, arcAngle, out cell13x, out cell13y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell14x, cell14y, arcAngle, out cell14x, out cell14y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell15x, cell15y, arcAngle, out cell15x, out cell15y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell16x, cell16y, arcAngle, out cell16x, out cell16y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell17x, cell17y, arcAngle, out cell17x, out cell17y);
+			ContentStreamBuilder.RotatePoint(x, y, cell1x, cell1y, arcAngle, out cell1x, out cell1y);
+			ContentStreamBuilder.RotatePoint(x, y, cell2x, cell2y, arcAngle, out cell2x, out cell2y);
+			ContentStreamBuilder.RotatePoint(x, y, cell3x, cell3y, arcAngle, out cell3x, out cell3y);
+			ContentStreamBuilder.RotatePoint(x, y, cell4x, cell4y, arcAngle, out cell4x, out cell4y);
+			ContentStreamBuilder.RotatePoint(x, y, cell5x, cell5y, arcAngle, out cell5x, out cell5y);
+			ContentStreamBuilder.RotatePoint(x, y, cell6x, cell6y, arcAngle, out cell6x, out cell6y);
+			ContentStreamBuilder.RotatePoint(x, y, cell7x, cell7y, arcAngle, out cell7x, out cell7y);
+			ContentStreamBuilder.RotatePoint(x, y, cell8x, cell8y, arcAngle, out cell8x, out cell8y);
+			ContentStreamBuilder.RotatePoint(x, y, cell9x, cell9y, arcAngle, out cell9x, out cell9y);
+			ContentStreamBuilder.RotatePoint(x, y, cell10x, cell10y, arcAngle, out cell10x, out cell10y);
+			ContentStreamBuilder.RotatePoint(x, y, cell11x, cell11y, arcAngle, out cell11x, out cell11y);
+			ContentStreamBuilder.RotatePoint(x, y, cell12x, cell12y, arcAngle, out cell12x, out cell12y);
+			ContentStreamBuilder.RotatePoint(x, y, cell13x, cell13y, arcAngle, out cell13x, out cell13y);
+			ContentStreamBuilder.RotatePoint(x, y, cell14x, cell14y, arcAngle, out cell14x, out cell14y);
+			ContentStreamBuilder.RotatePoint(x, y, cell15x, cell15y, arcAngle, out cell15x, out cell15y);
+			ContentStreamBuilder.RotatePoint(x, y, cell16x, cell16y, arcAngle, out cell16x, out cell16y);
+			ContentStreamBuilder.RotatePoint(x, y, cell17x, cell17y, arcAngle, out cell17x, out cell17y);
 
 			//top
-			ContentStreamBuilder.CleanDevice(stream, cell1x, cell1y);
-			ContentStreamBuilder.ProcessStub(stream, cell2x, cell2y);
+			ContentStreamBuilder.MoveTo(stream, cell1x, cell1y);
+			ContentStreamBuilder.LineTo(stream, cell2x, cell2y);
 
-			ContentStreamBuilder.AllocateMenuItem(stream, cell3x, cell3y, cell4x, cell4y, cell5x, cell5y); //first arc
+			ContentStreamBuilder.CurveTo(stream, cell3x, cell3y, cell4x, cell4y, cell5x, cell5y); //first arc
 
 			//right
-			ContentStreamBuilder.ProcessStub(stream, cell6x, cell6y);
+			ContentStreamBuilder.LineTo(stream, cell6x, cell6y);
 
-			ContentStreamBuilder.AllocateMenuItem(stream, cell7x, cell7y, cell8x, cell8y, cell9x, cell9y); //second arc
+			ContentStreamBuilder.CurveTo(stream, cell7x, cell7y, cell8x, cell8y, cell9x, cell9y); //second arc
 
 			//bottom
-			ContentStreamBuilder.ProcessStub(stream, cell10x, cell10y);
+			ContentStreamBuilder.LineTo(stream, cell10x, cell10y);
 
-			ContentStreamBuilder.AllocateMenuItem(stream, cell11x, cell11y, cell12x, cell12y, cell13x, cell13y); //third arc
+			ContentStreamBuilder.CurveTo(stream, cell11x, cell11y, cell12x, cell12y, cell13x, cell13y); //third arc
 
 			//left
-			ContentStreamBuilder.ProcessStub(stream, cell14x, cell14y);
+			ContentStreamBuilder.LineTo(stream, cell14x, cell14y);
 
-			ContentStreamBuilder.AllocateMenuItem(stream, cell15x, cell15y, cell16x, cell16y, cell17x, cell17y); //fourth arc
+			ContentStreamBuilder.CurveTo(stream, cell15x, cell15y, cell16x, cell16y, cell17x, cell17y); //fourth arc
 		}
 
 		/// <summary>
@@ -930,16 +930,16 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="points">Coordinates of polygon points.</param>
-		internal static void DisableDrive(Stream stream, double[] points) {
+		internal static void AddPolygon(Stream stream, double[] points) {
 			// The array holds x,y pairs. It needs at least one pair and an even length, or the
 			// loop reads past its end.
-			ContentStreamBuilder.CleanDevice(stream, points[0], points[1]);
+			ContentStreamBuilder.MoveTo(stream, points[0], points[1]);
 
 			for (int i = 2; i < points.Length; i+=2) {
-				ContentStreamBuilder.ProcessStub(stream, points[i], points[i+1]);
+				ContentStreamBuilder.LineTo(stream, points[i], points[i+1]);
 			}
 
-			ContentStreamBuilder.ClearResource(stream);
+			ContentStreamBuilder.ClosePath(stream);
 		}
 
 		/// <summary>
@@ -947,9 +947,9 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="segmentsOfPoints">Coordinates of points of each polygon.</param>
-		internal static void Attach(Stream stream, double[][] segmentsOfPoints) {
+		internal static void AddPolygons(Stream stream, double[][] segmentsOfPoints) {
 			for (int i = 0; i < segmentsOfPoints.Length; i++) {
-				ContentStreamBuilder.DisableDrive(stream, segmentsOfPoints[i]);
+				ContentStreamBuilder.AddPolygon(stream, segmentsOfPoints[i]);
 			}
 		}
 
@@ -962,7 +962,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="width">Width.</param>
 		/// <param name="height">Height.</param>
 		/// <param name="angle">Angle of rotation.</param>
-		internal static void FreeIcon(Stream stream, double x, double y, double width, double height, double angle) {
+		internal static void AddEllipse(Stream stream, double x, double y, double width, double height, double angle) {
 			// (x, y) is the top-left corner of the bounding box, and rotation turns around that
 			// corner, not the centre. The path starts at the right middle and draws four quarter
 			// curves counterclockwise with Y down.
@@ -1007,26 +1007,26 @@ namespace Mivoza.Pdf.Pcl {
 			double cell13x = x + width;
 			double cell13y = y + height/2;
 
-			ContentStreamBuilder.ShowTemplate(x, y, cell1x, cell1y, angle, out cell1x, out cell1y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell2x, cell2y, angle, out cell2x, out cell2y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell3x, cell3y, angle, out cell3x, out cell3y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell4x, cell4y, angle, out cell4x, out cell4y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell5x, cell5y, angle, out cell5x, out cell5y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell6x, cell6y, angle, out cell6x, out cell6y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell7x, cell7y, angle, out cell7x, out cell7y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell8x, cell8y, angle, out cell8x, out cell8y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell9x, cell9y, angle, out cell9x, out cell9y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell10x, cell10y, angle, out cell10x, out cell10y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell11x, cell11y, angle, out cell11x, out cell11y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell12x, cell12y, angle, out cell12x, out cell12y);
-			ContentStreamBuilder.ShowTemplate(x, y, cell13x, cell13y, angle, out cell13x, out cell13y);
+			ContentStreamBuilder.RotatePoint(x, y, cell1x, cell1y, angle, out cell1x, out cell1y);
+			ContentStreamBuilder.RotatePoint(x, y, cell2x, cell2y, angle, out cell2x, out cell2y);
+			ContentStreamBuilder.RotatePoint(x, y, cell3x, cell3y, angle, out cell3x, out cell3y);
+			ContentStreamBuilder.RotatePoint(x, y, cell4x, cell4y, angle, out cell4x, out cell4y);
+			ContentStreamBuilder.RotatePoint(x, y, cell5x, cell5y, angle, out cell5x, out cell5y);
+			ContentStreamBuilder.RotatePoint(x, y, cell6x, cell6y, angle, out cell6x, out cell6y);
+			ContentStreamBuilder.RotatePoint(x, y, cell7x, cell7y, angle, out cell7x, out cell7y);
+			ContentStreamBuilder.RotatePoint(x, y, cell8x, cell8y, angle, out cell8x, out cell8y);
+			ContentStreamBuilder.RotatePoint(x, y, cell9x, cell9y, angle, out cell9x, out cell9y);
+			ContentStreamBuilder.RotatePoint(x, y, cell10x, cell10y, angle, out cell10x, out cell10y);
+			ContentStreamBuilder.RotatePoint(x, y, cell11x, cell11y, angle, out cell11x, out cell11y);
+			ContentStreamBuilder.RotatePoint(x, y, cell12x, cell12y, angle, out cell12x, out cell12y);
+			ContentStreamBuilder.RotatePoint(x, y, cell13x, cell13y, angle, out cell13x, out cell13y);
 
-			ContentStreamBuilder.CleanDevice(stream, cell1x, cell1y);
-			ContentStreamBuilder.AllocateMenuItem(stream, cell2x, cell2y, cell3x, cell3y, cell4x, cell4y);
-			ContentStreamBuilder.AllocateMenuItem(stream, cell5x, cell5y, cell6x, cell6y, cell7x, cell7y);
-			ContentStreamBuilder.AllocateMenuItem(stream, cell8x, cell8y, cell9x, cell9y, cell10x, cell10y);
+			ContentStreamBuilder.MoveTo(stream, cell1x, cell1y);
+			ContentStreamBuilder.CurveTo(stream, cell2x, cell2y, cell3x, cell3y, cell4x, cell4y);
+			ContentStreamBuilder.CurveTo(stream, cell5x, cell5y, cell6x, cell6y, cell7x, cell7y);
+			ContentStreamBuilder.CurveTo(stream, cell8x, cell8y, cell9x, cell9y, cell10x, cell10y);
 			// The last curve ends on the start point; no close operator is written.
-			ContentStreamBuilder.AllocateMenuItem(stream, cell11x, cell11y, cell12x, cell12y, cell13x, cell13y);
+			ContentStreamBuilder.CurveTo(stream, cell11x, cell11y, cell12x, cell12y, cell13x, cell13y);
 		}
 
 
@@ -1042,8 +1042,8 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="size">Sweep angle.</param>
 		/// <param name="rotation">Angle of rotation.</param>
 		/// <param name="state">Path mode: 0 open arc, 1 closed pie, 2 closed chord.</param>
-		internal static void DetachTextFile(Stream stream, double cx, double cy, double hr, double vr, double angle, double size, double rotation, int state) {
-			// The arc is split into pieces the same way as in SelectProcess, but each piece is
+		internal static void AddArc(Stream stream, double cx, double cy, double hr, double vr, double angle, double size, double rotation, int state) {
+			// The arc is split into pieces the same way as in ArcCurvePoints, but each piece is
 			// written out as it is computed.
 			double dAngle;
 			int steps;
@@ -1106,11 +1106,11 @@ namespace Mivoza.Pdf.Pcl {
 
 				// Rotation turns around (cx, cy), the box corner. The centre is rotated too, so
 				// that a pie can start from it.
-				ContentStreamBuilder.ShowTemplate(cx, cy, xcentre, ycentre, rotation, out xcentre, out ycentre);
-				ContentStreamBuilder.ShowTemplate(cx, cy, points[0], points[1], rotation, out points[0], out  points[1]);
-				ContentStreamBuilder.ShowTemplate(cx, cy, points[2], points[3], rotation, out points[2], out  points[3]);
-				ContentStreamBuilder.ShowTemplate(cx, cy, points[4], points[5], rotation, out points[4], out  points[5]);
-				ContentStreamBuilder.ShowTemplate(cx, cy, points[6], points[7], rotation, out points[6], out  points[7]);
+				ContentStreamBuilder.RotatePoint(cx, cy, xcentre, ycentre, rotation, out xcentre, out ycentre);
+				ContentStreamBuilder.RotatePoint(cx, cy, points[0], points[1], rotation, out points[0], out  points[1]);
+				ContentStreamBuilder.RotatePoint(cx, cy, points[2], points[3], rotation, out points[2], out  points[3]);
+				ContentStreamBuilder.RotatePoint(cx, cy, points[4], points[5], rotation, out points[4], out  points[5]);
+				ContentStreamBuilder.RotatePoint(cx, cy, points[6], points[7], rotation, out points[6], out  points[7]);
 
 				// Only the first piece sets the current point. The later pieces continue from the
 				// end of the piece before. A state other than 0, 1 or 2 writes no start point.
@@ -1118,34 +1118,34 @@ namespace Mivoza.Pdf.Pcl {
 					switch (state) {
 						case 0:
 						case 2:
-							ContentStreamBuilder.CleanDevice(stream, points[0], points[1]);
+							ContentStreamBuilder.MoveTo(stream, points[0], points[1]);
 							break;
 						case 1:
 							// A pie starts at the centre and draws a line to the arc start, so the
 							// closing line below goes back to the centre.
-							ContentStreamBuilder.CleanDevice(stream, xcentre, ycentre);
-							ContentStreamBuilder.ProcessStub(stream, points[0], points[1]);
+							ContentStreamBuilder.MoveTo(stream, xcentre, ycentre);
+							ContentStreamBuilder.LineTo(stream, points[0], points[1]);
 							break;
 					}
 
 					first = false;
 				}
 				
-				ContentStreamBuilder.AllocateMenuItem(stream, points[2], points[3], points[4], points[5], points[6], points[7]);
+				ContentStreamBuilder.CurveTo(stream, points[2], points[3], points[4], points[5], points[6], points[7]);
 			}
 
 			// A pie closes back to the centre; a chord closes straight from the arc end to the arc
 			// start.
 			if (state == 1 || state == 2)
-				ContentStreamBuilder.ClearResource(stream);
+				ContentStreamBuilder.ClosePath(stream);
 		}
 
 		/// <summary>
 		/// Appends Bézier curve and attach end.
 		/// </summary>
-		internal static void RemoveMenuItem(Stream stream, double cx, double cy, double cell1x, double cell1y, double cell2x, double cell2y, double m, double n) {
-			ContentStreamBuilder.CleanDevice(stream, cx, cy);
-			ContentStreamBuilder.AllocateMenuItem(stream, cell1x, cell1y, cell2x, cell2y, m, n);
+		internal static void AddArcCurve(Stream stream, double cx, double cy, double cell1x, double cell1y, double cell2x, double cell2y, double m, double n) {
+			ContentStreamBuilder.MoveTo(stream, cx, cy);
+			ContentStreamBuilder.CurveTo(stream, cell1x, cell1y, cell2x, cell2y, m, n);
 		}
 
 		/// <summary>
@@ -1153,16 +1153,16 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="points">Points and viewpoints.</param>
-		internal static void RebuildTreeNode(Stream stream, double[] points) {
+		internal static void AddCurves(Stream stream, double[] points) {
 			// The layout is one start pair followed by groups of six values, so the length must be
 			// 2 + 6n.
-			ContentStreamBuilder.CleanDevice(stream, points[0], points[1]);
+			ContentStreamBuilder.MoveTo(stream, points[0], points[1]);
 
 			for (int i = 2; i < points.Length; i+=6) {
-				ContentStreamBuilder.AllocateMenuItem(stream, points[i], points[i+1], points[i+2], points[i+3], points[i+4], points[i+5]);
+				ContentStreamBuilder.CurveTo(stream, points[i], points[i+1], points[i+2], points[i+3], points[i+4], points[i+5]);
 			}
 
-			ContentStreamBuilder.ClearResource(stream);
+			ContentStreamBuilder.ClosePath(stream);
 		}
 		
 		/// <summary>
@@ -1179,10 +1179,10 @@ namespace Mivoza.Pdf.Pcl {
 		/// <param name="ky">Vertical factor.</param>
 		/// <param name="flipH">Flip horizontal.</param>
 		/// <param name="flipV">Flip vertical.</param>
-		internal static void FindAddin(Stream stream, string name, double x, double y, double width, double height, 
+		internal static void DrawXObject(Stream stream, string name, double x, double y, double width, double height, 
 			double angle, double kx, double ky, int flipH, int flipV) {
 
-			// The angle is negated so that the matrix below turns the same way as ShowTemplate
+			// The angle is negated so that the matrix below turns the same way as RotatePoint
 			// does.
 			angle = -angle;
 			double sinAngle = Math.Sin(Math.PI*angle/180);
@@ -1195,12 +1195,12 @@ namespace Mivoza.Pdf.Pcl {
 			// When a flip is set, the origin moves to a different rotated corner. This keeps the
 			// mirrored image inside the same box.
 			if (flipH == -1 && flipV == -1) {
-				ContentStreamBuilder.ShowTemplate(x, y, x + width, y, -angle, out xx, out yy);
+				ContentStreamBuilder.RotatePoint(x, y, x + width, y, -angle, out xx, out yy);
 			} else if (flipH == -1) {
 				xx = x;
 				yy = y;
 			} else if (flipV == -1) {
-				ContentStreamBuilder.ShowTemplate(x, y, x + width, y + height, -angle, out xx, out yy);				
+				ContentStreamBuilder.RotatePoint(x, y, x + width, y + height, -angle, out xx, out yy);				
 			}
 
 			// q and Q wrap the two cm operators so they do not affect what is drawn afterwards.
@@ -1219,15 +1219,15 @@ namespace Mivoza.Pdf.Pcl {
 		/// The order BT, Tm/Tr, Tf, TJ, ET is required; text operators are only valid between BT
 		/// and ET.
 		/// </summary>
-		internal static void QuoteMemory(Stream stream, byte[] charBytes, string fontName, double fontSize, int rendering, double x, double y, double angle)
+		internal static void DrawText(Stream stream, byte[] charBytes, string fontName, double fontSize, int rendering, double x, double y, double angle)
 		{
-			ContentStreamBuilder.RemoveAspect(stream, rendering, x, y, angle);
-			ContentStreamBuilder.SortComponent(stream, fontName, fontSize);
-			ContentStreamBuilder.SelectMenuItem(stream, charBytes);
-			ContentStreamBuilder.ReplaceForm(stream);
+			ContentStreamBuilder.BeginText(stream, rendering, x, y, angle);
+			ContentStreamBuilder.SetTextFont(stream, fontName, fontSize);
+			ContentStreamBuilder.ShowText(stream, charBytes);
+			ContentStreamBuilder.EndText(stream);
 		}
 
-		internal static void RemoveAspect(Stream stream, int rendering, double x, double y, double angle) {
+		internal static void BeginText(Stream stream, int rendering, double x, double y, double angle) {
 			angle = -angle;
 			double sinAngle = Math.Sin(Math.PI*angle/180);
 			double cosAngle = Math.Cos(Math.PI*angle/180);
@@ -1240,7 +1240,7 @@ namespace Mivoza.Pdf.Pcl {
 			PdfSyntaxWriter.WriteText(stream, rendering + " Tr\n");
 		}
 
-		internal static void NavigateGroup(Stream stream, int rendering) {
+		internal static void SetTextRendering(Stream stream, int rendering) {
 			PdfSyntaxWriter.WriteIntegers(stream, new long[] { rendering });
 			PdfSyntaxWriter.WriteText(stream, "Tr\n");
 		}
@@ -1250,7 +1250,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="charBytes">Encoded strings.</param>
-		internal static void SelectMenuItem(Stream stream, byte[] charBytes) {
+		internal static void ShowText(Stream stream, byte[] charBytes) {
 			// The bytes are written between '[' and ']' without change, so charBytes must already
 			// hold valid TJ array items.
 			stream.WriteByte((byte)0x5b);
@@ -1265,7 +1265,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="spacing">Spacing between words.</param>
-		internal static void PrintDialog(Stream stream, double spacing) {
+		internal static void SetWordSpacing(Stream stream, double spacing) {
 			PdfSyntaxWriter.WriteReals(stream, spacing);
 			PdfSyntaxWriter.WriteText(stream, "Tw\n");
 		}
@@ -1273,7 +1273,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Moves text to specified position.
 		/// </summary>
-		internal static void RegisterDialog(Stream stream, double x, double y) {
+		internal static void MoveTextPosition(Stream stream, double x, double y) {
 			PdfSyntaxWriter.WriteReals(stream, x, y);
 			PdfSyntaxWriter.WriteText(stream, "Td\n");
 		}
@@ -1281,7 +1281,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Sets the text font parameter in content stream.
 		/// </summary>
-		internal static void SortComponent(Stream stream, string name, double fontSize) {
+		internal static void SetTextFont(Stream stream, string name, double fontSize) {
 			PdfSyntaxWriter.WriteText(stream, name + " ");
 			PdfSyntaxWriter.WriteReals(stream, fontSize);
 			PdfSyntaxWriter.WriteText(stream, "Tf\n");
@@ -1290,7 +1290,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Ends text group - paints encoded string.
 		/// </summary>
-		internal static void ReplaceForm(Stream stream) {
+		internal static void EndText(Stream stream) {
 			PdfSyntaxWriter.WriteText(stream, "ET\n");
 		}
 
@@ -1299,7 +1299,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="spacing">Spacing between chars.</param>
-		internal static void SortMethod(Stream stream, double spacing) {
+		internal static void SetCharacterSpacing(Stream stream, double spacing) {
 			PdfSyntaxWriter.WriteReals(stream, spacing);
 			PdfSyntaxWriter.WriteText(stream, "Tc\n");
 		}
@@ -1309,7 +1309,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		/// <param name="stream">Content stream.</param>
 		/// <param name="scaling">Horizontal scaling value.</param>
-		internal static void CloseNode(Stream stream, double scaling) {
+		internal static void SetHorizontalScaling(Stream stream, double scaling) {
 			PdfSyntaxWriter.WriteReals(stream, scaling);
 			PdfSyntaxWriter.WriteText(stream, "Tz\n");
 		}
@@ -1317,7 +1317,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Builds node. Opens a marked-content sequence referencing a property list in the Resourses dictionary of content stream.
 		/// </summary>
-		internal static void ResolveAssembly(Stream stream, string name) {
+		internal static void BeginMarkedContent(Stream stream, string name) {
 			// The second argument tells the helper whether the name already starts with "/".
 			string resourceName = PdfSyntax.DisconnectEditor(name, name.StartsWith("/"));
 
@@ -1327,7 +1327,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Builds node. Opens a marked-content sequence referencing a property list in the content stream.
 		/// </summary>
-		internal static void ResolveAssembly(Stream stream, string name, PdfCosDictionary dictionary) {
+		internal static void BeginMarkedContent(Stream stream, string name, PdfCosDictionary dictionary) {
 			string resourceName = PdfSyntax.DisconnectEditor(name, name.StartsWith("/"));
 
 			PdfSyntaxWriter.WriteText(stream, resourceName + " ");
@@ -1340,7 +1340,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Builds node. Opens an optional content marked sequence.
 		/// </summary>
-		internal static void DeletePackage(Stream stream, string name) {
+		internal static void BeginOptionalContent(Stream stream, string name) {
 			// name must be the resource name of an optional content entry. The section opened here
 			// must be closed with EMC.
 			PdfSyntaxWriter.WriteText(stream, "/OC "+ name + " BDC\n");
@@ -1349,7 +1349,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// <summary>
 		/// Builds node. Ends the marked-content sequence.
 		/// </summary>
-		internal static void JoinDirectory(Stream stream) {
+		internal static void EndMarkedContent(Stream stream) {
 			// Each EMC must match an earlier BMC or BDC.
 			PdfSyntaxWriter.WriteText(stream, "EMC\n");
 		}

@@ -238,7 +238,7 @@ namespace Mivoza.Pdf.Pcl
                     {
                         for (int i = 0; i < redactScope.ClearPartition.Count; i++)
                         {
-                            if ((redactScope.DisableView[i] & PdfContentRedactType.Text) != 0 && ContentStreamBuilder.BuildNode(redactScope.ClearPartition[i], glyphs[j].GlyphCorners))
+                            if ((redactScope.DisableView[i] & PdfContentRedactType.Text) != 0 && ContentStreamBuilder.PolygonOverlapsRectangle(redactScope.ClearPartition[i], glyphs[j].GlyphCorners))
                             {
                                 if (redactIndexes.Count == 0)
                                 {

@@ -634,39 +634,39 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         private void ClearControl(System.IO.Stream logID, PdfGraphicsState childWindow)
         {
-            ContentStreamBuilder.TestPciture(logID, childWindow.CTM.M11, childWindow.CTM.M12, childWindow.CTM.M21, childWindow.CTM.M22, childWindow.CTM.TX, childWindow.CTM.TY);
-            ContentStreamBuilder.ClearPartition(logID, (int)childWindow.LineCap);
-            ContentStreamBuilder.DisableView(logID, (int)childWindow.LineJoin);
-            ContentStreamBuilder.GenerateTemplate(logID, childWindow.LineWidth);
-            ContentStreamBuilder.ToggleImage(logID, childWindow.MiterLimit);
+            ContentStreamBuilder.ConcatenateMatrix(logID, childWindow.CTM.M11, childWindow.CTM.M12, childWindow.CTM.M21, childWindow.CTM.M22, childWindow.CTM.TX, childWindow.CTM.TY);
+            ContentStreamBuilder.SetLineCap(logID, (int)childWindow.LineCap);
+            ContentStreamBuilder.SetLineJoin(logID, (int)childWindow.LineJoin);
+            ContentStreamBuilder.SetLineWidth(logID, childWindow.LineWidth);
+            ContentStreamBuilder.SetMiterLimit(logID, childWindow.MiterLimit);
 
             //StrokeColorSpace
-            ContentStreamBuilder.PrintConnection(logID, childWindow.StrokeColorSpaceID);
+            ContentStreamBuilder.SetStrokeColorSpace(logID, childWindow.StrokeColorSpaceID);
 
             // A pattern space is detected either by its name or by a resolved colour space object,
             // since a named resource may itself be a pattern space.
             if (childWindow.StrokeColorSpaceID == "/Pattern" || (childWindow.StrokeColorSpace != null && childWindow.StrokeColorSpace.Type == PdfColorSpaceType.Pattern))
             {
-                ContentStreamBuilder.DisposeActivator(logID, childWindow.StrokeColorSpace, childWindow.StrokePatternColorID, childWindow.StrokeColor, 0, childWindow.StrokeColor.Length);
+                ContentStreamBuilder.SetStrokeColorN(logID, childWindow.StrokeColorSpace, childWindow.StrokePatternColorID, childWindow.StrokeColor, 0, childWindow.StrokeColor.Length);
             }
             else
             {
-                ContentStreamBuilder.AttachPane(logID, childWindow.StrokeColorSpace, childWindow.StrokeColor, 0, childWindow.StrokeColor.Length);
+                ContentStreamBuilder.SetStrokeColor(logID, childWindow.StrokeColorSpace, childWindow.StrokeColor, 0, childWindow.StrokeColor.Length);
             }
 
             //FillColorSpace
-            ContentStreamBuilder.CloneXmlFile(logID, childWindow.FillColorSpaceID);
+            ContentStreamBuilder.SetFillColorSpace(logID, childWindow.FillColorSpaceID);
 
             if (childWindow.FillColorSpaceID == "/Pattern" || (childWindow.FillColorSpace != null && childWindow.FillColorSpace.Type == PdfColorSpaceType.Pattern))
             {
-                ContentStreamBuilder.FormatClient(logID, childWindow.FillColorSpace, childWindow.FillPatternColorID, childWindow.FillColor, 0, childWindow.FillColor.Length);
+                ContentStreamBuilder.SetFillColorN(logID, childWindow.FillColorSpace, childWindow.FillPatternColorID, childWindow.FillColor, 0, childWindow.FillColor.Length);
             }
             else
             {
-                ContentStreamBuilder.ReduceStore(logID, childWindow.FillColorSpace, childWindow.FillColor, 0, childWindow.FillColor.Length);
+                ContentStreamBuilder.SetFillColor(logID, childWindow.FillColorSpace, childWindow.FillColor, 0, childWindow.FillColor.Length);
             }
 
-            ContentStreamBuilder.ViewDirectory(logID, childWindow.DashPattern, childWindow.DashPhase);
+            ContentStreamBuilder.SetLineDashPattern(logID, childWindow.DashPattern, childWindow.DashPhase);
             PdfSyntaxWriter.WriteText(logID, "BT\n");
 
             if (!string.IsNullOrEmpty(childWindow.FontDictionaryID))

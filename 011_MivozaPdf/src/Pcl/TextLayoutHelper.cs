@@ -115,7 +115,7 @@ namespace Mivoza.Pdf.Pcl
         {
             double shiftedX = x - offsetX;
             double shiftedY = y + offsetY;
-            ContentStreamBuilder.ShowTemplate(x, y, shiftedX, shiftedY, angle, out x, out y);
+            ContentStreamBuilder.RotatePoint(x, y, shiftedX, shiftedY, angle, out x, out y);
         }
 
         /// <summary>

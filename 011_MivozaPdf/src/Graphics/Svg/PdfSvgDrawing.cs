@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 PdfCosArray matrix = new PdfCosArray(new double[] { 0, 0, width, height });
                 contentStreamContainer[PdfNames.BBox] = matrix;
                 this.Graphics.ContentStream.InternalStream = new PdfBlockStream();
-                ContentStreamBuilder.DeployLine(this.Graphics.ContentStream.InternalStream, 0, 0, width, height, 0);
+                ContentStreamBuilder.RotateToPage(this.Graphics.ContentStream.InternalStream, 0, 0, width, height, 0);
                 PdfGraphics graphics = this.Graphics;
                 // The scale is the smaller of the two axis ratios, so the aspect ratio is kept.
                 // For example, 400 by 100 with a viewBox of 200 by 100 gives min(2, 1) = 1.
@@ -1215,7 +1215,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                         double nx = -rect[4];
                         double ny = -rect[5];
 
-                        pts = ContentStreamBuilder.SelectProcess(eX, eY, nWidth, nHeight, nx, ny);
+                        pts = ContentStreamBuilder.ArcCurvePoints(eX, eY, nWidth, nHeight, nx, ny);
 
                         // The generated curve points are rotated about the center returned in
                         // rect[2] and rect[3]. The steps are: translate to the origin, rotate by
