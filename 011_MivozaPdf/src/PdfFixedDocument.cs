@@ -1154,7 +1154,7 @@ namespace Mivoza.Pdf
                                 PdfCosDictionary fieldResources = dict[PdfNames.DR] as PdfCosDictionary;
                                 if (fieldResources != null)
                                 {
-                                    acroFormResources = PageHelper.QuoteOptions(acroFormResources, fieldResources);
+                                    acroFormResources = PageHelper.MergeResources(acroFormResources, fieldResources);
                                 }
                             }
                         }

@@ -123,7 +123,7 @@ namespace Mivoza.Pdf
 		{
 			// MediaBox and CropBox must have exactly 4 elements or loading fails. A missing
 			// MediaBox gets a default of 612 x 792.
-			PdfCosArray box = PageHelper.ExitDrive(pagedict, PdfNames.MediaBox) as PdfCosArray;
+			PdfCosArray box = PageHelper.GetInherited(pagedict, PdfNames.MediaBox) as PdfCosArray;
 
 			if (box != null)
 			{
@@ -143,7 +143,7 @@ namespace Mivoza.Pdf
 				MediaBox = new PdfStandardRectangle(0.0d, 0.0d, 612.0d, 792.0d);
 			}
 
-			PdfCosArray cropbox = PageHelper.ExitDrive(pagedict, PdfNames.CropBox) as PdfCosArray;
+			PdfCosArray cropbox = PageHelper.GetInherited(pagedict, PdfNames.CropBox) as PdfCosArray;
 
 			if (cropbox != null)
 			{
@@ -157,7 +157,7 @@ namespace Mivoza.Pdf
 				}
 			}
 
-			PdfCosArray artbox = PageHelper.ExitDrive(pagedict, PdfNames.ArtBox) as PdfCosArray;
+			PdfCosArray artbox = PageHelper.GetInherited(pagedict, PdfNames.ArtBox) as PdfCosArray;
 
 			// Art, trim and bleed boxes of the wrong length are ignored rather than rejected.
 			if (artbox != null && artbox.Length == 4)
@@ -165,14 +165,14 @@ namespace Mivoza.Pdf
 				m_ArtBox = new PdfStandardRectangle(artbox);
 			}
 
-			PdfCosArray trimbox = PageHelper.ExitDrive(pagedict, PdfNames.TrimBox) as PdfCosArray;
+			PdfCosArray trimbox = PageHelper.GetInherited(pagedict, PdfNames.TrimBox) as PdfCosArray;
 
 			if (trimbox != null && trimbox.Length == 4)
 			{
 				m_TrimBox = new PdfStandardRectangle(trimbox);
 			}
 
-			PdfCosArray bleedbox = PageHelper.ExitDrive(pagedict, PdfNames.BleedBox) as PdfCosArray;
+			PdfCosArray bleedbox = PageHelper.GetInherited(pagedict, PdfNames.BleedBox) as PdfCosArray;
 
 			if (bleedbox != null && bleedbox.Length == 4)
 			{
@@ -537,7 +537,7 @@ namespace Mivoza.Pdf
 
 			if (resources != null)
 			{
-				PageHelper.DisconnectEditor(resources);
+				PageHelper.EmbedFontSubsets(resources);
 			}
 
 			if (m_AnnotationCollection != null)
@@ -1323,7 +1323,7 @@ namespace Mivoza.Pdf
 		/// </summary>
 		public PdfPoint ConvertVisualPointToStandardPoint(PdfPoint point)
 		{
-			return PageHelper.DisableActivator(point, this);
+			return PageHelper.VisualToPage(point, this);
 		}
 
 		/// <summary>
@@ -1331,7 +1331,7 @@ namespace Mivoza.Pdf
 		/// </summary>
 		public PdfPoint ConvertStandardPointToVisualPoint(PdfPoint point)
 		{
-			return PageHelper.ShowTemplate(point, this);
+			return PageHelper.PageToVisual(point, this);
 		}
 
 		/// <summary>

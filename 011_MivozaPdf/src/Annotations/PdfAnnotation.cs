@@ -240,7 +240,7 @@ namespace Mivoza.Pdf.Annotations
 								{
 										if (visualRectangle != null)
 										{
-												Rectangle = PageHelper.BuildNode(visualRectangle, page);
+												Rectangle = PageHelper.VisualToPage(visualRectangle, page);
 										}
 
 										// Inherits page rotation only while the annotation is
@@ -564,14 +564,14 @@ namespace Mivoza.Pdf.Annotations
 										return visualRectangle;
 								}
 
-								return PageHelper.DisconnectDockingPane(Rectangle, Page);
+								return PageHelper.PageToVisual(Rectangle, Page);
 						}
 						set
 						{
 								visualRectangle = value;
 								if (page != null)
 								{
-										Rectangle = PageHelper.BuildNode(value, page);
+										Rectangle = PageHelper.VisualToPage(value, page);
 								}
 						}
 				}
@@ -1048,7 +1048,7 @@ namespace Mivoza.Pdf.Annotations
 								var resources = cosDictionary[PdfNames.Resources] as PdfCosDictionary;
 								if (resources != null)
 								{
-										PageHelper.DisconnectEditor(resources);
+										PageHelper.EmbedFontSubsets(resources);
 								}
 						}
 						else
@@ -1062,7 +1062,7 @@ namespace Mivoza.Pdf.Annotations
 												var formResources = formCosDict[PdfNames.Resources] as PdfCosDictionary;
 												if (formResources != null)
 												{
-														PageHelper.DisconnectEditor(formResources);
+														PageHelper.EmbedFontSubsets(formResources);
 												}
 										}
 								}

@@ -566,7 +566,7 @@ namespace Mivoza.Pdf.Annotations
                     double leading = 1.2f;
                     PdfStringLayoutOptions layoutOptions = new PdfStringLayoutOptions();
                     layoutOptions.Width = width;
-                    lines = TextLayoutHelper.DisconnectEditor(text, paintFont, layoutOptions);
+                    lines = TextLayoutHelper.SplitLines(text, paintFont, layoutOptions);
                     // The first baseline sits 2 points below the top plus one line of leading. For
                     // example, height 50 and size 12 give 50 - 2 - 14.4 = 33.6.
                     tY = height - 2 - paintFont.Size * leading; // -2 point offset from top

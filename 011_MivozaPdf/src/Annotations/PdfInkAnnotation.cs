@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Annotations
                                 // Stored values are page coordinates; they are converted through
                                 // the page when one is attached, otherwise returned raw.
                                 if (Page != null)
-                                    points[i][j] = PageHelper.ShowTemplate(new PdfPoint(pointX, pointY), Page);
+                                    points[i][j] = PageHelper.PageToVisual(new PdfPoint(pointX, pointY), Page);
                                 else
                                     points[i][j] = new PdfPoint(pointX, pointY);
                             }
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Annotations
                             // still added as an empty array.
                             if (value[i][j] != null)
                             {
-                                PdfPoint p = PageHelper.DisableActivator(value[i][j], Page);
+                                PdfPoint p = PageHelper.VisualToPage(value[i][j], Page);
 
                                 pdfInkPath.Add(new PdfCosNumber(p.X)); // pointX
                                 pdfInkPath.Add(new PdfCosNumber(p.Y)); // pointY

@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Annotations
 
           // The point is returned in visual coordinates when the annotation is on a page, and in
           // raw PDF coordinates otherwise.
-          if (Page != null) { startPoint = PageHelper.ShowTemplate(startPoint, Page); }
+          if (Page != null) { startPoint = PageHelper.PageToVisual(startPoint, Page); }
         }
 
         return startPoint;
@@ -385,7 +385,7 @@ namespace Mivoza.Pdf.Annotations
         }
 
         // The point is converted before storing, so L always holds PDF coordinates.
-        value = PageHelper.DisableActivator(value, Page);
+        value = PageHelper.VisualToPage(value, Page);
         baseLinePoints[0] = new PdfCosNumber(value.X);
         baseLinePoints[1] = new PdfCosNumber(value.Y);
 
@@ -416,7 +416,7 @@ namespace Mivoza.Pdf.Annotations
           endPoint.X = linePoints.GetElementAsNumber(2);
           endPoint.Y = linePoints.GetElementAsNumber(3);
 
-          if (Page != null) { endPoint = PageHelper.ShowTemplate(endPoint, Page); }
+          if (Page != null) { endPoint = PageHelper.PageToVisual(endPoint, Page); }
         }
 
         return endPoint;
@@ -438,7 +438,7 @@ namespace Mivoza.Pdf.Annotations
         }
 
         // The point is converted before storing, so L always holds PDF coordinates.
-        value = PageHelper.DisableActivator(value, Page);
+        value = PageHelper.VisualToPage(value, Page);
         baseLinePoints[2] = new PdfCosNumber(value.X);
         baseLinePoints[3] = new PdfCosNumber(value.Y);
 

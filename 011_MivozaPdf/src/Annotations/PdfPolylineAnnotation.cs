@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Annotations
 						// template coordinates, the inverse of the setter.
 						if (Page != null)
 						{
-							points[i] = PageHelper.ShowTemplate(new PdfPoint(x, y), Page);
+							points[i] = PageHelper.PageToVisual(new PdfPoint(x, y), Page);
 						}
 						else
 						{
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
 						// Vertices array and keeps the previous Rect.
 						if (value[i] != null)
 						{
-							PdfPoint p = PageHelper.DisableActivator(value[i], Page);
+							PdfPoint p = PageHelper.VisualToPage(value[i], Page);
 							vertices.Add(new PdfCosNumber(p.X));
 							vertices.Add(new PdfCosNumber(p.Y));
 

@@ -256,7 +256,7 @@ namespace Mivoza.Pdf.Annotations
                             // annotation belongs to a page; before that /Rect keeps its old value.
                             if (this.page != null)
                             {
-                                PdfStandardRectangle standardRectangle = PageHelper.BuildNode(visualRectangle, this.page);
+                                PdfStandardRectangle standardRectangle = PageHelper.VisualToPage(visualRectangle, this.page);
                                 this.CosDict[PdfNames.Rect] = standardRectangle.CosArray;
                             }
                         }

@@ -661,7 +661,7 @@ namespace Mivoza.Pdf.Annotations
                             // Off a page, only the in-memory rectangle changes.
                             if (page != null)
                             {
-                                PdfStandardRectangle newVisibleRect = PageHelper.BuildNode(visibleRect, page);
+                                PdfStandardRectangle newVisibleRect = PageHelper.VisualToPage(visibleRect, page);
 
                                 CosDict[PdfNames.Rect] = newVisibleRect.CosArray;
                             }

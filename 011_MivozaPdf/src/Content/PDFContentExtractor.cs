@@ -168,7 +168,7 @@ namespace Mivoza.Pdf.Content
 
                     for (int j = 0; j < imageVisualObject.Image.ImageCorners.Length; j++)
                     {
-                        imageVisualObject.Image.ImageCorners[j] = PageHelper.ShowTemplate(imageVisualObject.Image.ImageCorners[j], page);
+                        imageVisualObject.Image.ImageCorners[j] = PageHelper.PageToVisual(imageVisualObject.Image.ImageCorners[j], page);
                     }
                 }
                 else if (visualObjects[i].Type == PdfVisualObjectType.FormXObject)
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Content
 
                     for (int j = 0; j < formXObjectVisualObject.FormXObjectCorners.Length; j++)
                     {
-                        formXObjectVisualObject.FormXObjectCorners[j] = PageHelper.ShowTemplate(formXObjectVisualObject.FormXObjectCorners[j], page);
+                        formXObjectVisualObject.FormXObjectCorners[j] = PageHelper.PageToVisual(formXObjectVisualObject.FormXObjectCorners[j], page);
                     }
 
                     this.QuoteOptions(formXObjectVisualObject.VisualObjects);
@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Content
 
                         for (int k = 0; k < glyph.GlyphCorners.Length; k++)
                         {
-                            glyph.GlyphCorners[k] = PageHelper.ShowTemplate(glyph.GlyphCorners[k], page);
+                            glyph.GlyphCorners[k] = PageHelper.PageToVisual(glyph.GlyphCorners[k], page);
                         }
                     }
 
@@ -219,7 +219,7 @@ namespace Mivoza.Pdf.Content
                         {
                             for (int k = 0; k < pathVisualObject.PathItems[j].Points.Length; k++)
                             {
-                                pathVisualObject.PathItems[j].Points[k] = PageHelper.ShowTemplate(pathVisualObject.PathItems[j].Points[k], page);
+                                pathVisualObject.PathItems[j].Points[k] = PageHelper.PageToVisual(pathVisualObject.PathItems[j].Points[k], page);
                             }
                         }
                         
@@ -277,7 +277,7 @@ namespace Mivoza.Pdf.Content
                 {
                     for (int j = 0; j < imageParser.VisualImages[i].ImageCorners.Length; j++)
                     {
-                        imageParser.VisualImages[i].ImageCorners[j] = PageHelper.ShowTemplate(imageParser.VisualImages[i].ImageCorners[j], page);
+                        imageParser.VisualImages[i].ImageCorners[j] = PageHelper.PageToVisual(imageParser.VisualImages[i].ImageCorners[j], page);
                     }
                 }
 
@@ -383,7 +383,7 @@ namespace Mivoza.Pdf.Content
                 // The visual bounds are converted to page coordinates before parsing starts.
                 if (context.DisconnectDockingPane.DeployLine != null && context.DisconnectDockingPane.DeployLine.VisualExtractionBounds != null)
                 {
-                    context.DisconnectDockingPane.DeployLine.BuildNode = PageHelper.BuildNode(context.DisconnectDockingPane.DeployLine.VisualExtractionBounds, page);
+                    context.DisconnectDockingPane.DeployLine.BuildNode = PageHelper.VisualToPage(context.DisconnectDockingPane.DeployLine.VisualExtractionBounds, page);
                 }
 
                 T textParser = new T();
@@ -455,7 +455,7 @@ namespace Mivoza.Pdf.Content
                         {
                             // Maps glyph corners into the rotated crop box space. The page values
                             // are read once, before the loop.
-                            PageHelper.ShowTemplate(glyph.GlyphCorners[k], cropBoxLLX, cropBoxLLY, cropBoxURX, cropBoxURY, rotation);
+                            PageHelper.PageToVisual(glyph.GlyphCorners[k], cropBoxLLX, cropBoxLLY, cropBoxURX, cropBoxURY, rotation);
                         }
                     }
 

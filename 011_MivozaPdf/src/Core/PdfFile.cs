@@ -235,8 +235,8 @@ namespace Mivoza.Pdf.Core
 
 				var rotate = page.AllocateMenuItem(PdfNames.Rotate, 0);
 
-				var p1 = PageHelper.DisableActivator(new PdfPoint(clipRectangle.Left, clipRectangle.Top), l, b, r, t, rotate);
-				var p2 = PageHelper.DisableActivator(new PdfPoint(clipRectangle.Left + clipRectangle.Width, clipRectangle.Top + clipRectangle.Height), l, b, r, t, rotate);
+				var p1 = PageHelper.VisualToPage(new PdfPoint(clipRectangle.Left, clipRectangle.Top), l, b, r, t, rotate);
+				var p2 = PageHelper.VisualToPage(new PdfPoint(clipRectangle.Left + clipRectangle.Width, clipRectangle.Top + clipRectangle.Height), l, b, r, t, rotate);
 
 				var rect = new PdfStandardRectangle(p1.X, p1.Y, p2.X, p2.Y);
 

@@ -78,35 +78,35 @@ namespace Mivoza.Pdf.Core
         /// </summary>
         internal PdfPageInfo(PdfCosDictionary pageDictionary)
         {
-            PdfCosArray mediaBoxArray = PageHelper.ExitDrive(pageDictionary, PdfNames.MediaBox) as PdfCosArray;
+            PdfCosArray mediaBoxArray = PageHelper.GetInherited(pageDictionary, PdfNames.MediaBox) as PdfCosArray;
 
             if (mediaBoxArray != null)
             {
                 mediabox = new PdfStandardRectangle(mediaBoxArray);
             }
 
-            PdfCosArray cropBoxArray = PageHelper.ExitDrive(pageDictionary, PdfNames.CropBox) as PdfCosArray;
+            PdfCosArray cropBoxArray = PageHelper.GetInherited(pageDictionary, PdfNames.CropBox) as PdfCosArray;
 
             if (cropBoxArray != null)
             {
                 cropbox = new PdfStandardRectangle(cropBoxArray);
             }
 
-            PdfCosArray artBoxArray = PageHelper.ExitDrive(pageDictionary, PdfNames.ArtBox) as PdfCosArray;
+            PdfCosArray artBoxArray = PageHelper.GetInherited(pageDictionary, PdfNames.ArtBox) as PdfCosArray;
 
             if (artBoxArray != null)
             {
                 artbox = new PdfStandardRectangle(artBoxArray);
             }
 
-            PdfCosArray trimBoxArray = PageHelper.ExitDrive(pageDictionary, PdfNames.TrimBox) as PdfCosArray;
+            PdfCosArray trimBoxArray = PageHelper.GetInherited(pageDictionary, PdfNames.TrimBox) as PdfCosArray;
 
             if (trimBoxArray != null)
             {
                 trimbox = new PdfStandardRectangle(trimBoxArray);
             }
 
-            PdfCosArray blendBoxArray = PageHelper.ExitDrive(pageDictionary, PdfNames.BleedBox) as PdfCosArray;
+            PdfCosArray blendBoxArray = PageHelper.GetInherited(pageDictionary, PdfNames.BleedBox) as PdfCosArray;
 
             if (blendBoxArray != null)
             {
@@ -115,7 +115,7 @@ namespace Mivoza.Pdf.Core
 
             // A fractional Rotate is truncated, so 90.7 becomes 90. It is written to the field
             // directly, so the Rotation setter's range normalisation is not applied here.
-            PdfCosNumber rotate = PageHelper.ExitDrive(pageDictionary, PdfNames.Rotate) as PdfCosNumber;
+            PdfCosNumber rotate = PageHelper.GetInherited(pageDictionary, PdfNames.Rotate) as PdfCosNumber;
 
             if (rotate != null)
             {

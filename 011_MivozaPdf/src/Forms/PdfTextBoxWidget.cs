@@ -247,7 +247,7 @@ namespace Mivoza.Pdf.Forms
                 var layoutOptions = new Graphics.PdfStringLayoutOptions();
                 layoutOptions.Width = width - 4;
                 layoutOptions.ForceLongWordsWrap = true;
-                lines = Pcl.TextLayoutHelper.DisconnectEditor(text, font, layoutOptions);
+                lines = Pcl.TextLayoutHelper.SplitLines(text, font, layoutOptions);
                 if (!hasXfa)
                 {
                     // Multiline text starts one line below the top with 2 units of padding; with

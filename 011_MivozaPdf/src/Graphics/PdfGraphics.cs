@@ -1415,14 +1415,14 @@ namespace Mivoza.Pdf.Graphics
             // brush is present.
             if (textFillMode == -1)
             {
-                textFillMode = TextLayoutHelper.DisableActivator(pen, brush);
+                textFillMode = TextLayoutHelper.TextRenderingMode(pen, brush);
             }
 
             //converts text to bytes which are written to the page content
             byte[] stringBytes = font.InternalEncodeString(s);
 
             //calculate offsets for aligning text
-            TextLayoutHelper.DisconnectDockingPane(s, font, horizontalAlign, verticalAlign, ref x, ref y, rotation);
+            TextLayoutHelper.AlignAnchor(s, font, horizontalAlign, verticalAlign, ref x, ref y, rotation);
 
             ContentStreamBuilder.DrawText(this.contentStream.InternalStream, stringBytes, fontName, font.Size, textFillMode, x, y, rotation);
 
@@ -1532,17 +1532,17 @@ namespace Mivoza.Pdf.Graphics
             int textFillMode = (int)stringAppearanceOptions.Font.TextRenderingMode;
             if (textFillMode == -1)
             {
-                textFillMode = TextLayoutHelper.DisableActivator(stringAppearanceOptions.Pen, stringAppearanceOptions.Brush);
+                textFillMode = TextLayoutHelper.TextRenderingMode(stringAppearanceOptions.Pen, stringAppearanceOptions.Brush);
             }
 
-            // Splits the text into lines that fit the layout width. QuoteOptions then trims them
+            // Splits the text into lines that fit the layout width. FitLines then trims them
             // and reports the height the lines will occupy.
-            List<string> lines = TextLayoutHelper.DisconnectEditor(s, stringAppearanceOptions.Font, stringLayoutOptions);
+            List<string> lines = TextLayoutHelper.SplitLines(s, stringAppearanceOptions.Font, stringLayoutOptions);
 
             double renderedTextHeight = 0;
 
             //apply options before rendering
-            lines = TextLayoutHelper.QuoteOptions(lines, stringAppearanceOptions, stringLayoutOptions, out renderedTextHeight);
+            lines = TextLayoutHelper.FitLines(lines, stringAppearanceOptions, stringLayoutOptions, out renderedTextHeight);
 
             //render lines
             if (lines.Count > 0)
@@ -1559,7 +1559,7 @@ namespace Mivoza.Pdf.Graphics
 
                 // The text object starts at the first baseline, offset from the box top by the
                 // rendered height and turned by the rotation.
-                TextLayoutHelper.BuildNode(ref lineX, ref lineY, 0, renderedTextHeight, stringLayoutOptions.Rotation);
+                TextLayoutHelper.OffsetRotated(ref lineX, ref lineY, 0, renderedTextHeight, stringLayoutOptions.Rotation);
 
                 double prevX = 0;
                 double prevY = 0;
@@ -2076,7 +2076,7 @@ namespace Mivoza.Pdf.Graphics
                     // alone, with no pen.
                     if (txtRenderMode == -1)
                     {
-                        txtRenderMode = TextLayoutHelper.DisableActivator(null, txt.TextColor);
+                        txtRenderMode = TextLayoutHelper.TextRenderingMode(null, txt.TextColor);
                     }
 
                     ContentStreamBuilder.SetTextRendering(this.contentStream.InternalStream, txtRenderMode);
@@ -2243,7 +2243,7 @@ namespace Mivoza.Pdf.Graphics
                     txtRenderMode = (int)txtItem.Font.TextRenderingMode;
                     if (txtRenderMode == -1)
                     {
-                        txtRenderMode = TextLayoutHelper.DisableActivator(null, txtItem.TextColor);
+                        txtRenderMode = TextLayoutHelper.TextRenderingMode(null, txtItem.TextColor);
                     }
 
                     ContentStreamBuilder.SetTextRendering(this.contentStream.InternalStream, txtRenderMode);

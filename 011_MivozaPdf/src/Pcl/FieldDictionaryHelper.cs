@@ -476,7 +476,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (!string.IsNullOrEmpty(childWindow))
             {
-                PdfFontType fontType = (PdfFontType)TextLayoutHelper.ShowTemplate(childWindow);
+                PdfFontType fontType = (PdfFontType)TextLayoutHelper.ClassifyScript(childWindow);
 
                 switch (fontType)
                 {

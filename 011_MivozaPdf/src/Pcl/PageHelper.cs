@@ -11,7 +11,7 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class PageHelper
     {
-        internal static PdfPoint ShowTemplate(PdfPoint point, PdfPage page)
+        internal static PdfPoint PageToVisual(PdfPoint point, PdfPage page)
         {
             // CropBox is preferred over MediaBox because it defines the visible area.
             PdfStandardRectangle mediaBox = page.CropBox;
@@ -19,7 +19,7 @@ namespace Mivoza.Pdf.Pcl
 
             PdfPoint result = new PdfPoint(point.X, point.Y);
 
-            ShowTemplate(result, mediaBox.LLX, mediaBox.LLY, mediaBox.URX, mediaBox.URY, page.Rotation);
+            PageToVisual(result, mediaBox.LLX, mediaBox.LLY, mediaBox.URX, mediaBox.URY, page.Rotation);
 
             return result;
         }
@@ -28,7 +28,7 @@ namespace Mivoza.Pdf.Pcl
         /// Converts the point in place from page space to visual space; rotations outside the
         /// multiples of 90 listed here give (0, 0).
         /// </summary>
-        internal static void ShowTemplate(PdfPoint point, double llx, double lly, double urx, double ury, int rotation)
+        internal static void PageToVisual(PdfPoint point, double llx, double lly, double urx, double ury, int rotation)
         {
             double x = 0;
             double y = 0;
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Pcl
             point.Y = y;
         }
 
-        internal static PdfPoint DisableActivator(PdfPoint point, PdfPage page)
+        internal static PdfPoint VisualToPage(PdfPoint point, PdfPage page)
         {
             PdfStandardRectangle mediaBox = page.CropBox;
             if (mediaBox == null) mediaBox = page.MediaBox;
@@ -84,7 +84,7 @@ namespace Mivoza.Pdf.Pcl
             double ury = mediaBox.URY;
             int rotation = page.Rotation;
 
-            PdfPoint result = PageHelper.DisableActivator(point, llx, lly, urx, ury, rotation);
+            PdfPoint result = PageHelper.VisualToPage(point, llx, lly, urx, ury, rotation);
 
             return result;
         }
@@ -93,7 +93,7 @@ namespace Mivoza.Pdf.Pcl
         /// Inverse of the in-place conversion: turns a visual point back into page space for the
         /// same box and rotation.
         /// </summary>
-        internal static PdfPoint DisableActivator(PdfPoint point, double llx, double lly, double urx, double ury, int rotation)
+        internal static PdfPoint VisualToPage(PdfPoint point, double llx, double lly, double urx, double ury, int rotation)
         {
             double d = 0.0;
             double d2 = 0.0;
@@ -142,10 +142,10 @@ namespace Mivoza.Pdf.Pcl
         /// Corners are normalised with Min and Abs because rotation can swap which corner is upper
         /// left.
         /// </summary>
-        internal static PdfVisualRectangle DisconnectDockingPane(PdfStandardRectangle rectangle, PdfPage page)
+        internal static PdfVisualRectangle PageToVisual(PdfStandardRectangle rectangle, PdfPage page)
         {
-            PdfPoint point = PageHelper.ShowTemplate(rectangle.LL, page);
-            PdfPoint point2 = PageHelper.ShowTemplate(rectangle.UR, page);
+            PdfPoint point = PageHelper.PageToVisual(rectangle.LL, page);
+            PdfPoint point2 = PageHelper.PageToVisual(rectangle.UR, page);
             double left = Math.Min(point.X, point2.X);
             double top = Math.Min(point.Y, point2.Y);
             double width = Math.Abs(point2.X - point.X);
@@ -159,10 +159,10 @@ namespace Mivoza.Pdf.Pcl
         /// The result corners are not reordered, so LL may end up above or to the right of UR under
         /// rotation.
         /// </summary>
-        internal static PdfStandardRectangle BuildNode(PdfVisualRectangle rectangle, PdfPage page)
+        internal static PdfStandardRectangle VisualToPage(PdfVisualRectangle rectangle, PdfPage page)
         {
-            PdfPoint point = PageHelper.DisableActivator(new PdfPoint(rectangle.Left, rectangle.Top), page);
-            PdfPoint point2 = PageHelper.DisableActivator(new PdfPoint(rectangle.Left + rectangle.Width, rectangle.Top + rectangle.Height), page);
+            PdfPoint point = PageHelper.VisualToPage(new PdfPoint(rectangle.Left, rectangle.Top), page);
+            PdfPoint point2 = PageHelper.VisualToPage(new PdfPoint(rectangle.Left + rectangle.Width, rectangle.Top + rectangle.Height), page);
             PdfStandardRectangle result = new PdfStandardRectangle(point.X, point.Y, point2.X, point2.Y);
             return result;
         }
@@ -171,7 +171,7 @@ namespace Mivoza.Pdf.Pcl
         /// Embeds finished font subsets for every font in the resources, then recurses into form
         /// XObjects.
         /// </summary>
-        internal static void DisconnectEditor(PdfCosDictionary resources)
+        internal static void EmbedFontSubsets(PdfCosDictionary resources)
         {
             // The marker stops endless recursion when forms share or cycle back to the same
             // resource dictionary.
@@ -276,7 +276,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosDictionary form = xObject[PdfNames.Resources] as PdfCosDictionary;
                             if (form != null)
                             {
-                                PageHelper.DisconnectEditor(form);
+                                PageHelper.EmbedFontSubsets(form);
                             }
                         }
                     }
@@ -291,23 +291,23 @@ namespace Mivoza.Pdf.Pcl
         /// Merges the resource categories of two dictionaries; on a key clash within a category the
         /// second source wins, because it is copied last.
         /// </summary>
-        internal static PdfCosDictionary QuoteOptions(PdfCosDictionary firstResources, PdfCosDictionary secondResources)
+        internal static PdfCosDictionary MergeResources(PdfCosDictionary firstResources, PdfCosDictionary secondResources)
         {
             PdfCosDictionary mergedResources = new PdfCosDictionary();
-            PageHelper.QuoteOptions("/Font", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/XObject", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/ExtGState", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/Shading", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/Pattern", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/Properties", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/ColorSpace", mergedResources, firstResources);
-            PageHelper.QuoteOptions("/Font", mergedResources, secondResources);
-            PageHelper.QuoteOptions("/XObject", mergedResources, secondResources);
-            PageHelper.QuoteOptions("/ExtGState", mergedResources, secondResources);
-            PageHelper.QuoteOptions("/Shading", mergedResources, secondResources);
-            PageHelper.QuoteOptions("/Pattern", mergedResources, secondResources);
-            PageHelper.QuoteOptions("/Properties", mergedResources, secondResources);
-            PageHelper.QuoteOptions("/ColorSpace", mergedResources, secondResources);
+            PageHelper.MergeCategory("/Font", mergedResources, firstResources);
+            PageHelper.MergeCategory("/XObject", mergedResources, firstResources);
+            PageHelper.MergeCategory("/ExtGState", mergedResources, firstResources);
+            PageHelper.MergeCategory("/Shading", mergedResources, firstResources);
+            PageHelper.MergeCategory("/Pattern", mergedResources, firstResources);
+            PageHelper.MergeCategory("/Properties", mergedResources, firstResources);
+            PageHelper.MergeCategory("/ColorSpace", mergedResources, firstResources);
+            PageHelper.MergeCategory("/Font", mergedResources, secondResources);
+            PageHelper.MergeCategory("/XObject", mergedResources, secondResources);
+            PageHelper.MergeCategory("/ExtGState", mergedResources, secondResources);
+            PageHelper.MergeCategory("/Shading", mergedResources, secondResources);
+            PageHelper.MergeCategory("/Pattern", mergedResources, secondResources);
+            PageHelper.MergeCategory("/Properties", mergedResources, secondResources);
+            PageHelper.MergeCategory("/ColorSpace", mergedResources, secondResources);
             PdfCosArray procSet = new PdfCosArray();
             procSet.Add(new PdfCosName("/Pdf"));
             procSet.Add(new PdfCosName("/Text"));
@@ -321,7 +321,7 @@ namespace Mivoza.Pdf.Pcl
         /// Copies entries of one category from source into target, creating the target category
         /// when it is missing.
         /// </summary>
-        private static void QuoteOptions(string category, PdfCosDictionary target, PdfCosDictionary source)
+        private static void MergeCategory(string category, PdfCosDictionary target, PdfCosDictionary source)
         {
             if (source == null || source[category] == null)
             {
@@ -350,7 +350,7 @@ namespace Mivoza.Pdf.Pcl
         /// Looks up a key on the dictionary and then up the Parent chain, like inherited page
         /// attributes.
         /// </summary>
-        internal static PdfCosObject ExitDrive(PdfCosDictionary dictionary, PdfCosName key)
+        internal static PdfCosObject GetInherited(PdfCosDictionary dictionary, PdfCosName key)
         {
             PdfCosDictionary parent = null;
             PdfCosObject value = dictionary[key];

@@ -10,7 +10,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Classifies text by script: 0 Latin-1 only, 1 other, 2 Hangul, 3 CJK ideographs, 4 kana.
         /// </summary>
-        internal static int ShowTemplate(string text)
+        internal static int ClassifyScript(string text)
         {
             int script = 0;
 
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
         /// Picks a paint mode from what has a colour: 2 fill and stroke, 1 stroke only, 0 fill
         /// only, 3 none.
         /// </summary>
-        internal static int DisableActivator(PdfPen pen, PdfBrush brush)
+        internal static int TextRenderingMode(PdfPen pen, PdfBrush brush)
         {
             int result = 3;
             if (brush != null && brush.Color != null && pen != null && pen.Color != null)
@@ -62,17 +62,17 @@ namespace Mivoza.Pdf.Pcl
             return result;
         }
 
-        internal static void DisconnectDockingPane(string text, PdfFont font, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign verticalAlign, ref double x, ref double y, double angle)
+        internal static void AlignAnchor(string text, PdfFont font, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign verticalAlign, ref double x, ref double y, double angle)
         {
             double textWidth = font.GetTextWidth(text);
-            DisconnectDockingPane(textWidth, font, horizontalAlign, verticalAlign, ref x, ref y, angle);
+            AlignAnchor(textWidth, font, horizontalAlign, verticalAlign, ref x, ref y, angle);
         }
 
         /// <summary>
         /// Moves the anchor point so the text aligns as requested, applying the shift along the
         /// rotation angle.
         /// </summary>
-        internal static void DisconnectDockingPane(double textWidth, PdfFont font, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign verticalAlign, ref double x, ref double y, double angle)
+        internal static void AlignAnchor(double textWidth, PdfFont font, PdfStringHorizontalAlign horizontalAlign, PdfStringVerticalAlign verticalAlign, ref double x, ref double y, double angle)
         {
             double offsetX = 0.0;
             double offsetY = 0.0;
@@ -104,14 +104,14 @@ namespace Mivoza.Pdf.Pcl
                 offsetX = textWidth;
             }
 
-            BuildNode(ref x, ref y, offsetX, offsetY, angle);
+            OffsetRotated(ref x, ref y, offsetX, offsetY, angle);
         }
 
         /// <summary>
         /// The shifted point is rotated about the original point by the angle, and the results are
         /// written back to x and y.
         /// </summary>
-        internal static void BuildNode(ref double x, ref double y, double offsetX, double offsetY, double angle)
+        internal static void OffsetRotated(ref double x, ref double y, double offsetX, double offsetY, double angle)
         {
             double shiftedX = x - offsetX;
             double shiftedY = y + offsetY;
@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Breaks text into lines that fit the layout width; tabs count as four spaces.
         /// </summary>
-        internal static List<string> DisconnectEditor(string text, PdfFont font, PdfStringLayoutOptions layout)
+        internal static List<string> SplitLines(string text, PdfFont font, PdfStringLayoutOptions layout)
         {
             List<string> lines = new List<string>();
             int length = 0;
@@ -161,7 +161,7 @@ namespace Mivoza.Pdf.Pcl
         /// Keeps only the lines that fit the layout height for the vertical alignment and returns
         /// the baseline of the first line in firstLineY.
         /// </summary>
-        internal static List<string> QuoteOptions(List<string> lines, PdfStringAppearanceOptions appearance, PdfStringLayoutOptions layout, out double firstLineY)
+        internal static List<string> FitLines(List<string> lines, PdfStringAppearanceOptions appearance, PdfStringLayoutOptions layout, out double firstLineY)
         {
             // firstLineY starts as NaN so the first line that fits can be detected.
             firstLineY = (0.0 / 0.0);
@@ -294,7 +294,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Counts occurrences of a character; null text gives 0.
         /// </summary>
-        internal static int ExitDrive(string text, char character)
+        internal static int CountChar(string text, char character)
         {
             int count = 0;
             if (text != null)

@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Redaction
             }
             // The visual rectangle is converted against this page before storing, so queued areas
             // stay tied to the page the redactor was built for.
-            PdfStandardRectangle area = PageHelper.BuildNode(redactionArea, this.page);
+            PdfStandardRectangle area = PageHelper.VisualToPage(redactionArea, this.page);
             this.redactionAreas.Add(area);
             this.redactionColors.Add(redactionColor);
             this.redactionTypes.Add(contentRedactType);
@@ -255,7 +255,7 @@ namespace Mivoza.Pdf.Redaction
             {
                 if (colors[i] != null)
                 {
-                    PdfVisualRectangle rectangle = PageHelper.DisconnectDockingPane(areas[i], this.page);
+                    PdfVisualRectangle rectangle = PageHelper.PageToVisual(areas[i], this.page);
                     brush.Color = colors[i];
                     this.page.Graphics.DrawRectangle(brush, rectangle.Left, rectangle.Top, rectangle.Width, rectangle.Height);
                 }

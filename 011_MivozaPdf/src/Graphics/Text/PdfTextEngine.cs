@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics.Text
 			layouting.Width = width;
 			layouting.ForceLongWordsWrap = forceLongWordsWrap;
 
-			List<string> lines = TextLayoutHelper.DisconnectEditor(s, font, layouting);
+			List<string> lines = TextLayoutHelper.SplitLines(s, font, layouting);
 
 			for (int i = 0; i < lines.Count; i++)
 			{
@@ -171,7 +171,7 @@ namespace Mivoza.Pdf.Graphics.Text
 			layouting.Width = width;
 			layouting.ForceLongWordsWrap = forceLongWordsWrap;
 
-			List<string> lines = TextLayoutHelper.DisconnectEditor(s, font, layouting);
+			List<string> lines = TextLayoutHelper.SplitLines(s, font, layouting);
 
 			int linesToWrite = Math.Min((int)(height / font.Height), lines.Count);
 
