@@ -406,26 +406,26 @@ Partial Public Class AddinModule
                                      ByVal pressed As Boolean) _
         Handles TestEmailBtn.OnClick
 
-        Dim myInspector As Object = Nothing
-        Dim myMailItem As Microsoft.Office.Interop.Outlook.Inspector = Nothing
+        Dim myMailItem As Object = Nothing
+        Dim myInspector As Microsoft.Office.Interop.Outlook.Inspector = Nothing
         Try
             ' The ribbon context is converted to an Inspector. From any other window the
             ' conversion or CurrentItem fails, and the Catch shows the compose-window message.
-            myMailItem = control.Context
-            myInspector = myMailItem.CurrentItem
-            Checker.CheckEmailTest(myInspector)
+            myInspector = control.Context
+            myMailItem = myInspector.CurrentItem
+            Checker.CheckEmailTest(myMailItem)
         Catch ex As Exception
             ZenbetraMessageBox("Error trying to test email, you must be in an email compose window", MsgBoxStyle.OkOnly,
                               "Zenbetra")
             createLogEntry(LogEntryType.Error, "general error", , ex)
         Finally
-            If myInspector IsNot Nothing Then
-                Marshal.ReleaseComObject(myInspector)
-                myInspector = Nothing
-            End If
             If myMailItem IsNot Nothing Then
                 Marshal.ReleaseComObject(myMailItem)
                 myMailItem = Nothing
+            End If
+            If myInspector IsNot Nothing Then
+                Marshal.ReleaseComObject(myInspector)
+                myInspector = Nothing
             End If
         End Try
     End Sub
