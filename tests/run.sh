@@ -28,12 +28,17 @@ alone=(Zenbetra.Tests.LDAP)
 results=()
 crashed=0
 run() { # run ASSEMBLY NAME [xunit args]
-  local t=$1 xml="$out/$2.xml" rc
+  local t=$1 xml="$out/$2.xml" rc tries=1
+  # A namespace run alone for that race gets a second run when Mono crashed on the first.
+  [[ " ${alone[*]} " == *" $2 "* ]] && tries=2
   shift 2
   results+=("$xml")
   set +e
-  HOME="$out/home" TMPDIR="$out/tmp" timeout -k 10 1200 mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
-  rc=$?
+  for ((i = 0; i < tries; i++)); do
+    HOME="$out/home" TMPDIR="$out/tmp" timeout -k 10 1200 mono "$runner" "$t" -noappdomain -noshadow -nologo -xml "$xml" "$@"
+    rc=$?
+    [ $rc -gt 1 ] || break
+  done
   set -e
   # xunit.console exits 1 when a test failed; anything else but 0 is a crash or the time-out.
   if [ $rc -gt 1 ]; then echo "$t: mono exited with $rc"; crashed=1; fi
