@@ -78,7 +78,7 @@ namespace Mivoza.Pdf
 
             // Reuse is decided by reference equality against the stored value, so an equal but
             // distinct object is registered again under a new name.
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in XObjectWrapper.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in XObjectWrapper.Items)
             {
                 if (item.Value == xObject)
                 {
@@ -140,7 +140,7 @@ namespace Mivoza.Pdf
 
             // The stored object compared here is the color space's underlying object, so two
             // wrappers sharing one object resolve to the same name.
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in colorSpaceWrapper.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in colorSpaceWrapper.Items)
             {
                 if (item.Value == colorSpace.TestPciture)
                 {
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf
 
             string resourceName = "";
 
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in fontWrapper.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in fontWrapper.Items)
             {
                 if (item.Value == font.CosDictionary)
                 {
@@ -241,7 +241,7 @@ namespace Mivoza.Pdf
 
             string resourceName = "";
 
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in extGStateWrapper.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in extGStateWrapper.Items)
             {
                 if (item.Value == graphicState.DisableActivator)
                 {
@@ -291,7 +291,7 @@ namespace Mivoza.Pdf
 
             string resourceName = "";
 
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in patternWrapper.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in patternWrapper.Items)
             {
                 if (item.Value == pattern.DisconnectDockingPane)
                 {
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf
 
             string resourceName = "";
 
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in shadingWrapper.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> item in shadingWrapper.Items)
             {
                 if (item.Value == shading.QuoteOptions)
                 {

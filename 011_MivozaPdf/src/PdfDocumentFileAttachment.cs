@@ -88,7 +88,7 @@ namespace Mivoza.Pdf {
             get {
                 PdfFileAttachmentRelationship relationship = PdfFileAttachmentRelationship.Unspecified;
                 // A missing or unrecognised /AFRelationship name reads as Unspecified.
-                string name = this.fileSpec.DisconnectDockingPane.JoinSymbol("/AFRelationship", "/Unspecified");
+                string name = this.fileSpec.DisconnectDockingPane.GetKeyValueAsString("/AFRelationship", "/Unspecified");
                 if (name == "/Source") {
                     relationship = PdfFileAttachmentRelationship.Source;
                 }

@@ -51,7 +51,7 @@ namespace Mivoza.Pdf
             get
             {
                 // A missing entry reads as an empty string, never null.
-                return dictionary.JoinSymbol("/Title", "");
+                return dictionary.GetKeyValueAsString("/Title", "");
             }
             set
             {
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                return dictionary.JoinSymbol("/Author", "");
+                return dictionary.GetKeyValueAsString("/Author", "");
             }
             set
             {
@@ -75,7 +75,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                return dictionary.JoinSymbol("/Subject", "");
+                return dictionary.GetKeyValueAsString("/Subject", "");
             }
             set
             {
@@ -87,7 +87,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                return dictionary.JoinSymbol("/Keywords", "");
+                return dictionary.GetKeyValueAsString("/Keywords", "");
             }
             set
             {
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                return dictionary.JoinSymbol("/Creator", "");
+                return dictionary.GetKeyValueAsString("/Creator", "");
             }
             set
             {
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                return dictionary.JoinSymbol("/Producer", "");
+                return dictionary.GetKeyValueAsString("/Producer", "");
             }
             set
             {
@@ -123,7 +123,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                string text = dictionary.JoinSymbol("/CreationDate", "");
+                string text = dictionary.GetKeyValueAsString("/CreationDate", "");
                 if (text.Length == 0)
                 {
                     // A missing date reads as DateTime.MinValue, the same value the setter takes
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf
         {
             get
             {
-                string text = dictionary.JoinSymbol("/ModDate", "");
+                string text = dictionary.GetKeyValueAsString("/ModDate", "");
                 if (text.Length == 0)
                 {
                     return DateTime.MinValue;

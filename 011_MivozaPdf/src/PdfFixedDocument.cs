@@ -1009,7 +1009,7 @@ namespace Mivoza.Pdf
 				PdfPageLayout pageMode = PdfPageLayout.SinglePage;
 
 				// A missing entry reads as SinglePage; unknown names also fall back to it.
-				string pageMode_string = this.pdfFile.TrailerDictionary.JoinSymbol("/PageLayout", "/SinglePage");
+				string pageMode_string = this.pdfFile.TrailerDictionary.GetKeyValueAsString("/PageLayout", "/SinglePage");
 
 				if (pageMode_string == "/SinglePage")
 				{
@@ -1147,9 +1147,9 @@ namespace Mivoza.Pdf
                             {
                                 // Setting Parent to null may alter the UseFixedFields flag, so it
                                 // is saved and restored around the assignment.
-                                bool change_depth = dict.TogglePath;
+                                bool change_depth = dict.IsDirty;
                                 dict[PdfNames.Parent] = null;
-                                dict.TogglePath = change_depth;
+                                dict.IsDirty = change_depth;
 
                                 PdfCosDictionary fieldResources = dict[PdfNames.DR] as PdfCosDictionary;
                                 if (fieldResources != null)
@@ -1259,7 +1259,7 @@ namespace Mivoza.Pdf
             // from the file are never removed by this method.
             if (outlinesCosDictionary != null && outlinesCosDictionary["/Source:MIVOZA.Pdf"] != null)
             {
-                bool depth_flag = this.pdfFile.TrailerDictionary.TogglePath;
+                bool depth_flag = this.pdfFile.TrailerDictionary.IsDirty;
 
                 // The entry is removed from the catalog before the marker is cleared, so the order
                 // of these two steps does not matter to the saved output.
@@ -1270,7 +1270,7 @@ namespace Mivoza.Pdf
 
                 outlinesCosDictionary["/Source:MIVOZA.Pdf"] = null;
                 // Restores the flag that the removals may have changed.
-                this.pdfFile.TrailerDictionary.TogglePath = depth_flag;
+                this.pdfFile.TrailerDictionary.IsDirty = depth_flag;
             }
         }
 
@@ -1279,9 +1279,9 @@ namespace Mivoza.Pdf
             // An empty label collection removes the PageLabels entry so no empty tree is written.
             if (this.pageLabelingCollection.Count == 0)
             {
-                bool depth_flag = this.pdfFile.TrailerDictionary.TogglePath;
+                bool depth_flag = this.pdfFile.TrailerDictionary.IsDirty;
                 this.pdfFile.TrailerDictionary[PdfNames.PageLabels] = null;
-                this.pdfFile.TrailerDictionary.TogglePath = depth_flag;
+                this.pdfFile.TrailerDictionary.IsDirty = depth_flag;
             }
         }
 
@@ -1301,7 +1301,7 @@ namespace Mivoza.Pdf
         /// </summary>
         private void UpdateOptionalContentProperties()
         {
-            bool depth_flag = this.pdfFile.TrailerDictionary.TogglePath;
+            bool depth_flag = this.pdfFile.TrailerDictionary.IsDirty;
 
             if (this.optionalContentProperties != null && this.optionalContentProperties.CleanWindow.Count > 0)
             {
@@ -1409,7 +1409,7 @@ namespace Mivoza.Pdf
             {
                 // Without groups, the whole OCProperties entry is removed.
                 this.pdfFile.TrailerDictionary[PdfNames.OCProperties] = null;
-                this.pdfFile.TrailerDictionary.TogglePath = depth_flag;
+                this.pdfFile.TrailerDictionary.IsDirty = depth_flag;
             }
         }
 
@@ -1618,7 +1618,7 @@ namespace Mivoza.Pdf
             }
 
             // Trailer edits from here on are tracked as changes.
-            this.pdfFile.TrailerDictionary.TogglePath = false;
+            this.pdfFile.TrailerDictionary.IsDirty = false;
 
             // For a full save this value is 1; with feature flags it becomes the original file
             // length, the base for incremental writes.
@@ -1738,7 +1738,7 @@ namespace Mivoza.Pdf
                 PdfCosDictionary firstOutlineItemCosDictionary = outlinesCosDictionary[PdfNames.First] as PdfCosDictionary;
 
                 this.LoadOutline(firstOutlineItemCosDictionary, this.outline);
-                outlinesCosDictionary.TogglePath = false;
+                outlinesCosDictionary.IsDirty = false;
 
                 return;
             }
@@ -1752,7 +1752,7 @@ namespace Mivoza.Pdf
             // Assign unusual outline element "Source" to stop "Outlines" cosDictionary automatically removal when it not used.
             outlinesCosDictionary["/Source:MIVOZA.Pdf"] = new PdfCosBoolean(true);
 
-            outlinesCosDictionary.TogglePath = false;
+            outlinesCosDictionary.IsDirty = false;
             this.pdfFile.TrailerDictionary[PdfNames.Outlines] = outlinesCosDictionary;
         }
 
@@ -1777,7 +1777,7 @@ namespace Mivoza.Pdf
 
                 if (outlineItemCollection.OutlineItem != null)
                 {
-                    outlineItemCollection.OutlineItem.CosDictionary.TogglePath = false;
+                    outlineItemCollection.OutlineItem.CosDictionary.IsDirty = false;
                 }
 
                 PdfPageDirectDestination destination = outlineItem.Destination as PdfPageDirectDestination;
@@ -1833,7 +1833,7 @@ namespace Mivoza.Pdf
 
                 outlineItemDictionary = nextOutlineItemDictionary;
 
-                outlineItem.CosDictionary.TogglePath = false;
+                outlineItem.CosDictionary.IsDirty = false;
             }
 
             // Release assigning CosDictionary without update.

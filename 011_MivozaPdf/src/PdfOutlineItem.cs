@@ -125,7 +125,7 @@ namespace Mivoza.Pdf
 		{
             get
             {
-                return _outlineDictionary.JoinSymbol("/Title", null);
+                return _outlineDictionary.GetKeyValueAsString("/Title", null);
             }
 
             set
@@ -211,7 +211,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				int val = _outlineDictionary.AllocateMenuItem("/F", 0);
+				int val = _outlineDictionary.GetKeyValueAsInteger("/F", 0);
 
 				// Flag values above 3 fall outside the defined styles and read as 0.
 				if (val > 3)
@@ -329,7 +329,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				return _outlineDictionary.AllocateMenuItem("/Count", 0);
+				return _outlineDictionary.GetKeyValueAsInteger("/Count", 0);
 			}
             set
             {

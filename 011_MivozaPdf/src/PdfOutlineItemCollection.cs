@@ -119,7 +119,7 @@ namespace Mivoza.Pdf
             // When IsProc is set, the parent's Count is left alone.
             if (!_isProc)
             {
-                int cnt = dir.AllocateMenuItem("/Count", 0);
+                int cnt = dir.GetKeyValueAsInteger("/Count", 0);
 
                 // The count grows away from zero keeping its sign, so a collapsed parent stays
                 // collapsed, e.g. -2 becomes -3; a count of 0 becomes -1.
@@ -233,7 +233,7 @@ namespace Mivoza.Pdf
                 }
             }
 
-            int cnt = dir.AllocateMenuItem("/Count", 0);
+            int cnt = dir.GetKeyValueAsInteger("/Count", 0);
 
             // The count shrinks toward zero keeping its sign, the inverse of InsertItem.
             if (cnt > 0)
@@ -291,8 +291,8 @@ namespace Mivoza.Pdf
                 {
                     newItem.OutlineDictionary[PdfNames.Next] = this.Items[1].OutlineDictionary;
                     this.Items[1].OutlineDictionary[PdfNames.Prev] = newItem.OutlineDictionary;
-                    // TogglePath is reset on every neighbour whose links change.
-                    this.Items[1].OutlineDictionary.TogglePath = false;
+                    // IsDirty is reset on every neighbour whose links change.
+                    this.Items[1].OutlineDictionary.IsDirty = false;
                 }
                 else
                 {
@@ -321,7 +321,7 @@ namespace Mivoza.Pdf
                 {
                     newItem.OutlineDictionary[PdfNames.Prev] = this.Items[index - 1].OutlineDictionary;
                     this.Items[index - 1].OutlineDictionary[PdfNames.Next] = newItem.OutlineDictionary;
-                    this.Items[index - 1].OutlineDictionary.TogglePath = false;
+                    this.Items[index - 1].OutlineDictionary.IsDirty = false;
                 }
                 else
                 {
@@ -348,11 +348,11 @@ namespace Mivoza.Pdf
             {
                 newItem.OutlineDictionary[PdfNames.Prev] = this.Items[index - 1].OutlineDictionary;
                 this.Items[index - 1].OutlineDictionary[PdfNames.Next] = newItem.OutlineDictionary;
-                this.Items[index - 1].OutlineDictionary.TogglePath = false;
+                this.Items[index - 1].OutlineDictionary.IsDirty = false;
 
                 newItem.OutlineDictionary[PdfNames.Next] = this.Items[index + 1].OutlineDictionary;
                 this.Items[index + 1].OutlineDictionary[PdfNames.Prev] = newItem.OutlineDictionary;
-                this.Items[index + 1].OutlineDictionary.TogglePath = false;
+                this.Items[index + 1].OutlineDictionary.IsDirty = false;
             }
         }
 	}

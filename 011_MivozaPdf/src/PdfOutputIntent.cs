@@ -66,7 +66,7 @@ namespace Mivoza.Pdf
 				// S subtypes other than GTS_PDFX and GTS_PDFA1 read as Unknown.
 				PdfOutputIntentType val = PdfOutputIntentType.Unknown;
 
-				string strVal = _outputIntentDictionary.JoinSymbol("/S", "");
+				string strVal = _outputIntentDictionary.GetKeyValueAsString("/S", "");
                  
                 switch(strVal)
                 {
@@ -105,7 +105,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				return _outputIntentDictionary.JoinSymbol("/OutputCondition", null);
+				return _outputIntentDictionary.GetKeyValueAsString("/OutputCondition", null);
 			}
 			set
 			{
@@ -124,7 +124,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				return _outputIntentDictionary.JoinSymbol("/OutputConditionIdentifier", null);
+				return _outputIntentDictionary.GetKeyValueAsString("/OutputConditionIdentifier", null);
 			}
 			set
 			{
@@ -141,7 +141,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-                return _outputIntentDictionary.JoinSymbol("/RegistryName", null);
+                return _outputIntentDictionary.GetKeyValueAsString("/RegistryName", null);
             }
 			set
 			{
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				return _outputIntentDictionary.JoinSymbol("/Info", null);
+				return _outputIntentDictionary.GetKeyValueAsString("/Info", null);
             }
 			set
 			{

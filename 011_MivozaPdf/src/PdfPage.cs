@@ -405,7 +405,7 @@ namespace Mivoza.Pdf
 					// Each annotation's /P entry is pointed back at this page dictionary.
 					adict[PdfNames.P] = ContentStreamContainer;
 
-					string subtype = adict.JoinSymbol("/Subtype", "");
+					string subtype = adict.GetKeyValueAsString("/Subtype", "");
 
 					if (subtype == "/Widget")
 					{
@@ -421,7 +421,7 @@ namespace Mivoza.Pdf
 
 					m_AnnotationCollection.Add(annot);
 
-					adict.TogglePath = false;
+					adict.IsDirty = false;
 				}
 			}
 		}
@@ -431,7 +431,7 @@ namespace Mivoza.Pdf
 		{
 			for (int i = 0; i < m_AnnotationCollection.Count; i++)
 			{
-				string subtype = m_AnnotationCollection[i].CosDict.JoinSymbol("/Subtype", "");
+				string subtype = m_AnnotationCollection[i].CosDict.GetKeyValueAsString("/Subtype", "");
 
 				if (subtype == "/Widget")
 				{
@@ -466,7 +466,7 @@ namespace Mivoza.Pdf
 				{
 					PdfCosStream ps = pageContents[x] as PdfCosStream;
 
-					if (ps != null && ps.JoinSymbol("/XFPdf:Type", "") == "/FormFieldsLayer")
+					if (ps != null && ps.GetKeyValueAsString("/XFPdf:Type", "") == "/FormFieldsLayer")
 					{
 						fwLayer = ps;
 						appendToContents = false;
@@ -764,7 +764,7 @@ namespace Mivoza.Pdf
 			{
 				if (value == null)
 				{
-					ContentStreamContainer.ResolveBookmark("/CropBox");
+					ContentStreamContainer.RemoveKey("/CropBox");
 					m_CropBox = value;
 				}
 				else if (m_CropBox != value)
@@ -800,7 +800,7 @@ namespace Mivoza.Pdf
 			{
 				if (value == null)
 				{
-					ContentStreamContainer.ResolveBookmark("/ArtBox");
+					ContentStreamContainer.RemoveKey("/ArtBox");
 					m_ArtBox = null;
 				}
 				else if (m_ArtBox != value)
@@ -824,7 +824,7 @@ namespace Mivoza.Pdf
 			{
 				if (value == null)
 				{
-					ContentStreamContainer.ResolveBookmark("/TrimBox");
+					ContentStreamContainer.RemoveKey("/TrimBox");
 					m_TrimBox = null;
 				}
 				else if (m_TrimBox != value)
@@ -848,7 +848,7 @@ namespace Mivoza.Pdf
 			{
 				if (value == null)
 				{
-					ContentStreamContainer.ResolveBookmark("/BleedBox");
+					ContentStreamContainer.RemoveKey("/BleedBox");
 					m_BleedBox = null;
 				}
 				else if (m_BleedBox != value)
@@ -997,7 +997,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				int rotation = ContentStreamContainer.AllocateMenuItem("/Rotate", 0);
+				int rotation = ContentStreamContainer.GetKeyValueAsInteger("/Rotate", 0);
 
 				// Normalizes any stored /Rotate into 0..359. For example, -90 becomes 270 and 450
 				// becomes 90.

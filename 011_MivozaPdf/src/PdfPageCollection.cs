@@ -33,7 +33,7 @@ namespace Mivoza.Pdf
 
             // The root's /Count is only a fallback; when the file has a parsed page tree, its
             // flattened list of page dictionaries decides how many pages are wrapped.
-            int count = m_rootNode.AllocateMenuItem("/Count", 0);
+            int count = m_rootNode.GetKeyValueAsInteger("/Count", 0);
             PdfCosArray kids = m_rootNode[PdfNames.Kids] as PdfCosArray;
 
             // A root without /Kids gets an empty array and /Count 0 so InsertItem can always cast
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf
               page.Document = Document;
               // Wrapping an existing page must not mark it as changed, so loading alone leaves the
               // page dictionary unmodified.
-              page.ContentStreamContainer.TogglePath = false;
+              page.ContentStreamContainer.IsDirty = false;
               
               // The base insert is called directly so that loaded pages are not inserted into the
               // tree again or have their fields and layers merged.

@@ -84,7 +84,7 @@ namespace Mivoza.Pdf
 			get
 			{
 				// A missing St means numbering starts at 1.
-				return _dic.AllocateMenuItem("/St", 1);
+				return _dic.GetKeyValueAsInteger("/St", 1);
 			}
 			set
 			{
@@ -96,7 +96,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				return _dic.JoinSymbol("/P", "");
+				return _dic.GetKeyValueAsString("/P", "");
 			}
 			set
 			{
@@ -112,7 +112,7 @@ namespace Mivoza.Pdf
 				PdfPageLabelNumberStyle val = PdfPageLabelNumberStyle.None;
 
 				// A missing or unrecognised S reads as None, which means no numeric part.
-				string strVal = _dic.JoinSymbol("/S", "");
+				string strVal = _dic.GetKeyValueAsString("/S", "");
 
 				switch (strVal)
 				{

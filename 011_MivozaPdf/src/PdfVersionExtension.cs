@@ -69,7 +69,7 @@ namespace Mivoza.Pdf
 		{
 			get
 			{
-				return extensionDictionary.AllocateMenuItem("/ExtensionLevel", 0);
+				return extensionDictionary.GetKeyValueAsInteger("/ExtensionLevel", 0);
 			}
 			set
 			{
@@ -88,7 +88,7 @@ namespace Mivoza.Pdf
 			{
 				PdfVersion version = PdfVersion.Unknown;
 				// A missing or unlisted /BaseVersion yields Unknown.
-				string baseVersion = extensionDictionary.JoinSymbol("/BaseVersion", "");
+				string baseVersion = extensionDictionary.GetKeyValueAsString("/BaseVersion", "");
 				string key = baseVersion;
 				switch (key)
 				{

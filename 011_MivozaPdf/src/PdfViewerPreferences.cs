@@ -263,7 +263,7 @@ namespace Mivoza.Pdf
 			{
 				// Reads 1 when /NumCopies is absent; the setter writes any value, including zero
 				// or negative.
-				return preferences.AllocateMenuItem("/NumCopies", 1);
+				return preferences.GetKeyValueAsInteger("/NumCopies", 1);
 			}
 			set
 			{

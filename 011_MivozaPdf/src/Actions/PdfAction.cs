@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Actions
             {
                 // The subtype is compared with its leading slash, for example "/GoTo"; a missing
                 // /S yields the empty default and matches no branch.
-                string actionName = cosAction.JoinSymbol("/S", "");
+                string actionName = cosAction.GetKeyValueAsString("/S", "");
                 if (actionName == "/GoTo")
                 {
                     pdfAction = new PdfGoToAction(cosAction);

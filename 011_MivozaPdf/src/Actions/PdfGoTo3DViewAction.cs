@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Actions
         public int ViewIndex
         {
             // Returns -1 when /V is absent or is not a number.
-            get { return this.CosAction.AllocateMenuItem("/V", -1); }
+            get { return this.CosAction.GetKeyValueAsInteger("/V", -1); }
             set 
             {
                 // A negative index clears /V so the viewer falls back to the default view.
@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Actions
         public string ViewName
         {
             // Returns the empty string when /V is absent or is a view object or an index.
-            get { return this.CosAction.JoinSymbol("/V", ""); }
+            get { return this.CosAction.GetKeyValueAsString("/V", ""); }
             set
             {
                 if (value != null)

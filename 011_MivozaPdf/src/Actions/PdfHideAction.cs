@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Actions
         public string FieldName
         {
             // Returns the empty string when /T is absent.
-            get { return this.CosAction.JoinSymbol("/T", ""); }
+            get { return this.CosAction.GetKeyValueAsString("/T", ""); }
             // A null value still writes a string entry; nothing here removes /T.
             set { this.CosAction[PdfNames.T] = new PdfCosString(value); }
         }
@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Actions
         public bool Hide
         {
             // /H defaults to true, so a missing entry means the fields are hidden.
-            get { return this.CosAction.ListConnection("/H", true); }
+            get { return this.CosAction.GetKeyValueAsBool("/H", true); }
             set { this.CosAction[PdfNames.H] = new PdfCosBoolean(value); }
         }
     }

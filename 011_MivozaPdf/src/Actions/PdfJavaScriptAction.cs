@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Actions
             {
                 jsStream = new PdfCosStream();
 
-                string jsString = cosAction.JoinSymbol("/JS", "");
+                string jsString = cosAction.GetKeyValueAsString("/JS", "");
                 if (jsString != "")
                 {
                     // The text is encoded as UTF-16BE with a byte order mark. For example "a"

@@ -34,7 +34,7 @@ namespace Mivoza.Pdf.Actions
                 PdfCosDictionary winLaunch = this.CosAction[PdfNames.Win] as PdfCosDictionary;
                 if (winLaunch != null)
                 {
-                    fileName = winLaunch.JoinSymbol("/F", "");
+                    fileName = winLaunch.GetKeyValueAsString("/F", "");
                 }
 
                 if (fileName == "")
@@ -42,12 +42,12 @@ namespace Mivoza.Pdf.Actions
                     PdfCosDictionary os2Launch = this.CosAction[PdfNames.F] as PdfCosDictionary;
                     if (os2Launch != null)
                     {
-                        fileName = os2Launch.JoinSymbol("/F", "");
+                        fileName = os2Launch.GetKeyValueAsString("/F", "");
                     }
                     else
                     {
                         // /F may be a plain string rather than a dictionary.
-                        fileName = this.CosAction.JoinSymbol("/F", "");
+                        fileName = this.CosAction.GetKeyValueAsString("/F", "");
                     }
                 }
                 return fileName;
@@ -88,7 +88,7 @@ namespace Mivoza.Pdf.Actions
                 {
                     // Parameters are read only from the Windows entry; the empty string means none
                     // are set.
-                    pdfParams = winLaunch.JoinSymbol("/P", "");
+                    pdfParams = winLaunch.GetKeyValueAsString("/P", "");
                 }
                 return pdfParams;
             }
@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Actions
         /// </summary>
         public bool NewWindow
         {
-            get { return this.CosAction.ListConnection("/NewWindow", false); }
+            get { return this.CosAction.GetKeyValueAsBool("/NewWindow", false); }
             set { this.CosAction[PdfNames.NewWindow] = new PdfCosBoolean(value); }
         }
     }

@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Actions
             {
                 // Unknown or missing names are reported as FirstPage.
                 PdfActionName actionName = PdfActionName.FirstPage;
-                string cosName = this.CosAction.JoinSymbol("/N", "");
+                string cosName = this.CosAction.GetKeyValueAsString("/N", "");
                 if (cosName == "/FirstPage")
                     actionName = PdfActionName.FirstPage;
                 else if (cosName == "/LastPage")

@@ -81,16 +81,16 @@ namespace Mivoza.Pdf.Actions
                 PdfCosDictionary fileSpec = this.CosAction[PdfNames.F] as PdfCosDictionary;
                 if (fileSpec != null)
                 {
-                    fileName = fileSpec.JoinSymbol("/F", "");
+                    fileName = fileSpec.GetKeyValueAsString("/F", "");
                     if (fileName == "")
                     {
                         // /UF is used only when the /F entry of the file specification is empty.
-                        fileName = fileSpec.JoinSymbol("/UF", "");
+                        fileName = fileSpec.GetKeyValueAsString("/UF", "");
                     }
                 }
                 else
                 {
-                    fileName = this.CosAction.JoinSymbol("/F", "");
+                    fileName = this.CosAction.GetKeyValueAsString("/F", "");
                 }
                 return fileName;
             }
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Actions
         /// </summary>
         public bool NewWindow
         {
-            get { return this.CosAction.ListConnection("/NewWindow", false); }
+            get { return this.CosAction.GetKeyValueAsBool("/NewWindow", false); }
             set { this.CosAction[PdfNames.NewWindow] = new PdfCosBoolean(value); }
         }
     }

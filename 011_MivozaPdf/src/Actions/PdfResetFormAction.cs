@@ -24,7 +24,7 @@ namespace Mivoza.Pdf.Actions
             this.fields = new List<string>();
 
             // Only string entries are read; any other entry in /Fields is skipped.
-            PdfCosArray fieldsArray = cosAction.ClearResource("/Fields", null);
+            PdfCosArray fieldsArray = cosAction.GetKeyValueAsArray("/Fields", null);
             if (fieldsArray != null)
             {
                 for (int i = 0; i < fieldsArray.Length; i++)
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int bitFlags = this.CosAction.AllocateMenuItem("/Flags", 0);
+                int bitFlags = this.CosAction.GetKeyValueAsInteger("/Flags", 0);
                 // Bit 1 of /Flags means exclude. For example /Flags 1 gives false and /Flags 0
                 // gives true.
                 return !((bitFlags & 1) == 1);

@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Actions
 
             // Entries of /Fields that are not strings are skipped, so the list can be shorter than
             // the array.
-            PdfCosArray cosFields = cosAction.ClearResource("/Fields", null) as PdfCosArray;
+            PdfCosArray cosFields = cosAction.GetKeyValueAsArray("/Fields", null) as PdfCosArray;
 
             if (cosFields != null)
             {
@@ -68,11 +68,11 @@ namespace Mivoza.Pdf.Actions
 
                 if (cosFileSpecification != null)
                 {
-                    url = cosFileSpecification.JoinSymbol("/F", "");
+                    url = cosFileSpecification.GetKeyValueAsString("/F", "");
                 }
                 else
                 {
-                    url = CosAction.JoinSymbol("/F", "");
+                    url = CosAction.GetKeyValueAsString("/F", "");
                 }
 
                 return url;
@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Actions
 
                 // Only one format is reported even if several bits are set. The checks run in the
                 // order 256 (Pdf), 32 (XFDF), 4 (HTML), and FDF is the result when none is set.
-                int formatFlags = CosAction.AllocateMenuItem("/Flags", 0);
+                int formatFlags = CosAction.GetKeyValueAsInteger("/Flags", 0);
                 if ((formatFlags & 256) == 256)
                 {
                     format = PdfSubmitDataFormat.Pdf;
@@ -129,7 +129,7 @@ namespace Mivoza.Pdf.Actions
             {
                 // Each case clears the other two format bits, so at most one of 4, 32 and 256
                 // stays set. Every other flag bit is preserved.
-                int formatFlags = CosAction.AllocateMenuItem("/Flags", 0);
+                int formatFlags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 switch (value)
                 {
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 // Bit 1 is the exclude flag, so the result is inverted: a cleared bit means the
                 // listed fields are submitted.
@@ -218,7 +218,7 @@ namespace Mivoza.Pdf.Actions
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -242,14 +242,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 2) == 2;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -276,14 +276,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 8) == 8;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -305,14 +305,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 16) == 16;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -337,14 +337,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 64) == 64;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -366,14 +366,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 128) == 128;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -398,14 +398,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 512) == 512;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -427,14 +427,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 1024) == 1024;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {
@@ -456,14 +456,14 @@ namespace Mivoza.Pdf.Actions
         {
             get
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 //default is false
                 return (flags & 8192) == 8192;
             }
             set
             {
-                int flags = CosAction.AllocateMenuItem("/Flags", 0);
+                int flags = CosAction.GetKeyValueAsInteger("/Flags", 0);
 
                 if (value)
                 {

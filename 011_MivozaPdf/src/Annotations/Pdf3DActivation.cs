@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Annotations
 
                 // A missing or unrecognised /A value reads as ExplicitActivation, which is the
                 // same value the setter writes as /XA.
-                switch (this.DisableActivator.JoinSymbol("/A", ""))
+                switch (this.DisableActivator.GetKeyValueAsString("/A", ""))
                 {
                     case "/PO":
                         mode = Pdf3DActivationMode.PageOpen;
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
             {
 
                 // A missing /AIS defaults to /L (Live). Any other symbol reads as Instantiated.
-                string symbol = this.DisableActivator.JoinSymbol("/AIS", "/L");
+                string symbol = this.DisableActivator.GetKeyValueAsString("/AIS", "/L");
 
                 Pdf3DActivationState state = symbol == "/L" ? Pdf3DActivationState.Live : Pdf3DActivationState.Instantiated;
 
@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Annotations
 
                 // Only /PC and /PI are recognised. A missing entry reads as PageInvisible; /XD and
                 // unknown symbols read as ExplicitDeactivation.
-                switch (this.DisableActivator.JoinSymbol("/D", "/PI"))
+                switch (this.DisableActivator.GetKeyValueAsString("/D", "/PI"))
                 {
                     case "/PC":
                         mode = Pdf3DDeactivationMode.PageClose;
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Annotations
 
                 // Anything other than /L or /I, including a missing entry and /U, reads as
                 // Uninstantiated.
-                switch (this.DisableActivator.JoinSymbol("/DIS", ""))
+                switch (this.DisableActivator.GetKeyValueAsString("/DIS", ""))
                 {
                     case "/L":
                         {
@@ -196,7 +196,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // A missing /TB reads as true, so the toolbar is shown unless it is explicitly
                 // turned off.
-                return this.DisableActivator.ListConnection("/TB", true);
+                return this.DisableActivator.GetKeyValueAsBool("/TB", true);
             }
             set
             {
@@ -212,7 +212,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /NP reads as false, the same value a new instance stores here.
-                return this.DisableActivator.ListConnection("/NP", false);
+                return this.DisableActivator.GetKeyValueAsBool("/NP", false);
             }
             set
             {

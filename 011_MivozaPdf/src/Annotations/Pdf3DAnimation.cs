@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Annotations
                 Pdf3DAnimationStyle style = Pdf3DAnimationStyle.None;
 
                 // A missing /Subtype reads as /None. Unknown symbols also fall back to None.
-                string symbol = this.DisableActivator.JoinSymbol("/Subtype", "/None");
+                string symbol = this.DisableActivator.GetKeyValueAsString("/Subtype", "/None");
                 if (symbol == "/None")
                 {
                     style = Pdf3DAnimationStyle.None;
@@ -70,7 +70,7 @@ namespace Mivoza.Pdf.Annotations
             get 
             {
                 // A missing /PC reads as 0, which the summary describes as looping play.
-                return this.DisableActivator.AllocateMenuItem("/PC", 0); 
+                return this.DisableActivator.GetKeyValueAsInteger("/PC", 0); 
             }
             set 
             {
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Annotations
         { 
             get 
             {
-                return this.DisableActivator.ProcessStub("/TM", 1.0);
+                return this.DisableActivator.GetKeyValueAsNumber("/TM", 1.0);
             }
             set 
             {

@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public bool Extend {
 			get {
-				return cosDictionary.ListConnection("/EA", false);
+				return cosDictionary.GetKeyValueAsBool("/EA", false);
 			}
 			set {
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.EA] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(value);

@@ -83,7 +83,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public double Opacity {
 			get {
-				return cosDictionary.ProcessStub("/PO", .5);
+				return cosDictionary.GetKeyValueAsNumber("/PO", .5);
 			}
 			set {
 				// The value is clamped to 0..1, so 1.7 is stored as 1 and -0.2 as 0.
@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public bool VisibleIntersection {
 			get {
-				return cosDictionary.ListConnection("/IV", false);
+				return cosDictionary.GetKeyValueAsBool("/IV", false);
 			}
 			set {
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.IV] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(value);

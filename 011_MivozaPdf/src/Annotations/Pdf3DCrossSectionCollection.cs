@@ -10,7 +10,7 @@ namespace Mivoza.Pdf.Annotations {
 			this.cosDictionary = cosDictionary;
 			// Only dictionary entries are wrapped, and any other array elements are skipped, so
 			// collection indices can drift from array indices.
-			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.ClearResource("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.GetKeyValueAsArray("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (saArray != null) {
 				for (int i = 0; i < saArray.Length; ++i) {
 					Mivoza.Pdf.Core.Cos.PdfCosDictionary csDict = saArray[i] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
@@ -23,7 +23,7 @@ namespace Mivoza.Pdf.Annotations {
 		}
 
 		protected override void InsertItem(int index, Pdf3DCrossSection newItem) {
-			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.ClearResource("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.GetKeyValueAsArray("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (saArray == null) {
 				saArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.SA] = saArray;
@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Annotations {
 		}
 
 		protected override void SetItem(int index, Pdf3DCrossSection newItem) {
-			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.ClearResource("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray saArray = cosDictionary.GetKeyValueAsArray("/SA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (saArray == null) {
 				saArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.SA] = saArray;

@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Annotations {
 			get {
 				Pdf3DLightingStyle style = Pdf3DLightingStyle.Artwork;
 				// A missing subtype reads as Artwork, and so does any name not listed below.
-				string s = cosDictionary.JoinSymbol("/Subtype", "/Artwork");
+				string s = cosDictionary.GetKeyValueAsString("/Subtype", "/Artwork");
 				if (s == "/Artwork")
 					style = Pdf3DLightingStyle.Artwork;
 				else if (s == "/None")

@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Annotations {
 		public string Name {
 			get {
 				// Returns null when the node has no name.
-				return cosDictionary.JoinSymbol("/N", null);
+				return cosDictionary.GetKeyValueAsString("/N", null);
 			}
 			set {
 				// Both null and the empty string are rejected.
@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public double Opacity {
 			get {
-				return cosDictionary.ProcessStub("/O", 1);
+				return cosDictionary.GetKeyValueAsNumber("/O", 1);
 			}
 			set {
 				if (value < 0)
@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public bool Visible {
 			get {
-				return cosDictionary.ListConnection("/V", true);
+				return cosDictionary.GetKeyValueAsBool("/V", true);
 			}
 			set {
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.V] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(value);

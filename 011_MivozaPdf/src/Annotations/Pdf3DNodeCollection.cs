@@ -8,7 +8,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		internal Pdf3DNodeCollection(Mivoza.Pdf.Core.Cos.PdfCosDictionary cosDictionary) {
 			this.cosDictionary = cosDictionary;
-			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.ClearResource("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.GetKeyValueAsArray("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (naArray != null) {
 				for (int i = 0; i < naArray.Length; ++i) {
 					Mivoza.Pdf.Core.Cos.PdfCosDictionary ndDict = naArray[i] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Annotations {
 		}
 
 		protected override void InsertItem(int index, Pdf3DNode newItem) {
-			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.ClearResource("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.GetKeyValueAsArray("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (naArray == null) {
 				naArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.NA] = naArray;
@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Annotations {
 		}
 
 		protected override void SetItem(int index, Pdf3DNode newItem) {
-			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.ClearResource("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.GetKeyValueAsArray("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (naArray == null) {
 				naArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.NA] = naArray;
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Annotations {
 			base.RemoveItem(index);
 			// The array is looked up again, so removal works even if it was replaced after
 			// construction.
-			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.ClearResource("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
+			Mivoza.Pdf.Core.Cos.PdfCosArray naArray = cosDictionary.GetKeyValueAsArray("/NA", null) as Mivoza.Pdf.Core.Cos.PdfCosArray;
 			if (naArray != null) {
 				naArray.Remove(oldItem.DisableActivator);
 				// An empty array is removed instead of being stored empty.

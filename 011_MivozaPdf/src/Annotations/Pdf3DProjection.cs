@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Annotations {
 			get {
 				// A missing subtype reads as Orthographic, and any value other than "/O" reads as
 				// Perspective.
-				string s = cosDictionary.JoinSymbol("/Subtype", "/O");
+				string s = cosDictionary.GetKeyValueAsString("/Subtype", "/O");
 				if (s == "/O")
 					return Pdf3DProjectionType.Orthographic;
 				else
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Annotations {
 		public Pdf3DProjectionClippingStyle ClippingStyle {
 			get {
 				// Any value other than "/ANF" reads as explicit clipping.
-				string s = cosDictionary.JoinSymbol("/CS", "/ANF");
+				string s = cosDictionary.GetKeyValueAsString("/CS", "/ANF");
 				if (s == "/ANF")
 					return Pdf3DProjectionClippingStyle.AutomaticNearFar;
 				else
@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public double FarClippingDistance {
 			get {
-				return cosDictionary.ProcessStub("/F", 0);
+				return cosDictionary.GetKeyValueAsNumber("/F", 0);
 			}
 			set {
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.F] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(value);
@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Annotations {
 
 		public double NearClippingDistance {
 			get {
-				return cosDictionary.ProcessStub("/N", 0);
+				return cosDictionary.GetKeyValueAsNumber("/N", 0);
 			}
 			set {
 				cosDictionary[Mivoza.Pdf.Core.PdfNames.N] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(value);
@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Annotations {
 		public double FieldOfView {
 			get {
 				// A missing entry reads as 0, not as the constructor's 90.
-				return cosDictionary.ProcessStub("/FOV", 0);
+				return cosDictionary.GetKeyValueAsNumber("/FOV", 0);
 			}
 			set {
 				// The value is clamped to 0..180 degrees.
@@ -94,9 +94,9 @@ namespace Mivoza.Pdf.Annotations {
 				// The key depends on the current Type, so changing Type afterwards reads a
 				// different entry.
 				if (Type == Pdf3DProjectionType.Orthographic)
-					return cosDictionary.ProcessStub("/OS", 0);
+					return cosDictionary.GetKeyValueAsNumber("/OS", 0);
 				else
-					return cosDictionary.ProcessStub("/PS", 0);
+					return cosDictionary.GetKeyValueAsNumber("/PS", 0);
 			}
 			set {
 				if (value < 0)
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Annotations {
 			get {
 				Pdf3DProjectionOrthoScaleStrategy ms = Pdf3DProjectionOrthoScaleStrategy.Absolute;
 				// A missing or unrecognised entry reads as Absolute.
-				string s = cosDictionary.JoinSymbol("/OB", "");
+				string s = cosDictionary.GetKeyValueAsString("/OB", "");
 				switch (s) {
 					case "/W":
 						ms = Pdf3DProjectionOrthoScaleStrategy.Width;

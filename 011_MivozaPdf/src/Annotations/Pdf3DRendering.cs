@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Annotations
 				Pdf3DRenderingMode result = Pdf3DRenderingMode.Solid;
 				// A missing Subtype reads as Solid, and an unrecognised name also falls through to
 				// Solid.
-				string text = dictionary.JoinSymbol("/Subtype", "/Solid");
+				string text = dictionary.GetKeyValueAsString("/Subtype", "/Solid");
 				if (text == "/Solid")
 				{
 					result = Pdf3DRenderingMode.Solid;
@@ -186,7 +186,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.ProcessStub("/O", 0.5);
+				return dictionary.GetKeyValueAsNumber("/O", 0.5);
 			}
 			set
 			{
@@ -206,7 +206,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.ProcessStub("/CV", 45.0);
+				return dictionary.GetKeyValueAsNumber("/CV", 45.0);
 			}
 			set
 			{

@@ -128,7 +128,7 @@ namespace Mivoza.Pdf.Annotations
 			get
 			{
 				// Returns -1 when no numeric default view index is stored.
-				return dictionary.AllocateMenuItem("/DV", -1);
+				return dictionary.GetKeyValueAsInteger("/DV", -1);
 			}
 			set
 			{
@@ -139,7 +139,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.JoinSymbol("/DV", null);
+				return dictionary.GetKeyValueAsString("/DV", null);
 			}
 			set
 			{

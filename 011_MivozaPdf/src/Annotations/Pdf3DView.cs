@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.JoinSymbol("/XN", null);
+				return dictionary.GetKeyValueAsString("/XN", null);
 			}
 			set
 			{
@@ -80,7 +80,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.JoinSymbol("/IN", null);
+				return dictionary.GetKeyValueAsString("/IN", null);
 			}
 			set
 			{
@@ -128,7 +128,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.JoinSymbol("/U3DPath", null);
+				return dictionary.GetKeyValueAsString("/U3DPath", null);
 			}
 			set
 			{
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.ProcessStub("/CO", 0.0);
+				return dictionary.GetKeyValueAsNumber("/CO", 0.0);
 			}
 			set
 			{
@@ -242,7 +242,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return dictionary.ListConnection("/NR", false);
+				return dictionary.GetKeyValueAsBool("/NR", false);
 			}
 			set
 			{

@@ -267,7 +267,7 @@ namespace Mivoza.Pdf.Annotations
 						{
 								// Negative Rotate values are normalised, e.g. -90 reads as 270;
 								// values at or above 360 pass through unchanged.
-								int rotation = cosDictionary.AllocateMenuItem("/Rotate", 0);
+								int rotation = cosDictionary.GetKeyValueAsInteger("/Rotate", 0);
 								if (rotation < 0)
 								{
 										rotation = 360 + rotation;
@@ -327,7 +327,7 @@ namespace Mivoza.Pdf.Annotations
 				{
 						get
 						{
-								return cosDictionary.JoinSymbol("/Contents", "");
+								return cosDictionary.GetKeyValueAsString("/Contents", "");
 						}
 						set
 						{
@@ -347,7 +347,7 @@ namespace Mivoza.Pdf.Annotations
 				{
 						get
 						{
-								string dateValue = cosDictionary.JoinSymbol("/CreationDate", "");
+								string dateValue = cosDictionary.GetKeyValueAsString("/CreationDate", "");
 								return PdfStringHelper.ExitDrive(dateValue);
 						}
 						set
@@ -365,7 +365,7 @@ namespace Mivoza.Pdf.Annotations
 				{
 						get
 						{
-								string dateValue = cosDictionary.JoinSymbol("/M", "");
+								string dateValue = cosDictionary.GetKeyValueAsString("/M", "");
 								return PdfStringHelper.ExitDrive(dateValue);
 						}
 						set
@@ -640,7 +640,7 @@ namespace Mivoza.Pdf.Annotations
 						{
 								var contentsItemStream = contents[i] as PdfCosStream;
 
-								if (contentsItemStream.JoinSymbol("/XFSPDF:Type", "") == "/AnnotationsLayer")
+								if (contentsItemStream.GetKeyValueAsString("/XFSPDF:Type", "") == "/AnnotationsLayer")
 								{
 										cosStream = contentsItemStream;
 										addStreamToContents = false;
@@ -682,7 +682,7 @@ namespace Mivoza.Pdf.Annotations
 						// base class.
 						PdfAnnotation annotation = null;
 
-						string subtypeValue = cosDictionary.JoinSymbol("/Subtype", "");
+						string subtypeValue = cosDictionary.GetKeyValueAsString("/Subtype", "");
 
 						if (subtypeValue == "/Text")
 						{
@@ -795,7 +795,7 @@ namespace Mivoza.Pdf.Annotations
 						if (apCosDict != null)
 						{
 								var nCosDict = apCosDict[PdfNames.N] as PdfCosDictionary;
-								var asValue = cosDictionary.JoinSymbol("/AS", "");
+								var asValue = cosDictionary.GetKeyValueAsString("/AS", "");
 								if (asValue != "" && nCosDict != null)
 								{
 										nCosDict = nCosDict[asValue] as PdfCosDictionary;
@@ -825,7 +825,7 @@ namespace Mivoza.Pdf.Annotations
 								{
 										appearance = new PdfAnnotationAppearance(normalAppearance);
 
-										normalAppearance.TogglePath = false;
+										normalAppearance.IsDirty = false;
 								}
 						}
 				}

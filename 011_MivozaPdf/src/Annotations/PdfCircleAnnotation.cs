@@ -159,7 +159,7 @@ namespace Mivoza.Pdf.Annotations
                 PdfCosDictionary borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyleDictionary != null)
                 {
-                    width = borderStyleDictionary.ProcessStub("/W", 1);
+                    width = borderStyleDictionary.GetKeyValueAsNumber("/W", 1);
                 }
                 return width;
             }

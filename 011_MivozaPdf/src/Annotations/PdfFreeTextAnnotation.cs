@@ -163,7 +163,7 @@ namespace Mivoza.Pdf.Annotations
                 if (borderStyleDict != null)
                 {
                     // With no BS dictionary or no W entry, the width is 1.
-                    width = borderStyleDict.ProcessStub("/W", 1);
+                    width = borderStyleDict.GetKeyValueAsNumber("/W", 1);
                 }
                 return width;
             }

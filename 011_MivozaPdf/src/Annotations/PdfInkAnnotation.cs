@@ -204,7 +204,7 @@ namespace Mivoza.Pdf.Annotations
                 double width = 1;
                 PdfCosDictionary borderStyle = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyle != null)
-                    width = borderStyle.ProcessStub("/W", 1);
+                    width = borderStyle.GetKeyValueAsNumber("/W", 1);
                 return width;
             }
             set

@@ -167,7 +167,7 @@ namespace Mivoza.Pdf.Annotations
         if (borderStyleDictionary != null)
         {
           // The width falls back to 1 when BS or its W entry is absent.
-          borderWidth = borderStyleDictionary.ProcessStub("/W", 1.0);
+          borderWidth = borderStyleDictionary.GetKeyValueAsNumber("/W", 1.0);
         }
 
         return borderWidth;
@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfLineEndSymbol symbolType = PdfLineEndSymbol.None;
 
-        PdfCosArray endingStyles = CosDict.ClearResource("/LE", null);
+        PdfCosArray endingStyles = CosDict.GetKeyValueAsArray("/LE", null);
         if (endingStyles != null)
         {
           // Unrecognized ending names leave the result as None.
@@ -281,7 +281,7 @@ namespace Mivoza.Pdf.Annotations
       {
         PdfLineEndSymbol symbolType = PdfLineEndSymbol.None;
 
-        PdfCosArray endingStyles = CosDict.ClearResource("/LE", null);
+        PdfCosArray endingStyles = CosDict.GetKeyValueAsArray("/LE", null);
         if (endingStyles != null)
         {
           PdfCosName startSymbol = endingStyles[1] as PdfCosName;

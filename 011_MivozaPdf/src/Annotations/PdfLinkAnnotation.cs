@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Annotations
 
                 // A missing /H, or any value other than /I, /O or /P (including /N), reads back as
                 // None.
-                string style = CosDict.JoinSymbol("/H", "");
+                string style = CosDict.GetKeyValueAsString("/H", "");
 
                 switch (style)
                 {
@@ -250,7 +250,7 @@ namespace Mivoza.Pdf.Annotations
 
                 if (bs != null)
                 {
-                    returnValue = bs.ProcessStub("/W", 1.0);
+                    returnValue = bs.GetKeyValueAsNumber("/W", 1.0);
                 }
 
                 return returnValue;

@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // A missing /CA reads as 1 (fully opaque), and stored values are clamped to 0..1
                 // on read.
-                double opacity = CosDict.ProcessStub("/CA", 1);
+                double opacity = CosDict.GetKeyValueAsNumber("/CA", 1);
                 if (opacity > 1)
                 {
                     opacity = 1;
@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /T reads as an empty string.
-                return CosDict.JoinSymbol("/T", "");
+                return CosDict.GetKeyValueAsString("/T", "");
             }
             set
             {
@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /Subj reads as an empty string.
-                return CosDict.JoinSymbol("/Subj", "");
+                return CosDict.GetKeyValueAsString("/Subj", "");
             }
             set
             {

@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Annotations
 				if (borderStyle != null)
 				{
 					// A missing border style or W entry means width 1.
-					width = borderStyle.ProcessStub("/W", 1);
+					width = borderStyle.GetKeyValueAsNumber("/W", 1);
 				}
 				return width;
 			}

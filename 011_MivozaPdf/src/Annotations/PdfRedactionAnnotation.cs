@@ -157,7 +157,7 @@ namespace Mivoza.Pdf.Annotations
                 var borderStyleDictionary = CosDict[PdfNames.BS] as PdfCosDictionary;
                 if (borderStyleDictionary != null)
                 {
-                    result = borderStyleDictionary.ProcessStub("/W", 1);
+                    result = borderStyleDictionary.GetKeyValueAsNumber("/W", 1);
                 }
                 return result;
             }

@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Annotations
 				PdfRichMediaActivationCondition condition = PdfRichMediaActivationCondition.ExplicitActivation;
 				// A missing condition reads as explicit activation, and so does any unrecognised
 				// value.
-				string conditonValue = activation.JoinSymbol("/Condition", "/XA");
+				string conditonValue = activation.GetKeyValueAsString("/Condition", "/XA");
 				switch (conditonValue)
 				{
 					case "/XA":

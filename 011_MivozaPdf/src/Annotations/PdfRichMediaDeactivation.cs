@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Annotations
 				PdfRichMediaDeactivationCondition condition = PdfRichMediaDeactivationCondition.ExplicitDeactivation;
 				// A missing condition reads as explicit deactivation, and so does any unrecognised
 				// value.
-				string conditonValue = items.JoinSymbol("/Condition", "/XD");
+				string conditonValue = items.GetKeyValueAsString("/Condition", "/XD");
 				switch (conditonValue)
 				{
 					case "/XD":

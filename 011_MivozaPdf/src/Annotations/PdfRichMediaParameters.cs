@@ -41,7 +41,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing FlashVars entry reads back as an empty string.
-                return _dictionary.JoinSymbol("/FlashVars", "");
+                return _dictionary.GetKeyValueAsString("/FlashVars", "");
             }
             set
             {

@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Annotations
 			{
 				// The leading slash of the stored name is stripped, and a missing /Name reads back
 				// as an empty string.
-				string current = base.CosDictionary.JoinSymbol("/Name", "/").Substring(1);
+				string current = base.CosDictionary.GetKeyValueAsString("/Name", "/").Substring(1);
 				return PdfSyntax.QuoteOptions(current);
 			}
 			set

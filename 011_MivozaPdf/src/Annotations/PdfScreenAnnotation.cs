@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Annotations
 		{
 			get
 			{
-				return base.CosDictionary.JoinSymbol("/T", "");
+				return base.CosDictionary.GetKeyValueAsString("/T", "");
 			}
 			set
 			{

@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Substring(1) drops the leading slash of the stored name, so "/Note" reads back
                 // as "Note".
-                string ret = this.CosDict.JoinSymbol("/Name", "/").Substring(1);
+                string ret = this.CosDict.GetKeyValueAsString("/Name", "/").Substring(1);
                 return PdfSyntax.QuoteOptions(ret);
             }
             set
@@ -274,7 +274,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /R reads as 0.
-                return this.soundStream.ProcessStub("/R", 0);
+                return this.soundStream.GetKeyValueAsNumber("/R", 0);
             }
             set
             {
@@ -293,7 +293,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /C reads as 0, although the setter only accepts 1 or more.
-                return this.soundStream.AllocateMenuItem("/C", 0);
+                return this.soundStream.GetKeyValueAsInteger("/C", 0);
             }
             set
             {
@@ -311,7 +311,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /B reads as 0, although the setter only accepts 1 or more.
-                return this.soundStream.AllocateMenuItem("/B", 0);
+                return this.soundStream.GetKeyValueAsInteger("/B", 0);
             }
             set
             {
@@ -331,7 +331,7 @@ namespace Mivoza.Pdf.Annotations
                 // Raw is returned both for "/Raw" and for a missing or unrecognised /E value.
                 PdfSoundAnnotationDataEncoding soundEncoding = PdfSoundAnnotationDataEncoding.Raw;
 
-                string soundEncodingString = this.soundStream.JoinSymbol("/E", string.Empty);
+                string soundEncodingString = this.soundStream.GetKeyValueAsString("/E", string.Empty);
                 
                 switch (soundEncodingString)
                 {

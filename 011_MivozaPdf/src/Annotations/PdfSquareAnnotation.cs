@@ -153,7 +153,7 @@ namespace Mivoza.Pdf.Annotations
 
                 if (bsDictionary != null)
                 {
-                    ret = bsDictionary.ProcessStub("/W", 1d);
+                    ret = bsDictionary.GetKeyValueAsNumber("/W", 1d);
                 }
 
                 return ret;

@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 PdfTextAnnotationState returnValue = PdfTextAnnotationState.NoState;
 
-                string stateModel = CosDict.JoinSymbol("/StateModel", "");
+                string stateModel = CosDict.GetKeyValueAsString("/StateModel", "");
 
                 switch (stateModel)
                 {
@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Annotations
                         break;
                 }
 
-                string state = CosDict.JoinSymbol("/State", "");
+                string state = CosDict.GetKeyValueAsString("/State", "");
 
                 switch (state)
                 {
@@ -445,7 +445,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // The fallback "/" makes Substring(1) return an empty string when /Name is
                 // missing, instead of throwing.
-                string returnValue = CosDict.JoinSymbol("/Name", "/").Substring(1);
+                string returnValue = CosDict.GetKeyValueAsString("/Name", "/").Substring(1);
 
                 return PdfSyntax.QuoteOptions(returnValue);
             }
@@ -610,7 +610,7 @@ namespace Mivoza.Pdf.Annotations
             get
             {
                 // A missing /Open entry reads as false.
-                return CosDict.ListConnection("/Open", false);
+                return CosDict.GetKeyValueAsBool("/Open", false);
             }
             set
             {

@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Annotations
 				PdfTextMarkupAnnotationType type = PdfTextMarkupAnnotationType.Highlight;
 				// A missing or unknown subtype reads as Highlight, which is the default the getter
 				// starts from.
-				string subtype = CosDict.JoinSymbol("/Subtype", "");
+				string subtype = CosDict.GetKeyValueAsString("/Subtype", "");
 
 				if (subtype == "/Highlight")
 				{

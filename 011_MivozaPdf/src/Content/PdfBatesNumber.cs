@@ -234,7 +234,7 @@ namespace Mivoza.Pdf.Content
 
                     if (value != null)
                     {
-                        string Private = value.JoinSymbol("/Private", "");
+                        string Private = value.GetKeyValueAsString("/Private", "");
 
                         if (Private == "/BatesN")
                         {
@@ -259,7 +259,7 @@ namespace Mivoza.Pdf.Content
 
                         if (xObject != null)
                         {
-                            string type = xObject.JoinSymbol("/Subtype", "");
+                            string type = xObject.GetKeyValueAsString("/Subtype", "");
 
                             if (type == "/Form")
                             {

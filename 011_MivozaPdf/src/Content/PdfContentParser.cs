@@ -827,7 +827,7 @@ namespace Mivoza.Pdf.Content
                 }
             }
 
-            PdfCosStream imageStream = imageDictionary.LoadRegistry();
+            PdfCosStream imageStream = imageDictionary.AsStream();
 
             // Handle names
             if (imageStream[PdfNames.ColorSpace] == null)
@@ -926,9 +926,9 @@ namespace Mivoza.Pdf.Content
                 // Without a filter the raw size is computed and skipped. Only 1 and 8 bits per
                 // component are handled; any other depth skips nothing, and the data is searched
                 // for EI instead.
-                int widthSize = imageStream.AllocateMenuItem(PdfNames.Width, 0);
-                int heightSize = imageStream.AllocateMenuItem(PdfNames.Height, 0);
-                int bitsPerComponent = imageStream.AllocateMenuItem(PdfNames.BitsPerComponent, 0);
+                int widthSize = imageStream.GetKeyValueAsInteger(PdfNames.Width, 0);
+                int heightSize = imageStream.GetKeyValueAsInteger(PdfNames.Height, 0);
+                int bitsPerComponent = imageStream.GetKeyValueAsInteger(PdfNames.BitsPerComponent, 0);
 
                 // Get number of color components per pixel
                 int colorComponents = 1;

@@ -396,7 +396,7 @@ namespace Mivoza.Pdf.Content
 					// value.
 					if (this.imageDictionary[Core.PdfNames.ImageMask] != null)
 					{
-						bool imageMask = this.imageDictionary.ListConnection("/ImageMask", false);
+						bool imageMask = this.imageDictionary.GetKeyValueAsBool("/ImageMask", false);
 						photometricInterpretation = (short)(imageMask ? 0 : 1);
 					}
 					else
@@ -404,7 +404,7 @@ namespace Mivoza.Pdf.Content
 						PdfCosDictionary decodeParms = this.imageDictionary[Core.PdfNames.DecodeParms] as PdfCosDictionary;
 						if (decodeParms != null)
 						{
-							bool blackIs1 = decodeParms.ListConnection("/BlackIs1", false);
+							bool blackIs1 = decodeParms.GetKeyValueAsBool("/BlackIs1", false);
 							photometricInterpretation = (short)(blackIs1 ? 0 : 1);
 						}
 					}

@@ -233,7 +233,7 @@ namespace Mivoza.Pdf.Core
 				var r = cropbox.GetElementAsNumber(2);
 				var t = cropbox.GetElementAsNumber(3);
 
-				var rotate = page.AllocateMenuItem(PdfNames.Rotate, 0);
+				var rotate = page.GetKeyValueAsInteger(PdfNames.Rotate, 0);
 
 				var p1 = PageHelper.VisualToPage(new PdfPoint(clipRectangle.Left, clipRectangle.Top), l, b, r, t, rotate);
 				var p2 = PageHelper.VisualToPage(new PdfPoint(clipRectangle.Left + clipRectangle.Width, clipRectangle.Top + clipRectangle.Height), l, b, r, t, rotate);
@@ -784,7 +784,7 @@ namespace Mivoza.Pdf.Core
 				}
 
 				// The loaded catalog is marked as unchanged once loading is done.
-				mPdfStructure.AllocateMenuItem.TogglePath = false;
+				mPdfStructure.AllocateMenuItem.IsDirty = false;
 			}
 
 			return previousXrefPosition;
@@ -807,7 +807,7 @@ namespace Mivoza.Pdf.Core
 
 		private void WriteHeader(Stream stream)
 		{
-			var version = mCatalog.JoinSymbol("/Version", "/1.4");
+			var version = mCatalog.GetKeyValueAsString("/Version", "/1.4");
 			version = version.Substring(1);
 			PdfSyntaxWriter.WriteHeader(stream, version);
 		}
@@ -1349,7 +1349,7 @@ namespace Mivoza.Pdf.Core
 
 				var dict = containers[i] as PdfCosDictionaryContainer;
 
-				dict.FreeIcon(objectWriter, 0);
+				dict.SaveDictionary(objectWriter, 0);
 
 				// A negative entry marks an object held inside an object stream: the magnitude
 				// packs the object-stream number in the high bits and the index within that stream

@@ -17,7 +17,7 @@ namespace Mivoza.Pdf.DigitalSignatures {
         internal PdfDigitalSignature(PdfCosDictionary logID) {
         	this.rootCaption = new SignatureDictionary(logID);
             // Set to false on every wrapped dictionary.
-            this.rootCaption.TogglePath = false;
+            this.rootCaption.IsDirty = false;
 		}
 
         internal SignatureDictionary ClearControl {

@@ -128,7 +128,7 @@ namespace Mivoza.Pdf.Forms
 		{
 			get
 			{
-				return CosDict.JoinSymbol("/AS", "/Off");
+				return CosDict.GetKeyValueAsString("/AS", "/Off");
 			}
 			set
 			{
@@ -136,7 +136,7 @@ namespace Mivoza.Pdf.Forms
 				{
 					CosDict[PdfNames.AS] = new PdfCosName(value);
 
-					if (CosDict.JoinSymbol("/V", "") != "")
+					if (CosDict.GetKeyValueAsString("/V", "") != "")
 					{
 						CosDict[PdfNames.V] = new PdfCosName(value);
 					}
@@ -165,7 +165,7 @@ namespace Mivoza.Pdf.Forms
 				{
 					// /CA holds the glyph code of the check mark. Codes not listed here give
 					// Unknown. "6", "7" and "8" all read as Cross.
-					string checkSymbol = mkCosDictionary.JoinSymbol("/CA", "");
+					string checkSymbol = mkCosDictionary.GetKeyValueAsString("/CA", "");
 
 					if (checkSymbol == "4")
 					{
@@ -297,7 +297,7 @@ namespace Mivoza.Pdf.Forms
 						{
 							PdfCosObject normalAppearancePageCosObject = normalAppearanceCosDictionary[existingExportValue];
 
-							normalAppearanceCosDictionary.ResolveBookmark(existingExportValue);
+							normalAppearanceCosDictionary.RemoveKey(existingExportValue);
 
 							normalAppearanceCosDictionary["/" + PdfSyntax.DisconnectEditor(this.exportValue)] = normalAppearancePageCosObject;
 						}
@@ -336,7 +336,7 @@ namespace Mivoza.Pdf.Forms
 				// it is a kid, and /V is written on its /Parent instead.
 				PdfCosDictionary formFieldDictionary = this.Field.FieldDictionary;
 
-				if (formFieldDictionary.JoinSymbol("/T", "") == "")
+				if (formFieldDictionary.GetKeyValueAsString("/T", "") == "")
 				{
 					formFieldDictionary = formFieldDictionary[PdfNames.Parent] as PdfCosDictionary;
 				}
@@ -375,7 +375,7 @@ namespace Mivoza.Pdf.Forms
 							// /V is cleared only if it still points at this widget's state, so
 							// unchecking one value does not wipe a different value that is
 							// currently selected.
-							if (formFieldDictionary.JoinSymbol("/V", "") == widget.PrintToolbar)
+							if (formFieldDictionary.GetKeyValueAsString("/V", "") == widget.PrintToolbar)
 							{
 								formFieldDictionary[PdfNames.V] = PdfNames.Off;
 							}
@@ -569,11 +569,11 @@ namespace Mivoza.Pdf.Forms
 
 					if (normalAppearancesCosDictionary != null)
 					{
-						normalAppearancesCosDictionary.ResolveBookmark(stateName);
+						normalAppearancesCosDictionary.RemoveKey(stateName);
 
 						if (normalAppearancesCosDictionary.Count == 0)
 						{
-							apCosDictionary.ResolveBookmark(appearanceSetting);
+							apCosDictionary.RemoveKey(appearanceSetting);
 						}
 					}
 				}
@@ -586,7 +586,7 @@ namespace Mivoza.Pdf.Forms
 		/// <summary>
 		/// Loads existing appearance streams from /AP into the fields. For each of /N, /R and /D,
 		/// "/Off" fills the unchecked slot. Any other key fills the checked slot, so with several
-		/// non-off keys the last one read wins. TogglePath is turned off on each loaded stream.
+		/// non-off keys the last one read wins. IsDirty is turned off on each loaded stream.
 		/// </summary>
 		internal override void SortComponent()
 		{
@@ -610,7 +610,7 @@ namespace Mivoza.Pdf.Forms
 								if (offCosStream != null)
 								{
 									this.offAppearance = new PdfAnnotationAppearance(offCosStream);
-									this.offAppearance.ContentStreamContainer.TogglePath = false;
+									this.offAppearance.ContentStreamContainer.IsDirty = false;
 								}
 							}
 							else
@@ -620,7 +620,7 @@ namespace Mivoza.Pdf.Forms
 								if (normalAppearanceCosStream != null)
 								{
 									this.appearance = new PdfAnnotationAppearance(normalAppearanceCosStream);
-									this.appearance.ContentStreamContainer.TogglePath = false;
+									this.appearance.ContentStreamContainer.IsDirty = false;
 								}
 							}
 						}
@@ -643,7 +643,7 @@ namespace Mivoza.Pdf.Forms
 								if (offCosStream != null)
 								{
 									this.offRolloverAppearance = new PdfAnnotationAppearance(offCosStream);
-									this.offRolloverAppearance.ContentStreamContainer.TogglePath = false;
+									this.offRolloverAppearance.ContentStreamContainer.IsDirty = false;
 								}
 							}
 							else
@@ -654,7 +654,7 @@ namespace Mivoza.Pdf.Forms
 								{
 									this.rolloverAppearance = new PdfAnnotationAppearance(rolloverAppearanceCosStream);
 									
-									this.rolloverAppearance.ContentStreamContainer.TogglePath = false;
+									this.rolloverAppearance.ContentStreamContainer.IsDirty = false;
 								}
 							}
 						}
@@ -677,7 +677,7 @@ namespace Mivoza.Pdf.Forms
 								if (offCosStream != null)
 								{
 									this.offDownAppearance = new PdfAnnotationAppearance(offCosStream);
-									this.offDownAppearance.ContentStreamContainer.TogglePath = false;
+									this.offDownAppearance.ContentStreamContainer.IsDirty = false;
 								}
 							}
 							else
@@ -687,7 +687,7 @@ namespace Mivoza.Pdf.Forms
 								if (downAppearanceCosStream != null)
 								{
 									this.downAppearance = new PdfAnnotationAppearance(downAppearanceCosStream);
-									this.downAppearance.ContentStreamContainer.TogglePath = false;
+									this.downAppearance.ContentStreamContainer.IsDirty = false;
 								}
 							}
 						}

@@ -53,7 +53,7 @@ public class PdfField
                 bool firstIteration = true;
                 while(true)
                 {
-                    string partialFieldName = fieldDictionary.JoinSymbol("/T", "");
+                    string partialFieldName = fieldDictionary.GetKeyValueAsString("/T", "");
                     if(partialFieldName == "" && !firstIteration)
                     {
                         break;
@@ -125,7 +125,7 @@ public class PdfField
         {
             get
             {
-                return _Dictionary.AllocateMenuItem("/Ff", 0);
+                return _Dictionary.GetKeyValueAsInteger("/Ff", 0);
             }
             set
             {
@@ -235,7 +235,7 @@ public class PdfField
         {
             get
             {
-                return _Dictionary.JoinSymbol("/TU", null);
+                return _Dictionary.GetKeyValueAsString("/TU", null);
             }
             set
             {
@@ -256,7 +256,7 @@ public class PdfField
         {
             get
             {
-                return _Dictionary.JoinSymbol("/TM", null);
+                return _Dictionary.GetKeyValueAsString("/TM", null);
             }
             set
             {
@@ -398,7 +398,7 @@ public class PdfField
         }
         protected virtual object GetFieldValue()
         {
-            return _Dictionary.JoinSymbol("/V", "");
+            return _Dictionary.GetKeyValueAsString("/V", "");
         }
         protected virtual void SetFieldValue(object value)
         {
@@ -410,7 +410,7 @@ public class PdfField
         }
         protected virtual object GetFieldDefaultValue()
         {
-            return _Dictionary.JoinSymbol("/DV", "");
+            return _Dictionary.GetKeyValueAsString("/DV", "");
         }
         protected virtual void SetFieldDefaultValue(object value)
         {
@@ -429,7 +429,7 @@ public class PdfField
         /// </summary>
         internal void FlattenField()
         {
-            string subtype = _Dictionary.JoinSymbol("/Subtype", "");
+            string subtype = _Dictionary.GetKeyValueAsString("/Subtype", "");
             if(subtype == "/Widget")
             {
                 int widgetIndex = -1;
@@ -474,7 +474,7 @@ public class PdfField
         /// </summary>
         internal void InitializeField()
         {
-            string subtype = _Dictionary.JoinSymbol("/Subtype", "");
+            string subtype = _Dictionary.GetKeyValueAsString("/Subtype", "");
             if(subtype == "/Widget")
             {
                 PdfFieldWidget fieldWidget = CreateWidget(_Dictionary);
@@ -500,7 +500,7 @@ public class PdfField
         /// </summary>
         internal void PrintMethod()
         {
-            if(_Dictionary[PdfNames.Kids] == null && _Dictionary.JoinSymbol("/Subtype", "") == "/Widget")
+            if(_Dictionary[PdfNames.Kids] == null && _Dictionary.GetKeyValueAsString("/Subtype", "") == "/Widget")
             {
                 PdfCosDictionary widgetDictionary = FieldDictionaryHelper.ShowTemplate(_Dictionary);
                 if(_Widgets.Count > 0 && _Widgets[0].CosDict == _Dictionary)

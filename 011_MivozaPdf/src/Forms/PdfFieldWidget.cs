@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Forms
 				{
 					// Array lengths other than 1, 3 or 4 leave the result null, as if no border
 					// color were set.
-					PdfCosArray bcArray = mkDict.ClearResource("/BC", null);
+					PdfCosArray bcArray = mkDict.GetKeyValueAsArray("/BC", null);
 
 					if (bcArray != null)
 					{
@@ -181,7 +181,7 @@ namespace Mivoza.Pdf.Forms
 
 				if (bsDict != null)
 				{
-					width = bsDict.ProcessStub("/W", 1.0);
+					width = bsDict.GetKeyValueAsNumber("/W", 1.0);
 				}
 
 				return width;
@@ -227,7 +227,7 @@ namespace Mivoza.Pdf.Forms
 
 				if (mkDict != null)
 				{
-					PdfCosArray bgArray = mkDict.ClearResource("/BG", null);
+					PdfCosArray bgArray = mkDict.GetKeyValueAsArray("/BG", null);
 
 					if (bgArray != null)
 					{
@@ -430,7 +430,7 @@ namespace Mivoza.Pdf.Forms
 
 				if (mkDict != null)
 				{
-					rotation = mkDict.AllocateMenuItem("/R", 0);
+					rotation = mkDict.GetKeyValueAsInteger("/R", 0);
 				}
 
 				return rotation;

@@ -109,7 +109,7 @@ namespace Mivoza.Pdf.Forms
 		{
 			get
 			{
-				return _acroFormDictionary.ListConnection("/NeedAppearances", false);
+				return _acroFormDictionary.GetKeyValueAsBool("/NeedAppearances", false);
 			}
 			set
 			{
@@ -154,11 +154,11 @@ namespace Mivoza.Pdf.Forms
 					for (int i = 0; i < heritRefs.Count; i++)
 					{
 						bool found = false;
-						string fieldName = heritRefs[i].JoinSymbol("/T", "");
+						string fieldName = heritRefs[i].GetKeyValueAsString("/T", "");
 						for (int j = 0; j < fields.Length; j++)
 						{
 							PdfCosDictionary parentField =  fields[j]  as PdfCosDictionary;
-							string parentFieldName = parentField.JoinSymbol("/T", "");
+							string parentFieldName = parentField.GetKeyValueAsString("/T", "");
 
 							if (parentFieldName == fieldName)
 							{
@@ -275,7 +275,7 @@ namespace Mivoza.Pdf.Forms
 					if (field != null && field[PdfNames.Parent] == null)
 					{
 						field[PdfNames.Parent] = _acroFormDictionary;
-						field.TogglePath = false;
+						field.IsDirty = false;
 					}
 				}
 			}
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Forms
 				PdfCosDictionary field =  fields[i]  as PdfCosDictionary;
 				if (field != null && !tempFormRefs.ContainsKey(field))
 				{
-					field.TogglePath = withPath;
+					field.IsDirty = withPath;
 					tempFormRefs[field] = true;
 					PdfCosArray kids = field[PdfNames.Kids] as PdfCosArray;
 					if (kids != null)
@@ -352,14 +352,14 @@ namespace Mivoza.Pdf.Forms
 					PdfCosDictionary ap = field[PdfNames.AP] as PdfCosDictionary;
 					if (ap != null)
 					{
-						ap.Attach(withPath);
+						ap.SetDirty(withPath);
 
 						PdfCosDictionary appearanceDictionary = ap[PdfNames.N] as PdfCosDictionary;
 
 						if (appearanceDictionary != null)
 						{
-							appearanceDictionary.TogglePath = withPath;
-							appearanceDictionary.Attach(withPath);
+							appearanceDictionary.IsDirty = withPath;
+							appearanceDictionary.SetDirty(withPath);
 						}
 					}
 				}
@@ -668,8 +668,8 @@ namespace Mivoza.Pdf.Forms
 
 		private void FdfToXfdf(System.Xml.XmlWriter writer, PdfCosDictionary field)
 		{
-			string fieldName = field.JoinSymbol("/T", "");
-			string fieldValue = field.JoinSymbol("/V", "");
+			string fieldName = field.GetKeyValueAsString("/T", "");
+			string fieldValue = field.GetKeyValueAsString("/V", "");
 			PdfCosArray kids = field[PdfNames.Kids] as PdfCosArray;
 
 			// An untitled node is still written when it has kids, with an empty name attribute, so
@@ -734,9 +734,9 @@ namespace Mivoza.Pdf.Forms
 
 		private void FdfToXml(System.Xml.XmlWriter writer, PdfCosDictionary field)
 		{
-			string fieldName = field.JoinSymbol("/T", "");
+			string fieldName = field.GetKeyValueAsString("/T", "");
 
-			string fieldValue = field.JoinSymbol("/V", "");
+			string fieldValue = field.GetKeyValueAsString("/V", "");
 			PdfCosArray kids = field[PdfNames.Kids] as PdfCosArray;
 
 			if (fieldName != "")

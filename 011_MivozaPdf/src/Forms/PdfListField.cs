@@ -249,7 +249,7 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         internal protected void PopulateField()
         {
-            string currentValue = FieldDictionary.JoinSymbol("/V", null);
+            string currentValue = FieldDictionary.GetKeyValueAsString("/V", null);
             // Bit 262144 is the same bit the combo box's Editable property uses.
             edit = (FieldFlags & 262144) == 262144;
 

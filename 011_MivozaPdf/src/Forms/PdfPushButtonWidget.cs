@@ -113,7 +113,7 @@ namespace Mivoza.Pdf.Forms
             {
                 var mode = PdfPushButtonHighlightMode.None;
 
-                string mode_name = CosDict.JoinSymbol("/H", "");
+                string mode_name = CosDict.GetKeyValueAsString("/H", "");
 
                 switch (mode_name)
                 {
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Forms
                 var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                 if (appearance_ctrl != null)
-                    caption = appearance_ctrl.JoinSymbol("/CA", "");
+                    caption = appearance_ctrl.GetKeyValueAsString("/CA", "");
 
                 return caption;
             }
@@ -251,7 +251,7 @@ namespace Mivoza.Pdf.Forms
                 var appearance_ctrl = CosDict[PdfNames.MK] as PdfCosDictionary;
 
                 if (appearance_ctrl != null)
-                    layout = (PdfPushButtonIconLayout) appearance_ctrl.AllocateMenuItem("/TP", 0);
+                    layout = (PdfPushButtonIconLayout) appearance_ctrl.GetKeyValueAsInteger("/TP", 0);
 
                 return layout;
             }
@@ -278,7 +278,7 @@ namespace Mivoza.Pdf.Forms
         public PdfStringHorizontalAlign Align
         {
             // A missing /Q defaults to 1, i.e. the enum member with value 1.
-            get => (PdfStringHorizontalAlign) CosDict.AllocateMenuItem("/Q", 1);
+            get => (PdfStringHorizontalAlign) CosDict.GetKeyValueAsInteger("/Q", 1);
 
             set
             {

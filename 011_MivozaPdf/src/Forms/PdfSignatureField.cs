@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Forms
             {
                 var sfLockType = PdfSignatureLockType.All;
                 // A missing /Action is read as /All.
-                string action = dictionary.JoinSymbol("/Action", "/All");
+                string action = dictionary.GetKeyValueAsString("/Action", "/All");
                 // Unknown action names also map to All.
                 if (action == "/All")
                     sfLockType = PdfSignatureLockType.All;

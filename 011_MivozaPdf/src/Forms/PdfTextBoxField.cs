@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Forms
         public string Text
         {
             // Null when /V is absent.
-            get { return FieldDictionary.JoinSymbol("/V", null); }
+            get { return FieldDictionary.GetKeyValueAsString("/V", null); }
             set { SetFieldValue(value); }
         }
 
@@ -243,7 +243,7 @@ namespace Mivoza.Pdf.Forms
         /// </summary>
         public string DefaultValue
         {
-            get { return FieldDictionary.JoinSymbol("/DV", null); }
+            get { return FieldDictionary.GetKeyValueAsString("/DV", null); }
             set
             {
                 if (value == null)
@@ -279,7 +279,7 @@ namespace Mivoza.Pdf.Forms
         public int MaxLength
         {
             // A missing /MaxLen is read as 0.
-            get { return FieldDictionary.AllocateMenuItem("/MaxLen", 0); }
+            get { return FieldDictionary.GetKeyValueAsInteger("/MaxLen", 0); }
             set
             {
                 // /MaxLen is written only when the value changes, so a field without the entry

@@ -22,10 +22,10 @@ namespace Mivoza.Pdf.Forms
                 // Q is inheritable: walk up the Parent chain until a node defines it, and fall
                 // back to 0 (left) when none does.
                 var parent = CosDict[Core.PdfNames.Parent] as Core.Cos.PdfCosDictionary;
-                var alignment = CosDict.AllocateMenuItem(Core.PdfNames.Q, -1);
+                var alignment = CosDict.GetKeyValueAsInteger(Core.PdfNames.Q, -1);
                 while (alignment == -1 && parent != null)
                 {
-                    alignment = parent.AllocateMenuItem(Core.PdfNames.Q, -1);
+                    alignment = parent.GetKeyValueAsInteger(Core.PdfNames.Q, -1);
                     parent = parent[Core.PdfNames.Parent] as Core.Cos.PdfCosDictionary;
                 }
 

@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			PdfPattern pattern = null;
 
-			int patternType = cosPatternDictionary.AllocateMenuItem(PdfNames.PatternType, 0);
+			int patternType = cosPatternDictionary.GetKeyValueAsInteger(PdfNames.PatternType, 0);
 			switch(patternType)
 			{
 				// Tiling pattern.
@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Graphics
 					// dictionary.
 					PdfFormXObject patternContainer = new PdfFormXObject(cosPatternDictionary as PdfCosStream);
 
-					int paintType = cosPatternDictionary.AllocateMenuItem(PdfNames.PaintType, 0);
+					int paintType = cosPatternDictionary.GetKeyValueAsInteger(PdfNames.PaintType, 0);
 
 					switch(paintType)
 					{
@@ -168,7 +168,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				// Reads 0 when XStep is missing.
-				return patternContainer.ContentStreamContainer.ProcessStub("/XStep", 0d);
+				return patternContainer.ContentStreamContainer.GetKeyValueAsNumber("/XStep", 0d);
 			}
 			set
 			{
@@ -184,7 +184,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				// Reads 0 when YStep is missing.
-				return patternContainer.ContentStreamContainer.ProcessStub("/YStep", 0d);
+				return patternContainer.ContentStreamContainer.GetKeyValueAsNumber("/YStep", 0d);
 			}
 			set
 			{

@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Graphics
 
             // /Rotate defaults to 0. Any value other than 0, 90, 180, 270 or -90 leaves matrix
             // null and sets no SourceWidth or SourceHeight.
-            int rotation = pageDictionary.AllocateMenuItem("/Rotate", 0);
+            int rotation = pageDictionary.GetKeyValueAsInteger("/Rotate", 0);
 
             switch (rotation)
             {
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 // Reports the width after rotation is taken into account, or 0 when no rotation
                 // case matched.
-                return contentStreamContainer.ProcessStub("/CYLADOR:SourceWidth", 0);
+                return contentStreamContainer.GetKeyValueAsNumber("/CYLADOR:SourceWidth", 0);
             }
         }
 
@@ -188,7 +188,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return contentStreamContainer.ProcessStub("/CYLADOR:SourceHeight", 0);
+                return contentStreamContainer.GetKeyValueAsNumber("/CYLADOR:SourceHeight", 0);
             }
         }
     }

@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				// If no DefaultForPrinting entry has been written, false is returned.
-				return this.alternate.ListConnection("/DefaultForPrinting", false);
+				return this.alternate.GetKeyValueAsBool("/DefaultForPrinting", false);
 			}
 			set
 			{

@@ -223,7 +223,7 @@ namespace Mivoza.Pdf.Graphics
 				var result = false;
 				// Absent or short /Extend arrays read as false. The getter needs at least two
 				// entries.
-				var array = this.QuoteOptions.ClearResource("/Extend", null);
+				var array = this.QuoteOptions.GetKeyValueAsArray("/Extend", null);
 				if (array != null && array.Length >= 2)
 				{
 					var boolItem = array[0] as PdfCosBoolean;

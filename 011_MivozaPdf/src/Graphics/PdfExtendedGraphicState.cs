@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Graphics
 			{
 				// /OP (uppercase) is stroke overprint and /op (lowercase) is fill overprint. Both
 				// read as false when absent.
-				return this.dictionary.ListConnection("/OP", false);
+				return this.dictionary.GetKeyValueAsBool("/OP", false);
 			}
 			set
 			{
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.dictionary.ListConnection("/op", false);
+				return this.dictionary.GetKeyValueAsBool("/op", false);
 			}
 			set
 			{
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Graphics
 			{
 				// When /OPM is absent the getter reports 0. The setter stores any int without
 				// checking its range.
-				return this.dictionary.AllocateMenuItem("/OPM", 0);
+				return this.dictionary.GetKeyValueAsInteger("/OPM", 0);
 			}
 			set
 			{
@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Graphics
 
 				// A missing /BM reads as "/None", and any name not listed below also yields
 				// PdfBlendMode.None.
-				var blendName = this.dictionary.JoinSymbol("/BM", "/None");
+				var blendName = this.dictionary.GetKeyValueAsString("/BM", "/None");
 
 				if (blendName == "/Normal")
 				{
@@ -203,7 +203,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.dictionary.ProcessStub("/CA", 1);
+				return this.dictionary.GetKeyValueAsNumber("/CA", 1);
 			}
 			set
 			{
@@ -237,7 +237,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.dictionary.ProcessStub("/ca", 1);
+				return this.dictionary.GetKeyValueAsNumber("/ca", 1);
 			}
 			set
 			{

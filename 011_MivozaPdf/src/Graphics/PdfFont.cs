@@ -147,7 +147,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 // Returns an empty string when the dictionary has no /BaseFont entry. That empty
                 // string goes through BaseFontValue unchanged.
-                return cosDictionary.JoinSymbol("/BaseFont", "");
+                return cosDictionary.GetKeyValueAsString("/BaseFont", "");
             }
         }
 
@@ -433,8 +433,8 @@ namespace Mivoza.Pdf.Graphics
         {
             PdfFont font = null;
 
-            string type = fontCosDictionary.JoinSymbol("/Subtype", "");
-            string name = fontCosDictionary.JoinSymbol("/BaseFont", "");
+            string type = fontCosDictionary.GetKeyValueAsString("/Subtype", "");
+            string name = fontCosDictionary.GetKeyValueAsString("/BaseFont", "");
             
             switch (type)
             {
@@ -474,7 +474,7 @@ namespace Mivoza.Pdf.Graphics
                         }
                         else
                         {                            
-                            PdfCosArray descendantFonts = fontCosDictionary.ClearResource("/DescendantFonts", null);
+                            PdfCosArray descendantFonts = fontCosDictionary.GetKeyValueAsArray("/DescendantFonts", null);
                             
                             if (descendantFonts != null)
                             {                                
@@ -482,7 +482,7 @@ namespace Mivoza.Pdf.Graphics
                                 // /DescendantFonts array leaves the result null, as does any
                                 // unknown /Subtype.
                                 PdfCosDictionary descendantFontCosDictionary = descendantFonts[0] as PdfCosDictionary;
-                                type = descendantFontCosDictionary.JoinSymbol("/Subtype", "");
+                                type = descendantFontCosDictionary.GetKeyValueAsString("/Subtype", "");
                                 
                                 if (type == "/CIDFontType2")
                                 {

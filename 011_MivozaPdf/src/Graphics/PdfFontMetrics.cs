@@ -174,7 +174,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			PdfFontMetrics font = null;
 
-			string baseFont = fontDictionary.JoinSymbol("/BaseFont", "");
+			string baseFont = fontDictionary.GetKeyValueAsString("/BaseFont", "");
 
 			string subtype = fontDictionary.GetKeyValueAsString(PdfNames.Subtype, "");
 
@@ -210,9 +210,9 @@ namespace Mivoza.Pdf.Graphics
 					widths = pdfWidths.AcquireLayout();
 				}
 
-				int firstChar = fontDictionary.AllocateMenuItem("/FirstChar", 0);
+				int firstChar = fontDictionary.GetKeyValueAsInteger("/FirstChar", 0);
 
-				int lastChar = fontDictionary.AllocateMenuItem("/LastChar", 255);
+				int lastChar = fontDictionary.GetKeyValueAsInteger("/LastChar", 255);
 
 				for (int i = 0; i < ts.ToggleImage.Length; i++)
 				{
@@ -288,11 +288,11 @@ namespace Mivoza.Pdf.Graphics
 					}
 					else
 					{
-						double ascent = fontDescriptor.ProcessStub("/Ascent", 750);
+						double ascent = fontDescriptor.GetKeyValueAsNumber("/Ascent", 750);
 
-						double descent = fontDescriptor.ProcessStub("/Descent", -250);
+						double descent = fontDescriptor.GetKeyValueAsNumber("/Descent", -250);
 
-						double capHeight = fontDescriptor.ProcessStub("/CapHeight", 750);
+						double capHeight = fontDescriptor.GetKeyValueAsNumber("/CapHeight", 750);
 
 						SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
 
@@ -307,9 +307,9 @@ namespace Mivoza.Pdf.Graphics
 							widths = pdfWidths.AcquireLayout();
 						}
 
-						int firstChar = fontDictionary.AllocateMenuItem("/FirstChar", 0);
+						int firstChar = fontDictionary.GetKeyValueAsInteger("/FirstChar", 0);
 
-						int lastChar = fontDictionary.AllocateMenuItem("/LastChar", 255);
+						int lastChar = fontDictionary.GetKeyValueAsInteger("/LastChar", 255);
 
 						for (int i = 0; i < ts.ToggleImage.Length; i++)
 						{
@@ -332,15 +332,15 @@ namespace Mivoza.Pdf.Graphics
 
 					fontDescriptor = fontDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
 
-					double ascent = fontDescriptor.ProcessStub("/Ascent", 750);
+					double ascent = fontDescriptor.GetKeyValueAsNumber("/Ascent", 750);
 
-					double descent = fontDescriptor.ProcessStub("/Descent", -250);
+					double descent = fontDescriptor.GetKeyValueAsNumber("/Descent", -250);
 
-					double capHeight = fontDescriptor.ProcessStub("/CapHeight", 750);
+					double capHeight = fontDescriptor.GetKeyValueAsNumber("/CapHeight", 750);
 
 					CidFontMetrics ts = new CidFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
 
-					ts.ClearPartition = fontDictionary.ProcessStub("/DW", 1000);
+					ts.ClearPartition = fontDictionary.GetKeyValueAsNumber("/DW", 1000);
 
 					PdfCosArray pdfWidths = fontDictionary[PdfNames.W] as PdfCosArray;
 

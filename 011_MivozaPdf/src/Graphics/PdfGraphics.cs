@@ -1220,8 +1220,8 @@ namespace Mivoza.Pdf.Graphics
 
             // The mask's pixel size is read from its /Width and /Height entries and gives the
             // aspect ratio. The sizing rules are the same as in DrawImage.
-            double stencilMaskWidth = formXObjectCosStream.ProcessStub("/Width", 0);
-            double stencilMaskHeight = formXObjectCosStream.ProcessStub("/Height", 0);
+            double stencilMaskWidth = formXObjectCosStream.GetKeyValueAsNumber("/Width", 0);
+            double stencilMaskHeight = formXObjectCosStream.GetKeyValueAsNumber("/Height", 0);
 
             PdfSize actualSize = new PdfSize(width, height);
             double aspectRatio = stencilMaskWidth / stencilMaskHeight;

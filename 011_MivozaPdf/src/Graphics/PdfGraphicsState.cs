@@ -593,7 +593,7 @@ namespace Mivoza.Pdf.Graphics
 
 			if(fontDictionary != null)
 			{
-				fontDictonaryName = fontDictionary.JoinSymbol("/BaseFont", "");
+				fontDictonaryName = fontDictionary.GetKeyValueAsString("/BaseFont", "");
 
 				// Everything up to and including the first '+' is dropped. That also removes the
 				// leading slash, so the else branch only handles names without a prefix.

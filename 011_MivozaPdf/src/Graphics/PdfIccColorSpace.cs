@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Graphics
             // Any other N leaves it null.
             if (alternateColorSpace == null)
             {
-                switch (profileStream.AllocateMenuItem("/N", 0))
+                switch (profileStream.GetKeyValueAsInteger("/N", 0))
                 {
                     case 1: alternateColorSpace = new PdfGrayColorSpace(); break;
                     case 3: alternateColorSpace = new PdfRgbColorSpace(); break;
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
                 // A stream without /N reads as 0 components.
-                return profileStream.AllocateMenuItem("/N", 0);
+                return profileStream.GetKeyValueAsInteger("/N", 0);
             }
             set
             {

@@ -83,7 +83,7 @@ namespace Mivoza.Pdf.Graphics
 		/// </summary>
 		public virtual int Width
 		{
-			get { return this.imageObject.AllocateMenuItem("/Width", 0); }
+			get { return this.imageObject.GetKeyValueAsInteger("/Width", 0); }
 			// In the base class the setter ignores the value, so width and height can only change
 			// in subclasses that override them.
 			set { }
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Graphics
 		/// </summary>
 		public virtual int Height
 		{
-			get { return this.imageObject.AllocateMenuItem("/Height", 0); }
+			get { return this.imageObject.GetKeyValueAsInteger("/Height", 0); }
 			set { }
 		}
 
@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.imageObject.ListConnection("/Interpolate", false);
+				return this.imageObject.GetKeyValueAsBool("/Interpolate", false);
 			}
 			set
 			{
@@ -133,7 +133,7 @@ namespace Mivoza.Pdf.Graphics
 		/// </summary>
 		public int BitsPerComponent
 		{
-			get { return this.OrderContext.AllocateMenuItem("/BitsPerComponent", 0); }
+			get { return this.OrderContext.GetKeyValueAsInteger("/BitsPerComponent", 0); }
 			set
 			{
 				// Only the depths 1, 2, 4, 8 and 16 are allowed. Anything else throws before the

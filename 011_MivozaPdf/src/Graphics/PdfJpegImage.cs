@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.OrderContext.AllocateMenuItem("/Width", 0);
+				return this.OrderContext.GetKeyValueAsInteger("/Width", 0);
 			}
 			set
 			{
@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.OrderContext.AllocateMenuItem("/Height", 0);
+				return this.OrderContext.GetKeyValueAsInteger("/Height", 0);
 			}
 		    set
 			{

@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 // Reads the /Width entry, falling back to 0 when it is not set.
-                return (int)this.OrderContext.AllocateMenuItem("/Width", 0);
+                return (int)this.OrderContext.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 // Reads the /Height entry, falling back to 0 when it is not set.
-                return (int)this.OrderContext.AllocateMenuItem("/Height", 0);
+                return (int)this.OrderContext.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {

@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				// When /AntiAlias is absent, the value is false.
-				return this.dictionary.ListConnection("/AntiAlias", false);
+				return this.dictionary.GetKeyValueAsBool("/AntiAlias", false);
 			}
 			set
 			{

@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			CosDictionary = fontFace;
 
-			string baseFont = fontFace.JoinSymbol("/BaseFont", null);
+			string baseFont = fontFace.GetKeyValueAsString("/BaseFont", null);
 
 			if (baseFont == "/Helvetica")
 			{

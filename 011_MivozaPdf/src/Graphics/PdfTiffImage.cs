@@ -106,7 +106,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return (int)this.OrderContext.AllocateMenuItem("/Width", 0);
+                return (int)this.OrderContext.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return (int)this.OrderContext.AllocateMenuItem("/Height", 0);
+                return (int)this.OrderContext.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {

@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Graphics
         {
           // Substring(1) drops the leading slash of the name; the "/" default keeps this from
           // throwing when /BaseFont is absent.
-          name = dictionary.JoinSymbol("/BaseFont", "/").Substring(1);
+          name = dictionary.GetKeyValueAsString("/BaseFont", "/").Substring(1);
           // remove prefix
           int prefixIndex = name.IndexOf("+");
           if (prefixIndex != -1)
@@ -129,7 +129,7 @@ namespace Mivoza.Pdf.Graphics
           if (!subsetFonts)
           {
             // remove prefix
-            string fontBaseFont = CosDictionary.JoinSymbol("/BaseFont", "");
+            string fontBaseFont = CosDictionary.GetKeyValueAsString("/BaseFont", "");
             int prefixIndex = fontBaseFont.IndexOf("+");
             if (prefixIndex >= 0)
             {
@@ -165,10 +165,10 @@ namespace Mivoza.Pdf.Graphics
         // The 750 default is always overwritten here; it applies again only when both /Ascent and
         // /CapHeight are missing or negative. With Size 12 and /Ascent 900 the result is 12 * 900
         // / 1000 = 10.8.
-        ascent = fontDesc.ProcessStub("/Ascent", -1);
+        ascent = fontDesc.GetKeyValueAsNumber("/Ascent", -1);
         if (ascent < 0)
         {
-          ascent = fontDesc.ProcessStub("/CapHeight", -1);
+          ascent = fontDesc.GetKeyValueAsNumber("/CapHeight", -1);
           if (ascent < 0)
           {
             ascent = 750;
@@ -224,7 +224,7 @@ namespace Mivoza.Pdf.Graphics
 
     internal bool IsSimpleFont
     {
-      get { return CosDictionary.JoinSymbol("/Subtype", "") == "/TrueType"; }
+      get { return CosDictionary.GetKeyValueAsString("/Subtype", "") == "/TrueType"; }
     }
 
     public string Name
@@ -266,7 +266,7 @@ namespace Mivoza.Pdf.Graphics
 
       if (fontDesc != null)
       {
-        string fontName = FontNameUtility.Normalize(fontDesc.JoinSymbol("/FontName", "/").Substring(1));
+        string fontName = FontNameUtility.Normalize(fontDesc.GetKeyValueAsString("/FontName", "/").Substring(1));
         PdfCosArray fontBBox = fontDesc[PdfNames.FontBBox] as PdfCosArray;
         if (fontBBox == null)
         {
@@ -274,15 +274,15 @@ namespace Mivoza.Pdf.Graphics
           fontBBox = new PdfCosArray(new double[4]);
         }
 
-        var ascent = fontDesc.ProcessStub("/Ascent", 0);
-        var descent = fontDesc.ProcessStub("/Descent", 0);
-        var leading = fontDesc.ProcessStub("/Leading", 0);
-        var capHeight = fontDesc.ProcessStub("/CapHeight", 0);
-        var xHeight = fontDesc.ProcessStub("/XHeight", 0);
-        var stemV = fontDesc.ProcessStub("/StemV", 0);
-        var stemH = fontDesc.ProcessStub("/StemH", 0);
-        var avgWidth = fontDesc.ProcessStub("/AvgWidth", 0);
-        var maxWidth = fontDesc.ProcessStub("/MaxWidth", 0);
+        var ascent = fontDesc.GetKeyValueAsNumber("/Ascent", 0);
+        var descent = fontDesc.GetKeyValueAsNumber("/Descent", 0);
+        var leading = fontDesc.GetKeyValueAsNumber("/Leading", 0);
+        var capHeight = fontDesc.GetKeyValueAsNumber("/CapHeight", 0);
+        var xHeight = fontDesc.GetKeyValueAsNumber("/XHeight", 0);
+        var stemV = fontDesc.GetKeyValueAsNumber("/StemV", 0);
+        var stemH = fontDesc.GetKeyValueAsNumber("/StemH", 0);
+        var avgWidth = fontDesc.GetKeyValueAsNumber("/AvgWidth", 0);
+        var maxWidth = fontDesc.GetKeyValueAsNumber("/MaxWidth", 0);
         fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ReadArrayData());
       }
     }
@@ -309,7 +309,7 @@ namespace Mivoza.Pdf.Graphics
 
       if (simpleWidths != null)
       {
-        int charCode = CosDictionary.AllocateMenuItem("/FirstChar", 0);
+        int charCode = CosDictionary.GetKeyValueAsInteger("/FirstChar", 0);
         for (int i = 0; i < simpleWidths.Length; i++)
         {
           double charWidth = simpleWidths.GetElementAsNumber(i);

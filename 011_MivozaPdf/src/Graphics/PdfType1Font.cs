@@ -55,8 +55,8 @@ namespace Mivoza.Pdf.Graphics
             if (pdfCosArray != null)
             {
                 double[] widthsArray = pdfCosArray.ReadArrayData();
-                int firstChar = dictionary.AllocateMenuItem("/FirstChar", 0);
-                int lastChar = dictionary.AllocateMenuItem("/LastChar", 255);
+                int firstChar = dictionary.GetKeyValueAsInteger("/FirstChar", 0);
+                int lastChar = dictionary.GetKeyValueAsInteger("/LastChar", 255);
                 this.widths = new double[256];
                 for (int ii = firstChar; ii <= lastChar; ii++)
                 {
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Graphics
             PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
             if (fontDescriptor != null)
             {
-                string name = PdfSyntax.QuoteOptions(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
+                string name = PdfSyntax.QuoteOptions(fontDescriptor.GetKeyValueAsString("/FontName", "/").Substring(1));
 
                 PdfCosArray bboxarr = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
                 if (bboxarr == null)
@@ -164,15 +164,15 @@ namespace Mivoza.Pdf.Graphics
                     bboxarr = new PdfCosArray(new double[4]);
                 }
 
-                double ascent = fontDescriptor.ProcessStub("/Ascent", default(double));
-                double descent = fontDescriptor.ProcessStub("/Descent", default(double));
-                double leading = fontDescriptor.ProcessStub("/Leading", default(double));
-                double capHeight = fontDescriptor.ProcessStub("/CapHeight", default(double));
-                double Xheight = fontDescriptor.ProcessStub("/XHeight", default(double));
-                double stemV = fontDescriptor.ProcessStub("/StemV", default(double));
-                double stemH = fontDescriptor.ProcessStub("/StemH", default(double));
-                double averageWidth = fontDescriptor.ProcessStub("/AvgWidth", default(double));
-                double maxWidth = fontDescriptor.ProcessStub("/MaxWidth", default(double));
+                double ascent = fontDescriptor.GetKeyValueAsNumber("/Ascent", default(double));
+                double descent = fontDescriptor.GetKeyValueAsNumber("/Descent", default(double));
+                double leading = fontDescriptor.GetKeyValueAsNumber("/Leading", default(double));
+                double capHeight = fontDescriptor.GetKeyValueAsNumber("/CapHeight", default(double));
+                double Xheight = fontDescriptor.GetKeyValueAsNumber("/XHeight", default(double));
+                double stemV = fontDescriptor.GetKeyValueAsNumber("/StemV", default(double));
+                double stemH = fontDescriptor.GetKeyValueAsNumber("/StemH", default(double));
+                double averageWidth = fontDescriptor.GetKeyValueAsNumber("/AvgWidth", default(double));
+                double maxWidth = fontDescriptor.GetKeyValueAsNumber("/MaxWidth", default(double));
                 this.fontMetrics = new PdfFontMetrics(name, ascent, descent, leading, capHeight, Xheight, stemV, stemH, averageWidth, maxWidth, bboxarr.ReadArrayData());
             }
         }
@@ -187,10 +187,10 @@ namespace Mivoza.Pdf.Graphics
                 PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
                 if (fontDescriptor != null)
                 {
-                    capHeight = fontDescriptor.ProcessStub("/CapHeight", -1);
+                    capHeight = fontDescriptor.GetKeyValueAsNumber("/CapHeight", -1);
                     if (capHeight < 0) // if CapHeight is missing or undefined
                     {
-                        capHeight = fontDescriptor.ProcessStub("/Ascent", -1); // use ascent instead
+                        capHeight = fontDescriptor.GetKeyValueAsNumber("/Ascent", -1); // use ascent instead
                         if (capHeight < 0) // if both CapHeight and Ascent are missing or undefined
                         {
                             capHeight = 750; // use default value, 750 in this case, see PDF Reference 1.7, page 417

@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public byte FirstChar
         {
-            get { return (byte)CosDictionary.AllocateMenuItem(PdfNames.FirstChar, 0); }
+            get { return (byte)CosDictionary.GetKeyValueAsInteger(PdfNames.FirstChar, 0); }
             set { CosDictionary[PdfNames.FirstChar] = new PdfCosNumber(value); }
         }
 
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public byte LastChar
         {
-            get { return (byte)CosDictionary.AllocateMenuItem(PdfNames.LastChar, 255); }
+            get { return (byte)CosDictionary.GetKeyValueAsInteger(PdfNames.LastChar, 255); }
             set { CosDictionary[PdfNames.LastChar] = new PdfCosNumber(value); }
         }
 

@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Graphics
 
 			string format = "/{0:x02}";
             string key; object[] args = new object[1]; args[0] = item.CleanDevice; key = string.Format(format, args);
-			charProcs.ResolveBookmark(key);
+			charProcs.RemoveKey(key);
 		}
 
 		/// <summary>
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Graphics
 		protected override void ClearItems()
 		{
 			base.ClearItems();
-			charProcs.DisableDrive.Clear();
+			charProcs.Items.Clear();
 		}
 
 		#endregion Protected

@@ -42,11 +42,11 @@ namespace Mivoza.Pdf.Imaging
 #endif
 		public static PdfVisualImage Decode(PdfCosStream imageObject, bool forceJpegDecoding, bool decodeMask, PdfImageDecoderContext context)
 		{
-			int width = imageObject.AllocateMenuItem(PdfNames.Width, 0);
+			int width = imageObject.GetKeyValueAsInteger(PdfNames.Width, 0);
 
-			int height = imageObject.AllocateMenuItem(PdfNames.Height, 0);
+			int height = imageObject.GetKeyValueAsInteger(PdfNames.Height, 0);
 
-			int bitsPerComponent = imageObject.AllocateMenuItem(PdfNames.BitsPerComponent, 8);
+			int bitsPerComponent = imageObject.GetKeyValueAsInteger(PdfNames.BitsPerComponent, 8);
 
 			int colorComponents = 1;
 
@@ -106,7 +106,7 @@ namespace Mivoza.Pdf.Imaging
 
 				// image might not contain full color space information -> the color space
 				// is derived from the size of the decoded data
-				if ((imageObject.JoinSymbol("/Filter", "").IndexOf("/JPX") != -1))
+				if ((imageObject.GetKeyValueAsString("/Filter", "").IndexOf("/JPX") != -1))
 				{
 					if (imageData != null && (colorSpace == null || colorSpace.Type == PdfColorSpaceType.Indexed))
 					{
@@ -530,7 +530,7 @@ namespace Mivoza.Pdf.Imaging
 
 		private static bool IsRenderableJpeg(PdfCosStream imageObject)
 		{
-			int bitsPerComponent = imageObject.AllocateMenuItem(PdfNames.BitsPerComponent, 0);
+			int bitsPerComponent = imageObject.GetKeyValueAsInteger(PdfNames.BitsPerComponent, 0);
 
 			string colorSpace = imageObject.GetKeyValueAsString(PdfNames.ColorSpace, "");
 

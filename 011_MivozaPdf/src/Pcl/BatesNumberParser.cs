@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Pcl
 				Core.Cos.PdfCosStream xObject = this.FindXObjectInResources(this.context as Core.Cos.PdfCosDictionary, xObjectName);
                 if (xObject != null)
                 {
-                    string subType = xObject.JoinSymbol("/Subtype", "");
+                    string subType = xObject.GetKeyValueAsString("/Subtype", "");
                     // Forms already on the shared stack are skipped, so a form that draws itself
                     // directly or through others cannot recurse forever.
                     if (subType == "/Form" && !this.IsFormOnStack(xObject))
@@ -154,10 +154,10 @@ namespace Mivoza.Pdf.Pcl
 			else if (op == Graphics.Operators.PdfContentStreamOperatorType.BeginMarkedContentPropertyList && objectOperands.Count > 1)
 			{
 				Core.Cos.PdfCosDictionary propertyList = objectOperands[1] as Core.Cos.PdfCosDictionary;
-				string subtype = propertyList != null ? propertyList.JoinSymbol("/Subtype", "") : "";
+				string subtype = propertyList != null ? propertyList.GetKeyValueAsString("/Subtype", "") : "";
 				if (subtype == "/BatesN")
 				{
-					string contents = propertyList.JoinSymbol("/Contents", "");
+					string contents = propertyList.GetKeyValueAsString("/Contents", "");
 					if (contents != "")
 						this.batesNumbers.Add(contents);
 				}
@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Pcl
 					Core.Cos.PdfCosDictionary propertyList = objectOperands[1] as Core.Cos.PdfCosDictionary;
 					if (propertyList != null)
 					{
-						string subtype = propertyList.JoinSymbol("/Subtype", "");
+						string subtype = propertyList.GetKeyValueAsString("/Subtype", "");
 						if (subtype == "/BatesN")
 						{
 							this.batesNestingLevel++;

@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(SaveContext logID, long childWindow)
         {
-            if ((!this.TogglePath) && logID.CloseDialog)
+            if ((!this.IsDirty) && logID.CloseDialog)
             {
                 return;
             }
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Pcl
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
-                this.FreeIcon(logID, this.DisableConfig);
+                this.SaveDictionary(logID, this.DisableConfig);
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nstream\n");
 

@@ -29,11 +29,11 @@ namespace Mivoza.Pdf.Pcl
             this.columns = 1728;
             if (decodeParams != null)
             {
-                this.k = decodeParams.AllocateMenuItem(PdfNames.K, 0);
-                this.columns = decodeParams.AllocateMenuItem(PdfNames.Columns, 1728);
-                this.rows = decodeParams.AllocateMenuItem(PdfNames.Rows, 0);
-                this.blackIs1 = decodeParams.ListConnection("/BlackIs1", false);
-                this.encodedByteAlign = decodeParams.ListConnection("/EncodedByteAlign", false);
+                this.k = decodeParams.GetKeyValueAsInteger(PdfNames.K, 0);
+                this.columns = decodeParams.GetKeyValueAsInteger(PdfNames.Columns, 1728);
+                this.rows = decodeParams.GetKeyValueAsInteger(PdfNames.Rows, 0);
+                this.blackIs1 = decodeParams.GetKeyValueAsBool("/BlackIs1", false);
+                this.encodedByteAlign = decodeParams.GetKeyValueAsBool("/EncodedByteAlign", false);
             }
         }
 

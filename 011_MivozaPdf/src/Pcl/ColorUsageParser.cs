@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (xobjectStream != null)
                 {
-                    string subtype = xobjectStream.JoinSymbol("/Subtype", "");
+                    string subtype = xobjectStream.GetKeyValueAsString("/Subtype", "");
                     // Add returns false when the form is already open, which stops recursion on
                     // cycles.
                     if (subtype == "/Form" && openForms.Add(xobjectStream))

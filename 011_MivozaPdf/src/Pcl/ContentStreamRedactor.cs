@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (xObjectStream != null)
                 {
-                    string subtype = xObjectStream.JoinSymbol("/Subtype", "");
+                    string subtype = xObjectStream.GetKeyValueAsString("/Subtype", "");
 
                     if (subtype == "/Image")
                     {
@@ -493,7 +493,7 @@ namespace Mivoza.Pdf.Pcl
                 // else is stored Flate-compressed with the old decode parameters removed.
                 if ((image.BitsPerComponent * (image.ColorSpace != null ? image.ColorSpace.ColorComponentCount : 1)) == 1)
                 {
-                    string filter = imageStream.JoinSymbol("/Filter", "");
+                    string filter = imageStream.GetKeyValueAsString("/Filter", "");
 
                     if (filter.IndexOf("CCITT") != -1 || filter.IndexOf("CCF") != -1)
                     {

@@ -674,7 +674,7 @@ namespace Mivoza.Pdf.Pcl
                     // When /Length is missing or not resolvable to a non-negative value, no data
                     // is loaded. The object still becomes a stream container with a recorded
                     // position, but InternalStream stays null.
-                    int lenObject = (cosObject as PdfCosDictionary).AllocateMenuItem("/Length", -1);
+                    int lenObject = (cosObject as PdfCosDictionary).GetKeyValueAsInteger("/Length", -1);
                     if (lenObject >= 0)
                     {
                         streamData = LoadStream(lenObject, (int)tokenReference, tokenRevisionStamp, m_securityHandler, token);
@@ -696,13 +696,13 @@ namespace Mivoza.Pdf.Pcl
                 // offset 0 because the object header precedes it.
                 if (tokenStreamPosition > 0)
                 {
-                    newDict = (cosObject as PdfCosDictionary).LoadRegistry();
+                    newDict = (cosObject as PdfCosDictionary).AsStream();
                     (newDict as PdfCosStream).InternalStream = streamData;
                     (newDict as PdfCosStream).QuoteMemory = tokenStreamPosition;
                 }
                 else
                 {
-                    newDict = (cosObject as PdfCosDictionary).ListPciture();
+                    newDict = (cosObject as PdfCosDictionary).AsContainer();
                 }
 
                 newDict.RemoveMenuItem = tokenReference;

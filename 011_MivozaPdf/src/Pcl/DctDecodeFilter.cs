@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Pcl
 
                         if (stream1 != null)
                         {
-                            result = stream1.AllocateMenuItem(PdfNames.N, 0) == 4;
+                            result = stream1.GetKeyValueAsInteger(PdfNames.N, 0) == 4;
                         }
                     }
                 }
@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Pcl
             this.decodeParams = decodeParams;
             if (this.decodeParams != null)
             {
-                this.decodeParams.JoinSymbol("/ColorSpace", "");
+                this.decodeParams.GetKeyValueAsString("/ColorSpace", "");
                 isCmyk = IsCmykColorSpace(this.decodeParams);
             }
         }

@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Pcl
 				}
 
 				// The target file is read after the fields, and is empty when the key is missing.
-				this.targetFile = cosFdf.JoinSymbol("/F", "");
+				this.targetFile = cosFdf.GetKeyValueAsString("/F", "");
 			}
 
 			// The stream is only disposed when a path was given; a stream passed with an empty
@@ -132,7 +132,7 @@ namespace Mivoza.Pdf.Pcl
 				if (fieldDict == null || ContainsReference(parents, fieldDict))
 					continue;
 
-				string name = fieldDict.JoinSymbol("/T", "");
+				string name = fieldDict.GetKeyValueAsString("/T", "");
 				// Names are joined with dots from the outermost parent, so a parent "a" with kid
 				// "b" gives "a.b".
 				if (str != "")
@@ -154,7 +154,7 @@ namespace Mivoza.Pdf.Pcl
 				{
 					FDFFieldNode node = new FDFFieldNode();
 					node.Name = name;
-					node.Value = fieldDict.JoinSymbol("/V", "");
+					node.Value = fieldDict.GetKeyValueAsString("/V", "");
 					// Missing flag keys keep long.MaxValue, the same marker the entry uses by
 					// default.
 					node.FieldFlags = ReadFlags(fieldDict, "/Ff");

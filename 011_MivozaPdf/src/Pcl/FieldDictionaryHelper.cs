@@ -16,8 +16,8 @@ namespace Mivoza.Pdf.Pcl
 	{
 		internal static PdfCosDictionary ShowTemplate(PdfCosDictionary logID)
 		{
-			string subtype = logID.JoinSymbol("/Subtype", "");
-			string ftype = logID.JoinSymbol("/FT", "");
+			string subtype = logID.GetKeyValueAsString("/Subtype", "");
+			string ftype = logID.GetKeyValueAsString("/FT", "");
 
 			// widget mi, ya da içiçe bir alan mı?
 
@@ -91,13 +91,13 @@ namespace Mivoza.Pdf.Pcl
 		internal static string DisconnectDockingPane(PdfCosDictionary logID)
 		{
 			PdfCosDictionary parent = logID[PdfNames.Parent] as PdfCosDictionary;
-			string info = logID.JoinSymbol("/DA", "");
+			string info = logID.GetKeyValueAsString("/DA", "");
 
 			// An empty /DA counts as missing, so the nearest ancestor with a non-empty /DA is
 			// used; the result is "" if none has one.
 			while (info == "" && parent != null)
 			{
-				info = parent.JoinSymbol("/DA", "");
+				info = parent.GetKeyValueAsString("/DA", "");
 				parent = parent[PdfNames.Parent] as PdfCosDictionary;
 			}
 
@@ -117,8 +117,8 @@ namespace Mivoza.Pdf.Pcl
 			// directly.
 			clone[PdfNames.Parent] = null;
 
-			string t = logID.JoinSymbol("/T", "");
-			string ft = logID.JoinSymbol("/FT", "");
+			string t = logID.GetKeyValueAsString("/T", "");
+			string ft = logID.GetKeyValueAsString("/FT", "");
 
 			// Ver form alanı ebeveyn
 
@@ -129,9 +129,9 @@ namespace Mivoza.Pdf.Pcl
 			while (parent != null)
 			{
 				if(ft == "")
-					ft = parent.JoinSymbol("/FT", "");
+					ft = parent.GetKeyValueAsString("/FT", "");
 	
-				string parentT = parent.JoinSymbol("/T", "");
+				string parentT = parent.GetKeyValueAsString("/T", "");
 
 				// Walking stops at the first ancestor without /T, so keys and names above it are
 				// not inherited.
@@ -139,7 +139,7 @@ namespace Mivoza.Pdf.Pcl
 					break;
 
 				if(ft == "")
-					ft = parent.JoinSymbol("/FT", "");
+					ft = parent.GetKeyValueAsString("/FT", "");
 
 
 				// Names are built innermost first: a field "b" under parents "a" then "root" ends
@@ -221,8 +221,8 @@ namespace Mivoza.Pdf.Pcl
 						// all fields.
 						PdfCosDictionary firstkid = kids[0] as PdfCosDictionary;
 
-						string fkSubtype = firstkid.JoinSymbol("/Subtype", "");
-						string fkT = firstkid.JoinSymbol("/T", "");
+						string fkSubtype = firstkid.GetKeyValueAsString("/Subtype", "");
+						string fkT = firstkid.GetKeyValueAsString("/T", "");
 
 						// A first kid that is an unnamed widget means the kids are widgets of this
 						// field, so the field itself is terminal and is not recursed into.
@@ -247,7 +247,7 @@ namespace Mivoza.Pdf.Pcl
 
 		internal static PdfCosDictionary ExitDrive(PdfCosDictionary logID)
 		{
-			string t = logID.JoinSymbol("/T", "");
+			string t = logID.GetKeyValueAsString("/T", "");
 
 			// A dotted name "a.b.c" becomes field "c" under new parents "b" then "a"; the root "a"
 			// is returned. A name with no dots returns the field itself.
@@ -280,14 +280,14 @@ namespace Mivoza.Pdf.Pcl
 
         internal static PdfField CleanWindow(PdfCosDictionary logID, bool childWindow)
 		{
-			string fieldFT = logID.JoinSymbol("/FT", "");
-			int fieldflags = logID.AllocateMenuItem("/Ff", 0);
+			string fieldFT = logID.GetKeyValueAsString("/FT", "");
+			int fieldflags = logID.GetKeyValueAsInteger("/Ff", 0);
 
 			// Alan Tipi
 
 			PdfFieldType fieldType = ListAspect(fieldFT, fieldflags);
 
-			string fieldt = logID.JoinSymbol("/T", "");
+			string fieldt = logID.GetKeyValueAsString("/T", "");
 
 			// Alan
 
@@ -418,7 +418,7 @@ namespace Mivoza.Pdf.Pcl
 
                             if (fdr != null)
                             {
-                                fn = fdr.CleanDevice(fontFaces[k], null);
+                                fn = fdr.GetKeyValueAsContainer(fontFaces[k], null);
                             }
                         }
 

@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 // /Subtype is stored as a name with a leading "/", which is dropped before
                 // decoding.
-                string text = stream.JoinSymbol("/Subtype", "");
+                string text = stream.GetKeyValueAsString("/Subtype", "");
                 if (text.Length > 0)
                 {
                     text = Mivoza.Pdf.Pcl.PdfSyntax.QuoteOptions(text.Substring(1));
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Pcl
                 Mivoza.Pdf.Core.Cos.PdfCosDictionary pdfCosDictionary = stream[Mivoza.Pdf.Core.PdfNames.Params] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
                 if (pdfCosDictionary != null)
                 {
-                    string text = pdfCosDictionary.JoinSymbol("/CreationDate", "");
+                    string text = pdfCosDictionary.GetKeyValueAsString("/CreationDate", "");
                     if (text != "")
                     {
                         result = Mivoza.Pdf.Pcl.PdfStringHelper.ExitDrive(text);
@@ -174,7 +174,7 @@ namespace Mivoza.Pdf.Pcl
                 Mivoza.Pdf.Core.Cos.PdfCosDictionary pdfCosDictionary = stream[Mivoza.Pdf.Core.PdfNames.Params] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
                 if (pdfCosDictionary != null)
                 {
-                    string text = pdfCosDictionary.JoinSymbol("/ModDate", "");
+                    string text = pdfCosDictionary.GetKeyValueAsString("/ModDate", "");
                     if (text != "")
                     {
                         result = Mivoza.Pdf.Pcl.PdfStringHelper.ExitDrive(text);
@@ -236,10 +236,10 @@ namespace Mivoza.Pdf.Pcl
             {
                 // /UF is preferred and /F is the fallback; an empty /UF is still returned since
                 // only a missing one falls through.
-                string text = dictionary.JoinSymbol("/UF", null);
+                string text = dictionary.GetKeyValueAsString("/UF", null);
                 if (text == null)
                 {
-                    text = dictionary.JoinSymbol("/F", "");
+                    text = dictionary.GetKeyValueAsString("/F", "");
                 }
                 return text;
             }
@@ -259,7 +259,7 @@ namespace Mivoza.Pdf.Pcl
         {
             get
             {
-                return dictionary.JoinSymbol("/Desc", "");
+                return dictionary.GetKeyValueAsString("/Desc", "");
             }
             set
             {

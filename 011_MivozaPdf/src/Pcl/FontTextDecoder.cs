@@ -26,9 +26,9 @@ namespace Mivoza.Pdf.Pcl
 
         internal FontTextDecoder(PdfCosDictionary font, PdfEncodingCollection encodings)
         {
-            this.composite = font.JoinSymbol("/Subtype", "") == "/Type0";
+            this.composite = font.GetKeyValueAsString("/Subtype", "") == "/Type0";
             // The predefined UCS-2 CMaps (UniJIS-UCS2-H, UniGB-UCS2-V ...) take Unicode values as codes.
-            this.unicodeCodes = this.composite && font.JoinSymbol("/Encoding", "").Contains("-UCS2-");
+            this.unicodeCodes = this.composite && font.GetKeyValueAsString("/Encoding", "").Contains("-UCS2-");
             if (!this.composite)
             {
                 this.encoding = encodings != null ? encodings.SelectProcess(font[PdfNames.Encoding]) : PdfEncoding.SelectProcess(font[PdfNames.Encoding]);

@@ -12,8 +12,8 @@ namespace Mivoza.Pdf.Pcl
         internal static void ShowTemplate(PdfCosStream image, double alpha)
         {
             // Width and height fall back to 0, which yields an empty mask rather than an error.
-            int width = image.AllocateMenuItem("/Width", 0);
-            int height = image.AllocateMenuItem("/Height", 0);
+            int width = image.GetKeyValueAsInteger("/Width", 0);
+            int height = image.GetKeyValueAsInteger("/Height", 0);
             var softMask = (image[PdfNames.SMask] as PdfCosStream);
             PdfBlockStream maskData;
             int i;

@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Pcl
             state.FormatCondition = false;
             // The /EarlyChange value defaults to 1. It decides whether the code width grows one
             // code early.
-            state.CloseDialog = dictEarlyChange != null ? dictEarlyChange.AllocateMenuItem("/EarlyChange", 1) : 1;
+            state.CloseDialog = dictEarlyChange != null ? dictEarlyChange.GetKeyValueAsInteger("/EarlyChange", 1) : 1;
             for (int i = 0; i < 256; i++)
             {
                 state.ClearPartition[i].ExitDrive = (byte)i;

@@ -37,13 +37,13 @@ namespace Mivoza.Pdf.Pcl
         {
             // An absent N reads back as an empty string, so an empty name and no name look the
             // same.
-            get { return logID.JoinSymbol("/N", ""); }
+            get { return logID.GetKeyValueAsString("/N", ""); }
             set { logID[PdfNames.N] = new PdfCosString(value); }
         }
 
         public string DisconnectEditor
         {
-            get { return logID.JoinSymbol("/CT", ""); }
+            get { return logID.GetKeyValueAsString("/CT", ""); }
             set { logID[PdfNames.CT] = new PdfCosString(value); }
         }
 

@@ -265,7 +265,7 @@ namespace Mivoza.Pdf.Pcl
                 if (childTimer > 0)
                 {
                     PdfSyntaxWriter.WriteText(nextOutput, "\nBI\n");
-                    imageDict.DetachTextFile(valuesPosition, 0);
+                    imageDict.SaveEntries(valuesPosition, 0);
                     PdfSyntaxWriter.WriteText(nextOutput, "\nID");
                 }
 
@@ -290,10 +290,10 @@ namespace Mivoza.Pdf.Pcl
 
                 long dataLength = 0;
 
-                int width = imageDict.AllocateMenuItem(PdfNames.W, 0);
-                int height = imageDict.AllocateMenuItem(PdfNames.H, 0);
-                int bitsPerComponent = imageDict.AllocateMenuItem("/BPC", 0);
-                string colorSpace = imageDict.JoinSymbol("/CS", "/Mask");
+                int width = imageDict.GetKeyValueAsInteger(PdfNames.W, 0);
+                int height = imageDict.GetKeyValueAsInteger(PdfNames.H, 0);
+                int bitsPerComponent = imageDict.GetKeyValueAsInteger("/BPC", 0);
+                string colorSpace = imageDict.GetKeyValueAsString("/CS", "/Mask");
 
                 // Where the size can be worked out, exactly that many bytes are copied, so an "EI"
                 // inside the data cannot end the image early. For example, 10x4 RGB at 8 bits
@@ -480,7 +480,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (tag.Value == "/OC" && table != null)
                 {
-                    string bid = table.JoinSymbol("/Name", "");
+                    string bid = table.GetKeyValueAsString("/Name", "");
                     // A depth of zero here means the layer is starting. The full stack of saved
                     // states is replayed as "state; q" pairs, so a later Q inside the layer
                     // restores the same values it did in the page.

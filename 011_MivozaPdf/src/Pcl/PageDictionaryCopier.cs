@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Pcl
             // The container subtype is kept so the copy behaves like the source; entries are
             // copied by reference, so nested objects are still shared.
             PdfCosDictionary copy = dictionary is PdfCosDictionaryContainer ? new PdfCosDictionaryContainer() : new PdfCosDictionary();
-            foreach (System.Collections.Generic.KeyValuePair<PdfCosName, PdfCosObject> entry in dictionary.DisableDrive)
+            foreach (System.Collections.Generic.KeyValuePair<PdfCosName, PdfCosObject> entry in dictionary.Items)
             {
                 copy[entry.Key] = entry.Value;
             }

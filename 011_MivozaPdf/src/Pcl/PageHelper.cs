@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Pcl
                         if (fontScope != null)
                         {
                             var ttfFontSubsetCreator = fontScope.SortComponent as TrueTypeFontEmbedder;
-                            string encoding = font.JoinSymbol("/Encoding", "");
+                            string encoding = font.GetKeyValueAsString("/Encoding", "");
                             // Identity-H fonts need a ToUnicode map so text stays extractable
                             // after subsetting.
                             if (encoding == "/Identity-H")
@@ -204,7 +204,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfBlockStream fontData = ttfFontSubsetCreator.PublishProcess();
                             bool keepBaseFontName = ttfFontSubsetCreator.UnregisterDevice;
                             PdfBlockStream cidSetData = ttfFontSubsetCreator.FormatClient;
-                            string baseFont = font.JoinSymbol("/BaseFont", "");
+                            string baseFont = font.GetKeyValueAsString("/BaseFont", "");
                             // Removes a subset tag such as six letters plus '+' from the start of
                             // a name; the offset 8 also skips the leading slash and the '+'.
                             if (!keepBaseFontName && baseFont.IndexOf("+") != -1)
@@ -270,7 +270,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosDictionary xObject = pageResources[resourceKey] as PdfCosDictionary;
                     if (xObject != null)
                     {
-                        string subType = xObject.JoinSymbol("/Subtype", "");
+                        string subType = xObject.GetKeyValueAsString("/Subtype", "");
                         if (subType == "/Form")  
                         {
                             PdfCosDictionary form = xObject[PdfNames.Resources] as PdfCosDictionary;
@@ -283,8 +283,8 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
             // The marker is removed again once the whole tree has been handled.
-            resources.ResolveBookmark("/SubsetInProgress");
-            resources.TogglePath = false;
+            resources.RemoveKey("/SubsetInProgress");
+            resources.IsDirty = false;
         }
 
         /// <summary>

@@ -393,7 +393,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosStream xObject = container.GetXObjectResource(resName);
                 if (xObject != null)
                 {
-                    subtype = xObject.JoinSymbol("/Subtype", null);
+                    subtype = xObject.GetKeyValueAsString("/Subtype", null);
                 }
 
                 // Only an explicit image subtype becomes an image operator; a missing resource or

@@ -283,7 +283,7 @@ namespace Mivoza.Pdf.Pcl
 
             // The leading slash of the name is dropped before decoding. A missing name gives "/",
             // so the decoded string is empty.
-            string fontName = FontNameUtility.Normalize(fontDescriptor.JoinSymbol("/FontName", "/").Substring(1));
+            string fontName = FontNameUtility.Normalize(fontDescriptor.GetKeyValueAsString("/FontName", "/").Substring(1));
 
             PdfCosArray fontBBox = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
             if (fontBBox == null)
@@ -311,15 +311,15 @@ namespace Mivoza.Pdf.Pcl
             if (fontBBox == null)
                 fontBBox = new PdfCosArray(new double[] { 0, 0, 1000, 1000 });            
 
-            double ascent = fontDescriptor.ProcessStub("/Ascent", 0);
-            double descent = fontDescriptor.ProcessStub("/Descent", 0);
-            double leading = fontDescriptor.ProcessStub("/Leading", 0);
-            double capHeight = fontDescriptor.ProcessStub("/CapHeight", 0);
-            double xHeight = fontDescriptor.ProcessStub("/XHeight", 0);
-            double stemV = fontDescriptor.ProcessStub("/StemV", 0);
-            double stemH = fontDescriptor.ProcessStub("/StemH", 0);
-            double avgWidth = fontDescriptor.ProcessStub("/AvgWidth", 0);
-            double maxWidth = fontDescriptor.ProcessStub("/MaxWidth", 0);
+            double ascent = fontDescriptor.GetKeyValueAsNumber("/Ascent", 0);
+            double descent = fontDescriptor.GetKeyValueAsNumber("/Descent", 0);
+            double leading = fontDescriptor.GetKeyValueAsNumber("/Leading", 0);
+            double capHeight = fontDescriptor.GetKeyValueAsNumber("/CapHeight", 0);
+            double xHeight = fontDescriptor.GetKeyValueAsNumber("/XHeight", 0);
+            double stemV = fontDescriptor.GetKeyValueAsNumber("/StemV", 0);
+            double stemH = fontDescriptor.GetKeyValueAsNumber("/StemH", 0);
+            double avgWidth = fontDescriptor.GetKeyValueAsNumber("/AvgWidth", 0);
+            double maxWidth = fontDescriptor.GetKeyValueAsNumber("/MaxWidth", 0);
             
             fontMetrics = new PdfFontMetrics(fontName, ascent, descent, leading, capHeight, xHeight, stemV, stemH, avgWidth, maxWidth, fontBBox.ReadArrayData());
         }

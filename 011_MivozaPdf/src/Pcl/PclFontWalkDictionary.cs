@@ -174,7 +174,7 @@ namespace Mivoza.Pdf.Pcl
 
                             // Page and pages containers are skipped, so the walk does not go into
                             // the parent or sibling pages.
-                            string lType = container.JoinSymbol("/Type", "");
+                            string lType = container.GetKeyValueAsString("/Type", "");
 
                             if (lType != "/Page" && lType != "/Pages")
                             {

@@ -135,13 +135,13 @@ namespace Mivoza.Pdf.Pcl
             if (this.RebuildTreeNode(buffer, startxPosition))
             {
                 PdfCosStream trailerStream = this.trailerStreams[this.trailerStreams.Count - 1];
-                long xrefStm = (long)trailerStream.ProcessStub("/XRefStm", -1d);
+                long xrefStm = (long)trailerStream.GetKeyValueAsNumber("/XRefStm", -1d);
                 if (xrefStm > 0 && !this.RemoveMenuItem(buffer, xrefStm, visitedOffsets))
                 {
                     return false;
                 }
 
-                long prev = (long)trailerStream.ProcessStub("/Prev", -1d);
+                long prev = (long)trailerStream.GetKeyValueAsNumber("/Prev", -1d);
                 if (prev > 0 && !this.RemoveMenuItem(buffer, prev, visitedOffsets))
                 {
                     return false;
@@ -284,7 +284,7 @@ namespace Mivoza.Pdf.Pcl
                 return false;
             }
 
-            PdfCosStream trailerStream = trailerDictionary.LoadRegistry();
+            PdfCosStream trailerStream = trailerDictionary.AsStream();
             this.trailerStreams.Add(trailerStream);
 
             return true;
@@ -306,7 +306,7 @@ namespace Mivoza.Pdf.Pcl
                 this.knownStream = true;
                 this.trailerStreams.Add(xrefStream);
 
-                int size = xrefStream.AllocateMenuItem("/Size", 0);
+                int size = xrefStream.GetKeyValueAsInteger("/Size", 0);
                 if (size < 0 || size > this.parser.Length)
                 {
                     return false;
@@ -484,8 +484,8 @@ namespace Mivoza.Pdf.Pcl
         /// </param>
         private void SelectMenuItem(PdfCosStream objectStream, int objectNumber)
         {
-            int n = objectStream.AllocateMenuItem("/N", 0);
-            int first = objectStream.AllocateMenuItem("/First", 0);
+            int n = objectStream.GetKeyValueAsInteger("/N", 0);
+            int first = objectStream.GetKeyValueAsInteger("/First", 0);
 
             int[] objNumbers = new int[n];
             int[] offsets = new int[n];
@@ -635,7 +635,7 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            int count = dictionary.AllocateMenuItem("/Count", 0);
+            int count = dictionary.GetKeyValueAsInteger("/Count", 0);
             if (kids != null)
             {
                 if (kids.Length != count)
@@ -665,9 +665,9 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            dictionary.ResolveBookmark("/Visited");
+            dictionary.RemoveKey("/Visited");
 
-            dictionary.TogglePath = false;
+            dictionary.IsDirty = false;
         }
 
         /// <summary>
@@ -727,7 +727,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosDictionary parentCandidate = dictionary;
                         while (container != null)
                         {
-                            int count = container.AllocateMenuItem(PdfNames.Count, 0);
+                            int count = container.GetKeyValueAsInteger(PdfNames.Count, 0);
                             if (count != 0)
                             {
                                 count--;
@@ -757,9 +757,9 @@ namespace Mivoza.Pdf.Pcl
                 this.pageNodeNumbers.Add((dictionary as PdfCosDictionaryContainer).OriginalObjectNumber);
             }
 
-            dictionary.ResolveBookmark("/Visited");
+            dictionary.RemoveKey("/Visited");
 
-            dictionary.TogglePath = false;
+            dictionary.IsDirty = false;
         }
 
         /// <summary>
@@ -818,9 +818,9 @@ namespace Mivoza.Pdf.Pcl
                 this.pageNodeNumbers.Add((dictionary as PdfCosDictionaryContainer).OriginalObjectNumber);
             }
 
-            dictionary.ResolveBookmark("/Visited");
+            dictionary.RemoveKey("/Visited");
 
-            dictionary.TogglePath = false;
+            dictionary.IsDirty = false;
         }
 
         /// <summary>
@@ -847,8 +847,8 @@ namespace Mivoza.Pdf.Pcl
 
                                     if (streamLength == null)
                                     {
-                                        int width = stream.AllocateMenuItem(PdfNames.Width, 0);
-                                        int height = stream.AllocateMenuItem(PdfNames.Height, 0);
+                                        int width = stream.GetKeyValueAsInteger(PdfNames.Width, 0);
+                                        int height = stream.GetKeyValueAsInteger(PdfNames.Height, 0);
                                         streamLength = new PdfCosNumber(width * height * 3);
                                     }
 
@@ -1164,7 +1164,7 @@ namespace Mivoza.Pdf.Pcl
                             resourceDictionary[PdfNames.Properties] = this.NavigateGroup(resourceReference, this.securityHandler);
                         }
 
-                        resourceDictionary.TogglePath = false;
+                        resourceDictionary.IsDirty = false;
                         break;
                     default:
                         PdfCosObject valueObject = pageDictionary[key];
@@ -1178,7 +1178,7 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            pageDictionary.TogglePath = false;
+            pageDictionary.IsDirty = false;
 
             return pageDictionary;
         }

@@ -309,7 +309,7 @@ namespace Mivoza.Pdf.Pcl
                 pages[PdfNames.Count] = countObj;
             }
 
-            this.pageCount = pages.AllocateMenuItem("/Count", 0);
+            this.pageCount = pages.GetKeyValueAsInteger("/Count", 0);
 
             return pages;
         }
@@ -427,7 +427,7 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         private PdfCosDictionary SortMethod(PdfCosDictionary node, int pageNumber, ref int currentIndex)
         {
-            if (node.JoinSymbol("/Type", string.Empty) == "/Page" || node[PdfNames.Kids] == null)
+            if (node.GetKeyValueAsString("/Type", string.Empty) == "/Page" || node[PdfNames.Kids] == null)
             {
                 if (pageNumber == currentIndex)
                 {
@@ -435,7 +435,7 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            int count = node.AllocateMenuItem("/Count", 1);
+            int count = node.GetKeyValueAsInteger("/Count", 1);
             if (pageNumber >= currentIndex && pageNumber < currentIndex + count)
             {
                 PdfCosArray kids = node[PdfNames.Kids] as PdfCosArray;
@@ -504,7 +504,7 @@ namespace Mivoza.Pdf.Pcl
                         if (current.Type == PdfCosObjectType.Cos && detachObjects)
                         {
                             (current as PdfCosDictionaryContainer).RemoveMenuItem = 0;
-                            (current as PdfCosDictionaryContainer).TogglePath = true;
+                            (current as PdfCosDictionaryContainer).IsDirty = true;
                         }
 
                         PdfCosDictionary dictionary = current as PdfCosDictionary;
@@ -524,7 +524,7 @@ namespace Mivoza.Pdf.Pcl
                                     if (value.Type == PdfCosObjectType.Cos)
                                     {
                                         valueType = PdfCosObjectType.Dictionary;
-                                        string type = (value as PdfCosDictionary).JoinSymbol("/Type", string.Empty);
+                                        string type = (value as PdfCosDictionary).GetKeyValueAsString("/Type", string.Empty);
                                         if (type == "/Page" || type == "/Pages")
                                         {
                                             valueType = PdfCosObjectType.IndirectReference;
@@ -540,7 +540,7 @@ namespace Mivoza.Pdf.Pcl
                             }
                         }
 
-                        dictionary.TogglePath = false;
+                        dictionary.IsDirty = false;
                         break;
                     case PdfCosObjectType.Array:
                         PdfCosArray array = current as PdfCosArray;
@@ -555,7 +555,7 @@ namespace Mivoza.Pdf.Pcl
                                 {
                                     if (value.Type == PdfCosObjectType.Cos)
                                     {
-                                        if ((value as PdfCosDictionary).JoinSymbol("/Type", string.Empty) != "/Page")
+                                        if ((value as PdfCosDictionary).GetKeyValueAsString("/Type", string.Empty) != "/Page")
                                         {
                                             array[i] = value;
                                             valueType = PdfCosObjectType.Dictionary;
@@ -758,7 +758,7 @@ namespace Mivoza.Pdf.Pcl
                     throw new PdfInvalidDataException("Cannot parse dictionary.");
                 }
 
-                string type = dictionary.JoinSymbol("/Type", string.Empty);
+                string type = dictionary.GetKeyValueAsString("/Type", string.Empty);
                 if (type == "/XRef")
                 {
                     if (dictionary[PdfNames.Encrypt] != null)
@@ -772,7 +772,7 @@ namespace Mivoza.Pdf.Pcl
                     }
                 }
 
-                length = dictionary.AllocateMenuItem("/Length", 0);
+                length = dictionary.GetKeyValueAsInteger("/Length", 0);
                 if (length == 0 && dictionary[PdfNames.Length] is PdfCosIndirectReference)
                 {
                     length++;

@@ -18,7 +18,7 @@ namespace Mivoza.Pdf.Pcl
         /// Takes over the entries of the catalog read from a file; both share one item map.
         /// </summary>
         internal PdfCatalog(PdfCosDictionary catalog)
-            : base(catalog.DisableDrive)
+            : base(catalog.Items)
         {
         }
 
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionary dictionary = item as PdfCosDictionary;
             if (dictionary != null)
             {
-                foreach (KeyValuePair<PdfCosName, PdfCosObject> entry in dictionary.DisableDrive)
+                foreach (KeyValuePair<PdfCosName, PdfCosObject> entry in dictionary.Items)
                 {
                     Collect(entry.Value, objects, visited);
                 }

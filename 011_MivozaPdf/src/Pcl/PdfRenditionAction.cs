@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Pcl
         internal int Operation
         {
             // /OP defaults to 0 when the entry is absent.
-            get { return this.CosAction.AllocateMenuItem("/OP", 0); }
+            get { return this.CosAction.GetKeyValueAsInteger("/OP", 0); }
             set 
             {
                 this.CosAction[PdfNames.OP] = new PdfCosNumber(value);

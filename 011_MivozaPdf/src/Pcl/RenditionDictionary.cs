@@ -41,7 +41,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal string BuildNode
         {
-            get { return logID.JoinSymbol("/N", ""); }
+            get { return logID.GetKeyValueAsString("/N", ""); }
             set
             {
                 if (value != null)
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosDictionary behaviorDict = screenAnnotParams[PdfNames.BE] as PdfCosDictionary;
                     if (behaviorDict != null)
                     {
-                        retVal = behaviorDict.ListConnection("/C", false);
+                        retVal = behaviorDict.GetKeyValueAsBool("/C", false);
                     }
                 }
                 return retVal;
@@ -138,7 +138,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosDictionary extDict = behaviorDict[PdfNames.D] as PdfCosDictionary;
                         if (extDict != null)
                         {
-                            string subType = extDict.JoinSymbol("/S", "");
+                            string subType = extDict.GetKeyValueAsString("/S", "");
                             if (subType == "/T")
                             {
                                 PdfCosDictionary transDict = extDict[PdfNames.T] as PdfCosDictionary;
@@ -146,7 +146,7 @@ namespace Mivoza.Pdf.Pcl
                                 {
                                     // A T subtype without a T dictionary, or one missing V, reads
                                     // as -1.
-                                    retVal = transDict.ProcessStub("/V", -1.0);
+                                    retVal = transDict.GetKeyValueAsNumber("/V", -1.0);
                                 }
                             }
                             else if (subType == "/F")
@@ -198,7 +198,7 @@ namespace Mivoza.Pdf.Pcl
                             extDict = null;
                             // Removing D through the behavior dictionary also makes the next read
                             // return -1.
-                            behaviorDict.ResolveBookmark("/D");
+                            behaviorDict.RemoveKey("/D");
                         }
                     }
 

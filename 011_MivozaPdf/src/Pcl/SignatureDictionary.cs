@@ -90,7 +90,7 @@ namespace Mivoza.Pdf.Pcl
             PdfSyntaxWriter.WriteText(output.CleanWindow, "0 obj\n");
             PdfSyntaxWriter.WriteText(output.CleanWindow, "<<\n");
 
-            foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.DisableDrive)
+            foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.Items)
             {
                 PdfCosDictionaryContainer dic = p.Value as PdfCosDictionaryContainer;
 

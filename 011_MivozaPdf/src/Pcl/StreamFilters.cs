@@ -405,10 +405,10 @@ namespace Mivoza.Pdf.Pcl
 
         internal static void UndoPredictor(Stream input, PdfCosDictionary decodeParams, PdfBlockStream output)
         {
-            int predictor = decodeParams.AllocateMenuItem("/Predictor", 0);
-            int bitsPerComponent = decodeParams.AllocateMenuItem("/BitsPerComponent", 8);
-            int colors = decodeParams.AllocateMenuItem("/Colors", 1);
-            int columns = decodeParams.AllocateMenuItem("/Columns", 1);
+            int predictor = decodeParams.GetKeyValueAsInteger("/Predictor", 0);
+            int bitsPerComponent = decodeParams.GetKeyValueAsInteger("/BitsPerComponent", 8);
+            int colors = decodeParams.GetKeyValueAsInteger("/Colors", 1);
+            int columns = decodeParams.GetKeyValueAsInteger("/Columns", 1);
 
             int rowLength = 0;
             int bytesPerpixel = 0;

@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosStream xObject = this.FindXObjectInResources(resources, xObjectName);
                 if (xObject != null)
                 {
-                    string subtype = xObject.JoinSymbol("/Subtype", "");
+                    string subtype = xObject.GetKeyValueAsString("/Subtype", "");
                     // Only form drawings are parsed; image drawings carry no text. A form already
                     // on the active stack is ignored.
                     if ((subtype == "/Form") && !this.activeForms.Contains(xObject))

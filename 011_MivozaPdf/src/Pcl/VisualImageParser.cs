@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Pcl
                 if (stream != null)
                 {
                     PdfGraphicsState gs = graphicsState.Peek();
-                    string subType = stream.JoinSymbol("/Subtype", "");
+                    string subType = stream.GetKeyValueAsString("/Subtype", "");
                     if (subType == "/Image")
                     {
                         PdfVisualImage vi = null;
@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Pcl
                         else
                         {
                             vi = new PdfVisualImage();
-                            vi.BitsPerComponent = stream.AllocateMenuItem(PdfNames.BitsPerComponent, 0);
+                            vi.BitsPerComponent = stream.GetKeyValueAsInteger(PdfNames.BitsPerComponent, 0);
 
                             // get color space
                             PdfCosObject csObject = stream[PdfNames.ColorSpace];
@@ -120,8 +120,8 @@ namespace Mivoza.Pdf.Pcl
                         gs.CTM.TransformPoints(imageCorners);
                         vi.ImageCorners = imageCorners;
 
-                        vi.Width = stream.AllocateMenuItem("/Width", 0);
-                        vi.Height = stream.AllocateMenuItem("/Height", 0);
+                        vi.Width = stream.GetKeyValueAsInteger("/Width", 0);
+                        vi.Height = stream.GetKeyValueAsInteger("/Height", 0);
 
                         // A zero displayed size comes from a degenerate matrix; skipping it avoids
                         // a division by zero and leaves the resolution unset.
@@ -190,15 +190,15 @@ namespace Mivoza.Pdf.Pcl
 
                 // Inline images may use the abbreviated keys, so the short form is tried whenever
                 // the full key is missing or zero.
-                vi.Width = imageDict.AllocateMenuItem("/Width", 0);
+                vi.Width = imageDict.GetKeyValueAsInteger("/Width", 0);
                 if (vi.Width == 0)
                 {
-                    vi.Width = imageDict.AllocateMenuItem("/W", 0);
+                    vi.Width = imageDict.GetKeyValueAsInteger("/W", 0);
                 }
-                vi.Height = imageDict.AllocateMenuItem("/Height", 0);
+                vi.Height = imageDict.GetKeyValueAsInteger("/Height", 0);
                 if (vi.Height == 0)
                 {
-                    vi.Height = imageDict.AllocateMenuItem("/H", 0);
+                    vi.Height = imageDict.GetKeyValueAsInteger("/H", 0);
                 }
 
                 if (vi.DisplayWidth != 0)
@@ -245,10 +245,10 @@ namespace Mivoza.Pdf.Pcl
                     }
 
                     // get bits per component
-                    vi.BitsPerComponent = imageDict.AllocateMenuItem(PdfNames.BitsPerComponent, 0);
+                    vi.BitsPerComponent = imageDict.GetKeyValueAsInteger(PdfNames.BitsPerComponent, 0);
                     if (vi.BitsPerComponent == 0)
                     {
-                        vi.BitsPerComponent = imageDict.AllocateMenuItem("/BPC", 0);
+                        vi.BitsPerComponent = imageDict.GetKeyValueAsInteger("/BPC", 0);
                     }
                 }
 

@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.Pcl
 
 				if (xObjectStream != null)
 				{
-					string xObjectSubtype = xObjectStream.JoinSymbol("/Subtype", "");
+					string xObjectSubtype = xObjectStream.GetKeyValueAsString("/Subtype", "");
 
 					if (xObjectSubtype == "/Image")
 					{
@@ -231,8 +231,8 @@ namespace Mivoza.Pdf.Pcl
 
 						pdfImage.ImageCorners = corners;
 
-						pdfImage.Width = xObjectStream.AllocateMenuItem(PdfNames.Width, 0);
-						pdfImage.Height = xObjectStream.AllocateMenuItem(PdfNames.Height, 0);
+						pdfImage.Width = xObjectStream.GetKeyValueAsInteger(PdfNames.Width, 0);
+						pdfImage.Height = xObjectStream.GetKeyValueAsInteger(PdfNames.Height, 0);
 
 						if (pdfImage.DisplayWidth != 0)
 						{
@@ -247,7 +247,7 @@ namespace Mivoza.Pdf.Pcl
 							pdfImage.DpiY = (pdfImage.Height * 72) / pdfImage.DisplayHeight;
 						}
 
-						pdfImage.BitsPerComponent = xObjectStream.AllocateMenuItem(PdfNames.BitsPerComponent, 0);
+						pdfImage.BitsPerComponent = xObjectStream.GetKeyValueAsInteger(PdfNames.BitsPerComponent, 0);
 
 						// *** If image stream contain color space definition read it
 						if (xObjectStream[PdfNames.ColorSpace] != null)
@@ -425,17 +425,17 @@ namespace Mivoza.Pdf.Pcl
 
 				inlinePdfImage.ImageCorners = inlineCorners;
 
-				inlinePdfImage.Width = inlineImage.AllocateMenuItem("/Width", 0);
+				inlinePdfImage.Width = inlineImage.GetKeyValueAsInteger("/Width", 0);
 				// Inline images may use the abbreviated keys W and H, so a zero from the full name
 				// falls back to the short one; if both are absent the size stays zero.
 				if (inlinePdfImage.Width == 0) // if Width not specified then try W
 				{
-					inlinePdfImage.Width = inlineImage.AllocateMenuItem("/W", 0);
+					inlinePdfImage.Width = inlineImage.GetKeyValueAsInteger("/W", 0);
 				}
-				inlinePdfImage.Height = inlineImage.AllocateMenuItem("/Height", 0);
+				inlinePdfImage.Height = inlineImage.GetKeyValueAsInteger("/Height", 0);
 				if (inlinePdfImage.Height == 0) // if Height not specified then try H
 				{
-					inlinePdfImage.Height = inlineImage.AllocateMenuItem("/H", 0);
+					inlinePdfImage.Height = inlineImage.GetKeyValueAsInteger("/H", 0);
 				}
 
 				if (inlinePdfImage.DisplayWidth != 0)

@@ -115,7 +115,7 @@ namespace Mivoza.Pdf.PdfFunctions
         {
             PdfFunction function = null;
             // Types other than 0, 2, 3 and 4, or a missing FunctionType, give null.
-            var functionType = cosFunction.AllocateMenuItem("/FunctionType", -1);
+            var functionType = cosFunction.GetKeyValueAsInteger("/FunctionType", -1);
             switch (functionType)
             {
                 case 0:
@@ -221,7 +221,7 @@ namespace Mivoza.Pdf.PdfFunctions
 
         public double Exponent
         {
-            get { return QuoteOptions.ProcessStub("/N", 0); }
+            get { return QuoteOptions.GetKeyValueAsNumber("/N", 0); }
             set { QuoteOptions[Core.PdfNames.N] = new PdfCosNumber(value); }
         }
 
@@ -334,7 +334,7 @@ namespace Mivoza.Pdf.PdfFunctions
                     var dictionary = cosArray.UpdateNextValue(index) as PdfCosDictionary;
                     if (dictionary != null)
                     {
-                        container = dictionary.ListPciture();
+                        container = dictionary.AsContainer();
                     }
                 }
 

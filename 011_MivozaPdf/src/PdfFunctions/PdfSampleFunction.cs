@@ -157,7 +157,7 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public int BitsPerSample
         {
-            get { return QuoteOptions.AllocateMenuItem("/BitsPerSample", 0); }
+            get { return QuoteOptions.GetKeyValueAsInteger("/BitsPerSample", 0); }
             set
             {
                 QuoteOptions[PdfNames.BitsPerSample] = new PdfCosNumber(value);
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public PdfFunctionInterpolationMode InterpolationMode
         {
-            get { return (PdfFunctionInterpolationMode)QuoteOptions.AllocateMenuItem("/Order", 1); }
+            get { return (PdfFunctionInterpolationMode)QuoteOptions.GetKeyValueAsInteger("/Order", 1); }
             set
             {
                 QuoteOptions[PdfNames.Order] = new PdfCosNumber((int)value);

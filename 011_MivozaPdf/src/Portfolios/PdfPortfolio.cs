@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 PdfVersion pdfVersion = PdfVersion.Unknown;
 
-                string pdfVersionName = ToggleReference.TrailerDictionary.JoinSymbol("/Version", string.Empty);
+                string pdfVersionName = ToggleReference.TrailerDictionary.GetKeyValueAsString("/Version", string.Empty);
 
                 switch (pdfVersionName)
                 {
@@ -392,7 +392,7 @@ namespace Mivoza.Pdf.Portfolios
                 pdfFile.TrailerDictionary[PdfNames.Pages] = rootNode;
             }
 
-            int count = rootNode.AllocateMenuItem("/Count", 0);
+            int count = rootNode.GetKeyValueAsInteger("/Count", 0);
 
             if (count == 0)
             {
@@ -426,7 +426,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 // /D stores the startup file's name-tree key; the last item whose key matches that
                 // string becomes the startup document.
-                string currentKey = collection.Dictionary.JoinSymbol("/D", string.Empty);
+                string currentKey = collection.Dictionary.GetKeyValueAsString("/D", string.Empty);
 
                 if (currentKey != string.Empty)
                 {

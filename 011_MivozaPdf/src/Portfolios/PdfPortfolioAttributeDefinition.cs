@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Portfolios
             get
             {
                 PdfPortfolioAttributeDefinitionType type = PdfPortfolioAttributeDefinitionType.NoType;
-                string subType = m_pageDocument.JoinSymbol("/Subtype", null);
+                string subType = m_pageDocument.GetKeyValueAsString("/Subtype", null);
 
                 if (subType != null)
                 {
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return m_pageDocument.JoinSymbol("/N", null);
+                return m_pageDocument.GetKeyValueAsString("/N", null);
             }
 
             set
@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return m_pageDocument.AllocateMenuItem("/O", 0);
+                return m_pageDocument.GetKeyValueAsInteger("/O", 0);
             }
 
             set
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // A missing /V or /E entry reads as true, so an attribute is visible and editable
                 // unless it is turned off.
-                return m_pageDocument.ListConnection("/V", true);
+                return m_pageDocument.GetKeyValueAsBool("/V", true);
             }
 
             set
@@ -138,7 +138,7 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return m_pageDocument.ListConnection("/E", true);
+                return m_pageDocument.GetKeyValueAsBool("/E", true);
             }
 
             set

@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Portfolios
                         m_attributeDefinitions.Remove(key);
                     }
                     
-                    m_pdfCosAttributeDefinitions.ResolveBookmark(key);
+                    m_pdfCosAttributeDefinitions.RemoveKey(key);
                 }
             }
         }

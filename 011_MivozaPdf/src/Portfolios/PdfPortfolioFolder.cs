@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // Returns -1 when no ID is stored, which is below any ID handed out by
                 // EnumerateID.
-                return m_dictionary.AllocateMenuItem(PdfNames.ID, -1);
+                return m_dictionary.GetKeyValueAsInteger(PdfNames.ID, -1);
             }
             set
             {

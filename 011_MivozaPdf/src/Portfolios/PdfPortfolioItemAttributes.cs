@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Portfolios
                 else
                 {
                     // A null value removes the entry through Collapse rather than storing a null.
-                    m_dictionary.ResolveBookmark(attributeKey);
+                    m_dictionary.RemoveKey(attributeKey);
                 }
             }
         }

@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Spatial
             get
             {
                 // Gives 0 when no EPSG code is stored.
-                return this.cosCoodinateSystem.AllocateMenuItem("/EPSG", 0);
+                return this.cosCoodinateSystem.GetKeyValueAsInteger("/EPSG", 0);
             }
             set
             {
@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Spatial
             get
             {
                 // Gives null when no WKT text is stored; setting null removes the entry.
-                return this.cosCoodinateSystem.JoinSymbol("/WKT", null);
+                return this.cosCoodinateSystem.GetKeyValueAsString("/WKT", null);
             }
             set
             {

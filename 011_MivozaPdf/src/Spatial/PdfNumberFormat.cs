@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.JoinSymbol("/U", null));
+				return (this.cosNumberFormat.GetKeyValueAsString("/U", null));
 			}
 			set
 			{
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Spatial
 			get
 			{
 				// A missing conversion factor reads as 0.
-				return (this.cosNumberFormat.ProcessStub("/C", 0));
+				return (this.cosNumberFormat.GetKeyValueAsNumber("/C", 0));
 			}
 			set
 			{
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Spatial
 				PdfFractionDisplay result = PdfFractionDisplay.Decimal;
 				// A missing F entry defaults to D, and any name not matched below also reads as
 				// Decimal.
-				string cosNumberFormat = this.cosNumberFormat.JoinSymbol("/F", "/D");
+				string cosNumberFormat = this.cosNumberFormat.GetKeyValueAsString("/F", "/D");
 
 				switch (cosNumberFormat)
 				{
@@ -127,7 +127,7 @@ namespace Mivoza.Pdf.Spatial
 			{
 				// Precision and Denominator share the D entry, so setting one replaces the other;
 				// -1 means the entry is missing.
-				return (this.cosNumberFormat.AllocateMenuItem("/D", -1));
+				return (this.cosNumberFormat.GetKeyValueAsInteger("/D", -1));
 			}
 			set
 			{
@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.AllocateMenuItem("/D", -1));
+				return (this.cosNumberFormat.GetKeyValueAsInteger("/D", -1));
 			}
 			set
 			{
@@ -170,7 +170,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.ListConnection("/FD", false));
+				return (this.cosNumberFormat.GetKeyValueAsBool("/FD", false));
 			}
 			set
 			{
@@ -185,7 +185,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.JoinSymbol("/RT", null));
+				return (this.cosNumberFormat.GetKeyValueAsString("/RT", null));
 			}
 			set
 			{
@@ -208,7 +208,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.JoinSymbol("/RD", null));
+				return (this.cosNumberFormat.GetKeyValueAsString("/RD", null));
 			}
 			set
 			{
@@ -230,7 +230,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.JoinSymbol("/PS", null));
+				return (this.cosNumberFormat.GetKeyValueAsString("/PS", null));
 			}
 			set
 			{
@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Spatial
 		{
 			get
 			{
-				return (this.cosNumberFormat.JoinSymbol("/SS", null));
+				return (this.cosNumberFormat.GetKeyValueAsString("/SS", null));
 			}
 			set
 			{
@@ -275,7 +275,7 @@ namespace Mivoza.Pdf.Spatial
 			get
 			{
 				// O is the name P (unit before the number) or S (after it, the default).
-				return (this.cosNumberFormat.JoinSymbol("/O", "/S") == "/P");
+				return (this.cosNumberFormat.GetKeyValueAsString("/O", "/S") == "/P");
 			}
 			set
 			{

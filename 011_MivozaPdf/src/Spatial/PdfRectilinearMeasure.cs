@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Spatial
             get
             {
                 // Returns null when the R entry is absent.
-                string scaleRatio = cosMeasure.JoinSymbol("/R", null);
+                string scaleRatio = cosMeasure.GetKeyValueAsString("/R", null);
                 return scaleRatio;
             }
             set
@@ -252,7 +252,7 @@ namespace Mivoza.Pdf.Spatial
             get
             {
                 // Returns 0.0 when CXY is absent.
-                double cxy = cosMeasure.ProcessStub("/CXY", 0.0);
+                double cxy = cosMeasure.GetKeyValueAsNumber("/CXY", 0.0);
                 return cxy;
             }
             set

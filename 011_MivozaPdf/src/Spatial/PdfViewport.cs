@@ -93,7 +93,7 @@ namespace Mivoza.Pdf.Spatial
         {
             get
             {
-                string name = cosViewport.JoinSymbol("/Name", null);
+                string name = cosViewport.GetKeyValueAsString("/Name", null);
                 return name;
             }
             set

@@ -149,7 +149,7 @@ namespace Mivoza.Pdf.Standards
 			var oaction = context[PdfNames.OpenAction] as PdfCosDictionary;
 			if (oaction != null)
 			{
-				string type = oaction.JoinSymbol("/S", "");
+				string type = oaction.GetKeyValueAsString("/S", "");
 				if (IsIllegalAction(type))
 				{
 					m_errors.Add(new PdfAException(PdfAError.DocumentOpenActionTypeIsNotAllowed, "Document: The type of the document's open action is not allowed in a " + standard + " document."));
@@ -171,7 +171,7 @@ namespace Mivoza.Pdf.Standards
 			var acroform = context[PdfNames.AcroForm] as PdfCosDictionary;
 			if (acroform != null)
 			{
-				bool needappearances = acroform.ListConnection("/NeedAppearances", false);
+				bool needappearances = acroform.GetKeyValueAsBool("/NeedAppearances", false);
 				if (needappearances)
 				{
 					m_errors.Add(new PdfAException(PdfAError.DocumentAcroFormNeedAppearancesKeyIsNotAllowed, "Document: The /NeedAppearances key in document's AcroForm cannot be set to true in a " + standard + " document."));
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Standards
 					var item = oi[i] as PdfCosDictionary;
 					if (item != null)
 					{
-						string type = item.JoinSymbol("/S", "");
+						string type = item.GetKeyValueAsString("/S", "");
 						// Only intents whose /S is /GTS_PDFA1 count. A profile's /N of 3 marks it
 						// as RGB and 4 as CMYK. Any other value, or a missing /N read as 0, sets
 						// neither flag.
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.Standards
 							var profile = item[PdfNames.DestOutputProfile] as PdfCosStream;
 							if (profile != null)
 							{
-								int n = profile.AllocateMenuItem("/N", 0);
+								int n = profile.GetKeyValueAsInteger("/N", 0);
 								if (n == 3)
 								{
 									m_rgbOutputProfile = true;
@@ -309,7 +309,7 @@ namespace Mivoza.Pdf.Standards
 
 		void CheckPageAnnotations(PdfCosDictionary context, int pindex, PdfAFormat format, string pdfaType)
 		{
-			var annots = context.ClearResource("/Annots", null);
+			var annots = context.GetKeyValueAsArray("/Annots", null);
 			if (annots != null)
 			{
 				for (int i = 0; i < annots.Length; i++)
@@ -317,7 +317,7 @@ namespace Mivoza.Pdf.Standards
 					var annot = annots[i] as PdfCosDictionary;
 					// The subtype is read before CheckAnnotation so widget handling can be chosen.
 					// Widgets get both the general annotation checks and the widget checks.
-					string subtype = annot.JoinSymbol("/Subtype", "");
+					string subtype = annot.GetKeyValueAsString("/Subtype", "");
 					CheckAnnotation(annot, pindex, i, format, pdfaType);
 					if (subtype == "/Widget")
 					{
@@ -329,7 +329,7 @@ namespace Mivoza.Pdf.Standards
 
 		void CheckAnnotation(PdfCosDictionary context, int pindex, int aindex, PdfAFormat format, string pdfaType)
 		{
-			string subtype = context.JoinSymbol("/Subtype", "");
+			string subtype = context.GetKeyValueAsString("/Subtype", "");
 			bool isValid = subtype == "/Text" ||
 			subtype == "/Link" ||
 			subtype == "/FreeText" ||
@@ -358,7 +358,7 @@ namespace Mivoza.Pdf.Standards
 			var a = context[PdfNames.A] as PdfCosDictionary;
 			if (a != null)
 			{
-				string type = a.JoinSymbol("/S", "");
+				string type = a.GetKeyValueAsString("/S", "");
 				if (IsIllegalAction(type))
 				{
 					m_errors.Add(new PdfAException(PdfAError.AnnotationActionTypeIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Annotation action type \"" + type + "\" is not allowed in a " + pdfaType + " document."));
@@ -367,7 +367,7 @@ namespace Mivoza.Pdf.Standards
 			// The /CA opacity limit applies only to PdfA1b. A missing /CA is read as 1 and passes.
 			if(format == PdfAFormat.PdfA1b)
 			{
-				double ca = context.ProcessStub("/CA", 1);
+				double ca = context.GetKeyValueAsNumber("/CA", 1);
 				if(ca < 1)
 				{
 					m_errors.Add(new PdfAException(PdfAError.AnnotationOpacityIsNotAllowed, "Page " + pindex + " Annotation " + aindex + ": Annotation opacity cannot be less than 1 in a " + pdfaType + " document."));
@@ -382,7 +382,7 @@ namespace Mivoza.Pdf.Standards
 				// Flag bits: 1 is Invisible, 2 is Hidden, 4 is Print, 8 is NoZoom and 16 is
 				// NoRotate. For example, F = 4 passes for a non-text annotation. A /Text
 				// annotation needs F = 28, which sets Print, NoZoom and NoRotate.
-				int f = context.AllocateMenuItem("/F", 0);
+				int f = context.GetKeyValueAsInteger("/F", 0);
 				if ((f & 0x01) == 0x01)
 				{
 					m_errors.Add(new PdfAException(PdfAError.AnnotationIsNotVisible, "Page " + pindex + " Annotation " + aindex + ": Invisible annotation is not allowed in a " + pdfaType + " document."));
@@ -565,7 +565,7 @@ namespace Mivoza.Pdf.Standards
 				{
 					CheckTransparency(x, location + " " + key, pdfaType);
 				}
-				string type = x.JoinSymbol("/Subtype", "");
+				string type = x.GetKeyValueAsString("/Subtype", "");
 				if (type == "/Image")
 				{
 					CheckImage(x, location + " " + key, pdfaType);
@@ -592,7 +592,7 @@ namespace Mivoza.Pdf.Standards
 
 		void CheckTransparency(PdfCosStream context, string location, string pdfaType)
 		{
-			string smask = context.JoinSymbol("/SMask", "/None");
+			string smask = context.GetKeyValueAsString("/SMask", "/None");
 			if (smask != "/None")
 			{
 				m_errors.Add(new PdfAException(PdfAError.XObjectSoftMaskIsNotAllowed, location + " XObject Resource: XObject softmask is not allowed in a " + pdfaType + " document."));
@@ -600,7 +600,7 @@ namespace Mivoza.Pdf.Standards
 			var group = context[PdfNames.Group] as PdfCosDictionary;
 			if (group != null)
 			{
-				string subtype = group.JoinSymbol("/S", "");
+				string subtype = group.GetKeyValueAsString("/S", "");
 				if (subtype == "/Transparency")
 				{
 					m_errors.Add(new PdfAException(PdfAError.XObjectTransparencyGroupIsNotAllowed, location + " XObject Resource: XObject transparency group is not allowed in a " + pdfaType + " document."));
@@ -618,12 +618,12 @@ namespace Mivoza.Pdf.Standards
 			{
 				m_errors.Add(new PdfAException(PdfAError.ImageOPIKeyIsNotAllowed, location + " XObject Resource: /OPI key in image XObject is not allowed in a " + pdfaType + " document."));
 			}
-			bool interpolate = context.ListConnection("/Interpolate", false);
+			bool interpolate = context.GetKeyValueAsBool("/Interpolate", false);
 			if (interpolate)
 			{
 				m_errors.Add(new PdfAException(PdfAError.ImageInterpolateKeyIsNotAllowed, location + " XObject Resource: /Interpolate key in image XObject is not allowed in a " + pdfaType + " document."));
 			}
-			string intent = context.JoinSymbol("/Intent", "/RelativeColorimetric");
+			string intent = context.GetKeyValueAsString("/Intent", "/RelativeColorimetric");
 			if (intent != "/RelativeColorimetric" && intent != "/AbsoluteColorimetric" && intent != "/Perceptual" && intent != "/Saturation")
 			{
 				m_errors.Add(new PdfAException(PdfAError.ImageRenderingIntentIsNotAllowed, location + " XObject Resource: /Intent key in image XObject has a value that is not allowed in a " + pdfaType + " document."));
@@ -687,7 +687,7 @@ namespace Mivoza.Pdf.Standards
 			bool f1 = !(descriptor[PdfNames.FontFile] as PdfCosStream == null);
 			bool f2 = !(descriptor[PdfNames.FontFile2] as PdfCosStream == null);
 			bool f3 = !(descriptor[PdfNames.FontFile3] as PdfCosStream == null);
-			string subtype = context.JoinSymbol("/Subtype", "");
+			string subtype = context.GetKeyValueAsString("/Subtype", "");
 			// Type1 accepts /FontFile or /FontFile3, TrueType and CIDFontType2 need /FontFile2,
 			// and CIDFontType0 needs /FontFile3. Other subtypes are not checked for embedding.
 			if (subtype == "/Type1" && !f3 && !f1)
@@ -724,36 +724,36 @@ namespace Mivoza.Pdf.Standards
 			}
 			// A missing /TR2 is read as /Default and passes. A missing /RI is read as
 			// /RelativeColorimetric.
-			string tr2 = context.JoinSymbol("/TR2", "/Default");
+			string tr2 = context.GetKeyValueAsString("/TR2", "/Default");
 			if (tr2 != "/Default")
 			{
 				m_errors.Add(new PdfAException(PdfAError.ExtendedGraphicStateTR2KeyIsNotAllowed, location + " Extended Graphic State Resource: /TR2 key with a value other than \"Default\" is not allowed in an extended graphic state in a " + pdfaType + " document."));
 			}
-			string ri = context.JoinSymbol("/RI", "/RelativeColorimetric");
+			string ri = context.GetKeyValueAsString("/RI", "/RelativeColorimetric");
 			if (ri != "/RelativeColorimetric" && ri != "/AbsoluteColorimetric" && ri != "/Perceptual" && ri != "/Saturation")
 			{
 				m_errors.Add(new PdfAException(PdfAError.ExtendedGraphicStateRenderingIntentIsNotAllowed, location + " Extended Graphic State Resource: Rendering intent \"" + ri + "\" is not allowed in an extended graphic state in a " + pdfaType + " document."));
 			}
 			if (format == PdfAFormat.PdfA1b)
 			{
-				string smask = context.JoinSymbol("/SMask", "/None");
+				string smask = context.GetKeyValueAsString("/SMask", "/None");
 				if (smask != "/None")
 				{
 					m_errors.Add(new PdfAException(PdfAError.ExtendedGraphicStateSoftMaskIsNotAllowed, location + " Extended Graphic State Resource: Softmask is not allowed in an extended graphic state in a " + pdfaType + " document."));
 				}
-				string blend = context.JoinSymbol("/BM", "/Normal");
+				string blend = context.GetKeyValueAsString("/BM", "/Normal");
 				if (blend != "/Normal" && blend != "/Compatible")
 				{
 					m_errors.Add(new PdfAException(PdfAError.ExtendedGraphicStateBlendModeIsNotAllowed, location + " Extended Graphic State Resource: Blend mode \"" + blend + "\" is not allowed in an extended graphic state in a " + pdfaType + " document."));
 				}
-				double alpha = context.ProcessStub("/CA", 1);
+				double alpha = context.GetKeyValueAsNumber("/CA", 1);
 				// This rejects any value other than exactly 1, so values above 1 fail too. A
 				// missing key is read as 1 and passes.
 				if(alpha < 1 || alpha > 1)
 				{
 					m_errors.Add(new PdfAException(PdfAError.ExtendedGraphicStateAlphaChannelIsNotAllowed, location + " Extended Graphic State Resource: Stroke alpha with a value less than 1 is not allowed in an extended graphic state in a " + pdfaType + " document."));
 				}
-				alpha = context.ProcessStub("/ca", 1);
+				alpha = context.GetKeyValueAsNumber("/ca", 1);
 				if(alpha < 1 || alpha > 1)
 				{
 					m_errors.Add(new PdfAException(PdfAError.ExtendedGraphicStateAlphaChannelIsNotAllowed, location + " Extended Graphic State Resource: Fill alpha with a value less than 1 is not allowed in an extended graphic state in a " + pdfaType + " document."));
@@ -770,7 +770,7 @@ namespace Mivoza.Pdf.Standards
 			string[] keys = context.Keys;
 			for (int i = 0; i < keys.Length; i++)
 			{
-				var c = context.ClearResource(keys[i], null);
+				var c = context.GetKeyValueAsArray(keys[i], null);
 				if (c != null)
 				{
 					var type = c[0] as PdfCosName;
@@ -843,7 +843,7 @@ namespace Mivoza.Pdf.Standards
 				// A missing /PatternType is read as 1, a tiling pattern, whose resources are
 				// checked recursively. Type 2, shading, has its own graphics state and shading
 				// checked. Any other value is skipped.
-				int type = p.AllocateMenuItem("/PatternType", 1);
+				int type = p.GetKeyValueAsInteger("/PatternType", 1);
 				switch (type)
 				{
 					case 1:
@@ -880,7 +880,7 @@ namespace Mivoza.Pdf.Standards
 
 		void CheckShading(PdfCosDictionary context, string location)
 		{
-			string cs = context.JoinSymbol("/ColorSpace", "");
+			string cs = context.GetKeyValueAsString("/ColorSpace", "");
 			// A gray shading needs either an RGB or a CMYK output profile. With neither, it
 			// raises the RGB error.
 			if (cs == "/DeviceRGB" || (cs == "/DeviceGray" && !m_cmykOutputProfile))

@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Transforms
 
                         if (imageStream != null)
                         {
-                            String colorSpace = imageStream.JoinSymbol("/ColorSpace", "");
+                            String colorSpace = imageStream.GetKeyValueAsString("/ColorSpace", "");
 
                             // Streams with no /ColorSpace, or already in /DeviceGray, are left as
                             // they are. Only the XObject entry is replaced; the operator itself
@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Transforms
             {
                 // Calibrated gray samples are reused as they are, with the colour space relabelled
                 // as DeviceGray.
-                newImageStream = new PdfCosStream(image.ClearPartition.DisableDrive);
+                newImageStream = new PdfCosStream(image.ClearPartition.Items);
 
                 newImageStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
@@ -207,7 +207,7 @@ namespace Mivoza.Pdf.Transforms
             // Rewinds the buffer so that CleanWindow reads the gray samples from the start.
             blockStream.Position = 0;
 
-            PdfCosStream newImageStream = new PdfCosStream(image.ClearPartition.DisableDrive);
+            PdfCosStream newImageStream = new PdfCosStream(image.ClearPartition.Items);
 
             newImageStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
@@ -242,7 +242,7 @@ namespace Mivoza.Pdf.Transforms
             colorSpace.ColorCount = modifyedPalette.Length;
             colorSpace.ColorTable = modifyedPalette;
 
-            PdfCosStream newImageStream = new PdfCosStream(image.ClearPartition.DisableDrive);
+            PdfCosStream newImageStream = new PdfCosStream(image.ClearPartition.Items);
 
             newImageStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
@@ -286,7 +286,7 @@ namespace Mivoza.Pdf.Transforms
 
             blockStream.Position = 0;
 
-            PdfCosStream newImageStream = new PdfCosStream(image.ClearPartition.DisableDrive);
+            PdfCosStream newImageStream = new PdfCosStream(image.ClearPartition.Items);
 
             newImageStream[PdfNames.Filter] = PdfNames.FlateDecode;
 

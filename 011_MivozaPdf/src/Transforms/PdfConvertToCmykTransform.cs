@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Transforms
                 {
                     // The raw inline bytes are wrapped in a stream, so the same routine used for
                     // image objects can decode them.
-                    PdfCosStream cosStream = new PdfCosStream(op.ImageDictionary.DisableDrive);
+                    PdfCosStream cosStream = new PdfCosStream(op.ImageDictionary.Items);
                     cosStream.InternalStream = new PdfBlockStream();
                     cosStream.InternalStream.Write(op.ImageData, 0, op.ImageData.Length);
 

@@ -306,7 +306,7 @@ namespace Mivoza.Pdf.Transforms
                 {
                     // The inline data is wrapped in a stream object so that the same conversion
                     // path as for image XObjects can decode it.
-                    PdfCosStream imageStream = new PdfCosStream(sop.ImageDictionary.DisableDrive);
+                    PdfCosStream imageStream = new PdfCosStream(sop.ImageDictionary.Items);
                     imageStream.InternalStream = new PdfBlockStream();
                     imageStream.InternalStream.Write(sop.ImageData, 0, sop.ImageData.Length);
 

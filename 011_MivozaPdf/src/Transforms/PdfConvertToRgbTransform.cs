@@ -310,7 +310,7 @@ namespace Mivoza.Pdf.Transforms
 				// still sent through conversion.
 				if (cs != null && cs.Type != PdfColorSpaceType.Gray && imageData.ImageData != null)
 				{
-					PdfCosStream imageStream = new PdfCosStream((imageData.ImageDictionary.DisableDrive));
+					PdfCosStream imageStream = new PdfCosStream((imageData.ImageDictionary.Items));
 					imageStream.InternalStream = new PdfBlockStream();
 					imageStream.InternalStream.Write(imageData.ImageData, 0, imageData.ImageData.Length);
 

@@ -78,7 +78,7 @@ namespace Zenbetra.Tests.Pdf
                 .Select(p => ((PdfCosDictionary)p.CosDictionary["/Resources"])["/Font"] as PdfCosDictionary)
                 .Select(f => (PdfCosDictionary)f[f.Keys[0]]).ToArray();
             // Both fonts are embedded: the Unicode one as a Type0 font, the ANSI one as a simple TrueType font.
-            Assert.Equal(new[] { "/Type0", "/TrueType" }, fonts.Select(f => f.JoinSymbol("/Subtype", "")));
+            Assert.Equal(new[] { "/Type0", "/TrueType" }, fonts.Select(f => f.GetKeyValueAsString("/Subtype", "")));
             var cidFont = (PdfCosDictionary)((PdfCosArray)fonts[0]["/DescendantFonts"])[0];
             Assert.NotNull(((PdfCosDictionary)cidFont["/FontDescriptor"])["/FontFile2"]);
             Assert.NotNull(((PdfCosDictionary)fonts[1]["/FontDescriptor"])["/FontFile2"]);

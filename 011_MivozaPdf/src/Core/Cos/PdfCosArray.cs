@@ -91,8 +91,8 @@ namespace Mivoza.Pdf.Core.Cos
                     PdfCosDictionary dictionary = this.items[i] as PdfCosDictionary;
                     if (dictionary != null && dictionary.Type == PdfCosObjectType.Dictionary)
                     {
-                        if (dictionary.TogglePath == true)
-                            return dictionary.TogglePath;
+                        if (dictionary.IsDirty == true)
+                            return dictionary.IsDirty;
                     }
                     else
                     {
@@ -127,7 +127,7 @@ namespace Mivoza.Pdf.Core.Cos
                 PdfCosDictionary dictionary = this.items[i] as PdfCosDictionary;
                 if (dictionary != null)
                 {
-                    dictionary.Attach(attach);
+                    dictionary.SetDirty(attach);
                 }
                 else
                 {

@@ -14,14 +14,14 @@ namespace Mivoza.Pdf.Core.Cos
     /// </summary>
     public class PdfCosDictionary : PdfCosObject
     {
-        private bool keywordsCount;
+        private bool dirty;
 
         protected Dictionary<PdfCosName, PdfCosObject> items;
 
         public PdfCosDictionary()
         {
             this.items = new Dictionary<PdfCosName, PdfCosObject>();
-            this.keywordsCount = true;
+            this.dirty = true;
             this.type = PdfCosObjectType.Dictionary;
         }
 
@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Core.Cos
             // The given map is used as is, not copied, so later changes to it show up in this
             // dictionary.
             this.items = logID != null ? logID : new Dictionary<PdfCosName, PdfCosObject>();
-            this.keywordsCount = false;
+            this.dirty = false;
             this.type = PdfCosObjectType.Dictionary;
         }
 
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Core.Cos
                 // skips the check.
                 if (this[key] == null)
                 {
-                    this.ToggleReference(key);
+                    this.ValidateKey(key);
                 }
 
                 PdfCosName matchingName = PdfNames.GetMatchingName(key);
@@ -61,7 +61,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// Keys must be non-empty and start with "/" followed by at least one character; a lone "/"
         /// is rejected.
         /// </summary>
-        private void ToggleReference(string logID)
+        private void ValidateKey(string logID)
         {
             if (logID == null || logID.Length == 0)
             {
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Core.Cos
             }
         }
 
-        internal byte[] UpdateTreeNode(string logID, byte[] childWindow)
+        internal byte[] GetKeyValueAsBytes(string logID, byte[] childWindow)
         {
             PdfCosString keyValueAsPdfObject = this[logID] as PdfCosString;
             if (keyValueAsPdfObject != null)
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Core.Cos
             return childWindow;
         }
 
-        internal PdfCosArray ClearResource(string logID, PdfCosArray childWindow)
+        internal PdfCosArray GetKeyValueAsArray(string logID, PdfCosArray childWindow)
         {
             PdfCosArray keyValueAsPdfObject = this[logID] as PdfCosArray;
             if (keyValueAsPdfObject != null)
@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Core.Cos
             return childWindow;
         }
 
-        internal PdfCosDictionaryContainer CleanDevice(string logID, PdfCosDictionaryContainer childWindow)
+        internal PdfCosDictionaryContainer GetKeyValueAsContainer(string logID, PdfCosDictionaryContainer childWindow)
         {
             PdfCosDictionaryContainer keyValueAsPdfObject = this[logID] as PdfCosDictionaryContainer;
             if (keyValueAsPdfObject != null)
@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// Typed getters return the default when the key is missing or holds a different COS type;
         /// a wrong type is never converted.
         /// </summary>
-        internal double ProcessStub(string logID, double childWindow)
+        internal double GetKeyValueAsNumber(string logID, double childWindow)
         {
             PdfCosNumber keyValueAsPdfObject = this[logID] as PdfCosNumber;
             if (keyValueAsPdfObject != null)
@@ -139,7 +139,7 @@ namespace Mivoza.Pdf.Core.Cos
             return defaultValue;
         }
 
-        internal int AllocateMenuItem(string logID, int childWindow)
+        internal int GetKeyValueAsInteger(string logID, int childWindow)
         {
             PdfCosNumber keyValueAsPdfObject = this[logID] as PdfCosNumber;
             if (keyValueAsPdfObject != null)
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Core.Cos
             return childWindow;
         }
 
-        internal int AllocateMenuItem(PdfCosName logID, int childWindow)
+        internal int GetKeyValueAsInteger(PdfCosName logID, int childWindow)
         {
             PdfCosNumber keyValueAsPdfObject = this[logID] as PdfCosNumber;
             if (keyValueAsPdfObject != null)
@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Core.Cos
             return childWindow;
         }
 
-        internal string JoinSymbol(string logID, string childWindow)
+        internal string GetKeyValueAsString(string logID, string childWindow)
         {
             PdfCosObject keyValueAsPdfObject = this[logID];
             if (keyValueAsPdfObject != null)
@@ -192,7 +192,7 @@ namespace Mivoza.Pdf.Core.Cos
             return defaultValue;
         }
 
-        internal bool ListConnection(string logID, bool childWindow)
+        internal bool GetKeyValueAsBool(string logID, bool childWindow)
         {
             PdfCosBoolean keyValueAsPdfObject = this[logID] as PdfCosBoolean;
             if (keyValueAsPdfObject != null)
@@ -224,25 +224,25 @@ namespace Mivoza.Pdf.Core.Cos
         /// Removing a missing key still marks the dictionary dirty, because the flag is set
         /// unconditionally.
         /// </summary>
-        internal void ResolveBookmark(string logID)
+        internal void RemoveKey(string logID)
         {
-            this.ToggleReference(logID);
+            this.ValidateKey(logID);
 
             PdfCosName name = PdfNames.GetMatchingName(logID);
             this[name] = null;
-            this.keywordsCount = true;
+            this.dirty = true;
         }
 
         /// <summary>
         /// The new objects share this dictionary's item map, so edits through either one affect
         /// both.
         /// </summary>
-        internal PdfCosDictionaryContainer ListPciture()
+        internal PdfCosDictionaryContainer AsContainer()
         {
             return new PdfCosDictionaryContainer(this.items);
         }
 
-        internal PdfCosStream LoadRegistry()
+        internal PdfCosStream AsStream()
         {
             return new PdfCosStream(this.items);
         }
@@ -252,13 +252,13 @@ namespace Mivoza.Pdf.Core.Cos
         /// of the plain Dictionary type are checked here, so containers and streams stored as
         /// values do not make the parent dirty.
         /// </summary>
-        internal bool TogglePath
+        internal bool IsDirty
         {
             get
             {
-                if (this.keywordsCount)
+                if (this.dirty)
                 {
-                    return this.keywordsCount;
+                    return this.dirty;
                 }
 
                 PdfCosDictionary dictionary;
@@ -268,12 +268,12 @@ namespace Mivoza.Pdf.Core.Cos
                     dictionary = kvp.Value as PdfCosDictionary;
                     if (dictionary != null && dictionary.Type == PdfCosObjectType.Dictionary)
                     {
-                        if (!dictionary.TogglePath)
+                        if (!dictionary.IsDirty)
                         {
                             continue;
                         }
 
-                        return dictionary.TogglePath;
+                        return dictionary.IsDirty;
                     }
 
                     array = kvp.Value as PdfCosArray;
@@ -290,11 +290,11 @@ namespace Mivoza.Pdf.Core.Cos
             {
                 // Setting the flag affects this dictionary only; nested objects keep their own
                 // flags.
-                this.keywordsCount = value;
+                this.dirty = value;
             }
         }
 
-        internal Dictionary<PdfCosName, PdfCosObject> DisableDrive
+        internal Dictionary<PdfCosName, PdfCosObject> Items
         {
             get
             {
@@ -351,12 +351,12 @@ namespace Mivoza.Pdf.Core.Cos
                 if (value != null)
                 {
                     this.items[key] = value;
-                    this.keywordsCount = true;
+                    this.dirty = true;
                 }
                 else if (this.items.ContainsKey(key))
                 {
                     this.items.Remove(key);
-                    this.keywordsCount = true;
+                    this.dirty = true;
                 }
             }
         }
@@ -389,9 +389,9 @@ namespace Mivoza.Pdf.Core.Cos
         /// <summary>
         /// Sets the dirty flag on this dictionary and every nested dictionary or array below it.
         /// </summary>
-        internal void Attach(bool logID)
+        internal void SetDirty(bool logID)
         {
-            this.keywordsCount = logID;
+            this.dirty = logID;
 
             PdfCosDictionary dictionary;
             PdfCosArray array;
@@ -400,7 +400,7 @@ namespace Mivoza.Pdf.Core.Cos
                 dictionary = kvp.Value as PdfCosDictionary;
                 if (dictionary != null)
                 {
-                    dictionary.Attach(logID);
+                    dictionary.SetDirty(logID);
                     continue;
                 }
 
@@ -414,17 +414,17 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
         {
-            this.FreeIcon(logID, childWindow);
+            this.SaveDictionary(logID, childWindow);
         }
 
-        internal void FreeIcon(Pdf.Pcl.SaveContext logID, long childWindow)
+        internal void SaveDictionary(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             PdfSyntaxWriter.WriteText(logID.CleanWindow, "<<");
-            this.DetachTextFile(logID, childWindow);
+            this.SaveEntries(logID, childWindow);
             PdfSyntaxWriter.WriteText(logID.CleanWindow, ">>");
         }
 
-        internal void DetachTextFile(Pdf.Pcl.SaveContext logID, long childWindow)
+        internal void SaveEntries(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             Pdf.Pcl.IIndirectObject indObject;
             foreach (KeyValuePair<PdfCosName, PdfCosObject> keyValuePair in this.items)

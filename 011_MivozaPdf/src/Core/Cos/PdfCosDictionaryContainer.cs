@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Core.Cos
 
             // Copying entries marks the new container dirty, so the flag is cleared here and the
             // copy starts clean.
-            this.TogglePath = false;
+            this.IsDirty = false;
         }
 
         /// <summary>
@@ -128,7 +128,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// </summary>
         internal override void ReleaseRegion()
         {
-            this.DisableDrive.Clear();
+            this.Items.Clear();
         }
 
         /// <summary>
@@ -182,7 +182,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
             // In incremental mode, unchanged objects are skipped and keep their earlier copy in
             // the file.
-            if ((!this.TogglePath) && logID.CloseDialog)
+            if ((!this.IsDirty) && logID.CloseDialog)
             {
                 return;
             }

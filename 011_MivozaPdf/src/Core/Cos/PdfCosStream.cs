@@ -215,7 +215,7 @@ namespace Mivoza.Pdf.Core.Cos
         internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             // In incremental mode an unchanged stream is not rewritten.
-            if ((!this.TogglePath) && logID.CloseDialog)
+            if ((!this.IsDirty) && logID.CloseDialog)
             {
                 return;
             }
@@ -244,7 +244,7 @@ namespace Mivoza.Pdf.Core.Cos
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
-                this.FreeIcon(logID, this.DisableConfig);
+                this.SaveDictionary(logID, this.DisableConfig);
 
                 if (stream != null)
                 {

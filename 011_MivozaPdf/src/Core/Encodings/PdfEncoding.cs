@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Core.Encodings
                 return Create("");
             }
 
-            PdfEncoding encoding = Create(dictionary.JoinSymbol("/BaseEncoding", ""));
+            PdfEncoding encoding = Create(dictionary.GetKeyValueAsString("/BaseEncoding", ""));
             Mivoza.Pdf.Core.Cos.PdfCosArray differences = dictionary["/Differences"] as Mivoza.Pdf.Core.Cos.PdfCosArray;
             if (differences != null)
             {

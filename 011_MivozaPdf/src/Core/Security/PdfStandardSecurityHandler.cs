@@ -793,16 +793,16 @@ namespace Mivoza.Pdf.Core.Security
         }
         internal static PdfStandardSecurityHandler ListConnection(PdfCosDictionaryContainer encryptionDictionary, byte[] documentId, string password, out byte[] U, out byte[] O, out byte[] UE, out byte[] OE, out byte[] Perms)
         {
-            string filterName = encryptionDictionary.JoinSymbol("/Filter", "");
+            string filterName = encryptionDictionary.GetKeyValueAsString("/Filter", "");
 
             if (filterName != "/Standard")
             {
                 throw new PdfEncryptionException("Unknown encryption filter.");
             }
 
-            int algType = encryptionDictionary.AllocateMenuItem("/V", -1);
+            int algType = encryptionDictionary.GetKeyValueAsInteger("/V", -1);
 
-            int revision = encryptionDictionary.AllocateMenuItem("/R", -1);
+            int revision = encryptionDictionary.GetKeyValueAsInteger("/R", -1);
 
             //bad algorithm:revision pair - exception.
             if (!((algType == 1 && revision == 2) || (algType == 1 && revision == 3)
@@ -813,34 +813,34 @@ namespace Mivoza.Pdf.Core.Security
                 throw new PdfEncryptionException("Unknown encryption algorithm.");
             }
 
-            long permitionFlags = (long)encryptionDictionary.ProcessStub("/P", -1);
+            long permitionFlags = (long)encryptionDictionary.GetKeyValueAsNumber("/P", -1);
 
-            int keySizeBits = encryptionDictionary.AllocateMenuItem("/Length", -1);
+            int keySizeBits = encryptionDictionary.GetKeyValueAsInteger("/Length", -1);
 
             //O and U keys are mandatory.
-            U = encryptionDictionary.UpdateTreeNode("/U", null);
+            U = encryptionDictionary.GetKeyValueAsBytes("/U", null);
             if (U == null)
             {
                 throw new PdfEncryptionException("/U key is mising.");
             }
 
-            O = encryptionDictionary.UpdateTreeNode("/O", null);
+            O = encryptionDictionary.GetKeyValueAsBytes("/O", null);
             if (O == null)
             {
                 throw new PdfEncryptionException("/O key is missing.");
             }
 
-            UE = encryptionDictionary.UpdateTreeNode("/UE", null);
-            OE = encryptionDictionary.UpdateTreeNode("/OE", null);
+            UE = encryptionDictionary.GetKeyValueAsBytes("/UE", null);
+            OE = encryptionDictionary.GetKeyValueAsBytes("/OE", null);
 
-            Perms = encryptionDictionary.UpdateTreeNode("/Perms", null);
+            Perms = encryptionDictionary.GetKeyValueAsBytes("/Perms", null);
 
             PdfStandardSecurityHandler securityHandler = null;
 
             if ((algType == 4 && revision == 4) || (algType == 5 && revision == 6) || (algType == 5 && revision == 5))
             {
                 //get standard security filter name.
-                string stmFName = encryptionDictionary.JoinSymbol("/StmF", "");
+                string stmFName = encryptionDictionary.GetKeyValueAsString("/StmF", "");
 
                 PdfCosDictionary CFDictionary = encryptionDictionary[PdfNames.CF] as PdfCosDictionary;
 
@@ -850,7 +850,7 @@ namespace Mivoza.Pdf.Core.Security
 
                     if (stdCFDictionary != null)
                     {
-                        string cfm = stdCFDictionary.JoinSymbol("/CFM", "");
+                        string cfm = stdCFDictionary.GetKeyValueAsString("/CFM", "");
 
                         if (cfm == "/AESV2" || cfm == "/AESV3")
                         {
@@ -874,7 +874,7 @@ namespace Mivoza.Pdf.Core.Security
                 }
 
                 //get EncryptMetadata value. Default is true
-                securityHandler.EncryptMetadata = encryptionDictionary.ListConnection("/EncryptMetadata", true);
+                securityHandler.EncryptMetadata = encryptionDictionary.GetKeyValueAsBool("/EncryptMetadata", true);
             }
             else
             {

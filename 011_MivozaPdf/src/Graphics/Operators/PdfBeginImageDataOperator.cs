@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 
                 Pcl.SaveContext lineConverter = new Pcl.SaveContext(0, stream, new Pcl.PdfNoSecurityHandler(), false);
 
-                foreach (KeyValuePair<PdfCosName, PdfCosObject> entry in this.imageDictionary.DisableDrive)
+                foreach (KeyValuePair<PdfCosName, PdfCosObject> entry in this.imageDictionary.Items)
                 {
                     Pcl.PdfSyntaxWriter.WriteText(stream, entry.Key.Value);
 

@@ -322,7 +322,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			get
 			{
 				// Returns null when the dictionary has no Name entry.
-				return m_dictionary.JoinSymbol("/Name", null);
+				return m_dictionary.GetKeyValueAsString("/Name", null);
 			}
 			set
 			{
@@ -384,7 +384,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 					PdfCosDictionary cosDictUsageView = cosDictUsage[PdfNames.View] as PdfCosDictionary;
 					if(cosDictUsageView != null)
 					{
-						string viewState = cosDictUsageView.JoinSymbol("/ViewState", "");
+						string viewState = cosDictUsageView.GetKeyValueAsString("/ViewState", "");
 
 						if(viewState == "/ON")
 						{
@@ -454,7 +454,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 					PdfCosDictionary cosDictUsagePrint = cosDictUsage[PdfNames.Print] as PdfCosDictionary;
 					if(cosDictUsagePrint != null)
 					{
-						string printState = cosDictUsagePrint.JoinSymbol("/PrintState", "");
+						string printState = cosDictUsagePrint.GetKeyValueAsString("/PrintState", "");
 
 						if(printState == "/ON")
 						{
@@ -521,7 +521,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 					PdfCosDictionary cosDictUsageExport = cosDictUsage[PdfNames.Export] as PdfCosDictionary;
 					if(cosDictUsageExport != null)
 					{
-						string exportState = cosDictUsageExport.JoinSymbol("/ExportState", "");
+						string exportState = cosDictUsageExport.GetKeyValueAsString("/ExportState", "");
 
 						if(exportState == "/ON")
 						{
