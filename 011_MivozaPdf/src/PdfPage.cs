@@ -1181,7 +1181,7 @@ namespace Mivoza.Pdf
 
 			// After writing, the dictionary is emptied except for Parent, Resources and Type. This
 			// releases the content and annotations while the page stays reachable in the tree.
-			contentStreamContainer.ReleaseRegion();
+			contentStreamContainer.Release();
 
 			contentStreamContainer[PdfNames.Parent] = parent;
 			contentStreamContainer[PdfNames.Resources] = resources;

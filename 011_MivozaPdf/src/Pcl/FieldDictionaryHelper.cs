@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Pcl
 						// anahtar eksik ise anahtar kopyala (miras)
 
 						if (clone[key] == null)
-							clone[key] = parent[key].Clean();
+							clone[key] = parent[key].Clone();
 
 						// özel durumlar
 
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Pcl
 							string[] parentAAKeys = parentAA.Keys;
 
 							foreach (var aa in parentAAKeys)
-								currentAA[aa] = parentAA[aa].Clean();
+								currentAA[aa] = parentAA[aa].Clone();
 
 
 							// An empty merged /AA is not written back, so the clone never gains an

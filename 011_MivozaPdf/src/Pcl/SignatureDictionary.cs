@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 // Every entry is copied through Clean, so this stream does not share the
                 // dictionary's values.
-                this[key] = dictionary[key].Clean();
+                this[key] = dictionary[key].Clone();
             }
 
             PdfCosString str = dictionary[PdfNames.Contents] as PdfCosString;

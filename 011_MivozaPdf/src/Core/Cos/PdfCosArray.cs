@@ -372,11 +372,11 @@ namespace Mivoza.Pdf.Core.Cos
         /// Children are released before the list is emptied, so the array is empty afterwards and
         /// cannot be reused as it was.
         /// </summary>
-        internal override void ReleaseRegion()
+        internal override void Release()
         {
             for (int i = 0; i < this.items.Count; i++)
             {
-                this.items[i].ReleaseRegion();
+                this.items[i].Release();
             }
 
             this.items.Clear();
@@ -385,17 +385,17 @@ namespace Mivoza.Pdf.Core.Cos
         /// <summary>
         /// Creates a deep copy of the array.
         /// </summary>
-        internal override PdfCosObject Clean()
+        internal override PdfCosObject Clone()
         {
-            // deep cleaning.
+            // deep cloning.
 
             PdfCosArray array = new PdfCosArray();
 
-            // Each child is copied through its own Clean, so the depth of the copy depends on each
+            // Each child is copied through its own Clone, so the depth of the copy depends on each
             // element type.
             for (int i = 0; i < this.items.Count; i++)
             {
-                array.Add(this.items[i].Clean());
+                array.Add(this.items[i].Clone());
             }
 
             return array;

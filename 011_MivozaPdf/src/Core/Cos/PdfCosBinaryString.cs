@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Core.Cos
             return false;
         }
 
-        internal override PdfCosObject Clean()
+        internal override PdfCosObject Clone()
         {
             // The new object shares the same byte array, so changes to its bytes affect both
             // objects.

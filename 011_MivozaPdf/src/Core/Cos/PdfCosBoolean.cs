@@ -100,7 +100,7 @@ namespace Mivoza.Pdf.Core.Cos
             return b2.Value == this.Value;
         }
 
-        internal override PdfCosObject Clean()
+        internal override PdfCosObject Clone()
         {
             return new PdfCosBoolean(this.booleanValue);
         }

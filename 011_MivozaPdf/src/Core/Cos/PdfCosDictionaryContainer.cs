@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// <summary>
         /// Clears the shared item map, which also empties any other object built over the same map.
         /// </summary>
-        internal override void ReleaseRegion()
+        internal override void Release()
         {
             this.Items.Clear();
         }

@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Core.Cos
             return name.Value == this.Value;
         }
 
-        internal override PdfCosObject Clean()
+        internal override PdfCosObject Clone()
         {
             return new PdfCosName(this.nameString);
         }

@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Core.Cos
             return n1.Value == this.Value;
         }
 
-        internal override PdfCosObject Clean()
+        internal override PdfCosObject Clone()
         {
             return new PdfCosNumber(this.number);
         }

@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
         }
 
-        internal virtual void ReleaseRegion()
+        internal virtual void Release()
         {
         }
 
@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// Returns the object itself by default, so callers get no copy unless a subclass overrides
         /// this.
         /// </summary>
-        internal virtual PdfCosObject Clean()
+        internal virtual PdfCosObject Clone()
         {
             return this;
         }

@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Core.Cos
             return cosToMatch.Value == Value;
         }
 
-        internal override PdfCosObject Clean()
+        internal override PdfCosObject Clone()
         {
             // Both the text and the binary bytes are copied.
             return new PdfCosString(value)
