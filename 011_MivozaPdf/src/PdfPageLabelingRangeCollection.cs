@@ -49,7 +49,7 @@ namespace Mivoza.Pdf
 				// Steps by pairs; an odd trailing entry is ignored, so 5 entries load 2 ranges.
 				for (int j = 0; j < nums.Length - 1; j += 2)
 				{
-					int pageNumber = nums.ReplaceNextAttributeValue(j);
+					int pageNumber = nums.GetElementAsInteger(j);
 					PdfCosDictionary labelDictionary = nums[j + 1] as PdfCosDictionary;
 					PdfPageLabelingRange range = new PdfPageLabelingRange(labelDictionary);
 					range.DocumentPageNumber = pageNumber;

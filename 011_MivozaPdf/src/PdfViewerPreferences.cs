@@ -236,7 +236,7 @@ namespace Mivoza.Pdf
 				PdfCosArray rangeArray = preferences[PdfNames.PrintPageRange] as PdfCosArray;
 				if (rangeArray != null)
 				{
-					range = rangeArray.AcquireLayout();
+					range = rangeArray.ToIntArray();
 				}
 				return range;
 			}

@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Actions
             {
                 for (int i = 0; i < fieldsArray.Length; i++)
                 {
-                    PdfCosString fieldName = fieldsArray.UpdateNextValue(i) as PdfCosString;
+                    PdfCosString fieldName = fieldsArray.GetElement(i) as PdfCosString;
                     if (fieldName != null)
                     {
                         fields.Add(fieldName.Value);

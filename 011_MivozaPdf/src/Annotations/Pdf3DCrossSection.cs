@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Annotations {
 					// back as doubles.
 					orientation = new object[orientationArray.Length];
 					for (int i = 0; i < orientation.Length; ++i) {
-						if (orientationArray.UpdateNextValue(i) is Mivoza.Pdf.Core.Cos.PdfCosNull)
+						if (orientationArray.GetElement(i) is Mivoza.Pdf.Core.Cos.PdfCosNull)
 							orientation[i] = null;
 						else
 							orientation[i] = orientationArray.GetElementAsNumber(i);

@@ -265,21 +265,21 @@ namespace Mivoza.Pdf.Forms
                 {
                     PdfListItem item = null;
                     // Each option is either a two-string pair or a single string.
-                    PdfCosArray pair = options.UpdateNextValue(i) as PdfCosArray;
+                    PdfCosArray pair = options.GetElement(i) as PdfCosArray;
 
                     if (pair != null)
                     {
                         string itemValue = null;
                         string itemName = null;
 
-                        PdfCosString valueString = pair.UpdateNextValue(0) as PdfCosString;
+                        PdfCosString valueString = pair.GetElement(0) as PdfCosString;
 
                         if (valueString != null)
                         {
                             itemValue = valueString.Value;
                         }
 
-                        PdfCosString nameString = pair.UpdateNextValue(1) as PdfCosString;
+                        PdfCosString nameString = pair.GetElement(1) as PdfCosString;
 
                         if (nameString != null)
                         {
@@ -305,7 +305,7 @@ namespace Mivoza.Pdf.Forms
                     }
                     else
                     {
-                        PdfCosString text = options.UpdateNextValue(i) as PdfCosString;
+                        PdfCosString text = options.GetElement(i) as PdfCosString;
 
                         if (text != null)
                         {

@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Graphics
             // optional attributes dictionary.
             PdfCosArray colorantArray = NavigateIcon[1] as PdfCosArray;
             this.colorantNames = new PdfDeviceNColorantNameCollection(colorantArray);
-            PdfCosObject alternateObject = NavigateIcon.UpdateNextValue(2);
+            PdfCosObject alternateObject = NavigateIcon.GetElement(2);
             this.alternateColorSpace = PdfColorSpace.CreateFromCosColorSpace(alternateObject);
             PdfCosDictionary functionDictionary = NavigateIcon[3] as PdfCosDictionary;
             // A tint transform that is not a dictionary leaves the field null, so later

@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics
             int b = 0;
             for (int i = 0; i < array.Length; i++)
             {
-                PdfCosName colorantName = array.UpdateNextValue(i) as PdfCosName;
+                PdfCosName colorantName = array.GetElement(i) as PdfCosName;
 
                 if (colorantName != null)
                 {

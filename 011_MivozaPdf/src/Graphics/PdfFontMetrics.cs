@@ -207,7 +207,7 @@ namespace Mivoza.Pdf.Graphics
 
 				if (pdfWidths != null)
 				{
-					widths = pdfWidths.AcquireLayout();
+					widths = pdfWidths.ToIntArray();
 				}
 
 				int firstChar = fontDictionary.GetKeyValueAsInteger("/FirstChar", 0);
@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Graphics
 
 						if (pdfWidths != null)
 						{
-							widths = pdfWidths.AcquireLayout();
+							widths = pdfWidths.ToIntArray();
 						}
 
 						int firstChar = fontDictionary.GetKeyValueAsInteger("/FirstChar", 0);

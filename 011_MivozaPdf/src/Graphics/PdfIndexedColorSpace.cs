@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // The array layout is name, base space, highest index (hival) and the colour table as
             // a stream or string.
-            PdfCosObject baseObject = this.UnregisterDevice.UpdateNextValue(1);
+            PdfCosObject baseObject = this.UnregisterDevice.GetElement(1);
             this.baseColorSpace = PdfColorSpace.CreateFromCosColorSpace(baseObject);
             PdfIccColorSpace iccColorSpace = this.baseColorSpace as PdfIccColorSpace;
             if (iccColorSpace != null)
@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 // The stored value is the highest index, so a hival of 255 gives 256 colours.
-                return this.UnregisterDevice.ReplaceNextAttributeValue(2) + 1;
+                return this.UnregisterDevice.GetElementAsInteger(2) + 1;
             }
             set
             {
@@ -125,7 +125,7 @@ namespace Mivoza.Pdf.Graphics
                     table = (tableStream.DecodedStream as PdfBlockStream).ClearPartition();
                     return table;
                 }
-                PdfCosString tableString = this.UnregisterDevice.UpdateNextValue(3) as PdfCosString;
+                PdfCosString tableString = this.UnregisterDevice.GetElement(3) as PdfCosString;
                 if (tableString != null)
                 {
                     table = tableString.BinaryValue;

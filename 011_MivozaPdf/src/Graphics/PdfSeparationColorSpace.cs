@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Graphics
         internal PdfSeparationColorSpace(PdfCosArray separationArray) : base(separationArray)
         {
             // Index 2 of the array holds the alternate color space.
-            PdfCosObject baseColorSpace = DisposeActivator.UpdateNextValue(2);
+            PdfCosObject baseColorSpace = DisposeActivator.GetElement(2);
             alternateColorSpace = CreateFromCosColorSpace(baseColorSpace);
             PdfCosDictionary tintTransform = DisposeActivator[3] as PdfCosDictionary;
             // If element 3 is not a dictionary, the tint function stays null.

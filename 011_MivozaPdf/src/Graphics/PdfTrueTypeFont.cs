@@ -577,7 +577,7 @@ namespace Mivoza.Pdf.Graphics
             for (int index = 0; index < widths.Length; index++)
             {
               var startChar = widths.GetElementAsNumber(index);
-              PdfCosNumber endNumber = widths.UpdateNextValue(index + 1) as PdfCosNumber;
+              PdfCosNumber endNumber = widths.GetElement(index + 1) as PdfCosNumber;
               if (endNumber != null)
               {
                 var endChar = endNumber.Value;

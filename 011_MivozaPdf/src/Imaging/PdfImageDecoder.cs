@@ -437,7 +437,7 @@ namespace Mivoza.Pdf.Imaging
 
 			if (tmpMask != null)
 			{
-				int[] temp = tmpMask.AcquireLayout();
+				int[] temp = tmpMask.ToIntArray();
 
 				int length = Math.Min(temp.Length, colorComponents * 2);
 

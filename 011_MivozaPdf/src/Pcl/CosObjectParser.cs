@@ -137,7 +137,7 @@ namespace Mivoza.Pdf.Pcl
                     // The flush in the first switch has already run for this token, so held
                     // numbers are not lost when the array closes.
                     case PdfTokenType.cancelCache:
-                        array.TogglePath = false;
+                        array.IsDirty = false;
                         return array;
                     case PdfTokenType.logID:
                         if (numberCount == 0)

@@ -327,9 +327,9 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosArray wArray = xrefStream["/W"] as PdfCosArray;
                 if (wArray != null)
                 {
-                    int width1 = wArray.ReplaceNextAttributeValue(0);
-                    int width2 = wArray.ReplaceNextAttributeValue(1);
-                    int width3 = wArray.ReplaceNextAttributeValue(2);
+                    int width1 = wArray.GetElementAsInteger(0);
+                    int width2 = wArray.GetElementAsInteger(1);
+                    int width3 = wArray.GetElementAsInteger(2);
 
                     PdfBlockStream decodedXrefStream = xrefStream.DecodedStream as PdfBlockStream;
                     PdfCosArray indexArray = xrefStream["/Index"] as PdfCosArray;
@@ -341,8 +341,8 @@ namespace Mivoza.Pdf.Pcl
                     {
                         for (int indexArrayIndex = 0; indexArrayIndex < indexArray.Length; indexArrayIndex += 2)
                         {
-                            int first = indexArray.ReplaceNextAttributeValue(indexArrayIndex);
-                            int entries = indexArray.ReplaceNextAttributeValue(indexArrayIndex + 1);
+                            int first = indexArray.GetElementAsInteger(indexArrayIndex);
+                            int entries = indexArray.GetElementAsInteger(indexArrayIndex + 1);
 
                             if (first < 0 || entries < 0 || (long)first + entries > this.parser.Length)
                             {
@@ -654,7 +654,7 @@ namespace Mivoza.Pdf.Pcl
                         }
                     }
 
-                    kids.TogglePath = false;
+                    kids.IsDirty = false;
                 }
                 else
                 {
@@ -749,7 +749,7 @@ namespace Mivoza.Pdf.Pcl
                     }
                 }
 
-                kids.TogglePath = false;
+                kids.IsDirty = false;
             }
             else
             {
@@ -811,7 +811,7 @@ namespace Mivoza.Pdf.Pcl
                     }
                 }
 
-                kids.TogglePath = false;
+                kids.IsDirty = false;
             }
             else
             {

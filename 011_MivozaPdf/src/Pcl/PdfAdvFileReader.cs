@@ -575,7 +575,7 @@ namespace Mivoza.Pdf.Pcl
                             }
                         }
 
-                        array.TogglePath = false;
+                        array.IsDirty = false;
                         break;
                 }
             }

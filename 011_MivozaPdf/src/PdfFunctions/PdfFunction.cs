@@ -331,7 +331,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 var container = cosArray[index] as PdfCosDictionaryContainer;
                 if (container == null)
                 {
-                    var dictionary = cosArray.UpdateNextValue(index) as PdfCosDictionary;
+                    var dictionary = cosArray.GetElement(index) as PdfCosDictionary;
                     if (dictionary != null)
                     {
                         container = dictionary.AsContainer();

@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 PdfCosArray cosarray = QuoteOptions[PdfNames.Size] as PdfCosArray;
                 if (cosarray != null)
                 {
-                    value = cosarray.AcquireLayout();
+                    value = cosarray.ToIntArray();
                 }
                 return value;
             }

@@ -14,7 +14,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         /// <summary>
         /// Set by every mutating call and by the constructors, so a new array always starts out as
-        /// modified until Attach(false) or the setter clears it.
+        /// modified until SetDirty(false) or the setter clears it.
         /// </summary>
         private bool dirty;
         private List<PdfCosObject> items;
@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Core.Cos
                 this.items.Add(new PdfCosNumber(numbers[i]));
         }
 
-        internal bool TogglePath
+        internal bool IsDirty
         {
             get
             {
@@ -97,14 +97,14 @@ namespace Mivoza.Pdf.Core.Cos
                     else
                     {
                         PdfCosArray array = this.items[i] as PdfCosArray;
-                        if (array != null && array.TogglePath == true)
-                            return array.TogglePath;
+                        if (array != null && array.IsDirty == true)
+                            return array.IsDirty;
                     }
                 }
 
                 return false;
             }
-            // The setter changes only this array's flag; use Attach to reset the nested objects as
+            // The setter changes only this array's flag; use SetDirty to reset the nested objects as
             // well.
             set
             {
@@ -115,25 +115,25 @@ namespace Mivoza.Pdf.Core.Cos
         /// <summary>
         /// Sets the modified state of the array and of its nested arrays and dictionaries.
         /// </summary>
-        /// <param name="attach">Modified state to set.</param>
-        internal void Attach(bool attach)
+        /// <param name="dirty">Modified state to set.</param>
+        internal void SetDirty(bool dirty)
         {
-            this.dirty = attach;
+            this.dirty = dirty;
 
-            // Pushes the same state down through nested arrays and dictionaries, so Attach(false)
+            // Pushes the same state down through nested arrays and dictionaries, so SetDirty(false)
             // clears the whole tree.
             for (int i = 0; i < this.items.Count; i++)
             {
                 PdfCosDictionary dictionary = this.items[i] as PdfCosDictionary;
                 if (dictionary != null)
                 {
-                    dictionary.SetDirty(attach);
+                    dictionary.SetDirty(dirty);
                 }
                 else
                 {
                     PdfCosArray array = this.items[i] as PdfCosArray;
                     if (array != null)
-                        array.Attach(attach);
+                        array.SetDirty(dirty);
                 }
             }
         }
@@ -243,7 +243,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// <summary>
         /// Shared range-checked read that the typed getters below build on.
         /// </summary>
-        internal PdfCosObject UpdateNextValue(int index)
+        internal PdfCosObject GetElement(int index)
         {
             if (index < 0 || index >= this.items.Count)
                 throw new ArgumentOutOfRangeException("index");
@@ -259,16 +259,16 @@ namespace Mivoza.Pdf.Core.Cos
         public double GetElementAsNumber(int index)
         {
             // A missing number never throws for a valid index: any non-number element reads as 0.
-            PdfCosNumber number = this.UpdateNextValue(index) as PdfCosNumber;
+            PdfCosNumber number = this.GetElement(index) as PdfCosNumber;
             if (number == null)
                 return 0;
 
             return number.Value;
         }
 
-        internal int ReplaceNextAttributeValue(int index)
+        internal int GetElementAsInteger(int index)
         {
-            PdfCosNumber number = this.UpdateNextValue(index) as PdfCosNumber;
+            PdfCosNumber number = this.GetElement(index) as PdfCosNumber;
             if (number == null)
                 return 0;
 
@@ -285,7 +285,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
             // Element text comes from ToString, so a name reads as "/Name" and a binary string as
             // "<hex>".
-            PdfCosObject element = this.UpdateNextValue(index);
+            PdfCosObject element = this.GetElement(index);
             if (element != null)
                 return element.ToString();
 
@@ -299,7 +299,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// <returns>Boolean.</returns>
         public bool GetElementAsBool(int index)
         {
-            PdfCosBoolean boolean = this.UpdateNextValue(index) as PdfCosBoolean;
+            PdfCosBoolean boolean = this.GetElement(index) as PdfCosBoolean;
             if (boolean == null)
                 return false;
 
@@ -310,7 +310,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// Every element must be a PdfCosNumber; any other element gives a null number here, and
         /// reading its value throws.
         /// </summary>
-        internal int[] AcquireLayout()
+        internal int[] ToIntArray()
         {
             int[] retArr = new int[this.items.Count];
 
@@ -414,8 +414,8 @@ namespace Mivoza.Pdf.Core.Cos
 
             for (int i = 0; i < this.Length; i++)
             {
-                PdfCosObject x1 = array.UpdateNextValue(i);
-                PdfCosObject x2 = this.UpdateNextValue(i);
+                PdfCosObject x1 = array.GetElement(i);
+                PdfCosObject x2 = this.GetElement(i);
 
                 // Elements are compared in order, so the same items in a different order do not
                 // match.

@@ -277,9 +277,9 @@ namespace Mivoza.Pdf.Core.Cos
                     }
 
                     array = kvp.Value as PdfCosArray;
-                    if (array != null && array.TogglePath)
+                    if (array != null && array.IsDirty)
                     {
-                        return array.TogglePath;
+                        return array.IsDirty;
                     }
                 }
 
@@ -407,7 +407,7 @@ namespace Mivoza.Pdf.Core.Cos
                 array = kvp.Value as PdfCosArray;
                 if (array != null)
                 {
-                    array.Attach(logID);
+                    array.SetDirty(logID);
                 }
             }
         }
