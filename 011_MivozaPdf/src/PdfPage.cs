@@ -1296,7 +1296,7 @@ namespace Mivoza.Pdf
 				// left for the normal page save.
 				if (imgData != null && imgData[PdfNames.Filter] != null)
 				{
-					objectNumber = imgData.EditSelection(m_Document.IncrementalWriter, objectNumber);
+					objectNumber = imgData.SetObjectNumber(m_Document.IncrementalWriter, objectNumber);
 				}
 			}
 
@@ -1310,7 +1310,7 @@ namespace Mivoza.Pdf
 
 				if (imgData != null && imgData[PdfNames.Filter] != null)
 				{
-					imgData.Save(m_Document.IncrementalWriter, imgData.DisableConfig);
+					imgData.Save(m_Document.IncrementalWriter, imgData.ObjectNumber);
 					imgData.InternalStream = null;
 				}
 			}

@@ -824,13 +824,13 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				objectNumber = mDocumentInformation.EditSelection(writer, objectNumber);
+				objectNumber = mDocumentInformation.SetObjectNumber(writer, objectNumber);
 			}
 
 			if (securityHandler != null)
 			{
 				mEncryptionDictionary = securityHandler.FormatClient();
-				objectNumber = mEncryptionDictionary.EditSelection(writer, objectNumber);
+				objectNumber = mEncryptionDictionary.SetObjectNumber(writer, objectNumber);
 			}
 
 			var objects = mCatalog.ResolveAssembly();
@@ -845,7 +845,7 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				mDocumentInformation.Save(writer, mDocumentInformation.DisableConfig);
+				mDocumentInformation.Save(writer, mDocumentInformation.ObjectNumber);
 			}
 
 			// The encryption dictionary is written with a no-op handler so its own strings stay
@@ -854,7 +854,7 @@ namespace Mivoza.Pdf.Core
 			{
 				activeHandler = writer.ListAspect;
 				writer.ListAspect = new PdfNoSecurityHandler();
-				mEncryptionDictionary.Save(writer, mEncryptionDictionary.DisableConfig);
+				mEncryptionDictionary.Save(writer, mEncryptionDictionary.ObjectNumber);
 				writer.ListAspect = activeHandler;
 			}
 
@@ -1026,7 +1026,7 @@ namespace Mivoza.Pdf.Core
 			var writer = new SaveContext(random.Next(), stream, securityHandler, incremental);
 
 			var pages = mCatalog[PdfNames.Pages] as PdfCosDictionaryContainer;
-			objectNumber = pages.EditSelection(writer, objectNumber);
+			objectNumber = pages.SetObjectNumber(writer, objectNumber);
 			writer.FormatCondition = objectNumber;
 
 			return writer;
@@ -1038,12 +1038,12 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				objectNumber = mDocumentInformation.EditSelection(writer, objectNumber);
+				objectNumber = mDocumentInformation.SetObjectNumber(writer, objectNumber);
 			}
 
 			if (mEncryptionDictionary != null)
 			{
-				objectNumber = mEncryptionDictionary.EditSelection(writer, objectNumber);
+				objectNumber = mEncryptionDictionary.SetObjectNumber(writer, objectNumber);
 			}
 
 			var objects = mCatalog.ResolveAssembly();
@@ -1058,14 +1058,14 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				mDocumentInformation.Save(writer, mDocumentInformation.DisableConfig);
+				mDocumentInformation.Save(writer, mDocumentInformation.ObjectNumber);
 			}
 
 			if (mEncryptionDictionary != null)
 			{
 				var activeHandler = writer.ListAspect;
 				writer.ListAspect = new PdfNoSecurityHandler();
-				mEncryptionDictionary.Save(writer, mEncryptionDictionary.DisableConfig);
+				mEncryptionDictionary.Save(writer, mEncryptionDictionary.ObjectNumber);
 				writer.ListAspect = activeHandler;
 			}
 
@@ -1111,7 +1111,7 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				objectNumber = mDocumentInformation.EditSelection(writer, objectNumber);
+				objectNumber = mDocumentInformation.SetObjectNumber(writer, objectNumber);
 			}
 
 			var objects = mCatalog.ResolveAssembly();
@@ -1133,7 +1133,7 @@ namespace Mivoza.Pdf.Core
 
 			if (mDocumentInformation != null)
 			{
-				mDocumentInformation.Save(writer, mDocumentInformation.DisableConfig);
+				mDocumentInformation.Save(writer, mDocumentInformation.ObjectNumber);
 			}
 
 			foreach (var kvp in objects)
@@ -1258,7 +1258,7 @@ namespace Mivoza.Pdf.Core
 			}
 
 			var xrefStream = new PdfCosStream();
-			writer.FormatCondition = xrefStream.EditSelection(writer, writer.FormatCondition);
+			writer.FormatCondition = xrefStream.SetObjectNumber(writer, writer.FormatCondition);
 			xrefStream.InternalStream = StreamFilters.FlateEncode(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
@@ -1319,7 +1319,7 @@ namespace Mivoza.Pdf.Core
 			}
 
 			var xrefStream = new PdfCosStream();
-			writer.FormatCondition = xrefStream.EditSelection(writer, writer.FormatCondition);
+			writer.FormatCondition = xrefStream.SetObjectNumber(writer, writer.FormatCondition);
 			xrefStream.InternalStream = StreamFilters.FlateEncode(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;

@@ -556,7 +556,7 @@ namespace Mivoza.Pdf.Forms
 			PdfSyntaxWriter.WriteText(stream, "%FDF-1.2\n");
 
 			PdfCosDictionaryContainer container = new PdfCosDictionaryContainer();
-			container.EditSelection(writer, 1L);
+			container.SetObjectNumber(writer, 1L);
 
 			PdfCosDictionary fdfDocument = new PdfCosDictionary();
 			fdfDocument[PdfNames.F] = new PdfCosString(pdfFileName);

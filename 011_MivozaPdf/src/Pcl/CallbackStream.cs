@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
 
         public override string ToString()
         {
-            return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
+            return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.ObjectNumber, this.GenerationNumber, base.ToString());
         }
 
         internal override void Save(SaveContext logID, long childWindow)
@@ -58,12 +58,12 @@ namespace Mivoza.Pdf.Pcl
             {
                 this.saveContextID = logID.ExitDrive;
 
-                logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.DisableConfig);
+                logID.OrderContext[this.ObjectNumber] = logID.CleanWindow.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.ObjectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
-                this.SaveDictionary(logID, this.DisableConfig);
+                this.SaveDictionary(logID, this.ObjectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nstream\n");
 
@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     // With no callback set, the stream body is empty and the length comes out as
                     // 0.
-                    this.valuesPosition(this.childTimer, logID, this.DisableConfig);
+                    this.valuesPosition(this.childTimer, logID, this.ObjectNumber);
                 }
 
                 long position2 = logID.CleanWindow.Position;

@@ -446,7 +446,7 @@ namespace Mivoza.Pdf.Pcl
                     // The dictionary is tagged with objectNumber, so later code can map it back to
                     // the object it came from.
                     container = new PdfCosDictionaryContainer(entries);
-                    container.RemoveMenuItem = objectNumber;
+                    container.ParsedObjectNumber = objectNumber;
                     container.OriginalObjectNumber = objectNumber;
                     cosObject = container;
                     break;
@@ -705,9 +705,9 @@ namespace Mivoza.Pdf.Pcl
                     newDict = (cosObject as PdfCosDictionary).AsContainer();
                 }
 
-                newDict.RemoveMenuItem = tokenReference;
+                newDict.ParsedObjectNumber = tokenReference;
                 newDict.OriginalObjectNumber = tokenReference;
-                newDict.ListImage = tokenRevisionStamp;
+                newDict.GenerationNumber = tokenRevisionStamp;
                 cosObject = newDict;
             }
 

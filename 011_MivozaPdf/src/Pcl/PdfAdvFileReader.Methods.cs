@@ -314,14 +314,14 @@ namespace Mivoza.Pdf.Pcl
 
                 this.Attach(size);
 
-                if (xrefStream.RemoveMenuItem >= this.objects.Length)
+                if (xrefStream.ParsedObjectNumber >= this.objects.Length)
                 {
-                    if (xrefStream.RemoveMenuItem >= this.parser.Length)
+                    if (xrefStream.ParsedObjectNumber >= this.parser.Length)
                     {
                         return false;
                     }
 
-                    this.Attach(xrefStream.RemoveMenuItem + 1);
+                    this.Attach(xrefStream.ParsedObjectNumber + 1);
                 }
 
                 PdfCosArray wArray = xrefStream["/W"] as PdfCosArray;
@@ -439,7 +439,7 @@ namespace Mivoza.Pdf.Pcl
                                             if (streamLength != null)
                                             {
                                                 this.parser.Seek((long)stream.QuoteMemory, SeekOrigin.Begin);
-                                                stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, securityHandler, this.buffer);
+                                                stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, securityHandler, this.buffer);
                                             }
                                         }
                                     }
@@ -456,7 +456,7 @@ namespace Mivoza.Pdf.Pcl
                                 if (dictionary != null)
                                 {
                                     PdfCosDictionaryContainer trailer = new PdfCosDictionaryContainer(dictionary);
-                                    trailer.RemoveMenuItem = objectNumber;
+                                    trailer.ParsedObjectNumber = objectNumber;
                                     trailer.OriginalObjectNumber = objectNumber;
                                     this.objects[objectNumber].ObjectEncryptionKey = trailer;
                                     obj = trailer;
@@ -519,7 +519,7 @@ namespace Mivoza.Pdf.Pcl
                 decodedObjStm.Seek(first + offsets[i], SeekOrigin.Begin);
                 obj = reader.ParseObjectRef(this.buffer, objNumbers[i]);
 
-                if (this.objects[objNumbers[i]].BuildAction == 'o' && this.objects[objNumbers[i]].ObjectNumber == objectStream.RemoveMenuItem)
+                if (this.objects[objNumbers[i]].BuildAction == 'o' && this.objects[objNumbers[i]].ObjectNumber == objectStream.ParsedObjectNumber)
                 {
                     this.objects[objNumbers[i]].ObjectEncryptionKey = obj;
                 }
@@ -855,7 +855,7 @@ namespace Mivoza.Pdf.Pcl
                                     if (streamLength != null)
                                     {
                                         this.parser.Seek(stream.QuoteMemory, SeekOrigin.Begin);
-                                        stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.RemoveMenuItem, (int)stream.ListImage, this.securityHandler, this.buffer);
+                                        stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, this.securityHandler, this.buffer);
                                     }
                                 }
                             }

@@ -167,10 +167,10 @@ namespace Mivoza.Pdf.Pcl
             }
 
             this.trailer = new PdfCatalog(catalog);
-            this.trailer.RemoveMenuItem = catalog.RemoveMenuItem;
-            this.trailer.OriginalObjectNumber = catalog.RemoveMenuItem;
+            this.trailer.ParsedObjectNumber = catalog.ParsedObjectNumber;
+            this.trailer.OriginalObjectNumber = catalog.ParsedObjectNumber;
 
-            this.objects[catalog.RemoveMenuItem].ObjectEncryptionKey = this.trailer;
+            this.objects[catalog.ParsedObjectNumber].ObjectEncryptionKey = this.trailer;
         }
 
         /// <summary>
@@ -293,7 +293,7 @@ namespace Mivoza.Pdf.Pcl
             if (obj.Type == PdfCosObjectType.Dictionary)
             {
                 pages = new PdfCosDictionaryContainer(obj as PdfCosDictionary);
-                pages.RemoveMenuItem = pagesReference.RefValue;
+                pages.ParsedObjectNumber = pagesReference.RefValue;
                 pages.OriginalObjectNumber = pagesReference.RefValue;
             }
             else
@@ -503,7 +503,7 @@ namespace Mivoza.Pdf.Pcl
                     case PdfCosObjectType.Dictionary:
                         if (current.Type == PdfCosObjectType.Cos && detachObjects)
                         {
-                            (current as PdfCosDictionaryContainer).RemoveMenuItem = 0;
+                            (current as PdfCosDictionaryContainer).ParsedObjectNumber = 0;
                             (current as PdfCosDictionaryContainer).IsDirty = true;
                         }
 

@@ -84,9 +84,9 @@ namespace Mivoza.Pdf.Pcl
             this[PdfNames.Contents] = new RawText(emptyStr); // placeholder for signature.
 
             // The cross-reference entry records where this object begins in the stream.
-            output.OrderContext[this.DisableConfig] = output.CleanWindow.Position;
+            output.OrderContext[this.ObjectNumber] = output.CleanWindow.Position;
             
-            PdfSyntaxWriter.WriteIntegers(output.CleanWindow, this.DisableConfig);
+            PdfSyntaxWriter.WriteIntegers(output.CleanWindow, this.ObjectNumber);
             PdfSyntaxWriter.WriteText(output.CleanWindow, "0 obj\n");
             PdfSyntaxWriter.WriteText(output.CleanWindow, "<<\n");
 
@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Pcl
                 if (dic != null)
                 {
                     PdfSyntaxWriter.WriteText(output.CleanWindow, p.Key.Value + " ");
-                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dic.DisableConfig);
+                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dic.ObjectNumber);
                     PdfSyntaxWriter.WriteText(output.CleanWindow, "0 R\n");
                 }
                 else

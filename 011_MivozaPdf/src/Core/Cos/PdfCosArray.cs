@@ -353,7 +353,7 @@ namespace Mivoza.Pdf.Core.Cos
 
                 if (dictionaryContainer != null)
                 {
-                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dictionaryContainer.DisableConfig);
+                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dictionaryContainer.ObjectNumber);
                     PdfSyntaxWriter.WriteText(output.CleanWindow, "0 R ");
                 }
                 else
@@ -443,7 +443,7 @@ namespace Mivoza.Pdf.Core.Cos
                 if (dictionaryContainer != null)
                 {
                     // DomainValue is used when it is set; a value of 0 falls back to RefValue.
-                    builder.AppendFormat(CultureInfo.InvariantCulture, "{0} 0 R ", (dictionaryContainer.DisableConfig != 0) ? dictionaryContainer.DisableConfig : dictionaryContainer.RemoveMenuItem);
+                    builder.AppendFormat(CultureInfo.InvariantCulture, "{0} 0 R ", (dictionaryContainer.ObjectNumber != 0) ? dictionaryContainer.ObjectNumber : dictionaryContainer.ParsedObjectNumber);
                 }
                 else
                 {

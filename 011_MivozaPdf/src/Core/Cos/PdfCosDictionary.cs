@@ -373,8 +373,8 @@ namespace Mivoza.Pdf.Core.Cos
                 if (hostBean != null)
                 {
                     // Indirect values are shown as references. The assigned number is used first;
-                    // if it is 0, the number kept in RemoveMenuItem is used instead.
-                    sb.AppendFormat(CultureInfo.InvariantCulture, "{0} {1} 0 R\n", kvp.Key, hostBean.DisableConfig != 0 ? hostBean.DisableConfig : hostBean.RemoveMenuItem);
+                    // if it is 0, the number kept in ParsedObjectNumber is used instead.
+                    sb.AppendFormat(CultureInfo.InvariantCulture, "{0} {1} 0 R\n", kvp.Key, hostBean.ObjectNumber != 0 ? hostBean.ObjectNumber : hostBean.ParsedObjectNumber);
                 }
                 else
                 {

@@ -10,17 +10,17 @@ namespace Mivoza.Pdf.Core.Cos
     /// </summary>
     public class PdfCosDictionaryContainer : PdfCosDictionary, Pdf.Pcl.IIndirectObject
     {
-        private long optionsMap;
-        private long fontInitialized;
-        private long valuesHandle;
-        private long activeValues;
+        private long objectNumber;
+        private long generationNumber;
+        private long parsedObjectNumber;
+        private long originalObjectNumber;
 
         protected int setObjectNumberContextID;
         protected int saveContextID;
 
         public PdfCosDictionaryContainer()
         {
-            this.valuesHandle = 0;
+            this.parsedObjectNumber = 0;
             this.type = PdfCosObjectType.Cos;
         }
 
@@ -28,7 +28,7 @@ namespace Mivoza.Pdf.Core.Cos
         internal PdfCosDictionaryContainer(Dictionary<PdfCosName, PdfCosObject> logID)
             : base(logID)
         {
-            this.valuesHandle = 0;
+            this.parsedObjectNumber = 0;
             this.type = PdfCosObjectType.Cos;
         }
 
@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Core.Cos
         /// <param name="dictionary">Dictionary.</param>
         public PdfCosDictionaryContainer(PdfCosDictionary dictionary)
         {
-            this.valuesHandle = 0;
+            this.parsedObjectNumber = 0;
             this.type = PdfCosObjectType.Cos;
 
             string[] dictionaryKeys = dictionary.Keys;
@@ -61,7 +61,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
             get
             {
-                return this.optionsMap;
+                return this.objectNumber;
             }
 
             // The setter does nothing; numbers are only changed by the internal property or during
@@ -71,42 +71,42 @@ namespace Mivoza.Pdf.Core.Cos
             }
         }
 
-        internal long DisableConfig
+        internal long ObjectNumber
         {
             get
             {
-                return this.optionsMap;
+                return this.objectNumber;
             }
 
             set
             {
-                this.optionsMap = value;
+                this.objectNumber = value;
             }
         }
 
-        internal long ListImage
+        internal long GenerationNumber
         {
             get
             {
-                return this.fontInitialized;
+                return this.generationNumber;
             }
 
             set
             {
-                this.fontInitialized = value;
+                this.generationNumber = value;
             }
         }
 
-        internal long RemoveMenuItem
+        internal long ParsedObjectNumber
         {
             get
             {
-                return this.valuesHandle;
+                return this.parsedObjectNumber;
             }
 
             set
             {
-                this.valuesHandle = value;
+                this.parsedObjectNumber = value;
             }
         }
 
@@ -114,12 +114,12 @@ namespace Mivoza.Pdf.Core.Cos
         {
             get
             {
-                return this.activeValues;
+                return this.originalObjectNumber;
             }
 
             internal set
             {
-                this.activeValues = value;
+                this.originalObjectNumber = value;
             }
         }
 
@@ -133,11 +133,11 @@ namespace Mivoza.Pdf.Core.Cos
 
         /// <summary>
         /// Assigns a number at most once per context id. In incremental mode (CloseDialog) an
-        /// object that already has a number in RemoveMenuItem keeps it, so only new objects take
-        /// the next counter value. For example, RemoveMenuItem 12 with counter 40 gives 12 and
+        /// object that already has a number in ParsedObjectNumber keeps it, so only new objects take
+        /// the next counter value. For example, ParsedObjectNumber 12 with counter 40 gives 12 and
         /// returns 40.
         /// </summary>
-        internal virtual long EditSelection(Pdf.Pcl.SaveContext logID, long childWindow)
+        internal virtual long SetObjectNumber(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             if (logID.ExitDrive != this.setObjectNumberContextID)
             {
@@ -145,19 +145,19 @@ namespace Mivoza.Pdf.Core.Cos
 
                 if (!logID.CloseDialog)
                 {
-                    this.optionsMap = childWindow;
+                    this.objectNumber = childWindow;
                     childWindow++;
                 }
                 else
                 {
-                    if (this.valuesHandle == 0)
+                    if (this.parsedObjectNumber == 0)
                     {
-                        this.optionsMap = childWindow;
+                        this.objectNumber = childWindow;
                         childWindow++;
                     }
                     else
                     {
-                        this.optionsMap = this.valuesHandle;
+                        this.objectNumber = this.parsedObjectNumber;
                     }
                 }
             }
@@ -175,7 +175,7 @@ namespace Mivoza.Pdf.Core.Cos
         [EditorBrowsableAttribute(EditorBrowsableState.Never)]
         public long AssignObjectNumber(object saveContext, long objectNumber)
         {
-            return this.EditSelection(saveContext as Pdf.Pcl.SaveContext, objectNumber);
+            return this.SetObjectNumber(saveContext as Pdf.Pcl.SaveContext, objectNumber);
         }
 
         internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
@@ -193,13 +193,13 @@ namespace Mivoza.Pdf.Core.Cos
 
                 // The xref offset is recorded before the header is written, so it points at "N 0
                 // obj".
-                logID.OrderContext[this.optionsMap] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.optionsMap);
+                logID.OrderContext[this.objectNumber] = logID.CleanWindow.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.objectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
                 // The dictionary body is written under this container's own number.
-                base.Save(logID, this.optionsMap);
+                base.Save(logID, this.objectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\r\n");
             }

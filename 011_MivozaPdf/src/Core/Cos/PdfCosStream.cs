@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         public override string ToString()
         {
-            return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.DisableConfig, this.ListImage, base.ToString());
+            return string.Format(CultureInfo.InvariantCulture, "{0} {1} obj\r\n{2}\r\nstream\r\n...\r\nendstream\r\nendobj", this.ObjectNumber, this.GenerationNumber, base.ToString());
         }
 
         internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
@@ -233,18 +233,18 @@ namespace Mivoza.Pdf.Core.Cos
                     // The data is transformed through the context's handler with this object's
                     // number before writing; /Length is set from the result, so it matches the
                     // bytes actually written.
-                    stream = (logID.ListAspect.UnregisterDevice(stream, (int)this.DisableConfig, 0)) as PdfStream;
+                    stream = (logID.ListAspect.UnregisterDevice(stream, (int)this.ObjectNumber, 0)) as PdfStream;
 
                     // Setting /Length marks the dictionary dirty as a side effect.
                     this["/Length"] = new PdfCosNumber(stream.Length);
                 }
 
-                logID.OrderContext[this.DisableConfig] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.DisableConfig);
+                logID.OrderContext[this.ObjectNumber] = logID.CleanWindow.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.ObjectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
 
-                this.SaveDictionary(logID, this.DisableConfig);
+                this.SaveDictionary(logID, this.ObjectNumber);
 
                 if (stream != null)
                 {

@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Graphics.Operators
                     // Dictionary values are written as indirect references with generation 0.
                     if (entry.Value is PdfCosDictionaryContainer)
                     {
-                        Pcl.PdfSyntaxWriter.WriteIntegers(stream, new long[] { ((PdfCosDictionaryContainer)entry.Value).DisableConfig });
+                        Pcl.PdfSyntaxWriter.WriteIntegers(stream, new long[] { ((PdfCosDictionaryContainer)entry.Value).ObjectNumber });
                         Pcl.PdfSyntaxWriter.WriteText(stream, "0 R");
                     }
                     else
