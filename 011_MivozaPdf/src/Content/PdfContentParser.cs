@@ -896,7 +896,7 @@ namespace Mivoza.Pdf.Content
             if (decodeImageData == true)
             {
                 imageStream.InternalStream = logID.Stream;
-                imageStream.FindAddin = true;
+                imageStream.KeepsPosition = true;
                 long imageDataStartPosition = logID.Stream.Position;
                 visualImage = PdfImageDecoder.Decode(imageStream, true, true, null);
                 long imageDataEndPosition = logID.Stream.Position;

@@ -698,7 +698,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     newDict = (cosObject as PdfCosDictionary).AsStream();
                     (newDict as PdfCosStream).InternalStream = streamData;
-                    (newDict as PdfCosStream).QuoteMemory = tokenStreamPosition;
+                    (newDict as PdfCosStream).StreamOffset = tokenStreamPosition;
                 }
                 else
                 {

@@ -430,7 +430,7 @@ namespace Mivoza.Pdf.Pcl
                                 PdfCosStream stream = obj as PdfCosStream;
                                 if (stream != null)
                                 {
-                                    if (stream.QuoteMemory > 0 && stream.InternalStream == null)
+                                    if (stream.StreamOffset > 0 && stream.InternalStream == null)
                                     {
                                         PdfCosIndirectReference lengthReference = stream[PdfNames.Length] as PdfCosIndirectReference;
                                         if (lengthReference != null)
@@ -438,7 +438,7 @@ namespace Mivoza.Pdf.Pcl
                                             PdfCosNumber streamLength = this.NavigateGroup(lengthReference, securityHandler) as PdfCosNumber;
                                             if (streamLength != null)
                                             {
-                                                this.parser.Seek((long)stream.QuoteMemory, SeekOrigin.Begin);
+                                                this.parser.Seek((long)stream.StreamOffset, SeekOrigin.Begin);
                                                 stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, securityHandler, this.buffer);
                                             }
                                         }
@@ -838,7 +838,7 @@ namespace Mivoza.Pdf.Pcl
                             this.parser.Seek(this.objects[i].ObjectNumber, SeekOrigin.Begin);
                             this.objects[i].ObjectEncryptionKey = this.tokenizer.ParseObject(this.buffer);
                             PdfCosStream stream = this.objects[i].ObjectEncryptionKey as PdfCosStream;
-                            if (stream != null && stream.QuoteMemory > 0 && stream.InternalStream == null)
+                            if (stream != null && stream.StreamOffset > 0 && stream.InternalStream == null)
                             {
                                 PdfCosIndirectReference lengthReference = stream[PdfNames.Length] as PdfCosIndirectReference;
                                 if (lengthReference != null)
@@ -854,7 +854,7 @@ namespace Mivoza.Pdf.Pcl
 
                                     if (streamLength != null)
                                     {
-                                        this.parser.Seek(stream.QuoteMemory, SeekOrigin.Begin);
+                                        this.parser.Seek(stream.StreamOffset, SeekOrigin.Begin);
                                         stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, this.securityHandler, this.buffer);
                                     }
                                 }

@@ -8,15 +8,15 @@ using Mivoza.Pdf.Pcl;
 namespace Mivoza.Pdf.Core.Cos
 {
     /// <summary>
-    /// Indirect dictionary with a byte stream. A true FindAddin flag makes reading continue from
+    /// Indirect dictionary with a byte stream. A true KeepsPosition flag makes reading continue from
     /// the stored position instead of starting at 0.
     /// </summary>
     public class PdfCosStream : PdfCosDictionaryContainer
     {
         private bool activeQuery;
-        private bool handlerLength;
-        private long versionInstance;
-        private PdfStream firstLine;
+        private bool keepsPosition;
+        private long streamOffset;
+        private PdfStream internalStream;
 
         public PdfCosStream()
         {
@@ -40,29 +40,29 @@ namespace Mivoza.Pdf.Core.Cos
             }
         }
 
-        internal bool FindAddin
+        internal bool KeepsPosition
         {
             get
             {
-                return this.handlerLength;
+                return this.keepsPosition;
             }
 
             set
             {
-                this.handlerLength = value;
+                this.keepsPosition = value;
             }
         }
 
-        internal long QuoteMemory
+        internal long StreamOffset
         {
             get
             {
-                return this.versionInstance;
+                return this.streamOffset;
             }
 
             set
             {
-                this.versionInstance = value;
+                this.streamOffset = value;
             }
         }
 
@@ -74,12 +74,12 @@ namespace Mivoza.Pdf.Core.Cos
         {
             get
             {
-                return this.firstLine;
+                return this.internalStream;
             }
 
             set
             {
-                this.firstLine = value;
+                this.internalStream = value;
             }
         }
 
@@ -89,8 +89,8 @@ namespace Mivoza.Pdf.Core.Cos
             {
                 // Decoding works on a clone, so the stored stream is not disturbed unless position
                 // tracking copies the position back.
-                PdfStream stream = this.firstLine.Clone();
-                if (!this.handlerLength)
+                PdfStream stream = this.internalStream.Clone();
+                if (!this.keepsPosition)
                 {
                     stream.Position = 0;
                 }
@@ -163,16 +163,16 @@ namespace Mivoza.Pdf.Core.Cos
                     }
                 }
 
-                if (this.handlerLength)
+                if (this.keepsPosition)
                 {
-                    stream.Position = this.firstLine.Position;
+                    stream.Position = this.internalStream.Position;
                 }
 
                 PdfBlockStream decodedStream = new PdfBlockStream();
-                StreamFilters.Decode(stream, filters, decodeParms, this.handlerLength, ref decodedStream);
-                if (this.handlerLength)
+                StreamFilters.Decode(stream, filters, decodeParms, this.keepsPosition, ref decodedStream);
+                if (this.keepsPosition)
                 {
-                    this.firstLine.Position = stream.Position;
+                    this.internalStream.Position = stream.Position;
                 }
 
                 return decodedStream;
@@ -183,26 +183,26 @@ namespace Mivoza.Pdf.Core.Cos
         {
             get
             {
-                if (this.firstLine == null)
+                if (this.internalStream == null)
                 {
                     return null;
                 }
 
                 // Assumes the stored stream is a block stream; any other kind gives null here and
                 // then an exception.
-                return (this.firstLine as PdfBlockStream).ClearPartition();
+                return (this.internalStream as PdfBlockStream).ClearPartition();
             }
 
             set
             {
                 if (value != null)
                 {
-                    this.firstLine = new PdfBlockStream();
-                    this.firstLine.Write(value, 0, value.Length);
+                    this.internalStream = new PdfBlockStream();
+                    this.internalStream.Write(value, 0, value.Length);
                 }
                 else
                 {
-                    this.firstLine = null;
+                    this.internalStream = null;
                 }
             }
         }
@@ -224,7 +224,7 @@ namespace Mivoza.Pdf.Core.Cos
             {
                 this.saveContextID = logID.ExitDrive;
 
-                PdfStream stream = this.firstLine;
+                PdfStream stream = this.internalStream;
 
                 if (stream != null)
                 {
