@@ -326,9 +326,9 @@ namespace Mivoza.Pdf
                                 // array for the new direct destination.
                                 PdfCosArray arr = new PdfCosArray();
 
-                                for (int k = 0; k < pageNumberDestination.QuoteOptions.Length; k++)
+                                for (int k = 0; k < pageNumberDestination.DestinationArray.Length; k++)
                                 {
-                                    arr.Add(pageNumberDestination.QuoteOptions[k]);
+                                    arr.Add(pageNumberDestination.DestinationArray[k]);
                                 }
 
                                 PdfPageDirectDestination pageDirectDestination = null;
@@ -365,9 +365,9 @@ namespace Mivoza.Pdf
                                         PdfPageNumberDestination pageNumberDestination = gotoAction.Destination as PdfPageNumberDestination;
                                         PdfCosArray arr = new PdfCosArray();
 
-                                        for (int k = 0; k < pageNumberDestination.QuoteOptions.Length; k++)
+                                        for (int k = 0; k < pageNumberDestination.DestinationArray.Length; k++)
                                         {
-                                            arr.Add(pageNumberDestination.QuoteOptions[k]);
+                                            arr.Add(pageNumberDestination.DestinationArray[k]);
                                         }
 
                                         PdfPageDirectDestination pageDirectDestination = null;
@@ -411,9 +411,9 @@ namespace Mivoza.Pdf
                         PdfPageNumberDestination pageNumberDestination = items[i].Destination as PdfPageNumberDestination;
                         PdfCosArray arr = new PdfCosArray();
 
-                        for (int j = 0; j < pageNumberDestination.QuoteOptions.Length; j++)
+                        for (int j = 0; j < pageNumberDestination.DestinationArray.Length; j++)
                         {
-                            arr.Add(pageNumberDestination.QuoteOptions[j]);
+                            arr.Add(pageNumberDestination.DestinationArray[j]);
                         }
 
                         // Unlike ResolveLinks there is no bounds check here, so a page number past
@@ -445,9 +445,9 @@ namespace Mivoza.Pdf
                                 PdfPageNumberDestination pageNumberDestination = goToAction.Destination as PdfPageNumberDestination;
                                 PdfCosArray arr = new PdfCosArray();
 
-                                for (int j = 0; j < pageNumberDestination.QuoteOptions.Length; j++)
+                                for (int j = 0; j < pageNumberDestination.DestinationArray.Length; j++)
                                 {
-                                    arr.Add(pageNumberDestination.QuoteOptions[j]);
+                                    arr.Add(pageNumberDestination.DestinationArray[j]);
                                 }
 
                                 PdfPageDirectDestination pageDirectDestination = new PdfPageDirectDestination(arr);
@@ -1684,7 +1684,7 @@ namespace Mivoza.Pdf
                         // named go-to action falls through to its own destination.
                         if (gotoAction != null && gotoAction.Destination != null && gotoAction.Destination.Type != PdfDestinationType.NamedDestination)
                         {
-                            PdfCosDictionary pageDictionary = gotoAction.Destination.QuoteOptions[0] as PdfCosDictionary;
+                            PdfCosDictionary pageDictionary = gotoAction.Destination.DestinationArray[0] as PdfCosDictionary;
 
                             if (pageDictionary != null)
                             {
@@ -1702,7 +1702,7 @@ namespace Mivoza.Pdf
 
                             if (pageDestination != null)
                             {
-                                PdfCosDictionary pageDictionary = pageDestination.QuoteOptions[0] as PdfCosDictionary;
+                                PdfCosDictionary pageDictionary = pageDestination.DestinationArray[0] as PdfCosDictionary;
 
                                 if (pageDictionary != null)
                                 {
@@ -1785,7 +1785,7 @@ namespace Mivoza.Pdf
                 // Try to reassociate direct destination with the loaded page.
                 if (destination != null)
                 {
-                    PdfCosDictionary pageDictionary = destination.QuoteOptions[0] as PdfCosDictionary;
+                    PdfCosDictionary pageDictionary = destination.DestinationArray[0] as PdfCosDictionary;
 
                     if (pageDictionary != null)
                     {
@@ -1811,7 +1811,7 @@ namespace Mivoza.Pdf
 
                         if (destination != null)
                         {
-                            PdfCosDictionary pageDictionary = destination.QuoteOptions[0] as PdfCosDictionary;
+                            PdfCosDictionary pageDictionary = destination.DestinationArray[0] as PdfCosDictionary;
                             if (pageDictionary != null)
                             {
                                 for (int i = 0; i < this.pages.Count; i++)
@@ -1859,7 +1859,7 @@ namespace Mivoza.Pdf
                 PdfPageDirectDestination destination = gotoAction != null ? gotoAction.Destination as PdfPageDirectDestination : null;
                 if (destination != null && this.pages != null)
                 {
-                    int pageIndex = this.pages.GetPageIndex(destination.QuoteOptions[0] as PdfCosDictionary);
+                    int pageIndex = this.pages.GetPageIndex(destination.DestinationArray[0] as PdfCosDictionary);
                     if (pageIndex != -1)
                     {
                         destination.Page = this.pages[pageIndex];
@@ -1942,7 +1942,7 @@ namespace Mivoza.Pdf
 
 				if (pageDirectDestination != null)
 				{
-					PdfCosDictionaryContainer pageDictionary = pageDirectDestination.QuoteOptions[0] as PdfCosDictionaryContainer;
+					PdfCosDictionaryContainer pageDictionary = pageDirectDestination.DestinationArray[0] as PdfCosDictionaryContainer;
 
 					if (pageDictionary != null)
 					{

@@ -292,7 +292,7 @@ namespace Mivoza.Pdf
 						}
 						else
 						{
-							_outlineDictionary[PdfNames.Dest] = _destination.QuoteOptions;
+							_outlineDictionary[PdfNames.Dest] = _destination.DestinationArray;
 						}
 
 						// Setting a destination clears A for the same reason: only one of the two

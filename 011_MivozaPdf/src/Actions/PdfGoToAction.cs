@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Actions
                         }
                         else
                         {
-                            this.CosAction[PdfNames.D] = currentHandler.QuoteOptions;
+                            this.CosAction[PdfNames.D] = currentHandler.DestinationArray;
                         }
                     }
                 }

@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Actions
                     }
                     else
                     {
-                        this.CosAction[PdfNames.D] = currentHandler.QuoteOptions;
+                        this.CosAction[PdfNames.D] = currentHandler.DestinationArray;
                     }
                 }
             }

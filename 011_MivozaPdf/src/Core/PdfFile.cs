@@ -416,15 +416,15 @@ namespace Mivoza.Pdf.Core
 					var pageDirectDest = linkAnnotation.Destination as PdfPageDirectDestination;
 					if (pageDirectDest != null)
 					{
-						var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
+						var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 						if (reference != null)
 						{
 							var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 							if (pageNumber >= 0)
 							{
-								pageDirectDest.QuoteOptions[0] = new PdfCosNumber(pageNumber);
-								var dest = new PdfPageNumberDestination(pageDirectDest.QuoteOptions);
+								pageDirectDest.DestinationArray[0] = new PdfCosNumber(pageNumber);
+								var dest = new PdfPageNumberDestination(pageDirectDest.DestinationArray);
 								linkAnnotation.Destination = dest;
 								pageDirectDest = null;
 							}
@@ -440,7 +440,7 @@ namespace Mivoza.Pdf.Core
 
 							if (pageDirectDest != null)
 							{
-								var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
+								var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 
 								if (reference != null)
 								{
@@ -448,8 +448,8 @@ namespace Mivoza.Pdf.Core
 
 									if (pageNumber >= 0)
 									{
-										pageDirectDest.QuoteOptions[0] = new PdfCosNumber(pageNumber);
-										var dest = new PdfPageNumberDestination(pageDirectDest.QuoteOptions);
+										pageDirectDest.DestinationArray[0] = new PdfCosNumber(pageNumber);
+										var dest = new PdfPageNumberDestination(pageDirectDest.DestinationArray);
 										goToAction.Destination = dest;
 										pageDirectDest = null;
 									}
@@ -486,15 +486,15 @@ namespace Mivoza.Pdf.Core
 				var pageDirectDest = namedDests[i].Destination as PdfPageDirectDestination;
 				if (pageDirectDest != null)
 				{
-					var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
+					var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
 						var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 						if (pageNumber >= 0)
 						{
-							pageDirectDest.QuoteOptions[0] = new PdfCosNumber(pageNumber);
-							var dest = new PdfPageNumberDestination(pageDirectDest.QuoteOptions);
+							pageDirectDest.DestinationArray[0] = new PdfCosNumber(pageNumber);
+							var dest = new PdfPageNumberDestination(pageDirectDest.DestinationArray);
 							namedDests[i].Destination = dest;
 							pageDirectDest = null;
 						}
@@ -547,15 +547,15 @@ namespace Mivoza.Pdf.Core
 				var pageDirectDest = currentOutline.Destination as PdfPageDirectDestination;
 				if (pageDirectDest != null)
 				{
-					var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
+					var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
 						var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 						if (pageNumber >= 0)
 						{
-							pageDirectDest.QuoteOptions[0] = new PdfCosNumber(pageNumber);
-							var dest = new PdfPageNumberDestination(pageDirectDest.QuoteOptions);
+							pageDirectDest.DestinationArray[0] = new PdfCosNumber(pageNumber);
+							var dest = new PdfPageNumberDestination(pageDirectDest.DestinationArray);
 							currentOutline.Destination = dest;
 							pageDirectDest = null;
 						}
@@ -569,15 +569,15 @@ namespace Mivoza.Pdf.Core
 						pageDirectDest = goToAction.Destination as PdfPageDirectDestination;
 						if (pageDirectDest != null)
 						{
-							var reference = pageDirectDest.QuoteOptions[0] as PdfCosIndirectReference;
+							var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 							if (reference != null)
 							{
 								var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
 
 								if (pageNumber >= 0)
 								{
-									pageDirectDest.QuoteOptions[0] = new PdfCosNumber(pageNumber);
-									var dest = new PdfPageNumberDestination(pageDirectDest.QuoteOptions);
+									pageDirectDest.DestinationArray[0] = new PdfCosNumber(pageNumber);
+									var dest = new PdfPageNumberDestination(pageDirectDest.DestinationArray);
 									goToAction.Destination = dest;
 									pageDirectDest = null;
 								}

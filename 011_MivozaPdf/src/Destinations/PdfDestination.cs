@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Destinations {
 			}
 		}
 
-		internal PdfCosArray QuoteOptions {
+		internal PdfCosArray DestinationArray {
 			get {
 				return this.destinationArray;
 			}

@@ -111,7 +111,7 @@ namespace Mivoza.Pdf.Destinations {
 			foreach (PdfNamedDestination destination in sorted) {
 				if (destination.CleanWindow != null && destination.Destination != null) {
 					this.namesArray.Add(destination.CleanWindow);
-					this.namesArray.Add(destination.Destination.QuoteOptions);
+					this.namesArray.Add(destination.Destination.DestinationArray);
 				}
 			}
 		}

@@ -15,7 +15,7 @@ namespace Mivoza.Pdf.Destinations {
 			get {
                 // A missing or unrecognised name in slot 1 reads as XYZ.
                 PdfDestinationZoomMode zoomMode = PdfDestinationZoomMode.XYZ;
-				PdfCosName cosZoomMode = this.QuoteOptions[1] as PdfCosName;
+				PdfCosName cosZoomMode = this.DestinationArray[1] as PdfCosName;
 				if (cosZoomMode != null) {
 					string name = cosZoomMode.Value;
 					if (name == "/XYZ") {
@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Destinations {
                 if (value != this.ZoomMode) {
                     // Assumes slot 1 already holds a name object; the name is rewritten in place
                     // rather than replaced.
-                    PdfCosName cosZoomMode = this.QuoteOptions[1] as PdfCosName;
+                    PdfCosName cosZoomMode = this.DestinationArray[1] as PdfCosName;
                     cosZoomMode.Value = "/" + value.ToString();
                     // Resizing must follow the rename, since ListAspect reads the new mode to
                     // decide the array length.
@@ -71,18 +71,18 @@ namespace Mivoza.Pdf.Destinations {
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.XYZ: {
                             // XYZ layout is page, mode, left, top, zoom, so top sits at slot 3.
-                            top = this.QuoteOptions.GetElementAsNumber(3);
+                            top = this.DestinationArray.GetElementAsNumber(3);
                             break;
                         }
                     case PdfDestinationZoomMode.FitH:
                     case PdfDestinationZoomMode.FitBH: {
-                            top = this.QuoteOptions.GetElementAsNumber(2);
+                            top = this.DestinationArray.GetElementAsNumber(2);
                             break;
                         }
                     case PdfDestinationZoomMode.FitR: {
                             // FitR layout is page, mode, left, bottom, right, top, so top is the
                             // last of six slots.
-                            top = this.QuoteOptions.GetElementAsNumber(5);
+                            top = this.DestinationArray.GetElementAsNumber(5);
                             break;
                         }
                 }
@@ -92,16 +92,16 @@ namespace Mivoza.Pdf.Destinations {
 			set {
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.XYZ: {
-                            this.QuoteOptions[3] = new PdfCosNumber(value);
+                            this.DestinationArray[3] = new PdfCosNumber(value);
                             break;
                         }
                     case PdfDestinationZoomMode.FitH:
                     case PdfDestinationZoomMode.FitBH: {
-                            this.QuoteOptions[2] = new PdfCosNumber(value);
+                            this.DestinationArray[2] = new PdfCosNumber(value);
                             break;
                         }
                     case PdfDestinationZoomMode.FitR: {
-                            this.QuoteOptions[5] = new PdfCosNumber(value);
+                            this.DestinationArray[5] = new PdfCosNumber(value);
                             break;
                         }
                 }
@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Destinations {
                     case PdfDestinationZoomMode.FitV:
                     case PdfDestinationZoomMode.FitR:
                     case PdfDestinationZoomMode.FitBV: {
-                            left = this.QuoteOptions.GetElementAsNumber(2);
+                            left = this.DestinationArray.GetElementAsNumber(2);
                             break;
                         }
                 }
@@ -134,7 +134,7 @@ namespace Mivoza.Pdf.Destinations {
                     case PdfDestinationZoomMode.FitV:
                     case PdfDestinationZoomMode.FitR:
                     case PdfDestinationZoomMode.FitBV: {
-                            this.QuoteOptions[2] = new PdfCosNumber(value);
+                            this.DestinationArray[2] = new PdfCosNumber(value);
                             break;
                         }
                 }
@@ -150,7 +150,7 @@ namespace Mivoza.Pdf.Destinations {
 
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.FitR: {
-                            bottom = this.QuoteOptions.GetElementAsNumber(3);
+                            bottom = this.DestinationArray.GetElementAsNumber(3);
                             break;
                         }
                 }
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Destinations {
 			set {
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.FitR: {
-                            this.QuoteOptions[3] = new PdfCosNumber(value);
+                            this.DestinationArray[3] = new PdfCosNumber(value);
                             break;
                         }
                 }
@@ -172,7 +172,7 @@ namespace Mivoza.Pdf.Destinations {
                 double right = 0.0;
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.FitR: {
-                            right = this.QuoteOptions.GetElementAsNumber(4);
+                            right = this.DestinationArray.GetElementAsNumber(4);
                             break;
                         }
                 }
@@ -182,7 +182,7 @@ namespace Mivoza.Pdf.Destinations {
 			set {
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.FitR: {
-                            this.QuoteOptions[4] = new PdfCosNumber(value);
+                            this.DestinationArray[4] = new PdfCosNumber(value);
                             break;
                         }
                 }
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Destinations {
 
                 switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.XYZ: {
-                            zoom = this.QuoteOptions.GetElementAsNumber(4); 
+                            zoom = this.DestinationArray.GetElementAsNumber(4); 
                             break;
                         }
                 }
@@ -213,7 +213,7 @@ namespace Mivoza.Pdf.Destinations {
                 }
 				switch (this.ZoomMode) {
                     case PdfDestinationZoomMode.XYZ: {
-                            this.QuoteOptions[4] = new PdfCosNumber(value/100.0);
+                            this.DestinationArray[4] = new PdfCosNumber(value/100.0);
                             break;
                         }
                 }
@@ -227,12 +227,12 @@ namespace Mivoza.Pdf.Destinations {
         private void ListAspect() {
 			switch (this.ZoomMode) {
 				case PdfDestinationZoomMode.XYZ: {
-					while (this.QuoteOptions.Length > 5) {
-                        this.QuoteOptions.RemoveAt(this.QuoteOptions.Length - 1);
+					while (this.DestinationArray.Length > 5) {
+                        this.DestinationArray.RemoveAt(this.DestinationArray.Length - 1);
 					}
 
-					while (this.QuoteOptions.Length < 5) {
-                        this.QuoteOptions.Add(new PdfCosNumber(0.0));
+					while (this.DestinationArray.Length < 5) {
+                        this.DestinationArray.Add(new PdfCosNumber(0.0));
 					}
 
 					break;
@@ -240,8 +240,8 @@ namespace Mivoza.Pdf.Destinations {
 
 				case PdfDestinationZoomMode.Fit:
 				case PdfDestinationZoomMode.FitB: {
-					while (this.QuoteOptions.Length > 2) {
-                        this.QuoteOptions.RemoveAt(this.QuoteOptions.Length - 1);
+					while (this.DestinationArray.Length > 2) {
+                        this.DestinationArray.RemoveAt(this.DestinationArray.Length - 1);
 					}
 
 					break;
@@ -251,12 +251,12 @@ namespace Mivoza.Pdf.Destinations {
 				case PdfDestinationZoomMode.FitBH:
 				case PdfDestinationZoomMode.FitV:
 				case PdfDestinationZoomMode.FitBV: {
-					while (this.QuoteOptions.Length > 3) {
-                        this.QuoteOptions.RemoveAt(this.QuoteOptions.Length - 1);
+					while (this.DestinationArray.Length > 3) {
+                        this.DestinationArray.RemoveAt(this.DestinationArray.Length - 1);
 					}
 
-					while (this.QuoteOptions.Length < 3) {
-                        this.QuoteOptions.Add(new PdfCosNumber(0.0));
+					while (this.DestinationArray.Length < 3) {
+                        this.DestinationArray.Add(new PdfCosNumber(0.0));
 					}
 
 					break;
@@ -264,8 +264,8 @@ namespace Mivoza.Pdf.Destinations {
 
 				// FitR only pads, so an array longer than 6 keeps its extra entries.
 				case PdfDestinationZoomMode.FitR: {
-					while (this.QuoteOptions.Length < 6) {
-                        this.QuoteOptions.Add(new PdfCosNumber(0.0));
+					while (this.DestinationArray.Length < 6) {
+                        this.DestinationArray.Add(new PdfCosNumber(0.0));
 					}
 
 					break;

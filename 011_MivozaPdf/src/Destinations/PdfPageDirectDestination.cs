@@ -15,7 +15,7 @@ namespace Mivoza.Pdf.Destinations {
 		}
 
 		internal PdfPageDirectDestination(PdfCosArray logID) {  
-			this.QuoteOptions = logID;
+			this.DestinationArray = logID;
 			this.type = PdfDestinationType.PageDestination;
 		}
 
@@ -29,10 +29,10 @@ namespace Mivoza.Pdf.Destinations {
 				if (this.currentHandler != value) {
 					this.currentHandler = value;
 					if (this.currentHandler == null) {
-						this.QuoteOptions[0] = new PdfCosNull();
+						this.DestinationArray[0] = new PdfCosNull();
 					}
 					else {
-                        this.QuoteOptions[0] = this.currentHandler.ContentStreamContainer;
+                        this.DestinationArray[0] = this.currentHandler.ContentStreamContainer;
 					}
 				}
 			}

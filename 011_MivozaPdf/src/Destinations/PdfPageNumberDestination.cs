@@ -14,13 +14,13 @@ namespace Mivoza.Pdf.Destinations {
 
 		internal PdfPageNumberDestination(PdfCosArray logID)
         {  
-			this.QuoteOptions = logID;
+			this.DestinationArray = logID;
 			this.type = PdfDestinationType.PageNumberDestination;
 		}
 
 		public int PageNumber {
 			get {
-				PdfCosNumber page = this.QuoteOptions[0] as PdfCosNumber;
+				PdfCosNumber page = this.DestinationArray[0] as PdfCosNumber;
 				// Throws if slot 0 is not a number object.
 				return (int)page.Value;
 			}
@@ -29,13 +29,13 @@ namespace Mivoza.Pdf.Destinations {
 					throw new ArgumentOutOfRangeException("PageNumber", "PageNumber cannot be less than 0.");
 				}
 
-                PdfCosNumber page = this.QuoteOptions[0] as PdfCosNumber;
+                PdfCosNumber page = this.DestinationArray[0] as PdfCosNumber;
 
                 // A non-numeric slot 0 is replaced by a new number object before the value is
                 // written.
                 if (page == null) {
                     page = new PdfCosNumber();
-                    this.QuoteOptions[0] = page;
+                    this.DestinationArray[0] = page;
                 }
 
                 page.Value = value;
