@@ -70,7 +70,7 @@ namespace Mivoza.Pdf.Graphics
 				this.function = value; 
 				// Stores the function's own dictionary, so later changes to the function show up
 				// in the shading.
-				this.QuoteOptions[PdfNames.Function] = this.function.QuoteOptions;
+				this.QuoteOptions[PdfNames.Function] = this.function.FunctionDictionary;
 			}
 		}
 		public PdfPoint StartPoint

@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Graphics
             // {dup dup dup}
             (this.tintTransform as PdfPostScriptFunction).PostScript = new byte[] { 123, 100, 117, 112, 32, 100, 117, 112, 32, 100, 117, 112, 125 }; 
             // The function object goes in as the fourth entry, after the alternate space.
-            NavigateIcon.Add(this.tintTransform.QuoteOptions);
+            NavigateIcon.Add(this.tintTransform.FunctionDictionary);
             this.type = PdfColorSpaceType.DeviceN;
             this.strokeOperator = "SCN";
             this.fillOperator = "scn";
@@ -106,7 +106,7 @@ namespace Mivoza.Pdf.Graphics
                 this.tintTransform = value;
                 // Entry 3 of the array is replaced so the written document matches the new
                 // function.
-                NavigateIcon[3] = this.tintTransform.QuoteOptions;
+                NavigateIcon[3] = this.tintTransform.FunctionDictionary;
             }
         }
 

@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Graphics
 					throw new System.ArgumentNullException("Function", "Function cannot be null.");
 				}
 				this.function = value; 
-				this.QuoteOptions[PdfNames.Function] = this.function.QuoteOptions;
+				this.QuoteOptions[PdfNames.Function] = this.function.FunctionDictionary;
 			}
 		}
 		/// <summary>

@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Graphics
             // 0..1. A tint of 0.3 gives C = M = Y = K = 0.3.
             tintFunction = new PdfPostScriptFunction() { Domain = new double[] { 0, 1 }, Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 } };
             (tintFunction as PdfPostScriptFunction).PostScript = PdfDocEncoding.ToggleImage.ListAspect("{dup dup dup}");
-            DisposeActivator.Add(tintFunction.QuoteOptions);
+            DisposeActivator.Add(tintFunction.FunctionDictionary);
             type = PdfColorSpaceType.Separation;
             strokeOperator = "SCN";
             fillOperator = "scn";
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Graphics
 
                 tintFunction = value;
                 // Keeps the backing array at index 3 in step with the new function.
-                DisposeActivator[3] = tintFunction.QuoteOptions;
+                DisposeActivator[3] = tintFunction.FunctionDictionary;
             }
         }
 

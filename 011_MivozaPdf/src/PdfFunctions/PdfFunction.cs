@@ -17,7 +17,7 @@ namespace Mivoza.Pdf.PdfFunctions
             functionDictionary = new PdfCosDictionaryContainer();
         }
 
-        internal PdfCosDictionary QuoteOptions
+        internal PdfCosDictionary FunctionDictionary
         {
             get { return functionDictionary; }
             set { functionDictionary = value; }
@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.PdfFunctions
         /// <summary>
         /// Number of inputs, m: half the Domain length, or 0 when there is no Domain.
         /// </summary>
-        internal int ExitDrive
+        internal int InputCount
         {
             get
             {
@@ -41,7 +41,7 @@ namespace Mivoza.Pdf.PdfFunctions
         /// <summary>
         /// Number of outputs, n: half the Range length, or 0 when there is no Range.
         /// </summary>
-        internal virtual int DisconnectEditor
+        internal virtual int OutputCount
         {
             get
             {
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] values = null;
-                var array = QuoteOptions[Core.PdfNames.Domain] as PdfCosArray;
+                var array = FunctionDictionary[Core.PdfNames.Domain] as PdfCosArray;
                 if (array != null)
                 {
                     values = array.ReadArrayData();
@@ -76,7 +76,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new System.ArgumentNullException("Domain");
                 }
-                QuoteOptions[Core.PdfNames.Domain] = new PdfCosArray(value);
+                FunctionDictionary[Core.PdfNames.Domain] = new PdfCosArray(value);
             }
         }
 
@@ -90,7 +90,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] values = null;
-                var array = QuoteOptions[Core.PdfNames.Range] as PdfCosArray;
+                var array = FunctionDictionary[Core.PdfNames.Range] as PdfCosArray;
                 if (array != null)
                 {
                     values = array.ReadArrayData();
@@ -101,11 +101,11 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    QuoteOptions[Core.PdfNames.Range] = new PdfCosArray(value);
+                    FunctionDictionary[Core.PdfNames.Range] = new PdfCosArray(value);
                 }
                 else
                 {
-                    QuoteOptions[Core.PdfNames.Range] = null;
+                    FunctionDictionary[Core.PdfNames.Range] = null;
                 }
             }
         }
@@ -145,7 +145,7 @@ namespace Mivoza.Pdf.PdfFunctions
 
         public PdfExponentialFunction()
         {
-            QuoteOptions[Core.PdfNames.FunctionType] = new PdfCosNumber(2);
+            FunctionDictionary[Core.PdfNames.FunctionType] = new PdfCosNumber(2);
         }
 
         internal PdfExponentialFunction(bool defaults) : this()
@@ -155,7 +155,7 @@ namespace Mivoza.Pdf.PdfFunctions
             Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 };
             Exponent = 1;
             C0 = new double[4];
-            QuoteOptions[Core.PdfNames.FunctionType] = new PdfCosNumber(2);
+            FunctionDictionary[Core.PdfNames.FunctionType] = new PdfCosNumber(2);
         }
 
         /// <summary>
@@ -166,7 +166,7 @@ namespace Mivoza.Pdf.PdfFunctions
             C0 = c0;
             C1 = c1;
             Exponent = exponent;
-            QuoteOptions[Core.PdfNames.FunctionType] = new PdfCosNumber(2);
+            FunctionDictionary[Core.PdfNames.FunctionType] = new PdfCosNumber(2);
         }
 
         public double[] C0
@@ -174,7 +174,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] values = null;
-                var array = QuoteOptions[Core.PdfNames.C0] as PdfCosArray;
+                var array = FunctionDictionary[Core.PdfNames.C0] as PdfCosArray;
                 if (array != null)
                 {
                     values = array.ReadArrayData();
@@ -185,11 +185,11 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    QuoteOptions[Core.PdfNames.C0] = new PdfCosArray(value);
+                    FunctionDictionary[Core.PdfNames.C0] = new PdfCosArray(value);
                 }
                 else
                 {
-                    QuoteOptions[Core.PdfNames.C0] = null;
+                    FunctionDictionary[Core.PdfNames.C0] = null;
                 }
             }
         }
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] values = null;
-                var array = QuoteOptions[Core.PdfNames.C1] as PdfCosArray;
+                var array = FunctionDictionary[Core.PdfNames.C1] as PdfCosArray;
                 if (array != null)
                 {
                     values = array.ReadArrayData();
@@ -210,30 +210,30 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    QuoteOptions[Core.PdfNames.C1] = new PdfCosArray(value);
+                    FunctionDictionary[Core.PdfNames.C1] = new PdfCosArray(value);
                 }
                 else
                 {
-                    QuoteOptions[Core.PdfNames.C1] = null;
+                    FunctionDictionary[Core.PdfNames.C1] = null;
                 }
             }
         }
 
         public double Exponent
         {
-            get { return QuoteOptions.GetKeyValueAsNumber("/N", 0); }
-            set { QuoteOptions[Core.PdfNames.N] = new PdfCosNumber(value); }
+            get { return FunctionDictionary.GetKeyValueAsNumber("/N", 0); }
+            set { FunctionDictionary[Core.PdfNames.N] = new PdfCosNumber(value); }
         }
 
         /// <summary>
         /// Without Range, the output count comes from C0, then from C1, and is 1 when neither
         /// exists.
         /// </summary>
-        internal override int DisconnectEditor
+        internal override int OutputCount
         {
             get
             {
-                var count = base.DisconnectEditor;
+                var count = base.OutputCount;
                 if (count == 0)
                 {
                     var c0 = C0;
@@ -262,7 +262,7 @@ namespace Mivoza.Pdf.PdfFunctions
         public override double[] Calculate(double[] input)
         {
             // Missing C0 defaults to all zeros, a missing C1 to all ones and a missing Range to 0 to 1 per output.
-            var outputCount = DisconnectEditor;
+            var outputCount = OutputCount;
             var c0 = C0;
             if (c0 == null)
             {
@@ -352,23 +352,23 @@ namespace Mivoza.Pdf.PdfFunctions
         {
             base.InsertItem(index, newItem);
             // Functions whose dictionary is already in the array are not added twice.
-            if (cosArray.IndexOf(newItem.QuoteOptions) == -1)
+            if (cosArray.IndexOf(newItem.FunctionDictionary) == -1)
             {
-                cosArray.Insert(index, newItem.QuoteOptions);
+                cosArray.Insert(index, newItem.FunctionDictionary);
             }
         }
 
         protected override void SetItem(int index, PdfFunction newItem)
         {
             base.SetItem(index, newItem);
-            cosArray[index] = newItem.QuoteOptions;
+            cosArray[index] = newItem.FunctionDictionary;
         }
 
         protected override void RemoveItem(int index)
         {
             var removed = this[index];
             base.RemoveItem(index);
-            cosArray.Remove(removed.QuoteOptions);
+            cosArray.Remove(removed.FunctionDictionary);
         }
 
         protected override void ClearItems()

@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.PdfFunctions
         public PdfPostScriptFunction()
             : base(new PdfCosStream())
         {
-            QuoteOptions[PdfNames.FunctionType] = new PdfCosNumber(4);
+            FunctionDictionary[PdfNames.FunctionType] = new PdfCosNumber(4);
         }
 
         /// <summary>
@@ -41,7 +41,7 @@ namespace Mivoza.Pdf.PdfFunctions
             : this()
         {
             PostScript = postScript;
-            QuoteOptions[PdfNames.FunctionType] = new PdfCosNumber(4);
+            FunctionDictionary[PdfNames.FunctionType] = new PdfCosNumber(4);
         }
 
         private static String[] operators =
@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.PdfFunctions
         {
             get
             {
-                return (QuoteOptions as PdfCosStream).Stream;
+                return (FunctionDictionary as PdfCosStream).Stream;
             }
 
             set
@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.PdfFunctions
                     throw new ArgumentNullException("Stream", "Stream cannot be null.");
                 }
 
-                (QuoteOptions as PdfCosStream).Stream = value;
+                (FunctionDictionary as PdfCosStream).Stream = value;
                 instructions = null;
             }
         }
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 instructions = new List<Instruction>();
                 var readHolder = new Byte[64];
 
-                var tokenReserve = new PdfTokenizer((QuoteOptions as PdfCosStream).DecodedStream);
+                var tokenReserve = new PdfTokenizer((FunctionDictionary as PdfCosStream).DecodedStream);
 
                 ParseProcedure(tokenReserve, readHolder);
             }
@@ -366,9 +366,9 @@ namespace Mivoza.Pdf.PdfFunctions
         {
             var stack = new OperandStack();
 
-            Int32 n = ExitDrive;
+            Int32 n = InputCount;
 
-            Int32 m = DisconnectEditor;
+            Int32 m = OutputCount;
 
             var result = new Double[m];
 

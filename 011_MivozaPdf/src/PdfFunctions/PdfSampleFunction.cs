@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public PdfSampleFunction()
         {
-            QuoteOptions[PdfNames.FunctionType] = new PdfCosNumber(0);
+            FunctionDictionary[PdfNames.FunctionType] = new PdfCosNumber(0);
         }
 
         /// <summary>
@@ -57,14 +57,14 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public byte[] Samples
         {
-            get { return (QuoteOptions as PdfCosStream).Stream; }
+            get { return (FunctionDictionary as PdfCosStream).Stream; }
             set
             {
                 if (value == null)
                 {
                     throw new ArgumentNullException("Samples");
                 }
-                (QuoteOptions as PdfCosStream).Stream = value;
+                (FunctionDictionary as PdfCosStream).Stream = value;
             }
         }
 
@@ -76,7 +76,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 int[] value = null;
-                PdfCosArray cosarray = QuoteOptions[PdfNames.Size] as PdfCosArray;
+                PdfCosArray cosarray = FunctionDictionary[PdfNames.Size] as PdfCosArray;
                 if (cosarray != null)
                 {
                     value = cosarray.ToIntArray();
@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new ArgumentNullException("Size");
                 }
-                QuoteOptions[PdfNames.Size] = new PdfCosArray(value);
+                FunctionDictionary[PdfNames.Size] = new PdfCosArray(value);
             }
         }
 
@@ -102,7 +102,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = QuoteOptions[PdfNames.Encode] as PdfCosArray;
+                PdfCosArray cosarray = FunctionDictionary[PdfNames.Encode] as PdfCosArray;
                 if (cosarray != null)
                 {
                     value = cosarray.ReadArrayData();
@@ -113,11 +113,11 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    QuoteOptions[PdfNames.Encode] = new PdfCosArray(value);
+                    FunctionDictionary[PdfNames.Encode] = new PdfCosArray(value);
                 }
                 else
                 {
-                    QuoteOptions[PdfNames.Encode] = null;
+                    FunctionDictionary[PdfNames.Encode] = null;
                 }
             }
         }
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = QuoteOptions[PdfNames.Decode] as PdfCosArray;
+                PdfCosArray cosarray = FunctionDictionary[PdfNames.Decode] as PdfCosArray;
                 if (cosarray != null)
                 {
                     value = cosarray.ReadArrayData();
@@ -142,11 +142,11 @@ namespace Mivoza.Pdf.PdfFunctions
             {
                 if (value != null)
                 {
-                    QuoteOptions[PdfNames.Decode] = new PdfCosArray(value);
+                    FunctionDictionary[PdfNames.Decode] = new PdfCosArray(value);
                 }
                 else
                 {
-                    QuoteOptions[PdfNames.Decode] = null;
+                    FunctionDictionary[PdfNames.Decode] = null;
                 }
             }
         }
@@ -157,10 +157,10 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public int BitsPerSample
         {
-            get { return QuoteOptions.GetKeyValueAsInteger("/BitsPerSample", 0); }
+            get { return FunctionDictionary.GetKeyValueAsInteger("/BitsPerSample", 0); }
             set
             {
-                QuoteOptions[PdfNames.BitsPerSample] = new PdfCosNumber(value);
+                FunctionDictionary[PdfNames.BitsPerSample] = new PdfCosNumber(value);
             }
         }
 
@@ -173,10 +173,10 @@ namespace Mivoza.Pdf.PdfFunctions
         /// </summary>
         public PdfFunctionInterpolationMode InterpolationMode
         {
-            get { return (PdfFunctionInterpolationMode)QuoteOptions.GetKeyValueAsInteger("/Order", 1); }
+            get { return (PdfFunctionInterpolationMode)FunctionDictionary.GetKeyValueAsInteger("/Order", 1); }
             set
             {
-                QuoteOptions[PdfNames.Order] = new PdfCosNumber((int)value);
+                FunctionDictionary[PdfNames.Order] = new PdfCosNumber((int)value);
             }
         }
 
@@ -204,8 +204,8 @@ namespace Mivoza.Pdf.PdfFunctions
 
             // Shortcut to function parameters
             int[] size = this.Size; //Samples array dimensions
-            int m = this.ExitDrive; //Function dimensions
-            int n = this.DisconnectEditor; //Range dimensions
+            int m = this.InputCount; //Function dimensions
+            int n = this.OutputCount; //Range dimensions
             double[] output = new double[n]; //Return value out of the function
 
             // Domain defines valid input range for the function
@@ -356,8 +356,8 @@ namespace Mivoza.Pdf.PdfFunctions
         private void PrecalculateSamples()
         {
             int i = 0;
-            int count = this.DisconnectEditor;
-            int m = ExitDrive;
+            int count = this.OutputCount;
+            int m = InputCount;
             int[] size = this.Size;
 
             if (size == null || size.Length < m)
@@ -385,7 +385,7 @@ namespace Mivoza.Pdf.PdfFunctions
             }
 
             // Create BitStreamReader to read variable size values from stream
-            var sampleStream = (QuoteOptions as PdfCosStream).DecodedStream;
+            var sampleStream = (FunctionDictionary as PdfCosStream).DecodedStream;
 
             // Read pre-calculated samples
             int bits = this.BitsPerSample;

@@ -29,11 +29,11 @@ namespace Mivoza.Pdf.PdfFunctions
         internal PdfStitchingFunction(PdfCosDictionary document)
             : base(document)
         {
-            var collection = QuoteOptions[PdfNames.Functions] as PdfCosArray;
+            var collection = FunctionDictionary[PdfNames.Functions] as PdfCosArray;
             if (collection == null)
             {
                 collection = new PdfCosArray();
-                QuoteOptions[PdfNames.Functions] = collection;
+                FunctionDictionary[PdfNames.Functions] = collection;
             }
             functions = new PdfFunctionCollection(collection);
         }
@@ -44,9 +44,9 @@ namespace Mivoza.Pdf.PdfFunctions
         public PdfStitchingFunction()
         {
             PdfCosArray collection = new PdfCosArray();
-            QuoteOptions[PdfNames.Functions] = collection;
+            FunctionDictionary[PdfNames.Functions] = collection;
             functions = new PdfFunctionCollection(collection);
-            QuoteOptions[PdfNames.FunctionType] = new PdfCosNumber(3);
+            FunctionDictionary[PdfNames.FunctionType] = new PdfCosNumber(3);
         }
 
         /// <summary>
@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = QuoteOptions[PdfNames.Bounds] as PdfCosArray;
+                PdfCosArray cosarray = FunctionDictionary[PdfNames.Bounds] as PdfCosArray;
                 if (cosarray != null)
                 {
                     value = cosarray.ReadArrayData();
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new ArgumentNullException("Bounds");
                 }
-                QuoteOptions[PdfNames.Bounds] = new PdfCosArray(value);
+                FunctionDictionary[PdfNames.Bounds] = new PdfCosArray(value);
             }
         }
 
@@ -90,7 +90,7 @@ namespace Mivoza.Pdf.PdfFunctions
             get
             {
                 double[] value = null;
-                PdfCosArray cosarray = QuoteOptions[PdfNames.Encode] as PdfCosArray;
+                PdfCosArray cosarray = FunctionDictionary[PdfNames.Encode] as PdfCosArray;
                 if (cosarray != null)
                 {
                     value = cosarray.ReadArrayData();
@@ -103,7 +103,7 @@ namespace Mivoza.Pdf.PdfFunctions
                 {
                     throw new ArgumentNullException("Encode");
                 }
-                QuoteOptions[PdfNames.Encode] = new PdfCosArray(value);
+                FunctionDictionary[PdfNames.Encode] = new PdfCosArray(value);
             }
         }
 
