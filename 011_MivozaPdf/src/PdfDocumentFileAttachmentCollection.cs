@@ -185,7 +185,7 @@ namespace Mivoza.Pdf
             Mivoza.Pdf.Pcl.PdfDocEncoding toggleImage = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage;
             for (int i = 0; i < base.Count; i++)
             {
-                base[i].BuildNode.Value = toggleImage.OrderContext(toggleImage.ListAspect(base[i].BuildNode.Value));
+                base[i].BuildNode.Value = toggleImage.GetString(toggleImage.GetBytes(base[i].BuildNode.Value));
             }
             // Bubble sort by ordinal comparison of the re-encoded names; each swap goes through
             // SetItem, which also rewrites the matching namesArray pair, so the order holds in

@@ -109,7 +109,7 @@ namespace Mivoza.Pdf
                 {
                     throw new ArgumentNullException("Script", "script cannot be null.");
                 }
-                byte[] buffer = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage.ListAspect(value);
+                byte[] buffer = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage.GetBytes(value);
                 Mivoza.Pdf.Core.PdfBlockStream pdfBlockStream = new Mivoza.Pdf.Core.PdfBlockStream();
                 pdfBlockStream.Write(buffer, 0, buffer.Length);
                 Mivoza.Pdf.Core.Cos.PdfCosStream pdfCosStream = action[Mivoza.Pdf.Core.PdfNames.JS] as Mivoza.Pdf.Core.Cos.PdfCosStream;

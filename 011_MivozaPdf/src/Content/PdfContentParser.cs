@@ -130,7 +130,7 @@ namespace Mivoza.Pdf.Content
                         objectOperandList.Add(operand);
                         break;
                     case PdfTokenType.rootNames:
-                        operand = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.OrderContext(workBuffer, 0, tokenLength));
+                        operand = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(workBuffer, 0, tokenLength));
                         objectOperandList.Add(operand);
                         break;
                     case PdfTokenType.logID:

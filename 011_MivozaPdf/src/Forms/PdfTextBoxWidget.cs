@@ -161,7 +161,7 @@ namespace Mivoza.Pdf.Forms
 
                     // The substitute font from CleanDevice is fed the text before use, so it
                     // covers the glyphs the original TrueType font cannot.
-                    if (hasWideChars || !trueTypeFont.Encoding.FormatCondition(text))
+                    if (hasWideChars || !trueTypeFont.Encoding.CanEncode(text))
                     {
                         font = trueTypeFont.CloneAsLocal();
                         font.ClearText(text);

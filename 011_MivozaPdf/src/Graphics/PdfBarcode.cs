@@ -340,7 +340,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			else if (data != null)
 			{
-				return PdfDocEncoding.ToggleImage.ListAspect(data);
+				return PdfDocEncoding.ToggleImage.GetBytes(data);
 			}
 
 			return null;

@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Graphics
             
             text = "(" + text + ")";
 
-            return Pdf.Pcl.FontEncodings.Default.ListAspect(text);
+            return Pdf.Pcl.FontEncodings.Default.GetBytes(text);
         }
         
         internal virtual string EscapeText(string text)

@@ -275,7 +275,7 @@ namespace Mivoza.Pdf.Graphics
 
 								for (int c = 0; c < 256; c++)
 								{
-									char[] strUni = encoding.CleanWindow(c);
+									char[] strUni = encoding.GetUnicode(c);
 									if (strUni != null && strUni.Length > 0 && winAnsiGlyphs.ContainsKey(strUni[0]))
 									{
 										ts.ToggleImage[c] = winAnsiGlyphs[strUni[0]];

@@ -459,7 +459,7 @@ namespace Mivoza.Pdf.Graphics
 		{
             if (this._extendedFont == null)
             {
-                byte[] b = TextEncoding.ListAspect(character.ToString());
+                byte[] b = TextEncoding.GetBytes(character.ToString());
 
                 return StandardFontMetrics.valuesPosition[(int)this._fontFace][b[0]];
             }
@@ -609,7 +609,7 @@ namespace Mivoza.Pdf.Graphics
 
                 enableSetting = "(" + EscapeText(enableSetting) + ")";
 
-                return TextEncoding.ListAspect(enableSetting);
+                return TextEncoding.GetBytes(enableSetting);
             }
 		}
 

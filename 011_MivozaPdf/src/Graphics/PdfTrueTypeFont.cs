@@ -422,7 +422,7 @@ namespace Mivoza.Pdf.Graphics
       if (IsSimpleFont)
       {
         text = ExpandLigatures(text);
-        result = FontEncodings.Default.ListAspect(text);
+        result = FontEncodings.Default.GetBytes(text);
       }
       else if (trueTypeFont != null)
       {
@@ -440,7 +440,7 @@ namespace Mivoza.Pdf.Graphics
       }
       else
       {
-        result = encoding.ListAspect(text);
+        result = encoding.GetBytes(text);
       }
       return result;
     }
@@ -453,7 +453,7 @@ namespace Mivoza.Pdf.Graphics
         // Simple fonts write a literal string in parentheses; composite fonts write a hex string
         // of two-byte glyph IDs, where characters without a glyph are dropped.
         text = "(" + EscapeText(ExpandLigatures(text)) + ")";
-        bytes = encoding.ListAspect(text);
+        bytes = encoding.GetBytes(text);
       }
       else
       {
@@ -471,7 +471,7 @@ namespace Mivoza.Pdf.Graphics
         }
         else
         {
-          bytes = encoding.ListAspect(text);
+          bytes = encoding.GetBytes(text);
           for (int i = 0; i < bytes.Length; i++)
           {
             hexText.AppendFormat(CultureInfo.InvariantCulture, "{0:X02}", bytes[i]);
@@ -479,7 +479,7 @@ namespace Mivoza.Pdf.Graphics
         }
 
         hexText.Append(">");
-        bytes = FontEncodings.Default.ListAspect(hexText.ToString());
+        bytes = FontEncodings.Default.GetBytes(hexText.ToString());
       }
       return bytes;
     }
@@ -499,7 +499,7 @@ namespace Mivoza.Pdf.Graphics
       }
 
       hexText.Append(">");
-      bytes = FontEncodings.Default.ListAspect(hexText.ToString());
+      bytes = FontEncodings.Default.GetBytes(hexText.ToString());
       return bytes;
     }
 
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Graphics
         }
 
         hexText.Append(">");
-        bytes = FontEncodings.Default.ListAspect(hexText.ToString());
+        bytes = FontEncodings.Default.GetBytes(hexText.ToString());
       }
       return bytes;
     }

@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Graphics
                 }
             }
 
-            this.encoding = PdfEncoding.SelectProcess(dictionary[PdfNames.Encoding]);
+            this.encoding = PdfEncoding.FromEncodingEntry(dictionary[PdfNames.Encoding]);
             this.DisableConfig();
         }
 
@@ -222,13 +222,13 @@ namespace Mivoza.Pdf.Graphics
         internal override byte[] InternalEncodeString(string logID)
         {
             logID = "(" + this.EscapeText(logID) + ")";
-            byte[] result = this.encoding.ListAspect(logID);
+            byte[] result = this.encoding.GetBytes(logID);
             return result;
         }
 
         internal override double GetCharacterWidth(char logID)
         {
-            byte[] bytes = PdfDocEncoding.ToggleImage.ListAspect(logID.ToString());
+            byte[] bytes = PdfDocEncoding.ToggleImage.GetBytes(logID.ToString());
             double result = 0;
 
             if (this.widths != null && bytes[0] < this.widths.Length)

@@ -183,7 +183,7 @@ namespace Mivoza.Pdf.Pcl
                         array.Add(dict);
                         break;
                     case PdfTokenType.rootNames:
-                        array.Add(PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.OrderContext(token, 0, tokenLength)));
+                        array.Add(PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength)));
                         break;
                     case PdfTokenType.childWindow:
                         array.Add(new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength)));
@@ -285,7 +285,7 @@ namespace Mivoza.Pdf.Pcl
 
                     // The key is taken without the leading slash. The slash is added back when the
                     // PdfCosName is looked up.
-                    keyString = PdfDocEncoding.ToggleImage.OrderContext(token, 0, tokenLength);
+                    keyString = PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength);
 
                     tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
                     if (tokenLength < 0)
@@ -314,7 +314,7 @@ namespace Mivoza.Pdf.Pcl
 
                             break;
                         case PdfTokenType.rootNames:
-                            cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.OrderContext(token, 0, tokenLength));
+                            cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength));
                             break;
                         case PdfTokenType.childWindow:
                             cosObject = new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength));
@@ -451,7 +451,7 @@ namespace Mivoza.Pdf.Pcl
                     cosObject = container;
                     break;
                 case PdfTokenType.rootNames:
-                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.OrderContext(token, 0, tokenLength));
+                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength));
                     break;
                 case PdfTokenType.logID:
                 case PdfTokenType.childWindow:
@@ -559,7 +559,7 @@ namespace Mivoza.Pdf.Pcl
 
                     break;
                 case PdfTokenType.rootNames:
-                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.OrderContext(token, 0, tokenLength));
+                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength));
                     break;
                 case PdfTokenType.childWindow:
                     cosObject = new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength));

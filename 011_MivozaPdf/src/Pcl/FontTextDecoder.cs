@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Pcl
             this.unicodeCodes = this.composite && font.GetKeyValueAsString("/Encoding", "").Contains("-UCS2-");
             if (!this.composite)
             {
-                this.encoding = encodings != null ? encodings.SelectProcess(font[PdfNames.Encoding]) : PdfEncoding.SelectProcess(font[PdfNames.Encoding]);
+                this.encoding = encodings != null ? encodings.SelectProcess(font[PdfNames.Encoding]) : PdfEncoding.FromEncodingEntry(font[PdfNames.Encoding]);
             }
 
             PdfCosStream cmap = font[PdfNames.ToUnicode] as PdfCosStream;
@@ -102,7 +102,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (text == null)
                 {
-                    char[] characters = this.encoding != null ? this.encoding.CleanWindow(code) : null;
+                    char[] characters = this.encoding != null ? this.encoding.GetUnicode(code) : null;
                     text = characters != null ? new string(characters) : this.composite && !this.unicodeCodes ? string.Empty : ((char)code).ToString();
                 }
 

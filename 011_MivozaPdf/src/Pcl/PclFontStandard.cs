@@ -174,7 +174,7 @@ namespace Mivoza.Pdf.Pcl
 
             sb.Append(">");
 
-            byte[] bytes = FontEncodings.Default.ListAspect(sb.ToString());
+            byte[] bytes = FontEncodings.Default.GetBytes(sb.ToString());
             
             return bytes;
         }
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Pcl
             
             sb.Append(">");
 
-            bytes = FontEncodings.Default.ListAspect(sb.ToString());
+            bytes = FontEncodings.Default.GetBytes(sb.ToString());
             return bytes;
         }
         

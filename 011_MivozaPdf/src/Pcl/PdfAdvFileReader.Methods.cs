@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (index >= 0)
             {
-                this.versionString = PdfDocEncoding.ToggleImage.OrderContext(buffer, index + 5, 3);
+                this.versionString = PdfDocEncoding.ToggleImage.GetString(buffer, index + 5, 3);
             }
 
             return index >= 0;

@@ -16,9 +16,9 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Returns null for null input. When PdfEncoding.GenerateTemplate returns true, the result
+        /// Returns null for null input. When PdfEncoding.NeedsUnicode returns true, the result
         /// is the big-endian UTF-16 byte order mark FE FF followed by two bytes per UTF-16 code
-        /// unit; otherwise ListAspect produces the bytes.
+        /// unit; otherwise GetBytes produces the bytes.
         /// </summary>
         internal static byte[] ShowTemplate(string value)
         {
@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (value != null)
             {
-                if (Mivoza.Pdf.Core.Encodings.PdfEncoding.GenerateTemplate(value))
+                if (Mivoza.Pdf.Core.Encodings.PdfEncoding.NeedsUnicode(value))
                 {
                     // Two bytes per code unit plus two for the mark: "Ab" gives 6 bytes.
                     result = new byte[(value.Length * 2) + 2];
@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Pcl
                 }
                 else
                 {
-                    result = PdfDocEncoding.ToggleImage.ListAspect(value);
+                    result = PdfDocEncoding.ToggleImage.GetBytes(value);
                 }
             }
 
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Returns an empty string when data is null or length is not positive. A leading FE FF
         /// selects big-endian UTF-16 and FF FE little-endian. The two mark bytes count in length
-        /// but are not decoded. Anything else goes to OrderContext.
+        /// but are not decoded. Anything else goes to GetString.
         /// </summary>
         internal static string DisableActivator(byte[] data, int offset, int length)
         {
@@ -68,11 +68,11 @@ namespace Mivoza.Pdf.Pcl
                         }
                     }
 
-                    return PdfDocEncoding.ToggleImage.OrderContext(data, offset, length);
+                    return PdfDocEncoding.ToggleImage.GetString(data, offset, length);
                 }
                 else
                 {
-                    return PdfDocEncoding.ToggleImage.OrderContext(data, offset, length);
+                    return PdfDocEncoding.ToggleImage.GetString(data, offset, length);
                 }
             }
             else

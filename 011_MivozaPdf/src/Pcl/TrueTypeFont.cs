@@ -214,7 +214,7 @@ namespace Mivoza.Pdf.Pcl
                 double[] widths = new double[224];
                 for (int code = 32; code < 256; code++)
                 {
-                    int glyph = this.GetGlyphID(FontEncodings.Default.CleanWindow(code)[0]);
+                    int glyph = this.GetGlyphID(FontEncodings.Default.GetUnicode(code)[0]);
                     widths[code - 32] = glyph >= 0 ? this.GetGlyphWidth(glyph) : 0;
                 }
 

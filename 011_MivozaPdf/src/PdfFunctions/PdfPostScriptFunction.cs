@@ -504,7 +504,7 @@ namespace Mivoza.Pdf.PdfFunctions
                                     if (type == PdfTokenType.childTimer)
                                     {
                                         // If or ifelse.
-                                        var keyword = PdfDocEncoding.ToggleImage.OrderContext(buffer, 0, length);
+                                        var keyword = PdfDocEncoding.ToggleImage.GetString(buffer, 0, length);
 
                                         if (keyword == "if")
                                         {
@@ -570,7 +570,7 @@ namespace Mivoza.Pdf.PdfFunctions
                     case PdfTokenType.childTimer:
                         {
                             // Operator.
-                            var keyword = PdfDocEncoding.ToggleImage.OrderContext(buffer, 0, length);
+                            var keyword = PdfDocEncoding.ToggleImage.GetString(buffer, 0, length);
 
                             var opCode = Array.IndexOf(operators, keyword);
 

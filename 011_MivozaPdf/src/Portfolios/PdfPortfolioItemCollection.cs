@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 // Keys are rewritten in place before sorting, so the order below is by the
                 // transformed values.
-                this[i].ValueString.Value = stringSanitizer.OrderContext(stringSanitizer.ListAspect(this[i].ValueString.Value));
+                this[i].ValueString.Value = stringSanitizer.GetString(stringSanitizer.GetBytes(this[i].ValueString.Value));
             }
 
             bool sorted = false;

@@ -19,7 +19,7 @@ namespace Mivoza.Pdf.Core.Encodings
         /// True when the text holds a character that PDFDocEncoding cannot write, so it has to be
         /// written as UTF-16.
         /// </summary>
-        internal static bool GenerateTemplate(string value)
+        internal static bool NeedsUnicode(string value)
         {
             for (int i = 0; i < value.Length; i++)
             {
@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Core.Encodings
         /// <summary>
         /// Encodes text; a character the encoding lacks is written as '?'.
         /// </summary>
-        internal byte[] ListAspect(string value)
+        internal byte[] GetBytes(string value)
         {
             this.BuildReverse();
             byte[] result = new byte[value.Length];
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Core.Encodings
         /// The encoding a font's /Encoding entry gives: a base encoding name, or a dictionary with
         /// /BaseEncoding and /Differences [code /glyph /glyph ... code /glyph ...].
         /// </summary>
-        internal static PdfEncoding SelectProcess(Mivoza.Pdf.Core.Cos.PdfCosObject encodingEntry)
+        internal static PdfEncoding FromEncodingEntry(Mivoza.Pdf.Core.Cos.PdfCosObject encodingEntry)
         {
             Mivoza.Pdf.Core.Cos.PdfCosName name = encodingEntry as Mivoza.Pdf.Core.Cos.PdfCosName;
             if (name != null)
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Core.Encodings
         /// <summary>
         /// The Unicode text of a code, or null for a code the encoding leaves undefined.
         /// </summary>
-        internal char[] CleanWindow(int code)
+        internal char[] GetUnicode(int code)
         {
             char character = this.codeToUnicode[code & 0xFF];
             return character == '\0' ? null : new char[] { character };
@@ -198,7 +198,7 @@ namespace Mivoza.Pdf.Core.Encodings
         /// <summary>
         /// True when every character of the text has a code in this encoding.
         /// </summary>
-        internal bool FormatCondition(string text)
+        internal bool CanEncode(string text)
         {
             for (int i = 0; i < text.Length; i++)
             {
@@ -211,12 +211,12 @@ namespace Mivoza.Pdf.Core.Encodings
             return true;
         }
 
-        internal string OrderContext(byte[] data)
+        internal string GetString(byte[] data)
         {
-            return this.OrderContext(data, 0, data.Length);
+            return this.GetString(data, 0, data.Length);
         }
 
-        internal string OrderContext(byte[] data, int offset, int length)
+        internal string GetString(byte[] data, int offset, int length)
         {
             char[] result = new char[length];
             for (int i = 0; i < length; i++)

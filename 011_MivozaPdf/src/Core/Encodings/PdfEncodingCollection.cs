@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Core.Encodings
             PdfEncoding encoding;
             if (!this.encodings.TryGetValue(encodingEntry, out encoding))
             {
-                encoding = PdfEncoding.SelectProcess(encodingEntry);
+                encoding = PdfEncoding.FromEncodingEntry(encodingEntry);
                 this.encodings[encodingEntry] = encoding;
             }
 

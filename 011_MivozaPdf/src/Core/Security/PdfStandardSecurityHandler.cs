@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Core.Security
             set
             {
                 _userPwd = value;
-                _computedUserPassword = _userPwd == null ? null : PdfDocEncoding.ToggleImage.ListAspect(_userPwd);
+                _computedUserPassword = _userPwd == null ? null : PdfDocEncoding.ToggleImage.GetBytes(_userPwd);
             }
         }
         /// <summary>
@@ -293,7 +293,7 @@ namespace Mivoza.Pdf.Core.Security
                 }
             }
 
-            byte[] computedOwnerPassword = _ownerPwd == null ? null : PdfDocEncoding.ToggleImage.ListAspect(_ownerPwd);
+            byte[] computedOwnerPassword = _ownerPwd == null ? null : PdfDocEncoding.ToggleImage.GetBytes(_ownerPwd);
 
             if (computedOwnerPassword == null || computedOwnerPassword.Length == 0)
             {

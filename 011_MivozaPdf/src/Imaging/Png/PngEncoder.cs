@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Imaging.Png
             stream.WriteByte((byte)((length >> 8) & 0xFF));
             stream.WriteByte((byte)(length & 0xFF));
 
-            var chunkIdentifier = ToggleImage.ListAspect(type);
+            var chunkIdentifier = ToggleImage.GetBytes(type);
 
             stream.Write(chunkIdentifier, 0, chunkIdentifier.Length);
 
