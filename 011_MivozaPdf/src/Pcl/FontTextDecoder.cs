@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Pcl
             this.unicodeCodes = this.composite && font.GetKeyValueAsString("/Encoding", "").Contains("-UCS2-");
             if (!this.composite)
             {
-                this.encoding = encodings != null ? encodings.SelectProcess(font[PdfNames.Encoding]) : PdfEncoding.FromEncodingEntry(font[PdfNames.Encoding]);
+                this.encoding = encodings != null ? encodings.GetEncoding(font[PdfNames.Encoding]) : PdfEncoding.FromEncodingEntry(font[PdfNames.Encoding]);
             }
 
             PdfCosStream cmap = font[PdfNames.ToUnicode] as PdfCosStream;

@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Core.Encodings
         /// <summary>
         /// The encoding of a font's /Encoding entry (null gives StandardEncoding).
         /// </summary>
-        internal PdfEncoding SelectProcess(PdfCosObject encodingEntry)
+        internal PdfEncoding GetEncoding(PdfCosObject encodingEntry)
         {
             if (encodingEntry == null)
             {
