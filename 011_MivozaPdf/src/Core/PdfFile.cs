@@ -829,7 +829,7 @@ namespace Mivoza.Pdf.Core
 
 			if (securityHandler != null)
 			{
-				mEncryptionDictionary = securityHandler.FormatClient();
+				mEncryptionDictionary = securityHandler.CreateEncryptionDictionary();
 				objectNumber = mEncryptionDictionary.SetObjectNumber(writer, objectNumber);
 			}
 
@@ -1017,7 +1017,7 @@ namespace Mivoza.Pdf.Core
 
 			if (securityHandler != null)
 			{
-				mEncryptionDictionary = securityHandler.FormatClient();
+				mEncryptionDictionary = securityHandler.CreateEncryptionDictionary();
 			}
 
 			var random = new Random();

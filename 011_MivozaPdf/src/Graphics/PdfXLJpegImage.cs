@@ -127,7 +127,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// The length is narrowed to int, so a command longer than int.MaxValue bytes would
 			// wrap.
-			commandInfo.ListAspect.ReduceStore(input, commandInfo.CleanWindow, (int)commandLength, 0);
+			commandInfo.ListAspect.EncryptStream(input, commandInfo.CleanWindow, (int)commandLength, 0);
 		}
     }
 }

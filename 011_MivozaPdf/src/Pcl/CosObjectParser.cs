@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Pcl
                         // The object number is narrowed to int for the handler. If decryption
                         // returns null, an empty string is stored so the array keeps its element
                         // count.
-                        stringValue = m_securityHandler.PrintConnection(stringValue, (int)tokenReference, tokenTimestamp);
+                        stringValue = m_securityHandler.Decrypt(stringValue, (int)tokenReference, tokenTimestamp);
                         if (stringValue == null)
                         {
                             stringValue = new byte[0];
@@ -324,7 +324,7 @@ namespace Mivoza.Pdf.Pcl
                             Array.Copy(token, decryptedString, tokenLength);
                             // A failed decryption leaves an empty string, not an error, so the key
                             // is still present.
-                            decryptedString = m_securityHandler.PrintConnection(decryptedString, (int)tokenStartRef, tokenTimestamp);
+                            decryptedString = m_securityHandler.Decrypt(decryptedString, (int)tokenStartRef, tokenTimestamp);
                             if (decryptedString != null)
                             {
                                 cosObject = new PdfCosString(PdfStringHelper.DisableActivator(decryptedString, 0, decryptedString.Length));
@@ -569,7 +569,7 @@ namespace Mivoza.Pdf.Pcl
                     Array.Copy(token, decryptedString, tokenLength);
                     // A failed decryption yields a null object, not an empty string as in
                     // ParseEntries.
-                    decryptedString = m_securityHandler.PrintConnection(decryptedString, (int)tokenReference, tokenRevisionStamp);
+                    decryptedString = m_securityHandler.Decrypt(decryptedString, (int)tokenReference, tokenRevisionStamp);
                     if (decryptedString != null)
                     {
                         cosObject = new PdfCosString(PdfStringHelper.DisableActivator(decryptedString, 0, decryptedString.Length));
@@ -738,7 +738,7 @@ namespace Mivoza.Pdf.Pcl
             blockStream.Position = 0;
 
             // decrypt
-            blockStream = (securityHandler.PrintConnection(blockStream, streamNumber, streamGeneration) as PdfBlockStream);
+            blockStream = (securityHandler.Decrypt(blockStream, streamNumber, streamGeneration) as PdfBlockStream);
 
             return blockStream;
         }

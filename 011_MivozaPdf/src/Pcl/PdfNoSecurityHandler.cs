@@ -7,12 +7,12 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class PdfNoSecurityHandler : PdfSecurityHandler
     {
-        internal override byte[] UnregisterDevice(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Encrypt(byte[] data, int objectNumber, int generationNumber)
         {
             return data;
         }
 
-        internal override byte[] PrintConnection(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Decrypt(byte[] data, int objectNumber, int generationNumber)
         {
             return data;
         }

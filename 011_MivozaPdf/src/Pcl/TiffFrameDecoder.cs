@@ -742,7 +742,7 @@ namespace Mivoza.Pdf.Pcl
 			{
 				case TiffCompression.logID:
 					{
-						jpegOptions.ListAspect.CloneXmlFile((int)position, 0);
+						jpegOptions.ListAspect.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -762,13 +762,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.SelectProcess(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.SelectProcess(tempBuffer, 0, bytesRead);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -778,8 +778,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.DeployLine();
 						encoder.GenerateTemplate();
-						jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.DisposeActivator(jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
 					break;
 				case TiffCompression.valuesHandle:
@@ -790,7 +790,7 @@ namespace Mivoza.Pdf.Pcl
 						PdfMemoryStream segmentDataStream = new PdfMemoryStream(8388608);
 						ZlibCoder segmentEncoder = new ZlibCoder(segmentDataStream, ZlibMode.childWindow, ZlibLevel.activeValues);
 
-						jpegOptions.ListAspect.CloneXmlFile((int)position, 0);
+						jpegOptions.ListAspect.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -814,13 +814,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.SelectProcess(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.SelectProcess(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -844,13 +844,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.SelectProcess(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.SelectProcess(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 							}
 						}
@@ -858,8 +858,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.DeployLine();
 						encoder.GenerateTemplate();
-						jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.DisposeActivator(jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
 					break;
 				case TiffCompression.currentHandler:
@@ -882,7 +882,7 @@ namespace Mivoza.Pdf.Pcl
 
 						int width = (int)this.ImageWidth;
 
-						jpegOptions.ListAspect.CloneXmlFile((int)position, 0);
+						jpegOptions.ListAspect.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							predictor[0] = predictor[1] = predictor[2] = predictor[3] = 0;
@@ -937,13 +937,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.SelectProcess(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.SelectProcess(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
-									jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -952,8 +952,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.DeployLine();
 						encoder.GenerateTemplate();
-						jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.DisposeActivator(jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
 					break;
 			}
@@ -983,7 +983,7 @@ namespace Mivoza.Pdf.Pcl
 			{
 				case TiffCompression.logID:
 					{
-						jpegOptions.ListAspect.CloneXmlFile((int)position, 0);
+						jpegOptions.ListAspect.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -997,7 +997,7 @@ namespace Mivoza.Pdf.Pcl
 
 								outputStream.Position = 0;
 								encoder.SelectProcess(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -1006,8 +1006,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.DeployLine();
 						encoder.GenerateTemplate();
-						jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.DisposeActivator(jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
 					break;
 				case TiffCompression.valuesHandle:
@@ -1018,7 +1018,7 @@ namespace Mivoza.Pdf.Pcl
 						PdfMemoryStream segmentDataStream = new PdfMemoryStream(8388608);
 						ZlibCoder segmentEncoder = new ZlibCoder(segmentDataStream, ZlibMode.childWindow, ZlibLevel.activeValues);
 
-						jpegOptions.ListAspect.CloneXmlFile((int)position, 0);
+						jpegOptions.ListAspect.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -1040,14 +1040,14 @@ namespace Mivoza.Pdf.Pcl
 									{
 										outputStream.Position = 0;
 										encoder.SelectProcess(buffer, 0, bytesWritten);
-										jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+										jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 										bytesWritten = 0;
 									}
 								}
 
 								outputStream.Position = 0;
 								encoder.SelectProcess(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -1067,22 +1067,22 @@ namespace Mivoza.Pdf.Pcl
 									{
 										outputStream.Position = 0;
 										encoder.SelectProcess(buffer, 0, bytesWritten);
-										jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+										jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 										bytesWritten = 0;
 									}
 								}
 
 								outputStream.Position = 0;
 								encoder.SelectProcess(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 							}
 						}
 
 						outputStream.Position = 0;
 						encoder.DeployLine();
 						encoder.GenerateTemplate();
-						jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.DisposeActivator(jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
 					break;
 				case TiffCompression.currentHandler:
@@ -1100,7 +1100,7 @@ namespace Mivoza.Pdf.Pcl
 
 						int width = (int)this.ImageWidth;
 
-						jpegOptions.ListAspect.CloneXmlFile((int)position, 0);
+						jpegOptions.ListAspect.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							predictor[0] = predictor[1] = predictor[2] = predictor[3] = 0;
@@ -1147,7 +1147,7 @@ namespace Mivoza.Pdf.Pcl
 
 								outputStream.Position = 0;
 								encoder.SelectProcess(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -1156,8 +1156,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.DeployLine();
 						encoder.GenerateTemplate();
-						jpegOptions.ListAspect.AttachPane(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.DisposeActivator(jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
 					break;
 			}

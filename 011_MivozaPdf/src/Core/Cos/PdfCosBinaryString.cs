@@ -69,7 +69,7 @@ namespace Mivoza.Pdf.Core.Cos
 
             // Bytes are passed through the output's encryption step with the object number and
             // generation 0 before they are hex-encoded.
-            byte[] buff = output.ListAspect.UnregisterDevice(this.binaryString, (int)objectIndex, 0);
+            byte[] buff = output.ListAspect.Encrypt(this.binaryString, (int)objectIndex, 0);
 
             // appends open hex bracket <
             output.CleanWindow.WriteByte((byte)'<');

@@ -233,7 +233,7 @@ namespace Mivoza.Pdf.Core.Cos
                     // The data is transformed through the context's handler with this object's
                     // number before writing; /Length is set from the result, so it matches the
                     // bytes actually written.
-                    stream = (logID.ListAspect.UnregisterDevice(stream, (int)this.ObjectNumber, 0)) as PdfStream;
+                    stream = (logID.ListAspect.Encrypt(stream, (int)this.ObjectNumber, 0)) as PdfStream;
 
                     // Setting /Length marks the dictionary dirty as a side effect.
                     this["/Length"] = new PdfCosNumber(stream.Length);

@@ -168,9 +168,9 @@ namespace Mivoza.Pdf.Core.Security
         /// The encryption dictionary with the AES crypt filter: algorithm 4 revision 4 (AESV2) for
         /// 128 bit keys, algorithm 5 revision 6 (AESV3, with /UE /OE /Perms) for 256 bit keys.
         /// </summary>
-        internal override PdfCosDictionaryContainer FormatClient()
+        internal override PdfCosDictionaryContainer CreateEncryptionDictionary()
         {
-            PdfCosDictionaryContainer encryptionDictionary = base.FormatClient();
+            PdfCosDictionaryContainer encryptionDictionary = base.CreateEncryptionDictionary();
             bool revision6 = this.KeySize == 256;
             encryptionDictionary[PdfNames.V] = new PdfCosNumber(revision6 ? 5 : 4);
             encryptionDictionary[PdfNames.R] = new PdfCosNumber(revision6 ? 6 : 4);
@@ -204,7 +204,7 @@ namespace Mivoza.Pdf.Core.Security
             return this.fileKey ?? this.GetObjectEncryptionKey(objectNumber, generationNumber, aesSalt);
         }
 
-        internal override byte[] UnregisterDevice(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Encrypt(byte[] data, int objectNumber, int generationNumber)
         {
             if (data == null)
             {
@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Core.Security
             }
         }
 
-        internal override byte[] PrintConnection(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Decrypt(byte[] data, int objectNumber, int generationNumber)
         {
             // The first 16 bytes are the initialization vector.
             if (data == null || data.Length < 32)

@@ -7,7 +7,7 @@ namespace Mivoza.Pdf.Core.Security
     /// </summary>
     public class PdfRc4SecurityHandler : PdfStandardSecurityHandler
     {
-        internal override byte[] UnregisterDevice(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Encrypt(byte[] data, int objectNumber, int generationNumber)
         {
             if (data == null)
             {
@@ -22,9 +22,9 @@ namespace Mivoza.Pdf.Core.Security
             return result;
         }
 
-        internal override byte[] PrintConnection(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Decrypt(byte[] data, int objectNumber, int generationNumber)
         {
-            return this.UnregisterDevice(data, objectNumber, generationNumber);
+            return this.Encrypt(data, objectNumber, generationNumber);
         }
     }
 }

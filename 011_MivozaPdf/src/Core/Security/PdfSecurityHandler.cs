@@ -31,21 +31,21 @@ namespace Mivoza.Pdf.Core.Security
         /// <summary>
         /// Encrypts the data of an object.
         /// </summary>
-        internal abstract byte[] UnregisterDevice(byte[] data, int objectNumber, int generationNumber);
+        internal abstract byte[] Encrypt(byte[] data, int objectNumber, int generationNumber);
 
         /// <summary>
         /// Decrypts the data of an object.
         /// </summary>
-        internal abstract byte[] PrintConnection(byte[] data, int objectNumber, int generationNumber);
+        internal abstract byte[] Decrypt(byte[] data, int objectNumber, int generationNumber);
 
-        internal PdfStream UnregisterDevice(PdfStream stream, int objectNumber, int generationNumber)
+        internal PdfStream Encrypt(PdfStream stream, int objectNumber, int generationNumber)
         {
-            return ToBlockStream(this.UnregisterDevice(ReadAll(stream), objectNumber, generationNumber));
+            return ToBlockStream(this.Encrypt(ReadAll(stream), objectNumber, generationNumber));
         }
 
-        internal PdfStream PrintConnection(PdfStream stream, int objectNumber, int generationNumber)
+        internal PdfStream Decrypt(PdfStream stream, int objectNumber, int generationNumber)
         {
-            return ToBlockStream(this.PrintConnection(ReadAll(stream), objectNumber, generationNumber));
+            return ToBlockStream(this.Decrypt(ReadAll(stream), objectNumber, generationNumber));
         }
 
         private MemoryStream partsData;
@@ -53,10 +53,10 @@ namespace Mivoza.Pdf.Core.Security
         private int partsGenerationNumber;
 
         /// <summary>
-        /// Begins the data of an object that is written in parts (AttachPane) and encrypted as a
-        /// whole when it ends (DisposeActivator).
+        /// Begins the data of an object that is written in parts (WritePart) and encrypted as a
+        /// whole when it ends (EndParts).
         /// </summary>
-        internal void CloneXmlFile(int objectNumber, int generationNumber)
+        internal void BeginParts(int objectNumber, int generationNumber)
         {
             this.partsData = new MemoryStream();
             this.partsObjectNumber = objectNumber;
@@ -64,20 +64,20 @@ namespace Mivoza.Pdf.Core.Security
         }
 
         /// <summary>
-        /// Adds a part of the data of the object begun with CloneXmlFile; it reaches the output
+        /// Adds a part of the data of the object begun with BeginParts; it reaches the output
         /// when the object ends.
         /// </summary>
-        internal void AttachPane(byte[] data, int offset, int count, Stream output)
+        internal void WritePart(byte[] data, int offset, int count, Stream output)
         {
             this.partsData.Write(data, offset, count);
         }
 
         /// <summary>
-        /// Encrypts the data of the object begun with CloneXmlFile and writes it to the output.
+        /// Encrypts the data of the object begun with BeginParts and writes it to the output.
         /// </summary>
-        internal void DisposeActivator(Stream output)
+        internal void EndParts(Stream output)
         {
-            byte[] data = this.UnregisterDevice(this.partsData.ToArray(), this.partsObjectNumber, this.partsGenerationNumber);
+            byte[] data = this.Encrypt(this.partsData.ToArray(), this.partsObjectNumber, this.partsGenerationNumber);
             output.Write(data, 0, data.Length);
             this.partsData = null;
         }
@@ -86,18 +86,18 @@ namespace Mivoza.Pdf.Core.Security
         /// Encrypts the data of an object read from the input, from its current position to its
         /// end, and writes it to the output.
         /// </summary>
-        internal void ReduceStore(Stream input, Stream output, int objectNumber, int generationNumber)
+        internal void EncryptStream(Stream input, Stream output, int objectNumber, int generationNumber)
         {
             MemoryStream data = new MemoryStream();
             input.CopyTo(data);
-            byte[] encrypted = this.UnregisterDevice(data.ToArray(), objectNumber, generationNumber);
+            byte[] encrypted = this.Encrypt(data.ToArray(), objectNumber, generationNumber);
             output.Write(encrypted, 0, encrypted.Length);
         }
 
         /// <summary>
         /// Returns the encryption dictionary, or null when nothing is encrypted.
         /// </summary>
-        internal virtual PdfCosDictionaryContainer FormatClient()
+        internal virtual PdfCosDictionaryContainer CreateEncryptionDictionary()
         {
             return null;
         }

@@ -738,17 +738,17 @@ namespace Mivoza.Pdf.Core.Security
         }
 
 
-        internal override byte[] UnregisterDevice(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Encrypt(byte[] data, int objectNumber, int generationNumber)
         {
             return data;
         }
 
-        internal override byte[] PrintConnection(byte[] data, int objectNumber, int generationNumber)
+        internal override byte[] Decrypt(byte[] data, int objectNumber, int generationNumber)
         {
             return data;
         }
 
-        internal override PdfCosDictionaryContainer FormatClient()
+        internal override PdfCosDictionaryContainer CreateEncryptionDictionary()
         {
             PdfCosDictionaryContainer encryptionDictionary = new PdfCosDictionaryContainer();
             encryptionDictionary[PdfNames.Filter] = PdfNames.Standard;
