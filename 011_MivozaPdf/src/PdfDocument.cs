@@ -16,7 +16,7 @@ namespace Mivoza.Pdf {
             this.pdfFile = new PdfFile();
         }
 
-        internal PdfFile ToggleReference {
+        internal PdfFile PdfFile {
             get {
             	return this.pdfFile;
             }

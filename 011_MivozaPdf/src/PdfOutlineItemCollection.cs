@@ -95,7 +95,7 @@ namespace Mivoza.Pdf
             {
                 // Top-level items point their Parent at the document's Outlines dictionary, since
                 // there is no parent item; this needs Document to be set.
-                PdfCosDictionary first = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                PdfCosDictionary first = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
 
                 if (first != null)
                 {
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf
             }
             else
             {
-                dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                dir = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
             }
 
             // When IsProc is set, the parent's Count is left alone.
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf
 
             if (_outlineItem == null)
             {
-                PdfCosDictionary first = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                PdfCosDictionary first = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
 
                 if (first != null)
                 {
@@ -208,7 +208,7 @@ namespace Mivoza.Pdf
             }
             else
             {
-                dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                dir = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
             }
 
             if (index == 0)
@@ -260,7 +260,7 @@ namespace Mivoza.Pdf
             }
             else
             {
-                dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                dir = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
             }
 
             dir[PdfNames.First] = null;
@@ -307,7 +307,7 @@ namespace Mivoza.Pdf
                 }
                 else
                 {
-                    dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                    dir = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
                 }
 
                 dir[PdfNames.First] = newItem.OutlineDictionary;
@@ -336,7 +336,7 @@ namespace Mivoza.Pdf
                 }
                 else
                 {
-                    dir = _document.ToggleReference.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
+                    dir = _document.PdfFile.TrailerDictionary[PdfNames.Outlines] as PdfCosDictionary;
                 }
 
                 dir[PdfNames.Last] = newItem.OutlineDictionary;

@@ -1130,7 +1130,7 @@ namespace Mivoza.Pdf
 
 			// The returned dictionary's keys are the objects to write, in the order in which they
 			// are numbered and written.
-			Dictionary<IIndirectObject, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(contentStreamContainer);
+			Dictionary<IIndirectObject, bool> objectsToSave = m_Document.PdfFile.TrailerDictionary.DeletePackage(contentStreamContainer);
 
 			// Object numbers continue from the writer's current counter. Each object advances it
 			// by as many numbers as it consumes.
@@ -1230,7 +1230,7 @@ namespace Mivoza.Pdf
 						{
 							// Each image stream is collected together with the objects it
 							// references.
-							Dictionary<IIndirectObject, bool> objectsToSave = m_Document.ToggleReference.TrailerDictionary.DeletePackage(imgData);
+							Dictionary<IIndirectObject, bool> objectsToSave = m_Document.PdfFile.TrailerDictionary.DeletePackage(imgData);
 
 							foreach (KeyValuePair<IIndirectObject, bool> o in objectsToSave)
 							{

@@ -29,7 +29,7 @@ namespace Mivoza.Pdf
 
             // The catalog's /Pages entry is taken as a container dictionary; every later step
             // reads and writes the tree through this root node.
-            m_rootNode = document.ToggleReference.TrailerDictionary[PdfNames.Pages] as PdfCosDictionaryContainer;
+            m_rootNode = document.PdfFile.TrailerDictionary[PdfNames.Pages] as PdfCosDictionaryContainer;
 
             // The root's /Count is only a fallback; when the file has a parsed page tree, its
             // flattened list of page dictionaries decides how many pages are wrapped.
@@ -45,14 +45,14 @@ namespace Mivoza.Pdf
                 m_rootNode[PdfNames.Count] = new PdfCosNumber(0);
             }
 
-          if(document.ToggleReference.TrailerDictionary!=null)
+          if(document.PdfFile.TrailerDictionary!=null)
             {
-              count = document.ToggleReference.TrailerDictionary.PageDictionaries.Count;
+              count = document.PdfFile.TrailerDictionary.PageDictionaries.Count;
             }
 
             for (int i = 0; i < count; i++)
             {
-              PdfPage page = new PdfPage(document.ToggleReference.TrailerDictionary.PageDictionaries[i] as PdfCosDictionaryContainer, create, emulate, isInterlaceEnable);
+              PdfPage page = new PdfPage(document.PdfFile.TrailerDictionary.PageDictionaries[i] as PdfCosDictionaryContainer, create, emulate, isInterlaceEnable);
               page.Document = Document;
               // Wrapping an existing page must not mark it as changed, so loading alone leaves the
               // page dictionary unmodified.

@@ -331,7 +331,7 @@ namespace Mivoza.Pdf.Forms
 			_fieldCollection.Clear();
 			_acroFormDictionary = new PdfCosDictionaryContainer();
 			_acroFormDictionary[PdfNames.Fields] = new PdfCosArray();
-			_parentDocument.ToggleReference.TrailerDictionary[PdfNames.AcroForm] = _acroFormDictionary;
+			_parentDocument.PdfFile.TrailerDictionary[PdfNames.AcroForm] = _acroFormDictionary;
 		}
 
 		internal void CreateCyclicReferences(PdfCosArray fields, bool withPath, Dictionary<PdfCosDictionary, bool> tempFormRefs)

@@ -75,7 +75,7 @@ namespace Mivoza.Pdf.Portfolios
             {
                 PdfVersion pdfVersion = PdfVersion.Unknown;
 
-                string pdfVersionName = ToggleReference.TrailerDictionary.GetKeyValueAsString("/Version", string.Empty);
+                string pdfVersionName = PdfFile.TrailerDictionary.GetKeyValueAsString("/Version", string.Empty);
 
                 switch (pdfVersionName)
                 {
@@ -116,7 +116,7 @@ namespace Mivoza.Pdf.Portfolios
                     case PdfVersion.Version20: pdfVersionName = "/2.0"; break;
                 }
 
-                ToggleReference.TrailerDictionary[PdfNames.Version] = new PdfCosName(pdfVersionName);
+                PdfFile.TrailerDictionary[PdfNames.Version] = new PdfCosName(pdfVersionName);
             }
         }
 
@@ -144,11 +144,11 @@ namespace Mivoza.Pdf.Portfolios
 
                     if (internalVersionExtension != null)
                     {
-                        PdfCosDictionary extensions = ToggleReference.TrailerDictionary[PdfNames.Extensions] as PdfCosDictionary;
+                        PdfCosDictionary extensions = PdfFile.TrailerDictionary[PdfNames.Extensions] as PdfCosDictionary;
                         if (extensions == null)
                         {
                             extensions = new PdfCosDictionary();
-                            ToggleReference.TrailerDictionary[PdfNames.Extensions] = extensions;
+                            PdfFile.TrailerDictionary[PdfNames.Extensions] = extensions;
                         }
 
                         PdfCosDictionary adbe = extensions[PdfNames.ADBE] as PdfCosDictionary;
@@ -168,7 +168,7 @@ namespace Mivoza.Pdf.Portfolios
                     }
                     else
                     {
-                        PdfCosDictionary extensions = ToggleReference.TrailerDictionary[PdfNames.Extensions] as PdfCosDictionary;
+                        PdfCosDictionary extensions = PdfFile.TrailerDictionary[PdfNames.Extensions] as PdfCosDictionary;
                         if (extensions != null)
                         {
                             PdfCosDictionary adbe = extensions[PdfNames.ADBE] as PdfCosDictionary;
@@ -284,11 +284,11 @@ namespace Mivoza.Pdf.Portfolios
 
             if (portfolioItems != null && portfolioItems.Count > 0)
             {
-                PdfCosDictionary namesDictionary = ToggleReference.TrailerDictionary[PdfNames.Names] as PdfCosDictionary;
+                PdfCosDictionary namesDictionary = PdfFile.TrailerDictionary[PdfNames.Names] as PdfCosDictionary;
                 if (namesDictionary == null)
                 {
                     namesDictionary = new PdfCosDictionary();
-                    ToggleReference.TrailerDictionary[PdfNames.Names] = namesDictionary;
+                    PdfFile.TrailerDictionary[PdfNames.Names] = namesDictionary;
                 }
 
                 PdfCosDictionary efDictionary = namesDictionary[PdfNames.EmbeddedFiles] as PdfCosDictionary;
