@@ -63,7 +63,7 @@ namespace Mivoza.Pdf {
             this.Payload = fileData;
         }
 
-        internal FileSpecification DisconnectDockingPane {
+        internal FileSpecification FileSpecification {
             get {
                 return this.fileSpec;
             }
@@ -72,7 +72,7 @@ namespace Mivoza.Pdf {
             }
         }
 
-        internal PdfCosString BuildNode {
+        internal PdfCosString NameKey {
             get {
                 return this.cosFile;
             }

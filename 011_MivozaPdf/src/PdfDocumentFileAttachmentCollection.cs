@@ -39,7 +39,7 @@ namespace Mivoza.Pdf
                 Mivoza.Pdf.Core.Cos.PdfCosDictionary fileSpec = namesArray[i + 1] as Mivoza.Pdf.Core.Cos.PdfCosDictionary;
                 PdfDocumentFileAttachment pdfDocumentFileAttachment = new PdfDocumentFileAttachment(fileSpec);
                 // The name key is taken from the even slot.
-                pdfDocumentFileAttachment.BuildNode = (namesArray[i] as Mivoza.Pdf.Core.Cos.PdfCosString);
+                pdfDocumentFileAttachment.NameKey = (namesArray[i] as Mivoza.Pdf.Core.Cos.PdfCosString);
                 // Calls the base insert so the override below does not add the same pair to
                 // namesArray a second time.
                 base.InsertItem(i / 2, pdfDocumentFileAttachment);
@@ -123,21 +123,21 @@ namespace Mivoza.Pdf
             if (base.IndexOf(newItem) == -1)
             {
                 base.InsertItem(index, newItem);
-                if (string.IsNullOrEmpty(newItem.BuildNode.Value))
+                if (string.IsNullOrEmpty(newItem.NameKey.Value))
                 {
                     // An unnamed item gets a key from the clock ticks plus the new count, e.g.
                     // ticks 638000000000000000 with count 3 gives "6380000000000000003".
-                    newItem.BuildNode.Value = DateTime.Now.Ticks.ToString() + base.Count.ToString();
+                    newItem.NameKey.Value = DateTime.Now.Ticks.ToString() + base.Count.ToString();
                 }
                 // Pair positions follow the item index: inserting at index 2 puts the name at slot
                 // 4 and the file spec at slot 5.
-                namesArray.Insert(index * 2, newItem.BuildNode);
-                namesArray.Insert(index * 2 + 1, newItem.DisconnectDockingPane.DisconnectDockingPane);
+                namesArray.Insert(index * 2, newItem.NameKey);
+                namesArray.Insert(index * 2 + 1, newItem.FileSpecification.DisconnectDockingPane);
                 // The file spec is added to /AF only if not already present, so it is never listed
                 // twice.
-                if (associatedFiles != null && associatedFiles.IndexOf(newItem.DisconnectDockingPane.DisconnectDockingPane) == -1)
+                if (associatedFiles != null && associatedFiles.IndexOf(newItem.FileSpecification.DisconnectDockingPane) == -1)
                 {
-                    associatedFiles.Add(newItem.DisconnectDockingPane.DisconnectDockingPane);
+                    associatedFiles.Add(newItem.FileSpecification.DisconnectDockingPane);
                 }
             }
         }
@@ -145,11 +145,11 @@ namespace Mivoza.Pdf
         protected override void SetItem(int index, PdfDocumentFileAttachment newItem)
         {
             base.SetItem(index, newItem);
-            namesArray[index * 2] = newItem.BuildNode;
-            namesArray[index * 2 + 1] = newItem.DisconnectDockingPane.DisconnectDockingPane;
-            if (associatedFiles != null && associatedFiles.IndexOf(newItem.DisconnectDockingPane.DisconnectDockingPane) == -1)
+            namesArray[index * 2] = newItem.NameKey;
+            namesArray[index * 2 + 1] = newItem.FileSpecification.DisconnectDockingPane;
+            if (associatedFiles != null && associatedFiles.IndexOf(newItem.FileSpecification.DisconnectDockingPane) == -1)
             {
-                associatedFiles.Add(newItem.DisconnectDockingPane.DisconnectDockingPane);
+                associatedFiles.Add(newItem.FileSpecification.DisconnectDockingPane);
             }
         }
 
@@ -163,9 +163,9 @@ namespace Mivoza.Pdf
             namesArray.RemoveAt(index * 2);
             // The removed item is captured before the base removal because base[index] then refers
             // to a different item.
-            if (associatedFiles != null && associatedFiles.IndexOf(pdfDocumentFileAttachment.DisconnectDockingPane.DisconnectDockingPane) != -1)
+            if (associatedFiles != null && associatedFiles.IndexOf(pdfDocumentFileAttachment.FileSpecification.DisconnectDockingPane) != -1)
             {
-                associatedFiles.Remove(pdfDocumentFileAttachment.DisconnectDockingPane.DisconnectDockingPane);
+                associatedFiles.Remove(pdfDocumentFileAttachment.FileSpecification.DisconnectDockingPane);
             }
         }
 
@@ -185,7 +185,7 @@ namespace Mivoza.Pdf
             Mivoza.Pdf.Pcl.PdfDocEncoding toggleImage = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage;
             for (int i = 0; i < base.Count; i++)
             {
-                base[i].BuildNode.Value = toggleImage.GetString(toggleImage.GetBytes(base[i].BuildNode.Value));
+                base[i].NameKey.Value = toggleImage.GetString(toggleImage.GetBytes(base[i].NameKey.Value));
             }
             // Bubble sort by ordinal comparison of the re-encoded names; each swap goes through
             // SetItem, which also rewrites the matching namesArray pair, so the order holds in
@@ -195,7 +195,7 @@ namespace Mivoza.Pdf
                 flag = true;
                 for (int j = 0; j < base.Count - 1; j++)
                 {
-                    if (string.CompareOrdinal(base[j].BuildNode.Value, base[j + 1].BuildNode.Value) > 0)
+                    if (string.CompareOrdinal(base[j].NameKey.Value, base[j + 1].NameKey.Value) > 0)
                     {
                         PdfDocumentFileAttachment pdfDocumentFileAttachment = base[j];
                         base[j] = base[j + 1];
@@ -214,7 +214,7 @@ namespace Mivoza.Pdf
                 for (int i = 0; i < base.Count; i++)
                 {
                     // Returns the first match by exact name, or null when none matches.
-                    if (base[i].BuildNode.Value == name)
+                    if (base[i].NameKey.Value == name)
                     {
                         result = base[i];
                         break;

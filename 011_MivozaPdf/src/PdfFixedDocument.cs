@@ -195,13 +195,13 @@ namespace Mivoza.Pdf
 
                     // Attachments follow the same suffixing rule as script blocks, keyed on the
                     // attachment's name string.
-                    if (this.FileAttachments[attachments[i].BuildNode.Value] != null)
+                    if (this.FileAttachments[attachments[i].NameKey.Value] != null)
                     {
-                        attachments[i].BuildNode.Value = attachments[i].BuildNode.Value + "_" + count.ToString();
-                        while (this.FileAttachments[attachments[i].BuildNode.Value] != null)
+                        attachments[i].NameKey.Value = attachments[i].NameKey.Value + "_" + count.ToString();
+                        while (this.FileAttachments[attachments[i].NameKey.Value] != null)
                         {
                             count++;
-                            attachments[i].BuildNode.Value = attachments[i].BuildNode.Value + "_" + count.ToString();
+                            attachments[i].NameKey.Value = attachments[i].NameKey.Value + "_" + count.ToString();
                         }
                     }
 
