@@ -46,7 +46,7 @@ namespace Mivoza.Pdf
             }
         }
 
-        internal Mivoza.Pdf.Core.Cos.PdfCosArray DisconnectDockingPane
+        internal Mivoza.Pdf.Core.Cos.PdfCosArray NamesArray
         {
             get
             {
@@ -179,7 +179,7 @@ namespace Mivoza.Pdf
             base.ClearItems();
         }
 
-        internal void QuoteOptions()
+        internal void SortByName()
         {
             bool flag = false;
             Mivoza.Pdf.Pcl.PdfDocEncoding toggleImage = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage;

@@ -1241,9 +1241,9 @@ namespace Mivoza.Pdf
                     documentNameDictionary[PdfNames.EmbeddedFiles] = embeddedFilesDictionary;
                 }
 
-                this.fileAttachments.QuoteOptions();
+                this.fileAttachments.SortByName();
 
-                embeddedFilesDictionary[PdfNames.Names] = this.fileAttachments.DisconnectDockingPane;
+                embeddedFilesDictionary[PdfNames.Names] = this.fileAttachments.NamesArray;
             }
         }
 
