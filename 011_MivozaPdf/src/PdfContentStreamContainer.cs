@@ -42,11 +42,11 @@ namespace Mivoza.Pdf
             }
         }
 
-        internal virtual void AttachPane()
+        internal virtual void ResetPdfCoordinateSystem()
         {
         }
 
-        internal virtual void DisposeActivator()
+        internal virtual void RestoreVisualCoordinateSystem()
         {
         }
 
@@ -56,7 +56,7 @@ namespace Mivoza.Pdf
         /// Resources or XObject dictionaries are created first, so calling this on a bare stream
         /// always leaves both in place.
         /// </summary>
-        internal string EditSelection(PdfCosDictionary xObject)
+        internal string RegisterXObject(PdfCosDictionary xObject)
         {
             PdfCosDictionary Resources = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -113,7 +113,7 @@ namespace Mivoza.Pdf
         /// spaces are returned by their own name and never touch the resources, so no Resources
         /// dictionary is created for them.
         /// </summary>
-        internal string PublishProcess(PdfColorSpace colorSpace)
+        internal string RegisterColorSpace(PdfColorSpace colorSpace)
         {
             if (colorSpace.Type == PdfColorSpaceType.Rgb || colorSpace.Type == PdfColorSpaceType.Cmyk || colorSpace.Type == PdfColorSpaceType.Gray)
             {
@@ -171,7 +171,7 @@ namespace Mivoza.Pdf
         /// Registers a font in Resources/Font under the lowest free /F{n} name, or returns the
         /// existing name if the same object is already there.
         /// </summary>
-        internal string OrderCommand(PdfFont font)
+        internal string RegisterFont(PdfFont font)
         {
             PdfCosDictionary Resources = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -221,7 +221,7 @@ namespace Mivoza.Pdf
         /// Registers an extended graphics state in Resources/ExtGState under the lowest free /GS{n}
         /// name, reusing the name of an identical stored object.
         /// </summary>
-        internal string DisableConfig(PdfExtendedGraphicState graphicState)
+        internal string RegisterExtGState(PdfExtendedGraphicState graphicState)
         {
             PdfCosDictionary Resources = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -271,7 +271,7 @@ namespace Mivoza.Pdf
         /// Registers a pattern in Resources/Pattern under the lowest free /PAT{n} name, reusing an
         /// existing name when the same object is already present.
         /// </summary>
-        internal string ListImage(PdfPattern pattern)
+        internal string RegisterPattern(PdfPattern pattern)
         {
             PdfCosDictionary Resources = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 
@@ -321,7 +321,7 @@ namespace Mivoza.Pdf
         /// Registers a shading in Resources/Shading under the lowest free /SH{n} name, reusing an
         /// existing name when the same object is already present.
         /// </summary>
-        internal string ToggleReference(PdfShading shading)
+        internal string RegisterShading(PdfShading shading)
         {
             PdfCosDictionary Resources = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
 

@@ -550,13 +550,13 @@ namespace Mivoza.Pdf
 		}
 
 		// Writes Q operator as the last operator on rendering operators stream. 
-		internal override void AttachPane()
+		internal override void ResetPdfCoordinateSystem()
 		{
 			ContentStreamBuilder.RestoreGraphicsState(m_PageGraphics.ContentStream.InternalStream);
 		}
 
 		// Writes page matrix on rendering operators stream
-		internal override void DisposeActivator()
+		internal override void RestoreVisualCoordinateSystem()
 		{
 			ContentStreamBuilder.SaveGraphicsState(m_PageGraphics.ContentStream.InternalStream);
 			PdfStandardRectangle box = m_CropBox != null ? m_CropBox : m_MediaBox;

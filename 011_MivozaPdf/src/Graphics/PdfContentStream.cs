@@ -83,7 +83,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ResetPdfCoordinateSystem()
         {
-            mGraphics.GraphicsContainer.AttachPane();
+            mGraphics.GraphicsContainer.ResetPdfCoordinateSystem();
         }
 
         /// <summary>
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void RestoreVisualCoordinateSystem()
         {
-            mGraphics.GraphicsContainer.DisposeActivator();
+            mGraphics.GraphicsContainer.RestoreVisualCoordinateSystem();
         }
 
         /// <summary>
@@ -234,7 +234,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The color space is registered with the page resources, and the returned resource
             // name is written as the operand.
-            String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
+            String filename = mGraphics.GraphicsContainer.RegisterColorSpace(colorSpace);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " cs ");
         }
 
@@ -248,7 +248,7 @@ namespace Mivoza.Pdf.Graphics
                 throw (new ArgumentNullException("colorSpace"));
             }
 
-            String filename = mGraphics.GraphicsContainer.PublishProcess(colorSpace);
+            String filename = mGraphics.GraphicsContainer.RegisterColorSpace(colorSpace);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " CS ");
         }
 
@@ -280,7 +280,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // The image is drawn through a resource name, so the image dictionary has to be
             // registered before Do refers to it.
-            String noteText = mGraphics.GraphicsContainer.EditSelection(image.CosDictionary);
+            String noteText = mGraphics.GraphicsContainer.RegisterXObject(image.CosDictionary);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " Do ");
         }
 
@@ -289,7 +289,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void ShowFormXObject(PdfFormXObject xObject)
         {
-            String filename = mGraphics.GraphicsContainer.EditSelection(xObject.CosDictionary);
+            String filename = mGraphics.GraphicsContainer.RegisterXObject(xObject.CosDictionary);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " Do ");
         }
 
@@ -390,7 +390,7 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void SetExtendedGraphicsState(PdfExtendedGraphicState gs)
         {
-            String noteText = mGraphics.GraphicsContainer.DisableConfig(gs);
+            String noteText = mGraphics.GraphicsContainer.RegisterExtGState(gs);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " gs ");
         }
 
@@ -629,7 +629,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 // The pattern is added to the resources, and its name is written as the last
                 // operand.
-                String filename = mGraphics.GraphicsContainer.ListImage(pattern);
+                String filename = mGraphics.GraphicsContainer.RegisterPattern(pattern);
                 PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " ");
             }
             // When both the color and the pattern are null, "scn" is written with no operands.
@@ -664,7 +664,7 @@ namespace Mivoza.Pdf.Graphics
             }
             if (pattern != null)
             {
-                String filename = mGraphics.GraphicsContainer.ListImage(pattern);
+                String filename = mGraphics.GraphicsContainer.RegisterPattern(pattern);
                 PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, filename + " ");
             }
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "SCN ");
@@ -682,7 +682,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The shading is registered as a resource and painted through its name, which does not
             // involve any pattern.
-            string noteText = mGraphics.GraphicsContainer.ToggleReference(sh);
+            string noteText = mGraphics.GraphicsContainer.RegisterShading(sh);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " sh ");
         }
 
@@ -734,7 +734,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The font's resource name is written first and then the size, giving for example "/F1
             // 12 Tf".
-            string noteText = mGraphics.GraphicsContainer.OrderCommand(font);
+            string noteText = mGraphics.GraphicsContainer.RegisterFont(font);
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, noteText + " ");
             PdfSyntaxWriter.WriteReals(mGraphics.ContentStream.InternalStream, new double[] { size });
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, "Tf ");

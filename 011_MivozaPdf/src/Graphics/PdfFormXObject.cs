@@ -184,13 +184,13 @@ namespace Mivoza.Pdf.Graphics
         /// Emits a transform that translates by Height and then flips y, turning top-down drawing
         /// coordinates into PDF's bottom-up system. Height is read from BBox at call time.
         /// </summary>
-        internal override void AttachPane()
+        internal override void ResetPdfCoordinateSystem()
         {
             ContentStreamBuilder.ConcatenateMatrix( graphics.ContentStream.InternalStream, 1, 0, 0, 1, 0, Height );
             ContentStreamBuilder.ConcatenateMatrix( graphics.ContentStream.InternalStream, 1, 0, 0, -1, 0, 0 );
         }
 
-        internal override void DisposeActivator()
+        internal override void RestoreVisualCoordinateSystem()
         {
             // Assumes BBox is present and holds four numbers; a missing BBox makes bbox null here.
             PdfCosArray bbox = contentStreamContainer[PdfNames.BBox] as PdfCosArray;

@@ -1126,7 +1126,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 // The image is registered once per container under a resource name. Repeated draws
                 // refer to it by that name.
-                string imageName = this.graphicsContainer.EditSelection(image.OrderContext);
+                string imageName = this.graphicsContainer.RegisterXObject(image.OrderContext);
 
                 // Each constant is -1 when its flag is set and 1 otherwise. The names cross over:
                 // the horizontal constant follows VerticalFlip.
@@ -1216,7 +1216,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             PdfCosStream formXObjectCosStream = stencilMask.DisconnectDockingPane() as PdfCosStream;
-            string name = this.graphicsContainer.EditSelection(formXObjectCosStream);
+            string name = this.graphicsContainer.RegisterXObject(formXObjectCosStream);
 
             // The mask's pixel size is read from its /Width and /Height entries and gives the
             // aspect ratio. The sizing rules are the same as in DrawImage.
@@ -1396,7 +1396,7 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
             }
 
-            string fontName = this.graphicsContainer.OrderCommand(font);
+            string fontName = this.graphicsContainer.RegisterFont(font);
 
             if (font is PdfTrueTypeFont)
             {
@@ -1515,7 +1515,7 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, stringAppearanceOptions.Brush, this.graphicsContainer);
             }
 
-            string fontName = this.graphicsContainer.OrderCommand(stringAppearanceOptions.Font);
+            string fontName = this.graphicsContainer.RegisterFont(stringAppearanceOptions.Font);
 
             if (stringAppearanceOptions.Font is PdfTrueTypeFont)
             {
@@ -2081,7 +2081,7 @@ namespace Mivoza.Pdf.Graphics
 
                     ContentStreamBuilder.SetTextRendering(this.contentStream.InternalStream, txtRenderMode);
                     //in case this font was not used earlier
-                    string fontName = this.graphicsContainer.OrderCommand(txt.Font);
+                    string fontName = this.graphicsContainer.RegisterFont(txt.Font);
 
                     // For TrueType fonts, the exact text is passed to DisableReference before it
                     // is encoded below. Keep this order when the two calls are changed.
@@ -2247,7 +2247,7 @@ namespace Mivoza.Pdf.Graphics
                     }
 
                     ContentStreamBuilder.SetTextRendering(this.contentStream.InternalStream, txtRenderMode);
-                    string fontName = this.graphicsContainer.OrderCommand(txtItem.Font);
+                    string fontName = this.graphicsContainer.RegisterFont(txtItem.Font);
 
                     if (txtItem.Font is PdfTrueTypeFont)
                     {
@@ -2601,7 +2601,7 @@ namespace Mivoza.Pdf.Graphics
 
             // The shading is registered as a container resource, and its name is used to paint it
             // over the current clip.
-            string name = this.graphicsContainer.ToggleReference(shading);
+            string name = this.graphicsContainer.RegisterShading(shading);
 
             ContentStreamBuilder.PaintShading(this.contentStream.InternalStream, name);
         }
@@ -2687,7 +2687,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // The state dictionary is registered in the container resources, and only its name is
             // written to the content.
-            string extendedGraphicStateName = this.graphicsContainer.DisableConfig(extendedGraphicState);
+            string extendedGraphicStateName = this.graphicsContainer.RegisterExtGState(extendedGraphicState);
 
             ContentStreamBuilder.SetGraphicsState(this.contentStream.InternalStream, extendedGraphicStateName);
         }
@@ -2838,7 +2838,7 @@ namespace Mivoza.Pdf.Graphics
                 formXObjectAsSvg.RenderSvgDrawing();
             }
 
-            string name = this.graphicsContainer.EditSelection(formXObject.ContentStreamContainer);
+            string name = this.graphicsContainer.RegisterXObject(formXObject.ContentStreamContainer);
 
             int horizontalFlipConstant = (flipDirection & PdfFlipDirection.VerticalFlip) == PdfFlipDirection.VerticalFlip ? -1 : 1;
             int verticalFlipConstant = (flipDirection & PdfFlipDirection.HorizontalFlip) == PdfFlipDirection.HorizontalFlip ? -1 : 1;

@@ -435,9 +435,9 @@ namespace Mivoza.Pdf.Graphics
 
 						patternPaintColor = patternPen.UncoloredPatternPaintColor.ViewDirectory;
 
-						string paintColorSpaceName = container.PublishProcess(patternPen.UncoloredPatternPaintColor.ColorSpace);
+						string paintColorSpaceName = container.RegisterColorSpace(patternPen.UncoloredPatternPaintColor.ColorSpace);
 
-						colorSpaceName = container.PublishProcess(pen.Color.ColorSpace);
+						colorSpaceName = container.RegisterColorSpace(pen.Color.ColorSpace);
 
 						PdfPatternColorSpace cs = pen.Color.ColorSpace as PdfPatternColorSpace;
 
@@ -455,11 +455,11 @@ namespace Mivoza.Pdf.Graphics
 
 					// The pattern is registered with the container on every call, even if the
 					// color then turns out to be unchanged.
-					patternName = container.ListImage(patternColorID);
+					patternName = container.RegisterPattern(patternColorID);
 				}
 				else
 				{
-					colorSpaceName = container.PublishProcess(pen.Color.ColorSpace);
+					colorSpaceName = container.RegisterColorSpace(pen.Color.ColorSpace);
 				}
 
 				// Nothing color-related is written when the pen's color already matches the
@@ -545,9 +545,9 @@ namespace Mivoza.Pdf.Graphics
 
 					patternPaintColor = patternPen.UncoloredPatternPaintColor.ViewDirectory;
 
-					string paintColorSpaceName = container.PublishProcess(patternPen.UncoloredPatternPaintColor.ColorSpace);
+					string paintColorSpaceName = container.RegisterColorSpace(patternPen.UncoloredPatternPaintColor.ColorSpace);
 
-					colorSpaceName = container.PublishProcess(brush.Color.ColorSpace);
+					colorSpaceName = container.RegisterColorSpace(brush.Color.ColorSpace);
 
 					PdfPatternColorSpace cs = brush.Color.ColorSpace as PdfPatternColorSpace;
 
@@ -559,11 +559,11 @@ namespace Mivoza.Pdf.Graphics
 					colorSpaceName = "/Pattern";
 				}
 
-				patternName = container.ListImage(patternColorID);
+				patternName = container.RegisterPattern(patternColorID);
 			}
 			else
 			{
-				colorSpaceName = container.PublishProcess(brush.Color.ColorSpace);
+				colorSpaceName = container.RegisterColorSpace(brush.Color.ColorSpace);
 			}
 
 			// Fill output is skipped when the brush color matches the tracked fill color.
@@ -861,7 +861,7 @@ namespace Mivoza.Pdf.Graphics
 			// over the previous ones.
 			graphics.Reset();
 
-			graphics.GraphicsContainer.DisposeActivator();
+			graphics.GraphicsContainer.RestoreVisualCoordinateSystem();
 
 			// The background is drawn before the hatch marks so that the marks appear on top.
 			if(this.backgroundBrush != null) graphics.DrawRectangle(this.backgroundBrush, 0, 0, width, height);
