@@ -165,10 +165,10 @@ namespace Mivoza.Pdf.FlowDocument
 				double topMargin = 0;
 				PdfVisualRectangle[] visualRectangles = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 				// first call reset pageCount on layout
-				ProcessStub();
+				BeginLayout();
 				// A very large height means the vertical fit test cannot fail, so only width can
 				// reject the content; the returned height includes outer margins.
-				AllocateMenuItem(0, 0, width, 999999999d, visualRectangles, ref topMargin);
+				Layout(0, 0, width, 999999999d, visualRectangles, ref topMargin);
 				// reset pageCount count
 				_pageCount = 0;
 				contentHeight = visualRectangles[2].Height;
@@ -180,15 +180,15 @@ namespace Mivoza.Pdf.FlowDocument
 		/// Returns the content in slot 0 when it fits the given space, otherwise in slot 1 so that
 		/// it moves on whole; it is never split.
 		/// </summary>
-		internal override PdfFlowContent[] ListConnection(double availableWidth, double availableHeight)
+		internal override PdfFlowContent[] Split(double availableWidth, double availableHeight)
 		{
 			PdfFlowContent[] splitted = new PdfFlowContent[2];
 
 			double dummyTopMargin = 0;
 			PdfVisualRectangle[] visualRectanges = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 			// first call reset pageCount on layout
-			ProcessStub();
-			int result = AllocateMenuItem(0, 0, availableWidth, availableHeight, visualRectanges, ref dummyTopMargin);
+			BeginLayout();
+			int result = Layout(0, 0, availableWidth, availableHeight, visualRectanges, ref dummyTopMargin);
 			// reset pageCount count
 			_pageCount = 0;
 
@@ -206,7 +206,7 @@ namespace Mivoza.Pdf.FlowDocument
 			return splitted;
 		}
 
-		internal override void ProcessStub()
+		internal override void BeginLayout()
 		{
 			_pageCount = 0;
 		}
@@ -215,7 +215,7 @@ namespace Mivoza.Pdf.FlowDocument
 		/// Fills bounds with the image rectangle (0), the rectangle with inner margins (1) and the
 		/// one with outer margins too (2), and returns 1 when placed or -1 when refused.
 		/// </summary>
-		internal override int AllocateMenuItem(double left, double top, double availableWidth, double availableHeight, PdfVisualRectangle[] bounds, ref double usedHeight)
+		internal override int Layout(double left, double top, double availableWidth, double availableHeight, PdfVisualRectangle[] bounds, ref double usedHeight)
 		{
 			PdfPoint logPosition = new PdfPoint();
 			PdfSize imageSize = new PdfSize();
@@ -388,7 +388,7 @@ namespace Mivoza.Pdf.FlowDocument
 		/// Draws the background over the inner-margin rectangle first so the annotation sits above
 		/// it.
 		/// </summary>
-		internal override void JoinSymbol(PdfGraphics graphics, double left, double top, double width, double height, PdfVisualRectangle[] bounds)
+		internal override void Draw(PdfGraphics graphics, double left, double top, double width, double height, PdfVisualRectangle[] bounds)
 		{
 			// draw content background
 			if (Background != null)

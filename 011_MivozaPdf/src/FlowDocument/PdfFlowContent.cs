@@ -89,25 +89,25 @@ namespace Mivoza.Pdf.FlowDocument
         /// next area (slot 1). The base does not split: content that fits goes whole into slot 0,
         /// otherwise whole into slot 1.
         /// </summary>
-        internal virtual PdfFlowContent[] ListConnection(double availableWidth, double availableHeight)
+        internal virtual PdfFlowContent[] Split(double availableWidth, double availableHeight)
         {
             PdfVisualRectangle[] bounds = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
             double usedHeight = 0;
 
-            ProcessStub();
-            bool fits = AllocateMenuItem(0, 0, availableWidth, availableHeight, bounds, ref usedHeight) == 1;
+            BeginLayout();
+            bool fits = Layout(0, 0, availableWidth, availableHeight, bounds, ref usedHeight) == 1;
             return fits ? new PdfFlowContent[] { this, null } : new PdfFlowContent[] { null, this };
         }
 
         /// <summary>
         /// Items default to near alignment unless a derived type overrides this.
         /// </summary>
-        internal virtual PdfGraphicAlign AcquireWorkspace()
+        internal virtual PdfGraphicAlign GetAlignment()
         {
             return PdfGraphicAlign.Near;
         }
 
-        internal virtual void ProcessStub()
+        internal virtual void BeginLayout()
         {
         }
 
@@ -115,12 +115,12 @@ namespace Mivoza.Pdf.FlowDocument
         /// The base returns 1 and leaves usedHeight unchanged. Derived types decide what the number
         /// means.
         /// </summary>
-        internal virtual int AllocateMenuItem(double x, double y, double width, double height, PdfVisualRectangle[] excludedAreas, ref double usedHeight)
+        internal virtual int Layout(double x, double y, double width, double height, PdfVisualRectangle[] excludedAreas, ref double usedHeight)
         {
             return 1;
         }
 
-        internal virtual void JoinSymbol(PdfGraphics graphics, double x, double y, double width, double height, PdfVisualRectangle[] excludedAreas)
+        internal virtual void Draw(PdfGraphics graphics, double x, double y, double width, double height, PdfVisualRectangle[] excludedAreas)
         {
         }
 

@@ -708,12 +708,12 @@ namespace Mivoza.Pdf.FlowDocument
             bounds[1] = new PdfVisualRectangle();
             bounds[2] = new PdfVisualRectangle();
 
-            flowContent.ProcessStub();
+            flowContent.BeginLayout();
             do
             {
                 // Returns 1 when the content fits fully, 0 when only part of it fits, and -1 when
                 // none of it fits on this page.
-                layoutResult = flowContent.AllocateMenuItem(m_pageDefaults.Margins.Left, m_currentY, AvailableWidth, AvailableHeight, bounds, ref contentHeight);
+                layoutResult = flowContent.Layout(m_pageDefaults.Margins.Left, m_currentY, AvailableWidth, AvailableHeight, bounds, ref contentHeight);
 
                 // 1 - content fully placed, 0 - content partially placed, -1 - nothing fits on this page.
                 if (layoutResult == 0 || layoutResult == 1)
@@ -747,7 +747,7 @@ namespace Mivoza.Pdf.FlowDocument
                         beforeContentDraw(this, args);
                     }
 
-                    flowContent.JoinSymbol(m_currentPage.Graphics, m_pageDefaults.Margins.Left, m_currentY, AvailableWidth, AvailableHeight, bounds);
+                    flowContent.Draw(m_currentPage.Graphics, m_pageDefaults.Margins.Left, m_currentY, AvailableWidth, AvailableHeight, bounds);
 
                     EventHandler<PdfFlowContentDrawEventArgs> afterContentDraw = AfterContentDraw;
                     if (afterContentDraw != null)

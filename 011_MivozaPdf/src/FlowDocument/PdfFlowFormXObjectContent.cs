@@ -8,7 +8,7 @@ namespace Mivoza.Pdf.FlowDocument
 	public class PdfFlowFormXObjectContent : PdfFlowContent
 	{
 		/// <summary>
-		/// Drawn in JoinSymbol after the background; its own size is the default when no width or
+		/// Drawn by Draw after the background; its own size is the default when no width or
 		/// height is set.
 		/// </summary>
 		private PdfFormXObject _formXObject;
@@ -160,10 +160,10 @@ namespace Mivoza.Pdf.FlowDocument
 				double topMargin = 0;
 				PdfVisualRectangle[] visualRectangles = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 				// first call reset pageCount on layout
-				ProcessStub();
+				BeginLayout();
 				// The huge height stops the vertical fit test from failing, so only width can
 				// reject the content.
-				AllocateMenuItem(0, 0, width, 999999999d, visualRectangles, ref topMargin);
+				Layout(0, 0, width, 999999999d, visualRectangles, ref topMargin);
 				// reset pageCount count
 				_pageCount = 0;
 				contentHeight = visualRectangles[2].Height;
@@ -174,15 +174,15 @@ namespace Mivoza.Pdf.FlowDocument
 		/// <summary>
 		/// Content that does not fit goes whole into slot 1 for the next area; it is never split.
 		/// </summary>
-		internal override PdfFlowContent[] ListConnection(double availableWidth, double availableHeight)
+		internal override PdfFlowContent[] Split(double availableWidth, double availableHeight)
 		{
 			PdfFlowContent[] splitted = new PdfFlowContent[2];
 
 			double dummyTopMargin = 0;
 			PdfVisualRectangle[] visualRectanges = { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 			// first call reset pageCount on layout
-			ProcessStub();
-			int result = AllocateMenuItem(0, 0, availableWidth, availableHeight, visualRectanges, ref dummyTopMargin);
+			BeginLayout();
+			int result = Layout(0, 0, availableWidth, availableHeight, visualRectanges, ref dummyTopMargin);
 			// reset pageCount count
 			_pageCount = 0;
 
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.FlowDocument
 			return splitted;
 		}
 
-		internal override void ProcessStub()
+		internal override void BeginLayout()
 		{
 			_pageCount = 0;
 		}
@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.FlowDocument
 		/// Bounds get the FormXObject rectangle (0), with inner margins (1) and with outer margins
 		/// (2); returns 1 when placed, -1 when refused.
 		/// </summary>
-		internal override int AllocateMenuItem(double left, double top, double availableWidth, double availableHeight, PdfVisualRectangle[] bounds, ref double usedHeight)
+		internal override int Layout(double left, double top, double availableWidth, double availableHeight, PdfVisualRectangle[] bounds, ref double usedHeight)
 		{
 			PdfPoint logPosition = new PdfPoint();
 			PdfSize imageSize = new PdfSize();
@@ -365,7 +365,7 @@ namespace Mivoza.Pdf.FlowDocument
 			return _layoutResult;
 		}
 
-		internal override void JoinSymbol(PdfGraphics graphics, double left, double top, double width, double height, PdfVisualRectangle[] bounds)
+		internal override void Draw(PdfGraphics graphics, double left, double top, double width, double height, PdfVisualRectangle[] bounds)
 		{
 			// draw content background
 			if (Background != null)

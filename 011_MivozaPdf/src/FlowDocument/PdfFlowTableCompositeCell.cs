@@ -122,9 +122,9 @@ namespace Mivoza.Pdf.FlowDocument
             for (int i = 0; i < m_content.Count; i++)
             {
                 double usedHeight = 0;
-                m_content[i].ProcessStub();
-                m_content[i].AllocateMenuItem(contentLeft, contentTop, contentWidth, 999999999d, bounds, ref usedHeight);
-                m_content[i].JoinSymbol(graphics, contentLeft, contentTop, contentWidth, usedHeight, bounds);
+                m_content[i].BeginLayout();
+                m_content[i].Layout(contentLeft, contentTop, contentWidth, 999999999d, bounds, ref usedHeight);
+                m_content[i].Draw(graphics, contentLeft, contentTop, contentWidth, usedHeight, bounds);
                 contentTop += usedHeight;
             }
         }

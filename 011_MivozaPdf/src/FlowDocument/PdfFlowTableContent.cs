@@ -309,10 +309,10 @@ namespace Mivoza.Pdf.FlowDocument
                 var layoutBoundsSequence = new PdfVisualRectangle[] { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 
                 // Process table content.
-                this.ProcessStub();
+                this.BeginLayout();
 
                 // Perform the layout.
-                this.AllocateMenuItem(0, 0, width, 999999999d, layoutBoundsSequence, ref tableWidth);
+                this.Layout(0, 0, width, 999999999d, layoutBoundsSequence, ref tableWidth);
 
                 // Save calculated result for later use.
                 this.contentHeight = layoutBoundsSequence[2].Height;
@@ -328,7 +328,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// <param name="availableWidth">The available width.</param>
         /// <param name="availableHeight">The remaining height.</param>
         /// <returns>A <see cref="PdfFlowContent"/> array containing the current and next content in that order.</returns>
-        internal override PdfFlowContent[] ListConnection(double availableWidth, double availableHeight)
+        internal override PdfFlowContent[] Split(double availableWidth, double availableHeight)
         {
             var nextContent = new PdfFlowContent[2];
 
@@ -336,10 +336,10 @@ namespace Mivoza.Pdf.FlowDocument
             var layoutBoundsSequence = new PdfVisualRectangle[] { new PdfVisualRectangle(), new PdfVisualRectangle(), new PdfVisualRectangle() };
 
             // 1. Process the table content contents.
-            this.ProcessStub();
+            this.BeginLayout();
 
             // 2. Do a layout to find last row on layout.
-            int result = this.AllocateMenuItem(0, 0, availableWidth, availableHeight, layoutBoundsSequence, ref tableWidth);
+            int result = this.Layout(0, 0, availableWidth, availableHeight, layoutBoundsSequence, ref tableWidth);
 
             // 3. Make key decisions on page ending.
             if (result == -1)
@@ -419,7 +419,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// <summary>
         /// Prepares the current instance for layout.
         /// </summary>
-        internal override void ProcessStub()
+        internal override void BeginLayout()
         {
             // Process content that has been added to header table.
             if (this._headerTable != null && this._headerTable.Rows.Count > 0)
@@ -427,7 +427,7 @@ namespace Mivoza.Pdf.FlowDocument
                 this._headerTable.Background = this.Background;
                 this._headerTable.Border = this._border;
 
-                this._headerTable.ProcessStub();
+                this._headerTable.BeginLayout();
             }
 
             // Reset pages.
@@ -467,7 +467,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// <returns>A zero value indicates that rows remain to be placed on a next page.
         /// A value of one indicates that all remaining rows have been placed.
         /// A value of -1 indicates that no row could be fitted in the available space.</returns>
-        internal override int AllocateMenuItem(double leftMargin, double topMargin, double tableWidth, double availableHeight,
+        internal override int Layout(double leftMargin, double topMargin, double tableWidth, double availableHeight,
                         PdfVisualRectangle[] layoutBoundsSequence, ref double tableHeight)
         {
             double headerTableHeight = 0;
@@ -476,7 +476,7 @@ namespace Mivoza.Pdf.FlowDocument
             // Place the header table if not null.
             if (_headerTable != null && _headerTable.Rows.Count > 0)
             {
-                _headerTable.ProcessStub();
+                _headerTable.BeginLayout();
 
                 _headerTable.OuterMargins = new PdfFlowContentMargins(this.OuterMargins);
                 _headerTable.OuterMargins.Bottom = 0;
@@ -492,7 +492,7 @@ namespace Mivoza.Pdf.FlowDocument
                 }
 
                 // Do a layout on header table.
-                _headerTable.AllocateMenuItem(leftMargin, topMargin, tableWidth, availableHeight, layoutBoundsSequence, ref tableHeight);
+                _headerTable.Layout(leftMargin, topMargin, tableWidth, availableHeight, layoutBoundsSequence, ref tableHeight);
                 // The header is laid out first, and its height is taken out of the space left for
                 // the body rows.
                 remainingHeight = availableHeight - layoutBoundsSequence[2].Height;
@@ -679,7 +679,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// <param name="width">Content width.</param>
         /// <param name="height">Content height.</param>
         /// <param name="layoutBounds">An array of three <see cref="PdfVisualRectangle"/> elements which hold the bounds of the layout returned from previous operations.</param>
-        internal override void JoinSymbol(PdfGraphics graphics, double x, double y, double width, double height, PdfVisualRectangle[] layoutBounds)
+        internal override void Draw(PdfGraphics graphics, double x, double y, double width, double height, PdfVisualRectangle[] layoutBounds)
         {
             // Draw the background if it is set first.
             if (this.Background != null)
@@ -693,7 +693,7 @@ namespace Mivoza.Pdf.FlowDocument
             // header's own margins taken out.
             if (this._headerTable != null && this._headerTable.Rows.Count > 0)
             {
-                this._headerTable.JoinSymbol(graphics, x, y, width, height, layoutBounds);
+                this._headerTable.Draw(graphics, x, y, width, height, layoutBounds);
                 headerHeight = this._headerTable.ResolveBookmark(width);
                 headerHeight -= this._headerTable.OuterMargins.Top + this._headerTable.OuterMargins.Bottom +
                                 this._headerTable.InnerMargins.Top + this._headerTable.InnerMargins.Bottom;

@@ -17,12 +17,12 @@ namespace Mivoza.Pdf.FlowDocument
         private PdfFormattedContent m_remainingContent;
 
         /// <summary>
-        /// The lines placed by the last layout call, which JoinSymbol draws.
+        /// The lines placed by the last layout call, drawn by Draw.
         /// </summary>
         private PdfFormattedContent m_placedContent;
 
         /// <summary>
-        /// Layout calls since ProcessStub that placed lines; the first one places the top margins.
+        /// Layout calls since BeginLayout that placed lines; the first one places the top margins.
         /// </summary>
         private int m_pageCount;
 
@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.FlowDocument
             return contentHeight;
         }
 
-        internal override void ProcessStub()
+        internal override void BeginLayout()
         {
             // The layout works on a copy, so the given content keeps its paragraphs.
             m_remainingContent = new PdfFormattedContent(formattedContent);
@@ -76,7 +76,7 @@ namespace Mivoza.Pdf.FlowDocument
         /// Places the lines that fit in the available height; returns 1 when the rest of the text
         /// is placed, 0 when lines remain for the next page and -1 when no line fits.
         /// </summary>
-        internal override int AllocateMenuItem(double left, double top, double availableWidth, double availableHeight, PdfVisualRectangle[] bounds, ref double usedHeight)
+        internal override int Layout(double left, double top, double availableWidth, double availableHeight, PdfVisualRectangle[] bounds, ref double usedHeight)
         {
             m_pageCount++;
             usedHeight = 0;
@@ -128,7 +128,7 @@ namespace Mivoza.Pdf.FlowDocument
             return remainingLines > 0 ? 0 : 1;
         }
 
-        internal override void JoinSymbol(PdfGraphics graphics, double x, double y, double width, double height, PdfVisualRectangle[] bounds)
+        internal override void Draw(PdfGraphics graphics, double x, double y, double width, double height, PdfVisualRectangle[] bounds)
         {
             if (Background != null)
             {
