@@ -99,7 +99,7 @@ namespace Mivoza.Pdf
                 string text = "";
                 Mivoza.Pdf.Core.Cos.PdfCosStream pdfCosStream = action[Mivoza.Pdf.Core.PdfNames.JS] as Mivoza.Pdf.Core.Cos.PdfCosStream;
                 // Throws if the decoded stream is not a PdfBlockStream.
-                byte[] array = (pdfCosStream.DecodedStream as Mivoza.Pdf.Core.PdfBlockStream).ClearPartition();
+                byte[] array = (pdfCosStream.DecodedStream as Mivoza.Pdf.Core.PdfBlockStream).ToArray();
                 text = Mivoza.Pdf.Pcl.PdfStringHelper.DisableActivator(array, 0, array.Length);
                 return text;
             }

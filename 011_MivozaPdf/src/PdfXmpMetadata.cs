@@ -101,7 +101,7 @@ namespace Mivoza.Pdf
                 // Reading assumes the decoded stream is a block stream, so any other stream type
                 // makes this throw.
                 PdfBlockStream blockStream = m_Stream.DecodedStream as PdfBlockStream;
-                byte[] buffer = blockStream.ClearPartition();
+                byte[] buffer = blockStream.ToArray();
                 String metadata = Encoding.UTF8.GetString(buffer, 0, buffer.Length);
                 return metadata;
             }

@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Actions
                     // Returns the empty string when /JS is missing or is not a stream.
                     return "";
                 }
-                byte[] bts = (jsStream.DecodedStream as Core.PdfBlockStream).ClearPartition();
+                byte[] bts = (jsStream.DecodedStream as Core.PdfBlockStream).ToArray();
                 return PdfStringHelper.DisableActivator(bts, 0, bts.Length);
             }
             set

@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Annotations
 			{
 				// Throws if the dictionary is not a stream or its decoded data is not a block
 				// stream.
-				return ((dictionary as PdfCosStream).DecodedStream as PdfBlockStream).ClearPartition();
+				return ((dictionary as PdfCosStream).DecodedStream as PdfBlockStream).ToArray();
 			}
 			set
 			{

@@ -381,7 +381,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Assumes the decoded stream is a PdfBlockStream; with any other type the cast
                 // yields null and the call throws.
-                return (this.soundStream.DecodedStream as PdfBlockStream).ClearPartition();
+                return (this.soundStream.DecodedStream as PdfBlockStream).ToArray();
             }
             set
             {

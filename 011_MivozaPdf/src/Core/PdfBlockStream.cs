@@ -18,7 +18,7 @@ namespace Mivoza.Pdf.Core
     /// <summary>
     /// Size of one block.
     /// </summary>
-    internal const int fontInitialized = 1024;
+    internal const int BlockSize = 1024;
 
     /// <summary>
     /// Blocks containing bytes.
@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Core
       // One empty 1024-byte block exists from the start. Length stays 0 until something is
       // written; the blocks are capacity, not data.
       this.blocks = new List<byte[]>();
-      this.blocks.Add(new byte[fontInitialized]);
+      this.blocks.Add(new byte[BlockSize]);
       this.position = 0;
       this.length = 0; // length, different from position.
     }
@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Core
     /// <summary>
     /// Gets internal blocks containing bytes.
     /// </summary>
-    internal List<byte[]> ToggleImage
+    internal List<byte[]> Blocks
     {
       get
       {
@@ -139,27 +139,27 @@ namespace Mivoza.Pdf.Core
       }
 
       // Maps a byte position to a block: position 2500 is block 2, offset 452.
-      int blockIndex = (int)(this.position / fontInitialized);
-      int blockOffset = (int)(this.position - (blockIndex * fontInitialized));
+      int blockIndex = (int)(this.position / BlockSize);
+      int blockOffset = (int)(this.position - (blockIndex * BlockSize));
       // Never reads past Length, even though the last block may hold more bytes.
       int toRead = (int)Math.Min(this.length - this.position, count);
 
       // Fast path when the whole read lies in the current block. Otherwise the tail of this block
       // is copied first, then whole or partial following blocks.
-      if (toRead <= fontInitialized - blockOffset)
+      if (toRead <= BlockSize - blockOffset)
       {
         Array.Copy(this.blocks[blockIndex], blockOffset, buffer, offset, toRead);
       }
       else
       {
-        Array.Copy(this.blocks[blockIndex], blockOffset, buffer, offset, fontInitialized - blockOffset);
-        offset += fontInitialized - blockOffset;
+        Array.Copy(this.blocks[blockIndex], blockOffset, buffer, offset, BlockSize - blockOffset);
+        offset += BlockSize - blockOffset;
         blockIndex++;
-        int remaining = toRead - (fontInitialized - blockOffset);
+        int remaining = toRead - (BlockSize - blockOffset);
 
         while (remaining > 0)
         {
-          int chunk = Math.Min(remaining, fontInitialized);
+          int chunk = Math.Min(remaining, BlockSize);
           Array.Copy(this.blocks[blockIndex], 0, buffer, offset, chunk);
           offset += chunk;
           blockIndex++;
@@ -183,8 +183,8 @@ namespace Mivoza.Pdf.Core
         return -1;
       }
 
-      int blockIndex = (int)(this.position / fontInitialized);
-      int blockOffset = (int)(this.position - (blockIndex * fontInitialized));
+      int blockIndex = (int)(this.position / BlockSize);
+      int blockOffset = (int)(this.position - (blockIndex * BlockSize));
       this.position++;
 
       return this.blocks[blockIndex][blockOffset];
@@ -204,37 +204,37 @@ namespace Mivoza.Pdf.Core
       }
 
       // adjust blocks
-      if (this.position + count > this.blocks.Count * fontInitialized)
+      if (this.position + count > this.blocks.Count * BlockSize)
       {
         // Rounds the shortfall up to whole blocks. With one block, position 1000 and count 3000,
         // the shortfall is 2976, so 3 blocks are added, giving 4096 bytes of capacity.
-        long missing = (this.position + count) - (this.blocks.Count * fontInitialized);
-        long newBlocks = (missing + fontInitialized - 1) / fontInitialized;
+        long missing = (this.position + count) - (this.blocks.Count * BlockSize);
+        long newBlocks = (missing + BlockSize - 1) / BlockSize;
 
         for (int i = 0; i < newBlocks; i++)
         {
-          this.blocks.Add(new byte[fontInitialized]);
+          this.blocks.Add(new byte[BlockSize]);
         }
       }
 
       // blocks are ready to write into.
-      int blockIndex = (int)(this.position / fontInitialized);
-      int blockOffset = (int)(this.position - (blockIndex * fontInitialized));
+      int blockIndex = (int)(this.position / BlockSize);
+      int blockOffset = (int)(this.position - (blockIndex * BlockSize));
 
-      if (count <= fontInitialized - blockOffset)
+      if (count <= BlockSize - blockOffset)
       {
         Array.Copy(buffer, offset, this.blocks[blockIndex], blockOffset, count);
       }
       else
       {
-        Array.Copy(buffer, offset, this.blocks[blockIndex], blockOffset, fontInitialized - blockOffset);
-        offset += fontInitialized - blockOffset;
+        Array.Copy(buffer, offset, this.blocks[blockIndex], blockOffset, BlockSize - blockOffset);
+        offset += BlockSize - blockOffset;
         blockIndex++;
-        int remaining = count - (fontInitialized - blockOffset);
+        int remaining = count - (BlockSize - blockOffset);
 
         while (remaining > 0)
         {
-          int chunk = Math.Min(remaining, fontInitialized);
+          int chunk = Math.Min(remaining, BlockSize);
           Array.Copy(buffer, offset, this.blocks[blockIndex], 0, chunk);
           offset += chunk;
           blockIndex++;
@@ -257,16 +257,16 @@ namespace Mivoza.Pdf.Core
     public override void WriteByte(byte value)
     {
       // At the exact end of capacity a new block is appended with the byte in slot 0.
-      if (this.position == this.blocks.Count * fontInitialized)
+      if (this.position == this.blocks.Count * BlockSize)
       {
-        byte[] block = new byte[fontInitialized];
+        byte[] block = new byte[BlockSize];
         block[0] = value;
         this.blocks.Add(block);
       }
       else
       {
-        int blockIndex = (int)(this.position / fontInitialized);
-        int blockOffset = (int)(this.position - (blockIndex * fontInitialized));
+        int blockIndex = (int)(this.position / BlockSize);
+        int blockOffset = (int)(this.position - (blockIndex * BlockSize));
         this.blocks[blockIndex][blockOffset] = value;
       }
 
@@ -288,7 +288,7 @@ namespace Mivoza.Pdf.Core
     {
       // Number of blocks needed, rounded up: 2049 bytes need 3 blocks and 0 bytes need none. Extra
       // blocks are removed from the end.
-      long requiredSize = (value + fontInitialized - 1) / fontInitialized;
+      long requiredSize = (value + BlockSize - 1) / BlockSize;
 
       if (requiredSize >= this.blocks.Count)
       {
@@ -296,7 +296,7 @@ namespace Mivoza.Pdf.Core
 
         for (int i = 0; i < requiredSize; i++)
         {
-          this.blocks.Add(new byte[fontInitialized]);
+          this.blocks.Add(new byte[BlockSize]);
         }
       }
       else
@@ -400,8 +400,8 @@ namespace Mivoza.Pdf.Core
         return -1;
       }
 
-      int blockIndex = (int)(this.position / fontInitialized);
-      int blockOffset = (int)(this.position - (blockIndex * fontInitialized));
+      int blockIndex = (int)(this.position / BlockSize);
+      int blockOffset = (int)(this.position - (blockIndex * BlockSize));
 
       return this.blocks[blockIndex][blockOffset];
     }
@@ -419,7 +419,7 @@ namespace Mivoza.Pdf.Core
 
       while (remaining > 0)
       {
-        int chunk = (int)Math.Min(remaining, fontInitialized);
+        int chunk = (int)Math.Min(remaining, BlockSize);
         stream.Write(this.blocks[blockIndex], 0, chunk);
         blockIndex++;
         remaining -= chunk;
@@ -447,7 +447,7 @@ namespace Mivoza.Pdf.Core
     /// Compacts internal structure, copies all the memory into new allocated array.
     /// </summary>
     /// <returns>Copy of stored data in <see cref="byte" />[] array.</returns>
-    internal byte[] ClearPartition()
+    internal byte[] ToArray()
     {
       // Copies Length bytes from the start into one contiguous array; the cursor is not moved.
       byte[] result = new byte[this.length];
@@ -457,7 +457,7 @@ namespace Mivoza.Pdf.Core
 
       while (remaining > 0)
       {
-        int chunk = (int)Math.Min(remaining, fontInitialized);
+        int chunk = (int)Math.Min(remaining, BlockSize);
         Array.Copy(this.blocks[blockIndex], 0, result, index, chunk);
         index += chunk;
         remaining -= chunk;
@@ -471,7 +471,7 @@ namespace Mivoza.Pdf.Core
     /// Copies as much as possible into specified array.
     /// </summary>
     /// <param name="destination">Destination array.</param>
-    internal void DisableView(byte[] destination)
+    internal void CopyToArray(byte[] destination)
     {
       int index = 0;
       int blockIndex = 0;
@@ -481,7 +481,7 @@ namespace Mivoza.Pdf.Core
 
       while (remaining > 0)
       {
-        int chunk = (int)Math.Min(remaining, fontInitialized);
+        int chunk = (int)Math.Min(remaining, BlockSize);
         Array.Copy(this.blocks[blockIndex], 0, destination, index, chunk);
         index += chunk;
         remaining -= chunk;
@@ -494,7 +494,7 @@ namespace Mivoza.Pdf.Core
     /// </summary>
     /// <param name="outputBuffer">Buffer receiving the line.</param>
     /// <returns>Amount of bytes written to the buffer.</returns>
-    internal int ViewDirectory(byte[] outputBuffer)
+    internal int ReadLine(byte[] outputBuffer)
     {
       // Reads one line including its ending: "\n", "\r\n" or a lone "\r", or up to end of stream.
       // The buffer is not bounds-checked, so it must hold the longest line plus two bytes.

@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
                 if (tableStream != null)
                 {
                     // A stream table is returned decoded, so filters are already applied.
-                    table = (tableStream.DecodedStream as PdfBlockStream).ClearPartition();
+                    table = (tableStream.DecodedStream as PdfBlockStream).ToArray();
                     return table;
                 }
                 PdfCosString tableString = this.UnregisterDevice.GetElement(3) as PdfCosString;

@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Imaging
 
 				if (imageFormat == PdfVisualImageFormat.Raw && imageData != null)
 				{
-					if (imageData.ToggleImage == (imageObject.InternalStream as PdfBlockStream).ToggleImage)
+					if (imageData.Blocks == (imageObject.InternalStream as PdfBlockStream).Blocks)
 					{
 						PdfBlockStream tmpBlockStream = new PdfBlockStream();
 
@@ -150,11 +150,11 @@ namespace Mivoza.Pdf.Imaging
 
 					if (isImageMask)
 					{
-						for (int i = 0; i < imageData.ToggleImage.Count; i++)
+						for (int i = 0; i < imageData.Blocks.Count; i++)
 						{
-							for (int j = 0; j < imageData.ToggleImage[i].Length; j++)
+							for (int j = 0; j < imageData.Blocks[i].Length; j++)
 							{
-								imageData.ToggleImage[i][j] = (byte)~imageData.ToggleImage[i][j];
+								imageData.Blocks[i][j] = (byte)~imageData.Blocks[i][j];
 							}
 						}
 					}
@@ -177,18 +177,18 @@ namespace Mivoza.Pdf.Imaging
 			if (imageData != null)
 			{
 				bool useBuffer = context != null && context.UseBuffer;
-				byte[] buffer = useBuffer ? context.Buffer : imageData.ClearPartition();
+				byte[] buffer = useBuffer ? context.Buffer : imageData.ToArray();
 
 				if (buffer.Length < imageData.Length)
 				{
-					buffer = imageData.ClearPartition();
+					buffer = imageData.ToArray();
 					context.Buffer = buffer;
 				}
 				else
 				{
 					if (useBuffer)
 					{
-						imageData.DisableView(buffer);
+						imageData.CopyToArray(buffer);
 					}
 				}
 
@@ -464,11 +464,11 @@ namespace Mivoza.Pdf.Imaging
 
 			if (low != 0 || high != map * 256)
 			{
-				for (int i = 0; i < imageData.ToggleImage.Count; i++)
+				for (int i = 0; i < imageData.Blocks.Count; i++)
 				{
-					for (int j = 0; j < imageData.ToggleImage[i].Length; j++)
+					for (int j = 0; j < imageData.Blocks[i].Length; j++)
 					{
-						imageData.ToggleImage[i][j] = (byte)((offset + (((imageData.ToggleImage[i][j] << 8) * multiplier) >> 8)) >> 8);
+						imageData.Blocks[i][j] = (byte)((offset + (((imageData.Blocks[i][j] << 8) * multiplier) >> 8)) >> 8);
 					}
 				}
 			}

@@ -84,7 +84,7 @@ namespace Mivoza.Pdf.Pcl
             get
             {
                 // Reads the decoded stream; throws if the decoded stream is not a PdfBlockStream.
-                byte[] array = (stream.DecodedStream as Mivoza.Pdf.Core.PdfBlockStream).ClearPartition();
+                byte[] array = (stream.DecodedStream as Mivoza.Pdf.Core.PdfBlockStream).ToArray();
                 return array;
             }
             set

@@ -236,7 +236,7 @@ namespace Mivoza.Pdf.Pcl
                     {
                         alphaData = new PdfBlockStream();
 
-                        var palette = this.alphaData.ClearPartition();
+                        var palette = this.alphaData.ToArray();
                         var rowSize = (this.imgWidth * this.channelCount + 7) / 8;
                         var row = new byte[rowSize];
                         for (var y = 0; y < this.imgHeight; y++)

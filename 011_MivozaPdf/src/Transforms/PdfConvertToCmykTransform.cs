@@ -378,7 +378,7 @@ namespace Mivoza.Pdf.Transforms
                     // No compression is applied here, because the bytes are written straight back
                     // as the operator's inline data.
                     PdfCosStream convertedImage = ConvertImageToCmyk(cosStream, cs, false);
-                    op.ImageData = (convertedImage.DecodedStream as PdfBlockStream).ClearPartition();
+                    op.ImageData = (convertedImage.DecodedStream as PdfBlockStream).ToArray();
                     op.ImageDictionary[PdfNames.ColorSpace] = convertedImage[PdfNames.ColorSpace];
                 }
             }

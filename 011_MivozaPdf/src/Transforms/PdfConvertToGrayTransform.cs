@@ -314,7 +314,7 @@ namespace Mivoza.Pdf.Transforms
                     // it here.
                     PdfCosStream pis = this.ConvertImageToGray(imageStream, cs, false);
 
-                    sop.ImageData = (pis.DecodedStream as PdfBlockStream).ClearPartition();
+                    sop.ImageData = (pis.DecodedStream as PdfBlockStream).ToArray();
                     // The dictionary now names DeviceGray, so it must be updated together with the
                     // new data for the two to match.
                     sop.ImageDictionary[PdfNames.ColorSpace] = pis[PdfNames.ColorSpace];

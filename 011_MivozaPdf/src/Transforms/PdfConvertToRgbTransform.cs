@@ -316,7 +316,7 @@ namespace Mivoza.Pdf.Transforms
 
 					PdfCosStream converted = ConvertImage(imageStream, cs, false);
 
-					imageData.ImageData = ((PdfBlockStream)converted.DecodedStream).ClearPartition();
+					imageData.ImageData = ((PdfBlockStream)converted.DecodedStream).ToArray();
 
 					imageData.ImageDictionary[PdfNames.ColorSpace] = converted[PdfNames.ColorSpace];
 					imageData.ImageDictionary[PdfNames.BitsPerComponent] = converted[PdfNames.BitsPerComponent];

@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Core.Cos
 
                 // Assumes the stored stream is a block stream; any other kind gives null here and
                 // then an exception.
-                return (this.internalStream as PdfBlockStream).ClearPartition();
+                return (this.internalStream as PdfBlockStream).ToArray();
             }
 
             set
