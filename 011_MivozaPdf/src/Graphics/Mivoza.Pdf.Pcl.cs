@@ -407,7 +407,7 @@ firstName['E']=new BarcodeCharacter('E', 1, new byte[] {1});
 protected override double GetActualWidth() {
 // The bars run horizontally, so width comes from the bar length (yDimension) plus the vertical
 // quiet zones.
-var actualWidth= yDimension + (SelectMenuItem + PrintDialog) * xDimension;
+var actualWidth= yDimension + (QuietZoneTop + QuietZoneBottom) * xDimension;
 if (barcodeTextPosition == PdfBarcodeTextPosition.Top || barcodeTextPosition == PdfBarcodeTextPosition.Bottom) {
 if (font != null) {
 actualWidth+=font.Size;
@@ -430,17 +430,17 @@ double textWidth = 0;
 double textHeight = 0;
 var height = Height;
 var width = Width;
-var barTop = childWindow + SelectMenuItem * xDimension;
+var barTop = top + QuietZoneTop * xDimension;
 var text = GetBarcodeText();
 if (barcodeTextPosition != PdfBarcodeTextPosition.None) {
 textWidth=font.GetTextWidth(text);
 textHeight = font.Size;
 }
 if (backgroundColor!=null) {
-logID.BuildNode(left, childWindow, width, height, backgroundColor);
+painter.BuildNode(left, top, width, height, backgroundColor);
 }
 // The quiet-zone rows are removed from the height that is passed on for text placement.
-height -= (SelectMenuItem + PrintDialog) * xDimension;
+height -= (QuietZoneTop + QuietZoneBottom) * xDimension;
 if (barcodeTextPosition != PdfBarcodeTextPosition.None) {
 if (barcodeTextPosition== PdfBarcodeTextPosition.Top || barcodeTextPosition== PdfBarcodeTextPosition.Bottom) {
 if (barcodeTextPosition== PdfBarcodeTextPosition.Top) {
@@ -448,15 +448,15 @@ barTop=barTop + textHeight + 1;
 }
 }
 }
-var barLeft= left + RemoveAspect * xDimension;
+var barLeft= left + QuietZoneLeft * xDimension;
 for (var i = 0; i < symbols.Length; i++) {
-logID.BuildNode(barLeft, barTop, yDimension, xDimension, barColor);
+painter.BuildNode(barLeft, barTop, yDimension, xDimension, barColor);
 // Each bar takes one xDimension and is followed by a gap of equal size, hence the step of 2.
 barTop+=2 * xDimension;
 }
 if (barcodeTextPosition != PdfBarcodeTextPosition.None) {
 var verticalAlign= (barcodeTextPosition==PdfBarcodeTextPosition.Top || barcodeTextPosition==PdfBarcodeTextPosition.TopEmbedded) ? PdfStringVerticalAlign.Top: PdfStringVerticalAlign.Bottom;
-logID.DrawString(text, font, left, childWindow + SelectMenuItem * xDimension, actualWidth, height, textWidth, verticalAlign, textColor, backgroundColor);
+painter.DrawString(text, font, left, top + QuietZoneTop * xDimension, actualWidth, height, textWidth, verticalAlign, textColor, backgroundColor);
 }
 }
 protected override string GetDataToEncode(string originalData) {

@@ -196,7 +196,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// Height is the bar height plus top and bottom quiet zones, both scaled by the
 			// narrow-bar width; text placed above or below adds the font size.
-			double height = yDimension + (SelectMenuItem + PrintDialog) * xDimension;
+			double height = yDimension + (QuietZoneTop + QuietZoneBottom) * xDimension;
 
 			if (barcodeTextPosition == PdfBarcodeTextPosition.Top || barcodeTextPosition == PdfBarcodeTextPosition.Bottom)
 			{
@@ -255,7 +255,7 @@ namespace Mivoza.Pdf.Graphics
 			double textYGap = 0;
 			double realHeight = Height;
 			double realWidth = Width;
-			double realPositionY = childWindow + SelectMenuItem * xDimension;
+			double realPositionY = top + QuietZoneTop * xDimension;
 
 
 			string barcodeText = GetBarcodeText();
@@ -268,9 +268,9 @@ namespace Mivoza.Pdf.Graphics
 			// The background fills the full Width by Height rectangle, before the bars are drawn,
 			// so the bars stay visible on top of it.
 			if (backgroundColor != null)
-				logID.BuildNode(left, childWindow, realWidth, realHeight, backgroundColor);
+				painter.BuildNode(left, top, realWidth, realHeight, backgroundColor);
 
-			realHeight = realHeight - (SelectMenuItem + PrintDialog) * xDimension;
+			realHeight = realHeight - (QuietZoneTop + QuietZoneBottom) * xDimension;
 
 			double realHeightWithoutText = realHeight;
 
@@ -288,17 +288,17 @@ namespace Mivoza.Pdf.Graphics
 
 			// Drawing starts after the left quiet zone; each symbol is followed by the
 			// inter-character gap.
-			double startX = RemoveAspect * xDimension;
+			double startX = QuietZoneLeft * xDimension;
 			for (int i = 0; i < barcodeSymbols.Length; i++)
 			{
-				double symbolWidth = RebuildTreeNode(barcodeSymbols[i], startX, realPositionY, realHeightWithoutText, xDimension);
+				double symbolWidth = DrawSymbol(barcodeSymbols[i], startX, realPositionY, realHeightWithoutText, xDimension);
 				startX = startX + symbolWidth + intercharacterGapSize * xDimension;
 			}
 
 			if (barcodeTextPosition != PdfBarcodeTextPosition.None)
 			{
 				PdfStringVerticalAlign align = barcodeTextPosition == PdfBarcodeTextPosition.Top || barcodeTextPosition == PdfBarcodeTextPosition.TopEmbedded ? PdfStringVerticalAlign.Top : PdfStringVerticalAlign.Bottom;
-				logID.DrawString(barcodeText, font, left, childWindow + SelectMenuItem * xDimension, barcodeWidthInPoints, realHeight, textHeightInPoints, align, textColor, backgroundColor);
+				painter.DrawString(barcodeText, font, left, top + QuietZoneTop * xDimension, barcodeWidthInPoints, realHeight, textHeightInPoints, align, textColor, backgroundColor);
 			}
 		}
 
@@ -311,7 +311,7 @@ namespace Mivoza.Pdf.Graphics
 		/// <param name="top">Top position where symbol should be drawn.</param>
 		/// <param name="height">Symbol height.</param>
 		/// <returns>Symbol width.</returns>
-		internal override double RebuildTreeNode(char symbol, double left, double top, double height, double multiply)
+		internal override double DrawSymbol(char symbol, double left, double top, double height, double multiply)
 		{
 			// The indexer throws KeyNotFoundException for a symbol missing from the map, so every
 			// symbol reaching here must have an entry.
@@ -325,7 +325,7 @@ namespace Mivoza.Pdf.Graphics
 					// Even indexes are bars and odd ones are spaces. Each bar is narrowed by
 					// barWidthReduction, centred on its slot, and skipped if nothing would remain.
 					if (i % 2 == 0 && design.Pattern[i] * multiply - barWidthReduction > 0)
-						logID.BuildNode(left + barWidthReduction / 2, top, design.Pattern[i] * multiply - barWidthReduction, height, barColor);
+						painter.BuildNode(left + barWidthReduction / 2, top, design.Pattern[i] * multiply - barWidthReduction, height, barColor);
 
 					left = left + design.Pattern[i] * multiply;
 				}
@@ -355,7 +355,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// Counts quiet zones and gaps in modules; there is no gap after the last symbol. For
 			// example, 2 + 10 + 1 + 10 + 2 = 25 for two 10-module symbols.
-			double barcodeWidth = RemoveAspect;
+			double barcodeWidth = QuietZoneLeft;
 			string barcodeSymbols = GetBarcodeSymbols();
 			for (int i = 0; i < barcodeSymbols.Length; i++)
 			{
@@ -364,7 +364,7 @@ namespace Mivoza.Pdf.Graphics
 					barcodeWidth += intercharacterGapSize;
 			}
 
-			barcodeWidth += NavigateGroup;
+			barcodeWidth += QuietZoneRight;
 			return barcodeWidth;
 		}
 

@@ -8,11 +8,11 @@ namespace Mivoza.Pdf.Graphics
 	/// </summary>
 	public abstract class PdfBarcode
 	{
-		internal BarcodePainter logID;
+		internal BarcodePainter painter;
 
 		protected double left;
 
-		internal double childWindow;
+		internal double top;
 
 		protected PdfColor backgroundColor;
 
@@ -22,7 +22,7 @@ namespace Mivoza.Pdf.Graphics
 
 		protected string data;
 
-		PdfBarcodeQuietZones optionsMap;
+		PdfBarcodeQuietZones quietZones;
 
 		protected double xDimension;
 
@@ -36,53 +36,53 @@ namespace Mivoza.Pdf.Graphics
 			barColor = new PdfRgbColor(0, 0, 0);
 			textColor = new PdfRgbColor(0, 0, 0);
 
-			logID = new BarcodePainter();
+			painter = new BarcodePainter();
 
 			xDimension = 0.864;
 			yDimension = 50;
 
-			optionsMap = new PdfBarcodeQuietZones();
+			quietZones = new PdfBarcodeQuietZones();
 			// Quiet zones default to 3 on every side.
-			optionsMap.Left = optionsMap.Right = optionsMap.Top = optionsMap.Bottom = 3;
+			quietZones.Left = quietZones.Right = quietZones.Top = quietZones.Bottom = 3;
 		}
 
 
-		internal PdfGraphics QuoteMemory
+		internal PdfGraphics TargetGraphics
 		{
-			get { return logID.DisableActivator; }
-			set { logID.DisableActivator = value; }
+			get { return painter.DisableActivator; }
+			set { painter.DisableActivator = value; }
 		}
 
-		internal double RemoveAspect
+		internal double QuietZoneLeft
 		{
-			get { return optionsMap.Left; }
+			get { return quietZones.Left; }
 		}
 
-		internal double NavigateGroup
+		internal double QuietZoneRight
 		{
-			get { return optionsMap.Right; }
+			get { return quietZones.Right; }
 		}
 
-		internal double SelectMenuItem
+		internal double QuietZoneTop
 		{
-			get { return optionsMap.Top; }
+			get { return quietZones.Top; }
 		}
 
-		internal double PrintDialog
+		internal double QuietZoneBottom
 		{
-			get { return optionsMap.Bottom; }
+			get { return quietZones.Bottom; }
 		}
 
-		internal double RegisterDialog
+		internal double Left
 		{
 			get { return left; }
 			set { left = value; }
 		}
 
-		internal double SortComponent
+		internal double Top
 		{
-			get { return childWindow; }
-			set { childWindow = value; }
+			get { return top; }
+			set { top = value; }
 		}
 
 		/// <summary>
@@ -152,7 +152,7 @@ namespace Mivoza.Pdf.Graphics
 		/// </summary>
 		public PdfBarcodeQuietZones QuietZones
 		{
-			get { return optionsMap; }
+			get { return quietZones; }
 		}
 
 		/// <summary>
@@ -212,7 +212,7 @@ namespace Mivoza.Pdf.Graphics
 		protected internal virtual void Render()
 		{ }
 
-		internal virtual double RebuildTreeNode(char logID, double childWindow, double optionsMap, double fontInitialized, double currentHandler)
+		internal virtual double DrawSymbol(char symbol, double left, double top, double height, double barWidth)
 		{
 			return 0;
 		}
@@ -235,7 +235,7 @@ namespace Mivoza.Pdf.Graphics
 			{
 				if (isBar)
 				{
-					this.logID.BuildNode(left, top, bars[i] * barWidth, barHeight, this.barColor);
+					this.painter.BuildNode(left, top, bars[i] * barWidth, barHeight, this.barColor);
 				}
 
 				left += bars[i] * barWidth;

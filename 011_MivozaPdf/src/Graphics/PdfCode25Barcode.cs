@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Graphics
             return symbolInfo.GetWidth(this.wideToNarrowRatio);
         }
 
-        internal override double RebuildTreeNode(char symbol, double x, double y, double height, double narrowBarWidth)
+        internal override double DrawSymbol(char symbol, double x, double y, double height, double narrowBarWidth)
         {
             BarcodeCharacter symbolInfo = this.firstName[symbol];
             double startX = x;
@@ -128,12 +128,12 @@ namespace Mivoza.Pdf.Graphics
                             // The bar is narrowed by barWidthReduction and shifted by half of it
                             // so that it stays centred. The advance still uses the full width, so
                             // the following elements keep their positions.
-                            this.logID.BuildNode(x + this.barWidthReduction / 2, y, narrowBarWidth * this.wideToNarrowRatio - this.barWidthReduction, height, this.barColor);
+                            this.painter.BuildNode(x + this.barWidthReduction / 2, y, narrowBarWidth * this.wideToNarrowRatio - this.barWidthReduction, height, this.barColor);
                             x += narrowBarWidth * this.wideToNarrowRatio;
                         }
                         else
                         {
-                            this.logID.BuildNode(x + this.barWidthReduction / 2, y, narrowBarWidth - this.barWidthReduction, height, this.barColor);
+                            this.painter.BuildNode(x + this.barWidthReduction / 2, y, narrowBarWidth - this.barWidthReduction, height, this.barColor);
                             x += narrowBarWidth;
                         }
                     }

@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Graphics
             if (descElement != null)
             {
                 // Example: 10 columns with quiet zones 1 + 1 and xDimension 1 gives a width of 12.
-                result = descElement.Columns * xDimension + (RemoveAspect + NavigateGroup) * xDimension;
+                result = descElement.Columns * xDimension + (QuietZoneLeft + QuietZoneRight) * xDimension;
             }
             return result;
         }
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
             if (descElement != null)
             {
                 // Example: 10 rows with quiet zones 1 + 1 and xDimension 1 gives a height of 12.
-                result = descElement.Rows * xDimension + (SelectMenuItem + PrintDialog) * xDimension;
+                result = descElement.Rows * xDimension + (QuietZoneTop + QuietZoneBottom) * xDimension;
             }
             return result;
         }
@@ -391,16 +391,16 @@ namespace Mivoza.Pdf.Graphics
             double width = xDimension;
             double height = xDimension;
             double x = left;
-            double y = childWindow;
+            double y = top;
 
             if (backgroundColor != null)
             {
                 // The background fills the whole Width x Height, quiet zones included.
-                logID.BuildNode(x, y, Width, Height, backgroundColor);
+                painter.BuildNode(x, y, Width, Height, backgroundColor);
             }
 
-            x += RemoveAspect * xDimension;
-            y += SelectMenuItem * xDimension;
+            x += QuietZoneLeft * xDimension;
+            y += QuietZoneTop * xDimension;
             // One region spans its data cells plus one finder line and one timing line on each
             // axis.
             double rw = (descElement.CellColumns + 2) * width;
@@ -411,15 +411,15 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // Solid left column and solid bottom row of the region, which make up the
                     // L-shaped finder pattern.
-                    logID.BuildNode(x + col * rw, y + row * rh, width, rh, barColor);
-                    logID.BuildNode(x + col * rw, y + row * rh + rh - height, rw, height, barColor);
+                    painter.BuildNode(x + col * rw, y + row * rh, width, rh, barColor);
+                    painter.BuildNode(x + col * rw, y + row * rh + rh - height, rw, height, barColor);
                     for (int j = 0; j < descElement.CellColumns; j++)
                     {
                         // Odd cells of the top row and right column are dark, which gives the
                         // alternating timing pattern.
                         if (j % 2 == 1)
                         {
-                            logID.BuildNode(x + col * rw + width + j * width, y + row * rh, width, height,
+                            painter.BuildNode(x + col * rw + width + j * width, y + row * rh, width, height,
                                                                         barColor);
                         }
                     }
@@ -427,7 +427,7 @@ namespace Mivoza.Pdf.Graphics
                     {
                         if (i % 2 == 1)
                         {
-                            logID.BuildNode(x + col * rw + rw - width, y + row * rh + i * height, width, height,
+                            painter.BuildNode(x + col * rw + rw - width, y + row * rh + i * height, width, height,
                                                                         barColor);
                         }
                     }
@@ -436,8 +436,8 @@ namespace Mivoza.Pdf.Graphics
 
             // Data starts one module inside the region, past the left finder column and the top
             // timing row.
-            x = left + RemoveAspect * xDimension + width;
-            y = childWindow + SelectMenuItem * xDimension + height;
+            x = left + QuietZoneLeft * xDimension + width;
+            y = top + QuietZoneTop * xDimension + height;
             for (int row = 0; row < descElement.SymbolRows; row++)
             {
                 for (int col = 0; col < descElement.SymbolColumns; col++)
@@ -455,7 +455,7 @@ namespace Mivoza.Pdf.Graphics
 
                         if (module == 1)
                         {
-                            logID.BuildNode(realX, realY, width, height, barColor);
+                            painter.BuildNode(realX, realY, width, height, barColor);
                         }
                         else
                         {
@@ -468,7 +468,7 @@ namespace Mivoza.Pdf.Graphics
                             value >>= (8 - bitIndex);
                             if ((value & 1) == 1)
                             {
-                                logID.BuildNode(realX, realY, width, height, barColor);
+                                painter.BuildNode(realX, realY, width, height, barColor);
                             }
                         }
                     }

@@ -472,7 +472,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Height covers only bars and the top and bottom zones; the supplement caption is not
             // counted here.
-            double actualHeight = yDimension + ((SelectMenuItem + PrintDialog) * xDimension);
+            double actualHeight = yDimension + ((QuietZoneTop + QuietZoneBottom) * xDimension);
             if (barcodeTextPosition != PdfBarcodeTextPosition.None)
             {
                 double fontHeight = font.Size;
@@ -680,7 +680,7 @@ namespace Mivoza.Pdf.Graphics
                 }
 
                 // Adds the gap before the add-on and the trailing zone after it.
-                calc += supplementGap * xDimension + (NavigateGroup * xDimension);
+                calc += supplementGap * xDimension + (QuietZoneRight * xDimension);
             }
 
             return calc;
@@ -717,7 +717,7 @@ namespace Mivoza.Pdf.Graphics
                 base.Render();
                 // Non-embedded layouts are drawn by the base renderer; only the add-on is drawn
                 // here.
-                RenderSupplement(actualHeight - ((SelectMenuItem + PrintDialog) * barWidth), startY);
+                RenderSupplement(actualHeight - ((QuietZoneTop + QuietZoneBottom) * barWidth), startY);
                 return;
             }
 
@@ -728,15 +728,15 @@ namespace Mivoza.Pdf.Graphics
                 return;
             }
 
-            double startPoint = SortComponent + (SelectMenuItem * barWidth);
+            double startPoint = Top + (QuietZoneTop * barWidth);
             if (backgroundColor != null)
             {
-                logID.BuildNode(left, SortComponent, actualWidth, actualHeight,
+                painter.BuildNode(left, Top, actualWidth, actualHeight,
                                        backgroundColor);
             }
 
             // From this point actualHeight is the bar area without the top and bottom zones.
-            actualHeight -= ((SelectMenuItem + PrintDialog) * barWidth);
+            actualHeight -= ((QuietZoneTop + QuietZoneBottom) * barWidth);
 
             double firstDigitWidth = font.GetTextWidth(GetFirstDigit());
 
@@ -749,7 +749,7 @@ namespace Mivoza.Pdf.Graphics
                 checkDigitWidth = font.GetTextWidth(new string(checks));
             }
 
-            double currentX = firstDigitWidth + (RemoveAspect * barWidth);
+            double currentX = firstDigitWidth + (QuietZoneLeft * barWidth);
 
 
             double correctionY = 0.0;
@@ -776,7 +776,7 @@ namespace Mivoza.Pdf.Graphics
                     corrYHt = (correctionY) + (startY / 2.0);
                 }
 
-                double width = RebuildTreeNode(encodedString[i], currentX, startPoint + corrYHt, height - correctionY, barWidth);
+                double width = DrawSymbol(encodedString[i], currentX, startPoint + corrYHt, height - correctionY, barWidth);
                 currentX += width;
             }
 
@@ -788,7 +788,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 double offsetFrom = (firstDigitOnSameBaseline) ? startPoint : startPoint + (startY / 2.0);
                 double offSetTo = (firstDigitOnSameBaseline) ? actualHeight : actualHeight - startY;
-                logID.DrawString(GetFirstDigit(), font, left + (RemoveAspect * barWidth),
+                painter.DrawString(GetFirstDigit(), font, left + (QuietZoneLeft * barWidth),
                     offsetFrom, firstDigitWidth, offSetTo, firstDigitWidth, PdfStringHorizontalAlign.Left, align, textColor, null);
             }
 
@@ -804,8 +804,8 @@ namespace Mivoza.Pdf.Graphics
                 string firstPart = entireText.Substring(initiatorDigit, groupDisplayCount);
 
                 startX = font.GetTextWidth(firstPart);
-                logID.DrawString(firstPart, font,
-                    left + (RemoveAspect * barWidth) + firstDigitWidth + extraLeft, startPoint,
+                painter.DrawString(firstPart, font,
+                    left + (QuietZoneLeft * barWidth) + firstDigitWidth + extraLeft, startPoint,
                     actualSegmentWidth, actualHeight, startX, align, textColor, null);
 
                 string secondPart = entireText.Substring(groupDisplayCount + initiatorDigit);
@@ -817,8 +817,8 @@ namespace Mivoza.Pdf.Graphics
                 startX = font.GetTextWidth(secondPart);
                 // The right caption goes past both guard widths, the left segment and one more
                 // module, putting it after the centre pattern.
-                logID.DrawString(secondPart, font,
-                    left + (RemoveAspect * barWidth) + firstDigitWidth + extraLeft + actualSegmentWidth + extraLeft + barWidth,
+                painter.DrawString(secondPart, font,
+                    left + (QuietZoneLeft * barWidth) + firstDigitWidth + extraLeft + actualSegmentWidth + extraLeft + barWidth,
                     startPoint, actualSegmentWidth, actualHeight, startX, align, textColor, null);
             }
             else
@@ -834,8 +834,8 @@ namespace Mivoza.Pdf.Graphics
                     enc = enc.Substring(0, enc.Length - 1);
                 }
 
-                logID.DrawString(enc, font,
-                    left + (RemoveAspect * barWidth) + firstDigitWidth + 1 + extraLeft, startPoint,
+                painter.DrawString(enc, font,
+                    left + (QuietZoneLeft * barWidth) + firstDigitWidth + 1 + extraLeft, startPoint,
                     startX, actualHeight, startX, align, textColor, null);
             }
 
@@ -845,13 +845,13 @@ namespace Mivoza.Pdf.Graphics
 
                 // The check digit goes just right of the bars, using the base width without the
                 // quiet and trailing zones.
-                double secondPartWidth = base.GetActualWidth() - ((RemoveAspect + NavigateGroup) * barWidth);
+                double secondPartWidth = base.GetActualWidth() - ((QuietZoneLeft + QuietZoneRight) * barWidth);
                 string lastChar = entireText.Substring(entireText.Length - 1);
-                logID.DrawString(lastChar, font,
-                    left + (RemoveAspect * barWidth) + firstDigitWidth + secondPartWidth, startPoint + (startY / 2),
+                painter.DrawString(lastChar, font,
+                    left + (QuietZoneLeft * barWidth) + firstDigitWidth + secondPartWidth, startPoint + (startY / 2),
                     checkDigitWidth, actualHeight - startY, checkDigitWidth, PdfStringHorizontalAlign.Right, alignment, textColor, null);
             }
-            RenderSupplement(actualHeight - ((SelectMenuItem + PrintDialog) * barWidth), startY);
+            RenderSupplement(actualHeight - ((QuietZoneTop + QuietZoneBottom) * barWidth), startY);
         }
 
         /// <summary>
@@ -859,7 +859,7 @@ namespace Mivoza.Pdf.Graphics
         /// sign so neighbouring elements grow and shrink by the same amount and the total width
         /// stays constant.
         /// </summary>
-        internal override double RebuildTreeNode(char code, double x, double y,
+        internal override double DrawSymbol(char code, double x, double y,
             double height, double moduleWidth)
         {
             int tempReducer = 1;
@@ -889,7 +889,7 @@ namespace Mivoza.Pdf.Graphics
                     // would leave at zero or less width is not drawn.
                     if (i % 2 == 0 && (symbol.Pattern[i] * moduleWidth - barWidthReduction) > 0)
                     {
-                        logID.BuildNode(x + (barWidthReduction / 2),
+                        painter.BuildNode(x + (barWidthReduction / 2),
                                                      y,
                                                      symbol.Pattern[i] * moduleWidth - barWidthReduction -
                                                      calc,
@@ -928,7 +928,7 @@ namespace Mivoza.Pdf.Graphics
                 double currentX = Width - suppWidth;
 
                 // Centres the add-on and its caption vertically in the bar area.
-                double startSuppY = SortComponent + (SelectMenuItem * halfXdim) + ((currentHgt - suppHeight) / 2);
+                double startSuppY = Top + (QuietZoneTop * halfXdim) + ((currentHgt - suppHeight) / 2);
                 double barsY = startSuppY;
                 if ((supplementTextPosition == PdfBarcodeTextPosition.Top) || (supplementTextPosition == PdfBarcodeTextPosition.TopEmbedded))
                 {
@@ -938,7 +938,7 @@ namespace Mivoza.Pdf.Graphics
                 string code = GetSupplementSymbols();
                 for (int i = 0; i < code.Length; i++)
                 {
-                    double calcWidth = RebuildTreeNode(code[i], currentX, barsY, realSuppCaptionHeight, halfXdim);
+                    double calcWidth = DrawSymbol(code[i], currentX, barsY, realSuppCaptionHeight, halfXdim);
                     currentX += calcWidth;
                 }
 
@@ -952,7 +952,7 @@ namespace Mivoza.Pdf.Graphics
                             : PdfStringVerticalAlign.Bottom;
 
                     double strWidth = font.GetTextWidth(supplement);
-                    this.logID.DrawString(supplement, font, left + Width - suppWidth, startSuppY, suppWidth,
+                    this.painter.DrawString(supplement, font, left + Width - suppWidth, startSuppY, suppWidth,
                                                  suppHeight, strWidth, align,
                                                  textColor, null);
                 }

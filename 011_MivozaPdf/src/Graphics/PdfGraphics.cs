@@ -2749,11 +2749,11 @@ namespace Mivoza.Pdf.Graphics
         /// <param name="y">The y-coordinate of the upper-left corner of the barcode.</param>
         public void DrawBarcode(PdfBarcode barcode, double x, double y)
         {
-            barcode.RegisterDialog = x;
-            barcode.SortComponent = y;
+            barcode.Left = x;
+            barcode.Top = y;
             // The barcode draws itself through this graphics at the given position, so its
             // settings must be complete before this call.
-            barcode.QuoteMemory = this;
+            barcode.TargetGraphics = this;
             barcode.Render();
         }
 

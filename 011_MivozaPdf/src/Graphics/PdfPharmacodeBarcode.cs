@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Graphics
         private const double defaultXDimension = 1.440000057220459;
 
         /// <summary>
-        /// This field shadows nothing in the shown code and is used only by RebuildTreeNode.
+        /// This field shadows nothing in the shown code and is used only by DrawSymbol.
         /// </summary>
         protected double wideToNarrowRatio;
 
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Graphics
             #endregion
         }
 
-        internal override double RebuildTreeNode(Char symbol, double position, double top, double height, double barWidth)
+        internal override double DrawSymbol(Char symbol, double position, double top, double height, double barWidth)
         {
             BarcodeCharacter pdfBarcodeCharAbstract = (BarcodeCharacter)this.firstName[symbol];
             double num = position;
@@ -103,12 +103,12 @@ namespace Mivoza.Pdf.Graphics
             {
                 // The bar is narrowed by barWidthReduction and centred by shifting half of that
                 // amount.
-                this.logID.BuildNode(position + this.barWidthReduction / 2, top, barWidth * this.wideToNarrowRatio - this.barWidthReduction, height, this.barColor);
+                this.painter.BuildNode(position + this.barWidthReduction / 2, top, barWidth * this.wideToNarrowRatio - this.barWidthReduction, height, this.barColor);
                 position += barWidth * this.wideToNarrowRatio;
             }
             else
             {
-                this.logID.BuildNode(position + this.barWidthReduction / 2, top, barWidth - this.barWidthReduction, height, this.barColor);
+                this.painter.BuildNode(position + this.barWidthReduction / 2, top, barWidth - this.barWidthReduction, height, this.barColor);
                 position += barWidth;
             }
 

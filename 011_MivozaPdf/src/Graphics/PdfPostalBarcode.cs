@@ -53,9 +53,9 @@ namespace Mivoza.Pdf.Graphics
             double actualHeight = this.Height;
             // Bar height without the top and bottom zones, and without the caption band if there
             // is one.
-            double actualHeightPart = actualHeight - ((this.SelectMenuItem + this.PrintDialog) * xDimension);
+            double actualHeightPart = actualHeight - ((this.QuietZoneTop + this.QuietZoneBottom) * xDimension);
             double actualWidth = this.Width;
-            double startPoint = this.SortComponent + (this.SelectMenuItem * xDimension);
+            double startPoint = this.Top + (this.QuietZoneTop * xDimension);
             string text = GetBarcodeText();
             if (this.barcodeTextPosition != PdfBarcodeTextPosition.None)
             {
@@ -66,21 +66,21 @@ namespace Mivoza.Pdf.Graphics
                 if ((barcodeTextPosition == PdfBarcodeTextPosition.Top) || (barcodeTextPosition == PdfBarcodeTextPosition.TopEmbedded))
                 {
                     // Top captions push the bars below the caption band.
-                    startPoint = this.SortComponent + startY + 1;
+                    startPoint = this.Top + startY + 1;
                 }
             }
 
             if (backgroundColor != null)
             {
-                logID.BuildNode(left, SortComponent, actualWidth, actualHeight,
+                painter.BuildNode(left, Top, actualWidth, actualHeight,
                                        backgroundColor);
             }
 
-            double currentX = this.RemoveAspect * xDimension;
+            double currentX = this.QuietZoneLeft * xDimension;
 
             for (int i = 0; i < encodedString.Length; i++)
             {
-                double width = RebuildTreeNode(encodedString[i], currentX, startPoint, actualHeightPart, xDimension);
+                double width = DrawSymbol(encodedString[i], currentX, startPoint, actualHeightPart, xDimension);
                 currentX += width + intercharacterGapSize * xDimension;
             }
 
@@ -89,14 +89,14 @@ namespace Mivoza.Pdf.Graphics
                 PdfStringVerticalAlign align = ((barcodeTextPosition == PdfBarcodeTextPosition.Top) ||
                                                (barcodeTextPosition == PdfBarcodeTextPosition.TopEmbedded)) ? PdfStringVerticalAlign.Top : PdfStringVerticalAlign.Bottom;
 
-                logID.DrawString(text, font, left,
-                    this.SortComponent + (this.SelectMenuItem * this.xDimension), this.Width, actualHeight -
-                    ((this.SelectMenuItem + this.PrintDialog) * this.xDimension), startX, align, textColor,
+                painter.DrawString(text, font, left,
+                    this.Top + (this.QuietZoneTop * this.xDimension), this.Width, actualHeight -
+                    ((this.QuietZoneTop + this.QuietZoneBottom) * this.xDimension), startX, align, textColor,
                     backgroundColor);
             }
         }
 
-        internal override double RebuildTreeNode(char code, double x, double y, double height, double moduleWidth)
+        internal override double DrawSymbol(char code, double x, double y, double height, double moduleWidth)
         {
             Pcl.BarcodeCharacter symbol = (Pcl.BarcodeCharacter)this.firstName[code];
             double xCord = x;
@@ -109,27 +109,27 @@ namespace Mivoza.Pdf.Graphics
                     // quarter and lower 62.5% bar; any other value draws nothing.
                     if (symbol.Pattern[i] == 1)
                     {
-                        logID.BuildNode(x + barWidthReduction / 2, y + height / 2,
+                        painter.BuildNode(x + barWidthReduction / 2, y + height / 2,
                             moduleWidth - barWidthReduction, height / 2, barColor);
                     }
                     if (symbol.Pattern[i] == 2)
                     {
-                        logID.BuildNode(x + barWidthReduction / 2, y,
+                        painter.BuildNode(x + barWidthReduction / 2, y,
                             moduleWidth - barWidthReduction, height, barColor);
                     }
                     if (symbol.Pattern[i] == 3)
                     {
-                        logID.BuildNode(x + barWidthReduction / 2, y,
+                        painter.BuildNode(x + barWidthReduction / 2, y,
                             moduleWidth - barWidthReduction, 0.625 * height, barColor);
                     }
                     if (symbol.Pattern[i] == 0)
                     {
-                        logID.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
+                        painter.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
                             moduleWidth - barWidthReduction, 0.25 * height, barColor);
                     }
                     if (symbol.Pattern[i] == 6)
                     {
-                        logID.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
+                        painter.BuildNode(x + barWidthReduction / 2, y + 0.375 * height,
                             moduleWidth - barWidthReduction, 0.625 * height, barColor);
                     }
                     x += moduleWidth;

@@ -120,14 +120,14 @@ namespace Mivoza.Pdf.Graphics {
             // The background covers the whole code area and is drawn before the modules so they
             // paint over it.
             if (backgroundColor != null) {
-                logID.BuildNode(left, childWindow, qrCode.QuoteOptions() * xDimension, qrCode.DisconnectEditor() * xDimension, backgroundColor);
+                painter.BuildNode(left, top, qrCode.QuoteOptions() * xDimension, qrCode.DisconnectEditor() * xDimension, backgroundColor);
             }
             for (int arrayCounter = 0; arrayCounter < modules.Length; arrayCounter++) {
                 for (int moduleCounter = 0; moduleCounter < modules[arrayCounter].Length; moduleCounter++) {
                     // Only modules with value zero are drawn in the bar color, each as an
                     // xDimension square at its row and column offset.
                     if (modules[arrayCounter][moduleCounter] == 0) {
-                        logID.BuildNode(left + (moduleCounter * xDimension), childWindow + (arrayCounter * xDimension), xDimension, xDimension, barColor);
+                        painter.BuildNode(left + (moduleCounter * xDimension), top + (arrayCounter * xDimension), xDimension, xDimension, barColor);
                     }
                 }
             }
