@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Graphics
 		///	Allowed lengths of the barcode data. When not set, data of any length is accepted.
 		/// </summary>
 		protected int[] requiredLength;
-		internal int[] BuildDirectory
+		internal int[] RequiredLength
 		{
 			get { return requiredLength; }
 			set { requiredLength = value; }
@@ -125,7 +125,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Symbol that used as the barcode header.
 		/// </summary>
 		protected char startSymbol;
-		internal char activeValues
+		internal char StartSymbol
 		{
 			get { return startSymbol; }
 			set { startSymbol = value; }
@@ -135,7 +135,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Symbol that used as the barcode footer.
 		/// </summary>
 		protected char stopSymbol;
-		internal char activeQuery
+		internal char StopSymbol
 		{
 			get { return stopSymbol; }
 			set { stopSymbol = value; }
@@ -145,7 +145,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Inner gap between two symbols of the barcode.
 		/// </summary>
 		protected double intercharacterGapSize;
-		internal double ShowOptions
+		internal double IntercharacterGapSize
 		{
 			get { return intercharacterGapSize; }
 			set { intercharacterGapSize = value; }
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Only characters from a predefined set can be encoded.
 		/// </summary>
 		protected string allowedSymbols;
-		internal string RemoveResource
+		internal string AllowedSymbols
 		{
 			get { return allowedSymbols; }
 			set { allowedSymbols = value; }
@@ -166,7 +166,7 @@ namespace Mivoza.Pdf.Graphics
 		///Represents mapping from the symbols that can be present in barcode to the <see cref="BarcodeCharacter"/> that represents that symbol.
 		/// </summary>
 		internal Dictionary<char, BarcodeCharacter> firstName;
-		internal Dictionary<char, BarcodeCharacter> FormatMenu
+		internal Dictionary<char, BarcodeCharacter> SymbolMap
 		{
 			get { return firstName; }
 			set { firstName = value; }
@@ -339,7 +339,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Returns a width of some symbol in multiplicity of narrow bar width.
 		/// </summary>
 		/// <returns>The character width.</returns>
-		internal virtual double FindAddin(char symbol)
+		internal virtual double GetSymbolWidth(char symbol)
 		{
 			BarcodeCharacter design = firstName[symbol];
 			if (design == null)
@@ -359,7 +359,7 @@ namespace Mivoza.Pdf.Graphics
 			string barcodeSymbols = GetBarcodeSymbols();
 			for (int i = 0; i < barcodeSymbols.Length; i++)
 			{
-				barcodeWidth += FindAddin(barcodeSymbols[i]);
+				barcodeWidth += GetSymbolWidth(barcodeSymbols[i]);
 				if (i != barcodeSymbols.Length - 1)
 					barcodeWidth += intercharacterGapSize;
 			}

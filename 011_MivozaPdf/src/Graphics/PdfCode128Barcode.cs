@@ -139,13 +139,13 @@ namespace Mivoza.Pdf.Graphics
             // that the check lookup has a pattern.
             if (System.String.IsNullOrEmpty(originalData))
             {
-                startSymbol = code128A.activeValues;
-                firstName[code128A.activeValues] = code128A.FormatMenu[code128A.activeValues];
+                startSymbol = code128A.StartSymbol;
+                firstName[code128A.StartSymbol] = code128A.SymbolMap[code128A.StartSymbol];
                 
-                stopSymbol = code128A.activeQuery;
-                firstName[code128A.activeQuery] = code128A.FormatMenu[code128A.activeQuery];
+                stopSymbol = code128A.StopSymbol;
+                firstName[code128A.StopSymbol] = code128A.SymbolMap[code128A.StopSymbol];
 
-                firstName['\0'] = code128A.FormatMenu['\0'];
+                firstName['\0'] = code128A.SymbolMap['\0'];
 
                 return "";
             }
@@ -155,26 +155,26 @@ namespace Mivoza.Pdf.Graphics
             // offset from the check value to it).
             if (1 == originalData.Length)
             {
-                if (-1 != code128A.RemoveResource.IndexOf(originalData[0]))
+                if (-1 != code128A.AllowedSymbols.IndexOf(originalData[0]))
                 {
                     // 103 is the value of the subset A start character, which seeds the check sum.
                     checkSum = 103;
                     
-                    startSymbol = code128A.activeValues;
-                    firstName[code128A.activeValues] = code128A.FormatMenu[code128A.activeValues];
+                    startSymbol = code128A.StartSymbol;
+                    firstName[code128A.StartSymbol] = code128A.SymbolMap[code128A.StartSymbol];
                     
-                    stopSymbol = code128A.activeQuery;
-                    firstName[code128A.activeQuery] = code128A.FormatMenu[code128A.activeQuery];
+                    stopSymbol = code128A.StopSymbol;
+                    firstName[code128A.StopSymbol] = code128A.SymbolMap[code128A.StopSymbol];
                     
-                    firstName[originalData[0]] = code128A.FormatMenu[originalData[0]];
+                    firstName[originalData[0]] = code128A.SymbolMap[originalData[0]];
                     
-                    pointerProvider = code128A.FormatMenu[originalData[0]];
+                    pointerProvider = code128A.SymbolMap[originalData[0]];
                     checkSum = (checkSum + pointerProvider.Data) % 103;
                     
                     System.Char byteData = code128A.GetSymbolByValue(checkSum);
                     
                     timerInitialized = byteData - checkSum;
-                    firstName[byteData] = code128A.FormatMenu[byteData];
+                    firstName[byteData] = code128A.SymbolMap[byteData];
                     
                     return originalData;
                 }
@@ -182,21 +182,21 @@ namespace Mivoza.Pdf.Graphics
                 // 104 is the value of the subset B start character.
                 checkSum = 104;
 
-                startSymbol = code128B.activeValues;
-                firstName[code128B.activeValues] = code128B.FormatMenu[code128B.activeValues];
+                startSymbol = code128B.StartSymbol;
+                firstName[code128B.StartSymbol] = code128B.SymbolMap[code128B.StartSymbol];
                 
-                stopSymbol = code128B.activeQuery;
-                firstName[code128B.activeQuery] = code128B.FormatMenu[code128B.activeQuery];
+                stopSymbol = code128B.StopSymbol;
+                firstName[code128B.StopSymbol] = code128B.SymbolMap[code128B.StopSymbol];
 
-                firstName[originalData[0]] = code128B.FormatMenu[originalData[0]];
+                firstName[originalData[0]] = code128B.SymbolMap[originalData[0]];
 
-                pointerProvider = code128B.FormatMenu[originalData[0]];
+                pointerProvider = code128B.SymbolMap[originalData[0]];
                 checkSum = (checkSum + pointerProvider.Data) % 103;
 
                 System.Char byteData2 = code128B.GetSymbolByValue(checkSum);
 
                 timerInitialized = byteData2 - checkSum;
-                firstName[byteData2] = code128B.FormatMenu[byteData2];
+                firstName[byteData2] = code128B.SymbolMap[byteData2];
                 
                 return originalData;
             }
@@ -218,8 +218,8 @@ namespace Mivoza.Pdf.Graphics
                 // 105 is the value of the subset C start character.
                 checkSum = 105;
 
-                startSymbol = code128C.activeValues;
-                firstName[code128C.activeValues] = code128C.FormatMenu[code128C.activeValues];
+                startSymbol = code128C.StartSymbol;
+                firstName[code128C.StartSymbol] = code128C.SymbolMap[code128C.StartSymbol];
 
                 System.Char byteData = (System.Char)((originalData[0] - '0') * 10 + (originalData[1] - '0'));
 
@@ -227,105 +227,105 @@ namespace Mivoza.Pdf.Graphics
                 // a free key first.
                 System.Char result = ResolveStub(byteData);
 
-                firstName[result] = code128C.FormatMenu[byteData];
+                firstName[result] = code128C.SymbolMap[byteData];
 
                 pcyEncodedData.Append(result);
 
                 index += 2;
 
-                pointerProvider = code128C.FormatMenu[byteData];
+                pointerProvider = code128C.SymbolMap[byteData];
 
                 checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
-            else if (-1 != code128B.RemoveResource.IndexOf(originalData[0]) && 
-                     -1 != code128B.RemoveResource.IndexOf(originalData[1]))
+            else if (-1 != code128B.AllowedSymbols.IndexOf(originalData[0]) && 
+                     -1 != code128B.AllowedSymbols.IndexOf(originalData[1]))
             {
                 crntObj = "B";
 
                 checkSum = 104;
 
-                startSymbol = code128B.activeValues;
-                firstName[code128B.activeValues] = code128B.FormatMenu[code128B.activeValues];
+                startSymbol = code128B.StartSymbol;
+                firstName[code128B.StartSymbol] = code128B.SymbolMap[code128B.StartSymbol];
 
                 System.Char byteData = ResolveStub(originalData[0]);
 
-                firstName[byteData] = code128B.FormatMenu[originalData[0]];
+                firstName[byteData] = code128B.SymbolMap[originalData[0]];
 
                 pcyEncodedData.Append(byteData);
 
                 byteData = ResolveStub(originalData[1]);
 
-                firstName[byteData] = code128B.FormatMenu[originalData[1]];
+                firstName[byteData] = code128B.SymbolMap[originalData[1]];
 
                 pcyEncodedData.Append(byteData);
 
                 index += 2;
 
-                pointerProvider = code128B.FormatMenu[originalData[0]];
+                pointerProvider = code128B.SymbolMap[originalData[0]];
 
                 checkSum += pointerProvider.Data * logPosition;
                 // logPosition is the one based weight of the next key in the check sum and must
                 // advance for every emitted key, including switches and shifts.
                 logPosition++;
 
-                pointerProvider = code128B.FormatMenu[originalData[1]];
+                pointerProvider = code128B.SymbolMap[originalData[1]];
 
                 checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
-            else if (-1 != code128A.RemoveResource.IndexOf(originalData[0]) &&
-                     -1 != code128A.RemoveResource.IndexOf(originalData[1]))
+            else if (-1 != code128A.AllowedSymbols.IndexOf(originalData[0]) &&
+                     -1 != code128A.AllowedSymbols.IndexOf(originalData[1]))
             {
                 crntObj = "A";
 
                 checkSum = 103;
 
-                startSymbol = code128A.activeValues;
-                firstName[code128A.activeValues] = code128A.FormatMenu[code128A.activeValues];
+                startSymbol = code128A.StartSymbol;
+                firstName[code128A.StartSymbol] = code128A.SymbolMap[code128A.StartSymbol];
 
                 System.Char byteData = ResolveStub(originalData[0]);
                 
-                firstName[byteData] = code128A.FormatMenu[originalData[0]];
+                firstName[byteData] = code128A.SymbolMap[originalData[0]];
 
                 pcyEncodedData.Append(byteData);
 
                 byteData = ResolveStub(originalData[1]);
                 
-                firstName[byteData] = code128A.FormatMenu[originalData[1]];
+                firstName[byteData] = code128A.SymbolMap[originalData[1]];
 
                 pcyEncodedData.Append(byteData);
 
                 index += 2;
 
-                pointerProvider = code128A.FormatMenu[originalData[0]];
+                pointerProvider = code128A.SymbolMap[originalData[0]];
 
                 checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
 
-                pointerProvider = code128A.FormatMenu[originalData[1]];
+                pointerProvider = code128A.SymbolMap[originalData[1]];
 
                 checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
             }
-            else if (-1 != code128B.RemoveResource.IndexOf(originalData[0]))
+            else if (-1 != code128B.AllowedSymbols.IndexOf(originalData[0]))
             {
                 crntObj = "B";
 
                 checkSum = 104;
 
-                startSymbol = code128B.activeValues;
-                firstName[code128B.activeValues] = code128B.FormatMenu[code128B.activeValues];
+                startSymbol = code128B.StartSymbol;
+                firstName[code128B.StartSymbol] = code128B.SymbolMap[code128B.StartSymbol];
 
                 System.Char byteData = ResolveStub(originalData[0]);
 
-                firstName[byteData] = code128B.FormatMenu[originalData[0]];
+                firstName[byteData] = code128B.SymbolMap[originalData[0]];
 
                 pcyEncodedData.Append(byteData);
 
                 index += 1;
 
-                pointerProvider = code128B.FormatMenu[originalData[0]];
+                pointerProvider = code128B.SymbolMap[originalData[0]];
 
                 checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
@@ -336,18 +336,18 @@ namespace Mivoza.Pdf.Graphics
 
                 checkSum = 103;
 
-                startSymbol = code128A.activeValues;
-                firstName[code128A.activeValues] = code128A.FormatMenu[code128A.activeValues];
+                startSymbol = code128A.StartSymbol;
+                firstName[code128A.StartSymbol] = code128A.SymbolMap[code128A.StartSymbol];
 
                 System.Char byteData = ResolveStub(originalData[0]);
 
-                firstName[byteData] = code128A.FormatMenu[originalData[0]];
+                firstName[byteData] = code128A.SymbolMap[originalData[0]];
 
                 pcyEncodedData.Append(byteData);
 
                 index += 1;
 
-                pointerProvider = code128A.FormatMenu[originalData[0]];
+                pointerProvider = code128A.SymbolMap[originalData[0]];
 
                 checkSum += pointerProvider.Data * logPosition;
                 logPosition++;
@@ -375,9 +375,9 @@ namespace Mivoza.Pdf.Graphics
 
                         pcyEncodedData.Append('ü');
 
-                        firstName['ü'] = code128A.FormatMenu['ü'];
+                        firstName['ü'] = code128A.SymbolMap['ü'];
 
-                        pointerProvider = code128A.FormatMenu['ü'];
+                        pointerProvider = code128A.SymbolMap['ü'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
@@ -386,35 +386,35 @@ namespace Mivoza.Pdf.Graphics
                         continue;
                     }
                     
-                    if (-1 != code128A.RemoveResource.IndexOf(originalData[index]))
+                    if (-1 != code128A.AllowedSymbols.IndexOf(originalData[index]))
                     {
                         System.Char byteData = ResolveStub(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
-                        firstName[byteData] = code128A.FormatMenu[originalData[index]];
+                        firstName[byteData] = code128A.SymbolMap[originalData[index]];
 
-                        pointerProvider = code128A.FormatMenu[originalData[index]];
+                        pointerProvider = code128A.SymbolMap[originalData[index]];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         index++;
                     }
-                    else if (-1 != code128B.RemoveResource.IndexOf(originalData[index]))
+                    else if (-1 != code128B.AllowedSymbols.IndexOf(originalData[index]))
                     {
                         // Two B characters in a row justify a full switch to B. A lone one is sent
                         // with the shift key 'ô' below, which applies to a single character.
                         if (index + 1 < originalData.Length &&
-                            -1 != code128B.RemoveResource.IndexOf(originalData[index + 1]))
+                            -1 != code128B.AllowedSymbols.IndexOf(originalData[index + 1]))
                         {
                             crntObj = "B";
 
                             pcyEncodedData.Append('û');
 
-                            firstName['û'] = code128A.FormatMenu['û'];
+                            firstName['û'] = code128A.SymbolMap['û'];
 
-                            pointerProvider = code128A.FormatMenu['û'];
+                            pointerProvider = code128A.SymbolMap['û'];
 
                             checkSum += pointerProvider.Data * logPosition;
                             logPosition++;
@@ -425,20 +425,20 @@ namespace Mivoza.Pdf.Graphics
                         // The shift adds one key, and the next character is weighted after it.
                         pcyEncodedData.Append('ô');
 
-                        firstName['ô'] = code128A.FormatMenu['ô'];
+                        firstName['ô'] = code128A.SymbolMap['ô'];
 
                         System.Char byteData = ResolveStub(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
-                        firstName[byteData] = code128B.FormatMenu[originalData[index]];
+                        firstName[byteData] = code128B.SymbolMap[originalData[index]];
 
-                        pointerProvider = code128A.FormatMenu['ô'];
+                        pointerProvider = code128A.SymbolMap['ô'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
-                        pointerProvider = code128B.FormatMenu[originalData[index]];
+                        pointerProvider = code128B.SymbolMap[originalData[index]];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
@@ -468,9 +468,9 @@ namespace Mivoza.Pdf.Graphics
 
                         pcyEncodedData.Append('ü');
 
-                        firstName['ü'] = code128B.FormatMenu['ü'];
+                        firstName['ü'] = code128B.SymbolMap['ü'];
 
-                        pointerProvider = code128B.FormatMenu['ü'];
+                        pointerProvider = code128B.SymbolMap['ü'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
@@ -478,35 +478,35 @@ namespace Mivoza.Pdf.Graphics
                         continue;
                     }
 
-                    if (-1 != code128B.RemoveResource.IndexOf(originalData[index]))
+                    if (-1 != code128B.AllowedSymbols.IndexOf(originalData[index]))
                     {
                         System.Char byteData = ResolveStub(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
-                        firstName[byteData] = code128B.FormatMenu[originalData[index]];
+                        firstName[byteData] = code128B.SymbolMap[originalData[index]];
 
-                        pointerProvider = code128B.FormatMenu[originalData[index]];
+                        pointerProvider = code128B.SymbolMap[originalData[index]];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
                         index++;
                     }
-                    else if (-1 != code128A.RemoveResource.IndexOf(originalData[index]))
+                    else if (-1 != code128A.AllowedSymbols.IndexOf(originalData[index]))
                     {
                         // Two A characters, such as control codes, switch fully to A. A single one
                         // is shifted with 'ô'.
                         if (index + 1 < originalData.Length &&
-                            -1 != code128A.RemoveResource.IndexOf(originalData[index + 1]))
+                            -1 != code128A.AllowedSymbols.IndexOf(originalData[index + 1]))
                         {
                             crntObj = "A";
 
                             pcyEncodedData.Append('ú');
 
-                            firstName['ú'] = code128B.FormatMenu['ú'];
+                            firstName['ú'] = code128B.SymbolMap['ú'];
 
-                            pointerProvider = code128B.FormatMenu['ú'];
+                            pointerProvider = code128B.SymbolMap['ú'];
 
                             checkSum += pointerProvider.Data * logPosition;
                             logPosition++;
@@ -516,20 +516,20 @@ namespace Mivoza.Pdf.Graphics
 
                         pcyEncodedData.Append('ô');
 
-                        firstName['ô'] = code128B.FormatMenu['ô'];
+                        firstName['ô'] = code128B.SymbolMap['ô'];
 
                         System.Char byteData = ResolveStub(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
-                        firstName[byteData] = code128A.FormatMenu[originalData[index]];
+                        firstName[byteData] = code128A.SymbolMap[originalData[index]];
 
-                        pointerProvider = code128B.FormatMenu['ô'];
+                        pointerProvider = code128B.SymbolMap['ô'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
 
-                        pointerProvider = code128A.FormatMenu[originalData[index]];
+                        pointerProvider = code128A.SymbolMap[originalData[index]];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
@@ -548,56 +548,56 @@ namespace Mivoza.Pdf.Graphics
 
                         System.Char result = ResolveStub(byteData);
 
-                        firstName[result] = code128C.FormatMenu[byteData];
+                        firstName[result] = code128C.SymbolMap[byteData];
 
                         pcyEncodedData.Append(result);
 
                         index += 2;
 
-                        pointerProvider = code128C.FormatMenu[byteData];
+                        pointerProvider = code128C.SymbolMap[byteData];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                     else if (index + 1 < originalData.Length &&
-                            -1 != code128B.RemoveResource.IndexOf(originalData[index]) &&
-                            -1 != code128B.RemoveResource.IndexOf(originalData[index+1]))
+                            -1 != code128B.AllowedSymbols.IndexOf(originalData[index]) &&
+                            -1 != code128B.AllowedSymbols.IndexOf(originalData[index+1]))
                     {
                         crntObj = "B";
 
                         pcyEncodedData.Append('û');
 
-                        firstName['û'] = code128C.FormatMenu['û'];
+                        firstName['û'] = code128C.SymbolMap['û'];
 
-                        pointerProvider = code128C.FormatMenu['û'];
+                        pointerProvider = code128C.SymbolMap['û'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
                     else if (index + 1 < originalData.Length &&
-                             -1 != code128A.RemoveResource.IndexOf(originalData[index]) &&
-                             -1 != code128A.RemoveResource.IndexOf(originalData[index]))
+                             -1 != code128A.AllowedSymbols.IndexOf(originalData[index]) &&
+                             -1 != code128A.AllowedSymbols.IndexOf(originalData[index]))
                     {
                         crntObj = "A";
 
                         pcyEncodedData.Append('ú');
 
-                        firstName['ú'] = code128C.FormatMenu['ú'];
+                        firstName['ú'] = code128C.SymbolMap['ú'];
 
-                        pointerProvider = code128C.FormatMenu['ú'];
+                        pointerProvider = code128C.SymbolMap['ú'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
                     }
-                    else if (-1 != code128B.RemoveResource.IndexOf(originalData[index]))
+                    else if (-1 != code128B.AllowedSymbols.IndexOf(originalData[index]))
                     {
                         crntObj = "B";
 
                         pcyEncodedData.Append('û');
 
-                        firstName['û'] = code128C.FormatMenu['û'];
+                        firstName['û'] = code128C.SymbolMap['û'];
 
-                        pointerProvider = code128C.FormatMenu['û'];
+                        pointerProvider = code128C.SymbolMap['û'];
 
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
@@ -608,9 +608,9 @@ namespace Mivoza.Pdf.Graphics
                         
                         pcyEncodedData.Append('ú');
                         
-                        firstName['ú'] = code128C.FormatMenu['ú'];
+                        firstName['ú'] = code128C.SymbolMap['ú'];
                         
-                        pointerProvider = code128C.FormatMenu['ú'];
+                        pointerProvider = code128C.SymbolMap['ú'];
                         
                         checkSum += pointerProvider.Data * logPosition;
                         logPosition++;
@@ -630,11 +630,11 @@ namespace Mivoza.Pdf.Graphics
             
             timerInitialized = caseLogicId - checkSum;
             
-            firstName[caseLogicId] = code128A.FormatMenu[checkSymbol];
+            firstName[caseLogicId] = code128A.SymbolMap[checkSymbol];
 
             // Every subset uses the same stop pattern, so the subset A entry serves all of them.
-            stopSymbol = code128A.activeQuery;
-            firstName[code128A.activeQuery] = code128A.FormatMenu[code128A.activeQuery];
+            stopSymbol = code128A.StopSymbol;
+            firstName[code128A.StopSymbol] = code128A.SymbolMap[code128A.StopSymbol];
             
             return pcyEncodedData.ToString();
         }

@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Graphics
             return null;
         }
 
-        internal override double FindAddin(char symbol)
+        internal override double GetSymbolWidth(char symbol)
         {
             // A symbol missing from the table has width 0 and so takes no space.
             BarcodeCharacter symbolInfo = this.firstName[symbol];

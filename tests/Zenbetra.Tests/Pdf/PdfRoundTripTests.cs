@@ -151,7 +151,7 @@ namespace Zenbetra.Tests.Pdf
         {
             internal int[] Values()
             {
-                return GetBarcodeSymbols().Where(symbol => symbol != stopSymbol).Select(symbol => FormatMenu[symbol].Data).ToArray();
+                return GetBarcodeSymbols().Where(symbol => symbol != stopSymbol).Select(symbol => SymbolMap[symbol].Data).ToArray();
             }
         }
 
