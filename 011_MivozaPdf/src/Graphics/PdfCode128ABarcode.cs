@@ -10,15 +10,15 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// The key of the single character shift, value 98.
         /// </summary>
-        internal const char childKeywords = 'ô';
+        internal const char Shift = 'ô';
         /// <summary>
         /// The key that switches to subset C, value 99.
         /// </summary>
-        internal const char cancelCache = 'ü';
+        internal const char CodeC = 'ü';
         /// <summary>
         /// The key that switches to subset B, value 100.
         /// </summary>
-        internal const char pathDisposed = 'û';
+        internal const char CodeB = 'û';
         /// <summary>
         /// Initializes a new instance of the PdfCode128ABarcode class.
         /// </summary>

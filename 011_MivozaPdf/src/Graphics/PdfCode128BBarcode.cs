@@ -12,9 +12,9 @@ namespace Mivoza.Pdf.Graphics
         /// 98, 'ü' to 99 and 'ú' to 101. Changing a char here without changing its table entry
         /// breaks the lookup.
         /// </summary>
-        internal const char childKeywords = 'ô';
-        internal const char cancelCache = 'ü';
-        internal const char messageCollection = 'ú';
+        internal const char Shift = 'ô';
+        internal const char CodeC = 'ü';
+        internal const char CodeA = 'ú';
 
         /// <summary>
         /// Constructor

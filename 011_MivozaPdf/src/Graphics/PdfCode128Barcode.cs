@@ -15,10 +15,10 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         protected bool isMixedBarcode;
         /// <summary>
-        /// Offset between the raw check value and the key it was stored under after ResolveStub
+        /// Offset between the raw check value and the key it was stored under after FindFreeKey
         /// moved it. It is only valid after GetDataToEncode has run for the current data.
         /// </summary>
-        private int timerInitialized;
+        private int checkKeyOffset;
         /// <summary>
         /// Initializes a new instance of the PdfCode128Barcode class.
         /// </summary>
@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // GetDataToEncode stored the check pattern under a possibly shifted key, so
                     // the same offset is added back here to reach that entry.
-                    byteData = (System.Char)(fileType + timerInitialized);
+                    byteData = (System.Char)(fileType + checkKeyOffset);
                 }
                 else
                 {
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Graphics
             }
             
             // A single character gets no remapping. It uses subset A if A holds it, otherwise
-            // subset B, and its check key is the check symbol itself (timerInitialized is the
+            // subset B, and its check key is the check symbol itself (checkKeyOffset is the
             // offset from the check value to it).
             if (1 == originalData.Length)
             {
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Graphics
                     
                     System.Char byteData = code128A.GetSymbolByValue(checkSum);
                     
-                    timerInitialized = byteData - checkSum;
+                    checkKeyOffset = byteData - checkSum;
                     firstName[byteData] = code128A.SymbolMap[byteData];
                     
                     return originalData;
@@ -195,7 +195,7 @@ namespace Mivoza.Pdf.Graphics
 
                 System.Char byteData2 = code128B.GetSymbolByValue(checkSum);
 
-                timerInitialized = byteData2 - checkSum;
+                checkKeyOffset = byteData2 - checkSum;
                 firstName[byteData2] = code128B.SymbolMap[byteData2];
                 
                 return originalData;
@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Graphics
 
                 // The pair value can collide with a key already in the table, so it is shifted to
                 // a free key first.
-                System.Char result = ResolveStub(byteData);
+                System.Char result = FindFreeKey(byteData);
 
                 firstName[result] = code128C.SymbolMap[byteData];
 
@@ -248,13 +248,13 @@ namespace Mivoza.Pdf.Graphics
                 startSymbol = code128B.StartSymbol;
                 firstName[code128B.StartSymbol] = code128B.SymbolMap[code128B.StartSymbol];
 
-                System.Char byteData = ResolveStub(originalData[0]);
+                System.Char byteData = FindFreeKey(originalData[0]);
 
                 firstName[byteData] = code128B.SymbolMap[originalData[0]];
 
                 pcyEncodedData.Append(byteData);
 
-                byteData = ResolveStub(originalData[1]);
+                byteData = FindFreeKey(originalData[1]);
 
                 firstName[byteData] = code128B.SymbolMap[originalData[1]];
 
@@ -284,13 +284,13 @@ namespace Mivoza.Pdf.Graphics
                 startSymbol = code128A.StartSymbol;
                 firstName[code128A.StartSymbol] = code128A.SymbolMap[code128A.StartSymbol];
 
-                System.Char byteData = ResolveStub(originalData[0]);
+                System.Char byteData = FindFreeKey(originalData[0]);
                 
                 firstName[byteData] = code128A.SymbolMap[originalData[0]];
 
                 pcyEncodedData.Append(byteData);
 
-                byteData = ResolveStub(originalData[1]);
+                byteData = FindFreeKey(originalData[1]);
                 
                 firstName[byteData] = code128A.SymbolMap[originalData[1]];
 
@@ -317,7 +317,7 @@ namespace Mivoza.Pdf.Graphics
                 startSymbol = code128B.StartSymbol;
                 firstName[code128B.StartSymbol] = code128B.SymbolMap[code128B.StartSymbol];
 
-                System.Char byteData = ResolveStub(originalData[0]);
+                System.Char byteData = FindFreeKey(originalData[0]);
 
                 firstName[byteData] = code128B.SymbolMap[originalData[0]];
 
@@ -339,7 +339,7 @@ namespace Mivoza.Pdf.Graphics
                 startSymbol = code128A.StartSymbol;
                 firstName[code128A.StartSymbol] = code128A.SymbolMap[code128A.StartSymbol];
 
-                System.Char byteData = ResolveStub(originalData[0]);
+                System.Char byteData = FindFreeKey(originalData[0]);
 
                 firstName[byteData] = code128A.SymbolMap[originalData[0]];
 
@@ -388,7 +388,7 @@ namespace Mivoza.Pdf.Graphics
                     
                     if (-1 != code128A.AllowedSymbols.IndexOf(originalData[index]))
                     {
-                        System.Char byteData = ResolveStub(originalData[index]);
+                        System.Char byteData = FindFreeKey(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
@@ -427,7 +427,7 @@ namespace Mivoza.Pdf.Graphics
 
                         firstName['ô'] = code128A.SymbolMap['ô'];
 
-                        System.Char byteData = ResolveStub(originalData[index]);
+                        System.Char byteData = FindFreeKey(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
@@ -480,7 +480,7 @@ namespace Mivoza.Pdf.Graphics
 
                     if (-1 != code128B.AllowedSymbols.IndexOf(originalData[index]))
                     {
-                        System.Char byteData = ResolveStub(originalData[index]);
+                        System.Char byteData = FindFreeKey(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
@@ -518,7 +518,7 @@ namespace Mivoza.Pdf.Graphics
 
                         firstName['ô'] = code128B.SymbolMap['ô'];
 
-                        System.Char byteData = ResolveStub(originalData[index]);
+                        System.Char byteData = FindFreeKey(originalData[index]);
 
                         pcyEncodedData.Append(byteData);
 
@@ -546,7 +546,7 @@ namespace Mivoza.Pdf.Graphics
                     {
                         System.Char byteData = (System.Char)((originalData[index] - '0') * 10 + (originalData[index + 1] - '0'));
 
-                        System.Char result = ResolveStub(byteData);
+                        System.Char result = FindFreeKey(byteData);
 
                         firstName[result] = code128C.SymbolMap[byteData];
 
@@ -625,10 +625,10 @@ namespace Mivoza.Pdf.Graphics
             System.Char checkSymbol = code128A.GetSymbolByValue(checkSum);
 
             // The check value is pushed past any key already used in the table, and
-            // timerInitialized records the shift so the check character can find this entry again.
-            System.Char caseLogicId = ResolveStub((System.Char)checkSum);
+            // checkKeyOffset records the shift so the check character can find this entry again.
+            System.Char caseLogicId = FindFreeKey((System.Char)checkSum);
             
-            timerInitialized = caseLogicId - checkSum;
+            checkKeyOffset = caseLogicId - checkSum;
             
             firstName[caseLogicId] = code128A.SymbolMap[checkSymbol];
 
@@ -640,18 +640,18 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
-        /// Finds the first key at or above logID, in steps of 256, that has no entry in firstName.
+        /// Finds the first key at or above key, in steps of 256, that has no entry in firstName.
         /// This lets one table hold the same character once for each subset and position that uses
         /// it.
         /// </summary>
-        private System.Char ResolveStub(System.Char logID)
+        private System.Char FindFreeKey(System.Char key)
         {
-            while (firstName.ContainsKey(logID))
+            while (firstName.ContainsKey(key))
             {
-                logID = (System.Char)(logID + 256);
+                key = (System.Char)(key + 256);
             }
 
-            return logID;
+            return key;
         }
     }
 }

@@ -10,8 +10,8 @@ namespace Mivoza.Pdf.Graphics
     /// </summary>
     public class PdfCode128CBarcode : PdfCode128Barcode
     {
-        internal const char messageCollection = 'ú';
-        internal const char pathDisposed = 'û';
+        internal const char CodeA = 'ú';
+        internal const char CodeB = 'û';
 
         public PdfCode128CBarcode()
         {

@@ -201,7 +201,7 @@ namespace Mivoza.Pdf.Graphics
             return result;
         }
 
-        private DataMatrixEncoder CreatePlugin(DataMatrixEncoding encoding)
+        private DataMatrixEncoder CreateEncoder(DataMatrixEncoding encoding)
         {
             DataMatrixEncoder result = null;
             switch (encoding)
@@ -223,7 +223,7 @@ namespace Mivoza.Pdf.Graphics
         private byte[] GenerateCodeWord()
         {
             var encoding = GetDataEncoding();
-            var plugin = CreatePlugin(encoding);
+            var plugin = CreateEncoder(encoding);
             var codeWordBytes = plugin.ToData(GetData());
             return codeWordBytes;
         }
