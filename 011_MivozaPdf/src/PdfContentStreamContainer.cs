@@ -117,7 +117,7 @@ namespace Mivoza.Pdf
         {
             if (colorSpace.Type == PdfColorSpaceType.Rgb || colorSpace.Type == PdfColorSpaceType.Cmyk || colorSpace.Type == PdfColorSpaceType.Gray)
             {
-                return colorSpace.SelectProcess;
+                return colorSpace.Name;
             }
 
             PdfCosDictionary Resources = contentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
@@ -142,7 +142,7 @@ namespace Mivoza.Pdf
             // wrappers sharing one object resolve to the same name.
             foreach (KeyValuePair<PdfCosName, PdfCosObject> item in colorSpaceWrapper.Items)
             {
-                if (item.Value == colorSpace.TestPciture)
+                if (item.Value == colorSpace.CosColorSpace)
                 {
                     resourceName = item.Key.Value;
                     break;
@@ -161,7 +161,7 @@ namespace Mivoza.Pdf
                     resourceName = string.Format("/CS{0}", index);
                 }
 
-                colorSpaceWrapper[resourceName] = colorSpace.TestPciture;
+                colorSpaceWrapper[resourceName] = colorSpace.CosColorSpace;
             }
 
             return resourceName;

@@ -198,7 +198,7 @@ namespace Mivoza.Pdf
 			{
 				if (value != null)
 				{
-					_outlineDictionary[PdfNames.C] = new PdfCosArray(value.ViewDirectory);
+					_outlineDictionary[PdfNames.C] = new PdfCosArray(value.Components);
 				}
 				else
 				{

@@ -87,7 +87,7 @@ namespace Mivoza.Pdf.Annotations
                         {
                             throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                         }
-                        PdfCosArray interiorColorArray = new PdfCosArray(value.ViewDirectory);
+                        PdfCosArray interiorColorArray = new PdfCosArray(value.Components);
                         CosDict[PdfNames.IC] = interiorColorArray;
                     }
                     else
@@ -136,7 +136,7 @@ namespace Mivoza.Pdf.Annotations
                     {
                         throw new ArgumentOutOfRangeException("BorderColor", "BorderColor must be Gray, RGB or CMYK.");
                     }
-                    PdfCosArray cColorArray = new PdfCosArray(value.ViewDirectory);
+                    PdfCosArray cColorArray = new PdfCosArray(value.Components);
                     CosDict[PdfNames.C] = cColorArray;
                 }
                 else
@@ -266,14 +266,14 @@ namespace Mivoza.Pdf.Annotations
             // when a colour is set and the width is above 0.
             if (BorderColor != null && borderWidth > 0)
             {
-                int borderColorLength = BorderColor.DisableView(doubleBuffer, 0);
+                int borderColorLength = BorderColor.GetComponents(doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(contentStream, doubleBuffer, 0, borderColorLength, true);
                 operatorIndex = 2;
             }
 
             if (InteriorColor != null)
             {
-                int interiorColorLength = InteriorColor.DisableView(doubleBuffer, 0);
+                int interiorColorLength = InteriorColor.GetComponents(doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(contentStream, doubleBuffer, 0, interiorColorLength, false);
                 operatorIndex++;
             }

@@ -114,7 +114,7 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                     }
 
-                    double[] doubles = value.ViewDirectory;
+                    double[] doubles = value.Components;
                     CosDict[PdfNames.C] = new PdfCosArray(doubles);
                 }
                 else
@@ -409,7 +409,7 @@ namespace Mivoza.Pdf.Annotations
             // written.
             if (color != null)
             {
-                double[] components = color.ViewDirectory;
+                double[] components = color.Components;
                 switch (components.Length)
                 {
                     // gray
@@ -632,8 +632,8 @@ namespace Mivoza.Pdf.Annotations
                 ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, width / 2, h - width / 2);
                 ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-                ContentStreamBuilder.SetStrokeColorSpace(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
-                int componentsCount = color.DisableView(doubleBuffer, 0);
+                ContentStreamBuilder.SetStrokeColorSpace(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.Name);
+                int componentsCount = color.GetComponents(doubleBuffer, 0);
                 ContentStreamBuilder.SetStrokeColor(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
                 ContentStreamBuilder.SetLineWidth(appearance.Graphics.ContentStream.InternalStream, width);
@@ -660,8 +660,8 @@ namespace Mivoza.Pdf.Annotations
                 ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, 0, h);
                 ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-                ContentStreamBuilder.SetFillColorSpace(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.SelectProcess);
-                int componentsCount = color.DisableView(doubleBuffer, 0);
+                ContentStreamBuilder.SetFillColorSpace(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace.Name);
+                int componentsCount = color.GetComponents(doubleBuffer, 0);
                 ContentStreamBuilder.SetFillColor(appearance.Graphics.ContentStream.InternalStream, color.ColorSpace, doubleBuffer, 0, componentsCount);
 
                 ContentStreamBuilder.FillPath(appearance.Graphics.ContentStream.InternalStream);

@@ -184,7 +184,7 @@ namespace Mivoza.Pdf.Annotations
                         value.ColorSpace.Type != PdfColorSpaceType.Cmyk)
                         throw new ArgumentOutOfRangeException(nameof(InkColor), "InkColor must be Gray, RGB or CMYK.");
 
-                    double[] colorValues = value.ViewDirectory;
+                    double[] colorValues = value.Components;
                     CosDict[PdfNames.C] = new PdfCosArray(colorValues);
                 }
                 else
@@ -314,7 +314,7 @@ namespace Mivoza.Pdf.Annotations
             // optional opacity state.
             if (InkColor != null && inkWidth > 0)
             {                
-                int colorOperation = InkColor.DisableView(doubleBuffer, 0);
+                int colorOperation = InkColor.GetComponents(doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(appearanceStub.InternalStream, doubleBuffer, 0, colorOperation, true);
                 PdfSyntaxWriter.WriteReals(appearanceStub.InternalStream, inkWidth);
                 // The colour and line width are set once before all paths, so every path shares

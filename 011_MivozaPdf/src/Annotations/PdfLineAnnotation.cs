@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Annotations
               throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
             }
 
-            double[] values = value.ViewDirectory;
+            double[] values = value.Components;
             // Only Gray, RGB and CMYK reach this point, so the array has 1, 3 or 4 entries, which
             // is what the getter can read back.
             CosDict[PdfNames.IC] = new PdfCosArray(values);
@@ -142,7 +142,7 @@ namespace Mivoza.Pdf.Annotations
             throw new ArgumentOutOfRangeException("LineColor", "LineColor must be Gray, RGB or CMYK.");
           }
 
-          double[] values = value.ViewDirectory;
+          double[] values = value.Components;
           CosDict[PdfNames.C] = new PdfCosArray(values);
         }
         else
@@ -527,14 +527,14 @@ namespace Mivoza.Pdf.Annotations
       // operator index.
       if (LineColor != null && lineWidth > 0.0)
       {
-        int lineColorDenominator = LineColor.DisableView(doubleBuffer, 0);
+        int lineColorDenominator = LineColor.GetComponents(doubleBuffer, 0);
         PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, doubleBuffer, 0, lineColorDenominator, true);
         operationIndex += 2;
       }
 
       if (InteriorColor != null)
       {
-        int fillColorDenominator = InteriorColor.DisableView(doubleBuffer, 0);
+        int fillColorDenominator = InteriorColor.GetComponents(doubleBuffer, 0);
         PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, doubleBuffer, 0, fillColorDenominator, false);
         ++operationIndex;
       }

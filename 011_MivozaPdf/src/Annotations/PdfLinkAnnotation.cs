@@ -227,7 +227,7 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("BorderColor", "BorderColor must be Gray, RGB or CMYK.");
                     }
 
-                    double[] c = value.ViewDirectory;
+                    double[] c = value.Components;
                     CosDict[PdfNames.C] = new PdfCosArray(c);
                 }
                 else
@@ -353,7 +353,7 @@ namespace Mivoza.Pdf.Annotations
             // invisible while /AP is still replaced.
             if (BorderColor != null && borderWidth > 0)
             {
-                int op = BorderColor.DisableView(doubleBuffer, 0);
+                int op = BorderColor.GetComponents(doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(appearanceN.InternalStream, doubleBuffer, 0, op, true);
 
                 PdfSyntaxWriter.WriteReals(appearanceN.InternalStream, borderWidth);

@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Annotations
 						{
 							throw new System.ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
 						}
-						double[] c = value.ViewDirectory;
+						double[] c = value.Components;
 						CosDict[PdfNames.IC] = new PdfCosArray(c);
 					}
 					else
@@ -189,7 +189,7 @@ namespace Mivoza.Pdf.Annotations
 					{
 						throw new System.ArgumentOutOfRangeException("LineColor", "LineColor must be Gray, RGB or CMYK.");
 					}
-					double[] c = value.ViewDirectory;
+					double[] c = value.Components;
 					CosDict[PdfNames.C] = new PdfCosArray(c);
 				}
 				else
@@ -315,14 +315,14 @@ namespace Mivoza.Pdf.Annotations
 			// and the w operator.
 			if (LineColor != null && lw > 0)
 			{
-				int l = LineColor.DisableView(doubleBuffer, 0);
+				int l = LineColor.GetComponents(doubleBuffer, 0);
 				PdfSyntaxWriter.WriteDeviceColor(normalAppearance.InternalStream, doubleBuffer, 0, l, true);
 				shouldStroke = 2;
 			}
 
 			if (InteriorColor != null)
 			{
-				int l = InteriorColor.DisableView(doubleBuffer, 0);
+				int l = InteriorColor.GetComponents(doubleBuffer, 0);
 				PdfSyntaxWriter.WriteDeviceColor(normalAppearance.InternalStream, doubleBuffer, 0, l, false);
 				shouldStroke++;
 			}

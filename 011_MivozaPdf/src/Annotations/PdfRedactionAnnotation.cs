@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Annotations
                 {
                     if (value != null)
                     {
-                        CosDict[PdfNames.IC] = new PdfCosArray(value.ViewDirectory);
+                        CosDict[PdfNames.IC] = new PdfCosArray(value.Components);
                     }
                     else
                     {
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Annotations
                         (value.ColorSpace.Type == PdfColorSpaceType.Rgb) ||
                         (value.ColorSpace.Type == PdfColorSpaceType.Cmyk))
                     {
-                        CosDict[PdfNames.C] = new PdfCosArray(value.ViewDirectory);
+                        CosDict[PdfNames.C] = new PdfCosArray(value.Components);
                     }
                     else
                     {
@@ -281,7 +281,7 @@ namespace Mivoza.Pdf.Annotations
             // still built but never painted.
             if (borderColor != null && thickness > 0)
             {
-                var colorSource = borderColor.DisableView(doubleBuffer, 0);
+                var colorSource = borderColor.GetComponents(doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(borderFormStream.InternalStream, doubleBuffer, 0, colorSource, true);
                 actionIndex = 2;
             }
@@ -365,7 +365,7 @@ namespace Mivoza.Pdf.Annotations
                 // nothing.
                 if (fillColor != null)
                 {
-                    var colorSource = fillColor.DisableView(doubleBuffer, 0);
+                    var colorSource = fillColor.GetComponents(doubleBuffer, 0);
                     PdfSyntaxWriter.WriteDeviceColor(overlayFormStream.InternalStream, doubleBuffer, 0, colorSource, false);
                     actionIndex++;
                 }

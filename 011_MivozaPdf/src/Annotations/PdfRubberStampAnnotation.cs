@@ -145,11 +145,11 @@ namespace Mivoza.Pdf.Annotations
 			{
 				// The return value is passed on as the number of components written into
 				// numberBuffer.
-				int colorCode = this.Color.DisableView(doubleBuffer, 0);
+				int colorCode = this.Color.GetComponents(doubleBuffer, 0);
 
-				ContentStreamBuilder.SetFillColorSpace(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetFillColorSpace(stream.InternalStream, this.Color.ColorSpace.Name);
 				ContentStreamBuilder.SetFillColor(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
-				ContentStreamBuilder.SetStrokeColorSpace(stream.InternalStream, this.Color.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetStrokeColorSpace(stream.InternalStream, this.Color.ColorSpace.Name);
 				ContentStreamBuilder.SetStrokeColor(stream.InternalStream, this.Color.ColorSpace, doubleBuffer, 0, colorCode);
 				ContentStreamBuilder.SetLineWidth(stream.InternalStream, 1);
 				// The frame is inset by 1 on each side, so a 1-unit line stays inside the box.
@@ -292,7 +292,7 @@ namespace Mivoza.Pdf.Annotations
 						value.ColorSpace.Type != PdfColorSpaceType.Cmyk)
 						throw new ArgumentOutOfRangeException("Color", "Color must be Gray, RGB or CMYK.");
 
-					double[] dcolor = value.ViewDirectory;
+					double[] dcolor = value.Components;
 					base.CosDictionary[PdfNames.C] = new PdfCosArray(dcolor);
 				}
 				else

@@ -152,7 +152,7 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                     }
 
-                    double[] data = value.ViewDirectory;
+                    double[] data = value.Components;
 
                     this.CosDict[PdfNames.C] = new PdfCosArray(data);
                 }
@@ -214,7 +214,7 @@ namespace Mivoza.Pdf.Annotations
                     throw new ArgumentOutOfRangeException("OutlineColor", "OutlineColor must be Gray, RGB or CMYK.");
                 }
 
-                double[] data = value.ViewDirectory;
+                double[] data = value.Components;
 
                 this.CosDict["/XFPDF:OC"] = new PdfCosArray(data);
                 this.CreateAppearance();

@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Annotations
                             throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                         }
 
-                        double[] data = value.ViewDirectory;
+                        double[] data = value.Components;
 
                         this.CosDict[PdfNames.IC] = new PdfCosArray(data);
                     }
@@ -130,7 +130,7 @@ namespace Mivoza.Pdf.Annotations
                         throw new ArgumentOutOfRangeException("BorderColor", "BorderColor must be Gray, RGB or CMYK.");
                     }
 
-                    double[] data = value.ViewDirectory;
+                    double[] data = value.Components;
 
                     this.CosDict[PdfNames.C] = new PdfCosArray(data);
                 }
@@ -290,14 +290,14 @@ namespace Mivoza.Pdf.Annotations
             {
                 // Border colour is written as a stroke colour (last argument true), fill colour as
                 // non-stroking (false).
-                int zoomValue = this.BorderColor.DisableView(this.doubleBuffer, 0);
+                int zoomValue = this.BorderColor.GetComponents(this.doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, true);
                 paintOperatorIndex = 2;
             }
 
             if (this.InteriorColor != null)
             {
-                int zoomValue = this.InteriorColor.DisableView(this.doubleBuffer, 0);
+                int zoomValue = this.InteriorColor.GetComponents(this.doubleBuffer, 0);
                 PdfSyntaxWriter.WriteDeviceColor(appearanceStream.InternalStream, this.doubleBuffer, 0, zoomValue, false);
                 paintOperatorIndex++;
             }

@@ -232,7 +232,7 @@ namespace Mivoza.Pdf.Annotations
 
             // The outline color goes in first as the stroking color. The icon paths that follow
             // stroke or fill-and-stroke with it.
-            int outlineStrokeSpaceID = this.OutlineColor.DisableView(doubleBuffer, 0);
+            int outlineStrokeSpaceID = this.OutlineColor.GetComponents(doubleBuffer, 0);
 
             PdfSyntaxWriter.WriteDeviceColor(formStream.InternalStream, doubleBuffer, 0, outlineStrokeSpaceID, true);
 
@@ -240,7 +240,7 @@ namespace Mivoza.Pdf.Annotations
             // fill with whatever non-stroking color is current.
             if (this.InteriorColor != null)
             {
-                int interiorFillSpaceID = this.InteriorColor.DisableView(doubleBuffer, 0);
+                int interiorFillSpaceID = this.InteriorColor.GetComponents(doubleBuffer, 0);
 
                 PdfSyntaxWriter.WriteDeviceColor(formStream.InternalStream, doubleBuffer, 0, interiorFillSpaceID, false);
             }
@@ -527,7 +527,7 @@ namespace Mivoza.Pdf.Annotations
                     {
                         throw new ArgumentOutOfRangeException("InteriorColor", "InteriorColor must be Gray, RGB or CMYK.");
                     }
-                    double[] components = value.ViewDirectory;
+                    double[] components = value.Components;
                     CosDict[PdfNames.C] = new PdfCosArray(components);
                 }
                 else
@@ -595,7 +595,7 @@ namespace Mivoza.Pdf.Annotations
                     {
                         throw new ArgumentOutOfRangeException("OutlineColor", "OutlineColor must be Gray, RGB or CMYK.");
                     }
-                    double[] components = value.ViewDirectory;
+                    double[] components = value.Components;
                     CosDict["/XFPDF:OC"] = new PdfCosArray(components);
                 }
                 this.CreateAppearance();

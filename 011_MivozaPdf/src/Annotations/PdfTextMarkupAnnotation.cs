@@ -145,7 +145,7 @@ namespace Mivoza.Pdf.Annotations
 						throw new ArgumentOutOfRangeException("TextMarkupColor", "TextMarkupColor must be Gray, RGB or CMYK.");
 					}
 
-					double[] components = value.ViewDirectory;
+					double[] components = value.Components;
 
 					CosDict[PdfNames.C] = new PdfCosArray(components);
 				}
@@ -244,7 +244,7 @@ namespace Mivoza.Pdf.Annotations
 			PdfColor outlineColor = TextMarkupColor;
 			if (outlineColor != null)
 			{
-				int outlineColorComponentLength = outlineColor.DisableView(doubleBuffer, 0);
+				int outlineColorComponentLength = outlineColor.GetComponents(doubleBuffer, 0);
 
 				switch (TextMarkupType)
 				{

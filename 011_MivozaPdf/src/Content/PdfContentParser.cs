@@ -603,14 +603,14 @@ namespace Mivoza.Pdf.Content
                 gs.StrokeColorSpace = PdfColorSpace.CreateFromCosColorSpace(colorSpaceObject);
                 if (gs.StrokeColorSpace != null)
                 {
-                    gs.StrokeColorSpace.SelectProcess = colorSpaceID.Value;
+                    gs.StrokeColorSpace.Name = colorSpaceID.Value;
                 }
             }
             else if (colorSpaceID.Value == "/Pattern")
             {
                 gs.StrokePatternColorID = "/Pattern";
                 gs.StrokeColorSpace = new PdfPatternColorSpace(null);
-                gs.StrokeColorSpace.SelectProcess = colorSpaceID.Value;
+                gs.StrokeColorSpace.Name = colorSpaceID.Value;
             }
         }
 
@@ -624,14 +624,14 @@ namespace Mivoza.Pdf.Content
                 gs.FillColorSpace = PdfColorSpace.CreateFromCosColorSpace(colorSpaceObject);
                 if (gs.FillColorSpace != null)
                 {
-                    gs.FillColorSpace.SelectProcess = colorSpaceID.Value;
+                    gs.FillColorSpace.Name = colorSpaceID.Value;
                 }
             }
             else if (colorSpaceID.Value == "/Pattern")
             {
                 gs.FillPatternColorID = "/Pattern";
                 gs.FillColorSpace = new PdfPatternColorSpace(null);
-                gs.FillColorSpace.SelectProcess = colorSpaceID.Value;
+                gs.FillColorSpace.Name = colorSpaceID.Value;
             }
         }
 

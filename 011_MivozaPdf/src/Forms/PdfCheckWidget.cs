@@ -773,13 +773,13 @@ namespace Mivoza.Pdf.Forms
 			// background and border.
 			if (borderColor != null)
 			{
-				int savedColor = borderColor.DisableView(doubleBuffer, 0);
+				int savedColor = borderColor.GetComponents(doubleBuffer, 0);
 
-				ContentStreamBuilder.SetFillColorSpace(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetFillColorSpace(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.Name);
 
 				ContentStreamBuilder.SetFillColor(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
 
-				ContentStreamBuilder.SetStrokeColorSpace(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetStrokeColorSpace(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace.Name);
 
 				ContentStreamBuilder.SetStrokeColor(stateAppearance.Graphics.ContentStream.InternalStream, borderColor.ColorSpace, doubleBuffer, 0, savedColor);
 

@@ -142,7 +142,7 @@ namespace Mivoza.Pdf.Forms
 						CosDict[PdfNames.MK] = mkDict;
 					}
 
-					double[] values = value.ViewDirectory;
+					double[] values = value.Components;
 					PdfCosArray bcArray = new PdfCosArray(values);
 					mkDict[PdfNames.BC] = bcArray;
 				}
@@ -272,7 +272,7 @@ namespace Mivoza.Pdf.Forms
 						CosDict[PdfNames.MK] = mkDict;
 					}
 
-					double[] values = value.ViewDirectory;
+					double[] values = value.Components;
 					PdfCosArray bgArray = new PdfCosArray(values);
 					mkDict[PdfNames.BG] = bgArray;
 				}
@@ -756,7 +756,7 @@ namespace Mivoza.Pdf.Forms
 
 			if (tcolor != null)
 			{
-				int colorLen = tcolor.DisableView(doubleBuffer, 0);
+				int colorLen = tcolor.GetComponents(doubleBuffer, 0);
 
 				switch (colorLen)
 				{
@@ -818,9 +818,9 @@ namespace Mivoza.Pdf.Forms
 				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, 0.0, height);
 				ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-				ContentStreamBuilder.SetFillColorSpace(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetFillColorSpace(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace.Name);
 
-				int valueLen = bgColor.DisableView(doubleBuffer, 0);
+				int valueLen = bgColor.GetComponents(doubleBuffer, 0);
 				ContentStreamBuilder.SetFillColor(appearance.Graphics.ContentStream.InternalStream, bgColor.ColorSpace, doubleBuffer, 0, valueLen);
 
 				ContentStreamBuilder.FillPath(appearance.Graphics.ContentStream.InternalStream);
@@ -854,9 +854,9 @@ namespace Mivoza.Pdf.Forms
 				ContentStreamBuilder.LineTo(appearance.Graphics.ContentStream.InternalStream, width / 2, b_height - width / 2);
 				ContentStreamBuilder.ClosePath(appearance.Graphics.ContentStream.InternalStream);
 
-				ContentStreamBuilder.SetStrokeColorSpace(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.SelectProcess);
+				ContentStreamBuilder.SetStrokeColorSpace(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace.Name);
 
-				int valueLen = brColor.DisableView(doubleBuffer, 0);
+				int valueLen = brColor.GetComponents(doubleBuffer, 0);
 				ContentStreamBuilder.SetStrokeColor(appearance.Graphics.ContentStream.InternalStream, brColor.ColorSpace, doubleBuffer, 0, valueLen);
 
 				ContentStreamBuilder.SetLineWidth(appearance.Graphics.ContentStream.InternalStream, width);

@@ -543,10 +543,10 @@ return colorSpace;
 /// <summary>
 /// The array is sized by the color space, and the subclass fills it from index 0.
 /// </summary>
-internal double[] ViewDirectory {
+internal double[] Components {
 get {
 var values= new double[colorSpace.ColorComponentCount];
-DisableView(values, 0);
+GetComponents(values, 0);
 return values;
 }
 }
@@ -556,13 +556,13 @@ return base.GetHashCode();
 /// <summary>
 /// This writes the components starting at offset and returns how many were written.
 /// </summary>
-internal abstract int DisableView(double[] values, int offset);
-internal bool TestPciture(double[] values) {
+internal abstract int GetComponents(double[] values, int offset);
+internal bool MatchesComponents(double[] values) {
 var result = false;
 return result;
 }
 public virtual PdfRgbColor ToRgbColor() {
-return colorSpace.GenerateTemplate(ViewDirectory);
+return colorSpace.ToRgbColor(Components);
 }
 public abstract PdfColor Copy();
 }
@@ -604,7 +604,7 @@ var copy= new PdfCalGrayColor(ColorSpace as PdfCalGrayColorSpace);
 copy.Gray=Gray;
 return copy;
 }
-internal override int DisableView(double[] values, int offset) {
+internal override int GetComponents(double[] values, int offset) {
 values[offset]=this.gray;
 return 1;
 }
@@ -623,21 +623,21 @@ type=PdfColorSpaceType.Unknown;
 name="/CS_"+Guid.NewGuid().ToString("N").ToUpper();
 strokeOperator="SC";
 fillOperator="sc";
-// This buffer is shared by every GenerateTemplate call on this instance. Only its first three
+// This buffer is shared by every ToRgbColor call on this instance. Only its first three
 // bytes are read back as R, G, B.
 workBuffer=new byte[8];
 }
-internal string DisableView {
+internal string StrokeOperator {
 get {
 return strokeOperator;
 }
 }
-internal string ViewDirectory {
+internal string FillOperator {
 get {
 return fillOperator;
 }
 }
-internal Mivoza.Pdf.Core.Cos.PdfCosObject TestPciture {
+internal Mivoza.Pdf.Core.Cos.PdfCosObject CosColorSpace {
 get {
 return cosObject;
 }
@@ -650,7 +650,7 @@ get {
 return cosObject;
 }
 }
-internal virtual string SelectProcess {
+internal virtual string Name {
 get {
 return name;
 }
@@ -668,12 +668,12 @@ get {
 return 1;
 }
 }
-internal virtual PdfColorSpaceType DeployLine {
+internal virtual PdfColorSpaceType DeviceType {
 get {
 return PdfColorSpaceType.Gray;
 }
 }
-internal virtual PdfRgbColor GenerateTemplate(double[] values) {
+internal virtual PdfRgbColor ToRgbColor(double[] values) {
 ConvertToRgb(values, 0, workBuffer, 0);
 var rgbColor = new PdfRgbColor(workBuffer[0], workBuffer[1], workBuffer[2]);
 return rgbColor;
@@ -688,10 +688,10 @@ public virtual void Init() {
 /// Converts color components to the components of the space's device equivalent; a device space
 /// copies them as they are.
 /// </summary>
-internal virtual void ToggleImage(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset) {
+internal virtual void ToDeviceComponents(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset) {
 Array.Copy(components, componentsOffset, resultComponents, resultComponentsOffset, ColorComponentCount);
 }
-internal virtual PdfColor ClearPartition(double[] values) {
+internal virtual PdfColor CreateColor(double[] values) {
 return null;
 }
 [EditorBrowsable(EditorBrowsableState.Never)]

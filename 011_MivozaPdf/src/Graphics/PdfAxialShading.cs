@@ -50,8 +50,8 @@ namespace Mivoza.Pdf.Graphics
 				var exponentialFunction = this.function as PdfExponentialFunction;
 				if (exponentialFunction != null)
 				{
-					this.startColor = this.ColorSpace.ClearPartition(exponentialFunction.C0);
-					this.endColor = this.ColorSpace.ClearPartition(exponentialFunction.C1);
+					this.startColor = this.ColorSpace.CreateColor(exponentialFunction.C0);
+					this.endColor = this.ColorSpace.CreateColor(exponentialFunction.C1);
 				}
 			}
 		}
@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					throw new System.ArgumentException("StartColor can be set only when the shading function is a PdfExponentialFunction object.");
 				}
-				functionExp.C0 = this.startColor.ViewDirectory;
+				functionExp.C0 = this.startColor.Components;
 			}
 		}
 		public PdfColor EndColor
@@ -213,7 +213,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					throw new System.ArgumentException("EndColor can be set only when the shading function is a PdfExponentialFunction object.");
 				}
-				functionExp.C1 = this.endColor.ViewDirectory;
+				functionExp.C1 = this.endColor.Components;
 			}
 		}
 		public bool ExtendStart

@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Graphics
             PrintMethod.Add(PdfNames.CalGray);
             PrintMethod.Add(new PdfCosDictionary());
 
-            // The white point must be set before any conversion, since ToggleImage and
+            // The white point must be set before any conversion, since ToDeviceComponents and
             // ConvertToRgb dereference it without a null check.
             WhitePoint = new double[] { 0.9505, 1.0000, 1.0890 };
 
@@ -50,7 +50,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// Only the first component is used; a longer array is accepted and the rest ignored.
         /// </summary>
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             PdfCalGrayColor color = new PdfCalGrayColor(this);
 
@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// Produces one gray value from a CalGray value. The input is read at componentsOffset.
         /// </summary>
-        internal override void ToggleImage(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
+        internal override void ToDeviceComponents(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
         {
             double[] wp = this.WhitePoint;
 
@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Graphics
         [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
         public override void ConvertToRgb(double[] color, int colorOffset, byte[] rgb, int rgbOffset)
         {
-            // Same path as ToggleImage, but it writes three bytes. The gray value is read from
+            // Same path as ToDeviceComponents, but it writes three bytes. The gray value is read from
             // color[colorOffset].
             double[] wp = this.WhitePoint;
 
@@ -135,11 +135,11 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return TestPciture as PdfCosArray;
+                return CosColorSpace as PdfCosArray;
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {

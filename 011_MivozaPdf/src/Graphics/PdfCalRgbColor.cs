@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Graphics
         /// Writes three components at the offset and returns how many were written, so the caller
         /// can advance its position.
         /// </summary>
-        internal override int DisableView(double[] dest, int destOffset)
+        internal override int GetComponents(double[] dest, int destOffset)
         {
             dest[destOffset] = Red;
             dest[destOffset + 1] = Green;
@@ -117,7 +117,7 @@ namespace Mivoza.Pdf.Graphics
             }
             set
             {
-                // All three setters reject values outside 0..1, so ClearPartition throws on
+                // All three setters reject values outside 0..1, so CreateColor throws on
                 // out-of-range input instead of clamping.
                 if (value < 0 || value > 1)
                 {

@@ -57,7 +57,7 @@ namespace Mivoza.Pdf.Graphics
         /// Throws if fewer than three components are given or if any is outside 0..1, because the
         /// color setters range-check.
         /// </summary>
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             PdfCalRgbColor color = new PdfCalRgbColor(this);
 
@@ -68,7 +68,7 @@ namespace Mivoza.Pdf.Graphics
             return color;
         }
 
-        internal override void ToggleImage(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
+        internal override void ToDeviceComponents(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
         {
             // Each missing optional entry falls back to a neutral value: gamma 1 per channel here,
             // the identity matrix below.
@@ -121,7 +121,7 @@ namespace Mivoza.Pdf.Graphics
         [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
         public override void ConvertToRgb(double[] color, int colorOffset, byte[] rgb, int rgbOffset)
         {
-            // Mirrors ToggleImage and ends with a rounded 0..255 byte per channel. Because it uses
+            // Mirrors ToDeviceComponents and ends with a rounded 0..255 byte per channel. Because it uses
             // the shared buf, it is subject to the same concurrency limit.
             double[] g = this.Gamma;
             if (g == null)
@@ -177,11 +177,11 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return TestPciture as PdfCosArray;
+                return CosColorSpace as PdfCosArray;
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {

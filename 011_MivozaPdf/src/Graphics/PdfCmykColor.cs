@@ -96,7 +96,7 @@ namespace Mivoza.Pdf.Graphics
         /// Writes four components in C, M, Y, K order and returns 4 so the caller can advance its
         /// position.
         /// </summary>
-        internal override int DisableView(double[] dest, int destOffset)
+        internal override int GetComponents(double[] dest, int destOffset)
         {
             dest[destOffset] = C;
             dest[destOffset + 1] = M;

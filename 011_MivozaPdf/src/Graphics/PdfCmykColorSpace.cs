@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Graphics
 
         #region Internal Methods
 
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             // Uses the unchecked constructor, so component values outside 0..1 are not rejected
             // here.
@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// DeviceCMYK values pass through unchanged as four components at the given offsets.
         /// </summary>
-        internal override void ToggleImage(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
+        internal override void ToDeviceComponents(double[] components, int componentsOffset, double[] resultComponents, int resultComponentsOffset)
         {
             resultComponents[resultComponentsOffset] = components[componentsOffset];
             resultComponents[resultComponentsOffset + 1] = components[componentsOffset + 1];
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// The literal operand name written for this device space.
         /// </summary>
-        internal override string SelectProcess
+        internal override string Name
         {
             get
             {
@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {

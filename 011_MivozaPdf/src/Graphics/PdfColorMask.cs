@@ -77,8 +77,8 @@ namespace Mivoza.Pdf.Graphics
             if (this.startColor != null && this.endColor != null)
             {
                 // create range array for mask
-                var s = this.startColor.ViewDirectory;
-                var e = this.endColor.ViewDirectory;
+                var s = this.startColor.Components;
+                var e = this.endColor.Components;
 
                 // convert double values [0.0,1.0] to integer values [0,255]                
                 if (this.startColor.ColorSpace.Type == PdfColorSpaceType.Rgb)

@@ -103,7 +103,7 @@ namespace Mivoza.Pdf.Graphics
         /// Copies every component to the destination and returns the count so the caller can
         /// advance its position.
         /// </summary>
-        internal override int DisableView(double[] dest, int destOffset)
+        internal override int GetComponents(double[] dest, int destOffset)
         {
             int l = components.Length;
             Array.Copy(components, 0, dest, destOffset, l);

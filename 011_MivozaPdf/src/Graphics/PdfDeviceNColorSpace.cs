@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Graphics
             // The default alternate is CMYK, so the tint transform range holds four pairs of 0 to
             // 1.
             this.alternateColorSpace = new PdfCmykColorSpace();
-            NavigateIcon.Add(this.alternateColorSpace.TestPciture);
+            NavigateIcon.Add(this.alternateColorSpace.CosColorSpace);
             this.tintTransform = new PdfPostScriptFunction();
             this.tintTransform.Domain = new double[] { 0, 1 };
             this.tintTransform.Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 };
@@ -84,7 +84,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.TestPciture as PdfCosArray;
+                return this.CosColorSpace as PdfCosArray;
             }
         }
 
@@ -139,7 +139,7 @@ namespace Mivoza.Pdf.Graphics
                 this.alternateColorSpace = value;
                 // Entry 2 of the array is replaced so the written document matches the new
                 // alternate space.
-                NavigateIcon[2] = this.alternateColorSpace.TestPciture;
+                NavigateIcon[2] = this.alternateColorSpace.CosColorSpace;
             }
         }
 
@@ -180,13 +180,13 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {
                 // The device category comes from the alternate space, since rendering goes through
                 // it.
-                return this.alternateColorSpace.DeployLine;
+                return this.alternateColorSpace.DeviceType;
             }
         }
 
@@ -225,17 +225,17 @@ namespace Mivoza.Pdf.Graphics
             rgbCache[color[0]] = newRgb;
         }
 
-        internal override void ToggleImage(double[] components, int offset, 
+        internal override void ToDeviceComponents(double[] components, int offset, 
 double[] target, int targetOffset)
         {
             // Components are converted through the tint transform into alternate-space values
             // before being written to target.
             components = SliceComponents(components, offset);
             double[] alternateColor = this.tintTransform.Calculate(components);
-            this.alternateColorSpace.ToggleImage(alternateColor, 0, target, targetOffset);
+            this.alternateColorSpace.ToDeviceComponents(alternateColor, 0, target, targetOffset);
         }
 
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             PdfDeviceNColor color = new PdfDeviceNColor(this);
             // Only the first ColorComponentCount values are copied; the input must hold at least

@@ -433,7 +433,7 @@ namespace Mivoza.Pdf.Graphics
 							throw new System.ArgumentException("The pattern pen uses an uncolored pattern but it does not specify a color for painting the pattern.");
 						}
 
-						patternPaintColor = patternPen.UncoloredPatternPaintColor.ViewDirectory;
+						patternPaintColor = patternPen.UncoloredPatternPaintColor.Components;
 
 						string paintColorSpaceName = container.RegisterColorSpace(patternPen.UncoloredPatternPaintColor.ColorSpace);
 
@@ -464,13 +464,13 @@ namespace Mivoza.Pdf.Graphics
 
 				// Nothing color-related is written when the pen's color already matches the
 				// tracked stroke color.
-				if(!pen.Color.TestPciture(this.strokeColor))
+				if(!pen.Color.MatchesComponents(this.strokeColor))
 				{
 					// The color space switch is written only when the space differs. It comes
 					// before the component values, so the components are read in the new space.
 					if(!pen.Color.ColorSpace.Equals(this.strokeColorSpace)) ContentStreamBuilder.SetStrokeColorSpace(stream, colorSpaceName);
 					
-					this.strokeColor = pen.Color.ViewDirectory;
+					this.strokeColor = pen.Color.Components;
 					this.strokeColorSpace = pen.Color.ColorSpace;
 
 					// Non-pattern colors write their components. Pattern colors write the pattern
@@ -543,7 +543,7 @@ namespace Mivoza.Pdf.Graphics
 						throw new System.ArgumentException("The pattern brush uses an uncolored pattern but it does not specify a color for painting the pattern.");
 					}
 
-					patternPaintColor = patternPen.UncoloredPatternPaintColor.ViewDirectory;
+					patternPaintColor = patternPen.UncoloredPatternPaintColor.Components;
 
 					string paintColorSpaceName = container.RegisterColorSpace(patternPen.UncoloredPatternPaintColor.ColorSpace);
 
@@ -567,11 +567,11 @@ namespace Mivoza.Pdf.Graphics
 			}
 
 			// Fill output is skipped when the brush color matches the tracked fill color.
-			if(!brush.Color.TestPciture(this.fillColor))
+			if(!brush.Color.MatchesComponents(this.fillColor))
 			{
 				if(!brush.Color.ColorSpace.Equals(this.fillColorSpace)) ContentStreamBuilder.SetFillColorSpace(stream, colorSpaceName);
 				
-				this.fillColor = brush.Color.ViewDirectory;
+				this.fillColor = brush.Color.Components;
 				this.fillColorSpace = brush.Color.ColorSpace;
 
 				if(patternName == null) ContentStreamBuilder.SetFillColor(stream, this.fillColorSpace, this.fillColor, 0, this.fillColor.Length);

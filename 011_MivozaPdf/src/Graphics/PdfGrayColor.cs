@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// Writes the single gray component at offset and returns 1, the number of slots used.
         /// </summary>
-        internal override int DisableView(double[] components, int offset)
+        internal override int GetComponents(double[] components, int offset)
         {
             components[offset] = this.gray;
             return 1;

@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Graphics
 
         #endregion // Methods - Public
 
-        internal override string SelectProcess
+        internal override string Name
         {
             get
             {
@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
         
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {
@@ -79,13 +79,13 @@ namespace Mivoza.Pdf.Graphics
             rgb[rgbOffset] = rgb[rgbOffset + 1] = rgb[rgbOffset + 2] = (byte)((color[colorOffset] * 255) + 0.5);
         }
         
-        internal override void ToggleImage(double[] components, int offset, double[] target, int targetOffset)
+        internal override void ToDeviceComponents(double[] components, int offset, double[] target, int targetOffset)
         {
             // Gray needs no conversion, so the one component is copied unchanged.
             target[targetOffset] = components[offset];
         }
 
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             // A null or empty array gives a black colour with value 0.
             if (components == null || components.Length == 0)

@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Graphics
         }
 
 
-        internal override int DisableView(double[] components, int offset)
+        internal override int GetComponents(double[] components, int offset)
         {
             int count = this.colorComponents.Length;
             // Copies all stored components and returns how many were written.

@@ -63,7 +63,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return TestPciture as PdfCosArray;
+                return CosColorSpace as PdfCosArray;
             }
         }
 
@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Graphics
                 this.alternateColorSpace = value;
                 if (alternateColorSpace != null)
                 {
-                    profileStream[PdfNames.Alternate] = alternateColorSpace.TestPciture;
+                    profileStream[PdfNames.Alternate] = alternateColorSpace.CosColorSpace;
                 }
             }
         }
@@ -183,13 +183,13 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {
                 // The device category comes from the alternate space and fails if no alternate was
                 // set.
-                return this.alternateColorSpace.DeployLine;
+                return this.alternateColorSpace.DeviceType;
             }
         }
 
@@ -201,12 +201,12 @@ namespace Mivoza.Pdf.Graphics
             this.alternateColorSpace.ConvertToRgb(color, colorOffset, rgb, rgbOffset);
         }
 
-        internal override void ToggleImage(double[] components, int offset, double[] target, int targetOffset)
+        internal override void ToDeviceComponents(double[] components, int offset, double[] target, int targetOffset)
         {
-            this.alternateColorSpace.ToggleImage(components, offset, target, targetOffset);
+            this.alternateColorSpace.ToDeviceComponents(components, offset, target, targetOffset);
         }
 
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             PdfIccColor color = new PdfIccColor(this);
             color.ColorComponents = new Double[this.ColorComponents];

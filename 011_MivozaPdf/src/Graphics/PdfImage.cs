@@ -124,7 +124,7 @@ namespace Mivoza.Pdf.Graphics
 				this.colorSpace = value;
 				// Setting null removes the ColorSpace entry from the stream, so the field and the
 				// entry always match.
-				this.OrderContext[PdfNames.ColorSpace] = (this.colorSpace != null) ? this.colorSpace.TestPciture : null;
+				this.OrderContext[PdfNames.ColorSpace] = (this.colorSpace != null) ? this.colorSpace.CosColorSpace : null;
 			}
 		}
 

@@ -87,7 +87,7 @@ namespace Mivoza.Pdf.Graphics
         }
 
         
-        internal override int DisableView(double[] components, int offset)
+        internal override int GetComponents(double[] components, int offset)
         {
             // The index is written as a double and is later truncated to an int by the colour
             // space.

@@ -50,7 +50,7 @@ namespace Mivoza.Pdf.Graphics
             this.UnregisterDevice.Add(PdfNames.Indexed);
             
             this.baseColorSpace = new PdfRgbColorSpace();
-            this.UnregisterDevice.Add(this.baseColorSpace.TestPciture);
+            this.UnregisterDevice.Add(this.baseColorSpace.CosColorSpace);
             // A hival of 0 means one colour; the three zero table bytes make it RGB black.
             this.UnregisterDevice.Add(new PdfCosNumber(0));
 
@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.TestPciture as PdfCosArray;
+                return this.CosColorSpace as PdfCosArray;
             }
         }
 
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentNullException("BaseColorSpace", "BaseColorSpace cannot be null");
                 }
                 this.baseColorSpace = value;
-                this.UnregisterDevice[1] = this.baseColorSpace.TestPciture;
+                this.UnregisterDevice[1] = this.baseColorSpace.CosColorSpace;
             }
         }
 
@@ -186,11 +186,11 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {
-                return this.baseColorSpace.DeployLine;
+                return this.baseColorSpace.DeviceType;
             }
         }
 
@@ -291,7 +291,7 @@ namespace Mivoza.Pdf.Graphics
                                 {
                                     color[j] = ReadTableComponent(colorTable, i * componentCount + j);
                                 }
-                                this.baseColorSpace.ToggleImage(color, 0, this.colorTableValues, i * alternateComponentCount);
+                                this.baseColorSpace.ToDeviceComponents(color, 0, this.colorTableValues, i * alternateComponentCount);
                             }
                             break;
                         }
@@ -317,7 +317,7 @@ namespace Mivoza.Pdf.Graphics
                                     color[j] = ReadTableComponent(colorTable, i * componentCount + j);
                                 }
                                 // Entries are written at i times the target component count.
-                                this.baseColorSpace.ToggleImage(color, 0, this.colorTableValues, i * targetComponentCount);
+                                this.baseColorSpace.ToDeviceComponents(color, 0, this.colorTableValues, i * targetComponentCount);
                             }
                             break;
                         }
@@ -339,7 +339,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override void ToggleImage(double[] components, int offset, double[] target, int targetOffset)
+        internal override void ToDeviceComponents(double[] components, int offset, double[] target, int targetOffset)
         {
             int index = (int)((double)components[offset]);
             int componentCount = this.baseColorSpace.ColorComponentCount;
@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Graphics
             return index >= 0 && index < table.Length ? table[index] / 255.0 : 0;
         }
 
-        internal override PdfColor ClearPartition(double[] components)
+        internal override PdfColor CreateColor(double[] components)
         {
             PdfIndexedColor color = new PdfIndexedColor(this);
             // The component is truncated, so 2.9 selects index 2.

@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Graphics
         }
 
         
-        internal override int DisableView(double[] components, int offset)
+        internal override int GetComponents(double[] components, int offset)
         {
             components[offset] = this.lightness;
             components[offset + 1] = this.A;

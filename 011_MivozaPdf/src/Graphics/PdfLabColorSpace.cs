@@ -32,7 +32,7 @@ namespace Mivoza.Pdf.Graphics
     {
       get
       {
-        return this.TestPciture as PdfCosArray;
+        return this.CosColorSpace as PdfCosArray;
       }
     }
 
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Graphics
     /// <summary>
     /// Lab colors are converted through RGB.
     /// </summary>
-    internal override PdfColorSpaceType DeployLine
+    internal override PdfColorSpaceType DeviceType
     {
       get
       {
@@ -197,7 +197,7 @@ namespace Mivoza.Pdf.Graphics
     /// Same conversion as ConvertToRgb, but the output stays as doubles in 0..1 without rounding to
     /// bytes. Both methods must be kept in step.
     /// </summary>
-    internal override void ToggleImage(double[] color, int colorOffset, double[] rgb, int rgbOffset)
+    internal override void ToDeviceComponents(double[] color, int colorOffset, double[] rgb, int rgbOffset)
     {
       double L = color[colorOffset];
       double a = color[colorOffset + 1];
@@ -231,7 +231,7 @@ namespace Mivoza.Pdf.Graphics
     /// <summary>
     /// Expects at least three values in L, a, b order.
     /// </summary>
-    internal override PdfColor ClearPartition(double[] values)
+    internal override PdfColor CreateColor(double[] values)
     {
       PdfLabColor color = new PdfLabColor(this);
 

@@ -16,7 +16,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// A pattern color has no components.
         /// </summary>
-        internal override int DisableView(double[] values, int offset)
+        internal override int GetComponents(double[] values, int offset)
         {
             return 0;
         }

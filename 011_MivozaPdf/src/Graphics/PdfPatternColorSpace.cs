@@ -40,11 +40,11 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.TestPciture as PdfCosArray;
+                return this.CosColorSpace as PdfCosArray;
             }
         }
 
-        internal override string SelectProcess
+        internal override string Name
         {
             get
             {
@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {

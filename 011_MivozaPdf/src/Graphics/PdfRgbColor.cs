@@ -119,7 +119,7 @@ namespace Mivoza.Pdf.Graphics
         /// written. The array must have room for offset+3 elements. Gray (128) gives 128/255 ≈
         /// 0.50196.
         /// </summary>
-        internal override int DisableView(double[] values, int offset)
+        internal override int GetComponents(double[] values, int offset)
         {
             values[offset] = red / 255d;
             values[offset + 1] = green / 255d;

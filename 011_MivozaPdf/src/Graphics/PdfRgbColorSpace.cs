@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Graphics
             return base.GetHashCode();
         }
 
-        internal override string SelectProcess
+        internal override string Name
         {
             get
             {
@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {
@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// RGB needs no conversion here, so the three values are copied across unchanged.
         /// </summary>
-        internal override void ToggleImage(double[] source, int sourceOffset, double[] destination, int destinationOffset)
+        internal override void ToDeviceComponents(double[] source, int sourceOffset, double[] destination, int destinationOffset)
         {
             destination[destinationOffset] = source[sourceOffset];
             destination[destinationOffset + 1] = source[sourceOffset + 1];
@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Graphics
         /// An array that is null or does not hold exactly three values gives black (0, 0, 0).
         /// Otherwise each value is rounded the same way as in ConvertToRgb.
         /// </summary>
-        internal override PdfColor ClearPartition(double[] values)
+        internal override PdfColor CreateColor(double[] values)
         {
             PdfColor color = values != null && values.Length == 3 ? new PdfRgbColor((byte)(255 * values[0] + 0.5), (byte)(255 * values[1] + 0.5), (byte)(255 * values[2] + 0.5)) : new PdfRgbColor();
 

@@ -56,7 +56,7 @@ namespace Mivoza.Pdf.Graphics
     /// <summary>
     /// A separation color has one component, so the method writes one value and returns 1.
     /// </summary>
-    internal override int DisableView(double[] values, int offset)
+    internal override int GetComponents(double[] values, int offset)
     {
       values[offset] = this.tint;
 

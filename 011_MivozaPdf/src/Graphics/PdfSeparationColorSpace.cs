@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Graphics
             DisposeActivator.Add(PdfNames.Separation);
             DisposeActivator.Add(PdfNames.All);
             alternateColorSpace = new PdfCmykColorSpace();
-            DisposeActivator.Add(alternateColorSpace.TestPciture);
+            DisposeActivator.Add(alternateColorSpace.CosColorSpace);
             // The default transform duplicates the tint into four CMYK outputs, each limited to
             // 0..1. A tint of 0.3 gives C = M = Y = K = 0.3.
             tintFunction = new PdfPostScriptFunction() { Domain = new double[] { 0, 1 }, Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 } };
@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return TestPciture as PdfCosArray;
+                return CosColorSpace as PdfCosArray;
             }
         }
 
@@ -143,7 +143,7 @@ namespace Mivoza.Pdf.Graphics
 
                 alternateColorSpace = value;
                 // Keeps the backing array at index 2 in step with the new alternate space.
-                DisposeActivator[2] = alternateColorSpace.TestPciture;
+                DisposeActivator[2] = alternateColorSpace.CosColorSpace;
             }
         }
 
@@ -162,11 +162,11 @@ namespace Mivoza.Pdf.Graphics
         /// Reports the type of the alternate space, because separation colors are rendered through
         /// it.
         /// </summary>
-        internal override PdfColorSpaceType DeployLine
+        internal override PdfColorSpaceType DeviceType
         {
             get
             {
-                return alternateColorSpace.DeployLine;
+                return alternateColorSpace.DeviceType;
             }
         }
 
@@ -198,15 +198,15 @@ namespace Mivoza.Pdf.Graphics
             rgbCache[color[colorOffset]] = transformedRgb;
         }
 
-        internal override void ToggleImage(double[] source, int sourceOffset, double[] destination, int destinationOffset)
+        internal override void ToDeviceComponents(double[] source, int sourceOffset, double[] destination, int destinationOffset)
         {
             // Converts in two steps: the tint goes into the alternate space first, and that space
             // then fills destination.
             double[] alternateValues = tintFunction.Calculate(new double[] { source[sourceOffset] });
-            alternateColorSpace.ToggleImage(alternateValues, 0, destination, destinationOffset);
+            alternateColorSpace.ToDeviceComponents(alternateValues, 0, destination, destinationOffset);
         }
 
-        internal override PdfColor ClearPartition(double[] values)
+        internal override PdfColor CreateColor(double[] values)
         {
             PdfSeparationColor color = new PdfSeparationColor(this);
             // Only the first value is used, because this space has one component.

@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Graphics
 				this.colorSpace = value; 
 				// The cached object and the dictionary entry are updated together, so reading the
 				// value back matches what is written.
-				this.dictionary["/ColorSpace"] = this.colorSpace.TestPciture;
+				this.dictionary["/ColorSpace"] = this.colorSpace.CosColorSpace;
 			}
 		}
 		public bool AntiAlias

@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Graphics
                 // Null clears the /CS entry, so the dictionary and the field stay in step.
                 if (this.colorSpace != null)
                 {
-                    this.cosGroup[PdfNames.CS] = colorSpace.TestPciture;
+                    this.cosGroup[PdfNames.CS] = colorSpace.CosColorSpace;
                 }
                 else
                 {

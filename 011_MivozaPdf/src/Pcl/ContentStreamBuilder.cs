@@ -565,7 +565,7 @@ namespace Mivoza.Pdf.Pcl {
 			// The operator name comes from the colour space, so the number of values written must
 			// match that space.
 			PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
-			PdfSyntaxWriter.WriteText(stream, colorSpace.DisableView + "\n");
+			PdfSyntaxWriter.WriteText(stream, colorSpace.StrokeOperator + "\n");
 		}
 
 		/// <summary>
@@ -590,7 +590,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		internal static void SetFillColor(Stream stream, PdfColorSpace colorSpace, double[] values, int integers, int charsToSkip) {
 			PdfSyntaxWriter.WriteReals(stream, values, integers, charsToSkip);
-			PdfSyntaxWriter.WriteText(stream, colorSpace.ViewDirectory + "\n");
+			PdfSyntaxWriter.WriteText(stream, colorSpace.FillOperator + "\n");
 		}
 
 		/// <summary>

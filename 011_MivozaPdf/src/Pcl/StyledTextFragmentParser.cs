@@ -107,11 +107,11 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (state.FillColorSpace.Type == PdfColorSpaceType.Pattern)
                     {
-                        fragment.Brush = new PdfPatternBrush(state.FillColorSpace.ClearPartition(state.FillColor) as PdfPatternColor);
+                        fragment.Brush = new PdfPatternBrush(state.FillColorSpace.CreateColor(state.FillColor) as PdfPatternColor);
                     }
                     else
                     {
-                        fragment.Brush = new PdfBrush(state.FillColorSpace.ClearPartition(state.FillColor));
+                        fragment.Brush = new PdfBrush(state.FillColorSpace.CreateColor(state.FillColor));
                     }
                 }
             }
@@ -124,11 +124,11 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (state.StrokeColorSpace.Type == PdfColorSpaceType.Pattern)
                     {
-                        fragment.Pen = new PdfPatternPen(state.StrokeColorSpace.ClearPartition(state.StrokeColor) as PdfPatternColor, state.LineWidth);
+                        fragment.Pen = new PdfPatternPen(state.StrokeColorSpace.CreateColor(state.StrokeColor) as PdfPatternColor, state.LineWidth);
                     }
                     else
                     {
-                        fragment.Pen = new PdfPen(state.StrokeColorSpace.ClearPartition(state.StrokeColor), state.LineWidth);
+                        fragment.Pen = new PdfPen(state.StrokeColorSpace.CreateColor(state.StrokeColor), state.LineWidth);
                     }
 
                     fragment.Pen.LineCap = state.LineCap;

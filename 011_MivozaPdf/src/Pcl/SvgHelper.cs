@@ -381,8 +381,8 @@ namespace Mivoza.Pdf.Pcl
 				{
 					Exponent = 1d,
 					Domain = new double[] { 0d, 1d },
-					C0 = colors[0].ViewDirectory,
-					C1 = colors[1].ViewDirectory
+					C0 = colors[0].Components,
+					C1 = colors[1].Components
 				};
 
 				func = exp;
@@ -402,8 +402,8 @@ namespace Mivoza.Pdf.Pcl
 					{
 						Exponent = 1d,
 						Domain = new double[] { 0d, 1d },
-						C0 = colors[n].ViewDirectory,
-						C1 = colors[n + 1].ViewDirectory
+						C0 = colors[n].Components,
+						C1 = colors[n + 1].Components
 					};
 
 					collator.Functions.Add(exp);

@@ -496,7 +496,7 @@ namespace Mivoza.Pdf.Pcl
 					graphicsState.StrokePatternColorID = patternName.Value;
 
 					graphicsState.StrokeColorSpace = new PdfPatternColorSpace(null);
-					graphicsState.StrokeColorSpace.SelectProcess = patternName.Value;
+					graphicsState.StrokeColorSpace.Name = patternName.Value;
 				}
 			}
 			else if (op == PdfContentStreamOperatorType.SetFillColor)
@@ -515,7 +515,7 @@ namespace Mivoza.Pdf.Pcl
 					graphicsState.FillPatternColorID = patternName.Value;
 
 					graphicsState.FillColorSpace = new PdfPatternColorSpace(null);
-					graphicsState.FillColorSpace.SelectProcess = patternName.Value;
+					graphicsState.FillColorSpace.Name = patternName.Value;
 				}
 			}
 			else if (op == PdfContentStreamOperatorType.SetRgbStroke)
@@ -678,11 +678,11 @@ namespace Mivoza.Pdf.Pcl
 		{
 			if (graphicsState.StrokeColorSpace.Type == PdfColorSpaceType.Pattern)
 			{
-				pathVisualObject.Pen = new PdfPatternPen(graphicsState.StrokeColorSpace.ClearPartition(graphicsState.StrokeColor) as PdfPatternColor, graphicsState.LineWidth);
+				pathVisualObject.Pen = new PdfPatternPen(graphicsState.StrokeColorSpace.CreateColor(graphicsState.StrokeColor) as PdfPatternColor, graphicsState.LineWidth);
 			}
 			else
 			{
-				pathVisualObject.Pen = new PdfPen(graphicsState.StrokeColorSpace.ClearPartition(graphicsState.StrokeColor), graphicsState.LineWidth);
+				pathVisualObject.Pen = new PdfPen(graphicsState.StrokeColorSpace.CreateColor(graphicsState.StrokeColor), graphicsState.LineWidth);
 			}
 
 			pathVisualObject.Pen.LineCap = graphicsState.LineCap;
@@ -761,11 +761,11 @@ namespace Mivoza.Pdf.Pcl
 
 			if (graphicsState.FillColorSpace.Type == PdfColorSpaceType.Pattern)
 			{
-				pathVisualObject.Brush = new PdfPatternBrush(graphicsState.FillColorSpace.ClearPartition(graphicsState.FillColor) as PdfPatternColor);
+				pathVisualObject.Brush = new PdfPatternBrush(graphicsState.FillColorSpace.CreateColor(graphicsState.FillColor) as PdfPatternColor);
 			}
 			else
 			{
-				pathVisualObject.Brush = new PdfBrush(graphicsState.FillColorSpace.ClearPartition(graphicsState.FillColor));
+				pathVisualObject.Brush = new PdfBrush(graphicsState.FillColorSpace.CreateColor(graphicsState.FillColor));
 			}
 
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
@@ -799,11 +799,11 @@ namespace Mivoza.Pdf.Pcl
 
 			if (graphicsState.FillColorSpace.Type == PdfColorSpaceType.Pattern)
 			{
-				pathVisualObject.Brush = new PdfPatternBrush(graphicsState.FillColorSpace.ClearPartition(graphicsState.FillColor) as PdfPatternColor);
+				pathVisualObject.Brush = new PdfPatternBrush(graphicsState.FillColorSpace.CreateColor(graphicsState.FillColor) as PdfPatternColor);
 			}
 			else
 			{
-				pathVisualObject.Brush = new PdfBrush(graphicsState.FillColorSpace.ClearPartition(graphicsState.FillColor));
+				pathVisualObject.Brush = new PdfBrush(graphicsState.FillColorSpace.CreateColor(graphicsState.FillColor));
 			}
 
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);

@@ -246,7 +246,7 @@ namespace Mivoza.Pdf.Transforms
 
             newImageStream[PdfNames.Filter] = PdfNames.FlateDecode;
 
-            newImageStream[PdfNames.ColorSpace] = colorSpace.TestPciture;
+            newImageStream[PdfNames.ColorSpace] = colorSpace.CosColorSpace;
 
             // The index data is copied unchanged, because the same indices now point into the gray
             // palette.

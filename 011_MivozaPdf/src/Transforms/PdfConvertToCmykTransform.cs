@@ -201,21 +201,21 @@ namespace Mivoza.Pdf.Transforms
 
                 PdfSetStrokeColorOperator sco = input as PdfSetStrokeColorOperator;
 
-                this.strokeCSList[this.strokeCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
+                this.strokeCSList[this.strokeCSList.Count - 1].ToDeviceComponents(sco.ColorComponents, 0, colorValues, 0);
 
-                if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
+                if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                 {
                     PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                         out values[0], out values[1], out values[2], out values[3]);
                 }
-                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
+                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
                 {
                     for (int i = 0; i < values.Length; i++)
                     {
                         values[i] = colorValues[i];
                     }
                 }
-                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
+                else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Gray)
                 {
                     // For gray, only K is set, as the inverse of the gray level. For example, gray
                     // 0.25 gives C=M=Y=0 and K=0.75.
@@ -230,21 +230,21 @@ namespace Mivoza.Pdf.Transforms
 
                 PdfSetFillColorOperator sco = input as PdfSetFillColorOperator;
 
-                this.fillCSList[this.fillCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
+                this.fillCSList[this.fillCSList.Count - 1].ToDeviceComponents(sco.ColorComponents, 0, colorValues, 0);
 
-                if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
+                if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                 {
                     PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                         out values[0], out values[1], out values[2], out values[3]);
                 }
-                else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
+                else if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
                 {
                     for (int i = 0; i < values.Length; i++)
                     {
                         values[i] = colorValues[i];
                     }
                 }
-                else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
+                else if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Gray)
                 {
                     values[3] = 1 - colorValues[0];
                 }
@@ -261,21 +261,21 @@ namespace Mivoza.Pdf.Transforms
                 // passed on unchanged.
                 if (this.strokeCSList[this.strokeCSList.Count - 1].Type != PdfColorSpaceType.Pattern)
                 {
-                    this.strokeCSList[this.strokeCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
+                    this.strokeCSList[this.strokeCSList.Count - 1].ToDeviceComponents(sco.ColorComponents, 0, colorValues, 0);
 
-                    if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
+                    if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                     {
                         PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                             out values[0], out values[1], out values[2], out values[3]);
                     }
-                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
+                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
                     {
                         for (int i = 0; i < values.Length; i++)
                         {
                             values[i] = colorValues[i];
                         }
                     }
-                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
+                    else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Gray)
                     {
                         values[3] = 1 - colorValues[0];
                     }
@@ -293,21 +293,21 @@ namespace Mivoza.Pdf.Transforms
 
                 if (this.fillCSList[this.fillCSList.Count - 1].Type != PdfColorSpaceType.Pattern)
                 {
-                    this.fillCSList[this.fillCSList.Count - 1].ToggleImage(sco.ColorComponents, 0, colorValues, 0);
+                    this.fillCSList[this.fillCSList.Count - 1].ToDeviceComponents(sco.ColorComponents, 0, colorValues, 0);
 
-                    if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Rgb)
+                    if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                     {
                         PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                             out values[0], out values[1], out values[2], out values[3]);
                     }
-                    else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Cmyk)
+                    else if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
                     {
                         for (int i = 0; i < values.Length; i++)
                         {
                             values[i] = colorValues[i];
                         }
                     }
-                    else if (this.fillCSList[this.fillCSList.Count - 1].DeployLine == PdfColorSpaceType.Gray)
+                    else if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Gray)
                     {
                         values[3] = 1 - colorValues[0];
                     }
@@ -440,8 +440,8 @@ namespace Mivoza.Pdf.Transforms
             {
                 PdfIndexedColorSpace ics = cs as PdfIndexedColorSpace;
                 // Palettes whose base space is gray or CMYK are left as they are.
-                if (ics.BaseColorSpace.DeployLine != PdfColorSpaceType.Gray &&
-                    ics.BaseColorSpace.DeployLine != PdfColorSpaceType.Cmyk)
+                if (ics.BaseColorSpace.DeviceType != PdfColorSpaceType.Gray &&
+                    ics.BaseColorSpace.DeviceType != PdfColorSpaceType.Cmyk)
                 {
                     ics.Init();
                     byte[] readData = ics.RgbColorTable;
@@ -514,21 +514,21 @@ namespace Mivoza.Pdf.Transforms
                         grayValue[i] = readBuffer[i] / 255.0;
                     }
 
-                    visualImage.ColorSpace.ToggleImage(grayValue, 0, colorValues, 0);
+                    visualImage.ColorSpace.ToDeviceComponents(grayValue, 0, colorValues, 0);
 
-                    if (visualImage.ColorSpace.DeployLine == PdfColorSpaceType.Rgb)
+                    if (visualImage.ColorSpace.DeviceType == PdfColorSpaceType.Rgb)
                     {
                         PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                             out rgbValues[0], out rgbValues[1], out rgbValues[2], out rgbValues[3]);
                     }
-                    else if (visualImage.ColorSpace.DeployLine == PdfColorSpaceType.Cmyk)
+                    else if (visualImage.ColorSpace.DeviceType == PdfColorSpaceType.Cmyk)
                     {
                         for (int i = 0; i < rgbValues.Length; i++)
                         {
                             rgbValues[i] = colorValues[i];
                         }
                     }
-                    else if (visualImage.ColorSpace.DeployLine == PdfColorSpaceType.Gray)
+                    else if (visualImage.ColorSpace.DeviceType == PdfColorSpaceType.Gray)
                     {
                         // Gray pixels map to K only, with C, M and Y at 0.
                         rgbValues[0] = rgbValues[1] = rgbValues[2] = 0;
@@ -579,21 +579,21 @@ namespace Mivoza.Pdf.Transforms
             // gray, RGB and CMYK mapping used for the operators.
             double[] _matte = matte.ReadArrayData();
 
-            cs.ToggleImage(_matte, 0, colorValues, 0);
+            cs.ToDeviceComponents(_matte, 0, colorValues, 0);
 
-            if (cs.DeployLine == PdfColorSpaceType.Rgb)
+            if (cs.DeviceType == PdfColorSpaceType.Rgb)
             {
                 PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
                     out values[0], out values[1], out values[2], out values[3]);
             }
-            else if (cs.DeployLine == PdfColorSpaceType.Cmyk)
+            else if (cs.DeviceType == PdfColorSpaceType.Cmyk)
             {
                 for (int i = 0; i < values.Length; i++)
                 {
                     values[i] = colorValues[i];
                 }
             }
-            else if (cs.DeployLine == PdfColorSpaceType.Gray)
+            else if (cs.DeviceType == PdfColorSpaceType.Gray)
             {
                 values[0] = values[1] = values[2] = 0;
                 values[3] = 1 - colorValues[0];

@@ -141,23 +141,23 @@ namespace Mivoza.Pdf.Transforms
                 // The components are converted through the current space into m_TempColor, and the
                 // gray value is then taken from its base type; a base type other than RGB, CMYK or
                 // gray leaves co[0] at 0.
-                cs.ToggleImage(op.ColorComponents, 0, m_TempColor, 0);
+                cs.ToDeviceComponents(op.ColorComponents, 0, m_TempColor, 0);
 
                 double[] co = new double[1];
-                if (cs.DeployLine == PdfColorSpaceType.Rgb)
+                if (cs.DeviceType == PdfColorSpaceType.Rgb)
                 {
                     // Weighted sum of red, green and blue, so green counts most. For example, pure
                     // red (1, 0, 0) gives 0.21 and pure green (0, 1, 0) gives 0.72.
                     co[0] = 0.21 * m_TempColor[0] + 0.72 * m_TempColor[1] + 0.07 * m_TempColor[2];
                 }
-                else if (cs.DeployLine == PdfColorSpaceType.Cmyk)
+                else if (cs.DeviceType == PdfColorSpaceType.Cmyk)
                 {
                     double r = 0, g = 0, b = 0;
                     // CMYK goes through RGB first, so it uses the same weights as the RGB case.
                     PdfColorUtility.ConvertCmykToRgb(m_TempColor, 0, ref r, ref g, ref b);
                     co[0] = 0.21 * r + 0.72 * g + 0.07 * b;
                 }
-                else if (cs.DeployLine == PdfColorSpaceType.Gray)
+                else if (cs.DeviceType == PdfColorSpaceType.Gray)
                 {
                     co[0] = m_TempColor[0];
                 }
@@ -169,20 +169,20 @@ namespace Mivoza.Pdf.Transforms
                 PdfSetFillColorOperator op = (input as PdfSetFillColorOperator);
                 PdfColorSpace cs = m_FillCS[m_FillCS.Count - 1];
 
-                cs.ToggleImage(op.ColorComponents, 0, m_TempColor, 0);
+                cs.ToDeviceComponents(op.ColorComponents, 0, m_TempColor, 0);
 
                 double[] co = new double[1];
-                if (cs.DeployLine == PdfColorSpaceType.Rgb)
+                if (cs.DeviceType == PdfColorSpaceType.Rgb)
                 {
                     co[0] = 0.21 * m_TempColor[0] + 0.72 * m_TempColor[1] + 0.07 * m_TempColor[2];
                 }
-                else if (cs.DeployLine == PdfColorSpaceType.Cmyk)
+                else if (cs.DeviceType == PdfColorSpaceType.Cmyk)
                 {
                     double r = 0, g = 0, b = 0;
                     PdfColorUtility.ConvertCmykToRgb(m_TempColor, 0, ref r, ref g, ref b);
                     co[0] = 0.21 * r + 0.72 * g + 0.07 * b;
                 }
-                else if (cs.DeployLine == PdfColorSpaceType.Gray)
+                else if (cs.DeviceType == PdfColorSpaceType.Gray)
                 {
                     co[0] = m_TempColor[0];
                 }
@@ -198,20 +198,20 @@ namespace Mivoza.Pdf.Transforms
                 // is.
                 if (cs.Type != PdfColorSpaceType.Pattern)
                 {
-                    cs.ToggleImage(op.ColorComponents, 0, m_TempColor, 0);
+                    cs.ToDeviceComponents(op.ColorComponents, 0, m_TempColor, 0);
 
                     double[] co = new double[1];
-                    if (cs.DeployLine == PdfColorSpaceType.Rgb)
+                    if (cs.DeviceType == PdfColorSpaceType.Rgb)
                     {
                         co[0] = 0.21 * m_TempColor[0] + 0.72 * m_TempColor[1] + 0.07 * m_TempColor[2];
                     }
-                    else if (cs.DeployLine == PdfColorSpaceType.Cmyk)
+                    else if (cs.DeviceType == PdfColorSpaceType.Cmyk)
                     {
                         double r = 0, g = 0, b = 0;
                         PdfColorUtility.ConvertCmykToRgb(m_TempColor, 0, ref r, ref g, ref b);
                         co[0] = 0.21 * r + 0.72 * g + 0.07 * b;
                     }
-                    else if (cs.DeployLine == PdfColorSpaceType.Gray)
+                    else if (cs.DeviceType == PdfColorSpaceType.Gray)
                     {
                         co[0] = m_TempColor[0];
                     }
@@ -228,20 +228,20 @@ namespace Mivoza.Pdf.Transforms
 
                 if (cs.Type != PdfColorSpaceType.Pattern)
                 {
-                    cs.ToggleImage(op.ColorComponents, 0, m_TempColor, 0);
+                    cs.ToDeviceComponents(op.ColorComponents, 0, m_TempColor, 0);
 
                     double[] co = new double[1];
-                    if (cs.DeployLine == PdfColorSpaceType.Rgb)
+                    if (cs.DeviceType == PdfColorSpaceType.Rgb)
                     {
                         co[0] = 0.21 * m_TempColor[0] + 0.72 * m_TempColor[1] + 0.07 * m_TempColor[2];
                     }
-                    else if (cs.DeployLine == PdfColorSpaceType.Cmyk)
+                    else if (cs.DeviceType == PdfColorSpaceType.Cmyk)
                     {
                         double r = 0, g = 0, b = 0;
                         PdfColorUtility.ConvertCmykToRgb(m_TempColor, 0, ref r, ref g, ref b);
                         co[0] = 0.21 * r + 0.72 * g + 0.07 * b;
                     }
-                    else if (cs.DeployLine == PdfColorSpaceType.Gray)
+                    else if (cs.DeviceType == PdfColorSpaceType.Gray)
                     {
                         co[0] = m_TempColor[0];
                     }
@@ -369,7 +369,7 @@ namespace Mivoza.Pdf.Transforms
             {
                 PdfIndexedColorSpace ics = (cs as PdfIndexedColorSpace);
                 // A table whose base is already gray needs no change.
-                if (ics.BaseColorSpace.DeployLine != PdfColorSpaceType.Gray)
+                if (ics.BaseColorSpace.DeviceType != PdfColorSpaceType.Gray)
                 {
                     ics.Init();
                     byte[] rgb = ics.RgbColorTable;
@@ -450,18 +450,18 @@ namespace Mivoza.Pdf.Transforms
                                 sourcePx[i] = ((double)dataRow[col * sourceCS + i]) / 255.0;
                             }
 
-                            imgToUpdate.ColorSpace.ToggleImage(sourcePx, 0, m_TempColor, 0);
+                            imgToUpdate.ColorSpace.ToDeviceComponents(sourcePx, 0, m_TempColor, 0);
 
-                            if (imgToUpdate.ColorSpace.DeployLine == PdfColorSpaceType.Rgb)
+                            if (imgToUpdate.ColorSpace.DeviceType == PdfColorSpaceType.Rgb)
                             {
                                 gr = 0.21 * m_TempColor[0] + 0.72 * m_TempColor[1] + 0.07 * m_TempColor[2];
                             }
-                            else if (imgToUpdate.ColorSpace.DeployLine == PdfColorSpaceType.Cmyk)
+                            else if (imgToUpdate.ColorSpace.DeviceType == PdfColorSpaceType.Cmyk)
                             {
                                 PdfColorUtility.ConvertCmykToRgb(m_TempColor, 0, ref r, ref g, ref b);
                                 gr = 0.21 * r + 0.72 * g + 0.07 * b;
                             }
-                            else if (imgToUpdate.ColorSpace.DeployLine == PdfColorSpaceType.Gray)
+                            else if (imgToUpdate.ColorSpace.DeviceType == PdfColorSpaceType.Gray)
                             {
                                 gr = m_TempColor[0];
                             }

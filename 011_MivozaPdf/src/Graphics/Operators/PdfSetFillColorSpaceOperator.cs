@@ -98,7 +98,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 					}
 
 					// Overwrites any existing entry under the same name.
-					dictionary[this.colorSpaceID] = this.colorSpace.TestPciture;
+					dictionary[this.colorSpaceID] = this.colorSpace.CosColorSpace;
 				}
 			}
 		}

@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 								resources[PdfNames.ColorSpace] = colorSpaces;
 							}
 							// An existing entry under the same name is overwritten.
-							colorSpaces[colorSpaceName] = colorSpace.TestPciture;
+							colorSpaces[colorSpaceName] = colorSpace.CosColorSpace;
 						}
 					}
 				}
