@@ -193,7 +193,7 @@ namespace Mivoza.Pdf
 				{
 					// Element 1 of the colour space array is the ICC profile stream that the
 					// dictionary stores.
-					_outputIntentDictionary[PdfNames.DestOutputProfile] = _destOutputProfile.DisableReference[1];
+					_outputIntentDictionary[PdfNames.DestOutputProfile] = _destOutputProfile.CosArray[1];
 				}
 			}
 		}		

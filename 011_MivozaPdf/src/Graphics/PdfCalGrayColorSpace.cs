@@ -29,8 +29,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The name must go in first and the dictionary second, because the properties fetch
             // the dictionary by index 1.
-            PrintMethod.Add(PdfNames.CalGray);
-            PrintMethod.Add(new PdfCosDictionary());
+            CosArray.Add(PdfNames.CalGray);
+            CosArray.Add(new PdfCosDictionary());
 
             // The white point must be set before any conversion, since ToDeviceComponents and
             // ConvertToRgb dereference it without a null check.
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Graphics
 
         #region Internal Properties
 
-        internal PdfCosArray PrintMethod
+        internal PdfCosArray CosArray
         {
             get
             {
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Graphics
                 double[] whitePoint = null;
                 // Throws NullReferenceException if index 1 is not a dictionary; BlackPoint and
                 // Gamma read it the same way.
-                PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 PdfCosArray point = dictionary[PdfNames.WhitePoint] as PdfCosArray;
                 if (point != null)
@@ -179,7 +179,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("WhitePoint", "WhitePoint array must have 3 elements.");
                 }
 
-                PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
                 dictionary[PdfNames.WhitePoint] = new PdfCosArray(value);
             }
         }
@@ -192,7 +192,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] blackPoint = null;
-                PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 PdfCosArray point = dictionary[PdfNames.BlackPoint] as PdfCosArray;
                 if (point != null)
@@ -211,7 +211,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("BlackPoint", "BlackPoint array must have 3 elements.");
                 }
 
-                PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 if (value != null)
                 {
@@ -231,14 +231,14 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
                 // Falls back to 1 when the document has no Gamma entry.
                 double gamma = dictionary.GetKeyValueAsNumber(PdfNames.Gamma, 1);
                 return gamma;
             }
             set
             {
-                PdfCosDictionary dictionary = PrintMethod[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
                 dictionary[PdfNames.Gamma] = new PdfCosNumber(value);
             }
         }

@@ -38,8 +38,8 @@ namespace Mivoza.Pdf.Graphics
         {
             // The name goes in first and the dictionary second, because the properties read the
             // dictionary by index 1.
-            DisposeLine.Add(PdfNames.CalRGB);
-            DisposeLine.Add(new PdfCosDictionary());
+            CosArray.Add(PdfNames.CalRGB);
+            CosArray.Add(new PdfCosDictionary());
 
             WhitePoint = new double[] { 0.9505, 1.0000, 1.0890 };
 
@@ -173,7 +173,7 @@ namespace Mivoza.Pdf.Graphics
 
         #region Internal Properties
 
-        internal PdfCosArray DisposeLine
+        internal PdfCosArray CosArray
         {
             get
             {
@@ -201,7 +201,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] whitePoint = null;
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 PdfCosArray point = dictionary[PdfNames.WhitePoint] as PdfCosArray;
                 if (point != null)
@@ -218,7 +218,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("WhitePoint", "WhitePoint array must have 3 elements.");
                 }
 
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
                 dictionary[PdfNames.WhitePoint] = new PdfCosArray(value);
             }
         }
@@ -231,7 +231,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] blackPoint = null;
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 PdfCosArray point = dictionary[PdfNames.BlackPoint] as PdfCosArray;
                 if (point != null)
@@ -248,7 +248,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("BlackPoint", "BlackPoint array must have 3 elements.");
                 }
 
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 if (value != null)
                 {
@@ -269,7 +269,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] gamma = null;
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 PdfCosArray value = dictionary[PdfNames.Gamma] as PdfCosArray;
                 if (value != null)
@@ -287,7 +287,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("Gamma", "Gamma array must have 3 elements.");
                 }
 
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 if (value != null)
                 {
@@ -308,7 +308,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] matrix = null;
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 PdfCosArray value = dictionary[PdfNames.Matrix] as PdfCosArray;
 
@@ -328,7 +328,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("Matrix", "Matrix array must have 9 elements.");
                 }
 
-                PdfCosDictionary dictionary = DisposeLine[1] as PdfCosDictionary;
+                PdfCosDictionary dictionary = CosArray[1] as PdfCosDictionary;
 
                 if (value != null)
                 {

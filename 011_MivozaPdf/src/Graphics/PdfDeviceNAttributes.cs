@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Graphics
 
         #region Internal Properties
 
-        internal PdfCosDictionary DisableActivator
+        internal PdfCosDictionary CosDictionary
         {
             get
             {

@@ -23,11 +23,11 @@ namespace Mivoza.Pdf.Graphics
         {
             // The array layout is name, colorant names, alternate space, tint transform and an
             // optional attributes dictionary.
-            PdfCosArray colorantArray = NavigateIcon[1] as PdfCosArray;
+            PdfCosArray colorantArray = CosArray[1] as PdfCosArray;
             this.colorantNames = new PdfDeviceNColorantNameCollection(colorantArray);
-            PdfCosObject alternateObject = NavigateIcon.GetElement(2);
+            PdfCosObject alternateObject = CosArray.GetElement(2);
             this.alternateColorSpace = PdfColorSpace.CreateFromCosColorSpace(alternateObject);
-            PdfCosDictionary functionDictionary = NavigateIcon[3] as PdfCosDictionary;
+            PdfCosDictionary functionDictionary = CosArray[3] as PdfCosDictionary;
             // A tint transform that is not a dictionary leaves the field null, so later
             // conversions would fail on it.
             if (functionDictionary != null)
@@ -36,9 +36,9 @@ namespace Mivoza.Pdf.Graphics
             }
             // The attributes entry is optional, so only arrays longer than four entries are
             // checked for it.
-            if (NavigateIcon.Length > 4)
+            if (CosArray.Length > 4)
             {
-                PdfCosDictionary attributesDictionary = NavigateIcon[4] as PdfCosDictionary;
+                PdfCosDictionary attributesDictionary = CosArray[4] as PdfCosDictionary;
                 if (attributesDictionary != null)
                 {
                     this.attributes = new PdfDeviceNAttributes(attributesDictionary);
@@ -58,14 +58,14 @@ namespace Mivoza.Pdf.Graphics
         {
             // The entries are added in the order the array layout requires: name, colorants,
             // alternate, tint transform.
-            this.NavigateIcon.Add(new PdfCosName("/DeviceN"));
+            this.CosArray.Add(new PdfCosName("/DeviceN"));
             PdfCosArray colorantArray = new PdfCosArray();
-            NavigateIcon.Add(colorantArray);
+            CosArray.Add(colorantArray);
             this.colorantNames = new PdfDeviceNColorantNameCollection(colorantArray);
             // The default alternate is CMYK, so the tint transform range holds four pairs of 0 to
             // 1.
             this.alternateColorSpace = new PdfCmykColorSpace();
-            NavigateIcon.Add(this.alternateColorSpace.CosColorSpace);
+            CosArray.Add(this.alternateColorSpace.CosColorSpace);
             this.tintTransform = new PdfPostScriptFunction();
             this.tintTransform.Domain = new double[] { 0, 1 };
             this.tintTransform.Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 };
@@ -73,14 +73,14 @@ namespace Mivoza.Pdf.Graphics
             // {dup dup dup}
             (this.tintTransform as PdfPostScriptFunction).PostScript = new byte[] { 123, 100, 117, 112, 32, 100, 117, 112, 32, 100, 117, 112, 125 }; 
             // The function object goes in as the fourth entry, after the alternate space.
-            NavigateIcon.Add(this.tintTransform.FunctionDictionary);
+            CosArray.Add(this.tintTransform.FunctionDictionary);
             this.type = PdfColorSpaceType.DeviceN;
             this.strokeOperator = "SCN";
             this.fillOperator = "scn";
             this.rgbCache = new Dictionary<double, byte[]>();
         }
 
-        internal PdfCosArray NavigateIcon
+        internal PdfCosArray CosArray
         {
             get
             {
@@ -106,7 +106,7 @@ namespace Mivoza.Pdf.Graphics
                 this.tintTransform = value;
                 // Entry 3 of the array is replaced so the written document matches the new
                 // function.
-                NavigateIcon[3] = this.tintTransform.FunctionDictionary;
+                CosArray[3] = this.tintTransform.FunctionDictionary;
             }
         }
 
@@ -139,7 +139,7 @@ namespace Mivoza.Pdf.Graphics
                 this.alternateColorSpace = value;
                 // Entry 2 of the array is replaced so the written document matches the new
                 // alternate space.
-                NavigateIcon[2] = this.alternateColorSpace.CosColorSpace;
+                CosArray[2] = this.alternateColorSpace.CosColorSpace;
             }
         }
 
@@ -156,15 +156,15 @@ namespace Mivoza.Pdf.Graphics
             {
                 // Setting null removes the attributes entry only when it is present as the fifth
                 // entry.
-                if (value == null && NavigateIcon.Length == 5)
+                if (value == null && CosArray.Length == 5)
                 {
-                    NavigateIcon.RemoveAt(4);
+                    CosArray.RemoveAt(4);
                 }
                 this.attributes = value;
                 if (this.attributes != null)
                 {
                     // A non-null value overwrites or appends entry 4 of the array.
-                    NavigateIcon[4] = this.attributes.DisableActivator;
+                    CosArray[4] = this.attributes.CosDictionary;
                 }
             }
         }

@@ -444,7 +444,7 @@ namespace Mivoza.Pdf.Graphics
 						// Entry 1 of the pattern color space array is set to the name of the paint
 						// color's color space. This changes the color space object held by the
 						// pen's color, so every pen sharing it sees the change.
-						cs.AttachPane[1] = new Mivoza.Pdf.Core.Cos.PdfCosName(paintColorSpaceName);
+						cs.CosArray[1] = new Mivoza.Pdf.Core.Cos.PdfCosName(paintColorSpaceName);
 					}
 					else
 					{
@@ -552,7 +552,7 @@ namespace Mivoza.Pdf.Graphics
 					PdfPatternColorSpace cs = brush.Color.ColorSpace as PdfPatternColorSpace;
 
 					// This changes the shared pattern color space, as in the pen overload.
-					cs.AttachPane[1] = new Mivoza.Pdf.Core.Cos.PdfCosName(paintColorSpaceName);
+					cs.CosArray[1] = new Mivoza.Pdf.Core.Cos.PdfCosName(paintColorSpaceName);
 				}
 				else
 				{

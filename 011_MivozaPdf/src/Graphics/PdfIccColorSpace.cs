@@ -15,7 +15,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Entry 1 of the array must be the ICC profile stream; every member reads it from
             // there.
-            PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+            PdfCosStream profileStream = CosArray[1] as PdfCosStream;
 
             PdfCosObject alternateObject = profileStream[PdfNames.Alternate];
             if (alternateObject != null)
@@ -46,11 +46,11 @@ namespace Mivoza.Pdf.Graphics
         /// <remarks>The default number of color components is 3.</remarks>
         public PdfIccColorSpace() : base(new PdfCosArray())
         {
-            this.DisableReference.Add(new PdfCosName("/ICCBased"));
+            this.CosArray.Add(new PdfCosName("/ICCBased"));
             PdfCosStream profileStream = new PdfCosStream();
             // The stream must be added before AlternateColorSpace and ColorComponents are set,
             // because their setters read entry 1.
-            this.DisableReference.Add(profileStream);            
+            this.CosArray.Add(profileStream);            
             this.AlternateColorSpace = new PdfRgbColorSpace();
             this.ColorComponents = 3;
             
@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Graphics
             this.fillOperator = "scn";
         }
 
-        internal PdfCosArray DisableReference
+        internal PdfCosArray CosArray
         {
             get
             {
@@ -74,13 +74,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
 
                 return profileStream.Stream;
             }
             set
             {
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
                 profileStream.Stream = value;
             }
         }
@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Graphics
             }
             set
             {
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
                 if (value == null)
                 {
                     // Setting null removes /Alternate from the stream, so readers fall back to the
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
                 // A stream without /N reads as 0 components.
                 return profileStream.GetKeyValueAsInteger("/N", 0);
             }
@@ -135,7 +135,7 @@ namespace Mivoza.Pdf.Graphics
                     default: throw new System.ArgumentOutOfRangeException("ColorComponents", "ColorComponents must be 1, 3 or 4.");
                     
                 }
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
                 profileStream[PdfNames.N] = new PdfCosNumber(value);
             }
         }
@@ -150,7 +150,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 double[] range = null;
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
                 PdfCosArray rangeArray = profileStream[PdfNames.Range] as PdfCosArray;
                 if (rangeArray != null)
                 {
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Graphics
             }
             set
             {
-                PdfCosStream profileStream = DisableReference[1] as PdfCosStream;
+                PdfCosStream profileStream = CosArray[1] as PdfCosStream;
                 // The range holds a minimum and maximum for each component, for example 6 values
                 // when N = 3; null removes the entry.
                 if (value != null)

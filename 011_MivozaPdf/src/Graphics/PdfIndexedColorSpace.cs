@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // The array layout is name, base space, highest index (hival) and the colour table as
             // a stream or string.
-            PdfCosObject baseObject = this.UnregisterDevice.GetElement(1);
+            PdfCosObject baseObject = this.CosArray.GetElement(1);
             this.baseColorSpace = PdfColorSpace.CreateFromCosColorSpace(baseObject);
             PdfIccColorSpace iccColorSpace = this.baseColorSpace as PdfIccColorSpace;
             if (iccColorSpace != null)
@@ -47,21 +47,21 @@ namespace Mivoza.Pdf.Graphics
         /// <remarks>The default color table is white.</remarks>
         public PdfIndexedColorSpace() : base(new PdfCosArray())
         {
-            this.UnregisterDevice.Add(PdfNames.Indexed);
+            this.CosArray.Add(PdfNames.Indexed);
             
             this.baseColorSpace = new PdfRgbColorSpace();
-            this.UnregisterDevice.Add(this.baseColorSpace.CosColorSpace);
+            this.CosArray.Add(this.baseColorSpace.CosColorSpace);
             // A hival of 0 means one colour; the three zero table bytes make it RGB black.
-            this.UnregisterDevice.Add(new PdfCosNumber(0));
+            this.CosArray.Add(new PdfCosNumber(0));
 
             PdfCosStream tableStream = new PdfCosStream();
             
             tableStream.Stream = new Byte[3];
-            this.UnregisterDevice.Add(tableStream);
+            this.CosArray.Add(tableStream);
             this.type = PdfColorSpaceType.Indexed;
         }
 
-        internal PdfCosArray UnregisterDevice
+        internal PdfCosArray CosArray
         {
             get
             {
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentNullException("BaseColorSpace", "BaseColorSpace cannot be null");
                 }
                 this.baseColorSpace = value;
-                this.UnregisterDevice[1] = this.baseColorSpace.CosColorSpace;
+                this.CosArray[1] = this.baseColorSpace.CosColorSpace;
             }
         }
 
@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 // The stored value is the highest index, so a hival of 255 gives 256 colours.
-                return this.UnregisterDevice.GetElementAsInteger(2) + 1;
+                return this.CosArray.GetElementAsInteger(2) + 1;
             }
             set
             {
@@ -106,7 +106,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentOutOfRangeException("ColorCount", "ColorCount cannot be less than or equal to zero.");
                 }
                 // The count is stored as count minus one, so a count of 1 writes hival 0.
-                this.UnregisterDevice[2] = new PdfCosNumber(value - 1);
+                this.CosArray[2] = new PdfCosNumber(value - 1);
             }
         }
 
@@ -118,14 +118,14 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 byte[] table = null;
-                PdfCosStream tableStream = this.UnregisterDevice[3] as PdfCosStream;
+                PdfCosStream tableStream = this.CosArray[3] as PdfCosStream;
                 if (tableStream != null)
                 {
                     // A stream table is returned decoded, so filters are already applied.
                     table = (tableStream.DecodedStream as PdfBlockStream).ToArray();
                     return table;
                 }
-                PdfCosString tableString = this.UnregisterDevice.GetElement(3) as PdfCosString;
+                PdfCosString tableString = this.CosArray.GetElement(3) as PdfCosString;
                 if (tableString != null)
                 {
                     table = tableString.BinaryValue;
@@ -138,7 +138,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     throw new ArgumentNullException("ColorTable", "ColorTable cannot be null");
                 }
-                PdfCosStream tableStream = this.UnregisterDevice[3] as PdfCosStream;
+                PdfCosStream tableStream = this.CosArray[3] as PdfCosStream;
                 if (tableStream != null)
                 {
                     // The filter is removed because the new bytes are stored raw.
@@ -147,7 +147,7 @@ namespace Mivoza.Pdf.Graphics
                     return;
                 }
                 // If entry 3 is neither a stream nor a string, the value is silently ignored.
-                PdfCosString tableString = this.UnregisterDevice[3] as PdfCosString;
+                PdfCosString tableString = this.CosArray[3] as PdfCosString;
                 if (tableString != null)
                 {
                     tableString.BinaryValue = value;
@@ -167,7 +167,7 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal double[] PrintConnection
+        internal double[] ColorTableValues
         {
             get
             {

@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Graphics
         /// The color space array [/Pattern base]; entry 1 names the color space of an uncolored
         /// pattern's paint color.
         /// </summary>
-        internal PdfCosArray AttachPane
+        internal PdfCosArray CosArray
         {
             get
             {

@@ -32,9 +32,9 @@ namespace Mivoza.Pdf.Graphics
         internal PdfSeparationColorSpace(PdfCosArray separationArray) : base(separationArray)
         {
             // Index 2 of the array holds the alternate color space.
-            PdfCosObject baseColorSpace = DisposeActivator.GetElement(2);
+            PdfCosObject baseColorSpace = CosArray.GetElement(2);
             alternateColorSpace = CreateFromCosColorSpace(baseColorSpace);
-            PdfCosDictionary tintTransform = DisposeActivator[3] as PdfCosDictionary;
+            PdfCosDictionary tintTransform = CosArray[3] as PdfCosDictionary;
             // If element 3 is not a dictionary, the tint function stays null.
             if (tintTransform != null)
             	tintFunction = PdfFunction.CreateFromCosFunction(tintTransform);
@@ -52,22 +52,22 @@ namespace Mivoza.Pdf.Graphics
         public PdfSeparationColorSpace() : base(new PdfCosArray())
         {
 
-            DisposeActivator.Add(PdfNames.Separation);
-            DisposeActivator.Add(PdfNames.All);
+            CosArray.Add(PdfNames.Separation);
+            CosArray.Add(PdfNames.All);
             alternateColorSpace = new PdfCmykColorSpace();
-            DisposeActivator.Add(alternateColorSpace.CosColorSpace);
+            CosArray.Add(alternateColorSpace.CosColorSpace);
             // The default transform duplicates the tint into four CMYK outputs, each limited to
             // 0..1. A tint of 0.3 gives C = M = Y = K = 0.3.
             tintFunction = new PdfPostScriptFunction() { Domain = new double[] { 0, 1 }, Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 } };
             (tintFunction as PdfPostScriptFunction).PostScript = PdfDocEncoding.ToggleImage.GetBytes("{dup dup dup}");
-            DisposeActivator.Add(tintFunction.FunctionDictionary);
+            CosArray.Add(tintFunction.FunctionDictionary);
             type = PdfColorSpaceType.Separation;
             strokeOperator = "SCN";
             fillOperator = "scn";
             rgbCache = new Dictionary<double, byte[]>();
         }
 
-        internal PdfCosArray DisposeActivator
+        internal PdfCosArray CosArray
         {
             get
             {
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Graphics
 
                 tintFunction = value;
                 // Keeps the backing array at index 3 in step with the new function.
-                DisposeActivator[3] = tintFunction.FunctionDictionary;
+                CosArray[3] = tintFunction.FunctionDictionary;
             }
         }
 
@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 // The stored name starts with '/', which Substring(1) removes before the name is
                 // decoded.
-                string colorant = DisposeActivator.GetElementAsString(1).Substring(1);
+                string colorant = CosArray.GetElementAsString(1).Substring(1);
                 return PdfSyntax.QuoteOptions(colorant);
             }
             set
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentNullException("Colorant", "Colorant cannot be null or empty.");
                 }
 
-                DisposeActivator[1] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
+                CosArray[1] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
             }
         }
 
@@ -143,7 +143,7 @@ namespace Mivoza.Pdf.Graphics
 
                 alternateColorSpace = value;
                 // Keeps the backing array at index 2 in step with the new alternate space.
-                DisposeActivator[2] = alternateColorSpace.CosColorSpace;
+                CosArray[2] = alternateColorSpace.CosColorSpace;
             }
         }
 
