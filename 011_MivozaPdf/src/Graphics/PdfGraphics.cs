@@ -472,7 +472,7 @@ namespace Mivoza.Pdf.Graphics
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
                 graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
-                path.ListAspect.WriteTo(this.contentStream.InternalStream);
+                path.Operators.WriteTo(this.contentStream.InternalStream);
 
                 // Pen plus brush strokes and fills in one operator; even-odd fill mode uses the
                 // even-odd variant.
@@ -2627,7 +2627,7 @@ namespace Mivoza.Pdf.Graphics
                 throw new ArgumentNullException("path", "path cannot be null.");
             }
 
-            path.ListAspect.WriteTo(this.contentStream.InternalStream);
+            path.Operators.WriteTo(this.contentStream.InternalStream);
             if (fillMode == PdfFillMode.NonZeroWinding)
             {
                 // Non-zero winding and even-odd each have their own clip operator. Nothing is

@@ -19,23 +19,23 @@ namespace Mivoza.Pdf.Graphics
         /// Reflection of the last curve's second control point about its end point, used by
         /// smooth-curve calls; null after any non-curve segment.
         /// </summary>
-        private PdfPoint alignmentOffset;
+        private PdfPoint reflectedControlPoint;
         /// <summary>
         /// Current point of the path.
         /// </summary>
-        private PdfPoint controlPointOffset;
+        private PdfPoint currentPoint;
         /// <summary>
         /// Start of the current subpath, restored by CloseSubpath.
         /// </summary>
-        private PdfPoint currentControlPoint;
+        private PdfPoint subpathStart;
 
         public PdfPath()
         {
             this.operators = new PdfBlockStream();
 
-            this.currentControlPoint = new PdfPoint();
-            this.controlPointOffset = new PdfPoint();
-            this.alignmentOffset = null;
+            this.subpathStart = new PdfPoint();
+            this.currentPoint = new PdfPoint();
+            this.reflectedControlPoint = null;
 
             // Min starts at MaxValue and max at MinValue so the first point sets all four; until
             // then the bounds are inverted.
@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Graphics
             this.maxXValue = this.maxYValue = double.MinValue;
         }
 
-        internal PdfBlockStream ListAspect
+        internal PdfBlockStream Operators
         {
             get
             {
@@ -51,15 +51,15 @@ namespace Mivoza.Pdf.Graphics
             }
         }
 
-        internal PdfPoint OrderContext
+        internal PdfPoint CurrentPoint
         {
             get
             {
-                return this.controlPointOffset;
+                return this.currentPoint;
             }
         }
 
-        internal PdfVisualRectangle FormatCondition
+        internal PdfVisualRectangle Bounds
         {
             get
             {
@@ -98,15 +98,15 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void StartSubpath(double x, double y)
         {
-            this.controlPointOffset.X = x;
-            this.controlPointOffset.Y = y;
+            this.currentPoint.X = x;
+            this.currentPoint.Y = y;
 
-            this.currentControlPoint.X = x;
-            this.currentControlPoint.Y = y;
+            this.subpathStart.X = x;
+            this.subpathStart.Y = y;
 
             Pcl.ContentStreamBuilder.MoveTo(this.operators, x, y);
             // A move breaks curve smoothing, so the reflected control point is cleared.
-            this.alignmentOffset = null;
+            this.reflectedControlPoint = null;
 
             this.UpdateBounds(x, y);
         }
@@ -114,40 +114,40 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// Relative move: offsets are added to the current point.
         /// </summary>
-        internal void SelectProcess(double x, double y)
+        internal void StartSubpathRelative(double x, double y)
         {
-            this.controlPointOffset.X += x;
-            this.controlPointOffset.Y += y;
+            this.currentPoint.X += x;
+            this.currentPoint.Y += y;
 
-            this.currentControlPoint.X = this.controlPointOffset.X;
-            this.currentControlPoint.Y = this.controlPointOffset.Y;
+            this.subpathStart.X = this.currentPoint.X;
+            this.subpathStart.Y = this.currentPoint.Y;
 
-            Pcl.ContentStreamBuilder.MoveTo(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
-            this.alignmentOffset = null;
+            Pcl.ContentStreamBuilder.MoveTo(this.operators, this.currentPoint.X, this.currentPoint.Y);
+            this.reflectedControlPoint = null;
 
-            this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+            this.UpdateBounds(this.currentPoint.X, this.currentPoint.Y);
         }
 
         public void AddLineTo(double x, double y)
         {
-            this.controlPointOffset.X = x;
-            this.controlPointOffset.Y = y;
+            this.currentPoint.X = x;
+            this.currentPoint.Y = y;
 
             Pcl.ContentStreamBuilder.LineTo(this.operators, x, y);
-            this.alignmentOffset = null;
+            this.reflectedControlPoint = null;
 
-            this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+            this.UpdateBounds(this.currentPoint.X, this.currentPoint.Y);
         }
 
-        internal void DeployLine(double x, double y)
+        internal void AddLineToRelative(double x, double y)
         {
-            this.controlPointOffset.X += x;
-            this.controlPointOffset.Y += y;
+            this.currentPoint.X += x;
+            this.currentPoint.Y += y;
 
-            Pcl.ContentStreamBuilder.LineTo(this.operators, this.controlPointOffset.X, this.controlPointOffset.Y);
-            this.alignmentOffset = null;
+            Pcl.ContentStreamBuilder.LineTo(this.operators, this.currentPoint.X, this.currentPoint.Y);
+            this.reflectedControlPoint = null;
 
-            this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+            this.UpdateBounds(this.currentPoint.X, this.currentPoint.Y);
         }
 
         /// <summary>
@@ -169,10 +169,10 @@ namespace Mivoza.Pdf.Graphics
             }
 
             // The current point becomes the last point of the polyline.
-            this.controlPointOffset.X = points[points.Length - 1].X;
-            this.controlPointOffset.Y = points[points.Length - 1].Y;
+            this.currentPoint.X = points[points.Length - 1].X;
+            this.currentPoint.Y = points[points.Length - 1].Y;
 
-            this.alignmentOffset = null;
+            this.reflectedControlPoint = null;
         }
 
         public void AddPolygon(PdfPoint[] points)
@@ -196,10 +196,10 @@ namespace Mivoza.Pdf.Graphics
             // The polygon is closed here.
             Pcl.ContentStreamBuilder.ClosePath(this.operators);
 
-            this.controlPointOffset.X = points[points.Length - 1].X;
-            this.controlPointOffset.Y = points[points.Length - 1].Y;
+            this.currentPoint.X = points[points.Length - 1].X;
+            this.currentPoint.Y = points[points.Length - 1].Y;
 
-            this.alignmentOffset = null;
+            this.reflectedControlPoint = null;
         }
 
         public void AddRectangle(double left, double top, double width, double height)
@@ -226,12 +226,12 @@ namespace Mivoza.Pdf.Graphics
         {
             Pcl.ContentStreamBuilder.CurveTo(this.operators, x1, y1, x2, y2, x3, y3);
 
-            this.controlPointOffset.X = x3;
-            this.controlPointOffset.Y = y3;
+            this.currentPoint.X = x3;
+            this.currentPoint.Y = y3;
 
             // Reflected control point for a following smooth curve. Example: end (4,4), second
             // control (3,2) gives (5,6).
-            this.alignmentOffset = new PdfPoint(x3 + (x3 - x2), y3 + (y3 - y2));
+            this.reflectedControlPoint = new PdfPoint(x3 + (x3 - x2), y3 + (y3 - y2));
 
             this.UpdateBounds(x1, y1);
             this.UpdateBounds(x2, y2);
@@ -241,49 +241,49 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// Relative cubic: all three points are offsets from the current point.
         /// </summary>
-        internal void GenerateTemplate(double x1, double y1, double x2, double y2, double x3, double y3)
+        internal void AddBezierToRelative(double x1, double y1, double x2, double y2, double x3, double y3)
         {
-            this.AddBezierTo(this.controlPointOffset.X + x1, this.controlPointOffset.Y + y1,
-                this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2,
-                this.controlPointOffset.X + x3, this.controlPointOffset.Y + y3);
+            this.AddBezierTo(this.currentPoint.X + x1, this.currentPoint.Y + y1,
+                this.currentPoint.X + x2, this.currentPoint.Y + y2,
+                this.currentPoint.X + x3, this.currentPoint.Y + y3);
         }
 
         /// <summary>
         /// Smooth cubic: the first control point is the reflected one from the previous curve, or
         /// the current point if there is none.
         /// </summary>
-        internal void ToggleImage(double x2, double y2, double x3, double y3)
+        internal void AddSmoothBezierTo(double x2, double y2, double x3, double y3)
         {
-            if (this.alignmentOffset != null)
+            if (this.reflectedControlPoint != null)
             {
                 Pcl.ContentStreamBuilder.CurveTo(this.operators,
-                    this.alignmentOffset.X, this.alignmentOffset.Y,
+                    this.reflectedControlPoint.X, this.reflectedControlPoint.Y,
                     x2, y2, x3, y3);
 
-                this.UpdateBounds(this.alignmentOffset.X, this.alignmentOffset.Y);
+                this.UpdateBounds(this.reflectedControlPoint.X, this.reflectedControlPoint.Y);
             }
             else
             {
                 Pcl.ContentStreamBuilder.CurveTo(this.operators,
-                    this.controlPointOffset.X, this.controlPointOffset.Y,
+                    this.currentPoint.X, this.currentPoint.Y,
                     x2, y2, x3, y3);
 
-                this.UpdateBounds(this.controlPointOffset.X, this.controlPointOffset.Y);
+                this.UpdateBounds(this.currentPoint.X, this.currentPoint.Y);
             }
 
             this.UpdateBounds(x2, y2);
             this.UpdateBounds(x3, y3);
 
-            this.controlPointOffset.X = x3;
-            this.controlPointOffset.Y = y3;
+            this.currentPoint.X = x3;
+            this.currentPoint.Y = y3;
 
-            this.alignmentOffset = new PdfPoint(x3 + (x3 - x2), y3 + (y3 - y2));
+            this.reflectedControlPoint = new PdfPoint(x3 + (x3 - x2), y3 + (y3 - y2));
 
         }
 
-        internal void ClearPartition(double x2, double y2, double x3, double y3)
+        internal void AddSmoothBezierToRelative(double x2, double y2, double x3, double y3)
         {
-            this.ToggleImage(this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2, this.controlPointOffset.X + x3, this.controlPointOffset.Y + y3);
+            this.AddSmoothBezierTo(this.currentPoint.X + x2, this.currentPoint.Y + y2, this.currentPoint.X + x3, this.currentPoint.Y + y3);
         }
 
         /// <summary>
@@ -291,52 +291,52 @@ namespace Mivoza.Pdf.Graphics
         /// toward the quadratic control. Example: start (0,0), control (3,3), end (6,0) gives (2,2)
         /// and (4,2).
         /// </summary>
-        internal void DisableView(double x1, double y1, double x2, double y2)
+        internal void AddQuadraticBezierTo(double x1, double y1, double x2, double y2)
         {
 
-            double xq1 = ((2.0 * x1) / 3.0) + (this.controlPointOffset.X / 3.0);
-            double yq1 = ((2.0 * y1) / 3.0) + (this.controlPointOffset.Y / 3.0);
+            double xq1 = ((2.0 * x1) / 3.0) + (this.currentPoint.X / 3.0);
+            double yq1 = ((2.0 * y1) / 3.0) + (this.currentPoint.Y / 3.0);
 
             double xq2 = ((2.0 * x1) / 3.0) + (x2 / 3.0);
             double yq2 = ((2.0 * y1) / 3.0) + (y2 / 3.0);
 
             Pcl.ContentStreamBuilder.CurveTo(this.operators, xq1, yq1, xq2, yq2, x2, y2);
 
-            this.controlPointOffset.X = x2;
-            this.controlPointOffset.Y = y2;
+            this.currentPoint.X = x2;
+            this.currentPoint.Y = y2;
 
             this.UpdateBounds(xq1, yq1);
             this.UpdateBounds(xq2, yq2);
             this.UpdateBounds(x2, y2);
 
-            // Reflects the quadratic control point for use by TestPciture.
-            this.alignmentOffset = new PdfPoint(x2 + (x2 - x1), y2 + (y2 - y1));
+            // Reflects the quadratic control point for use by AddSmoothQuadraticBezierTo.
+            this.reflectedControlPoint = new PdfPoint(x2 + (x2 - x1), y2 + (y2 - y1));
         }
 
-        internal void ViewDirectory(double x1, double y1, double x2, double y2)
+        internal void AddQuadraticBezierToRelative(double x1, double y1, double x2, double y2)
         {
-            this.DisableView(this.controlPointOffset.X + x1, this.controlPointOffset.Y + y1, this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2);
+            this.AddQuadraticBezierTo(this.currentPoint.X + x1, this.currentPoint.Y + y1, this.currentPoint.X + x2, this.currentPoint.Y + y2);
         }
 
         /// <summary>
         /// Smooth quadratic: the control point is the reflected one, or the current point if there
         /// is none.
         /// </summary>
-        internal void TestPciture(double x2, double y2)
+        internal void AddSmoothQuadraticBezierTo(double x2, double y2)
         {
-            if (this.alignmentOffset != null)
+            if (this.reflectedControlPoint != null)
             {
-                this.DisableView(this.alignmentOffset.X, this.alignmentOffset.Y, x2, y2);
+                this.AddQuadraticBezierTo(this.reflectedControlPoint.X, this.reflectedControlPoint.Y, x2, y2);
             }
             else
             {
-                this.DisableView(this.controlPointOffset.X, this.controlPointOffset.Y, x2, y2);
+                this.AddQuadraticBezierTo(this.currentPoint.X, this.currentPoint.Y, x2, y2);
             }
         }
 
-        internal void PrintMethod(double x2, double y2)
+        internal void AddSmoothQuadraticBezierToRelative(double x2, double y2)
         {
-            this.TestPciture(this.controlPointOffset.X + x2, this.controlPointOffset.Y + y2);
+            this.AddSmoothQuadraticBezierTo(this.currentPoint.X + x2, this.currentPoint.Y + y2);
         }
 
         public void AddPolyBezierTo(PdfPoint[] points)
@@ -374,8 +374,8 @@ namespace Mivoza.Pdf.Graphics
         /// </summary>
         public void CloseSubpath()
         {
-            this.controlPointOffset.X = this.currentControlPoint.X;
-            this.controlPointOffset.Y = this.currentControlPoint.Y;
+            this.currentPoint.X = this.subpathStart.X;
+            this.currentPoint.Y = this.subpathStart.Y;
 
             Pcl.ContentStreamBuilder.ClosePath(this.operators);
         }

@@ -810,7 +810,7 @@ namespace Mivoza.Pdf.Graphics.Svg
             PdfPen pen = null;
             PdfBrush brush = null;
             SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
-                                         path.FormatCondition, out pen, out brush);
+                                         path.Bounds, out pen, out brush);
 
             graphics.DrawPath(pen, brush, path);
         }
@@ -843,7 +843,7 @@ namespace Mivoza.Pdf.Graphics.Svg
             PdfPen pen = null;
             PdfBrush brush = null;
             SvgHelper.ListAspect(node, this.m_nameCache.GetName("stroke"), this.m_nameCache.GetName("fill"),
-                                         path.FormatCondition, out pen, out brush);
+                                         path.Bounds, out pen, out brush);
 
             graphics.DrawPath(pen, brush, path);
         }
@@ -1067,11 +1067,11 @@ namespace Mivoza.Pdf.Graphics.Svg
                 case 'm':
                     for (int i = 0; i < numbersCount - 1; i += numbersCount)
                     {
-                        path.SelectProcess(numbers[i + 0], numbers[i + 1]);
+                        path.StartSubpathRelative(numbers[i + 0], numbers[i + 1]);
                     }
                     for (int i = 2; i < numbersCount - 1; i += 2)
                     {
-                        path.DeployLine(numbers[i + 0], numbers[i + 1]);
+                        path.AddLineToRelative(numbers[i + 0], numbers[i + 1]);
                     }
                     break;
 
@@ -1084,7 +1084,7 @@ namespace Mivoza.Pdf.Graphics.Svg
                 case 'l':
                     for (int i = 0; i < numbersCount - 1; i += 2)
                     {
-                        path.DeployLine(numbers[i + 0], numbers[i + 1]);
+                        path.AddLineToRelative(numbers[i + 0], numbers[i + 1]);
                     }
                     break;
 
@@ -1093,28 +1093,28 @@ namespace Mivoza.Pdf.Graphics.Svg
                     for (int i = 0; i < numbersCount; i++)
                     {
                         // H and V keep the other coordinate from the current point of the path.
-                        path.AddLineTo(numbers[i + 0], path.OrderContext.Y);
+                        path.AddLineTo(numbers[i + 0], path.CurrentPoint.Y);
                     }
                     break;
 
                 case 'h':
                     for (int i = 0; i < numbersCount; i++)
                     {
-                        path.DeployLine(numbers[i + 0], 0);
+                        path.AddLineToRelative(numbers[i + 0], 0);
                     }
                     break;
 
                 case 'V':
                     for (int i = 0; i < numbersCount; i++)
                     {
-                        path.AddLineTo(path.OrderContext.X, numbers[i + 0]);
+                        path.AddLineTo(path.CurrentPoint.X, numbers[i + 0]);
                     }
                     break;
 
                 case 'v':
                     for (int i = 0; i < numbersCount; i++)
                     {
-                        path.DeployLine(0, numbers[i + 0]);
+                        path.AddLineToRelative(0, numbers[i + 0]);
                     }
                     break;
 
@@ -1128,49 +1128,49 @@ namespace Mivoza.Pdf.Graphics.Svg
                 case 'c':
                     for (int i = 0; i < numbersCount - 5; i += 6)
                     {
-                        path.GenerateTemplate(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3], numbers[i + 4], numbers[i + 5]);
+                        path.AddBezierToRelative(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3], numbers[i + 4], numbers[i + 5]);
                     }
                     break;
 
                 case 'S':
                     for (int i = 0; i < numbersCount - 3; i += 4)
                     {
-                        path.ToggleImage(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
+                        path.AddSmoothBezierTo(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
                     }
                     break;
 
                 case 's':
                     for (int i = 0; i < numbersCount - 3; i += 4)
                     {
-                        path.ClearPartition(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
+                        path.AddSmoothBezierToRelative(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
                     }
                     break;
 
                 case 'Q':
                     for (int i = 0; i < numbersCount - 3; i += 4)
                     {
-                        path.DisableView(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
+                        path.AddQuadraticBezierTo(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
                     }
                     break;
 
                 case 'q':
                     for (int i = 0; i < numbersCount - 3; i += 4)
                     {
-                        path.ViewDirectory(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
+                        path.AddQuadraticBezierToRelative(numbers[i + 0], numbers[i + 1], numbers[i + 2], numbers[i + 3]);
                     }
                     break;
 
                 case 'T':
                     for (int i = 0; i < numbersCount - 1; i += 2)
                     {
-                        path.TestPciture(numbers[i + 0], numbers[i + 1]);
+                        path.AddSmoothQuadraticBezierTo(numbers[i + 0], numbers[i + 1]);
                     }
                     break;
 
                 case 't':
                     for (int i = 0; i < numbersCount - 1; i += 2)
                     {
-                        path.PrintMethod(numbers[i + 0], numbers[i + 1]);
+                        path.AddSmoothQuadraticBezierToRelative(numbers[i + 0], numbers[i + 1]);
                     }
                     break;
 
@@ -1204,10 +1204,10 @@ namespace Mivoza.Pdf.Graphics.Svg
                         if (command == 'a')
                         {
                             // For relative arcs the end point is offset by the current point.
-                            lastPoint.X = path.OrderContext.X + lastPoint.X;
-                            lastPoint.Y = path.OrderContext.Y + lastPoint.Y;
+                            lastPoint.X = path.CurrentPoint.X + lastPoint.X;
+                            lastPoint.Y = path.CurrentPoint.Y + lastPoint.Y;
                         }
-                        rect = SvgHelper.ViewDirectory(path.OrderContext, lastPoint, rx, ry, xRot, largeArcFlag, sweepFlag);
+                        rect = SvgHelper.ViewDirectory(path.CurrentPoint, lastPoint, rx, ry, xRot, largeArcFlag, sweepFlag);
                         eX = rect[2] - rect[0];
                         eY = rect[3] - rect[1];
                         double nWidth = rect[0] * 2;
