@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Graphics
 		/// <summary>
 		/// Returns the COS dictionary representation of this object.
 		/// </summary>
-		internal PdfCosDictionary DisconnectDockingPane
+		internal PdfCosDictionary CosDictionary
 		{
 			get { return this.alternate; }
 		}
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Graphics
 				this.image = value;
 				// The entry points at the image's current stream object. If the image later
 				// replaces that stream, the entry is not updated.
-				this.alternate[PdfNames.Image] = this.image.OrderContext;
+				this.alternate[PdfNames.Image] = this.image.ImageObject;
 			}
 		}
 

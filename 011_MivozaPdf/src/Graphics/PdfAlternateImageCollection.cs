@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Graphics
 		/// <summary>
 		/// Returns the COS array representation of this object.
 		/// </summary>
-		internal PdfCosArray DisableActivator
+		internal PdfCosArray CosArray
 		{
 			get { return this.alternates; }
 		}
@@ -37,10 +37,10 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// If an alternate's dictionary is already present, the insert is silently dropped, so
 			// neither the list nor the array gets a duplicate. A null item throws here.
-			if (this.alternates.IndexOf(alternateImage.DisconnectDockingPane) == -1)
+			if (this.alternates.IndexOf(alternateImage.CosDictionary) == -1)
             {
                 base.InsertItem(index, alternateImage);
-                this.alternates.Insert(index, alternateImage.DisconnectDockingPane);
+                this.alternates.Insert(index, alternateImage.CosDictionary);
             }
 		}
 
@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Graphics
 			base.SetItem(index, alternateImage);
 			// This keeps the array in step with the list at the same index. Unlike insert, it does
 			// not check for duplicates.
-			this.alternates[index] = alternateImage.DisconnectDockingPane;
+			this.alternates[index] = alternateImage.CosDictionary;
 		}
 
 		/// <summary>
@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics
 			base.RemoveItem(index);
 			// The array entry is removed by value rather than by index, so it relies on each
 			// dictionary being present only once.
-			this.alternates.Remove(removedImage.DisconnectDockingPane);
+			this.alternates.Remove(removedImage.CosDictionary);
 		}
 
 		/// <summary>

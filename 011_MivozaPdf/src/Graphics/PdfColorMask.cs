@@ -69,7 +69,7 @@ namespace Mivoza.Pdf.Graphics
         /// Builds the PDF object that represent the mask (color or stencil)
         /// </summary>
         /// <returns>The PDF object that represent the mask (valid options are PdfCosStream or PdfCosArray)</returns>
-        internal override PdfCosObject DisconnectDockingPane()
+        internal override PdfCosObject CreateMaskObject()
         {
             PdfCosArray result = null;
             // If either color is null no range can be built, and the null result makes the image

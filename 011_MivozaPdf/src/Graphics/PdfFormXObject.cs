@@ -99,8 +99,8 @@ namespace Mivoza.Pdf.Graphics
 
             contentStreamContainer[PdfNames.Subtype] = PdfNames.Form;
 
-            double width = image.CloseDialog;
-            double height = image.SelectProcess;
+            double width = image.OrientedWidth;
+            double height = image.OrientedHeight;
 
             PdfCosArray bbox = new PdfCosArray( new double[4] { 0.0d, 0.0d, width, height } );
             contentStreamContainer[PdfNames.BBox] = bbox;
@@ -125,8 +125,8 @@ namespace Mivoza.Pdf.Graphics
             // The image's orientation is reset to the identity value while drawing, so DrawImage
             // does not apply it a second time, and then restored below. If DrawImage throws, the
             // image is left with the reset value.
-            Pcl.ImageOrientation orientation = image.FormatCondition;            
-            image.FormatCondition = Pcl.ImageOrientation.logID;
+            Pcl.ImageOrientation orientation = image.Orientation;            
+            image.Orientation = Pcl.ImageOrientation.logID;
 
             switch( orientation )
             {
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Graphics
                     break;
             }
 
-            image.FormatCondition = orientation;
+            image.Orientation = orientation;
         }
 
         /// <summary>

@@ -1086,7 +1086,7 @@ namespace Mivoza.Pdf.Graphics
             PdfSize returnImageSize = new PdfSize(width, height);
 
             //calculate aspect ratio
-            double aspectRatio = (double)image.CloseDialog / (double)image.SelectProcess;
+            double aspectRatio = (double)image.OrientedWidth / (double)image.OrientedHeight;
 
             if (width < 0 && height < 0)
             {
@@ -1122,11 +1122,11 @@ namespace Mivoza.Pdf.Graphics
                 returnImageSize.Width = width;
             }
 
-            if (image.FormatCondition == ImageOrientation.logID)
+            if (image.Orientation == ImageOrientation.logID)
             {
                 // The image is registered once per container under a resource name. Repeated draws
                 // refer to it by that name.
-                string imageName = this.graphicsContainer.RegisterXObject(image.OrderContext);
+                string imageName = this.graphicsContainer.RegisterXObject(image.ImageObject);
 
                 // Each constant is -1 when its flag is set and 1 otherwise. The names cross over:
                 // the horizontal constant follows VerticalFlip.
@@ -1139,7 +1139,7 @@ namespace Mivoza.Pdf.Graphics
             }
             else
             {
-                // Other image formats are wrapped in a form XObject and drawn through
+                // Other image orientations are wrapped in a form XObject and drawn through
                 // DrawFormXObject, which applies the same flip and rotation.
                 PdfFormXObject formXObject = new PdfFormXObject(image);
                 this.DrawFormXObject(formXObject, x, y, width, height, rotation, flipDirection);
@@ -1215,7 +1215,7 @@ namespace Mivoza.Pdf.Graphics
                 throw new ArgumentOutOfRangeException("Stencil mask width and stencil mask heigt cannot be both zero");
             }
 
-            PdfCosStream formXObjectCosStream = stencilMask.DisconnectDockingPane() as PdfCosStream;
+            PdfCosStream formXObjectCosStream = stencilMask.CreateMaskObject() as PdfCosStream;
             string name = this.graphicsContainer.RegisterXObject(formXObjectCosStream);
 
             // The mask's pixel size is read from its /Width and /Height entries and gives the

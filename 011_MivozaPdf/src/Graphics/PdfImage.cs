@@ -12,7 +12,7 @@ namespace Mivoza.Pdf.Graphics
 	public class PdfImage
 	{
 		private PdfCosStream imageObject;
-		private ImageOrientation imageFormat;
+		private ImageOrientation orientation;
 
 		protected PdfColorSpace colorSpace;
 		private PdfImageMask mask;
@@ -29,45 +29,45 @@ namespace Mivoza.Pdf.Graphics
 			this.imageObject[PdfNames.Subtype] = PdfNames.Image;
 			// New images start with this format, which is one of the four formats for which width
 			// and height are not swapped.
-			this.imageFormat = ImageOrientation.logID;
+			this.orientation = ImageOrientation.logID;
         }
 
 		/// <summary>
 		/// Gets or sets the image object (COS stream).
 		/// </summary>
-		internal PdfCosStream OrderContext
+		internal PdfCosStream ImageObject
 		{
 			get { return this.imageObject; }
 			set { this.imageObject = value; }
 		}
 
 		/// <summary>
-		/// Gets or sets image format.
+		/// Gets or sets image orientation.
 		/// </summary>
-		internal ImageOrientation FormatCondition
+		internal ImageOrientation Orientation
 		{
-			get { return this.imageFormat; }
-			set { this.imageFormat = value; }
+			get { return this.orientation; }
+			set { this.orientation = value; }
 		}
 
 		/// <summary>
-		/// Gets the image width taking the image format into account.
+		/// Gets the image width taking the image orientation into account.
 		/// </summary>
-		internal int CloseDialog
+		internal int OrientedWidth
 		{
 			// For the four listed formats the stored width is used as it is. For any other format
 			// the stored height is reported instead, so a 100x200 stream reads as 200 wide.
-			get { return (this.imageFormat == ImageOrientation.logID || this.imageFormat == ImageOrientation.childWindow || this.imageFormat == ImageOrientation.fontInitialized || this.imageFormat == ImageOrientation.optionsMap) ? this.Width : this.Height; }
+			get { return (this.orientation == ImageOrientation.logID || this.orientation == ImageOrientation.childWindow || this.orientation == ImageOrientation.fontInitialized || this.orientation == ImageOrientation.optionsMap) ? this.Width : this.Height; }
 		}
 
         /// <summary>
-        /// Gets the image height taking the image format into account.
+        /// Gets the image height taking the image orientation into account.
         /// </summary>
-        internal int SelectProcess
+        internal int OrientedHeight
         {
             // This mirrors the width property: the four listed formats give the stored height, and
             // other formats give the stored width.
-            get { return (this.imageFormat == ImageOrientation.logID || this.imageFormat == ImageOrientation.childWindow || this.imageFormat == ImageOrientation.fontInitialized || this.imageFormat == ImageOrientation.optionsMap) ? this.Height : this.Width; }
+            get { return (this.orientation == ImageOrientation.logID || this.orientation == ImageOrientation.childWindow || this.orientation == ImageOrientation.fontInitialized || this.orientation == ImageOrientation.optionsMap) ? this.Height : this.Width; }
         }
 
 		/// <summary>
@@ -124,7 +124,7 @@ namespace Mivoza.Pdf.Graphics
 				this.colorSpace = value;
 				// Setting null removes the ColorSpace entry from the stream, so the field and the
 				// entry always match.
-				this.OrderContext[PdfNames.ColorSpace] = (this.colorSpace != null) ? this.colorSpace.CosColorSpace : null;
+				this.ImageObject[PdfNames.ColorSpace] = (this.colorSpace != null) ? this.colorSpace.CosColorSpace : null;
 			}
 		}
 
@@ -133,14 +133,14 @@ namespace Mivoza.Pdf.Graphics
 		/// </summary>
 		public int BitsPerComponent
 		{
-			get { return this.OrderContext.GetKeyValueAsInteger("/BitsPerComponent", 0); }
+			get { return this.ImageObject.GetKeyValueAsInteger("/BitsPerComponent", 0); }
 			set
 			{
 				// Only the depths 1, 2, 4, 8 and 16 are allowed. Anything else throws before the
 				// stream is changed.
 				if (value != 1 && value != 2 && value != 4 && value != 8 && value != 16)
 					throw new ArgumentOutOfRangeException("BitsPerComponent", "BitsPerComponent must be 1, 2, 4, 8 or 16.");
-				this.OrderContext[PdfNames.BitsPerComponent] = new PdfCosNumber((double)value);
+				this.ImageObject[PdfNames.BitsPerComponent] = new PdfCosNumber((double)value);
 			}
 		}
 
@@ -161,7 +161,7 @@ namespace Mivoza.Pdf.Graphics
 				if (this.mask == null)
 					return;
 
-				PdfCosObject mo = this.mask.DisconnectDockingPane(); // create mask object
+				PdfCosObject mo = this.mask.CreateMaskObject(); // create mask object
 				if (mo == null) // if mask object is null then do not use it
 					return;
 
@@ -202,7 +202,7 @@ namespace Mivoza.Pdf.Graphics
                 if (this.alternates == null)
                     this.imageObject[PdfNames.Alternates] = null;
                 else
-				    this.imageObject[PdfNames.Alternates] = this.alternates.DisableActivator;
+				    this.imageObject[PdfNames.Alternates] = this.alternates.CosArray;
 			}
 		}
 

@@ -20,7 +20,7 @@ namespace Mivoza.Pdf.Graphics
         /// Builds the PDF object that represent the mask (color or stencil)
         /// </summary>
         /// <returns>The PDF object that represent the mask (valid options are PdfCosStream or PdfCosArray)</returns>
-        internal virtual PdfCosObject DisconnectDockingPane()
+        internal virtual PdfCosObject CreateMaskObject()
         {
             // The base mask builds nothing. A null result makes the image's Mask setter store the
             // mask but write no Mask or SMask entry.

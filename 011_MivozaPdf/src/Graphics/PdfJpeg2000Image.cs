@@ -23,7 +23,7 @@ namespace Mivoza.Pdf.Graphics
 		private void LoadImage(Stream stream)
 		{
 			byte[] buffer = new byte[65536];
-			this.OrderContext.InternalStream = new PdfBlockStream();
+			this.ImageObject.InternalStream = new PdfBlockStream();
 			// The whole input is copied in 64 KB chunks until Read returns 0. Because the stream
 			// is not rewound, copying starts from its current position.
 			int length = stream.Read(buffer, 0, buffer.Length);
@@ -35,14 +35,14 @@ namespace Mivoza.Pdf.Graphics
 			}
 			while (length > 0)
 			{
-				this.OrderContext.InternalStream.Write(buffer, 0, length);
+				this.ImageObject.InternalStream.Write(buffer, 0, length);
 				length = stream.Read(buffer, 0, buffer.Length);
 			}
-			this.OrderContext[PdfNames.Filter] = PdfNames.JPXDecode;
+			this.ImageObject[PdfNames.Filter] = PdfNames.JPXDecode;
 
             // A GUID in N format (32 hex digits) gives each image a unique name.
             var r = Guid.NewGuid().ToString("N").ToUpper();
-            this.OrderContext[PdfNames.Name] = new PdfCosName("/Image_" + r);
+            this.ImageObject[PdfNames.Name] = new PdfCosName("/Image_" + r);
 		}
 
 		private static bool ReadSize(byte[] b, int n, out int width, out int height)
@@ -80,13 +80,13 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+				return this.ImageObject.GetKeyValueAsInteger("/Width", 0);
 			}
 			set
 			{
 				if (value <= 0)
 					throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
-				this.OrderContext[PdfNames.Width] = new PdfCosNumber((double)value);
+				this.ImageObject[PdfNames.Width] = new PdfCosNumber((double)value);
 			}
 		}
 
@@ -97,13 +97,13 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+				return this.ImageObject.GetKeyValueAsInteger("/Height", 0);
 			}
 			set
 			{
 				if (value <= 0)
 					throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
-				this.OrderContext[PdfNames.Height] = new PdfCosNumber((double)value);
+				this.ImageObject[PdfNames.Height] = new PdfCosNumber((double)value);
 			}
 		}
 	}

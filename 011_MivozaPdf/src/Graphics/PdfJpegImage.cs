@@ -25,30 +25,30 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// A fresh stream replaces the one made by the base constructor, so Subtype has to be
 			// set again.
-			this.OrderContext = new PdfCosStream();
-			this.OrderContext[PdfNames.Subtype] = PdfNames.Image;
+			this.ImageObject = new PdfCosStream();
+			this.ImageObject[PdfNames.Subtype] = PdfNames.Image;
             PdfBlockStream inputStream = stream as PdfBlockStream;
             // A block stream is used as it is, without copying, so it is shared and its position
             // is not reset here.
             if (inputStream != null) // if input stream is block then reuse it
             {
-                this.OrderContext.InternalStream = inputStream;
+                this.ImageObject.InternalStream = inputStream;
             }
             else
             {
                 byte[] buffer = new byte[65536];
-                this.OrderContext.InternalStream = new PdfBlockStream();
+                this.ImageObject.InternalStream = new PdfBlockStream();
                 int length = stream.Read(buffer, 0, buffer.Length);
                 while (length > 0)
                 {
-                    this.OrderContext.InternalStream.Write(buffer, 0, length);
+                    this.ImageObject.InternalStream.Write(buffer, 0, length);
                     length = stream.Read(buffer, 0, buffer.Length);
                 }
                 // The position is rewound so the decoder below reads the data from its first byte.
-                this.OrderContext.InternalStream.Position = 0;
+                this.ImageObject.InternalStream.Position = 0;
             }                        
-			this.OrderContext[PdfNames.Filter] = PdfNames.DCTDecode;
-			JpegDecoder decoder = new JpegDecoder(this.OrderContext.InternalStream);
+			this.ImageObject[PdfNames.Filter] = PdfNames.DCTDecode;
+			JpegDecoder decoder = new JpegDecoder(this.ImageObject.InternalStream);
 			decoder.CleanStore();
             int defaultDecodeValue = 0;
             int defaultAdvanceValue = 1;
@@ -65,14 +65,14 @@ namespace Mivoza.Pdf.Graphics
                 decodeArray.Add(new PdfCosNumber((double)defaultDecodeValue));
                 decodeArray.Add(new PdfCosNumber((double)defaultAdvanceValue));                
             }
-			this.OrderContext[PdfNames.Decode] = decodeArray;
+			this.ImageObject[PdfNames.Decode] = decodeArray;
 			// The format value decides whether width and height are swapped, see the CloseDialog
 			// property.
-			this.FormatCondition = (ImageOrientation)decoder.FindAddin;
+			this.Orientation = (ImageOrientation)decoder.FindAddin;
 			// This setter throws if the decoded size is zero or less.
 			this.Width = decoder.DetachTextFile;
 			this.Height = decoder.RemoveMenuItem;
-			this.OrderContext[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
+			this.ImageObject[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 			// Any other component count leaves no color space set.
 			switch (decoder.RebuildTreeNode)
 			{
@@ -95,13 +95,13 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+				return this.ImageObject.GetKeyValueAsInteger("/Width", 0);
 			}
 			set
 			{
 				if (value <= 0)
 					throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
-				this.OrderContext[PdfNames.Width] = new PdfCosNumber((double)value);
+				this.ImageObject[PdfNames.Width] = new PdfCosNumber((double)value);
 			}
 		}
 
@@ -112,13 +112,13 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+				return this.ImageObject.GetKeyValueAsInteger("/Height", 0);
 			}
 		    set
 			{
                 if (value <= 0)
 					throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
-				this.OrderContext[PdfNames.Height] = new PdfCosNumber((double)value);
+				this.ImageObject[PdfNames.Height] = new PdfCosNumber((double)value);
 			}
 		}
     }

@@ -26,13 +26,13 @@ namespace Mivoza.Pdf.Graphics
             PngDecoder decoder = new PngDecoder();
             decoder.CleanWindow(stream);
             // The decoder's stream replaces the one made by the base constructor.
-            this.OrderContext = decoder.ListAspect();
+            this.ImageObject = decoder.ListAspect();
             
             var r = Guid.NewGuid().ToString("N").ToUpper();
-            this.OrderContext[PdfNames.Name] = new PdfCosName("/Image_" + r);
+            this.ImageObject[PdfNames.Name] = new PdfCosName("/Image_" + r);
             // The field is set directly so the ColorSpace entry the decoder wrote into the stream
             // is left unchanged.
-            this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.OrderContext[PdfNames.ColorSpace]);
+            this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.ImageObject[PdfNames.ColorSpace]);
         }
 
         /// <summary>
@@ -42,13 +42,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+                return this.ImageObject.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
                 if (value <= 0)
                     throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
-                this.OrderContext[PdfNames.Width] = new PdfCosNumber((double)value);
+                this.ImageObject[PdfNames.Width] = new PdfCosNumber((double)value);
             }
         }
 
@@ -59,13 +59,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+                return this.ImageObject.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {
                 if (value <= 0)
                     throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
-                this.OrderContext[PdfNames.Height] = new PdfCosNumber((double)value);
+                this.ImageObject[PdfNames.Height] = new PdfCosNumber((double)value);
             }
         }
     }

@@ -19,10 +19,10 @@ namespace Mivoza.Pdf.Graphics
         private void Initialize(Stream stream)
         {
             // The stream passes through Pcl.StreamFilters.FlateEncode before being stored.
-            this.OrderContext.InternalStream = Pcl.StreamFilters.FlateEncode(stream);
+            this.ImageObject.InternalStream = Pcl.StreamFilters.FlateEncode(stream);
             // The Filter entry is always FlateDecode, so the stream content must already be Flate
             // data for readers to decode it.
-            this.OrderContext[PdfNames.Filter] = PdfNames.FlateDecode;
+            this.ImageObject[PdfNames.Filter] = PdfNames.FlateDecode;
         }
 
         public override int Width
@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 // Reads the /Width entry, falling back to 0 when it is not set.
-                return (int)this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+                return (int)this.ImageObject.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
                 }
-                this.OrderContext[PdfNames.Width] = new PdfCosNumber(value);
+                this.ImageObject[PdfNames.Width] = new PdfCosNumber(value);
             }
         }
 
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics
             get
             {
                 // Reads the /Height entry, falling back to 0 when it is not set.
-                return (int)this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+                return (int)this.ImageObject.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {
@@ -57,7 +57,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
                 }
-                this.OrderContext[PdfNames.Height] = new PdfCosNumber(value);
+                this.ImageObject[PdfNames.Height] = new PdfCosNumber(value);
             }
         }
     }

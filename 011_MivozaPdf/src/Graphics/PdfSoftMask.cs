@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics
 			sourceImage.ColorSpace = new PdfGrayColorSpace(); // Mask images are 8-bit gray image object.
 			// This is the source image's own stream. It is not flagged as ImageMask, and the
 			// image's Mask setter stores it under SMask.
-			this.maskObject = sourceImage.OrderContext;
+			this.maskObject = sourceImage.ImageObject;
 		}
 	}
 }

@@ -45,8 +45,8 @@ namespace Mivoza.Pdf.Graphics
 			// These lines change the source image itself, so after this the image is a stencil
 			// mask. The mask keeps the image's own stream, not a copy.
 			sourceImage.ColorSpace = new PdfGrayColorSpace(); // Mask images are 1-bit gray image object.
-			sourceImage.OrderContext[PdfNames.ImageMask] = new PdfCosBoolean(true); // Mark as image mask.
-			maskObject = sourceImage.OrderContext;
+			sourceImage.ImageObject[PdfNames.ImageMask] = new PdfCosBoolean(true); // Mark as image mask.
+			maskObject = sourceImage.ImageObject;
 		}
 
 		#region methods
@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Builds the PDF object that represent the mask (color or stencil)
 		/// </summary>
 		/// <returns>The PDF object that represent the mask (valid options are PdfCosStream or PdfCosArray)</returns>
-		internal override PdfCosObject DisconnectDockingPane()
+		internal override PdfCosObject CreateMaskObject()
 		{
 			return this.maskObject;
 		}

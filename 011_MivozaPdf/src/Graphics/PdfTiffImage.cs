@@ -95,9 +95,9 @@ namespace Mivoza.Pdf.Graphics
                     }
                     // Replaces the whole image dictionary, so any Width or Height set earlier is
                     // lost when the frame changes.
-                    this.OrderContext = imageDirectoryEntry.FormatClient(false);
+                    this.ImageObject = imageDirectoryEntry.FormatClient(false);
                     // Keeps the color space in step with the frame just loaded.
-                    this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.OrderContext[PdfNames.ColorSpace]);
+                    this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.ImageObject[PdfNames.ColorSpace]);
                 }
             }
         }
@@ -106,7 +106,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return (int)this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+                return (int)this.ImageObject.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
@@ -114,7 +114,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
                 }
-                this.OrderContext[PdfNames.Width] = new PdfCosNumber(value);
+                this.ImageObject[PdfNames.Width] = new PdfCosNumber(value);
             }
         }
 
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return (int)this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+                return (int)this.ImageObject.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {
@@ -130,7 +130,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
                 }
-                this.OrderContext[PdfNames.Height] = new PdfCosNumber(value);
+                this.ImageObject[PdfNames.Height] = new PdfCosNumber(value);
             }
         }
     }

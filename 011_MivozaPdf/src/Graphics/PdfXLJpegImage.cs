@@ -44,9 +44,9 @@ namespace Mivoza.Pdf.Graphics
 			// in now. So the source stream must stay open until then, unless disposeStream gives
 			// ownership.
 			currentStream.valuesPosition += new ClientLayout(this.WriteImageData);
-			this.OrderContext = currentStream;
-			this.OrderContext[PdfNames.Subtype] = PdfNames.Image;			
-			this.OrderContext[PdfNames.Filter] = PdfNames.DCTDecode;
+			this.ImageObject = currentStream;
+			this.ImageObject[PdfNames.Subtype] = PdfNames.Image;			
+			this.ImageObject[PdfNames.Filter] = PdfNames.DCTDecode;
 			
             JpegDecoder decoder = new JpegDecoder(stream);
 			decoder.CleanStore();
@@ -68,12 +68,12 @@ namespace Mivoza.Pdf.Graphics
                 decodeArray.Add(new PdfCosNumber((double)defaultDecodeValue));
                 decodeArray.Add(new PdfCosNumber((double)defaultAdvanceValue));
             }
-			this.OrderContext[PdfNames.Decode] = decodeArray;
-			this.FormatCondition = (ImageOrientation)decoder.FindAddin;
+			this.ImageObject[PdfNames.Decode] = decodeArray;
+			this.Orientation = (ImageOrientation)decoder.FindAddin;
 			// The Width setter throws if the decoded size is zero or less.
 			this.Width = decoder.DetachTextFile;
 			this.Height = decoder.RemoveMenuItem;
-			this.OrderContext[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
+			this.ImageObject[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 			// Any other component count leaves no color space set.
 			switch (decoder.RebuildTreeNode)
 			{
@@ -96,13 +96,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+                return this.ImageObject.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
                 if (value <= 0)
                     throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
-                this.OrderContext[PdfNames.Width] = new PdfCosNumber((double)value);
+                this.ImageObject[PdfNames.Width] = new PdfCosNumber((double)value);
             }
         }
 
@@ -113,13 +113,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+                return this.ImageObject.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {
                 if (value <= 0)
                     throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
-                this.OrderContext[PdfNames.Height] = new PdfCosNumber((double)value);
+                this.ImageObject[PdfNames.Height] = new PdfCosNumber((double)value);
             }
         }
 

@@ -81,13 +81,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.OrderContext.GetKeyValueAsInteger("/Width", 0);
+                return this.ImageObject.GetKeyValueAsInteger("/Width", 0);
             }
             set
             {
                 if (value <= 0)
                     throw new ArgumentOutOfRangeException("Width", "Width cannot be less than or equal to zero.");
-                this.OrderContext[PdfNames.Width] = new PdfCosNumber((double)value);
+                this.ImageObject[PdfNames.Width] = new PdfCosNumber((double)value);
             }
         }
 
@@ -98,13 +98,13 @@ namespace Mivoza.Pdf.Graphics
         {
             get
             {
-                return this.OrderContext.GetKeyValueAsInteger("/Height", 0);
+                return this.ImageObject.GetKeyValueAsInteger("/Height", 0);
             }
             set
             {
                 if (value <= 0)
                     throw new ArgumentOutOfRangeException("Height", "Height cannot be less than or equal to zero.");
-                this.OrderContext[PdfNames.Height] = new PdfCosNumber((double)value);
+                this.ImageObject[PdfNames.Height] = new PdfCosNumber((double)value);
             }
         }
 
@@ -136,10 +136,10 @@ namespace Mivoza.Pdf.Graphics
             // the int product.
             if (width * height == 0)
                 throw new TiffDecodeException("Invalid TIFF image, width or height is zero.");
-            this.OrderContext = frame.FormatClient(sourceStreamIsMine);
+            this.ImageObject = frame.FormatClient(sourceStreamIsMine);
             // The field is set directly, not through the property, so the ColorSpace entry the
             // frame wrote into its stream is kept as it is.
-            this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.OrderContext[PdfNames.ColorSpace]);
+            this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.ImageObject[PdfNames.ColorSpace]);
         }
     }
 }

@@ -262,7 +262,7 @@ namespace Mivoza.Pdf.Portfolios
 
                     if (m_image != null)
                     {
-                        m_dictionary[PdfNames.Thumb] = m_image.OrderContext;
+                        m_dictionary[PdfNames.Thumb] = m_image.ImageObject;
                     }
                     else
                     {

@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Transforms
 								{
 									// The new image is stored under NewImageID. When that differs
 									// from the old ID, the old resource entry stays in place.
-									xobjs[args.NewImageID] = args.NewImage.OrderContext;
+									xobjs[args.NewImageID] = args.NewImage.ImageObject;
 									input = new PdfDisplayImageXObjectOperator(args.NewImageID);
 								}
 								else

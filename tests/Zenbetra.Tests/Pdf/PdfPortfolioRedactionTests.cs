@@ -194,12 +194,12 @@ namespace Zenbetra.Tests.Pdf
         {
             var document = new PdfFixedDocument(new MemoryStream(ColourPage(false)));
             var red = new PdfImage();
-            red.OrderContext.InternalStream = new Mivoza.Pdf.Core.PdfBlockStream();
-            red.OrderContext.InternalStream.Write(new byte[] { 255, 0, 0 }, 0, 3);
-            red.OrderContext["/Width"] = new PdfCosNumber(1);
-            red.OrderContext["/Height"] = new PdfCosNumber(1);
-            red.OrderContext["/ColorSpace"] = new PdfCosName("/DeviceRGB");
-            red.OrderContext["/BitsPerComponent"] = new PdfCosNumber(8);
+            red.ImageObject.InternalStream = new Mivoza.Pdf.Core.PdfBlockStream();
+            red.ImageObject.InternalStream.Write(new byte[] { 255, 0, 0 }, 0, 3);
+            red.ImageObject["/Width"] = new PdfCosNumber(1);
+            red.ImageObject["/Height"] = new PdfCosNumber(1);
+            red.ImageObject["/ColorSpace"] = new PdfCosName("/DeviceRGB");
+            red.ImageObject["/BitsPerComponent"] = new PdfCosNumber(8);
             var transform = new PdfReplaceImageTransform { DecodeOldImage = true };
             int oldWidth = 0;
             transform.ReplaceImage += (sender, e) => { oldWidth = e.OldImage.Width; e.NewImage = red; };
