@@ -243,7 +243,7 @@ namespace Mivoza.Pdf
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> item in extGStateWrapper.Items)
             {
-                if (item.Value == graphicState.DisableActivator)
+                if (item.Value == graphicState.GraphicStateDictionary)
                 {
                     resourceName = item.Key.Value;
                     break;
@@ -261,7 +261,7 @@ namespace Mivoza.Pdf
                     resourceName = string.Format("/GS{0}", index);
                 }
 
-                extGStateWrapper[resourceName] = graphicState.DisableActivator;
+                extGStateWrapper[resourceName] = graphicState.GraphicStateDictionary;
             }
 
             return resourceName;
@@ -293,7 +293,7 @@ namespace Mivoza.Pdf
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> item in patternWrapper.Items)
             {
-                if (item.Value == pattern.DisconnectDockingPane)
+                if (item.Value == pattern.PatternDictionary)
                 {
                     resourceName = item.Key.Value;
                     break;
@@ -311,7 +311,7 @@ namespace Mivoza.Pdf
                     resourceName = string.Format("/PAT{0}", index);
                 }
 
-                patternWrapper[resourceName] = pattern.DisconnectDockingPane;
+                patternWrapper[resourceName] = pattern.PatternDictionary;
             }
 
             return resourceName;
@@ -343,7 +343,7 @@ namespace Mivoza.Pdf
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> item in shadingWrapper.Items)
             {
-                if (item.Value == shading.QuoteOptions)
+                if (item.Value == shading.ShadingDictionary)
                 {
                     resourceName = item.Key.Value;
                     break;
@@ -361,7 +361,7 @@ namespace Mivoza.Pdf
                     resourceName = string.Format("/SH{0}", index);
                 }
 
-                shadingWrapper[resourceName] = shading.QuoteOptions;
+                shadingWrapper[resourceName] = shading.ShadingDictionary;
             }
 
             return resourceName;

@@ -17,7 +17,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 		}
 
-		internal virtual PdfCosDictionaryContainer DisconnectDockingPane
+		internal virtual PdfCosDictionaryContainer PatternDictionary
 		{
 			get
 			{
@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Builds a pattern from its dictionary. Returns null for shading patterns (type 2),
 		/// unknown pattern or paint types, and a missing PatternType, which reads as 0.
 		/// </summary>
-		internal static PdfPattern BuildNode(PdfCosDictionary cosPatternDictionary)
+		internal static PdfPattern CreateFromCosDictionary(PdfCosDictionary cosPatternDictionary)
 		{
 			PdfPattern pattern = null;
 
@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 		}
 
-		internal override PdfCosDictionaryContainer DisconnectDockingPane
+		internal override PdfCosDictionaryContainer PatternDictionary
 		{
 			get
 			{

@@ -16,7 +16,7 @@ namespace Mivoza.Pdf.Graphics
 		private PdfColor endColor;
 		public PdfAxialShading()
 		{
-			this.QuoteOptions[PdfNames.ShadingType] = new PdfCosNumber(2.0);
+			this.ShadingDictionary[PdfNames.ShadingType] = new PdfCosNumber(2.0);
 			// Function must be set before the colours, because the colour setters require an
 			// exponential function to write C0 and C1 into.
 			this.Function = new PdfExponentialFunction
@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics
 			this.EndColor = new PdfRgbColor(1, 1, 1);
 			// Coords starts as four zeros. The point setters index this array and assume it exists
 			// with at least 4 entries.
-			this.QuoteOptions[PdfNames.Coords] = new PdfCosArray(new double[4]);
+			this.ShadingDictionary[PdfNames.Coords] = new PdfCosArray(new double[4]);
 		}
 		internal PdfAxialShading(PdfCosDictionaryContainer dictionary)
 			: base(dictionary)
@@ -70,7 +70,7 @@ namespace Mivoza.Pdf.Graphics
 				this.function = value; 
 				// Stores the function's own dictionary, so later changes to the function show up
 				// in the shading.
-				this.QuoteOptions[PdfNames.Function] = this.function.FunctionDictionary;
+				this.ShadingDictionary[PdfNames.Function] = this.function.FunctionDictionary;
 			}
 		}
 		public PdfPoint StartPoint
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				PdfPoint result = null;
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
 					var numberArray = array.ReadArrayData();
@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					throw new System.ArgumentNullException("StartPoint cannot be null.");
 				}
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				array[0] = new PdfCosNumber(value.X);
 				array[1] = new PdfCosNumber(value.Y);
 			}
@@ -102,7 +102,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				PdfPoint result = null;
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
 					var numberArray = array.ReadArrayData();
@@ -116,7 +116,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					throw new System.ArgumentNullException("EndPoint cannot be null.");
 				}
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				array[2] = new PdfCosNumber(value.X);
 				array[3] = new PdfCosNumber(value.Y);
 			}
@@ -126,7 +126,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				double[] result = null;
-				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Domain] as PdfCosArray;
 				if (array != null)
 				{
 					result = array.ReadArrayData();
@@ -159,12 +159,12 @@ namespace Mivoza.Pdf.Graphics
 					{
 						value[1] = 1;
 					}
-					this.QuoteOptions[PdfNames.Domain] = new PdfCosArray(value);
+					this.ShadingDictionary[PdfNames.Domain] = new PdfCosArray(value);
 				}
 				else
 				{
 					// Null removes the /Domain entry.
-					this.QuoteOptions[PdfNames.Domain] = null;
+					this.ShadingDictionary[PdfNames.Domain] = null;
 				}
 			}
 		}
@@ -223,7 +223,7 @@ namespace Mivoza.Pdf.Graphics
 				var result = false;
 				// Absent or short /Extend arrays read as false. The getter needs at least two
 				// entries.
-				var array = this.QuoteOptions.GetKeyValueAsArray("/Extend", null);
+				var array = this.ShadingDictionary.GetKeyValueAsArray("/Extend", null);
 				if (array != null && array.Length >= 2)
 				{
 					var boolItem = array[0] as PdfCosBoolean;
@@ -236,7 +236,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			set
 			{
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				// Creates [false false] when the array is missing, and pads a one-entry array so
 				// index 1 exists for the other flag.
 				if (array == null)
@@ -244,7 +244,7 @@ namespace Mivoza.Pdf.Graphics
 					array = new PdfCosArray();
 					array.Add(new PdfCosBoolean(false));
 					array.Add(new PdfCosBoolean(false));
-					this.QuoteOptions[PdfNames.Extend] = array;
+					this.ShadingDictionary[PdfNames.Extend] = array;
 				}
 				if (array.Length == 1)
 				{
@@ -261,7 +261,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				var result = false;
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				if (array != null && array.Length >= 2)
 				{
 					var boolItem = array[1] as PdfCosBoolean;
@@ -274,13 +274,13 @@ namespace Mivoza.Pdf.Graphics
 			}
 			set
 			{
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				if (array == null)
 				{
 					array = new PdfCosArray();
 					array.Add(new PdfCosBoolean(false));
 					array.Add(new PdfCosBoolean(false));
-					this.QuoteOptions[PdfNames.Extend] = array;
+					this.ShadingDictionary[PdfNames.Extend] = array;
 				}
 				if (array.Length == 1)
 				{

@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Graphics
 			this.dictionary = dictionary;
 		}
 
-		internal PdfCosDictionaryContainer DisableActivator
+		internal PdfCosDictionaryContainer GraphicStateDictionary
 		{
 			get
 			{

@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Graphics
             // TransparencyGroup stays null.
             if( groupDictionary != null )
             {
-                transparencyGroup = PdfGroupXObject.DisconnectDockingPane( groupDictionary );
+                transparencyGroup = PdfGroupXObject.CreateFromCosDictionary( groupDictionary );
             }
         }
 
@@ -328,7 +328,7 @@ namespace Mivoza.Pdf.Graphics
                 if( transparencyGroup != null )
                 {
                     // Setting null removes the /Group entry.
-                    contentStreamContainer[PdfNames.Group] = transparencyGroup.DisableActivator;
+                    contentStreamContainer[PdfNames.Group] = transparencyGroup.CosDictionary;
                 }
                 else
                 {

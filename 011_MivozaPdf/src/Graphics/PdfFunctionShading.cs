@@ -12,7 +12,7 @@ namespace Mivoza.Pdf.Graphics
 		private PdfFunction function;
 		public PdfFunctionShading()
 		{
-			this.QuoteOptions[PdfNames.ShadingType] = new PdfCosNumber(1.0);
+			this.ShadingDictionary[PdfNames.ShadingType] = new PdfCosNumber(1.0);
 		}
 		internal PdfFunctionShading(PdfCosDictionaryContainer dictionary)
 			: base(dictionary)
@@ -36,7 +36,7 @@ namespace Mivoza.Pdf.Graphics
 					throw new System.ArgumentNullException("Function", "Function cannot be null.");
 				}
 				this.function = value; 
-				this.QuoteOptions[PdfNames.Function] = this.function.FunctionDictionary;
+				this.ShadingDictionary[PdfNames.Function] = this.function.FunctionDictionary;
 			}
 		}
 		/// <summary>
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				double[] result = null;
-				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Domain] as PdfCosArray;
 				if (array != null)
 				{
 					result = array.ReadArrayData();
@@ -96,11 +96,11 @@ namespace Mivoza.Pdf.Graphics
 					{
 						value[3] = 1;
 					}
-					this.QuoteOptions[PdfNames.Domain] = new PdfCosArray(value);
+					this.ShadingDictionary[PdfNames.Domain] = new PdfCosArray(value);
 				}
 				else
 				{
-					this.QuoteOptions[PdfNames.Domain] = null;
+					this.ShadingDictionary[PdfNames.Domain] = null;
 				}
 			}
 		}
@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				double[] result = null;
-				var array = this.QuoteOptions[PdfNames.Matrix] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Matrix] as PdfCosArray;
 				if (array != null)
 				{
 					result = array.ReadArrayData();
@@ -127,11 +127,11 @@ namespace Mivoza.Pdf.Graphics
 					{
 						throw new System.ArgumentOutOfRangeException("Matrix", "Matrix array must have 6 elements.");
 					}
-					this.QuoteOptions[PdfNames.Matrix] = new PdfCosArray(value);
+					this.ShadingDictionary[PdfNames.Matrix] = new PdfCosArray(value);
 				}
 				else
 				{
-					this.QuoteOptions[PdfNames.Matrix] = null;
+					this.ShadingDictionary[PdfNames.Matrix] = null;
 				}
 			}
 		}

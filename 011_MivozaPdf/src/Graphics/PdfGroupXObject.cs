@@ -23,7 +23,7 @@ namespace Mivoza.Pdf.Graphics
             this.cosGroup = cosDictionary;
         }
 
-        internal PdfCosDictionary DisableActivator
+        internal PdfCosDictionary CosDictionary
         {
             get
             {
@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Graphics
         /// Picks the wrapper type from the /S entry: /Transparency gives a PdfTransparencyGroup,
         /// anything else, including a missing /S, a plain group.
         /// </summary>
-        internal static PdfGroupXObject DisconnectDockingPane(PdfCosDictionary cosDictionary)
+        internal static PdfGroupXObject CreateFromCosDictionary(PdfCosDictionary cosDictionary)
         {
             PdfGroupXObject gp = null;
 

@@ -17,7 +17,7 @@ namespace Mivoza.Pdf.Graphics
 		private PdfColor endColor;
 		public PdfRadialShading()
 		{
-			this.QuoteOptions[PdfNames.ShadingType] = new PdfCosNumber(3.0);
+			this.ShadingDictionary[PdfNames.ShadingType] = new PdfCosNumber(3.0);
 			// Function must be set before the colours, because the colour setters require an
 			// exponential function.
 			this.Function = new PdfExponentialFunction
@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Graphics
 			this.StartColor = new PdfRgbColor(0, 0, 0);
 			this.EndColor = new PdfRgbColor(1, 1, 1);
 			// Six zeros give every centre and radius setter an existing slot to write into.
-			this.QuoteOptions[PdfNames.Coords] = new PdfCosArray(new double[6]);
+			this.ShadingDictionary[PdfNames.Coords] = new PdfCosArray(new double[6]);
 		}
 		internal PdfRadialShading(PdfCosDictionaryContainer dictionary)
 			: base(dictionary)
@@ -70,7 +70,7 @@ namespace Mivoza.Pdf.Graphics
 				this.function = value; 
 				// Stores the function's own dictionary, so later changes to the function show up
 				// in the shading.
-				this.QuoteOptions[PdfNames.Function] = this.function.FunctionDictionary;
+				this.ShadingDictionary[PdfNames.Function] = this.function.FunctionDictionary;
 			}
 		}
 		public PdfPoint StartCircleCenter
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				PdfPoint result = null;
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
 					var numberArray = array.ReadArrayData();
@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					throw new System.ArgumentNullException("StartCircleCenter cannot be null.");
 				}
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				array[0] = new PdfCosNumber(value.X);
 				array[1] = new PdfCosNumber(value.Y);
 			}
@@ -105,7 +105,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				double result = 0;
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
 					var numberArray = array.ReadArrayData();
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					value = 0;
 				}
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				array[2] = new PdfCosNumber(value);
 			}
 		}
@@ -129,7 +129,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				PdfPoint result = null;
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
 					var numberArray = array.ReadArrayData();
@@ -143,7 +143,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					throw new System.ArgumentNullException("EndCircleCenter cannot be null.");
 				}
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				array[3] = new PdfCosNumber(value.X);
 				array[4] = new PdfCosNumber(value.Y);
 			}
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				double result = 0;
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				if (array != null)
 				{
 					var numberArray = array.ReadArrayData();
@@ -171,7 +171,7 @@ namespace Mivoza.Pdf.Graphics
 				{
 					value = 0;
 				}
-				var array = this.QuoteOptions[PdfNames.Coords] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Coords] as PdfCosArray;
 				array[5] = new PdfCosNumber(value);
 			}
 		}
@@ -180,7 +180,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				double[] result = null;
-				var array = this.QuoteOptions[PdfNames.Domain] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Domain] as PdfCosArray;
 				if (array != null)
 				{
 					result = array.ReadArrayData();
@@ -213,12 +213,12 @@ namespace Mivoza.Pdf.Graphics
 					{
 						value[1] = 1;
 					}
-					this.QuoteOptions[PdfNames.Domain] = new PdfCosArray(value);
+					this.ShadingDictionary[PdfNames.Domain] = new PdfCosArray(value);
 				}
 				else
 				{
 					// Null removes the /Domain entry.
-					this.QuoteOptions[PdfNames.Domain] = null;
+					this.ShadingDictionary[PdfNames.Domain] = null;
 				}
 			}
 		}
@@ -275,7 +275,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				var result = false;
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				// Absent or short /Extend arrays read as false.
 				if (array != null && array.Length >= 2)
 				{
@@ -289,7 +289,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			set
 			{
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				// Creates [false false] when the array is missing, and pads a one-entry array so
 				// both flags have slots.
 				if (array == null)
@@ -297,7 +297,7 @@ namespace Mivoza.Pdf.Graphics
 					array = new PdfCosArray();
 					array.Add(new PdfCosBoolean(false));
 					array.Add(new PdfCosBoolean(false));
-					this.QuoteOptions[PdfNames.Extend] = array;
+					this.ShadingDictionary[PdfNames.Extend] = array;
 				}
 				if (array.Length == 1)
 				{
@@ -314,7 +314,7 @@ namespace Mivoza.Pdf.Graphics
 			get
 			{
 				var result = false;
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				if (array != null && array.Length >= 2)
 				{
 					var boolItem = array[1] as PdfCosBoolean;
@@ -327,13 +327,13 @@ namespace Mivoza.Pdf.Graphics
 			}
 			set
 			{
-				var array = this.QuoteOptions[PdfNames.Extend] as PdfCosArray;
+				var array = this.ShadingDictionary[PdfNames.Extend] as PdfCosArray;
 				if (array == null)
 				{
 					array = new PdfCosArray();
 					array.Add(new PdfCosBoolean(false));
 					array.Add(new PdfCosBoolean(false));
-					this.QuoteOptions[PdfNames.Extend] = array;
+					this.ShadingDictionary[PdfNames.Extend] = array;
 				}
 				if (array.Length == 1)
 				{

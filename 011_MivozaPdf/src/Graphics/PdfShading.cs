@@ -30,7 +30,7 @@ namespace Mivoza.Pdf.Graphics
 				this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(cosObject);
 			}
 		}
-		internal PdfCosDictionaryContainer QuoteOptions
+		internal PdfCosDictionaryContainer ShadingDictionary
 		{
 			get
 			{
@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Types 1, 2 and 3 get typed wrappers. Any other type, or a missing one (read as 0), falls
 		/// back to the plain base wrapper.
 		/// </summary>
-		internal static PdfShading ExitDrive(PdfCosDictionaryContainer dictionary)
+		internal static PdfShading CreateFromCosDictionary(PdfCosDictionaryContainer dictionary)
 		{
 			PdfShading result = null;
 			int valueAsInt32 = (int)dictionary.GetKeyValueAsNumber(PdfNames.ShadingType, 0.0);

@@ -46,7 +46,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// Gets the shading dictionary associated with the pattern.
         /// </summary>
-        internal override PdfCosDictionaryContainer DisconnectDockingPane
+        internal override PdfCosDictionaryContainer PatternDictionary
         {
             get { return (mContainer); }
         }
@@ -66,7 +66,7 @@ namespace Mivoza.Pdf.Graphics
                 {
                     // The entry holds the shading's own object as returned by QuoteOptions;
                     // replacing the shading later replaces this entry too.
-                    mContainer[PdfNames.Shading] = mShading.QuoteOptions;
+                    mContainer[PdfNames.Shading] = mShading.ShadingDictionary;
                 }
                 else
                 {

@@ -396,7 +396,7 @@ namespace Mivoza.Pdf.Pcl
 							PdfCosDictionary xObjectGroup = xObjectStream[PdfNames.Group] as PdfCosDictionary;
 							if (xObjectGroup != null)
 							{
-								formVisualObject.TransparencyGroup = PdfGroupXObject.DisconnectDockingPane(xObjectGroup);
+								formVisualObject.TransparencyGroup = PdfGroupXObject.CreateFromCosDictionary(xObjectGroup);
 							}
 
 							m_pageVisualObjects.Add(formVisualObject);
@@ -553,7 +553,7 @@ namespace Mivoza.Pdf.Pcl
 
 					if (shadingDictionaryContainer != null)
 					{
-						PdfShading shading = PdfShading.ExitDrive(shadingDictionaryContainer);
+						PdfShading shading = PdfShading.CreateFromCosDictionary(shadingDictionaryContainer);
 						PdfShadingVisualObject shadingVisualObject = new PdfShadingVisualObject();
 						shadingVisualObject.Shading = shading;
 						shadingVisualObject.ShadingID = shadingName.Value;

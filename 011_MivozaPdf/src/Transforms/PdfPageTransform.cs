@@ -186,7 +186,7 @@ namespace Mivoza.Pdf.Transforms
                 PdfCosDictionary pattern = null;
                 PdfTilingPattern patternNode = null;
                 pattern = this.context.GetPatternResource(changeStrokeColorOperator.PatternID);
-                patternNode = PdfPattern.BuildNode(pattern) as PdfTilingPattern;
+                patternNode = PdfPattern.CreateFromCosDictionary(pattern) as PdfTilingPattern;
                 if (patternNode != null)
                 {
                     this.outputOperators.Clear();
@@ -201,7 +201,7 @@ namespace Mivoza.Pdf.Transforms
                 PdfCosDictionary pattern = null;
                 PdfTilingPattern patternNode = null;
                 pattern = this.context.GetPatternResource(changeFillColorOperator.PatternID);
-                patternNode = PdfPattern.BuildNode(pattern) as PdfTilingPattern;
+                patternNode = PdfPattern.CreateFromCosDictionary(pattern) as PdfTilingPattern;
                 if (patternNode != null)
                 {
                     this.outputOperators.Clear();

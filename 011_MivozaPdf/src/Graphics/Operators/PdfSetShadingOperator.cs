@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				if (shading == null)
 				{
 					if (shadingDictionary != null)
-						shading = PdfShading.ExitDrive(shadingDictionary);
+						shading = PdfShading.CreateFromCosDictionary(shadingDictionary);
 				}
 				return shading;
 			}
