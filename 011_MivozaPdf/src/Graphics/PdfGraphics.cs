@@ -158,7 +158,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
 
                 ContentStreamBuilder.AddLine(this.contentStream.InternalStream, x1, y1, x2, y2);
                 ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
@@ -265,8 +265,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, x, y, width, height, rotation);
 
@@ -386,8 +386,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 ContentStreamBuilder.AddEllipticRoundedRectangle(this.contentStream.InternalStream, x, y, width, height, ellipseWidth, ellipseHeight, rotation);
 
@@ -469,8 +469,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 path.Operators.WriteTo(this.contentStream.InternalStream);
 
@@ -592,8 +592,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 ContentStreamBuilder.AddEllipse(this.contentStream.InternalStream, x, y, width, height, rotation);
 
@@ -717,8 +717,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 // The last argument picks the shape: 0 is an open arc here, 1 a pie in DrawPie and
                 // 2 a chord in DrawChord.
@@ -844,8 +844,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 ContentStreamBuilder.AddArc(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 1);
 
@@ -969,8 +969,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
                 ContentStreamBuilder.AddArc(this.contentStream.InternalStream, x, y, width, height, startAngle, sweepAngle, rotation, 2);
 
@@ -1020,7 +1020,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
 
                 ContentStreamBuilder.AddArcCurve(this.contentStream.InternalStream, x1, y1, x2, y2, x3, y3, x4, y4);
                 ContentStreamBuilder.StrokePath(this.contentStream.InternalStream);
@@ -1266,7 +1266,7 @@ namespace Mivoza.Pdf.Graphics
             PdfGraphicsState graphicsState = this.graphicsStates.Peek();
             // The fill color must be written before the mask is painted, because the mask takes
             // the current fill color.
-            graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+            graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
 
             ContentStreamBuilder.DrawXObject(this.contentStream.InternalStream, name, x, y, width, height, rotation, width, height, horizontalFlipConstant, verticalFlipConstant);
 
@@ -1392,8 +1392,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, brush, this.graphicsContainer);
             }
 
             string fontName = this.graphicsContainer.RegisterFont(font);
@@ -1511,8 +1511,8 @@ namespace Mivoza.Pdf.Graphics
             {
                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
 
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, stringAppearanceOptions.Pen, this.graphicsContainer);
-                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, stringAppearanceOptions.Brush, this.graphicsContainer);
+                graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, stringAppearanceOptions.Pen, this.graphicsContainer);
+                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, stringAppearanceOptions.Brush, this.graphicsContainer);
             }
 
             string fontName = this.graphicsContainer.RegisterFont(stringAppearanceOptions.Font);
@@ -1857,7 +1857,7 @@ namespace Mivoza.Pdf.Graphics
                     if (paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundColor != null && paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundColor.Color != null)
                     {
                         PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                        graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundColor, this.graphicsContainer);
+                        graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, paragraphCollection[paragraphIndex].GenerateTemplate.BackgroundColor, this.graphicsContainer);
 
                         // The height is negative, so the rectangle extends from the current offset
                         // back up to the previous paragraph end.
@@ -1936,7 +1936,7 @@ namespace Mivoza.Pdf.Graphics
                     if (txt.BackgroundColor != null && txt.BackgroundColor.Color != null)
                     {
                         PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                        graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, txt.BackgroundColor, this.graphicsContainer);
+                        graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, txt.BackgroundColor, this.graphicsContainer);
 
                         ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, prevX, prevY - txt.BackgroundBaselineOffset, txtWidth, -paragraphCollection[i].ListAspect, 0);
                         ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
@@ -1973,7 +1973,7 @@ namespace Mivoza.Pdf.Graphics
                             if (scrItem.BackgroundColor != null && scrItem.BackgroundColor.Color != null)
                             {
                                 PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                                graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, scrItem.BackgroundColor, this.graphicsContainer);
+                                graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, scrItem.BackgroundColor, this.graphicsContainer);
 
                                 ContentStreamBuilder.AddRotatedRectangle(this.contentStream.InternalStream, scrX, -txtBaseOffsetY + prevY, scrWidth, -scrItem.CloseDialog, 0);
                                 ContentStreamBuilder.FillPath(this.contentStream.InternalStream);
@@ -2068,7 +2068,7 @@ namespace Mivoza.Pdf.Graphics
                     if (txt.TextColor != null && txt.TextColor.Color != null)
                     {
                         PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                        graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, txt.TextColor, this.graphicsContainer);
+                        graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, txt.TextColor, this.graphicsContainer);
                     }
 
                     txtRenderMode = (int)txt.Font.TextRenderingMode;
@@ -2237,7 +2237,7 @@ namespace Mivoza.Pdf.Graphics
                     if (txtItem.TextColor != null && txtItem.TextColor.Color != null)
                     {
                         PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                        graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, txtItem.TextColor, this.graphicsContainer);
+                        graphicsState.ApplyBrush((Stream)this.contentStream.InternalStream, txtItem.TextColor, this.graphicsContainer);
                     }
 
                     txtRenderMode = (int)txtItem.Font.TextRenderingMode;
@@ -2331,7 +2331,7 @@ namespace Mivoza.Pdf.Graphics
                             PdfPen pen = new PdfPen(txt.TextColor.Color, lineWidth * 0.75);
 
                             PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                            graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, graphicsContainer);
+                            graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, graphicsContainer);
 
                             if (txt.Font.Underline)
                             {
@@ -2392,7 +2392,7 @@ namespace Mivoza.Pdf.Graphics
                                     PdfPen pen = new PdfPen(scrItem.TextColor.Color, lineWidth * 0.75);
 
                                     PdfGraphicsState graphicsState = this.graphicsStates.Peek();
-                                    graphicsState.JoinSymbol((Stream)this.contentStream.InternalStream, pen, graphicsContainer);
+                                    graphicsState.ApplyPen((Stream)this.contentStream.InternalStream, pen, graphicsContainer);
 
                                     if (scrItem.Font.Underline)
                                     {
@@ -2833,7 +2833,7 @@ namespace Mivoza.Pdf.Graphics
 
             // An SVG drawing is rendered into its content on first use, before its stream is
             // registered as a resource.
-            if (formXObjectAsSvg != null && !formXObjectAsSvg.ProcessStub)
+            if (formXObjectAsSvg != null && !formXObjectAsSvg.IsRenderingSvg)
             {
                 formXObjectAsSvg.RenderSvgDrawing();
             }

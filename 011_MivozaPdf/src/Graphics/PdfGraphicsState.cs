@@ -21,7 +21,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Holds whatever object was assigned. Both copy paths pass the same reference on, so
 		/// copies share one object.
 		/// </summary>
-		internal PdfPathVisualObject ProcessStub
+		internal PdfPathVisualObject ClippingPath
 		{
 			get
 			{
@@ -33,15 +33,15 @@ namespace Mivoza.Pdf.Graphics
 			}
 		}
 
-		internal string AllocateMenuItem
+		internal string ExtGStateName
 		{
 			get
 			{
-				return this.tag;
+				return this.extGStateName;
 			}
 			set
 			{
-				this.tag = value;
+				this.extGStateName = value;
 			}
 		}
 
@@ -52,7 +52,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// The defaults are a DeviceGray black stroke and fill, width 1, flat caps, miter
 			// joins, miter limit 10, no dash, and identity matrices. The change checks in
-			// JoinSymbol compare against these, so a pen that matches them writes nothing.
+			// ApplyPen and ApplyBrush compare against these, so a pen that matches them writes nothing.
 			this.strokeColorSpace = new PdfGrayColorSpace();
 			this.strokeColorSpaceID = "/DeviceGray";
 			this.strokePatternColorID = "";
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Graphics
 			this.clipDepth = 0;
 			this.blendMode = PdfBlendMode.Normal;
 
-			this.tag = "";
+			this.extGStateName = "";
 			this.pathVisualObject = null;
 		}
 
@@ -130,7 +130,7 @@ namespace Mivoza.Pdf.Graphics
 			this.fontDictionary = source.FontDictionary;
 			this.clipDepth = source.ClipDepth;
 			this.blendMode = source.BlendMode;
-			this.tag = source.AllocateMenuItem;
+			this.extGStateName = source.ExtGStateName;
 			this.pathVisualObject = source.pathVisualObject;
 		}
 		
@@ -405,7 +405,7 @@ namespace Mivoza.Pdf.Graphics
 		/// then records them here. The next call then compares against what the content already
 		/// holds. A null pen writes nothing.
 		/// </summary>
-		internal void JoinSymbol(Stream stream, PdfPen pen, PdfContentStreamContainer container)
+		internal void ApplyPen(Stream stream, PdfPen pen, PdfContentStreamContainer container)
 		{
 			if(pen == null) return;
 
@@ -520,7 +520,7 @@ namespace Mivoza.Pdf.Graphics
 		/// This is the fill counterpart of the pen overload and follows the same steps against the
 		/// fill color and fill color space. A null brush or brush color writes nothing.
 		/// </summary>
-		internal void JoinSymbol(Stream stream, PdfBrush brush, PdfContentStreamContainer container)
+		internal void ApplyBrush(Stream stream, PdfBrush brush, PdfContentStreamContainer container)
 		{
 			if(brush == null || brush.Color == null) return;
 
@@ -587,7 +587,7 @@ namespace Mivoza.Pdf.Graphics
 		/// Returns the font's /BaseFont name without a subset prefix or leading slash. For example,
 		/// "/ABCDEF+Name" and "/Name" both give "Name". With no font dictionary the result is "".
 		/// </summary>
-		internal string ListConnection()
+		internal string GetBaseFontName()
 		{
 			string fontDictonaryName = "";
 
@@ -613,7 +613,7 @@ namespace Mivoza.Pdf.Graphics
 		}
 
 		private PdfPathVisualObject pathVisualObject; 
-		private string tag; 
+		private string extGStateName; 
 
 		////Stroke color
 		private double[] strokeColor;
@@ -702,7 +702,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			set 
 			{
-				// A pattern brush always holds a non-null pattern color. Hatch and JoinSymbol code
+				// A pattern brush always holds a non-null pattern color. Hatch and ApplyBrush code
 				// casts the color space to a pattern color space relying on this.
 				if(value == null) throw new System.ArgumentNullException("Color", "Pattern color cannot be null.");
 

@@ -279,7 +279,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfTextFragment fragment = new PdfTextFragment();
                     fragment.FontSize = state.FontSize;
                     fragment.TransformedFontSize = state.FontSize * scale.Y;
-                    fragment.PostScriptFontName = state.ListConnection();
+                    fragment.PostScriptFontName = state.GetBaseFontName();
                     fragment.OrderContext = state.FontDictionary;
                     fragment.Glyphs = new PdfTextGlyphCollection(glyphs);
                     this.outputCache.Add(fragment);
@@ -319,7 +319,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfTextFragment fragment = new PdfTextFragment();
                 fragment.FontSize = state.FontSize;
                 fragment.TransformedFontSize = state.FontSize * scale.Y;
-                fragment.PostScriptFontName = state.ListConnection();
+                fragment.PostScriptFontName = state.GetBaseFontName();
                 fragment.OrderContext = state.FontDictionary;
                 fragment.Glyphs = new PdfTextGlyphCollection(glyphs);
                 this.outputCache.Add(fragment);

@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Pcl
 			if (op == PdfContentStreamOperatorType.SetGraphicsState)
 			{
 				PdfCosName gsName = objectOperands[0] as PdfCosName;
-				graphicsState.AllocateMenuItem = gsName.Value;
+				graphicsState.ExtGStateName = gsName.Value;
 
 				// The ExtGState is looked up in the resources currently set on the page context,
 				// which a form XObject temporarily swaps for its own stream, so names resolve
@@ -259,12 +259,12 @@ namespace Mivoza.Pdf.Pcl
 						imgVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 						imgVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-						imgVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+						imgVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 						imgVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 						imgVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-						imgVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+						imgVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 						
 						m_pageVisualObjects.Add(imgVisualObject);
 					}
@@ -382,12 +382,12 @@ namespace Mivoza.Pdf.Pcl
 							formVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 							formVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-							formVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+							formVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 							formVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 							formVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-							formVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+							formVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 							formVisualObject.FormXObjectCorners = corners;
 							formVisualObject.Width = maxX - minX;
@@ -463,12 +463,12 @@ namespace Mivoza.Pdf.Pcl
 				imgVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 				imgVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-				imgVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+				imgVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 				imgVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 				imgVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-				imgVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+				imgVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 				m_pageVisualObjects.Add(imgVisualObject);
 			}
 			// *** Color space
@@ -560,12 +560,12 @@ namespace Mivoza.Pdf.Pcl
 						shadingVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 						shadingVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-						shadingVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+						shadingVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 						shadingVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 						shadingVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-						shadingVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+						shadingVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 						m_pageVisualObjects.Add(shadingVisualObject);
 					}
 				}
@@ -641,12 +641,12 @@ namespace Mivoza.Pdf.Pcl
 					textVisualObject.TextMatrix = new PdfMatrix(graphicsState.Tm);
 
 					textVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-					textVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+					textVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 					textVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 					textVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-					textVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+					textVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 					textVisualObject.CharacterSpacing = graphicsState.CharacterSpacing;
 					textVisualObject.WordSpacing = graphicsState.WordSpacing;
@@ -735,12 +735,12 @@ namespace Mivoza.Pdf.Pcl
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 			pathVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 			pathVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 			pathVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 			m_pageVisualObjects.Add(pathVisualObject);
 
@@ -771,12 +771,12 @@ namespace Mivoza.Pdf.Pcl
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 			pathVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 			pathVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 			pathVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 			m_pageVisualObjects.Add(pathVisualObject);
 
@@ -809,12 +809,12 @@ namespace Mivoza.Pdf.Pcl
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 			pathVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 			pathVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 			pathVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 			m_pageVisualObjects.Add(pathVisualObject);
 
@@ -837,18 +837,18 @@ namespace Mivoza.Pdf.Pcl
 			pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 			pathVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+			pathVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 			pathVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 			pathVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+			pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 			m_pageVisualObjects.Add(pathVisualObject);
 
 			// The active path is not cleared here, so the end-path operator that normally follows
 			// a clip sees the clip item and drops the path.
-			graphicsState.ProcessStub = pathVisualObject;
+			graphicsState.ClippingPath = pathVisualObject;
 		}
 
 		/// <summary>
@@ -882,12 +882,12 @@ namespace Mivoza.Pdf.Pcl
 	        pathVisualObject.CTM = new PdfMatrix(graphicsState.CTM);
 
 	        pathVisualObject.GraphicsState = new PdfVisualObjectGraphicsState();
-	        pathVisualObject.GraphicsState.ClippingPath = graphicsState.ProcessStub;
+	        pathVisualObject.GraphicsState.ClippingPath = graphicsState.ClippingPath;
 
 	        pathVisualObject.GraphicsState.FillAlpha = graphicsState.FillAlpha;
 	        pathVisualObject.GraphicsState.StrokeAlpha = graphicsState.StrokeAlpha;
 
-	        pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.AllocateMenuItem;
+	        pathVisualObject.GraphicsState.DisconnectEditor = graphicsState.ExtGStateName;
 
 	        m_pageVisualObjects.Add(pathVisualObject);
 

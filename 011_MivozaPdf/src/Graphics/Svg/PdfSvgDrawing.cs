@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Graphics.Svg
 
         #region internal properties
 
-        internal bool ProcessStub
+        internal bool IsRenderingSvg
         {
             get { return m_RenderingSvg; }
         }
