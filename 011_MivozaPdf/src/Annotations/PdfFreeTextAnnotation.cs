@@ -390,7 +390,7 @@ namespace Mivoza.Pdf.Annotations
                 }
                 // This replaces the whole font dictionary, so DR lists only the current font.
                 PdfCosDictionary fonts = new PdfCosDictionary();
-                fonts[defaultResource.DisposeActivator] = defaultResource.CosDictionary;
+                fonts[defaultResource.Label] = defaultResource.CosDictionary;
                 dr[PdfNames.Font] = fonts;
             }
         }
@@ -402,7 +402,7 @@ namespace Mivoza.Pdf.Annotations
             {
                 // The invariant culture and the "0.######" format keep a '.' decimal point and at
                 // most six decimals, e.g. "/F1 12 Tf 0 0 0 rg ".
-                daFont = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1:0.######} Tf ", defaultResource.DisposeActivator, defaultResource.Size);
+                daFont = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1:0.######} Tf ", defaultResource.Label, defaultResource.Size);
             }
             string daColor = "";
             // With a null colour, or a component count other than 1, 3 or 4, no colour operator is
@@ -527,7 +527,7 @@ namespace Mivoza.Pdf.Annotations
                 // fonts
                 PdfCosDictionary f = new PdfCosDictionary();
                 dr[PdfNames.Font] = f;
-                f[Font.DisposeActivator] = Font.CosDictionary;
+                f[Font.Label] = Font.CosDictionary;
                 // default appearance
                 string da = GetAppearanceFontString(Font, TextColor);
                 this.CosDict[PdfNames.DA] = new PdfCosString(da);
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Annotations
                     }
                     // The font used for painting goes into the appearance resources, while DR
                     // keeps Font.
-                    fonts[paintFont.DisposeActivator] = paintFont.CosDictionary;
+                    fonts[paintFont.Label] = paintFont.CosDictionary;
                     // begin marked context
                     PdfSyntaxWriter.WriteText(appearance.Graphics.ContentStream.InternalStream, "/Tx BMC\nBT\n");
                     string fontAppearance = this.GetAppearanceFontString(paintFont, TextColor);

@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Forms
             // font.
             PdfCosDictionary fonts = new PdfCosDictionary();
             resources[PdfNames.Font] = fonts;
-            fonts[Font.DisposeActivator] = Font.CosDictionary;
+            fonts[Font.Label] = Font.CosDictionary;
             string defaultAppearance = SortMethod(Font, TextColor);
 
             CosDict[PdfNames.DA] = new PdfCosString(defaultAppearance);
@@ -122,7 +122,7 @@ namespace Mivoza.Pdf.Forms
                 appearanceResources[PdfNames.Font] = appearanceFonts;
             }
 
-            appearanceFonts[Font.DisposeActivator] = Font.CosDictionary;
+            appearanceFonts[Font.Label] = Font.CosDictionary;
 
             PdfCosArray procSet = new PdfCosArray();
             procSet.Add(PdfNames.PDF);

@@ -749,7 +749,7 @@ namespace Mivoza.Pdf.Forms
 			{
 				// Numbers use the invariant culture with up to six decimals so a comma is never
 				// written as a decimal separator.
-				text = string.Format(CultureInfo.InvariantCulture, "{0} {1:0.######} Tf ", font.DisposeActivator, font.Size);
+				text = string.Format(CultureInfo.InvariantCulture, "{0} {1:0.######} Tf ", font.Label, font.Size);
 			}
 
 			string regex = "";
@@ -794,7 +794,7 @@ namespace Mivoza.Pdf.Forms
 				}
 
 				PdfCosDictionary fontDict = new PdfCosDictionary();
-				fontDict[font.DisposeActivator] = font.CosDictionary;
+				fontDict[font.Label] = font.CosDictionary;
 				// The font resource dictionary is replaced, holding only the current font under
 				// its resource name.
 				drDict[PdfNames.Font] = fontDict;

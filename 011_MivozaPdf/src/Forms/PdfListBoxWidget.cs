@@ -178,7 +178,7 @@ namespace Mivoza.Pdf.Forms
             // The font dictionary under DR is replaced rather than merged, so afterwards it holds
             // only this widget's font.
             daDict[PdfNames.Font] = res;
-            res[this.Font.DisposeActivator] = this.Font.CosDictionary;
+            res[this.Font.Label] = this.Font.CosDictionary;
 
             string fl = this.SortMethod(this.Font, this.TextColor);
 
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.Forms
                 apRes[PdfNames.Font] = apRof;
             }
 
-            apRof[this.Font.DisposeActivator] = this.Font.CosDictionary;
+            apRof[this.Font.Label] = this.Font.CosDictionary;
 
             PdfCosArray procset = new PdfCosArray();
             procset.Add(PdfNames.PDF);

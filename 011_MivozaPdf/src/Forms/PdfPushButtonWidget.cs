@@ -406,7 +406,7 @@ namespace Mivoza.Pdf.Forms
                     resources[PdfNames.Font] = dict;
                 }
 
-                dict[font.DisposeActivator] = font.CosDictionary;
+                dict[font.Label] = font.CosDictionary;
 
                 // ProcSet is replaced, not merged, on every redraw.
                 var procSet = new PdfCosArray();

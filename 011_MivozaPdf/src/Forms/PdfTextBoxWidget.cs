@@ -135,7 +135,7 @@ namespace Mivoza.Pdf.Forms
             // the current font, so it always matches the DA written next.
             var defaultFonts = new Core.Cos.PdfCosDictionary();
             defaultResources[Core.PdfNames.Font] = defaultFonts;
-            defaultFonts[Font.DisposeActivator] = Font.CosDictionary;
+            defaultFonts[Font.Label] = Font.CosDictionary;
             var defaultAppearance = SortMethod(Font, TextColor);
             CosDict[Core.PdfNames.DA] = new Core.Cos.PdfCosString(defaultAppearance);
 
@@ -187,7 +187,7 @@ namespace Mivoza.Pdf.Forms
                 resources[Core.PdfNames.Font] = resourceFonts;
             }
 
-            resourceFonts[font.DisposeActivator] = font.CosDictionary;
+            resourceFonts[font.Label] = font.CosDictionary;
             // The procedure set is written in full each time, overwriting any previous ProcSet.
             var procSet = new Core.Cos.PdfCosArray();
             procSet.Add(Core.PdfNames.PDF);

@@ -24,10 +24,10 @@ namespace Mivoza.Pdf.Graphics
             ContentStreamContainer[PdfNames.Subtype] = PdfNames.Form;
             ContentStreamContainer[PdfNames.Name] = new PdfCosName("/PageContent_" + subTypeName);
 
-            ClearResource(pageDictionary);
+            LoadFromPage(pageDictionary);
         }
 
-        private void ClearResource(PdfCosDictionary pageDictionary)
+        private void LoadFromPage(PdfCosDictionary pageDictionary)
         {
             // Normalizes /Contents to an array: a single stream becomes a one-element array, and a
             // missing or unrecognized entry becomes an empty array.

@@ -102,7 +102,7 @@ namespace Mivoza.Pdf.Graphics
 
         #region Internal Methods
 
-        internal static void ShowTemplate(double r, double g, double b, out double c, out double m, out double y, out double k)
+        internal static void ConvertRgbToCmyk(double r, double g, double b, out double c, out double m, out double y, out double k)
         {
             // Pure black is handled separately because k would be 1 and the division below would
             // be by zero.

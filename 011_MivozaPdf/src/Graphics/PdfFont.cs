@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Graphics
         /// <summary>
         /// The label, the name the font goes by in a resource dictionary.
         /// </summary>
-        internal string DisposeActivator
+        internal string Label
         {
             get
             {

@@ -159,7 +159,7 @@ namespace Mivoza.Pdf.Graphics
 
 		#region Internal Methods
 
-		internal virtual int DeployLine(int unicodePosition)
+		internal virtual int GetGlyphWidth(int unicodePosition)
 		{
 			return 0;
 		}
@@ -170,7 +170,7 @@ namespace Mivoza.Pdf.Graphics
 
 		#region Non-public
 
-		internal static PdfFontMetrics GenerateTemplate(Mivoza.Pdf.Core.Cos.PdfCosDictionary fontDictionary, PdfEncoding encoding)
+		internal static PdfFontMetrics CreateFromFontDictionary(Mivoza.Pdf.Core.Cos.PdfCosDictionary fontDictionary, PdfEncoding encoding)
 		{
 			PdfFontMetrics font = null;
 

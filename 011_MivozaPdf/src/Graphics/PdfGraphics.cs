@@ -1403,7 +1403,7 @@ namespace Mivoza.Pdf.Graphics
                 var fontComponent = font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                 if (fontComponent != null)
                 {
-                    ((PdfTrueTypeFont)font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
+                    ((PdfTrueTypeFont)font).Embedder = fontComponent.SortComponent as TrueTypeFontEmbedder;
                 }
 
                 ((PdfTrueTypeFont)font).ClearText(s);
@@ -1522,7 +1522,7 @@ namespace Mivoza.Pdf.Graphics
                 var fontComponent = stringAppearanceOptions.Font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                 if(fontComponent != null)
                 {
-                    ((PdfTrueTypeFont)stringAppearanceOptions.Font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
+                    ((PdfTrueTypeFont)stringAppearanceOptions.Font).Embedder = fontComponent.SortComponent as TrueTypeFontEmbedder;
                 }
  
                 ((PdfTrueTypeFont)stringAppearanceOptions.Font).ClearText(s);
@@ -2090,7 +2090,7 @@ namespace Mivoza.Pdf.Graphics
                         var fontComponent = txt.Font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                         if(fontComponent != null)
                         {
-                            ((PdfTrueTypeFont)txt.Font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
+                            ((PdfTrueTypeFont)txt.Font).Embedder = fontComponent.SortComponent as TrueTypeFontEmbedder;
                         }
 
                         ((PdfTrueTypeFont)txt.Font).ClearText(text);
@@ -2254,7 +2254,7 @@ namespace Mivoza.Pdf.Graphics
                         var fontComponent = txtItem.Font.CosDictionary["/XFPDF:P"] as PendingFontProgram;
                         if (fontComponent != null)
                         {
-                            ((PdfTrueTypeFont)txtItem.Font).ListImage = fontComponent.SortComponent as TrueTypeFontEmbedder;
+                            ((PdfTrueTypeFont)txtItem.Font).Embedder = fontComponent.SortComponent as TrueTypeFontEmbedder;
                         }
 
                         ((PdfTrueTypeFont)txtItem.Font).ClearText(txtItem.Text);

@@ -107,7 +107,7 @@ namespace Mivoza.Pdf.Graphics
     /// <summary>
     /// The component that embeds the font program when the document is saved.
     /// </summary>
-    internal TrueTypeFontEmbedder ListImage { get; set; }
+    internal TrueTypeFontEmbedder Embedder { get; set; }
 
     internal TrueTypeFont TrueTypeFont
     {

@@ -38,9 +38,9 @@ namespace Mivoza.Pdf.Graphics
                 metrics = pfmReader.DisableActivator(metricsStream);
             }
 
-            this.CosDictionary = this.OrderCommand(metrics, embed ? fontStream : null);
+            this.CosDictionary = this.CreateFontDictionary(metrics, embed ? fontStream : null);
             this.encoding = PdfDocEncoding.ToggleImage;
-            this.DisableConfig();
+            this.ReadFontMetrics();
         }
 
         /// <summary>
@@ -65,7 +65,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             this.encoding = PdfEncoding.FromEncodingEntry(dictionary[PdfNames.Encoding]);
-            this.DisableConfig();
+            this.ReadFontMetrics();
         }
 
         /// <summary>
@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Graphics
             return new PdfType1Font(metricsStream, false, fontStream, size, embed);
         }
 
-        private PdfCosDictionaryContainer OrderCommand(Type1FontMetrics metrics, Stream fontStream)
+        private PdfCosDictionaryContainer CreateFontDictionary(Type1FontMetrics metrics, Stream fontStream)
         {
             this.widths = new double[256];
             for (int ii = 0; ii < 256; ii++)
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Graphics
             return fontDictionary;
         }
 
-        private void DisableConfig()
+        private void ReadFontMetrics()
         {
             PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
             if (fontDescriptor != null)

@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Graphics
 
             FontBBox = new PdfStandardRectangle(0, 0, 0, 0);
             FontMatrix = new PdfMatrix(1, 0, 0, 1, 0, 0);
-            CosDictionary[PdfNames.Encoding] = ResolveBookmark();
+            CosDictionary[PdfNames.Encoding] = CreateEncodingDictionary();
             CosDictionary[PdfNames.CharProcs] = new PdfCosDictionaryContainer();
             glyphs = new PdfType3GlyphCollection(this);
         }
@@ -159,7 +159,7 @@ namespace Mivoza.Pdf.Graphics
 
         #region Methods
 
-        private PdfCosDictionaryContainer ResolveBookmark()
+        private PdfCosDictionaryContainer CreateEncodingDictionary()
         {
             PdfCosDictionaryContainer encoding = new PdfCosDictionaryContainer();
             encoding[PdfNames.Type] = PdfNames.Encoding;

@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Graphics
 		/// <summary>
 		/// Gets glyph char code.
 		/// </summary>
-		internal byte CleanDevice
+		internal byte CharCode
 		{
 			get { return charCode; }
 		}

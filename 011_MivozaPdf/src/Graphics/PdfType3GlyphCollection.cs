@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Graphics
 			base.InsertItem(index, newItem);
 
 			string format = "/{0:x02}";
-            string key; object[] args = new object[1]; args[0] = newItem.CleanDevice; key = string.Format(format, args);
+            string key; object[] args = new object[1]; args[0] = newItem.CharCode; key = string.Format(format, args);
 			this.charProcs[key] = newItem.ContentStreamContainer;
 		}
 
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics
 			base.SetItem(index, newItem);
 
 			string format = "/{0:x02}";
-            string key; object[] args = new object[1]; args[0] = newItem.CleanDevice; key = string.Format(format, args);
+            string key; object[] args = new object[1]; args[0] = newItem.CharCode; key = string.Format(format, args);
             this.charProcs[key] = newItem.ContentStreamContainer;
 		}
 
@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Graphics
 			base.RemoveItem(index);
 
 			string format = "/{0:x02}";
-            string key; object[] args = new object[1]; args[0] = item.CleanDevice; key = string.Format(format, args);
+            string key; object[] args = new object[1]; args[0] = item.CharCode; key = string.Format(format, args);
 			charProcs.RemoveKey(key);
 		}
 

@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Pcl
 
 		#region Internal Methods
 
-		internal override int DeployLine(int unicodePosition)
+		internal override int GetGlyphWidth(int unicodePosition)
 		{
 			double w = 0;
 

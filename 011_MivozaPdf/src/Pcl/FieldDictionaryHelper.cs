@@ -542,15 +542,15 @@ namespace Mivoza.Pdf.Pcl
                             // other TrueType fonts are returned unchanged.
                             if (trueTypeFont != null && trueTypeFont.IsEmbedded)
                             {
-                                if (optionsMap.ContainsKey("Font:" + trueTypeFont.DisposeActivator))
+                                if (optionsMap.ContainsKey("Font:" + trueTypeFont.Label))
                                 {
-                                    outputDevice = optionsMap["Font:" + trueTypeFont.DisposeActivator] as PdfTrueTypeFont;
+                                    outputDevice = optionsMap["Font:" + trueTypeFont.Label] as PdfTrueTypeFont;
                                 }
 
                                 else
                                 {
                                     outputDevice = trueTypeFont.CloneAsLocal();
-                                    optionsMap["Font:" + trueTypeFont.DisposeActivator] = outputDevice;
+                                    optionsMap["Font:" + trueTypeFont.Label] = outputDevice;
                                 }
                             }
                         }

@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Pcl
 
 		#region Internal Methods
 
-        internal override int DeployLine(int code)
+        internal override int GetGlyphWidth(int code)
         {
             int w = 0;
 

@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Pcl
 
                     if (!scope.CloseDialog.ContainsKey(state.FontDictionary))
                     {
-                        PdfFontMetrics fontMetrics = PdfFontMetrics.GenerateTemplate(state.FontDictionary, scope.FormatCondition[state.FontDictionary].DisableActivator);
+                        PdfFontMetrics fontMetrics = PdfFontMetrics.CreateFromFontDictionary(state.FontDictionary, scope.FormatCondition[state.FontDictionary].DisableActivator);
                         // Fonts without metrics still get a decoder, but their fragments get no
                         // glyph outlines, advance or text from CleanStore.
                         if (fontMetrics != null)
@@ -363,7 +363,7 @@ namespace Mivoza.Pdf.Pcl
                 corners = glyphs[glyphIndex].GlyphCorners;
                 // Advance is in thousandths of text space. Character spacing is converted into the
                 // same unit; for example, 0.5 at size 10 adds 50.
-                advance = fontMetrics.DeployLine(glyphs[glyphIndex].DisconnectEditor) + state.CharacterSpacing * 1000.0D / state.FontSize;
+                advance = fontMetrics.GetGlyphWidth(glyphs[glyphIndex].DisconnectEditor) + state.CharacterSpacing * 1000.0D / state.FontSize;
                 // Word spacing applies only to a single-byte code 32 that decodes to a space.
                 if ((glyphs[glyphIndex].DisconnectEditor == 32) && (glyphs[glyphIndex].Text == " "))
                 {

@@ -205,7 +205,7 @@ namespace Mivoza.Pdf.Transforms
 
                 if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                 {
-                    PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
+                    PdfColorUtility.ConvertRgbToCmyk(colorValues[0], colorValues[1], colorValues[2],
                         out values[0], out values[1], out values[2], out values[3]);
                 }
                 else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
@@ -234,7 +234,7 @@ namespace Mivoza.Pdf.Transforms
 
                 if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                 {
-                    PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
+                    PdfColorUtility.ConvertRgbToCmyk(colorValues[0], colorValues[1], colorValues[2],
                         out values[0], out values[1], out values[2], out values[3]);
                 }
                 else if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
@@ -265,7 +265,7 @@ namespace Mivoza.Pdf.Transforms
 
                     if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                     {
-                        PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
+                        PdfColorUtility.ConvertRgbToCmyk(colorValues[0], colorValues[1], colorValues[2],
                             out values[0], out values[1], out values[2], out values[3]);
                     }
                     else if (this.strokeCSList[this.strokeCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
@@ -297,7 +297,7 @@ namespace Mivoza.Pdf.Transforms
 
                     if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Rgb)
                     {
-                        PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
+                        PdfColorUtility.ConvertRgbToCmyk(colorValues[0], colorValues[1], colorValues[2],
                             out values[0], out values[1], out values[2], out values[3]);
                     }
                     else if (this.fillCSList[this.fillCSList.Count - 1].DeviceType == PdfColorSpaceType.Cmyk)
@@ -335,7 +335,7 @@ namespace Mivoza.Pdf.Transforms
                 double[] rgbColor = new double[] { op.R, op.G, op.B };
                 double[] cmykColor = new double[4];
 
-                PdfColorUtility.ShowTemplate(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
+                PdfColorUtility.ConvertRgbToCmyk(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
 
                 this.strokeCSList[this.strokeCSList.Count - 1] = new PdfRgbColorSpace();
                 input = new PdfSetCmykStrokeOperator(cmykColor[0], cmykColor[1], cmykColor[2], cmykColor[3]);
@@ -346,7 +346,7 @@ namespace Mivoza.Pdf.Transforms
                 double[] rgbColor = new double[] { op.R, op.G, op.B };
                 double[] cmykColor = new double[4];
 
-                PdfColorUtility.ShowTemplate(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
+                PdfColorUtility.ConvertRgbToCmyk(rgbColor[0], rgbColor[1], rgbColor[2], out cmykColor[0], out cmykColor[1], out cmykColor[2], out cmykColor[3]);
 
                 this.fillCSList[this.fillCSList.Count - 1] = new PdfRgbColorSpace();
                 input = new PdfSetCmykFillOperator(cmykColor[0], cmykColor[1], cmykColor[2], cmykColor[3]);
@@ -454,7 +454,7 @@ namespace Mivoza.Pdf.Transforms
 
                     for (int i = 0; i < count; i++)
                     {
-                        PdfColorUtility.ShowTemplate(readData[3 * i] / 255.0, readData[3 * i + 1] / 255.0, readData[3 * i + 2] / 255.0,
+                        PdfColorUtility.ConvertRgbToCmyk(readData[3 * i] / 255.0, readData[3 * i + 1] / 255.0, readData[3 * i + 2] / 255.0,
                             out cmyk[0], out cmyk[1], out cmyk[2], out cmyk[3]);
                         // Adding 0.5 before the byte cast rounds to the nearest value. For
                         // example, 0.5 * 255 + 0.5 = 128.0 gives 128.
@@ -518,7 +518,7 @@ namespace Mivoza.Pdf.Transforms
 
                     if (visualImage.ColorSpace.DeviceType == PdfColorSpaceType.Rgb)
                     {
-                        PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
+                        PdfColorUtility.ConvertRgbToCmyk(colorValues[0], colorValues[1], colorValues[2],
                             out rgbValues[0], out rgbValues[1], out rgbValues[2], out rgbValues[3]);
                     }
                     else if (visualImage.ColorSpace.DeviceType == PdfColorSpaceType.Cmyk)
@@ -583,7 +583,7 @@ namespace Mivoza.Pdf.Transforms
 
             if (cs.DeviceType == PdfColorSpaceType.Rgb)
             {
-                PdfColorUtility.ShowTemplate(colorValues[0], colorValues[1], colorValues[2],
+                PdfColorUtility.ConvertRgbToCmyk(colorValues[0], colorValues[1], colorValues[2],
                     out values[0], out values[1], out values[2], out values[3]);
             }
             else if (cs.DeviceType == PdfColorSpaceType.Cmyk)
