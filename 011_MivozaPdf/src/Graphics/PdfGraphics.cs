@@ -1925,8 +1925,8 @@ namespace Mivoza.Pdf.Graphics
                     // Justified lines use the stretched block width, except on the last line of a
                     // paragraph and where CloseDialog is set. This choice must match
                     // DrawTextBlocks, or backgrounds will not line up with the glyphs.
-                    double txtWidth = paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog ? txt.DeployLine : txt.SelectProcess;
-                    double txtBaseHeight = Math.Max(txt.TestPciture, txt.DisposeLine);
+                    double txtWidth = paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog ? txt.JustifiedWidth : txt.Width;
+                    double txtBaseHeight = Math.Max(txt.SuperscriptWidth, txt.SubscriptWidth);
 
                     // The larger of the two script widths is removed from the block width. That
                     // space is added back after the scripts, so the scripts sit inside the block's
@@ -1953,12 +1953,12 @@ namespace Mivoza.Pdf.Graphics
                         if (k == 0)
                         {
                             scr = txt.Superscript;
-                            txtBaseOffsetY = txt.PrintMethod;
+                            txtBaseOffsetY = txt.SuperscriptOffset;
                         }
                         else
                         {
                             scr = txt.Subscript;
-                            txtBaseOffsetY = txt.NavigateIcon;
+                            txtBaseOffsetY = txt.SubscriptOffset;
                         }
 
                         // Superscripts and subscripts both start at the same x, so their runs
@@ -1968,7 +1968,7 @@ namespace Mivoza.Pdf.Graphics
                         for (int l = 0; l < scr.Count; l++)
                         {
                             PdfFormattedTextBlock scrItem = scr[l];
-                            double scrWidth = scrItem.SelectProcess;
+                            double scrWidth = scrItem.Width;
 
                             if (scrItem.BackgroundColor != null && scrItem.BackgroundColor.Color != null)
                             {
@@ -2100,16 +2100,16 @@ namespace Mivoza.Pdf.Graphics
 
                     byte[] txtBytes = null;
                     double txtWidth = 0;
-                    double baseHeightDiff = Math.Max(txt.DisposeLine, txt.TestPciture);
+                    double baseHeightDiff = Math.Max(txt.SubscriptWidth, txt.SuperscriptWidth);
 
                     if (paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog)
                     {
-                        txtWidth = txt.DeployLine;
+                        txtWidth = txt.JustifiedWidth;
                         txtBytes = txt.Font.InsertText(text, txtWidth);
                     }
                     else
                     {
-                        txtWidth = txt.SelectProcess;
+                        txtWidth = txt.Width;
                         txtBytes = txt.Font.InternalEncodeString(text);
                     }
 
@@ -2217,12 +2217,12 @@ namespace Mivoza.Pdf.Graphics
                 if (k == 0)
                 {
                     scr = paragraph.Superscript;
-                    prevY = paragraph.PrintMethod;
+                    prevY = paragraph.SuperscriptOffset;
                 }
                 else
                 {
                     scr = paragraph.Subscript;
-                    prevY = paragraph.NavigateIcon;
+                    prevY = paragraph.SubscriptOffset;
                 }
 
                 // Both runs start at the block's script x, because prevX is reset to zero for each
@@ -2264,9 +2264,9 @@ namespace Mivoza.Pdf.Graphics
 
                     byte[] txtBytes = null;
                     double txtWidth = 0;
-                    double baseHeightDiff = Math.Max(txtItem.DisposeLine, txtItem.TestPciture);
+                    double baseHeightDiff = Math.Max(txtItem.SubscriptWidth, txtItem.SuperscriptWidth);
 
-                    txtWidth = txtItem.SelectProcess;
+                    txtWidth = txtItem.Width;
                     txtBytes = txtItem.Font.InternalEncodeString(txtItem.Text);
 
                     txtWidth -= baseHeightDiff;
@@ -2309,8 +2309,8 @@ namespace Mivoza.Pdf.Graphics
                 {
                     txt = (PdfFormattedTextBlock)blocks[j];
 
-                    double txtWidth = paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog ? txt.DeployLine : txt.SelectProcess;
-                    double txtBaseHeight = Math.Max(txt.TestPciture, txt.DisposeLine);
+                    double txtWidth = paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog ? txt.JustifiedWidth : txt.Width;
+                    double txtBaseHeight = Math.Max(txt.SuperscriptWidth, txt.SubscriptWidth);
 
                     txtWidth -= txtBaseHeight;
 
@@ -2364,12 +2364,12 @@ namespace Mivoza.Pdf.Graphics
                         if (k == 0)
                         {
                             scr = txt.Superscript;
-                            txtBaseOffsetY = txt.PrintMethod;
+                            txtBaseOffsetY = txt.SuperscriptOffset;
                         }
                         else
                         {
                             scr = txt.Subscript;
-                            txtBaseOffsetY = txt.NavigateIcon;
+                            txtBaseOffsetY = txt.SubscriptOffset;
                         }
 
                         double scrX = prevX;
@@ -2379,7 +2379,7 @@ namespace Mivoza.Pdf.Graphics
                         {
                             PdfFormattedTextBlock scrItem = scr[l];
 
-                            double scrWidth = scrItem.SelectProcess;
+                            double scrWidth = scrItem.Width;
 
                             if (scrItem.TextColor != null && scrItem.TextColor.Color != null)
                             {
@@ -2472,8 +2472,8 @@ namespace Mivoza.Pdf.Graphics
                 {
                     txt = (PdfFormattedTextBlock)blocks[j];
 
-                    double txtWidth = paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog ? txt.DeployLine : txt.SelectProcess;
-                    double txtBaseHeight = Math.Max(txt.TestPciture, txt.DisposeLine);
+                    double txtWidth = paragraphCollection[i].GenerateTemplate.HorizontalAlign == PdfStringHorizontalAlign.Justified && !paragraphCollection[i].DeployLine && !paragraphCollection[i].CloseDialog ? txt.JustifiedWidth : txt.Width;
+                    double txtBaseHeight = Math.Max(txt.SuperscriptWidth, txt.SubscriptWidth);
 
                     txtWidth -= txtBaseHeight;
 
@@ -2518,12 +2518,12 @@ namespace Mivoza.Pdf.Graphics
                         if (k == 0)
                         {
                             scr = txt.Superscript;
-                            txtBaseOffsetY = txt.PrintMethod;
+                            txtBaseOffsetY = txt.SuperscriptOffset;
                         }
                         else
                         {
                             scr = txt.Subscript;
-                            txtBaseOffsetY = txt.NavigateIcon;
+                            txtBaseOffsetY = txt.SubscriptOffset;
                         }
 
                         double scrX = prevX;
@@ -2532,7 +2532,7 @@ namespace Mivoza.Pdf.Graphics
                         {
                             PdfFormattedTextBlock scrItem = scr[l];
 
-                            double scrWidth = scrItem.SelectProcess;
+                            double scrWidth = scrItem.Width;
 
                             if (scrItem.Action != null)
                             {

@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Pcl
                 for (int wordIdx = 0; wordIdx < m_wordRow.Count; wordIdx++)
                 {
                     // An empty row yields 0.
-                    height = Math.Max(height, m_wordRow[wordIdx].FormatCondition);
+                    height = Math.Max(height, m_wordRow[wordIdx].Height);
                 }
                 return height;
             }
@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Pcl
                 for (int wordIdx = 0; wordIdx < m_wordRow.Count; wordIdx++)
                 {
                     // Sums measured widths, not the widths set after stretching.
-                    widht += m_wordRow[wordIdx].SelectProcess;
+                    widht += m_wordRow[wordIdx].Width;
                 }
                 return widht;
             }
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Pcl
         {
             // Later rows of a bullet paragraph are pushed right by the bullet width so they line
             // up with the first row's text.
-            double bulletWidth = row.GenerateTemplate.Bullet != null && !row.IsFirstRowInParagraph ? row.GenerateTemplate.Bullet.SelectProcess : 0;
+            double bulletWidth = row.GenerateTemplate.Bullet != null && !row.IsFirstRowInParagraph ? row.GenerateTemplate.Bullet.Width : 0;
             double wordRowWidth = wordRowMaxWidth - row.GenerateTemplate.LeftIndentation - row.GenerateTemplate.RightIndentation - bulletWidth;
             double indentationLeft = row.GenerateTemplate.LeftIndentation + bulletWidth;
             if (row.IsFirstRowInParagraph && row.GenerateTemplate.FirstLineIndent >= 0)
@@ -194,14 +194,14 @@ namespace Mivoza.Pdf.Pcl
             {
                 do
                 {
-                    if (!m_wordRow[wordIdx].ToggleImage(m_wordRow[wordIdx + 1]))
+                    if (!m_wordRow[wordIdx].CanMergeWith(m_wordRow[wordIdx + 1]))
                     {
                         break; // go next word
                     }
                     else
                     {
                         // Merge first, then remove, so the merged block's content survives.
-                        m_wordRow[wordIdx].ClearPartition(m_wordRow[wordIdx + 1]);
+                        m_wordRow[wordIdx].MergeWith(m_wordRow[wordIdx + 1]);
                         m_wordRow.RemoveAt(wordIdx + 1);
                     }
                 }

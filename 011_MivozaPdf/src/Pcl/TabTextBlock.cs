@@ -35,7 +35,7 @@ namespace Mivoza.Pdf.Pcl
             set { characterValue = value; }
         }
 
-        internal override PdfFormattedTextBlock DisableView(int startIndex, int length)
+        internal override PdfFormattedTextBlock GetPart(int startIndex, int length)
         {
             // Copying through the constructor keeps the font, the extra character and other
             // settings; only the text changes. Substring throws when startIndex plus length runs

@@ -63,14 +63,14 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Gets the sum of the text blocks' values.
         /// </summary>
-        internal override double SelectProcess
+        internal override double Width
         {
             get 
             {
                 // With no blocks the sum is 0. For example, blocks worth 2.5 and 4 give 6.5.
                 double result = 0;
                 for (int i = 0; i < this.textBlocks.Count; i++)
-                    result += this.textBlocks[i].SelectProcess;
+                    result += this.textBlocks[i].Width;
                 return result;
             }
         }

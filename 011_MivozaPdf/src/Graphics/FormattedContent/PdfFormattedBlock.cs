@@ -18,38 +18,38 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
 
 		#region Internal
 
-		internal virtual double FormatCondition
+		internal virtual double Height
 		{
 			get { return 0; }
 		}
 
 		internal virtual double CloseDialog
 		{
-			get { return FormatCondition; }
+			get { return Height; }
 		}
 
-		internal virtual double SelectProcess
+		internal virtual double Width
 		{
 			get { return 0; }
 		}
 
-		internal virtual double DeployLine
+		internal virtual double JustifiedWidth
 		{
-			get { return SelectProcess; }
+			get { return Width; }
 			set { }
 		}
 
-		internal virtual bool GenerateTemplate
+		internal virtual bool IsWrappable
 		{
 			get { return false; }
 		}
 
-		internal virtual bool ToggleImage(PdfFormattedBlock block)
+		internal virtual bool CanMergeWith(PdfFormattedBlock block)
 		{
 			return false;
 		}
 
-		internal virtual void ClearPartition(PdfFormattedBlock block)
+		internal virtual void MergeWith(PdfFormattedBlock block)
 		{
 		}
 

@@ -409,7 +409,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             if (srcParagraph.Bullet != null)
             {
                 // bullet width should be included in indentation only for 1st paragraph which should be always 0 after rebuilding.
-                newParagraph.LeftIndentation += srcParagraph.Bullet.DeployLine;
+                newParagraph.LeftIndentation += srcParagraph.Bullet.JustifiedWidth;
             }
 
             // Only index 0 is replaced; the earlier loop guarantees it is the cut paragraph.
@@ -465,7 +465,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 {
                     // On the first row the bullet occupies part of the row, so its width comes off
                     // the text room.
-                    wordRowWidth -= m_paragraphs[paraIdx].Bullet.SelectProcess;
+                    wordRowWidth -= m_paragraphs[paraIdx].Bullet.Width;
                     m_wordRows[m_wordRows.Count - 1].CleanWindow.Add(m_paragraphs[paraIdx].Bullet);
                 }
                 iniWordRowWidth = wordRowWidth;
@@ -495,7 +495,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                         // A new row starts when a word does not fit in the remaining room, except
                         // for the first word which always stays, or when the previous word ended
                         // with a line break.
-                        if (line.SelectProcess > iniWordRowWidth && lineIdx > 0 || lineAlreadyWrapped)
+                        if (line.Width > iniWordRowWidth && lineIdx > 0 || lineAlreadyWrapped)
                         {
                             // new wordRow
 
@@ -532,7 +532,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
 
                         // The remaining room can go negative when a single word is wider than the
                         // row; that word still stays on its row.
-                        iniWordRowWidth -= line.SelectProcess;
+                        iniWordRowWidth -= line.Width;
                         isFirstLineInNewParagraph = false;
 
                         Pcl.FormattedWordRow wordRow = m_wordRows[m_wordRows.Count - 1];
@@ -572,20 +572,20 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                     m_wordRows[wordRowIdx].GenerateTemplate.Bullet != null)
                 {
                     columnOffset = 1;
-                    m_wordRows[wordRowIdx].CleanWindow[0].DeployLine = m_wordRows[wordRowIdx].CleanWindow[0].SelectProcess;
+                    m_wordRows[wordRowIdx].CleanWindow[0].JustifiedWidth = m_wordRows[wordRowIdx].CleanWindow[0].Width;
                 }
                 for (int colIdx = columnOffset; colIdx < wordWrapNewRows.Count; colIdx++)
                 {
                     // Blocks that contain a space are flexible and share out the remaining room;
                     // others keep their measured width.
-                    isFlexibleWidthColumn[colIdx] = wordWrapNewRows[colIdx].GenerateTemplate;
+                    isFlexibleWidthColumn[colIdx] = wordWrapNewRows[colIdx].IsWrappable;
                     if (isFlexibleWidthColumn[colIdx])
                     {
-                        totalFlexibleWidth += wordWrapNewRows[colIdx].SelectProcess;
+                        totalFlexibleWidth += wordWrapNewRows[colIdx].Width;
                     }
                     else
                     {
-                        iniWordRowWidth -= wordWrapNewRows[colIdx].SelectProcess;
+                        iniWordRowWidth -= wordWrapNewRows[colIdx].Width;
                     }
                 }
 
@@ -596,11 +596,11 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                     {
                         // Shares the leftover room in proportion to each flexible block's width;
                         // for example 300 left split between widths 100 and 200 gives 100 and 200.
-                        wordWrapNewRows[colIdx].DeployLine = iniWordRowWidth * (wordWrapNewRows[colIdx].SelectProcess / totalFlexibleWidth);
+                        wordWrapNewRows[colIdx].JustifiedWidth = iniWordRowWidth * (wordWrapNewRows[colIdx].Width / totalFlexibleWidth);
                     }
                     else //fixed column
                     {
-                        wordWrapNewRows[colIdx].DeployLine = wordWrapNewRows[colIdx].SelectProcess;
+                        wordWrapNewRows[colIdx].JustifiedWidth = wordWrapNewRows[colIdx].Width;
                     }
                 }
             }

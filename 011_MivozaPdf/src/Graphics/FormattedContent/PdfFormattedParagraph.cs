@@ -304,7 +304,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                         {
                             continue;
                         }
-                        System.Collections.Generic.List<PdfFormattedTextBlock> wordBlocks = wordBlock.DisableReference();
+                        System.Collections.Generic.List<PdfFormattedTextBlock> wordBlocks = wordBlock.SplitIntoWords();
                         if (wordBlocks.Count > 0)
                         {
                             int wordIndex = 0;

@@ -9,7 +9,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
     /// </summary>
     public class PdfFormattedTextBlock : PdfFormattedBlock
     {
-        double m_deployLine;
+        double m_justifiedWidth;
         protected string text;
         PdfFont m_font;
         PdfBrush m_textColor;
@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // gets height of word.
-        internal override double FormatCondition
+        internal override double Height
         {
             get
             {
@@ -103,7 +103,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // gets width of word after wordWrap.
-        internal override double SelectProcess
+        internal override double Width
         {
             get
             {
@@ -114,25 +114,25 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 }
                 // Superscript and subscript sit at the same place after the text, so only the
                 // wider of the two adds width.
-                width += System.Math.Max(TestPciture, DisposeLine);
+                width += System.Math.Max(SuperscriptWidth, SubscriptWidth);
                 return width;
             }
         }
 
-        internal double TestPciture
+        internal double SuperscriptWidth
         {
             get
             {
                 double superscriptWidth = 0;
                 for (int subscriptIdx = 0; subscriptIdx < m_superscript.Count; subscriptIdx++)
                 {
-                    superscriptWidth += m_superscript[subscriptIdx].SelectProcess;
+                    superscriptWidth += m_superscript[subscriptIdx].Width;
                 }
                 return superscriptWidth;
             }
         }
 
-        internal double PrintMethod
+        internal double SuperscriptOffset
         {
             get
             {
@@ -147,20 +147,20 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
         }
 
-        internal double DisposeLine
+        internal double SubscriptWidth
         {
             get
             {
                 double subscriptWidth = 0;
                 for (int subscriptIdx = 0; subscriptIdx < m_subscript.Count; subscriptIdx++)
                 {
-                    subscriptWidth += m_subscript[subscriptIdx].SelectProcess;
+                    subscriptWidth += m_subscript[subscriptIdx].Width;
                 }
                 return subscriptWidth;
             }
         }
 
-        internal double NavigateIcon
+        internal double SubscriptOffset
         {
             get
             {
@@ -174,20 +174,20 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
         }
 
-        internal override double DeployLine
+        internal override double JustifiedWidth
         {
             get
             {
-                return m_deployLine;
+                return m_justifiedWidth;
             }
             set
             {
-                m_deployLine = value;
+                m_justifiedWidth = value;
             }
         }
 
         // gets value indicating that text can be wordWrapped.
-        internal override bool GenerateTemplate
+        internal override bool IsWrappable
         {
             get
             {
@@ -327,7 +327,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // returns part of existing text block.
-        internal virtual PdfFormattedTextBlock DisableView(int releaseOffset, int releaseTotal)
+        internal virtual PdfFormattedTextBlock GetPart(int releaseOffset, int releaseTotal)
         {
             // The copy keeps the style but drops scripts, so a split block does not carry them on
             // every piece.
@@ -339,7 +339,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // splits text block into word blocks.
-        internal List<PdfFormattedTextBlock> DisableReference()
+        internal List<PdfFormattedTextBlock> SplitIntoWords()
         {
             List<PdfFormattedTextBlock> releaseBlocks = new List<PdfFormattedTextBlock>();
             PdfFormattedTextBlock releaseBlock = null;
@@ -349,7 +349,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             // words.
             string wordString = text.Replace("\r", "");
             wordString = wordString.Replace("\t", "    ");
-            PdfFormattedTextBlock textBlock = DisableView(0, this.Text.Length);
+            PdfFormattedTextBlock textBlock = GetPart(0, this.Text.Length);
             textBlock.Text = wordString;
             char[] searchString = { ' ', '\n' };
             // The loop ends when the last piece is taken with no separator left; then the end
@@ -362,7 +362,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 {
                     // Takes the remaining text; when the text ended with a separator this piece is
                     // an empty string.
-                    releaseBlock = textBlock.DisableView(wordStartPos, wordString.Length - wordStartPos);
+                    releaseBlock = textBlock.GetPart(wordStartPos, wordString.Length - wordStartPos);
                     wordEndPos = wordStartPos;
                 }
                 else
@@ -379,7 +379,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                         wordEndPos--;
                     }
 
-                    releaseBlock = textBlock.DisableView(wordStartPos, wordEndPos - wordStartPos + 1);
+                    releaseBlock = textBlock.GetPart(wordStartPos, wordEndPos - wordStartPos + 1);
                     wordStartPos = wordEndPos + 1;
                 }
                 releaseBlocks.Add(releaseBlock);
@@ -395,7 +395,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             return releaseBlocks;
         }
 
-        internal override bool ToggleImage(PdfFormattedBlock wordPart)
+        internal override bool CanMergeWith(PdfFormattedBlock wordPart)
         {
             bool newType = false;
             PdfFormattedTextBlock next = wordPart as PdfFormattedTextBlock;
@@ -420,7 +420,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             return newType;
         }
 
-        internal override void ClearPartition(PdfFormattedBlock wordPart)
+        internal override void MergeWith(PdfFormattedBlock wordPart)
         {
             PdfFormattedTextBlock textBlock = wordPart as PdfFormattedTextBlock;
             if (textBlock != null)
