@@ -87,8 +87,8 @@ namespace Mivoza.Pdf.FlowDocument
             double textWidth = TextWidth(availableWidth);
 
             m_placedContent = m_remainingContent.SplitByBox(textWidth, availableHeight - topMargins - bottomMargins, true);
-            int placedLines = m_placedContent != null ? m_placedContent.DisconnectEditor.Count : 0;
-            int remainingLines = m_remainingContent.DisconnectEditor != null ? m_remainingContent.DisconnectEditor.Count : 0;
+            int placedLines = m_placedContent != null ? m_placedContent.WordRows.Count : 0;
+            int remainingLines = m_remainingContent.WordRows != null ? m_remainingContent.WordRows.Count : 0;
 
             if (placedLines == 0 && remainingLines > 0)
             {
@@ -135,7 +135,7 @@ namespace Mivoza.Pdf.FlowDocument
                 graphics.DrawRectangle(Background, bounds[1].Left, bounds[1].Top, bounds[1].Width, bounds[1].Height);
             }
 
-            if (m_placedContent != null && m_placedContent.DisconnectEditor.Count > 0)
+            if (m_placedContent != null && m_placedContent.WordRows.Count > 0)
             {
                 graphics.DrawFormattedContent(m_placedContent, bounds[0].Left, bounds[0].Top, bounds[0].Width, 0);
             }

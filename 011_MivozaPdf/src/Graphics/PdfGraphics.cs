@@ -1760,7 +1760,7 @@ namespace Mivoza.Pdf.Graphics
         {
             // Lays the content out at the given width. The collection holds one entry per line,
             // and its total height is read from ShowTemplate.
-            FormattedWordRowCollection paragraphCollection = formattedContent.OrderContext(width);
+            FormattedWordRowCollection paragraphCollection = formattedContent.WordWrap(width);
 
             double totalTextHeight = paragraphCollection.ShowTemplate;
 
@@ -1807,19 +1807,19 @@ namespace Mivoza.Pdf.Graphics
 
             // Only the lines that fit in height are rendered. All four passes and the link pass
             // must use this same count.
-            int paragraphRenderCount = formattedContent.FormatCondition(height);
+            int paragraphRenderCount = formattedContent.GetDisplayableRowCount(height);
             // Order matters: backgrounds first, then text, then decorations. Each later pass
             // paints over the earlier ones.
             this.DrawParagraphBackgrounds(paragraphCollection, paragraphRenderCount, width);
             this.DrawTextBlockBackgrounds(paragraphCollection, paragraphRenderCount);
-            this.DrawTextBlocks(paragraphCollection, paragraphRenderCount, formattedContent.QuoteOptions);
+            this.DrawTextBlocks(paragraphCollection, paragraphRenderCount, formattedContent.WordWrapWidth);
             this.DrawTextDecorations(paragraphCollection, paragraphRenderCount);
             ContentStreamBuilder.RestoreGraphicsState(this.contentStream.InternalStream);
 
             this.graphicsStates.Pop();
 
             //add the links after the content is drawn
-            this.AddLinkAnnotations(paragraphCollection, x, y + firstLineHeight, paragraphRenderCount, formattedContent.QuoteOptions);
+            this.AddLinkAnnotations(paragraphCollection, x, y + firstLineHeight, paragraphRenderCount, formattedContent.WordWrapWidth);
         }
 
         /// <summary>

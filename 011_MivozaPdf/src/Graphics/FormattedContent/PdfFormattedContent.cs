@@ -209,7 +209,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
         }
 
-        internal Pcl.FormattedWordRowCollection DisconnectEditor
+        internal Pcl.FormattedWordRowCollection WordRows
         {
             get
             {
@@ -217,7 +217,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
         }
 
-        internal double QuoteOptions
+        internal double WordWrapWidth
         {
             get
             {
@@ -225,7 +225,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             }
         }
 
-        internal bool ExitDrive
+        internal bool FontWasInitialized
         {
             get
             {
@@ -254,7 +254,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         public PdfFormattedContent SplitByBox(double width, double height, bool updateParagraphs)
         {
             // Wrapping here may return the cached rows when the width matches the last wrap.
-            m_wordRows = OrderContext(width);
+            m_wordRows = WordWrap(width);
             // Content with no paragraphs has nothing to split and returns null rather than empty
             // content.
             if (m_wordRows.Count == 0)
@@ -265,7 +265,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             Pcl.FormattedWordRowCollection releasedWordRows = new Pcl.FormattedWordRowCollection();
             // The count is of rows that fit in the height; those leading rows are what get moved
             // out below.
-            int releaseRowsCount = FormatCondition(height);
+            int releaseRowsCount = GetDisplayableRowCount(height);
             // Rows that fit are moved out of this instance into the returned piece, leaving the
             // overflow rows here.
             for (int rowIdx = 0; rowIdx < releaseRowsCount; rowIdx++)
@@ -286,7 +286,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
             PdfFormattedContent releasedContent = new PdfFormattedContent();
             // The returned piece gets the fitted rows directly with the same width, so its Height
             // can be read without wrapping again.
-            releasedContent.CleanWindow(releasedWordRows, width);
+            releasedContent.SetWordRows(releasedWordRows, width);
             releasedContent.m_fontWasInitialized = true;
 
             return releasedContent;
@@ -306,7 +306,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 return;
             }
 
-            m_wordRows = OrderContext(width);
+            m_wordRows = WordWrap(width);
         }
 
         /// <summary>
@@ -327,7 +327,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         /// Adopts an already built row list and width as this instance's wrap cache; the list is
         /// not copied.
         /// </summary>
-        internal void CleanWindow(Pcl.FormattedWordRowCollection wordRows, double wordWrapWidth)
+        internal void SetWordRows(Pcl.FormattedWordRowCollection wordRows, double wordWrapWidth)
         {
             m_wordRows = wordRows;
             m_wordWrapWidth = wordWrapWidth;
@@ -418,7 +418,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // formats text for the specified maximum width.
-        internal Pcl.FormattedWordRowCollection OrderContext(double wordWrapWidth)
+        internal Pcl.FormattedWordRowCollection WordWrap(double wordWrapWidth)
         {
             // Zero means no width given: reuse the last wrap width, or the maximum width when none
             // is cached.
@@ -479,7 +479,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
                 isFirstLineInNewParagraph = true;
 
                 printOptions.HorizontalAlign = m_paragraphs[paraIdx].HorizontalAlign;
-                lines = m_paragraphs[paraIdx].SelectProcess;
+                lines = m_paragraphs[paraIdx].WordRows;
                 // An empty paragraph still gets one row holding a single space so it has a height.
                 if (lines.Count == 0)
                 {
@@ -608,16 +608,16 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // returns count of displayable lines on page in specified height.
-        internal int FormatCondition(double height)
+        internal int GetDisplayableRowCount(double height)
         {
             double dummy = 0;
             // The content height is not needed here, only the row count.
-            int releaseRowsCount = FormatCondition(height, out dummy);
+            int releaseRowsCount = GetDisplayableRowCount(height, out dummy);
             return releaseRowsCount;
         }
 
         // returns count of displayable lines on page in specified height and the actual content height.
-        internal int FormatCondition(double height, out double displayHeight)
+        internal int GetDisplayableRowCount(double height, out double displayHeight)
         {
             int releaseRowsCount = 0;
             displayHeight = 0;

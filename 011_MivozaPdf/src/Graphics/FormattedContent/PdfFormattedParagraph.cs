@@ -287,7 +287,7 @@ namespace Mivoza.Pdf.Graphics.FormattedContent
         }
 
         // gets rows created be wordWrap method on the content blocks.
-        internal System.Collections.Generic.List<TextBlockGroup> SelectProcess
+        internal System.Collections.Generic.List<TextBlockGroup> WordRows
         {
             get
             {
