@@ -256,13 +256,13 @@ namespace Mivoza.Pdf
 
                 if (indirect != null)
                 {
-                    for (int j = 0; j < this.optionalContentProperties.CleanWindow.Count; j++)
+                    for (int j = 0; j < this.optionalContentProperties.OcgList.Count; j++)
                     {
                         // Groups are matched by the object number they had in their source file,
                         // so a reference whose number matches no group yields no node.
-                        if ((this.optionalContentProperties.CleanWindow[j].DisconnectEditor as PdfCosDictionaryContainer).OriginalObjectNumber == indirect.RefValue)
+                        if ((this.optionalContentProperties.OcgList[j].CosDictionary as PdfCosDictionaryContainer).OriginalObjectNumber == indirect.RefValue)
                         {
-                            parent = new PdfOptionalContentDisplayTreeNode(this.optionalContentProperties.CleanWindow[j]);
+                            parent = new PdfOptionalContentDisplayTreeNode(this.optionalContentProperties.OcgList[j]);
                             list_item.Nodes.Add(parent);
                         }
                     }
@@ -750,7 +750,7 @@ namespace Mivoza.Pdf
                 this.optionalContentProperties = value;
                 if (this.optionalContentProperties != null)
                 {
-                    this.pdfFile.TrailerDictionary[PdfNames.OCProperties] = this.optionalContentProperties.ExitDrive;
+                    this.pdfFile.TrailerDictionary[PdfNames.OCProperties] = this.optionalContentProperties.CosDictionary;
                 }
                 else
                 {
@@ -1303,52 +1303,52 @@ namespace Mivoza.Pdf
         {
             bool depth_flag = this.pdfFile.TrailerDictionary.IsDirty;
 
-            if (this.optionalContentProperties != null && this.optionalContentProperties.CleanWindow.Count > 0)
+            if (this.optionalContentProperties != null && this.optionalContentProperties.OcgList.Count > 0)
             {
                 PdfCosArray viewOn = new PdfCosArray();
                 PdfCosArray printOn = new PdfCosArray();
                 PdfCosArray exportOn = new PdfCosArray();
 
-                for (int i = 0; i < this.optionalContentProperties.CleanWindow.Count; i++)
+                for (int i = 0; i < this.optionalContentProperties.OcgList.Count; i++)
                 {
-                    if (this.optionalContentProperties.CleanWindow[i].DefaultState == PdfOptionalContentGroupDefaultState.On)
+                    if (this.optionalContentProperties.OcgList[i].DefaultState == PdfOptionalContentGroupDefaultState.On)
                     {
                         // Groups are added to OnContent, OffContent and LockedContent on every
                         // save without clearing first, so repeated saves depend on those
                         // collections rejecting duplicates.
-                        this.optionalContentProperties.ListAspect.Add(this.optionalContentProperties.CleanWindow[i]);
+                        this.optionalContentProperties.OnList.Add(this.optionalContentProperties.OcgList[i]);
                     }
                     else
                     {
-                        this.optionalContentProperties.OrderContext.Add(this.optionalContentProperties.CleanWindow[i]);
+                        this.optionalContentProperties.OffList.Add(this.optionalContentProperties.OcgList[i]);
                     }
 
-                    if (this.optionalContentProperties.CleanWindow[i].Locked == true)
+                    if (this.optionalContentProperties.OcgList[i].Locked == true)
                     {
-                        this.optionalContentProperties.FormatCondition.Add(this.optionalContentProperties.CleanWindow[i]);
+                        this.optionalContentProperties.LockedList.Add(this.optionalContentProperties.OcgList[i]);
                     }
 
-                    if (this.optionalContentProperties.CleanWindow[i].VisibilityState != PdfOptionalContentGroupVisibilityState.VisibleWhenOn)
+                    if (this.optionalContentProperties.OcgList[i].VisibilityState != PdfOptionalContentGroupVisibilityState.VisibleWhenOn)
                     {
-                        viewOn.Add(this.optionalContentProperties.CleanWindow[i].DisconnectEditor);
+                        viewOn.Add(this.optionalContentProperties.OcgList[i].CosDictionary);
                     }
 
-                    if (this.optionalContentProperties.CleanWindow[i].PrintState != PdfOptionalContentGroupPrintState.PrintWhenVisible)
+                    if (this.optionalContentProperties.OcgList[i].PrintState != PdfOptionalContentGroupPrintState.PrintWhenVisible)
                     {
-                        printOn.Add(this.optionalContentProperties.CleanWindow[i].DisconnectEditor);
+                        printOn.Add(this.optionalContentProperties.OcgList[i].CosDictionary);
                     }
 
-                    if (this.optionalContentProperties.CleanWindow[i].ExportState != PdfOptionalContentGroupExportState.ExportWhenVisible)
+                    if (this.optionalContentProperties.OcgList[i].ExportState != PdfOptionalContentGroupExportState.ExportWhenVisible)
                     {
-                        exportOn.Add(this.optionalContentProperties.CleanWindow[i].DisconnectEditor);
+                        exportOn.Add(this.optionalContentProperties.OcgList[i].CosDictionary);
                     }
                 }
 
                 // Assumes the properties dictionary already holds a D configuration; a missing one
                 // makes the next line fail.
-                PdfCosDictionary config = this.optionalContentProperties.ExitDrive[PdfNames.D] as PdfCosDictionary;
+                PdfCosDictionary config = this.optionalContentProperties.CosDictionary[PdfNames.D] as PdfCosDictionary;
 
-                config[PdfNames.Order] = this.optionalContentProperties.DisplayTree.Nodes.ShowTemplate();
+                config[PdfNames.Order] = this.optionalContentProperties.DisplayTree.Nodes.BuildOrderArray();
 
                 PdfCosArray applyArray = null;
 
@@ -1995,7 +1995,7 @@ namespace Mivoza.Pdf
                         {
                             // The flag is raised while groups are added from the file and lowered
                             // afterwards, so adding them does not rewrite the page resources.
-                            this.pages[i].OptionalContentGroups.DisableActivator = true;
+                            this.pages[i].OptionalContentGroups.AllowChanges = true;
 
                             string[] keys = properties.Keys;
 
@@ -2009,7 +2009,7 @@ namespace Mivoza.Pdf
 
                                     if (type == "/OCG")
                                     {
-                                        PdfOptionalContentGroup group = this.optionalContentProperties.CleanWindow.GetOptionalContentGroupForCosObject(d);
+                                        PdfOptionalContentGroup group = this.optionalContentProperties.OcgList.GetOptionalContentGroupForCosObject(d);
                                         if (group != null)
                                         {
                                             this.pages[i].OptionalContentGroups.Add(group);
@@ -2018,7 +2018,7 @@ namespace Mivoza.Pdf
                                 }
                             }
 
-                            this.pages[i].OptionalContentGroups.DisableActivator = false;
+                            this.pages[i].OptionalContentGroups.AllowChanges = false;
                         }
                     }
                 }

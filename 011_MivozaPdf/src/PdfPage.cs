@@ -211,7 +211,7 @@ namespace Mivoza.Pdf
 				{
 					// Change notification is held off while groups are loaded from the file. It is
 					// switched back on once all groups are added.
-					m_OptionalContentGroups.DisableActivator = true;
+					m_OptionalContentGroups.AllowChanges = true;
 					string[] propKeys = properties.Keys;
 
 					foreach (string key in propKeys)
@@ -287,7 +287,7 @@ namespace Mivoza.Pdf
 						}
 					}
 
-					m_OptionalContentGroups.DisableActivator = false;
+					m_OptionalContentGroups.AllowChanges = false;
 				}
 			}
 		}

@@ -122,19 +122,19 @@ namespace Mivoza.Pdf
                         // Optional content groups are matched by their underlying object; a group
                         // already known to the document replaces the page's copy, and a new one is
                         // added to the document's root node.
-                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.CleanWindow.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].DisconnectEditor);
+                        PdfOptionalContentGroup ocg = Document.OptionalContentProperties.OcgList.GetOptionalContentGroupForCosObject(newItem.OptionalContentGroups[i].CosDictionary);
 
                         if (ocg == null)
                         {
-                            Document.OptionalContentProperties.CleanWindow.Add(newItem.OptionalContentGroups[i]);
+                            Document.OptionalContentProperties.OcgList.Add(newItem.OptionalContentGroups[i]);
                         }
                         else
                         {
                             // Events are suppressed while the existing group is swapped in so the
                             // replacement is not reported back as a change to the page's groups.
-                            newItem.OptionalContentGroups.DisableActivator = true;
+                            newItem.OptionalContentGroups.AllowChanges = true;
                             newItem.OptionalContentGroups[i] = ocg;
-                            newItem.OptionalContentGroups.DisableActivator = false;
+                            newItem.OptionalContentGroups.AllowChanges = false;
                         }
                     }
                 }

@@ -113,23 +113,23 @@ namespace Mivoza.Pdf.Graphics
             }
             // The group is stored under its resource name in the page's Properties resource, which
             // is the name the BDC marker written below refers to.
-            properties[ocg.QuoteOptions] = ocg.DisconnectEditor;
+            properties[ocg.ResourceName] = ocg.CosDictionary;
             // As when a page with groups is added, the document gets its properties on first use.
             if (page.Document.OptionalContentProperties == null)
             {
                 page.Document.OptionalContentProperties = new PdfOptionalContentProperties();
             }
-            page.Document.OptionalContentProperties.CleanWindow.Add(ocg);
+            page.Document.OptionalContentProperties.OcgList.Add(ocg);
             if (page.OptionalContentGroups.IndexOf(ocg) == -1)
             {
                 // IsInternalUpdate is raised around the Add so the collection can tell this
                 // internal registration apart from a user edit.
-                page.OptionalContentGroups.DisableActivator = true;
+                page.OptionalContentGroups.AllowChanges = true;
                 page.OptionalContentGroups.Add(ocg);
-                page.OptionalContentGroups.DisableActivator = false;
+                page.OptionalContentGroups.AllowChanges = false;
             }
 
-            ContentStreamBuilder.BeginOptionalContent(ContentStream.InternalStream, ocg.QuoteOptions);
+            ContentStreamBuilder.BeginOptionalContent(ContentStream.InternalStream, ocg.ResourceName);
         }
 
         public void EndOptionalContentGroup()

@@ -103,7 +103,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 		/// children gives one nested array [label, child...]. A label without children gives the
 		/// bare string.
 		/// </summary>
-		internal PdfCosArray BuildNode()
+		internal PdfCosArray BuildOrderEntries()
 		{
 			PdfCosArray template = new PdfCosArray();
 
@@ -111,13 +111,13 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			{
 				// The group is written as its dictionary object, so the entry matches the same
 				// object in the OCGs array and the parsing constructor can resolve it.
-				template.Add(m_group.DisconnectEditor);
+				template.Add(m_group.CosDictionary);
 
 				if(m_nodes.Count > 0)
 				{
 					// In the Order layout, children of a group follow it as a separate array, e.g.
 					// [groupA [groupB groupC]].
-					template.Add(m_nodes.ShowTemplate());
+					template.Add(m_nodes.BuildOrderArray());
 				}
 			}
 			else
@@ -129,7 +129,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 					PdfCosArray branch = new PdfCosArray();
 					branch.Add(new PdfCosString(m_label));
 
-					PdfCosArray sub = m_nodes.ShowTemplate();
+					PdfCosArray sub = m_nodes.BuildOrderArray();
 					for(int i = 0; i < sub.Length; i++)
 					{
 						branch.Add(sub[i]);
@@ -238,13 +238,13 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 		/// Concatenates each node's spliced elements into one array, producing the Order array
 		/// contents for this level.
 		/// </summary>
-		internal PdfCosArray ShowTemplate()
+		internal PdfCosArray BuildOrderArray()
 		{
 			PdfCosArray template = new PdfCosArray();
 
 			for(int i = 0; i < this.Count; i++)
 			{
-				PdfCosArray node = this[i].BuildNode();
+				PdfCosArray node = this[i].BuildOrderEntries();
 				for(int ni = 0; ni < node.Length; ni++)
 				{
 					template.Add(node[ni]);
@@ -290,7 +290,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			m_defaultState = PdfOptionalContentGroupDefaultState.None;
 		}
 
-		internal PdfCosDictionary DisconnectEditor
+		internal PdfCosDictionary CosDictionary
 		{
 			get
 			{
@@ -302,7 +302,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			}
 		}
 
-		internal string QuoteOptions
+		internal string ResourceName
 		{
 			get
 			{
@@ -578,7 +578,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 	public class PdfOptionalContentGroupCollection : Collection<PdfOptionalContentGroup>
 	{
 		/// <summary>
-		/// Insert and set work only while DisableActivator is true. Removal and clearing always
+		/// Insert and set work only while AllowChanges is true. Removal and clearing always
 		/// throw, whatever the flag.
 		/// </summary>
 		bool m_allowChanges;
@@ -589,7 +589,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			m_allowChanges = false;
 		}
 
-		internal bool DisableActivator
+		internal bool AllowChanges
 		{
 			get
 			{
@@ -687,22 +687,22 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			{
 				base.InsertItem(index, newItem);
 			}
-			if(m_cosOCGArray.IndexOf(newItem.DisconnectEditor) == -1)
+			if(m_cosOCGArray.IndexOf(newItem.CosDictionary) == -1)
 			{
 				// Appends when the index is past the array end rather than failing in Insert.
 				if(index > m_cosOCGArray.Length)
 				{
-					m_cosOCGArray.Add(newItem.DisconnectEditor);
+					m_cosOCGArray.Add(newItem.CosDictionary);
 					return;
 				}
-				m_cosOCGArray.Insert(index, newItem.DisconnectEditor);
+				m_cosOCGArray.Insert(index, newItem.CosDictionary);
 			}
 		}
 
 		protected override void SetItem(int index, PdfOptionalContentGroup newItem)
 		{
 			base.SetItem(index, newItem);
-			m_cosOCGArray[index] = newItem.DisconnectEditor;
+			m_cosOCGArray[index] = newItem.CosDictionary;
 		}
 
 		protected override void RemoveItem(int index)
@@ -822,19 +822,19 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			{
 				// A group listed in both ON and OFF ends up Off, because the OFF check runs
 				// second. It is added to both lists.
-				if(m_onList.CosOCGArray.IndexOf(m_ocgList[i].DisconnectEditor) != -1 || generate)
+				if(m_onList.CosOCGArray.IndexOf(m_ocgList[i].CosDictionary) != -1 || generate)
 				{
 					m_ocgList[i].DefaultState = PdfOptionalContentGroupDefaultState.On;
 					// The dictionary is already in the shared array, so Add only adds the group to
 					// the list and does not duplicate the array entry.
 					m_onList.Add(m_ocgList[i]);
 				}
-				if(m_offList.CosOCGArray.IndexOf(m_ocgList[i].DisconnectEditor) != -1)
+				if(m_offList.CosOCGArray.IndexOf(m_ocgList[i].CosDictionary) != -1)
 				{
 					m_ocgList[i].DefaultState = PdfOptionalContentGroupDefaultState.Off;
 					m_offList.Add(m_ocgList[i]);
 				}
-				if(m_lockedList.CosOCGArray.IndexOf(m_ocgList[i].DisconnectEditor) != -1)
+				if(m_lockedList.CosOCGArray.IndexOf(m_ocgList[i].CosDictionary) != -1)
 				{
 					m_ocgList[i].Locked = true;
 					m_lockedList.Add(m_ocgList[i]);
@@ -855,7 +855,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			m_displayTree = new PdfOptionalContentDisplayTree(cosOrder, m_ocgList);
 		}
 
-		internal PdfCosDictionary ExitDrive
+		internal PdfCosDictionary CosDictionary
 		{
 			get
 			{
@@ -867,7 +867,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			}
 		}
 
-		internal PdfOptionalContentGroupList CleanWindow
+		internal PdfOptionalContentGroupList OcgList
 		{
 			get
 			{
@@ -875,7 +875,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			}
 		}
 
-		internal PdfOptionalContentGroupList ListAspect
+		internal PdfOptionalContentGroupList OnList
 		{
 			get
 			{
@@ -883,7 +883,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			}
 		}
 
-		internal PdfOptionalContentGroupList OrderContext
+		internal PdfOptionalContentGroupList OffList
 		{
 			get
 			{
@@ -891,7 +891,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			}
 		}
 
-		internal PdfOptionalContentGroupList FormatCondition
+		internal PdfOptionalContentGroupList LockedList
 		{
 			get
 			{

@@ -67,9 +67,9 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 			get { return nodes; }
 		}
 
-		internal PdfCosArray DisableActivator()
+		internal PdfCosArray BuildOrderArray()
 		{
-			return nodes.ShowTemplate();
+			return nodes.BuildOrderArray();
 		}
 	}
 }
