@@ -9,7 +9,7 @@ namespace Mivoza.Pdf.Graphics
     /// </summary>
     public class PdfCode39ExtendedBarcode : PdfCode39Barcode
     {
-        private Dictionary<char, char[]> colorAvailable;
+        private Dictionary<char, char[]> symbolSequences;
 
         public PdfCode39ExtendedBarcode()
         {
@@ -25,627 +25,627 @@ namespace Mivoza.Pdf.Graphics
             // on that field is therefore replaced by the extended set, not the other way round.
             base.Initialize();
             // All 128 characters from '\x0000' through '\x007F' are listed in ascending order.
-            // Every character here must have a matching key in colorAvailable, or GetDataToEncode
+            // Every character here must have a matching key in symbolSequences, or GetDataToEncode
             // throws when it meets that character.
             allowedSymbols = "\x0000\x0001\x0002\x0003\x0004\x0005\x0006\x0007\b\t\n\v\f\r\x000E\x000F\x0010\x0011\x0012\x0013\x0014\x0015\x0016\x0017\x0018\x0019\x001A\x001B\x001C\x001D\x001E\x001F !\"#$%&'()*+,-./0123456789:;<=>?@ABCDEFGHIJKLMNOPQRSTUVWXYZ[\\]^_`abcdefghijklmnopqrstuvwxyz{|}~\x007F";
             // Maps each input character to the symbols written in its place. The table is rebuilt
             // on every Initialize call, so each instance owns its own copy.
-            colorAvailable = new Dictionary<char, char[]>();
+            symbolSequences = new Dictionary<char, char[]>();
             // Control characters use a '$' or '%' prefix. '\x0001' to '\x001A' take '$' plus 'A'
             // to 'Z' in order, so '\x0005' becomes "$E". '\x0000' is the odd one and takes "%U".
-            colorAvailable['\x0000'] = new char[]
+            symbolSequences['\x0000'] = new char[]
             {
                 '%',
                 'U'
             };
-            colorAvailable['\x0001'] = new char[]
+            symbolSequences['\x0001'] = new char[]
             {
                 '$',
                 'A'
             };
-            colorAvailable['\x0002'] = new char[]
+            symbolSequences['\x0002'] = new char[]
             {
                 '$',
                 'B'
             };
-            colorAvailable['\x0003'] = new char[]
+            symbolSequences['\x0003'] = new char[]
             {
                 '$',
                 'C'
             };
-            colorAvailable['\x0004'] = new char[]
+            symbolSequences['\x0004'] = new char[]
             {
                 '$',
                 'D'
             };
-            colorAvailable['\x0005'] = new char[]
+            symbolSequences['\x0005'] = new char[]
             {
                 '$',
                 'E'
             };
-            colorAvailable['\x0006'] = new char[]
+            symbolSequences['\x0006'] = new char[]
             {
                 '$',
                 'F'
             };
-            colorAvailable['\x0007'] = new char[]
+            symbolSequences['\x0007'] = new char[]
             {
                 '$',
                 'G'
             };
-            colorAvailable['\x0008'] = new char[]
+            symbolSequences['\x0008'] = new char[]
             {
                 '$',
                 'H'
             };
-            colorAvailable['\x0009'] = new char[]
+            symbolSequences['\x0009'] = new char[]
             {
                 '$',
                 'I'
             };
-            colorAvailable['\x000A'] = new char[]
+            symbolSequences['\x000A'] = new char[]
             {
                 '$',
                 'J'
             };
-            colorAvailable['\x000B'] = new char[]
+            symbolSequences['\x000B'] = new char[]
             {
                 '$',
                 'K'
             };
-            colorAvailable['\x000C'] = new char[]
+            symbolSequences['\x000C'] = new char[]
             {
                 '$',
                 'L'
             };
-            colorAvailable['\x000D'] = new char[]
+            symbolSequences['\x000D'] = new char[]
             {
                 '$',
                 'M'
             };
-            colorAvailable['\x000E'] = new char[]
+            symbolSequences['\x000E'] = new char[]
             {
                 '$',
                 'N'
             };
-            colorAvailable['\x000F'] = new char[]
+            symbolSequences['\x000F'] = new char[]
             {
                 '$',
                 'O'
             };
-            colorAvailable['\x0010'] = new char[]
+            symbolSequences['\x0010'] = new char[]
             {
                 '$',
                 'P'
             };
-            colorAvailable['\x0011'] = new char[]
+            symbolSequences['\x0011'] = new char[]
             {
                 '$',
                 'Q'
             };
-            colorAvailable['\x0012'] = new char[]
+            symbolSequences['\x0012'] = new char[]
             {
                 '$',
                 'R'
             };
-            colorAvailable['\x0013'] = new char[]
+            symbolSequences['\x0013'] = new char[]
             {
                 '$',
                 'S'
             };
-            colorAvailable['\x0014'] = new char[]
+            symbolSequences['\x0014'] = new char[]
             {
                 '$',
                 'T'
             };
-            colorAvailable['\x0015'] = new char[]
+            symbolSequences['\x0015'] = new char[]
             {
                 '$',
                 'U'
             };
-            colorAvailable['\x0016'] = new char[]
+            symbolSequences['\x0016'] = new char[]
             {
                 '$',
                 'V'
             };
-            colorAvailable['\x0017'] = new char[]
+            symbolSequences['\x0017'] = new char[]
             {
                 '$',
                 'W'
             };
-            colorAvailable['\x0018'] = new char[]
+            symbolSequences['\x0018'] = new char[]
             {
                 '$',
                 'X'
             };
-            colorAvailable['\x0019'] = new char[]
+            symbolSequences['\x0019'] = new char[]
             {
                 '$',
                 'Y'
             };
-            colorAvailable['\x001A'] = new char[]
+            symbolSequences['\x001A'] = new char[]
             {
                 '$',
                 'Z'
             };
             // '\x001B' to '\x001F' continue the '%' series with 'A' to 'E', ahead of the
             // punctuation ranges that use '%' further down.
-            colorAvailable['\x001B'] = new char[]
+            symbolSequences['\x001B'] = new char[]
             {
                 '%',
                 'A'
             };
-            colorAvailable['\x001C'] = new char[]
+            symbolSequences['\x001C'] = new char[]
             {
                 '%',
                 'B'
             };
-            colorAvailable['\x001D'] = new char[]
+            symbolSequences['\x001D'] = new char[]
             {
                 '%',
                 'C'
             };
-            colorAvailable['\x001E'] = new char[]
+            symbolSequences['\x001E'] = new char[]
             {
                 '%',
                 'D'
             };
-            colorAvailable['\x001F'] = new char[]
+            symbolSequences['\x001F'] = new char[]
             {
                 '%',
                 'E'
             };
             // Space is a native Code 39 symbol, so it maps to itself with no prefix.
-            colorAvailable[' '] = new char[]
+            symbolSequences[' '] = new char[]
             {
                 ' '
             };
             // '!' to '/' take a '/' prefix plus 'A' to 'O' in order. This includes '$', '%' and
             // '/', which are themselves prefixes and so cannot stand alone.
-            colorAvailable['!'] = new char[]
+            symbolSequences['!'] = new char[]
             {
                 '/',
                 'A'
             };
-            colorAvailable['"'] = new char[]
+            symbolSequences['"'] = new char[]
             {
                 '/',
                 'B'
             };
-            colorAvailable['#'] = new char[]
+            symbolSequences['#'] = new char[]
             {
                 '/',
                 'C'
             };
-            colorAvailable['$'] = new char[]
+            symbolSequences['$'] = new char[]
             {
                 '/',
                 'D'
             };
-            colorAvailable['%'] = new char[]
+            symbolSequences['%'] = new char[]
             {
                 '/',
                 'E'
             };
-            colorAvailable['&'] = new char[]
+            symbolSequences['&'] = new char[]
             {
                 '/',
                 'F'
             };
-            colorAvailable['\''] = new char[]
+            symbolSequences['\''] = new char[]
             {
                 '/',
                 'G'
             };
-            colorAvailable['('] = new char[]
+            symbolSequences['('] = new char[]
             {
                 '/',
                 'H'
             };
-            colorAvailable[')'] = new char[]
+            symbolSequences[')'] = new char[]
             {
                 '/',
                 'I'
             };
-            colorAvailable['*'] = new char[]
+            symbolSequences['*'] = new char[]
             {
                 '/',
                 'J'
             };
-            colorAvailable['+'] = new char[]
+            symbolSequences['+'] = new char[]
             {
                 '/',
                 'K'
             };
-            colorAvailable[','] = new char[]
+            symbolSequences[','] = new char[]
             {
                 '/',
                 'L'
             };
-            colorAvailable['-'] = new char[]
+            symbolSequences['-'] = new char[]
             {
                 '/',
                 'M'
             };
-            colorAvailable['.'] = new char[]
+            symbolSequences['.'] = new char[]
             {
                 '/',
                 'N'
             };
-            colorAvailable['/'] = new char[]
+            symbolSequences['/'] = new char[]
             {
                 '/',
                 'O'
             };
             // Digits are native symbols and map to themselves.
-            colorAvailable['0'] = new char[]
+            symbolSequences['0'] = new char[]
             {
                 '0'
             };
-            colorAvailable['1'] = new char[]
+            symbolSequences['1'] = new char[]
             {
                 '1'
             };
-            colorAvailable['2'] = new char[]
+            symbolSequences['2'] = new char[]
             {
                 '2'
             };
-            colorAvailable['3'] = new char[]
+            symbolSequences['3'] = new char[]
             {
                 '3'
             };
-            colorAvailable['4'] = new char[]
+            symbolSequences['4'] = new char[]
             {
                 '4'
             };
-            colorAvailable['5'] = new char[]
+            symbolSequences['5'] = new char[]
             {
                 '5'
             };
-            colorAvailable['6'] = new char[]
+            symbolSequences['6'] = new char[]
             {
                 '6'
             };
-            colorAvailable['7'] = new char[]
+            symbolSequences['7'] = new char[]
             {
                 '7'
             };
-            colorAvailable['8'] = new char[]
+            symbolSequences['8'] = new char[]
             {
                 '8'
             };
-            colorAvailable['9'] = new char[]
+            symbolSequences['9'] = new char[]
             {
                 '9'
             };
             // ':' breaks the run and takes "/Z". The next characters, ';' to '?', take '%' plus
             // 'F' to 'J'.
-            colorAvailable[':'] = new char[]
+            symbolSequences[':'] = new char[]
             {
                 '/',
                 'Z'
             };
-            colorAvailable[';'] = new char[]
+            symbolSequences[';'] = new char[]
             {
                 '%',
                 'F'
             };
-            colorAvailable['<'] = new char[]
+            symbolSequences['<'] = new char[]
             {
                 '%',
                 'G'
             };
-            colorAvailable['='] = new char[]
+            symbolSequences['='] = new char[]
             {
                 '%',
                 'H'
             };
-            colorAvailable['>'] = new char[]
+            symbolSequences['>'] = new char[]
             {
                 '%',
                 'I'
             };
-            colorAvailable['?'] = new char[]
+            symbolSequences['?'] = new char[]
             {
                 '%',
                 'J'
             };
             // '@' and '`' (below) take "%V" and "%W", outside the surrounding ranges.
-            colorAvailable['@'] = new char[]
+            symbolSequences['@'] = new char[]
             {
                 '%',
                 'V'
             };
             // Capital letters are native symbols, so each is a single symbol.
-            colorAvailable['A'] = new char[]
+            symbolSequences['A'] = new char[]
             {
                 'A'
             };
-            colorAvailable['B'] = new char[]
+            symbolSequences['B'] = new char[]
             {
                 'B'
             };
-            colorAvailable['C'] = new char[]
+            symbolSequences['C'] = new char[]
             {
                 'C'
             };
-            colorAvailable['D'] = new char[]
+            symbolSequences['D'] = new char[]
             {
                 'D'
             };
-            colorAvailable['E'] = new char[]
+            symbolSequences['E'] = new char[]
             {
                 'E'
             };
-            colorAvailable['F'] = new char[]
+            symbolSequences['F'] = new char[]
             {
                 'F'
             };
-            colorAvailable['G'] = new char[]
+            symbolSequences['G'] = new char[]
             {
                 'G'
             };
-            colorAvailable['H'] = new char[]
+            symbolSequences['H'] = new char[]
             {
                 'H'
             };
-            colorAvailable['I'] = new char[]
+            symbolSequences['I'] = new char[]
             {
                 'I'
             };
-            colorAvailable['J'] = new char[]
+            symbolSequences['J'] = new char[]
             {
                 'J'
             };
-            colorAvailable['K'] = new char[]
+            symbolSequences['K'] = new char[]
             {
                 'K'
             };
-            colorAvailable['L'] = new char[]
+            symbolSequences['L'] = new char[]
             {
                 'L'
             };
-            colorAvailable['M'] = new char[]
+            symbolSequences['M'] = new char[]
             {
                 'M'
             };
-            colorAvailable['N'] = new char[]
+            symbolSequences['N'] = new char[]
             {
                 'N'
             };
-            colorAvailable['O'] = new char[]
+            symbolSequences['O'] = new char[]
             {
                 'O'
             };
-            colorAvailable['P'] = new char[]
+            symbolSequences['P'] = new char[]
             {
                 'P'
             };
-            colorAvailable['Q'] = new char[]
+            symbolSequences['Q'] = new char[]
             {
                 'Q'
             };
-            colorAvailable['R'] = new char[]
+            symbolSequences['R'] = new char[]
             {
                 'R'
             };
-            colorAvailable['S'] = new char[]
+            symbolSequences['S'] = new char[]
             {
                 'S'
             };
-            colorAvailable['T'] = new char[]
+            symbolSequences['T'] = new char[]
             {
                 'T'
             };
-            colorAvailable['U'] = new char[]
+            symbolSequences['U'] = new char[]
             {
                 'U'
             };
-            colorAvailable['V'] = new char[]
+            symbolSequences['V'] = new char[]
             {
                 'V'
             };
-            colorAvailable['W'] = new char[]
+            symbolSequences['W'] = new char[]
             {
                 'W'
             };
-            colorAvailable['X'] = new char[]
+            symbolSequences['X'] = new char[]
             {
                 'X'
             };
-            colorAvailable['Y'] = new char[]
+            symbolSequences['Y'] = new char[]
             {
                 'Y'
             };
-            colorAvailable['Z'] = new char[]
+            symbolSequences['Z'] = new char[]
             {
                 'Z'
             };
             // '[' to '_' take '%' plus 'K' to 'O'.
-            colorAvailable['['] = new char[]
+            symbolSequences['['] = new char[]
             {
                 '%',
                 'K'
             };
-            colorAvailable['\\'] = new char[]
+            symbolSequences['\\'] = new char[]
             {
                 '%',
                 'L'
             };
-            colorAvailable[']'] = new char[]
+            symbolSequences[']'] = new char[]
             {
                 '%',
                 'M'
             };
-            colorAvailable['^'] = new char[]
+            symbolSequences['^'] = new char[]
             {
                 '%',
                 'N'
             };
-            colorAvailable['_'] = new char[]
+            symbolSequences['_'] = new char[]
             {
                 '%',
                 'O'
             };
-            colorAvailable['`'] = new char[]
+            symbolSequences['`'] = new char[]
             {
                 '%',
                 'W'
             };
             // Lower-case letters take a '+' prefix plus the matching capital, so 'a' becomes "+A"
             // and 'z' becomes "+Z".
-            colorAvailable['a'] = new char[]
+            symbolSequences['a'] = new char[]
             {
                 '+',
                 'A'
             };
-            colorAvailable['b'] = new char[]
+            symbolSequences['b'] = new char[]
             {
                 '+',
                 'B'
             };
-            colorAvailable['c'] = new char[]
+            symbolSequences['c'] = new char[]
             {
                 '+',
                 'C'
             };
-            colorAvailable['d'] = new char[]
+            symbolSequences['d'] = new char[]
             {
                 '+',
                 'D'
             };
-            colorAvailable['e'] = new char[]
+            symbolSequences['e'] = new char[]
             {
                 '+',
                 'E'
             };
-            colorAvailable['f'] = new char[]
+            symbolSequences['f'] = new char[]
             {
                 '+',
                 'F'
             };
-            colorAvailable['g'] = new char[]
+            symbolSequences['g'] = new char[]
             {
                 '+',
                 'G'
             };
-            colorAvailable['h'] = new char[]
+            symbolSequences['h'] = new char[]
             {
                 '+',
                 'H'
             };
-            colorAvailable['i'] = new char[]
+            symbolSequences['i'] = new char[]
             {
                 '+',
                 'I'
             };
-            colorAvailable['j'] = new char[]
+            symbolSequences['j'] = new char[]
             {
                 '+',
                 'J'
             };
-            colorAvailable['k'] = new char[]
+            symbolSequences['k'] = new char[]
             {
                 '+',
                 'K'
             };
-            colorAvailable['l'] = new char[]
+            symbolSequences['l'] = new char[]
             {
                 '+',
                 'L'
             };
-            colorAvailable['m'] = new char[]
+            symbolSequences['m'] = new char[]
             {
                 '+',
                 'M'
             };
-            colorAvailable['n'] = new char[]
+            symbolSequences['n'] = new char[]
             {
                 '+',
                 'N'
             };
-            colorAvailable['o'] = new char[]
+            symbolSequences['o'] = new char[]
             {
                 '+',
                 'O'
             };
-            colorAvailable['p'] = new char[]
+            symbolSequences['p'] = new char[]
             {
                 '+',
                 'P'
             };
-            colorAvailable['q'] = new char[]
+            symbolSequences['q'] = new char[]
             {
                 '+',
                 'Q'
             };
-            colorAvailable['r'] = new char[]
+            symbolSequences['r'] = new char[]
             {
                 '+',
                 'R'
             };
-            colorAvailable['s'] = new char[]
+            symbolSequences['s'] = new char[]
             {
                 '+',
                 'S'
             };
-            colorAvailable['t'] = new char[]
+            symbolSequences['t'] = new char[]
             {
                 '+',
                 'T'
             };
-            colorAvailable['u'] = new char[]
+            symbolSequences['u'] = new char[]
             {
                 '+',
                 'U'
             };
-            colorAvailable['v'] = new char[]
+            symbolSequences['v'] = new char[]
             {
                 '+',
                 'V'
             };
-            colorAvailable['w'] = new char[]
+            symbolSequences['w'] = new char[]
             {
                 '+',
                 'W'
             };
-            colorAvailable['x'] = new char[]
+            symbolSequences['x'] = new char[]
             {
                 '+',
                 'X'
             };
-            colorAvailable['y'] = new char[]
+            symbolSequences['y'] = new char[]
             {
                 '+',
                 'Y'
             };
-            colorAvailable['z'] = new char[]
+            symbolSequences['z'] = new char[]
             {
                 '+',
                 'Z'
             };
             // '{' to '\x007F' take '%' plus 'P' to 'T', which closes the 128-character table.
-            colorAvailable['{'] = new char[]
+            symbolSequences['{'] = new char[]
             {
                 '%',
                 'P'
             };
-            colorAvailable['|'] = new char[]
+            symbolSequences['|'] = new char[]
             {
                 '%',
                 'Q'
             };
-            colorAvailable['}'] = new char[]
+            symbolSequences['}'] = new char[]
             {
                 '%',
                 'R'
             };
-            colorAvailable['~'] = new char[]
+            symbolSequences['~'] = new char[]
             {
                 '%',
                 'S'
             };
-            colorAvailable['\x007F'] = new char[]
+            symbolSequences['\x007F'] = new char[]
             {
                 '%',
                 'T'
@@ -669,7 +669,7 @@ namespace Mivoza.Pdf.Graphics
                 // entry, so text holding characters above '\x007F' fails here instead of being
                 // skipped. Every character in allowedSymbols has an entry, so input limited to
                 // that set always finds a sequence.
-                char[] symbols = colorAvailable[originalData[i]];
+                char[] symbols = symbolSequences[originalData[i]];
                 if (symbols != null)
                 {
                     // Each sequence is one or two symbols long, so the encoded string is between
