@@ -28,7 +28,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Adds count bytes of data from offset.
         /// </summary>
-        internal void FormatCondition(byte[] data, int offset, int count)
+        internal void Update(byte[] data, int offset, int count)
         {
             for (int i = offset; i < offset + count; i++)
             {
@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The CRC of the bytes added so far.
         /// </summary>
-        internal long CleanWindow
+        internal long Value
         {
             get { return this.crc ^ 0xFFFFFFFF; }
         }

@@ -99,14 +99,14 @@ namespace Mivoza.Pdf.Imaging.Png
             }
 
             var crcHandler = new Crc32();
-            crcHandler.FormatCondition(chunkIdentifier, 0, chunkIdentifier.Length);
+            crcHandler.Update(chunkIdentifier, 0, chunkIdentifier.Length);
 
             if (bytes != null)
             {
-                crcHandler.FormatCondition(bytes, 0, bytes.Length);
+                crcHandler.Update(bytes, 0, bytes.Length);
             }
 
-            var crc = (uint)crcHandler.CleanWindow;
+            var crc = (uint)crcHandler.Value;
             stream.WriteByte((byte)((crc >> 24) & 0xFF));
             stream.WriteByte((byte)((crc >> 16) & 0xFF));
             stream.WriteByte((byte)((crc >> 8) & 0xFF));
@@ -146,7 +146,7 @@ namespace Mivoza.Pdf.Imaging.Png
 
             var crcHandler = new Crc32();
 
-            crcHandler.FormatCondition(type, 0, type.Length);
+            crcHandler.Update(type, 0, type.Length);
 
             buffer.Position = 0;
 
@@ -154,12 +154,12 @@ namespace Mivoza.Pdf.Imaging.Png
 
             while (read > 0)
             {
-                crcHandler.FormatCondition(data, 0, read);
+                crcHandler.Update(data, 0, read);
 
                 read = buffer.Read(data, 0, data.Length);
             }
 
-            var crc = (uint)crcHandler.CleanWindow;
+            var crc = (uint)crcHandler.Value;
             stream.WriteByte((byte)((crc >> 24) & 0xFF));
             stream.WriteByte((byte)((crc >> 16) & 0xFF));
             stream.WriteByte((byte)((crc >> 8) & 0xFF));
