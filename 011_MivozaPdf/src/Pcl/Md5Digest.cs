@@ -9,12 +9,12 @@ namespace Mivoza.Pdf.Pcl
     {
         private readonly MD5 md5 = MD5.Create();
 
-        internal byte[] ListConnection(byte[] data)
+        internal byte[] ComputeHash(byte[] data)
         {
             return this.md5.ComputeHash(data);
         }
 
-        internal void ReduceStore()
+        internal void Reset()
         {
             this.md5.Initialize();
         }

@@ -331,7 +331,7 @@ namespace Mivoza.Pdf.Core.Security
                 mkeyStream.WriteByte(0xFF); mkeyStream.WriteByte(0xFF);
             }
 
-            byte[] mkey = KeyHasher.ListConnection(mkeyStream.ToArray());
+            byte[] mkey = KeyHasher.ComputeHash(mkeyStream.ToArray());
 
             Array.Copy(mkey, 0, _algorithmKey, 0, _algorithmKey.Length);
             
@@ -340,8 +340,8 @@ namespace Mivoza.Pdf.Core.Security
             {
                 for (int x = 0; x < 50; x++)
                 {
-                    Array.Copy(KeyHasher.ListConnection(_algorithmKey), 0, _algorithmKey, 0, _algorithmKey.Length);
-                    KeyHasher.ReduceStore();
+                    Array.Copy(KeyHasher.ComputeHash(_algorithmKey), 0, _algorithmKey, 0, _algorithmKey.Length);
+                    KeyHasher.Reset();
                 }
             }
         }
@@ -350,13 +350,13 @@ namespace Mivoza.Pdf.Core.Security
         {
             if (ownerEntry == null)
             {
-                byte[] oSrc = KeyHasher.ListConnection(_paddedOwnerPassword);
+                byte[] oSrc = KeyHasher.ComputeHash(_paddedOwnerPassword);
 
                 if (_keySizeBits == 128 || _mode == 3)
                 {
                     for (int x = 0; x < 50; x++)
                     {
-                        oSrc = KeyHasher.ListConnection(oSrc);
+                        oSrc = KeyHasher.ComputeHash(oSrc);
                     }
                 }
 
@@ -400,7 +400,7 @@ namespace Mivoza.Pdf.Core.Security
                 {
                     ukeyStream.Write(documentID, 0, documentID.Length);
                 }
-                byte[] ukeySrc = KeyHasher.ListConnection(ukeyStream.ToArray());
+                byte[] ukeySrc = KeyHasher.ComputeHash(ukeyStream.ToArray());
 
                 Array.Copy(ukeySrc, 0, userKey, 0, 16);
 
@@ -457,7 +457,7 @@ namespace Mivoza.Pdf.Core.Security
                 keyPreStream.Write(salt, 0, salt.Length);
             }
 
-            byte[] keySrc = KeyHasher.ListConnection(keyPreStream.ToArray());
+            byte[] keySrc = KeyHasher.ComputeHash(keyPreStream.ToArray());
 
             byte[] encryptionKey = new byte[_hash_iter];
 
@@ -638,12 +638,12 @@ namespace Mivoza.Pdf.Core.Security
             //calculating key value differs on different revision.
             KeyHasher = new Md5Digest();
             PadPasswords();
-            byte[] oKeySrc = KeyHasher.ListConnection(_paddedOwnerPassword);
+            byte[] oKeySrc = KeyHasher.ComputeHash(_paddedOwnerPassword);
             if (_keySizeBits == 128 || _mode == 3)
             {
                 for (int x = 0; x < 50; x++)
                 {
-                    oKeySrc = KeyHasher.ListConnection(oKeySrc);
+                    oKeySrc = KeyHasher.ComputeHash(oKeySrc);
                 }
             }
 
