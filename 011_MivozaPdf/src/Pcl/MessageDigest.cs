@@ -5,11 +5,11 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal abstract class MessageDigest
     {
-        internal abstract byte[] DisposeLine(byte[] data, int offset, int count);
+        internal abstract byte[] ComputeHash(byte[] data, int offset, int count);
 
-        internal byte[] DisposeLine(byte[] data)
+        internal byte[] ComputeHash(byte[] data)
         {
-            return this.DisposeLine(data, 0, data.Length);
+            return this.ComputeHash(data, 0, data.Length);
         }
     }
 }

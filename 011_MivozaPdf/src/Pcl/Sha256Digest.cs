@@ -2,7 +2,7 @@ namespace Mivoza.Pdf.Pcl {
     using System;
 
     /// <summary>
-    /// Computes a one-shot 32-byte SHA-256 digest through DisposeLine.
+    /// Computes a one-shot 32-byte SHA-256 digest through ComputeHash.
     /// </summary>
     internal class Sha256Digest : MessageDigest {
         #region Constants
@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Pcl {
         /// Reset runs first, so each call hashes only data[offset..offset+count) and the instance
         /// can be reused.
         /// </summary>
-        internal override byte[] DisposeLine(byte[] data, int offset, int count) {
+        internal override byte[] ComputeHash(byte[] data, int offset, int count) {
             byte[] r = new byte[DigestLength];
 
             Reset();
@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Pcl {
         /// <summary>
         /// Writes value big-endian into four bytes starting at offset.
         /// </summary>
-        internal void UnregisterDevice(uint value, byte[] buffer, int offset) {
+        internal void WriteUInt32(uint value, byte[] buffer, int offset) {
             buffer[offset    ] = (byte)(value >> 24);
             buffer[offset + 1] = (byte)(value >> 16);
             buffer[offset + 2] = (byte)(value >> 8);
@@ -186,14 +186,14 @@ namespace Mivoza.Pdf.Pcl {
         private int DoFinal(byte[] output, int offset) {
             Finish();
 
-            UnregisterDevice(h0, output, offset     );
-            UnregisterDevice(h1, output, offset +  4);
-            UnregisterDevice(h2, output, offset +  8);
-            UnregisterDevice(h3, output, offset + 12);
-            UnregisterDevice(h4, output, offset + 16);
-            UnregisterDevice(h5, output, offset + 20);
-            UnregisterDevice(h6, output, offset + 24);
-            UnregisterDevice(h7, output, offset + 28);
+            WriteUInt32(h0, output, offset     );
+            WriteUInt32(h1, output, offset +  4);
+            WriteUInt32(h2, output, offset +  8);
+            WriteUInt32(h3, output, offset + 12);
+            WriteUInt32(h4, output, offset + 16);
+            WriteUInt32(h5, output, offset + 20);
+            WriteUInt32(h6, output, offset + 24);
+            WriteUInt32(h7, output, offset + 28);
 
             return DigestLength;
         }

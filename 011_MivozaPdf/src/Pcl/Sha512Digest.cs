@@ -5,7 +5,7 @@ namespace Mivoza.Pdf.Pcl {
     /// Computes SHA-384 or SHA-512, chosen by the bit length passed to the constructor.
     /// </summary>
     internal class Sha512Digest : MessageDigest {
-        protected int valuesPosition;
+        protected int bitLength;
 
         /// <summary>
         /// The 80 SHA-512 round constants, shared by both output sizes.
@@ -44,36 +44,36 @@ namespace Mivoza.Pdf.Pcl {
         private long lowByteCount;
         private long highByteCount;
 
-        internal ulong childWindow;
-        internal ulong optionsMap;
-        internal ulong fontInitialized;
-        internal ulong currentHandler;
-        internal ulong logToken;
-        internal ulong keywordsCount;
-        internal ulong valuesHandle;
-        internal ulong activeValues;
+        internal ulong h0;
+        internal ulong h1;
+        internal ulong h2;
+        internal ulong h3;
+        internal ulong h4;
+        internal ulong h5;
+        internal ulong h6;
+        internal ulong h7;
 
         /// <summary>
-        /// Only 384 and 512 set chaining values in NavigateIcon. DisposeLine returns bitLength / 8
+        /// Only 384 and 512 set chaining values in Reset. ComputeHash returns bitLength / 8
         /// bytes, so 48 or 64.
         /// </summary>
         internal Sha512Digest(int bitLength) {
-            valuesPosition = bitLength;
+            this.bitLength = bitLength;
             wordBuffer = new byte[8];
 
-            NavigateIcon();
+            Reset();
         }
 
         /// <summary>
-        /// Bytes already fed through PrintConnection are included. ReduceStore resets the state
+        /// Bytes already fed through Update are included. DoFinal resets the state
         /// afterwards.
         /// </summary>
-        internal override byte[] DisposeLine(byte[] data, int offset, int count) {
-            byte[] size = new byte[this.valuesPosition / 8];
+        internal override byte[] ComputeHash(byte[] data, int offset, int count) {
+            byte[] size = new byte[this.bitLength / 8];
 
-            PrintConnection(data, offset, count);
+            Update(data, offset, count);
 
-            ReduceStore(size, 0);
+            DoFinal(size, 0);
 
             return size;
         }
@@ -81,7 +81,7 @@ namespace Mivoza.Pdf.Pcl {
         /// <summary>
         /// Reads eight bytes big-endian as two 32-bit halves.
         /// </summary>
-        internal ulong ListImage(byte[] buffer, int offset) {
+        internal ulong ReadUInt64(byte[] buffer, int offset) {
             uint iHigh = ((uint)(buffer[offset]) << 24);
             iHigh |= ((uint)(buffer[offset + 1])<< 16);
             iHigh |= ((uint)(buffer[offset + 2]) << 8);
@@ -97,7 +97,7 @@ namespace Mivoza.Pdf.Pcl {
         /// <summary>
         /// Writes value big-endian into eight bytes.
         /// </summary>
-        internal void ToggleReference(ulong value, byte[] buffer, int offset) {
+        internal void WriteUInt64(ulong value, byte[] buffer, int offset) {
             buffer[offset    ] = (byte)(value >> 56);
             buffer[offset + 1] = (byte)(value >> 48);
             buffer[offset + 2] = (byte)(value >> 40);
@@ -112,12 +112,12 @@ namespace Mivoza.Pdf.Pcl {
         /// Follows the same three-phase pattern as the SHA-256 Update. Here words are 8 bytes, and
         /// 16 of them make one 128-byte block.
         /// </summary>
-        internal void PrintConnection(byte[] data, int offset, int count) {
+        internal void Update(byte[] data, int offset, int count) {
             while(bufferOffset != 0 && count > 0) {
                 wordBuffer[bufferOffset++] = data[offset];
 
                 if(bufferOffset == wordBuffer.Length) {
-                    words[wordOffset] = ListImage(wordBuffer, 0);
+                    words[wordOffset] = ReadUInt64(wordBuffer, 0);
 
                     if(++wordOffset == 16) ProcessBlock();
 
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Pcl {
             }
 
             while(count > wordBuffer.Length) {
-                words[wordOffset] = ListImage(data, offset);
+                words[wordOffset] = ReadUInt64(data, offset);
 
                 if(++wordOffset == 16) ProcessBlock();
 
@@ -144,7 +144,7 @@ namespace Mivoza.Pdf.Pcl {
                 wordBuffer[bufferOffset++] = data[offset];
 
                 if(bufferOffset == wordBuffer.Length) {
-                    words[wordOffset] = ListImage(wordBuffer, 0);
+                    words[wordOffset] = ReadUInt64(wordBuffer, 0);
 
                     if(++wordOffset == 16) ProcessBlock();
 
@@ -158,7 +158,7 @@ namespace Mivoza.Pdf.Pcl {
             }
         }
 
-        internal void CloneXmlFile() {
+        internal void Finish() {
             if(lowByteCount > 0x1FFFFFFFFFFFFFFFL) {
                 highByteCount += lowByteCount >> 61;
                 lowByteCount &= 0x1FFFFFFFFFFFFFFFL;
@@ -172,7 +172,7 @@ namespace Mivoza.Pdf.Pcl {
             wordBuffer[bufferOffset++] = 0x80;
 
             if(bufferOffset == wordBuffer.Length) {
-                words[wordOffset] = ListImage(wordBuffer, 0);
+                words[wordOffset] = ReadUInt64(wordBuffer, 0);
 
                 if(++wordOffset == 16) ProcessBlock();
 
@@ -185,7 +185,7 @@ namespace Mivoza.Pdf.Pcl {
                 wordBuffer[bufferOffset++] = 0x0;
 
                 if(bufferOffset == wordBuffer.Length) {
-                    words[wordOffset] = ListImage(wordBuffer, 0);
+                    words[wordOffset] = ReadUInt64(wordBuffer, 0);
 
                     if(++wordOffset == 16) ProcessBlock();
 
@@ -207,7 +207,7 @@ namespace Mivoza.Pdf.Pcl {
         /// Clears all buffered state and loads the initial values for the chosen size. Any other
         /// size leaves the chaining values untouched.
         /// </summary>
-        internal void NavigateIcon() {
+        internal void Reset() {
             wordOffset = 0;
 
             Array.Clear(words, 0, words.Length);
@@ -217,25 +217,25 @@ namespace Mivoza.Pdf.Pcl {
             bufferOffset = 0;
             Array.Clear(wordBuffer, 0, wordBuffer.Length);
 
-            if(384 == valuesPosition) {
-                childWindow = 0xcbbb9d5dc1059ed8uL;
-                optionsMap = 0x629a292a367cd507uL;
-                fontInitialized = 0x9159015a3070dd17uL;
-                currentHandler = 0x152fecd8f70e5939uL;
-                logToken = 0x67332667ffc00b31uL;
-                keywordsCount = 0x8eb44a8768581511uL;
-                valuesHandle = 0xdb0c2e0d64f98fa7uL;
-                activeValues = 0x47b5481dbefa4fa4uL;
+            if(384 == bitLength) {
+                h0 = 0xcbbb9d5dc1059ed8uL;
+                h1 = 0x629a292a367cd507uL;
+                h2 = 0x9159015a3070dd17uL;
+                h3 = 0x152fecd8f70e5939uL;
+                h4 = 0x67332667ffc00b31uL;
+                h5 = 0x8eb44a8768581511uL;
+                h6 = 0xdb0c2e0d64f98fa7uL;
+                h7 = 0x47b5481dbefa4fa4uL;
             }
-            else if(512 == valuesPosition) {
-                childWindow = 0x6a09e667f3bcc908uL;
-                optionsMap = 0xbb67ae8584caa73buL;
-                fontInitialized = 0x3c6ef372fe94f82buL;
-                currentHandler = 0xa54ff53a5f1d36f1uL;
-                logToken = 0x510e527fade682d1uL;
-                keywordsCount = 0x9b05688c2b3e6c1fuL;
-                valuesHandle = 0x1f83d9abfb41bd6buL;
-                activeValues = 0x5be0cd19137e2179uL;
+            else if(512 == bitLength) {
+                h0 = 0x6a09e667f3bcc908uL;
+                h1 = 0xbb67ae8584caa73buL;
+                h2 = 0x3c6ef372fe94f82buL;
+                h3 = 0xa54ff53a5f1d36f1uL;
+                h4 = 0x510e527fade682d1uL;
+                h5 = 0x9b05688c2b3e6c1fuL;
+                h6 = 0x1f83d9abfb41bd6buL;
+                h7 = 0x5be0cd19137e2179uL;
             }
         }
 
@@ -248,14 +248,14 @@ namespace Mivoza.Pdf.Pcl {
             // Expands the 16 input words to the 80-word schedule.
             for(int i = 16; i <= 79; i++) words[i] = ((words[i - 2] << 45 | words[i - 2] >> 19) ^ (words[i - 2] << 3 | words[i - 2] >> 61) ^ (words[i - 2] >> 6)) + words[i - 7] + ((words[i - 15] << 63 | words[i - 15] >> 1) ^ (words[i - 15] << 56 | words[i - 15] >> 8) ^ (words[i - 15] >> 7)) + words[i - 16];
 
-            ulong v0 = childWindow;
-            ulong v1 = optionsMap;
-            ulong v2 = fontInitialized;
-            ulong v3 = currentHandler;
-            ulong v4 = logToken;
-            ulong v5 = keywordsCount;
-            ulong v6 = valuesHandle;
-            ulong v7 = activeValues;
+            ulong v0 = h0;
+            ulong v1 = h1;
+            ulong v2 = h2;
+            ulong v3 = h3;
+            ulong v4 = h4;
+            ulong v5 = h5;
+            ulong v6 = h6;
+            ulong v7 = h7;
 
             int b = 0;
             // 10 passes of 8 unrolled rounds give 80 rounds.
@@ -293,37 +293,37 @@ namespace Mivoza.Pdf.Pcl {
                 v0 += ((v1 << 36 | v1 >> 28) ^ (v1 << 30 | v1 >> 34) ^ (v1 << 25 | v1 >> 39)) + ((v1 & v2) ^ (v1 & v3) ^ (v2 & v3));
             }
 
-            childWindow += v0;
-            optionsMap += v1;
-            fontInitialized += v2;
-            currentHandler += v3;
-            logToken += v4;
-            keywordsCount += v5;
-            valuesHandle += v6;
-            activeValues += v7;
+            h0 += v0;
+            h1 += v1;
+            h2 += v2;
+            h3 += v3;
+            h4 += v4;
+            h5 += v5;
+            h6 += v6;
+            h7 += v7;
 
             wordOffset = 0;
             Array.Clear(words, 0, 16);
         }
 
-        internal void ReduceStore(byte[] output, int offset) {
-            CloneXmlFile();
+        internal void DoFinal(byte[] output, int offset) {
+            Finish();
 
-            ToggleReference(childWindow, output, offset);
-            ToggleReference(optionsMap, output, offset + 8);
-            ToggleReference(fontInitialized, output, offset + 16);
-            ToggleReference(currentHandler, output, offset + 24);
-            ToggleReference(logToken, output, offset + 32);
-            ToggleReference(keywordsCount, output, offset + 40);
+            WriteUInt64(h0, output, offset);
+            WriteUInt64(h1, output, offset + 8);
+            WriteUInt64(h2, output, offset + 16);
+            WriteUInt64(h3, output, offset + 24);
+            WriteUInt64(h4, output, offset + 32);
+            WriteUInt64(h5, output, offset + 40);
 
             // SHA-384 keeps only the first six 64-bit words, which is 48 bytes.
-            if(512 == valuesPosition) {
-                ToggleReference(valuesHandle, output, offset + 48);
-                ToggleReference(activeValues, output, offset + 56);
+            if(512 == bitLength) {
+                WriteUInt64(h6, output, offset + 48);
+                WriteUInt64(h7, output, offset + 56);
             }
 
             // Resets after output, so the next message starts fresh.
-            NavigateIcon();
+            Reset();
         }
     }
 }

@@ -161,7 +161,7 @@ namespace Mivoza.Pdf.Core.Security
                 Array.Copy(u, 0, input, passwordBytes.Length + 8, 48);
             }
 
-            return new Sha256Digest().DisposeLine(input);
+            return new Sha256Digest().ComputeHash(input);
         }
 
         /// <summary>

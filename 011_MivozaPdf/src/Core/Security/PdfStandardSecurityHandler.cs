@@ -537,7 +537,7 @@ namespace Mivoza.Pdf.Core.Security
                 Array.Copy(validationSalt, 0, validationptrIN, validationPWByteCount, 8);
 
                 Sha256Digest md5_sha = new Sha256Digest();
-                byte[] validationHash = md5_sha.DisposeLine(validationptrIN);
+                byte[] validationHash = md5_sha.ComputeHash(validationptrIN);
                 if (_mode == 6) //encryption revision 6
                 {
                     if (validationPWByteCount < validationPwdBytes.Length)
@@ -602,7 +602,7 @@ namespace Mivoza.Pdf.Core.Security
                 System.Array.Copy(userEntry, 0, validationInput, validationPWByteCount + 8, 48);
 
                 Sha256Digest md5_sha = new Sha256Digest();
-                byte[] validationHash = md5_sha.DisposeLine(validationInput);
+                byte[] validationHash = md5_sha.ComputeHash(validationInput);
                 if (_mode == 6) //encryption revision 6
                 {
                     if (userEntry.Length > 48)
@@ -725,7 +725,7 @@ namespace Mivoza.Pdf.Core.Security
                     mod3 %= 3;
                 }
 
-                k = hasher[mod3].DisposeLine(results, 0, k1Offset);
+                k = hasher[mod3].ComputeHash(results, 0, k1Offset);
             }
             if (k.Length > 32)
             {
