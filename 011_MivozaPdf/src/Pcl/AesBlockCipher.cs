@@ -9,7 +9,7 @@ namespace Mivoza.Pdf.Pcl
     {
         private ICryptoTransform transform;
 
-        internal void CleanWindow(bool encrypt, byte[] iv, byte[] key)
+        internal void Init(bool encrypt, byte[] iv, byte[] key)
         {
             Aes aes = Aes.Create();
             aes.Mode = CipherMode.CBC;
@@ -17,7 +17,7 @@ namespace Mivoza.Pdf.Pcl
             this.transform = encrypt ? aes.CreateEncryptor(key, iv) : aes.CreateDecryptor(key, iv);
         }
 
-        internal void FormatCondition(byte[] input, int inputOffset, byte[] output, int outputOffset)
+        internal void ProcessBlock(byte[] input, int inputOffset, byte[] output, int outputOffset)
         {
             this.transform.TransformBlock(input, inputOffset, 16, output, outputOffset);
         }

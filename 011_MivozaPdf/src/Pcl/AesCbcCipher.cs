@@ -14,30 +14,30 @@ namespace Mivoza.Pdf.Pcl
         private int pendingCount;
         private bool encrypting;
 
-        internal void QuoteOptions(bool encrypt, byte[] iv, byte[] key)
+        internal void Init(bool encrypt, byte[] iv, byte[] key)
         {
             this.encrypting = encrypt;
             this.pendingCount = 0;
-            this.cipher.CleanWindow(encrypt, iv, key);
+            this.cipher.Init(encrypt, iv, key);
         }
 
         /// <summary>
-        /// Bytes that OrderContext gives out for count more input bytes.
+        /// Bytes that ProcessBytes gives out for count more input bytes.
         /// </summary>
-        internal int CleanWindow(int count)
+        internal int GetUpdateOutputSize(int count)
         {
             int total = this.pendingCount + count;
             return total > 0 ? ((total - 1) / 16) * 16 : 0;
         }
 
-        internal int OrderContext(byte[] input, int offset, int count, byte[] output, int outputOffset)
+        internal int ProcessBytes(byte[] input, int offset, int count, byte[] output, int outputOffset)
         {
             int written = 0;
             for (int i = 0; i < count; i++)
             {
                 if (this.pendingCount == 16)
                 {
-                    this.cipher.FormatCondition(this.pending, 0, output, outputOffset + written);
+                    this.cipher.ProcessBlock(this.pending, 0, output, outputOffset + written);
                     written += 16;
                     this.pendingCount = 0;
                 }
@@ -47,9 +47,9 @@ namespace Mivoza.Pdf.Pcl
         }
 
         /// <summary>
-        /// Room FormatCondition needs after count more input bytes.
+        /// Room DoFinal needs after count more input bytes.
         /// </summary>
-        internal int ExitDrive(int count)
+        internal int GetOutputSize(int count)
         {
             int total = this.pendingCount + count;
             return this.encrypting ? (total / 16 + 1) * 16 : ((total + 15) / 16) * 16;
@@ -58,14 +58,14 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Writes the last block(s) and returns how many bytes were written.
         /// </summary>
-        internal int FormatCondition(byte[] output, int outputOffset)
+        internal int DoFinal(byte[] output, int outputOffset)
         {
             int written = 0;
             if (this.encrypting)
             {
                 if (this.pendingCount == 16)
                 {
-                    this.cipher.FormatCondition(this.pending, 0, output, outputOffset);
+                    this.cipher.ProcessBlock(this.pending, 0, output, outputOffset);
                     written = 16;
                     this.pendingCount = 0;
                 }
@@ -74,12 +74,12 @@ namespace Mivoza.Pdf.Pcl
                 {
                     this.pending[i] = padding;
                 }
-                this.cipher.FormatCondition(this.pending, 0, output, outputOffset + written);
+                this.cipher.ProcessBlock(this.pending, 0, output, outputOffset + written);
                 written += 16;
             }
             else if (this.pendingCount == 16)
             {
-                this.cipher.FormatCondition(this.pending, 0, output, outputOffset);
+                this.cipher.ProcessBlock(this.pending, 0, output, outputOffset);
                 int padding = output[outputOffset + 15];
                 if (padding < 1 || padding > 16)
                 {

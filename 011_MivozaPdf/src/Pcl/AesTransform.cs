@@ -5,15 +5,15 @@ namespace Mivoza.Pdf.Pcl
 {
     internal class AesTransform
     {
-        private AesCbcCipher menu;
+        private AesCbcCipher cipher;
 
         /// <summary>
-        /// The options must be applied to menu before any Transform call.
+        /// The options must be applied to cipher before any Transform call.
         /// </summary>
         public AesTransform(bool encryptImpl, byte[] encryptionKey, byte[] iv)
         {
-            menu = new AesCbcCipher();
-            menu.QuoteOptions(encryptImpl, iv, encryptionKey);
+            cipher = new AesCbcCipher();
+            cipher.Init(encryptImpl, iv, encryptionKey);
             if (encryptImpl)
             {
                 // When encryptImpl is true, the IV is passed through Transform once at creation.
@@ -29,9 +29,9 @@ namespace Mivoza.Pdf.Pcl
 
         internal byte[] Transform(byte[] text, int offset, int count)
         {
-            // The output size comes from menu for count input bytes. It may be zero, in which case
+            // The output size comes from cipher for count input bytes. It may be zero, in which case
             // no buffer is allocated and null is returned.
-            int encryptedBufferSize = menu.CleanWindow(count);
+            int encryptedBufferSize = cipher.GetUpdateOutputSize(count);
 
             byte[] encryptedBuffer = null;
 
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
                 encryptedBufferSize = 0;
             }
 
-            menu.OrderContext(text, offset, count, encryptedBuffer, 0);
+            cipher.ProcessBytes(text, offset, count, encryptedBuffer, 0);
 
             return encryptedBuffer;
         }
@@ -57,12 +57,12 @@ namespace Mivoza.Pdf.Pcl
         {
             // The final size is queried with zero pending input bytes. After this call, the
             // summary says no other method may be used.
-            int encryptedBufferSize = menu.ExitDrive(0);
+            int encryptedBufferSize = cipher.GetOutputSize(0);
             byte[] encryptedBuffer = new byte[encryptedBufferSize];
 
             int bytesWritten = 0;
 
-            bytesWritten = menu.FormatCondition(encryptedBuffer, 0);
+            bytesWritten = cipher.DoFinal(encryptedBuffer, 0);
 
             // The result is trimmed when fewer bytes were written than allocated, so the caller
             // gets exactly bytesWritten bytes.

@@ -711,10 +711,10 @@ namespace Mivoza.Pdf.Core.Security
                 Buffer.BlockCopy(k, 0, aesKey, 0, 16);
                 Buffer.BlockCopy(k, 16, aesInitializationVector, 0, 16);
                 AesBlockCipher cipher = new AesBlockCipher();
-                cipher.CleanWindow(true, aesInitializationVector, aesKey);
+                cipher.Init(true, aesInitializationVector, aesKey);
                 for (k1Elements = 0; k1Elements < k1Offset; k1Elements += 16)
                 {
-                    cipher.FormatCondition(k1, k1Elements, results, k1Elements);
+                    cipher.ProcessBlock(k1, k1Elements, results, k1Elements);
                 }
 
                 int mod3 = 0;
