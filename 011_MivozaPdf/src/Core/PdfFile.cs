@@ -1369,10 +1369,10 @@ namespace Mivoza.Pdf.Core
 					var compressedStream = new PdfBlockStream();
 					var compressor = new ZlibCompressor(compressedStream);
 
-					compressor.BuildNode(new MemoryStream(objectCacheBytes));
+					compressor.Compress(new MemoryStream(objectCacheBytes));
 					objectData.Position = 0;
-					compressor.BuildNode(objectData);
-					compressor.DisconnectEditor();
+					compressor.Compress(objectData);
+					compressor.Finish();
 					cosStream.InternalStream = compressedStream;
 					cosStream[PdfNames.Filter] = PdfNames.FlateDecode;
 					cosStream[PdfNames.Type] = PdfNames.ObjStm;

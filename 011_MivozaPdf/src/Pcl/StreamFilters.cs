@@ -340,11 +340,11 @@ namespace Mivoza.Pdf.Pcl
                 numRead = input.Read(buffer, 0, numRead);
                 while (numRead > 0)
                 {
-                    set.SelectProcess(buffer, 0, numRead);
+                    set.Write(buffer, 0, numRead);
                     numRead = input.Read(buffer, 0, 0x1000);
                 }
-                set.DeployLine();
-                set.GenerateTemplate();
+                set.Finish();
+                set.Flush();
             }
             catch
             {
@@ -362,7 +362,7 @@ namespace Mivoza.Pdf.Pcl
             numRead = input.Read(buffer, 0, size);
             while (numRead > 0)
             {
-                numRead = set.SelectProcess(buffer, 0, numRead);
+                numRead = set.Write(buffer, 0, numRead);
                 if (numRead > 0)
                 {
                     input.Position -= numRead;
@@ -371,8 +371,8 @@ namespace Mivoza.Pdf.Pcl
 
                 numRead = input.Read(buffer, 0, size);
             }
-            set.DeployLine();
-            set.GenerateTemplate();
+            set.Finish();
+            set.Flush();
 
             output.Position = 0L;
         }

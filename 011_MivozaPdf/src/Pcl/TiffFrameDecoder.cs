@@ -761,13 +761,13 @@ namespace Mivoza.Pdf.Pcl
 										buffer[bytesWritten++] = tempBuffer[j + 2];
 									}
 									outputStream.Position = 0;
-									encoder.SelectProcess(buffer, 0, bytesWritten);
+									encoder.Write(buffer, 0, bytesWritten);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
-									encoder.SelectProcess(tempBuffer, 0, bytesRead);
+									encoder.Write(tempBuffer, 0, bytesRead);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 
@@ -776,8 +776,8 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						outputStream.Position = 0;
-						encoder.DeployLine();
-						encoder.GenerateTemplate();
+						encoder.Finish();
+						encoder.Flush();
 						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
@@ -800,7 +800,7 @@ namespace Mivoza.Pdf.Pcl
 							while (bytesRead > 0)
 							{
 								segmentDataStream.Position = 0;
-								segmentEncoder.SelectProcess(tempBuffer, 0, bytesRead);
+								segmentEncoder.Write(tempBuffer, 0, bytesRead);
 								segmentDeflatedBuffer = segmentDataStream.Buffer;
 								segmentDeflatedBufferLength = segmentDataStream.Position;
 								if (this.extraSamples != null)
@@ -813,13 +813,13 @@ namespace Mivoza.Pdf.Pcl
 										if (j + 2 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 2]; }
 									}
 									outputStream.Position = 0;
-									encoder.SelectProcess(buffer, 0, bytesWritten);
+									encoder.Write(buffer, 0, bytesWritten);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
-									encoder.SelectProcess(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
+									encoder.Write(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 
@@ -827,8 +827,8 @@ namespace Mivoza.Pdf.Pcl
 							}
 
 							segmentDataStream.Position = 0;
-							segmentEncoder.DeployLine();
-							segmentEncoder.GenerateTemplate();
+							segmentEncoder.Finish();
+							segmentEncoder.Flush();
 							segmentDeflatedBuffer = segmentDataStream.Buffer;
 							segmentDeflatedBufferLength = segmentDataStream.Position;
 							if (segmentDeflatedBufferLength > 0)
@@ -843,21 +843,21 @@ namespace Mivoza.Pdf.Pcl
 										if (j + 2 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 2]; }
 									}
 									outputStream.Position = 0;
-									encoder.SelectProcess(buffer, 0, bytesWritten);
+									encoder.Write(buffer, 0, bytesWritten);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
-									encoder.SelectProcess(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
+									encoder.Write(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 							}
 						}
 
 						outputStream.Position = 0;
-						encoder.DeployLine();
-						encoder.GenerateTemplate();
+						encoder.Finish();
+						encoder.Flush();
 						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
@@ -936,13 +936,13 @@ namespace Mivoza.Pdf.Pcl
 										if (j + 2 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 2]; }
 									}
 									outputStream.Position = 0;
-									encoder.SelectProcess(buffer, 0, bytesWritten);
+									encoder.Write(buffer, 0, bytesWritten);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								else
 								{
 									outputStream.Position = 0;
-									encoder.SelectProcess(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
+									encoder.Write(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
 									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 								}
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -950,8 +950,8 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						outputStream.Position = 0;
-						encoder.DeployLine();
-						encoder.GenerateTemplate();
+						encoder.Finish();
+						encoder.Flush();
 						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
@@ -996,7 +996,7 @@ namespace Mivoza.Pdf.Pcl
 								for (int j = 0; j < bytesRead; j += 4) { buffer[bytesWritten++] = tempBuffer[j + 3]; }
 
 								outputStream.Position = 0;
-								encoder.SelectProcess(buffer, 0, bytesWritten);
+								encoder.Write(buffer, 0, bytesWritten);
 								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -1004,8 +1004,8 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						outputStream.Position = 0;
-						encoder.DeployLine();
-						encoder.GenerateTemplate();
+						encoder.Finish();
+						encoder.Flush();
 						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
@@ -1028,7 +1028,7 @@ namespace Mivoza.Pdf.Pcl
 							while (bytesRead > 0)
 							{
 								segmentDataStream.Position = 0;
-								segmentEncoder.SelectProcess(tempBuffer, 0, bytesRead);
+								segmentEncoder.Write(tempBuffer, 0, bytesRead);
 								segmentDeflatedBuffer = segmentDataStream.Buffer;
 								segmentDeflatedBufferLength = segmentDataStream.Position;
 
@@ -1039,22 +1039,22 @@ namespace Mivoza.Pdf.Pcl
 									if (bytesWritten == buffer.Length)
 									{
 										outputStream.Position = 0;
-										encoder.SelectProcess(buffer, 0, bytesWritten);
+										encoder.Write(buffer, 0, bytesWritten);
 										jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 										bytesWritten = 0;
 									}
 								}
 
 								outputStream.Position = 0;
-								encoder.SelectProcess(buffer, 0, bytesWritten);
+								encoder.Write(buffer, 0, bytesWritten);
 								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
 
 							segmentDataStream.Position = 0;
-							segmentEncoder.DeployLine();
-							segmentEncoder.GenerateTemplate();
+							segmentEncoder.Finish();
+							segmentEncoder.Flush();
 							segmentDeflatedBuffer = segmentDataStream.Buffer;
 							segmentDeflatedBufferLength = segmentDataStream.Position;
 							if (segmentDeflatedBufferLength > 0)
@@ -1066,21 +1066,21 @@ namespace Mivoza.Pdf.Pcl
 									if (bytesWritten == buffer.Length)
 									{
 										outputStream.Position = 0;
-										encoder.SelectProcess(buffer, 0, bytesWritten);
+										encoder.Write(buffer, 0, bytesWritten);
 										jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 										bytesWritten = 0;
 									}
 								}
 
 								outputStream.Position = 0;
-								encoder.SelectProcess(buffer, 0, bytesWritten);
+								encoder.Write(buffer, 0, bytesWritten);
 								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 							}
 						}
 
 						outputStream.Position = 0;
-						encoder.DeployLine();
-						encoder.GenerateTemplate();
+						encoder.Finish();
+						encoder.Flush();
 						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}
@@ -1146,7 +1146,7 @@ namespace Mivoza.Pdf.Pcl
 								for (int j = 0; j < segmentDeflatedBufferLength; j += 4) { if (j + 3 < segmentDeflatedBufferLength) { buffer[bytesWritten++] = segmentDeflatedBuffer[j + 3]; } }
 
 								outputStream.Position = 0;
-								encoder.SelectProcess(buffer, 0, bytesWritten);
+								encoder.Write(buffer, 0, bytesWritten);
 								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -1154,8 +1154,8 @@ namespace Mivoza.Pdf.Pcl
 						}
 
 						outputStream.Position = 0;
-						encoder.DeployLine();
-						encoder.GenerateTemplate();
+						encoder.Finish();
+						encoder.Flush();
 						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
 						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
 					}

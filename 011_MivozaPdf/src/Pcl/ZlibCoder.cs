@@ -6,7 +6,7 @@ namespace Mivoza.Pdf.Pcl
 
     /// <summary>
     /// Zlib (RFC 1950) compressor or decompressor writing into an output stream: ZlibMode.logID
-    /// compresses, ZlibMode.childWindow decompresses. Data goes in through SelectProcess, DeployLine
+    /// compresses, ZlibMode.childWindow decompresses. Data goes in through Write, Finish
     /// finishes it. The zlib header goes out with the first data, so a caller may take the output
     /// written after each call.
     /// </summary>
@@ -33,7 +33,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Takes count bytes; returns how many of them were left unused (always 0: all are kept).
         /// </summary>
-        internal int SelectProcess(byte[] buffer, int offset, int count)
+        internal int Write(byte[] buffer, int offset, int count)
         {
             if (this.mode == ZlibMode.logID)
             {
@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Pcl
         /// Finishes: writes the rest of the compressed data and the checksum, or inflates what was
         /// given. Damaged compressed data yields what could be inflated before the damage.
         /// </summary>
-        internal void DeployLine()
+        internal void Finish()
         {
             if (this.mode == ZlibMode.logID)
             {
@@ -117,7 +117,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal void GenerateTemplate()
+        internal void Flush()
         {
             this.output.Flush();
         }

@@ -16,20 +16,20 @@ namespace Mivoza.Pdf.Pcl
             deflater = new ZlibCoder(stream, ZlibMode.logID, ZlibLevel.activeValues);
         }
 
-        internal void BuildNode(Stream input)
+        internal void Compress(Stream input)
         {
             int read = input.Read(buffer, 0, buffer.Length);
             while (read > 0)
             {
-                deflater.SelectProcess(buffer, 0, read);
+                deflater.Write(buffer, 0, read);
                 read = input.Read(buffer, 0, buffer.Length);
             }
         }
 
-        internal void DisconnectEditor()
+        internal void Finish()
         {
-            deflater.DeployLine();
-            deflater.GenerateTemplate();
+            deflater.Finish();
+            deflater.Flush();
             stream.Position = 0;
         }
     }
