@@ -5,9 +5,9 @@ using Mivoza.Pdf.Core.Cos;
 namespace Mivoza.Pdf.Pcl
 {
     /// <summary>
-    /// LZW decoder for PDF streams. Each code-table entry stores its last byte in ExitDrive, its
-    /// first byte in CleanWindow, its length in QuoteOptions and its prefix code in
-    /// DisconnectEditor. A DisconnectEditor of -1 marks a single-byte root.
+    /// LZW decoder for PDF streams. Each code-table entry stores its last byte in LastByte, its
+    /// first byte in FirstByte, its length in Length and its prefix code in
+    /// Prefix. A Prefix of -1 marks a single-byte root.
     /// </summary>
     internal class LzwDecoder
     {
@@ -35,30 +35,30 @@ namespace Mivoza.Pdf.Pcl
             {
                 state = new LzwDecoderState();
             }
-            state.FormatCondition = false;
+            state.Finished = false;
             // The /EarlyChange value defaults to 1. It decides whether the code width grows one
             // code early.
-            state.CloseDialog = dictEarlyChange != null ? dictEarlyChange.GetKeyValueAsInteger("/EarlyChange", 1) : 1;
+            state.EarlyChange = dictEarlyChange != null ? dictEarlyChange.GetKeyValueAsInteger("/EarlyChange", 1) : 1;
             for (int i = 0; i < 256; i++)
             {
-                state.ClearPartition[i].ExitDrive = (byte)i;
-                state.ClearPartition[i].CleanWindow = (byte)i;
-                state.ClearPartition[i].QuoteOptions = 1;
-                state.ClearPartition[i].DisconnectEditor = -1;
+                state.Table[i].LastByte = (byte)i;
+                state.Table[i].FirstByte = (byte)i;
+                state.Table[i].Length = 1;
+                state.Table[i].Prefix = -1;
             }
-            for (int i = 256; i < state.ClearPartition.Length; i++)
+            for (int i = 256; i < state.Table.Length; i++)
             {
-                state.ClearPartition[i].ExitDrive = 0;
-                state.ClearPartition[i].CleanWindow = 0;
-                state.ClearPartition[i].QuoteOptions = 0;
-                state.ClearPartition[i].DisconnectEditor = -1;
+                state.Table[i].LastByte = 0;
+                state.Table[i].FirstByte = 0;
+                state.Table[i].Length = 0;
+                state.Table[i].Prefix = -1;
             }
             // Decoding starts with 9-bit codes. Codes 256 and 257 are clear and end-of-data, so
             // 258 is the first free entry.
-            state.SelectProcess = 9;
-            state.DeployLine = -1;
-            state.ToggleImage = 258;
-            state.GenerateTemplate = -1;
+            state.StartCodeLength = 9;
+            state.StartCode = -1;
+            state.StartNextCode = 258;
+            state.StartPreviousCode = -1;
             if (compress)
             {
                 bitReader = new ChainedBitReader();
@@ -71,15 +71,15 @@ namespace Mivoza.Pdf.Pcl
 
         internal void Reset()
         {
-            state.FormatCondition = false;
+            state.Finished = false;
         }
 
         internal void InternalReset()
         {
-            codeLength = state.SelectProcess;
-            code = state.DeployLine;
-            previousCode = state.GenerateTemplate;
-            nextCode = state.ToggleImage;
+            codeLength = state.StartCodeLength;
+            code = state.StartCode;
+            previousCode = state.StartPreviousCode;
+            nextCode = state.StartNextCode;
             sequenceLength = 0;
         }
 
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Pcl
             bitReader.BuildNode(streamFrom);
             while (true)
             {
-                if (state.FormatCondition)
+                if (state.Finished)
                 {
                     return;
                 }
@@ -112,12 +112,12 @@ namespace Mivoza.Pdf.Pcl
                 // just read is not written out.
                 if (streamFrom.Length == streamFrom.Position && bitReader.NoMoreData)
                 {
-                    state.FormatCondition = true;
+                    state.Finished = true;
                     return;
                 }
                 if (code == 257)
                 {
-                    state.FormatCondition = true;
+                    state.Finished = true;
                     return;
                 }
                 if (code == 256)
@@ -139,16 +139,16 @@ namespace Mivoza.Pdf.Pcl
                 }
                 else
                 {
-                    if (nextCode >= state.ClearPartition.Length)
+                    if (nextCode >= state.Table.Length)
                     {
                         return;
                     }
-                    state.ClearPartition[nextCode].DisconnectEditor = previousCode;
-                    state.ClearPartition[nextCode].CleanWindow = state.ClearPartition[previousCode].CleanWindow;
-                    state.ClearPartition[nextCode].QuoteOptions = (ushort)(state.ClearPartition[previousCode].QuoteOptions + 1);
+                    state.Table[nextCode].Prefix = previousCode;
+                    state.Table[nextCode].FirstByte = state.Table[previousCode].FirstByte;
+                    state.Table[nextCode].Length = (ushort)(state.Table[previousCode].Length + 1);
                     if (code < nextCode)
                     {
-                        state.ClearPartition[nextCode].ExitDrive = state.ClearPartition[code].CleanWindow;
+                        state.Table[nextCode].LastByte = state.Table[code].FirstByte;
                     }
                     else
                     {
@@ -156,13 +156,13 @@ namespace Mivoza.Pdf.Pcl
                         {
                             // When the code is the entry being built, its last byte equals its own
                             // first byte, which is the previous sequence's first byte.
-                            state.ClearPartition[nextCode].ExitDrive = state.ClearPartition[nextCode].CleanWindow;
+                            state.Table[nextCode].LastByte = state.Table[nextCode].FirstByte;
                         }
                     }
                     nextCode++;
                     // With EarlyChange 1 at 9 bits the limit is 512-1-1=510. Reaching 511 switches
                     // to 10 bits. With 0 the switch happens at 512. Width is capped at 12 bits.
-                    if (nextCode > ((1 << codeLength) - state.CloseDialog - 1))
+                    if (nextCode > ((1 << codeLength) - state.EarlyChange - 1))
                     {
                         codeLength++;
                         if (codeLength > 12)
@@ -174,16 +174,16 @@ namespace Mivoza.Pdf.Pcl
                 }
                 if (code > 255)
                 {
-                    sequenceLength = state.ClearPartition[code].QuoteOptions;
-                    state.ViewDirectory = 0;
-                    state.TestPciture = sequenceLength;
-                    int i = state.TestPciture;
+                    sequenceLength = state.Table[code].Length;
+                    state.SequencePosition = 0;
+                    state.SequenceLength = sequenceLength;
+                    int i = state.SequenceLength;
                     // The prefix chain runs from the last byte back to the first, so the buffer is
                     // filled from the end.
                     do
                     {
-                        state.DisableView[--i] = state.ClearPartition[code].ExitDrive;
-                        code = state.ClearPartition[code].DisconnectEditor;
+                        state.Sequence[--i] = state.Table[code].LastByte;
+                        code = state.Table[code].Prefix;
                         if (code < 0)
                             break;
                     }
@@ -191,13 +191,13 @@ namespace Mivoza.Pdf.Pcl
                 }
                 else
                 {
-                    state.DisableView[0] = (byte)code;
-                    state.ViewDirectory = 0;
-                    state.TestPciture = 1;
+                    state.Sequence[0] = (byte)code;
+                    state.SequencePosition = 0;
+                    state.SequenceLength = 1;
                 }
-                while (state.ViewDirectory < state.TestPciture)
+                while (state.SequencePosition < state.SequenceLength)
                 {
-                    streamTo.WriteByte(state.DisableView[state.ViewDirectory++]);
+                    streamTo.WriteByte(state.Sequence[state.SequencePosition++]);
                 }
             }
         }

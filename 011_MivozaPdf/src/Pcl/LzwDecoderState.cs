@@ -11,21 +11,21 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal struct Entry
         {
-            internal byte ExitDrive;
-            internal byte CleanWindow;
-            internal ushort QuoteOptions;
-            internal int DisconnectEditor;
+            internal byte LastByte;
+            internal byte FirstByte;
+            internal ushort Length;
+            internal int Prefix;
         }
 
-        internal bool FormatCondition;
-        internal int CloseDialog;
-        internal Entry[] ClearPartition = new Entry[4096];
-        internal int SelectProcess;
-        internal int DeployLine;
-        internal int ToggleImage;
-        internal int GenerateTemplate;
-        internal byte[] DisableView = new byte[4096];
-        internal int ViewDirectory;
-        internal int TestPciture;
+        internal bool Finished;
+        internal int EarlyChange;
+        internal Entry[] Table = new Entry[4096];
+        internal int StartCodeLength;
+        internal int StartCode;
+        internal int StartNextCode;
+        internal int StartPreviousCode;
+        internal byte[] Sequence = new byte[4096];
+        internal int SequencePosition;
+        internal int SequenceLength;
     }
 }
