@@ -99,27 +99,27 @@ namespace Mivoza.Pdf.Graphics
             this.widths = new double[256];
             for (int ii = 0; ii < 256; ii++)
             {
-                if (metrics.ClearResource.ContainsKey(ii))
+                if (metrics.Widths.ContainsKey(ii))
                 {
-                    this.widths[ii] = metrics.ClearResource[ii];
+                    this.widths[ii] = metrics.Widths[ii];
                 }
                 else
                 {
-                    this.widths[ii] = metrics.ProcessStub;
+                    this.widths[ii] = metrics.SpaceWidth;
                 }
             }
 
             // build FontDescriptor dictionary
             PdfCosDictionaryContainer fontDescriptorDictionary = new PdfCosDictionaryContainer();
             fontDescriptorDictionary[PdfNames.Type] = PdfNames.FontDescriptor;
-            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.DisposeLine));
-            fontDescriptorDictionary[PdfNames.CapHeight] = new PdfCosNumber(metrics.PublishProcess);
-            fontDescriptorDictionary[PdfNames.Ascent] = new PdfCosNumber(metrics.DisableConfig);
-            fontDescriptorDictionary[PdfNames.Descent] = new PdfCosNumber(metrics.ListImage);
-            fontDescriptorDictionary[PdfNames.ItalicAngle] = new PdfCosNumber(metrics.PrintConnection);
-            fontDescriptorDictionary[PdfNames.StemV] = new PdfCosNumber(metrics.UpdateTreeNode);
-            fontDescriptorDictionary[PdfNames.FontBBox] = new PdfCosArray(metrics.DisposeActivator);
-            fontDescriptorDictionary[PdfNames.Flags] = new PdfCosNumber(metrics.CleanDevice);
+            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.FontName));
+            fontDescriptorDictionary[PdfNames.CapHeight] = new PdfCosNumber(metrics.CapHeight);
+            fontDescriptorDictionary[PdfNames.Ascent] = new PdfCosNumber(metrics.Ascender);
+            fontDescriptorDictionary[PdfNames.Descent] = new PdfCosNumber(metrics.Descender);
+            fontDescriptorDictionary[PdfNames.ItalicAngle] = new PdfCosNumber(metrics.ItalicAngle);
+            fontDescriptorDictionary[PdfNames.StemV] = new PdfCosNumber(metrics.StdVW);
+            fontDescriptorDictionary[PdfNames.FontBBox] = new PdfCosArray(metrics.FontBBox);
+            fontDescriptorDictionary[PdfNames.Flags] = new PdfCosNumber(metrics.Flags);
 
             if (fontStream != null)
             {
@@ -140,8 +140,8 @@ namespace Mivoza.Pdf.Graphics
             PdfCosDictionaryContainer fontDictionary = new PdfCosDictionaryContainer();
             fontDictionary[PdfNames.Type] = PdfNames.Font;
             fontDictionary[PdfNames.Subtype] = PdfNames.Type1;
-            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.DisposeLine));
-            fontDictionary[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.DisposeLine));
+            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.FontName));
+            fontDictionary[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.FontName));
             fontDictionary[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
             fontDictionary[PdfNames.FirstChar] = new PdfCosNumber(0);
             fontDictionary[PdfNames.LastChar] = new PdfCosNumber(255);

@@ -45,23 +45,23 @@ namespace Mivoza.Pdf.Pcl
                     switch (words[0])
                     {
                         case "FontName":
-                            metrics.DisposeLine = words[1];
+                            metrics.FontName = words[1];
                             break;
 
                         case "FullName":
-                            metrics.NavigateIcon = words[1];
+                            metrics.FullName = words[1];
                             break;
 
                         case "FamilyName":
-                            metrics.DisableReference = words[1];
+                            metrics.FamilyName = words[1];
                             break;
 
                         case "Weight":
-                            metrics.UnregisterDevice = words[1];
+                            metrics.Weight = words[1];
                             break;
 
                         case "FontBBox":
-                            metrics.DisposeActivator = new double[] 
+                            metrics.FontBBox = new double[] 
                             { 
                                 Convert.ToDouble(words[1], CultureInfo.InvariantCulture),
                                 Convert.ToDouble(words[2], CultureInfo.InvariantCulture),
@@ -71,51 +71,51 @@ namespace Mivoza.Pdf.Pcl
                             break;
 
                         case "EncodingScheme":
-                            metrics.EditSelection = words[1];
+                            metrics.EncodingScheme = words[1];
                             break;
 
                         case "CharacterSet":
-                            metrics.AttachPane = words[1];
+                            metrics.CharacterSet = words[1];
                             break;
 
                         case "CapHeight":
-                            metrics.PublishProcess = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.CapHeight = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "XHeight":
-                            metrics.OrderCommand = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.XHeight = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "Ascender":
-                            metrics.DisableConfig = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.Ascender = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "Descender":
-                            metrics.ListImage = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.Descender = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "StdHW":
-                            metrics.ToggleReference = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.StdHW = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "StdVW":
-                            metrics.UpdateTreeNode = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.StdVW = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "UnderlinePosition":
-                            metrics.ReduceStore = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.UnderlinePosition = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "UnderlineThickness":
-                            metrics.FormatClient = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.UnderlineThickness = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "ItalicAngle":
-                            metrics.PrintConnection = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
+                            metrics.ItalicAngle = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             break;
 
                         case "IsFixedPitch":
-                            metrics.CloneXmlFile = (words[1] == "true") ? true : false;
+                            metrics.IsFixedPitch = (words[1] == "true") ? true : false;
                             break;
 
                         case "StartCharMetrics":
@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Pcl
                             break;
 
                         case "WX":
-                            metrics.ClearResource[charCode] = Convert.ToDouble(charMetricWords[jj + 1], CultureInfo.InvariantCulture);
+                            metrics.Widths[charCode] = Convert.ToDouble(charMetricWords[jj + 1], CultureInfo.InvariantCulture);
                             stop = true;
                             break;
                     }
@@ -179,7 +179,7 @@ namespace Mivoza.Pdf.Pcl
                 {
                     if (charCode == 32)
                     {
-                        spaceWidth = metrics.ClearResource[charCode];
+                        spaceWidth = metrics.Widths[charCode];
                     }
 
                     if (charCode < minCharCode)
@@ -192,19 +192,19 @@ namespace Mivoza.Pdf.Pcl
                         maxCharCode = charCode;
                     }
 
-                    if (metrics.ClearResource[charCode] > maxWidth)
+                    if (metrics.Widths[charCode] > maxWidth)
                     {
-                        maxWidth = metrics.ClearResource[charCode];
+                        maxWidth = metrics.Widths[charCode];
                     }
                 }
 
                 charCode = (-1);
             }
 
-            metrics.ProcessStub = spaceWidth;
-            metrics.JoinSymbol = minCharCode;
-            metrics.ListConnection = maxCharCode;
-            metrics.AllocateMenuItem = maxWidth;
+            metrics.SpaceWidth = spaceWidth;
+            metrics.FirstChar = minCharCode;
+            metrics.LastChar = maxCharCode;
+            metrics.MaxWidth = maxWidth;
 
             if (endCharMetricsFound == false)
             {

@@ -51,26 +51,26 @@ namespace Mivoza.Pdf.Pcl
             Type1FontMetrics
                 result = new Type1FontMetrics();
 
-            result.DisposeLine = fontName;
-            result.CloneXmlFile = (((header.pitchAndFamily & 1) != 1) && (header.averageWidth != header.maxWidth)) ? false : true;
-            result.DisableConfig = header.ascent;
-            result.PublishProcess = metrics.capHeight;
-            result.ListImage = metrics.lowerCaseDescent;
-            result.DisposeActivator = new double[4] { (result.CloneXmlFile ? -20 : -100), -(metrics.lowerCaseDescent + 5), header.maxWidth + 10, header.ascent + 5 };
-            result.PrintConnection = metrics.slant / 10f;
-            result.UpdateTreeNode = 80;
-            result.OrderCommand = metrics.xHeight;
-            result.JoinSymbol = header.firstChar;
-            result.ListConnection = header.lastChar;
+            result.FontName = fontName;
+            result.IsFixedPitch = (((header.pitchAndFamily & 1) != 1) && (header.averageWidth != header.maxWidth)) ? false : true;
+            result.Ascender = header.ascent;
+            result.CapHeight = metrics.capHeight;
+            result.Descender = metrics.lowerCaseDescent;
+            result.FontBBox = new double[4] { (result.IsFixedPitch ? -20 : -100), -(metrics.lowerCaseDescent + 5), header.maxWidth + 10, header.ascent + 5 };
+            result.ItalicAngle = metrics.slant / 10f;
+            result.StdVW = 80;
+            result.XHeight = metrics.xHeight;
+            result.FirstChar = header.firstChar;
+            result.LastChar = header.lastChar;
             double
                 spaceWidth = 0d;
             for (int code = header.firstChar; code <= header.lastChar; code++)
             {
-                result.ClearResource[code] = widths[code - header.firstChar];
+                result.Widths[code] = widths[code - header.firstChar];
                 if (code == 32)
                     spaceWidth = widths[code - header.firstChar];
             }
-            result.ProcessStub = spaceWidth;
+            result.SpaceWidth = spaceWidth;
             return result;
         }
 

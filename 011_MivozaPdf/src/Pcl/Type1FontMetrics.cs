@@ -5,292 +5,292 @@ namespace Mivoza.Pdf.Pcl
 
     internal class Type1FontMetrics
     {
-        private string logID;
-        private string childWindow;
-        private string optionsMap;
-        private string fontInitialized;
-        private double currentHandler;
-        private bool logToken;
-        private string keywordsCount;
-        private double[] valuesHandle;
-        private double activeValues;
-        private double activeQuery;
-        private string handlerLength = "FontSpecific";
-        private double versionInstance;
-        private double firstLine;
-        private double childTimer;
-        private double valuesList;
-        private double valuesPosition;
-        private double nextOutput;
-        private Dictionary<int, double> userDataEnabled;
-        private double childKeywords;
-        private double cancelCache;
-        private int pathDisposed;
-        private int messageCollection;
+        private string fontName;
+        private string fullName;
+        private string familyName;
+        private string weight;
+        private double italicAngle;
+        private bool isFixedPitch;
+        private string characterSet;
+        private double[] fontBBox;
+        private double underlinePosition;
+        private double underlineThickness;
+        private string encodingScheme = "FontSpecific";
+        private double capHeight;
+        private double xHeight;
+        private double ascender;
+        private double descender;
+        private double stdHW;
+        private double stdVW;
+        private Dictionary<int, double> widths;
+        private double spaceWidth;
+        private double maxWidth;
+        private int firstChar;
+        private int lastChar;
 
         internal Type1FontMetrics()
         {
-            this.logID = "";
-            this.childWindow = "";
-            this.optionsMap = "";
-            this.fontInitialized = "";
-            this.currentHandler = 0;
-            this.logToken = false;
-            this.keywordsCount = "";
-            this.valuesHandle = new double[] { -50, -200, 1000, 900 };
-            this.activeValues = -100;
-            this.activeQuery = 50;
-            this.handlerLength = "FontSpecific";
-            this.versionInstance = 700;
-            this.firstLine = 480;
-            this.childTimer = 800;
-            this.valuesList = -200;
-            this.valuesPosition = 0;
-            this.nextOutput = 80;
-            this.userDataEnabled = new Dictionary<int, double>();
+            this.fontName = "";
+            this.fullName = "";
+            this.familyName = "";
+            this.weight = "";
+            this.italicAngle = 0;
+            this.isFixedPitch = false;
+            this.characterSet = "";
+            this.fontBBox = new double[] { -50, -200, 1000, 900 };
+            this.underlinePosition = -100;
+            this.underlineThickness = 50;
+            this.encodingScheme = "FontSpecific";
+            this.capHeight = 700;
+            this.xHeight = 480;
+            this.ascender = 800;
+            this.descender = -200;
+            this.stdHW = 0;
+            this.stdVW = 80;
+            this.widths = new Dictionary<int, double>();
         }
 
-        internal string DisposeLine
+        internal string FontName
         {
             get
             {
-                return this.logID;
+                return this.fontName;
             }
 
             set
             {
-                this.logID = value;
+                this.fontName = value;
             }
         }
 
-        internal string NavigateIcon
+        internal string FullName
         {
             get
             {
-                return this.childWindow;
+                return this.fullName;
             }
 
             set
             {
-                this.childWindow = value;
+                this.fullName = value;
             }
         }
 
-        internal string DisableReference
+        internal string FamilyName
         {
             get
             {
-                return this.optionsMap;
+                return this.familyName;
             }
 
             set
             {
-                this.optionsMap = value;
+                this.familyName = value;
             }
         }
 
-        internal string UnregisterDevice
+        internal string Weight
         {
             get
             {
-                return this.fontInitialized;
+                return this.weight;
             }
 
             set
             {
-                this.fontInitialized = value;
+                this.weight = value;
             }
         }
 
-        internal double PrintConnection
+        internal double ItalicAngle
         {
             get
             {
-                return this.currentHandler;
+                return this.italicAngle;
             }
 
             set
             {
-                this.currentHandler = value;
+                this.italicAngle = value;
             }
         }
 
-        internal bool CloneXmlFile
+        internal bool IsFixedPitch
         {
             get
             {
-                return this.logToken;
+                return this.isFixedPitch;
             }
 
             set
             {
-                this.logToken = value;
+                this.isFixedPitch = value;
             }
         }
 
-        internal string AttachPane
+        internal string CharacterSet
         {
             get
             {
-                return this.keywordsCount;
+                return this.characterSet;
             }
 
             set
             {
-                this.keywordsCount = value;
+                this.characterSet = value;
             }
         }
 
-        internal double[] DisposeActivator
+        internal double[] FontBBox
         {
             get
             {
-                return this.valuesHandle;
+                return this.fontBBox;
             }
 
             set
             {
-                this.valuesHandle = value;
+                this.fontBBox = value;
             }
         }
 
-        internal double ReduceStore
+        internal double UnderlinePosition
         {
             get
             {
-                return this.activeValues;
+                return this.underlinePosition;
             }
 
             set
             {
-                this.activeValues = value;
+                this.underlinePosition = value;
             }
         }
 
-        internal double FormatClient
+        internal double UnderlineThickness
         {
             get
             {
-                return this.activeQuery;
+                return this.underlineThickness;
             }
 
             set
             {
-                this.activeQuery = value;
+                this.underlineThickness = value;
             }
         }
 
-        internal string EditSelection
+        internal string EncodingScheme
         {
             get
             {
-                return this.handlerLength;
+                return this.encodingScheme;
             }
 
             set
             {
-                this.handlerLength = value;
+                this.encodingScheme = value;
             }
         }
 
-        internal double PublishProcess
+        internal double CapHeight
         {
             get
             {
-                return this.versionInstance;
+                return this.capHeight;
             }
 
             set
             {
-                this.versionInstance = value;
+                this.capHeight = value;
             }
         }
 
-        internal double OrderCommand
+        internal double XHeight
         {
             get
             {
-                return this.firstLine;
+                return this.xHeight;
             }
 
             set
             {
-                this.firstLine = value;
+                this.xHeight = value;
             }
         }
 
-        internal double DisableConfig
+        internal double Ascender
         {
             get
             {
-                return this.childTimer;
+                return this.ascender;
             }
 
             set
             {
-                this.childTimer = value;
+                this.ascender = value;
             }
         }
 
-        internal double ListImage
+        internal double Descender
         {
             get
             {
-                return this.valuesList;
+                return this.descender;
             }
 
             set
             {
-                this.valuesList = value;
+                this.descender = value;
             }
         }
 
-        internal double ToggleReference
+        internal double StdHW
         {
             get
             {
-                return this.valuesPosition;
+                return this.stdHW;
             }
 
             set
             {
-                this.valuesPosition = value;
+                this.stdHW = value;
             }
         }
 
-        internal double UpdateTreeNode
+        internal double StdVW
         {
             get
             {
-                return this.nextOutput;
+                return this.stdVW;
             }
 
             set
             {
-                this.nextOutput = value;
+                this.stdVW = value;
             }
         }
 
-        internal Dictionary<int, double> ClearResource
+        internal Dictionary<int, double> Widths
         {
             get
             {
-                return this.userDataEnabled;
+                return this.widths;
             }
         }
 
-        internal int CleanDevice
+        internal int Flags
         {
             get
             {
                 int result = 0;
 
-                if (this.CloneXmlFile == true)
+                if (this.IsFixedPitch == true)
                 {
                     result |= 1 << 0;
                 }
 
-                if ((this.EditSelection == "AdobeStandardEncoding") || (this.EditSelection == "StandardEncoding"))
+                if ((this.EncodingScheme == "AdobeStandardEncoding") || (this.EncodingScheme == "StandardEncoding"))
                 {
                     result |= 1 << 5;
                 }
@@ -299,17 +299,17 @@ namespace Mivoza.Pdf.Pcl
                     result |= 1 << 2;
                 }
 
-                if (this.PrintConnection < 0.0)
+                if (this.ItalicAngle < 0.0)
                 {
                     result |= 1 << 6;
                 }
 
-                if ((this.DisposeLine.IndexOf("Caps") >= 0) || this.DisposeLine.EndsWith("SC"))
+                if ((this.FontName.IndexOf("Caps") >= 0) || this.FontName.EndsWith("SC"))
                 {
                     result |= 1 << 17;
                 }
 
-                if (this.UnregisterDevice == "Bold")
+                if (this.Weight == "Bold")
                 {
                     result |= 1 << 18;
                 }
@@ -318,55 +318,55 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal double ProcessStub
+        internal double SpaceWidth
         {
             get
             {
-                return this.childKeywords;
+                return this.spaceWidth;
             }
 
             set
             {
-                this.childKeywords = value;
+                this.spaceWidth = value;
             }
         }
 
-        internal double AllocateMenuItem
+        internal double MaxWidth
         {
             get
             {
-                return this.cancelCache;
+                return this.maxWidth;
             }
 
             set
             {
-                this.cancelCache = value;
+                this.maxWidth = value;
             }
         }
 
-        internal int JoinSymbol
+        internal int FirstChar
         {
             get
             {
-                return this.pathDisposed;
+                return this.firstChar;
             }
 
             set
             {
-                this.pathDisposed = value;
+                this.firstChar = value;
             }
         }
 
-        internal int ListConnection
+        internal int LastChar
         {
             get
             {
-                return this.messageCollection;
+                return this.lastChar;
             }
 
             set
             {
-                this.messageCollection = value;
+                this.lastChar = value;
             }
         }
     }
