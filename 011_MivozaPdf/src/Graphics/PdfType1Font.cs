@@ -30,12 +30,12 @@ namespace Mivoza.Pdf.Graphics
             Type1FontMetrics metrics;
             if (isAfm)
             {
-                metrics = AfmReader.ShowTemplate(metricsStream);
+                metrics = AfmReader.Read(metricsStream);
             }
             else
             {
                 PfmReader pfmReader = new PfmReader(string.Empty);
-                metrics = pfmReader.DisableActivator(metricsStream);
+                metrics = pfmReader.Read(metricsStream);
             }
 
             this.CosDictionary = this.CreateFontDictionary(metrics, embed ? fontStream : null);
@@ -124,7 +124,7 @@ namespace Mivoza.Pdf.Graphics
             if (fontStream != null)
             {
                 int[] length;
-                PdfBlockStream pfbStream = PfbReader.ShowTemplate(fontStream, out length);
+                PdfBlockStream pfbStream = PfbReader.Read(fontStream, out length);
                 PdfCosStream fontFileStream = new PdfCosStream();
                 fontFileStream.InternalStream = StreamFilters.FlateEncode(pfbStream);
                 pfbStream.Dispose();

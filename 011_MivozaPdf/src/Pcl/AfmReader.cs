@@ -11,9 +11,9 @@ namespace Mivoza.Pdf.Pcl
         {
         }
 
-        internal static Type1FontMetrics ShowTemplate(Stream logID)
+        internal static Type1FontMetrics Read(Stream stream)
         {
-            StreamReader reader = new StreamReader(logID, Encoding.UTF8);
+            StreamReader reader = new StreamReader(stream, Encoding.UTF8);
 
             string line = reader.ReadLine();
 

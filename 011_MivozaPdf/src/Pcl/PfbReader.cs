@@ -13,44 +13,44 @@ namespace Mivoza.Pdf.Pcl
         {
         }
 
-        internal static PdfBlockStream ShowTemplate(Stream logID, out int[] childWindow)
+        internal static PdfBlockStream Read(Stream stream, out int[] lengths)
         {
-            int streamSize = (int)logID.Length;
+            int streamSize = (int)stream.Length;
             int length;
             PdfBlockStream fontBinaryStream = new PdfBlockStream();
-            childWindow = new int[3];
+            lengths = new int[3];
 
             int[] types = new int[] { 1, 2, 1 };
             for (int ii = 0; ii < 3; ii++)
             {
-                if (logID.ReadByte() != 0x80)
+                if (stream.ReadByte() != 0x80)
                 {
                     throw new Exception("Section " + ii + " identifier is invalid in PDF stream");
                 }
 
-                if (logID.ReadByte() != types[ii])
+                if (stream.ReadByte() != types[ii])
                 {
                     throw new Exception("Section " + ii + " type is invalid in PFB stream");
                 }
 
-                length = logID.ReadByte();
-                length += logID.ReadByte() << 8;
-                length += logID.ReadByte() << 16;
-                length += logID.ReadByte() << 24;
-                childWindow[ii] = length;
+                length = stream.ReadByte();
+                length += stream.ReadByte() << 8;
+                length += stream.ReadByte() << 16;
+                length += stream.ReadByte() << 24;
+                lengths[ii] = length;
 
                 if (ii == 2)
                 {
-                    length = streamSize - 6 - 6 - 6 - childWindow[0] - childWindow[1];
+                    length = streamSize - 6 - 6 - 6 - lengths[0] - lengths[1];
                 }
 
-                if (length < 0 || length > streamSize - logID.Position)
+                if (length < 0 || length > streamSize - stream.Position)
                 {
                     throw new Exception("Section " + ii + " length is invalid in PFB stream");
                 }
 
                 byte[] fontBinaryBytes = new byte[length];
-                logID.Read(fontBinaryBytes, 0, fontBinaryBytes.Length);
+                stream.Read(fontBinaryBytes, 0, fontBinaryBytes.Length);
                 fontBinaryStream.Write(fontBinaryBytes, 0, length);
             }
 

@@ -22,7 +22,7 @@ namespace Mivoza.Pdf.Pcl
             this.fileName = fileName;
         }
 
-        internal Type1FontMetrics DisableActivator(Stream stream)
+        internal Type1FontMetrics Read(Stream stream)
         {
             LittleEndianReader reader = new LittleEndianReader(stream);
             PfmHeader
