@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Graphics
 
 				SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
                 
-				ts.ToggleImage = new int[256];
+				ts.Widths = new int[256];
 
 				int[] widths = StandardFontMetrics.valuesPosition[(int)PdfStandardFontFace.Courier]; // just a reasonable default
 
@@ -214,15 +214,15 @@ namespace Mivoza.Pdf.Graphics
 
 				int lastChar = fontDictionary.GetKeyValueAsInteger("/LastChar", 255);
 
-				for (int i = 0; i < ts.ToggleImage.Length; i++)
+				for (int i = 0; i < ts.Widths.Length; i++)
 				{
 					if (i < firstChar || i > lastChar)
 					{
-						ts.ToggleImage[i] = 500;
+						ts.Widths[i] = 500;
 					}
 					else if (widths.Length > 0)
 					{
-						ts.ToggleImage[i] = i - firstChar < widths.Length ? widths[i - firstChar] : widths[widths.Length - 1];
+						ts.Widths[i] = i - firstChar < widths.Length ? widths[i - firstChar] : widths[widths.Length - 1];
 					}
 				}
 
@@ -267,7 +267,7 @@ namespace Mivoza.Pdf.Graphics
 						{
 							SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, StandardFontMetrics.nextOutput[fontRecordId], StandardFontMetrics.userDataEnabled[fontRecordId], 0, StandardFontMetrics.childKeywords[fontRecordId], StandardFontMetrics.cancelCache[fontRecordId], 0, 0, StandardFontMetrics.pathDisposed[fontRecordId], 0, StandardFontMetrics.messageCollection[fontRecordId]);
 
-							ts.ToggleImage = (int[])StandardFontMetrics.valuesPosition[fontRecordId].Clone();
+							ts.Widths = (int[])StandardFontMetrics.valuesPosition[fontRecordId].Clone();
 
 							if (fontRecordId >= (int)PdfStandardFontFace.Helvetica && fontRecordId < (int)PdfStandardFontFace.Courier)
 							{
@@ -278,7 +278,7 @@ namespace Mivoza.Pdf.Graphics
 									char[] strUni = encoding.GetUnicode(c);
 									if (strUni != null && strUni.Length > 0 && winAnsiGlyphs.ContainsKey(strUni[0]))
 									{
-										ts.ToggleImage[c] = winAnsiGlyphs[strUni[0]];
+										ts.Widths[c] = winAnsiGlyphs[strUni[0]];
 									}
 								}
 							}
@@ -296,7 +296,7 @@ namespace Mivoza.Pdf.Graphics
 
 						SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
 
-						ts.ToggleImage = new int[256];
+						ts.Widths = new int[256];
 
 						int[] widths = StandardFontMetrics.valuesPosition[(int)PdfStandardFontFace.Helvetica];	// just a reasonable default
 
@@ -311,15 +311,15 @@ namespace Mivoza.Pdf.Graphics
 
 						int lastChar = fontDictionary.GetKeyValueAsInteger("/LastChar", 255);
 
-						for (int i = 0; i < ts.ToggleImage.Length; i++)
+						for (int i = 0; i < ts.Widths.Length; i++)
 						{
 							if (i < firstChar || i > lastChar)
 							{
-								ts.ToggleImage[i] = 500;
+								ts.Widths[i] = 500;
 							}
 							else if (widths.Length > 0)
 							{
-								ts.ToggleImage[i] = i - firstChar < widths.Length ? widths[i - firstChar] : widths[widths.Length - 1];
+								ts.Widths[i] = i - firstChar < widths.Length ? widths[i - firstChar] : widths[widths.Length - 1];
 							}
 						}
 
@@ -340,7 +340,7 @@ namespace Mivoza.Pdf.Graphics
 
 					CidFontMetrics ts = new CidFontMetrics(baseFont, ascent, descent, 0, capHeight, 0, 0, 0, 0, 0, new double[4]);
 
-					ts.ClearPartition = fontDictionary.GetKeyValueAsNumber("/DW", 1000);
+					ts.DefaultWidth = fontDictionary.GetKeyValueAsNumber("/DW", 1000);
 
 					PdfCosArray pdfWidths = fontDictionary[PdfNames.W] as PdfCosArray;
 
@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Graphics
 
 											if (cid >= 0 && cid <= maxCid)
 											{
-												ts.ToggleImage[(int)cid] = w[j];
+												ts.Widths[(int)cid] = w[j];
 											}
 										}
 
@@ -395,7 +395,7 @@ namespace Mivoza.Pdf.Graphics
 
 												for (int j = Math.Max(startId, 0); j <= lastId; j++)
 												{
-													ts.ToggleImage[j] = w;
+													ts.Widths[j] = w;
 												}
 
 												i += 2;

@@ -31,13 +31,13 @@ namespace Mivoza.Pdf.Pcl
 
 		#region Internal Properties
 
-		internal Dictionary<int, double> ToggleImage
+		internal Dictionary<int, double> Widths
 		{
 			get { return _widths; }
 			set { _widths = value; }
 		}
 
-		internal double ClearPartition
+		internal double DefaultWidth
 		{
 			get { return _defaultWidth; }
 			set { _defaultWidth = value; }

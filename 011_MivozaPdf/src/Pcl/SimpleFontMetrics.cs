@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Pcl
 
 		#region Internal Properties
 
-		internal int[] ToggleImage
+		internal int[] Widths
 		{
 			get { return _widths; }
 			set { _widths = value; }
