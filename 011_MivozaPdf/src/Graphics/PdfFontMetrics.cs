@@ -201,7 +201,7 @@ namespace Mivoza.Pdf.Graphics
                 
 				ts.Widths = new int[256];
 
-				int[] widths = StandardFontMetrics.valuesPosition[(int)PdfStandardFontFace.Courier]; // just a reasonable default
+				int[] widths = StandardFontMetrics.CodeWidths[(int)PdfStandardFontFace.Courier]; // just a reasonable default
 
 				PdfCosArray pdfWidths = fontDictionary[PdfNames.Widths] as PdfCosArray;
 
@@ -242,7 +242,7 @@ namespace Mivoza.Pdf.Graphics
 
 					if (fontDescriptor == null)
 					{
-						fontRecordId = Array.IndexOf(StandardFontMetrics.logID, baseFont);
+						fontRecordId = Array.IndexOf(StandardFontMetrics.BaseFontNames, baseFont);
 
 						if (fontRecordId == -1)
 						{
@@ -265,13 +265,13 @@ namespace Mivoza.Pdf.Graphics
 
 						if (fontRecordId != -1)
 						{
-							SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, StandardFontMetrics.nextOutput[fontRecordId], StandardFontMetrics.userDataEnabled[fontRecordId], 0, StandardFontMetrics.childKeywords[fontRecordId], StandardFontMetrics.cancelCache[fontRecordId], 0, 0, StandardFontMetrics.pathDisposed[fontRecordId], 0, StandardFontMetrics.messageCollection[fontRecordId]);
+							SimpleFontMetrics ts = new SimpleFontMetrics(baseFont, StandardFontMetrics.Ascents[fontRecordId], StandardFontMetrics.Descents[fontRecordId], 0, StandardFontMetrics.CapHeights[fontRecordId], StandardFontMetrics.XHeights[fontRecordId], 0, 0, StandardFontMetrics.AverageWidths[fontRecordId], 0, StandardFontMetrics.FontBBoxes[fontRecordId]);
 
-							ts.Widths = (int[])StandardFontMetrics.valuesPosition[fontRecordId].Clone();
+							ts.Widths = (int[])StandardFontMetrics.CodeWidths[fontRecordId].Clone();
 
 							if (fontRecordId >= (int)PdfStandardFontFace.Helvetica && fontRecordId < (int)PdfStandardFontFace.Courier)
 							{
-								Dictionary<char, int> winAnsiGlyphs = StandardFontMetrics.ListImage(fontRecordId);
+								Dictionary<char, int> winAnsiGlyphs = StandardFontMetrics.GetCharacterWidths(fontRecordId);
 
 								for (int c = 0; c < 256; c++)
 								{
@@ -298,7 +298,7 @@ namespace Mivoza.Pdf.Graphics
 
 						ts.Widths = new int[256];
 
-						int[] widths = StandardFontMetrics.valuesPosition[(int)PdfStandardFontFace.Helvetica];	// just a reasonable default
+						int[] widths = StandardFontMetrics.CodeWidths[(int)PdfStandardFontFace.Helvetica];	// just a reasonable default
 
 						PdfCosArray pdfWidths = fontDictionary[PdfNames.Widths] as PdfCosArray;
 

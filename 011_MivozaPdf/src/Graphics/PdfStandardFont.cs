@@ -461,7 +461,7 @@ namespace Mivoza.Pdf.Graphics
             {
                 byte[] b = TextEncoding.GetBytes(character.ToString());
 
-                return StandardFontMetrics.valuesPosition[(int)this._fontFace][b[0]];
+                return StandardFontMetrics.CodeWidths[(int)this._fontFace][b[0]];
             }
             return this._extendedFont.GetCharacterWidth(character);
 		}
@@ -474,7 +474,7 @@ namespace Mivoza.Pdf.Graphics
 			{
                 if (this._extendedFont == null)
                 {
-                    return Size * StandardFontMetrics.childKeywords[(int)this._fontFace] / 1000;
+                    return Size * StandardFontMetrics.CapHeights[(int)this._fontFace] / 1000;
                 }
                 else
                 {
@@ -540,7 +540,7 @@ namespace Mivoza.Pdf.Graphics
                     font[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
                 }
 
-                font[PdfNames.BaseFont] = new PdfCosName(StandardFontMetrics.logID[stdFontId]);
+                font[PdfNames.BaseFont] = new PdfCosName(StandardFontMetrics.BaseFontNames[stdFontId]);
 
                 encoding = TextEncoding;
 			}
@@ -566,25 +566,25 @@ namespace Mivoza.Pdf.Graphics
             {
                 int stdFontId = (int)this._fontFace;
 
-                System.String fontName = StandardFontMetrics.logID[stdFontId].Substring(1);
+                System.String fontName = StandardFontMetrics.BaseFontNames[stdFontId].Substring(1);
 
-                System.Double[] fontBBox = StandardFontMetrics.messageCollection[stdFontId];
+                System.Double[] fontBBox = StandardFontMetrics.FontBBoxes[stdFontId];
 
-                System.Double fontAscent = StandardFontMetrics.nextOutput[stdFontId];
+                System.Double fontAscent = StandardFontMetrics.Ascents[stdFontId];
 
-                System.Double fontDescent = StandardFontMetrics.userDataEnabled[stdFontId];
+                System.Double fontDescent = StandardFontMetrics.Descents[stdFontId];
 
                 System.Double fontLeading = 0;
 
-                System.Double fontCapHeight = StandardFontMetrics.childKeywords[stdFontId];
+                System.Double fontCapHeight = StandardFontMetrics.CapHeights[stdFontId];
 
-                System.Double fontXHeight = StandardFontMetrics.cancelCache[stdFontId];
+                System.Double fontXHeight = StandardFontMetrics.XHeights[stdFontId];
 
                 System.Double fontStemV = 0;
 
                 System.Double fontStemH = 0;
 
-                System.Double fontAverageWidth = StandardFontMetrics.pathDisposed[stdFontId];
+                System.Double fontAverageWidth = StandardFontMetrics.AverageWidths[stdFontId];
 
                 System.Double fontMaxWidth = 0;
 
