@@ -446,7 +446,7 @@ namespace Mivoza.Pdf.Graphics
                         {
                             // A standard Type 1 name with a descriptor is still treated as a
                             // standard font only when it carries no /Widths array.
-                            if (System.Array.IndexOf(Pdf.Pcl.CjkFontTables.logID, name) != -1 && fontCosDictionary[PdfNames.Widths] == null)
+                            if (System.Array.IndexOf(Pdf.Pcl.CjkFontTables.BaseFontNames, name) != -1 && fontCosDictionary[PdfNames.Widths] == null)
                                 font = new PdfStandardFont(fontCosDictionary);
                             else
                                 font = new PdfType1Font(fontCosDictionary);
@@ -467,8 +467,8 @@ namespace Mivoza.Pdf.Graphics
                 case "/Type0":
                     {                        
                         // The test is > 0, not >= 0, so a name matching the first entry of
-                        // Pdf.Pcl.CjkFontTables.logID falls through to the descendant font check.
-                        if (System.Array.IndexOf(Pdf.Pcl.CjkFontTables.logID, name) > 0)
+                        // Pdf.Pcl.CjkFontTables.BaseFontNames falls through to the descendant font check.
+                        if (System.Array.IndexOf(Pdf.Pcl.CjkFontTables.BaseFontNames, name) > 0)
                         {
                             font = new Pdf.Pcl.PclFontStandard(fontCosDictionary);
                         }

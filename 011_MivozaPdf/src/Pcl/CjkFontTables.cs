@@ -3,7 +3,7 @@ namespace Mivoza.Pdf.Pcl
 	internal class CjkFontTables
 	{
 		#region internal
-        internal static string[] logID =
+        internal static string[] BaseFontNames =
 		{
 			"/HeiseiKakuGo-W5",
 			"/HeiseiKakuGo-W5,Bold",
@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Pcl
 		};
         #endregion
         #region internal
-        internal static string[][] childWindow =
+        internal static string[][] CidSystemInfos =
 		{
 			new[] {"Adobe", "Japan1", "2", ""},
 			new[] {"Adobe", "Japan1", "2", ""},
@@ -60,7 +60,7 @@ namespace Mivoza.Pdf.Pcl
 		};
         #endregion
         #region internal
-        internal static string[] optionsMap =
+        internal static string[] Encodings =
 		{
 			"/UniJIS-UCS2-H",
 			"/UniJIS-UCS2-H",
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Pcl
 		};
         #endregion
         #region internal
-        internal static string[] fontInitialized =
+        internal static string[] Widths =
 		{
 			"[ 1 95 500 231 632 500 ]",
 			"[ 1 95 500 231 632 500 ]",
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Pcl
 		};
         #endregion
         #region internal
-        internal static int[] currentHandler =
+        internal static int[] Flags =
 		{
 			4,	// Japan1
 			6,
@@ -99,7 +99,7 @@ namespace Mivoza.Pdf.Pcl
 		};
         #endregion
         #region internal
-        internal static string[] logToken =
+        internal static string[] FontBBoxes =
 		{
 			"[-92 -250 1010 922]",
 			"[-123 -257 1001 910]",
@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Pcl
 		};
         #endregion
         #region internal
-        internal static double[][] keywordsCount =
+        internal static double[][] DescriptorMetrics =
 		{
 			new double[] {0, 875, -125, 250, 718, 500, 93, 93, 689, 1000, 500},
 			new double[] {0, 857, -143, 250, 718, 500, 93, 93, 702, 1000, 500},

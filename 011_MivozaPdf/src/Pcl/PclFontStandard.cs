@@ -223,41 +223,41 @@ namespace Mivoza.Pdf.Pcl
 
             #region PdfCosDictionary
             PdfCosDictionary style = new PdfCosDictionary();
-            style[PdfNames.Panose] = new PdfCosString(CjkFontTables.childWindow[fontFaceIndexBy4][3]);            
+            style[PdfNames.Panose] = new PdfCosString(CjkFontTables.CidSystemInfos[fontFaceIndexBy4][3]);            
             #endregion
 
             #region PdfCosDictionary
             PdfCosDictionaryContainer fontDescriptor = new PdfCosDictionaryContainer();
             fontDescriptor[PdfNames.Type] = PdfNames.FontDescriptor;
-            fontDescriptor[PdfNames.FontName] = new PdfCosName(CjkFontTables.logID[fontFaceIndex]);
-            fontDescriptor[PdfNames.Flags] = new PdfCosNumber(CjkFontTables.currentHandler[fontFaceIndexBy4]);
-            fontDescriptor[PdfNames.FontBBox] = new RawText(CjkFontTables.logToken[fontFaceIndexBy4]);
-            fontDescriptor[PdfNames.ItalicAngle] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][0]);
-            fontDescriptor[PdfNames.Ascent] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][1]);
-            fontDescriptor[PdfNames.Descent] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][2]);
-            fontDescriptor[PdfNames.Leading] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][3]);
-            fontDescriptor[PdfNames.CapHeight] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][4]);
-            fontDescriptor[PdfNames.XHeight] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][5]);
-            fontDescriptor[PdfNames.StemV] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][6]);
-            fontDescriptor[PdfNames.StemH] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][7]);
-            fontDescriptor[PdfNames.AvgWidth] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][8]);
-            fontDescriptor[PdfNames.MaxWidth] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][9]);
-            fontDescriptor[PdfNames.MissingWidth] = new PdfCosNumber(CjkFontTables.keywordsCount[fontFaceIndexBy4][10]);
+            fontDescriptor[PdfNames.FontName] = new PdfCosName(CjkFontTables.BaseFontNames[fontFaceIndex]);
+            fontDescriptor[PdfNames.Flags] = new PdfCosNumber(CjkFontTables.Flags[fontFaceIndexBy4]);
+            fontDescriptor[PdfNames.FontBBox] = new RawText(CjkFontTables.FontBBoxes[fontFaceIndexBy4]);
+            fontDescriptor[PdfNames.ItalicAngle] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][0]);
+            fontDescriptor[PdfNames.Ascent] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][1]);
+            fontDescriptor[PdfNames.Descent] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][2]);
+            fontDescriptor[PdfNames.Leading] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][3]);
+            fontDescriptor[PdfNames.CapHeight] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][4]);
+            fontDescriptor[PdfNames.XHeight] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][5]);
+            fontDescriptor[PdfNames.StemV] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][6]);
+            fontDescriptor[PdfNames.StemH] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][7]);
+            fontDescriptor[PdfNames.AvgWidth] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][8]);
+            fontDescriptor[PdfNames.MaxWidth] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][9]);
+            fontDescriptor[PdfNames.MissingWidth] = new PdfCosNumber(CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][10]);
             fontDescriptor[PdfNames.Style] = style;
             #endregion
 
             #region PdfCosDictionary
             PdfCosDictionary cidSystemInfo = new PdfCosDictionary();
-            cidSystemInfo[PdfNames.Registry] = new PdfCosString(CjkFontTables.childWindow[fontFaceIndexBy4][0]);
-            cidSystemInfo[PdfNames.Ordering] = new PdfCosString(CjkFontTables.childWindow[fontFaceIndexBy4][1]);
-            cidSystemInfo[PdfNames.Supplement] = new RawText(CjkFontTables.childWindow[fontFaceIndexBy4][2]);
+            cidSystemInfo[PdfNames.Registry] = new PdfCosString(CjkFontTables.CidSystemInfos[fontFaceIndexBy4][0]);
+            cidSystemInfo[PdfNames.Ordering] = new PdfCosString(CjkFontTables.CidSystemInfos[fontFaceIndexBy4][1]);
+            cidSystemInfo[PdfNames.Supplement] = new RawText(CjkFontTables.CidSystemInfos[fontFaceIndexBy4][2]);
             PdfCosDictionaryContainer font = new PdfCosDictionaryContainer();
             font[PdfNames.Type] = PdfNames.Font;
             font[PdfNames.Subtype] = PdfNames.CIDFontType2;
-            font[PdfNames.BaseFont] = new PdfCosName(CjkFontTables.logID[fontFaceIndex]);
+            font[PdfNames.BaseFont] = new PdfCosName(CjkFontTables.BaseFontNames[fontFaceIndex]);
             font[PdfNames.CIDSystemInfo] = cidSystemInfo;
             font[PdfNames.FontDescriptor] = fontDescriptor;
-            font[PdfNames.W] = new RawText(CjkFontTables.fontInitialized[fontFaceIndexBy4]);
+            font[PdfNames.W] = new RawText(CjkFontTables.Widths[fontFaceIndexBy4]);
             font[PdfNames.DW] = new PdfCosNumber(1000.0);
             #endregion
 
@@ -265,8 +265,8 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionaryContainer type0Font = new PdfCosDictionaryContainer();
             type0Font[PdfNames.Type] = PdfNames.Font;
             type0Font[PdfNames.Subtype] = PdfNames.Type0;
-            type0Font[PdfNames.Encoding] = new PdfCosName(CjkFontTables.optionsMap[fontFaceIndexBy4]);
-            type0Font[PdfNames.BaseFont] = new PdfCosName(CjkFontTables.logID[fontFaceIndex]);
+            type0Font[PdfNames.Encoding] = new PdfCosName(CjkFontTables.Encodings[fontFaceIndexBy4]);
+            type0Font[PdfNames.BaseFont] = new PdfCosName(CjkFontTables.BaseFontNames[fontFaceIndex]);
             PdfCosArray descendantFonts = new PdfCosArray();
             descendantFonts.Add(font);
             type0Font[PdfNames.DescendantFonts] = descendantFonts;
@@ -333,7 +333,7 @@ namespace Mivoza.Pdf.Pcl
 
                 // Extra is the size scaled by the fifth metrics value, which is the one
                 // CreatePclDictionary stores as CapHeight.
-                return this.Size * CjkFontTables.keywordsCount[fontFaceIndexBy4][4] / 1000.0;
+                return this.Size * CjkFontTables.DescriptorMetrics[fontFaceIndexBy4][4] / 1000.0;
             }
         }
 
