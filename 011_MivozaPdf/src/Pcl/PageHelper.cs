@@ -199,11 +199,11 @@ namespace Mivoza.Pdf.Pcl
                             // after subsetting.
                             if (encoding == "/Identity-H")
                             {
-                                font["/ToUnicode"] = ttfFontSubsetCreator.OrderCommand();
+                                font["/ToUnicode"] = ttfFontSubsetCreator.CreateToUnicode();
                             }
-                            PdfBlockStream fontData = ttfFontSubsetCreator.PublishProcess();
-                            bool keepBaseFontName = ttfFontSubsetCreator.UnregisterDevice;
-                            PdfBlockStream cidSetData = ttfFontSubsetCreator.FormatClient;
+                            PdfBlockStream fontData = ttfFontSubsetCreator.CreateFontProgram();
+                            bool keepBaseFontName = ttfFontSubsetCreator.KeepSubsetTag;
+                            PdfBlockStream cidSetData = ttfFontSubsetCreator.CidSetData;
                             string baseFont = font.GetKeyValueAsString("/BaseFont", "");
                             // Removes a subset tag such as six letters plus '+' from the start of
                             // a name; the offset 8 also skips the leading slash and the '+'.

@@ -20,7 +20,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The ToUnicode CMap stream.
         /// </summary>
-        internal PdfCosStream OrderCommand()
+        internal PdfCosStream CreateToUnicode()
         {
             return this.font.ToUnicode;
         }
@@ -28,7 +28,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The font program.
         /// </summary>
-        internal PdfBlockStream PublishProcess()
+        internal PdfBlockStream CreateFontProgram()
         {
             byte[] program = this.font.Program;
             PdfBlockStream data = new PdfBlockStream();
@@ -40,7 +40,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Whether the font name keeps its subset tag: not for a whole font program.
         /// </summary>
-        internal bool UnregisterDevice
+        internal bool KeepSubsetTag
         {
             get { return false; }
         }
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The CIDSet stream data; none, as every glyph is in the program.
         /// </summary>
-        internal PdfBlockStream FormatClient
+        internal PdfBlockStream CidSetData
         {
             get { return null; }
         }
