@@ -204,7 +204,7 @@ namespace Mivoza.Pdf.Pcl
             if (scope.FormatCondition.ContainsKey(graphicsState.FontDictionary))
             {
                 FontTextDecoder decoder = scope.FormatCondition[graphicsState.FontDictionary];
-                List<PdfTextGlyph> glyphs = decoder.DisconnectDockingPane(textBytes);
+                List<PdfTextGlyph> glyphs = decoder.DecodeGlyphs(textBytes);
 
                 for (int i = 0; i < glyphs.Count; i++)
                 {

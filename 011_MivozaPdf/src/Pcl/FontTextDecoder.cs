@@ -51,7 +51,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The encoding of a simple font; null for a Type0 font.
         /// </summary>
-        internal PdfEncoding DisableActivator
+        internal PdfEncoding FontEncoding
         {
             get { return this.encoding; }
         }
@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Splits the bytes into codes and gives one glyph per code.
         /// </summary>
-        internal List<PdfTextGlyph> DisconnectDockingPane(byte[] data)
+        internal List<PdfTextGlyph> DecodeGlyphs(byte[] data)
         {
             List<PdfTextGlyph> glyphs = new List<PdfTextGlyph>();
             if (data == null)

@@ -194,7 +194,7 @@ namespace Mivoza.Pdf.Pcl
 
                     if (!scope.CloseDialog.ContainsKey(state.FontDictionary))
                     {
-                        PdfFontMetrics fontMetrics = PdfFontMetrics.CreateFromFontDictionary(state.FontDictionary, scope.FormatCondition[state.FontDictionary].DisableActivator);
+                        PdfFontMetrics fontMetrics = PdfFontMetrics.CreateFromFontDictionary(state.FontDictionary, scope.FormatCondition[state.FontDictionary].FontEncoding);
                         // Fonts without metrics still get a decoder, but their fragments get no
                         // glyph outlines, advance or text from CleanStore.
                         if (fontMetrics != null)
@@ -249,7 +249,7 @@ namespace Mivoza.Pdf.Pcl
                         textItem = textArray[itemIndex] as PdfCosString;
                         if (textItem != null)
                         {
-                            itemGlyphs = fontDecoder.DisconnectDockingPane(textItem.BinaryValue);
+                            itemGlyphs = fontDecoder.DecodeGlyphs(textItem.BinaryValue);
                             for (glyphIndex = 0; glyphIndex < itemGlyphs.Count; glyphIndex++)
                             {
                                 // Corner 0 X holds the accumulated kerning until CleanStore, which
@@ -312,7 +312,7 @@ namespace Mivoza.Pdf.Pcl
             if ((state.FontDictionary != null) && scope.FormatCondition.ContainsKey(state.FontDictionary))
             {
                 FontTextDecoder fontDecoder = scope.FormatCondition[state.FontDictionary];
-                List<PdfTextGlyph> glyphs = fontDecoder.DisconnectDockingPane(bytes);
+                List<PdfTextGlyph> glyphs = fontDecoder.DecodeGlyphs(bytes);
                 PdfMatrix textMatrix = new PdfMatrix(state.CTM);
                 textMatrix.Multiply(state.Tm);
                 PdfPoint scale = new PdfPoint(textMatrix.XScale, textMatrix.YScale);

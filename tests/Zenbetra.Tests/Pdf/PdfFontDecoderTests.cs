@@ -16,7 +16,7 @@ namespace Zenbetra.Tests.Pdf
     {
         private static string Decode(PdfCosDictionary font, params byte[] shown)
         {
-            var glyphs = new FontTextDecoder(font, new PdfEncodingCollection()).DisconnectDockingPane(shown);
+            var glyphs = new FontTextDecoder(font, new PdfEncodingCollection()).DecodeGlyphs(shown);
             return string.Concat(glyphs.Select(g => g.Text));
         }
 
@@ -57,7 +57,7 @@ namespace Zenbetra.Tests.Pdf
             font["/ToUnicode"] = toUnicode;
 
             Assert.Equal("Habcfi" + "XY", Decode(font, 0, 3, 0, 0x20, 0, 0x21, 0, 0x22, 0, 0x10, 0, 0x30, 0, 0x31));
-            Assert.Equal(2, new FontTextDecoder(font, null).DisconnectDockingPane(new byte[] { 0, 3, 0, 0x99 }).Count);
+            Assert.Equal(2, new FontTextDecoder(font, null).DecodeGlyphs(new byte[] { 0, 3, 0, 0x99 }).Count);
         }
     }
 }
