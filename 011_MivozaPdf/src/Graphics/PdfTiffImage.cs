@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Graphics
                     if (imageDirectoryEntry.Fields.ContainsKey(Pcl.TiffFieldTag.logToken))
                     {
                         Pcl.TiffField entry = imageDirectoryEntry.Fields[Pcl.TiffFieldTag.logToken];
-                        Pcl.TiffCompression compression = (Pcl.TiffCompression)entry.ExitDrive;
+                        Pcl.TiffCompression compression = (Pcl.TiffCompression)entry.Value;
                         // These three compression values are refused before any conversion is
                         // attempted.
                         if (compression == Pcl.TiffCompression.logToken || compression == Pcl.TiffCompression.keywordsCount || compression == Pcl.TiffCompression.activeQuery)

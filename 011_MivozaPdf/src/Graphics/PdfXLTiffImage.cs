@@ -123,7 +123,7 @@ namespace Mivoza.Pdf.Graphics
             if (frame.Fields.ContainsKey(TiffFieldTag.logToken))
             {
                 TiffField compressionTag = frame.Fields[TiffFieldTag.logToken];
-                TiffCompression compression = (TiffCompression)(int)compressionTag.ExitDrive;
+                TiffCompression compression = (TiffCompression)(int)compressionTag.Value;
                 // These three compression modes are refused before any stream is built from the
                 // frame.
                 if (compression == TiffCompression.logToken || compression == TiffCompression.keywordsCount || compression == TiffCompression.activeQuery)

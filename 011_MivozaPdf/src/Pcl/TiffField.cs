@@ -6,40 +6,40 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class TiffField
     {
-        private TiffFieldTag logID;
+        private TiffFieldTag tag;
 
-        private TiffFieldType childWindow;
+        private TiffFieldType type;
 
-        private uint optionsMap;
+        private uint valueOrOffset;
 
-        private int fontInitialized;
+        private int count;
 
         internal TiffField()
         {
         }
 
-        internal TiffFieldTag DisconnectEditor
+        internal TiffFieldTag Tag
         {
-            get { return logID; }
-            set { logID = value; }
+            get { return tag; }
+            set { tag = value; }
         }
 
-        internal TiffFieldType QuoteOptions
+        internal TiffFieldType Type
         {
-            get { return childWindow; }
-            set { childWindow = value; }
+            get { return type; }
+            set { type = value; }
         }
 
-        internal uint ExitDrive
+        internal uint Value
         {
-            get { return optionsMap; }
-            set { optionsMap = value; }
+            get { return valueOrOffset; }
+            set { valueOrOffset = value; }
         }
 
-        internal int CleanWindow
+        internal int Count
         {
-            get { return fontInitialized; }
-            set { fontInitialized = value; }
+            get { return count; }
+            set { count = value; }
         }
     }
 }

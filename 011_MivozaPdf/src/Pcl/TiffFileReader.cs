@@ -67,20 +67,20 @@ namespace Mivoza.Pdf.Pcl
                 for (int i = 0; i < entryCount; i++)
                 {
                     TiffField field = new TiffField();
-                    field.DisconnectEditor = (TiffFieldTag)reader.ReadUInt16();
+                    field.Tag = (TiffFieldTag)reader.ReadUInt16();
                     int type = reader.ReadUInt16();
-                    field.QuoteOptions = (TiffFieldType)type;
-                    field.CleanWindow = (int)reader.ReadUInt32();
+                    field.Type = (TiffFieldType)type;
+                    field.Count = (int)reader.ReadUInt32();
 
                     // A single value that fits in the four value bytes stands there, left-justified;
                     // otherwise the four bytes hold the offset of the values.
                     long valuePosition = stream.Position;
-                    if (field.CleanWindow == 1 && (type == 1 || type == 2 || type == 6 || type == 7)) { field.ExitDrive = (uint)reader.ReadByte(); }
-                    else if (field.CleanWindow == 1 && (type == 3 || type == 8)) { field.ExitDrive = reader.ReadUInt16(); }
-                    else { field.ExitDrive = reader.ReadUInt32(); }
+                    if (field.Count == 1 && (type == 1 || type == 2 || type == 6 || type == 7)) { field.Value = (uint)reader.ReadByte(); }
+                    else if (field.Count == 1 && (type == 3 || type == 8)) { field.Value = reader.ReadUInt16(); }
+                    else { field.Value = reader.ReadUInt32(); }
                     stream.Seek(valuePosition + 4, SeekOrigin.Begin);
 
-                    frame.Fields[field.DisconnectEditor] = field;
+                    frame.Fields[field.Tag] = field;
                 }
 
                 directoryOffset = reader.ReadUInt32();

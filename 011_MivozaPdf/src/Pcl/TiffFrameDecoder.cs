@@ -148,7 +148,7 @@ namespace Mivoza.Pdf.Pcl
 				if (this.fields.ContainsKey(TiffFieldTag.optionsMap))
 				{
 					TiffField @field = this.fields[TiffFieldTag.optionsMap];
-					length = (int)@field.ExitDrive;
+					length = (int)@field.Value;
 				}
 				return length;
 			}
@@ -165,7 +165,7 @@ namespace Mivoza.Pdf.Pcl
 				if (this.fields.ContainsKey(TiffFieldTag.fontInitialized))
 				{
 					TiffField @field = this.fields[TiffFieldTag.fontInitialized];
-					length = (int)@field.ExitDrive;
+					length = (int)@field.Value;
 				}
 				return length;
 			}
@@ -182,7 +182,7 @@ namespace Mivoza.Pdf.Pcl
 				if (this.fields.ContainsKey(TiffFieldTag.dataCollection))
 				{
 					TiffField @field = this.fields[TiffFieldTag.dataCollection];
-					length = (int)@field.ExitDrive;
+					length = (int)@field.Value;
 				}
 				return length;
 			}
@@ -199,7 +199,7 @@ namespace Mivoza.Pdf.Pcl
 				if (this.fields.ContainsKey(TiffFieldTag.rootHandler))
 				{
 					TiffField @field = this.fields[TiffFieldTag.rootHandler];
-					d = (int)@field.ExitDrive;
+					d = (int)@field.Value;
 				}
 				return d;
 			}
@@ -233,31 +233,31 @@ namespace Mivoza.Pdf.Pcl
 			{
 				TiffField field;
 				field = this.fields[TiffFieldTag.propStoreInitialized];
-				if (field.CleanWindow != 1 && !this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-				uint[] offsets = new uint[field.CleanWindow];
+				if (field.Count != 1 && !this.FitsInStream(field.Value, (long)field.Count * 2)) { return; }
+				uint[] offsets = new uint[field.Count];
 
-				if (offsets.Length == 1) { offsets[0] = field.ExitDrive; }
+				if (offsets.Length == 1) { offsets[0] = field.Value; }
 				else
 				{
-					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
 					for (int i = 0; i < offsets.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { offsets[i] = this.reader.ReadUInt32(); }
+						if (field.Type == TiffFieldType.optionsMap) { offsets[i] = this.reader.ReadUInt32(); }
 						else { offsets[i] = this.reader.ReadUInt16(); }
 					}
 				}
 
 				field = this.fields[TiffFieldTag.syncObject];
-				if (field.CleanWindow != 1 && !this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-				uint[] counts = new uint[field.CleanWindow];
+				if (field.Count != 1 && !this.FitsInStream(field.Value, (long)field.Count * 2)) { return; }
+				uint[] counts = new uint[field.Count];
 
-				if (counts.Length == 1) { counts[0] = field.ExitDrive; }
+				if (counts.Length == 1) { counts[0] = field.Value; }
 				else
 				{
-					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
 					for (int i = 0; i < counts.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { counts[i] = this.reader.ReadUInt32(); }
+						if (field.Type == TiffFieldType.optionsMap) { counts[i] = this.reader.ReadUInt32(); }
 						else { counts[i] = this.reader.ReadUInt16(); }
 					}
 				}
@@ -285,30 +285,30 @@ namespace Mivoza.Pdf.Pcl
 			{
 				TiffField field;
 				field = this.fields[TiffFieldTag.valuesPosition];
-				if (field.CleanWindow != 1 && !this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { this.stripOffsets = null; return; }
-				this.stripOffsets = new uint[field.CleanWindow];
+				if (field.Count != 1 && !this.FitsInStream(field.Value, (long)field.Count * 2)) { this.stripOffsets = null; return; }
+				this.stripOffsets = new uint[field.Count];
 
-				if (this.stripOffsets.Length == 1) { this.stripOffsets[0] = field.ExitDrive; }
+				if (this.stripOffsets.Length == 1) { this.stripOffsets[0] = field.Value; }
 				else
 				{
-					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
 					for (int i = 0; i < this.stripOffsets.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { this.stripOffsets[i] = this.reader.ReadUInt32(); }
+						if (field.Type == TiffFieldType.optionsMap) { this.stripOffsets[i] = this.reader.ReadUInt32(); }
 						else { this.stripOffsets[i] = this.reader.ReadUInt16(); }
 					}
 				}
 
 				field = this.fields[TiffFieldTag.cancelCache];
-				if (field.CleanWindow != 1 && !this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { this.stripOffsets = null; return; }
-				this.stripByteCounts = new uint[field.CleanWindow];
-				if (this.stripByteCounts.Length == 1) { this.stripByteCounts[0] = field.ExitDrive; }
+				if (field.Count != 1 && !this.FitsInStream(field.Value, (long)field.Count * 2)) { this.stripOffsets = null; return; }
+				this.stripByteCounts = new uint[field.Count];
+				if (this.stripByteCounts.Length == 1) { this.stripByteCounts[0] = field.Value; }
 				else
 				{
-					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
+					this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
 					for (int i = 0; i < this.stripByteCounts.Length; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.optionsMap) { this.stripByteCounts[i] = this.reader.ReadUInt32(); }
+						if (field.Type == TiffFieldType.optionsMap) { this.stripByteCounts[i] = this.reader.ReadUInt32(); }
 						else { this.stripByteCounts[i] = this.reader.ReadUInt16(); }
 					}
 				}
@@ -346,10 +346,10 @@ namespace Mivoza.Pdf.Pcl
 			if (this.fields.ContainsKey(TiffFieldTag.parentCaption))
 			{
 				TiffField field = this.fields[TiffFieldTag.parentCaption];
-				if (!this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-				this.colormap = new byte[field.CleanWindow];
-				int length = field.CleanWindow / 3;
-				this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
+				if (!this.FitsInStream(field.Value, (long)field.Count * 2)) { return; }
+				this.colormap = new byte[field.Count];
+				int length = field.Count / 3;
+				this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
 				for (int i = 0; i < length; i++)
 				{
 					short c = this.reader.ReadInt16();
@@ -376,19 +376,19 @@ namespace Mivoza.Pdf.Pcl
 			if (this.fields.ContainsKey(TiffFieldTag.currentHandler))
 			{
 				TiffField field = this.fields[TiffFieldTag.currentHandler];
-				if (field.CleanWindow == 1)
+				if (field.Count == 1)
 				{
 					this.bitsPerSample = new uint[1];
-					this.bitsPerSample[0] = field.ExitDrive;
+					this.bitsPerSample[0] = field.Value;
 				}
 				else
 				{
-					if (!this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
-					this.bitsPerSample = new uint[field.CleanWindow];
-					for (int i = 0; i < field.CleanWindow; i++)
+					if (!this.FitsInStream(field.Value, (long)field.Count * 2)) { return; }
+					this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
+					this.bitsPerSample = new uint[field.Count];
+					for (int i = 0; i < field.Count; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.childWindow) { this.bitsPerSample[i] = this.reader.ReadUInt16(); }
+						if (field.Type == TiffFieldType.childWindow) { this.bitsPerSample[i] = this.reader.ReadUInt16(); }
 						else { this.bitsPerSample[i] = this.reader.ReadUInt32(); }
 					}
 				}
@@ -403,19 +403,19 @@ namespace Mivoza.Pdf.Pcl
 			if (this.fields.ContainsKey(TiffFieldTag.addressToken))
 			{
 				TiffField field = this.fields[TiffFieldTag.addressToken];
-				if (field.CleanWindow == 1)
+				if (field.Count == 1)
 				{
 					this.extraSamples = new uint[1];
-					this.extraSamples[0] = field.ExitDrive;
+					this.extraSamples[0] = field.Value;
 				}
 				else
 				{
-					if (!this.FitsInStream(field.ExitDrive, (long)field.CleanWindow * 2)) { return; }
-					this.reader.BaseStream.Seek(field.ExitDrive, SeekOrigin.Begin);
-					this.extraSamples = new uint[field.CleanWindow];
-					for (int i = 0; i < field.CleanWindow; i++)
+					if (!this.FitsInStream(field.Value, (long)field.Count * 2)) { return; }
+					this.reader.BaseStream.Seek(field.Value, SeekOrigin.Begin);
+					this.extraSamples = new uint[field.Count];
+					for (int i = 0; i < field.Count; i++)
 					{
-						if (field.QuoteOptions == TiffFieldType.childWindow) { this.extraSamples[i] = this.reader.ReadUInt16(); }
+						if (field.Type == TiffFieldType.childWindow) { this.extraSamples[i] = this.reader.ReadUInt16(); }
 						else { this.extraSamples[i] = this.reader.ReadUInt32(); }
 					}
 				}
@@ -443,11 +443,11 @@ namespace Mivoza.Pdf.Pcl
 			this.colorSpace = TiffPhotometric.logID;
 			if (!this.fields.ContainsKey(TiffFieldTag.keywordsCount)) { throw new TiffDecodeException("Invalid TIFF frame, unknown colorspace."); }
 			field = this.fields[TiffFieldTag.keywordsCount];
-			this.colorSpace = (TiffPhotometric)field.ExitDrive;
+			this.colorSpace = (TiffPhotometric)field.Value;
 			this.compression = TiffCompression.logID;
-			if (this.fields.ContainsKey(TiffFieldTag.logToken)) { field = this.fields[TiffFieldTag.logToken]; this.compression = (TiffCompression)field.ExitDrive; }
+			if (this.fields.ContainsKey(TiffFieldTag.logToken)) { field = this.fields[TiffFieldTag.logToken]; this.compression = (TiffCompression)field.Value; }
 			this.predictor = 1;
-			if (this.fields.ContainsKey(TiffFieldTag.lineHeader)) { field = this.fields[TiffFieldTag.lineHeader]; this.predictor = (int)field.ExitDrive; }
+			if (this.fields.ContainsKey(TiffFieldTag.lineHeader)) { field = this.fields[TiffFieldTag.lineHeader]; this.predictor = (int)field.Value; }
 
 			PdfCosStream image = this.EditSelection(this.compression, this.predictor, this.colorSpace, inverseMask);
 			switch (this.colorSpace)
@@ -616,14 +616,14 @@ namespace Mivoza.Pdf.Pcl
 						{
 							int tag = 0;
 							int option = 1;
-							if (this.fields.ContainsKey(TiffFieldTag.childKeywords)) { tag = (int)this.fields[TiffFieldTag.childKeywords].ExitDrive; }
-							if (this.fields.ContainsKey(TiffFieldTag.handlerLength)) { option = (int)this.fields[TiffFieldTag.handlerLength].ExitDrive; }
+							if (this.fields.ContainsKey(TiffFieldTag.childKeywords)) { tag = (int)this.fields[TiffFieldTag.childKeywords].Value; }
+							if (this.fields.ContainsKey(TiffFieldTag.handlerLength)) { option = (int)this.fields[TiffFieldTag.handlerLength].Value; }
 							TiffFaxDecoder decoder = new TiffFaxDecoder(compression, this.ImageWidth, this.ImageLength, tag, this.stripBuffers, option);
 							imageData = decoder.DetachTextFile(colorSpace == TiffPhotometric.logID);
 						}
 						else
 						{
-							long stripRows = this.fields.ContainsKey(TiffFieldTag.childKeywords) ? this.fields[TiffFieldTag.childKeywords].ExitDrive : 0;
+							long stripRows = this.fields.ContainsKey(TiffFieldTag.childKeywords) ? this.fields[TiffFieldTag.childKeywords].Value : 0;
 							for (int i = 0; i < this.stripBuffers.Count; i++)
 							{
 								// Each strip holds RowsPerStrip rows, the last one what is left of the image.
