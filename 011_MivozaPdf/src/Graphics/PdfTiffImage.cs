@@ -31,9 +31,9 @@ namespace Mivoza.Pdf.Graphics
             this.tiffReader = new Pcl.TiffFileReader();
             // The whole stream is parsed here, so FrameCount is known before any frame is
             // selected.
-            this.tiffReader.DisconnectDockingPane(stream);
+            this.tiffReader.Read(stream);
 
-            this.frameCount = this.tiffReader.DisableActivator.Count;
+            this.frameCount = this.tiffReader.Frames.Count;
             // Starts at -1 so that the first assignment below always differs and loads a frame,
             // even for index 0.
             this.activeFrame = -1;
@@ -65,15 +65,15 @@ namespace Mivoza.Pdf.Graphics
                     this.activeFrame = value;
                     // Clamping order matters: with zero frames the upper clamp gives -1 and the
                     // lower clamp lifts it to 0, so indexing the directory list then throws.
-                    if (this.activeFrame > this.tiffReader.DisableActivator.Count - 1)
+                    if (this.activeFrame > this.tiffReader.Frames.Count - 1)
                     {
-                        this.activeFrame = this.tiffReader.DisableActivator.Count - 1;
+                        this.activeFrame = this.tiffReader.Frames.Count - 1;
                     }
                     if (this.activeFrame < 0)
                     {
                         this.activeFrame = 0;
                     }
-                    Pcl.TiffFrameDecoder imageDirectoryEntry = this.tiffReader.DisableActivator[this.activeFrame];
+                    Pcl.TiffFrameDecoder imageDirectoryEntry = this.tiffReader.Frames[this.activeFrame];
                     if (imageDirectoryEntry.Fields.ContainsKey(Pcl.TiffFieldTag.logToken))
                     {
                         Pcl.TiffField entry = imageDirectoryEntry.Fields[Pcl.TiffFieldTag.logToken];
@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Graphics
                     }
                     // Replaces the whole image dictionary, so any Width or Height set earlier is
                     // lost when the frame changes.
-                    this.ImageObject = imageDirectoryEntry.FormatClient(false);
+                    this.ImageObject = imageDirectoryEntry.CreateImage(false);
                     // Keeps the color space in step with the frame just loaded.
                     this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.ImageObject[PdfNames.ColorSpace]);
                 }

@@ -61,8 +61,8 @@ namespace Mivoza.Pdf.Graphics
             this.decoder = new TiffFileReader();
             // This fills the frame list used below; the frame count is taken after the frames are
             // read.
-            this.decoder.DisconnectDockingPane(stream, 0, false, true);
-            this.frameCount = this.decoder.DisableActivator.Count;
+            this.decoder.Read(stream, 0, false, true);
+            this.frameCount = this.decoder.Frames.Count;
             this.SelectFrame(frameIndex, disposeStream);
         }
 
@@ -112,14 +112,14 @@ namespace Mivoza.Pdf.Graphics
         {
             // Out-of-range indexes are clamped rather than rejected: 5 on a three-frame file
             // selects frame 2, and -1 selects frame 0.
-            if (frameIndex > this.decoder.DisableActivator.Count - 1)
-                frameIndex = this.decoder.DisableActivator.Count - 1;
+            if (frameIndex > this.decoder.Frames.Count - 1)
+                frameIndex = this.decoder.Frames.Count - 1;
             // This check runs after the upper clamp, so an empty frame list gives -1 then 0, and
             // the lookup below would then fail.
             if (frameIndex < 0)
                 frameIndex = 0;
 
-            TiffFrameDecoder frame = this.decoder.DisableActivator[frameIndex];
+            TiffFrameDecoder frame = this.decoder.Frames[frameIndex];
             if (frame.Fields.ContainsKey(TiffFieldTag.logToken))
             {
                 TiffField compressionTag = frame.Fields[TiffFieldTag.logToken];
@@ -136,7 +136,7 @@ namespace Mivoza.Pdf.Graphics
             // the int product.
             if (width * height == 0)
                 throw new TiffDecodeException("Invalid TIFF image, width or height is zero.");
-            this.ImageObject = frame.FormatClient(sourceStreamIsMine);
+            this.ImageObject = frame.CreateImage(sourceStreamIsMine);
             // The field is set directly, not through the property, so the ColorSpace entry the
             // frame wrote into its stream is kept as it is.
             this.colorSpace = PdfColorSpace.CreateFromCosColorSpace(this.ImageObject[PdfNames.ColorSpace]);

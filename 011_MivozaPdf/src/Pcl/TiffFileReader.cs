@@ -26,15 +26,15 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Gets the frames of the TIFF file.
         /// </summary>
-        internal List<TiffFrameDecoder> DisableActivator { get { return this.frames; } }
+        internal List<TiffFrameDecoder> Frames { get { return this.frames; } }
 
         /// <summary>
         /// Reads every frame of a TIFF file together with its strips.
         /// </summary>
         /// <param name="stream">TIFF file stream.</param>
-        internal void DisconnectDockingPane(Stream stream)
+        internal void Read(Stream stream)
         {
-            this.DisconnectDockingPane(stream, 0, false, false);
+            this.Read(stream, 0, false, false);
         }
 
         /// <summary>
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
         /// <param name="frameIndex">The frame kept when only one frame is read.</param>
         /// <param name="singleFrame">Whether only the frame at frameIndex is kept.</param>
         /// <param name="lazyEncoding">Whether the strips are read when the image is written rather than now.</param>
-        internal void DisconnectDockingPane(Stream stream, int frameIndex, bool singleFrame, bool lazyEncoding)
+        internal void Read(Stream stream, int frameIndex, bool singleFrame, bool lazyEncoding)
         {
             this.frames.Clear();
             stream.Seek(0, SeekOrigin.Begin);
@@ -85,10 +85,10 @@ namespace Mivoza.Pdf.Pcl
 
                 directoryOffset = reader.ReadUInt32();
                 long nextDirectoryPosition = stream.Position;
-                if (!lazyEncoding) { frame.DisableReference(); }
-                frame.AttachPane();
-                frame.DisposeActivator();
-                frame.ReduceStore();
+                if (!lazyEncoding) { frame.ReadStrips(); }
+                frame.ReadColormap();
+                frame.ReadBitsPerSample();
+                frame.ReadExtraSamples();
 
                 this.frames.Add(frame);
                 stream.Seek(nextDirectoryPosition, SeekOrigin.Begin);

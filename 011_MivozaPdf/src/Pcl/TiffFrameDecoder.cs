@@ -212,22 +212,22 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Builds strip information.
 		/// </summary>
-		internal void DisableReference()
+		internal void ReadStrips()
 		{
 			if (this.fields.ContainsKey(TiffFieldTag.propStoreInitialized) && this.fields.ContainsKey(TiffFieldTag.syncObject))
 			{
-				this.UnregisterDevice();
+				this.ReadStripMaskBuffers();
 			}
 			else if (this.fields.ContainsKey(TiffFieldTag.valuesPosition) && this.fields.ContainsKey(TiffFieldTag.cancelCache))
 			{
-				this.CloneXmlFile();
+				this.ReadStripBuffers();
 			}
 		}
 
 		/// <summary>
 		/// Reads the strip mask buffers.
 		/// </summary>
-		internal void UnregisterDevice()
+		internal void ReadStripMaskBuffers()
 		{
 			if (this.fields.ContainsKey(TiffFieldTag.propStoreInitialized) && this.fields.ContainsKey(TiffFieldTag.syncObject))
 			{
@@ -279,7 +279,7 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Reads the strip offsets and strip byte counts.
 		/// </summary>
-		private void PrintConnection()
+		private void ReadStripOffsets()
 		{
 			if (this.fields.ContainsKey(TiffFieldTag.valuesPosition) && this.fields.ContainsKey(TiffFieldTag.cancelCache))
 			{
@@ -321,9 +321,9 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Reads the strip buffers.
 		/// </summary>
-		private void CloneXmlFile()
+		private void ReadStripBuffers()
 		{
-			this.PrintConnection();
+			this.ReadStripOffsets();
 			if (this.stripOffsets != null)
 			{
 				for (int i = 0; i < this.stripOffsets.Length; i++)
@@ -341,7 +341,7 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Reads the TIFF Colormap.
 		/// </summary>
-		internal void AttachPane()
+		internal void ReadColormap()
 		{
 			if (this.fields.ContainsKey(TiffFieldTag.parentCaption))
 			{
@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Reads the bits per sample.
 		/// </summary>
-		internal void DisposeActivator()
+		internal void ReadBitsPerSample()
 		{
 			if (this.fields.ContainsKey(TiffFieldTag.currentHandler))
 			{
@@ -398,7 +398,7 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Reads the extra samples.
 		/// </summary>
-		internal void ReduceStore()
+		internal void ReadExtraSamples()
 		{
 			if (this.fields.ContainsKey(TiffFieldTag.addressToken))
 			{
@@ -437,7 +437,7 @@ namespace Mivoza.Pdf.Pcl
 		/// Creates the PDF image for the TIFF frame.
 		/// </summary>
 		/// <param name="inverseMask">Whether the mask is inverted.</param>
-		internal PdfCosStream FormatClient(bool inverseMask)
+		internal PdfCosStream CreateImage(bool inverseMask)
 		{
 			TiffField field = null;
 			this.colorSpace = TiffPhotometric.logID;
@@ -449,7 +449,7 @@ namespace Mivoza.Pdf.Pcl
 			this.predictor = 1;
 			if (this.fields.ContainsKey(TiffFieldTag.lineHeader)) { field = this.fields[TiffFieldTag.lineHeader]; this.predictor = (int)field.Value; }
 
-			PdfCosStream image = this.EditSelection(this.compression, this.predictor, this.colorSpace, inverseMask);
+			PdfCosStream image = this.CreateImageStream(this.compression, this.predictor, this.colorSpace, inverseMask);
 			switch (this.colorSpace)
 			{
 				case TiffPhotometric.logID:
@@ -486,14 +486,14 @@ namespace Mivoza.Pdf.Pcl
 			return image;
 		}
 
-		private PdfCosStream EditSelection(TiffCompression compression, int predictor, TiffPhotometric colorSpace, bool inverseMask)
+		private PdfCosStream CreateImageStream(TiffCompression compression, int predictor, TiffPhotometric colorSpace, bool inverseMask)
 		{
 			PdfCosStream image = null;
 			if (!this.lazyEncoding) { image = new PdfCosStream(); }
 			else
 			{
 				CallbackStream jpeg = new CallbackStream(this.reader.BaseStream, this.extraSamples != null ? false : inverseMask);
-				jpeg.valuesPosition += new ClientLayout(this.OrderCommand);
+				jpeg.valuesPosition += new ClientLayout(this.WriteImageData);
 				image = jpeg;
 			}
 			image[PdfNames.Subtype] = PdfNames.Image;
@@ -527,7 +527,7 @@ namespace Mivoza.Pdf.Pcl
 						{
 							for (int i = 0; i < this.stripBuffers.Count; i++)
 							{
-								PdfBlockStream stripData = this.PublishProcess(new MemoryStream(this.stripBuffers[i]), colorSpace, sMaskData);
+								PdfBlockStream stripData = this.SplitAlpha(new MemoryStream(this.stripBuffers[i]), colorSpace, sMaskData);
 								stripData.WriteTo(imageData);
 							}
 						}
@@ -560,7 +560,7 @@ namespace Mivoza.Pdf.Pcl
 								StreamFilters.UndoPredictor(stripData, predictorParms, predictorStripData);
 								stripData = predictorStripData;
 							}
-							if (this.extraSamples != null) { stripData = this.PublishProcess(stripData, colorSpace, sMaskData); }
+							if (this.extraSamples != null) { stripData = this.SplitAlpha(stripData, colorSpace, sMaskData); }
 							stripData.WriteTo(imageData);
 						}
 
@@ -592,7 +592,7 @@ namespace Mivoza.Pdf.Pcl
 								stripData = predictorStripData;
 							}
 
-							if (this.extraSamples != null) { stripData = this.PublishProcess(stripData, colorSpace, sMaskData); }
+							if (this.extraSamples != null) { stripData = this.SplitAlpha(stripData, colorSpace, sMaskData); }
 							stripData.WriteTo(imageData);
 						}
 
@@ -657,7 +657,7 @@ namespace Mivoza.Pdf.Pcl
 				if (this.lazyEncoding)
 				{
 					CallbackStream jpeg = new CallbackStream(this.reader.BaseStream, inverseMask);
-					jpeg.valuesPosition += new ClientLayout(this.DisableConfig);
+					jpeg.valuesPosition += new ClientLayout(this.WriteMaskData);
 					sMask = jpeg;
 				}
 				else { sMask = new PdfCosStream(); }
@@ -680,7 +680,7 @@ namespace Mivoza.Pdf.Pcl
 		/// <param name="inputStream">Decoded strip data.</param>
 		/// <param name="colorSpace">Color space of the image.</param>
 		/// <param name="maskStream">Stream that receives the alpha samples.</param>
-		private PdfBlockStream PublishProcess(Stream inputStream, TiffPhotometric colorSpace, Stream maskStream)
+		private PdfBlockStream SplitAlpha(Stream inputStream, TiffPhotometric colorSpace, Stream maskStream)
 		{
 			PdfBlockStream result = new PdfBlockStream();
 			int sourceStripLength = 0;
@@ -724,9 +724,9 @@ namespace Mivoza.Pdf.Pcl
 		/// <param name="inputStream">TIFF file stream.</param>
 		/// <param name="jpegOptions">Output options.</param>
 		/// <param name="position">Output position.</param>
-		private void OrderCommand(Stream inputStream, SaveContext jpegOptions, long position)
+		private void WriteImageData(Stream inputStream, SaveContext jpegOptions, long position)
 		{
-			this.PrintConnection();
+			this.ReadStripOffsets();
 			if (this.stripOffsets == null) { return; }
 
 			byte[] tempBuffer = new byte[1048576];
@@ -965,9 +965,9 @@ namespace Mivoza.Pdf.Pcl
 		/// <param name="inputStream">TIFF file stream.</param>
 		/// <param name="jpegOptions">Output options.</param>
 		/// <param name="position">Output position.</param>
-		private void DisableConfig(Stream inputStream, SaveContext jpegOptions, long position)
+		private void WriteMaskData(Stream inputStream, SaveContext jpegOptions, long position)
 		{
-			if (this.stripOffsets == null) { this.PrintConnection(); }
+			if (this.stripOffsets == null) { this.ReadStripOffsets(); }
 			if (this.stripOffsets == null) { return; }
 
 			byte[] tempBuffer = new byte[65536];
