@@ -49,18 +49,18 @@ namespace Mivoza.Pdf.Graphics
             }                        
 			this.ImageObject[PdfNames.Filter] = PdfNames.DCTDecode;
 			JpegDecoder decoder = new JpegDecoder(this.ImageObject.InternalStream);
-			decoder.CleanStore();
+			decoder.ReadHeader();
             int defaultDecodeValue = 0;
             int defaultAdvanceValue = 1;
             // Four-component images under this flag get an inverted Decode range of 1 0 per
             // component; all others get 0 1.
-            if (decoder.QuoteMemory && decoder.RebuildTreeNode == 4)
+            if (decoder.HasAdobeMarker && decoder.ComponentCount == 4)
             {
                 defaultDecodeValue = 1;
                 defaultAdvanceValue = 0;
             }
 			PdfCosArray decodeArray = new PdfCosArray();
-			for (int i = 0; i < decoder.RebuildTreeNode; i++)
+			for (int i = 0; i < decoder.ComponentCount; i++)
             {
                 decodeArray.Add(new PdfCosNumber((double)defaultDecodeValue));
                 decodeArray.Add(new PdfCosNumber((double)defaultAdvanceValue));                
@@ -68,13 +68,13 @@ namespace Mivoza.Pdf.Graphics
 			this.ImageObject[PdfNames.Decode] = decodeArray;
 			// The format value decides whether width and height are swapped, see the CloseDialog
 			// property.
-			this.Orientation = (ImageOrientation)decoder.FindAddin;
+			this.Orientation = (ImageOrientation)decoder.Orientation;
 			// This setter throws if the decoded size is zero or less.
-			this.Width = decoder.DetachTextFile;
-			this.Height = decoder.RemoveMenuItem;
+			this.Width = decoder.Width;
+			this.Height = decoder.Height;
 			this.ImageObject[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 			// Any other component count leaves no color space set.
-			switch (decoder.RebuildTreeNode)
+			switch (decoder.ComponentCount)
 			{
 				case 1:
 					this.ColorSpace = new PdfGrayColorSpace();

@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Graphics
 			this.ImageObject[PdfNames.Filter] = PdfNames.DCTDecode;
 			
             JpegDecoder decoder = new JpegDecoder(stream);
-			decoder.CleanStore();
+			decoder.ReadHeader();
             // The stream is rewound to where the image started so the later write sees the whole
             // image.
             stream.Position = offset;
@@ -57,25 +57,25 @@ namespace Mivoza.Pdf.Graphics
             int defaultAdvanceValue = 1;
             // Four-component images under this flag get an inverted Decode range of 1 0 per
             // component; all others get 0 1.
-            if (decoder.QuoteMemory && decoder.RebuildTreeNode == 4)
+            if (decoder.HasAdobeMarker && decoder.ComponentCount == 4)
             {
                 defaultDecodeValue = 1;
                 defaultAdvanceValue = 0;
             }
 			PdfCosArray decodeArray = new PdfCosArray();
-			for (int i = 0; i < decoder.RebuildTreeNode; i++)
+			for (int i = 0; i < decoder.ComponentCount; i++)
             {
                 decodeArray.Add(new PdfCosNumber((double)defaultDecodeValue));
                 decodeArray.Add(new PdfCosNumber((double)defaultAdvanceValue));
             }
 			this.ImageObject[PdfNames.Decode] = decodeArray;
-			this.Orientation = (ImageOrientation)decoder.FindAddin;
+			this.Orientation = (ImageOrientation)decoder.Orientation;
 			// The Width setter throws if the decoded size is zero or less.
-			this.Width = decoder.DetachTextFile;
-			this.Height = decoder.RemoveMenuItem;
+			this.Width = decoder.Width;
+			this.Height = decoder.Height;
 			this.ImageObject[PdfNames.BitsPerComponent] = new PdfCosNumber(8);
 			// Any other component count leaves no color space set.
-			switch (decoder.RebuildTreeNode)
+			switch (decoder.ComponentCount)
 			{
 				case 1:
 					this.ColorSpace = new PdfGrayColorSpace();

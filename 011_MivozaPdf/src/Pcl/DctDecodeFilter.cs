@@ -41,8 +41,8 @@ namespace Mivoza.Pdf.Pcl
         internal void QuoteOptions(Stream stream, PdfStream destStream, bool scanData)
         {
             JpegDecoder args = new JpegDecoder(stream);
-            args.RemoveAspect(isCmyk);
-            args.NavigateGroup(destStream, scanData);
+            args.SetCmyk(isCmyk);
+            args.Decode(destStream, scanData);
         }
 
         private PdfCosDictionary decodeParams;

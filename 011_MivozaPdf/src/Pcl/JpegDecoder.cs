@@ -24,7 +24,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Reads the markers up to the frame header: size, components, Adobe marker and Exif orientation.
         /// </summary>
-        internal void CleanStore()
+        internal void ReadHeader()
         {
             if (this.decoder != null)
             {
@@ -48,20 +48,20 @@ namespace Mivoza.Pdf.Pcl
                 throw new PdfInvalidDataException("Invalid JPEG data: " + e.Message);
             }
 
-            this.DetachTextFile = this.decoder.Image_width;
-            this.RemoveMenuItem = this.decoder.Image_height;
-            this.RebuildTreeNode = this.decoder.Num_components;
-            this.FindAddin = 1;
+            this.Width = this.decoder.Image_width;
+            this.Height = this.decoder.Image_height;
+            this.ComponentCount = this.decoder.Num_components;
+            this.Orientation = 1;
             foreach (jpeg_marker_struct marker in this.decoder.Marker_list)
             {
                 byte[] data = marker.Data;
                 if (marker.Marker == (int)JPEG_MARKER.APP14 && data.Length >= 5 && data[0] == 'A' && data[1] == 'd' && data[2] == 'o' && data[3] == 'b' && data[4] == 'e')
                 {
-                    this.QuoteMemory = true;
+                    this.HasAdobeMarker = true;
                 }
                 else if (marker.Marker == (int)JPEG_MARKER.APP1 && data.Length >= 14 && data[0] == 'E' && data[1] == 'x' && data[2] == 'i' && data[3] == 'f')
                 {
-                    this.FindAddin = ExifOrientation(data, 6);
+                    this.Orientation = ExifOrientation(data, 6);
                 }
             }
         }
@@ -69,32 +69,32 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Gets whether the data holds an Adobe (APP14) marker.
         /// </summary>
-        internal bool QuoteMemory { get; private set; }
+        internal bool HasAdobeMarker { get; private set; }
 
         /// <summary>
         /// Gets the number of color components of the frame.
         /// </summary>
-        internal int RebuildTreeNode { get; private set; }
+        internal int ComponentCount { get; private set; }
 
         /// <summary>
         /// Gets the Exif orientation (1 to 8, 1 when the data holds none).
         /// </summary>
-        internal int FindAddin { get; private set; }
+        internal int Orientation { get; private set; }
 
         /// <summary>
         /// Gets the width of the frame in pixels.
         /// </summary>
-        internal int DetachTextFile { get; private set; }
+        internal int Width { get; private set; }
 
         /// <summary>
         /// Gets the height of the frame in pixels.
         /// </summary>
-        internal int RemoveMenuItem { get; private set; }
+        internal int Height { get; private set; }
 
         /// <summary>
         /// Tells whether the image's color space is CMYK: ARGB output converts four components from CMYK.
         /// </summary>
-        internal void RemoveAspect(bool isCmyk)
+        internal void SetCmyk(bool isCmyk)
         {
             this.isCmyk = isCmyk;
         }
@@ -104,10 +104,10 @@ namespace Mivoza.Pdf.Pcl
         /// (gray, RGB or CMYK); with it every pixel goes as one ARGB value, into the pixels of a PdfArgbStream or as
         /// four bytes (B, G, R, A) to another stream.
         /// </summary>
-        internal void NavigateGroup(PdfStream output, bool scanData)
+        internal void Decode(PdfStream output, bool scanData)
         {
-            this.CleanStore();
-            int components = this.RebuildTreeNode;
+            this.ReadHeader();
+            int components = this.ComponentCount;
             if (scanData && components == 4 && !this.isCmyk)
             {
                 throw new PdfInvalidDataException("JPEG data of four components in a color space that is not CMYK.");
@@ -151,7 +151,7 @@ namespace Mivoza.Pdf.Pcl
                         {
                             // Adobe CMYK data is stored inverted.
                             int c = samples[4 * x], m = samples[(4 * x) + 1], ye = samples[(4 * x) + 2], k = samples[(4 * x) + 3];
-                            if (this.QuoteMemory)
+                            if (this.HasAdobeMarker)
                             {
                                 c = 255 - c;
                                 m = 255 - m;

@@ -54,9 +54,9 @@ namespace Zenbetra.Tests.Pdf
             jpeg = jpeg.Take(2).Concat(exif).Concat(adobe).Concat(jpeg.Skip(2)).ToArray();
 
             var header = new JpegDecoder(new MemoryStream(jpeg));
-            header.CleanStore();
-            Assert.Equal(new[] { 8, 6, 3, 6 }, new[] { header.DetachTextFile, header.RemoveMenuItem, header.RebuildTreeNode, header.FindAddin });
-            Assert.True(header.QuoteMemory);
+            header.ReadHeader();
+            Assert.Equal(new[] { 8, 6, 3, 6 }, new[] { header.Width, header.Height, header.ComponentCount, header.Orientation });
+            Assert.True(header.HasAdobeMarker);
 
             PdfCosStream stream = ImageStream(BuildPdf(Gradient + " /Filter /DCTDecode", jpeg));
             var argb = (PdfArgbStream)PdfImageDecoder.Decode(stream, false, false, new PdfImageDecoderContext { DecodeForRendering = true }).ImageStream;
