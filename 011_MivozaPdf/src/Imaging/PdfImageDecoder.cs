@@ -354,7 +354,7 @@ namespace Mivoza.Pdf.Imaging
 					case "/JBIG2":
 						{
 							Jbig2Decoder jbig2DecodeFilter = new Jbig2Decoder((parameters[i] as PdfCosDictionary));
-							jbig2DecodeFilter.DisableActivator(tempStream, tempStream2);
+							jbig2DecodeFilter.Decode(tempStream, tempStream2);
 						}
 						break;
 
@@ -522,8 +522,8 @@ namespace Mivoza.Pdf.Imaging
 
 			imageObject.InternalStream.Position = 0;
 			DctDecodeFilter decodeFilter = new DctDecodeFilter(imageObject);
-			decodeFilter.BuildNode = false;
-			decodeFilter.QuoteOptions(imageObject.InternalStream, decodedImageStream, true);
+			decodeFilter.InlineImage = false;
+			decodeFilter.Decode(imageObject.InternalStream, decodedImageStream, true);
 
 			return decodedImageStream;
 		}

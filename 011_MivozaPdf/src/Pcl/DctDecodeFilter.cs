@@ -38,7 +38,7 @@ namespace Mivoza.Pdf.Pcl
             return result;
         }
 
-        internal void QuoteOptions(Stream stream, PdfStream destStream, bool scanData)
+        internal void Decode(Stream stream, PdfStream destStream, bool scanData)
         {
             JpegDecoder args = new JpegDecoder(stream);
             args.SetCmyk(isCmyk);
@@ -58,11 +58,11 @@ namespace Mivoza.Pdf.Pcl
 
         private bool isCmyk;
 
-        internal bool BuildNode
+        internal bool InlineImage
         {
-            get => buildNode;
-            set => buildNode = value;
+            get => inlineImage;
+            set => inlineImage = value;
         }
-        private bool buildNode;
+        private bool inlineImage;
     }
 }

@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal void DisableActivator(Stream input, PdfBlockStream output)
+        internal void Decode(Stream input, PdfBlockStream output)
         {
             MemoryStream data = new MemoryStream();
             input.CopyTo(data);

@@ -14,7 +14,7 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class Jpeg2000Decoder
     {
-        internal void BuildNode(Stream input, PdfBlockStream output)
+        internal void Decode(Stream input, PdfBlockStream output)
         {
             MemoryStream data = new MemoryStream();
             input.CopyTo(data);

@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Pcl
                         try
                         {
                             Jbig2Decoder jbig2Decoder = new Jbig2Decoder(decodeParams[i] as PdfCosDictionary);
-                            jbig2Decoder.DisableActivator(source, destination);
+                            jbig2Decoder.Decode(source, destination);
                         }
                         catch
                         {
@@ -106,8 +106,8 @@ namespace Mivoza.Pdf.Pcl
                     else if (filter == "/DCTDecode" || filter == "/DCT")
                     {
                         DctDecodeFilter dctDecoder = new DctDecodeFilter(decodeParams[i] as PdfCosDictionary);
-                        dctDecoder.BuildNode = inlineImage;
-                        dctDecoder.QuoteOptions(source, destination, false);
+                        dctDecoder.InlineImage = inlineImage;
+                        dctDecoder.Decode(source, destination, false);
                         decoded = true;
                     }
                     else if (filter == "/JPXDecode" || filter == "/JPX")
@@ -115,7 +115,7 @@ namespace Mivoza.Pdf.Pcl
                         try
                         {
                             Jpeg2000Decoder jpxDecoder = new Jpeg2000Decoder();
-                            jpxDecoder.BuildNode(source, destination);
+                            jpxDecoder.Decode(source, destination);
                         }
                         catch (Exception)
                         {

@@ -158,7 +158,7 @@ namespace Zenbetra.Tests.Pdf
                     break;
                 case "jpx":
                     byte[] truncated = Convert.FromBase64String(Jpeg2000).Take(150).ToArray();
-                    Assert.Throws<PdfInvalidDataException>(() => new Jpeg2000Decoder().BuildNode(new MemoryStream(truncated), new PdfBlockStream()));
+                    Assert.Throws<PdfInvalidDataException>(() => new Jpeg2000Decoder().Decode(new MemoryStream(truncated), new PdfBlockStream()));
                     break;
             }
         }
