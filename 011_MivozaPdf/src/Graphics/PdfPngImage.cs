@@ -24,9 +24,9 @@ namespace Mivoza.Pdf.Graphics
         private void LoadImage(Stream stream)
         {
             PngDecoder decoder = new PngDecoder();
-            decoder.CleanWindow(stream);
+            decoder.Read(stream);
             // The decoder's stream replaces the one made by the base constructor.
-            this.ImageObject = decoder.ListAspect();
+            this.ImageObject = decoder.CreateImage();
             
             var r = Guid.NewGuid().ToString("N").ToUpper();
             this.ImageObject[PdfNames.Name] = new PdfCosName("/Image_" + r);

@@ -31,7 +31,7 @@ namespace Mivoza.Pdf.Pcl
 
         #region Methods
 
-        internal void CleanWindow(System.IO.Stream stream)
+        internal void Read(System.IO.Stream stream)
         {
             var chunk = new byte[1024];
 
@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Pcl
             var colorsCosNumber = new PdfCosNumber(3);
             decodeParams[PdfNames.Colors] = colorsCosNumber;
 
-            var paneList = new BigEndianReader(stream);
+            var reader = new BigEndianReader(stream);
 
             var chunkLenght = chunk.Length;
             var read = 0;
@@ -57,8 +57,8 @@ namespace Mivoza.Pdf.Pcl
 
             while (hasNonTransparentPixel)
             {
-                var length = paneList.ReadInt32();
-                var type = paneList.ReadInt32();
+                var length = reader.ReadInt32();
+                var type = reader.ReadInt32();
 
                 if (type == 0)
                 {
@@ -94,13 +94,13 @@ namespace Mivoza.Pdf.Pcl
                 {
                     //IHDR
                     case 1229472850:
-                        this.imgWidth = paneList.ReadInt32();
+                        this.imgWidth = reader.ReadInt32();
                         decodeParams[PdfNames.Columns] = new PdfCosNumber(this.imgWidth);
-                        this.imgHeight = paneList.ReadInt32();
+                        this.imgHeight = reader.ReadInt32();
 
-                        this.channelCount = paneList.ReadByte();
+                        this.channelCount = reader.ReadByte();
                         decodeParams[PdfNames.BitsPerComponent] = new PdfCosNumber(this.channelCount);
-                        this.colorSpaceType = paneList.ReadByte();
+                        this.colorSpaceType = reader.ReadByte();
                         switch (this.colorSpaceType)
                         {
                             case 0:
@@ -121,9 +121,9 @@ namespace Mivoza.Pdf.Pcl
                                 break;
                         }
 
-                        var compression = paneList.ReadByte();
-                        var filter = paneList.ReadByte();
-                        useFlates = paneList.ReadByte();
+                        var compression = reader.ReadByte();
+                        var filter = reader.ReadByte();
+                        useFlates = reader.ReadByte();
                         break;
                     //tRNS
                     //transparency of the palette entries
@@ -195,7 +195,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal PdfCosStream ListAspect()
+        internal PdfCosStream CreateImage()
         {
             //init image xObject
             var xObject = new PdfCosStream();
@@ -266,13 +266,13 @@ namespace Mivoza.Pdf.Pcl
 
                 case 4:
                     alphaData = new PdfBlockStream();
-                    this.buffer = OrderContext(this.buffer, alphaData);
+                    this.buffer = SplitAlpha(this.buffer, alphaData);
                     xObject[PdfNames.ColorSpace] = PdfNames.DeviceGray;
                     break;
 
                 case 6:
                     alphaData = new PdfBlockStream();
-                    this.buffer = OrderContext(this.buffer, alphaData);
+                    this.buffer = SplitAlpha(this.buffer, alphaData);
                     xObject[PdfNames.ColorSpace] = PdfNames.DeviceRGB;
                     break;
             }
@@ -299,7 +299,7 @@ namespace Mivoza.Pdf.Pcl
             return xObject;
         }
 
-        private PdfBlockStream OrderContext(Stream source, Stream alpha)
+        private PdfBlockStream SplitAlpha(Stream source, Stream alpha)
         {
             var result = new PdfBlockStream();
 
