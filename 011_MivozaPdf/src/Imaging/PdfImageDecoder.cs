@@ -346,7 +346,7 @@ namespace Mivoza.Pdf.Imaging
 					case "/CCF":
 						{
 							CcittFaxDecoder ccittFaxFilter = new CcittFaxDecoder((parameters[i] as PdfCosDictionary));
-							ccittFaxFilter.TogglePath(tempStream, tempStream2);
+							ccittFaxFilter.Decode(tempStream, tempStream2);
 						}
 						break;
 

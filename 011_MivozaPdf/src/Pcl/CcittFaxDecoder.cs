@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal void TogglePath(Stream input, PdfBlockStream output)
+        internal void Decode(Stream input, PdfBlockStream output)
         {
             Messages.Last = null;
             MemoryStream coded = new MemoryStream();
@@ -115,7 +115,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Called between the strips of a TIFF image; the decoder keeps no memory from one strip to the next.
         /// </summary>
-        internal void ClearResource()
+        internal void Reset()
         {
         }
 

@@ -87,7 +87,7 @@ namespace Mivoza.Pdf.Pcl
                     else if (filter == "/CCITTFaxDecode" || filter == "/CCF")
                     {
                         CcittFaxDecoder faxDecoder = new CcittFaxDecoder(decodeParams[i] as PdfCosDictionary);
-                        faxDecoder.TogglePath(source, destination);
+                        faxDecoder.Decode(source, destination);
                         decoded = true;
                     }
                     else if (filter == "/JBIG2Decode" || filter == "/JBIG2")

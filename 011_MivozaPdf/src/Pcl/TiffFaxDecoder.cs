@@ -94,7 +94,7 @@ namespace Mivoza.Pdf.Pcl
                 decodeParams[Mivoza.Pdf.Core.PdfNames.Rows] = new Mivoza.Pdf.Core.Cos.PdfCosNumber(rows);
                 decodeParams[Mivoza.Pdf.Core.PdfNames.BlackIs1] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(blackIs1);
                 CcittFaxDecoder decoder = new CcittFaxDecoder(decodeParams);
-                decoder.TogglePath(new System.IO.MemoryStream(strip), result);
+                decoder.Decode(new System.IO.MemoryStream(strip), result);
                 rowsLeft -= rows;
             }
 

@@ -630,9 +630,9 @@ namespace Mivoza.Pdf.Pcl
 								if (stripRows > 0) { codecParms[PdfNames.Rows] = new PdfCosNumber(Math.Min(stripRows, this.ImageLength - (i * stripRows))); }
 								CcittFaxDecoder decoder = new CcittFaxDecoder(codecParms);
 								PdfBlockStream stripData = new PdfBlockStream();
-								decoder.TogglePath(new MemoryStream(this.stripBuffers[i]), stripData);
+								decoder.Decode(new MemoryStream(this.stripBuffers[i]), stripData);
 								stripData.WriteTo(imageData);
-								decoder.ClearResource();
+								decoder.Reset();
 							}
 							codecParms[PdfNames.Rows] = null;
 						}
