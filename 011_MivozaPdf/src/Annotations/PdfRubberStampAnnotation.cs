@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Annotations
 				// The leading slash of the stored name is stripped, and a missing /Name reads back
 				// as an empty string.
 				string current = base.CosDictionary.GetKeyValueAsString("/Name", "/").Substring(1);
-				return PdfSyntax.QuoteOptions(current);
+				return PdfSyntax.UnescapeName(current);
 			}
 			set
 			{
@@ -210,7 +210,7 @@ namespace Mivoza.Pdf.Annotations
 						this.CreateAppearance();
 					}
 					else
-						base.CosDictionary[PdfNames.Name] = PdfNames.GetMatchingName("/" + PdfSyntax.DisconnectEditor(value));
+						base.CosDictionary[PdfNames.Name] = PdfNames.GetMatchingName("/" + PdfSyntax.EscapeName(value));
 				}
 			}
 		}

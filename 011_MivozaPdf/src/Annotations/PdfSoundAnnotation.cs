@@ -76,7 +76,7 @@ namespace Mivoza.Pdf.Annotations
                 // Substring(1) drops the leading slash of the stored name, so "/Note" reads back
                 // as "Note".
                 string ret = this.CosDict.GetKeyValueAsString("/Name", "/").Substring(1);
-                return PdfSyntax.QuoteOptions(ret);
+                return PdfSyntax.UnescapeName(ret);
             }
             set
             {
@@ -100,7 +100,7 @@ namespace Mivoza.Pdf.Annotations
                         return;
                     }
 
-                    this.CosDict[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
+                    this.CosDict[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.EscapeName(value));
                 }
             }
         }       

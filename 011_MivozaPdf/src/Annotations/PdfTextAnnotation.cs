@@ -447,7 +447,7 @@ namespace Mivoza.Pdf.Annotations
                 // missing, instead of throwing.
                 string returnValue = CosDict.GetKeyValueAsString("/Name", "/").Substring(1);
 
-                return PdfSyntax.QuoteOptions(returnValue);
+                return PdfSyntax.UnescapeName(returnValue);
             }
             set 
             {
@@ -470,7 +470,7 @@ namespace Mivoza.Pdf.Annotations
                     }
                     else
                     {
-                        CosDict[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
+                        CosDict[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.EscapeName(value));
                     }
                 }
             }

@@ -967,8 +967,8 @@ namespace Mivoza.Pdf.Content
                 if (b == 'E')
                 {
                     b = logID.Stream.ReadByte();
-                    if (b == 'I' && PdfSyntax.DisconnectDockingPane(logID.Stream.Peek()) &&
-                        (PdfSyntax.DisconnectDockingPane(prevByte) || prevByte == '>' || prevByte == '~'))
+                    if (b == 'I' && PdfSyntax.IsWhiteSpace(logID.Stream.Peek()) &&
+                        (PdfSyntax.IsWhiteSpace(prevByte) || prevByte == '>' || prevByte == '~'))
                     {
                         break;
                     }

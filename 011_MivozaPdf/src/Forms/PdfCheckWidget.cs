@@ -58,7 +58,7 @@ namespace Mivoza.Pdf.Forms
 						// state name, and the loop stops after the first one.
 						if (key != "/Off")
 						{
-							exportValue = PdfSyntax.QuoteOptions(key.Substring(1));
+							exportValue = PdfSyntax.UnescapeName(key.Substring(1));
 
 							PdfCosDictionary formFieldParent = CosDict[PdfNames.Parent] as PdfCosDictionary;
 
@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Forms
 
 				if (this.optionIndex == -1)
 				{
-					menuItemProperty = "/" + PdfSyntax.DisconnectEditor(this.ExportValue);
+					menuItemProperty = "/" + PdfSyntax.EscapeName(this.ExportValue);
 				}
 				else
 				{
@@ -283,7 +283,7 @@ namespace Mivoza.Pdf.Forms
 
 				if (optionIndex == -1)
 				{
-					string existingExportValue = "/" + PdfSyntax.DisconnectEditor(this.exportValue);
+					string existingExportValue = "/" + PdfSyntax.EscapeName(this.exportValue);
 
 					this.exportValue = value;
 
@@ -299,7 +299,7 @@ namespace Mivoza.Pdf.Forms
 
 							normalAppearanceCosDictionary.RemoveKey(existingExportValue);
 
-							normalAppearanceCosDictionary["/" + PdfSyntax.DisconnectEditor(this.exportValue)] = normalAppearancePageCosObject;
+							normalAppearanceCosDictionary["/" + PdfSyntax.EscapeName(this.exportValue)] = normalAppearancePageCosObject;
 						}
 					}
 				}
@@ -356,7 +356,7 @@ namespace Mivoza.Pdf.Forms
 
 						if (widget.ExportValue == this.ExportValue)
 						{
-							widget.PrintToolbar = PdfSyntax.QuoteOptions(widget.LoadPane);
+							widget.PrintToolbar = PdfSyntax.UnescapeName(widget.LoadPane);
 							formFieldDictionary[PdfNames.V] = new PdfCosName(widget.PrintToolbar);
 						}
 						else
@@ -536,7 +536,7 @@ namespace Mivoza.Pdf.Forms
 		private void SetAppearanceStream(string appearanceSetting, string stateName, PdfAnnotationAppearance stateAppearance)
 		{
 			stateName = stateName.Substring(1);
-			stateName = PdfSyntax.DisconnectEditor(stateName);
+			stateName = PdfSyntax.EscapeName(stateName);
 			stateName = "/" + stateName;
 
 			if (stateAppearance != null)

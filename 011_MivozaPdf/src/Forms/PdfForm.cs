@@ -694,11 +694,11 @@ namespace Mivoza.Pdf.Forms
 				{
 					writer.WriteStartElement("value");
 					// A value starting with a slash is a name object; the slash is dropped and the
-					// rest is passed through PdfSyntax.QuoteOptions before being written.
+					// rest is passed through PdfSyntax.UnescapeName before being written.
 					if (fieldValue.StartsWith("/"))
 					{
 						fieldValue = fieldValue.Substring(1);
-						fieldValue = PdfSyntax.QuoteOptions(fieldValue);
+						fieldValue = PdfSyntax.UnescapeName(fieldValue);
 					}
 					writer.WriteString(fieldValue);
 					writer.WriteEndElement();
@@ -766,7 +766,7 @@ namespace Mivoza.Pdf.Forms
 					if (fieldValue.StartsWith("/"))
 					{
 						fieldValue = fieldValue.Substring(1);
-						fieldValue = PdfSyntax.QuoteOptions(fieldValue);
+						fieldValue = PdfSyntax.UnescapeName(fieldValue);
 					}
 					writer.WriteString(fieldValue);
 				}

@@ -181,7 +181,7 @@ namespace Mivoza.Pdf.Graphics
             string name = tag.Value;
             // The tag is converted by PdfSyntax before it is written next to BMC; the result
             // is used as it is returned.
-            name = PdfSyntax.DisconnectEditor(name, true);
+            name = PdfSyntax.EscapeName(name, true);
 
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, name + " BMC ");
         }
@@ -502,7 +502,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             string name = tag.Value;
-            name = PdfSyntax.DisconnectEditor(name, true);
+            name = PdfSyntax.EscapeName(name, true);
 
             PdfSyntaxWriter.WriteText(mGraphics.ContentStream.InternalStream, name + " MP ");
         }

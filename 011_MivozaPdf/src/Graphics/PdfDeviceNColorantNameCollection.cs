@@ -34,7 +34,7 @@ namespace Mivoza.Pdf.Graphics
 
                 if (colorantName != null)
                 {
-                    string name = PdfSyntax.QuoteOptions(colorantName.Value.Substring(1));
+                    string name = PdfSyntax.UnescapeName(colorantName.Value.Substring(1));
 
                     // Calls the base method directly, because the overridden InsertItem would add
                     // each name to the array a second time.
@@ -57,13 +57,13 @@ namespace Mivoza.Pdf.Graphics
         protected override void InsertItem(int index, string newItem)
         {
             base.InsertItem(index, newItem);
-            array.Insert(index, new PdfCosName("/" + PdfSyntax.DisconnectEditor(newItem)));
+            array.Insert(index, new PdfCosName("/" + PdfSyntax.EscapeName(newItem)));
         }
 
         protected override void SetItem(int index, string newItem)
         {
             base.SetItem(index, newItem);
-            array[index] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(newItem));
+            array[index] = new PdfCosName("/" + PdfSyntax.EscapeName(newItem));
         }
 
         protected override void RemoveItem(int index)

@@ -109,7 +109,7 @@ namespace Mivoza.Pdf.Graphics
                 // The stored name starts with '/', which Substring(1) removes before the name is
                 // decoded.
                 string colorant = CosArray.GetElementAsString(1).Substring(1);
-                return PdfSyntax.QuoteOptions(colorant);
+                return PdfSyntax.UnescapeName(colorant);
             }
             set
             {
@@ -120,7 +120,7 @@ namespace Mivoza.Pdf.Graphics
                     throw new ArgumentNullException("Colorant", "Colorant cannot be null or empty.");
                 }
 
-                CosArray[1] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(value));
+                CosArray[1] = new PdfCosName("/" + PdfSyntax.EscapeName(value));
             }
         }
 

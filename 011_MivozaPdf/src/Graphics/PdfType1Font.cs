@@ -112,7 +112,7 @@ namespace Mivoza.Pdf.Graphics
             // build FontDescriptor dictionary
             PdfCosDictionaryContainer fontDescriptorDictionary = new PdfCosDictionaryContainer();
             fontDescriptorDictionary[PdfNames.Type] = PdfNames.FontDescriptor;
-            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.FontName));
+            fontDescriptorDictionary[PdfNames.FontName] = new PdfCosName("/" + PdfSyntax.EscapeName(metrics.FontName));
             fontDescriptorDictionary[PdfNames.CapHeight] = new PdfCosNumber(metrics.CapHeight);
             fontDescriptorDictionary[PdfNames.Ascent] = new PdfCosNumber(metrics.Ascender);
             fontDescriptorDictionary[PdfNames.Descent] = new PdfCosNumber(metrics.Descender);
@@ -140,8 +140,8 @@ namespace Mivoza.Pdf.Graphics
             PdfCosDictionaryContainer fontDictionary = new PdfCosDictionaryContainer();
             fontDictionary[PdfNames.Type] = PdfNames.Font;
             fontDictionary[PdfNames.Subtype] = PdfNames.Type1;
-            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.FontName));
-            fontDictionary[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.DisconnectEditor(metrics.FontName));
+            fontDictionary[PdfNames.BaseFont] = new PdfCosName("/" + PdfSyntax.EscapeName(metrics.FontName));
+            fontDictionary[PdfNames.Name] = new PdfCosName("/" + PdfSyntax.EscapeName(metrics.FontName));
             fontDictionary[PdfNames.Encoding] = PdfNames.WinAnsiEncoding;
             fontDictionary[PdfNames.FirstChar] = new PdfCosNumber(0);
             fontDictionary[PdfNames.LastChar] = new PdfCosNumber(255);
@@ -156,7 +156,7 @@ namespace Mivoza.Pdf.Graphics
             PdfCosDictionary fontDescriptor = this.CosDictionary[PdfNames.FontDescriptor] as PdfCosDictionary;
             if (fontDescriptor != null)
             {
-                string name = PdfSyntax.QuoteOptions(fontDescriptor.GetKeyValueAsString("/FontName", "/").Substring(1));
+                string name = PdfSyntax.UnescapeName(fontDescriptor.GetKeyValueAsString("/FontName", "/").Substring(1));
 
                 PdfCosArray bboxarr = fontDescriptor[PdfNames.FontBBox] as PdfCosArray;
                 if (bboxarr == null)

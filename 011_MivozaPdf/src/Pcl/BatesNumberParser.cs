@@ -132,11 +132,11 @@ namespace Mivoza.Pdf.Pcl
 						currentByte = this.logID.Stream.ReadByte();
 						// Only an EI followed by the byte accepted by DisconnectDockingPane is
 						// taken as the end marker; an E without it keeps scanning.
-						if (currentByte == (char)73 && PdfSyntax.DisconnectDockingPane(this.logID.Stream.Peek()))
+						if (currentByte == (char)73 && PdfSyntax.IsWhiteSpace(this.logID.Stream.Peek()))
 						{
 							// EI preceded by the same kind of byte or by 62 ends the image and the
 							// scan returns to normal parsing.
-							if (PdfSyntax.DisconnectDockingPane(previousByte) || previousByte == (char)62)
+							if (PdfSyntax.IsWhiteSpace(previousByte) || previousByte == (char)62)
 							{
 								return;
 							}

@@ -119,9 +119,9 @@ namespace Mivoza.Pdf.Pcl
 
                         // EI counts only when followed by a delimiter and preceded by a delimiter
                         // or '>', so the same bytes inside image data are passed over.
-                        if (byteValue == 'I' && PdfSyntax.DisconnectDockingPane(logID.Stream.Peek()))
+                        if (byteValue == 'I' && PdfSyntax.IsWhiteSpace(logID.Stream.Peek()))
                         {
-                            if (PdfSyntax.DisconnectDockingPane(prevByteValue) || prevByteValue == '>')
+                            if (PdfSyntax.IsWhiteSpace(prevByteValue) || prevByteValue == '>')
                             {
                                 break;
                             }

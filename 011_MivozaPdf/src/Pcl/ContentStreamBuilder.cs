@@ -1319,7 +1319,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// </summary>
 		internal static void BeginMarkedContent(Stream stream, string name) {
 			// The second argument tells the helper whether the name already starts with "/".
-			string resourceName = PdfSyntax.DisconnectEditor(name, name.StartsWith("/"));
+			string resourceName = PdfSyntax.EscapeName(name, name.StartsWith("/"));
 
 			PdfSyntaxWriter.WriteText(stream, resourceName + " BMC\n");
 		}
@@ -1328,7 +1328,7 @@ namespace Mivoza.Pdf.Pcl {
 		/// Builds node. Opens a marked-content sequence referencing a property list in the content stream.
 		/// </summary>
 		internal static void BeginMarkedContent(Stream stream, string name, PdfCosDictionary dictionary) {
-			string resourceName = PdfSyntax.DisconnectEditor(name, name.StartsWith("/"));
+			string resourceName = PdfSyntax.EscapeName(name, name.StartsWith("/"));
 
 			PdfSyntaxWriter.WriteText(stream, resourceName + " ");
 			// The dictionary is written inline between the tag and BDC.

@@ -123,7 +123,7 @@ namespace Mivoza.Pdf.Pcl
                 string text = stream.GetKeyValueAsString("/Subtype", "");
                 if (text.Length > 0)
                 {
-                    text = Mivoza.Pdf.Pcl.PdfSyntax.QuoteOptions(text.Substring(1));
+                    text = Mivoza.Pdf.Pcl.PdfSyntax.UnescapeName(text.Substring(1));
                 }
                 return text;
             }
@@ -131,7 +131,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 // The value is passed on before being stored; a null value would fail at the "/"
                 // concatenation.
-                Mivoza.Pdf.Pcl.PdfSyntax.DisconnectEditor(value);
+                Mivoza.Pdf.Pcl.PdfSyntax.EscapeName(value);
                 stream[Mivoza.Pdf.Core.PdfNames.Subtype] = new Mivoza.Pdf.Core.Cos.PdfCosName("/" + value);
             }
         }

@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            return PdfSyntax.QuoteOptions(fontName);
+            return PdfSyntax.UnescapeName(fontName);
         }
     }
 }

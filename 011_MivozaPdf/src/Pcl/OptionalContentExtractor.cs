@@ -375,9 +375,9 @@ namespace Mivoza.Pdf.Pcl
                             nextOutput.WriteByte((byte)ch);
                         }
 
-                        if (ch == 'I' && PdfSyntax.DisconnectDockingPane(logID.Stream.Peek()) == true)
+                        if (ch == 'I' && PdfSyntax.IsWhiteSpace(logID.Stream.Peek()) == true)
                         {
-                            if (PdfSyntax.DisconnectDockingPane(prevCh) || prevCh == '>' || prevCh == '~')
+                            if (PdfSyntax.IsWhiteSpace(prevCh) || prevCh == '>' || prevCh == '~')
                             {
                                 if (childTimer > 0)
                                 {

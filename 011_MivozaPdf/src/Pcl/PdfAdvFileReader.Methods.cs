@@ -25,7 +25,7 @@ namespace Mivoza.Pdf.Pcl
 
             // "%PDF-"
             byte[] firstLineSignature = new byte[] { 37, 80, 68, 70, 45 };
-            int index = PdfSyntax.ShowTemplate(buffer, 0, firstLineSignature);
+            int index = PdfSyntax.IndexOf(buffer, 0, firstLineSignature);
 
             if (index >= 0)
             {
@@ -57,11 +57,11 @@ namespace Mivoza.Pdf.Pcl
                 byte[] startxrefTokenBytes = new byte[] { 115, 116, 97, 114, 116, 120, 114, 101, 102 };
                 for (int i = read - startxrefTokenBytes.Length; i >= 0; i--)
                 {
-                    bool found = PdfSyntax.DisableActivator(pdfBody, i, startxrefTokenBytes, 0, startxrefTokenBytes.Length);
+                    bool found = PdfSyntax.BytesEqual(pdfBody, i, startxrefTokenBytes, 0, startxrefTokenBytes.Length);
                     if (found)
                     {
                         i += 9;
-                        while (i < read && PdfSyntax.DisconnectDockingPane(pdfBody[i]))
+                        while (i < read && PdfSyntax.IsWhiteSpace(pdfBody[i]))
                         {
                             i++;
                         }
@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Pcl
             this.parser.Seek(startxPosition, SeekOrigin.Begin);
 
             int nextChar = this.parser.ReadByte();
-            while (PdfSyntax.DisconnectDockingPane(nextChar))
+            while (PdfSyntax.IsWhiteSpace(nextChar))
             {
                 nextChar = this.parser.ReadByte();
             }
@@ -193,7 +193,7 @@ namespace Mivoza.Pdf.Pcl
             byte[] xrefToken = new byte[] { 120, 114, 101, 102 };
             this.parser.ViewDirectory(buffer);
 
-            if (PdfSyntax.ShowTemplate(buffer, 0, xrefToken) == -1)
+            if (PdfSyntax.IndexOf(buffer, 0, xrefToken) == -1)
             {
                 return false;
             }

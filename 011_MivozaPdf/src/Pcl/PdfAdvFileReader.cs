@@ -592,7 +592,7 @@ namespace Mivoza.Pdf.Pcl
             this.parser.Position = startPosition;
 
             byte[] headerSignature = new byte[] { 37, 80, 68, 70, 45 };
-            int headerIndex = PdfSyntax.ShowTemplate(this.buffer, 0, headerSignature);
+            int headerIndex = PdfSyntax.IndexOf(this.buffer, 0, headerSignature);
             if (headerIndex >= 0)
             {
                 this.parser.Position = startPosition + headerIndex + 8;
@@ -810,7 +810,7 @@ namespace Mivoza.Pdf.Pcl
                         byte[] endObjectToken = new byte[] { 101, 110, 100, 111, 98, 106 };
                         int size = endObjectToken.Length;
                         this.parser.Read(this.buffer, 0, size);
-                        while (!PdfSyntax.DisableActivator(this.buffer, 0, endStreamToken, 0, size) && !PdfSyntax.DisableActivator(this.buffer, 0, endObjectToken, 0, size))
+                        while (!PdfSyntax.BytesEqual(this.buffer, 0, endStreamToken, 0, size) && !PdfSyntax.BytesEqual(this.buffer, 0, endObjectToken, 0, size))
                         {
                             nextByte = this.parser.ReadByte();
                             if (nextByte == -1)

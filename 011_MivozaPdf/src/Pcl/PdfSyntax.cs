@@ -12,7 +12,7 @@ namespace Mivoza.Pdf.Pcl
         /// Escapes a name as #xx where its characters are delimiters, white space, '#' or outside
         /// the printable ASCII range. With hasSlash the leading '/' is kept as it is.
         /// </summary>
-        internal static string DisconnectEditor(string name, bool hasSlash = false)
+        internal static string EscapeName(string name, bool hasSlash = false)
         {
             StringBuilder result = new StringBuilder(name.Length);
             int start = 0;
@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Replaces the #xx escapes of a name by the characters they stand for.
         /// </summary>
-        internal static string QuoteOptions(string name)
+        internal static string UnescapeName(string name)
         {
             if (name.IndexOf('#') < 0)
             {
@@ -71,7 +71,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// True for the six PDF white-space characters.
         /// </summary>
-        internal static bool DisconnectDockingPane(int value)
+        internal static bool IsWhiteSpace(int value)
         {
             return value == 0 || value == 9 || value == 10 || value == 12 || value == 13 || value == 32;
         }
@@ -79,11 +79,11 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Returns the index of the first occurrence of token in buffer at or after offset, or -1.
         /// </summary>
-        internal static int ShowTemplate(byte[] buffer, int offset, byte[] token)
+        internal static int IndexOf(byte[] buffer, int offset, byte[] token)
         {
             for (int i = offset; i <= buffer.Length - token.Length; i++)
             {
-                if (DisableActivator(buffer, i, token, 0, token.Length))
+                if (BytesEqual(buffer, i, token, 0, token.Length))
                 {
                     return i;
                 }
@@ -95,7 +95,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// True when length bytes of a from aOffset equal those of b from bOffset.
         /// </summary>
-        internal static bool DisableActivator(byte[] a, int aOffset, byte[] b, int bOffset, int length)
+        internal static bool BytesEqual(byte[] a, int aOffset, byte[] b, int bOffset, int length)
         {
             if (aOffset + length > a.Length || bOffset + length > b.Length)
             {

@@ -110,7 +110,7 @@ namespace Mivoza.Pdf.Pcl
 		internal void DisconnectEditor()
 		{
 			int read;
-			while (PdfSyntax.DisconnectDockingPane(read = logID.ReadByte()))
+			while (PdfSyntax.IsWhiteSpace(read = logID.ReadByte()))
 				;
 			if (read != -1)
 				logID.Seek(-1, SeekOrigin.Current);

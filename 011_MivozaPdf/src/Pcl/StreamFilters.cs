@@ -243,7 +243,7 @@ namespace Mivoza.Pdf.Pcl
                     output.WriteByte((byte) value);
                     break;
                 }
-                else if (!PdfSyntax.DisconnectDockingPane((char) current))
+                else if (!PdfSyntax.IsWhiteSpace((char) current))
                 {
                     break;
                 }
@@ -320,7 +320,7 @@ namespace Mivoza.Pdf.Pcl
                         break;
                     }
 
-                    if (!PdfSyntax.DisconnectDockingPane((char) current))
+                    if (!PdfSyntax.IsWhiteSpace((char) current))
                     {
                         break;
                     }

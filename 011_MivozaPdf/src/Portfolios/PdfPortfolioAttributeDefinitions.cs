@@ -67,7 +67,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 // Public keys are plain strings; stored keys are "/" plus the name-encoded string,
                 // so lookups and Keys convert in both directions.
-                key = "/" + Pcl.PdfSyntax.DisconnectEditor(key);
+                key = "/" + Pcl.PdfSyntax.EscapeName(key);
 
                 if (m_attributeDefinitions.ContainsKey(key))
                 {
@@ -91,7 +91,7 @@ namespace Mivoza.Pdf.Portfolios
                     throw new System.ArgumentException("'Type' is a reserved key.", "key");
                 }
 
-                key = "/" + Pcl.PdfSyntax.DisconnectEditor(key);
+                key = "/" + Pcl.PdfSyntax.EscapeName(key);
 
                 if (value != null)
                 {
@@ -127,7 +127,7 @@ namespace Mivoza.Pdf.Portfolios
                 {
                     // The leading slash is removed before decoding, so Keys returns the same
                     // strings the indexer accepts.
-                    keys[i] = Pcl.PdfSyntax.QuoteOptions(keys[i].Substring(1));
+                    keys[i] = Pcl.PdfSyntax.UnescapeName(keys[i].Substring(1));
                 }
 
                 return keys;

@@ -55,7 +55,7 @@ namespace Mivoza.Pdf.Portfolios
 
                 // User keys are stored as encoded PDF names with a leading slash; Keys strips and
                 // decodes them again.
-                attributeKey = "/" + PdfSyntax.DisconnectEditor(attributeKey);
+                attributeKey = "/" + PdfSyntax.EscapeName(attributeKey);
 
                 return m_dictionary[attributeKey];
             }
@@ -73,7 +73,7 @@ namespace Mivoza.Pdf.Portfolios
                     throw new ArgumentException("'Type' is a reserved key, it cannot be used as an attribute key.", "attributeKey");
                 }
 
-                attributeKey = "/" + PdfSyntax.DisconnectEditor(attributeKey);
+                attributeKey = "/" + PdfSyntax.EscapeName(attributeKey);
 
                 if (value != null)
                 {
@@ -104,7 +104,7 @@ namespace Mivoza.Pdf.Portfolios
                     // decoded form.
                     if (itemm_dictionarytKeys[i] != "/Type")
                     {
-                        string key = PdfSyntax.QuoteOptions(itemm_dictionarytKeys[i].Substring(1));
+                        string key = PdfSyntax.UnescapeName(itemm_dictionarytKeys[i].Substring(1));
                         keys.Add(key);
                     }
                 }

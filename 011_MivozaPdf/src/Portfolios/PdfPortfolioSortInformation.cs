@@ -138,7 +138,7 @@ namespace Mivoza.Pdf.Portfolios
                             @field = @field.Substring(1);
                         }
 
-                        @field = PdfSyntax.QuoteOptions(@field);
+                        @field = PdfSyntax.UnescapeName(@field);
 
                         fields[i] = @field;
                     }
@@ -160,7 +160,7 @@ namespace Mivoza.Pdf.Portfolios
                 for (int j = 0; j < value.Length; j++)
                 {
                     // Each field is encoded and prefixed with a slash to form a PDF name.
-                    string @field = "/" + PdfSyntax.DisconnectEditor(value[j]);
+                    string @field = "/" + PdfSyntax.EscapeName(value[j]);
                     fieldsArray.Add(new PdfCosName(@field));
                 }
 

@@ -431,7 +431,7 @@ namespace Mivoza.Pdf.Core.Cos
             {
                 // Each key is written in PDF name syntax and followed by a single space before its
                 // value.
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, PdfSyntax.DisconnectEditor(keyValuePair.Key.Value, true));
+                PdfSyntaxWriter.WriteText(logID.CleanWindow, PdfSyntax.EscapeName(keyValuePair.Key.Value, true));
                 logID.CleanWindow.WriteByte((byte)' ');
 
                 // Any value that can be made indirect is written as "N 0 R" using its number, so
