@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Content
 
                 // A negative length means the tokenizer rejected the input, and the whole parse is
                 // aborted with an exception.
-                tokenLength = logID.Tokenizer.FormatCondition(workBuffer, out lineType);
+                tokenLength = logID.Tokenizer.NextToken(workBuffer, out lineType);
                 if (tokenLength < 0)
                 {
                     throw new PdfInvalidPageContentException("Invalid token in page content stream.");

@@ -9,7 +9,7 @@ namespace Mivoza.Pdf.Pcl
     /// <summary>
     /// Turns tokens from the shared PdfTokenizer into COS objects. The parse methods return null
     /// on the first malformed or truncated token and never throw for bad syntax. They share one
-    /// token buffer, so each token's bytes are valid only until the next FormatCondition call.
+    /// token buffer, so each token's bytes are valid only until the next NextToken call.
     /// </summary>
     internal class CosObjectParser
     {
@@ -79,7 +79,7 @@ namespace Mivoza.Pdf.Pcl
 
             while (true)
             {
-                tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                 if (tokenLength < 0)
                 {
                     return null;
@@ -252,14 +252,14 @@ namespace Mivoza.Pdf.Pcl
             Dictionary<PdfCosName, PdfCosObject> dictionaryEntries = new Dictionary<PdfCosName, PdfCosObject>();
             while (true)
             {
-                tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                 if (tokenLength < 0)
                 {
                     return null;
                 }
 
                 // readNextToken lets a token already read as lookahead after a number be processed
-                // again as the next key or terminator, without calling FormatCondition again.
+                // again as the next key or terminator, without calling NextToken again.
                 readNextToken = true;
                 while (readNextToken)
                 {
@@ -287,7 +287,7 @@ namespace Mivoza.Pdf.Pcl
                     // PdfCosName is looked up.
                     keyString = PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength);
 
-                    tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                    tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                     if (tokenLength < 0)
                     {
                         return null;
@@ -352,7 +352,7 @@ namespace Mivoza.Pdf.Pcl
                             tokenReference = (long)PdfStringHelper.BuildNode(token, 0, tokenLength);
 
                             // get next token for potential reference detection
-                            tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                            tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                             if (tokenLength < 0)
                             {
                                 return null;
@@ -374,7 +374,7 @@ namespace Mivoza.Pdf.Pcl
                             {
                                 tokenRevisionStamp = (long)PdfStringHelper.BuildNode(token, 0, tokenLength);
 
-                                tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                                tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                                 if (tokenLength < 0)
                                 {
                                     return null;
@@ -420,7 +420,7 @@ namespace Mivoza.Pdf.Pcl
             PdfCosDictionaryContainer container;
 
             PdfTokenType cosSourceType;
-            int tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+            int tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
             {
                 return null;
@@ -495,7 +495,7 @@ namespace Mivoza.Pdf.Pcl
 
             // every object starts with object number and generation
             PdfTokenType cosSourceType;
-            int tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+            int tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
             {
                 return null;
@@ -510,7 +510,7 @@ namespace Mivoza.Pdf.Pcl
             // though tokenReference is a long.
             tokenReference = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
 
-            tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+            tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
             {
                 return null;
@@ -523,7 +523,7 @@ namespace Mivoza.Pdf.Pcl
 
             tokenRevisionStamp = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
 
-            tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+            tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
             {
                 return null;
@@ -534,7 +534,7 @@ namespace Mivoza.Pdf.Pcl
                 return null;
             }
 
-            tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+            tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
             {
                 return null;
@@ -594,7 +594,7 @@ namespace Mivoza.Pdf.Pcl
                 // objectResolved stops it from being read again below.
                 case PdfTokenType.logID:
                     numberValue = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
-                    tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                    tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                     if (tokenLength < 0)
                     {
                         return null;
@@ -610,7 +610,7 @@ namespace Mivoza.Pdf.Pcl
                         if (cosSourceType == PdfTokenType.logID)
                         {
                             revisionValue = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
-                            tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                            tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                             if (tokenLength < 0)
                             {
                                 return null;
@@ -639,7 +639,7 @@ namespace Mivoza.Pdf.Pcl
             
             if (!objectResolved)
             {
-                tokenLength = m_tokenizer.FormatCondition(token, out cosSourceType);
+                tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                 if (tokenLength < 0)
                 {
                     return null;

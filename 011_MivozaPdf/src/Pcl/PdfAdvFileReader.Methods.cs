@@ -201,7 +201,7 @@ namespace Mivoza.Pdf.Pcl
             PdfTokenType type;
             while (true)
             {
-                this.tokenizer.Tokenizer.DisconnectEditor();
+                this.tokenizer.Tokenizer.SkipWhiteSpace();
 
                 int peek = this.parser.Peek();
                 if (peek < 48 || peek > 57)
@@ -209,14 +209,14 @@ namespace Mivoza.Pdf.Pcl
                     break;
                 }
 
-                int read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
+                int read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
                 if (type != 0)
                 {
                     return false;
                 }
 
                 int first = (int)PdfStringHelper.BuildNode(buffer, 0, read);
-                read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
+                read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
                 if (type != 0)
                 {
                     return false;
@@ -233,7 +233,7 @@ namespace Mivoza.Pdf.Pcl
 
                 for (int i = first; i < first + count; i++)
                 {
-                    read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
+                    read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
                     if (type != 0)
                     {
                         return false;
@@ -241,7 +241,7 @@ namespace Mivoza.Pdf.Pcl
 
                     long punkt = (long)PdfStringHelper.BuildNode(buffer, 0, read);
 
-                    read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
+                    read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
                     if (type != 0)
                     {
                         return false;
@@ -249,7 +249,7 @@ namespace Mivoza.Pdf.Pcl
 
                     int generation = (int)PdfStringHelper.BuildNode(buffer, 0, read);
 
-                    read = this.tokenizer.Tokenizer.FormatCondition(buffer, out type); // Entry flag n or f.
+                    read = this.tokenizer.Tokenizer.NextToken(buffer, out type); // Entry flag n or f.
 
                     char exitDrive = (char)buffer[0];
 
@@ -266,13 +266,13 @@ namespace Mivoza.Pdf.Pcl
             }
 
             // Read "trailer"
-            this.tokenizer.Tokenizer.FormatCondition(buffer, out type);
+            this.tokenizer.Tokenizer.NextToken(buffer, out type);
             if (type != PdfTokenType.logToken)
             {
                 return false;
             }
 
-            this.tokenizer.Tokenizer.FormatCondition(buffer, out type); // Dictionary
+            this.tokenizer.Tokenizer.NextToken(buffer, out type); // Dictionary
             if (type != PdfTokenType.nextOutput)
             {
                 return false;
@@ -495,13 +495,13 @@ namespace Mivoza.Pdf.Pcl
             PdfTokenType tokenType = PdfTokenType.activeValues;
             for (int i = 0; i < n; i++)
             {
-                int read = reader.Tokenizer.FormatCondition(this.buffer, out tokenType);
+                int read = reader.Tokenizer.NextToken(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     objNumbers[i] = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);
                 }
 
-                read = reader.Tokenizer.FormatCondition(this.buffer, out tokenType);
+                read = reader.Tokenizer.NextToken(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     offsets[i] = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);

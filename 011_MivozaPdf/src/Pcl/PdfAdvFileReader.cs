@@ -616,7 +616,7 @@ namespace Mivoza.Pdf.Pcl
             do
             {
                 tokenPosition = this.parser.Position;
-                read = this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
+                read = this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     previousNumberPosition = lastNumberPosition;
@@ -749,7 +749,7 @@ namespace Mivoza.Pdf.Pcl
             long streamStart = 0;
             PdfCosDictionary dictionary = null;
 
-            this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
+            this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
             if (tokenType == PdfTokenType.nextOutput)
             {
                 dictionary = this.tokenizer.ParseDictionary(this.buffer, 0, 0);
@@ -781,7 +781,7 @@ namespace Mivoza.Pdf.Pcl
 
             while (tokenType != PdfTokenType.activeQuery && tokenType != PdfTokenType.valuesHandle && tokenType != PdfTokenType.valuesPosition && tokenType != PdfTokenType.valuesList)
             {
-                this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
+                this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
             }
 
             if (tokenType == PdfTokenType.activeQuery)
@@ -800,7 +800,7 @@ namespace Mivoza.Pdf.Pcl
                 if (length > 0)
                 {
                     this.parser.Position = streamStart + length;
-                    this.tokenizer.Tokenizer.FormatCondition(this.buffer, out tokenType);
+                    this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
                     if (tokenType != PdfTokenType.handlerLength)
                     {
                         this.parser.Position = streamStart;

@@ -5,19 +5,19 @@ namespace Mivoza.Pdf.Pcl
 {
 	internal class PdfTokenizer
 	{
-		private PdfStream logID;
+		private PdfStream stream;
 
-		internal PdfTokenizer(PdfStream logID)
+		internal PdfTokenizer(PdfStream stream)
 		{
-			this.logID = logID;
+			this.stream = stream;
 		}
 
 		/// <summary>
 		/// True for ASCII hex digits in either case.
 		/// </summary>
-		internal static bool DisableActivator(int logID)
+		internal static bool IsHexDigit(int value)
 		{
-			if ((logID >= '0' && logID <= '9') || (logID >= 'A' && logID <= 'F') || (logID >= 'a' && logID <= 'f'))
+			if ((value >= '0' && value <= '9') || (value >= 'A' && value <= 'F') || (value >= 'a' && value <= 'f'))
 			{
 				return true;
 			}
@@ -27,74 +27,74 @@ namespace Mivoza.Pdf.Pcl
 		/// <summary>
 		/// Returns the value of a hex digit, e.g. 'c' gives 12; any other byte gives 0.
 		/// </summary>
-		internal static int DisconnectDockingPane(int logID)
+		internal static int HexValue(int value)
 		{
-			if (logID >= '0' && logID <= '9')
-				return logID - '0';
-			if (logID >= 'A' && logID <= 'F')
-				return logID - 'A' + 10;
-			if (logID >= 'a' && logID <= 'f')
-				return logID - 'a' + 10;
+			if (value >= '0' && value <= '9')
+				return value - '0';
+			if (value >= 'A' && value <= 'F')
+				return value - 'A' + 10;
+			if (value >= 'a' && value <= 'f')
+				return value - 'a' + 10;
 			return 0;
 		}
 
 		/// <summary>
-		/// Maps a bare keyword in the first childWindow bytes to its kind by length and exact
+		/// Maps a bare keyword in the first length bytes to its kind by length and exact
 		/// bytes; an empty or unknown word gives the fallback kind. The first byte is read only
 		/// when the length is positive.
 		/// </summary>
-		internal static PdfTokenType BuildNode(byte[] logID, int childWindow)
+		internal static PdfTokenType KeywordType(byte[] buffer, int length)
 		{
-			if (childWindow > 0)
+			if (length > 0)
 			{
-				switch (logID[0])
+				switch (buffer[0])
 				{
 					case (byte)'R':
-						if ((childWindow == 1) && (logID[0] == 'R'))
+						if ((length == 1) && (buffer[0] == 'R'))
 							return PdfTokenType.optionsMap;
 						break;
 					case (byte)'e':
-						if ((childWindow == 6) && (logID[0] == 'e') && (logID[1] == 'n') && (logID[2] == 'd')
-							 && (logID[3] == 'o') && (logID[4] == 'b') && (logID[5] == 'j'))
+						if ((length == 6) && (buffer[0] == 'e') && (buffer[1] == 'n') && (buffer[2] == 'd')
+							 && (buffer[3] == 'o') && (buffer[4] == 'b') && (buffer[5] == 'j'))
 							return PdfTokenType.valuesHandle;
-						if ((childWindow == 9) && (logID[0] == 'e') && (logID[1] == 'n') && (logID[2] == 'd') && (logID[3] == 's')
-							 && (logID[4] == 't') && (logID[5] == 'r') && (logID[6] == 'e') && (logID[7] == 'a') && (logID[8] == 'm')
+						if ((length == 9) && (buffer[0] == 'e') && (buffer[1] == 'n') && (buffer[2] == 'd') && (buffer[3] == 's')
+							 && (buffer[4] == 't') && (buffer[5] == 'r') && (buffer[6] == 'e') && (buffer[7] == 'a') && (buffer[8] == 'm')
 							 )
 							return PdfTokenType.handlerLength;
 						break;
 					case (byte)'f':
-						if ((childWindow == 5) && (logID[0] == 'f') && (logID[1] == 'a') && (logID[2] == 'l')
-							 && (logID[3] == 's') && (logID[4] == 'e'))
+						if ((length == 5) && (buffer[0] == 'f') && (buffer[1] == 'a') && (buffer[2] == 'l')
+							 && (buffer[3] == 's') && (buffer[4] == 'e'))
 							return PdfTokenType.currentHandler;
 						break;
 					case (byte)'n':
-						if ((childWindow == 4) && (logID[0] == 'n') && (logID[1] == 'u') && (logID[2] == 'l') && (logID[3] == 'l')
+						if ((length == 4) && (buffer[0] == 'n') && (buffer[1] == 'u') && (buffer[2] == 'l') && (buffer[3] == 'l')
 							 )
 							return PdfTokenType.activeValues;
 						break;
 					case (byte)'o':
-						if ((childWindow == 3) && (logID[0] == 'o') && (logID[1] == 'b') && (logID[2] == 'j'))
+						if ((length == 3) && (buffer[0] == 'o') && (buffer[1] == 'b') && (buffer[2] == 'j'))
 							return PdfTokenType.keywordsCount;
 						break;
 					case (byte)'s':
-						if ((childWindow == 6) && (logID[0] == 's') && (logID[1] == 't') && (logID[2] == 'r') && (logID[3] == 'e')
-							 && (logID[4] == 'a') && (logID[5] == 'm'))
+						if ((length == 6) && (buffer[0] == 's') && (buffer[1] == 't') && (buffer[2] == 'r') && (buffer[3] == 'e')
+							 && (buffer[4] == 'a') && (buffer[5] == 'm'))
 							return PdfTokenType.activeQuery;
-						if ((childWindow == 9) && (logID[0] == 's') && (logID[1] == 't') && (logID[2] == 'a') && (logID[3] == 'r')
-							 && (logID[4] == 't') && (logID[5] == 'x') && (logID[6] == 'r') && (logID[7] == 'e') && (logID[8] == 'f')
+						if ((length == 9) && (buffer[0] == 's') && (buffer[1] == 't') && (buffer[2] == 'a') && (buffer[3] == 'r')
+							 && (buffer[4] == 't') && (buffer[5] == 'x') && (buffer[6] == 'r') && (buffer[7] == 'e') && (buffer[8] == 'f')
 							 )
 							return PdfTokenType.versionInstance;
 						break;
 					case (byte)'t':
-						if ((childWindow == 4) && (logID[0] == 't') && (logID[1] == 'r') && (logID[2] == 'u') && (logID[3] == 'e')
+						if ((length == 4) && (buffer[0] == 't') && (buffer[1] == 'r') && (buffer[2] == 'u') && (buffer[3] == 'e')
 							 )
 							return PdfTokenType.fontInitialized;
-						if ((childWindow == 7) && (logID[0] == 't') && (logID[1] == 'r') && (logID[2] == 'a') && (logID[3] == 'i')
-							 && (logID[4] == 'l') && (logID[5] == 'e') && (logID[6] == 'r'))
+						if ((length == 7) && (buffer[0] == 't') && (buffer[1] == 'r') && (buffer[2] == 'a') && (buffer[3] == 'i')
+							 && (buffer[4] == 'l') && (buffer[5] == 'e') && (buffer[6] == 'r'))
 							return PdfTokenType.logToken;
 						break;
 					case (byte)'x':
-						if ((childWindow == 4) && (logID[0] == 'x') && (logID[1] == 'r') && (logID[2] == 'e') && (logID[3] == 'f')
+						if ((length == 4) && (buffer[0] == 'x') && (buffer[1] == 'r') && (buffer[2] == 'e') && (buffer[3] == 'f')
 							)
 							return PdfTokenType.firstLine;
 						break;
@@ -107,24 +107,24 @@ namespace Mivoza.Pdf.Pcl
 		/// Skips bytes while the test passes, then steps back one byte so the first byte that fails
 		/// the test is read again; nothing is stepped back at end of stream.
 		/// </summary>
-		internal void DisconnectEditor()
+		internal void SkipWhiteSpace()
 		{
 			int read;
-			while (PdfSyntax.IsWhiteSpace(read = logID.ReadByte()))
+			while (PdfSyntax.IsWhiteSpace(read = stream.ReadByte()))
 				;
 			if (read != -1)
-				logID.Seek(-1, SeekOrigin.Current);
+				stream.Seek(-1, SeekOrigin.Current);
 		}
 
 		/// <summary>
 		/// Skips a comment up to and including the first CR or LF, or to end of stream.
 		/// </summary>
-		internal void QuoteOptions()
+		internal void SkipComment()
 		{
 			int read;
 			do
 			{
-				read = logID.ReadByte();
+				read = stream.ReadByte();
 			} while ((read != '\n') && (read != '\r') && (read != -1));
 		}
 
@@ -133,21 +133,21 @@ namespace Mivoza.Pdf.Pcl
 		/// optional '.' and fraction. The kind switches to the real-number value once a '.'
 		/// appears; a lone sign returns length 1.
 		/// </summary>
-		internal int ExitDrive(byte[] logID, out PdfTokenType childWindow)
+		internal int ReadNumber(byte[] buffer, out PdfTokenType type)
 		{
 			var num = 0;
-			childWindow = PdfTokenType.logID;
+			type = PdfTokenType.logID;
 			var flag = false;
 			var flag2 = false;
-			var read = this.logID.ReadByte();
+			var read = this.stream.ReadByte();
 			switch (read)
 			{
 				case -1:
 					break;
 				// A leading '.' starts a fraction at once, as in ".5".
 				case 46:
-					logID[num++] = (byte)read;
-					childWindow = PdfTokenType.childWindow;
+					buffer[num++] = (byte)read;
+					type = PdfTokenType.childWindow;
 					flag = true;
 					break;
 				case 43:
@@ -162,34 +162,34 @@ namespace Mivoza.Pdf.Pcl
 				case 55:
 				case 56:
 				case 57:
-					logID[num++] = (byte)read;
+					buffer[num++] = (byte)read;
 					flag2 = true;
 					break;
 				default:
-					this.logID.Seek(-1, SeekOrigin.Current);
+					this.stream.Seek(-1, SeekOrigin.Current);
 					break;
 			}
 			if (flag2)
 			{
 				var flag3 = false;
-				while (num < logID.Length)
+				while (num < buffer.Length)
 				{
-					read = this.logID.ReadByte();
+					read = this.stream.ReadByte();
 					switch (read)
 					{
 						case -1:
 							flag3 = true;
 							break;
 						case 46:
-							logID[num++] = (byte)read;
-							childWindow = PdfTokenType.childWindow;
+							buffer[num++] = (byte)read;
+							type = PdfTokenType.childWindow;
 							flag = true;
 							flag3 = true;
 							break;
 						// A '/' directly after digits ends the number and is left for the next
 						// token.
 						case 47:
-							this.logID.Seek(-1, SeekOrigin.Current);
+							this.stream.Seek(-1, SeekOrigin.Current);
 							flag3 = true;
 							break;
 						default:
@@ -205,10 +205,10 @@ namespace Mivoza.Pdf.Pcl
 								case 55:
 								case 56:
 								case 57:
-									logID[num++] = (byte)read;
+									buffer[num++] = (byte)read;
 									break;
 								default:
-									this.logID.Seek(-1, SeekOrigin.Current);
+									this.stream.Seek(-1, SeekOrigin.Current);
 									flag3 = true;
 									break;
 							}
@@ -223,9 +223,9 @@ namespace Mivoza.Pdf.Pcl
 			if (flag)
 			{
 				var flag4 = false;
-				while (num < logID.Length)
+				while (num < buffer.Length)
 				{
-					read = this.logID.ReadByte();
+					read = this.stream.ReadByte();
 					switch (read)
 					{
 						case -1:
@@ -241,10 +241,10 @@ namespace Mivoza.Pdf.Pcl
 						case 55:
 						case 56:
 						case 57:
-							logID[num++] = (byte)read;
+							buffer[num++] = (byte)read;
 							break;
 						default:
-							this.logID.Seek(-1, SeekOrigin.Current);
+							this.stream.Seek(-1, SeekOrigin.Current);
 							flag4 = true;
 							break;
 					}
@@ -262,13 +262,13 @@ namespace Mivoza.Pdf.Pcl
 		/// delimiter, whitespace or end of stream; returns the number of bytes stored, capped at
 		/// the buffer length.
 		/// </summary>
-		internal int CleanWindow(byte[] logID)
+		internal int ReadName(byte[] buffer)
 		{
 			var num = 0;
 			var flag = false;
-			while (num < logID.Length)
+			while (num < buffer.Length)
 			{
-				var read = this.logID.ReadByte();
+				var read = this.stream.ReadByte();
 				switch (read)
 				{
 					case -1:
@@ -290,13 +290,13 @@ namespace Mivoza.Pdf.Pcl
 					case 93:
 					case 123:
 					case 125:
-						this.logID.Seek(-1, SeekOrigin.Current);
+						this.stream.Seek(-1, SeekOrigin.Current);
 						flag = true;
 						break;
 					case 35:
 					{
 						var num2 = 0;
-						read = this.logID.ReadByte();
+						read = this.stream.ReadByte();
 						switch (read)
 						{
 							case -1:
@@ -326,7 +326,7 @@ namespace Mivoza.Pdf.Pcl
 							case 62:
 							case 63:
 							case 64:
-								this.logID.Seek(-1, SeekOrigin.Current);
+								this.stream.Seek(-1, SeekOrigin.Current);
 								flag = true;
 								break;
 							default:
@@ -340,7 +340,7 @@ namespace Mivoza.Pdf.Pcl
 								}
 								else
 								{
-									this.logID.Seek(-1, SeekOrigin.Current);
+									this.stream.Seek(-1, SeekOrigin.Current);
 									flag = true;
 								}
 								break;
@@ -351,13 +351,13 @@ namespace Mivoza.Pdf.Pcl
 						{
 							break;
 						}
-						read = this.logID.ReadByte();
+						read = this.stream.ReadByte();
 						switch (read)
 						{
 							// At end of stream after one hex digit, only the high nibble is
 							// stored, e.g. "#4" stores 0x40.
 							case -1:
-								logID[num++] = (byte)num2;
+								buffer[num++] = (byte)num2;
 								flag = true;
 								break;
 							case 48:
@@ -379,7 +379,7 @@ namespace Mivoza.Pdf.Pcl
 							case 62:
 							case 63:
 							case 64:
-								this.logID.Seek(-1, SeekOrigin.Current);
+								this.stream.Seek(-1, SeekOrigin.Current);
 								flag = true;
 								break;
 							default:
@@ -395,19 +395,19 @@ namespace Mivoza.Pdf.Pcl
 								}
 								else
 								{
-									this.logID.Seek(-1, SeekOrigin.Current);
+									this.stream.Seek(-1, SeekOrigin.Current);
 									flag = true;
 								}
 								break;
 						}
 						if (!flag)
 						{
-							logID[num++] = (byte)(num2 + read);
+							buffer[num++] = (byte)(num2 + read);
 						}
 						break;
 					}
 					default:
-						logID[num++] = (byte)read;
+						buffer[num++] = (byte)read;
 						break;
 				}
 				if (flag)
@@ -423,21 +423,21 @@ namespace Mivoza.Pdf.Pcl
 		/// starts at 1, so balanced inner parentheses are kept and only the matching ')' ends the
 		/// string.
 		/// </summary>
-		internal int ListAspect(byte[] logID)
+		internal int ReadLiteralString(byte[] buffer)
 		{
 			var num = 0;
 			var num2 = 0;
 			var num3 = 1;
 			var num4 = 0;
 			var num5 = 0;
-			while (num < logID.Length)
+			while (num < buffer.Length)
 			{
-				num5 = this.logID.ReadByte();
+				num5 = this.stream.ReadByte();
 				switch (num5)
 				{
 					case 40:
 						num3++;
-						logID[num++] = (byte)num5;
+						buffer[num++] = (byte)num5;
 						break;
 					case 41:
 						num3--;
@@ -447,15 +447,15 @@ namespace Mivoza.Pdf.Pcl
 							// Setting the index to the buffer length ends the loop; the real
 							// length is returned from num2. If the buffer fills first, num2 stays
 							// 0 and the result is 0.
-							num = logID.Length;
+							num = buffer.Length;
 						}
 						else
 						{
-							logID[num++] = (byte)num5;
+							buffer[num++] = (byte)num5;
 						}
 						break;
 					case 92:
-						num5 = this.logID.ReadByte();
+						num5 = this.stream.ReadByte();
 						switch (num5)
 						{
 							// A backslash before a line end is a line continuation and adds
@@ -463,29 +463,29 @@ namespace Mivoza.Pdf.Pcl
 							case 10:
 								break;
 							case 13:
-								num5 = this.logID.ReadByte();
+								num5 = this.stream.ReadByte();
 								if (num5 != 10 && num5 != -1)
 								{
-									this.logID.Seek(-1, SeekOrigin.Current);
+									this.stream.Seek(-1, SeekOrigin.Current);
 								}
 								break;
 							case 40:
-								logID[num++] = 40;
+								buffer[num++] = 40;
 								break;
 							case 41:
-								logID[num++] = 41;
+								buffer[num++] = 41;
 								break;
 							case 92:
-								logID[num++] = 92;
+								buffer[num++] = 92;
 								break;
 							case 110:
-								logID[num++] = 10;
+								buffer[num++] = 10;
 								break;
 							case 114:
-								logID[num++] = 13;
+								buffer[num++] = 13;
 								break;
 							case 116:
-								logID[num++] = 9;
+								buffer[num++] = 9;
 								break;
 							case 48:
 							case 49:
@@ -501,25 +501,25 @@ namespace Mivoza.Pdf.Pcl
 								// test accepts '8' and '9', which are folded in with weight 8, and
 								// the value is truncated to a byte.
 								num4 = num5 - 48;
-								num5 = this.logID.ReadByte();
+								num5 = this.stream.ReadByte();
 								if (num5 >= 48 && num5 <= 57)
 								{
 									num4 = num4 * 8 + (num5 - 48);
-									num5 = this.logID.ReadByte();
+									num5 = this.stream.ReadByte();
 									if (num5 >= 48 && num5 <= 57)
 									{
 										num4 = num4 * 8 + (num5 - 48);
 									}
 									else if (num5 != -1)
 									{
-										this.logID.Seek(-1, SeekOrigin.Current);
+										this.stream.Seek(-1, SeekOrigin.Current);
 									}
 								}
 								else if (num5 != -1)
 								{
-									this.logID.Seek(-1, SeekOrigin.Current);
+									this.stream.Seek(-1, SeekOrigin.Current);
 								}
-								logID[num++] = (byte)num4;
+								buffer[num++] = (byte)num4;
 								break;
 							// Any other escaped byte stands for itself, except 'b' and 'f', which
 							// become backspace and form feed.
@@ -527,19 +527,19 @@ namespace Mivoza.Pdf.Pcl
 								if (num5 == -1)
 								{
 									num2 = num;
-									num = logID.Length;
+									num = buffer.Length;
 								}
 								else if (num5 == 98)
 								{
-									logID[num++] = 8;
+									buffer[num++] = 8;
 								}
 								else if (num5 == 102)
 								{
-									logID[num++] = 12;
+									buffer[num++] = 12;
 								}
 								else
 								{
-									logID[num++] = (byte)num5;
+									buffer[num++] = (byte)num5;
 								}
 								break;
 						}
@@ -548,11 +548,11 @@ namespace Mivoza.Pdf.Pcl
 						if (num5 == -1)
 						{
 							num2 = num;
-							num = logID.Length;
+							num = buffer.Length;
 						}
 						else
 						{
-							logID[num++] = (byte)num5;
+							buffer[num++] = (byte)num5;
 						}
 						break;
 				}
@@ -565,21 +565,21 @@ namespace Mivoza.Pdf.Pcl
 		/// and other non-hex bytes and packing digit pairs, e.g. "4 1" gives 0x41. A trailing odd
 		/// digit is dropped, and the returned length is 0 if the buffer fills before '&gt;'.
 		/// </summary>
-		internal int OrderContext(byte[] logID)
+		internal int ReadHexString(byte[] buffer)
 		{
 			var num = 0;
 			var result = 0;
 			var flag = false;
 			var num2 = 0;
-			while (num < logID.Length)
+			while (num < buffer.Length)
 			{
-				var read = this.logID.ReadByte();
+				var read = this.stream.ReadByte();
 				switch (read)
 				{
 					case -1:
 					case 62:
 						result = num;
-						num = logID.Length;
+						num = buffer.Length;
 						break;
 					default:
 						switch (read)
@@ -625,12 +625,12 @@ namespace Mivoza.Pdf.Pcl
 									case 102:
 										if (flag)
 										{
-											logID[num] = (byte)(num2 * 16 + DisconnectDockingPane(read));
+											buffer[num] = (byte)(num2 * 16 + HexValue(read));
 											num++;
 										}
 										else
 										{
-											num2 = DisconnectDockingPane(read);
+											num2 = HexValue(read);
 										}
 										flag = !flag;
 										break;
@@ -648,18 +648,18 @@ namespace Mivoza.Pdf.Pcl
 		/// Delimiters return length 0, a stray ')' or a single '&gt;' gives the kind set by that
 		/// branch and -1, and any other byte starts a keyword.
 		/// </summary>
-		internal int FormatCondition(byte[] logID, out PdfTokenType childWindow)
+		internal int NextToken(byte[] buffer, out PdfTokenType type)
 		{
 			var num = 0;
 			var num2 = 0;
 			var flag = true;
 			while (flag)
 			{
-				num2 = this.logID.ReadByte();
+				num2 = this.stream.ReadByte();
 				switch (num2)
 				{
 					case -1:
-						childWindow = PdfTokenType.valuesList;
+						type = PdfTokenType.valuesList;
 						return num;
 					case 0:
 					case 9:
@@ -667,17 +667,17 @@ namespace Mivoza.Pdf.Pcl
 					case 12:
 					case 13:
 					case 32:
-						DisconnectEditor();
+						SkipWhiteSpace();
 						continue;
 					case 37:
-						QuoteOptions();
+						SkipComment();
 						continue;
 					case 40:
-						num = ListAspect(logID);
-						childWindow = PdfTokenType.wrapperToken;
+						num = ReadLiteralString(buffer);
+						type = PdfTokenType.wrapperToken;
 						return num;
 					case 41:
-						childWindow = PdfTokenType.valuesPosition;
+						type = PdfTokenType.valuesPosition;
 						flag = false;
 						continue;
 					case 43:
@@ -695,59 +695,59 @@ namespace Mivoza.Pdf.Pcl
 					case 57:
 						// The first byte is pushed back so the number reader sees the sign, digit
 						// or '.' itself.
-						this.logID.Seek(-1, SeekOrigin.Current);
-						num = ExitDrive(logID, out childWindow);
+						this.stream.Seek(-1, SeekOrigin.Current);
+						num = ReadNumber(buffer, out type);
 						return num;
 					case 47:
-						num = CleanWindow(logID);
-						childWindow = PdfTokenType.rootNames;
+						num = ReadName(buffer);
+						type = PdfTokenType.rootNames;
 						return num;
 					case 60:
 						// "<<" opens a dictionary; otherwise the byte after '<' is pushed back and
 						// the hex string is read.
-						num2 = this.logID.ReadByte();
+						num2 = this.stream.ReadByte();
 						if (num2 == 60)
 						{
-							childWindow = PdfTokenType.nextOutput;
+							type = PdfTokenType.nextOutput;
 						}
 						else
 						{
-							this.logID.Seek(-1, SeekOrigin.Current);
-							num = OrderContext(logID);
-							childWindow = PdfTokenType.wrapperToken;
+							this.stream.Seek(-1, SeekOrigin.Current);
+							num = ReadHexString(buffer);
+							type = PdfTokenType.wrapperToken;
 						}
 						return num;
 					case 62:
-						num2 = this.logID.ReadByte();
+						num2 = this.stream.ReadByte();
 						if (num2 == 62)
 						{
-							childWindow = PdfTokenType.userDataEnabled;
+							type = PdfTokenType.userDataEnabled;
 							return num;
 						}
-						childWindow = PdfTokenType.valuesPosition;
+						type = PdfTokenType.valuesPosition;
 						flag = false;
 						continue;
 					case 91:
-						childWindow = PdfTokenType.childKeywords;
+						type = PdfTokenType.childKeywords;
 						return num;
 					case 93:
-						childWindow = PdfTokenType.cancelCache;
+						type = PdfTokenType.cancelCache;
 						return num;
 					case 123:
-						childWindow = PdfTokenType.pathDisposed;
+						type = PdfTokenType.pathDisposed;
 						return num;
 					case 125:
-						childWindow = PdfTokenType.messageCollection;
+						type = PdfTokenType.messageCollection;
 						return num;
 				}
 				// Any other byte belongs to a keyword, so it is pushed back and read as part of
 				// the word.
-				this.logID.Seek(-1, SeekOrigin.Current);
-				num = CleanWindow(logID);
-				childWindow = BuildNode(logID, num);
+				this.stream.Seek(-1, SeekOrigin.Current);
+				num = ReadName(buffer);
+				type = KeywordType(buffer, num);
 				return num;
 			}
-			childWindow = PdfTokenType.valuesPosition;
+			type = PdfTokenType.valuesPosition;
 			return -1;
 		}
 	}

@@ -217,16 +217,16 @@ namespace Mivoza.Pdf.Pcl
                     break;
                 }
 
-                if (PdfTokenizer.DisableActivator((char) current))
+                if (PdfTokenizer.IsHexDigit((char) current))
                 {
                     if (!hasHigh)
                     {
-                        high = PdfTokenizer.DisconnectDockingPane((char) current);
+                        high = PdfTokenizer.HexValue((char) current);
                         hasHigh = true;
                     }
                     else
                     {
-                        value = PdfTokenizer.DisconnectDockingPane((char) current);
+                        value = PdfTokenizer.HexValue((char) current);
                         value = (high << 4) | value;
                         output.WriteByte((byte) value);
                         hasHigh = false;

@@ -428,7 +428,7 @@ namespace Mivoza.Pdf.PdfFunctions
             while (ok)
             {
                 // Read Token.
-                length = reader.FormatCondition(buffer, out type);
+                length = reader.NextToken(buffer, out type);
 
                 if (length < 0)
                 {
@@ -472,7 +472,7 @@ namespace Mivoza.Pdf.PdfFunctions
                             
                             if (ok)
                             {
-                                length = reader.FormatCondition(buffer, out type);
+                                length = reader.NextToken(buffer, out type);
 
                                 if (length < 0)
                                 {
@@ -492,7 +492,7 @@ namespace Mivoza.Pdf.PdfFunctions
                                             break;
                                         }
 
-                                        length = reader.FormatCondition(buffer, out type);
+                                        length = reader.NextToken(buffer, out type);
 
                                         if (length < 0)
                                         {
