@@ -182,7 +182,7 @@ namespace Mivoza.Pdf
         internal void SortByName()
         {
             bool flag = false;
-            Mivoza.Pdf.Pcl.PdfDocEncoding toggleImage = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage;
+            Mivoza.Pdf.Pcl.PdfDocEncoding toggleImage = Mivoza.Pdf.Pcl.PdfDocEncoding.Instance;
             for (int i = 0; i < base.Count; i++)
             {
                 base[i].NameKey.Value = toggleImage.GetString(toggleImage.GetBytes(base[i].NameKey.Value));

@@ -130,12 +130,12 @@ namespace Mivoza.Pdf
                     // to mean "remove the entry".
                     return DateTime.MinValue;
                 }
-                return Mivoza.Pdf.Pcl.PdfStringHelper.ExitDrive(text);
+                return Mivoza.Pdf.Pcl.PdfStringHelper.ParsePdfDate(text);
             }
             set
             {
                 // MinValue becomes null, so the entry is deleted instead of writing a date string.
-                string information = (value == DateTime.MinValue) ? null : Mivoza.Pdf.Pcl.PdfStringHelper.QuoteOptions(value);
+                string information = (value == DateTime.MinValue) ? null : Mivoza.Pdf.Pcl.PdfStringHelper.ToPdfDate(value);
                 SetStringEntry(Mivoza.Pdf.Core.PdfNames.CreationDate, information);
             }
         }
@@ -149,11 +149,11 @@ namespace Mivoza.Pdf
                 {
                     return DateTime.MinValue;
                 }
-                return Mivoza.Pdf.Pcl.PdfStringHelper.ExitDrive(text);
+                return Mivoza.Pdf.Pcl.PdfStringHelper.ParsePdfDate(text);
             }
             set
             {
-                string information = (value == DateTime.MinValue) ? null : Mivoza.Pdf.Pcl.PdfStringHelper.QuoteOptions(value);
+                string information = (value == DateTime.MinValue) ? null : Mivoza.Pdf.Pcl.PdfStringHelper.ToPdfDate(value);
                 SetStringEntry(Mivoza.Pdf.Core.PdfNames.ModDate, information);
             }
         }

@@ -100,7 +100,7 @@ namespace Mivoza.Pdf
                 Mivoza.Pdf.Core.Cos.PdfCosStream pdfCosStream = action[Mivoza.Pdf.Core.PdfNames.JS] as Mivoza.Pdf.Core.Cos.PdfCosStream;
                 // Throws if the decoded stream is not a PdfBlockStream.
                 byte[] array = (pdfCosStream.DecodedStream as Mivoza.Pdf.Core.PdfBlockStream).ToArray();
-                text = Mivoza.Pdf.Pcl.PdfStringHelper.DisableActivator(array, 0, array.Length);
+                text = Mivoza.Pdf.Pcl.PdfStringHelper.DecodeTextString(array, 0, array.Length);
                 return text;
             }
             set
@@ -109,7 +109,7 @@ namespace Mivoza.Pdf
                 {
                     throw new ArgumentNullException("Script", "script cannot be null.");
                 }
-                byte[] buffer = Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage.GetBytes(value);
+                byte[] buffer = Mivoza.Pdf.Pcl.PdfDocEncoding.Instance.GetBytes(value);
                 Mivoza.Pdf.Core.PdfBlockStream pdfBlockStream = new Mivoza.Pdf.Core.PdfBlockStream();
                 pdfBlockStream.Write(buffer, 0, buffer.Length);
                 Mivoza.Pdf.Core.Cos.PdfCosStream pdfCosStream = action[Mivoza.Pdf.Core.PdfNames.JS] as Mivoza.Pdf.Core.Cos.PdfCosStream;

@@ -420,7 +420,7 @@ namespace Mivoza.Pdf
                 createDateWindow.ParentNode = node;
             }
             // Dates are converted to text by the helper before they are stored.
-            createDateWindow.Content = PdfStringHelper.DisconnectEditor(documentInformation.CreationDate);
+            createDateWindow.Content = PdfStringHelper.ToXmpDate(documentInformation.CreationDate);
 
             XmlNode modifyDateWindow = xmpDescription.SelectSingleNode("xmp:ModifyDate");
             if (modifyDateWindow == null)
@@ -429,7 +429,7 @@ namespace Mivoza.Pdf
                 node.ChildNodes.Add(modifyDateWindow);
                 modifyDateWindow.ParentNode = node;
             }
-            modifyDateWindow.Content = PdfStringHelper.DisconnectEditor(documentInformation.ModifyDate);
+            modifyDateWindow.Content = PdfStringHelper.ToXmpDate(documentInformation.ModifyDate);
         }
 
         /// <summary>

@@ -64,7 +64,7 @@ namespace Mivoza.Pdf.Actions
                     return "";
                 }
                 byte[] bts = (jsStream.DecodedStream as Core.PdfBlockStream).ToArray();
-                return PdfStringHelper.DisableActivator(bts, 0, bts.Length);
+                return PdfStringHelper.DecodeTextString(bts, 0, bts.Length);
             }
             set
             {

@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Annotations
 						// F is a bit field; 4 is the Print bit read by the Print property, so new
 						// annotations print by default.
 						cosDictionary[PdfNames.F] = new PdfCosNumber(4); //print flag is set.
-						cosDictionary[PdfNames.M] = new PdfCosString(PdfStringHelper.QuoteOptions(DateTime.Now));
+						cosDictionary[PdfNames.M] = new PdfCosString(PdfStringHelper.ToPdfDate(DateTime.Now));
 						cosDictionary[PdfNames.NM] = new PdfCosString(Guid.NewGuid().ToString("D"));
 						cosDictionary[PdfNames.Rect] = new PdfCosArray(new double[] { 0, 0, 1, 1 });
 						// Kept so the visual rectangle can be turned into page coordinates once
@@ -348,7 +348,7 @@ namespace Mivoza.Pdf.Annotations
 						get
 						{
 								string dateValue = cosDictionary.GetKeyValueAsString("/CreationDate", "");
-								return PdfStringHelper.ExitDrive(dateValue);
+								return PdfStringHelper.ParsePdfDate(dateValue);
 						}
 						set
 						{
@@ -356,7 +356,7 @@ namespace Mivoza.Pdf.Annotations
 								// date does not rewrite the string.
 								if (value != CreationDate)
 								{
-										cosDictionary[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
+										cosDictionary[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.ToPdfDate(value));
 								}
 						}
 				}
@@ -366,13 +366,13 @@ namespace Mivoza.Pdf.Annotations
 						get
 						{
 								string dateValue = cosDictionary.GetKeyValueAsString("/M", "");
-								return PdfStringHelper.ExitDrive(dateValue);
+								return PdfStringHelper.ParsePdfDate(dateValue);
 						}
 						set
 						{
 								if (value != ModifiedDate)
 								{
-										cosDictionary[PdfNames.M] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
+										cosDictionary[PdfNames.M] = new PdfCosString(PdfStringHelper.ToPdfDate(value));
 								}
 						}
 				}

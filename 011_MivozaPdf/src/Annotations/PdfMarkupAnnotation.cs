@@ -22,7 +22,7 @@ namespace Mivoza.Pdf.Annotations
             // Stamps the creation date when the annotation is built in code, and the subject
             // defaults to the concrete type name. The constructor that wraps an existing
             // dictionary sets neither.
-            CosDict[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.QuoteOptions(DateTime.Now));
+            CosDict[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.ToPdfDate(DateTime.Now));
             Subject = GetType().Name;
         }
 

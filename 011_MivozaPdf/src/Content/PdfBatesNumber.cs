@@ -74,7 +74,7 @@ namespace Mivoza.Pdf.Content
                 PdfCosDictionary DocumentDictionary = new PdfCosDictionary();
 
                 pieceDictionary["/MIVOZAPDF:BatesNumber"] = DocumentDictionary;
-                DocumentDictionary["/LastModified"] = new PdfCosString(PdfStringHelper.QuoteOptions(DateTime.Now));
+                DocumentDictionary["/LastModified"] = new PdfCosString(PdfStringHelper.ToPdfDate(DateTime.Now));
                 DocumentDictionary["/Private"] = new PdfCosName("/BatesN");
                 DocumentDictionary["/DocSettings"] = new PdfCosString(batesProvider);
             }

@@ -130,7 +130,7 @@ namespace Mivoza.Pdf.Content
                         objectOperandList.Add(operand);
                         break;
                     case PdfTokenType.rootNames:
-                        operand = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(workBuffer, 0, tokenLength));
+                        operand = PdfNames.GetMatchingName("/" + PdfDocEncoding.Instance.GetString(workBuffer, 0, tokenLength));
                         objectOperandList.Add(operand);
                         break;
                     case PdfTokenType.logID:
@@ -142,7 +142,7 @@ namespace Mivoza.Pdf.Content
                             throw new PdfInvalidPageContentException("Too many operands in page content stream.");
                         }
                         ++numericOperands[0];
-                        numericOperands[(int)numericOperands[0]] = PdfStringHelper.BuildNode(workBuffer, 0, tokenLength);
+                        numericOperands[(int)numericOperands[0]] = PdfStringHelper.ParseNumber(workBuffer, 0, tokenLength);
                         break;
                     case PdfTokenType.wrapperToken:
                         // The bytes are copied because workBuffer is reused for the next token.

@@ -1365,7 +1365,7 @@ namespace Mivoza.Pdf.Core
 				if (localObjectNumber > 255 || i == (containers.Count - 1))
 				{
 					var cosStream = new PdfCosStream();
-					var objectCacheBytes = PdfDocEncoding.ToggleImage.GetBytes(objectCache.ToString());
+					var objectCacheBytes = PdfDocEncoding.Instance.GetBytes(objectCache.ToString());
 					var compressedStream = new PdfBlockStream();
 					var compressor = new ZlibCompressor(compressedStream);
 

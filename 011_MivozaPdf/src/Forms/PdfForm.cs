@@ -562,7 +562,7 @@ namespace Mivoza.Pdf.Forms
 			fdfDocument[PdfNames.F] = new PdfCosString(pdfFileName);
 
 			PdfCosArray fileId = new PdfCosArray();
-			RawText fId = new RawText(PdfStringHelper.DisconnectDockingPane(_parentDocument.ID));
+			RawText fId = new RawText(PdfStringHelper.ToHexString(_parentDocument.ID));
 			// The same ID string is used as both the original and the modified ID.
 			fileId.Add(fId);
 			fileId.Add(fId);
@@ -638,7 +638,7 @@ namespace Mivoza.Pdf.Forms
 			// write file ID
 			writer.WriteStartElement("ids");
 
-			string fileId = PdfStringHelper.DisconnectDockingPane(_parentDocument.ID);
+			string fileId = PdfStringHelper.ToHexString(_parentDocument.ID);
 			// The first and last characters are stripped, so a value like "<ABCD>" becomes "ABCD"
 			// for the ids attributes.
 			fileId = fileId.Substring(1, fileId.Length - 2);

@@ -82,7 +82,7 @@ namespace Mivoza.Pdf.Forms
             // line is left out.
             var cosTime = SignatureField.Signature.ClearControl[PdfNames.M] as PdfCosString;
             if (cosTime != null)
-                txt4 = string.Format(CultureInfo.InvariantCulture, "{0}", PdfStringHelper.ExitDrive(cosTime.Value));
+                txt4 = string.Format(CultureInfo.InvariantCulture, "{0}", PdfStringHelper.ParsePdfDate(cosTime.Value));
 
             double txt1width = standardFont.GetTextWidth(txt1);
             double txt2width = standardFont.GetTextWidth(txt2);

@@ -340,7 +340,7 @@ namespace Mivoza.Pdf.Graphics
 			}
 			else if (data != null)
 			{
-				return PdfDocEncoding.ToggleImage.GetBytes(data);
+				return PdfDocEncoding.Instance.GetBytes(data);
 			}
 
 			return null;

@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Graphics
             // The default transform duplicates the tint into four CMYK outputs, each limited to
             // 0..1. A tint of 0.3 gives C = M = Y = K = 0.3.
             tintFunction = new PdfPostScriptFunction() { Domain = new double[] { 0, 1 }, Range = new double[] { 0, 1, 0, 1, 0, 1, 0, 1 } };
-            (tintFunction as PdfPostScriptFunction).PostScript = PdfDocEncoding.ToggleImage.GetBytes("{dup dup dup}");
+            (tintFunction as PdfPostScriptFunction).PostScript = PdfDocEncoding.Instance.GetBytes("{dup dup dup}");
             CosArray.Add(tintFunction.FunctionDictionary);
             type = PdfColorSpaceType.Separation;
             strokeOperator = "SCN";

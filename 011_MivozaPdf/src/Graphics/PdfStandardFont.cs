@@ -619,7 +619,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			get
 			{
-				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? FontEncodings.Default : PdfDocEncoding.ToggleImage;
+				return (int)this._fontFace < (int)PdfStandardFontFace.Symbol ? FontEncodings.Default : PdfDocEncoding.Instance;
 			}
 		}
 

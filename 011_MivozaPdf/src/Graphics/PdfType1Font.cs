@@ -39,7 +39,7 @@ namespace Mivoza.Pdf.Graphics
             }
 
             this.CosDictionary = this.CreateFontDictionary(metrics, embed ? fontStream : null);
-            this.encoding = PdfDocEncoding.ToggleImage;
+            this.encoding = PdfDocEncoding.Instance;
             this.ReadFontMetrics();
         }
 
@@ -228,7 +228,7 @@ namespace Mivoza.Pdf.Graphics
 
         internal override double GetCharacterWidth(char logID)
         {
-            byte[] bytes = PdfDocEncoding.ToggleImage.GetBytes(logID.ToString());
+            byte[] bytes = PdfDocEncoding.Instance.GetBytes(logID.ToString());
             double result = 0;
 
             if (this.widths != null && bytes[0] < this.widths.Length)

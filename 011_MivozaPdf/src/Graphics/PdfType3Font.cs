@@ -196,7 +196,7 @@ namespace Mivoza.Pdf.Graphics
         internal override byte[] InternalEncodeString(string text)
         {
             text = "(" + EscapeText(text) + ")";
-            return PdfDocEncoding.ToggleImage.GetBytes(text);
+            return PdfDocEncoding.Instance.GetBytes(text);
         }
 
         internal override double GetCharacterWidth(char character)

@@ -142,12 +142,12 @@ namespace Mivoza.Pdf.Pcl
                     case PdfTokenType.logID:
                         if (numberCount == 0)
                         {
-                            integerPart = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
+                            integerPart = (int)PdfStringHelper.ParseNumber(token, 0, tokenLength);
                         }
 
                         if (numberCount == 1)
                         {
-                            fractionPart = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
+                            fractionPart = (int)PdfStringHelper.ParseNumber(token, 0, tokenLength);
                         }
 
                         numberCount++;
@@ -183,10 +183,10 @@ namespace Mivoza.Pdf.Pcl
                         array.Add(dict);
                         break;
                     case PdfTokenType.rootNames:
-                        array.Add(PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength)));
+                        array.Add(PdfNames.GetMatchingName("/" + PdfDocEncoding.Instance.GetString(token, 0, tokenLength)));
                         break;
                     case PdfTokenType.childWindow:
-                        array.Add(new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength)));
+                        array.Add(new PdfCosNumber(PdfStringHelper.ParseNumber(token, 0, tokenLength)));
                         break;
                     case PdfTokenType.wrapperToken:
                         stringValue = new byte[tokenLength];
@@ -200,7 +200,7 @@ namespace Mivoza.Pdf.Pcl
                             stringValue = new byte[0];
                         }
 
-                        parsedString = new PdfCosString(PdfStringHelper.DisableActivator(stringValue, 0, stringValue.Length));
+                        parsedString = new PdfCosString(PdfStringHelper.DecodeTextString(stringValue, 0, stringValue.Length));
                         // The decoded bytes are kept as BinaryValue alongside the text, so binary
                         // strings can still be read byte for byte.
                         parsedString.BinaryValue = stringValue;
@@ -285,7 +285,7 @@ namespace Mivoza.Pdf.Pcl
 
                     // The key is taken without the leading slash. The slash is added back when the
                     // PdfCosName is looked up.
-                    keyString = PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength);
+                    keyString = PdfDocEncoding.Instance.GetString(token, 0, tokenLength);
 
                     tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                     if (tokenLength < 0)
@@ -314,10 +314,10 @@ namespace Mivoza.Pdf.Pcl
 
                             break;
                         case PdfTokenType.rootNames:
-                            cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength));
+                            cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.Instance.GetString(token, 0, tokenLength));
                             break;
                         case PdfTokenType.childWindow:
-                            cosObject = new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength));
+                            cosObject = new PdfCosNumber(PdfStringHelper.ParseNumber(token, 0, tokenLength));
                             break;
                         case PdfTokenType.wrapperToken:
                             byte[] decryptedString = new byte[tokenLength];
@@ -327,7 +327,7 @@ namespace Mivoza.Pdf.Pcl
                             decryptedString = m_securityHandler.Decrypt(decryptedString, (int)tokenStartRef, tokenTimestamp);
                             if (decryptedString != null)
                             {
-                                cosObject = new PdfCosString(PdfStringHelper.DisableActivator(decryptedString, 0, decryptedString.Length));
+                                cosObject = new PdfCosString(PdfStringHelper.DecodeTextString(decryptedString, 0, decryptedString.Length));
                                 (cosObject as PdfCosString).BinaryValue = decryptedString;
                             }
                             else
@@ -349,7 +349,7 @@ namespace Mivoza.Pdf.Pcl
                             // A number value needs up to two more tokens to tell a plain number
                             // from an "n g R" reference. This lookahead is why the retry loop
                             // exists.
-                            tokenReference = (long)PdfStringHelper.BuildNode(token, 0, tokenLength);
+                            tokenReference = (long)PdfStringHelper.ParseNumber(token, 0, tokenLength);
 
                             // get next token for potential reference detection
                             tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
@@ -372,7 +372,7 @@ namespace Mivoza.Pdf.Pcl
 
                             if (cosSourceType == PdfTokenType.logID)
                             {
-                                tokenRevisionStamp = (long)PdfStringHelper.BuildNode(token, 0, tokenLength);
+                                tokenRevisionStamp = (long)PdfStringHelper.ParseNumber(token, 0, tokenLength);
 
                                 tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                                 if (tokenLength < 0)
@@ -451,14 +451,14 @@ namespace Mivoza.Pdf.Pcl
                     cosObject = container;
                     break;
                 case PdfTokenType.rootNames:
-                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength));
+                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.Instance.GetString(token, 0, tokenLength));
                     break;
                 case PdfTokenType.logID:
                 case PdfTokenType.childWindow:
-                    cosObject = new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength));
+                    cosObject = new PdfCosNumber(PdfStringHelper.ParseNumber(token, 0, tokenLength));
                     break;
                 case PdfTokenType.wrapperToken:
-                    cosObject = new PdfCosString(PdfStringHelper.DisableActivator(token, 0, tokenLength));
+                    cosObject = new PdfCosString(PdfStringHelper.DecodeTextString(token, 0, tokenLength));
                     break;
                 case PdfTokenType.fontInitialized:
                     cosObject = new PdfCosBoolean(true);
@@ -508,7 +508,7 @@ namespace Mivoza.Pdf.Pcl
 
             // Cast to int first, so object numbers above int.MaxValue cannot be represented even
             // though tokenReference is a long.
-            tokenReference = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
+            tokenReference = (int)PdfStringHelper.ParseNumber(token, 0, tokenLength);
 
             tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
@@ -521,7 +521,7 @@ namespace Mivoza.Pdf.Pcl
                 return null;
             }
 
-            tokenRevisionStamp = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
+            tokenRevisionStamp = (int)PdfStringHelper.ParseNumber(token, 0, tokenLength);
 
             tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
             if (tokenLength < 0)
@@ -559,10 +559,10 @@ namespace Mivoza.Pdf.Pcl
 
                     break;
                 case PdfTokenType.rootNames:
-                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.ToggleImage.GetString(token, 0, tokenLength));
+                    cosObject = PdfNames.GetMatchingName("/" + PdfDocEncoding.Instance.GetString(token, 0, tokenLength));
                     break;
                 case PdfTokenType.childWindow:
-                    cosObject = new PdfCosNumber(PdfStringHelper.BuildNode(token, 0, tokenLength));
+                    cosObject = new PdfCosNumber(PdfStringHelper.ParseNumber(token, 0, tokenLength));
                     break;
                 case PdfTokenType.wrapperToken:
                     byte[] decryptedString = new byte[tokenLength];
@@ -572,7 +572,7 @@ namespace Mivoza.Pdf.Pcl
                     decryptedString = m_securityHandler.Decrypt(decryptedString, (int)tokenReference, tokenRevisionStamp);
                     if (decryptedString != null)
                     {
-                        cosObject = new PdfCosString(PdfStringHelper.DisableActivator(decryptedString, 0, decryptedString.Length));
+                        cosObject = new PdfCosString(PdfStringHelper.DecodeTextString(decryptedString, 0, decryptedString.Length));
                     }
                     else
                     {
@@ -593,7 +593,7 @@ namespace Mivoza.Pdf.Pcl
                 // valuesHandle, it was a plain number. That token has already been read, so
                 // objectResolved stops it from being read again below.
                 case PdfTokenType.logID:
-                    numberValue = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
+                    numberValue = (int)PdfStringHelper.ParseNumber(token, 0, tokenLength);
                     tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                     if (tokenLength < 0)
                     {
@@ -609,7 +609,7 @@ namespace Mivoza.Pdf.Pcl
                     {
                         if (cosSourceType == PdfTokenType.logID)
                         {
-                            revisionValue = (int)PdfStringHelper.BuildNode(token, 0, tokenLength);
+                            revisionValue = (int)PdfStringHelper.ParseNumber(token, 0, tokenLength);
                             tokenLength = m_tokenizer.NextToken(token, out cosSourceType);
                             if (tokenLength < 0)
                             {

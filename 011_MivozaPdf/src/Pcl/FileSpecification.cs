@@ -147,7 +147,7 @@ namespace Mivoza.Pdf.Pcl
                     string text = pdfCosDictionary.GetKeyValueAsString("/CreationDate", "");
                     if (text != "")
                     {
-                        result = Mivoza.Pdf.Pcl.PdfStringHelper.ExitDrive(text);
+                        result = Mivoza.Pdf.Pcl.PdfStringHelper.ParsePdfDate(text);
                     }
                 }
                 return result;
@@ -162,7 +162,7 @@ namespace Mivoza.Pdf.Pcl
                     pdfCosDictionary = new Mivoza.Pdf.Core.Cos.PdfCosDictionary();
                     stream[Mivoza.Pdf.Core.PdfNames.Params] = (Mivoza.Pdf.Core.Cos.PdfCosObject)pdfCosDictionary;
                 }
-                pdfCosDictionary[Mivoza.Pdf.Core.PdfNames.CreationDate] = (Mivoza.Pdf.Core.Cos.PdfCosObject)new Mivoza.Pdf.Core.Cos.PdfCosString(Mivoza.Pdf.Pcl.PdfStringHelper.QuoteOptions(value));
+                pdfCosDictionary[Mivoza.Pdf.Core.PdfNames.CreationDate] = (Mivoza.Pdf.Core.Cos.PdfCosObject)new Mivoza.Pdf.Core.Cos.PdfCosString(Mivoza.Pdf.Pcl.PdfStringHelper.ToPdfDate(value));
             }
         }
 
@@ -177,7 +177,7 @@ namespace Mivoza.Pdf.Pcl
                     string text = pdfCosDictionary.GetKeyValueAsString("/ModDate", "");
                     if (text != "")
                     {
-                        result = Mivoza.Pdf.Pcl.PdfStringHelper.ExitDrive(text);
+                        result = Mivoza.Pdf.Pcl.PdfStringHelper.ParsePdfDate(text);
                     }
                 }
                 return result;
@@ -190,7 +190,7 @@ namespace Mivoza.Pdf.Pcl
                     pdfCosDictionary = new Mivoza.Pdf.Core.Cos.PdfCosDictionary();
                     stream[Mivoza.Pdf.Core.PdfNames.Params] = (Mivoza.Pdf.Core.Cos.PdfCosObject)pdfCosDictionary;
                 }
-                pdfCosDictionary[Mivoza.Pdf.Core.PdfNames.ModDate] = (Mivoza.Pdf.Core.Cos.PdfCosObject)new Mivoza.Pdf.Core.Cos.PdfCosString(Mivoza.Pdf.Pcl.PdfStringHelper.QuoteOptions(value));
+                pdfCosDictionary[Mivoza.Pdf.Core.PdfNames.ModDate] = (Mivoza.Pdf.Core.Cos.PdfCosObject)new Mivoza.Pdf.Core.Cos.PdfCosString(Mivoza.Pdf.Pcl.PdfStringHelper.ToPdfDate(value));
             }
         }
     }

@@ -29,7 +29,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (index >= 0)
             {
-                this.versionString = PdfDocEncoding.ToggleImage.GetString(buffer, index + 5, 3);
+                this.versionString = PdfDocEncoding.Instance.GetString(buffer, index + 5, 3);
             }
 
             return index >= 0;
@@ -72,7 +72,7 @@ namespace Mivoza.Pdf.Pcl
                             i++;
                         }
 
-                        startxPosition = (long)PdfStringHelper.BuildNode(pdfBody, startxrefTokenStart, i - startxrefTokenStart);
+                        startxPosition = (long)PdfStringHelper.ParseNumber(pdfBody, startxrefTokenStart, i - startxrefTokenStart);
                         break;
                     }
                 }
@@ -215,14 +215,14 @@ namespace Mivoza.Pdf.Pcl
                     return false;
                 }
 
-                int first = (int)PdfStringHelper.BuildNode(buffer, 0, read);
+                int first = (int)PdfStringHelper.ParseNumber(buffer, 0, read);
                 read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
                 if (type != 0)
                 {
                     return false;
                 }
 
-                int count = (int)PdfStringHelper.BuildNode(buffer, 0, read);
+                int count = (int)PdfStringHelper.ParseNumber(buffer, 0, read);
 
                 if (first < 0 || count < 0 || (long)first + count > this.parser.Length)
                 {
@@ -239,7 +239,7 @@ namespace Mivoza.Pdf.Pcl
                         return false;
                     }
 
-                    long punkt = (long)PdfStringHelper.BuildNode(buffer, 0, read);
+                    long punkt = (long)PdfStringHelper.ParseNumber(buffer, 0, read);
 
                     read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
                     if (type != 0)
@@ -247,7 +247,7 @@ namespace Mivoza.Pdf.Pcl
                         return false;
                     }
 
-                    int generation = (int)PdfStringHelper.BuildNode(buffer, 0, read);
+                    int generation = (int)PdfStringHelper.ParseNumber(buffer, 0, read);
 
                     read = this.tokenizer.Tokenizer.NextToken(buffer, out type); // Entry flag n or f.
 
@@ -498,13 +498,13 @@ namespace Mivoza.Pdf.Pcl
                 int read = reader.Tokenizer.NextToken(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
-                    objNumbers[i] = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);
+                    objNumbers[i] = (int)PdfStringHelper.ParseNumber(this.buffer, 0, read);
                 }
 
                 read = reader.Tokenizer.NextToken(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
-                    offsets[i] = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);
+                    offsets[i] = (int)PdfStringHelper.ParseNumber(this.buffer, 0, read);
                 }
             }
 

@@ -622,7 +622,7 @@ namespace Mivoza.Pdf.Pcl
                     previousNumberPosition = lastNumberPosition;
                     previousNumber = lastNumber;
                     lastNumberPosition = tokenPosition;
-                    lastNumber = (int)PdfStringHelper.BuildNode(this.buffer, 0, read);
+                    lastNumber = (int)PdfStringHelper.ParseNumber(this.buffer, 0, read);
                 }
 
                 if (tokenType == PdfTokenType.keywordsCount)

@@ -27,7 +27,7 @@ namespace Mivoza.Pdf.Pcl
             '\u00F0', '\u00F1', '\u00F2', '\u00F3', '\u00F4', '\u00F5', '\u00F6', '\u00F7', '\u00F8', '\u00F9', '\u00FA', '\u00FB', '\u00FC', '\u00FD', '\u00FE', '\u00FF',
         };
 
-        internal static readonly PdfDocEncoding ToggleImage = new PdfDocEncoding();
+        internal static readonly PdfDocEncoding Instance = new PdfDocEncoding();
 
         internal PdfDocEncoding()
             : base(pdfDocEncoding)

@@ -20,7 +20,7 @@ namespace Mivoza.Pdf.Pcl
         /// is the big-endian UTF-16 byte order mark FE FF followed by two bytes per UTF-16 code
         /// unit; otherwise GetBytes produces the bytes.
         /// </summary>
-        internal static byte[] ShowTemplate(string value)
+        internal static byte[] EncodeTextString(string value)
         {
             byte[] result = null;
 
@@ -37,7 +37,7 @@ namespace Mivoza.Pdf.Pcl
                 }
                 else
                 {
-                    result = PdfDocEncoding.ToggleImage.GetBytes(value);
+                    result = PdfDocEncoding.Instance.GetBytes(value);
                 }
             }
 
@@ -49,7 +49,7 @@ namespace Mivoza.Pdf.Pcl
         /// selects big-endian UTF-16 and FF FE little-endian. The two mark bytes count in length
         /// but are not decoded. Anything else goes to GetString.
         /// </summary>
-        internal static string DisableActivator(byte[] data, int offset, int length)
+        internal static string DecodeTextString(byte[] data, int offset, int length)
         {
             if (data != null && length > 0)
             {
@@ -68,11 +68,11 @@ namespace Mivoza.Pdf.Pcl
                         }
                     }
 
-                    return PdfDocEncoding.ToggleImage.GetString(data, offset, length);
+                    return PdfDocEncoding.Instance.GetString(data, offset, length);
                 }
                 else
                 {
-                    return PdfDocEncoding.ToggleImage.GetString(data, offset, length);
+                    return PdfDocEncoding.Instance.GetString(data, offset, length);
                 }
             }
             else
@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Pcl
         /// Hex string in angle brackets with two uppercase digits per byte: { 0x0A, 0xFF } gives
         /// "&lt;0AFF&gt;"; null or empty data gives "&lt;&gt;".
         /// </summary>
-        internal static string DisconnectDockingPane(byte[] data)
+        internal static string ToHexString(byte[] data)
         {
             StringBuilder builder = new StringBuilder();
             builder.Append("<");
@@ -108,7 +108,7 @@ namespace Mivoza.Pdf.Pcl
         /// 12.5. Whitespace and other bytes are skipped. The caller must ensure that offset +
         /// length is within data.
         /// </summary>
-        internal static double BuildNode(byte[] data, int offset, int length)
+        internal static double ParseNumber(byte[] data, int offset, int length)
         {
             double result = 0;
             double multiplier = 1;
@@ -153,7 +153,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// DateTime.MinValue stands for "not set" and is replaced with the current time.
         /// </summary>
-        internal static string DisconnectEditor(DateTime value)
+        internal static string ToXmpDate(DateTime value)
         {
             if (value == DateTime.MinValue)
             {
@@ -161,7 +161,7 @@ namespace Mivoza.Pdf.Pcl
             }
 
             string result = value.ToString(@"yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture); //2014-09-13T00:00:00+07:00, yyyy-MM-ddTHH:mm:ssK is not cross platform
-            TimeSpan utcOffset = TimeZoneHelper.ShowTemplate(value);
+            TimeSpan utcOffset = TimeZoneHelper.GetUtcOffset(value);
             // The sign comes from Ticks rather than Hours because an offset of -00:30 has Hours
             // equal to 0 and would otherwise print as "+".
             string sign = utcOffset.Ticks < 0 ? @"-" : @"+";
@@ -179,7 +179,7 @@ namespace Mivoza.Pdf.Pcl
         /// Produces a PDF date string "D:yyyyMMddHHmmss" followed by a sign and the offset as
         /// HH'mm'. DateTime.MinValue is replaced with the current time.
         /// </summary>
-        internal static string QuoteOptions(DateTime value)
+        internal static string ToPdfDate(DateTime value)
         {
             if (value == DateTime.MinValue)
             {
@@ -187,7 +187,7 @@ namespace Mivoza.Pdf.Pcl
             }
 
             string result = @"D:" + value.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture); // pdf format D:20140913000000+07'00'
-            TimeSpan utcOffset = TimeZoneHelper.ShowTemplate(value);
+            TimeSpan utcOffset = TimeZoneHelper.GetUtcOffset(value);
             string sign = utcOffset.Ticks < 0 ? @"-" : @"+";
 
             int hours = utcOffset.Hours < 0 ? -utcOffset.Hours : utcOffset.Hours;
@@ -201,7 +201,7 @@ namespace Mivoza.Pdf.Pcl
         /// Parses "D:yyyyMMddHHmmss" with an optional offset. The "D:" prefix is optional. Returns
         /// DateTime.MinValue for null or empty input, or when the 14-digit part does not parse.
         /// </summary>
-        internal static DateTime ExitDrive(string value)
+        internal static DateTime ParsePdfDate(string value)
         {
             DateTime result = DateTime.MinValue;
 

@@ -153,7 +153,7 @@ namespace Mivoza.Pdf.Pcl
             }
 
             string
-                name = PdfDocEncoding.ToggleImage.GetString(buffer, 0, length);
+                name = PdfDocEncoding.Instance.GetString(buffer, 0, length);
             return name;
         }
         private int[] ReadWidths(EndianReader reader, long offset, byte firstChar, byte lastChar)

@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
             {
                 // The existing Contents is kept as raw hex text so that it is written unchanged
                 // and not as an encoded string.
-                hexContents = PdfStringHelper.DisconnectDockingPane(str.BinaryValue);
+                hexContents = PdfStringHelper.ToHexString(str.BinaryValue);
 
                 this[PdfNames.Contents] = new RawText(hexContents);
             }
@@ -78,7 +78,7 @@ namespace Mivoza.Pdf.Pcl
             // in that space.
             int streamLength = 4096;
 
-            string emptyStr = PdfStringHelper.DisconnectDockingPane(new byte[streamLength]);
+            string emptyStr = PdfStringHelper.ToHexString(new byte[streamLength]);
 
             // Save always replaces Contents, including the value copied by the constructor.
             this[PdfNames.Contents] = new RawText(emptyStr); // placeholder for signature.

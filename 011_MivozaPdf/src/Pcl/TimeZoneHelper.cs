@@ -10,7 +10,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Returns the offset of local time from UTC at the given time.
         /// </summary>
-        internal static TimeSpan ShowTemplate(DateTime value)
+        internal static TimeSpan GetUtcOffset(DateTime value)
         {
             return TimeZoneInfo.Local.GetUtcOffset(value);
         }

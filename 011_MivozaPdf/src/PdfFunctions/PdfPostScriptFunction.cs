@@ -448,7 +448,7 @@ namespace Mivoza.Pdf.PdfFunctions
                     case PdfTokenType.childWindow:
                         {
                             // Number
-                            var value = PdfStringHelper.BuildNode(buffer, 0, length);
+                            var value = PdfStringHelper.ParseNumber(buffer, 0, length);
 
                             listNode = new Instruction(InstructionType.Number, value);
 
@@ -504,7 +504,7 @@ namespace Mivoza.Pdf.PdfFunctions
                                     if (type == PdfTokenType.childTimer)
                                     {
                                         // If or ifelse.
-                                        var keyword = PdfDocEncoding.ToggleImage.GetString(buffer, 0, length);
+                                        var keyword = PdfDocEncoding.Instance.GetString(buffer, 0, length);
 
                                         if (keyword == "if")
                                         {
@@ -570,7 +570,7 @@ namespace Mivoza.Pdf.PdfFunctions
                     case PdfTokenType.childTimer:
                         {
                             // Operator.
-                            var keyword = PdfDocEncoding.ToggleImage.GetString(buffer, 0, length);
+                            var keyword = PdfDocEncoding.Instance.GetString(buffer, 0, length);
 
                             var opCode = Array.IndexOf(operators, keyword);
 

@@ -139,14 +139,14 @@ namespace Mivoza.Pdf.Portfolios
                 // A missing date reads as DateTime.MinValue rather than throwing.
                 if (dateString != string.Empty)
                 {
-                    dateTime = PdfStringHelper.ExitDrive(dateString);
+                    dateTime = PdfStringHelper.ParsePdfDate(dateString);
                 }
 
                 return dateTime;
             }
             set
             {
-                m_dictionary[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
+                m_dictionary[PdfNames.CreationDate] = new PdfCosString(PdfStringHelper.ToPdfDate(value));
             }
         }
 
@@ -163,14 +163,14 @@ namespace Mivoza.Pdf.Portfolios
 
                 if (dateString != string.Empty)
                 {
-                    dateTime = PdfStringHelper.ExitDrive(dateString);
+                    dateTime = PdfStringHelper.ParsePdfDate(dateString);
                 }
 
                 return dateTime;
             }
             set
             {
-                m_dictionary[PdfNames.ModDate] = new PdfCosString(PdfStringHelper.QuoteOptions(value));
+                m_dictionary[PdfNames.ModDate] = new PdfCosString(PdfStringHelper.ToPdfDate(value));
             }
         }
 

@@ -181,7 +181,7 @@ namespace Mivoza.Pdf.Portfolios
 
         internal void DisconnectEditor()
         {
-            PdfDocEncoding stringSanitizer = PdfDocEncoding.ToggleImage;
+            PdfDocEncoding stringSanitizer = PdfDocEncoding.Instance;
 
             int count = base.Count;
 

@@ -92,7 +92,7 @@ namespace Mivoza.Pdf.Core.Cos
         {
             // The text encoding is always computed, but a non-null binary value replaces it, so
             // raw bytes take precedence over the string.
-            var data = PdfStringHelper.ShowTemplate(value);
+            var data = PdfStringHelper.EncodeTextString(value);
 
             if (binaryValue != null)
             {

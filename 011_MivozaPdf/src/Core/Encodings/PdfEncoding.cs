@@ -23,7 +23,7 @@ namespace Mivoza.Pdf.Core.Encodings
         {
             for (int i = 0; i < value.Length; i++)
             {
-                if (!Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage.Encodes(value[i]))
+                if (!Mivoza.Pdf.Pcl.PdfDocEncoding.Instance.Encodes(value[i]))
                 {
                     return true;
                 }
@@ -84,7 +84,7 @@ namespace Mivoza.Pdf.Core.Encodings
                 case "/MacRomanEncoding":
                     return FromCodePage(10000);
                 case "/PDFDocEncoding":
-                    return new PdfEncoding(Mivoza.Pdf.Pcl.PdfDocEncoding.ToggleImage.codeToUnicode);
+                    return new PdfEncoding(Mivoza.Pdf.Pcl.PdfDocEncoding.Instance.codeToUnicode);
                 default:
                     return Standard();
             }

@@ -77,7 +77,7 @@ namespace Mivoza.Pdf.Core.Security
             set
             {
                 _userPwd = value;
-                _computedUserPassword = _userPwd == null ? null : PdfDocEncoding.ToggleImage.GetBytes(_userPwd);
+                _computedUserPassword = _userPwd == null ? null : PdfDocEncoding.Instance.GetBytes(_userPwd);
             }
         }
         /// <summary>
@@ -293,7 +293,7 @@ namespace Mivoza.Pdf.Core.Security
                 }
             }
 
-            byte[] computedOwnerPassword = _ownerPwd == null ? null : PdfDocEncoding.ToggleImage.GetBytes(_ownerPwd);
+            byte[] computedOwnerPassword = _ownerPwd == null ? null : PdfDocEncoding.Instance.GetBytes(_ownerPwd);
 
             if (computedOwnerPassword == null || computedOwnerPassword.Length == 0)
             {

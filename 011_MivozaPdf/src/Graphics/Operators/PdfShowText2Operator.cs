@@ -48,7 +48,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 						var cosString = ((PdfCosString) textItems[i]);
 						// Binary string data takes precedence; otherwise the text value is
 						// converted to bytes.
-						byte[] stringData = cosString.BinaryValue != null ? cosString.BinaryValue : PdfStringHelper.ShowTemplate(cosString.Value);
+						byte[] stringData = cosString.BinaryValue != null ? cosString.BinaryValue : PdfStringHelper.EncodeTextString(cosString.Value);
 						cosString.WriteStringObject(stream, stringData);
 					}
 				}

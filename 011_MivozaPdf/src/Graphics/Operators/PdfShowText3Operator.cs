@@ -34,7 +34,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 			// A null string writes nothing, not even the operator keyword.
 			if (textString != null)
 			{
-				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.ShowTemplate(textString.Value);
+				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.EncodeTextString(textString.Value);
 				textString.WriteStringObject(stream, stringData);
 				base.WriteTo(stream);
 			}

@@ -59,7 +59,7 @@ namespace Mivoza.Pdf.Graphics.Operators
 				// The two spacing numbers precede the string; word spacing comes first, then
 				// character spacing.
 				PdfSyntaxWriter.WriteReals(stream, new double[] {wordSpacingValue, characterSpacingValue});
-				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.ShowTemplate(textString.Value);
+				byte[] stringData = textString.BinaryValue != null ? textString.BinaryValue : PdfStringHelper.EncodeTextString(textString.Value);
 				textString.WriteStringObject(stream, stringData);
 				base.WriteTo(stream);
 			}

@@ -89,7 +89,7 @@ namespace Mivoza.Pdf.Imaging.Png
             stream.WriteByte((byte)((length >> 8) & 0xFF));
             stream.WriteByte((byte)(length & 0xFF));
 
-            var chunkIdentifier = ToggleImage.GetBytes(type);
+            var chunkIdentifier = Instance.GetBytes(type);
 
             stream.Write(chunkIdentifier, 0, chunkIdentifier.Length);
 
