@@ -1486,7 +1486,7 @@ namespace Mivoza.Pdf
 
             this.pdfFile.CompleteWrite(this.pdfIncrementalWriter, this.id);
 
-            this.AfterWrite(this.pdfIncrementalWriter.CleanWindow);
+            this.AfterWrite(this.pdfIncrementalWriter.DocumentStream);
         }
 
         /// <summary>

@@ -1134,7 +1134,7 @@ namespace Mivoza.Pdf
 
 			// Object numbers continue from the writer's current counter. Each object advances it
 			// by as many numbers as it consumes.
-			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
+			long objectNumber = m_Document.IncrementalWriter.ObjectNumber;
 
 			foreach (KeyValuePair<IIndirectObject, bool> o in objectsToSave)
 			{
@@ -1143,7 +1143,7 @@ namespace Mivoza.Pdf
 
 			// The writer is told that the last number used is objectNumber - 1, before any object
 			// is written.
-			m_Document.IncrementalWriter.SelectProcess(objectNumber - 1);
+			m_Document.IncrementalWriter.ResizeObjectOffsets(objectNumber - 1);
 
 			PdfCosName type = null;
 			PdfCosDictionaryContainer dict = null;
@@ -1168,7 +1168,7 @@ namespace Mivoza.Pdf
 
 			// The counter is stored back so that the next page or image save continues after these
 			// numbers.
-			m_Document.IncrementalWriter.FormatCondition = objectNumber;
+			m_Document.IncrementalWriter.ObjectNumber = objectNumber;
 
 			m_AnnotationCollection = null;
 			m_FieldCollection = null;
@@ -1241,21 +1241,21 @@ namespace Mivoza.Pdf
 				}
 			}
 
-			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
+			long objectNumber = m_Document.IncrementalWriter.ObjectNumber;
 
 			for (int i = 0; i < imgObjects.Count; i++)
 			{
 				objectNumber = imgObjects[i].AssignObjectNumber(m_Document.IncrementalWriter, objectNumber);
 			}
 
-			m_Document.IncrementalWriter.SelectProcess(objectNumber - 1);
+			m_Document.IncrementalWriter.ResizeObjectOffsets(objectNumber - 1);
 
 			for (int i = 0; i < imgObjects.Count; i++)
 			{
 				imgObjects[i].Write(m_Document.IncrementalWriter, imgObjects[i].Number);
 			}
 
-			m_Document.IncrementalWriter.FormatCondition = objectNumber;
+			m_Document.IncrementalWriter.ObjectNumber = objectNumber;
 
 			for (int i = 0; i < imgObjects.Count; i++)
 			{
@@ -1284,7 +1284,7 @@ namespace Mivoza.Pdf
 				throw new InvalidOperationException("Save procedure must be initiated using PdfDocument.BeginSave before saving the images.");
 			}
 
-			long objectNumber = m_Document.IncrementalWriter.FormatCondition;
+			long objectNumber = m_Document.IncrementalWriter.ObjectNumber;
 
 			PdfCosArray contents = contentStreamContainer[PdfNames.Contents] as PdfCosArray;
 
@@ -1302,7 +1302,7 @@ namespace Mivoza.Pdf
 
 			// The same numbering scheme is used as in Save: reserve the numbers, report the last
 			// one, then write.
-			m_Document.IncrementalWriter.SelectProcess(objectNumber - 1);
+			m_Document.IncrementalWriter.ResizeObjectOffsets(objectNumber - 1);
 
 			for (int i = 0; i < contents.Length; i++)
 			{
@@ -1315,7 +1315,7 @@ namespace Mivoza.Pdf
 				}
 			}
 
-			m_Document.IncrementalWriter.FormatCondition = objectNumber;
+			m_Document.IncrementalWriter.ObjectNumber = objectNumber;
 		}
 
 		/// <summary>

@@ -820,7 +820,7 @@ namespace Mivoza.Pdf.Core
 			var writer = new SaveContext(mRandom.Next(), stream, activeHandler, false);
 
 			Int64 objectNumber = 1;
-			writer.FormatCondition = objectNumber;
+			writer.ObjectNumber = objectNumber;
 
 			if (mDocumentInformation != null)
 			{
@@ -841,7 +841,7 @@ namespace Mivoza.Pdf.Core
 
 			// There is one offset slot per object number from the starting number on, plus slot 0
 			// for the free entry.
-			writer.OrderContext = new Int64[objectNumber - writer.FormatCondition + 1];
+			writer.ObjectOffsets = new Int64[objectNumber - writer.ObjectNumber + 1];
 
 			if (mDocumentInformation != null)
 			{
@@ -852,10 +852,10 @@ namespace Mivoza.Pdf.Core
 			// unencrypted. The document's handler is then put back for the remaining objects.
 			if (mEncryptionDictionary != null)
 			{
-				activeHandler = writer.ListAspect;
-				writer.ListAspect = new PdfNoSecurityHandler();
+				activeHandler = writer.SecurityHandler;
+				writer.SecurityHandler = new PdfNoSecurityHandler();
 				mEncryptionDictionary.Save(writer, mEncryptionDictionary.ObjectNumber);
-				writer.ListAspect = activeHandler;
+				writer.SecurityHandler = activeHandler;
 			}
 
 			if (useObjectStreams)
@@ -879,8 +879,8 @@ namespace Mivoza.Pdf.Core
 
 				// Object streams take numbers after all regular objects. The writer's counter is
 				// advanced past them before the streams themselves are written.
-				writer.SelectProcess(objectNumber);
-				writer.FormatCondition = objectNumber;
+				writer.ResizeObjectOffsets(objectNumber);
+				writer.ObjectNumber = objectNumber;
 
 				for (var i = 0; i < streams.Count; i++)
 				{
@@ -905,17 +905,17 @@ namespace Mivoza.Pdf.Core
 
 		private Int64 WriteXref(SaveContext writer)
 		{
-			var streamPosition = writer.CleanWindow.Position;
+			var streamPosition = writer.DocumentStream.Position;
 
 			// Every entry is "10-digit offset, space, 5-digit generation, space, type, CRLF",
 			// which is exactly the 20 bytes each entry must take up.
-			PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "xref\r\n0 {0}\r\n", writer.OrderContext.Length));
-			PdfSyntaxWriter.WriteText(writer.CleanWindow, "0000000000 65535 f\r\n");
+			PdfSyntaxWriter.WriteText(writer.DocumentStream, string.Format(CultureInfo.InvariantCulture, "xref\r\n0 {0}\r\n", writer.ObjectOffsets.Length));
+			PdfSyntaxWriter.WriteText(writer.DocumentStream, "0000000000 65535 f\r\n");
 
-			for (var i = 1; i < writer.OrderContext.Length; i++)
+			for (var i = 1; i < writer.ObjectOffsets.Length; i++)
 			{
 				//each xref record is 20 bytes long
-				PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[i]));
+				PdfSyntaxWriter.WriteText(writer.DocumentStream, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.ObjectOffsets[i]));
 			}
 
 			return streamPosition;
@@ -939,10 +939,10 @@ namespace Mivoza.Pdf.Core
 			// dictionary.
 			if (previousXrefPosition >= 0 && !useXrefStream)
 			{
-				PdfSyntaxWriter.WriteText(writer.CleanWindow, "trailer\r\n");
+				PdfSyntaxWriter.WriteText(writer.DocumentStream, "trailer\r\n");
 
 				var trailer = new PdfCosDictionary();
-				trailer[PdfNames.Size] = new PdfCosNumber(writer.OrderContext.Length);
+				trailer[PdfNames.Size] = new PdfCosNumber(writer.ObjectOffsets.Length);
 				trailer[PdfNames.Root] = mCatalog;
 
 				if (mDocumentInformation != null)
@@ -969,7 +969,7 @@ namespace Mivoza.Pdf.Core
 
 				if (useXrefStream)
 				{
-					xrefPosition = writer.CleanWindow.Position;
+					xrefPosition = writer.DocumentStream.Position;
 					xrefStream = CreateXrefStream(writer, xrefPosition);
 
 					if (mEncryptionDictionary != null)
@@ -983,7 +983,7 @@ namespace Mivoza.Pdf.Core
 				}
 
 				xrefStream[PdfNames.Root] = mCatalog;
-				xrefStream[PdfNames.Size] = new PdfCosNumber(writer.OrderContext.Length);
+				xrefStream[PdfNames.Size] = new PdfCosNumber(writer.ObjectOffsets.Length);
 
 				if (previousXrefPosition != 0)
 				{
@@ -994,13 +994,13 @@ namespace Mivoza.Pdf.Core
 
 				// The xref stream itself must never be encrypted, so a no-op handler is installed
 				// just before it is written.
-				writer.ListAspect = new PdfNoSecurityHandler();
+				writer.SecurityHandler = new PdfNoSecurityHandler();
 				xrefStream.Save(writer, 0);
 			}
 
-			PdfSyntaxWriter.WriteText(writer.CleanWindow, "\r\nstartxref\r\n");
-			PdfSyntaxWriter.WriteReals(writer.CleanWindow, new double[] { xrefPosition });
-			PdfSyntaxWriter.WriteText(writer.CleanWindow, "\r\n%%EOF\r\n");
+			PdfSyntaxWriter.WriteText(writer.DocumentStream, "\r\nstartxref\r\n");
+			PdfSyntaxWriter.WriteReals(writer.DocumentStream, new double[] { xrefPosition });
+			PdfSyntaxWriter.WriteText(writer.DocumentStream, "\r\n%%EOF\r\n");
 		}
 
 		internal SaveContext CreateWriter(Stream stream, PdfSecurityHandler securityHandler, Int64 objectNumber)
@@ -1027,14 +1027,14 @@ namespace Mivoza.Pdf.Core
 
 			var pages = mCatalog[PdfNames.Pages] as PdfCosDictionaryContainer;
 			objectNumber = pages.SetObjectNumber(writer, objectNumber);
-			writer.FormatCondition = objectNumber;
+			writer.ObjectNumber = objectNumber;
 
 			return writer;
 		}
 
 		internal void CompleteWrite(SaveContext writer, Byte[] documentId)
 		{
-			var objectNumber = writer.FormatCondition;
+			var objectNumber = writer.ObjectNumber;
 
 			if (mDocumentInformation != null)
 			{
@@ -1054,7 +1054,7 @@ namespace Mivoza.Pdf.Core
 
 			// The value passed here is the last assigned number, because the counter already
 			// points one past it.
-			writer.SelectProcess(objectNumber - 1);
+			writer.ResizeObjectOffsets(objectNumber - 1);
 
 			if (mDocumentInformation != null)
 			{
@@ -1063,10 +1063,10 @@ namespace Mivoza.Pdf.Core
 
 			if (mEncryptionDictionary != null)
 			{
-				var activeHandler = writer.ListAspect;
-				writer.ListAspect = new PdfNoSecurityHandler();
+				var activeHandler = writer.SecurityHandler;
+				writer.SecurityHandler = new PdfNoSecurityHandler();
 				mEncryptionDictionary.Save(writer, mEncryptionDictionary.ObjectNumber);
-				writer.ListAspect = activeHandler;
+				writer.SecurityHandler = activeHandler;
 			}
 
 			foreach (var kvp in objects)
@@ -1076,7 +1076,7 @@ namespace Mivoza.Pdf.Core
 
 			Int64 xrefPosition = 0;
 
-			if (writer.CloseDialog)
+			if (writer.Incremental)
 			{
 				xrefPosition = WriteIncrementalXref(writer, mPreviousXrefPosition < 0);
 			}
@@ -1107,7 +1107,7 @@ namespace Mivoza.Pdf.Core
 			securityHandler = securityHandler ?? new PdfNoSecurityHandler();
 
 			var writer = new SaveContext(random.Next(), stream, securityHandler, true);
-			writer.FormatCondition = objectNumber;
+			writer.ObjectNumber = objectNumber;
 
 			if (mDocumentInformation != null)
 			{
@@ -1120,7 +1120,7 @@ namespace Mivoza.Pdf.Core
 				objectNumber = kvp.Key.AssignObjectNumber(writer, objectNumber);
 			}
 
-			writer.FormatCondition = objectNumber;
+			writer.ObjectNumber = objectNumber;
 
 			// When the previous section was an xref stream, which is signalled by a negative
 			// position, one extra slot is reserved.
@@ -1129,7 +1129,7 @@ namespace Mivoza.Pdf.Core
 				objectNumber++;
 			}
 
-			writer.OrderContext = new Int64[objectNumber];
+			writer.ObjectOffsets = new Int64[objectNumber];
 
 			if (mDocumentInformation != null)
 			{
@@ -1146,30 +1146,30 @@ namespace Mivoza.Pdf.Core
 
 		private Int64 WriteIncrementalXref(SaveContext writer, Boolean useXrefStream)
 		{
-			var streamPosition = writer.CleanWindow.Position;
+			var streamPosition = writer.DocumentStream.Position;
 
 			if (!useXrefStream)
 			{
-				PdfSyntaxWriter.WriteText(writer.CleanWindow, "xref\n");
+				PdfSyntaxWriter.WriteText(writer.DocumentStream, "xref\n");
 
 				// Each run of consecutive nonzero offsets becomes one subsection, "start count",
 				// followed by its entries. Zero slots are objects left out of this update and
 				// split the runs.
-				for (var i = 1; i < writer.OrderContext.Length; i++)
+				for (var i = 1; i < writer.ObjectOffsets.Length; i++)
 				{
-					if (writer.OrderContext[i] != 0)
+					if (writer.ObjectOffsets[i] != 0)
 					{
 						var j = 0;
-						for (var s = i; s < writer.OrderContext.Length && writer.OrderContext[s] != 0; s++)
+						for (var s = i; s < writer.ObjectOffsets.Length && writer.ObjectOffsets[s] != 0; s++)
 						{
 							j++;
 						}
 
-						PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0} {1}\n", i, j));
+						PdfSyntaxWriter.WriteText(writer.DocumentStream, string.Format(CultureInfo.InvariantCulture, "{0} {1}\n", i, j));
 
 						for (var t = i; t < i + j; t++)
 						{
-							PdfSyntaxWriter.WriteText(writer.CleanWindow, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.OrderContext[t]));
+							PdfSyntaxWriter.WriteText(writer.DocumentStream, string.Format(CultureInfo.InvariantCulture, "{0:0000000000} 00000 n\r\n", writer.ObjectOffsets[t]));
 						}
 
 						// Together with the loop's own i++, this also skips the slot after the
@@ -1181,9 +1181,9 @@ namespace Mivoza.Pdf.Core
 
 				// If nothing followed "xref\n" (5 bytes), an empty "0 0" subsection is written so
 				// the section is still well formed.
-				if (writer.CleanWindow.Position - streamPosition <= 5)
+				if (writer.DocumentStream.Position - streamPosition <= 5)
 				{
-					PdfSyntaxWriter.WriteText(writer.CleanWindow, "0 0\n");
+					PdfSyntaxWriter.WriteText(writer.DocumentStream, "0 0\n");
 				}
 			}
 
@@ -1208,8 +1208,8 @@ namespace Mivoza.Pdf.Core
 		private PdfCosStream CreateXrefStream(SaveContext writer, Int64 trailerPosition)
 		{
 			//get max xref value
-			writer.OrderContext[writer.OrderContext.Length - 1] = trailerPosition;
-			var xrefValue = writer.OrderContext[writer.OrderContext.Length - 1];
+			writer.ObjectOffsets[writer.ObjectOffsets.Length - 1] = trailerPosition;
+			var xrefValue = writer.ObjectOffsets[writer.ObjectOffsets.Length - 1];
 
 			var xrefByteLength = 0;
 
@@ -1233,12 +1233,12 @@ namespace Mivoza.Pdf.Core
 
 			Byte type = 0, num = 0;
 
-			for (var i = 1; i < writer.OrderContext.Length; i++)
+			for (var i = 1; i < writer.ObjectOffsets.Length; i++)
 			{
 				type = 1;
 				num = 0;
 
-				var val = writer.OrderContext[i];
+				var val = writer.ObjectOffsets[i];
 
 				// Negative offsets come from CompressCosObject. This reverses its packing: the low
 				// byte becomes the index inside the object stream and the rest becomes the
@@ -1258,7 +1258,7 @@ namespace Mivoza.Pdf.Core
 			}
 
 			var xrefStream = new PdfCosStream();
-			writer.FormatCondition = xrefStream.SetObjectNumber(writer, writer.FormatCondition);
+			writer.ObjectNumber = xrefStream.SetObjectNumber(writer, writer.ObjectNumber);
 			xrefStream.InternalStream = StreamFilters.FlateEncode(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
@@ -1266,7 +1266,7 @@ namespace Mivoza.Pdf.Core
 
 			var index = new PdfCosArray();
 			index.Add(new PdfCosNumber(0));
-			index.Add(new PdfCosNumber(writer.OrderContext.Length));
+			index.Add(new PdfCosNumber(writer.ObjectOffsets.Length));
 			xrefStream[PdfNames.Index] = index;
 
 			if (mDocumentInformation != null)
@@ -1280,7 +1280,7 @@ namespace Mivoza.Pdf.Core
 		private PdfCosStream CreateXrefDictionary(SaveContext writer)
 		{
 			//get max xref value
-			var xrefValue = writer.OrderContext[writer.OrderContext.Length - 2];
+			var xrefValue = writer.ObjectOffsets[writer.ObjectOffsets.Length - 2];
 			var xrefByteLength = 0;
 
 			while (xrefValue > 0)
@@ -1293,12 +1293,12 @@ namespace Mivoza.Pdf.Core
 
 			var index = new PdfCosArray();
 			var stream = new PdfBlockStream();
-			for (var i = 1; i < writer.OrderContext.Length; i++)
+			for (var i = 1; i < writer.ObjectOffsets.Length; i++)
 			{
-				if (writer.OrderContext[i] != 0)
+				if (writer.ObjectOffsets[i] != 0)
 				{
 					var j = 0;
-					for (var s = i; s < writer.OrderContext.Length && writer.OrderContext[s] != 0; s++)
+					for (var s = i; s < writer.ObjectOffsets.Length && writer.ObjectOffsets[s] != 0; s++)
 					{
 						j++;
 					}
@@ -1307,7 +1307,7 @@ namespace Mivoza.Pdf.Core
 					for (var t = i; t < i + j; t++)
 					{
 						stream.WriteByte(1);
-						var val = writer.OrderContext[t];
+						var val = writer.ObjectOffsets[t];
 
 						WriteLongToByteArray(val, buffer);
 						stream.Write(buffer, 0, xrefByteLength);
@@ -1319,7 +1319,7 @@ namespace Mivoza.Pdf.Core
 			}
 
 			var xrefStream = new PdfCosStream();
-			writer.FormatCondition = xrefStream.SetObjectNumber(writer, writer.FormatCondition);
+			writer.ObjectNumber = xrefStream.SetObjectNumber(writer, writer.ObjectNumber);
 			xrefStream.InternalStream = StreamFilters.FlateEncode(stream);
 			xrefStream[PdfNames.Filter] = PdfNames.FlateDecode;
 			xrefStream[PdfNames.Type] = PdfNames.XRef;
@@ -1355,7 +1355,7 @@ namespace Mivoza.Pdf.Core
 				// packs the object-stream number in the high bits and the index within that stream
 				// in the low 8 bits. For example, stream object 12 at index 3 is stored as
 				// -(12*256+3) = -3075, and CreateXrefStream unpacks it into a type 2 entry.
-				writer.OrderContext[containers[i].Number] = -((outputObjectNumber << 8) + localObjectNumber);
+				writer.ObjectOffsets[containers[i].Number] = -((outputObjectNumber << 8) + localObjectNumber);
 
 				localObjectNumber++;
 

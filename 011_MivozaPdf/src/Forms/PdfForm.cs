@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Forms
 			// A save context other than 0 (a new object's own context), so the catalog is numbered
 			// and written; the offsets array holds object 1.
 			SaveContext writer = new SaveContext(1, stream, new PdfNoSecurityHandler(), false);
-			writer.SelectProcess(1L);
+			writer.ResizeObjectOffsets(1L);
 			// The header, the object and the trailer are written straight to the stream; the
 			// catalog is object 1, which the trailer's Root 1 0 R points to.
 			PdfSyntaxWriter.WriteText(stream, "%FDF-1.2\n");

@@ -127,7 +127,7 @@ namespace Mivoza.Pdf.Graphics
 		{
 			// The length is narrowed to int, so a command longer than int.MaxValue bytes would
 			// wrap.
-			commandInfo.ListAspect.EncryptStream(input, commandInfo.CleanWindow, (int)commandLength, 0);
+			commandInfo.SecurityHandler.EncryptStream(input, commandInfo.DocumentStream, (int)commandLength, 0);
 		}
     }
 }

@@ -49,27 +49,27 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(SaveContext logID, long childWindow)
         {
-            if ((!this.IsDirty) && logID.CloseDialog)
+            if ((!this.IsDirty) && logID.Incremental)
             {
                 return;
             }
 
-            if (logID.ExitDrive != this.saveContextID)
+            if (logID.ContextId != this.saveContextID)
             {
-                this.saveContextID = logID.ExitDrive;
+                this.saveContextID = logID.ContextId;
 
-                logID.OrderContext[this.ObjectNumber] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.ObjectNumber);
+                logID.ObjectOffsets[this.ObjectNumber] = logID.DocumentStream.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, this.ObjectNumber);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "0 obj\n");
 
                 this.SaveDictionary(logID, this.ObjectNumber);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nstream\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nstream\n");
 
                 // The length is measured as the output positions just before and just after the
                 // callback runs, so only the bytes the callback writes are counted.
-                long position1 = logID.CleanWindow.Position;
+                long position1 = logID.DocumentStream.Position;
 
                 if (this.valuesPosition != null)
                 {
@@ -78,11 +78,11 @@ namespace Mivoza.Pdf.Pcl
                     this.valuesPosition(this.childTimer, logID, this.ObjectNumber);
                 }
 
-                long position2 = logID.CleanWindow.Position;
+                long position2 = logID.DocumentStream.Position;
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendstream");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendstream");
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendobj\n");
 
                 IndirectObject length = this[Mivoza.Pdf.Core.PdfNames.Length] as IndirectObject;
                 PdfCosNumber number = length.OrderCommand as PdfCosNumber;

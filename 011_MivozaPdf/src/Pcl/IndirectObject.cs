@@ -87,9 +87,9 @@ namespace Mivoza.Pdf.Pcl
         {
             // Both context ids start at 0, so a context whose id is 0 is treated as already seen
             // and gets no number.
-            if (logID.ExitDrive != this.currentHandler)
+            if (logID.ContextId != this.currentHandler)
             {
-                this.currentHandler = logID.ExitDrive;
+                this.currentHandler = logID.ContextId;
 
                 this.optionsMap = childWindow;
                 childWindow++;
@@ -118,21 +118,21 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal override void Save(SaveContext logID, long childWindow)
         {
-            if (logID.ExitDrive != this.logToken)
+            if (logID.ContextId != this.logToken)
             {
-                this.logToken = logID.ExitDrive;
+                this.logToken = logID.ContextId;
 
                 // Records where the object starts in the output, keyed by its number; this
                 // position is taken before any bytes of the object are written.
-                logID.OrderContext[this.optionsMap] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.optionsMap);
+                logID.ObjectOffsets[this.optionsMap] = logID.DocumentStream.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, this.optionsMap);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "0 obj\n");
 
                 // The inner object is given this wrapper's number rather than the caller's.
                 this.OrderCommand.Save(logID, this.optionsMap);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendobj\n");
             }
         }
 

@@ -45,8 +45,8 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.WriteIntegers(output.CleanWindow, this.value, this.generation);
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "R");
+            PdfSyntaxWriter.WriteIntegers(output.DocumentStream, this.value, this.generation);
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "R");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -19,7 +19,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "null");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "null");
         }
     }
 }

@@ -42,7 +42,7 @@ namespace Mivoza.Pdf.Pcl
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.WriteText(output.CleanWindow, this.ToString());
+            PdfSyntaxWriter.WriteText(output.DocumentStream, this.ToString());
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

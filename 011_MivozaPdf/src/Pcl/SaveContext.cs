@@ -7,37 +7,37 @@ namespace Mivoza.Pdf.Pcl
     internal class SaveContext
     {
         /// <summary>
-        /// The revision, stream and metadata flag are fixed here. The handler, offsets and last
+        /// The context id, stream and incremental flag are fixed here. The handler, offsets and last
         /// cross-reference offset can be changed later.
         /// </summary>
-        internal SaveContext(int revision, Stream documentStream, PdfSecurityHandler handler, bool encryptMetadata)
+        internal SaveContext(int contextId, Stream documentStream, PdfSecurityHandler handler, bool incremental)
         {
-            this.revision = revision;
+            this.contextId = contextId;
             this.documentStream = documentStream;
-            this.encryptMetadata = encryptMetadata;
+            this.incremental = incremental;
             this.handler = handler;
         }
 
-        internal int ExitDrive
+        internal int ContextId
         {
-            get { return this.revision; }
-        } private int revision;
+            get { return this.contextId; }
+        } private int contextId;
 
-        internal Stream CleanWindow
+        internal Stream DocumentStream
         {
             get { return this.documentStream; }
         } private Stream documentStream;
 
-        internal PdfSecurityHandler ListAspect
+        internal PdfSecurityHandler SecurityHandler
         {
             get { return this.handler; }
             set { handler = value; }
         } private PdfSecurityHandler handler;
 
         /// <summary>
-        /// This is null until it is assigned or SetObjectOffset is first called.
+        /// This is null until it is assigned or ResizeObjectOffsets is first called.
         /// </summary>
-        internal long[] OrderContext
+        internal long[] ObjectOffsets
         {
             get { return this.objectOffsets; }
             set { objectOffsets = value; }
@@ -46,7 +46,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The next object number to assign while objects are written.
         /// </summary>
-        internal long FormatCondition
+        internal long ObjectNumber
         {
             get { return this.objectNumber; }
             set { this.objectNumber = value; }
@@ -58,17 +58,17 @@ namespace Mivoza.Pdf.Pcl
             set { this.lastCrossReferenceOffset = value; }
         } private long lastCrossReferenceOffset;
 
-        internal bool CloseDialog
+        internal bool Incremental
         {
-            get { return this.encryptMetadata; }
-        } private bool encryptMetadata;
+            get { return this.incremental; }
+        } private bool incremental;
 
         /// <summary>
         /// This sizes the offsets array so that index xRefObjectNumber is valid; 5 gives a length
         /// of 6. Existing entries are kept, added ones start at zero, and a smaller number
         /// truncates the array. The count is cast to int.
         /// </summary>
-        internal void SelectProcess(long xRefObjectNumber)
+        internal void ResizeObjectOffsets(long xRefObjectNumber)
         {
             Array.Resize(ref this.objectOffsets, (int)(xRefObjectNumber + 1));
         }

@@ -84,11 +84,11 @@ namespace Mivoza.Pdf.Pcl
             this[PdfNames.Contents] = new RawText(emptyStr); // placeholder for signature.
 
             // The cross-reference entry records where this object begins in the stream.
-            output.OrderContext[this.ObjectNumber] = output.CleanWindow.Position;
+            output.ObjectOffsets[this.ObjectNumber] = output.DocumentStream.Position;
             
-            PdfSyntaxWriter.WriteIntegers(output.CleanWindow, this.ObjectNumber);
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "0 obj\n");
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "<<\n");
+            PdfSyntaxWriter.WriteIntegers(output.DocumentStream, this.ObjectNumber);
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "0 obj\n");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "<<\n");
 
             foreach (KeyValuePair<PdfCosName, PdfCosObject> p in this.Items)
             {
@@ -96,34 +96,34 @@ namespace Mivoza.Pdf.Pcl
 
                 if (dic != null)
                 {
-                    PdfSyntaxWriter.WriteText(output.CleanWindow, p.Key.Value + " ");
-                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dic.ObjectNumber);
-                    PdfSyntaxWriter.WriteText(output.CleanWindow, "0 R\n");
+                    PdfSyntaxWriter.WriteText(output.DocumentStream, p.Key.Value + " ");
+                    PdfSyntaxWriter.WriteIntegers(output.DocumentStream, dic.ObjectNumber);
+                    PdfSyntaxWriter.WriteText(output.DocumentStream, "0 R\n");
                 }
                 else
                 {
-                    PdfSyntaxWriter.WriteText(output.CleanWindow, p.Key.Value + " ");
+                    PdfSyntaxWriter.WriteText(output.DocumentStream, p.Key.Value + " ");
 
                     // Positions are taken after the key and its space and before the value, so
                     // they point at the value to overwrite later.
                     if (p.Key.Equals(PdfNames.ByteRange) == true)
-                        this.byteRangeIndex = output.CleanWindow.Position;
+                        this.byteRangeIndex = output.DocumentStream.Position;
 
                     if (p.Key.Equals(PdfNames.Contents) == true)
-                        this.contentsIndex = output.CleanWindow.Position;
+                        this.contentsIndex = output.DocumentStream.Position;
 
                     p.Value.Save(output, objectIndex);
 
                     // End position of the Contents value; together with contentsIndex it marks the
                     // gap left out of the signed range.
                     if (p.Key.Equals(PdfNames.Contents) == true)
-                        this.saveObjectNameIndex = output.CleanWindow.Position;
+                        this.saveObjectNameIndex = output.DocumentStream.Position;
                 }
             }
 
-            PdfSyntaxWriter.WriteText(output.CleanWindow, ">>");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, ">>");
 
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "\nendobj\r\n");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "\nendobj\r\n");
         }
     }
 

@@ -742,7 +742,7 @@ namespace Mivoza.Pdf.Pcl
 			{
 				case TiffCompression.logID:
 					{
-						jpegOptions.ListAspect.BeginParts((int)position, 0);
+						jpegOptions.SecurityHandler.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -762,13 +762,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.Write(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.Write(tempBuffer, 0, bytesRead);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -778,8 +778,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.Finish();
 						encoder.Flush();
-						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
+						jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
+						jpegOptions.SecurityHandler.EndParts(jpegOptions.DocumentStream);
 					}
 					break;
 				case TiffCompression.valuesHandle:
@@ -790,7 +790,7 @@ namespace Mivoza.Pdf.Pcl
 						PdfMemoryStream segmentDataStream = new PdfMemoryStream(8388608);
 						ZlibCoder segmentEncoder = new ZlibCoder(segmentDataStream, ZlibMode.childWindow, ZlibLevel.activeValues);
 
-						jpegOptions.ListAspect.BeginParts((int)position, 0);
+						jpegOptions.SecurityHandler.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -814,13 +814,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.Write(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.Write(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
@@ -844,13 +844,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.Write(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.Write(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 							}
 						}
@@ -858,8 +858,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.Finish();
 						encoder.Flush();
-						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
+						jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
+						jpegOptions.SecurityHandler.EndParts(jpegOptions.DocumentStream);
 					}
 					break;
 				case TiffCompression.currentHandler:
@@ -882,7 +882,7 @@ namespace Mivoza.Pdf.Pcl
 
 						int width = (int)this.ImageWidth;
 
-						jpegOptions.ListAspect.BeginParts((int)position, 0);
+						jpegOptions.SecurityHandler.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							predictor[0] = predictor[1] = predictor[2] = predictor[3] = 0;
@@ -937,13 +937,13 @@ namespace Mivoza.Pdf.Pcl
 									}
 									outputStream.Position = 0;
 									encoder.Write(buffer, 0, bytesWritten);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 								else
 								{
 									outputStream.Position = 0;
 									encoder.Write(segmentDeflatedBuffer, 0, (int)segmentDeflatedBufferLength);
-									jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+									jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 								}
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -952,8 +952,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.Finish();
 						encoder.Flush();
-						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
+						jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
+						jpegOptions.SecurityHandler.EndParts(jpegOptions.DocumentStream);
 					}
 					break;
 			}
@@ -983,7 +983,7 @@ namespace Mivoza.Pdf.Pcl
 			{
 				case TiffCompression.logID:
 					{
-						jpegOptions.ListAspect.BeginParts((int)position, 0);
+						jpegOptions.SecurityHandler.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -997,7 +997,7 @@ namespace Mivoza.Pdf.Pcl
 
 								outputStream.Position = 0;
 								encoder.Write(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -1006,8 +1006,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.Finish();
 						encoder.Flush();
-						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
+						jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
+						jpegOptions.SecurityHandler.EndParts(jpegOptions.DocumentStream);
 					}
 					break;
 				case TiffCompression.valuesHandle:
@@ -1018,7 +1018,7 @@ namespace Mivoza.Pdf.Pcl
 						PdfMemoryStream segmentDataStream = new PdfMemoryStream(8388608);
 						ZlibCoder segmentEncoder = new ZlibCoder(segmentDataStream, ZlibMode.childWindow, ZlibLevel.activeValues);
 
-						jpegOptions.ListAspect.BeginParts((int)position, 0);
+						jpegOptions.SecurityHandler.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							inputStream.Seek(this.stripOffsets[i], SeekOrigin.Begin);
@@ -1040,14 +1040,14 @@ namespace Mivoza.Pdf.Pcl
 									{
 										outputStream.Position = 0;
 										encoder.Write(buffer, 0, bytesWritten);
-										jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+										jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 										bytesWritten = 0;
 									}
 								}
 
 								outputStream.Position = 0;
 								encoder.Write(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -1067,22 +1067,22 @@ namespace Mivoza.Pdf.Pcl
 									{
 										outputStream.Position = 0;
 										encoder.Write(buffer, 0, bytesWritten);
-										jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+										jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 										bytesWritten = 0;
 									}
 								}
 
 								outputStream.Position = 0;
 								encoder.Write(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 							}
 						}
 
 						outputStream.Position = 0;
 						encoder.Finish();
 						encoder.Flush();
-						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
+						jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
+						jpegOptions.SecurityHandler.EndParts(jpegOptions.DocumentStream);
 					}
 					break;
 				case TiffCompression.currentHandler:
@@ -1100,7 +1100,7 @@ namespace Mivoza.Pdf.Pcl
 
 						int width = (int)this.ImageWidth;
 
-						jpegOptions.ListAspect.BeginParts((int)position, 0);
+						jpegOptions.SecurityHandler.BeginParts((int)position, 0);
 						for (int i = 0; i < this.stripOffsets.Length; i++)
 						{
 							predictor[0] = predictor[1] = predictor[2] = predictor[3] = 0;
@@ -1147,7 +1147,7 @@ namespace Mivoza.Pdf.Pcl
 
 								outputStream.Position = 0;
 								encoder.Write(buffer, 0, bytesWritten);
-								jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
+								jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
 
 								bytesRead = region.Read(tempBuffer, 0, tempBuffer.Length);
 							}
@@ -1156,8 +1156,8 @@ namespace Mivoza.Pdf.Pcl
 						outputStream.Position = 0;
 						encoder.Finish();
 						encoder.Flush();
-						jpegOptions.ListAspect.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.CleanWindow);
-						jpegOptions.ListAspect.EndParts(jpegOptions.CleanWindow);
+						jpegOptions.SecurityHandler.WritePart(readBuffer, 0, (int)outputStream.Position, jpegOptions.DocumentStream);
+						jpegOptions.SecurityHandler.EndParts(jpegOptions.DocumentStream);
 					}
 					break;
 			}

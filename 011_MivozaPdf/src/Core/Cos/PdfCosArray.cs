@@ -343,7 +343,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "[");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "[");
 
             for (int i = 0; i < this.items.Count; i++)
             {
@@ -353,19 +353,19 @@ namespace Mivoza.Pdf.Core.Cos
 
                 if (dictionaryContainer != null)
                 {
-                    PdfSyntaxWriter.WriteIntegers(output.CleanWindow, dictionaryContainer.ObjectNumber);
-                    PdfSyntaxWriter.WriteText(output.CleanWindow, "0 R ");
+                    PdfSyntaxWriter.WriteIntegers(output.DocumentStream, dictionaryContainer.ObjectNumber);
+                    PdfSyntaxWriter.WriteText(output.DocumentStream, "0 R ");
                 }
                 else
                 {
                     // Each inline element is followed by a space, so "[1 2]" is written as "[1 2
                     // ]".
                     this.items[i].Save(output, objectIndex);
-                    PdfSyntaxWriter.WriteText(output.CleanWindow, " ");
+                    PdfSyntaxWriter.WriteText(output.DocumentStream, " ");
                 }
             }
 
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "]");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "]");
         }
 
         /// <summary>

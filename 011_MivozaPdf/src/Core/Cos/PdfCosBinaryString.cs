@@ -69,10 +69,10 @@ namespace Mivoza.Pdf.Core.Cos
 
             // Bytes are passed through the output's encryption step with the object number and
             // generation 0 before they are hex-encoded.
-            byte[] buff = output.ListAspect.Encrypt(this.binaryString, (int)objectIndex, 0);
+            byte[] buff = output.SecurityHandler.Encrypt(this.binaryString, (int)objectIndex, 0);
 
             // appends open hex bracket <
-            output.CleanWindow.WriteByte((byte)'<');
+            output.DocumentStream.WriteByte((byte)'<');
 
             if (buff != null)
             {
@@ -81,16 +81,16 @@ namespace Mivoza.Pdf.Core.Cos
                     // The high nibble is written first, so the byte 0x3A becomes "3A".
                     tempInt = (buff[i] >> 4) & 0x0F;
 
-                    output.CleanWindow.WriteByte((byte)hexStr[tempInt]);
+                    output.DocumentStream.WriteByte((byte)hexStr[tempInt]);
 
                     tempInt = buff[i] & 0x0F;
 
-                    output.CleanWindow.WriteByte((byte)hexStr[tempInt]);
+                    output.DocumentStream.WriteByte((byte)hexStr[tempInt]);
                 }
             }
 
             // appends close hex bracket >
-            output.CleanWindow.WriteByte((byte)'>');
+            output.DocumentStream.WriteByte((byte)'>');
         }
 
         /// <summary>

@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Core.Cos
         internal override void Save(SaveContext output, long objectIndex)
         {
             // should be acsii.
-            PdfSyntaxWriter.WriteText(output.CleanWindow, (this.booleanValue == false) ? "false" : "true");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, (this.booleanValue == false) ? "false" : "true");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -419,9 +419,9 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal void SaveDictionary(Pdf.Pcl.SaveContext logID, long childWindow)
         {
-            PdfSyntaxWriter.WriteText(logID.CleanWindow, "<<");
+            PdfSyntaxWriter.WriteText(logID.DocumentStream, "<<");
             this.SaveEntries(logID, childWindow);
-            PdfSyntaxWriter.WriteText(logID.CleanWindow, ">>");
+            PdfSyntaxWriter.WriteText(logID.DocumentStream, ">>");
         }
 
         internal void SaveEntries(Pdf.Pcl.SaveContext logID, long childWindow)
@@ -431,16 +431,16 @@ namespace Mivoza.Pdf.Core.Cos
             {
                 // Each key is written in PDF name syntax and followed by a single space before its
                 // value.
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, PdfSyntax.EscapeName(keyValuePair.Key.Value, true));
-                logID.CleanWindow.WriteByte((byte)' ');
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, PdfSyntax.EscapeName(keyValuePair.Key.Value, true));
+                logID.DocumentStream.WriteByte((byte)' ');
 
                 // Any value that can be made indirect is written as "N 0 R" using its number, so
                 // it must already have been numbered in this save.
                 indObject = keyValuePair.Value as Pdf.Pcl.IIndirectObject;
                 if (indObject != null)
                 {
-                    PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, indObject.Number);
-                    PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 R");
+                    PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, indObject.Number);
+                    PdfSyntaxWriter.WriteText(logID.DocumentStream, "0 R");
                     continue;
                 }
 

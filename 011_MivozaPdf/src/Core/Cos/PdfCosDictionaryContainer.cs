@@ -132,18 +132,18 @@ namespace Mivoza.Pdf.Core.Cos
         }
 
         /// <summary>
-        /// Assigns a number at most once per context id. In incremental mode (CloseDialog) an
+        /// Assigns a number at most once per context id. In incremental mode (Incremental) an
         /// object that already has a number in ParsedObjectNumber keeps it, so only new objects take
         /// the next counter value. For example, ParsedObjectNumber 12 with counter 40 gives 12 and
         /// returns 40.
         /// </summary>
         internal virtual long SetObjectNumber(Pdf.Pcl.SaveContext logID, long childWindow)
         {
-            if (logID.ExitDrive != this.setObjectNumberContextID)
+            if (logID.ContextId != this.setObjectNumberContextID)
             {
-                this.setObjectNumberContextID = logID.ExitDrive;
+                this.setObjectNumberContextID = logID.ContextId;
 
-                if (!logID.CloseDialog)
+                if (!logID.Incremental)
                 {
                     this.objectNumber = childWindow;
                     childWindow++;
@@ -182,26 +182,26 @@ namespace Mivoza.Pdf.Core.Cos
         {
             // In incremental mode, unchanged objects are skipped and keep their earlier copy in
             // the file.
-            if ((!this.IsDirty) && logID.CloseDialog)
+            if ((!this.IsDirty) && logID.Incremental)
             {
                 return;
             }
 
-            if (logID.ExitDrive != this.saveContextID)
+            if (logID.ContextId != this.saveContextID)
             {
-                this.saveContextID = logID.ExitDrive;
+                this.saveContextID = logID.ContextId;
 
                 // The xref offset is recorded before the header is written, so it points at "N 0
                 // obj".
-                logID.OrderContext[this.objectNumber] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.objectNumber);
+                logID.ObjectOffsets[this.objectNumber] = logID.DocumentStream.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, this.objectNumber);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "0 obj\n");
 
                 // The dictionary body is written under this container's own number.
                 base.Save(logID, this.objectNumber);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\r\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendobj\r\n");
             }
         }
 

@@ -62,7 +62,7 @@ namespace Mivoza.Pdf.Core.Cos
         internal override void Save(SaveContext output, long objectIndex)
         {
             // The stored text is put through ProcessScript before it is written.
-            PdfSyntaxWriter.WriteText(output.CleanWindow, PdfSyntax.EscapeName(this.nameString, true));
+            PdfSyntaxWriter.WriteText(output.DocumentStream, PdfSyntax.EscapeName(this.nameString, true));
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -47,7 +47,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(SaveContext output,long objectIndex)
         {
-            PdfSyntaxWriter.WriteText(output.CleanWindow, "null");
+            PdfSyntaxWriter.WriteText(output.DocumentStream, "null");
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

@@ -54,7 +54,7 @@ namespace Mivoza.Pdf.Core.Cos
 
         internal override void Save(SaveContext output, long objectIndex)
         {
-            PdfSyntaxWriter.WriteReals(output.CleanWindow, this.number);
+            PdfSyntaxWriter.WriteReals(output.DocumentStream, this.number);
         }
 
         protected internal override bool IsLogicalMatch(PdfCosObject objectToMatch)

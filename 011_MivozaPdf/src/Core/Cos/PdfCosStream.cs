@@ -215,14 +215,14 @@ namespace Mivoza.Pdf.Core.Cos
         internal override void Save(Pdf.Pcl.SaveContext logID, long childWindow)
         {
             // In incremental mode an unchanged stream is not rewritten.
-            if ((!this.IsDirty) && logID.CloseDialog)
+            if ((!this.IsDirty) && logID.Incremental)
             {
                 return;
             }
 
-            if (logID.ExitDrive != this.saveContextID)
+            if (logID.ContextId != this.saveContextID)
             {
-                this.saveContextID = logID.ExitDrive;
+                this.saveContextID = logID.ContextId;
 
                 PdfStream stream = this.internalStream;
 
@@ -233,27 +233,27 @@ namespace Mivoza.Pdf.Core.Cos
                     // The data is transformed through the context's handler with this object's
                     // number before writing; /Length is set from the result, so it matches the
                     // bytes actually written.
-                    stream = (logID.ListAspect.Encrypt(stream, (int)this.ObjectNumber, 0)) as PdfStream;
+                    stream = (logID.SecurityHandler.Encrypt(stream, (int)this.ObjectNumber, 0)) as PdfStream;
 
                     // Setting /Length marks the dictionary dirty as a side effect.
                     this["/Length"] = new PdfCosNumber(stream.Length);
                 }
 
-                logID.OrderContext[this.ObjectNumber] = logID.CleanWindow.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.CleanWindow, this.ObjectNumber);
+                logID.ObjectOffsets[this.ObjectNumber] = logID.DocumentStream.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, this.ObjectNumber);
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "0 obj\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "0 obj\n");
 
                 this.SaveDictionary(logID, this.ObjectNumber);
 
                 if (stream != null)
                 {
-                    PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nstream\n");
-                    stream.WriteTo(logID.CleanWindow);
-                    PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendstream");
+                    PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nstream\n");
+                    stream.WriteTo(logID.DocumentStream);
+                    PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendstream");
                 }
 
-                PdfSyntaxWriter.WriteText(logID.CleanWindow, "\nendobj\r\n");
+                PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendobj\r\n");
             }
         }
     }

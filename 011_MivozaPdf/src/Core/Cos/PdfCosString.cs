@@ -104,11 +104,11 @@ namespace Mivoza.Pdf.Core.Cos
                 // Encryption happens before escaping, so any parenthesis, backslash or control
                 // byte produced by the cipher is still escaped below. The file position is
                 // narrowed to int and used with generation 0.
-                data = writer.ListAspect.Encrypt(data, (int)filePosition, 0);
+                data = writer.SecurityHandler.Encrypt(data, (int)filePosition, 0);
             }
             
             // A null value with no binary bytes still writes an empty literal "()".
-            WriteStringObject(writer.CleanWindow, data);
+            WriteStringObject(writer.DocumentStream, data);
         }
 
         internal void WriteStringObject(Stream outputStream, byte[] data)
