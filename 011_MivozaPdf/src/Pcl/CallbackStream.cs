@@ -85,7 +85,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendobj\n");
 
                 IndirectObject length = this[Mivoza.Pdf.Core.PdfNames.Length] as IndirectObject;
-                PdfCosNumber number = length.OrderCommand as PdfCosNumber;
+                PdfCosNumber number = length.WrappedObject as PdfCosNumber;
                 // The value is set after the reference has been written, so the length object
                 // itself must be written later in the save to carry this number.
                 number.Value = position2 - position1;

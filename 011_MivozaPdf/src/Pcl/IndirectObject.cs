@@ -12,24 +12,24 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class IndirectObject : PdfCosObject, IIndirectObject
     {
-        private PdfCosObject childWindow;
-        private long optionsMap;
+        private PdfCosObject wrappedObject;
+        private long objectNumber;
         private long fontInitialized;
 
-        protected int currentHandler;
-        protected int logToken;
+        protected int setObjectNumberContextID;
+        protected int saveContextID;
 
-        internal IndirectObject(PdfCosObject logID)
+        internal IndirectObject(PdfCosObject wrappedObject)
         {
             this.type = PdfCosObjectType.CosContainer;
-            this.childWindow = logID;
+            this.wrappedObject = wrappedObject;
         }
 
-        internal PdfCosObject OrderCommand
+        internal PdfCosObject WrappedObject
         {
             get
             {
-                return this.childWindow;
+                return this.wrappedObject;
             }
         }
 
@@ -44,7 +44,7 @@ namespace Mivoza.Pdf.Pcl
             // through number assignment.
             get
             {
-                return this.DisableConfig;
+                return this.ObjectNumber;
             }
 
             set
@@ -52,16 +52,16 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal long DisableConfig
+        internal long ObjectNumber
         {
             get
             {
-                return this.optionsMap;
+                return this.objectNumber;
             }
 
             set
             {
-                this.optionsMap = value;
+                this.objectNumber = value;
             }
         }
 
@@ -83,19 +83,19 @@ namespace Mivoza.Pdf.Pcl
         /// old number and returns the counter unchanged. For example, a counter of 5 gives this
         /// object 5 and returns 6.
         /// </summary>
-        internal long EditSelection(SaveContext logID, long childWindow)
+        internal long SetObjectNumber(SaveContext saveContext, long objectNumber)
         {
             // Both context ids start at 0, so a context whose id is 0 is treated as already seen
             // and gets no number.
-            if (logID.ContextId != this.currentHandler)
+            if (saveContext.ContextId != this.setObjectNumberContextID)
             {
-                this.currentHandler = logID.ContextId;
+                this.setObjectNumberContextID = saveContext.ContextId;
 
-                this.optionsMap = childWindow;
-                childWindow++;
+                this.objectNumber = objectNumber;
+                objectNumber++;
             }
 
-            return childWindow;
+            return objectNumber;
         }
 
         /// <summary>
@@ -109,7 +109,7 @@ namespace Mivoza.Pdf.Pcl
         public long AssignObjectNumber(object saveContext, long objectNumber)
         {
             // A context that is not a SaveContext becomes null and fails on first use.
-            return this.EditSelection(saveContext as SaveContext, objectNumber);
+            return this.SetObjectNumber(saveContext as SaveContext, objectNumber);
         }
 
         /// <summary>
@@ -118,19 +118,19 @@ namespace Mivoza.Pdf.Pcl
         /// </summary>
         internal override void Save(SaveContext logID, long childWindow)
         {
-            if (logID.ContextId != this.logToken)
+            if (logID.ContextId != this.saveContextID)
             {
-                this.logToken = logID.ContextId;
+                this.saveContextID = logID.ContextId;
 
                 // Records where the object starts in the output, keyed by its number; this
                 // position is taken before any bytes of the object are written.
-                logID.ObjectOffsets[this.optionsMap] = logID.DocumentStream.Position;
-                PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, this.optionsMap);
+                logID.ObjectOffsets[this.objectNumber] = logID.DocumentStream.Position;
+                PdfSyntaxWriter.WriteIntegers(logID.DocumentStream, this.objectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.DocumentStream, "0 obj\n");
 
                 // The inner object is given this wrapper's number rather than the caller's.
-                this.OrderCommand.Save(logID, this.optionsMap);
+                this.WrappedObject.Save(logID, this.objectNumber);
 
                 PdfSyntaxWriter.WriteText(logID.DocumentStream, "\nendobj\n");
             }
