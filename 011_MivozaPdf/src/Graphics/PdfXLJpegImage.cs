@@ -43,7 +43,7 @@ namespace Mivoza.Pdf.Graphics
 			// The image data is written through this callback when the stream is emitted, not read
 			// in now. So the source stream must stay open until then, unless disposeStream gives
 			// ownership.
-			currentStream.valuesPosition += new ClientLayout(this.WriteImageData);
+			currentStream.writeData += new ClientLayout(this.WriteImageData);
 			this.ImageObject = currentStream;
 			this.ImageObject[PdfNames.Subtype] = PdfNames.Image;			
 			this.ImageObject[PdfNames.Filter] = PdfNames.DCTDecode;

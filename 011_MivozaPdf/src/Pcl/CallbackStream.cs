@@ -12,15 +12,15 @@ namespace Mivoza.Pdf.Pcl
     /// </summary>
     internal class CallbackStream : Mivoza.Pdf.Core.Cos.PdfCosStream
     {
-        protected Stream childTimer;
+        protected Stream sourceStream;
 
-        private bool valuesList;
-        internal ClientLayout valuesPosition;
+        private bool disposeSource;
+        internal ClientLayout writeData;
 
-        internal CallbackStream(Stream logID, bool childWindow)
+        internal CallbackStream(Stream sourceStream, bool disposeSource)
         {
-            this.childTimer = logID;
-            this.valuesList = childWindow;
+            this.sourceStream = sourceStream;
+            this.disposeSource = disposeSource;
             Mivoza.Pdf.Core.Cos.PdfCosNumber length = new Mivoza.Pdf.Core.Cos.PdfCosNumber();
             // The length is written as a reference, so the dictionary can go out before its value
             // is known.
@@ -29,16 +29,16 @@ namespace Mivoza.Pdf.Pcl
             this[Mivoza.Pdf.Core.PdfNames.Length] = indLength;
         }
 
-        internal bool RemoveAspect
+        internal bool DisposeSource
         {
             get
             {
-                return this.valuesList;
+                return this.disposeSource;
             }
 
             set
             {
-                this.valuesList = value;
+                this.disposeSource = value;
             }
         }
 
@@ -71,11 +71,11 @@ namespace Mivoza.Pdf.Pcl
                 // callback runs, so only the bytes the callback writes are counted.
                 long position1 = logID.DocumentStream.Position;
 
-                if (this.valuesPosition != null)
+                if (this.writeData != null)
                 {
                     // With no callback set, the stream body is empty and the length comes out as
                     // 0.
-                    this.valuesPosition(this.childTimer, logID, this.ObjectNumber);
+                    this.writeData(this.sourceStream, logID, this.ObjectNumber);
                 }
 
                 long position2 = logID.DocumentStream.Position;
@@ -91,9 +91,9 @@ namespace Mivoza.Pdf.Pcl
                 number.Value = position2 - position1;
 
                 // The source stream is disposed only when ownership was passed in at construction.
-                if (this.valuesList == true)
+                if (this.disposeSource == true)
                 {
-                    this.childTimer.Dispose();
+                    this.sourceStream.Dispose();
                 }
             }
         }

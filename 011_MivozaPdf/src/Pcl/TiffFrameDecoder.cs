@@ -493,7 +493,7 @@ namespace Mivoza.Pdf.Pcl
 			else
 			{
 				CallbackStream jpeg = new CallbackStream(this.reader.BaseStream, this.extraSamples != null ? false : inverseMask);
-				jpeg.valuesPosition += new ClientLayout(this.WriteImageData);
+				jpeg.writeData += new ClientLayout(this.WriteImageData);
 				image = jpeg;
 			}
 			image[PdfNames.Subtype] = PdfNames.Image;
@@ -657,7 +657,7 @@ namespace Mivoza.Pdf.Pcl
 				if (this.lazyEncoding)
 				{
 					CallbackStream jpeg = new CallbackStream(this.reader.BaseStream, inverseMask);
-					jpeg.valuesPosition += new ClientLayout(this.WriteMaskData);
+					jpeg.writeData += new ClientLayout(this.WriteMaskData);
 					sMask = jpeg;
 				}
 				else { sMask = new PdfCosStream(); }
