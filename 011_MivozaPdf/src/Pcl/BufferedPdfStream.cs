@@ -385,7 +385,7 @@ namespace Mivoza.Pdf.Pcl
         /// Reads one line including its ending: "\n", "\r\n" or a lone "\r". The loop stops once
         /// outputBuffer is full or the stream ends.
         /// </summary>
-        internal int ViewDirectory(byte[] outputBuffer)
+        internal int ReadLine(byte[] outputBuffer)
         {
             int index = 0;
             int value = 0;

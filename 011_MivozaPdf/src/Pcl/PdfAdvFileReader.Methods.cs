@@ -191,7 +191,7 @@ namespace Mivoza.Pdf.Pcl
         {
             // "xref"
             byte[] xrefToken = new byte[] { 120, 114, 101, 102 };
-            this.parser.ViewDirectory(buffer);
+            this.parser.ReadLine(buffer);
 
             if (PdfSyntax.IndexOf(buffer, 0, xrefToken) == -1)
             {
