@@ -213,9 +213,9 @@ namespace Mivoza.Pdf
             // properties; otherwise the source's order array is dropped.
             if (this.optionalContentProperties != null)
             {
-                if (file.PdfStructure.JoinSymbol != null)
+                if (file.PdfStructure.OptionalContentProperties != null)
                 {
-                    PdfCosDictionary config = file.PdfStructure.JoinSymbol[PdfNames.D] as PdfCosDictionary;
+                    PdfCosDictionary config = file.PdfStructure.OptionalContentProperties[PdfNames.D] as PdfCosDictionary;
                     if (config != null)
                     {
                         PdfCosArray orderArray = config[PdfNames.Order] as PdfCosArray;
@@ -490,7 +490,7 @@ namespace Mivoza.Pdf
                 string versionName = this.pdfFile.TrailerDictionary.GetKeyValueAsString(PdfNames.Version, "");
                 if (versionName == "")
                 {
-                    versionName = "/" + this.pdfFile.PdfStructure.ClearResource;
+                    versionName = "/" + this.pdfFile.PdfStructure.Version;
                 }
 
                 switch (versionName)
@@ -1626,7 +1626,7 @@ namespace Mivoza.Pdf
 
             if (this.documentFeatures != null)
             {
-                this.originalDocumentVersion = this.pdfFile.PdfStructure.ResolveBookmark.Length;
+                this.originalDocumentVersion = this.pdfFile.PdfStructure.Objects.Length;
             }
 
             // Update COS objects.
@@ -1634,13 +1634,13 @@ namespace Mivoza.Pdf
             {
                 // The object table is indexed by object number and mirrors the parser's
                 // cross-reference entries; missing entries stay null.
-                this.cosObjects = new PdfCosObject[this.pdfFile.PdfStructure.ResolveBookmark.Length];
+                this.cosObjects = new PdfCosObject[this.pdfFile.PdfStructure.Objects.Length];
 
                 for (int i = 0; i < this.cosObjects.Length; i++)
                 {
-                    if (this.pdfFile.PdfStructure.ResolveBookmark[i] != null)
+                    if (this.pdfFile.PdfStructure.Objects[i] != null)
                     {
-                        this.cosObjects[i] = this.pdfFile.PdfStructure.ResolveBookmark[i].ObjectEncryptionKey;
+                        this.cosObjects[i] = this.pdfFile.PdfStructure.Objects[i].ObjectEncryptionKey;
                     }
                 }
             }
@@ -1946,7 +1946,7 @@ namespace Mivoza.Pdf
 
 					if (pageDictionary != null)
 					{
-						int idx = this.pdfFile.PdfStructure.ReplaceForm(pageDictionary.OriginalObjectNumber);
+						int idx = this.pdfFile.PdfStructure.GetPageIndex(pageDictionary.OriginalObjectNumber);
 						
 						if (idx >= 0)
 						{

@@ -34,9 +34,9 @@ namespace Mivoza.Pdf.Core
 		{
 			GeneratePdfFromStream(stream, password);
 
-			mCatalog = mPdfStructure.AllocateMenuItem;
-			mDocumentInformation = mPdfStructure.ListConnection;
-			mSecurityHandler = mPdfStructure.UpdateTreeNode;
+			mCatalog = mPdfStructure.Catalog;
+			mDocumentInformation = mPdfStructure.DocumentInformation;
+			mSecurityHandler = mPdfStructure.SecurityHandler;
 			mRandom = GeneratePseudoRandomNumberGenerator();
 		}
 
@@ -67,9 +67,9 @@ namespace Mivoza.Pdf.Core
 				InitializeFile(stream, password);
 			}
 
-			mCatalog = mPdfStructure.AllocateMenuItem;
-			mDocumentInformation = mPdfStructure.ListConnection;
-			mSecurityHandler = mPdfStructure.UpdateTreeNode;
+			mCatalog = mPdfStructure.Catalog;
+			mDocumentInformation = mPdfStructure.DocumentInformation;
+			mSecurityHandler = mPdfStructure.SecurityHandler;
 			mRandom = GeneratePseudoRandomNumberGenerator();
 		}
 
@@ -84,34 +84,34 @@ namespace Mivoza.Pdf.Core
 
 			// The first parse attempt works from the file's xref. If it fails, parsing falls back
 			// to the other routine, starting from the original position.
-			var canParse = structure.DisableDrive();
+			var canParse = structure.Load();
 
 			if (!canParse)
-				canParse = structure.ResolveAssembly(pos);
+				canParse = structure.Rebuild(pos);
 
 			if (canParse)
-				structure.ClearPartition("", 0);
+				structure.ValidatePassword("", 0);
 
 			// The caller's stream position is restored, so these static probes leave the stream as
 			// they found it.
 			stream.Position = pos;
 
-			if (structure.UpdateTreeNode != null)
+			if (structure.SecurityHandler != null)
 			{
 				// A PdfNoSecurityHandler handler means no encryption, so it is reported as None.
-				if (structure.UpdateTreeNode is PdfNoSecurityHandler)
+				if (structure.SecurityHandler is PdfNoSecurityHandler)
 				{
 					result = PdfEncryptionAlgorithm.None;
 				}
-				else if (structure.UpdateTreeNode is PdfRc4SecurityHandler)
+				else if (structure.SecurityHandler is PdfRc4SecurityHandler)
 				{
 					result = PdfEncryptionAlgorithm.RC4;
-					keySize = (structure.UpdateTreeNode as PdfRc4SecurityHandler).KeySize;
+					keySize = (structure.SecurityHandler as PdfRc4SecurityHandler).KeySize;
 				}
-				else if (structure.UpdateTreeNode is PdfAesSecurityHandler)
+				else if (structure.SecurityHandler is PdfAesSecurityHandler)
 				{
 					result = PdfEncryptionAlgorithm.AES;
-					keySize = (structure.UpdateTreeNode as PdfAesSecurityHandler).KeySize;
+					keySize = (structure.SecurityHandler as PdfAesSecurityHandler).KeySize;
 				}
 				else
 				{
@@ -147,14 +147,14 @@ namespace Mivoza.Pdf.Core
 
 			var structure = new PdfAdvFileReader(stream);
 
-			var canParse = structure.DisableDrive();
+			var canParse = structure.Load();
 
 			if (!canParse)
-				canParse = structure.ResolveAssembly(pos);
+				canParse = structure.Rebuild(pos);
 
 			if (canParse)
 			{
-				result = structure.ClearPartition(password, passwordType);
+				result = structure.ValidatePassword(password, passwordType);
 			}
 
 			stream.Position = pos;
@@ -164,7 +164,7 @@ namespace Mivoza.Pdf.Core
 
 		public Int32 GetCosObjectCount()
 		{
-			return mPdfStructure.ResolveBookmark.Length;
+			return mPdfStructure.Objects.Length;
 		}
 
 		public PdfCosObject GetCosObjectByNumber(UInt32 objectNumber)
@@ -173,9 +173,9 @@ namespace Mivoza.Pdf.Core
 
 			// Numbers outside the table, or free slots, return null. A parsed object is cached on
 			// its entry so later lookups do not parse it again.
-			if (objectNumber < mPdfStructure.ResolveBookmark.Length)
+			if (objectNumber < mPdfStructure.Objects.Length)
 			{
-				var obj = mPdfStructure.ResolveBookmark[objectNumber];
+				var obj = mPdfStructure.Objects[objectNumber];
 
 				if (obj != null)
 				{
@@ -186,7 +186,7 @@ namespace Mivoza.Pdf.Core
 					else
 					{
 						var reference = new PdfCosIndirectReference((Int32)objectNumber, 0);
-						result = mPdfStructure.NavigateGroup(reference, mSecurityHandler);
+						result = mPdfStructure.ResolveReference(reference, mSecurityHandler);
 
 						obj.ObjectEncryptionKey = result;
 					}
@@ -215,7 +215,7 @@ namespace Mivoza.Pdf.Core
 
 		public PdfPageContent ExtractPageContent(Int32 pageNumber, PdfVisualRectangle clipRectangle)
 		{
-			var page = mPdfStructure.ListImage(pageNumber);
+			var page = mPdfStructure.GetFlattenedPageDictionary(pageNumber);
 
 			// The clip rectangle is mapped through the page's crop box (or media box when there is
 			// none) and its rotation into page space, and it replaces the page's CropBox.
@@ -250,7 +250,7 @@ namespace Mivoza.Pdf.Core
 
 		public String[] ExtractPageOptionalContentGroupNames(Int32 pageNumber)
 		{
-			var page = mPdfStructure.PublishProcess(pageNumber, true, false);
+			var page = mPdfStructure.GetPageDictionary(pageNumber, true, false);
 
 			var ocgNames = new List<string>();
 
@@ -296,7 +296,7 @@ namespace Mivoza.Pdf.Core
 		{
 			PdfPageOptionalContent result = null;
 
-			var page = mPdfStructure.ListImage(pageNumber);
+			var page = mPdfStructure.GetFlattenedPageDictionary(pageNumber);
 
 			var contents = page[PdfNames.Contents] as PdfCosArray;
 
@@ -378,7 +378,7 @@ namespace Mivoza.Pdf.Core
 
 		public PdfPageInfo ExtractPageInfo(Int32 pageNumber)
 		{
-			var page = mPdfStructure.PublishProcess(pageNumber, false, false);
+			var page = mPdfStructure.GetPageDictionary(pageNumber, false, false);
 
 			var pageInfo = new PdfPageInfo(page);
 
@@ -387,7 +387,7 @@ namespace Mivoza.Pdf.Core
 
 		internal PdfPage ExtractPage(Int32 pageNumber, Boolean extractPageForLater)
 		{
-			var page = mPdfStructure.PublishProcess(pageNumber, true, extractPageForLater);
+			var page = mPdfStructure.GetPageDictionary(pageNumber, true, extractPageForLater);
 
 			var pdfPage = new PdfPage(page as PdfCosDictionaryContainer, true, true, true);
 
@@ -395,7 +395,7 @@ namespace Mivoza.Pdf.Core
 
 			FixPageAnnotations(pdfPage);
 			pdfPage.PrintToolbar();
-			pdfPage.ReduceClient(mPdfStructure.JoinSymbol);
+			pdfPage.ReduceClient(mPdfStructure.OptionalContentProperties);
 
 			return pdfPage;
 		}
@@ -419,7 +419,7 @@ namespace Mivoza.Pdf.Core
 						var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 						if (reference != null)
 						{
-							var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
+							var pageNumber = mPdfStructure.GetPageIndex(reference.RefValue);
 
 							if (pageNumber >= 0)
 							{
@@ -444,7 +444,7 @@ namespace Mivoza.Pdf.Core
 
 								if (reference != null)
 								{
-									var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
+									var pageNumber = mPdfStructure.GetPageIndex(reference.RefValue);
 
 									if (pageNumber >= 0)
 									{
@@ -463,7 +463,7 @@ namespace Mivoza.Pdf.Core
 
 		public PdfJavaScriptBlockCollection ExtractJavaScriptFragments()
 		{
-			mPdfStructure.DisposeActivator();
+			mPdfStructure.LoadJavaScript();
 
 			var javaScriptFragments = new PdfJavaScriptBlockCollection(mCatalog);
 
@@ -477,7 +477,7 @@ namespace Mivoza.Pdf.Core
 
 		public PdfNamedDestinationCollection ExtractNamedDestinations(Boolean enableFastLookup)
 		{
-			mPdfStructure.FormatClient();
+			mPdfStructure.LoadDestinations();
 
 			var namedDests = new PdfNamedDestinationCollection(mCatalog, enableFastLookup);
 
@@ -489,7 +489,7 @@ namespace Mivoza.Pdf.Core
 					var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
-						var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
+						var pageNumber = mPdfStructure.GetPageIndex(reference.RefValue);
 
 						if (pageNumber >= 0)
 						{
@@ -507,7 +507,7 @@ namespace Mivoza.Pdf.Core
 
 		public PdfDocumentFileAttachmentCollection ExtractFileAttachments()
 		{
-			mPdfStructure.ReduceStore();
+			mPdfStructure.LoadEmbeddedFiles();
 
 			var fileAttachments = new PdfDocumentFileAttachmentCollection(mCatalog);
 
@@ -517,7 +517,7 @@ namespace Mivoza.Pdf.Core
 		public PdfOutlineItemCollection ExtractOutlines()
 		{
 			var doc = new PdfFixedDocument();
-			var pdfOutlines = mPdfStructure.AttachPane();
+			var pdfOutlines = mPdfStructure.LoadOutlines();
 			PdfCosDictionary pdfOutlinesFirst;
 			if (pdfOutlines != null)
 			{
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Core
 					var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 					if (reference != null)
 					{
-						var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
+						var pageNumber = mPdfStructure.GetPageIndex(reference.RefValue);
 
 						if (pageNumber >= 0)
 						{
@@ -572,7 +572,7 @@ namespace Mivoza.Pdf.Core
 							var reference = pageDirectDest.DestinationArray[0] as PdfCosIndirectReference;
 							if (reference != null)
 							{
-								var pageNumber = mPdfStructure.ReplaceForm(reference.RefValue);
+								var pageNumber = mPdfStructure.GetPageIndex(reference.RefValue);
 
 								if (pageNumber >= 0)
 								{
@@ -624,7 +624,7 @@ namespace Mivoza.Pdf.Core
 
 		public Int32 PageCount
 		{
-			get { return mPdfStructure.LoadRegistry; }
+			get { return mPdfStructure.PageCount; }
 		}
 
 		/// <summary>
@@ -657,9 +657,9 @@ namespace Mivoza.Pdf.Core
 		{
 			GeneratePdfFromStream(stream, password);
 
-			mPdfStructure.PrintMethod();
-			mPdfStructure.PrintConnection();
-			mPdfStructure.PrintDialog();
+			mPdfStructure.LoadPageTree();
+			mPdfStructure.DecryptAll();
+			mPdfStructure.ResolveAllReferences();
 		}
 
 		private void GeneratePdfFromStream(Stream stream, String password)
@@ -668,19 +668,19 @@ namespace Mivoza.Pdf.Core
 
 			mPdfStructure = new PdfAdvFileReader(stream);
 
-			var canParse = mPdfStructure.DisableDrive();
+			var canParse = mPdfStructure.Load();
 
 			if (!canParse)
-				canParse = mPdfStructure.ResolveAssembly(pos);
+				canParse = mPdfStructure.Rebuild(pos);
 
 			if (canParse)
 			{
-				mPdfStructure.ToggleImage(password);
-				mPdfStructure.DisableView();
-				mPdfStructure.TestPciture();
-				mPdfStructure.ViewDirectory();
-				mPdfStructure.DisposeLine();
-				mPdfStructure.UnregisterDevice();
+				mPdfStructure.InitSecurityHandler(password);
+				mPdfStructure.LoadCatalog();
+				mPdfStructure.LoadDocumentInformation();
+				mPdfStructure.ResolveOptionalContentProperties();
+				mPdfStructure.LoadPages();
+				mPdfStructure.FixPageKids();
 			}
 		}
 
@@ -692,10 +692,10 @@ namespace Mivoza.Pdf.Core
 
 			Int64 previousXrefPosition = 0;
 
-			var canParse = mPdfStructure.DisableDrive();
+			var canParse = mPdfStructure.Load();
 
 			if (!canParse)
-				canParse = mPdfStructure.ResolveAssembly(pos);
+				canParse = mPdfStructure.Rebuild(pos);
 
 			if (canParse)
 			{
@@ -703,23 +703,23 @@ namespace Mivoza.Pdf.Core
 				// That way a single Int64 carries both the position and the format into
 				// CompleteWrite and AppendIncrementalUpdate, which take its absolute value for
 				// /Prev.
-				previousXrefPosition = mPdfStructure.CleanDevice;
+				previousXrefPosition = mPdfStructure.StartXrefPosition;
 				if (mPdfStructure.ProcessStub)
 				{
 					previousXrefPosition = -previousXrefPosition;
 				}
 
-				mPdfStructure.ToggleImage(password);
-				mPdfStructure.DisableView();
-				mPdfStructure.TestPciture();
+				mPdfStructure.InitSecurityHandler(password);
+				mPdfStructure.LoadCatalog();
+				mPdfStructure.LoadDocumentInformation();
 
 				if (extractOptions.EnablePages)
 				{
-					mPdfStructure.DisposeLine();
-					mPdfStructure.PrintMethod();
+					mPdfStructure.LoadPages();
+					mPdfStructure.LoadPageTree();
 				}
 
-				var catalogKeys = mPdfStructure.AllocateMenuItem.Keys;
+				var catalogKeys = mPdfStructure.Catalog.Keys;
 
 				foreach (var key in catalogKeys)
 				{
@@ -730,61 +730,61 @@ namespace Mivoza.Pdf.Core
 						case "/Pages":
 							if (extractOptions.EnablePages)
 							{
-								mPdfStructure.CloneXmlFile(key);
+								mPdfStructure.ResolveCatalogEntry(key);
 							}
 							break;
 						case "/Outlines":
 							if (extractOptions.EnableDocumentOutline)
 							{
-								mPdfStructure.CloneXmlFile("/Outlines");
+								mPdfStructure.ResolveCatalogEntry("/Outlines");
 							}
 							break;
 						case "/AcroForm":
 							if (extractOptions.EnableDocumentFormFields)
 							{
-								mPdfStructure.CloneXmlFile("/AcroForm");
+								mPdfStructure.ResolveCatalogEntry("/AcroForm");
 							}
 							break;
 						case "/Names":
 							if (extractOptions.EnableDocumentJavaScriptFragments)
 							{
-								mPdfStructure.CloneXmlFile("/JavaScripts");
+								mPdfStructure.ResolveCatalogEntry("/JavaScripts");
 							}
 							if (extractOptions.EnableDocumentFileAttachments)
 							{
-								mPdfStructure.CloneXmlFile("/EmbeddedFiles");
+								mPdfStructure.ResolveCatalogEntry("/EmbeddedFiles");
 							}
 							if (extractOptions.EnableDocumentNamedDestinations)
 							{
-								mPdfStructure.CloneXmlFile("/Dests");
+								mPdfStructure.ResolveCatalogEntry("/Dests");
 							}
 							if (extractOptions.FormatCondition)
 							{
-								mPdfStructure.CloneXmlFile("/Threads");
+								mPdfStructure.ResolveCatalogEntry("/Threads");
 							}
 							break;
 						case "/StructTreeRoot":
 							if (extractOptions.CloseDialog)
 							{
-								mPdfStructure.CloneXmlFile("/StructTreeRoot");
+								mPdfStructure.ResolveCatalogEntry("/StructTreeRoot");
 							}
 							break;
 						default:
-							mPdfStructure.CloneXmlFile(key);
+							mPdfStructure.ResolveCatalogEntry(key);
 							break;
 					}
 				}
 
 				if (extractOptions.EnablePages)
 				{
-					for (var i = 0; i < mPdfStructure.LoadRegistry; i++)
+					for (var i = 0; i < mPdfStructure.PageCount; i++)
 					{
-						mPdfStructure.EditSelection(i, extractOptions.EnablePageAnnotations, extractOptions.EnablePageGraphics);
+						mPdfStructure.ResolvePage(i, extractOptions.EnablePageAnnotations, extractOptions.EnablePageGraphics);
 					}
 				}
 
 				// The loaded catalog is marked as unchanged once loading is done.
-				mPdfStructure.AllocateMenuItem.IsDirty = false;
+				mPdfStructure.Catalog.IsDirty = false;
 			}
 
 			return previousXrefPosition;

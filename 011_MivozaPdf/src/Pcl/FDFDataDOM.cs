@@ -72,14 +72,14 @@ namespace Mivoza.Pdf.Pcl
 			long start = stream.Position;
 
 			PdfAdvFileReader parser = new PdfAdvFileReader(stream);
-			parser.ResolveAssembly(start);
-			parser.PrintConnection();
-			parser.PrintDialog();
-			parser.JoinDirectory();
+			parser.Rebuild(start);
+			parser.DecryptAll();
+			parser.ResolveAllReferences();
+			parser.CreateCatalog();
 
 			// Only the FDF dictionary of the trailer is read; without it, no fields are loaded and
 			// the target file stays null.
-			PdfCosDictionary cosFdf = parser.AllocateMenuItem[PdfNames.FDF] as PdfCosDictionary;
+			PdfCosDictionary cosFdf = parser.Catalog[PdfNames.FDF] as PdfCosDictionary;
 			if (cosFdf != null)
 			{
 				PdfCosArray cosFields = cosFdf[PdfNames.Fields] as PdfCosArray;

@@ -17,11 +17,11 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// True if file is valid pdf file; otherwise false.
         /// </returns>
-        internal bool FreeIcon()
+        internal bool ReadHeader()
         {
-            this.parser.Seek(0, SeekOrigin.Begin);
+            this.stream.Seek(0, SeekOrigin.Begin);
 
-            this.parser.Read(buffer, 0, 1 * 1024);
+            this.stream.Read(buffer, 0, 1 * 1024);
 
             // "%PDF-"
             byte[] firstLineSignature = new byte[] { 37, 80, 68, 70, 45 };
@@ -41,15 +41,15 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// startxref position
         /// </returns>
-        internal long DetachTextFile()
+        internal long FindStartXref()
         {
             byte[] pdfBody = new byte[4096];
             long startxPosition = -1;
 
-            long seekPosition = this.parser.Length < pdfBody.Length ? 0 : this.parser.Length - pdfBody.Length;
-            this.parser.Seek(seekPosition, SeekOrigin.Begin);
+            long seekPosition = this.stream.Length < pdfBody.Length ? 0 : this.stream.Length - pdfBody.Length;
+            this.stream.Seek(seekPosition, SeekOrigin.Begin);
 
-            int read = this.parser.Read(pdfBody, 0, pdfBody.Length);
+            int read = this.stream.Read(pdfBody, 0, pdfBody.Length);
 
             if (read > 0)
             {
@@ -84,7 +84,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Decodes document refrence tables and trailer
         /// </summary>
-        internal bool RemoveMenuItem(byte[] buffer, long startxPosition)
+        internal bool ReadCrossReferences(byte[] buffer, long startxPosition)
         {
             /*
              * A conforming reader should read a file's cross-reference section and
@@ -122,27 +122,27 @@ namespace Mivoza.Pdf.Pcl
         cross-reference section is read. When finished, continue to step 5.
             */
 
-            return this.RemoveMenuItem(buffer, startxPosition, new HashSet<long>());
+            return this.ReadCrossReferences(buffer, startxPosition, new HashSet<long>());
         }
 
-        private bool RemoveMenuItem(byte[] buffer, long startxPosition, HashSet<long> visitedOffsets)
+        private bool ReadCrossReferences(byte[] buffer, long startxPosition, HashSet<long> visitedOffsets)
         {
             if (!visitedOffsets.Add(startxPosition))
             {
                 return true;
             }
 
-            if (this.RebuildTreeNode(buffer, startxPosition))
+            if (this.ReadCrossReferenceSection(buffer, startxPosition))
             {
                 PdfCosStream trailerStream = this.trailerStreams[this.trailerStreams.Count - 1];
                 long xrefStm = (long)trailerStream.GetKeyValueAsNumber("/XRefStm", -1d);
-                if (xrefStm > 0 && !this.RemoveMenuItem(buffer, xrefStm, visitedOffsets))
+                if (xrefStm > 0 && !this.ReadCrossReferences(buffer, xrefStm, visitedOffsets))
                 {
                     return false;
                 }
 
                 long prev = (long)trailerStream.GetKeyValueAsNumber("/Prev", -1d);
-                if (prev > 0 && !this.RemoveMenuItem(buffer, prev, visitedOffsets))
+                if (prev > 0 && !this.ReadCrossReferences(buffer, prev, visitedOffsets))
                 {
                     return false;
                 }
@@ -156,26 +156,26 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Reads all cross reference sections and trailers.
         /// </summary>
-        internal bool RebuildTreeNode(byte[] buffer, long startxPosition)
+        internal bool ReadCrossReferenceSection(byte[] buffer, long startxPosition)
         {
             bool success = false;
-            this.parser.Seek(startxPosition, SeekOrigin.Begin);
+            this.stream.Seek(startxPosition, SeekOrigin.Begin);
 
-            int nextChar = this.parser.ReadByte();
+            int nextChar = this.stream.ReadByte();
             while (PdfSyntax.IsWhiteSpace(nextChar))
             {
-                nextChar = this.parser.ReadByte();
+                nextChar = this.stream.ReadByte();
             }
 
-            this.parser.Seek(-1, SeekOrigin.Current);
+            this.stream.Seek(-1, SeekOrigin.Current);
 
             if (nextChar == 120)
             {
-                success = this.FindAddin(buffer);
+                success = this.ReadCrossReferenceTable(buffer);
             }
             else if (nextChar >= 48 && nextChar <= 57)
             {
-                success = this.QuoteMemory(buffer);
+                success = this.ReadCrossReferenceStream(buffer);
             }
 
             return success;
@@ -187,11 +187,11 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// True if cross reference section is read ok; otherwise false.
         /// </returns>
-        private bool FindAddin(byte[] buffer)
+        private bool ReadCrossReferenceTable(byte[] buffer)
         {
             // "xref"
             byte[] xrefToken = new byte[] { 120, 114, 101, 102 };
-            this.parser.ReadLine(buffer);
+            this.stream.ReadLine(buffer);
 
             if (PdfSyntax.IndexOf(buffer, 0, xrefToken) == -1)
             {
@@ -201,22 +201,22 @@ namespace Mivoza.Pdf.Pcl
             PdfTokenType type;
             while (true)
             {
-                this.tokenizer.Tokenizer.SkipWhiteSpace();
+                this.parser.Tokenizer.SkipWhiteSpace();
 
-                int peek = this.parser.Peek();
+                int peek = this.stream.Peek();
                 if (peek < 48 || peek > 57)
                 {
                     break;
                 }
 
-                int read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
+                int read = this.parser.Tokenizer.NextToken(buffer, out type);
                 if (type != 0)
                 {
                     return false;
                 }
 
                 int first = (int)PdfStringHelper.ParseNumber(buffer, 0, read);
-                read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
+                read = this.parser.Tokenizer.NextToken(buffer, out type);
                 if (type != 0)
                 {
                     return false;
@@ -224,16 +224,16 @@ namespace Mivoza.Pdf.Pcl
 
                 int count = (int)PdfStringHelper.ParseNumber(buffer, 0, read);
 
-                if (first < 0 || count < 0 || (long)first + count > this.parser.Length)
+                if (first < 0 || count < 0 || (long)first + count > this.stream.Length)
                 {
                     return false;
                 }
 
-                this.Attach(first + count);
+                this.EnsureObjectCount(first + count);
 
                 for (int i = first; i < first + count; i++)
                 {
-                    read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
+                    read = this.parser.Tokenizer.NextToken(buffer, out type);
                     if (type != 0)
                     {
                         return false;
@@ -241,7 +241,7 @@ namespace Mivoza.Pdf.Pcl
 
                     long punkt = (long)PdfStringHelper.ParseNumber(buffer, 0, read);
 
-                    read = this.tokenizer.Tokenizer.NextToken(buffer, out type);
+                    read = this.parser.Tokenizer.NextToken(buffer, out type);
                     if (type != 0)
                     {
                         return false;
@@ -249,7 +249,7 @@ namespace Mivoza.Pdf.Pcl
 
                     int generation = (int)PdfStringHelper.ParseNumber(buffer, 0, read);
 
-                    read = this.tokenizer.Tokenizer.NextToken(buffer, out type); // Entry flag n or f.
+                    read = this.parser.Tokenizer.NextToken(buffer, out type); // Entry flag n or f.
 
                     char exitDrive = (char)buffer[0];
 
@@ -266,19 +266,19 @@ namespace Mivoza.Pdf.Pcl
             }
 
             // Read "trailer"
-            this.tokenizer.Tokenizer.NextToken(buffer, out type);
+            this.parser.Tokenizer.NextToken(buffer, out type);
             if (type != PdfTokenType.logToken)
             {
                 return false;
             }
 
-            this.tokenizer.Tokenizer.NextToken(buffer, out type); // Dictionary
+            this.parser.Tokenizer.NextToken(buffer, out type); // Dictionary
             if (type != PdfTokenType.nextOutput)
             {
                 return false;
             }
 
-            PdfCosDictionary trailerDictionary = this.tokenizer.ParseDictionary(buffer, 0, 0);
+            PdfCosDictionary trailerDictionary = this.parser.ParseDictionary(buffer, 0, 0);
             if (trailerDictionary == null)
             {
                 return false;
@@ -296,32 +296,32 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// True if cross reference stream is read ok; otherwise false.
         /// </returns>
-        internal bool QuoteMemory(byte[] buffer)
+        internal bool ReadCrossReferenceStream(byte[] buffer)
         {
             bool success = false;
 
-            PdfCosStream xrefStream = this.tokenizer.ParseObject(buffer) as PdfCosStream;
+            PdfCosStream xrefStream = this.parser.ParseObject(buffer) as PdfCosStream;
             if (xrefStream != null)
             {
                 this.knownStream = true;
                 this.trailerStreams.Add(xrefStream);
 
                 int size = xrefStream.GetKeyValueAsInteger("/Size", 0);
-                if (size < 0 || size > this.parser.Length)
+                if (size < 0 || size > this.stream.Length)
                 {
                     return false;
                 }
 
-                this.Attach(size);
+                this.EnsureObjectCount(size);
 
                 if (xrefStream.ParsedObjectNumber >= this.objects.Length)
                 {
-                    if (xrefStream.ParsedObjectNumber >= this.parser.Length)
+                    if (xrefStream.ParsedObjectNumber >= this.stream.Length)
                     {
                         return false;
                     }
 
-                    this.Attach(xrefStream.ParsedObjectNumber + 1);
+                    this.EnsureObjectCount(xrefStream.ParsedObjectNumber + 1);
                 }
 
                 PdfCosArray wArray = xrefStream["/W"] as PdfCosArray;
@@ -335,7 +335,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosArray indexArray = xrefStream["/Index"] as PdfCosArray;
                     if (indexArray == null)
                     {
-                        success = this.RemoveAspect(decodedXrefStream, 0, size, width1, width2, width3);
+                        success = this.ReadCrossReferenceStreamEntries(decodedXrefStream, 0, size, width1, width2, width3);
                     }
                     else
                     {
@@ -344,14 +344,14 @@ namespace Mivoza.Pdf.Pcl
                             int first = indexArray.GetElementAsInteger(indexArrayIndex);
                             int entries = indexArray.GetElementAsInteger(indexArrayIndex + 1);
 
-                            if (first < 0 || entries < 0 || (long)first + entries > this.parser.Length)
+                            if (first < 0 || entries < 0 || (long)first + entries > this.stream.Length)
                             {
                                 return false;
                             }
 
-                            this.Attach(first + entries);
+                            this.EnsureObjectCount(first + entries);
 
-                            success = this.RemoveAspect(decodedXrefStream, first, entries, width1, width2, width3);
+                            success = this.ReadCrossReferenceStreamEntries(decodedXrefStream, first, entries, width1, width2, width3);
                         }
                     }
                 }
@@ -363,7 +363,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Processes xref entries.
         /// </summary>
-        internal bool RemoveAspect(PdfBlockStream decodedXrefStream, int first, int entries, int width1, int width2, int width3)
+        internal bool ReadCrossReferenceStreamEntries(PdfBlockStream decodedXrefStream, int first, int entries, int width1, int width2, int width3)
         {
             for (int i = first; i < first + entries; i++)
             {
@@ -407,7 +407,7 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// The <see cref="PdfCosObject"/>.
         /// </returns>
-        internal PdfCosObject NavigateGroup(PdfCosIndirectReference reference, PdfSecurityHandler securityHandler)
+        internal PdfCosObject ResolveReference(PdfCosIndirectReference reference, PdfSecurityHandler securityHandler)
         {
             PdfCosObject obj = null;
 
@@ -424,9 +424,9 @@ namespace Mivoza.Pdf.Pcl
                         switch (entry.BuildAction)
                         {
                             case 'n':
-                                this.parser.Seek(entry.ObjectNumber, SeekOrigin.Begin);
+                                this.stream.Seek(entry.ObjectNumber, SeekOrigin.Begin);
 
-                                obj = this.tokenizer.ParseObject(this.buffer);
+                                obj = this.parser.ParseObject(this.buffer);
                                 PdfCosStream stream = obj as PdfCosStream;
                                 if (stream != null)
                                 {
@@ -435,11 +435,11 @@ namespace Mivoza.Pdf.Pcl
                                         PdfCosIndirectReference lengthReference = stream[PdfNames.Length] as PdfCosIndirectReference;
                                         if (lengthReference != null)
                                         {
-                                            PdfCosNumber streamLength = this.NavigateGroup(lengthReference, securityHandler) as PdfCosNumber;
+                                            PdfCosNumber streamLength = this.ResolveReference(lengthReference, securityHandler) as PdfCosNumber;
                                             if (streamLength != null)
                                             {
-                                                this.parser.Seek((long)stream.StreamOffset, SeekOrigin.Begin);
-                                                stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, securityHandler, this.buffer);
+                                                this.stream.Seek((long)stream.StreamOffset, SeekOrigin.Begin);
+                                                stream.InternalStream = this.parser.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, securityHandler, this.buffer);
                                             }
                                         }
                                     }
@@ -448,8 +448,8 @@ namespace Mivoza.Pdf.Pcl
                                 break;
                             case 'o':
                                 PdfCosIndirectReference reference1 = new PdfCosIndirectReference((int)entry.ObjectNumber, 0);
-                                PdfCosStream objectStream = this.NavigateGroup(reference1, securityHandler) as PdfCosStream;
-                                this.SelectMenuItem(objectStream, (int)objectNumber);
+                                PdfCosStream objectStream = this.ResolveReference(reference1, securityHandler) as PdfCosStream;
+                                this.LoadObjectStream(objectStream, (int)objectNumber);
                                 obj = this.objects[objectNumber].ObjectEncryptionKey;
 
                                 PdfCosDictionary dictionary = obj as PdfCosDictionary;
@@ -482,7 +482,7 @@ namespace Mivoza.Pdf.Pcl
         /// <param name="objectStream">
         /// The object Stream.
         /// </param>
-        private void SelectMenuItem(PdfCosStream objectStream, int objectNumber)
+        private void LoadObjectStream(PdfCosStream objectStream, int objectNumber)
         {
             int n = objectStream.GetKeyValueAsInteger("/N", 0);
             int first = objectStream.GetKeyValueAsInteger("/First", 0);
@@ -529,7 +529,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Resolves all indirect references.
         /// </summary>
-        internal void PrintDialog()
+        internal void ResolveAllReferences()
         {
             for (int i = 0; i < this.objects.Length; i++)
             {
@@ -542,10 +542,10 @@ namespace Mivoza.Pdf.Pcl
                 {
                     case PdfCosObjectType.Cos:
                     case PdfCosObjectType.Dictionary:
-                        this.RegisterDialog(this.objects[i].ObjectEncryptionKey as PdfCosDictionary);
+                        this.ResolveDictionaryReferences(this.objects[i].ObjectEncryptionKey as PdfCosDictionary);
                         break;
                     case PdfCosObjectType.Array:
-                        this.SortComponent(this.objects[i].ObjectEncryptionKey as PdfCosArray);
+                        this.ResolveArrayReferences(this.objects[i].ObjectEncryptionKey as PdfCosArray);
                         break;
                 }
             }
@@ -554,7 +554,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Iterates recursively dictionary and resolves indirect references
         /// </summary>
-        private void RegisterDialog(PdfCosDictionary dictionary)
+        private void ResolveDictionaryReferences(PdfCosDictionary dictionary)
         {
             string[] keys = dictionary.Keys;
             foreach (string key in keys)
@@ -562,7 +562,7 @@ namespace Mivoza.Pdf.Pcl
                 switch (dictionary[key].Type)
                 {
                     case PdfCosObjectType.IndirectReference:
-                        PdfCosObject resolved = this.NavigateGroup(dictionary[key] as PdfCosIndirectReference, this.securityHandler);
+                        PdfCosObject resolved = this.ResolveReference(dictionary[key] as PdfCosIndirectReference, this.securityHandler);
                         if (resolved == null)
                         {
                             resolved = PdfCosNull.Null;
@@ -571,10 +571,10 @@ namespace Mivoza.Pdf.Pcl
                         dictionary[key] = resolved;
                         break;
                     case PdfCosObjectType.Dictionary:
-                        this.RegisterDialog(dictionary[key] as PdfCosDictionary);
+                        this.ResolveDictionaryReferences(dictionary[key] as PdfCosDictionary);
                         break;
                     case PdfCosObjectType.Array:
-                        this.SortComponent(dictionary[key] as PdfCosArray);
+                        this.ResolveArrayReferences(dictionary[key] as PdfCosArray);
                         break;
                 }
             }
@@ -586,14 +586,14 @@ namespace Mivoza.Pdf.Pcl
         /// <param name="array">
         /// The array.
         /// </param>
-        private void SortComponent(PdfCosArray array)
+        private void ResolveArrayReferences(PdfCosArray array)
         {
             for (int i = 0; i < array.Length; i++)
             {
                 switch (array[i].Type)
                 {
                     case PdfCosObjectType.IndirectReference:
-                        PdfCosObject resolved = this.NavigateGroup(array[i] as PdfCosIndirectReference, this.securityHandler);
+                        PdfCosObject resolved = this.ResolveReference(array[i] as PdfCosIndirectReference, this.securityHandler);
                         if (resolved == null)
                         {
                             resolved = PdfCosNull.Null;
@@ -603,11 +603,11 @@ namespace Mivoza.Pdf.Pcl
                        
                         break;
                     case PdfCosObjectType.Dictionary:
-                        this.RegisterDialog(array[i] as PdfCosDictionary);
+                        this.ResolveDictionaryReferences(array[i] as PdfCosDictionary);
                         break;
 
                     case PdfCosObjectType.Array:
-                        this.SortComponent(array[i] as PdfCosArray);
+                        this.ResolveArrayReferences(array[i] as PdfCosArray);
                         break;
                 }
             }
@@ -616,7 +616,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Navigates all page tree and set object ids.
         /// </summary>
-        private void NavigateIcon(PdfCosDictionary dictionary)
+        private void NumberPageTree(PdfCosDictionary dictionary)
         {
             if (dictionary["/Visited"] != null)
             {
@@ -631,7 +631,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosIndirectReference reference = dictionary[PdfNames.Kids] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                    kids = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                 }
             }
 
@@ -645,11 +645,11 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference kid = kids[i] as PdfCosIndirectReference;
                         if (kid != null)
                         {
-                            PdfCosObject kidObject = this.NavigateGroup(kid, this.securityHandler);
+                            PdfCosObject kidObject = this.ResolveReference(kid, this.securityHandler);
                             if (kidObject != null)
                             {
                                 kids[i] = kidObject;
-                                this.NavigateIcon(kidObject as PdfCosDictionaryContainer);
+                                this.NumberPageTree(kidObject as PdfCosDictionaryContainer);
                             }
                         }
                     }
@@ -673,7 +673,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Navigates all page tree and set object ids and retrieve page nodes objects.
         /// </summary>
-        private void DisableReference(PdfCosDictionary dictionary)
+        private void CollectPageNodes(PdfCosDictionary dictionary)
         {
             if (dictionary["/Visited"] != null)
             {
@@ -688,14 +688,14 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosIndirectReference reference = dictionary[PdfNames.Kids] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                    kids = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                 }
             }
             
             PdfCosIndirectReference parent = dictionary[PdfNames.Parent] as PdfCosIndirectReference;
             if (parent != null)
             {
-                dictionary[PdfNames.Parent] = this.NavigateGroup(parent, this.securityHandler);
+                dictionary[PdfNames.Parent] = this.ResolveReference(parent, this.securityHandler);
             }
 
             if (kids != null)
@@ -708,14 +708,14 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference reference = kids[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
-                            kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                            kid = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                         }
                     }
 
                     if (kid != null)
                     {
                         kids[i] = kid;
-                        this.DisableReference(kid as PdfCosDictionaryContainer);
+                        this.CollectPageNodes(kid as PdfCosDictionaryContainer);
                     }
                     else
                     {
@@ -740,7 +740,7 @@ namespace Mivoza.Pdf.Pcl
                                 PdfCosIndirectReference parentReference = container[PdfNames.Parent] as PdfCosIndirectReference;
                                 if (parentReference != null)
                                 {
-                                    parentCandidate = this.NavigateGroup(parentReference, this.securityHandler) as PdfCosDictionary;
+                                    parentCandidate = this.ResolveReference(parentReference, this.securityHandler) as PdfCosDictionary;
                                 }
                             }
 
@@ -765,13 +765,13 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Fixes pages kids structure.
         /// </summary>
-        internal void UnregisterDevice()
+        internal void FixPageKids()
         {
-            PdfCosDictionary pages = this.trailer[PdfNames.Pages] as PdfCosDictionary;
-            this.UnregisterDevice(pages);
+            PdfCosDictionary pages = this.catalog[PdfNames.Pages] as PdfCosDictionary;
+            this.FixPageKids(pages);
         }
 
-        private void UnregisterDevice(PdfCosDictionary dictionary)
+        private void FixPageKids(PdfCosDictionary dictionary)
         {
             if (dictionary["/Visited"] != null)
             {
@@ -786,7 +786,7 @@ namespace Mivoza.Pdf.Pcl
                 PdfCosIndirectReference reference = dictionary[PdfNames.Kids] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                    kids = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                 }
             }
 
@@ -800,14 +800,14 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference reference = kids[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
-                            kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                            kid = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                         }
                     }
 
                     if (kid != null)
                     {
                         kids[i] = kid;
-                        this.DisableReference(kid as PdfCosDictionaryContainer);
+                        this.CollectPageNodes(kid as PdfCosDictionaryContainer);
                     }
                 }
 
@@ -826,7 +826,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Decrypts all streams and strings
         /// </summary>
-        internal void PrintConnection()
+        internal void DecryptAll()
         {
             for (int i = 0; i < this.objects.Length; i++)
             {
@@ -835,15 +835,15 @@ namespace Mivoza.Pdf.Pcl
                     switch (this.objects[i].BuildAction)
                     {
                         case 'n':
-                            this.parser.Seek(this.objects[i].ObjectNumber, SeekOrigin.Begin);
-                            this.objects[i].ObjectEncryptionKey = this.tokenizer.ParseObject(this.buffer);
+                            this.stream.Seek(this.objects[i].ObjectNumber, SeekOrigin.Begin);
+                            this.objects[i].ObjectEncryptionKey = this.parser.ParseObject(this.buffer);
                             PdfCosStream stream = this.objects[i].ObjectEncryptionKey as PdfCosStream;
                             if (stream != null && stream.StreamOffset > 0 && stream.InternalStream == null)
                             {
                                 PdfCosIndirectReference lengthReference = stream[PdfNames.Length] as PdfCosIndirectReference;
                                 if (lengthReference != null)
                                 {
-                                    PdfCosNumber streamLength = this.NavigateGroup(lengthReference, this.securityHandler) as PdfCosNumber;
+                                    PdfCosNumber streamLength = this.ResolveReference(lengthReference, this.securityHandler) as PdfCosNumber;
 
                                     if (streamLength == null)
                                     {
@@ -854,8 +854,8 @@ namespace Mivoza.Pdf.Pcl
 
                                     if (streamLength != null)
                                     {
-                                        this.parser.Seek(stream.StreamOffset, SeekOrigin.Begin);
-                                        stream.InternalStream = this.tokenizer.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, this.securityHandler, this.buffer);
+                                        this.stream.Seek(stream.StreamOffset, SeekOrigin.Begin);
+                                        stream.InternalStream = this.parser.LoadStream((int)streamLength.Value, (int)stream.ParsedObjectNumber, (int)stream.GenerationNumber, this.securityHandler, this.buffer);
                                     }
                                 }
                             }
@@ -863,8 +863,8 @@ namespace Mivoza.Pdf.Pcl
                             break;
                         case 'o':
                             PdfCosIndirectReference reference = new PdfCosIndirectReference((int)this.objects[i].ObjectNumber, 0);
-                            PdfCosStream objectStream = this.NavigateGroup(reference, this.securityHandler) as PdfCosStream;
-                            this.SelectMenuItem(objectStream, i);
+                            PdfCosStream objectStream = this.ResolveReference(reference, this.securityHandler) as PdfCosStream;
+                            this.LoadObjectStream(objectStream, i);
 
                             break;
                         case 'f':
@@ -875,22 +875,22 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal void CloneXmlFile(string name)
+        internal void ResolveCatalogEntry(string name)
         {
-            PdfCosDictionary container = this.trailer;
+            PdfCosDictionary container = this.catalog;
             PdfCosObject destination = container[name];
             if (destination == null)
             {
-                PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+                PdfCosDictionary names = this.catalog[PdfNames.Names] as PdfCosDictionary;
                 if (names == null)
                 {
-                    PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
+                    PdfCosIndirectReference reference = this.catalog[PdfNames.Names] as PdfCosIndirectReference;
                     if (reference != null)
                     {
-                        names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        names = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                         if (names != null)
                         {
-                            this.trailer[PdfNames.Names] = names;
+                            this.catalog[PdfNames.Names] = names;
                         }
                     }
                 }
@@ -904,7 +904,7 @@ namespace Mivoza.Pdf.Pcl
 
             if (destination != null && destination.Type == PdfCosObjectType.IndirectReference)
             {
-                destination = this.NavigateGroup(destination as PdfCosIndirectReference, this.securityHandler);
+                destination = this.ResolveReference(destination as PdfCosIndirectReference, this.securityHandler);
             }
 
             if (destination != null)
@@ -913,7 +913,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (destination.Type == PdfCosObjectType.Cos || destination.Type == PdfCosObjectType.Dictionary || destination.Type == PdfCosObjectType.Array)
                 {
-                    this.CloseNode(destination, false);
+                    this.ResolveReferences(destination, false);
                 }
             }
         }
@@ -921,23 +921,23 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Loads outlines.
         /// </summary>
-        internal PdfCosDictionary AttachPane()
+        internal PdfCosDictionary LoadOutlines()
         {
-            this.NavigateIcon(this.trailer[PdfNames.Pages] as PdfCosDictionary);
+            this.NumberPageTree(this.catalog[PdfNames.Pages] as PdfCosDictionary);
 
-            PdfCosDictionary outlines = this.trailer[PdfNames.Outlines] as PdfCosDictionary;
+            PdfCosDictionary outlines = this.catalog[PdfNames.Outlines] as PdfCosDictionary;
             if (outlines == null)
             {
-                PdfCosIndirectReference reference = this.trailer[PdfNames.Outlines] as PdfCosIndirectReference;
+                PdfCosIndirectReference reference = this.catalog[PdfNames.Outlines] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    outlines = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    outlines = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                 }
             }
 
             if (outlines != null)
             {
-                this.CloseNode(outlines, true);
+                this.ResolveReferences(outlines, true);
             }
 
             return outlines;
@@ -946,18 +946,18 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Loades JavaScript collection.
         /// </summary>
-        internal void DisposeActivator()
+        internal void LoadJavaScript()
         {
-            PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+            PdfCosDictionary names = this.catalog[PdfNames.Names] as PdfCosDictionary;
             if (names == null)
             {
-                PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
+                PdfCosIndirectReference reference = this.catalog[PdfNames.Names] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    names = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                     if (names != null)
                     {
-                        this.trailer[PdfNames.Names] = names;
+                        this.catalog[PdfNames.Names] = names;
                     }
                 }
             }
@@ -970,14 +970,14 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference reference = names[PdfNames.JavaScript] as PdfCosIndirectReference;
                     if (reference != null)
                     {
-                        javaScript = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        javaScript = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                     }
                 }
 
                 if (javaScript != null)
                 {
                     names[PdfNames.JavaScript] = javaScript;
-                    this.CloseNode(javaScript, true);
+                    this.ResolveReferences(javaScript, true);
                 }
             }
         }
@@ -985,18 +985,18 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Loads embedded files collection.
         /// </summary>
-        internal void ReduceStore()
+        internal void LoadEmbeddedFiles()
         {
-            PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+            PdfCosDictionary names = this.catalog[PdfNames.Names] as PdfCosDictionary;
             if (names == null)
             {
-                PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
+                PdfCosIndirectReference reference = this.catalog[PdfNames.Names] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    names = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                     if (names != null)
                     {
-                        this.trailer[PdfNames.Names] = names;
+                        this.catalog[PdfNames.Names] = names;
                     }
                 }
             }
@@ -1009,14 +1009,14 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference reference = names[PdfNames.EmbeddedFiles] as PdfCosIndirectReference;
                     if (reference != null)
                     {
-                        embeddedFiles = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        embeddedFiles = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                     }
                 }
 
                 if (embeddedFiles != null)
                 {
                     names[PdfNames.EmbeddedFiles] = embeddedFiles;
-                    this.CloseNode(embeddedFiles, true);
+                    this.ResolveReferences(embeddedFiles, true);
                 }
             }
         }
@@ -1024,18 +1024,18 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Loads destinations.
         /// </summary>
-        internal void FormatClient()
+        internal void LoadDestinations()
         {
-            PdfCosDictionary names = this.trailer[PdfNames.Names] as PdfCosDictionary;
+            PdfCosDictionary names = this.catalog[PdfNames.Names] as PdfCosDictionary;
             if (names == null)
             {
-                PdfCosIndirectReference reference = this.trailer[PdfNames.Names] as PdfCosIndirectReference;
+                PdfCosIndirectReference reference = this.catalog[PdfNames.Names] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    names = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    names = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                     if (names != null)
                     {
-                        this.trailer[PdfNames.Names] = names;
+                        this.catalog[PdfNames.Names] = names;
                     }
                 }
             }
@@ -1048,14 +1048,14 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference reference = names[PdfNames.Dests] as PdfCosIndirectReference;
                     if (reference != null)
                     {
-                        dests = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        dests = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                     }
                 }
 
                 if (dests != null)
                 {
                     names[PdfNames.Dests] = dests;
-                    this.CloseNode(dests, true);
+                    this.ResolveReferences(dests, true);
                 }
             }
         }
@@ -1063,14 +1063,14 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Yeilds a page dictionary.
         /// </summary>
-        internal PdfCosDictionary EditSelection(int pageNumber, bool includeAnnotations, bool includeInheritedResources)
+        internal PdfCosDictionary ResolvePage(int pageNumber, bool includeAnnotations, bool includeInheritedResources)
         {
             if (pageNumber < 0 || pageNumber >= this.pageCount)
             {
                 throw new ArgumentOutOfRangeException("pageNumber");
             }
 
-            PdfCosDictionary pageDictionary = this.SortMethod(pageNumber);
+            PdfCosDictionary pageDictionary = this.FindPage(pageNumber);
 
             string[] keys = pageDictionary.Keys;
             foreach (string key in keys)
@@ -1083,7 +1083,7 @@ namespace Mivoza.Pdf.Pcl
                             continue;
                         }
 
-                        this.CloseNode(pageDictionary[PdfNames.Annots], false);
+                        this.ResolveReferences(pageDictionary[PdfNames.Annots], false);
                         break;
                     case "/Contents":
                         if (!includeInheritedResources)
@@ -1100,7 +1100,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference contentsReference = contentsObject as PdfCosIndirectReference;
                         long contentsObjectNumber = contentsReference.RefValue;
 
-                        contentsObject = this.NavigateGroup(contentsReference, this.securityHandler);
+                        contentsObject = this.ResolveReference(contentsReference, this.securityHandler);
                         if (contentsObject.Type != PdfCosObjectType.Cos)
                         {
                             continue;
@@ -1117,7 +1117,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosObject resourceObject = pageDictionary[PdfNames.Resources];
                         if (resourceObject.Type == PdfCosObjectType.IndirectReference)
                         {
-                            resourceObject = this.NavigateGroup(resourceObject as PdfCosIndirectReference, this.securityHandler);
+                            resourceObject = this.ResolveReference(resourceObject as PdfCosIndirectReference, this.securityHandler);
                         }
 
                         if (resourceObject == null)
@@ -1131,37 +1131,37 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference resourceReference = resourceDictionary[PdfNames.Font] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
-                            resourceDictionary[PdfNames.Font] = this.NavigateGroup(resourceReference, this.securityHandler);
+                            resourceDictionary[PdfNames.Font] = this.ResolveReference(resourceReference, this.securityHandler);
                         }
 
                         resourceReference = resourceDictionary[PdfNames.XObject] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
-                            resourceDictionary[PdfNames.XObject] = this.NavigateGroup(resourceReference, this.securityHandler);
+                            resourceDictionary[PdfNames.XObject] = this.ResolveReference(resourceReference, this.securityHandler);
                         }
 
                         resourceReference = resourceDictionary[PdfNames.ColorSpace] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
-                            resourceDictionary[PdfNames.ColorSpace] = this.NavigateGroup(resourceReference, this.securityHandler);
+                            resourceDictionary[PdfNames.ColorSpace] = this.ResolveReference(resourceReference, this.securityHandler);
                         }
 
                         resourceReference = resourceDictionary[PdfNames.Pattern] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
-                            resourceDictionary[PdfNames.Pattern] = this.NavigateGroup(resourceReference, this.securityHandler);
+                            resourceDictionary[PdfNames.Pattern] = this.ResolveReference(resourceReference, this.securityHandler);
                         }
 
                         resourceReference = resourceDictionary[PdfNames.Shading] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
-                            resourceDictionary[PdfNames.Shading] = this.NavigateGroup(resourceReference, this.securityHandler);
+                            resourceDictionary[PdfNames.Shading] = this.ResolveReference(resourceReference, this.securityHandler);
                         }
 
                         resourceReference = resourceDictionary[PdfNames.Properties] as PdfCosIndirectReference;
                         if (resourceReference != null)
                         {
-                            resourceDictionary[PdfNames.Properties] = this.NavigateGroup(resourceReference, this.securityHandler);
+                            resourceDictionary[PdfNames.Properties] = this.ResolveReference(resourceReference, this.securityHandler);
                         }
 
                         resourceDictionary.IsDirty = false;
@@ -1170,7 +1170,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosObject valueObject = pageDictionary[key];
                         if (valueObject.Type == PdfCosObjectType.IndirectReference)
                         {
-                            valueObject = this.NavigateGroup(valueObject as PdfCosIndirectReference, this.securityHandler);
+                            valueObject = this.ResolveReference(valueObject as PdfCosIndirectReference, this.securityHandler);
                             pageDictionary[key] = valueObject;
                         }
 
@@ -1186,7 +1186,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Yeilds a page dictionary.
         /// </summary>
-        internal PdfCosDictionary PublishProcess(int pageNumber, bool includeAnnotations, bool includeInheritedResources)
+        internal PdfCosDictionary GetPageDictionary(int pageNumber, bool includeAnnotations, bool includeInheritedResources)
         {
             if (pageNumber < 0 || pageNumber >= this.pageCount)
             {
@@ -1206,8 +1206,8 @@ namespace Mivoza.Pdf.Pcl
                 }
             }
 
-            PdfCosDictionary pageDictionary = this.SortMethod(pageNumber);
-            this.DisableConfig(pageDictionary);
+            PdfCosDictionary pageDictionary = this.FindPage(pageNumber);
+            this.InheritResources(pageDictionary);
 
             if (includeAnnotations)
             {
@@ -1215,21 +1215,21 @@ namespace Mivoza.Pdf.Pcl
                 pageDictionary = PageDictionaryCopier.ShowTemplate(pageDictionary);
 
                 (pageDictionary as PdfCosDictionaryContainer).OriginalObjectNumber = number;
-                this.CloseNode(pageDictionary, true);
+                this.ResolveReferences(pageDictionary, true);
             }
 
-            this.OrderCommand(pageDictionary, PdfNames.MediaBox);
-            this.OrderCommand(pageDictionary, PdfNames.CropBox);
-            this.OrderCommand(pageDictionary, PdfNames.TrimBox);
-            this.OrderCommand(pageDictionary, PdfNames.BleedBox);
-            this.OrderCommand(pageDictionary, PdfNames.ArtBox);
+            this.InheritBox(pageDictionary, PdfNames.MediaBox);
+            this.InheritBox(pageDictionary, PdfNames.CropBox);
+            this.InheritBox(pageDictionary, PdfNames.TrimBox);
+            this.InheritBox(pageDictionary, PdfNames.BleedBox);
+            this.InheritBox(pageDictionary, PdfNames.ArtBox);
 
             this.objects = objectMap;
 
             return pageDictionary;
         }
 
-        private void OrderCommand(PdfCosDictionary pageDictionary, PdfCosName boxName)
+        private void InheritBox(PdfCosDictionary pageDictionary, PdfCosName boxName)
         {
             // Find appropriate *Box if page doesn't have itself
             // We have to iterate over whole tree branch - page is leaf
@@ -1284,7 +1284,7 @@ namespace Mivoza.Pdf.Pcl
 
                                 if (map.ObjectEncryptionKey == null)
                                 {
-                                    map.ObjectEncryptionKey = this.NavigateGroup(boxRef, this.securityHandler) as PdfCosArray;
+                                    map.ObjectEncryptionKey = this.ResolveReference(boxRef, this.securityHandler) as PdfCosArray;
                                 }
 
                                 boxArray = map.ObjectEncryptionKey as PdfCosArray;
@@ -1308,7 +1308,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        private void DisableConfig(PdfCosDictionary pageDictionary)
+        private void InheritResources(PdfCosDictionary pageDictionary)
         {
             // Same sh*t for resources
             if (pageDictionary[PdfNames.Resources] == null)
@@ -1353,7 +1353,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosIndirectReference resourcesRef = parentDict[PdfNames.Resources] as PdfCosIndirectReference;
                             if (resourcesRef != null)
                             {
-                                resources = this.NavigateGroup(resourcesRef, this.securityHandler) as PdfCosDictionary;
+                                resources = this.ResolveReference(resourcesRef, this.securityHandler) as PdfCosDictionary;
                             }
                         }
 
@@ -1376,16 +1376,16 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Yeilds a page dictionary without any inheritable attributes.
         /// </summary>
-        internal PdfCosDictionary ListImage(int pageNumber)
+        internal PdfCosDictionary GetFlattenedPageDictionary(int pageNumber)
         {
             if (pageNumber < 0 || pageNumber >= this.pageCount)
             {
                 throw new ArgumentOutOfRangeException("pageNumber");
             }
 
-            PdfCosDictionary pageDictionary = this.SortMethod(pageNumber);
-            this.OrderCommand(pageDictionary, PdfNames.MediaBox);
-            this.OrderCommand(pageDictionary, PdfNames.CropBox);
+            PdfCosDictionary pageDictionary = this.FindPage(pageNumber);
+            this.InheritBox(pageDictionary, PdfNames.MediaBox);
+            this.InheritBox(pageDictionary, PdfNames.CropBox);
 
             PdfCosDictionary flattenProps = new PdfCosDictionary();
 
@@ -1396,10 +1396,10 @@ namespace Mivoza.Pdf.Pcl
 
             flattenProps[PdfNames.Resources] = pageDictionary[PdfNames.Resources];
 
-            this.CloseNode(flattenProps, true);
+            this.ResolveReferences(flattenProps, true);
 
-            this.OrderCommand(flattenProps, PdfNames.MediaBox);
-            this.OrderCommand(flattenProps, PdfNames.CropBox);
+            this.InheritBox(flattenProps, PdfNames.MediaBox);
+            this.InheritBox(flattenProps, PdfNames.CropBox);
             return flattenProps;
         }
 
@@ -1409,15 +1409,15 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// The main reader object.
         /// </summary>
-        internal CosObjectParser ToggleReference
+        internal CosObjectParser Parser
         {
             get
             {
-                return this.tokenizer;
+                return this.parser;
             }
         }
 
-        internal PdfSecurityHandler UpdateTreeNode
+        internal PdfSecurityHandler SecurityHandler
         {
             get
             {
@@ -1425,7 +1425,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal string ClearResource
+        internal string Version
         {
             get
             {
@@ -1433,7 +1433,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal long CleanDevice
+        internal long StartXrefPosition
         {
             get
             {
@@ -1449,15 +1449,15 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal PdfCatalog AllocateMenuItem
+        internal PdfCatalog Catalog
         {
             get
             {
-                return this.trailer;
+                return this.catalog;
             }
         }
 
-        internal PdfCosDictionary JoinSymbol
+        internal PdfCosDictionary OptionalContentProperties
         {
             get
             {
@@ -1465,7 +1465,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal PdfCosDictionaryContainer ListConnection
+        internal PdfCosDictionaryContainer DocumentInformation
         {
             get
             {
@@ -1473,7 +1473,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal CrossReferenceEntry[] ResolveBookmark
+        internal CrossReferenceEntry[] Objects
         {
             get
             {
@@ -1481,7 +1481,7 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        internal List<PdfCosObject> ListPciture
+        internal List<PdfCosObject> PageNodes
         {
             get
             {

@@ -15,8 +15,8 @@ namespace Mivoza.Pdf.Pcl
     {
         #region Class fields
 
-        private BufferedPdfStream parser;
-        private CosObjectParser tokenizer;
+        private BufferedPdfStream stream;
+        private CosObjectParser parser;
         private PdfSecurityHandler securityHandler;
 
         private string versionString;
@@ -26,7 +26,7 @@ namespace Mivoza.Pdf.Pcl
 
         private List<PdfCosStream> trailerStreams;
 
-        private PdfCatalog trailer;
+        private PdfCatalog catalog;
         private PdfCosDictionary optionalContentProperties;
         private PdfCosDictionaryContainer documentInformation;
 
@@ -52,8 +52,8 @@ namespace Mivoza.Pdf.Pcl
         /// </param>
         internal PdfAdvFileReader(Stream stream)
         {
-            this.parser = new BufferedPdfStream(stream);
-            this.tokenizer = new CosObjectParser(this.parser);
+            this.stream = new BufferedPdfStream(stream);
+            this.parser = new CosObjectParser(this.stream);
             this.trailerStreams = new List<PdfCosStream>();
             this.pageNodes = new List<PdfCosObject>();
             this.pageNodeNumbers = new List<long>();
@@ -67,17 +67,17 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Decodes all streams that has encrypted contents.
         /// </summary>
-        internal void ToggleImage(string password)
+        internal void InitSecurityHandler(string password)
         {
             this.securityHandler = new PdfNoSecurityHandler();
 
             PdfCosIndirectReference encryptReference = this.trailerStreams[0]["/Encrypt"] as PdfCosIndirectReference;
             if (encryptReference != null)
             {
-                PdfCosDictionaryContainer encryptDictionary = this.NavigateGroup(encryptReference, this.securityHandler) as PdfCosDictionaryContainer;
+                PdfCosDictionaryContainer encryptDictionary = this.ResolveReference(encryptReference, this.securityHandler) as PdfCosDictionaryContainer;
                 if (encryptDictionary != null)
                 {
-                    this.CloseNode(encryptDictionary, false);
+                    this.ResolveReferences(encryptDictionary, false);
                     byte[] encryptionKeyPart1 = null;
                     PdfCosArray idArray = this.trailerStreams[0]["/ID"] as PdfCosArray;
                     if (idArray != null)
@@ -86,7 +86,7 @@ namespace Mivoza.Pdf.Pcl
                     }
 
                     this.securityHandler = PdfStandardSecurityHandler.JoinSymbol(encryptDictionary, encryptionKeyPart1, password);
-                    this.tokenizer.SecurityHandler = this.securityHandler;
+                    this.parser.SecurityHandler = this.securityHandler;
                 }
             }
         }
@@ -103,7 +103,7 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// True if the validation succeeds; otherwise false.
         /// </returns>
-        internal bool ClearPartition(string password, int mode)
+        internal bool ValidatePassword(string password, int mode)
         {
             bool supported = true;
 
@@ -112,10 +112,10 @@ namespace Mivoza.Pdf.Pcl
             PdfCosIndirectReference encryptReference = this.trailerStreams[0]["/Encrypt"] as PdfCosIndirectReference;
             if (encryptReference != null)
             {
-                PdfCosDictionaryContainer encryptDictionary = this.NavigateGroup(encryptReference, this.securityHandler) as PdfCosDictionaryContainer;
+                PdfCosDictionaryContainer encryptDictionary = this.ResolveReference(encryptReference, this.securityHandler) as PdfCosDictionaryContainer;
                 if (encryptDictionary != null)
                 {
-                    this.CloseNode(encryptDictionary, false);
+                    this.ResolveReferences(encryptDictionary, false);
 
                     PdfCosArray idArray = this.trailerStreams[0]["/ID"] as PdfCosArray;
                     byte[] encryptionKeyPart2 = null;
@@ -152,7 +152,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Loads the document catalog.
         /// </summary>
-        internal void DisableView()
+        internal void LoadCatalog()
         {
             PdfCosIndirectReference rootReference = this.trailerStreams[0][PdfNames.Root] as PdfCosIndirectReference;
             if (rootReference == null)
@@ -160,32 +160,32 @@ namespace Mivoza.Pdf.Pcl
                 throw new PdfInvalidDataException("Root entry is missing in file trailer.");
             }
 
-            PdfCosDictionaryContainer catalog = this.NavigateGroup(rootReference, this.securityHandler) as PdfCosDictionaryContainer;
+            PdfCosDictionaryContainer catalog = this.ResolveReference(rootReference, this.securityHandler) as PdfCosDictionaryContainer;
             if (catalog == null)
             {
                 throw new PdfInvalidDataException("Root object is missing in Pdf file.");
             }
 
-            this.trailer = new PdfCatalog(catalog);
-            this.trailer.ParsedObjectNumber = catalog.ParsedObjectNumber;
-            this.trailer.OriginalObjectNumber = catalog.ParsedObjectNumber;
+            this.catalog = new PdfCatalog(catalog);
+            this.catalog.ParsedObjectNumber = catalog.ParsedObjectNumber;
+            this.catalog.OriginalObjectNumber = catalog.ParsedObjectNumber;
 
-            this.objects[catalog.ParsedObjectNumber].ObjectEncryptionKey = this.trailer;
+            this.objects[catalog.ParsedObjectNumber].ObjectEncryptionKey = this.catalog;
         }
 
         /// <summary>
         /// Resolves the optional content properties.
         /// </summary>
-        internal void ViewDirectory()
+        internal void ResolveOptionalContentProperties()
         {
             // OCProperties
-            this.optionalContentProperties = this.trailer[PdfNames.OCProperties] as PdfCosDictionary;
+            this.optionalContentProperties = this.catalog[PdfNames.OCProperties] as PdfCosDictionary;
             if (this.optionalContentProperties == null)
             {
-                PdfCosIndirectReference reference = this.trailer[PdfNames.OCProperties] as PdfCosIndirectReference;
+                PdfCosIndirectReference reference = this.catalog[PdfNames.OCProperties] as PdfCosIndirectReference;
                 if (reference != null)
                 {
-                    this.optionalContentProperties = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                    this.optionalContentProperties = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                 }
             }
 
@@ -197,7 +197,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference reference = this.optionalContentProperties[PdfNames.D] as PdfCosIndirectReference;
                     if (reference != null)
                     {
-                        d = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                        d = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                         if (d != null)
                         {
                             this.optionalContentProperties[PdfNames.D] = d;
@@ -213,7 +213,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference reference = d[PdfNames.ON] as PdfCosIndirectReference;
                         if (reference != null)
                         {
-                            on = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                            on = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                             if (on != null)
                             {
                                 d[PdfNames.ON] = on;
@@ -227,7 +227,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference reference = d[PdfNames.OFF] as PdfCosIndirectReference;
                         if (reference != null)
                         {
-                            off = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                            off = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                             if (off != null)
                             {
                                 d[PdfNames.OFF] = off;
@@ -241,7 +241,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference reference = d[PdfNames.Locked] as PdfCosIndirectReference;
                         if (reference != null)
                         {
-                            locked = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                            locked = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                             if (locked != null)
                             {
                                 d[PdfNames.Locked] = locked;
@@ -255,36 +255,36 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Loads document information dictionary.
         /// </summary>
-        internal void TestPciture()
+        internal void LoadDocumentInformation()
         {
             PdfCosIndirectReference infoReference = this.trailerStreams[0][PdfNames.Info] as PdfCosIndirectReference;
             if (infoReference != null)
             {
-                this.documentInformation = this.NavigateGroup(infoReference, this.securityHandler) as PdfCosDictionaryContainer;
+                this.documentInformation = this.ResolveReference(infoReference, this.securityHandler) as PdfCosDictionaryContainer;
             }
         }
 
-        internal void PrintMethod()
+        internal void LoadPageTree()
         {
-            PdfCosDictionary pagesDictionary = this.trailer[PdfNames.Pages] as PdfCosDictionary;
-            this.NavigateIcon(pagesDictionary);
+            PdfCosDictionary pagesDictionary = this.catalog[PdfNames.Pages] as PdfCosDictionary;
+            this.NumberPageTree(pagesDictionary);
             this.pageNodes.Clear();
-            this.DisableReference(pagesDictionary);
+            this.CollectPageNodes(pagesDictionary);
         }
 
         /// <summary>
         /// Decodes pages
         /// </summary>
-        internal PdfCosDictionary DisposeLine()
+        internal PdfCosDictionary LoadPages()
         {
-            PdfCosIndirectReference pagesReference = this.trailer[PdfNames.Pages] as PdfCosIndirectReference;
+            PdfCosIndirectReference pagesReference = this.catalog[PdfNames.Pages] as PdfCosIndirectReference;
             if (pagesReference == null)
             {
                 throw new PdfInvalidDataException("Pages entry is missing in document catalog.");
             }
 
             PdfCosDictionaryContainer pages = null;
-            PdfCosObject obj = this.NavigateGroup(pagesReference, this.securityHandler);
+            PdfCosObject obj = this.ResolveReference(pagesReference, this.securityHandler);
             if (obj == null || (obj.Type != PdfCosObjectType.Dictionary && obj.Type != PdfCosObjectType.Cos))
             {
                 throw new PdfInvalidDataException("Pages object is missing in Pdf file.");
@@ -301,11 +301,11 @@ namespace Mivoza.Pdf.Pcl
                 pages = obj as PdfCosDictionaryContainer;
             }
 
-            this.trailer[PdfNames.Pages] = pages;
+            this.catalog[PdfNames.Pages] = pages;
 
             if (pages[PdfNames.Count] != null && pages[PdfNames.Count].Type == PdfCosObjectType.IndirectReference)
             {
-                PdfCosObject countObj = this.NavigateGroup(pages[PdfNames.Count] as PdfCosIndirectReference, this.securityHandler);
+                PdfCosObject countObj = this.ResolveReference(pages[PdfNames.Count] as PdfCosIndirectReference, this.securityHandler);
                 pages[PdfNames.Count] = countObj;
             }
 
@@ -317,21 +317,21 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Returns the index of the page with the given object number.
         /// </summary>
-        /// <param name="punkt">
+        /// <param name="objectNumber">
         /// The object number.
         /// </param>
         /// <returns>
         /// The page index, or -1 if no page has this object number.
         /// </returns>
-        internal int ReplaceForm(long punkt)
+        internal int GetPageIndex(long objectNumber)
         {
-            return this.pageNodeNumbers.IndexOf(punkt);
+            return this.pageNodeNumbers.IndexOf(objectNumber);
         }
 
         /// <summary>
         /// Returns number of pages in document.
         /// </summary>
-        internal int LoadRegistry
+        internal int PageCount
         {
             get
             {
@@ -342,7 +342,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Returns the size of the objects map.
         /// </summary>
-        internal long TogglePath
+        internal long ObjectCount
         {
             get
             {
@@ -356,14 +356,14 @@ namespace Mivoza.Pdf.Pcl
         /// <returns>
         /// True if document has been successfully processed; otherwise false.
         /// </returns>
-        internal bool DisableDrive()
+        internal bool Load()
         {
             bool supported = false;
-            if (this.FreeIcon())
+            if (this.ReadHeader())
             {
-                this.startxPosition = this.DetachTextFile();
+                this.startxPosition = this.FindStartXref();
 
-                if (this.startxPosition > 0 && this.RemoveMenuItem(this.buffer, this.startxPosition))
+                if (this.startxPosition > 0 && this.ReadCrossReferences(this.buffer, this.startxPosition))
                 {
                     supported = true;
 
@@ -371,7 +371,7 @@ namespace Mivoza.Pdf.Pcl
                     {
                         if (this.objects[i] != null && this.objects[i].BuildAction == 'n')
                         {
-                            if (this.objects[i].ObjectNumber < 0 || this.objects[i].ObjectNumber >= this.parser.Length)
+                            if (this.objects[i].ObjectNumber < 0 || this.objects[i].ObjectNumber >= this.stream.Length)
                             {
                                 supported = false;
 
@@ -388,7 +388,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Ensures the objects map holds at least the given number of entries.
         /// </summary>
-        private void Attach(long max)
+        private void EnsureObjectCount(long max)
         {
             if (this.objects == null)
             {
@@ -406,26 +406,26 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Finds the page dictionary with the given index.
         /// </summary>
-        internal PdfCosDictionary SortMethod(int pageNumber)
+        internal PdfCosDictionary FindPage(int pageNumber)
         {
             if (pageNumber < 0 || pageNumber >= this.pageCount)
             {
                 throw new ArgumentOutOfRangeException("pageNumber");
             }
 
-            PdfCosDictionary pages = this.trailer[PdfNames.Pages] as PdfCosDictionary;
+            PdfCosDictionary pages = this.catalog[PdfNames.Pages] as PdfCosDictionary;
             PdfCosArray root = new PdfCosArray();
             root.Add(pages);
 
             int currentIndex = 0;
-            PdfCosDictionary page = this.SortMethod(pages, pageNumber, ref currentIndex);
+            PdfCosDictionary page = this.FindPage(pages, pageNumber, ref currentIndex);
             return page;
         }
 
         /// <summary>
         /// Searches a page tree node for the page with the given index.
         /// </summary>
-        private PdfCosDictionary SortMethod(PdfCosDictionary node, int pageNumber, ref int currentIndex)
+        private PdfCosDictionary FindPage(PdfCosDictionary node, int pageNumber, ref int currentIndex)
         {
             if (node.GetKeyValueAsString("/Type", string.Empty) == "/Page" || node[PdfNames.Kids] == null)
             {
@@ -444,7 +444,7 @@ namespace Mivoza.Pdf.Pcl
                     PdfCosIndirectReference reference = node[PdfNames.Kids] as PdfCosIndirectReference;
                     if (reference != null)
                     {
-                        kids = this.NavigateGroup(reference, this.securityHandler) as PdfCosArray;
+                        kids = this.ResolveReference(reference, this.securityHandler) as PdfCosArray;
                     }
                 }
 
@@ -462,7 +462,7 @@ namespace Mivoza.Pdf.Pcl
                         PdfCosIndirectReference reference = kids[i] as PdfCosIndirectReference;
                         if (reference != null)
                         {
-                            kid = this.NavigateGroup(reference, this.securityHandler) as PdfCosDictionary;
+                            kid = this.ResolveReference(reference, this.securityHandler) as PdfCosDictionary;
                         }
                     }
 
@@ -471,7 +471,7 @@ namespace Mivoza.Pdf.Pcl
                         continue;
                     }
 
-                    kid = this.SortMethod(kid, pageNumber, ref currentIndex);
+                    kid = this.FindPage(kid, pageNumber, ref currentIndex);
                     if (kid != null)
                     {
                         return kid;
@@ -489,7 +489,7 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Resolves all indirect references reachable from the given object, except page tree nodes.
         /// </summary>
-        private void CloseNode(PdfCosObject root, bool detachObjects)
+        private void ResolveReferences(PdfCosObject root, bool detachObjects)
         {
             Stack<PdfCosObject> stack = new Stack<PdfCosObject>();
             stack.Push(root);
@@ -515,7 +515,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosObjectType valueType = value.Type;
                             if (valueType == PdfCosObjectType.IndirectReference)
                             {
-                                value = this.NavigateGroup(value as PdfCosIndirectReference, this.securityHandler);
+                                value = this.ResolveReference(value as PdfCosIndirectReference, this.securityHandler);
                                 if (value != null)
                                 {
                                     PdfCosObject original = dictionary[keys[i]];
@@ -550,7 +550,7 @@ namespace Mivoza.Pdf.Pcl
                             PdfCosObjectType valueType = value.Type;
                             if (valueType == PdfCosObjectType.IndirectReference)
                             {
-                                value = this.NavigateGroup(value as PdfCosIndirectReference, this.securityHandler);
+                                value = this.ResolveReference(value as PdfCosIndirectReference, this.securityHandler);
                                 if (value != null)
                                 {
                                     if (value.Type == PdfCosObjectType.Cos)
@@ -584,18 +584,18 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Rebuilds the objects map and trailers by scanning the file for objects.
         /// </summary>
-        internal bool ResolveAssembly(long position)
+        internal bool Rebuild(long position)
         {
-            this.parser.Position = position;
-            long startPosition = this.parser.Position;
-            this.parser.Read(this.buffer, 0, 1024);
-            this.parser.Position = startPosition;
+            this.stream.Position = position;
+            long startPosition = this.stream.Position;
+            this.stream.Read(this.buffer, 0, 1024);
+            this.stream.Position = startPosition;
 
             byte[] headerSignature = new byte[] { 37, 80, 68, 70, 45 };
             int headerIndex = PdfSyntax.IndexOf(this.buffer, 0, headerSignature);
             if (headerIndex >= 0)
             {
-                this.parser.Position = startPosition + headerIndex + 8;
+                this.stream.Position = startPosition + headerIndex + 8;
             }
 
             PdfCosObject encrypt = null;
@@ -615,8 +615,8 @@ namespace Mivoza.Pdf.Pcl
 
             do
             {
-                tokenPosition = this.parser.Position;
-                read = this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
+                tokenPosition = this.stream.Position;
+                read = this.parser.Tokenizer.NextToken(this.buffer, out tokenType);
                 if (tokenType == 0)
                 {
                     previousNumberPosition = lastNumberPosition;
@@ -633,7 +633,7 @@ namespace Mivoza.Pdf.Pcl
                         maxObjectNumber = previousNumber;
                     }
 
-                    PdfCosDictionary objectDictionary = this.DeletePackage(ref encrypt, ref id);
+                    PdfCosDictionary objectDictionary = this.ReadObjectDictionary(ref encrypt, ref id);
                     if (objectDictionary != null)
                     {
                         string type = objectDictionary.GetKeyValueAsString(PdfNames.Type, string.Empty);
@@ -678,7 +678,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (tokenType == PdfTokenType.nextOutput)
                 {
-                    PdfCosDictionary trailerDictionary = this.tokenizer.ParseDictionary(this.buffer, 0, 0);
+                    PdfCosDictionary trailerDictionary = this.parser.ParseDictionary(this.buffer, 0, 0);
                     if (trailerDictionary[PdfNames.Encrypt] != null)
                     {
                         encrypt = trailerDictionary[PdfNames.Encrypt];
@@ -716,7 +716,7 @@ namespace Mivoza.Pdf.Pcl
 
                 if (tokenType == PdfTokenType.valuesPosition)
                 {
-                    this.parser.ReadByte();
+                    this.stream.ReadByte();
                 }
             }
             while (tokenType != PdfTokenType.valuesList);
@@ -728,7 +728,7 @@ namespace Mivoza.Pdf.Pcl
                 this.trailerStreams.Add(new PdfCosStream());
             }
 
-            this.Attach(maxObjectNumber + 1);
+            this.EnsureObjectCount(maxObjectNumber + 1);
             for (int i = 0; i < entries.Count; i++)
             {
                 long[] entry = entries[i];
@@ -742,17 +742,17 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Reads the body of an object and skips its stream data.
         /// </summary>
-        private PdfCosDictionary DeletePackage(ref PdfCosObject encrypt, ref PdfCosObject id)
+        private PdfCosDictionary ReadObjectDictionary(ref PdfCosObject encrypt, ref PdfCosObject id)
         {
             PdfTokenType tokenType;
             long length = 0;
             long streamStart = 0;
             PdfCosDictionary dictionary = null;
 
-            this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
+            this.parser.Tokenizer.NextToken(this.buffer, out tokenType);
             if (tokenType == PdfTokenType.nextOutput)
             {
-                dictionary = this.tokenizer.ParseDictionary(this.buffer, 0, 0);
+                dictionary = this.parser.ParseDictionary(this.buffer, 0, 0);
                 if (dictionary == null)
                 {
                     throw new PdfInvalidDataException("Cannot parse dictionary.");
@@ -781,38 +781,38 @@ namespace Mivoza.Pdf.Pcl
 
             while (tokenType != PdfTokenType.activeQuery && tokenType != PdfTokenType.valuesHandle && tokenType != PdfTokenType.valuesPosition && tokenType != PdfTokenType.valuesList)
             {
-                this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
+                this.parser.Tokenizer.NextToken(this.buffer, out tokenType);
             }
 
             if (tokenType == PdfTokenType.activeQuery)
             {
-                int nextByte = this.parser.ReadByte();
+                int nextByte = this.stream.ReadByte();
                 if (nextByte == 13)
                 {
-                    nextByte = this.parser.Peek();
+                    nextByte = this.stream.Peek();
                     if (nextByte == 10)
                     {
-                        this.parser.ReadByte();
+                        this.stream.ReadByte();
                     }
                 }
 
-                streamStart = this.parser.Position;
+                streamStart = this.stream.Position;
                 if (length > 0)
                 {
-                    this.parser.Position = streamStart + length;
-                    this.tokenizer.Tokenizer.NextToken(this.buffer, out tokenType);
+                    this.stream.Position = streamStart + length;
+                    this.parser.Tokenizer.NextToken(this.buffer, out tokenType);
                     if (tokenType != PdfTokenType.handlerLength)
                     {
-                        this.parser.Position = streamStart;
+                        this.stream.Position = streamStart;
 
                         // "endstream" and "endobj"
                         byte[] endStreamToken = new byte[] { 101, 110, 100, 115, 116, 114, 101, 97, 109 };
                         byte[] endObjectToken = new byte[] { 101, 110, 100, 111, 98, 106 };
                         int size = endObjectToken.Length;
-                        this.parser.Read(this.buffer, 0, size);
+                        this.stream.Read(this.buffer, 0, size);
                         while (!PdfSyntax.BytesEqual(this.buffer, 0, endStreamToken, 0, size) && !PdfSyntax.BytesEqual(this.buffer, 0, endObjectToken, 0, size))
                         {
-                            nextByte = this.parser.ReadByte();
+                            nextByte = this.stream.ReadByte();
                             if (nextByte == -1)
                             {
                                 break;
@@ -835,14 +835,14 @@ namespace Mivoza.Pdf.Pcl
         /// <summary>
         /// Creates the catalog from the root entry of the first trailer.
         /// </summary>
-        internal void JoinDirectory()
+        internal void CreateCatalog()
         {
             PdfCosDictionary trailerDictionary = this.trailerStreams[0];
             PdfCosIndirectReference rootReference = trailerDictionary[PdfNames.Root] as PdfCosIndirectReference;
             if (rootReference != null)
             {
                 CrossReferenceEntry entry = this.objects[rootReference.RefValue];
-                this.trailer = new PdfCatalog(entry.ObjectEncryptionKey as PdfCosDictionary);
+                this.catalog = new PdfCatalog(entry.ObjectEncryptionKey as PdfCosDictionary);
             }
         }
         #endregion
