@@ -644,7 +644,7 @@ if(detail.Flags != long.MaxValue)
         }
         internal virtual void ApplyFieldData(XfdfField manager)
         {
-Value = manager.DisconnectEditor;
+Value = manager.Value;
         }
         internal virtual void ApplyFieldValue(string value)
         {
@@ -815,7 +815,7 @@ if(detail.Value.Length > 0)
 // flag is restored after.
 bool readOnly = ReadOnly;
 ReadOnly = false;
-Value = manager.DisconnectEditor;
+Value = manager.Value;
 ReadOnly = readOnly;
         }
     }

@@ -383,7 +383,7 @@ namespace Mivoza.Pdf.Forms
 
 			if (dataFormat == PdfFormDataFormat.XFDF)
 			{
-				XfdfDocument xfdf = XfdfDocument.CleanWindow(stream);
+				XfdfDocument xfdf = XfdfDocument.Load(stream);
 				ImportFormData(xfdf);
 			}
 
@@ -419,13 +419,13 @@ namespace Mivoza.Pdf.Forms
 
 		internal void ImportFormData(XfdfDocument xfdf)
 		{
-			XfdfFieldCollection fields = xfdf.ExitDrive;
+			XfdfFieldCollection fields = xfdf.Fields;
 
 			if (fields != null)
 			{
 				for (int i = 0; i < fields.Count; i++)
 				{
-					PdfField field = _fieldCollection[fields[i].BuildNode];
+					PdfField field = _fieldCollection[fields[i].Name];
 
 					if (field != null)
 					{

@@ -360,7 +360,7 @@ namespace Mivoza.Pdf.Forms
             // setting back.
             bool readOnly = ReadOnly;
             ReadOnly = false;
-            AttachPane = manager.DisconnectEditor;
+            AttachPane = manager.Value;
             ReadOnly = readOnly;
         }
     }

@@ -292,7 +292,7 @@ namespace Mivoza.Pdf.Forms
             bool readOnly = ReadOnly;
             ReadOnly = false;
 
-            AttachPane = manager.DisconnectEditor;
+            AttachPane = manager.Value;
 
             ReadOnly = readOnly;
         }

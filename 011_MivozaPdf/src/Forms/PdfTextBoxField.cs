@@ -360,8 +360,8 @@ namespace Mivoza.Pdf.Forms
             // Same as above: ReadOnly is lifted only for the assignment.
             bool readonly1 = ReadOnly;
             ReadOnly = false;
-            Value = e.DisconnectEditor;
-            Text = e.DisconnectEditor;
+            Value = e.Value;
+            Text = e.Value;
             ReadOnly = readonly1;
         }
     }

@@ -14,19 +14,19 @@ namespace Mivoza.Pdf.Pcl
             this.value = value;
         }
 
-        public string BuildNode
+        public string Name
         {
             get { return name; }
             internal set { name = value; }
         }
 
-        public string DisconnectEditor
+        public string Value
         {
             get { return value; }
             internal set { this.value = value; }
         }
 
-        internal XfdfFieldCollection QuoteOptions
+        internal XfdfFieldCollection Children
         {
             get { return children; }
             set { children = value; }
@@ -56,21 +56,21 @@ namespace Mivoza.Pdf.Pcl
         internal XfdfDocument(System.IO.Stream stream)
         {
             fileName = "";
-            FormatCondition(stream);
+            Parse(stream);
         }
 
-        internal string DisconnectEditor
+        internal string FileName
         {
             get { return fileName; }
             set { fileName = value; }
         }
 
-        internal string QuoteOptions
+        internal string Href
         {
             get { return href; }
         }
 
-        internal XfdfFieldCollection ExitDrive
+        internal XfdfFieldCollection Fields
         {
             get { return fields; }
         }
@@ -79,17 +79,17 @@ namespace Mivoza.Pdf.Pcl
         /// Parses a form data stream and disposes of the stream once parsing ends, whether or not
         /// it succeeds.
         /// </summary>
-        internal static XfdfDocument CleanWindow(System.IO.Stream stream)
+        internal static XfdfDocument Load(System.IO.Stream stream)
         {
-            return CleanWindow("", stream);
+            return Load("", stream);
         }
 
-        internal static XfdfDocument CleanWindow(string source, System.IO.Stream stream)
+        internal static XfdfDocument Load(string source, System.IO.Stream stream)
         {
             var context = new XfdfDocument();
             try
             {
-                context.FormatCondition(stream);
+                context.Parse(stream);
             }
             catch
             {
@@ -126,14 +126,14 @@ namespace Mivoza.Pdf.Pcl
             }
         }
 
-        protected void FormatCondition(System.IO.Stream stream)
+        protected void Parse(System.IO.Stream stream)
         {
             var document = new Core.Xml.XmlDocument();
             document.Load(stream);
             var parser = new XfdfParser(document);
-            parser.QuoteOptions();
-            fields = parser.BuildNode;
-            href = parser.DisconnectEditor;
+            parser.Parse();
+            fields = parser.Fields;
+            href = parser.Href;
             document = null;
         }
     }
@@ -149,12 +149,12 @@ namespace Mivoza.Pdf.Pcl
             this.document = document;
         }
 
-        internal XfdfFieldCollection BuildNode
+        internal XfdfFieldCollection Fields
         {
             get { return fields; }
         }
 
-        internal string DisconnectEditor
+        internal string Href
         {
             get { return href; }
         }
@@ -163,7 +163,7 @@ namespace Mivoza.Pdf.Pcl
         /// Reads the href attribute from the f element and the nested field list from the fields
         /// element; a missing element leaves the matching property null.
         /// </summary>
-        internal void QuoteOptions()
+        internal void Parse()
         {
             var root = document.Root;
             Core.Xml.XmlNode fileNode = root.SelectSingleNode("f");
@@ -213,14 +213,14 @@ namespace Mivoza.Pdf.Pcl
                     List<Core.Xml.XmlNode> childNodes = node.SelectNodes("field");
                     if (childNodes.Count > 0)
                     {
-                        field.QuoteOptions = ReadFields(childNodes);
+                        field.Children = ReadFields(childNodes);
                     }
                     else
                     {
                         Core.Xml.XmlNode valueNode = node.SelectSingleNode("value");
                         if (valueNode != null)
                         {
-                            field.DisconnectEditor = valueNode.Content;
+                            field.Value = valueNode.Content;
                         }
                     }
                 }
@@ -238,7 +238,7 @@ namespace Mivoza.Pdf.Pcl
             var result = new XfdfFieldCollection(null);
             for (var index = 0; index < fieldList.Count; index++)
             {
-                AddFlattened(result, fieldList[index].BuildNode, fieldList[index]);
+                AddFlattened(result, fieldList[index].Name, fieldList[index]);
             }
 
             return result;
@@ -249,19 +249,19 @@ namespace Mivoza.Pdf.Pcl
             int index;
             // Fields with children contribute no pair of their own, so group values never reach
             // the flat list.
-            if (field.QuoteOptions != null
-                && field.QuoteOptions.Count > 0)
+            if (field.Children != null
+                && field.Children.Count > 0)
             {
-                for (index = 0; index < field.QuoteOptions.Count; index++)
+                for (index = 0; index < field.Children.Count; index++)
                 {
-                    AddFlattened(result, fullName + "." + field.QuoteOptions[index].BuildNode,
-                        field.QuoteOptions[index]);
+                    AddFlattened(result, fullName + "." + field.Children[index].Name,
+                        field.Children[index]);
                 }
 
                 return;
             }
 
-            var flattened = new XfdfField(fullName, field.DisconnectEditor);
+            var flattened = new XfdfField(fullName, field.Value);
             result.Add(flattened);
         }
     }
