@@ -259,13 +259,11 @@ Partial Public Class AddinModule
                             ReleaseComObject(ce) : ce = Nothing
                         End If
                     End If
-                    If Not ce Is Nothing Then
-                        ReleaseComObject(ce) : ce = Nothing
-                    End If
                 Catch ex As System.Exception
                     ' A failure in one window is logged and the scan continues with the next
                     ' window.
                     createLogEntry(LogEntryType.CheckProblem, "An error while iterating over all explorer windows opened.", "", ex, "", "")
+                Finally
                     If Not currentItem Is Nothing Then
                         ReleaseComObject(currentItem) : currentItem = Nothing
                     End If
@@ -329,6 +327,7 @@ Partial Public Class AddinModule
                     End If
                 Catch ex As System.Exception
                     createLogEntry(LogEntryType.CheckProblem, "An error while iterating over all inspector windows opened.", "", ex, "", "")
+                Finally
                     If Not currentItem Is Nothing Then
                         ReleaseComObject(currentItem) : currentItem = Nothing
                     End If
