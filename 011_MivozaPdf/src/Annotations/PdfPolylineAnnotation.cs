@@ -347,8 +347,8 @@ namespace Mivoza.Pdf.Annotations
 					PdfSyntaxWriter.WriteText(normalAppearance.InternalStream, "m\n");
 				}
 
-				// With an odd count, i + 1 could read past the end on the last pass.
-				for (int i = 2; i < vertices.Length; i += 2)
+				// With an odd count the trailing number is skipped, as the Points getter drops it.
+				for (int i = 2; i + 1 < vertices.Length; i += 2)
 				{
 					double x = vertices[i] - visualRectangle.LLX;
 					double y = vertices[i + 1] - visualRectangle.LLY;

@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using Mivoza.Pdf;
+using Mivoza.Pdf.Annotations;
 using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Graphics;
@@ -128,6 +129,18 @@ namespace Zenbetra.Tests.Pdf
             redactor.ApplyRedaction();
 
             Assert.Equal("Hello", TestPdf.GhostscriptText(TestPdf.Saved(document)).Trim());
+        }
+
+        [Fact]
+        public void LoadedPolylineWithAnOddVertexCountIsRedrawnWithItsWholePoints()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 200", "", "<< >> /Annots [5 0 R]",
+                "<< /Type /Annot /Subtype /PolyLine /F 4 /Rect [0 0 200 200] /C [1 0 0] /Vertices [20 20 180 180 100] >>")));
+            ((PdfPolylineAnnotation)document.Pages[0].Annotations[0]).LineWidth = 4;
+            byte[] pdf = TestPdf.Saved(document);
+
+            Assert.Equal(4, ((PdfPolylineAnnotation)new PdfFixedDocument(new MemoryStream(pdf)).Pages[0].Annotations[0]).LineWidth);
+            AssertPixel(TestPdf.Rendered(pdf), 100, 100, 255, 0, 0);
         }
 
         // The page's content streams, decoded, one after the other.
