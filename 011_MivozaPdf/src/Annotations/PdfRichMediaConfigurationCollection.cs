@@ -67,9 +67,8 @@ namespace Mivoza.Pdf.Annotations
 				//insert item
 				base.InsertItem(index, newItem);
 
-				// Appended at the end of the array whatever the index, so an insert in the middle
-				// leaves the array in a different order from the list.
-				configurations.Add(newItem.CosDictionary);
+				// Inserted at the same index, so the array keeps the list's order.
+				configurations.Insert(index, newItem.CosDictionary);
 			}
 		}
 

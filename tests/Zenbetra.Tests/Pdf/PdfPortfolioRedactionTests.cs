@@ -143,6 +143,20 @@ namespace Zenbetra.Tests.Pdf
             AssertPixel(TestPdf.Rendered(pdf), 100, 100, 255, 0, 0);
         }
 
+        [Fact]
+        public void RichMediaConfigurationInsertedFirstIsTheOneRemovedFirst()
+        {
+            var content = new PdfRichMediaContent();
+            var configurations = new[] { new PdfRichMediaConfiguration(), new PdfRichMediaConfiguration(), new PdfRichMediaConfiguration() };
+            content.Configurations.Add(configurations[0]);
+            content.Configurations.Add(configurations[1]);
+            content.Configurations.Insert(0, configurations[2]);
+            content.Configurations.RemoveAt(0);
+
+            var array = (PdfCosArray)content.CosDictionary["/Configurations"];
+            Assert.Equal(new[] { configurations[0].CosDictionary, configurations[1].CosDictionary }, Enumerable.Range(0, array.Length).Select(i => array[i]));
+        }
+
         // The page's content streams, decoded, one after the other.
         private static byte[] Decoded(PdfFixedDocument document)
         {
