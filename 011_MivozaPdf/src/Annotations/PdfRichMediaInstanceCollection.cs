@@ -65,8 +65,8 @@ namespace Mivoza.Pdf.Annotations
 				//insert item
 				base.InsertItem(index, newItem);
 
-				// Always appended at the end, whatever index was requested.
-				instances.Add(newItem.CosDictionary);
+				// Inserted at the same index, so the array keeps the list's order.
+				instances.Insert(index, newItem.CosDictionary);
 			}
 		}
 

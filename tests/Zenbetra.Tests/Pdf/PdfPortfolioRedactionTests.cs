@@ -157,6 +157,19 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { configurations[0].CosDictionary, configurations[1].CosDictionary }, Enumerable.Range(0, array.Length).Select(i => array[i]));
         }
 
+        [Fact]
+        public void RichMediaInstanceInsertedFirstIsTheOneReplacedFirst()
+        {
+            var configuration = new PdfRichMediaConfiguration();
+            var instances = new[] { new PdfRichMediaInstance(), new PdfRichMediaInstance(), new PdfRichMediaInstance() };
+            configuration.Instances.Add(instances[0]);
+            configuration.Instances.Insert(0, instances[1]);
+            configuration.Instances[0] = instances[2];
+
+            var array = (PdfCosArray)configuration.CosDictionary["/Instances"];
+            Assert.Equal(new[] { instances[2].CosDictionary, instances[0].CosDictionary }, Enumerable.Range(0, array.Length).Select(i => array[i]));
+        }
+
         // The page's content streams, decoded, one after the other.
         private static byte[] Decoded(PdfFixedDocument document)
         {
