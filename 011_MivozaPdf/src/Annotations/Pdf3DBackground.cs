@@ -12,9 +12,6 @@ namespace Mivoza.Pdf.Annotations {
 			cosDictionary[Mivoza.Pdf.Core.PdfNames.CS] = Mivoza.Pdf.Core.PdfNames.DeviceRGB;
 			cosDictionary[Mivoza.Pdf.Core.PdfNames.EA] = new Mivoza.Pdf.Core.Cos.PdfCosBoolean(false);
 			Mivoza.Pdf.Core.Cos.PdfCosArray color = new Mivoza.Pdf.Core.Cos.PdfCosArray(new double[] { 1, 1, 1 });
-			// The colour space name is put in front of the components, so the stored array holds
-			// four entries.
-			color.Insert(0, Mivoza.Pdf.Core.PdfNames.DeviceRGB);
 			cosDictionary[Mivoza.Pdf.Core.PdfNames.C] = color;
 		}
 
@@ -38,8 +35,7 @@ namespace Mivoza.Pdf.Annotations {
 		public Mivoza.Pdf.Graphics.PdfRgbColor Color {
 			get {
 				Mivoza.Pdf.Graphics.PdfRgbColor color = null;
-				// Only a three-entry array is read, so the four-entry default written by the
-				// public constructor yields null here.
+				// Only a three-entry array is read; any other length yields null.
 				Mivoza.Pdf.Core.Cos.PdfCosArray colors = cosDictionary[Mivoza.Pdf.Core.PdfNames.C] as Mivoza.Pdf.Core.Cos.PdfCosArray;
 				if (colors != null && colors.Length == 3) {
 					// Components in 0..1 are scaled to bytes and rounded to nearest; for example
@@ -53,7 +49,7 @@ namespace Mivoza.Pdf.Annotations {
 			}
 			set {
 				if (value != null) {
-					// Unlike the constructor, no colour space name is written, so this three-entry
+					// As in the constructor, no colour space name is written, so this three-entry
 					// form reads back through the getter.
 					Mivoza.Pdf.Core.Cos.PdfCosArray coloArray = new Mivoza.Pdf.Core.Cos.PdfCosArray();
 					coloArray.Add(new Mivoza.Pdf.Core.Cos.PdfCosNumber(value.R / 255d));

@@ -170,6 +170,14 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { instances[2].CosDictionary, instances[0].CosDictionary }, Enumerable.Range(0, array.Length).Select(i => array[i]));
         }
 
+        [Fact]
+        public void New3DBackgroundIsOpaqueWhite()
+        {
+            PdfRgbColor color = new Pdf3DBackground().Color;
+
+            Assert.Equal(new byte[] { 255, 255, 255 }, new[] { color.R, color.G, color.B });
+        }
+
         // The page's content streams, decoded, one after the other.
         private static byte[] Decoded(PdfFixedDocument document)
         {
