@@ -190,8 +190,8 @@ namespace Mivoza.Pdf.Annotations
             {
                 return overlayAppearance;
             }
-            // Only the RO entry is updated here. The rollover and down appearances keep showing
-            // the previous overlay until another property triggers a rebuild.
+            // The RO entry is updated and the rollover and down appearances are rebuilt to show
+            // the new overlay.
             set
             {
                 overlayAppearance = value;
@@ -203,6 +203,7 @@ namespace Mivoza.Pdf.Annotations
                 {
                     CosDict[PdfNames.RO] = null;
                 }
+                CreateAppearance();
             }
         }
         

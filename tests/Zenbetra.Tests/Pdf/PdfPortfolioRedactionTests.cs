@@ -19,8 +19,9 @@ namespace Zenbetra.Tests.Pdf
     /// <summary>
     /// Mivoza.Pdf documents changed and saved: portfolios (files in folders, with attributes), redaction of text
     /// and image areas, colour transforms to gray, CMYK and RGB, image replacement, and PDF/A formatting (the
-    /// identification it writes, the errors it reports). Each saved PDF is opened again by the library and read by
-    /// ghostscript (text with txtwrite, pixels with png16m at 72 dpi, one pixel a point).
+    /// identification it writes, the errors it reports), and annotations changed after they are made or loaded
+    /// (polyline, redaction overlay, rich media lists, 3D background). Each saved PDF is opened again by the
+    /// library and read by ghostscript (text with txtwrite, pixels with png16m at 72 dpi, one pixel a point).
     /// </summary>
     public class PdfPortfolioRedactionTests
     {
@@ -141,6 +142,26 @@ namespace Zenbetra.Tests.Pdf
 
             Assert.Equal(4, ((PdfPolylineAnnotation)new PdfFixedDocument(new MemoryStream(pdf)).Pages[0].Annotations[0]).LineWidth);
             AssertPixel(TestPdf.Rendered(pdf), 100, 100, 255, 0, 0);
+        }
+
+        [Fact]
+        public void RedactionAnnotationGivenANewOverlayPictureShowsItOnRolloverAndDown()
+        {
+            var document = new PdfFixedDocument();
+            var annotation = new PdfRedactionAnnotation();
+            document.Pages.Add().Annotations.Add(annotation);
+            var overlay = new PdfFormXObject(50, 20);
+            overlay.Graphics.DrawRectangle(new PdfBrush(new PdfRgbColor(255, 0, 0)), 0, 0, 50, 20);
+            annotation.OverlayAppearance = overlay;
+
+            var back = (PdfRedactionAnnotation)new PdfFixedDocument(new MemoryStream(TestPdf.Saved(document))).Pages[0].Annotations[0];
+            var appearances = (PdfCosDictionary)back.CosDict["/AP"];
+            foreach (string state in new[] { "/R", "/D" })
+            {
+                var decoded = new MemoryStream();
+                ((PdfCosStream)appearances[state]).DecodedStream.WriteTo(decoded);
+                Assert.Contains("/OverlayAppearance Do", TestPdf.Latin1.GetString(decoded.ToArray()));
+            }
         }
 
         [Fact]
