@@ -65,8 +65,9 @@ namespace Mivoza.Pdf.Graphics
                 actualHeightPart = actualHeightPart - startY - 1;
                 if ((barcodeTextPosition == PdfBarcodeTextPosition.Top) || (barcodeTextPosition == PdfBarcodeTextPosition.TopEmbedded))
                 {
-                    // Top captions push the bars below the caption band.
-                    startPoint = this.Top + startY + 1;
+                    // Top captions push the bars below the caption band, which starts after the
+                    // top zone.
+                    startPoint = startPoint + startY + 1;
                 }
             }
 

@@ -24,15 +24,16 @@ namespace Zenbetra.Tests.Pdf
         private static readonly string[] TwoOfFive = { "nnwwn", "wnnnw", "nwnnw", "wwnnn", "nnwnw", "wnwnn", "nwwnn", "nnnww", "wnnwn", "nwnwn" };
 
         /// <summary>
-        /// Draws the barcode at 0,0 with a module of 1 point, no background and no caption, and
-        /// returns the rectangles filled in the page's content stream (x, y, width, height).
+        /// Draws the barcode at 0,0 with a module of 1 point, no background and no caption (or the
+        /// one given), and returns the rectangles filled in the page's content stream (x, y, width,
+        /// height).
         /// </summary>
-        private static List<double[]> Fills(PdfBarcode barcode)
+        private static List<double[]> Fills(PdfBarcode barcode, PdfBarcodeTextPosition caption = PdfBarcodeTextPosition.None)
         {
             barcode.BackgroundColor = null;
             barcode.XDimension = 1;
             if (barcode is Pdf1DBarcode)
-                ((Pdf1DBarcode)barcode).BarcodeTextPosition = PdfBarcodeTextPosition.None;
+                ((Pdf1DBarcode)barcode).BarcodeTextPosition = caption;
 
             PdfGraphics graphics = new PdfFixedDocument().Pages.Add().Graphics;
             graphics.DrawBarcode(barcode, 0, 0);
@@ -255,6 +256,13 @@ namespace Zenbetra.Tests.Pdf
             double top = bars.Min(b => b[1]), bottom = bars.Max(b => b[1] + b[3]);
             Func<double[], bool> up = b => b[1] - top < 0.01, down = b => bottom - b[1] - b[3] < 0.01;
             Assert.Equal(expected, string.Concat(bars.Select(b => up(b) ? (down(b) ? 'F' : 'A') : down(b) ? 'D' : 'T')));
+        }
+
+        [Fact]
+        public void PostalBarsUnderATopCaptionStartBelowTheTopZoneAndTheCaption()
+        {
+            // Top zone 3 modules of 1 point, the caption of 10 points, a gap of 1: the bars start at 14.
+            Assert.Equal(14, Fills(new PdfPlanetBarcode("40123456789"), PdfBarcodeTextPosition.Top).Min(b => b[1]), 3);
         }
 
         [Fact]
