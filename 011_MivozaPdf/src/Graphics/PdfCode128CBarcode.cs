@@ -156,26 +156,21 @@ namespace Mivoza.Pdf.Graphics
                 BarcodeCharacter symbolInfo = this.firstName[this.startSymbol];
                 // The start symbol's value opens the sum with weight 1, ahead of the data pairs.
                 int sum = symbolInfo.Data;
-                string digits = this.GetDataForChecksum();
-                // The padding must match GetDataToEncode, or the weights would shift against the
-                // encoded pairs.
-                if (digits.Length % 2 == 1)
-                {
-                    digits = "0" + digits;
-                }
+                // The keys are those that GetDataToEncode emits, so the weights follow the
+                // encoded pairs and FNC1 characters.
+                string pairs = this.GetDataToEncode(this.GetDataForChecksum());
 
                 int i;
-                // Each pair value is weighted by its 1-based position. For "1234": 105 + 12*1 +
-                // 34*2 = 185, and 185 % 103 = 82.
-                for (i = 0; i < digits.Length; i += 2)
+                // Each pair value, or FNC1 (102), is weighted by its 1-based position. For "1234":
+                // 105 + 12*1 + 34*2 = 185, and 185 % 103 = 82.
+                for (i = 0; i < pairs.Length; i++)
                 {
-                    int value = Int32.Parse(digits.Substring(i, 2));
-                    symbolInfo = this.firstName[(char)value];
+                    symbolInfo = this.firstName[pairs[i]];
                     // A pair with no table entry adds nothing, but it still takes up its weight
                     // position.
                     if (symbolInfo != null)
                     {
-                        sum = sum + symbolInfo.Data * (i / 2 + 1);
+                        sum = sum + symbolInfo.Data * (i + 1);
                     }
                 }
 
@@ -207,7 +202,7 @@ namespace Mivoza.Pdf.Graphics
 
         /// <summary>
         /// Override this to checksum something other than the raw data. It must stay a string of
-        /// digits, because the checksum parses it in pairs.
+        /// digits and FNC1 ('ð') characters, because the checksum encodes it as the data.
         /// </summary>
         protected internal virtual string GetDataForChecksum()
         {
@@ -215,21 +210,18 @@ namespace Mivoza.Pdf.Graphics
         }
 
         /// <summary>
-        /// Packs the digits two per char. An odd count gets a leading "0", so "123" becomes the
-        /// chars with codes 1 and 23. Any non-digit pair makes Int32.Parse throw.
+        /// Packs the digits two per char. An odd count of digits before, between or after FNC1
+        /// ('ð') characters gets a leading "0", so "123" becomes the chars with codes 1 and 23.
+        /// FNC1 stays a char of its own, keyed by itself.
         /// </summary>
         protected override string GetDataToEncode(string originalData)
         {
             var sb = new StringBuilder();
-            string digits = originalData;
-            if (originalData.Length % 2 == 1)
-            {
-                digits = "0" + digits;
-            }
+            string digits = String.Join("ð", Array.ConvertAll(originalData.Split('ð'), run => run.Length % 2 == 1 ? "0" + run : run));
 
-            for (int i = 0; i < digits.Length; i = i + 2)
+            for (int i = 0; i < digits.Length; i = i + (digits[i] == 'ð' ? 1 : 2))
             {
-                char symbol = (char)Int32.Parse(digits.Substring(i, 2));
+                char symbol = digits[i] == 'ð' ? 'ð' : (char)Int32.Parse(digits.Substring(i, 2));
                 sb.Append(symbol);
             }
 

@@ -289,6 +289,18 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void Code128CTakesFnc1AsASymbolOfItsOwnBetweenItsDigitPairs()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawBarcode(new PdfCode128CBarcode("ð0109501101020917ð3103000123"), 40, 30);
+
+            // FNC1 ('ð', value 102) ahead of the first digit pair marks GS1 data; between pairs it
+            // reads as the field separator GS.
+
+            Assert.Equal(new[] { "CODE-128:0109501101020917\u001d3103000123" }, Read(document, "zbarimg"));
+        }
+
+        [Fact]
         public void UspsPicOfTwentyTwoDigitsShowsItsTextInGroupsOfFour()
         {
             var document = new PdfFixedDocument();
