@@ -1324,8 +1324,8 @@ SentYes:
                                                                 Marshal.ReleaseComObject(appointmentItem)
                                                                 appointmentItem = Nothing
                                                             End If
+                                                            ' meetingItem is the caller's Item, still in use: only the reference is dropped.
                                                             If meetingItem IsNot Nothing Then
-                                                                Marshal.ReleaseComObject(meetingItem)
                                                                 meetingItem = Nothing
                                                             End If
                                                         End Try
