@@ -538,6 +538,13 @@ namespace Mivoza.Pdf.Graphics
           {
             hexText.Append(spaceAdjustment);
           }
+          // Without a loaded font file the character is written in the font's encoding, as
+          // InternalEncodeString writes it.
+          if (trueTypeFont == null)
+          {
+            hexText.AppendFormat(CultureInfo.InvariantCulture, "{0:X02}", encoding.GetBytes(text.Substring(i, 1))[0]);
+            continue;
+          }
           var glyph = trueTypeFont.GetGlyphID(text[i]);
           // A character without a glyph is written as glyph 0 so every character still takes four
           // hex digits.

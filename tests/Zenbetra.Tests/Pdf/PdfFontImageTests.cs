@@ -268,6 +268,28 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void JustifiedTextInACompositeFontLoadedFromAPage()
+        {
+            var source = new PdfFixedDocument();
+            source.Pages.Add().Graphics.DrawString("Hello world", new PdfUnicodeTrueTypeFont(File.OpenRead("/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"), 12, true), Black, 50, 100);
+            var page = new PdfFixedDocument(new MemoryStream(TestPdf.Saved(source))).Pages[0];
+            // The font of the page's Tf operator is built from its dictionary, with no font file loaded.
+            PdfFont font = new PdfContentExtractor(page).ExtractContentStreamOperators().OfType<PdfSetTextFontAndSizeOperator>().First().Font;
+            font.Size = 12;
+            var document = new PdfFixedDocument();
+            var layout = new PdfStringLayoutOptions { X = 50, Y = 100, Width = 150, Height = 200, HorizontalAlign = PdfStringHorizontalAlign.Justified };
+
+            document.Pages.Add().Graphics.DrawString("Hello world and more", new PdfStringAppearanceOptions { Font = font, Brush = Black }, layout);
+            byte[] pdf = TestPdf.Saved(document);
+
+            // The wrapped first line is spread to the box width by an adjustment before its space; the last line is not.
+            PdfCosArray[] lines = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractContentStreamOperators()
+                .OfType<PdfShowText2Operator>().Select(op => op.Text).ToArray();
+            Assert.Equal(new[] { 3, 1 }, lines.Select(l => l.Length));
+            Assert.True(lines[0].GetElementAsNumber(1) < 0);
+        }
+
+        [Fact]
         public void PageOperatorsRewrittenThroughContentStream()
         {
             var source = new PdfFixedDocument();
