@@ -529,6 +529,8 @@ namespace Mivoza.Pdf.Graphics
 
 			if (stdFontId < 100)
 			{
+                this._extendedFont = null;
+
 				font = new PdfCosDictionaryContainer();
 
                 font[PdfNames.Type] = PdfNames.Font;

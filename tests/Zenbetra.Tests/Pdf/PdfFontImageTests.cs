@@ -268,6 +268,22 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void StandardFontChangedFromACjkFaceToHelvetica()
+        {
+            var font = new PdfStandardFont(PdfStandardFontFace.HeiseiMinchoW3, 10) { FontFace = PdfStandardFontFace.Helvetica };
+            var document = new PdfFixedDocument();
+            document.Pages.Add().Graphics.DrawString("Hello", font, Black, 50, 100);
+
+            byte[] pdf = TestPdf.Saved(document);
+
+            Assert.Equal("/Helvetica", font.CosDictionary.GetKeyValueAsString("/BaseFont", ""));
+            // Helvetica's W is 944 units wide, and "Hello" is written in its single-byte encoding.
+            Assert.Equal(944, font.GetCharacterWidth('W'));
+            Assert.Equal(new[] { "Hello" }, TestPdf.PageTexts(new PdfFixedDocument(new MemoryStream(pdf))));
+            Assert.Equal(new[] { "Hello" }, GhostscriptLines(pdf));
+        }
+
+        [Fact]
         public void JustifiedTextInACompositeFontLoadedFromAPage()
         {
             var source = new PdfFixedDocument();
