@@ -141,24 +141,6 @@ namespace Mivoza.Pdf.Graphics
 					{
 						throw new System.ArgumentOutOfRangeException("Domain", "Domain array must have 2 elements.");
 					}
-					// Each bound is clamped into [0,1]. For example, {-0.5, 2} becomes {0, 1}. The
-					// caller's array is changed in place and then stored.
-					if (value[0] < 0)
-					{
-						value[0] = 0;
-					}
-					if (value[0] > 1)
-					{
-						value[0] = 1;
-					}
-					if (value[1] < 0)
-					{
-						value[1] = 0;
-					}
-					if (value[1] > 1)
-					{
-						value[1] = 1;
-					}
 					this.ShadingDictionary[PdfNames.Domain] = new PdfCosArray(value);
 				}
 				else

@@ -62,40 +62,6 @@ namespace Mivoza.Pdf.Graphics
 					{
 						throw new System.ArgumentOutOfRangeException("Domain", "Domain array must have 4 elements.");
 					}
-					// All four bounds are clamped into [0,1] in place, so {-1, 0.5, 3, 1} is
-					// stored as {0, 0.5, 1, 1}.
-					if (value[0] < 0)
-					{
-						value[0] = 0;
-					}
-					if (value[0] > 1)
-					{
-						value[0] = 1;
-					}
-					if (value[1] < 0)
-					{
-						value[1] = 0;
-					}
-					if (value[1] > 1)
-					{
-						value[1] = 1;
-					}
-					if (value[2] < 0)
-					{
-						value[2] = 0;
-					}
-					if (value[2] > 1)
-					{
-						value[2] = 1;
-					}
-					if (value[3] < 0)
-					{
-						value[3] = 0;
-					}
-					if (value[3] > 1)
-					{
-						value[3] = 1;
-					}
 					this.ShadingDictionary[PdfNames.Domain] = new PdfCosArray(value);
 				}
 				else

@@ -268,6 +268,19 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void ShadingDomainsWiderThanTheUnitRangeAreKept()
+        {
+            // ISO 32000 sets no bounds on a shading's Domain; the caller's array stays as given.
+            var domain = new double[] { 0, 10, 0, 10 };
+            var shading = new PdfFunctionShading { Domain = domain };
+
+            Assert.Equal(new double[] { 0, 10, 0, 10 }, shading.Domain);
+            Assert.Equal(new double[] { 0, 10, 0, 10 }, domain);
+            Assert.Equal(new double[] { -1, 2 }, new PdfAxialShading { Domain = new double[] { -1, 2 } }.Domain);
+            Assert.Equal(new double[] { 0, 5 }, new PdfRadialShading { Domain = new double[] { 0, 5 } }.Domain);
+        }
+
+        [Fact]
         public void StandardFontChangedFromACjkFaceToHelvetica()
         {
             var font = new PdfStandardFont(PdfStandardFontFace.HeiseiMinchoW3, 10) { FontFace = PdfStandardFontFace.Helvetica };
