@@ -478,6 +478,9 @@ namespace Mivoza.Pdf.Graphics
                 }
                 else
                 {
+                    // The extended font took the size at creation; a later Size counts too.
+                    this._extendedFont.Size = Size;
+
                     return this._extendedFont.Extra;
                 }
 
@@ -496,6 +499,8 @@ namespace Mivoza.Pdf.Graphics
                 }
                 else
                 {
+                    this._extendedFont.Size = Size;
+
                     return this._extendedFont.Height;
                 }
 

@@ -297,6 +297,16 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void CjkStandardFontResized()
+        {
+            var font = new PdfStandardFont(PdfStandardFontFace.HeiseiMinchoW3, 10) { Size = 20 };
+
+            // Lines step by the font's height, and the first baseline sits its cap height under the top.
+            Assert.Equal(20, font.Height);
+            Assert.Equal(2 * new PdfStandardFont(PdfStandardFontFace.HeiseiMinchoW3, 10).Extra, font.Extra, 6);
+        }
+
+        [Fact]
         public void JustifiedTextInACompositeFontLoadedFromAPage()
         {
             var source = new PdfFixedDocument();
