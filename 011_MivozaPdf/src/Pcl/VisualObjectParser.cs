@@ -793,7 +793,7 @@ namespace Mivoza.Pdf.Pcl
 
 			PdfPathVisualObject pathVisualObject = new PdfPathVisualObject();
 			pathVisualObject.PathItems = new PdfPathItemCollection(pathItems);
-			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.FillEvenOddStroke ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding;
+			pathVisualObject.FillMode = op == PdfContentStreamOperatorType.FillEvenOddStroke || op == PdfContentStreamOperatorType.CloseFillEvenOddStroke ? PdfFillMode.EvenOdd : PdfFillMode.NonZeroWinding;
 
 			SetStrokePen(graphicsState, pathVisualObject);
 

@@ -2,15 +2,18 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using Mivoza.Pdf;
+using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
+using Mivoza.Pdf.Graphics;
 using Xunit;
 
 namespace Zenbetra.Tests.Pdf
 {
     /// <summary>
     /// Mivoza.Pdf as ElveNix uses it: a PDF opened from a stream, the text fragments of
-    /// each page, the document information entries, and a password-protected file (RC4, AES-128, AES-256).
+    /// each page, the document information entries, and a password-protected file (RC4, AES-128, AES-256);
+    /// then the fill rule of a path read from a page.
     /// </summary>
     public class PdfDocumentTests
     {
@@ -61,6 +64,16 @@ namespace Zenbetra.Tests.Pdf
             byte[] pdf = TestPdf.Build(new[] { "Secret text" }, Info, userPassword: "pw1", aes: aes);
 
             Assert.Throws<PdfInvalidPasswordException>(() => new PdfFixedDocument(new MemoryStream(pdf), password));
+        }
+
+        [Fact]
+        public void CloseFillStrokeEvenOddPathIsFilledEvenOdd()
+        {
+            byte[] pdf = TestPdf.OnePage("0 0 200 200", "0 0 100 100 re 25 25 50 50 re b*", "<< >>");
+
+            var path = Assert.IsType<PdfPathVisualObject>(Assert.Single(new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractVisualObjects(false)));
+
+            Assert.Equal(PdfFillMode.EvenOdd, path.FillMode);
         }
     }
 }
