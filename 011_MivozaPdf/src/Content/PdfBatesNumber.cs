@@ -211,6 +211,27 @@ namespace Mivoza.Pdf.Content
 
                     firstIndex++;
                 } while (firstIndex < contentsArray.Length);
+
+                // A run that reaches the end of the array is merged and replaced the same way.
+                if (all.Position > 0)
+                {
+                    all.Position = 0;
+
+                    manager.SortComponent = new PdfBlockStream();
+
+                    manager.ParseContent(all, true, true);
+                    manager.SortComponent.Position = 0;
+
+                    PdfCosStream stream = new PdfCosStream();
+                    stream[PdfNames.Filter] = PdfNames.FlateDecode;
+                    stream.InternalStream = StreamFilters.FlateEncode(manager.SortComponent);
+
+                    for (; batesLength > 0; batesLength--)
+                    {
+                        contentsArray.RemoveAt(notBates);
+                    }
+                    contentsArray.Insert(notBates, stream);
+                }
             }
         }
 
