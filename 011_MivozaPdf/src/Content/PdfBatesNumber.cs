@@ -180,12 +180,14 @@ namespace Mivoza.Pdf.Content
                             stream.InternalStream = StreamFilters.FlateEncode(manager.SortComponent);
 
                             // Deletes the run's streams one at a time at its start index, then
-                            // puts the merged stream in their place.
+                            // puts the merged stream in their place; the loop goes on with the
+                            // standalone stream that ended the run, now just after it.
                             for (; batesLength > 0; batesLength--)
                             {
                                 contentsArray.RemoveAt(notBates);
                             }
                             contentsArray.Insert(notBates, stream);
+                            firstIndex = notBates;
                             notBates = -1;
                             all.SetLength(0);
                         }

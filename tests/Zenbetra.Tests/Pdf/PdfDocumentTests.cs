@@ -13,7 +13,7 @@ namespace Zenbetra.Tests.Pdf
     /// <summary>
     /// Mivoza.Pdf as ElveNix uses it: a PDF opened from a stream, the text fragments of
     /// each page, the document information entries, and a password-protected file (RC4, AES-128, AES-256);
-    /// then the fill rule of a path read from a page.
+    /// then Bates numbers removed from a page's content, and the fill rule of a path read from a page.
     /// </summary>
     public class PdfDocumentTests
     {
@@ -64,6 +64,21 @@ namespace Zenbetra.Tests.Pdf
             byte[] pdf = TestPdf.Build(new[] { "Secret text" }, Info, userPassword: "pw1", aes: aes);
 
             Assert.Throws<PdfInvalidPasswordException>(() => new PdfFixedDocument(new MemoryStream(pdf), password));
+        }
+
+        [Fact]
+        public void BatesNumbersStampedAndSavedAreRemovedAgain()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Exhibit one" }, flate: true)));
+            PdfBatesNumber.WriteBatesNumber(document, new PdfBatesNumberProvider { Prefix = "ZT-", StartNumber = 41, NumberOfDigits = 5 },
+                new PdfBatesNumberAppearance { Location = new PdfPoint(400, 750) });
+            Assert.Contains("ZT-00041", TestPdf.GhostscriptText(TestPdf.Saved(document)));
+
+            PdfBatesNumber.RemoveBatesNumber(document.Pages[0]);
+            byte[] saved = TestPdf.Saved(document);
+
+            Assert.Equal("", PdfBatesNumber.ReadBatesNumber(new PdfFixedDocument(new MemoryStream(saved)).Pages[0]));
+            Assert.Equal("Exhibit one", TestPdf.GhostscriptText(saved).Trim());
         }
 
         [Fact]
