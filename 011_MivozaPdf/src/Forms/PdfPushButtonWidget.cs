@@ -325,7 +325,11 @@ namespace Mivoza.Pdf.Forms
                 var icon_stream = appearance_ctrl[PdfNames.I] as PdfCosStream;
 
                 if (icon_stream != null)
+                {
                     icon = new PdfFormXObject(icon_stream);
+                    // The loaded icon is drawn at its own size, as the Icon setter gives one.
+                    iconSize = new PdfSize(icon.Width, icon.Height);
+                }
             }
         }
 

@@ -120,6 +120,23 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new object[] { "Ann", false, false, false }, new object[] { field.Value, field.ReadOnly, field.Required, field.Export });
         }
 
+        [Fact]
+        public void ReopenedPushButtonWithAnIconIsRedrawnWhenItsCaptionIsSet()
+        {
+            var document = new PdfFixedDocument();
+            var button = new PdfPushButtonField("go");
+            document.Pages.Add().Fields.Add(button);
+            var widget = (PdfPushButtonWidget)button.Widgets[0];
+            widget.VisualRectangle = new PdfVisualRectangle(50, 50, 100, 30);
+            widget.IconLayout = PdfPushButtonIconLayout.IconLeft;
+            widget.Icon = new PdfFormXObject(16, 12);
+
+            var reopened = (PdfPushButtonWidget)Reopen(document).Form.Fields["go"].Widgets[0];
+            reopened.Caption = "Go";
+
+            Assert.Equal(new[] { 16.0, 12.0 }, new[] { reopened.IconSize.Width, reopened.IconSize.Height });
+        }
+
         [Theory]
         [InlineData(false, 40)]
         [InlineData(false, 128)]
