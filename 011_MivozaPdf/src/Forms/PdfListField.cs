@@ -230,13 +230,14 @@ namespace Mivoza.Pdf.Forms
                         // way no listed item stays selected.
                         if (!found)
                         {
+                            // The selection is cleared first, since that writes a null value.
+                            InternalSelectedIndex = -1;
+
                             if (edit)
                             {
                                 isUnlistedValue = true;
                                 base.SetFieldValue(value);
                             }
-
-                            InternalSelectedIndex = -1;
                         }
                     }
                 }

@@ -137,6 +137,21 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { 16.0, 12.0 }, new[] { reopened.IconSize.Width, reopened.IconSize.Height });
         }
 
+        [Fact]
+        public void EditableComboBoxKeepsATypedValueGivenAfterAListedOne()
+        {
+            var document = new PdfFixedDocument();
+            var combo = new PdfComboBoxField("city");
+            document.Pages.Add().Fields.Add(combo);
+            combo.Items.Add(new PdfListItem("Paris", "paris"));
+            combo.Editable = true;
+            combo.SelectedIndex = 0;
+
+            combo.Value = "Lyon";
+
+            Assert.Equal(new object[] { "Lyon", "Lyon" }, new[] { combo.Value, Reopen(document).Form.Fields["city"].Value });
+        }
+
         [Theory]
         [InlineData(false, 40)]
         [InlineData(false, 128)]
