@@ -141,6 +141,13 @@ namespace Mivoza.Pdf.Forms
 
         protected override void ClearItems()
         {
+            // Each widget is removed as RemoveItem does it, so it leaves Kids and its page and can
+            // join another field.
+            for (int i = Count - 1; i >= 0; i--)
+            {
+                RemoveItem(i);
+            }
+
             base.ClearItems();
         }
     }

@@ -152,6 +152,25 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new object[] { "Lyon", "Lyon" }, new[] { combo.Value, Reopen(document).Form.Fields["city"].Value });
         }
 
+        [Fact]
+        public void WidgetsClearedFromAFieldCanJoinAnother()
+        {
+            var document = new PdfFixedDocument();
+            PdfPage page = document.Pages.Add();
+            var first = new PdfTextBoxField("first");
+            var second = new PdfTextBoxField("second");
+            page.Fields.Add(first);
+            page.Fields.Add(second);
+            var widget = new PdfTextBoxWidget();
+            first.Widgets.Add(widget);
+
+            first.Widgets.Clear();
+            second.Widgets.Add(widget);
+
+            PdfFixedDocument reopened = Reopen(document);
+            Assert.Equal(new[] { "first/0", "second/2" }, reopened.Form.Fields.Cast<PdfField>().Select(f => f.Name + "/" + f.Widgets.Count));
+        }
+
         [Theory]
         [InlineData(false, 40)]
         [InlineData(false, 128)]
