@@ -145,8 +145,7 @@ namespace Mivoza.Pdf.Forms
 
             base.ApplyFieldDetail(process);
 
-            // long.MaxValue means "not given". In every branch the bits are read from CloseDialog,
-            // even when only SelectProcess or DeployLine was given.
+            // long.MaxValue means "not given". Each branch reads the flag set that it tests.
             if (process.FieldFlags != long.MaxValue)
             {
                 Editable = (process.FieldFlags & 262144L) == 262144L;
@@ -158,19 +157,19 @@ namespace Mivoza.Pdf.Forms
             }
             else if (process.SetFieldFlags != long.MaxValue)
             {
-                Editable = (process.FieldFlags & 262144L) == 262144L;
-                Sort = (process.FieldFlags & 524288L) == 524288L;
-                EnableSpellCheck = !((process.FieldFlags & 4194304L) == 4194304L);
-                CommitOnSelectionChange = (process.FieldFlags & 67108864L) == 67108864L;
+                Editable = (process.SetFieldFlags & 262144L) == 262144L;
+                Sort = (process.SetFieldFlags & 524288L) == 524288L;
+                EnableSpellCheck = !((process.SetFieldFlags & 4194304L) == 4194304L);
+                CommitOnSelectionChange = (process.SetFieldFlags & 67108864L) == 67108864L;
             }
 
             if (process.ClearFieldFlags != long.MaxValue)
             {
-                // This branch sets each flag to the inverse of the branches above.
-                Editable = !((process.FieldFlags & 262144L) == 262144L);
-                Sort = !((process.FieldFlags & 524288L) == 524288L);
-                EnableSpellCheck = (process.FieldFlags & 4194304L) == 4194304L;
-                CommitOnSelectionChange = !((process.FieldFlags & 67108864L) == 67108864L);
+                // Each bit given here clears its flag; the flags of the other bits are kept.
+                Editable = Editable && !((process.ClearFieldFlags & 262144L) == 262144L);
+                Sort = Sort && !((process.ClearFieldFlags & 524288L) == 524288L);
+                EnableSpellCheck = EnableSpellCheck || (process.ClearFieldFlags & 4194304L) == 4194304L;
+                CommitOnSelectionChange = CommitOnSelectionChange && !((process.ClearFieldFlags & 67108864L) == 67108864L);
             }
         }
     }

@@ -120,6 +120,25 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new object[] { "Ann", false, false, false }, new object[] { field.Value, field.ReadOnly, field.Required, field.Export });
         }
 
+        // Imports an FDF that gives the field "f" the entries.
+        private static void ImportFdf(PdfFixedDocument document, string entries)
+        {
+            string fdf = "%FDF-1.2\n1 0 obj\n<< /FDF << /Fields [ << /T (f) " + entries + " >> ] >> >>\nendobj\ntrailer\n<< /Root 1 0 R >>\n%%EOF\n";
+            document.Form.ImportData(new MemoryStream(Encoding.ASCII.GetBytes(fdf)), PdfFormDataFormat.FDF);
+        }
+
+        [Fact]
+        public void FdfSetAndClearMasksWithoutTheFullFlagsSetComboBoxFlags()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfComboBoxField("f");
+            document.Pages.Add().Fields.Add(field);
+
+            ImportFdf(document, "/SetFf 262144 /ClrFf 524288");
+
+            Assert.Equal(new[] { true, false, true, false }, new[] { field.Editable, field.Sort, field.EnableSpellCheck, field.CommitOnSelectionChange });
+        }
+
         [Fact]
         public void ReopenedPushButtonWithAnIconIsRedrawnWhenItsCaptionIsSet()
         {
