@@ -140,6 +140,18 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void FdfSetAndClearMasksWithoutTheFullFlagsSetListBoxFlags()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfListBoxField("f");
+            document.Pages.Add().Fields.Add(field);
+
+            ImportFdf(document, "/SetFf 524288 /ClrFf 67108864");
+
+            Assert.Equal(new[] { true, false }, new[] { field.Sort, field.CommitOnSelectionChange });
+        }
+
+        [Fact]
         public void ReopenedPushButtonWithAnIconIsRedrawnWhenItsCaptionIsSet()
         {
             var document = new PdfFixedDocument();
