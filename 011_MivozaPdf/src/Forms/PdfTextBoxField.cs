@@ -343,15 +343,14 @@ namespace Mivoza.Pdf.Forms
                     Scroll = ((e.SetFieldFlags & DoNotScrollFlag) != DoNotScrollFlag);
                     Comb = ((e.SetFieldFlags & CombFlag) == CombFlag);
                 }
-            // This block reads CloseDialog with every test inverted, whichever flag set was
-            // applied above.
+            // A bit given in the clear mask clears its flag; the flags of the other bits are kept.
             if (e.ClearFieldFlags != long.MaxValue)
             {
-                Multiline = ((e.FieldFlags & MultilineFlag) != MultilineFlag);
-                Password = ((e.FieldFlags & PasswordFlag) != PasswordFlag);
-                SpellCheck = ((e.FieldFlags & DoNotSpellCheckFlag) == DoNotSpellCheckFlag);
-                Scroll = ((e.FieldFlags & DoNotScrollFlag) == DoNotScrollFlag);
-                Comb = ((e.FieldFlags & CombFlag) != CombFlag);
+                Multiline = Multiline && ((e.ClearFieldFlags & MultilineFlag) != MultilineFlag);
+                Password = Password && ((e.ClearFieldFlags & PasswordFlag) != PasswordFlag);
+                SpellCheck = SpellCheck || ((e.ClearFieldFlags & DoNotSpellCheckFlag) == DoNotSpellCheckFlag);
+                Scroll = Scroll || ((e.ClearFieldFlags & DoNotScrollFlag) == DoNotScrollFlag);
+                Comb = Comb && ((e.ClearFieldFlags & CombFlag) != CombFlag);
             }
         }
 

@@ -152,6 +152,20 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void FdfClearMaskWithoutTheFullFlagsClearsOnlyTheTextBoxFlagsItNames()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfTextBoxField("f");
+            document.Pages.Add().Fields.Add(field);
+            field.Password = true;
+            field.SpellCheck = false;
+
+            ImportFdf(document, "/ClrFf 4194304");
+
+            Assert.Equal(new[] { false, true, true, true, false }, new[] { field.Multiline, field.Password, field.SpellCheck, field.Scroll, field.Comb });
+        }
+
+        [Fact]
         public void ReopenedPushButtonWithAnIconIsRedrawnWhenItsCaptionIsSet()
         {
             var document = new PdfFixedDocument();
