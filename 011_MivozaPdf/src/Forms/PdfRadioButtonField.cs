@@ -280,9 +280,10 @@ namespace Mivoza.Pdf.Forms
                 NoToggleToOff = (data.SetFieldFlags & 16384) == 16384;
             }
 
-            // Bit 16384 set here clears NoToggleToOff, the reverse of the two sources above.
+            // Bit 16384 set here clears NoToggleToOff, the reverse of the two sources above; a mask
+            // without it keeps the flag.
             if (data.ClearFieldFlags != long.MaxValue)
-                NoToggleToOff = !((data.ClearFieldFlags & 16384) == 16384);
+                NoToggleToOff = NoToggleToOff && !((data.ClearFieldFlags & 16384) == 16384);
         }
 
         internal override void ApplyFieldData(XfdfField manager)

@@ -166,6 +166,18 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void FdfClearMaskWithoutTheNoToggleToOffBitKeepsItOff()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfRadioButtonField("f");
+            document.Pages.Add().Fields.Add(field);
+
+            ImportFdf(document, "/ClrFf 1");
+
+            Assert.False(field.NoToggleToOff);
+        }
+
+        [Fact]
         public void ReopenedPushButtonWithAnIconIsRedrawnWhenItsCaptionIsSet()
         {
             var document = new PdfFixedDocument();
