@@ -71,17 +71,6 @@ Partial Public Class AddinModule
                                 End If
                                 ApplyDefenderStatusToOutlookWindow(currentExplorer, status)
                             End If
-                            ' The item and window are released at the end of each pass and set to
-                            ' Nothing, so the Finally block does not release them a second time.
-                            If Not singleItem Is Nothing Then
-                                ReleaseComObject(singleItem) : singleItem = Nothing
-                            End If
-                        End If
-                        If Not itemSelection Is Nothing Then
-                            ReleaseComObject(itemSelection) : itemSelection = Nothing
-                        End If
-                        If Not currentExplorer Is Nothing Then
-                            ReleaseComObject(currentExplorer) : currentExplorer = Nothing
                         End If
                     End If
 
@@ -112,17 +101,8 @@ Partial Public Class AddinModule
                            "Can't apply an instance of the form region class to explorer windows.",
                            "", ex, "", "")
         Finally
-            ' This covers an exit mid-pass, by Return or exception. References are released
-            ' innermost first, then the collections and the session.
-            If Not singleItem Is Nothing Then
-                ReleaseComObject(singleItem) : singleItem = Nothing
-            End If
-            If Not itemSelection Is Nothing Then
-                ReleaseComObject(itemSelection) : itemSelection = Nothing
-            End If
-            If Not currentExplorer Is Nothing Then
-                ReleaseComObject(currentExplorer) : currentExplorer = Nothing
-            End If
+            ' Each pass releases its item, selection and window in its own Finally; here the
+            ' collection and the session are released.
             If Not activeExplorerWindows Is Nothing Then
                 ReleaseComObject(activeExplorerWindows) : activeExplorerWindows = Nothing
             End If
@@ -159,12 +139,6 @@ Partial Public Class AddinModule
                     If [nameSpace].CompareEntryIDs(singleItem.EntryID, entryId) Then
                         ApplyDefenderStatusToOutlookWindow(currentInspector, status)
                     End If
-                    If Not singleItem Is Nothing Then
-                        ReleaseComObject(singleItem) : singleItem = Nothing
-                    End If
-                    If Not currentInspector Is Nothing Then
-                        ReleaseComObject(currentInspector) : currentInspector = Nothing
-                    End If
                 Catch e As Exception
                     If status.HasWarningPane Then
                         createLogEntry(LogEntryType.CheckProblem,
@@ -189,12 +163,6 @@ Partial Public Class AddinModule
                            "Can't apply an instance of the form region class to inspector windows.",
                            "", ex, "", "")
         Finally
-            If Not singleItem Is Nothing Then
-                ReleaseComObject(singleItem) : singleItem = Nothing
-            End If
-            If Not currentInspector Is Nothing Then
-                ReleaseComObject(currentInspector) : currentInspector = Nothing
-            End If
             If Not activeInspectorWindows Is Nothing Then
                 ReleaseComObject(activeInspectorWindows) : activeInspectorWindows = Nothing
             End If
@@ -243,20 +211,9 @@ Partial Public Class AddinModule
                         If ss.Count > 0 Then
                             currentItem = ss.Item(1)
                             If [nameSpace].CompareEntryIDs(currentItem.EntryID, entryId) Then
-                                ' Returning here leaves currentItem, ss and ce held. The Finally
-                                ' block releases them.
+                                ' The Finally block of this pass releases currentItem, ss and ce.
                                 Return True
-                            Else
-                                If Not currentItem Is Nothing Then
-                                    ReleaseComObject(currentItem) : currentItem = Nothing
-                                End If
                             End If
-                        End If
-                        If Not ss Is Nothing Then
-                            ReleaseComObject(ss) : ss = Nothing
-                        End If
-                        If Not ce Is Nothing Then
-                            ReleaseComObject(ce) : ce = Nothing
                         End If
                     End If
                 Catch ex As System.Exception
@@ -278,15 +235,6 @@ Partial Public Class AddinModule
         Catch ex As System.Exception
             createLogEntry(LogEntryType.CheckProblem, "Can't get Outlook Explorers collection.", "", ex, "", "")
         Finally
-            If Not (currentItem Is Nothing) Then
-                ReleaseComObject(currentItem) : currentItem = Nothing
-            End If
-            If Not (ss Is Nothing) Then
-                ReleaseComObject(ss) : ss = Nothing
-            End If
-            If Not (ce Is Nothing) Then
-                ReleaseComObject(ce) : ce = Nothing
-            End If
             If Not (explorers Is Nothing) Then
                 ReleaseComObject(explorers) : explorers = Nothing
             End If
@@ -314,16 +262,8 @@ Partial Public Class AddinModule
                     currentInspector = inspectors.Item(i)
                     currentItem = currentInspector.CurrentItem
                     If [nameSpace].CompareEntryIDs(currentItem.EntryID, entryId) Then
-                        ' Returning here leaves currentItem and currentInspector held. The Finally
-                        ' block releases them.
+                        ' The Finally block of this pass releases currentItem and currentInspector.
                         Return True
-                    Else
-                        If Not currentItem Is Nothing Then
-                            ReleaseComObject(currentItem) : currentItem = Nothing
-                        End If
-                        If Not currentInspector Is Nothing Then
-                            ReleaseComObject(currentInspector) : currentInspector = Nothing
-                        End If
                     End If
                 Catch ex As System.Exception
                     createLogEntry(LogEntryType.CheckProblem, "An error while iterating over all inspector windows opened.", "", ex, "", "")
@@ -339,12 +279,6 @@ Partial Public Class AddinModule
         Catch ex As System.Exception
             createLogEntry(LogEntryType.CheckProblem, "Can't get Outlook Inspectors collection.", "", ex, "", "")
         Finally
-            If Not (currentItem Is Nothing) Then
-                ReleaseComObject(currentItem) : currentItem = Nothing
-            End If
-            If Not (currentInspector Is Nothing) Then
-                ReleaseComObject(currentInspector) : currentInspector = Nothing
-            End If
             If Not (inspectors Is Nothing) Then
                 ReleaseComObject(inspectors) : inspectors = Nothing
             End If
