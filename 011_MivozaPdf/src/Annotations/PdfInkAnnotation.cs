@@ -80,9 +80,10 @@ namespace Mivoza.Pdf.Annotations
 
                 if (value == null)
                 {
-                    // A null value removes the ink list entirely and returns without rebuilding
-                    // the appearance.
+                    // A null value removes the ink list entirely and redraws the appearance
+                    // without its paths.
                     CosDict[PdfNames.InkList] = null;
+                    CreateAppearance();
                     return;
                 }
 

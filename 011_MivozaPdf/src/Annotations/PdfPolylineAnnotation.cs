@@ -64,6 +64,7 @@ namespace Mivoza.Pdf.Annotations
 				if (value == null)
 				{
 					CosDict[PdfNames.Vertices] = null;
+					CreateAppearance();
 					return;
 				}
 				else
@@ -102,7 +103,7 @@ namespace Mivoza.Pdf.Annotations
 						CosDict[PdfNames.Rect] = new PdfCosArray(new double[] { minx - 25, miny - 25, maxx + 25, maxy + 25 });
 					}
 				}
-				// Clearing the points returns early and keeps the old appearance stream.
+				// Cleared points are redrawn in the null branch above, so no stale shape is kept.
 				CreateAppearance();
 			}
 		}

@@ -6,6 +6,7 @@ using Mivoza.Pdf;
 using Mivoza.Pdf.Actions;
 using Mivoza.Pdf.Annotations;
 using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
 using Mivoza.Pdf.Core.Security;
 using Mivoza.Pdf.Destinations;
@@ -409,6 +410,24 @@ namespace Zenbetra.Tests.Pdf
             image.Save(native, PdfVisualImageSaveFormat.Native);
 
             Assert.Equal(pixels, native.ToArray());
+        }
+
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void PolylineOrInkWhosePointsAreClearedIsRedrawnWithoutItsShape(bool ink)
+        {
+            var document = new PdfFixedDocument();
+            PdfMarkupAnnotation annotation = ink ? (PdfMarkupAnnotation)new PdfInkAnnotation() : new PdfPolylineAnnotation();
+            document.Pages.Add().Annotations.Add(annotation);
+            var points = new[] { new PdfPoint(20, 20), new PdfPoint(180, 180) };
+            if (ink) ((PdfInkAnnotation)annotation).Points = new[] { points }; else ((PdfPolylineAnnotation)annotation).Points = points;
+
+            if (ink) ((PdfInkAnnotation)annotation).Points = null; else ((PdfPolylineAnnotation)annotation).Points = null;
+
+            var decoded = new MemoryStream();
+            ((PdfCosStream)((PdfCosDictionary)annotation.CosDict["/AP"])["/N"]).DecodedStream.WriteTo(decoded);
+            Assert.DoesNotContain(" m", TestPdf.Latin1.GetString(decoded.ToArray()));
         }
 
         [Fact]
