@@ -560,9 +560,10 @@ namespace Mivoza.Pdf.Forms
                     targetAppearance.Graphics.ContentStream.InternalStream.Write(code, 0, code.Length);
 
                     PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, " Tj\n");
-
-                    PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
                 }
+
+                // The text block opened above is closed with or without a caption drawn in it.
+                PdfSyntaxWriter.WriteText(targetAppearance.Graphics.ContentStream.InternalStream, "ET\n");
 
                 // Runs only inside the caption branch, so an appearance with no font or caption is
                 // not compressed or closed here.

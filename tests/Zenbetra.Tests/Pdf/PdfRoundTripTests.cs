@@ -431,6 +431,24 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void IconOnlyPushButtonWithACaptionClosesItsTextBlock()
+        {
+            var document = new PdfFixedDocument();
+            var button = new PdfPushButtonField("go");
+            document.Pages.Add().Fields.Add(button);
+            var widget = (PdfPushButtonWidget)button.Widgets[0];
+            widget.VisualRectangle = new PdfVisualRectangle(50, 50, 100, 30);
+            widget.IconLayout = PdfPushButtonIconLayout.IconOnly;
+
+            widget.Caption = "Go";
+
+            var decoded = new MemoryStream();
+            ((PdfCosStream)((PdfCosDictionary)widget.CosDict["/AP"])["/N"]).DecodedStream.WriteTo(decoded);
+            string[] lines = TestPdf.Latin1.GetString(decoded.ToArray()).Split('\n');
+            Assert.Equal(new[] { 1, 1 }, new[] { lines.Count(l => l == "BT"), lines.Count(l => l == "ET") });
+        }
+
+        [Fact]
         public void InputThatIsNotAPdfGivesThePdfException()
         {
             Assert.Throws<PdfInvalidDataException>(() => new PdfFixedDocument(new MemoryStream(Encoding.ASCII.GetBytes("not a PDF file"))));
