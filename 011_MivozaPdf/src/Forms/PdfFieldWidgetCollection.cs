@@ -110,11 +110,10 @@ namespace Mivoza.Pdf.Forms
 
         protected override void SetItem(int index, PdfFieldWidget newItem)
         {
-            // No type or ownership checks are made on replace, and Kids is left unchanged.
-            PdfFieldWidget oldItem = Items[index];
-            oldItem.Field = null;
-            base.SetItem(index, newItem);
-            newItem.Field = field;
+            // The new widget goes in with InsertItem's type and ownership checks and its Kids
+            // entry, then the old one, now one place on, leaves as RemoveItem takes it out.
+            InsertItem(index, newItem);
+            RemoveItem(index + 1);
         }
 
         protected override void RemoveItem(int index)

@@ -449,6 +449,22 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void WidgetReplacedByIndexTakesTheOldOnesPlaceInKids()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfTextBoxField("f");
+            document.Pages.Add().Fields.Add(field);
+            PdfFieldWidget old = field.Widgets[0];
+            var widget = new PdfTextBoxWidget();
+
+            field.Widgets[0] = widget;
+
+            var kids = field.FieldDictionary["/Kids"] as PdfCosArray;
+            Assert.Equal(new[] { true, false, true, true }, new[] { kids != null && kids.IndexOf(widget.CosDict) != -1, kids != null && kids.IndexOf(old.CosDict) != -1, old.Field == null, Reopen(document).Form.Fields["f"].Widgets.Count == 1 });
+            Assert.Throws<ArgumentException>(() => field.Widgets[0] = new PdfCheckBoxWidget());
+        }
+
+        [Fact]
         public void InputThatIsNotAPdfGivesThePdfException()
         {
             Assert.Throws<PdfInvalidDataException>(() => new PdfFixedDocument(new MemoryStream(Encoding.ASCII.GetBytes("not a PDF file"))));
