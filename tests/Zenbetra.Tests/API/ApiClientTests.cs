@@ -287,5 +287,13 @@ namespace Zenbetra.Tests.API
             Assert.Equal(new[] { "team@corp.example" }, own["ad_groups"].Select(g => (string)g["ad_address"]));
             Assert.Empty(others["ad_groups"]);
         }
+
+        [Fact]
+        public void IsResolved_TriggerWithoutActionsPasses()
+        {
+            var status = JsonConvert.DeserializeObject<EmailStatus>("{\"id\":\"e1\",\"status\":\"failed\",\"triggers\":[{\"filter_id\":1,\"log_id\":2}]}");
+            Assert.Null(status.FilterTriggers.Single().TriggerActions);
+            Assert.True(status.IsResolved);
+        }
     }
 }

@@ -46,8 +46,8 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
         /// <summary>
         /// A not_found status is never resolved, and a null trigger list counts as resolved. Each
         /// trigger may carry only show_warning_panel actions, and if it carries any it must be
-        /// marked Resolved. An empty action list passes. For example, a trigger with one unresolved
-        /// panel action gives false, and the same trigger with Resolved set gives true.
+        /// marked Resolved. An empty or null action list passes. For example, a trigger with one
+        /// unresolved panel action gives false, and the same trigger with Resolved set gives true.
         /// </summary>
         [JsonIgnore]
         public bool IsResolved
@@ -61,6 +61,9 @@ namespace Zenbetra.API.Model.Scribe.V1.Emails.Status
                 {
                     foreach (var filterTrigger in FilterTriggers)
                     {
+                        if (filterTrigger.TriggerActions == null)
+                            continue;
+
                         // One action of any other type is enough to make the status unresolved,
                         // whatever the trigger's Resolved flag says.
                         var nonWarningPaneCount = filterTrigger.TriggerActions.Where((ta) => ta.Action != TriggerActionType.WarningPane).Count();
