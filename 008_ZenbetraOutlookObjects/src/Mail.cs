@@ -37,9 +37,9 @@ namespace Zenbetra.Outlook.Objects
     private readonly bool _ownsRdoBackingSource;
 
     /// <summary>
-    /// Lazy, so the second object model is converted only when something first reads it. Lazy in
-    /// its default mode caches a thrown exception, so a failed load rethrows on every later access,
-    /// even from the main thread.
+    /// Lazy, so the second object model is converted only when something first reads it. The
+    /// converting loaders publish only a built value and cache no thrown exception, so a load that
+    /// failed off the main thread is tried again on the next access.
     /// </summary>
     private readonly Lazy<RDOMail> _rdoBackingSourceLoader;
     private readonly Lazy<MailItem> _oomBackingSourceLoader;
@@ -126,7 +126,7 @@ namespace Zenbetra.Outlook.Objects
 
       // Built on first use from OomBackingSource, which is the instance passed in, so there is no
       // recursion between the two loaders.
-      _rdoBackingSourceLoader = new Lazy<RDOMail>(GetRedemptionBackingObject);
+      _rdoBackingSourceLoader = new Lazy<RDOMail>(GetRedemptionBackingObject, LazyThreadSafetyMode.PublicationOnly);
       _ownsRdoBackingSource = true;
 
       _mailConverter = converter;
@@ -156,7 +156,7 @@ namespace Zenbetra.Outlook.Objects
       _respectRunningOnMainThreadOnly = respectRunningOnMainThreadOnly;
 
       // Built on first use from RdoBackingSource, which is the instance passed in.
-      _oomBackingSourceLoader = new Lazy<MailItem>(GetOutlookBackingObject);
+      _oomBackingSourceLoader = new Lazy<MailItem>(GetOutlookBackingObject, LazyThreadSafetyMode.PublicationOnly);
       _ownsOomBackingSource = true;
 
       _mailConverter = converter;

@@ -106,7 +106,7 @@ namespace Zenbetra.Outlook.Objects
 
             // Built on first use by converting the Outlook item. If it is never needed, no
             // Redemption object is created.
-            _rdoBackingSourceLoader = new Lazy<RDOMeetingItem>(GetRedemptionBackingObject);
+            _rdoBackingSourceLoader = new Lazy<RDOMeetingItem>(GetRedemptionBackingObject, LazyThreadSafetyMode.PublicationOnly);
             _ownsRdoBackingSource = true;
 
             _meetingConverter = converter;
@@ -128,7 +128,7 @@ namespace Zenbetra.Outlook.Objects
 
             // Each derived loader reads the other loader's value. This does not recurse, because
             // the non-derived loader always just returns the instance passed in.
-            _oomBackingSourceLoader = new Lazy<OL.MeetingItem>(GetOutlookBackingObject);
+            _oomBackingSourceLoader = new Lazy<OL.MeetingItem>(GetOutlookBackingObject, LazyThreadSafetyMode.PublicationOnly);
             _ownsOomBackingSource = true;
 
             _meetingConverter = converter;
@@ -323,9 +323,9 @@ namespace Zenbetra.Outlook.Objects
         {
             _logger.Warn("Populating backing source: Outlook Object Model.");
 
-            // The check runs only when the derived object is first created, not on later reads.
-            // The Lazy caches an exception thrown here, so a first access off the main thread
-            // makes every later access throw it too.
+            // The check runs only while the derived object is not yet created, not on later reads.
+            // The Lazy caches no exception thrown here, so an access off the main thread does not
+            // stop a later access on the main thread from creating it.
             if(_respectRunningOnMainThreadOnly && Thread.CurrentThread.ManagedThreadId != MAIN_THREAD_ID)
             {
                 var e = new InvalidOperationException(

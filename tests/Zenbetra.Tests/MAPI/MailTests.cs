@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using Microsoft.Office.Interop.Outlook;
 using Redemption;
 using Xunit;
@@ -69,6 +70,28 @@ namespace Zenbetra.Tests.MAPI
         public void EmailType_FollowsTheSubjectPrefix(string subject, string expected)
         {
             Assert.Equal(expected, new Mail(NewMail(subject), false).EmailType);
+        }
+
+        [Fact]
+        public void OomBackingSource_FailedOffTheMainThread_IsTriedAgainOnTheNextAccess()
+        {
+            var mail = new Mail(NewMail("Status"), true);
+            Func<Tuple<string, int>> readOnAThread = () =>
+            {
+                string message = null;
+                var thread = new Thread(() =>
+                {
+                    try { message = mail.OomBackingSource.Subject; }
+                    catch (InvalidOperationException ex) { message = ex.Message; }
+                });
+                thread.Start();
+                thread.Join();
+                return Tuple.Create(message, thread.ManagedThreadId);
+            };
+
+            readOnAThread();
+            var second = readOnAThread();
+            Assert.EndsWith($"ThreadId: {second.Item2}", second.Item1);
         }
     }
 }
