@@ -33,6 +33,8 @@ Partial Public Class AddinModule
         temp_status = status
         Try
             For Each ft In temp_status.FilterTriggers
+                ' A trigger without an actions list has nothing to drop.
+                If ft.TriggerActions Is Nothing Then Continue For
                 Dim tmp_del As New List(Of TriggerAction)
                 For Each ta In ft.TriggerActions
                     If ta.Action <> TriggerActionType.LabelAlert Then

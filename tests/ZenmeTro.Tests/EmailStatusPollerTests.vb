@@ -40,4 +40,17 @@ Public Class EmailStatusPollerTests
         Assert.Equal(1, poller.QueuedCount)
     End Sub
 
+    <Fact>
+    Public Sub CleaningAStatusGoesOnPastATriggerWithoutActions()
+        Dim status As New EmailStatus With {.FilterTriggers = New System.Collections.ObjectModel.ObservableCollection(Of FilterTrigger) From {
+            New FilterTrigger(),
+            New FilterTrigger With {.TriggerActions = New System.Collections.ObjectModel.ObservableCollection(Of TriggerAction) From {
+                New TriggerAction With {.Action = TriggerActionType.WarningPane, .Message = "pane"},
+                New TriggerAction With {.Action = TriggerActionType.LabelAlert, .Message = "label"}}}}}
+
+        Dim cleaned = AddinModule.cleanTriggerActions(status)
+
+        Assert.Equal(TriggerActionType.LabelAlert, Assert.Single(cleaned.FilterTriggers(1).TriggerActions).Action)
+    End Sub
+
 End Class
