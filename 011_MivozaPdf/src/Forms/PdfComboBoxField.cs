@@ -152,15 +152,15 @@ namespace Mivoza.Pdf.Forms
                 Sort = (process.FieldFlags & 524288L) == 524288L;
                 EnableSpellCheck = !((process.FieldFlags & 4194304L) == 4194304L);
                 CommitOnSelectionChange = (process.FieldFlags & 67108864L) == 67108864L;
-                // Returning here skips the DeployLine branch below.
+                // Returning here skips the clear-mask branch below.
                 return;
             }
             else if (process.SetFieldFlags != long.MaxValue)
             {
-                Editable = (process.SetFieldFlags & 262144L) == 262144L;
-                Sort = (process.SetFieldFlags & 524288L) == 524288L;
-                EnableSpellCheck = !((process.SetFieldFlags & 4194304L) == 4194304L);
-                CommitOnSelectionChange = (process.SetFieldFlags & 67108864L) == 67108864L;
+                Editable = Editable || (process.SetFieldFlags & 262144L) == 262144L;
+                Sort = Sort || (process.SetFieldFlags & 524288L) == 524288L;
+                EnableSpellCheck = EnableSpellCheck && !((process.SetFieldFlags & 4194304L) == 4194304L);
+                CommitOnSelectionChange = CommitOnSelectionChange || (process.SetFieldFlags & 67108864L) == 67108864L;
             }
 
             if (process.ClearFieldFlags != long.MaxValue)

@@ -629,9 +629,9 @@ if(detail.Flags != long.MaxValue)
             }
             if(detail.SetFlags != long.MaxValue)
             {
-                ReadOnly = ((detail.SetFlags & 0x00000001L) == 0x00000001L);
-                Required = ((detail.SetFlags & 0x00000002L) == 0x00000002L);
-                Export = !((detail.SetFlags & 0x00000004L) == 0x00000004L);
+                ReadOnly = ReadOnly || ((detail.SetFlags & 0x00000001L) == 0x00000001L);
+                Required = Required || ((detail.SetFlags & 0x00000002L) == 0x00000002L);
+                Export = Export && !((detail.SetFlags & 0x00000004L) == 0x00000004L);
             }
             // This runs after SetFlags, so when both are present ClearFlags decides the final
             // state of every bit it names.

@@ -83,8 +83,8 @@ namespace Mivoza.Pdf.Forms
 			{
 				if (field.SetFieldFlags != long.MaxValue)
 				{
-					Sort = (field.SetFieldFlags & (1 << 19)) == (1 << 19);
-					CommitOnSelectionChange = (field.SetFieldFlags & (1 << 26)) == (1 << 26);
+					Sort = Sort || (field.SetFieldFlags & (1 << 19)) == (1 << 19);
+					CommitOnSelectionChange = CommitOnSelectionChange || (field.SetFieldFlags & (1 << 26)) == (1 << 26);
 				}
 				// A bit given in the clear mask clears its flag; the other flag is kept.
 				if (field.ClearFieldFlags!= long.MaxValue)

@@ -277,7 +277,7 @@ namespace Mivoza.Pdf.Forms
 
             if (data.SetFieldFlags != long.MaxValue)
             {
-                NoToggleToOff = (data.SetFieldFlags & 16384) == 16384;
+                NoToggleToOff = NoToggleToOff || (data.SetFieldFlags & 16384) == 16384;
             }
 
             // Bit 16384 set here clears NoToggleToOff, the reverse of the two sources above; a mask

@@ -337,11 +337,11 @@ namespace Mivoza.Pdf.Forms
             else
                 if (e.SetFieldFlags != long.MaxValue)
                 {
-                    Multiline = ((e.SetFieldFlags & MultilineFlag) == MultilineFlag);
-                    Password = ((e.SetFieldFlags & PasswordFlag) == PasswordFlag);
-                    SpellCheck = ((e.SetFieldFlags & DoNotSpellCheckFlag) != DoNotSpellCheckFlag);
-                    Scroll = ((e.SetFieldFlags & DoNotScrollFlag) != DoNotScrollFlag);
-                    Comb = ((e.SetFieldFlags & CombFlag) == CombFlag);
+                    Multiline = Multiline || ((e.SetFieldFlags & MultilineFlag) == MultilineFlag);
+                    Password = Password || ((e.SetFieldFlags & PasswordFlag) == PasswordFlag);
+                    SpellCheck = SpellCheck && ((e.SetFieldFlags & DoNotSpellCheckFlag) != DoNotSpellCheckFlag);
+                    Scroll = Scroll && ((e.SetFieldFlags & DoNotScrollFlag) != DoNotScrollFlag);
+                    Comb = Comb || ((e.SetFieldFlags & CombFlag) == CombFlag);
                 }
             // A bit given in the clear mask clears its flag; the flags of the other bits are kept.
             if (e.ClearFieldFlags != long.MaxValue)

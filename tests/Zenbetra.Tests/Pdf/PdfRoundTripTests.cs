@@ -465,6 +465,19 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void FdfSetMaskKeepsTheComboBoxFlagsItDoesNotName()
+        {
+            var document = new PdfFixedDocument();
+            var field = new PdfComboBoxField("f");
+            document.Pages.Add().Fields.Add(field);
+            field.Sort = true;
+
+            ImportFdf(document, "/SetFf 262144");
+
+            Assert.Equal(new[] { true, true }, new[] { field.Editable, field.Sort });
+        }
+
+        [Fact]
         public void InputThatIsNotAPdfGivesThePdfException()
         {
             Assert.Throws<PdfInvalidDataException>(() => new PdfFixedDocument(new MemoryStream(Encoding.ASCII.GetBytes("not a PDF file"))));
