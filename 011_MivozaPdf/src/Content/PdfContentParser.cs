@@ -821,7 +821,7 @@ namespace Mivoza.Pdf.Content
             if (b == '\r' || b == '\n' || b == ' ')
             {
                 logID.Stream.ReadByte();
-                if (logID.Stream.Peek() == '\n')
+                if (b == '\r' && logID.Stream.Peek() == '\n')
                 {
                     b = logID.Stream.ReadByte();
                 }

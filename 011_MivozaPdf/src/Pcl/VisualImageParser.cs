@@ -211,15 +211,6 @@ namespace Mivoza.Pdf.Pcl
                     vi.DpiY = (vi.Height * 72) / vi.DisplayHeight;
                 }
 
-                // The single whitespace byte after the inline dictionary is consumed before the
-                // data; a CR LF pair counts as one separator, so the LF is consumed too and not
-                // read as image data.
-                int ch = logID.Stream.ReadByte();
-                if (ch == 0x0D && logID.Stream.Peek() == 0x0A)
-                {
-                    ch = logID.Stream.ReadByte();
-                }
-
                 // When decoding yields an image, its stream, color space and depth are used;
                 // otherwise they are read straight from the inline dictionary, where each key may
                 // also appear in its short form.

@@ -354,5 +354,28 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new[] { "Hello world" }, TestPdf.PageTexts(new PdfFixedDocument(new MemoryStream(pdf))));
             Assert.Equal(new[] { "Hello world" }, GhostscriptLines(pdf));
         }
+
+        [Fact]
+        public void InlineImageDataBeginningWithANewlineByte()
+        {
+            // Run-length data of an 11 x 1 gray inline image: its length byte 10, the newline byte, copies the 11 samples
+            // after it; the data follows the single space that ends ID.
+            byte[] samples = Enumerable.Range(0, 11).Select(i => (byte)(i * 25)).ToArray();
+            byte[] pdf = TestPdf.OnePage("0 0 100 100", "q 110 0 0 10 10 10 cm BI /W 11 /H 1 /CS /G /BPC 8 /F /RL ID \n" +
+                TestPdf.Latin1.GetString(samples) + "\u0080 EI Q", "<< >>");
+            var extractor = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]);
+            PdfVisualImage[] images =
+            {
+                extractor.ExtractImages(true).Cast<PdfVisualImage>().Single(),
+                extractor.ExtractVisualObjects(true).OfType<PdfImageVisualObject>().Single().Image,
+            };
+
+            foreach (PdfVisualImage image in images)
+            {
+                var native = new MemoryStream();
+                image.Save(native, PdfVisualImageSaveFormat.Native);
+                Assert.Equal(samples, native.ToArray());
+            }
+        }
     }
 }
