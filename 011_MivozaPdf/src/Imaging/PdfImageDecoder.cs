@@ -126,7 +126,9 @@ namespace Mivoza.Pdf.Imaging
 
 				if (imageFormat == PdfVisualImageFormat.Raw && imageData != null)
 				{
-					if (imageData.Blocks == (imageObject.InternalStream as PdfBlockStream).Blocks)
+					// Raw data that is still the stored stream, or a copy of an inline image's content
+					// stream read on from the image data, holds more than the image: only its bytes are kept.
+					if (imageData.Blocks == (imageObject.InternalStream as PdfBlockStream).Blocks || imageObject.KeepsPosition)
 					{
 						PdfBlockStream tmpBlockStream = new PdfBlockStream();
 

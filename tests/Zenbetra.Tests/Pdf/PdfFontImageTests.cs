@@ -377,5 +377,19 @@ namespace Zenbetra.Tests.Pdf
                 Assert.Equal(samples, native.ToArray());
             }
         }
+
+        [Fact]
+        public void UnfilteredInlineImageGivesItsOwnSamples()
+        {
+            byte[] samples = { 40, 120, 200 };
+            byte[] pdf = TestPdf.OnePage("0 0 100 100", "q 30 0 0 10 10 10 cm BI /W 3 /H 1 /CS /G /BPC 8 ID " +
+                TestPdf.Latin1.GetString(samples) + " EI Q", "<< >>");
+            PdfVisualImage image = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0])
+                .ExtractImages(true).Cast<PdfVisualImage>().Single();
+
+            var native = new MemoryStream();
+            image.Save(native, PdfVisualImageSaveFormat.Native);
+            Assert.Equal(samples, native.ToArray());
+        }
     }
 }
