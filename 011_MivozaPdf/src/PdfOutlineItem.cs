@@ -40,7 +40,7 @@ namespace Mivoza.Pdf
 
 		public PdfOutlineItem() : this(new PdfCosDictionaryContainer())
 		{
-			// A new item starts with Count 0, so Expanded reads true until children are added.
+			// A new item starts with Count 0, so Expanded reads true, and stays so as children are added.
 			_outlineDictionary[PdfNames.Count] = new PdfCosNumber(0);
 		}
 		

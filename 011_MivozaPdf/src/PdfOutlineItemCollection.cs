@@ -122,8 +122,8 @@ namespace Mivoza.Pdf
                 int cnt = dir.GetKeyValueAsInteger("/Count", 0);
 
                 // The count grows away from zero keeping its sign, so a collapsed parent stays
-                // collapsed, e.g. -2 becomes -3; a count of 0 becomes -1.
-                if (cnt > 0)
+                // collapsed, e.g. -2 becomes -3; a count of 0 becomes 1.
+                if (cnt >= 0)
                 {
                     cnt++;
                 }

@@ -90,5 +90,20 @@ namespace Zenbetra.Tests.Pdf
 
             Assert.Equal(PdfFillMode.EvenOdd, path.FillMode);
         }
+
+        [Fact]
+        public void FirstChildOfAnOutlineItemLeavesTheItemAndTheOutlineOpen()
+        {
+            var document = new PdfFixedDocument();
+            document.Pages.Add();
+            var chapter = new PdfOutlineItem { Title = "Chapter" };
+            document.Outline.Add(chapter);
+            chapter.Items.Add(new PdfOutlineItem { Title = "Section" });
+
+            PdfFixedDocument reopened = new PdfFixedDocument(new MemoryStream(TestPdf.Saved(document)));
+
+            Assert.True(reopened.Outline[0].Expanded);
+            Assert.Equal(1, ((PdfCosDictionary)reopened.CosDictionary["/Outlines"]).GetKeyValueAsNumber(new PdfCosName("/Count"), 0));
+        }
     }
 }
