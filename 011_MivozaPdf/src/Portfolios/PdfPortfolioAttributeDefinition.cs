@@ -120,8 +120,8 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                // A missing /V or /E entry reads as true, so an attribute is visible and editable
-                // unless it is turned off.
+                // A missing /V entry reads as true, so an attribute is visible unless it is turned
+                // off.
                 return m_pageDocument.GetKeyValueAsBool("/V", true);
             }
 
@@ -138,7 +138,9 @@ namespace Mivoza.Pdf.Portfolios
         {
             get
             {
-                return m_pageDocument.GetKeyValueAsBool("/E", true);
+                // A missing /E entry reads as false, so an attribute is editable only when it is
+                // turned on.
+                return m_pageDocument.GetKeyValueAsBool("/E", false);
             }
 
             set

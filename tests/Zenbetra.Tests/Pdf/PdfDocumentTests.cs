@@ -6,6 +6,7 @@ using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
 using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Portfolios;
 using Xunit;
 
 namespace Zenbetra.Tests.Pdf
@@ -104,6 +105,20 @@ namespace Zenbetra.Tests.Pdf
 
             Assert.True(reopened.Outline[0].Expanded);
             Assert.Equal(1, ((PdfCosDictionary)reopened.CosDictionary["/Outlines"]).GetKeyValueAsNumber(new PdfCosName("/Count"), 0));
+        }
+
+        [Fact]
+        public void PortfolioAttributeWithoutAnEditFlagIsNotEditable()
+        {
+            var portfolio = new PdfPortfolio();
+            portfolio.AttributeDefinitions = new PdfPortfolioAttributeDefinitions();
+            portfolio.AttributeDefinitions["Author"] = new PdfPortfolioAttributeDefinition { Name = "Author", Type = PdfPortfolioAttributeDefinitionType.String };
+            portfolio.Items.Add(new PdfPortfolioItem { FileName = "a.txt", Payload = new byte[] { 97 } });
+
+            var reopened = new PdfPortfolio(new MemoryStream(TestPdf.Saved(portfolio)));
+
+            Assert.False(reopened.AttributeDefinitions["Author"].Editable);
+            Assert.True(reopened.AttributeDefinitions["Author"].Visible);
         }
     }
 }
