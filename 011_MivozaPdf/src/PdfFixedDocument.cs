@@ -1099,8 +1099,8 @@ namespace Mivoza.Pdf
         internal void FreeIcon()
         {
             // Pages must be prepared before the document-level updates, and flushed after them, so
-            // their changes land in the objects being written.
-            for (int i = 0; i < this.pages.Count; i++)
+            // their changes land in the objects being written; pages not loaded are skipped.
+            for (int i = 0; this.pages != null && i < this.pages.Count; i++)
             {
                 this.pages[i].ReplaceQueue();
             }
@@ -1666,7 +1666,7 @@ namespace Mivoza.Pdf
         /// </summary>
         private void CorrectLinks()
         {
-            for (int i = 0; i < this.pages.Count; i++)
+            for (int i = 0; this.pages != null && i < this.pages.Count; i++)
             {
                 this.pages[i].LoadPane();
 
@@ -1981,9 +1981,9 @@ namespace Mivoza.Pdf
             {
                 this.optionalContentProperties = new PdfOptionalContentProperties(optionalContentPropertiesDictionary);
 
-                // Group membership is taken from each page's Properties resource; entries whose
-                // Type is not /OCG are ignored.
-                for (int i = 0; i < this.pages.Count; i++)
+                // Group membership is taken from each page's Properties resource, when pages are
+                // loaded; entries whose Type is not /OCG are ignored.
+                for (int i = 0; this.pages != null && i < this.pages.Count; i++)
                 {
                     PdfCosDictionary resources = this.pages[i].CosDictionary[PdfNames.Resources] as PdfCosDictionary;
 

@@ -6,6 +6,7 @@ using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Core.Exceptions;
 using Mivoza.Pdf.Graphics;
+using Mivoza.Pdf.Graphics.OptionalContent;
 using Mivoza.Pdf.Portfolios;
 using Xunit;
 
@@ -119,6 +120,27 @@ namespace Zenbetra.Tests.Pdf
 
             Assert.False(reopened.AttributeDefinitions["Author"].Editable);
             Assert.True(reopened.AttributeDefinitions["Author"].Visible);
+        }
+
+        [Fact]
+        public void DocumentWithLayersOpensAndSavesWithPagesDisabled()
+        {
+            var document = new PdfFixedDocument();
+            PdfPageGraphics graphics = document.Pages.Add().Graphics;
+            graphics.BeginOptionalContentGroup(new PdfOptionalContentGroup { Name = "Layer" });
+            graphics.DrawString("Layer text", new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), new PdfBrush(), 72, 72);
+            graphics.EndOptionalContentGroup();
+
+            var file = new MemoryStream();
+            document.Save(file);
+
+            var reopened = new PdfFixedDocument(file, new PdfDocumentFeatures { EnablePages = false });
+            Assert.NotNull(reopened.OptionalContentProperties);
+            reopened.Save(file);
+
+            PdfPage page = new PdfFixedDocument(new MemoryStream(file.ToArray())).Pages[0];
+            Assert.Equal("Layer", Assert.Single(page.OptionalContentGroups).Name);
+            Assert.Equal("Layer text", TestPdf.PageText(page));
         }
     }
 }
