@@ -142,5 +142,35 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal("Layer", Assert.Single(page.OptionalContentGroups).Name);
             Assert.Equal("Layer text", TestPdf.PageText(page));
         }
+
+        [Fact]
+        public void LayerTreeWithLabelsWithoutChildrenReadsBack()
+        {
+            var document = new PdfFixedDocument();
+            PdfPageGraphics graphics = document.Pages.Add().Graphics;
+            var groups = new[] { new PdfOptionalContentGroup { Name = "A" }, new PdfOptionalContentGroup { Name = "B" }, new PdfOptionalContentGroup { Name = "C" } };
+            foreach (PdfOptionalContentGroup group in groups)
+            {
+                graphics.BeginOptionalContentGroup(group);
+                graphics.DrawString(group.Name, new PdfStandardFont(PdfStandardFontFace.Helvetica, 12), new PdfBrush(), 72, 72);
+                graphics.EndOptionalContentGroup();
+            }
+            var a = new PdfOptionalContentDisplayTreeNode(groups[0]);
+            a.Nodes.Add(new PdfOptionalContentDisplayTreeNode("Notes"));
+            a.Nodes.Add(new PdfOptionalContentDisplayTreeNode(groups[1]));
+            var labelled = new PdfOptionalContentDisplayTreeNode("Labelled");
+            labelled.Nodes.Add(new PdfOptionalContentDisplayTreeNode(groups[2]));
+            PdfOptionalContentDisplayTreeNodeCollection nodes = document.OptionalContentProperties.DisplayTree.Nodes;
+            nodes.Add(new PdfOptionalContentDisplayTreeNode("Top"));
+            nodes.Add(a);
+            nodes.Add(labelled);
+
+            var reopened = new PdfFixedDocument(new MemoryStream(TestPdf.Saved(document)));
+
+            Assert.Equal("Top() A(Notes() B()) Labelled(C())", Tree(reopened.OptionalContentProperties.DisplayTree.Nodes));
+        }
+
+        private static string Tree(PdfOptionalContentDisplayTreeNodeCollection nodes) =>
+            string.Join(" ", nodes.Select(n => (n.Group != null ? n.Group.Name : n.Label) + "(" + Tree(n.Nodes) + ")"));
     }
 }

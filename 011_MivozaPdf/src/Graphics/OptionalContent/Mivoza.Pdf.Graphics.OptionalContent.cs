@@ -101,7 +101,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 		/// Returns an array whose elements the parent splices in one by one, not the array itself.
 		/// A group node gives its dictionary, then its child array if it has children. A label with
 		/// children gives one nested array [label, child...]. A label without children gives the
-		/// bare string.
+		/// nested array [label], so that it is not read as the label of the array it sits in.
 		/// </summary>
 		internal PdfCosArray BuildOrderEntries()
 		{
@@ -139,7 +139,9 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 				}
 				else
 				{
-					template.Add(new PdfCosString(m_label));
+					PdfCosArray branch = new PdfCosArray();
+					branch.Add(new PdfCosString(m_label));
+					template.Add(branch);
 				}
 			}
 
@@ -198,9 +200,14 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 				}
 
 				PdfCosArray cosBranch = cosOrder[i] as PdfCosArray;
-				// An array belongs to the node just before it. An array appearing before any node
-				// has nowhere to attach and is dropped.
-				if(cosBranch != null && currentNode != null)
+				// An array led by a label is a labelled node of this level. Any other array belongs
+				// to the node just before it; one appearing before any node has nowhere to attach
+				// and is dropped.
+				if(cosBranch != null && cosBranch.Length > 0 && cosBranch[0] is PdfCosString)
+				{
+					nodes.Add(new PdfOptionalContentDisplayTreeNodeCollection(cosBranch, ocgList)[0]);
+				}
+				else if(cosBranch != null && currentNode != null)
 				{
 					// Replaces the node's children outright and recurses, so a second array after
 					// the same node overwrites the first.

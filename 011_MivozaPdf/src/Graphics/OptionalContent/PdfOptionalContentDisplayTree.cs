@@ -19,7 +19,7 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 		{
 			PdfOptionalContentDisplayTreeNode currentNode = null;
 			// A group dictionary or string label starts a new top-level node; a following array
-			// becomes the children of the latest node.
+			// becomes the children of the latest node, unless a label leads it.
 			for (int i = 0; i < items.Length; i++)
 			{
 				var groupDictionary = items[i] as PdfCosDictionaryContainer;
@@ -43,15 +43,16 @@ namespace Mivoza.Pdf.Graphics.OptionalContent
 				var childItems = items[i] as PdfCosArray;
 				if (childItems != null)
 				{
-					// A nested array replaces any children the current node already has.
-					if (currentNode != null)
+					// A nested array replaces any children the current node already has; an array
+					// led by a label is a labelled node of its own.
+					if (currentNode != null && !(childItems.Length > 0 && childItems[0] is PdfCosString))
 					{
 						currentNode.Nodes = new PdfOptionalContentDisplayTreeNodeCollection(childItems, groups);
 					}
 					else
 					{
-						// An array with no preceding node contributes only its first resulting
-						// node; the rest are dropped.
+						// A labelled array, or an array with no preceding node, contributes only its
+						// first resulting node; the rest are dropped.
 						var childNodes = new PdfOptionalContentDisplayTreeNodeCollection(childItems, groups);
 						if (childNodes.Count > 0)
 						{
