@@ -83,6 +83,20 @@ namespace Mivoza.Pdf.Graphics
             {
                 transparencyGroup = PdfGroupXObject.CreateFromCosDictionary( groupDictionary );
             }
+
+            // The measure and point data dictionaries are wrapped, so Measure and PointData read
+            // what the stream holds.
+            PdfCosDictionary measureDictionary = contentStreamContainer[PdfNames.Measure] as PdfCosDictionary;
+            if( measureDictionary != null )
+            {
+                measure = Spatial.PdfMeasure.OrderContext( measureDictionary );
+            }
+
+            PdfCosDictionary pointDataDictionary = contentStreamContainer[PdfNames.PtData] as PdfCosDictionary;
+            if( pointDataDictionary != null )
+            {
+                pointData = new Spatial.PdfPointData( pointDataDictionary );
+            }
         }
 
         /// <summary>

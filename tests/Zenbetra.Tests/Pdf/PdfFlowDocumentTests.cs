@@ -3,6 +3,7 @@ using System.IO;
 using System.Linq;
 using Mivoza.Pdf;
 using Mivoza.Pdf.Content;
+using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.FlowDocument;
 using Mivoza.Pdf.Graphics;
 using Mivoza.Pdf.Graphics.FormattedContent;
@@ -130,6 +131,19 @@ namespace Zenbetra.Tests.Pdf
                 read.X.Select(f => $"{f.MeasureUnit} {f.ConversionFactor} {f.Denominator} {f.FractionDisplay} {f.ReduceFraction} {f.DisplayMeasureUnitAsPrefix}"));
             Assert.Equal("ft", Assert.Single(read.Distance).MeasureUnit);
             Assert.Null(read.Area);
+        }
+
+        [Fact]
+        public void MeasureAndPointDataOfAFormXObjectReadFromAFileAreReadBack()
+        {
+            byte[] pdf = TestPdf.OnePage("0 0 200 200", "/Fm1 Do", "<< /XObject << /Fm1 5 0 R >> >>", TestPdf.Stream(
+                "/Type /XObject /Subtype /Form /BBox [0 0 10 10] /Measure << /Type /Measure /Subtype /RL /R (1 in = 10 ft) >> /PtData << /Type /PtData /Subtype /Cloud /Names [/LAT /LON] >>", new byte[0]));
+            var resources = (PdfCosDictionary)new PdfFixedDocument(new MemoryStream(pdf)).Pages[0].CosDictionary["/Resources"];
+
+            var form = new PdfFormXObject((PdfCosStream)((PdfCosDictionary)resources["/XObject"])["/Fm1"]);
+
+            Assert.Equal("1 in = 10 ft", Assert.IsType<PdfRectilinearMeasure>(form.Measure).ScaleRatio);
+            Assert.Equal(new[] { PdfPointDataType.Latitude, PdfPointDataType.Longitude }, form.PointData.PointTypes);
         }
     }
 }
