@@ -108,12 +108,11 @@ namespace Mivoza.Pdf.Pcl
                 {
                     return;
                 }
-                // Decoding ends once the input is exhausted and the bit reader is empty. Any code
-                // just read is not written out.
+                // Decoding ends once the input is exhausted and the bit reader is empty. The code
+                // just read is still written out, as a stream may end without an end-of-data code.
                 if (streamFrom.Length == streamFrom.Position && bitReader.NoMoreData)
                 {
                     state.Finished = true;
-                    return;
                 }
                 if (code == 257)
                 {

@@ -189,6 +189,20 @@ namespace Zenbetra.Tests.Pdf
             Assert.Equal(new byte[] { 10, 15, 20, 11, 16, 21 }, decoded.ToArray());
         }
 
+        [Theory]
+        [InlineData("800b6050220c0c8501", "-----A---B")]
+        [InlineData("209088644229188e48", "ABCDEFGH")]
+        public void LzwStreamGivesAllItsBytesWithOrWithoutAnEndOfDataCode(string codes, string text)
+        {
+            // The PDF reference's example, ending in the end-of-data code, and eight 9-bit codes without one, whose
+            // last code ends on the last byte.
+            PdfCosStream stream = ImageStream(BuildPdf("/Width " + text.Length + " /Height 1 /ColorSpace /DeviceGray /BitsPerComponent 8 /Filter /LZWDecode", Hex(codes)));
+
+            var decoded = new MemoryStream();
+            stream.DecodedStream.CopyTo(decoded);
+            Assert.Equal(text, TestPdf.Latin1.GetString(decoded.ToArray()));
+        }
+
         private static PdfVisualImage ExtractImage(byte[] pdf)
         {
             PdfVisualImageCollection images = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractImages(true);
