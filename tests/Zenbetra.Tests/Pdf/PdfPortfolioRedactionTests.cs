@@ -283,6 +283,21 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Theory]
+        [InlineData("gray", new[] { 184, 184, 184, 18, 18, 18 })]
+        [InlineData("cmyk", new[] { 0, 166, 80, 46, 48, 146 })]
+        public void UnfilteredInlineImageConvertedRendersInTheTargetColours(string target, int[] pixels)
+        {
+            // The 2x1 image, green then blue, inline with its bytes as they are (no filter).
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100",
+                "q 100 0 0 100 100 0 cm BI /W 2 /H 1 /CS /RGB /BPC 8 ID \u0000\u00ff\u0000\u0000\u0000\u00ff EI Q", "<< >>")));
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(target == "gray" ? new PdfConvertToGrayTransform() : (PdfPageTransform)new PdfConvertToCmykTransform());
+            Bitmap page = TestPdf.Rendered(TestPdf.Saved(document));
+
+            AssertPixel(page, 125, 50, pixels[0], pixels[1], pixels[2]);
+            AssertPixel(page, 175, 50, pixels[3], pixels[4], pixels[5]);
+        }
+
+        [Theory]
         [InlineData(true)]
         [InlineData(false)]
         public void PdfAFormatterSavesADocumentWithItsPdfAIdentification(bool withDocumentInformation)
