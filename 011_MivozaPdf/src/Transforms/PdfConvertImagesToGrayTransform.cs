@@ -261,7 +261,8 @@ namespace Mivoza.Pdf.Transforms
 
             int ccnt = image.ColorSpace.ColorComponentCount;
 
-            // Only 8-bit samples are converted. Any other depth yields an empty gray stream.
+            // Samples are converted at 8 bits; other depths are widened to 8 bits first.
+            WidenSamplesTo8Bits(image);
             if (image.BitsPerComponent == 8)
             {
                 double[] cvals = new double[ccnt];

@@ -380,6 +380,7 @@ namespace Mivoza.Pdf.Transforms
                     PdfCosStream convertedImage = ConvertImageToCmyk(cosStream, cs, false);
                     op.ImageData = (convertedImage.DecodedStream as PdfBlockStream).ToArray();
                     op.ImageDictionary[PdfNames.ColorSpace] = convertedImage[PdfNames.ColorSpace];
+                    op.ImageDictionary[PdfNames.BitsPerComponent] = convertedImage[PdfNames.BitsPerComponent];
                 }
             }
             else if (input.Type == PdfContentStreamOperatorType.DisplayXObject)
@@ -496,8 +497,9 @@ namespace Mivoza.Pdf.Transforms
 
             int componentCount = visualImage.ColorSpace.ColorComponentCount;
 
-            // Samples are converted one by one only at 8 bits per component. For other depths,
-            // nothing is written to the new data stream.
+            // Samples are converted one by one at 8 bits per component; other depths are widened
+            // to 8 bits first.
+            WidenSamplesTo8Bits(visualImage);
             if (visualImage.BitsPerComponent == 8)
             {
                 double[] grayValue = new double[componentCount];

@@ -315,9 +315,10 @@ namespace Mivoza.Pdf.Transforms
                     PdfCosStream pis = this.ConvertImageToGray(imageStream, cs, false);
 
                     sop.ImageData = (pis.DecodedStream as PdfBlockStream).ToArray();
-                    // The dictionary now names DeviceGray, so it must be updated together with the
-                    // new data for the two to match.
+                    // The dictionary now names DeviceGray and 8 bits, so it must be updated together
+                    // with the new data for the two to match.
                     sop.ImageDictionary[PdfNames.ColorSpace] = pis[PdfNames.ColorSpace];
+                    sop.ImageDictionary[PdfNames.BitsPerComponent] = pis[PdfNames.BitsPerComponent];
                 }
             }
             else if (input.Type == PdfContentStreamOperatorType.DisplayXObject)
@@ -402,11 +403,12 @@ namespace Mivoza.Pdf.Transforms
 
         /// <summary>
         /// Produces one byte per pixel, row by row, with width and height taken from the decoded
-        /// image. Only 8 bits per component are converted; for other depths the stream is written
-        /// with no pixel data.
+        /// image. Samples at 1, 2, 4 or 16 bits per component are widened to 8 bits first, so every
+        /// depth is converted.
         /// </summary>
         private PdfCosStream ConvertColorSpaceToGray(PdfVisualImage imgToUpdate, bool converOutput)
         {
+            WidenSamplesTo8Bits(imgToUpdate);
             PdfBlockStream updatedImageStream = new PdfBlockStream();
 
             int sourceCS = imgToUpdate.ColorSpace.ColorComponentCount;

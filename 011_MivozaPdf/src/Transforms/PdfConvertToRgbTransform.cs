@@ -411,11 +411,12 @@ namespace Mivoza.Pdf.Transforms
 
 
 		/// <summary>
-		/// Only 8 bits per component is converted. At any other depth the pixel data written is
-		/// empty, while the dictionary still declares the image's width and height.
+		/// Samples at 1, 2, 4 or 16 bits per component are widened to 8 bits first, so the image is
+		/// converted at any depth.
 		/// </summary>
 		private PdfCosStream CreateRgbImage(PdfVisualImage image, bool flatten)
 		{
+			WidenSamplesTo8Bits(image);
 			PdfBlockStream output = new PdfBlockStream();
 
 			int bypc = image.ColorSpace.ColorComponentCount;

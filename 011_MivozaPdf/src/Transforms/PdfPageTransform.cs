@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using Mivoza.Pdf.Content;
 using Mivoza.Pdf.Core;
 using Mivoza.Pdf.Core.Cos;
 using Mivoza.Pdf.Graphics.Operators;
@@ -237,6 +238,36 @@ namespace Mivoza.Pdf.Transforms
                 this.nestedStreams.RemoveAt(this.nestedStreams.Count - 1);
                 this.context = oldContext;
             }
+        }
+
+        /// <summary>
+        /// Widens the samples of a decoded image at 1, 2, 4 or 16 bits per component to one byte
+        /// each, scaled from 0..maxValue to 0..255, so that the image conversions, which read 8-bit
+        /// samples, read it too. Each row starts on a byte boundary, so each gets a reader of its own.
+        /// </summary>
+        internal static void WidenSamplesTo8Bits(PdfVisualImage image)
+        {
+            int bpc = image.BitsPerComponent;
+            if (bpc == 8)
+            {
+                return;
+            }
+
+            int maxValue = (1 << bpc) - 1;
+            int rowSamples = image.Width * image.ColorSpace.ColorComponentCount;
+            PdfBlockStream samples = new PdfBlockStream();
+            for (int row = 0; row < image.Height; row++)
+            {
+                BitStreamReader reader = new BitStreamReader(image.ImageStream);
+                for (int i = 0; i < rowSamples; i++)
+                {
+                    samples.WriteByte((byte)((reader.ReadBits(bpc) & maxValue) * 255 / maxValue));
+                }
+            }
+
+            samples.Position = 0;
+            image.ImageStream = samples;
+            image.BitsPerComponent = 8;
         }
 
         /// <summary>

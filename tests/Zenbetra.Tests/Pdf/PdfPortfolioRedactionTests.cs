@@ -298,6 +298,44 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Theory]
+        [InlineData("rgb", 1, false)]
+        [InlineData("rgb", 16, false)]
+        [InlineData("cmyk", 2, false)]
+        [InlineData("cmyk", 4, true)]
+        [InlineData("gray", 4, false)]
+        [InlineData("gray", 16, true)]
+        [InlineData("images to gray", 4, false)]
+        public void ImageOfOtherBitsPerComponentConvertedRendersAsAtEightBits(string target, int bits, bool inline)
+        {
+            Bitmap expected = ConvertedImagePage(target, 8, inline), page = ConvertedImagePage(target, bits, inline);
+
+            foreach (int x in new[] { 125, 175 })
+            {
+                Color pixel = expected.GetPixel(x, 50);
+                AssertPixel(page, x, 50, pixel.R, pixel.G, pixel.B);
+            }
+        }
+
+        // The 2x1 image, green then blue, in CMYK (in RGB for the CMYK transform) at the bits a component, drawn
+        // at 100,0 as 100x100, inline or as /Im1, converted by the target's transform and rendered.
+        private static Bitmap ConvertedImagePage(string target, int bits, bool inline)
+        {
+            int[] on = target == "cmyk" ? new[] { 0, 1, 0, 0, 0, 1 } : new[] { 1, 0, 1, 0, 1, 1, 0, 0 };
+            string samples = string.Concat(on.Select(s => new string(s == 1 ? '1' : '0', bits)));
+            samples = samples.PadRight((samples.Length + 7) / 8 * 8, '0');
+            string data = TestPdf.Latin1.GetString(Enumerable.Range(0, samples.Length / 8).Select(i => Convert.ToByte(samples.Substring(8 * i, 8), 2)).ToArray());
+            string entries = "/Width 2 /Height 1 /ColorSpace " + (target == "cmyk" ? "/DeviceRGB" : "/DeviceCMYK") + " /BitsPerComponent " + bits;
+            var document = new PdfFixedDocument(new MemoryStream(inline
+                ? TestPdf.OnePage("0 0 200 100", "q 100 0 0 100 100 0 cm BI " + entries + " ID " + data + " EI Q", "<< >>")
+                : TestPdf.OnePage("0 0 200 100", "q 100 0 0 100 100 0 cm /Im1 Do Q", "<< /XObject << /Im1 5 0 R >> >>",
+                    TestPdf.Stream("/Type /XObject /Subtype /Image " + entries, TestPdf.Latin1.GetBytes(data)))));
+            PdfPageTransform transform = target == "rgb" ? new PdfConvertToRgbTransform() : target == "cmyk" ? new PdfConvertToCmykTransform()
+                : target == "gray" ? new PdfConvertToGrayTransform() : (PdfPageTransform)new PdfConvertImagesToGrayTransform();
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
+            return TestPdf.Rendered(TestPdf.Saved(document));
+        }
+
+        [Theory]
         [InlineData(true)]
         [InlineData(false)]
         public void PdfAFormatterSavesADocumentWithItsPdfAIdentification(bool withDocumentInformation)
