@@ -64,9 +64,9 @@ namespace Mivoza.Pdf.Transforms
 
         protected override void TransformOperator(PdfContentStreamOperator input, List<PdfContentStreamOperator> output)
         {
-            // On the first operator of each stream, the transform emits DeviceCMYK black for both
+            // On the first operator of each page, the transform emits DeviceCMYK black for both
             // stroke and fill. This replaces the default gray black before any drawing happens.
-            // The flag lives on the instance, so this prefix is written only once per transform.
+            // Setup clears the flag when a page starts, so each page gets this prefix once.
             if (!this.haveSetCmykColorSpace)
             {
                 this.haveSetCmykColorSpace = true;
@@ -416,6 +416,18 @@ namespace Mivoza.Pdf.Transforms
             }
 
             output.Add(input);
+        }
+
+        protected override void Setup()
+        {
+            // A page starts from the initial graphics state: its prefix is written again and the
+            // stacks hold only the gray default. A nested form or pattern goes on from its page.
+            if (this.transformedStreams.Count == 1)
+            {
+                this.haveSetCmykColorSpace = false;
+                this.strokeCSList = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+                this.fillCSList = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+            }
         }
 
         protected override void CleanUp()

@@ -354,6 +354,17 @@ namespace Mivoza.Pdf.Transforms
             output.Add(input);
         }
 
+        protected override void Setup()
+        {
+            // A page starts from the initial graphics state, so the stacks hold only gray again. A
+            // nested form or pattern goes on from its page.
+            if (transformedStreams.Count == 1)
+            {
+                m_StrokeCS = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+                m_FillCS = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+            }
+        }
+
         protected override void CleanUp()
         {
             PdfCosDictionary resources = Context.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;

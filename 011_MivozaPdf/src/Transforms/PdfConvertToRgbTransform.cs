@@ -45,7 +45,7 @@ namespace Mivoza.Pdf.Transforms
 
 		protected override void TransformOperator(PdfContentStreamOperator input, List<PdfContentStreamOperator> output)
 		{
-			// The four initial operators are written once, ahead of the first operator, so
+			// The four initial operators are written once a page, ahead of its first operator, so
 			// DeviceRGB black is set explicitly from the start of the rewritten content.
 			if (writeInitialColors)
 			{
@@ -360,6 +360,18 @@ namespace Mivoza.Pdf.Transforms
 		}
 
 
+
+		protected override void Setup()
+		{
+			// A page starts from the initial graphics state: its initial colours are written again
+			// and the stacks hold only gray. A nested form or pattern goes on from its page.
+			if (this.transformedStreams.Count == 1)
+			{
+				writeInitialColors = true;
+				strokeColorSpace = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+				fillColorSpace = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+			}
+		}
 
 		protected override void CleanUp()
 		{

@@ -336,6 +336,27 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Theory]
+        [InlineData("gray", "", 51)]
+        [InlineData("cmyk", "/DeviceCMYK cs", 89)]
+        [InlineData("rgb", "/DeviceRGB cs", 51)]
+        public void TransformAppliedToASecondPageConvertsItFromTheInitialColours(string target, string colourSpace, int gray)
+        {
+            // The first page leaves RGB the fill colour space of a state it does not restore; the second fills in
+            // its initial DeviceGray.
+            PdfPageTransform transform = target == "gray" ? new PdfConvertToGrayTransform()
+                : target == "cmyk" ? (PdfPageTransform)new PdfConvertToCmykTransform() : new PdfConvertToRgbTransform();
+            PdfFixedDocument document = null;
+            foreach (string content in new[] { "1 0 0 rg q 0 0 100 100 re f", "0.2 sc 0 0 100 100 re f" })
+            {
+                document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", content, "<< >>")));
+                new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
+            }
+
+            Assert.Contains(colourSpace, TestPdf.Latin1.GetString(Decoded(document)));
+            AssertPixel(TestPdf.Rendered(TestPdf.Saved(document)), 50, 50, gray, gray, gray);
+        }
+
+        [Theory]
         [InlineData(true)]
         [InlineData(false)]
         public void PdfAFormatterSavesADocumentWithItsPdfAIdentification(bool withDocumentInformation)
