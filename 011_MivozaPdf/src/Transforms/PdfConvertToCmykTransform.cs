@@ -421,17 +421,37 @@ namespace Mivoza.Pdf.Transforms
         protected override void Setup()
         {
             // A page starts from the initial graphics state: its prefix is written again and the
-            // stacks hold only the gray default. A nested form or pattern goes on from its page.
+            // stacks hold only the gray default. A nested form or pattern goes on from the state
+            // where it is drawn, saved as by q; CleanUp restores that state after it, as a form's
+            // colour spaces do not outlast it.
             if (this.transformedStreams.Count == 1)
             {
                 this.haveSetCmykColorSpace = false;
                 this.strokeCSList = new List<PdfColorSpace> { new PdfGrayColorSpace() };
                 this.fillCSList = new List<PdfColorSpace> { new PdfGrayColorSpace() };
             }
+            else
+            {
+                this.strokeCSList.Add(this.strokeCSList[this.strokeCSList.Count - 1]);
+                this.fillCSList.Add(this.fillCSList[this.fillCSList.Count - 1]);
+            }
         }
 
         protected override void CleanUp()
         {
+            // After a nested form or pattern, the state saved when it started is restored; as in
+            // the restore branch, the bottom entry is never popped.
+            if (this.transformedStreams.Count > 0)
+            {
+                if (this.strokeCSList.Count > 1)
+                {
+                    this.strokeCSList.RemoveAt(this.strokeCSList.Count - 1);
+                }
+                if (this.fillCSList.Count > 1)
+                {
+                    this.fillCSList.RemoveAt(this.fillCSList.Count - 1);
+                }
+            }
         }
 
         #endregion

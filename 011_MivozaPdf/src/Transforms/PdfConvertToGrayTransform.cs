@@ -357,17 +357,29 @@ namespace Mivoza.Pdf.Transforms
         protected override void Setup()
         {
             // A page starts from the initial graphics state, so the stacks hold only gray again. A
-            // nested form or pattern goes on from its page.
+            // nested form or pattern goes on from the state where it is drawn, saved as by q;
+            // CleanUp restores that state after it, as a form's colour spaces do not outlast it.
             if (transformedStreams.Count == 1)
             {
                 m_StrokeCS = new List<PdfColorSpace> { new PdfGrayColorSpace() };
                 m_FillCS = new List<PdfColorSpace> { new PdfGrayColorSpace() };
+            }
+            else
+            {
+                m_StrokeCS.Add(m_StrokeCS[m_StrokeCS.Count - 1]);
+                m_FillCS.Add(m_FillCS[m_FillCS.Count - 1]);
             }
         }
 
         protected override void CleanUp()
         {
             PdfCosDictionary resources = Context.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
+            // After a nested form or pattern, the state saved when it started is restored.
+            if (transformedStreams.Count > 0)
+            {
+                m_StrokeCS.RemoveAt(m_StrokeCS.Count - 1);
+                m_FillCS.RemoveAt(m_FillCS.Count - 1);
+            }
         }
 
         /// <summary>

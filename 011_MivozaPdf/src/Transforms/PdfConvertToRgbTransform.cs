@@ -364,18 +364,31 @@ namespace Mivoza.Pdf.Transforms
 		protected override void Setup()
 		{
 			// A page starts from the initial graphics state: its initial colours are written again
-			// and the stacks hold only gray. A nested form or pattern goes on from its page.
+			// and the stacks hold only gray. A nested form or pattern goes on from the state where
+			// it is drawn, saved as by q; CleanUp restores that state after it, as a form's colour
+			// spaces do not outlast it.
 			if (this.transformedStreams.Count == 1)
 			{
 				writeInitialColors = true;
 				strokeColorSpace = new List<PdfColorSpace> { new PdfGrayColorSpace() };
 				fillColorSpace = new List<PdfColorSpace> { new PdfGrayColorSpace() };
 			}
+			else
+			{
+				strokeColorSpace.Add(strokeColorSpace[strokeColorSpace.Count - 1]);
+				fillColorSpace.Add(fillColorSpace[fillColorSpace.Count - 1]);
+			}
 		}
 
 		protected override void CleanUp()
 		{
 			PdfCosDictionary res = this.Context.ContentStreamContainer[PdfNames.Resources] as PdfCosDictionary;
+			// After a nested form or pattern, the state saved when it started is restored.
+			if (this.transformedStreams.Count > 0)
+			{
+				strokeColorSpace.RemoveAt(strokeColorSpace.Count - 1);
+				fillColorSpace.RemoveAt(fillColorSpace.Count - 1);
+			}
 		}
 
         /// <summary>

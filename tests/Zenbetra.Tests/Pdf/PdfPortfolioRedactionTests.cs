@@ -357,6 +357,22 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Theory]
+        [InlineData("gray", new[] { 184, 184, 184 })]
+        [InlineData("cmyk", new[] { 0, 166, 80 })]
+        [InlineData("rgb", new[] { 0, 255, 0 })]
+        public void ColourAfterAFormIsConvertedFromTheSpaceItWasSetInBeforeTheForm(string target, int[] green)
+        {
+            // The form sets gray, which ends with the form; the page's green after it is still in RGB.
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.OnePage("0 0 200 100", "/DeviceRGB cs /Fm1 Do 0 1 0 sc 0 0 100 100 re f",
+                "<< /XObject << /Fm1 5 0 R >> >>", TestPdf.Stream("/Type /XObject /Subtype /Form /BBox [0 0 200 100]", TestPdf.Latin1.GetBytes("0.5 g 150 0 50 100 re f")))));
+            PdfPageTransform transform = target == "gray" ? new PdfConvertToGrayTransform()
+                : target == "cmyk" ? (PdfPageTransform)new PdfConvertToCmykTransform() : new PdfConvertToRgbTransform();
+            new PdfPageTransformer(document.Pages[0]).ApplyTransform(transform);
+
+            AssertPixel(TestPdf.Rendered(TestPdf.Saved(document)), 50, 50, green[0], green[1], green[2]);
+        }
+
+        [Theory]
         [InlineData(true)]
         [InlineData(false)]
         public void PdfAFormatterSavesADocumentWithItsPdfAIdentification(bool withDocumentInformation)
