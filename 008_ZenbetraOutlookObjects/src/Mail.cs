@@ -284,7 +284,7 @@ namespace Zenbetra.Outlook.Objects
         }
 
         // A blank subject from the primary model does not pass the filter below, so the other
-        // model is consulted. If none passes, First throws InvalidOperationException.
+        // model is consulted. If none passes, as for a mail without a subject, it is null.
         var outlookPropertyName = GetAttribute<OutlookPropertyNameAttribute>("Subject").PropertyName;
         var redemptionPropertyName = GetAttribute<RedemptionItemPropertyNameAttribute>("Subject").PropertyName;
 
@@ -503,8 +503,7 @@ namespace Zenbetra.Outlook.Objects
 
     /// <summary>
     /// The strategies are lambdas, so the non-primary backing source and its conversion are touched
-    /// only if its strategy is invoked. An empty sequence or no value passing the filter makes
-    /// First throw InvalidOperationException.
+    /// only if its strategy is invoked. When no value passes the filter, the result is default.
     /// </summary>
     private T GetBackingProperty<T>(string outlookObjectPropertyName, string redemptionPropertyName, Func<T, bool> filter)
     {
@@ -516,10 +515,10 @@ namespace Zenbetra.Outlook.Objects
       {
         case Zenbetra.Outlook.Objects.PrimaryAccessModel.OutlookObjectModel:
           result = FallbackStrategyHelper.ReturnFallbackStrategy(outlookStrategy, redemptionStrategy)
-            .First(filter);
+            .FirstOrDefault(filter);
           break;
         case Zenbetra.Outlook.Objects.PrimaryAccessModel.Redemption:
-          result = FallbackStrategyHelper.ReturnFallbackStrategy(redemptionStrategy, outlookStrategy).First(filter);
+          result = FallbackStrategyHelper.ReturnFallbackStrategy(redemptionStrategy, outlookStrategy).FirstOrDefault(filter);
           break;
         // Reached only for enum values other than the two handled models.
         default:

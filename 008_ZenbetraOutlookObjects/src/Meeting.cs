@@ -248,7 +248,7 @@ namespace Zenbetra.Outlook.Objects
                 var redemptionPropertyName = GetAttribute<RedemptionItemPropertyNameAttribute>(nameof(Subject)).PropertyName;
 
                 // A blank or whitespace-only subject from the primary model is rejected, so the
-                // alternate model's subject is tried. If both are blank, the getter throws.
+                // alternate model's subject is tried. If both are blank, the subject is null.
                 return GetBackingProperty<string>(outlookObjectPropertyName, redemptionPropertyName, s => !string.IsNullOrWhiteSpace(s));
             }
         }
@@ -468,12 +468,12 @@ namespace Zenbetra.Outlook.Objects
             switch (PrimaryAccessModel)
             {
                 case PrimaryAccessModel.OutlookObjectModel:
-                    // First(filter) returns the first value the fallback sequence yields that
-                    // passes the filter. It throws InvalidOperationException if none does.
-                    result = FallbackStrategyHelper.ReturnFallbackStrategy(oom, rdo).First(filter);
+                    // FirstOrDefault(filter) returns the first value the fallback sequence yields
+                    // that passes the filter, or default if none does.
+                    result = FallbackStrategyHelper.ReturnFallbackStrategy(oom, rdo).FirstOrDefault(filter);
                     break;
                 case PrimaryAccessModel.Redemption:
-                    result = FallbackStrategyHelper.ReturnFallbackStrategy(rdo, oom).First(filter);
+                    result = FallbackStrategyHelper.ReturnFallbackStrategy(rdo, oom).FirstOrDefault(filter);
                     break;
                 // Only reachable if PrimaryAccessModel holds a value outside the two handled
                 // members.

@@ -62,6 +62,12 @@ namespace Zenbetra.Tests.MAPI
             Assert.Equal("forward", mail.EmailType);
         }
 
+        [Fact]
+        public void Subject_OfAMailWithoutOne_IsNull()
+        {
+            Assert.Null(new Mail(NewMail(""), false).Subject);
+        }
+
         [Theory]
         [InlineData("FW: notes", "forward")]
         [InlineData("FWD: notes", "forward")]
