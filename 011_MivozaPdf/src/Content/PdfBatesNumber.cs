@@ -199,9 +199,12 @@ namespace Mivoza.Pdf.Content
                             manager.SortComponent.Position = 0;
 
                             // Filtered streams are re-encoded with Flate whatever their original
-                            // filter was; unfiltered ones receive the output as is.
+                            // filter was, and their Filter and DecodeParms say so; unfiltered
+                            // ones receive the output as is.
                             if (stream[PdfNames.Filter] != null)
                             {
+                                stream[PdfNames.Filter] = PdfNames.FlateDecode;
+                                stream[PdfNames.DecodeParms] = null;
                                 stream.InternalStream = StreamFilters.FlateEncode(manager.SortComponent);
                             }
                             else

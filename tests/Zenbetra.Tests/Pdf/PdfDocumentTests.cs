@@ -84,6 +84,23 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void BatesNumbersRemovedLeaveADrawnStreamInAnotherFilterReadable()
+        {
+            var document = new PdfFixedDocument(new MemoryStream(TestPdf.Build(new[] { "Exhibit one" })));
+            PdfBatesNumber.WriteBatesNumber(document, new PdfBatesNumberProvider { Prefix = "ZT-", StartNumber = 41, NumberOfDigits = 5 },
+                new PdfBatesNumberAppearance { Location = new PdfPoint(400, 750) });
+            var drawn = new PdfCosStream { InternalStream = new Mivoza.Pdf.Core.PdfBlockStream(), RebuildTreeNode = true };
+            byte[] hex = TestPdf.Latin1.GetBytes(string.Concat(TestPdf.Latin1.GetBytes("BT /F1 12 Tf 72 600 Td (Exhibit two) Tj ET").Select(b => b.ToString("X2"))) + ">");
+            drawn.InternalStream.Write(hex, 0, hex.Length);
+            drawn["/Filter"] = new PdfCosName("/ASCIIHexDecode");
+            ((PdfCosArray)document.Pages[0].CosDictionary["/Contents"]).Add(drawn);
+
+            PdfBatesNumber.RemoveBatesNumber(document.Pages[0]);
+
+            Assert.Equal(new[] { "Exhibit one", "Exhibit two" }, TestPdf.GhostscriptText(TestPdf.Saved(document)).Split(new[] { '\n' }, System.StringSplitOptions.RemoveEmptyEntries).Select(l => l.Trim()));
+        }
+
+        [Fact]
         public void CloseFillStrokeEvenOddPathIsFilledEvenOdd()
         {
             byte[] pdf = TestPdf.OnePage("0 0 200 200", "0 0 100 100 re 25 25 50 50 re b*", "<< >>");
