@@ -422,7 +422,7 @@ namespace Mivoza.Pdf.Graphics
       if (IsSimpleFont)
       {
         text = ExpandLigatures(text);
-        result = FontEncodings.Default.GetBytes(text);
+        result = encoding.GetBytes(text);
       }
       else if (trueTypeFont != null)
       {

@@ -307,6 +307,15 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void SimpleTrueTypeFontLoadedFromAPageEncodesInItsOwnEncoding()
+        {
+            byte[] pdf = TestPdf.OnePage("0 0 200 200", "BT /F1 12 Tf (x) Tj ET", "<< /Font << /F1 << /Type /Font /Subtype /TrueType /BaseFont /Arial /Encoding /MacRomanEncoding >> >> >>");
+            PdfFont font = new PdfContentExtractor(new PdfFixedDocument(new MemoryStream(pdf)).Pages[0]).ExtractContentStreamOperators().OfType<PdfSetTextFontAndSizeOperator>().First().Font;
+
+            Assert.Equal(new byte[] { 0x8E }, font.EncodeString("\u00E9"));
+        }
+
+        [Fact]
         public void JustifiedTextInACompositeFontLoadedFromAPage()
         {
             var source = new PdfFixedDocument();
