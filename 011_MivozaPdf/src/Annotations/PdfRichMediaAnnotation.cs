@@ -282,10 +282,16 @@ namespace Mivoza.Pdf.Annotations
                 {
                     throw new ArgumentNullException("FlashFile", "FlashFile cannot be null or empty.");
                 }
-                // Requires existing content with a first asset. Both the name and the asset name
-                // receive the same value.
+                // Without a first asset, an empty payload makes one. Both the name and the asset
+                // name receive the same value, and so does the asset's key in the name tree, which
+                // names it when the file is opened again.
+                if (this.content == null || this.content.Assets.Count == 0)
+                {
+                    FlashPayload = new byte[0];
+                }
                 this.content.Assets[0].DisableActivator.BuildNode = value;
                 this.content.Assets[0].AssetName = value;
+                ((PdfCosArray)this.content.Assets.CosDictionary[PdfNames.Names])[0] = new PdfCosString(value);
             }
         }
     }

@@ -179,6 +179,18 @@ namespace Zenbetra.Tests.Pdf
         }
 
         [Fact]
+        public void RichMediaFlashFileNamedBeforeAnyPayloadIsKeptThroughASave()
+        {
+            var document = new PdfFixedDocument();
+            var annotation = new PdfRichMediaAnnotation();
+            document.Pages.Add().Annotations.Add(annotation);
+            annotation.FlashFile = "intro.swf";
+
+            var back = (PdfRichMediaAnnotation)new PdfFixedDocument(new MemoryStream(TestPdf.Saved(document))).Pages[0].Annotations[0];
+            Assert.Equal("intro.swf", back.FlashFile);
+        }
+
+        [Fact]
         public void RichMediaInstanceInsertedFirstIsTheOneReplacedFirst()
         {
             var configuration = new PdfRichMediaConfiguration();
